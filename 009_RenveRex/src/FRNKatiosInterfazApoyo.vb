@@ -1,0 +1,420 @@
+Imports System.Xml
+Imports PrisaDex
+Imports System.Data.SqlClient
+Imports ElraZo
+
+Partial Public Class FRNKatios
+
+    ''' <summary>
+    ''' Runs SP_INTERFAZCAUSALES and writes its rows to sNombre as CSV. Returns Nothing when no
+    ''' command can be created or when r is not 0 after the query, so callers cannot tell those two
+    ''' cases apart.
+    ''' </summary>
+    Public Function interfazCausales(Codigo As String, ixTotales As XmlDocument, iTipoArchivo As Integer, xNodePlantilla As XmlNode, sNombre As String) As XmlDocument
+        Dim ox As New XmlDocument
+        Dim iLogError As Integer
+        Dim x1 As GSQL = New GSQL(gsConexion)
+        Dim xt As XmlDocument
+        Dim cm As SqlCommand
+        Dim param As New SqlParameter
+        Dim r As Long
+        Dim Sql As String
+        xt = New XmlDocument
+        iLogError = 0
+
+        cm = x1.crearComando(r, Sql)
+        If cm Is Nothing Then
+            x1.closeConnection()
+            Return Nothing
+        Else
+            cm.Parameters.Clear()
+            cm.CommandType = CommandType.StoredProcedure
+            cm.CommandText = "SP_INTERFAZCAUSALES"
+            param = cm.Parameters.Add("@IDKATIOS", SqlDbType.VarChar)
+            param.Value = gsIdKatios
+
+            param = cm.Parameters.Add("@FECHAI", SqlDbType.VarChar)
+            ' ixTotales must contain /DATOS/FECHAI, FECHAF, CTIVOPRESTAMO and TIPOREPORTE. A
+            ' missing node makes SelectSingleNode return Nothing and InnerText throw.
+            param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAI").InnerText
+
+            param = cm.Parameters.Add("@FECHAF", SqlDbType.VarChar)
+            param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAF").InnerText
+
+            param = cm.Parameters.Add("@CTIVO", SqlDbType.VarChar)
+            param.Value = ixTotales.SelectSingleNode("/DATOS/CTIVOPRESTAMO").InnerText
+
+            param = cm.Parameters.Add("@TIPO", SqlDbType.VarChar)
+            param.Value = ixTotales.SelectSingleNode("/DATOS/TIPOREPORTE").InnerText
+
+            xt = x1.sql_SeleccionRegistrosXMLExplicit(cm, r, Sql, False)
+
+            ' The code treats only r = 0 as success. Any other value skips the CSV and returns
+            ' Nothing.
+            If r = 0 Then
+                Dim oEstruct As New List(Of String)
+                Dim oListString As New List(Of [Object])
+                Dim oListCabeceras As New List(Of [Object])
+                Dim resultado As String = String.Empty
+                Dim oNodo As XmlNode
+                Dim oAttribute As XmlAttribute
+                ' The header row is built from the attribute names of the first C1 row. Every
+                ' later row is assumed to carry the same attributes in the same order, or its
+                ' columns will not line up with the header.
+                If xt.SelectSingleNode("/RESPUESTA/C1[1]") IsNot Nothing Then
+                    For Each oNodoAtributo As XmlAttribute In xt.SelectSingleNode("/RESPUESTA/C1[1]").Attributes
+                        ' "_x0020_" must be replaced before "_". Otherwise "Fecha_x0020_Alta"
+                        ' would become "Fecha x0020 Alta" instead of "Fecha Alta". Any other
+                        ' underscore also becomes a space, so "NUM_PRESTAMO" gives "NUM PRESTAMO".
+                        resultado += oNodoAtributo.Name.Replace("_x0020_", " ").Replace("_", " ") + ","
+                        oEstruct.Add(oNodoAtributo.Name.Replace("_x0020_", " ").Replace("_", " "))
+                    Next
+                    ' TrimEnd removes every trailing comma, not just the last separator.
+                    resultado = resultado.TrimEnd(",")
+                End If
+                ' When the result has no C1 rows, an empty header string is still added.
+                ' oListCabeceras therefore always has at least one entry.
+                oListCabeceras.Add(resultado)
+                oListString.Add(oEstruct)
+                For Each oNodo In xt.SelectNodes("/RESPUESTA/C1")
+                    resultado = String.Empty
+                    If oNodo IsNot Nothing Then
+                        oEstruct = New List(Of String)
+                        For Each oAttribute In oNodo.Attributes
+                            ' Values are not quoted, so commas are stripped to keep columns
+                            ' aligned. "1,250.00" is written as "1250.00". oEstruct keeps the raw
+                            ' value.
+                            resultado += oAttribute.InnerText.Replace(",", "") + ","
+                            oEstruct.Add(oAttribute.InnerText)
+                        Next
+                        ' Because all trailing commas go, values "a", "", "" come out as "a"
+                        ' rather than "a,,".
+                        resultado = resultado.TrimEnd(",")
+                        oListCabeceras.Add(resultado)
+                        oListString.Add(oEstruct)
+                    End If
+                Next
+                ga_pt_escribirLineaExcelCVS(oListCabeceras, sNombre)
+                ' The LISTA text starts with a space, so readers get " name.csv" unless they trim
+                ' it.
+                ox.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".csv</LISTA></RESPUESTA>")
+                Return ox
+            Else
+                Return Nothing
+            End If
+        End If
+    End Function
+
+    ''' <summary>
+    ''' Same flow as interfazCausales but runs SP_CONSULTADETALLADA. The four report methods differ
+    ''' only in the procedure name, so a change to the CSV shaping should be made in all of them.
+    ''' </summary>
+    Public Function consultaDetallada(Codigo As String, ixTotales As XmlDocument, iTipoArchivo As Integer, xNodePlantilla As XmlNode, sNombre As String) As XmlDocument
+        Dim ox As New XmlDocument
+        Dim iLogError As Integer
+        Dim x1 As GSQL = New GSQL(gsConexion)
+        Dim xt As XmlDocument
+        Dim cm As SqlCommand
+        Dim param As New SqlParameter
+        Dim r As Long
+        Dim Sql As String
+        xt = New XmlDocument
+        iLogError = 0
+
+        cm = x1.crearComando(r, Sql)
+        If cm Is Nothing Then
+            x1.closeConnection()
+            Return Nothing
+        Else
+            cm.Parameters.Clear()
+            cm.CommandType = CommandType.StoredProcedure
+            cm.CommandText = "SP_CONSULTADETALLADA"
+            param = cm.Parameters.Add("@IDKATIOS", SqlDbType.VarChar)
+            param.Value = gsIdKatios
+
+            param = cm.Parameters.Add("@FECHAI", SqlDbType.VarChar)
+            param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAI").InnerText
+
+            param = cm.Parameters.Add("@FECHAF", SqlDbType.VarChar)
+            param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAF").InnerText
+
+            param = cm.Parameters.Add("@CTIVO", SqlDbType.VarChar)
+            param.Value = ixTotales.SelectSingleNode("/DATOS/CTIVOPRESTAMO").InnerText
+
+            param = cm.Parameters.Add("@TIPO", SqlDbType.VarChar)
+            param.Value = ixTotales.SelectSingleNode("/DATOS/TIPOREPORTE").InnerText
+
+            xt = x1.sql_SeleccionRegistrosXMLExplicit(cm, r, Sql, False)
+
+            If r = 0 Then
+                Dim oEstruct As New List(Of String)
+                Dim oListString As New List(Of [Object])
+                Dim oListCabeceras As New List(Of [Object])
+                Dim resultado As String = String.Empty
+                Dim oNodo As XmlNode
+                Dim oAttribute As XmlAttribute
+                If xt.SelectSingleNode("/RESPUESTA/C1[1]") IsNot Nothing Then
+                    For Each oNodoAtributo As XmlAttribute In xt.SelectSingleNode("/RESPUESTA/C1[1]").Attributes
+                        resultado += oNodoAtributo.Name.Replace("_x0020_", " ").Replace("_", " ") + ","
+                        oEstruct.Add(oNodoAtributo.Name.Replace("_x0020_", " ").Replace("_", " "))
+                    Next
+                    resultado = resultado.TrimEnd(",")
+                End If
+                oListCabeceras.Add(resultado)
+                oListString.Add(oEstruct)
+                For Each oNodo In xt.SelectNodes("/RESPUESTA/C1")
+                    resultado = String.Empty
+                    If oNodo IsNot Nothing Then
+                        oEstruct = New List(Of String)
+                        For Each oAttribute In oNodo.Attributes
+                            resultado += oAttribute.InnerText.Replace(",", "") + ","
+                            oEstruct.Add(oAttribute.InnerText)
+                        Next
+                        resultado = resultado.TrimEnd(",")
+                        oListCabeceras.Add(resultado)
+                        oListString.Add(oEstruct)
+                    End If
+                Next
+                ga_pt_escribirLineaExcelCVS(oListCabeceras, sNombre)
+                ox.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".csv</LISTA></RESPUESTA>")
+                Return ox
+            Else
+                Return Nothing
+            End If
+        End If
+    End Function
+
+    ''' <summary>
+    ''' Same flow as interfazCausales but runs SP_CONSULTAVTO.
+    ''' </summary>
+    Public Function consultaVto(Codigo As String, ixTotales As XmlDocument, iTipoArchivo As Integer, xNodePlantilla As XmlNode, sNombre As String) As XmlDocument
+        Dim ox As New XmlDocument
+        Dim iLogError As Integer
+        Dim x1 As GSQL = New GSQL(gsConexion)
+        Dim xt As XmlDocument
+        Dim cm As SqlCommand
+        Dim param As New SqlParameter
+        Dim r As Long
+        Dim Sql As String
+        xt = New XmlDocument
+        iLogError = 0
+
+        cm = x1.crearComando(r, Sql)
+        If cm Is Nothing Then
+            x1.closeConnection()
+            Return Nothing
+        Else
+            cm.Parameters.Clear()
+            cm.CommandType = CommandType.StoredProcedure
+            cm.CommandText = "SP_CONSULTAVTO"
+            param = cm.Parameters.Add("@IDKATIOS", SqlDbType.VarChar)
+            param.Value = gsIdKatios
+
+            param = cm.Parameters.Add("@FECHAI", SqlDbType.VarChar)
+            param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAI").InnerText
+
+            param = cm.Parameters.Add("@FECHAF", SqlDbType.VarChar)
+            param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAF").InnerText
+
+            param = cm.Parameters.Add("@CTIVO", SqlDbType.VarChar)
+            param.Value = ixTotales.SelectSingleNode("/DATOS/CTIVOPRESTAMO").InnerText
+
+            param = cm.Parameters.Add("@TIPO", SqlDbType.VarChar)
+            param.Value = ixTotales.SelectSingleNode("/DATOS/TIPOREPORTE").InnerText
+
+            xt = x1.sql_SeleccionRegistrosXMLExplicit(cm, r, Sql, False)
+
+            If r = 0 Then
+                Dim oEstruct As New List(Of String)
+                Dim oListString As New List(Of [Object])
+                Dim oListCabeceras As New List(Of [Object])
+                Dim resultado As String = String.Empty
+                Dim oNodo As XmlNode
+                Dim oAttribute As XmlAttribute
+                If xt.SelectSingleNode("/RESPUESTA/C1[1]") IsNot Nothing Then
+                    For Each oNodoAtributo As XmlAttribute In xt.SelectSingleNode("/RESPUESTA/C1[1]").Attributes
+                        resultado += oNodoAtributo.Name.Replace("_x0020_", " ").Replace("_", " ") + ","
+                        oEstruct.Add(oNodoAtributo.Name.Replace("_x0020_", " ").Replace("_", " "))
+                    Next
+                    resultado = resultado.TrimEnd(",")
+                End If
+                oListCabeceras.Add(resultado)
+                oListString.Add(oEstruct)
+                For Each oNodo In xt.SelectNodes("/RESPUESTA/C1")
+                    resultado = String.Empty
+                    If oNodo IsNot Nothing Then
+                        oEstruct = New List(Of String)
+                        For Each oAttribute In oNodo.Attributes
+                            resultado += oAttribute.InnerText.Replace(",", "") + ","
+                            oEstruct.Add(oAttribute.InnerText)
+                        Next
+                        resultado = resultado.TrimEnd(",")
+                        oListCabeceras.Add(resultado)
+                        oListString.Add(oEstruct)
+                    End If
+                Next
+                ga_pt_escribirLineaExcelCVS(oListCabeceras, sNombre)
+                ox.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".csv</LISTA></RESPUESTA>")
+                Return ox
+            Else
+                Return Nothing
+            End If
+        End If
+    End Function
+
+    ''' <summary>
+    ''' Same flow as interfazCausales but runs SP_ANALISISCONTABILIDAD.
+    ''' </summary>
+    Public Function analisisContabilidad(Codigo As String, ixTotales As XmlDocument, iTipoArchivo As Integer, xNodePlantilla As XmlNode, sNombre As String) As XmlDocument
+        Dim ox As New XmlDocument
+        Dim iLogError As Integer
+        Dim x1 As GSQL = New GSQL(gsConexion)
+        Dim xt As XmlDocument
+        Dim cm As SqlCommand
+        Dim param As New SqlParameter
+        Dim r As Long
+        Dim Sql As String
+        xt = New XmlDocument
+        iLogError = 0
+
+        cm = x1.crearComando(r, Sql)
+        If cm Is Nothing Then
+            x1.closeConnection()
+            Return Nothing
+        Else
+            cm.Parameters.Clear()
+            cm.CommandType = CommandType.StoredProcedure
+            cm.CommandText = "SP_ANALISISCONTABILIDAD"
+            param = cm.Parameters.Add("@IDKATIOS", SqlDbType.VarChar)
+            param.Value = gsIdKatios
+
+            param = cm.Parameters.Add("@FECHAI", SqlDbType.VarChar)
+            param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAI").InnerText
+
+            param = cm.Parameters.Add("@FECHAF", SqlDbType.VarChar)
+            param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAF").InnerText
+
+            param = cm.Parameters.Add("@CTIVO", SqlDbType.VarChar)
+            param.Value = ixTotales.SelectSingleNode("/DATOS/CTIVOPRESTAMO").InnerText
+
+            param = cm.Parameters.Add("@TIPO", SqlDbType.VarChar)
+            param.Value = ixTotales.SelectSingleNode("/DATOS/TIPOREPORTE").InnerText
+
+            xt = x1.sql_SeleccionRegistrosXMLExplicit(cm, r, Sql, False)
+
+            If r = 0 Then
+                Dim oEstruct As New List(Of String)
+                Dim oListString As New List(Of [Object])
+                Dim oListCabeceras As New List(Of [Object])
+                Dim resultado As String = String.Empty
+                Dim oNodo As XmlNode
+                Dim oAttribute As XmlAttribute
+                If xt.SelectSingleNode("/RESPUESTA/C1[1]") IsNot Nothing Then
+                    For Each oNodoAtributo As XmlAttribute In xt.SelectSingleNode("/RESPUESTA/C1[1]").Attributes
+                        resultado += oNodoAtributo.Name.Replace("_x0020_", " ").Replace("_", " ") + ","
+                        oEstruct.Add(oNodoAtributo.Name.Replace("_x0020_", " ").Replace("_", " "))
+                    Next
+                    resultado = resultado.TrimEnd(",")
+                End If
+                oListCabeceras.Add(resultado)
+                oListString.Add(oEstruct)
+                For Each oNodo In xt.SelectNodes("/RESPUESTA/C1")
+                    resultado = String.Empty
+                    If oNodo IsNot Nothing Then
+                        oEstruct = New List(Of String)
+                        For Each oAttribute In oNodo.Attributes
+                            resultado += oAttribute.InnerText.Replace(",", "") + ","
+                            oEstruct.Add(oAttribute.InnerText)
+                        Next
+                        resultado = resultado.TrimEnd(",")
+                        oListCabeceras.Add(resultado)
+                        oListString.Add(oEstruct)
+                    End If
+                Next
+                ga_pt_escribirLineaExcelCVS(oListCabeceras, sNombre)
+                ox.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".csv</LISTA></RESPUESTA>")
+                Return ox
+            Else
+                Return Nothing
+            End If
+        End If
+    End Function
+
+    ''' <summary>
+    ''' Inserts one row into LogProcesosEA. Any exception is caught and reported only as False.
+    ''' </summary>
+    Public Function insertLogProcesosEa(xmlLog As String, idProceso As String) As Boolean
+        Try
+            Dim r As Long
+            Dim Sql As String
+            Dim e As GSQL = New GSQL(gsConexion)
+            Dim sErrores As String = ""
+
+            Sql = " insert into LogProcesosEA(Idproceso, xmlLog)"
+            ' Single quotes are doubled so the values fit inside SQL string literals. The space
+            ' before the closing quote is stored as part of xmlLog.
+            Sql += "values('" & Replace(idProceso, "'", "''") & "', '" & Replace(xmlLog, "'", "''") & " ')"
+
+            Return (e.SQL_EjecutaSentencia(Sql, r, sErrores))
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+    ''' <summary>
+    ''' Inserts one row into LogProcesosAuto dated today. Any exception is caught and reported only
+    ''' as False.
+    ''' </summary>
+    Public Function insertLogProcesosAuto(isDatos As Integer, sDescripcion As String) As Boolean
+        Try
+            Dim r As Long
+            Dim Sql As String
+            Dim e As GSQL = New GSQL(gsConexion)
+            Dim sErrores As String = ""
+
+            Sql = " INSERT INTO LogProcesosAuto(IdKatios, Fecha, Descripcion, Datos) "
+            ' Now.Date is turned into text with the current culture's format. How the database
+            ' reads that literal depends on its date settings. isDatos is also sent as a quoted
+            ' string.
+            Sql += "VALUES('" & Idkatios & "', '" & Now.Date & "', '" & Replace(sDescripcion, "'", "''") & "', '" & isDatos & "') "
+
+            Return (e.SQL_EjecutaSentencia(Sql, r, sErrores))
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Routes return-template loading by document kind. An unknown tipo returns the empty
+    ''' XmlDocument created here, not Nothing.
+    ''' </summary>
+    Public Function CargarPlantillaV7(Codigo As String, ixTotales As XmlDocument, iTipoArchivo As Integer, xNodePlantilla As XmlNode, sNombre As String, tipo As String, iProceso As String) As XmlDocument
+        Dim oxmlDoc As New XmlDocument()
+        Dim sTotal As String
+        Select Case tipo
+            Case "XVENTA"
+                ' XVENTA is the only branch that does not pass iProceso.
+                oxmlDoc = getDevolucionesxVenta(Codigo, ixTotales, iTipoArchivo, xNodePlantilla, sNombre)
+            Case "COMPRA"
+                ' COMPRA and DEVSEM both use getDevolucionesCompras and differ only in the literal
+                ' passed.
+                oxmlDoc = getDevolucionesCompras(Codigo, ixTotales, iTipoArchivo, xNodePlantilla, sNombre, "COMPRA", iProceso)
+            Case "TVENTA"
+                ' TVENTA reads its subtype from /RESPUESTA/TIPO, not from /DATOS like the report
+                ' methods. When that node is absent it falls back to "TOTAL".
+                If ixTotales.SelectSingleNode("/RESPUESTA/TIPO") IsNot Nothing Then
+                    sTotal = ixTotales.SelectSingleNode("/RESPUESTA/TIPO").InnerText
+                Else
+                    sTotal = "TOTAL"
+                End If
+                oxmlDoc = getDevolucionesTVenta(Codigo, ixTotales, iTipoArchivo, xNodePlantilla, sNombre, sTotal, iProceso)
+            Case "CONTABLE"
+                oxmlDoc = getDevolucionesContable(Codigo, ixTotales, iTipoArchivo, xNodePlantilla, sNombre, "CONTABLE", iProceso)
+            Case "FINAL"
+                oxmlDoc = getDevolucionesFVenta(Codigo, ixTotales, iTipoArchivo, xNodePlantilla, sNombre, "FINAL", iProceso)
+            Case "DEVSEM"
+                oxmlDoc = getDevolucionesCompras(Codigo, ixTotales, iTipoArchivo, xNodePlantilla, sNombre, "DEVSEM", iProceso)
+        End Select
+        Return oxmlDoc
+    End Function
+
+End Class

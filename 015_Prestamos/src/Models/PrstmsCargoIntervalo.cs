@@ -1,0 +1,87 @@
+using System;
+using System.Runtime.Serialization;
+using System.Xml.Serialization;
+
+namespace Prestamos.Models
+{
+    /// <summary>
+    /// Charge interval running from INICIO to FIN with its VALOR and insurance id. Whether the
+    /// bounds are inclusive is not enforced here.
+    /// </summary>
+    [Serializable]
+    [DataContract]
+    [XmlRoot("PrstmsCargoIntervalo")]
+    public class PrstmsCargoIntervalo
+    {
+        #region Atributos
+
+        private Int32 giInicio;
+        private Int32 giFin;
+        private Double gdValor;
+        private string gsIdSeguro;
+
+        #endregion
+
+        #region Propiedades
+
+        /// <summary>
+        /// Unlike the other properties, Inicio has no DataMember, so the data contract serializer
+        /// leaves it out; only the XML serializer emits it.
+        /// </summary>
+        [XmlAttribute("INICIO")]
+        public Int32 Inicio
+        {
+            get
+            {
+                return giInicio;
+            }
+            set
+            {
+                giInicio = value;
+            }
+        }
+
+        [DataMember]
+        [XmlAttribute("FIN")]
+        public Int32 Fin
+        {
+            get
+            {
+                return giFin;
+            }
+            set
+            {
+                giFin = value;
+            }
+        }
+
+        [DataMember]
+        [XmlAttribute("VALOR")]
+        public Double Valor
+        {
+            get
+            {
+                return gdValor;
+            }
+            set
+            {
+                gdValor = value;
+            }
+        }
+
+        [DataMember]
+        [XmlAttribute("IDSEGURO")]
+        public string IdSeguro
+        {
+            get
+            {
+                return gsIdSeguro;
+            }
+            set
+            {
+                gsIdSeguro = value;
+            }
+        }
+        #endregion
+    }
+}

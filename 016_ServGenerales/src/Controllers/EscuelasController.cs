@@ -1,0 +1,309 @@
+using System.Net.Http;
+using System.Web;
+using System.Web.Http;
+using System.Xml;
+using System.Web.Script.Services;
+
+namespace ServGenerales.Controllers
+{
+    [RoutePrefix("Escuelas")]
+    public class EscuelasController : ApiController
+    {
+        [HttpGet]
+        [Route("getEventos")]
+        [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public string getEventos()
+        {
+            Negocio.RNEscuela objetoRN;
+            XmlDocument oXMLDocument = new XmlDocument();
+            HttpRequest oHttpRequest = HttpContext.Current.Request;
+            string idLorrinix = oHttpRequest.Params["idLorrinix"].ToString();
+            string stringJsonResult;
+            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+
+            objetoRN = new Negocio.RNEscuela(idLorrinix);
+            oXMLDocument = objetoRN.getEventos();
+
+            stringJsonResult = convert.convertXMLToJson(oXMLDocument);
+            return stringJsonResult;
+        }
+        [HttpGet]
+        [Route("getSolicitudesporProducto")]
+        [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public string getSolicitudesporProducto()
+        {
+            Negocio.RNEscuela objetoRN;
+            XmlDocument oXMLDocument = new XmlDocument();
+            HttpRequest oHttpRequest = HttpContext.Current.Request;
+            string idLorrinix = oHttpRequest.Params["idLorrinix"].ToString();
+            string stringJsonResult;
+            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+
+            objetoRN = new Negocio.RNEscuela(idLorrinix);
+            oXMLDocument = objetoRN.getSolicitudesporProducto();
+
+            stringJsonResult = convert.convertXMLToJson(oXMLDocument);
+            return stringJsonResult;
+        }
+        [HttpGet]
+        [Route("getTodosCreditosconSaldo")]
+        [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public string getTodosCreditosconSaldo()
+        {
+            Negocio.RNEscuela objetoRN;
+            XmlDocument oXMLDocument = new XmlDocument();
+            HttpRequest oHttpRequest = HttpContext.Current.Request;
+            string idLorrinix = oHttpRequest.Params["idLorrinix"].ToString();
+            string fecha = oHttpRequest.Params["fecha"].ToString(); 
+            string stringJsonResult;
+            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+
+            objetoRN = new Negocio.RNEscuela(idLorrinix);
+            oXMLDocument = objetoRN.getTodosCreditosconSaldo(fecha);
+
+            stringJsonResult = convert.convertXMLToJson(oXMLDocument);
+            return stringJsonResult;
+        }
+
+        [HttpGet]
+        [Route("getCreditosByEstudiante")]
+        [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public string getCreditosByEstudiante()
+        {
+            Negocio.RNEscuela objetoRN;
+            HttpRequest oHttpRequest = HttpContext.Current.Request;
+            string idLorrinix = oHttpRequest.Params["idLorrinix"].ToString();
+            string TDoc = oHttpRequest.Params["TDoc"].ToString();
+            string NDoc = oHttpRequest.Params["NDoc"].ToString();
+            XmlDocument oXMLDocument = new XmlDocument();
+            string stringJsonResult;
+            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+
+            objetoRN = new Negocio.RNEscuela(idLorrinix);
+            oXMLDocument = objetoRN.getCreditosByEstudiante(TDoc, NDoc);
+
+            stringJsonResult = convert.convertXMLToJson(oXMLDocument);
+            return stringJsonResult;
+        }
+
+        [HttpGet]
+        [Route("GetDetalleConceptos")]
+        [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public string GetDetalleConceptos()
+        {
+            Negocio.RNEscuela objetoRN;
+            HttpRequest oHttpRequest = HttpContext.Current.Request;
+            string idLorrinix = oHttpRequest.Params["idLorrinix"].ToString();
+            string idSolicitud = oHttpRequest.Params["idSolicitud"].ToString();
+            XmlDocument oXMLDocument = new XmlDocument();
+            string stringJsonResult;
+            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+
+            objetoRN = new Negocio.RNEscuela(idLorrinix);
+            oXMLDocument = objetoRN.GetDetalleConceptos(idSolicitud);
+
+            stringJsonResult = convert.convertXMLToJson(oXMLDocument);
+            return stringJsonResult;
+        }
+
+        public EscuelasController()
+        {
+        }
+
+        [HttpGet]
+        [Route("buscarInvitacion")]
+        [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public string buscarInvitacion()
+        {
+            Negocio.RNEscuela objetoRN;
+            HttpRequest oHttpRequest = HttpContext.Current.Request;
+            string idkatios = oHttpRequest.Params["idkatios"].ToString();
+            string email = oHttpRequest.Params["email"].ToString();
+            string celular = oHttpRequest.Params["celular"].ToString();
+
+            XmlDocument oXMLDocument = new XmlDocument();
+            string stringJsonResult;
+            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+
+            objetoRN = new Negocio.RNEscuela(idkatios);
+            oXMLDocument = objetoRN.buscarInvitacion(email, celular);
+
+            stringJsonResult = convert.convertXMLToJson(oXMLDocument);
+            return stringJsonResult;
+        }
+
+        [HttpGet]
+        [Route("getBusqueda")]
+        [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public string getBusqueda()
+        {
+            Negocio.RNEscuela objetoRN;
+            HttpRequest oHttpRequest = HttpContext.Current.Request;
+            string idLorrinix = oHttpRequest.Params["idLorrinix"].ToString(); 
+            string sBusqueda = oHttpRequest.Params["Busqueda"].ToString();
+            XmlDocument oXMLDocument = new XmlDocument();
+            string stringJsonResult;
+            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+
+            objetoRN = new Negocio.RNEscuela(idLorrinix);
+            oXMLDocument = objetoRN.getBusqueda(sBusqueda);
+
+            stringJsonResult = convert.convertXMLToJson(oXMLDocument);
+            return stringJsonResult;
+        }
+
+        [HttpGet]
+        [Route("getPrestamosActivos/{idLorrinix}")]
+        [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public string getPrestamosActivos(string idLorrinix)
+        {
+            Negocio.RNEscuela objetoRN;
+            string TDoc,NDoc;
+            TDoc = "";
+            NDoc = "";
+            XmlDocument oXMLDocument = new XmlDocument();
+            string stringJsonResult;
+            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+
+            objetoRN = new Negocio.RNEscuela(idLorrinix);
+
+            oXMLDocument = objetoRN.getPrestamosActivos();
+
+            stringJsonResult = convert.convertToJson(oXMLDocument);
+            return stringJsonResult;
+        }
+        
+       
+        [HttpGet]
+        [Route("getPrestamosPorPersonas/{idLorrinix}")]
+        [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public string getPrestamosPorPersonas(string idLorrinix)
+        {
+            Negocio.RNEscuela objetoRN;
+            string TDoc, NDoc;
+            TDoc = "";
+            NDoc = "";
+            HttpRequest oHttpRequest = HttpContext.Current.Request;
+            TDoc = oHttpRequest.Params["TDoc"].ToString();
+            NDoc = oHttpRequest.Params["NDoc"].ToString();
+            XmlDocument oXMLDocument = new XmlDocument();
+            string stringJsonResult;
+            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+
+            objetoRN = new Negocio.RNEscuela(idLorrinix);
+
+            oXMLDocument = objetoRN.getPrestamosPorPersonas(TDoc, NDoc);
+
+            stringJsonResult = convert.convertToJson(oXMLDocument);
+             return stringJsonResult;
+        }
+
+        [HttpGet]
+        [Route("GetDiscriminadoHome/{idLorrinix}/{tipo}/{producto}")]
+        [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public string GetDiscriminadoHome(string idLorrinix, string tipo,string producto)
+        {
+            Negocio.RNEscuela objetoRN;
+            string TDoc, NDoc;
+            TDoc = "";
+            NDoc = "";
+            XmlDocument oXMLDocument = new XmlDocument();
+            string stringJsonResult;
+            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+
+            objetoRN = new Negocio.RNEscuela(idLorrinix);
+
+            oXMLDocument = objetoRN.GetDiscriminadoHome(tipo,producto);
+
+            stringJsonResult = convert.convertToJson(oXMLDocument);
+            return stringJsonResult;
+        }
+      
+        [HttpGet]
+        [Route("GetHomeDetalle/{idLorrinix}/{tipo}")]
+        [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public string GetHomeDetalle(string idLorrinix, string tipo)
+        {
+            Negocio.RNEscuela objetoRN;
+            string TDoc, NDoc;
+            TDoc = "";
+            NDoc = "";
+            XmlDocument oXMLDocument = new XmlDocument();
+            string stringJsonResult;
+            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+
+            objetoRN = new Negocio.RNEscuela(idLorrinix);
+
+            oXMLDocument = objetoRN.GetHomeDetalle(tipo);
+
+            stringJsonResult = convert.convertToJson(oXMLDocument);
+            return stringJsonResult;
+        }
+
+        [HttpGet]
+        [Route("GetHome/{idLorrinix}/{Oficina}")]
+        [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public string GetHome(string idLorrinix,string Oficina)
+        {
+            Negocio.RNEscuela objetoRN;
+            string TDoc, NDoc;
+            TDoc = "";
+            NDoc = "";
+            XmlDocument oXMLDocument = new XmlDocument();
+            string stringJsonResult;
+            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+
+            objetoRN = new Negocio.RNEscuela(idLorrinix);
+
+            oXMLDocument = objetoRN.GetHome(Oficina);
+
+            stringJsonResult = convert.convertToJson(oXMLDocument);
+            return stringJsonResult;
+        }
+
+        [HttpGet]
+        [Route("SolicitudesxEstado/{idLorrinix}")]
+        [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public string SolicitudesxEstado(string idLorrinix)
+        {
+            Negocio.RNEscuela objetoRN;
+            string TDoc, NDoc;
+            TDoc = "";
+            NDoc = "";
+            XmlDocument oXMLDocument = new XmlDocument();
+            string stringJsonResult;
+            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+
+            objetoRN = new Negocio.RNEscuela(idLorrinix);
+
+            oXMLDocument = objetoRN.SolicitudesxEstado();
+
+            stringJsonResult = convert.convertToJson(oXMLDocument);
+            return stringJsonResult;
+        }
+
+     
+        [HttpGet]
+        [Route("getInvitacionesPendientes/{idLorrinix}")]
+        [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public string getInvitacionesPendientes(string idLorrinix)
+        {
+            Negocio.RNEscuela objetoRN;
+            string Usuario;
+            Usuario = "";
+            HttpRequest oHttpRequest = HttpContext.Current.Request;
+            Usuario = oHttpRequest.Params["Usuario"].ToString();
+            XmlDocument oXMLDocument = new XmlDocument();
+            string stringJsonResult;
+            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+
+            objetoRN = new Negocio.RNEscuela(idLorrinix);
+
+            oXMLDocument = objetoRN.getInvitacionesPendientes(Usuario);
+
+            stringJsonResult = convert.convertToJson(oXMLDocument);
+            return stringJsonResult;
+        }
+
+    }
+}

@@ -1,0 +1,155 @@
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using ServGenerales.Negocio;
+using System;
+using System.Web.Http;
+using System.Web.Script.Serialization;
+using System.Web.Script.Services;
+using System.Xml;
+using WE8Generales;
+
+namespace ServGenerales.Controllers
+{
+    [RoutePrefix("Mensajeria")]
+    public class MensajeriaController : ApiController
+    {
+        [HttpPost, Route("enviarMailSimulador"), ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public IHttpActionResult enviarMailSimulador([FromBody] JObject jParams)
+        {
+            RNMensajeria oRNGral = new RNMensajeria();
+            XmlDocument resultado = oRNGral.enviarMailSimulador(jParams);
+            if (resultado.SelectSingleNode("/RESPUESTA/ERROR").InnerText != "1")
+            {
+                return Ok();
+            }
+            else
+            {
+                return BadRequest(resultado.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText);
+            }
+        }
+
+        [HttpPost, Route("enviarNotificacion/{sIdLorrinix}"), ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public IHttpActionResult enviarNotificacion([FromUri] string sIdLorrinix, [FromBody] Notificacion oNotificacion)
+        {
+            WE8Generales.RNGeneral RNGral = new RNGeneral(sIdLorrinix);
+            XmlDocument xDocument = new XmlDocument();
+            xDocument = RNGral.enviarNotificacion(oNotificacion, "", "");
+
+            if (xDocument.SelectSingleNode("/RESPUESTA/ERROR").InnerText != "1")
+            {
+                return Ok();
+            }
+            else
+            {
+                return BadRequest(xDocument.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText);
+            }
+
+        }
+        [HttpPost, Route("enviarNotificacion/{sIdLorrinix}/{ubicacion}/{hub}"), ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public IHttpActionResult enviarNotificacion([FromUri] string sIdLorrinix, [FromUri] string ubicacion, [FromUri] string hub, [FromBody] Notificacion oNotificacion)
+        {
+            WE8Generales.RNGeneral RNGral = new RNGeneral(sIdLorrinix);
+            XmlDocument xDocument = RNGral.enviarNotificacion(oNotificacion, ubicacion, hub);
+
+            if (xDocument.SelectSingleNode("/RESPUESTA/ERROR").InnerText != "1")
+            {
+                return Ok();
+            }
+            else
+            {
+                return BadRequest(xDocument.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText);
+            }
+
+        }
+
+        [HttpPost, Route("mailFromTemplate/{sIdLorrinix}")]
+        public IHttpActionResult createMailFromTemplate(string sIdLorrinix,[FromBody] JObject jData)
+        {
+            JObject rw = new JObject();
+            try
+            {
+                string ndoc = ((object)jData["ndoc"]).ToString();
+                string tdoc = ((object)jData["tdoc"]).ToString();
+                RNMensajeria oRNMensajeria = new RNMensajeria(sIdLorrinix, tdoc, ndoc);
+                XmlDocument xBody = new XmlDocument();
+                xBody.LoadXml(((object)jData["xBody"]).ToString());
+                bool obligaAdjunto = (bool)jData["obligaAdjunto"];
+                string pathFinal = jData["pathFinal"] == null ? "" : ((object)jData["pathFinal"]).ToString();
+
+                rw = oRNMensajeria.createMailFromXSLTemplate(((object)jData["idPrestamo"]).ToString(), ((object)jData["correo"]).ToString(), obligaAdjunto, ((object)jData["descripcion"]).ToString(), xBody, ((object)jData["xslName"]).ToString(), ((object)jData["claveValidacion"]).ToString(), pathFinal);
+            }
+            catch (Exception ex)
+            {
+                rw["ERROR"] = "Error inesperado. " + ex.Message;
+            }
+
+            if (((object)rw["ERROR"]).ToString() != "0") return BadRequest(((object)rw["ERROR"]).ToString());
+            return Ok(rw);
+        }
+
+        
+
+        
+
+
+
+        [HttpPost, Route("sendMailFromPath/{idLorrinix}"), ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public IHttpActionResult sendMailFromPath([FromUri] string idLorrinix, [FromBody] JObject data)
+        {
+            RNGral oRNGral = new RNGral(idLorrinix);
+            XmlDocument resultado = new XmlDocument();
+            resultado = oRNGral.sendMailFromPath(data);
+            if (resultado.SelectSingleNode("/RESPUESTA/ERROR").InnerText == "0")
+            {
+                return Ok();
+            }
+            else
+            {
+                return BadRequest(resultado.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText);
+            }
+        }
+
+        [HttpPost, Route("addNotificacion/{idLorrinix}"), ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public IHttpActionResult addNotificacion([FromUri] string idLorrinix, [FromBody] JObject body)
+        {
+            ServGenerales.Negocio.RNMensajeria RNMensajeria = new ServGenerales.Negocio.RNMensajeria(idLorrinix, "", "");
+            XmlDocument resultado = RNMensajeria.addNotificacion(body.ToString(), "", "", null, null);
+            
+            if (resultado.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0")
+            {
+                return Ok();
+            }
+            else
+            {
+                return BadRequest(resultado.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText);
+            }
+
+        }
+
+        [HttpPost, Route("addNotificationArmarMensaje/{idLorrinix}"), ScriptMethod(ResponseFormat = ResponseFormat.Json)]
+        public IHttpActionResult addNotificationArmarMensaje([FromUri]  string idLorrinix , [FromBody] JObject jObject)
+        {
+            ServGenerales.Negocio.RNMensajeria RNMensajeria = new ServGenerales.Negocio.RNMensajeria(idLorrinix, "", "");
+            XmlDocument resultado;
+
+            string sTitle = ((object)jObject["title"]).ToString();
+            string sBody = ((object)jObject["body"]).ToString();
+            string sUbicacion = jObject["ubicacion"] != null ? ((object)jObject["ubicacion"]).ToString() : "";
+            string sHub = jObject["hub"] != null ? ((object)jObject["hub"]).ToString() : "";
+            string sURLDestino = jObject["url"] != null ? ((object)jObject["url"]).ToString() : "";
+            
+            resultado = RNMensajeria.addNotificationArmarMensaje(sTitle, sBody, sUbicacion, sHub,sURLDestino);
+
+            if (resultado.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0")
+            {
+                return Ok();
+            }
+            else
+            {
+                return BadRequest(resultado.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText);
+            }
+
+        }
+
+    }
+}
