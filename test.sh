@@ -1,0 +1,17 @@
+#!/usr/bin/env bash
+# Installs what is missing, builds the whole solution and runs every test project.
+set -euo pipefail
+cd "$(dirname "$0")"
+tools/setup.sh
+export MONO_IOMAP=all
+dotnet build Sistema.slnx -v q -nologo
+log=$(mktemp)
+set +e
+dotnet test Sistema.slnx --no-build -nologo 2>&1 | tee "$log"
+rc=${PIPESTATUS[0]}
+set -e
+# One closing line over all test assemblies.
+awk '/^(Passed|Failed)!/ { for (i=1;i<=NF;i++) { if ($i=="Failed:") f+=$(i+1); if ($i=="Passed:") p+=$(i+1) } }
+     END { printf "%d passed, %d failed\n", p, f }' FS='[ ,]+' "$log"
+rm -f "$log"
+exit $rc

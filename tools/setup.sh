@@ -1,0 +1,12 @@
+#!/usr/bin/env bash
+# Installs what a clean Debian machine lacks to build, test and start the system.
+set -euo pipefail
+export DEBIAN_FRONTEND=noninteractive
+need=""
+for p in mono-complete mono-fastcgi-server4 nginx-light xvfb postgresql wkhtmltopdf; do
+  dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
+done
+if [ -n "$need" ]; then
+  apt-get update -q
+  apt-get install -y -q $need
+fi
