@@ -39,11 +39,11 @@ Namespace SRVKatios7
         ''' This returns a typed PJuridica, while empresa_getPersonaNGeneralXml returns a raw
         ''' XElement. Callers of the two read results of different shapes.
         ''' </summary>
-        Public Function empresa_getPersonaJGeneral(ByVal isIdUsuario As String, ByVal isIdKatios As String, ByVal isConsulta As Boolean) As Fachada.SRVKatios7.PJuridica Implements Fachada.SRVKatios7.ISRVKatios.empresa_getPersonaJGeneral
+        Public Function empresa_getPersonaJGeneral(ByVal isIdUsuario As String, ByVal isIdKatios As String, ByVal isConsulta As Boolean) As Fachada.SRVLorrinix7.PJuridica Implements Fachada.SRVKatios7.ISRVKatios.empresa_getPersonaJGeneral
             Return MyBase.Channel.empresa_getPersonaJGeneral(isIdUsuario, isIdKatios, isConsulta)
         End Function
         
-        Public Function empresa_getPersonaJGeneralAsync(ByVal isIdUsuario As String, ByVal isIdKatios As String, ByVal isConsulta As Boolean) As System.Threading.Tasks.Task(Of Fachada.SRVKatios7.PJuridica) Implements Fachada.SRVKatios7.ISRVKatios.empresa_getPersonaJGeneralAsync
+        Public Function empresa_getPersonaJGeneralAsync(ByVal isIdUsuario As String, ByVal isIdKatios As String, ByVal isConsulta As Boolean) As System.Threading.Tasks.Task(Of Fachada.SRVLorrinix7.PJuridica) Implements Fachada.SRVKatios7.ISRVKatios.empresa_getPersonaJGeneralAsync
             Return MyBase.Channel.empresa_getPersonaJGeneralAsync(isIdUsuario, isIdKatios, isConsulta)
         End Function
         
@@ -72,11 +72,11 @@ Namespace SRVKatios7
         ''' call written by copying a neighbour that puts isIdKatios first still compiles, because
         ''' all three are String.
         ''' </summary>
-        Public Function get_AsociadoxID(ByVal sTDoc As String, ByVal sNDoc As String, ByVal isIdKatios As String) As Fachada.SRVKatios7.Persona Implements Fachada.SRVKatios7.ISRVKatios.get_AsociadoxID
+        Public Function get_AsociadoxID(ByVal sTDoc As String, ByVal sNDoc As String, ByVal isIdKatios As String) As Fachada.SRVLorrinix7.Persona Implements Fachada.SRVKatios7.ISRVKatios.get_AsociadoxID
             Return MyBase.Channel.get_AsociadoxID(sTDoc, sNDoc, isIdKatios)
         End Function
         
-        Public Function get_AsociadoxIDAsync(ByVal sTDoc As String, ByVal sNDoc As String, ByVal isIdKatios As String) As System.Threading.Tasks.Task(Of Fachada.SRVKatios7.Persona) Implements Fachada.SRVKatios7.ISRVKatios.get_AsociadoxIDAsync
+        Public Function get_AsociadoxIDAsync(ByVal sTDoc As String, ByVal sNDoc As String, ByVal isIdKatios As String) As System.Threading.Tasks.Task(Of Fachada.SRVLorrinix7.Persona) Implements Fachada.SRVKatios7.ISRVKatios.get_AsociadoxIDAsync
             Return MyBase.Channel.get_AsociadoxIDAsync(sTDoc, sNDoc, isIdKatios)
         End Function
         
@@ -428,11 +428,11 @@ Namespace SRVKatios7
         ''' contratos and direcciones are handed to the channel as they are. Nothing or empty arrays
         ''' are not checked or replaced here.
         ''' </summary>
-        Public Function empresa_UpdPersona(ByVal isIdKatios As String, ByVal ixUsuario As String, ByVal contratos() As Fachada.SRVKatios7.PContrato, ByVal direcciones() As Fachada.SRVKatios7.Direccion) As System.Xml.Linq.XElement Implements Fachada.SRVKatios7.ISRVKatios.empresa_UpdPersona
+        Public Function empresa_UpdPersona(ByVal isIdKatios As String, ByVal ixUsuario As String, ByVal contratos() As Fachada.SRVLorrinix7.PContrato, ByVal direcciones() As Fachada.SRVLorrinix7.Direccion) As System.Xml.Linq.XElement Implements Fachada.SRVKatios7.ISRVKatios.empresa_UpdPersona
             Return MyBase.Channel.empresa_UpdPersona(isIdKatios, ixUsuario, contratos, direcciones)
         End Function
         
-        Public Function empresa_UpdPersonaAsync(ByVal isIdKatios As String, ByVal ixUsuario As String, ByVal contratos() As Fachada.SRVKatios7.PContrato, ByVal direcciones() As Fachada.SRVKatios7.Direccion) As System.Threading.Tasks.Task(Of System.Xml.Linq.XElement) Implements Fachada.SRVKatios7.ISRVKatios.empresa_UpdPersonaAsync
+        Public Function empresa_UpdPersonaAsync(ByVal isIdKatios As String, ByVal ixUsuario As String, ByVal contratos() As Fachada.SRVLorrinix7.PContrato, ByVal direcciones() As Fachada.SRVLorrinix7.Direccion) As System.Threading.Tasks.Task(Of System.Xml.Linq.XElement) Implements Fachada.SRVKatios7.ISRVKatios.empresa_UpdPersonaAsync
             Return MyBase.Channel.empresa_UpdPersonaAsync(isIdKatios, ixUsuario, contratos, direcciones)
         End Function
         
@@ -440,11 +440,11 @@ Namespace SRVKatios7
         ''' This takes a Parametros object, whereas empresa_UPDConfiguracion takes a single String
         ''' ixConfig. They are separate contract operations, and neither calls the other.
         ''' </summary>
-        Public Function empresa_UPDConfiguracionV2(ByVal isIdKatios As String, ByVal oParamN As Fachada.SRVKatios7.Parametros) As System.Xml.Linq.XElement Implements Fachada.SRVKatios7.ISRVKatios.empresa_UPDConfiguracionV2
+        Public Function empresa_UPDConfiguracionV2(ByVal isIdKatios As String, ByVal oParamN As Fachada.SRVLorrinix7.Parametros) As System.Xml.Linq.XElement Implements Fachada.SRVKatios7.ISRVKatios.empresa_UPDConfiguracionV2
             Return MyBase.Channel.empresa_UPDConfiguracionV2(isIdKatios, oParamN)
         End Function
         
-        Public Function empresa_UPDConfiguracionV2Async(ByVal isIdKatios As String, ByVal oParamN As Fachada.SRVKatios7.Parametros) As System.Threading.Tasks.Task(Of System.Xml.Linq.XElement) Implements Fachada.SRVKatios7.ISRVKatios.empresa_UPDConfiguracionV2Async
+        Public Function empresa_UPDConfiguracionV2Async(ByVal isIdKatios As String, ByVal oParamN As Fachada.SRVLorrinix7.Parametros) As System.Threading.Tasks.Task(Of System.Xml.Linq.XElement) Implements Fachada.SRVKatios7.ISRVKatios.empresa_UPDConfiguracionV2Async
             Return MyBase.Channel.empresa_UPDConfiguracionV2Async(isIdKatios, oParamN)
         End Function
         
