@@ -1,0 +1,1 @@
+<%@ Application Codebehind="WebApiApplication.cs" Inherits="M3.WebApiApplication" Language="C#" %>

@@ -1,0 +1,1 @@
+<%@ Application Codebehind="Global.asax.cs" Inherits="Prestamos.WebApiApplication" Language="C#" %>

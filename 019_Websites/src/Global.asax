@@ -1,0 +1,1 @@
+<%@ Application Codebehind="Global.asax.cs" Inherits="Websites.WebApiApplication" Language="C#" %>

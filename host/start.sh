@@ -1,0 +1,21 @@
+#!/bin/bash
+# Starts the eight web apps: fastcgi-mono-server4 (the apps in host/apps.webapp) behind nginx
+# (host/nginx.conf) on http://127.0.0.1:8080, both in the background. The apps' files live
+# under /tmp/sistema (their Web.config says so); logs and pids go to /tmp/sistema/host.
+set -e
+repo=$(cd "$(dirname "$0")/.." && pwd)
+run=/tmp/sistema
+work=$run/host
+mkdir -p "$work/tmp" "$run/files/SYNC" "$run/ftp" "$run/diario" "$run/fe" "$run/identidad" "$run/reconocer" "$run/trace"
+"$repo/host/stop.sh" >/dev/null 2>&1 || true
+cd "$repo"
+nohup fastcgi-mono-server4 --root="$repo" --appconfigfile="$repo/host/apps.webapp" \
+    --socket=tcp:127.0.0.1:9008 --logfile="$work/fastcgi.log" --loglevels=Standard \
+    >"$work/fastcgi.out" 2>&1 </dev/null &
+echo $! >"$work/fastcgi.pid"
+nginx -p "$work/" -c "$repo/host/nginx.conf"
+for i in $(seq 1 30); do
+    (exec 3<>/dev/tcp/127.0.0.1/9008) 2>/dev/null && break
+    sleep 1
+done
+echo "Web apps at http://127.0.0.1:8080/{Documentos,IntegracionLantelio,Logistica,M3,Personas,Prestamos,ServGenerales,WebSites}/ (logs in $work)"
