@@ -1,0 +1,122 @@
+Imports WE8Persistencia
+
+''' <summary>
+''' WE8Persistencia's GSQL, reached through conectBD as the code does, against the SQL Server
+''' stand-in and the demo company of db/.
+''' </summary>
+Public Class GsqlTests
+
+    Private Shared Function Conexion() As String
+        Return New conectBD("DEMO").getEmpresaBDat()
+    End Function
+
+    <Fact>
+    Public Sub StoredProcedure_ReturnsXmlOutputParameter()
+        Dim oGSQL As New GSQL(Conexion())
+        Dim lError As Long, sError As String = ""
+        Dim oCmd As SqlCommand = oGSQL.crearComando(lError, sError)
+        oCmd.CommandType = CommandType.StoredProcedure
+        oCmd.CommandText = "W9_GETXMLPREGUNTAS"
+        oCmd.Parameters.Add("@IDKATIOS", SqlDbType.VarChar).Value = "DEMO"
+        oCmd.Parameters.Add("@respuesta", SqlDbType.Xml).Direction = ParameterDirection.Output
+        oGSQL.sql_EjecutaSPQuery(oCmd, lError, sError)
+        oGSQL.closeConnection()
+
+        Assert.Equal(0L, lError)
+        Dim xDoc As New XmlDocument
+        xDoc.LoadXml(oCmd.Parameters("@respuesta").Value.ToString())
+        Assert.Equal(2, xDoc.SelectNodes("/PREGUNTAS/PREGUNTA").Count)
+    End Sub
+
+    <Fact>
+    Public Sub StoredProcedure_ErrorReachesCallerAsSqlException()
+        Dim oGSQL As New GSQL(Conexion())
+        Dim lError As Long, sError As String = ""
+        Dim oCmd As SqlCommand = oGSQL.crearComando(lError, sError)
+        oCmd.CommandType = CommandType.StoredProcedure
+        oCmd.CommandText = "W9_SETXMLPREGUNTAS"
+        oCmd.Parameters.Add("@IDKATIOS", SqlDbType.VarChar).Value = "NO-EXISTE"
+        oCmd.Parameters.Add("@XMLPREGUNTAS", SqlDbType.VarChar).Value = "<PREGUNTAS/>"
+        oGSQL.sql_EjecutaSPQuery(oCmd, lError, sError)
+        oGSQL.closeConnection()
+
+        Assert.Equal(50000L, lError)
+        Assert.Contains("NO-EXISTE", sError)
+    End Sub
+
+    <Fact>
+    Public Sub UnknownTable_GivesSqlServerErrorNumber()
+        Dim lError As Long, sError As String = ""
+        Dim sValor = New GSQL(Conexion()).sql_SeleccionValor("SELECT Nombre FROM TablaQueNoExiste WITH(NOLOCK)", lError, sError)
+        Assert.Equal("", sValor)
+        Assert.Equal(208L, lError)
+    End Sub
+
+    <Fact>
+    Public Sub ForXmlAutoType_NestsJoinedTablesUnderTheirAliases()
+        Dim lError As Long, sError As String = ""
+        Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLTrx(
+            "SELECT K.IdKatios, K.Empresa, A.BaseDatos FROM Katios K WITH(NOLOCK) INNER JOIN Katios A WITH(NOLOCK) ON A.IdKatios = K.IdKatios " &
+            "WHERE K.IdKatios = 'DEMO' FOR XML AUTO, TYPE", lError, sError)
+        Assert.Equal(0L, lError)
+        Dim oNodo = xDoc.SelectSingleNode("/RESPUESTA/K[@IdKatios='DEMO']/A")
+        Assert.NotNull(oNodo)
+        Assert.Equal("sistema", oNodo.Attributes("BaseDatos").Value)
+        Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/K/@Empresa").Value)
+    End Sub
+
+    <Fact>
+    Public Sub ForXmlRaw_LongResultSplitOverRowsIsJoinedAgain()
+        Dim lError As Long, sError As String = ""
+        Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistros(
+            "SELECT TOP 1 IdKatios, REPLICATE(N'x', 5000) AS Largo FROM Katios FOR XML RAW('EMP'), ROOT('EMPRESAS')", lError, sError)
+        Assert.Equal(0L, lError)
+        Assert.Equal(5000, xDoc.SelectSingleNode("/RESPUESTA/EMPRESAS/EMP/@Largo").Value.Length)
+    End Sub
+
+    <Fact>
+    Public Sub ForXmlExplicit_BuildsElementsFromTagAndParent()
+        Dim lError As Long, sError As String = ""
+        Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLExplicit(
+            "SELECT 1 AS Tag, NULL AS Parent, IdKatios AS [EMPRESA!1!Id], NULL AS [BD!2!Nombre!element] FROM Katios WHERE IdKatios = 'DEMO' " &
+            "UNION ALL SELECT 2, 1, IdKatios, BaseDatos FROM Katios WHERE IdKatios = 'DEMO' ORDER BY 3, 1 FOR XML EXPLICIT", lError, sError)
+        Assert.Equal("sistema", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO']/BD/Nombre").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub ForXmlPathType_ReadThroughXmlReader()
+        Dim lError As Long, sError As String = ""
+        Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLV2(
+            "SELECT IdKatios AS [@Id], Empresa AS [DATOS/Nombre] FROM Katios WHERE IdKatios = 'DEMO' FOR XML PATH('EMPRESA'), ROOT('RESPUESTA'), TYPE", lError, sError)
+        Assert.Equal(0L, lError)
+        Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO']/DATOS/Nombre").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub Transaction_RollbackUndoesAndCommitKeeps_AfterAFailedStatement()
+        Dim sQuery As String = "SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'"
+        Dim sOriginal As String = New GSQL(Conexion()).sql_SeleccionValor(sQuery)
+        Dim lError As Long, sError As String = ""
+        Try
+            Dim oGSQL As New GSQL(Conexion())
+            Dim oCmd As SqlCommand = oGSQL.crearTransaccion(lError, sError)
+            Assert.True(oGSQL.SQL_EjecutaSentencia("UPDATE Katios SET Empresa = N'Deshecha' WHERE IdKatios = 'DEMO'", oCmd, lError, sError))
+            oCmd.Transaction.Rollback()
+            oGSQL.closeConnection()
+            Assert.Equal(sOriginal, New GSQL(Conexion()).sql_SeleccionValor(sQuery))
+
+            oGSQL = New GSQL(Conexion())
+            oCmd = oGSQL.crearTransaccion(lError, sError)
+            Assert.True(oGSQL.SQL_EjecutaSentencia("UPDATE Katios SET Empresa = 'Guardada' WHERE IdKatios = 'DEMO'", oCmd, lError, sError))
+            ' SQL Server goes on after a failed statement; the transaction stays usable.
+            Assert.False(oGSQL.SQL_EjecutaSentencia("UPDATE Katios SET Empresa = NULL WHERE IdKatios = 'DEMO'", oCmd, lError, sError))
+            Assert.Equal(515L, lError)
+            oCmd.Transaction.Commit()
+            oGSQL.closeConnection()
+            Assert.Equal("Guardada", New GSQL(Conexion()).sql_SeleccionValor(sQuery))
+        Finally
+            Call New GSQL(Conexion()).SQL_EjecutaSentencia("UPDATE Katios SET Empresa = '" & sOriginal & "' WHERE IdKatios = 'DEMO'")
+        End Try
+    End Sub
+
+End Class
