@@ -48,7 +48,7 @@ namespace WinSocket
             Trace.we7Trace.GetInstance.escribir((int)TipoTrace.ERROR, "Principal", "Port:" + port);
             try
             {
-                FleckLog.Level = LogLevel.Debug;
+                FleckLog.Level = Fleck.LogLevel.Debug;
                 var allSockets = new List<IWebSocketConnection>();
                 var server = new WebSocketServer("ws://0.0.0.0:" + port);
 

@@ -1,5 +1,6 @@
 using System;
 using System.Text;
+using System.Collections;
 using Microsoft.PointOfService;
 using Trace;
 using System.Globalization;

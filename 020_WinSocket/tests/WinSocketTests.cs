@@ -1,0 +1,182 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Net.WebSockets;
+using System.Security.Cryptography;
+using System.Text;
+using System.Text.RegularExpressions;
+using System.Threading;
+using Xunit;
+
+namespace WinSocket.Tests
+{
+    /// <summary>Starts WinSocket.exe with start.sh (mono under Xvfb) on a free port, in the test's output folder.</summary>
+    public class Programa : IDisposable
+    {
+        public readonly string Carpeta = AppDomain.CurrentDomain.BaseDirectory;
+        public readonly int Puerto;
+
+        private static int PuertoLibre()
+        {
+            TcpListener libre = new TcpListener(IPAddress.Loopback, 0);
+            libre.Start();
+            int puerto = ((IPEndPoint)libre.LocalEndpoint).Port;
+            libre.Stop();
+            return puerto;
+        }
+
+        public Programa()
+        {
+            Puerto = PuertoLibre();
+            string config = Path.Combine(Carpeta, "WinSocket.exe.config");
+            string texto = Regex.Replace(File.ReadAllText(config), "key=\"PortSocket\" value=\"\\d+\"", "key=\"PortSocket\" value=\"" + Puerto + "\"");
+            File.WriteAllText(config, Regex.Replace(texto, "http://localhost:\\d+/TarjetaAmiga", "http://localhost:" + PuertoLibre() + "/TarjetaAmiga"));
+            ProcessStartInfo inicio = new ProcessStartInfo("bash", Path.Combine(Carpeta, "start.sh")) { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
+            inicio.EnvironmentVariables["WINSOCKET_BIN"] = Carpeta;
+            using (Process script = Process.Start(inicio))
+            {
+                string salida = script.StandardOutput.ReadToEnd() + script.StandardError.ReadToEnd();
+                script.WaitForExit();
+                if (script.ExitCode != 0) throw new InvalidOperationException(salida);
+            }
+        }
+
+        /// <summary>Sends one message on a new connection and returns the program's answer.</summary>
+        public string Enviar(string mensaje)
+        {
+            using (ClientWebSocket ws = new ClientWebSocket())
+            {
+                ws.ConnectAsync(new Uri("ws://localhost:" + Puerto + "/"), CancellationToken.None).Wait();
+                ws.SendAsync(new ArraySegment<byte>(Encoding.UTF8.GetBytes(mensaje)), WebSocketMessageType.Text, true, CancellationToken.None).Wait();
+                byte[] bufer = new byte[65536];
+                int leidos = 0;
+                WebSocketReceiveResult r;
+                do
+                {
+                    r = ws.ReceiveAsync(new ArraySegment<byte>(bufer, leidos, bufer.Length - leidos), CancellationToken.None).Result;
+                    leidos += r.Count;
+                } while (!r.EndOfMessage);
+                return Encoding.UTF8.GetString(bufer, 0, leidos);
+            }
+        }
+
+        public void Dispose()
+        {
+            foreach (string pid in new[] { "winsocket.pid", "xvfb.pid", "tarjetaamiga.pid" })
+                try { Process.GetProcessById(int.Parse(File.ReadAllText(Path.Combine(Carpeta, pid)).Trim())).Kill(); } catch (Exception) { }
+        }
+    }
+
+    public class WinSocketTests : IClassFixture<Programa>
+    {
+        private readonly Programa programa;
+
+        public WinSocketTests(Programa programa)
+        {
+            this.programa = programa;
+        }
+
+        private static string Mensaje(string operacion, string parametros)
+        {
+            return "{\"Servicio\":{\"operacion\":\"" + operacion + "\",\"parametros\":{\"parametro\":[" + parametros + "]}}}";
+        }
+
+        private static string Param(string nombre, string valor)
+        {
+            return "{\"nombre\":\"" + nombre + "\",\"valor\":\"" + valor + "\"}";
+        }
+
+        [Fact]
+        public void EchoContestaOK()
+        {
+            Assert.Equal("OK", programa.Enviar(Mensaje("ECHO/x", "")));
+        }
+
+        [Fact]
+        public void HolaMundoSaludaAlNombreOAvisaQueFalta()
+        {
+            Assert.Equal("Hola Ana", programa.Enviar(Mensaje("Utilidades/Hola Mundo", Param("nombre", "Ana"))));
+            Assert.Equal("No hay parametro de nombre", programa.Enviar(Mensaje("Utilidades/Hola Mundo", "")));
+        }
+
+        [Fact]
+        public void ClaveDevuelveLaPersonaSoloSiLasClavesCoinciden()
+        {
+            string claveAes = Regex.Match(File.ReadAllText(Path.Combine(programa.Carpeta, "WinSocket.exe.config")), "key=\"ClaveAES\" value=\"([^\"]*)\"").Groups[1].Value;
+            byte[] clave = Encoding.UTF8.GetBytes(claveAes);
+            string clave1;
+            using (Aes aes = Aes.Create())
+            using (ICryptoTransform cifrador = aes.CreateEncryptor(clave, clave.Take(16).ToArray()))
+            {
+                byte[] plano = Encoding.UTF8.GetBytes("secreto");
+                clave1 = Convert.ToBase64String(cifrador.TransformFinalBlock(plano, 0, plano.Length));
+            }
+            string clave2 = new ServGenerales.Encripcion().Encrypt("secreto", "ENCRYPTION_KEY_PLACEHOLDER");
+
+            Assert.Equal("ANA", programa.Enviar(Mensaje("CLAVE/x", Param("CLAVE1", clave1) + "," + Param("CLAVE2", clave2) + "," + Param("PERSONA", "ana"))));
+            Assert.Equal("", programa.Enviar(Mensaje("CLAVE/x", Param("CLAVE1", clave1) + "," + Param("CLAVE2", "otra") + "," + Param("PERSONA", "ana"))));
+        }
+
+        [Fact]
+        public void SaveDataGuardaLaTransaccion()
+        {
+            string id = Guid.NewGuid().ToString("N");
+            Assert.Equal("", programa.Enviar(Mensaje("SAVEDATA/x", "{\"Data\":{\"IdM3\":\"" + id + "\",\"Total\":25}}")));
+            string guardado = Directory.GetFiles(Path.Combine(programa.Carpeta, "trace", DateTime.Now.ToString("yyyyMMdd"), "SaveData"), id + "-*.json").Single();
+            Assert.Contains("\"Total\": 25", File.ReadAllText(guardado));
+        }
+
+        [Fact]
+        public void ImpSocketImprimeYGuardaLaVenta()
+        {
+            string id = Guid.NewGuid().ToString("N");
+            string datos = "{\"Data\":{\"Venta\":{\"IdM3\":\"" + id + "\",\"Total\":25},\"User\":{\"UsuarioSistema\":{\"IDKATIOS\":\"Katios\"}}}}";
+            Assert.Equal("", programa.Enviar(Mensaje("IMPSOCKET/x", "{\"Data\":" + datos + "},{\"MRT\":\"<Report/>\"},{\"Conf\":{\"Impresion\":{}}}")));
+            string guardado = Directory.GetFiles(Path.Combine(programa.Carpeta, "json", DateTime.Now.ToString("yyyyMMdd")), "Katios_" + id + "_*.json").Single();
+            Assert.Contains("\"Total\": 25", File.ReadAllText(guardado));
+        }
+
+        [Fact]
+        public void LogM3ProcesosAnotaElProceso()
+        {
+            string proceso = "cierre de caja " + Guid.NewGuid().ToString("N");
+            programa.Enviar(Mensaje("LOGM3Procesos/x", Param("M3Proceso", proceso)));
+            Assert.Contains(proceso, File.ReadAllText(Path.Combine(programa.Carpeta, "trace", DateTime.Now.ToString("yyyyMMdd"), "LogM3Procesos.txt")));
+        }
+
+        [Fact]
+        public void MposAvisaQueNoHayBascula()
+        {
+            string respuesta = programa.Enviar(Mensaje("MPOS/x", ""));
+            Assert.Contains("\"estado\": \"ERROR\"", respuesta);
+            Assert.Contains("No hay bascula conectada", respuesta);
+        }
+
+        [Fact]
+        public void ImpresionImprimeElTexto()
+        {
+            Assert.Contains("\"estado\": \"OK\"", programa.Enviar(Mensaje("IMPRESION/x", Param("texto", "Ticket 1"))));
+            Assert.Contains("Falta el parametro texto", programa.Enviar(Mensaje("IMPRESION/x", "")));
+        }
+
+        [Theory]
+        [InlineData("PINPADMIT")]
+        [InlineData("PINPADYASTAS")]
+        [InlineData("PINPADBBVA")]
+        [InlineData("BILLPOCKET")]
+        [InlineData("MERCADOPAGO")]
+        public void PinpadContestaNoPagado(string proveedor)
+        {
+            Assert.Equal("RECHAZADA,123,Pago no realizado: no hay pinpad conectado", programa.Enviar(Mensaje(proveedor + "/x", Param("trama", "VENTA,123,100.00"))));
+        }
+
+        [Fact]
+        public void TarjetaAmigaContestaNoPagado()
+        {
+            Assert.Equal("RECHAZADA,123,Tarjeta Amiga: cargo no realizado", programa.Enviar(Mensaje("TAMIGA/x", Param("trama", "VENTA,123,100.00"))));
+        }
+    }
+}
