@@ -370,6 +370,36 @@ Public Class ProyVentas
             giValorAnualidad = Value
         End Set
     End Property
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("IdDiario")> Public Property IdDiario As Long
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("Metodologia")> Public Property Metodologia As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("MetodologiaCont")> Public Property MetodologiaCont As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("MetodologiaPago")> Public Property MetodologiaPago As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("CuentaIndemn")> Public Property CuentaIndemn As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("CuotaTotal")> Public Property CuotaTotal As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("Heredada")> Public Property Heredada As String
+    ''' <summary>
+    ''' Charges of the sale as XML (XCARGOS): built from CargosLista when it holds charges, otherwise
+    ''' the text last set.
+    ''' </summary>
+    <DataMember()> <XmlAttribute("XCARGOS")> Public Property Cargos As String
+        Get
+            If CargosLista.Count = 0 Then Return gsCargos
+            Dim oEscritor As New System.IO.StringWriter
+            Dim oOpciones As New System.Xml.XmlWriterSettings With {.OmitXmlDeclaration = True}
+            Using oXml As System.Xml.XmlWriter = System.Xml.XmlWriter.Create(oEscritor, oOpciones)
+                Dim oSinNs As New XmlSerializerNamespaces
+                oSinNs.Add("", "")
+                Dim oSer As New XmlSerializer(GetType(List(Of ventaCargos)), New XmlRootAttribute("CARGOS"))
+                oSer.Serialize(oXml, CargosLista, oSinNs)
+            End Using
+            Return oEscritor.ToString()
+        End Get
+        Set(value As String)
+            gsCargos = value
+        End Set
+    End Property
+    Private gsCargos As String
+    <XmlIgnore()> Public Property CargosLista As New List(Of ventaCargos)
 End Class
 
 ''' <summary>
@@ -1016,6 +1046,7 @@ Public Class ProyVentasDetalle
         End Set
     End Property
 
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("StatusDetalle")> Public Property StatusDetalle As Integer
 End Class
 
 ''' <summary>
@@ -1172,4 +1203,5 @@ Public Class PrstmsCC
         End Set
     End Property
 
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("CuentaPrin")> Public Property CuentaPrin As String
 End Class

@@ -416,4 +416,5 @@ Public Class DPTitulos
         End If
         Return vlDblValor
     End Function
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("Fianza")> Public Property Fianza As Decimal
 End Class

@@ -1434,6 +1434,24 @@ Public Class Parametros
             gsbModPrestamo = value
         End Set
     End Property
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("AJCuota")> Public Property AJCuota As Integer
+    ' KatiosFin and KatiosTec are LorrinixFin and LorrinixTec under the company's other name.
+    <System.Xml.Serialization.XmlIgnore()> Public Property KatiosFin As LorrinixFin
+        Get
+            Return gsLorrinixFin
+        End Get
+        Set(value As LorrinixFin)
+            gsLorrinixFin = value
+        End Set
+    End Property
+    <System.Xml.Serialization.XmlIgnore()> Public Property KatiosTec As LorrinixTecnicos
+        Get
+            Return gsLorrinixTec
+        End Get
+        Set(value As LorrinixTecnicos)
+            gsLorrinixTec = value
+        End Set
+    End Property
 End Class
 ''' <summary>
 ''' Member record that derives from Persona and is serialized under the root element ASOCIADOS. The

@@ -478,4 +478,7 @@ Public Class Fondeador
         End Set
     End Property
 
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("CuotaTotal")> Public Property CuotaTotal As Boolean
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("TipoFondeador")> Public Property TipoFondeador As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("Cantidad")> Public Property Cantidad As Integer
 End Class

@@ -268,4 +268,5 @@ Public Class IReferencias
         End Set
     End Property
 
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("HorarioReferenciacion")> Public Property HorarioReferenciacion As String
 End Class

@@ -107,4 +107,10 @@ Public Class PCuentas
         End Set
     End Property
 #End Region
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("tDocumentoTercero")> Public Property tDocumentoTercero As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("nDococumentoTercero")> Public Property nDococumentoTercero As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("PRINCIPAL")> Public Property PRINCIPAL As Boolean
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("AliasC")> Public Property AliasC As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("Referencia")> Public Property Referencia As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("TiposPago")> Public Property TiposPago As String
 End Class

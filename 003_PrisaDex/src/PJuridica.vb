@@ -117,4 +117,30 @@ Public Class PJuridica
 
 #End Region
 
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("MatriculaMercantil")> Public Property MatriculaMercantil As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("CiudadDomicilio")> Public Property CiudadDomicilio As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("CiudadCamComercio")> Public Property CiudadCamComercio As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("FIniActPrincipal")> Public Property FIniActPrincipal As Date
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlElement("ESTATUTOSREFORMAS")> Public Property EstatutosReformas As New List(Of EstatYReformas)
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlElement("REPRESENTANTE")> Public Property Representantes As New List(Of Representante)
+    <Serializable()> <DataContract()> Public Class EstatYReformas
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pNDocEYR")> Public Property pNDocEYR As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pTCert")> Public Property pTCert As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pNumNotaria")> Public Property pNumNotaria As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pCiudNotaria")> Public Property pCiudNotaria As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pNomNotario")> Public Property pNomNotario As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pTEmpresa")> Public Property pTEmpresa As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pFDocEYR")> Public Property pFDocEYR As Date
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pFInsDocEYR")> Public Property pFInsDocEYR As Date
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pNumInsDocEYR")> Public Property pNumInsDocEYR As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pNumLibDocEYR")> Public Property pNumLibDocEYR As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pResDocEYR")> Public Property pResDocEYR As String
+    End Class
+    <Serializable()> <DataContract()> Public Class Representante
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pTDocRep")> Public Property pTDocRep As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pNDocRep")> Public Property pNDocRep As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pCargoRep")> Public Property pCargoRep As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pNAcciones")> Public Property pNAcciones As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("pNParticipacion")> Public Property pNParticipacion As String
+    End Class
 End Class

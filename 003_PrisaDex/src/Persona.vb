@@ -294,4 +294,5 @@ Public MustInherit Class Persona
         End Set
     End Property
 
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("NOMBRECORTO")> Public Property NOMBRECORTO As String
 End Class

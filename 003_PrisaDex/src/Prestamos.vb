@@ -776,4 +776,5 @@ Public Class Prestamos
     ''' </summary>
     Public Sub New()
     End Sub
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("IdCuentaOrden")> Public Property IdCuentaOrden As String
 End Class

@@ -188,4 +188,10 @@ Public Class PrestamosCargos
             sCuenta = value
         End Set
     End Property
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("IdCargo")> Public Property IdCargo As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("Cargo")> Public Property Cargo As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("IdVariable")> Public Property IdVariable As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("Attributes")> Public Property Attributes As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("XMLConfig")> Public Property XMLConfig As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlElement("PRSTMSCARGOINTERVALO")> Public Property IntervalosCargos As New List(Of PrstmsCargoIntervalo)
 End Class

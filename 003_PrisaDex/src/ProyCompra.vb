@@ -157,4 +157,7 @@ Public Class ProyCompra
             gsFCompra = value
         End Set
     End Property
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("Proyecto")> Public Property Proyecto As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("IdDiario")> Public Property IdDiario As Long
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("ProyVentaAsoc")> Public Property ProyVentaAsoc As String
 End Class

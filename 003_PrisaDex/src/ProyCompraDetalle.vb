@@ -160,4 +160,8 @@ Imports System.Xml.Serialization
     Public Function ShallowCopy() As ProyCompraDetalle
         Return DirectCast(MemberwiseClone(), ProyCompraDetalle)
     End Function
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("Proyecto")> Public Property Proyecto As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("ProyVentaAsoc")> Public Property ProyVentaAsoc As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("SpreadRetenido")> Public Property SpreadRetenido As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("StatusDetalle")> Public Property StatusDetalle As Integer
 End Class

@@ -2,44 +2,43 @@ Imports System.Collections.Generic
 Imports System.Xml.Serialization
 
 ''' <summary>
-''' Payment project. It does not inherit Proyecto but repeats many of its members, some with other
-''' types or XML shapes. For example, CodCtivo is a Decimal element here and an Int32 attribute
-''' there, so code written against Proyecto does not accept this class.
+''' Payment project. It inherits Proyecto; the Proyecto members it repeats keep their values in
+''' Proyecto, so code holding it as a Proyecto reads the same project. CodCtivo is a Decimal here
+''' and is stored as the Int32 Proyecto.CodCtivo, which carries it in XML.
 ''' </summary>
 <XmlRoot("ProyPagos")> <Serializable> <System.Runtime.Serialization.DataContract()> Public Class ProyPagos
+    Inherits Proyecto
 
     ''' <summary>
-    ''' Has no DataMember, so the data contract leaves it out. Because it is a public read/write
-    ''' property with no Xml attribute, XmlSerializer still writes it as an EstadoGeneral child
-    ''' element. This makes it the only member that travels in XML only, whereas
-    ''' Proyecto.EstadoGeneral is an attribute.
+    ''' Has no DataMember here: the data contract carries Proyecto.EstadoGeneral, and in XML it is
+    ''' the same EstadoGeneral attribute.
     ''' </summary>
-    Public Property EstadoGeneral() As String
+    <XmlAttribute("EstadoGeneral")> Public Property EstadoGeneral() As String
         Get
-            Return gsEstadoGeneral
+            Return MyBase.EstadoGeneral
         End Get
         Set(ByVal value As String)
-            gsEstadoGeneral = value
+            MyBase.EstadoGeneral = value
         End Set
     End Property
     Private gsEstadoGeneral As String
 
     <System.Runtime.Serialization.DataMember()> <XmlAttribute("EstadoPA")> Public Property EstadoPA() As String
         Get
-            Return gsEstadoPA
+            Return MyBase.EstadoPA
         End Get
         Set(ByVal value As String)
-            gsEstadoPA = value
+            MyBase.EstadoPA = value
         End Set
     End Property
     Private gsEstadoPA As String
 
-    <System.Runtime.Serialization.DataMember()> <XmlElement("CodCtivo")> Public Property CodCtivo() As Decimal
+    <System.Runtime.Serialization.DataMember()> <XmlIgnore()> Public Property CodCtivo() As Decimal
         Get
-            Return gdCodCtivo
+            Return MyBase.CodCtivo
         End Get
         Set(ByVal value As Decimal)
-            gdCodCtivo = value
+            MyBase.CodCtivo = CInt(value)
         End Set
     End Property
     Private gdCodCtivo As Decimal
@@ -56,20 +55,20 @@ Imports System.Xml.Serialization
 
     <System.Runtime.Serialization.DataMember()> <XmlAttribute("EstadoA")> Public Property EstadoA() As String
         Get
-            Return gsEstadoA
+            Return MyBase.EstadoA
         End Get
         Set(ByVal value As String)
-            gsEstadoA = value
+            MyBase.EstadoA = value
         End Set
     End Property
     Private gsEstadoA As String
 
     <System.Runtime.Serialization.DataMember()> <XmlAttribute("EstadoP")> Public Property EstadoP() As String
         Get
-            Return gsEstadoP
+            Return MyBase.EstadoP
         End Get
         Set(ByVal value As String)
-            gsEstadoP = value
+            MyBase.EstadoP = value
         End Set
     End Property
     Private gsEstadoP As String
@@ -88,32 +87,32 @@ Imports System.Xml.Serialization
     End Property
     Private goPago As List(Of DPago)
 
-    <System.Runtime.Serialization.DataMember()> <XmlElement("ProyPagosDetalle")> Public Property Detalle() As List(Of ProyPagosDetalle)
+    <System.Runtime.Serialization.DataMember()> <XmlElement("ProyPagosDetalle")> Public Property Detalle() As List(Of ProYPagoDetalle)
         Get
             Return goDetalle
         End Get
-        Set(ByVal value As List(Of ProyPagosDetalle))
+        Set(ByVal value As List(Of ProYPagoDetalle))
             goDetalle = value
         End Set
     End Property
-    Private goDetalle As List(Of ProyPagosDetalle)
+    Private goDetalle As List(Of ProYPagoDetalle)
 
     <System.Runtime.Serialization.DataMember()> <XmlAttribute("Nombre")> Public Property Nombre() As String
         Get
-            Return gsNombre
+            Return MyBase.Nombre
         End Get
         Set(ByVal value As String)
-            gsNombre = value
+            MyBase.Nombre = value
         End Set
     End Property
     Private gsNombre As String
 
     <System.Runtime.Serialization.DataMember()> <XmlAttribute("IdLorrinix")> Public Property IdLorrinix() As String
         Get
-            Return gsIdLorrinix
+            Return MyBase.IdLorrinix
         End Get
         Set(ByVal value As String)
-            gsIdLorrinix = value
+            MyBase.IdLorrinix = value
         End Set
     End Property
     Private gsIdLorrinix As String
@@ -141,10 +140,10 @@ Imports System.Xml.Serialization
 
     <System.Runtime.Serialization.DataMember()> <XmlAttribute("Ctivo")> Public Property Ctivo() As String
         Get
-            Return gsCtivo
+            Return MyBase.Ctivo
         End Get
         Set(ByVal value As String)
-            gsCtivo = value
+            MyBase.Ctivo = value
         End Set
     End Property
     Private gsCtivo As String
@@ -155,10 +154,10 @@ Imports System.Xml.Serialization
     ''' </summary>
     <System.Runtime.Serialization.DataMember()> <XmlAttribute("FCreacion")> Public Property FCreacion() As Date
         Get
-            Return gsFCreacion
+            Return MyBase.FCreacion
         End Get
         Set(ByVal value As Date)
-            gsFCreacion = value
+            MyBase.FCreacion = value
         End Set
     End Property
     Private gsFCreacion As Date
@@ -178,10 +177,10 @@ Imports System.Xml.Serialization
     ''' </summary>
     <System.Runtime.Serialization.DataMember()> <XmlAttribute("NoOperaciones")> Public Property NoOperaciones() As String
         Get
-            Return gsNoOperaciones
+            Return MyBase.NoOperaciones
         End Get
         Set(ByVal value As String)
-            gsNoOperaciones = value
+            MyBase.NoOperaciones = value
         End Set
     End Property
     Private gsNoOperaciones As String
@@ -212,12 +211,22 @@ Imports System.Xml.Serialization
 
     <System.Runtime.Serialization.DataMember()> <XmlAttribute("Estado")> Public Property Estado() As String
         Get
-            Return gsEstado
+            Return MyBase.Estado
         End Get
         Set(ByVal value As String)
-            gsEstado = value
+            MyBase.Estado = value
         End Set
     End Property
     Private gsEstado As String
 
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("Proyecto")> Public Property Proyecto As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("IdDiario")> Public Property IdDiario As Long
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("IdKatios")> Public Property IdKatios As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("IdCuenta")> Public Property IdCuenta As Decimal
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("CodPagaduria")> Public Property CodPagaduria As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("ValorReferencia")> Public Property ValorReferencia As Decimal
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("TipoPago")> Public Property TipoPago As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("IdDetallePuente")> Public Property IdDetallePuente As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("XmlConceptos")> Public Property XmlConceptos As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("XmlDescuentos")> Public Property XmlDescuentos As String
 End Class

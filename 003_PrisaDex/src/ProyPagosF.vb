@@ -151,4 +151,8 @@ Imports System.Xml.Serialization
         End Set
     End Property
     Private gsFechaPago As Date
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("Proyecto")> Public Property Proyecto As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("IdDiario")> Public Property IdDiario As Long
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("FechaPagoAlFondeador")> Public Property FechaPagoAlFondeador As Date
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("AplicaMora")> Public Property AplicaMora As Boolean
 End Class

@@ -84,4 +84,7 @@ Imports System.Xml.Serialization
     End Property
     Private gsProyecto As Decimal
 
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("ProyectoPF")> Public Property ProyectoPF As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("StatusDetalle")> Public Property StatusDetalle As Integer
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("CodCtivo")> Public Property CodCtivo As String
 End Class

@@ -146,4 +146,5 @@ Imports System.Xml.Serialization
         End Set
     End Property
     Private gsEstado As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("KAsociada")> Public Property KAsociada As String
 End Class

@@ -714,4 +714,5 @@ Public Class Solicitud
     End Property
 
 
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("Segmento")> Public Property Segmento As String
 End Class

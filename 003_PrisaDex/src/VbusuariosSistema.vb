@@ -59,4 +59,13 @@ Public Class VbusuariosSistema
         End Set
     End Property
 
+    ' idKatios is the same id under the company's other name.
+    <System.Xml.Serialization.XmlIgnore()> Public Property idKatios As String
+        Get
+            Return idLorrinix
+        End Get
+        Set(value As String)
+            idLorrinix = value
+        End Set
+    End Property
 End Class

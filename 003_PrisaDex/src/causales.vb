@@ -152,4 +152,6 @@ Imports System.Xml.Serialization
     Private gbChequeado As Boolean
 
 
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("ctivo")> Public Property ctivo As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("TipoDetalle")> Public Property TipoDetalle As String
 End Class

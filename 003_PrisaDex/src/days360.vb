@@ -3,13 +3,13 @@ Public Class Days360
     ''' <summary>
     ''' Defaults to the NASD rules.
     ''' </summary>
-    Public Function ARGO360(ByVal pDateFrom As Date, ByVal pDateTo As Date) As Integer
+    Public Function Days360(ByVal pDateFrom As Date, ByVal pDateTo As Date) As Integer
 
-        Return ARGO360(pDateFrom, pDateTo, True)
+        Return Days360(pDateFrom, pDateTo, True)
 
     End Function
 
-    Public Function ARGO360(ByVal pDateFrom As Date, ByVal pDateTo As Date, ByVal pNASD As Boolean) As Integer
+    Public Function Days360(ByVal pDateFrom As Date, ByVal pDateTo As Date, ByVal pNASD As Boolean) As Integer
 
         ' These are declared Object, so the arithmetic below is late-bound and needs Option Strict
         ' Off. CheckDays writes its adjusted days back into them through ByRef.

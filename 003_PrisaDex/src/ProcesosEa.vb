@@ -595,4 +595,13 @@ Public Class ProcesosEA
         End Try
     End Function
 
+    ' IdKatios is the same id under the company's other name.
+    <System.Xml.Serialization.XmlIgnore()> Public Property IdKatios As String
+        Get
+            Return IdLorrinix
+        End Get
+        Set(value As String)
+            IdLorrinix = value
+        End Set
+    End Property
 End Class
