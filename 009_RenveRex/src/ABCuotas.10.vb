@@ -117,7 +117,7 @@ Partial Public Class ABCuotas
                 ' by cargarConceptos writing to xConceptosActualizados.
                 xPaCap.LoadXml(sConceptosMOD)
             Else
-                xConceptosActualizados = oLorrinix.VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
+                xConceptosActualizados = oLorrinix.get_VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
                 sTnodos = "CONCEPTOSXFONDO"
                 xPaCap.LoadXml(xConceptosActualizados.OuterXml)
             End If

@@ -104,7 +104,7 @@ Partial Public Class ABCuotas
                     xDocConf = New XmlDocument
                     xDocConf.LoadXml(xDocProducto.SelectSingleNode("/RESPUESTA/row").Attributes.GetNamedItem("xAPLPago").Value)
                 End If
-                xDocConceptosRta = fondo.VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
+                xDocConceptosRta = fondo.get_VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
                 sCargosPrestamo = "<CONCEPTOS>"
                 'Realiza la validacion de reglas para pago total
                 If oPrstm.XProductoO Is Nothing Then
@@ -233,7 +233,7 @@ Partial Public Class ABCuotas
                                                 dValorPago -= (CDec(xResumenSaldos.SelectSingleNode("PRSTMSSaldosCertificacion").Attributes.Item(sDESCRIPCION).Value) - dLimiteCapital)
                                                 dValorPago = 0
                                             End If
-                                            xCtesMonet = fondo.VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
+                                            xCtesMonet = fondo.get_VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
                                             iPagadoA = 0
                                             iSCA = 0
                                             iTotal = 0

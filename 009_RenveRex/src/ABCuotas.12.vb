@@ -1,6 +1,5 @@
 Imports System.Data.SqlClient
 Imports PrisaDex
-Imports GALNEREL.Fachada
 
 Partial Public Class ABCuotas
     Implements MetodPago
@@ -38,7 +37,7 @@ Partial Public Class ABCuotas
         Dim sIUEmpresa As String
         Dim sCodOrigen As String
         Dim xRespuestaAbono As Xml.XmlDocument
-        Dim oFnt As PrisaDex.FRNLorrinix
+        Dim oFnt As FRNLorrinix
         Dim sRefPago As String
         Dim sNDocAct As String
         Dim sTDocAct As String
@@ -46,7 +45,7 @@ Partial Public Class ABCuotas
         Dim bAplicaExc As Boolean
 
 
-        oFnt = New PrisaDex.FRNLorrinix(oPrstm.IdLorrinix)
+        oFnt = New FRNLorrinix(oPrstm.IdLorrinix)
 
 
         xRespuestaAbono = New Xml.XmlDocument
@@ -103,12 +102,12 @@ Partial Public Class ABCuotas
         Try
             Dim sMetodologiaSF As String
             Dim bAumentoSF As Boolean
-            Dim oFnt As PrisaDex.FRNLorrinix
+            Dim oFnt As FRNLorrinix
             Dim bAplicaExc As Boolean
 
 
             If oPrstm.XProductoO Is Nothing Then
-                oFnt = New PrisaDex.FRNLorrinix(oPrstm.IdLorrinix)
+                oFnt = New FRNLorrinix(oPrstm.IdLorrinix)
                 oPrstm.XProductoO = oFnt.empresa_DProductosxFondoTrx(oPrstm.Producto, oCmdEjecutar)
             End If
 
@@ -166,7 +165,7 @@ Partial Public Class ABCuotas
         Dim sTDocIUEmpresa As String = xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='TDOCIUEMP']").InnerText
         Dim sCodOrigen As String = xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='CORIGEN']").InnerText
 
-        Dim oFnt As New PrisaDex.FRNLorrinix(oPrstm.IdLorrinix)
+        Dim oFnt As New FRNLorrinix(oPrstm.IdLorrinix)
 
 
         Dim rtaConfProducto As Xml.XmlDocument
@@ -221,7 +220,7 @@ Partial Public Class ABCuotas
         Dim interesesEnElDiaAbono As Decimal = 0
         Dim capitalAlVencer As Decimal = 0
         Dim sCtivoFondo As String
-        Dim oFnt As New PrisaDex.FRNLorrinix(oPrstm.IdLorrinix)
+        Dim oFnt As New FRNLorrinix(oPrstm.IdLorrinix)
         Dim gl As Globales
         gl = Globales.GetInstance
 
@@ -323,7 +322,7 @@ Partial Public Class ABCuotas
         Dim sIUEmpresa As String
         Dim sTDocIUEmpresa As String
         Dim sCodOrigen As String
-        Dim oFnt As New PrisaDex.FRNLorrinix(oPrstm.IdLorrinix)
+        Dim oFnt As New FRNLorrinix(oPrstm.IdLorrinix)
         Dim sctivo As String
         Dim rtaConfProducto As New Xml.XmlDocument
         Dim xConfPagos As Xml.XmlDocument

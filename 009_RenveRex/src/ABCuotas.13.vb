@@ -1,12 +1,10 @@
 Imports System.Data.SqlClient
-Imports PrisaDex.LorrinixModel
-Imports ElraZo.Persistence
 
 Partial Public Class ABCuotas
     Implements MetodPago
 
 
-    Private Function agregarSaldoAFavorReferencia(ByVal sRef As String, ByVal loRNALorrinix As FRNLorrinix, ByVal dValorPago As Decimal, ByVal oCmdEjecutar As SqlCommand, ByRef lError As Long)
+    Private Function agregarSaldoAFavorReferencia(ByVal sRef As String, ByVal loRNALorrinix As FRNKatios, ByVal dValorPago As Decimal, ByVal oCmdEjecutar As SqlCommand, ByRef lError As Long)
         Dim bGeneral As Boolean
         ' Credit is recorded per reference only in the PRE moment. Any other moment leaves the
         ' concepts unchanged.
@@ -14,7 +12,7 @@ Partial Public Class ABCuotas
             Dim xParamentors2 As New Xml.XmlDocument
             Dim xConceptosR As New Xml.XmlDocument
             Dim dvaloR As Decimal = 0
-            xConceptosR = loRNALorrinix.VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
+            xConceptosR = loRNALorrinix.get_VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
 
 
             Dim xProducto As Xml.XmlDocument

@@ -5,8 +5,6 @@ Imports System.Xml.XPath
 Imports System.Data.SqlClient
 
 Imports WE7EncCLV
-Imports WE7Sql.SELECTWE7.Fachada
-Imports WE7Storage.Procesar7
 
 
 Imports System.IO
@@ -25,7 +23,7 @@ Implements MetodPago
     ''' This fills HMTipoCuota, which must already be instantiated, and never clears it. Entries
     ''' left from an earlier call keep their marks. Results come back through olsTipo and olsMetodo.
     ''' </summary>
-    Public Sub parcheAlta(ByVal xTRXs As XmlDocument, ByVal oRNegocio As FRNLorrinix, ByVal xAmortizacion As XmlDocument, _
+    Public Sub parcheAlta(ByVal xTRXs As XmlDocument, ByVal oRNegocio As FRNKatios, ByVal xAmortizacion As XmlDocument, _
                                                                    ByRef olsTipo As String, ByRef olsMetodo As String)
 
         Try
@@ -202,7 +200,7 @@ Implements MetodPago
         ' cache once it applies an installment.
         If xAmortizacionT Is Nothing Then
 
-            xRespCuotas = oRNegocio.OPrestamoPagoTrx(sTDocAct, sNDocAct, sUrlStor, sDoc, xParametros.OuterXml, oCmdEjecutar, lError, Nothing, sFlags, False)
+            xRespCuotas = oRNegocio.get_OPrestamoPagoTrx(sTDocAct, sNDocAct, sUrlStor, sDoc, xParametros.OuterXml, oCmdEjecutar, lError, Nothing, sFlags, False)
             xAmortizacionT = xRespCuotas
         Else
             xRespCuotas = xAmortizacionT
@@ -211,7 +209,7 @@ Implements MetodPago
         If xRespCuotas.DocumentElement.SelectSingleNode("CUOTAAPAGAR").ChildNodes.Count > 0 Then
 
 
-            sCtivoFondo = oRNegocio.CtivoFondo("5012", oCmdEjecutar, lError)
+            sCtivoFondo = oRNegocio.get_CtivoFondo("5012", oCmdEjecutar, lError)
             ' CtivoFondo's result is expected as "centro-cuenta". For example, "12-3456" gives
             ' cost center 12 and account 3456. Without a hyphen, index 1 does not exist and this
             ' line throws.
@@ -325,7 +323,7 @@ Implements MetodPago
 
                     Dim sCuenta As String = xParametros.DocumentElement.SelectNodes("Pagos/Pago")(0).Attributes.GetNamedItem("Cuenta").Value
                     Dim sTipoPago As String = xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='TIPOPAGO']").InnerText
-                    Dim sEmpRecauda As String = oRNegocio.CuentaId(sCuenta).SelectSingleNode("RESPUESTA/Cuentas").Attributes("KAsociada").Value
+                    Dim sEmpRecauda As String = oRNegocio.get_CuentaId(sCuenta).SelectSingleNode("RESPUESTA/Cuentas").Attributes("KAsociada").Value
                     Dim sEmpOriginadora As String = xProductoP.SelectSingleNode("/RESPUESTA/row").Attributes.GetNamedItem("KAsociada").Value.Trim()
 
                     ' The method is always "3" here. The type is "FONDO" for fund payments and

@@ -1,10 +1,8 @@
-Imports PrisaDex.ABCuotas
 Imports System.Data.SqlClient
 Imports System.Data
 Imports System.Configuration.ConfigurationManager
 Imports System.Math
 Imports System.Exception
-Imports ElraZo.DB
 Imports System.Web
 Imports System.Drawing.Image
 Imports System.Drawing.Imaging
@@ -60,7 +58,7 @@ Partial Public Class ABCuotas
 
         oLorrinix = New FRNLorrinix(oPrstm.IdLorrinix)
 
-        xConceptosF = oLorrinix.VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
+        xConceptosF = oLorrinix.get_VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
 
         sConceptos = "<CONCEPTOS>"
 
@@ -409,7 +407,7 @@ Partial Public Class ABCuotas
 
         oLorrinix = New FRNLorrinix(oPrstm.IdLorrinix)
 
-        xConceptosF = oLorrinix.VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
+        xConceptosF = oLorrinix.get_VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
 
         sConceptos = "<CONCEPTOS>"
 

@@ -1,8 +1,6 @@
-Imports Fachada.Integracion
 Imports System.Data.SqlClient
 Imports System.Xml
 Imports System.Security
-Imports GALNERELAccesoDatos
 
 
 Partial Public Class ABCuotas
@@ -209,7 +207,7 @@ Partial Public Class ABCuotas
             Case "@SFTERCEROS"
                 Dim xSaldosFondo As New XmlDocument
                 ' This queries the loan's fund concepts on every call. A missing concept yields 0.
-                xSaldosFondo = DirectCast(ofngconcepto.VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar), XmlDocument)
+                xSaldosFondo = DirectCast(ofngconcepto.get_VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar), XmlDocument)
                 Dim SaldoFondo As XmlNode
                 SaldoFondo = xSaldosFondo.DocumentElement.SelectSingleNode("CONCEPTOSXFONDO[@NOMBRE='SFTERCEROS']")
                 If SaldoFondo IsNot Nothing Then
@@ -222,7 +220,7 @@ Partial Public Class ABCuotas
                 If Not xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='VLR']") Is Nothing Then xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='VLR']").InnerText = sValor
             Case "@SFREFERENCIAS"
                 Dim xSaldosFondo As New XmlDocument
-                xSaldosFondo = DirectCast(ofngconcepto.VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar), XmlDocument)
+                xSaldosFondo = DirectCast(ofngconcepto.get_VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar), XmlDocument)
                 Dim SaldoFondo As XmlNode
                 SaldoFondo = xSaldosFondo.DocumentElement.SelectSingleNode("CONCEPTOSXFONDO[@NOMBRE='SFREFERENCIAS']")
                 If SaldoFondo IsNot Nothing Then

@@ -93,7 +93,7 @@ Partial Public Class ABCuotas
                 ' should pass isFirst; passing it later drops earlier entries.
                 If isFirst Then oPrstm.oDetalle = New ADetalle
                 Dim valConceptosV As New XmlDocument
-                valConceptosV = oKat.VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
+                valConceptosV = oKat.get_VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
                 For Each xNode As XmlNode In oXPCuota.SelectNodes("PGCUOTA/PCUOTA")
                     Dim node1 = valConceptosV.DocumentElement.SelectSingleNode("CONCEPTOSXFONDO[@NOMBRE='" & xNode.Attributes("NOMBRE").Value & "' and @SIGLA='" & xNode.Attributes("SIGLA").Value & "']")
                     Dim nPagado As Decimal = 0, nSaldoC As Decimal = 0, Total As Decimal = 0

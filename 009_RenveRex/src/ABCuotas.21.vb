@@ -1,7 +1,5 @@
 Option Strict Off
 Imports System.Xml
-Imports PrisaDex.AbonoPrestamo
-Imports RenveRex.AccesoDatosFinancieros
 
 Partial Public Class ABCuotas
     Implements MetodPago
@@ -211,7 +209,7 @@ Partial Public Class ABCuotas
                 ' xConceptos is ByRef, so the loan's concepts are queried once and the loaded
                 ' document is handed back for later calls.
                 If xConceptos Is Nothing Then
-                    xConceptos = oProducto.VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
+                    xConceptos = oProducto.get_VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar)
                 End If
 
                 For Each xNodeC As XmlNode In xTempDoc.SelectNodes("PGCUOTA/PCUOTA")

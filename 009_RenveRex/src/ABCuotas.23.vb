@@ -1,10 +1,4 @@
 Imports PrisaDex
-Imports ElraZo.BDAdmin
-Imports PrisaDex.BDAdmin
-Imports PrisaDex.BDConta
-Imports PrisaDex.BDConta.consultas
-Imports ElraZo.Helpers
-Imports ElraZo.BDConta
 Imports System.Xml
 Imports System.IO
 

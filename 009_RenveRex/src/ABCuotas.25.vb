@@ -1,5 +1,4 @@
 Imports PrisaDex
-Imports GALNERELDatos
 
 Imports System.Xml
 Imports System.Data.SqlClient
@@ -139,7 +138,7 @@ Partial Public Class ABCuotas
     ''' product has no REGLA, and "" for any other rule or on an exception.
     ''' </summary>
     Public Function aplicarConceptoGAC(ByVal xCuota As XmlNode, ByRef dValorPago As Double, ByVal bAplicaSFCuota As Boolean, ByVal sFlags As String, _
-     ByVal oPrestamo As PRSTSM, ByVal oRNegocio As FRNLorrinix, ByVal dPAGADO As Double, ByVal xParametros As XmlDocument)
+     ByVal oPrestamo As PRSTSM, ByVal oRNegocio As FRNKatios, ByVal dPAGADO As Double, ByVal xParametros As XmlDocument)
         Try
             Trace.we7Trace.GetInstance.escribir(TiposTrace.enumTipoLinea.liProceso, "aplicarConceptosDinamicosAntesMora", "aplicarConceptosDinamicosAntesMora Entro")
             Dim bAplicaGACCuota As Boolean = False
@@ -246,7 +245,7 @@ Partial Public Class ABCuotas
     ''' Reads sAtributo of the PCUOTA with the given SIGLA from the XML stored in the PagoCuota
     ''' attribute of the first product row. Returns "" when it is missing or on any error.
     ''' </summary>
-    Public Function getAtributo(ByVal oRNegocio As FRNLorrinix, ByVal sSigla As String, ByVal sAtributo As String) As String
+    Public Function getAtributo(ByVal oRNegocio As FRNKatios, ByVal sSigla As String, ByVal sAtributo As String) As String
 
         Try
             Dim docProductos As XmlDocument = New XmlDocument
@@ -284,7 +283,7 @@ Partial Public Class ABCuotas
             getValorGACMGR = 0
         End Try
     End Function
-    Public Function aplicarConceptosDinamicos(ByVal xCuota As XmlNode, ByRef dValorPago As Double, ByVal bAplicaSFCuota As Boolean, ByVal sFlags As String, ByVal oPrestamo As PRSTSM, ByVal oRNegocio As FRNLorrinix, _
+    Public Function aplicarConceptosDinamicos(ByVal xCuota As XmlNode, ByRef dValorPago As Double, ByVal bAplicaSFCuota As Boolean, ByVal sFlags As String, ByVal oPrestamo As PRSTSM, ByVal oRNegocio As FRNKatios, _
           ByVal sConcepto As String, ByVal dPAGADO As Double, ByVal xParametros As XmlDocument) As String
         Try
             ' A Nothing sConcepto throws here and yields "", and any concept other than GAC yields

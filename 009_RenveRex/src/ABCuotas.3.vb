@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports PrisaDex.Producto.Politicas
 
 Partial Public Class ABCuotas
     Implements MetodPago

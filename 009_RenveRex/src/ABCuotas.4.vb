@@ -1,5 +1,3 @@
-Imports ElraZo.UtilExcepciones
-Imports RenveRex.Cuota
 Imports System.Xml.XPath
 Imports System.Data.SqlClient
 Partial Public Class ABCuotas

@@ -2,7 +2,6 @@ Imports PrisaDex
 Imports System.Xml
 Imports System.Configuration.ConfigurationManager
 Imports System.Data.SqlClient
-Imports RenveRex.utilidades
 Imports Trace
 Imports ElraZo
 Partial Public Class ABCuotas
@@ -115,7 +114,7 @@ Partial Public Class ABCuotas
             Dim oFdor As New Fondeador
             Dim sCadenaFdor As String = ""
             If oPrstm.NDocFondeador <> "" And oPrstm.TDocFondeador <> "" Then
-                oFdor = oRNegocio.FondeadoreXDocumento(oPrstm.TDocFondeador & "-" & oPrstm.NDocFondeador)
+                oFdor = oRNegocio.get_FondeadoreXDocumento(oPrstm.TDocFondeador & "-" & oPrstm.NDocFondeador)
                 If Not oFdor Is Nothing Then
                     sCadenaFdor = "<FONDEADOR NOMBRE='" & oFdor.Nombre & "' IDCUENTA='" & oFdor.FDCuentaRecaudo & "' />"
                     Return sCadenaFdor

@@ -1,7 +1,5 @@
 Imports System.Xml
 Imports System.Data.SqlClient
-Imports Fachada.CreacionPDF
-Imports PrisaDex.PrisaDex
 Imports Trace
 
 Partial Public Class ABCuotas

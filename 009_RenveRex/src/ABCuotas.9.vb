@@ -14,7 +14,7 @@ Partial Public Class ABCuotas
     ''' receivable (bAplicaCXC) or deducted as paid interest, and the rest reduces capital. On
     ''' success dValorPago comes back as 0 and the response is ERROR 0; failures return ERROR 1009.
     ''' </summary>
-    Public Function abonoACapitalMetInteresAbono(ByRef lError As Long, ByRef dValorPago As Double, ByVal dFechaPago As Date, ByVal oNegocio As FRNLorrinix, ByVal oCmdEjecutar As SqlClient.SqlCommand, ByVal lIdiario As Long, ByVal bAplicaCXC As Boolean, Optional ByVal sTipoFormula As String = "NORMAL") As XmlDocument
+    Public Function abonoACapitalMetInteresAbono(ByRef lError As Long, ByRef dValorPago As Double, ByVal dFechaPago As Date, ByVal oNegocio As FRNKatios, ByVal oCmdEjecutar As SqlClient.SqlCommand, ByVal lIdiario As Long, ByVal bAplicaCXC As Boolean, Optional ByVal sTipoFormula As String = "NORMAL") As XmlDocument
         Dim dias As Integer
         Dim oXRes As System.Xml.XmlDocument = New XmlDocument
         Dim sNSCntaXc As String

@@ -57,7 +57,7 @@ Public Class ADetalle
     ''' Fields are later written into XML attributes verbatim. They must not contain quotes,
     ''' "&amp;", "&lt;" or "@", or LoadXml throws or fields shift.
     ''' </summary>
-    Public Sub addValor(ByVal Nombre As String, ByVal accion As String, ByVal valor As String, ByVal valorAnt As String, Optional ByVal sValor As String = "0", Optional ByVal sIdCuenta As String = "0", Optional ByVal sNDocT As String = "", Optional ByVal sTDocT As String = "", Optional ByVal sImpuesto As String = "0", Optional ByVal sMemo As String = "")
+    Public Sub addValor(ByVal Nombre As String, ByVal accion As String, ByVal valor As String, Optional ByVal valorAnt As String = "", Optional ByVal sValor As String = "0", Optional ByVal sIdCuenta As String = "0", Optional ByVal sNDocT As String = "", Optional ByVal sTDocT As String = "", Optional ByVal sImpuesto As String = "0", Optional ByVal sMemo As String = "")
         valores.Add(Nombre & "@" & accion & "@" & valor & "@" & valorAnt & "@" & sValor & "@" & sIdCuenta & "@" & sNDocT & "@" & sTDocT & "@" & sImpuesto & "@" & sMemo)
         ' The name is also kept trimmed and upper-cased so ExistXMLActualizacion matches
         ' regardless of case or padding. Duplicates are kept.

@@ -1,15 +1,12 @@
 Imports PrisaDex
 Imports PrisaDex.Cuenta
 Imports System.Xml
-Imports ElraZo.GSql
 Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Web
 Imports PrisaDex.Prestamos
-Imports PrisaDex.Producto
 Imports System.IO.File
 Imports System.IO.Directory
-Imports ElraZo.ClassGalnerelConvertt
 
 Partial Public Class Caja
 
@@ -18,7 +15,7 @@ Partial Public Class Caja
     ''' movement, loan activation, the sale record and a status update. Returns the movement
     ''' response, or an error document after rollback.
     ''' </summary>
-    Function CRIngresoVentaV2(ByVal idfecha As Date, ByVal isBeneficiario As String, ByVal isDescripcion As String, ByVal ixCategorias As XmlDocument, ByVal idTotal As Double, ByVal isCuentaOrigen As String, ByVal isDato1 As String, ByVal isDato2 As String, ByVal isIdTrxPCuota As String, ByVal oNCuenta As Cuenta, ByVal oPrestamo As Prestamos) As XmlDocument
+    Function CRIngresoVentaV2(ByVal idfecha As Date, ByVal isBeneficiario As String, ByVal isDescripcion As String, ByVal ixCategorias As XmlDocument, ByVal idTotal As Double, ByVal isCuentaOrigen As String, ByVal isDato1 As String, ByVal isDato2 As String, ByVal isIdTrxPCuota As String, ByVal oNCuenta As PrisaDex.Cuenta, ByVal oPrestamo As Prestamos) As XmlDocument
         Dim lxReturn As New XmlDocument
         Dim ldIdDiario As Long
         Dim lsMsgError As String
@@ -147,7 +144,7 @@ Partial Public Class Caja
                         If lsNumero = "CSIN" Or lsNumero = "PSIN" Or lsNumero = "CTE" Or lsNumero = "AHO" Then
                             Dim ldpres As PRSTSM
 
-                            ldpres = loKatios.OPrestamo(oPrestamo.IdPrestamo, Cmd, ldIdDiario, "1")
+                            ldpres = loKatios.get_OPrestamo(oPrestamo.IdPrestamo, Cmd, ldIdDiario, "1")
                             ldpres.IdEstado = "ACTIVO"
 
 
@@ -196,7 +193,7 @@ Partial Public Class Caja
                             ' Reset first because OPrestamo reports failure through ldIdDiario, so
                             ' a leftover value would read as a load failure.
                             ldIdDiario = 0
-                            Dim ldpres As PRSTSM = loKatios.OPrestamo(oPrestamo.IdPrestamo, Cmd, ldIdDiario, "1")
+                            Dim ldpres As PRSTSM = loKatios.get_OPrestamo(oPrestamo.IdPrestamo, Cmd, ldIdDiario, "1")
                             If ldIdDiario <> 0 Then
                                 Cmd.Transaction.Rollback()
                                 loSql.closeConnection()

@@ -4,7 +4,16 @@ Imports System.Data.SqlClient
 
 Partial Public Class Caja
 
-    Private gsIdLorrinix As String
+    ' gsIdLorrinix and gsIdKatios are one company id under two names: both use gsIdKatios, which the
+    ' constructors set.
+    Private Property gsIdLorrinix As String
+        Get
+            Return gsIdKatios
+        End Get
+        Set(value As String)
+            gsIdKatios = value
+        End Set
+    End Property
     ''' <summary>
     ''' Two modes. A zero idValorAdicional posts the loan capital and marks the loan ACTIVO. A
     ''' positive one posts only that extra amount and saves the loan without changing its state.
@@ -52,12 +61,12 @@ Partial Public Class Caja
                         loMov = New Movimiento(gsConexion, goListaCuentas, gsIdLorrinix, idfecha, gsTDocUsuarioActual, gsUsuarioActual, "0008", isCuentaCredito, loObligacion.Capital, loObligacion.Descripcion, loObligacion.Descripcion, loResp)
                         loMov.IPOrigen = gsIPOrigen
                         lnValor = 0
-                        loCta = goListaCuentas.getCuentaXCodigo(isCuentaDestino, , loConexion)
+                        loCta = goListaCuentas.Item(isCuentaDestino, "", loConexion)
                         If loCta IsNot Nothing Then
                             ' Both legs are credits for the same capital, one to the destination
                             ' account and one to the credit account.
                             loMov.AdicionarContabilidad(loCta, "CR", loObligacion.Capital)
-                            loCta = goListaCuentas.getCuentaXCodigo(isCuentaCredito, , loConexion)
+                            loCta = goListaCuentas.Item(isCuentaCredito, "", loConexion)
                             If loCta IsNot Nothing Then
                                 loMov.AdicionarContabilidad(loCta, "CR", loObligacion.Capital)
                             Else
@@ -76,10 +85,10 @@ Partial Public Class Caja
                         loMov = New Movimiento(gsConexion, goListaCuentas, gsIdLorrinix, idfecha, gsTDocUsuarioActual, gsUsuarioActual, "0008", isCuentaCredito, loObligacion.Capital, loObligacion.Descripcion, loObligacion.NDoc & loObligacion.TDoc, loResp)
                         loMov.IPOrigen = gsIPOrigen
                         lnValor = 0
-                        loCta = goListaCuentas.getCuentaXCodigo(isCuentaDestino, , loConexion)
+                        loCta = goListaCuentas.Item(isCuentaDestino, "", loConexion)
                         If loCta IsNot Nothing Then
                             loMov.AdicionarContabilidad(loCta, "CR", loObligacion.Capital)
-                            loCta = goListaCuentas.getCuentaXCodigo(isCuentaCredito, , loConexion)
+                            loCta = goListaCuentas.Item(isCuentaCredito, "", loConexion)
                             If loCta IsNot Nothing Then
                                 loMov.AdicionarContabilidad(loCta, "CR", loObligacion.Capital)
                             Else
@@ -122,10 +131,10 @@ Partial Public Class Caja
                 loMov = New Movimiento(gsConexion, goListaCuentas, gsIdLorrinix, idfecha, gsTDocUsuarioActual, gsUsuarioActual, "0008", isCuentaCredito, loObligacion.Capital, loObligacion.Descripcion, loObligacion.NDoc & "-" & loObligacion.TDoc, loResp)
                 loMov.IPOrigen = gsIPOrigen
                 lnValor = 0
-                loCta = goListaCuentas.getCuentaXCodigo(isCuentaDestino, , loConexion)
+                loCta = goListaCuentas.Item(isCuentaDestino, "", loConexion)
                 If loCta IsNot Nothing Then
                     loMov.AdicionarContabilidad(loCta, "CR", idValorAdicional)
-                    loCta = goListaCuentas.getCuentaXCodigo(isCuentaCredito, , loConexion)
+                    loCta = goListaCuentas.Item(isCuentaCredito, "", loConexion)
                     If loCta IsNot Nothing Then
                         loMov.AdicionarContabilidad(loCta, "CR", idValorAdicional)
                     Else
@@ -211,12 +220,12 @@ Partial Public Class Caja
                         loMov = New Movimiento(gsConexion, goListaCuentas, gsIdLorrinix, idfecha, gsTDocUsuarioActual, gsUsuarioActual, "0002", isCuentaOrigen, loObligacion.Capital, loObligacion.Descripcion, loObligacion.NDoc & loObligacion.TDoc, loResp)
                         loMov.IPOrigen = gsIPOrigen
                         lnValor = 0
-                        loCta = goListaCuentas.getCuentaXCodigo(isCuentaOrigen, , loConexion)
+                        loCta = goListaCuentas.Item(isCuentaOrigen, "", loConexion)
                         If loCta IsNot Nothing Then
                             ' Here the origin is debited, unlike the incoming method where both
                             ' legs are credits.
                             loMov.AdicionarContabilidad(loCta, "DB", loObligacion.Capital)
-                            loCta = goListaCuentas.getCuentaXCodigo(isCuentaCredito, , loConexion)
+                            loCta = goListaCuentas.Item(isCuentaCredito, "", loConexion)
                             If loCta IsNot Nothing Then
                                 loMov.AdicionarContabilidad(loCta, "CR", loObligacion.Capital)
                             Else
@@ -232,10 +241,10 @@ Partial Public Class Caja
                         loMov = New Movimiento(gsConexion, goListaCuentas, gsIdLorrinix, idfecha, gsTDocUsuarioActual, gsUsuarioActual, "0002", isCuentaOrigen, loObligacion.Capital, loObligacion.Descripcion, loObligacion.NDoc & loObligacion.TDoc, loResp)
                         loMov.IPOrigen = gsIPOrigen
                         lnValor = 0
-                        loCta = goListaCuentas.getCuentaXCodigo(isCuentaOrigen, , loConexion)
+                        loCta = goListaCuentas.Item(isCuentaOrigen, "", loConexion)
                         If loCta IsNot Nothing Then
                             loMov.AdicionarContabilidad(loCta, "DB", loObligacion.Capital)
-                            loCta = goListaCuentas.getCuentaXCodigo(isCuentaCredito, , loConexion)
+                            loCta = goListaCuentas.Item(isCuentaCredito, "", loConexion)
                             If loCta IsNot Nothing Then
                                 loMov.AdicionarContabilidad(loCta, "CR", loObligacion.Capital)
                             Else

@@ -1,6 +1,5 @@
 Imports PrisaDex
 Imports WE7EncCLV
-Imports WSAXIS.GlobalHashKeyCls
 Imports System.Security.Cryptography
 Imports System.Xml
 Imports System.Web.Mail

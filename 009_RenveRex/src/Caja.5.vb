@@ -83,7 +83,7 @@ Partial Public Class Caja
 
             loXmlDetalle = New XmlDocument
             Dim loFRN As FRNKatios = New FRNKatios(gsIdKatios)
-            loXmlDetalle = loFRN.DetalleEncabezadoContabilidad(isIdDiario, oCmdEjecutar)
+            loXmlDetalle = loFRN.get_DetalleEncabezadoContabilidad(isIdDiario, oCmdEjecutar)
 
             ' One pass per ContaENC header. Lines accumulate in the same loMovimiento across
             ' passes, since it is never recreated here.
@@ -131,7 +131,7 @@ Partial Public Class Caja
 
                 ' Lines are fetched by the caller's journal id and this header's id, while the
                 ' reversal below may target the TrxAux id.
-                lxXmlContaDetalle = loFRN.DetalleContabilidad(isIdDiario, lcIdEnc, oCmdEjecutar)
+                lxXmlContaDetalle = loFRN.get_DetalleContabilidad(isIdDiario, lcIdEnc, oCmdEjecutar)
 
                 Dim lxXmlDetails As Xml.XmlNodeList = lxXmlContaDetalle.DocumentElement.SelectNodes("ContaDetalle")
 
@@ -365,12 +365,9 @@ Partial Public Class Caja
         Dim lxResp As XmlDocument
 
         Dim lnMonto As Double
-        Dim loProducto As Producto
         Dim lnConsecutivo As Long
-        Dim loCxDoc As CXCDoc
         Dim loMovimiento As Movimiento
         Dim loCuenta As Cuenta
-        Dim loRef As RefCta
         Dim llEsObli As Boolean
         Dim llIniObli As Boolean
         Dim loCuentaIva As Cuenta

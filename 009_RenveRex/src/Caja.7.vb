@@ -2,9 +2,7 @@ Imports System.Math
 Imports System.Xml
 Imports RenveRex.Globales
 Imports PrisaDex.Parametros
-Imports PrisaDex.Utilidades
 Imports System.Data.SqlClient
-Imports RenveRex.clsFrases
 
 
 Partial Public Class Caja

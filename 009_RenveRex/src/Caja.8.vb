@@ -6,17 +6,8 @@ Imports System.Security.Cryptography
 Imports System.Xml
 Imports IDAutomation.NET
 Imports RenveRex.elibom
-Imports RenveRex.NetBAC
 
 Partial Public Class Caja
-    Private goListaCuentas As ListaCuentas
-    Private gsConexion As String
-    Private gsIPOrigen As String
-    Private gsIdKatios As String
-    Private gsUsuarioActual As String
-    Private gsTDocUsuarioActual As String
-    Private goGlobales As Globales
-    Private aoStorage As ElraZo.ABSStorage
 
     Public Function TransferenciaV2(ByVal idfecha As Date, ByVal isBeneficiario As String, ByVal isDescripcion As String, ByVal ixCategorias As XmlDocument, ByVal idTotal As Double, ByVal isCuentaOrigen As String, ByVal idTasa As Decimal, ByVal isTransaccion As String, ByVal isDato1 As String, ByVal isDato2 As String) As XmlDocument
         Dim ldCategorias As XmlNodeList
@@ -71,7 +62,7 @@ Partial Public Class Caja
             loRetornar = goGlobales.Operaciones
 
             ' The origin lookup runs without the open transaction, while category lookups use it.
-            loOrigen = goListaCuentas.getCuentaByProductoBeneficiario(isCuentaOrigen, "")
+            loOrigen = goListaCuentas.Item(isCuentaOrigen, "")
             If loOrigen Is Nothing Then Throw New Exception("Error al obtener cuenta")
             ldValorNeto = idTotal
             ldValorDiferencia = idTotal
@@ -114,7 +105,7 @@ Partial Public Class Caja
                     ldValor = Trim(lnCategoriaNodo.Attributes("Valor").InnerText)
 
                     If lsCategoria <> "" Then
-                        loObtenerCuenta = goListaCuentas.getCuentaByProductoBeneficiario(lsCategoria, "", loTransaccion)
+                        loObtenerCuenta = goListaCuentas.Item(lsCategoria, "", loTransaccion)
                         If loObtenerCuenta Is Nothing Then Throw New Exception("Error al obtener cuenta")
 
                         lsMonedaDestino = loObtenerCuenta.Moneda

@@ -1,6 +1,4 @@
 Imports System.Xml
-Imports ElraZo.GSQL
-Imports ElraZo.AdminXml
 Imports System.Data.SqlClient
 
 ''' <summary>

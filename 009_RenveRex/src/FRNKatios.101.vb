@@ -4,7 +4,6 @@ Imports PrisaDex
 Imports ElraZo
 Imports System.Data.SqlClient
 Imports System.Security.Cryptography
-Imports System.Data.SqlDbType
 Imports wnvhtmltopdf
 Imports System.Security.Principal
 Imports System.Runtime.InteropServices

@@ -232,7 +232,7 @@ Partial Public Class FRNKatios
         Dim xmlCaja As New XmlDocument
 
         Dim oProyVentas As New ProyVentas
-        oProyVentas.IdKatios = gsIdKatios
+        oProyVentas.IdLorrinix = gsIdKatios
         oProyVentas.Ctivo = idVenta
         oProyVentas.NDocF = NDocUsuarioActivo
         oProyVentas.TDocF = TDocUsuarioActivo

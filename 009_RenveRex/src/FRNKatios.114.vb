@@ -503,4 +503,16 @@ Partial Public Class FRNKatios
 
 #End Region
 
+    ''' <summary>
+    ''' Predicates for the loan's charges: the annual life insurance charge (SEGUROVA), by its
+    ''' name and by its calculation method.
+    ''' </summary>
+    Private Function verCargos(ByVal pi_oCargo As PrisaDex.PrestamosCargos) As Boolean
+        Return UCase(pi_oCargo.Nombre) = "SEGUROVA"
+    End Function
+
+    Private Function verCargosTipo(ByVal pi_oCargo As PrisaDex.PrestamosCargos) As Boolean
+        Return UCase(pi_oCargo.Metodo) = "SEGUROVA"
+    End Function
+
 End Class

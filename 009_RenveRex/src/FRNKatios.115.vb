@@ -96,7 +96,7 @@ Partial Public Class FRNKatios
             sMsgError = ""
             lrDtsAux2 = lgSQL.sql_SeleccionRegistrosXML(sConsulta, oError, sMsgError)
 
-            oprestamo = get_OPrestamo(IdPrestamo, "1")
+            oprestamo = get_OPrestamo(IdPrestamo, tipo:="1")
             If oprestamo Is Nothing = False Then
                 xmlAmortizaciones = oprestamo.getAmortizacionInicial
             End If

@@ -113,7 +113,7 @@ Partial Public Class FRNKatios
             ' Each purchased loan with at least one adjustment dated after the purchase date is
             ' listed by its Ctivo.
             If Me.validarAjustesFuturo(detalle.IdPrestamo, auxCompra.FCompra) > 0 Then
-                oPres = Me.get_OPrestamo(detalle.IdPrestamo, "1")
+                oPres = Me.get_OPrestamo(detalle.IdPrestamo, tipo:="1")
                 ' The result is a dash-separated list with a trailing dash, for example
                 ' "101-205-".
                 respuesta = respuesta & CStr(oPres.Ctivo) & "-"

@@ -53,22 +53,11 @@ Partial Public Class FRNKatios
         Return xAjusteF
     End Function
 
-    ''' <summary>
-    ''' One accepted line of the payment file: credit (field 0), payment date (1), amount (2),
-    ''' late-interest flag (3) and reference (4).
-    ''' </summary>
-    Private Structure ListaPago
-        Public _Ctivo As String
-        Public _FechaPago As Date
-        Public _ValorPago As Double
-        Public _AplicaMora As String
-        Public _Referencia As String
-    End Structure
     Public Function cargueProyectoPagoCliente(ByVal idProyPago As String, Optional ByVal oProceso As ProcesosEA = Nothing) As XmlDocument
         Trace.we7Trace.GetInstance.escribir(0, "cargueProyectoPagoCliente", "ENTRO")
         Dim oProyPago As New ProyPagos
         Trace.we7Trace.GetInstance.escribir(0, "cargueProyectoPagoCliente", "Inicio Obtener proyecto de pagos numero " & idProyPago)
-        oProyPago = ProYPagoC(idProyPago, 0, -1, 0)
+        oProyPago = get_ProYPagoC(idProyPago, 0, -1, 0)
         Trace.we7Trace.GetInstance.escribir(0, "cargueProyectoPagoCliente", "Fin Obtener proyecto de pagos numero " & idProyPago)
         Dim xAjusteFP As New XmlDocument
         Dim serProyPago As XmlSerializer

@@ -163,7 +163,8 @@ Partial Public Class FRNKatios
         Dim lTransccion As Long
         Dim strSQLV As String
         Dim mensaje As String
-        Dim strPCOrigen As String = culture()
+        Dim strPCOrigen As String
+        culture()
         Dim rta As String
         Dim docRta As XmlDocument = New XmlDocument
         Dim arbolcx As XmlDocument

@@ -3,7 +3,6 @@ Imports ElraZo
 Imports System.Xml
 Imports System.Text.RegularExpressions
 Imports System.Data.SqlClient
-Imports System.Data.SqlDbType
 Imports System.Web.HttpContext
 Imports we7Neg
 Imports System.Web.Services

@@ -260,7 +260,7 @@ Partial Public Class FRNKatios
 
         ' The journal entry is written before any record is imported. The PEPS root must have a
         ' PCORIGEN attribute; otherwise this line throws before the loop starts.
-        Me.crearTransaccionDiario("0052", 0, "I", "Importar Peps " & xmlArchivo.SelectSingleNode("PEPS").Attributes("PCORIGEN").Value, "6901", "IMP", "")
+        Me.crearTransaccionDiario("0052", 0, "I", "Importar Peps " & xmlArchivo.SelectSingleNode("PEPS").Attributes("PCORIGEN").Value, "6901", "IMP", "", Nothing)
 
 
         For Each pNode In xmlArchivo.SelectNodes("PEPS/PERSONA")

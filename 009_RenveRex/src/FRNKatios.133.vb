@@ -5,7 +5,7 @@ Partial Public Class FRNKatios
     ''' Only charges named exactly SEGUROVEHICULO or FIANZA get a new Valor; other charges keep
     ''' theirs. The charge objects are changed in place in oPrestamo.PrestamosCargos.
     ''' </summary>
-    Public Sub cargarCargosMigracionP(ByRef oPrestamo As PrisaDex.PRSTSM, ByVal dFianza As Double, ByVal dSeguro As Double)
+    Public Sub cargarCargosMigracionP(ByRef oPrestamo As PRSTSM, ByVal dFianza As Double, ByVal dSeguro As Double)
         Dim cadenaPagare As String = "<RESPUESTA>"
         Dim cadenaDatosP As String = "<RESPUESTA>"
         For Each oCargo As PrisaDex.PrestamosCargos In oPrestamo.PrestamosCargos
@@ -65,11 +65,11 @@ Partial Public Class FRNKatios
         Dim sParametros As String
         Dim xmlParametros As New Xml.XmlDocument
         sParametros = ""
-        oProyVenta = ProYVentasC(oProyVenta.Proyecto, 0, -1)
+        oProyVenta = get_ProYVentasC(oProyVenta.Proyecto, 0, -1)
         Dim listaFones As New List(Of PrisaDex.Fondeador)
         Dim oFondeador As New PrisaDex.Fondeador
-        listaFones = Fondeadores()
-        oFondeador = FondeadoreXDocumento(oProyVenta.TDocFondeador & "-" & oProyVenta.NDocFondeador)
+        listaFones = get_Fondeadores()
+        oFondeador = get_FondeadoreXDocumento(oProyVenta.TDocFondeador & "-" & oProyVenta.NDocFondeador)
 
         ' Detalle must hold at least one item. The first detail's payment date becomes the
         ' project's.
@@ -137,7 +137,7 @@ Partial Public Class FRNKatios
             Dim oProyVenta As New PrisaDex.ProyVentas
 
 
-            oFondeador = FondeadoreXDocumento(proyectoVentaTEMP.TDocFondeador & "-" & proyectoVentaTEMP.NDocFondeador)
+            oFondeador = get_FondeadoreXDocumento(proyectoVentaTEMP.TDocFondeador & "-" & proyectoVentaTEMP.NDocFondeador)
 
             oProyVenta.TDocFondeador = oFondeador.TipoDoc
             oProyVenta.NDocFondeador = oFondeador.NoDoc
@@ -195,13 +195,13 @@ Partial Public Class FRNKatios
             ElseIf oFondeador.tipoCtivo = "4" Then
                 xmlCaja = caja_Administrativo(Now, gsTDocUsuarioActual, gsUsuarioActual, nomProyecto, XmlParamCatTem, 0, "6901", "0", "", 0, "0502", "", XmlParamBlanco, Nothing, "", "", "", "", "", -1)
                 Dim adminTemp As New AdminXml(xmlCaja)
-                oProyVenta.Ctivo = CtivoFondondeador(oFondeador.CodCtivo, Nothing)
+                oProyVenta.Ctivo = get_CtivoFondondeador(oFondeador.CodCtivo, Nothing)
                 oProyVenta.CodCtivo = Convert.ToInt32(oFondeador.CodCtivo)
             End If
 
             ' Only the text before the first "-" is kept, for example "123-A" gives "123". Without
             ' a "-" the whole string is kept.
-            oProyVenta.Proyecto = CtivoFondo("0805", True).Split("-")(0)
+            oProyVenta.Proyecto = get_CtivoFondo("0805", True).Split("-")(0)
             oProyVenta.Nombre = nomProyecto & " " & oProyVenta.Ctivo
 
             'Proceso
@@ -243,7 +243,7 @@ Partial Public Class FRNKatios
             Dim oProyVenta As New PrisaDex.ProyVentas
 
             resultadoC.LoadXml(sVentas)
-            oFondeador = FondeadoreXDocumento(resultadoC.SelectSingleNode("/VENTA/@TDocFondeador").InnerText & "-" & resultadoC.SelectSingleNode("/VENTA/@NDocFondeador").InnerText)
+            oFondeador = get_FondeadoreXDocumento(resultadoC.SelectSingleNode("/VENTA/@TDocFondeador").InnerText & "-" & resultadoC.SelectSingleNode("/VENTA/@NDocFondeador").InnerText)
 
             oProyVenta.TDocFondeador = oFondeador.TipoDoc
             oProyVenta.NDocFondeador = oFondeador.NoDoc
@@ -301,11 +301,11 @@ Partial Public Class FRNKatios
             ElseIf oFondeador.tipoCtivo = "4" Then
                 xmlCaja = caja_Administrativo(Now, gsTDocUsuarioActual, gsUsuarioActual, nomProyecto, XmlParamCatTem, 0, "6901", "0", "", 0, "0502", "", XmlParamBlanco, Nothing, "", "", "", "", "", -1)
                 Dim adminTemp As New AdminXml(xmlCaja)
-                oProyVenta.Ctivo = CtivoFondondeador(oFondeador.CodCtivo, Nothing)
+                oProyVenta.Ctivo = get_CtivoFondondeador(oFondeador.CodCtivo, Nothing)
                 oProyVenta.CodCtivo = Convert.ToInt32(oFondeador.CodCtivo)
             End If
 
-            oProyVenta.Proyecto = CtivoFondo("0805", True).Split("-")(0)
+            oProyVenta.Proyecto = get_CtivoFondo("0805", True).Split("-")(0)
             oProyVenta.Nombre = nomProyecto & " " & oProyVenta.Ctivo
 
             'Proceso
@@ -338,14 +338,14 @@ Partial Public Class FRNKatios
             Dim resultado As New Xml.XmlDocument
             Dim listaFestivos As New List(Of PrisaDex.Festivos)
 
-            listaFestivos = Festivos()
+            listaFestivos = get_Festivos()
             Dim oproy2 As New PrisaDex.ProyVentas
             oproy2 = oPV
             ' Errors here are swallowed. If Detalle(0) is missing, Tipo, FPPago and the reserve
             ' accounts keep their earlier values, and processing continues.
             Try
                 Dim oFondeador As New PrisaDex.Fondeador
-                oFondeador = FondeadoreXDocumento(oproy2.TDocFondeador & "-" & oproy2.NDocFondeador)
+                oFondeador = get_FondeadoreXDocumento(oproy2.TDocFondeador & "-" & oproy2.NDocFondeador)
 
                 oproy2.TDocFondeador = oFondeador.TipoDoc
                 oproy2.NDocFondeador = oFondeador.NoDoc
@@ -402,7 +402,7 @@ Partial Public Class FRNKatios
                     sCtivoDetalle = "/RESPUESTA/Prstms/@IdPrestamo"
                     ' The loan is found by prefixing "C-". If no IdPrestamo comes back, the method
                     ' stops with -1.
-                    sCtivoPrestamo = PrestamoxPersona(gsIdKatios, "C-" & sPrestamo).SelectSingleNode(sCtivoDetalle).InnerText
+                    sCtivoPrestamo = get_PrestamoxPersona(gsIdKatios, "C-" & sPrestamo).SelectSingleNode(sCtivoDetalle).InnerText
                 Catch ex As Exception
                     lerror = -1
                     Exit Sub

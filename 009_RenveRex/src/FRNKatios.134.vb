@@ -27,7 +27,7 @@ Partial Public Class FRNKatios
         Dim xdCtivos As New Xml.XmlDocument
         Try
             Dim lfestivos As New List(Of Festivos)
-            lfestivos = Festivos
+            lfestivos = get_Festivos()
             Dim vo As New ProyVentas
             vo = oPV
             Dim xDoc As New Xml.XmlDocument

@@ -1,6 +1,5 @@
 Imports PrisaDex
 Imports ElraZo
-Imports ElraZo.GSQL
 Imports System.Xml
 Imports wnvhtmltopdf
 

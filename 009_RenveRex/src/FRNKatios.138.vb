@@ -27,7 +27,7 @@ Partial Public Class FRNKatios
         ' Malformed XML throws here, before any database work.
         xmlIndicador.LoadXml(sIndicador)
         sBDAT = Me.getEmpresaBDat
-        oGSQL = New ElraZo.GSQL(sBDAT)
+        oGSQL = New GSQL(sBDAT)
 
         'ELEJIR QUE TIPO DE INDICADOR ES Y QUE TABLA VA A ACTUALIZAR 
         Dim sTabla As String = ""
@@ -268,7 +268,7 @@ Partial Public Class FRNKatios
 
 
         sBDAT = Me.getEmpresaBDat
-        oGSQL = New ElraZo.GSQL(sBDAT)
+        oGSQL = New GSQL(sBDAT)
         sNivel = TextoSQLSeguro(xmlPUC.SelectSingleNode("//Nivel").InnerText)
         sPre = TextoSQLSeguro(xmlPUC.SelectSingleNode("//Pre").InnerText)
         sClase = TextoSQLSeguro(xmlPUC.SelectSingleNode("//Clase").InnerText)
@@ -344,7 +344,7 @@ Partial Public Class FRNKatios
 
         Dim sSQL As String
         sBDAT = Me.getEmpresaBDat
-        oGSQL = New ElraZo.GSQL(sBDAT)
+        oGSQL = New GSQL(sBDAT)
 
         Dim xmlResp As New Xml.XmlDocument
 
@@ -407,7 +407,7 @@ Partial Public Class FRNKatios
         Dim sCodigo As String
 
         sBDAT = Me.getEmpresaBDat
-        oGSQL = New ElraZo.GSQL(sBDAT)
+        oGSQL = New GSQL(sBDAT)
 
         sNivel = TextoSQLSeguro(xmlPUC.SelectSingleNode("//Nivel").InnerText)
         sPre = TextoSQLSeguro(xmlPUC.SelectSingleNode("//Pre").InnerText)
@@ -547,8 +547,5 @@ Partial Public Class FRNKatios
     ''' Doubles each apostrophe so the value can sit inside a '...' literal. For example, a'b
     ''' becomes a''b. Values that are not passed through here are spliced in exactly as they are.
     ''' </summary>
-    Private Shared Function TextoSQLSeguro(ByVal valor As String) As String
-        Return Microsoft.VisualBasic.Strings.Replace(valor, "'", "''")
-    End Function
 
 End Class

@@ -14,8 +14,8 @@ Partial Public Class FRNKatios
 
 
         Dim oDB As New GSQL(gsConexion)
-        Dim Globales As PrisaDex.Globales
-        Globales = PrisaDex.Globales.GetInstance
+        Dim Globales As Globales
+        Globales = Globales.GetInstance
         ' The column name has "]" doubled so it stays inside one bracketed identifier, and the
         ' values have "'" doubled. The update is limited to the given NDoc, TDoc and Idkatios.
         lsSQL = "UPDATE Personas SET [" & Replace(isNombreC, "]", "]]") & "] ='" & Replace(isValorC, "'", "''") & "' WHERE NDoc ='" & Replace(isNdoc, "'", "''") & "' AND TDoc ='" & Replace(isTdoc, "'", "''") & "' AND IdKatios ='" & Idkatios & "'"
@@ -38,8 +38,8 @@ Partial Public Class FRNKatios
     Function CargarPlantillaMotor2(ixTotales As XmlDocument, oProceso As PrisaDex.ProcesosEA) As System.Xml.XmlDocument
         Dim xDoc As New XmlDocument
         Dim bOK As Boolean = False
-        Dim Globales As PrisaDex.Globales
-        Globales = PrisaDex.Globales.GetInstance
+        Dim Globales As Globales
+        Globales = Globales.GetInstance
         Dim ofachadaM2 As New Fachada.FachadaM2
         If Not oProceso Is Nothing Then
 
@@ -77,8 +77,8 @@ Partial Public Class FRNKatios
         Dim bOK As Boolean = False
         Dim oDB As New GSQL(gsConexion)
         Dim cmd As SqlCommand
-        Dim Globales As PrisaDex.Globales
-        Globales = PrisaDex.Globales.GetInstance
+        Dim Globales As Globales
+        Globales = Globales.GetInstance
         Dim liError As Int64
         Dim lsMsg As String = ""
         Dim sError As String
@@ -129,8 +129,8 @@ Partial Public Class FRNKatios
         Dim lxdRespuesta As New XmlDocument
         Dim ocmd As SqlCommand
         Dim oDB As New GSQL(gsConexion)
-        Dim Globales As PrisaDex.Globales
-        Globales = PrisaDex.Globales.GetInstance
+        Dim Globales As Globales
+        Globales = Globales.GetInstance
 
         Dim oParameter As New SqlParameter
 
@@ -220,8 +220,8 @@ Partial Public Class FRNKatios
         Dim lxdRespuesta As New XmlDocument
 
         Dim oDB As New GSQL(gsConexion)
-        Dim Globales As PrisaDex.Globales
-        Globales = PrisaDex.Globales.GetInstance
+        Dim Globales As Globales
+        Globales = Globales.GetInstance
 
         Dim oParameter As New SqlParameter
 
@@ -361,9 +361,9 @@ Partial Public Class FRNKatios
         Dim lxdRespuesta As New XmlDocument
         Dim ocmd As SqlCommand
         Dim oDB As New GSQL(gsConexion)
-        Dim Globales As PrisaDex.Globales
+        Dim Globales As Globales
 
-        Globales = PrisaDex.Globales.GetInstance
+        Globales = Globales.GetInstance
 
         Dim oParameter As New SqlParameter
         Dim sMaxID As String
@@ -455,9 +455,9 @@ Partial Public Class FRNKatios
         Dim lxdRespuesta As New XmlDocument
         Dim ocmd As SqlCommand
         Dim oDB As New GSQL(gsConexion)
-        Dim Globales As PrisaDex.Globales
+        Dim Globales As Globales
 
-        Globales = PrisaDex.Globales.GetInstance
+        Globales = Globales.GetInstance
 
         Dim oParameter As New SqlParameter
 

@@ -6,7 +6,6 @@ Imports IDAutomation.Windows.Forms.LinearBarcode
 Imports PrisaDex
 Imports System.Drawing.Imaging
 Imports System.Xml.XPath
-Imports Microsoft.SqlServer.Server
 Imports PrisaDex.AutenticarEntities
 
 Partial Public Class FRNKatios

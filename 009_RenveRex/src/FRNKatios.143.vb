@@ -233,7 +233,7 @@ Partial Public Class FRNKatios
             Dim _xmlTRX As New XmlDocument
             _xmlDOC.LoadXml(sPrestamo)
             _xmlTRX.LoadXml(sTRX)
-            oPrestamo = New PRSTSM(gsIdKatios, "", "", "", _xmlDOC.OuterXml)
+            oPrestamo = New PRSTSM(gsIdKatios, "", "", "", _xmlDOC.OuterXml, False)
             Return oPrestamo.simular(Me, sCuota, _xmlTRX)
 
         Catch ex As Exception

@@ -594,7 +594,7 @@ Partial Public Class FRNKatios
             xdApp.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
 
             ' Each setting from Configuracion.xml overrides its default only when its node exists.
-            xConfiguracion = aoStorage.getXML("Configuracion.xml")
+            xConfiguracion = aoStorage.getXML("Configuracion.xml", "")
 
             'obtener configuración del webservice sms
             If Not xConfiguracion.SelectSingleNode("/CONFIGURACION/USER") Is Nothing Then sUser = xConfiguracion.SelectSingleNode("/CONFIGURACION/USER").InnerText

@@ -2,7 +2,6 @@ Imports System.Xml
 Imports PrisaDex
 Imports PrisaDex.CLib
 Imports PrisaDex.ClStrings
-Imports ElraZo.GSQL
 
 Partial Public Class FRNKatios
 

@@ -230,7 +230,7 @@ Partial Public Class FRNKatios
 
             Case "@SFTERCEROS"
                 Dim XCPRSTM As New XmlDocument
-                XCPRSTM = VConceptosPrestamo(oPrestamo.IdPrestamo, oCmdEjecutar)
+                XCPRSTM = get_VConceptosPrestamo(oPrestamo.IdPrestamo, oCmdEjecutar)
                 ' PAGADO of the SFTERCEROS concept, or 0 when the loan has no such concept.
                 Dim xNPag As XmlNode = XCPRSTM.DocumentElement.SelectSingleNode("CONCEPTOSXFONDO[@NOMBRE='SFTERCEROS']")
                 If xNPag IsNot Nothing Then
@@ -246,7 +246,7 @@ Partial Public Class FRNKatios
 
             Case "@SFREFERENCIAS"
                 Dim XCPRSTM As New XmlDocument
-                XCPRSTM = VConceptosPrestamo(oPrestamo.IdPrestamo, oCmdEjecutar)
+                XCPRSTM = get_VConceptosPrestamo(oPrestamo.IdPrestamo, oCmdEjecutar)
                 Dim xNPag As XmlNode = XCPRSTM.DocumentElement.SelectSingleNode("CONCEPTOSXFONDO[@NOMBRE='SFREFERENCIAS']")
                 If xNPag IsNot Nothing Then
                     sValorR = CDec(xNPag.Attributes("PAGADO").Value)

@@ -49,7 +49,7 @@ Partial Public Class FRNKatios
                 sIdPrestamo = CType(nodoPrestamo.Attributes("IdPrestamo").Value, String).Split("-")(1)
 
                 '1. EXISTE EL PRESTAMO?
-                oPrestamoAjuste = OPrestamo(sIdPrestamo, "1")
+                oPrestamoAjuste = get_OPrestamo(sIdPrestamo, "1")
 
                 ' One missing loan ends the whole batch with an error. Loans already simulated in
                 ' earlier iterations stay simulated, and Avance keeps its last value.
@@ -126,8 +126,8 @@ Partial Public Class FRNKatios
         sPParametros &= "</PARAMETROS>"
 
 
-        xExtrac1.LoadXml(OPrestamoPagoTrxWeb(TDocUsuarioActual, gsUsuarioActual, "", oPrestamo.TraerPlanXML(False).OuterXml, sPParametros).OuterXml)
-        xExtrac2.LoadXml(OPrestamoAmortizacionR(TDocUsuarioActual, gsUsuarioActual, "", oPrestamo.TraerPlanXML(False).OuterXml, sPParametros, "").OuterXml)
+        xExtrac1.LoadXml(get_OPrestamoPagoTrxWeb(TDocUsuarioActual, gsUsuarioActual, "", oPrestamo.TraerPlanXML(False).OuterXml, sPParametros).OuterXml)
+        xExtrac2.LoadXml(get_OPrestamoAmortizacionR(TDocUsuarioActual, gsUsuarioActual, "", oPrestamo.TraerPlanXML(False).OuterXml, sPParametros, "").OuterXml)
 
         ' The query result is taken whole, while the amortization result must have
         ' AmortizacionAlDia and AmortizacionInicial directly under its root. If either is absent,
@@ -179,7 +179,7 @@ Partial Public Class FRNKatios
             ' is saved.
             xEmpresaProductoxFondoResult.LoadXml("<RESPUESTA>" & xEmpresaProdxFondo.SelectSingleNode("/RESPUESTA/row[@Nombre='" + oPrestamo.Producto + "']").OuterXml & "</RESPUESTA>")
 
-            xExtracto = oExtracto.crearXMLExtracto(xExtractoCompleto, xEmpresaProductoxFondoResult, False)
+            xExtracto = oExtracto.crearXMLExtracto(xExtractoCompleto)
 
             xExtractoCompleto.DocumentElement.AppendChild(xExtractoCompleto.ImportNode(xExtracto.DocumentElement, True))
 

@@ -189,7 +189,7 @@ Partial Public Class FRNKatios
     ''' the error to itself, so its callers only see "0-0".
     ''' </summary>
     Public Function get_CtivoFondo(ByVal gsIdTrx As String, ByVal oCmdEjecutar As System.Data.SqlClient.SqlCommand, ByRef lError As Long) As String
-        Dim gsql As New ElraZo.GSQL(gsConexion)
+        Dim gsql As New GSQL(gsConexion)
         Dim sSQL As String
         Dim sError As String = ""
         Dim xmlRespuesta As New XmlDocument
@@ -216,7 +216,7 @@ Partial Public Class FRNKatios
     End Function
 
     Public Function get_CtivoFondo(ByVal gsIdTrx As String, ByVal traeCtivoYCod As Boolean) As String
-        Dim gsql As New ElraZo.GSQL(gsConexion)
+        Dim gsql As New GSQL(gsConexion)
         Dim sSQL As String
         Dim sError As String = ""
         Dim xmlRespuesta As New XmlDocument
@@ -240,7 +240,7 @@ Partial Public Class FRNKatios
     End Function
 
     Public Function prestamo_getTRXCuota(ByVal iNoCuota As Integer, ByVal sPrestamo As String) As XmlDocument
-        Dim gsql As New ElraZo.GSQL(gsConexion)
+        Dim gsql As New GSQL(gsConexion)
         Dim gXML As New XmlDocument
         Dim sError As String
         Dim sSQL As String
@@ -280,7 +280,7 @@ Partial Public Class FRNKatios
     End Function
 
     Public Function diario_Detalle(ByVal sIDDiario As String) As XmlDocument
-        Dim gsql As New ElraZo.GSQL(gsConexion)
+        Dim gsql As New GSQL(gsConexion)
         Dim gXML As New XmlDocument
         Dim sError As String
         Dim sSQL As String
@@ -303,7 +303,7 @@ Partial Public Class FRNKatios
     End Function
 
     Public Function prestamo_Detalle(ByVal sPrestamo As String) As XmlDocument
-        Dim gsql As New ElraZo.GSQL(gsConexion)
+        Dim gsql As New GSQL(gsConexion)
         Dim gXML As New XmlDocument
         Dim sError As String
         Dim sSQL As String
@@ -323,7 +323,7 @@ Partial Public Class FRNKatios
     End Function
 
     Public Function empresa_DProductosxFondoTrx(ByVal sTipo As String, ByVal oCmdEjecutar As SqlClient.SqlCommand) As XmlDocument
-        Dim gsql As New ElraZo.GSQL(gsConexion)
+        Dim gsql As New GSQL(gsConexion)
         Dim gXML As New XmlDocument
         Dim sError As String
         Dim sSQL As String
@@ -348,7 +348,7 @@ Partial Public Class FRNKatios
     End Function
 
     Public Function empresa_DProductosxFondo(ByVal sTipo As String) As XmlDocument
-        Dim gsql As New ElraZo.GSQL(gsConexion)
+        Dim gsql As New GSQL(gsConexion)
         Dim gXML As New XmlDocument
         Dim sError As String
         Dim sSQL As String

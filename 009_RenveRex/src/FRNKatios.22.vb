@@ -1,7 +1,6 @@
 Imports PrisaDex
 Imports System.Data.SqlClient
 Imports System.Xml
-Imports PrisaDex.Globales
 Imports IDAutomation.VB5
 Imports System.Net.Mail
 Imports System.Security.Cryptography
@@ -35,7 +34,7 @@ Partial Public Class FRNKatios
             sProyecto = oProyecto.Proyecto
             Dim lFestivos As List(Of Festivos)
             lFestivos = New List(Of Festivos)
-            lFestivos = Festivos
+            lFestivos = get_Festivos()
             ' Set before the loop because the first Exists call in the While condition already
             ' reads it.
             gsFFestivo = dFechaFlujo
@@ -121,7 +120,7 @@ Partial Public Class FRNKatios
             sProyectoActual = oProyecto.Proyecto
             Dim lFestivos As List(Of Festivos)
             lFestivos = New List(Of Festivos)
-            lFestivos = Festivos
+            lFestivos = get_Festivos()
             gsFFestivo = dFechaFlujo
             If oProyecto.Fhabiles = True Then
                 While dFechaFlujo.DayOfWeek = DayOfWeek.Sunday OrElse dFechaFlujo.DayOfWeek = DayOfWeek.Saturday OrElse lFestivos.Exists(AddressOf buscaFestivo)
@@ -294,7 +293,7 @@ Partial Public Class FRNKatios
         sIdUsuario = String.Empty
         sIdUsuario = VBOJBPreStamo.IdUsuario
         sDescripcion = "Venta " & VBOJBPreStamo.Nombre
-        Dim oNCuenta As New Cuenta
+        Dim oNCuenta As New PrisaDex.Cuenta
         oNCuenta.IdCuenta = String.Empty
         oNCuenta.Categoria = "949505"
         ' hh is the 12-hour clock, so 15:15:02 and 03:15:02 both give "031502".
@@ -627,5 +626,13 @@ Partial Public Class FRNKatios
     End Function
 
 #End Region
+
+    ''' <summary>
+    ''' Predicate for List(Of Festivos).Exists/Find: True for the holiday on gsFFestivo, the date
+    ''' the caller sets before each search.
+    ''' </summary>
+    Private Function buscaFestivo(ByVal pi_oFestivo As Festivos) As Boolean
+        Return pi_oFestivo.Fecha = gsFFestivo
+    End Function
 
 End Class

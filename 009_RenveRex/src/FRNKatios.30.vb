@@ -473,7 +473,7 @@ Partial Public Class FRNKatios
 
         If Not XPrestamo.DocumentElement Is Nothing Then
             '''Mappeo de las propiedades.
-            Dim objPRSTSM As New PrisaDex.PRSTSM
+            Dim objPRSTSM As New PRSTSM
             Dim oRowNode As Xml.XmlNode
             ' Each row is deserialized into the same variable, so the last row that deserializes
             ' wins. Rows that fail are skipped silently, and if none succeed objPRSTSM stays a
@@ -483,7 +483,7 @@ Partial Public Class FRNKatios
                     Dim serializer As New Xml.Serialization.XmlSerializer(objPRSTSM.GetType())
                     Dim rowsReader As New IO.StringReader(oRowNode.OuterXml)
                     Dim textRead As New Xml.XmlTextReader(rowsReader)
-                    objPRSTSM = CType(serializer.Deserialize(textRead), PrisaDex.PRSTSM)
+                    objPRSTSM = CType(serializer.Deserialize(textRead), PRSTSM)
                 Catch ex As Exception
                 End Try
             Next

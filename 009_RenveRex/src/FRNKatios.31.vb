@@ -42,7 +42,7 @@ Partial Public Class FRNKatios
             ' Concept balances are read only when a command is given. Without one, the dictionary
             ' stays empty and no mora attribute is changed.
             If oCmdEjecutar IsNot Nothing Then
-                xDefProducto = VConceptosPrestamo(oPrestamo.IdPrestamo, oCmdEjecutar)
+                xDefProducto = get_VConceptosPrestamo(oPrestamo.IdPrestamo, oCmdEjecutar)
             End If
             If xDefProducto IsNot Nothing Then
                 If xDefProducto.DocumentElement IsNot Nothing Then

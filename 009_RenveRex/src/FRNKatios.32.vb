@@ -88,7 +88,7 @@ Partial Public Class FRNKatios
                 ' Concepts load only when a command is given. Without one, DCapitales stays empty
                 ' and each visited instalment only gets zero totals written.
                 If oCmdEjecutar IsNot Nothing Then
-                    xConceptos = VConceptosPrestamo(oPrestamo.IdPrestamo, oCmdEjecutar)
+                    xConceptos = get_VConceptosPrestamo(oPrestamo.IdPrestamo, oCmdEjecutar)
                 End If
                 Dim sReferenciasAc As String
                 sReferenciasAc = ""
@@ -112,7 +112,7 @@ Partial Public Class FRNKatios
                 ' The holiday list is loaded only when the shift is enabled; the loops at 313 and
                 ' 620 run only then.
                 If bIncluirHabiles Then
-                    oFestivos = Festivos
+                    oFestivos = get_Festivos()
                 End If
                 Dim xCuotaAP As XmlNode
                 Dim nCuotasAP As Int32 = 0

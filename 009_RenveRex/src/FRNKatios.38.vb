@@ -24,7 +24,6 @@ Partial Public Class FRNKatios
 #End Region
 
 #Region "Propiedades"
-    Public Property TDocUsuarioActual() As String
 #End Region
 
     ''' <summary>
@@ -67,7 +66,7 @@ Partial Public Class FRNKatios
             Case "3"
                 'Toma las plantillas que se le configuraron a la pagaduria para realizar el merge de la informacion. Donde el archivo tiene columnas separadas por comas (.csv)
 
-                pagaduriaX = PagaduriaBusqueda(sPagaduria, gsIdKatios)
+                pagaduriaX = get_PagaduriaBusqueda(sPagaduria, gsIdKatios)
                 If Not (pagaduriaX Is Nothing) Then
                     If Not (pagaduriaX.SelectSingleNode("RESPUESTA/Pagaduria").Attributes("XMLPlantillas") Is Nothing) Then
                         ' Si hay plantillas configuradas en la tabla de la pagaduria 

@@ -22,7 +22,6 @@ Partial Public Class FRNKatios
         Dim xPrestamo As New XmlDocument
         Dim oGSQL As New GSQL(Me.gsConexion)
         Dim g As Globales = Globales.GetInstance()
-        Dim oPSMs As PRSTSMs
         Dim oPSM As PRSTSM
         Dim oParams As New SqlParameter
 

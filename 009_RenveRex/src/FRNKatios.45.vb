@@ -24,7 +24,7 @@ Partial Public Class FRNKatios
         xParams.LoadXml(sParametros)
         Dim sPyG As String = ""
         Dim sError As String
-        Dim oPrestamo As New PRSTSM(gsIdKatios, sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, oCmdEjecutar:=oCmdEjecutar, lError:=lError)
+        Dim oPrestamo As New PRSTSM(gsIdKatios, sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, False, oCmdEjecutar:=oCmdEjecutar, lError:=lError)
         Dim xRuleEmpresa As New Xml.XmlDocument
         xRuleEmpresa = empresa_DProductosxFondo(oPrestamo.Producto)
         Dim xTablaAmService As Xml.XmlDocument = Me.get_OPrestamoPagoTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, sParametros, oCmdEjecutar, lError)

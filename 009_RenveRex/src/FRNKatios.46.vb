@@ -790,4 +790,16 @@ Partial Public Class FRNKatios
     End Function
 
 
+    ''' <summary>
+    ''' Value at sFechaUP of a sold loan's remaining instalments in project idProyecto,
+    ''' discounted at the rate of the last DTF adjustment, or at the sale rate when there is none.
+    ''' </summary>
+    Public Function ValorAlDia(ByVal idkatios As String, ByVal sIdPrestamo As String, ByVal sFechaUP As String, ByVal idProyecto As String) As Decimal
+        Dim xVXF As Xml.XmlNode = get_VentaPrestamo(sIdPrestamo, idProyecto).SelectSingleNode("RESPUESTA/VXF")
+        Dim sTasa As String = getDTFTasaUltimoAjuste(CDate(sFechaUP), sIdPrestamo, xVXF.Attributes("CuentaOrden").Value, xVXF.Attributes("TDocF").Value, xVXF.Attributes("NDoc").Value)
+        If Not IsNumeric(sTasa) Then sTasa = xVXF.Attributes("TasaVenta").Value
+        Dim oPrestamo As New PRSTSM(idkatios, TDocUsuarioActual, gsUsuarioActual, URLBase, get_OPrestamoXML(sIdPrestamo, URLBase, "1", False, "", True).OuterXml, False, True, "", "", "", Nothing, True, idProyecto)
+        Return oPrestamo.valorAldia(CDate(sFechaUP), CDec(sTasa), 0, idProyecto)
+    End Function
+
 End Class

@@ -49,7 +49,7 @@ Partial Public Class FRNKatios
         Dim loXMLRespuesta As New XmlDocument
         Dim lsCLVEnc As String
 
-        Dim loGSQL As New Fachada.GSQL(gsConexion)
+        Dim loGSQL As New GSQL(gsConexion)
 
         If isNDoc.Length < 4 Then
             isNDoc = "9999"
@@ -217,7 +217,7 @@ Partial Public Class FRNKatios
         Dim goG As Globales
         Dim lsRta As String
         Dim lsSQL As String
-        Dim loGSQL As New Fachada.GSQL(gsConexion)
+        Dim loGSQL As New GSQL(gsConexion)
         goG = Globales.GetInstance
         lsSQL = "UPDATE USUARIOS set "
         lsSQL = lsSQL & "Nombre = '" & isNombre & "',"
@@ -258,7 +258,7 @@ Partial Public Class FRNKatios
         Dim goG As Globales
         Dim lsRta As String
         Dim lsSQL As String
-        Dim loGSQL As New Fachada.GSQL(gsConexion)
+        Dim loGSQL As New GSQL(gsConexion)
         goG = Globales.GetInstance
 
 
@@ -380,7 +380,7 @@ Partial Public Class FRNKatios
         Dim lsRta As String
         Dim lsSQL As String
         Dim loFecha As DateTime
-        Dim loGSQL As New Fachada.GSQL(gsConexion)
+        Dim loGSQL As New GSQL(gsConexion)
         Dim lsEstado As String
         loFecha = Now
 
@@ -446,7 +446,7 @@ Partial Public Class FRNKatios
 
         lsSQL = query
         lsConeccion = getEmpresaBDat()
-        Dim loGSQL As New Fachada.GSQL(lsConeccion)
+        Dim loGSQL As New GSQL(lsConeccion)
         If loGSQL.SQL_EjecutaSentencia(lsSQL, liReg, lsRta) Then
             loXmlRta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION> #TEMP </DESCRIPCION></RESPUESTA>")
         Else
@@ -466,7 +466,7 @@ Partial Public Class FRNKatios
 
         lsSQL = query
         lsConeccion = getEmpresaBDat()
-        Dim loGSQL As New Fachada.GSQL(lsConeccion)
+        Dim loGSQL As New GSQL(lsConeccion)
         If loGSQL.SQL_EjecutaSentencia(lsSQL, liReg, lsRta) Then
             loXmlRta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION> #TEMP </DESCRIPCION></RESPUESTA>")
         Else
@@ -484,7 +484,7 @@ Partial Public Class FRNKatios
 
         lsSQL = "DROP TABLE TEMP"
         lsConeccion = getEmpresaBDat()
-        Dim loGSQL As New Fachada.GSQL(lsConeccion)
+        Dim loGSQL As New GSQL(lsConeccion)
         If loGSQL.SQL_EjecutaSentencia(lsSQL, liReg, lsRta) Then
             loXmlRta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION> #TEMP </DESCRIPCION></RESPUESTA>")
         Else
@@ -501,7 +501,7 @@ Partial Public Class FRNKatios
         Dim lsSQL As String
         Dim lsRta As String
         Dim lbRta As Boolean
-        Dim loGSQL As New Fachada.GSQL(gsConexion)
+        Dim loGSQL As New GSQL(gsConexion)
         Dim goG As Globales = Globales.GetInstance
 
         lsSQL = "SP_CARGUEINFO '" & isIdPlantilla & "'"
@@ -528,7 +528,7 @@ Partial Public Class FRNKatios
         Dim loXMLRespuesta As New XmlDocument
         Dim lsCLV As String
         Dim lsCLVEnc As String
-        Dim loGSQL As New Fachada.GSQL(getEmpresaBDat)
+        Dim loGSQL As New GSQL(getEmpresaBDat)
         Dim loCrypto As New EncClv
         Dim loXMLRespCaja As New XmlDocument
         Dim goG As Globales

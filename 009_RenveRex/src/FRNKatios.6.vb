@@ -95,7 +95,7 @@ Partial Public Class FRNKatios
 
         ' Consultar los calculos si se consulta el docuemntoe electronicamente
         If oCmdEjecutar IsNot Nothing Then
-            xCargoPrestamo = Me.VConceptosPrestamo(oPrestamo.IdPrestamo, oCmdEjecutar)
+            xCargoPrestamo = Me.get_VConceptosPrestamo(oPrestamo.IdPrestamo, oCmdEjecutar)
         End If
 
 

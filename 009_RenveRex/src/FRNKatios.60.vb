@@ -23,7 +23,7 @@ Partial Public Class FRNKatios
     ''' </summary>
     Public Function informes_ResumenCarteraEdadesD(iIdKatios As String, sNovedad As String, sProducto As String, sID As String) As XmlDocument
         Dim arRetorno As New XmlDocument 'Documento XML de retorno 
-        Dim NGXML As New KTSAccesoDatos.GSQL(gsConexion)
+        Dim NGXML As New GSQL(gsConexion)
         Dim oGlobales As Globales = Globales.GetInstance()
         Dim lError As Long
         Dim msError As String
@@ -43,7 +43,7 @@ Partial Public Class FRNKatios
         Dim msError As String
         Dim lError As Long
         Dim Database As String = getEmpresaBDat()
-        Dim oDM As New KTSAccesoDatos.GSQL(Database)
+        Dim oDM As New GSQL(Database)
 
         ' Codes and descriptions are trimmed on the server, and rows with an empty IdTrx are left
         ' out.
@@ -68,7 +68,7 @@ Partial Public Class FRNKatios
         Dim XmlRptaA As XmlNode
         Dim XmlCampos As XmlNode
         Dim Database As String = getEmpresaBDat()
-        Dim oDM As New KTSAccesoDatos.GSQL(Database)
+        Dim oDM As New GSQL(Database)
         ' With FOR XML AUTO and a join, the EXC columns come back as a nested EXC element inside
         ' each CDF element, which the loop reads with SelectSingleNode("EXC"). ORDER BY Orden
         ' keeps the fields in capture order. It also means the first row seen for a group or
@@ -239,7 +239,7 @@ Partial Public Class FRNKatios
         Dim oListaCta As New ListaCuentas(gsConexion, gsIdKatios)
         Dim oNcaja As New RenveRex.Caja(oListaCta, gsConexion, gsIdKatios, gsUsuarioActual, gsIPOrigen)
         ' When the loan is not found, no disbursement happens and the income is still recorded.
-        Dim oPrstm As PrisaDex.PRSTSM = Me.get_OPrestamo(oPrestamo.IdPrestamo, "1")
+        Dim oPrstm As PRSTSM = Me.get_OPrestamo(oPrestamo.IdPrestamo, "1")
         If Not oPrstm Is Nothing Then
             ' The state is trimmed and upper-cased, so "creado " also matches.
             If oPrstm.IdEstado.ToUpper.Trim = "CREADO" Then
@@ -274,10 +274,10 @@ Partial Public Class FRNKatios
     ''' whatever connection and transaction that command carries. lError is returned ByRef so the
     ''' caller can decide on a rollback.
     ''' </summary>
-    Public Function prestamos_upd(ByVal prestamo As PrisaDex.PRSTSM, ByVal oCmdEjecutar As System.Data.SqlClient.SqlCommand, ByRef lError As Long) As XmlDocument
+    Public Function prestamos_upd(ByVal prestamo As PRSTSM, ByVal oCmdEjecutar As System.Data.SqlClient.SqlCommand, ByRef lError As Long) As XmlDocument
         Dim arRetorno As New XmlDocument
         Dim arRetornoTemporal As New XmlDocument
-        Dim NGXML As New KTSAccesoDatos.GSQL(gsConexion)
+        Dim NGXML As New GSQL(gsConexion)
         Dim oGlobales As Globales = Globales.GetInstance()
         Dim oSQLParameter As New System.Data.SqlClient.SqlParameter
         Dim msql As String
@@ -551,10 +551,10 @@ Partial Public Class FRNKatios
     ''' Saves the balance figures of PRSTMSSALDOS through SP_UPDPRESTAMOSSALDOS, on the same
     ''' caller-owned command and transaction as prestamos_upd.
     ''' </summary>
-    Public Function prestamos_updSaldosP(ByVal prestamo As PrisaDex.PRSTSM, ByVal oCmdEjecutar As System.Data.SqlClient.SqlCommand, ByRef lError As Long) As XmlDocument
+    Public Function prestamos_updSaldosP(ByVal prestamo As PRSTSM, ByVal oCmdEjecutar As System.Data.SqlClient.SqlCommand, ByRef lError As Long) As XmlDocument
         Dim arRetorno As New XmlDocument
         Dim arRetornoTemporal As New XmlDocument
-        Dim NGXML As New KTSAccesoDatos.GSQL(gsConexion)
+        Dim NGXML As New GSQL(gsConexion)
         Dim oGlobales As Globales = Globales.GetInstance()
         Dim oSQLParameter As New System.Data.SqlClient.SqlParameter
         Dim msql As String

@@ -545,7 +545,7 @@ Partial Public Class FRNKatios
 
     End Function
 
-    Function caja_CRIngresoVentaCargue(idfecha As Date, isBeneficiario As String, isDescripcion As String, ixCategoria As Xml.XmlDocument, idTotal As Double, isCuentaOrigen As String, isDato1 As String, isDato2 As String, oNCuenta As Cuenta, oPrestamo As Prestamos) As Xml.XmlDocument
+    Function caja_CRIngresoVentaCargue(idfecha As Date, isBeneficiario As String, isDescripcion As String, ixCategoria As Xml.XmlDocument, idTotal As Double, isCuentaOrigen As String, isDato1 As String, isDato2 As String, oNCuenta As PrisaDex.Cuenta, oPrestamo As Prestamos) As Xml.XmlDocument
         Dim oCaja As Caja
         Dim oListaC As New ListaCuentas(gsConexion, gsIdKatios)
         oCaja = New Caja(oListaC, gsConexion, gsIdKatios, gsUsuarioActual, gsIPOrigen)

@@ -36,7 +36,7 @@ Partial Public Class FRNKatios
         Dim xDoc As New XmlDocument
         Dim lsConsSC1 As String
         Dim lsBasDat As String
-        Dim loGSQL As ElraZo.GSQL
+        Dim loGSQL As GSQL
         Dim lnFecha As Long
         Dim lsError1 As String
         Dim loPersResp As Xml.XmlNode
@@ -53,7 +53,7 @@ Partial Public Class FRNKatios
         Dim lsNFondo As String
 
         lsBasDat = getEmpresaBDat()
-        loGSQL = New ElraZo.GSQL(lsBasDat)
+        loGSQL = New GSQL(lsBasDat)
         lobSolicitud = True
         lsEmail = New SM1968
         Dim loCat As New XmlDocument

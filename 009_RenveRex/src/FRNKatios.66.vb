@@ -93,7 +93,7 @@ Partial Public Class FRNKatios
                         iPosicion = 1
 
                         'consultamos el prestamo del id
-                        oPrestamo = OPrestamoObj(CStr(oPF.IdPrestamo))
+                        oPrestamo = get_OPrestamoObj(CStr(oPF.IdPrestamo), "")
 
                         'consultar trx que se usaran en la venta
                         oDocTrx = empresa_DProductosxFondo(oPrestamo.Producto)

@@ -56,18 +56,18 @@ Partial Public Class FRNKatios
 
         Try
 
-            XMLEstadoDestino = get_TprocesosxPrestamo(ioProyectoPago.Proyecto.Ctivo, "PAGO")
+            XMLEstadoDestino = get_TprocesosxPrestamo(CType(ioProyectoPago, Proyecto).Ctivo, "PAGO")
             ' The SubEstado attribute is stored in Proyecto.Estado and the Estado attribute in
             ' Proyecto.EstadoP. cambiarEstado keeps this same mapping.
-            ioProyectoPago.Proyecto.Estado = XMLEstadoDestino.SelectSingleNode("/RESPUESTA/TProcesos/@SubEstado").InnerText
-            ioProyectoPago.Proyecto.EstadoP = XMLEstadoDestino.SelectSingleNode("/RESPUESTA/TProcesos/@Estado").InnerText
+            CType(ioProyectoPago, Proyecto).Estado = XMLEstadoDestino.SelectSingleNode("/RESPUESTA/TProcesos/@SubEstado").InnerText
+            CType(ioProyectoPago, Proyecto).EstadoP = XMLEstadoDestino.SelectSingleNode("/RESPUESTA/TProcesos/@Estado").InnerText
 
             'obtener los estados de la empresa
             xmlEx = empresa_ProcesosV2("PAGO")
 
             'Obtener la cuenta base de la empresa y el nombre para la BDat
             Dim oDatosKatiosAsociados As New XmlDocument
-            oDatosKatiosAsociados = getDatosKatiosAsociados(ioProyectoPago.Proyecto.KAsociada)
+            oDatosKatiosAsociados = getDatosKatiosAsociados(CType(ioProyectoPago, Proyecto).KAsociada)
             sIdTrx = String.Empty
             Dim xmlTRx As New XmlDocument
 
@@ -101,7 +101,7 @@ Partial Public Class FRNKatios
                 ' reused, so a repeated run does not open a second entry.
                 If ioProyectoPago.IdDiario = 0 Then
 
-                    oXMLRespuesta = crearTransaccionDiario(sIdTrx, ioProyectoPago.ValorPago, TDocUsuarioActual & "-" & UsuarioActual, ioProyectoPago.Proyecto.Nombre, ioProyectoPago.IdCuenta, String.Empty, String.Empty, cmd, "P", "0", "0", "", "", "", "", "", "")
+                    oXMLRespuesta = crearTransaccionDiario(sIdTrx, ioProyectoPago.ValorPago, TDocUsuarioActual & "-" & UsuarioActual, CType(ioProyectoPago, Proyecto).Nombre, ioProyectoPago.IdCuenta, String.Empty, String.Empty, cmd, "P", "0", "0", "", "", "", "", "", "")
                     If oXMLRespuesta.SelectSingleNode("//TRANSACCION/@IdDiario") Is Nothing Then
                         Throw New Exception("Error al crear la transaccion principal del proyecto")
                     Else
@@ -109,7 +109,7 @@ Partial Public Class FRNKatios
                     End If
 
                     Dim lbResult As Boolean = False
-                    lbResult = calcularContabilidadProyecto(ioProyectoPago, "PAGO", IdDiarioPadre, ioProyectoPago.Proyecto, ioProyectoPago.Proyecto.FCreacion, ioProyectoPago.TDocPagaduria, ioProyectoPago.NDocPagaduria, ioProyectoPago.ValorPago, oDatosKatiosAsociados)
+                    lbResult = calcularContabilidadProyecto(ioProyectoPago, "PAGO", IdDiarioPadre, ioProyectoPago.Proyecto, CType(ioProyectoPago, Proyecto).FCreacion, ioProyectoPago.TDocPagaduria, ioProyectoPago.NDocPagaduria, ioProyectoPago.ValorPago, oDatosKatiosAsociados)
 
                     If Not lbResult Then
                         Throw New Exception("Error al calcular la contabilidad del proyecto")
@@ -117,7 +117,7 @@ Partial Public Class FRNKatios
                     End If
 
                     'actualizo el IdDiario en el proyecto y en el prestamo
-                    updateStatusProyectoProceso("PROYPAGO", IdDiarioPadre, ioProyectoPago.Proyecto.Ctivo, ioProyectoPago.Proyecto.CodCtivo, ioProyectoPago.Proyecto)
+                    updateStatusProyectoProceso("PROYPAGO", IdDiarioPadre, CType(ioProyectoPago, Proyecto).Ctivo, CType(ioProyectoPago, Proyecto).CodCtivo, ioProyectoPago.Proyecto)
 
                 Else
                     IdDiarioPadre = ioProyectoPago.IdDiario
@@ -127,12 +127,12 @@ Partial Public Class FRNKatios
 
             ' The project moves to the PROC state before any line is applied. The exit states
             ' below are looked up from this state.
-            buscarEstadosDestino(xmlEx, ioProyectoPago.Proyecto.EstadoP, ioProyectoPago.Proyecto.Estado, "PROC", sDestinoEstado, sDestinoSubEstado, lbAllOK)
+            buscarEstadosDestino(xmlEx, CType(ioProyectoPago, Proyecto).EstadoP, CType(ioProyectoPago, Proyecto).Estado, "PROC", sDestinoEstado, sDestinoSubEstado, lbAllOK)
 
             If Not lbAllOK Then
                 Throw New Exception("El estado con acción (PROC), " & _
                                     "con estados Origen: [" & _
-                                    ioProyectoPago.Proyecto.EstadoP & " - " & ioProyectoPago.Proyecto.Estado & "] " & _
+                                    CType(ioProyectoPago, Proyecto).EstadoP & " - " & CType(ioProyectoPago, Proyecto).Estado & "] " & _
                                     "a estado Destino [" & _
                                     sDestinoEstado & " - " & sDestinoSubEstado & "]")
             End If
@@ -275,12 +275,12 @@ Partial Public Class FRNKatios
             ' contEr is 0.
             If linea = 0 And contEr = 0 Then
 
-                buscarEstadosDestino(xmlEx, ioProyectoPago.Proyecto.EstadoP, ioProyectoPago.Proyecto.Estado, "OKPRO", sDestinoEstado, sDestinoSubEstado, lbAllOK)
+                buscarEstadosDestino(xmlEx, CType(ioProyectoPago, Proyecto).EstadoP, CType(ioProyectoPago, Proyecto).Estado, "OKPRO", sDestinoEstado, sDestinoSubEstado, lbAllOK)
 
                 If Not lbAllOK Then
                     Throw New Exception("El estado con acción (OKPRO), " & _
                                         "con estados Origen: [" & _
-                                        ioProyectoPago.Proyecto.EstadoP & " - " & ioProyectoPago.Proyecto.Estado & "] " & _
+                                        CType(ioProyectoPago, Proyecto).EstadoP & " - " & CType(ioProyectoPago, Proyecto).Estado & "] " & _
                                         "a estado Destino [" & _
                                         sDestinoEstado & " - " & sDestinoSubEstado & "]")
                 End If
@@ -289,12 +289,12 @@ Partial Public Class FRNKatios
 
             Else
 
-                buscarEstadosDestino(xmlEx, ioProyectoPago.Proyecto.EstadoP, ioProyectoPago.Proyecto.Estado, "ERPRO", sDestinoEstado, sDestinoSubEstado, lbAllOK)
+                buscarEstadosDestino(xmlEx, CType(ioProyectoPago, Proyecto).EstadoP, CType(ioProyectoPago, Proyecto).Estado, "ERPRO", sDestinoEstado, sDestinoSubEstado, lbAllOK)
 
                 If Not lbAllOK Then
                     Throw New Exception("El estado con acción (ERPRO), " & _
                                         "con estados Origen: [" & _
-                                        ioProyectoPago.Proyecto.EstadoP & " - " & ioProyectoPago.Proyecto.Estado & "] " & _
+                                        CType(ioProyectoPago, Proyecto).EstadoP & " - " & CType(ioProyectoPago, Proyecto).Estado & "] " & _
                                         "a estado Destino [" & _
                                         sDestinoEstado & " - " & sDestinoSubEstado & "]")
                 End If
@@ -326,12 +326,12 @@ Partial Public Class FRNKatios
 
             ' Any exception, including a failed state lookup above, still tries to move the
             ' project to the ERPRO state.
-            buscarEstadosDestino(xmlEx, ioProyectoPago.Proyecto.EstadoP, ioProyectoPago.Proyecto.Estado, "ERPRO", sDestinoEstado, sDestinoSubEstado, lbAllOK)
+            buscarEstadosDestino(xmlEx, CType(ioProyectoPago, Proyecto).EstadoP, CType(ioProyectoPago, Proyecto).Estado, "ERPRO", sDestinoEstado, sDestinoSubEstado, lbAllOK)
 
             If Not lbAllOK Then
                 sErrMsg = "El estado con acción (ERPRO), " & _
                                      "con estados Origen: [" & _
-                                     ioProyectoPago.Proyecto.EstadoP & " - " & ioProyectoPago.Proyecto.Estado & "] " & _
+                                     CType(ioProyectoPago, Proyecto).EstadoP & " - " & CType(ioProyectoPago, Proyecto).Estado & "] " & _
                                      "a estado Destino [" & _
                                      sDestinoEstado & " - " & sDestinoSubEstado & "]"
             End If
@@ -371,11 +371,11 @@ Partial Public Class FRNKatios
 
         ' The current state is copied to EstadoA and EstadoPA before it is overwritten, so the
         ' previous state is kept.
-        ioProyectoPago.Proyecto.EstadoA = ioProyectoPago.Proyecto.Estado
-        ioProyectoPago.Proyecto.EstadoPA = ioProyectoPago.Proyecto.EstadoP
+        CType(ioProyectoPago, Proyecto).EstadoA = CType(ioProyectoPago, Proyecto).Estado
+        CType(ioProyectoPago, Proyecto).EstadoPA = CType(ioProyectoPago, Proyecto).EstadoP
 
-        ioProyectoPago.Proyecto.Estado = sEstadoDestino
-        ioProyectoPago.Proyecto.EstadoP = sSubEstadoDestino
+        CType(ioProyectoPago, Proyecto).Estado = sEstadoDestino
+        CType(ioProyectoPago, Proyecto).EstadoP = sSubEstadoDestino
 
         ' An IdDiario of "0" means there is no journal entry, so the existing IdDiario is kept.
         If Not sIDDiario = "0" Then
@@ -386,7 +386,7 @@ Partial Public Class FRNKatios
         Dim oAuxiliar As New XmlDocument
 
         oAuxiliar.LoadXml("<CATEGORIAS/>")
-        oActualizar = caja_AdministrativoProyectos(Now.Date, TDocUsuarioActual, gsUsuarioActual, "", oAuxiliar, 0, "6901", gsIdKatios, "ACPAJ", 0, "1002", ioProyectoPago.Proyecto.Ctivo, ioProyectoPago, "AJUSTE", "", "", "", sIDDiario)
+        oActualizar = caja_AdministrativoProyectos(Now.Date, TDocUsuarioActual, gsUsuarioActual, "", oAuxiliar, 0, "6901", gsIdKatios, "ACPAJ", 0, "1002", CType(ioProyectoPago, Proyecto).Ctivo, ioProyectoPago, "AJUSTE", "", "", "", sIDDiario)
 
     End Sub
 
@@ -397,13 +397,13 @@ Partial Public Class FRNKatios
     ''' </summary>
     Public Sub cambiarEstado(ByRef ioProyectoPago As ProyPagos, ByVal sEstadoDestino As String, ByVal sSubEstadoDestino As String, ByVal sIDDiario As String)
 
-        ioProyectoPago.Proyecto.EstadoA = ioProyectoPago.Proyecto.Estado
-        ioProyectoPago.Proyecto.EstadoPA = ioProyectoPago.Proyecto.EstadoP
+        CType(ioProyectoPago, Proyecto).EstadoA = CType(ioProyectoPago, Proyecto).Estado
+        CType(ioProyectoPago, Proyecto).EstadoPA = CType(ioProyectoPago, Proyecto).EstadoP
 
         ' Estado takes the sub-state and EstadoP the state, matching how they are loaded from
         ' TProcesos.
-        ioProyectoPago.Proyecto.Estado = sSubEstadoDestino
-        ioProyectoPago.Proyecto.EstadoP = sEstadoDestino
+        CType(ioProyectoPago, Proyecto).Estado = sSubEstadoDestino
+        CType(ioProyectoPago, Proyecto).EstadoP = sEstadoDestino
 
         If Not sIDDiario = "0" Then
             ioProyectoPago.IdDiario = sIDDiario
@@ -414,7 +414,7 @@ Partial Public Class FRNKatios
 
         oAuxiliar.LoadXml("<CATEGORIAS/>")
         oActualizar = caja_AdministrativoProyectos(Now.Date, TDocUsuarioActual, gsUsuarioActual, "", oAuxiliar, 0, "6901", gsIdKatios, "AEPV", 0,
-                                                   "0704", ioProyectoPago.Proyecto.Ctivo, ioProyectoPago, "PAGO", "", "", "", sIDDiario)
+                                                   "0704", CType(ioProyectoPago, Proyecto).Ctivo, ioProyectoPago, "PAGO", "", "", "", sIDDiario)
 
     End Sub
 

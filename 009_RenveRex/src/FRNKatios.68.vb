@@ -18,7 +18,7 @@ Partial Public Class FRNKatios
     ''' Ctivo, CodCtivo and Proyecto. An unrecognised sTipoProyecto updates nothing.
     ''' </summary>
     Public Sub updateStatusProyectoProceso(ByVal sTipoProyecto As String, ByVal sIdDiario As String, ByVal sCtivo As String, ByVal sCodCtivo As String, ByVal sProyecto As String)
-        Dim oGSQL As New ElraZo.GSQL(getEmpresaBDat)
+        Dim oGSQL As New GSQL(getEmpresaBDat)
         Dim oDoctoFiscal As New XmlDocument
         Dim oQRY As Object
         Dim lNoProcesados As Long
@@ -54,7 +54,7 @@ Partial Public Class FRNKatios
     ''' project. sID is read only for payment detail lines.
     ''' </summary>
     Public Sub updateStatusProyectoDetalleProceso(ByVal sTipoProyecto As String, ByVal sIdDiario As String, ByVal sCtivo As String, ByVal sCodCtivo As String, ByVal sProyecto As String, ByVal sIdPrestamo As String, ByVal iStatusDetalle As Integer, ByVal sDescripcionStatus As String, Optional ByVal sID As String = "")
-        Dim oGSQL As New ElraZo.GSQL(getEmpresaBDat)
+        Dim oGSQL As New GSQL(getEmpresaBDat)
         Dim oDoctoFiscal As New XmlDocument
         Dim oQRY As Object
         Dim lNoProcesados As Long
@@ -97,7 +97,7 @@ Partial Public Class FRNKatios
     ''' status. IdDiario itself is left as it was. A type without a branch here updates nothing.
     ''' </summary>
     Public Sub updateStatusProyectoDetalleReverso(ByVal sTipoProyecto As String, ByVal sIdDiario As String, ByVal iStatusDetalle As Integer, ByVal sDescripcionStatus As String)
-        Dim oGSQL As New ElraZo.GSQL(getEmpresaBDat)
+        Dim oGSQL As New GSQL(getEmpresaBDat)
         Dim oDoctoFiscal As New XmlDocument
         Dim oQRY As Object
         Dim lNoProcesados As Long

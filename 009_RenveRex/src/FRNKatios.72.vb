@@ -71,7 +71,7 @@ Partial Public Class FRNKatios
                 Dim oPrestamo As PRSTSM
 
                 'obtener los vectores del credito
-                oPrestamo = get_OPrestamoObj(oProyectoVentaDetalle.IdPrestamo)
+                oPrestamo = get_OPrestamoObj(oProyectoVentaDetalle.IdPrestamo, "")
 
                 oProyectoVentaDetalle = oProyectoVentas.Detalle(0)
 
@@ -353,7 +353,7 @@ siguienteTrx:
                 Dim docRsp As New XmlDocument
                 Dim categorias As XmlDocument = New XmlDocument()
                 categorias.LoadXml("<CATEGORIAS/>")
-                docRsp = Me.caja_AdministrativoProyectos(Now.Date, TDocUsuarioActual, gsUsuarioActual, , categorias, 0, "6901", gsIdKatios, "AEPV", , "0504", ioProyectoVenta.Proyecto, ioProyectoVenta, "VENTA")
+                docRsp = Me.caja_AdministrativoProyectos(Now.Date, TDocUsuarioActual, gsUsuarioActual, "", categorias, 0, "6901", gsIdKatios, "AEPV", 0, "0504", ioProyectoVenta.Proyecto, ioProyectoVenta, "VENTA")
 
 
                 Dim docXml = New XmlDocument

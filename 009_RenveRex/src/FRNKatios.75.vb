@@ -60,7 +60,7 @@ Partial Public Class FRNKatios
                     ' whole project. An empty Detalle throws and ends in rollback.
                     sProyecto = oProyVentas.Detalle(0).IdPrestamo
                     xDefiniciones.LoadXml(sXMLDefiniciones)
-                    Dim oPresta = OPrestamoObj(sProyecto, "")
+                    Dim oPresta = get_OPrestamoObj(sProyecto, "")
                     ' tipo is a String compared with a number, so it is converted first. A
                     ' non-numeric tipo throws, is caught below, and ends in rollback and 10003.
                     If tipo = 1 Then
@@ -150,7 +150,7 @@ Partial Public Class FRNKatios
                     Dim oProyCompra As ProyCompra = oProyecto
                     sProyecto = oProyCompra.Detalle(0).IdPrestamo
                     xDefiniciones.LoadXml(sXMLDefiniciones)
-                    Dim oPresta = OPrestamoObj(sProyecto, "")
+                    Dim oPresta = get_OPrestamoObj(sProyecto, "")
                     xRtaTotales = oPresta.registrarModificacionTRXCompra(oProyCompra, xDefiniciones)
                     ErrCode = 0
             End Select

@@ -55,7 +55,7 @@ Partial Public Class FRNKatios
 
         ' This lookup runs before the Try. An exception here reaches the caller directly instead
         ' of becoming an XML error.
-        oPRestamo = OPrestamoObj(isIdPrestamo, "")
+        oPRestamo = get_OPrestamoObj(isIdPrestamo, "")
         oPRestamo.setFrnKatios(Me)
         wrtan = New XmlDocument
 
@@ -105,7 +105,7 @@ Partial Public Class FRNKatios
 
                     loxml = New XmlDocument
 
-                    loxml = OPrestamoXML(isIdPrestamo.Trim(), String.Empty, "1", False, "", True)
+                    loxml = get_OPrestamoXML(isIdPrestamo.Trim(), String.Empty, "1", False, "", True)
 
                     Dim gsXmlAmortizacionA As XmlDocument
                     Dim existeCausar As Boolean
@@ -118,7 +118,7 @@ Partial Public Class FRNKatios
                         ' FCausar formatted as yyyy/MM/dd.
                         sParametros = "<PARAMETROS><ATRIBUTO ID='EXTRACTO'>TRUE</ATRIBUTO><ATRIBUTO ID='FPG'>" + DirectCast(Proy, ProyCausar).FCausar.ToString("yyyy/MM/dd") + "</ATRIBUTO><ATRIBUTO ID='AMR'>TRUE</ATRIBUTO><ATRIBUTO ID='AMRS'>TRUE</ATRIBUTO></PARAMETROS>"
 
-                        gsXmlAmortizacionA.LoadXml(OPrestamoPagoTrxWeb("1", "12345678", String.Empty, loxml.OuterXml, sParametros).OuterXml)
+                        gsXmlAmortizacionA.LoadXml(get_OPrestamoPagoTrxWeb("1", "12345678", String.Empty, loxml.OuterXml, sParametros).OuterXml)
 
                         If Not gsXmlAmortizacionA Is Nothing AndAlso Not gsXmlAmortizacionA.SelectSingleNode("//ENCABEZADO") Is Nothing Then
 
@@ -268,7 +268,7 @@ Partial Public Class FRNKatios
                         Dim owrt As ProyVentas = DirectCast(Proy, ProyVentas)
 
                         ' The funder is looked up by document type and number joined with "-".
-                        ofondeador = FondeadoreXDocumento(owrt.TDocFondeador & "-" & owrt.NDocFondeador)
+                        ofondeador = get_FondeadoreXDocumento(owrt.TDocFondeador & "-" & owrt.NDocFondeador)
 
 
                         If lbpagos AndAlso Not lbMProyectos Then
@@ -490,7 +490,7 @@ Partial Public Class FRNKatios
         oGerenciaDatos = New GSQL(gsConexion)
         ' This runs before the transaction and outside the Try, so a failure here is not turned
         ' into an XML error.
-        oPRestamo = OPrestamoObj(isIdPrestamo, "")
+        oPRestamo = get_OPrestamoObj(isIdPrestamo, "")
         otran = oGerenciaDatos.crearTransaccion(lnIdRtaTrx, lsDescTrx)
 
         If otran Is Nothing Then

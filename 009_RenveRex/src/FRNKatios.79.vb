@@ -172,17 +172,17 @@ Partial Public Class FRNKatios
 
     Public Function get_Fondeadores() As List(Of Fondeador)
         Dim oFondeadors As New NFondeador(gsConexion, gsIdKatios)
-        Return oFondeadors.get_Fondeadores
+        Return oFondeadors.Fondeadores
     End Function
 
     Public Function get_FondeadoreXDocumentoTrx(ByVal isDocumento As String, ByVal oCmdEjecutar As SqlCommand) As Fondeador
         Dim oFondeadors As New NFondeador(gsConexion, gsIdKatios)
-        Return oFondeadors.get_FondeadoreXDocumentoTrx(isDocumento, oCmdEjecutar)
+        Return oFondeadors.FondeadoreXDocumentoTrx(isDocumento, oCmdEjecutar)
     End Function
 
     Public Function get_FondeadoreXDocumento(ByVal isDocumento As String) As Fondeador
         Dim oFondeadors As New NFondeador(gsConexion, gsIdKatios)
-        Return oFondeadors.get_FondeadoreXDocumento(isDocumento)
+        Return oFondeadors.FondeadoreXDocumento(isDocumento)
     End Function
 
     Public Function getPlantillasFondeador(ByVal isDocumento As String) As Xml.XmlElement

@@ -14,7 +14,7 @@ Partial Public Class FRNKatios
     ''' a PContactos root. The person must match TDoc, NDoc and IdKatios in both tables.
     ''' </summary>
     Public Function persona_PContacto(isTDoc As String, isNDoc As String, Optional isTipo As String = "") As Xml.XmlDocument
-        Dim oGsql As New ElraZo.GSQL(gsConexion)
+        Dim oGsql As New GSQL(gsConexion)
         Dim liError As Long
         Dim lsError As String
         Dim lsSQL As String
@@ -80,7 +80,7 @@ Partial Public Class FRNKatios
         Dim oglobales As Globales
         Dim oXML As New Xml.XmlDocument
         Dim oXMLTemp As New Xml.XmlDocument
-        Dim oGsql As New ElraZo.GSQL(gsConexion)
+        Dim oGsql As New GSQL(gsConexion)
         ' crearTransaccion fills liTransaccion and lsRollBack and returns a command already bound
         ' to an open transaction. When it returns Nothing, the caller receives Nothing rather than
         ' a RESPUESTA document, so callers must handle both.
@@ -142,7 +142,7 @@ Partial Public Class FRNKatios
         Dim oglobales As Globales
         Dim oXML As New Xml.XmlDocument
         Dim oXMLTemp As New Xml.XmlDocument
-        Dim oGsql As New ElraZo.GSQL(gsConexion)
+        Dim oGsql As New GSQL(gsConexion)
         Dim oComando As SqlCommand = oGsql.crearTransaccion(liTransaccion, lsRollBack)
         If (oComando Is Nothing) Then
             oGsql.closeConnection()
@@ -210,7 +210,7 @@ Partial Public Class FRNKatios
         Dim oGlobales As Globales
         Dim oXML As New Xml.XmlDocument
         Dim oXMLTemp As New Xml.XmlDocument
-        Dim oGsql As New ElraZo.GSQL(gsConexion)
+        Dim oGsql As New GSQL(gsConexion)
         Dim oComando As SqlCommand = oGsql.crearTransaccion(liTransaccion, lsRollBack)
         If (oComando Is Nothing) Then
             oGsql.closeConnection()
@@ -262,7 +262,7 @@ Partial Public Class FRNKatios
         Dim oGlobales As Globales
         Dim oXML As New Xml.XmlDocument
         Dim oXMLTemp As New Xml.XmlDocument
-        Dim oGsql As New ElraZo.GSQL(gsConexion)
+        Dim oGsql As New GSQL(gsConexion)
         Dim oComando As SqlCommand = oGsql.crearTransaccion(liTransaccion, lsRollBack)
         If (oComando Is Nothing) Then
             oGsql.closeConnection()
@@ -313,7 +313,7 @@ Partial Public Class FRNKatios
         Dim liError As Long
 
         Dim oXML As New Xml.XmlDocument
-        Dim oGsql As New ElraZo.GSQL(gsConexion)
+        Dim oGsql As New GSQL(gsConexion)
         Dim oGlobales As Globales = Globales.GetInstance()
 
         lsSQL = "SP_CrearYRestaurarBD '" + Replace(isBaseDatos, "'", "''") + "','" + Replace(isPathBD, "'", "''") + "'"
@@ -345,7 +345,7 @@ Partial Public Class FRNKatios
         ' The backup uses the connection from the SQLSTR app setting, not the company connection
         ' in gsConexion. If the key is missing, AppSettings returns Nothing and ToString throws.
         appStrSQL = System.Configuration.ConfigurationManager.AppSettings("SQLSTR").ToString
-        Dim oGsql As New ElraZo.GSQL(appStrSQL)
+        Dim oGsql As New GSQL(appStrSQL)
         Dim oGlobales As Globales = Globales.GetInstance()
 
         lsSQL = "SP_SacarBackUpBD '" + Replace(isBaseDatos, "'", "''") + "','" + Replace(isPathBD, "'", "''") + "'"
@@ -367,7 +367,7 @@ Partial Public Class FRNKatios
         Dim liError As Long
         Dim lsError As String
         Dim oXML As New Xml.XmlDocument
-        Dim oGsql As New ElraZo.GSQL(gsConexion)
+        Dim oGsql As New GSQL(gsConexion)
         Dim parameter As New SqlParameter
         Dim oComando As SqlCommand = oGsql.crearComando(liError, lsError)
 
@@ -405,7 +405,7 @@ Partial Public Class FRNKatios
         Dim liError As Long
         Dim lsError As String
         Dim oXML As New Xml.XmlDocument
-        Dim oGsql As New ElraZo.GSQL(gsConexion)
+        Dim oGsql As New GSQL(gsConexion)
         Dim parameter As New SqlParameter
         Dim oComando As SqlCommand = oGsql.crearComando(liError, lsError)
 
@@ -438,7 +438,7 @@ Partial Public Class FRNKatios
         Dim liError As Long
         Dim lsError As String
         Dim oXML As New Xml.XmlDocument
-        Dim oGsql As New ElraZo.GSQL(gsConexion)
+        Dim oGsql As New GSQL(gsConexion)
         Dim parameter As New SqlParameter
         Dim oComando As SqlCommand = oGsql.crearComando(liError, lsError)
 
@@ -498,7 +498,7 @@ Partial Public Class FRNKatios
         Dim liError As Long
         Dim lsError As String
         Dim oXML As New Xml.XmlDocument
-        Dim oGsql As New ElraZo.GSQL(gsConexion)
+        Dim oGsql As New GSQL(gsConexion)
         Dim parameter As New SqlParameter
         Dim oComando As SqlCommand = oGsql.crearComando(liError, lsError)
 
@@ -532,7 +532,7 @@ Partial Public Class FRNKatios
         Dim liError As Long
         Dim lsError As String
         Dim oXML As New Xml.XmlDocument
-        Dim oGsql As New ElraZo.GSQL(gsConexion)
+        Dim oGsql As New GSQL(gsConexion)
         Dim parameter As New SqlParameter
         Dim oComando As SqlCommand = oGsql.crearComando(liError, lsError)
 
@@ -564,7 +564,7 @@ Partial Public Class FRNKatios
         Dim liError As Long
         Dim lsError As String
         Dim oXML As New Xml.XmlDocument
-        Dim oGsql As New ElraZo.GSQL(gsConexion)
+        Dim oGsql As New GSQL(gsConexion)
         Dim parameter As New SqlParameter
         Dim oComando As SqlCommand = oGsql.crearComando(liError, lsError)
 

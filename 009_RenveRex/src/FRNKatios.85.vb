@@ -163,13 +163,13 @@ Partial Public Class FRNKatios
     Public Function get_AsociadosxGrupo(ByVal sGrupo As String) As List(Of Asociados)
         Dim oNProducto As NAsociado = New NAsociado(gsConexion, gsIdKatios)
 
-        Return oNProducto.get_AsociadosxGrupo(sGrupo)
+        Return oNProducto.AsociadosxGrupo(sGrupo)
     End Function
 
     Public Function get_PlantillasXAsociado(ByVal sGrupo As String) As List(Of PlantillaxAsociado)
         Dim oNProducto As NAsociado = New NAsociado(gsConexion, gsIdKatios)
 
-        Return oNProducto.get_PlantillasXAsociado(sGrupo)
+        Return oNProducto.PlantillasXAsociado(sGrupo)
     End Function
 
     Public Function ActualizarAsociado(ByVal asociados As Asociados, ByVal isNoDoc As String, ByVal isTDoc As String) As XmlDocument

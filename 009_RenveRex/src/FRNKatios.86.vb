@@ -1,6 +1,5 @@
 Imports PrisaDex
 Imports PrisaDex.Entidades
-Imports ElraZo.GSQL
 Imports ElraZo.XmlRta
 Imports System.Data
 Imports System.Data.SqlClient

@@ -612,4 +612,12 @@ Partial Public Class FRNKatios
 
     End Sub
 
+    ''' <summary>
+    ''' Predicate for the funders list: True for the funder whose document is gsTdocF/gsNdocF,
+    ''' set by the caller before each search.
+    ''' </summary>
+    Private Function buscaFondeador(ByVal pi_oFondeador As PrisaDex.Fondeador) As Boolean
+        Return pi_oFondeador.TipoDoc = gsTdocF AndAlso pi_oFondeador.NoDoc = gsNdocF
+    End Function
+
 End Class

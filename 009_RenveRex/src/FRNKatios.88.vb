@@ -5,7 +5,6 @@ Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Xml
 Imports System.Xml.XPath
-Imports PrisaDex.Globales
 Imports System.Web
 Imports System.Web.UI.WebControls
 Imports System.Web.HttpServerUtility
@@ -29,7 +28,7 @@ Partial Public Class FRNKatios
         Dim sqlText As String
         Dim ixRta As New XmlDocument
         Dim iContador As Decimal = 0
-        Dim ixDetalleAbonoXML, ixDoc As New Xml.XmlDocument
+        Dim ixDetalleAbonoXML, ixDoc As New System.Xml.XmlDocument
         Dim oPrestamo As PRSTSM
         Dim DiaCorte As Double
         Dim fechaCorte, fechaGeneracionInforme As Date
@@ -287,6 +286,34 @@ Partial Public Class FRNKatios
         sbFlags &= "</FLAG>"
 
         Return sbFlags
+    End Function
+
+    ''' <summary>
+    ''' Template type 10: the account statements of the process, built with pathFTP; the file
+    ''' name is returned in LISTA, as CargarPlantillaV21 does for the amortization tables.
+    ''' </summary>
+    Public Function CargarPlantillaV10(ByVal Codigo As String, ByVal ixTotales As System.Xml.XmlDocument, ByVal iTipoArchivo As Integer, ByVal xNodePlantilla As System.Xml.XmlNode, ByVal sNombre As String, ByVal idProceso As String, Optional ByVal pathFTP As String = "") As System.Xml.XmlDocument
+        Dim oProceso As PrisaDex.ProcesosEA = getOProcesoEA(idProceso)
+        Dim ixRta As New XmlDocument
+        If oProceso Is Nothing Then Return Globales.GetInstance.ArmarRtaError("10003", "No se pudo cargar proceso")
+        oProceso.Estado = "PROCESANDO"
+        updateProceso(oProceso)
+        ixRta.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & CStr(generarExtractos(TDocUsuarioActual, gsUsuarioActual, oProceso, pathFTP)) & "</LISTA></RESPUESTA>")
+        Return ixRta
+    End Function
+
+    ''' <summary>
+    ''' Template type 11: the certificates of the process, built with pathFTP; the file name is
+    ''' returned in LISTA.
+    ''' </summary>
+    Public Function CargarPlantillaV11(ByVal Codigo As String, ByVal ixTotales As System.Xml.XmlDocument, ByVal iTipoArchivo As Integer, ByVal xNodePlantilla As System.Xml.XmlNode, ByVal sNombre As String, ByVal idProceso As String, Optional ByVal pathFTP As String = "") As System.Xml.XmlDocument
+        Dim oProceso As PrisaDex.ProcesosEA = getOProcesoEA(idProceso)
+        Dim ixRta As New XmlDocument
+        If oProceso Is Nothing Then Return Globales.GetInstance.ArmarRtaError("10003", "No se pudo cargar proceso")
+        oProceso.Estado = "PROCESANDO"
+        updateProceso(oProceso)
+        ixRta.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & generarCertificados(TDocUsuarioActual, gsUsuarioActual, oProceso, pathFTP) & "</LISTA></RESPUESTA>")
+        Return ixRta
     End Function
 
 End Class

@@ -150,7 +150,7 @@ Partial Public Class FRNKatios
                             aTop &= "<FPROYECCION>" & Format(CType(sFechaPago, Date), "yyyy/MM/dd") & "</FPROYECCION>"
                             ' A Prstms node without an IdPrestamo attribute throws, and the
                             ' Catch skips that loan.
-                            oPrestamo = OPrestamoXML(nPrstms.Attributes("IdPrestamo").InnerText, aoStorage.VirtualURL, "1", False, "", True)
+                            oPrestamo = get_OPrestamoXML(nPrstms.Attributes("IdPrestamo").InnerText, aoStorage.VirtualURL, "1", False, "", True)
                             Trace.we7Trace.GetInstance.escribir(0, "generarAmortizacion: generacion de estructura de prestamo : " & oPrestamo.SelectSingleNode("PRESTAMO/ENCABEZADO/Ctivo").InnerText, "Entro")
 
                             ' For XSL names containing "25", the payment date is recalculated
@@ -177,7 +177,7 @@ Partial Public Class FRNKatios
                             sParams &= "<ATRIBUTO ID=""FLAGS"">" & sFlagsDefecto & "</ATRIBUTO>"
                             sParams &= "</PARAMETROS>"
 
-                            oRawAux.LoadXml(OPrestamoPagoTrxWeb(
+                            oRawAux.LoadXml(get_OPrestamoPagoTrxWeb(
                                             TUActivo, UActivo, aoStorage.VirtualURL,
                                             oPrestamo.OuterXml, sParams).OuterXml)
                             Dim oPagosExtra As New XmlDocument
@@ -276,7 +276,7 @@ Partial Public Class FRNKatios
                             ' Product detail is looked up separately for each EXTRACTO by its
                             ' Producto code.
                             oProductoxFondoDETALLE = empresa_DProductosxFondo(oDtrn.SelectSingleNode("/EXTRACTO/PRESTAMO/ENCABEZADO/Producto").InnerText)
-                            oResultadoAux = oExtracto.crearXMLExtracto(oDtrn, oProductoxFondoDETALLE, False)
+                            oResultadoAux = oExtracto.crearXMLExtracto(oDtrn)
 
                             ' The crearXMLExtracto result is appended inside each EXTRACTO of
                             ' the same batch file, and the file is then saved over itself.

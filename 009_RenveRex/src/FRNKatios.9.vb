@@ -29,7 +29,7 @@ Partial Public Class FRNKatios
     ''' </summary>
     Public Function local_ActCDinamicas(idKatios As String, isTDoc As String, isNDoc As String, isCapturas As String, oReferencias As List(Of IReferencias), Nombre As String, Optional oDirecciones As List(Of Direccion) = Nothing, Optional oContratos As List(Of PContrato) = Nothing, Optional oCuentas As List(Of PCuentas) = Nothing, Optional oInternacional As OInternacionales = Nothing, Optional oPContacto As List(Of PContacto) = Nothing) As XmlDocument
 
-        Dim oDatos As New AccesoDatos.GSQL(gsConexion)
+        Dim oDatos As New GSQL(gsConexion)
         Dim strSQL As String = ""
         Dim regsAfectados As Int64
         Dim strError As String = ""

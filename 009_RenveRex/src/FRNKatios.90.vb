@@ -245,7 +245,7 @@ Partial Public Class FRNKatios
                             ' A missing Producto node throws here, outside the per-loan Catch,
                             ' and ends the whole run in the outer Catch.
                             XMLEmpresa = empresa_DProductosxFondo(XMLPrestamo.SelectSingleNode("/EXTRACTO/PRESTAMO/ENCABEZADO/Producto").InnerText)
-                            XMLExtracto = oExtracto.crearXMLExtracto(XMLPrestamo, XMLEmpresa, False)
+                            XMLExtracto = oExtracto.crearXMLExtracto(XMLPrestamo)
                             nodoExtracto.AppendChild(oXMLDocument.ImportNode(XMLExtracto.DocumentElement, True))
                         Next
                         oXMLDocument.Save(archivo)

@@ -116,12 +116,12 @@ Partial Public Class FRNKatios
             ' The first unused index is searched separately for .xml and .html. If Archivo0.xml
             ' and Archivo1.xml exist, the XML becomes Archivo2.xml, while the HTML index may
             ' differ.
-            While aoStorage.existeFisico(PathBase + CStr(i) + ".xml")
+            While aoStorage.existeFisico(PathBase + CStr(i) + ".xml", "")
                 i = i + 1
             End While
             sArchivoXML = PathBase + CStr(i) + ".xml"
             i = 0
-            While aoStorage.existeFisico(PathBase + CStr(i) + ".html")
+            While aoStorage.existeFisico(PathBase + CStr(i) + ".html", "")
                 i = i + 1
             End While
 

@@ -136,7 +136,7 @@ Partial Public Class FRNKatios
         Lo_VentaInfo = New XmlDocument()
 
         Trace.we7Trace.GetInstance.escribir(1, "Empezo Consolidado", "Entro")
-        Lo_VentaInfo = get_DevolucionesTotal(tipoDoc, NoDoc, tipo, ctivo, Ld_FechaVenta, Ld_FechaVentas)
+        Lo_VentaInfo = DevolucionesTotal(tipoDoc, NoDoc, tipo, ctivo, Ld_FechaVenta, Ld_FechaVentas)
         culture()
         Trace.we7Trace.GetInstance.escribir(1, "Informacion bajada Consolidado", "Entro")
         Ln_Total = Lo_VentaInfo.SelectNodes("RESPUESTA/VentaXFondo").Count

@@ -80,7 +80,7 @@ Partial Public Class FRNKatios
         End If
 
         '----------------------TRAE INFORMACIÓN DETALLADA DE VENTAS--------------------------------
-        Dim rutaTabla As String = PathBase & "\Docs\PlantillaDC\"
+        Dim rutaTabla As String = aoStorage.PathBase & "\Docs\PlantillaDC\"
 
         Dim miTabla As String = rutaTabla & "Archivo1-" & Format(Now, "yyyyMMddmmss") & ".xml"
         If System.IO.File.Exists(miTabla) Then
@@ -99,7 +99,7 @@ Partial Public Class FRNKatios
         Dim ixFans As New XmlDocument
 
         Trace.we7Trace.GetInstance.escribir(1, "Empezo Consolidado", "Entro")
-        ixFans = get_DevolucionesTotal(TDoc, NDoc, "TOTAL", stasas, tope, top)
+        ixFans = DevolucionesTotal(TDoc, NDoc, "TOTAL", stasas, tope, top)
         culture()
         Trace.we7Trace.GetInstance.escribir(1, "Informacion bajada Consolidado", "Entro")
 

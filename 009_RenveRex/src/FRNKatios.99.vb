@@ -103,7 +103,7 @@ Partial Public Class FRNKatios
 
         lxDocument = New XmlDocument
         Trace.we7Trace.GetInstance.escribir(1, "Empezo Consolidado", "Entro")
-        lxDevTot = get_DevolucionesTotal(sUUAA, sNumDocOrigen, tipo, sFPago, dFechaGlobal, dFechaCorte)
+        lxDevTot = DevolucionesTotal(sUUAA, sNumDocOrigen, tipo, sFPago, dFechaGlobal, dFechaCorte)
         culture()
         Trace.we7Trace.GetInstance.escribir(1, "Informacion bajada Consolidado", "Entro")
 

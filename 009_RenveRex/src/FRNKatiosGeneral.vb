@@ -562,7 +562,7 @@ Partial Public Class FRNKatios
                                         ' "" and "0" both mean no last payment. Any other text
                                         ' must be exactly yyyy-MM-dd, or ParseExact throws.
                                         If Not xPP.SelectSingleNode("SALDOS/FECHAULTIMOPAGO").InnerText = "" AndAlso Not xPP.SelectSingleNode("SALDOS/FECHAULTIMOPAGO").InnerText = "0" Then
-                                            oPrestamosSaldos.FechaUltimoPago = Date.ParseExact(xPP.SelectSingleNode("SALDOS/FECHAULTIMOPAGO").InnerText, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)
+                                            oPrestamosSaldos.FechaUltimoPago = Date.ParseExact(xPP.SelectSingleNode("SALDOS/FECHAULTIMOPAGO").InnerText, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
                                         Else
                                             oPrestamosSaldos.FechaUltimoPago = Nothing
                                         End If

@@ -106,7 +106,7 @@ Partial Public Class FRNKatios
 
         ' sPagaduria must contain a hyphen, and only the text after the first one is used. Without
         ' a hyphen, indexing the split result throws.
-        oPrestamos = PrestamoxPagPer(gsIdKatios, sDocumento, sPagaduria.Split("-")(1), True)
+        oPrestamos = get_PrestamoxPagPer(gsIdKatios, sDocumento, sPagaduria.Split("-")(1), True)
 
         If (sLib <> "") Then
             'Verificación para determinar si existe el prestamo entre los libradores de la pagaduria
@@ -125,7 +125,7 @@ Partial Public Class FRNKatios
             Next
             If Not oNode Is Nothing Then
                 Dim oPrestamoActual As PRSTSM
-                oPrestamoActual = OPrestamo(oNode.Attributes("IdPrestamo").InnerText, "1")
+                oPrestamoActual = get_OPrestamo(oNode.Attributes("IdPrestamo").InnerText, "1")
                 Dim oDetalle As New ProYPagoDetalle
                 oDetalle.IdPrestamo = oPrestamoActual.IdPrestamo
                 ' The detail records the whole amount of the line for this loan.
@@ -170,7 +170,7 @@ Partial Public Class FRNKatios
             ' they come back. The remaining balance is reduced by each loan's ValorCuotaTotal.
             For Each onode As XmlNode In oPrestamos.SelectNodes("/RESPUESTA/Prstms")
                 Dim oPrestamoActual As PRSTSM
-                oPrestamoActual = OPrestamo(onode.Attributes("IdPrestamo").InnerText, "1")
+                oPrestamoActual = get_OPrestamo(onode.Attributes("IdPrestamo").InnerText, "1")
                 dValorLiquidacion = dValorLiquidacion - oPrestamoActual.ValorCuotaTotal
                 Dim dValorCuota As Decimal
                 ' For example, with 500 and a first installment of 200, 300 remains and the detail
@@ -298,7 +298,7 @@ Partial Public Class FRNKatios
         Dim oPrestamoActual As PRSTSM
         ' The loan is looked up by libranza with mode "2", instead of through the list of the
         ' document.
-        oPrestamoActual = OPrestamo(sLibranza, "2")
+        oPrestamoActual = get_OPrestamo(sLibranza, "2")
         dValorLiquidacion = dValorLiquidacion - oPrestamoActual.ValorCuotaTotal
         Dim dValorCuota As Decimal
         ' The same split as in cargarPrestamos applies. For example, an amount of 500 with an

@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Xml
 Imports System.Configuration
 Imports PrisaDex
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
     ''' <summary>
     ''' Removes the project's rows from VENTAXFONDO and then VENTADETALLE on a separate connection.

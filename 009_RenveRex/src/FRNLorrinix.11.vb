@@ -4,13 +4,12 @@ Imports System.Xml
 Imports System.Xml.Serialization
 Imports Fachada.FachadaM2
 Imports PrisaDex
-Imports ElraZo.GSQL
 Imports WnvPdfMerge
 Imports Trace.we7Trace
 Imports OfficeOpenXml
 Imports System.Data
 
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
     ''' <summary>
     ''' Loads the template named by proceso.IdPlantilla, builds the output name and dispatches

@@ -8,10 +8,8 @@ Imports System.IO
 Imports System.IO.IsolatedStorage
 Imports IDAutomation.LinearBarCode
 
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
-    Private gsNdocF As String
-    Private gsTdocF As String
 
     ''' <summary>
     ''' Returns the VentaXFondo rows for the current gsIdLorrinix as XML.
@@ -473,6 +471,61 @@ Partial Public Class FRNLorrinix
             Return oGlobales.ArmarRtaError("10003", ex.Message)
         End Try
 
+    End Function
+
+    ''' <summary>
+    ''' Value at the cut date (/DATOS/FECHA) of each sold loan (libranza), one VXF line per sale
+    ''' in sNombre.xml, without the funder totals that ExportarvalorAlDia also records.
+    ''' </summary>
+    Private Function valorAlDiaxLibranza(ixTotales As System.Xml.XmlDocument, sNombre As String, ByRef oProceso As PrisaDex.ProcesosEA) As System.Xml.XmlDocument
+        Dim ixResultado As New XmlDocument
+        Try
+            If ixTotales.SelectSingleNode("/DATOS/FECHA") Is Nothing OrElse Not IsDate(ixTotales.SelectSingleNode("/DATOS/FECHA").InnerText) Then
+                oProceso.Estado = "Error no tiene formato Fecha"
+                Call updateProceso(oProceso)
+                Return Nothing
+            End If
+            Dim dFechaCorte As Date = CDate(ixTotales.SelectSingleNode("/DATOS/FECHA").InnerText)
+            Dim arrVentas As XmlDocument = getVentas(dFechaCorte, "890927034", "3", 8, "0")
+            Dim totalProceso As Decimal = arrVentas.SelectNodes("RESPUESTA/vxf").Count
+            Dim numProceso As Decimal = 0
+            Using s As New StreamWriter(sNombre & ".xml", False)
+                s.WriteLine("<RESPUESTA>")
+                For Each nodo As XmlNode In arrVentas.SelectNodes("RESPUESTA/vxf")
+                    numProceso = numProceso + 1
+                    Dim dValorAlDia As Decimal = ValorAlDia(Idkatios, nodo.Attributes("IdPrestamo").Value, Format(dFechaCorte, "yyyy/MM/dd"), nodo.Attributes("Proyecto").Value)
+                    s.WriteLine("<VXF LIBRANZA='" & nodo.SelectSingleNode("p").Attributes("Ctivo").Value & "' PROYECTO='" & nodo.Attributes("Proyecto").Value & "' VALOR='" & dValorAlDia & "' DIA='" & Format(dFechaCorte, "yyyy/MM/dd") & "' />")
+                    oProceso.Avance = (numProceso * 100) / totalProceso
+                    Call updateProceso(oProceso)
+                Next
+                s.WriteLine("</RESPUESTA>")
+            End Using
+            oProceso.Avance = 100
+            Call updateProceso(oProceso)
+            ixResultado.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".xml</LISTA></RESPUESTA>")
+            Return ixResultado
+        Catch ex As Exception
+            oProceso.Estado = ex.Message
+            Call updateProceso(oProceso)
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' A sold loan matures on a cut date when one of its sold instalments falls due that day,
+    ''' the due date moved past weekends and the holidays in oFestivos as the payment schedules
+    ''' do. Returns the loan's id when it matures, otherwise "".
+    ''' </summary>
+    Private Function Maduracion_libranza(ByVal sIdKatios As String, ByVal sIdPrestamo As String, ByVal sFechaCorte As String, ByVal oFestivos As List(Of PrisaDex.Festivos), ByVal sIsLog As String, ByVal sProyecto As String) As String
+        Dim xVenta As XmlDocument = get_VentaPrestamo(sIdPrestamo, sProyecto)
+        For Each nodoCuota As XmlNode In xVenta.SelectNodes("RESPUESTA/VXF/VND")
+            gsFFestivo = CDate(nodoCuota.Attributes("FechaVencimiento").InnerText)
+            While gsFFestivo.DayOfWeek = DayOfWeek.Saturday OrElse gsFFestivo.DayOfWeek = DayOfWeek.Sunday OrElse oFestivos.Exists(AddressOf buscaFestivo)
+                gsFFestivo = gsFFestivo.AddDays(1)
+            End While
+            If gsFFestivo = CDate(sFechaCorte) Then Return sIdPrestamo
+        Next
+        Return ""
     End Function
 
 End Class

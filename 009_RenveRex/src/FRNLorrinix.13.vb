@@ -1,6 +1,6 @@
 Imports System.Xml
 
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
 
     ''' <summary>
@@ -103,7 +103,7 @@ Partial Public Class FRNLorrinix
         ixTotalesFR = New XmlDocument
 
         Trace.we7Trace.GetInstance.escribir(1, "Empezo Consolidado", "Entro")
-        ixTotalesFR = get_DevolucionesTotal(tipodoc, numdoc, tipo, Redescuento, FechaFideicomiso, FechaLibranza)
+        ixTotalesFR = DevolucionesTotal(tipodoc, numdoc, tipo, Redescuento, FechaFideicomiso, FechaLibranza)
         culture()
         Trace.we7Trace.GetInstance.escribir(1, "Informacion bajada Consolidado", "Entro")
         Dim Cantidad_Fondos As Integer = ixTotalesFR.SelectNodes("RESPUESTA/VentaXFondo").Count

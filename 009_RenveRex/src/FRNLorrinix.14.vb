@@ -1,6 +1,6 @@
 Imports PrisaDex
 
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
 #Region "Metodos"
     ''' <summary>

@@ -2,7 +2,7 @@ Imports System.Xml
 Imports PrisaDex
 Imports System.Data.SqlClient
 
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
 
     ''' <summary>

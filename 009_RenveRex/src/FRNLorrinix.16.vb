@@ -1,7 +1,7 @@
 Imports System.Xml
 Imports PrisaDex
 
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
     ''' <summary>
     ''' Inserts or updates one news detail line through SP_AUProYNovedadDetalle in its own

@@ -2,7 +2,7 @@ Imports System.Xml
 Imports RenveRex.F
 Imports PrisaDex.E
 
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
 #Region "Indicadores"
     Public Function addIndicador(ByVal tipoIndicador As String, ByVal sIndicador As String) As XmlDocument

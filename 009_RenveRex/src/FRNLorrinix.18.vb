@@ -22,12 +22,11 @@ Imports System.Web.UI.WebControls
 Imports System.Net.Http
 Imports Newtonsoft.Json
 Imports IDAutomation.Windows.Forms.LinearBarCode
-Imports System.IO.File
 Imports System.Drawing.Printing
 Imports System.Drawing
 Imports System.Drawing.Text
 
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
 #Region "Empresa"
 	Public Function empresa_AddTransaccion(ByVal oTrx As PrisaDex.Transacciones) As System.Xml.XmlDocument

@@ -2,7 +2,7 @@ Imports System.Xml
 Imports System.Data.SqlClient
 Imports PrisaDex
 
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
     ''' <summary>
     ''' Returns one SALDOSCORTE element as a string: balances as attributes, with child content
@@ -1628,6 +1628,13 @@ Partial Public Class FRNLorrinix
         SaldosCorte += getXMLLiquidacion(FechaCorte, xDocCargosPago, conceptosPagoTotal2, xDocConceptosPrestamo, dPagosActivosValores, dcargosValoresMora, dcargosValores, dCXCDicionario, oPrestamo, dSaldoCapital)
         SaldosCorte += "</SALDOSCORTE>"
         Return SaldosCorte
+    End Function
+
+    ''' <summary>
+    ''' Predicate for the loan's charges: the guarantee (AVAL) charge.
+    ''' </summary>
+    Private Function buscarCargoAval(ByVal pi_oCargo As PrestamosCargos) As Boolean
+        Return UCase(pi_oCargo.Nombre) = "AVAL"
     End Function
 
 End Class

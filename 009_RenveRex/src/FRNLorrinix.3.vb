@@ -7,38 +7,25 @@ Imports System.IO
 Imports System.Xml.Serialization
 
 
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
 #Region "Declaraciones"
     ' HERRAMIENTAS
 
 
     ''' <summary>
-    ''' Cadena de conección
+    ''' The company id under its other name (gsIdKatios).
     ''' </summary>
-    ''' <remarks></remarks>
-    Dim gsConexion As String
-
-
-    Dim gsIdLorrinix As String
-
-
-    ''' <summary>
-    ''' Nombre del usuario actual
-    ''' </summary>
-    ''' <remarks></remarks>
-    Dim gsUsuarioActual As String
-
-    ''' <summary>
-    ''' Objeto que controla almacenamiento
-    ''' </summary>
-    ''' <remarks></remarks>
-    Dim aoStorage As ABSStorage
+    Private ReadOnly Property gsIdLorrinix As String
+        Get
+            Return gsIdKatios
+        End Get
+    End Property
 
 
 #End Region
 
-    Public Function insertAmortizacion(ByVal prst As PrisaDex.PRSTSM _
+    Public Function insertAmortizacion(ByVal prst As PRSTSM _
                                        , ByVal xAmortizacion As XmlDocument _
                                        , ByVal xAdicionales As XmlDocument _
                                        , ByVal sIdDiario As String _
@@ -501,7 +488,7 @@ Partial Public Class FRNLorrinix
         Try
             For Each oProyPagoDet In (oProyPagos.Detalle)
 
-                oPrestamoPago = OPrestamo(oProyPagoDet.IdPrestamo, "1")
+                oPrestamoPago = get_OPrestamo(oProyPagoDet.IdPrestamo, tipo:="1")
 
                 ' The detail record that gets stored takes its value from the loan's
                 ' ValorCuotaTotal, not from the amount applied from the payment.

@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.Web.Services
 
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
 
 #Region "4. METODOS PRESTAMOS"

@@ -4,9 +4,8 @@ Imports System.Xml
 Imports System.Xml.XPath
 Imports ElraZo
 
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
-    Private XProductoO As XmlDocument
 
 #Region "Amortización"
 

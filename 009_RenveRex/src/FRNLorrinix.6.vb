@@ -4,7 +4,7 @@ Imports System.Xml
 Imports RenveRex.paramTecnicosIO
 Imports RenveRex.Globales
 Imports RenveRex.paramFrm
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
     ''' <summary>
     ''' Tags every instalment under CUOTAAPAGAR as FONDO or PROPIO, matching xCuotasVenta FD/VD

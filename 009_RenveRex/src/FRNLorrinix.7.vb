@@ -4,7 +4,7 @@ Imports PrisaDex
 Imports PrisaDex.FRNLorrinix
 Imports System.Data.SqlClient
 Imports ElraZo
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
 
     ''' <summary>
@@ -262,10 +262,10 @@ Partial Public Class FRNLorrinix
                 xpathNav = xpathDoc.CreateNavigator
                 xpathExp = xpathNav.Compile("RESPUESTA/Diario")
                 xpathExp2 = xpathNav.Compile("@IdDiario")
-                ' Diario nodes are ordered by their IdDiario attribute through GALNERELCompareVal.
+                ' Diario nodes are ordered by their IdDiario attribute through KTSCompareVal.
                 ' The order of the reply is therefore whatever that comparer defines, not the
                 ' order the procedure returned.
-                xpathExp.AddSort(xpathExp2, New GALNERELCompareVal)
+                xpathExp.AddSort(xpathExp2, New KTSCompareVal)
                 xpathNodIter = xpathNav.Select(xpathExp)
                 xpathNodIter = xpathNav.Select(xpathExp)
                 ' The reply is rebuilt as a new RESPUESTA holding only the sorted Diario elements.

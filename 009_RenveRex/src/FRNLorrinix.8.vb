@@ -11,7 +11,7 @@ Imports System.Web.Services
 Imports KTServiciosK
 Imports IDAutomation.LinearBarCode
 
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
     Public Function empresa_AdicionarReferencia(ByVal isIdUsuario As String, ByVal isNombreUsuario As String, ByVal isIdUsuarioRef As String, ByVal isCelUsuario As String, ByVal isNombre As String, ByVal isObsv1 As String) As System.Xml.XmlDocument
         Dim sBDatK As String = getEmpresaBDat()
         Dim lsSql, sIdTecUsuario, sMsgError As String

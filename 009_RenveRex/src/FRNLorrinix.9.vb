@@ -12,7 +12,7 @@ Imports RenveRex.WebservicesPagare
 Imports System.Math
 Imports InfoPagosIntegracion.ServicioPagos
 
-Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
     Public Function empresa_UpdPersona(ByVal ixUsuario As XmlDocument, Optional ByVal oContratos As List(Of PContrato) = Nothing, Optional ByVal oDirecciones As List(Of Direccion) = Nothing) As XmlDocument
         Dim CodError As Long
@@ -452,9 +452,6 @@ Partial Public Class FRNLorrinix
         Return Rta
     End Function
 
-    Private Shared Function NombreColumnaSQL(ByVal sNombre As String) As String
-        Return "[" & sNombre.Replace("]", "]]") & "]"
-    End Function
 
 
 End Class

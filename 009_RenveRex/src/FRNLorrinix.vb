@@ -10,7 +10,7 @@ Imports Trace
 Imports WnvPdfMerge
 Imports ElraZo
 
-<Serializable()> Partial Public Class FRNLorrinix
+Partial Public Class FRNKatios
 
     ''' <summary>
     ''' Only one root is used: a PARAMETROS root wins, and ATRIBUTOS is tried only when it has
@@ -140,4 +140,18 @@ Imports ElraZo
                                                    "").Replace(System.Convert.ToChar(System.Convert.ToByte(25)).ToString(), "")
     End Function
 
+End Class
+
+''' <summary>
+''' FRNLorrinix is the other name of FRNKatios; its callers build it as New FRNLorrinix(id).
+''' </summary>
+<Serializable()> Public Class FRNLorrinix
+    Inherits FRNKatios
+
+    Sub New(ByVal isIdLorrinix As String)
+        MyBase.New(isIdLorrinix)
+    End Sub
+
+    Sub New()
+    End Sub
 End Class

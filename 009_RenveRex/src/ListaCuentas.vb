@@ -23,7 +23,7 @@ Public Class ListaCuentas
         End Get
 
     End Property
-    Default Public ReadOnly Property ObtenerCuenta(ByVal IdCuenta As String, Optional ByVal IdUser As String = "") As Cuenta
+    Default Public ReadOnly Property Item(ByVal IdCuenta As String, Optional ByVal IdUser As String = "") As Cuenta
         Get
             Dim oXml As AdminXml
             Dim oSql As New GSQL(gsConexion)
@@ -777,7 +777,7 @@ Public Class ListaCuentas
         Return sValor.Replace("'", "''")
     End Function
 
-    Default Public ReadOnly Property ObtenerCuenta(ByVal IdCuenta As String, ByVal IdUser As String, ByVal oCmdEjecutar As SqlClient.SqlCommand) As Cuenta
+    Default Public ReadOnly Property Item(ByVal IdCuenta As String, ByVal IdUser As String, ByVal oCmdEjecutar As SqlClient.SqlCommand) As Cuenta
         Get
             Dim oXml As AdminXml
             Dim oSql As New GSQL(gsConexion)

@@ -13,7 +13,16 @@ Imports IDAutomation.LinearBarCode.XtremePrintImage
 Imports EPPlus = OfficeOpenXml
 
 Partial Public Class Movimiento
-    Private gsIdLorrinix As String
+    ' gsIdLorrinix and gsIdKatios are one company id under two names: both use gsIdKatios, which the
+    ' constructors set.
+    Private Property gsIdLorrinix As String
+        Get
+            Return gsIdKatios
+        End Get
+        Set(value As String)
+            gsIdKatios = value
+        End Set
+    End Property
 
 
     ''' <summary>
@@ -109,7 +118,7 @@ Partial Public Class Movimiento
                 ' fields are left untouched. Only applications without a loan get their captures
                 ' rewritten.
                 If ioSolicitud.IdPrestamo <> String.Empty AndAlso ioSolicitud.IdPrestamo <> "0" Then
-                    Dim oFRNLorrinix As ElraZo.FRNLorrinix = New ElraZo.FRNLorrinix(Me.gsIdLorrinix)
+                    Dim oFRNLorrinix As FRNLorrinix = New FRNLorrinix(Me.gsIdLorrinix)
                     xmlRtaOF = oFRNLorrinix.prestamos_upd(sTDocUsuarioActivo, sNDocUsuarioActivo, ioSolicitud.Credito.URLStorage, ioSolicitud.Credito.XMLPlan, ioSolicitud.Credito.Incorporacion, ioSolicitud.Credito.Cuota, ioSolicitud.Credito.Administrativos, "")
                     ' The commit comes after prestamos_upd returns. An exception raised there
                     ' reaches the catch, and the solicitud update is rolled back.

@@ -111,7 +111,7 @@ Partial Public Class Movimiento
                 ' lookup.
                 If gsCuenta <> String.Empty Then
                     If CType(gsCuenta, Double) > 0 AndAlso Trim(gsCuenta) <> "6901" Then
-                        oCta = goListaCuentas.Item(gsCuenta, , oCmdEjecutar)
+                        oCta = goListaCuentas.Item(gsCuenta, "", oCmdEjecutar)
                         If oCta Is Nothing Then
                             'ERROR
                             Return oGlobales.ArmarRtaError("10001", "La cuenta no existe")
@@ -325,7 +325,7 @@ Partial Public Class Movimiento
                     ' the catch. CodCtivo values 4 and 6 also skip the lookup. And evaluates every
                     ' condition, not just the first that fails.
                     If CType(gsCuenta, Double) > 0 And Not giRtn = 4 And Not giRtn = 6 And Trim(gsCuenta) <> "6901" Then
-                        oCta = goListaCuentas.Item(gsCuenta, , oT)
+                        oCta = goListaCuentas.Item(gsCuenta, "", oT)
                         If oCta Is Nothing Then
                             'ERROR
                             oT.Transaction.Rollback()

@@ -215,7 +215,7 @@ Partial Public Class Movimiento
         Dim xDoc As XmlDocument = New XmlDocument
         Dim xRespuesta As XmlDocument
         Dim oSQL As GSQL = New GSQL(isConexion)
-        Dim oCuenta As PrisaDex.Cuenta
+        Dim oCuenta As Cuenta
         Dim oAXml As AdminXml
         Dim oXmlDetalle As XmlNodeList
         Dim xmlDetalleOpera As XmlNode
@@ -356,7 +356,7 @@ Partial Public Class Movimiento
         gdTasa = idTasa
         gsKAsociada = isKAsociada
     End Sub
-    Public Function AdicionarContabilidad(ByVal ioCuenta As PrisaDex.Cuenta, ByVal isOperacion As String, ByVal idValor As Double, ByVal isNDocT As String, ByVal isTDocT As String, ByVal isIDProducto As String, ByVal isMemo As String)
+    Public Function AdicionarContabilidad(ByVal ioCuenta As Cuenta, ByVal isOperacion As String, ByVal idValor As Double, ByVal isNDocT As String, ByVal isTDocT As String, ByVal isIDProducto As String, ByVal isMemo As String)
         gStContabilidad(giTotalCuentas).oCuentas = ioCuenta
         gStContabilidad(giTotalCuentas).sOperacion = isOperacion
         gStContabilidad(giTotalCuentas).dValor = idValor
@@ -368,7 +368,7 @@ Partial Public Class Movimiento
         giTotalCuentas = giTotalCuentas + 1
     End Function
 
-    Public Function AdicionarContabilidad(ByVal ioCuenta As PrisaDex.Cuenta, ByVal isOperacion As String, ByVal idValor As Double)
+    Public Function AdicionarContabilidad(ByVal ioCuenta As Cuenta, ByVal isOperacion As String, ByVal idValor As Double)
         gStContabilidad(giTotalCuentas).oCuentas = ioCuenta
         gStContabilidad(giTotalCuentas).sOperacion = isOperacion
         gStContabilidad(giTotalCuentas).dValor = idValor
@@ -439,7 +439,7 @@ Partial Public Class Movimiento
         Dim iSQL As String
         Dim i As Integer
         Dim oCmdEjecutar As SqlCommand
-        Dim oCuenta As PrisaDex.Cuenta
+        Dim oCuenta As Cuenta
         Dim oSQL As GSQL = New GSQL(gsConexion)
         Dim xDoc As XmlDocument = New XmlDocument
         Dim oGlobales As Globales = Globales.GetInstance()

@@ -7,7 +7,6 @@ Imports System.Data.SqlClient
 Imports System.Security.Cryptography
 Imports System.Data.Odbc
 Imports System.Web.Services
-Imports GALNEREL.Trace
 
 
 ''' <summary>

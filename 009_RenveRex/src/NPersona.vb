@@ -1,11 +1,7 @@
 Imports Fachada
 Imports PrisaDex
-Imports PrisaDex.enumeraciones
-Imports PrisaDex.Datos.SQL
 Imports System.xml
 Imports System.Data
-Imports PrisaDex.Constantes
-Imports PrisaDex.Utilidades
 Imports Trace
 
 
@@ -45,7 +41,7 @@ Public Class NPersona
         Dim sSQL As String
         Dim ierrnum As Long
 
-        Dim oSQL As New Datos.SQL.GSQL(gsConexion)
+        Dim oSQL As New GSQL(gsConexion)
 
         Dim oDocumento As XmlDocument
         Dim param As SqlClient.SqlParameter = New SqlClient.SqlParameter
@@ -142,7 +138,7 @@ Public Class NPersona
         Dim sSQL As String
         Dim ierrnum As Long
 
-        Dim oSQL As New Datos.SQL.GSQL(gsConexion)
+        Dim oSQL As New GSQL(gsConexion)
 
         Dim oDocumento As XmlDocument
         Dim cmdSQL As SqlClient.SqlCommand
@@ -201,7 +197,7 @@ Public Class NPersona
         Dim sSQL As String
         Dim ierrnum As Long
 
-        Dim oSQL As New Datos.SQL.GSQL(gsConexion)
+        Dim oSQL As New GSQL(gsConexion)
 
         Dim oDocumento As XmlDocument
         Dim cmdSQL As SqlClient.SqlCommand
@@ -279,7 +275,7 @@ Public Class NPersona
     Public Function empresa_get_AsociadoxID(ByVal sTDoc As String, ByVal sNDoc As String) As Persona
         ' The XML is read as Asociados and returned through the Persona return type.
         Dim ierrnum As Long
-        Dim oSQL As New Datos.SQL.GSQL(gsConexion)
+        Dim oSQL As New GSQL(gsConexion)
         Dim oDocumento As XmlDocument
         Dim cmdSQL As SqlClient.SqlCommand
         Dim param As SqlClient.SqlParameter = New SqlClient.SqlParameter
@@ -333,7 +329,7 @@ Public Class NPersona
         Dim sSQL As String
         Dim ierrnum As Long
 
-        Dim oSQL As New Datos.SQL.GSQL(gsConexion)
+        Dim oSQL As New GSQL(gsConexion)
 
         Dim oDocumento As XmlDocument
         Dim cmdSQL As SqlClient.SqlCommand
@@ -412,7 +408,7 @@ Public Class NPersona
         Dim sSQL As String
         Dim ierrnum As Long
 
-        Dim oSQL As New Datos.SQL.GSQL(gsConexion)
+        Dim oSQL As New GSQL(gsConexion)
 
         Dim oDocumento As XmlDocument
         Dim cmdSQL As SqlClient.SqlCommand
@@ -472,7 +468,7 @@ Public Class NPersona
         Dim sSQL As String
         Dim ierrnum As Long
 
-        Dim oSQL As New Datos.SQL.GSQL(gsConexion)
+        Dim oSQL As New GSQL(gsConexion)
         Dim oDocumento As XmlDocument
         Dim param As SqlClient.SqlParameter = New SqlClient.SqlParameter
         Dim sIDError As String
@@ -547,7 +543,7 @@ Public Class NPersona
         Dim sSQL As String
         Dim ierrnum As Long
 
-        Dim oSQL As New Datos.SQL.GSQL(gsConexion)
+        Dim oSQL As New GSQL(gsConexion)
 
         Dim oDocumento As XmlDocument
         Dim cmdSQL As SqlClient.SqlCommand
@@ -628,7 +624,7 @@ Public Class NPersona
     ''' </history>
     Public Function empresa_get_PersonaxSol(ByVal sIdSolicitud As String) As XmlDocument
         Dim ierrnum As Long
-        Dim oSQL As New Datos.SQL.GSQL(gsConexion)
+        Dim oSQL As New GSQL(gsConexion)
         Dim oDocumento As XmlDocument
         Dim cmdSQL As SqlClient.SqlCommand
         Dim param As SqlClient.SqlParameter = New SqlClient.SqlParameter
@@ -667,7 +663,7 @@ Public Class NPersona
         Dim sSQL As String
         Dim ierrnum As Long
 
-        Dim oSQL As New Datos.SQL.GSQL(gsConexion)
+        Dim oSQL As New GSQL(gsConexion)
         Dim oDocumento As XmlDocument
         Dim param As SqlClient.SqlParameter = New SqlClient.SqlParameter
         Dim sIDError As String
@@ -751,7 +747,7 @@ Public Class NPersona
         Dim sSQL As String
         Dim ierrnum As Long
 
-        Dim oSQL As New Datos.SQL.GSQL(gsConexion)
+        Dim oSQL As New GSQL(gsConexion)
 
         Dim oDocumento As XmlDocument
         Dim cmdSQL As SqlClient.SqlCommand
@@ -831,7 +827,7 @@ Public Class NPersona
         Dim sSQL As String
         Dim ierrnum As Long
 
-        Dim oSQL As New Datos.SQL.GSQL(gsConexion)
+        Dim oSQL As New GSQL(gsConexion)
 
         Dim oDocumento As XmlDocument
         Dim cmdSQL As SqlClient.SqlCommand
@@ -902,7 +898,7 @@ Public Class NPersona
         Dim sSQL As Object
         Dim ierrnum As Long
 
-        Dim oSQL As New Datos.SQL.GSQL(gsConexion)
+        Dim oSQL As New GSQL(gsConexion)
 
         Dim oDocumento As XmlDocument
         Dim cmdSQL As SqlClient.SqlCommand
@@ -968,7 +964,7 @@ Public Class NPersona
     Public Function get_PersonaxCDID(ByVal sTDoc As String, ByVal sNDoc As String) As XmlDocument
 
         Dim ierrnum As Long
-        Dim oSQL As New Datos.SQL.GSQL(gsConexion)
+        Dim oSQL As New GSQL(gsConexion)
         Dim oDocumento As XmlDocument
         Dim cmdSQL As SqlClient.SqlCommand
         Dim param As SqlClient.SqlParameter = New SqlClient.SqlParameter

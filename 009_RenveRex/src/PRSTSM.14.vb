@@ -1,6 +1,5 @@
 Imports PrisaDex
 Imports ElraZo
-Imports RenveRex.Tipos
 Imports System.Xml.Serialization
 Imports Trace
 Imports System.Configuration
@@ -317,5 +316,20 @@ Partial Public Class PRSTSM
 
         Return bReglas
     End Function
+
+    ''' <summary>
+    ''' The concept name (s) of a ConfPagos exception in excepcionesConfPagos. t and u match the
+    ''' NAME="value" entry of that concept in the cuota's concept list: t finds it to be divided and u
+    ''' finds it to be removed.
+    ''' </summary>
+    Private Class c
+        Public s As String
+        Public Function t(ByVal sConcepto As String) As Boolean
+            Return sConcepto.Split("="c)(0) = s
+        End Function
+        Public Function u(ByVal sConcepto As String) As Boolean
+            Return t(sConcepto)
+        End Function
+    End Class
 
 End Class

@@ -29,7 +29,7 @@ Partial Public Class PRSTSM
         Dim _matrix As New XmlDocument
 
         ' cargos a calcular manejo de sIndices
-        _matrix = oFrn.VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
+        _matrix = oFrn.get_VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
         Dim tasaUsuraMora As Double = 0.0232
 
         ' FPAGO, when present, replaces the current date.
@@ -167,7 +167,7 @@ Partial Public Class PRSTSM
                     End If
                 Next
             Case "@COBRADOFIANZA"
-                Dim tipoPeriodo As Integer = 4 'meses
+                Dim tipoPeriodo As DateInterval = 4 'meses
                 Const numeroPeriodos As Integer = 30 'dias
                 Dim cargoXperiodos As Integer
 
@@ -221,7 +221,7 @@ Partial Public Class PRSTSM
 
                 ElseIf sNombre.Contains("@PAGADO") Then
 
-                    _matrix = oFrn.VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
+                    _matrix = oFrn.get_VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
                     ' A concept not found by NOMBRE resolves to 0.
                     Dim nodoTmp As XmlNode = _matrix.DocumentElement.SelectSingleNode("CONCEPTOSXFONDO[@NOMBRE='" + sNombre.Replace("@PAGADO", "").Replace(multiplicador, "").Replace(sValorOp, "") + "']")
                     If nodoTmp IsNot Nothing Then

@@ -1,7 +1,6 @@
 Imports System.Xml
 Imports PrisaDex
 Imports WE7EncCLV
-Imports ElraZo.DBase
 
 Partial Public Class PRSTSM
 

@@ -4,7 +4,6 @@ Imports System.Xml.Serialization
 Imports System.Data.SqlClient
 Imports PrisaDex
 Imports ElraZo
-Imports RenveRex.General
 
 Partial Public Class PRSTSM
 
@@ -176,7 +175,7 @@ Partial Public Class PRSTSM
         xDProductoX.LoadXml(xNProducto.Attributes("PagoCuota").InnerText())
 
         If isVencido Then
-            xDConceptosP = CType(o.VConceptosPrestamo(IdPrestamo, oCmdEjecutar), XmlDocument)
+            xDConceptosP = CType(o.get_VConceptosPrestamo(IdPrestamo, oCmdEjecutar), XmlDocument)
             ' Kept in the class field, replacing any earlier value.
             sConceptosC = xDConceptosP.OuterXml
         End If
@@ -362,7 +361,7 @@ Partial Public Class PRSTSM
         Dim xDocMain As New XmlDocument
 
         Trace.we7Trace.GetInstance.escribir(0, "actualizarConfirmacion()", "Traer consecutivos encabezado de confirmacion Inicio")
-        sIdDocFondo = o.CtivoFondo(sTipoDoctoC, oCmdEjecutar, lError)
+        sIdDocFondo = o.get_CtivoFondo(sTipoDoctoC, oCmdEjecutar, lError)
         ' CtivoFondo must return "type-number"; without a dash the index 1 throws, and a
         ' non-numeric part throws InvalidCastException.
         lConsecType = CType(sIdDocFondo.Split("-")(0), Long)
@@ -475,7 +474,7 @@ Partial Public Class PRSTSM
 
             'Traer el consecutivo del FONDO donde se va a hacer la causacion - CAUSACIÓN DE CRÉDITO
             Trace.we7Trace.GetInstance.escribir(0, "causarV2()", "Traer consecutivos encabezado de causacion Inicio")
-            sIdDocFondo = o.CtivoFondo(sTipoDoctoC, oCmdEjecutar, lError)
+            sIdDocFondo = o.get_CtivoFondo(sTipoDoctoC, oCmdEjecutar, lError)
             ' Same "type-number" split as in actualizarConfirmacion.
             lConsecType = CType(sIdDocFondo.Split("-")(0), Long)
             lNumDoc = CType(sIdDocFondo.Split("-")(1), Long)

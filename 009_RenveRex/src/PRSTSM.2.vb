@@ -1,7 +1,5 @@
 Imports PrisaDex
-Imports PrisaDex.EntidadesBase
 Imports ElraZo
-Imports ElraZo.BaseSQL
 Imports System.Xml.Serialization
 
 Partial Public Class PRSTSM
@@ -29,7 +27,7 @@ Partial Public Class PRSTSM
         Dim oGSQLCXC As GSQL
 
         xCXC = New Xml.XmlDocument
-        CtaActivoFondo = oFinanciero.CtivoFondo("5006", True)
+        CtaActivoFondo = oFinanciero.get_CtivoFondo("5006", True)
         ' The account string must have the form code-number. The first part becomes pITCodigo
         ' and the second pDINumero, and without a hyphen index 1 is out of range and this
         ' throws.
@@ -203,7 +201,7 @@ Partial Public Class PRSTSM
         If xRta.DocumentElement.SelectSingleNode("ERROR").InnerText = "0" Then
             Dim oFrnLorrinix As New FRNLorrinix(IdLorrinix)
             Dim xRespuesta As New Xml.XmlDocument
-            xRespuesta = oFrnLorrinix.DetalleDiario(idDiario)
+            xRespuesta = oFrnLorrinix.get_DetalleDiario(idDiario)
             Dim sXML2 As String
             If xRespuesta IsNot Nothing Then
                 If xRespuesta.SelectSingleNode("RESPUESTA/DIARIO").Attributes IsNot Nothing Then

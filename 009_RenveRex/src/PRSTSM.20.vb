@@ -8,15 +8,8 @@ Imports System.Management
 Imports System.Random
 Imports System.Web
 
-Imports mx.gob.stps.conciliacion.www.publico.entidades.wsp
-Imports mx.gob.stps.conciliacion.www.publico.entidades.wsp.trabajador
-Imports mx.gob.stps.conciliacion.www.publico.entidades.wsp.patron
 
 
-Imports mx.gob.stps.conciliacion.www.publico.negocio
-Imports mx.gob.stps.conciliacion.www.publico.negocio.wsp
-Imports mx.gob.stps.conciliacion.www.publico.negocio.wsp.sia
-Imports Deltas
 Imports System.Web.HttpContext
 
 Partial Public Class PRSTSM

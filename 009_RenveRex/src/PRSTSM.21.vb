@@ -1,8 +1,5 @@
-Imports PrisaDex.KatiosEntidades
 Imports PrisaDex
 Imports ElraZo
-Imports RenveRex.KatiosNegocio
-Imports RenveRex.BasesNegocio
 Imports System
 Imports WE7EncCLV
 Imports System.Xml
@@ -14,7 +11,6 @@ Imports System.Xml.Serialization
 Imports System.Data.SqlClient
 Imports System.Xml.Schema
 Imports wnvpdfmerge.Manejador_PDF
-Imports RenveRex.WSBC
 Imports IDAutomation.LinearBarCode.Code128
 Imports System.Drawing.Imaging
 

@@ -4,7 +4,6 @@ Imports System.Xml
 Imports System.Xml.Serialization
 Imports System.Data.SqlClient
 
-Imports EntidadesNegocio
 
 Partial Public Class PRSTSM
 

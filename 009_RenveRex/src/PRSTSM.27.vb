@@ -88,7 +88,7 @@ Partial Public Class PRSTSM
             'la amortizacion se calculara en cada cuota a pagar por ello no se puede consultar ahora
 
 
-            xVentaDoc = oFrnKatios.VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
+            xVentaDoc = oFrnKatios.get_VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
 
 
 

@@ -1,11 +1,9 @@
 Imports System.Xml
 Imports System.Xml.XPath
 Imports ElraZo
-Imports ElraZo.FachadaLorrinix
 Imports PrisaDex
 Imports wnvhtmltopdf
 Imports mxparser
-Imports WE7EncCLV.WE7EncClv
 
 Imports System.Data.SqlClient
 Imports System.Web

@@ -11,7 +11,7 @@ Partial Public Class PRSTSM
     ''' journal is rebuilt only when creation reports ERROR = "0"; otherwise the creation response
     ''' is returned as is.
     ''' </summary>
-    Public Function addPrestamo(idDiario As Long, oCmdEjecutar As System.Data.SqlClient.SqlCommand, xSolicitud As XmlDocument, Optional xParametros As XmlDocument = Nothing) As XmlDocument
+    Public Overloads Function addPrestamo(idDiario As Long, oCmdEjecutar As System.Data.SqlClient.SqlCommand, xSolicitud As XmlDocument, Optional xParametros As XmlDocument = Nothing) As XmlDocument
         Dim dValorPrestamo As Decimal
         Dim lIdGenerado As Long
         Dim sXMLDiario As String = Nothing

@@ -1,6 +1,5 @@
 Imports System.Data.SqlClient
 Imports System.Xml.Serialization
-Imports CapaNegocio
 
 Imports System.Xml
 Imports ElraZo
@@ -243,7 +242,7 @@ Partial Public Class PRSTSM
 
                 oParametros.LoadXml(sParam)
 
-                Dim saldofavorC As String = fondoN.CtivoFondo("0806", oCmdEjecutar, lError)
+                Dim saldofavorC As String = fondoN.get_CtivoFondo("0806", oCmdEjecutar, lError)
 
                 Dim scuentaSaldo = saldofavorC.Split("-")
                 ' CtivoFondo must return text whose part before "-" is numeric, or CLng throws.
@@ -273,7 +272,7 @@ Partial Public Class PRSTSM
                     oDetalle.addValor("SaldoAFavor", "CR", dValorPago, "", x, FechaInicial.AddMonths(x - 1), "", "", "0", "")
                     oDetalle = oDetalle
 
-                    Dim sbSaldoFavor As String = fondoN.CtivoFondo("0806", oCmdEjecutar, lError)
+                    Dim sbSaldoFavor As String = fondoN.get_CtivoFondo("0806", oCmdEjecutar, lError)
 
                     Dim xsbSaldoFavor = sbSaldoFavor.Split("-")
                     Dim lSaldoFavor As Long = CLng(xsbSaldoFavor(0))
@@ -298,7 +297,7 @@ Partial Public Class PRSTSM
                     oDetalle.addValor("SaldoAFavor", "ACTUALIZACION", dValorPago, "", x, FechaInicial.AddMonths(x - 1), "", "", "0", "")
                     oDetalle = oDetalle
 
-                    Dim sbSaldoFavor As String = fondoN.CtivoFondo("0806", oCmdEjecutar, lError)
+                    Dim sbSaldoFavor As String = fondoN.get_CtivoFondo("0806", oCmdEjecutar, lError)
 
                     Dim xsbSaldoFavor = sbSaldoFavor.Split("-")
                     Dim lSaldoFavor As Long = CLng(xsbSaldoFavor(0))
@@ -317,7 +316,7 @@ Partial Public Class PRSTSM
                 oDetalle.addValor("SaldoAFavor", "CR", dValorPago, "", x, FechaInicial.AddMonths(x - 1), "", "", "0", "")
                 oDetalle = oDetalle
 
-                Dim sbSaldoFavor As String = fondoN.CtivoFondo("0806", oCmdEjecutar, lError)
+                Dim sbSaldoFavor As String = fondoN.get_CtivoFondo("0806", oCmdEjecutar, lError)
 
                 Dim xsbSaldoFavor = sbSaldoFavor.Split("-")
                 Dim lSaldoFavor As Long = CLng(xsbSaldoFavor(0))

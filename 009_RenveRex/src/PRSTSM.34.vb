@@ -4,7 +4,6 @@ Imports System.Runtime.Serialization
 
 Imports PrisaDex
 Imports ElraZo
-Imports ElraZo.SQLHelper
 Imports WE7EncCLV
 Imports System.Net.NetworkInformation
 Imports System.Security.Cryptography.X509Certificates

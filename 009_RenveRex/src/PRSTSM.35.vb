@@ -1,7 +1,6 @@
 Imports System.Xml
 Imports PrisaDex
 Imports System.Xml.Serialization
-Imports RenveRex.TOOLS
 Imports System.Data.SqlClient
 
 Partial Public Class PRSTSM
@@ -51,7 +50,7 @@ Partial Public Class PRSTSM
         ' An empty xDoc skips all loading and calculation, and only the taxes are applied.
         If Not xDoc = "" Then
             gsIdLorrinix = isIdkatios
-            With New Fachada.DAO.FRNLorrinix(isIdkatios)
+            With New FRNLorrinix(isIdkatios)
                 ' The instalment rounding rule is read once here and used by every
                 ' recalculation below.
                 sAjusteCuota = .getConfiguracionAjusteValor()
@@ -73,7 +72,7 @@ Partial Public Class PRSTSM
                 End If
 
                 If Not sIdPrestamo = "" Then
-                    oPres = .OPrestamo(sIdPrestamo, "1")
+                    oPres = .get_OPrestamo(sIdPrestamo, "1")
                     If Not oPres Is Nothing Then
                         ' The charges are loaded into the stored loan before it is copied into
                         ' this instance.
@@ -84,7 +83,7 @@ Partial Public Class PRSTSM
                     If xCopyDoc.DocumentElement.SelectSingleNode("ADICIONALESGRUPO") IsNot Nothing AndAlso xCopyDoc.DocumentElement.SelectSingleNode("ADICIONALESGRUPO/ADICIONALES") IsNot Nothing AndAlso xCopyDoc.DocumentElement.SelectSingleNode("ADICIONALESGRUPO/ADICIONALES").HasChildNodes Then
                         gxAdicionales.LoadXml(xCopyDoc.DocumentElement.SelectSingleNode("ADICIONALESGRUPO").OuterXml)
                     Else
-                        gxAdicionales = .AdicionalesPrestamo(sIdPrestamo)
+                        gxAdicionales = .get_AdicionalesPrestamo(sIdPrestamo)
                     End If
                     ' Dynamic charges are taken even when ADICIONALES is empty.
                     If Not xCopyDoc.SelectSingleNode("/PRESTAMO/ADICIONALESGRUPO/ADICIONALES") Is Nothing Then
@@ -93,8 +92,8 @@ Partial Public Class PRSTSM
                     ' The sale is loaded only when this instance already has an IdCuentaOrden
                     ' at this point.
                     If Not IdCuentaOrden Is Nothing Then
-                        sProyectoProyectoVentaActivo = .getProyectoVenta(IdCuentaOrden, "")
-                        gxVenta = .VentaPrestamo(sIdPrestamo, sProyectoProyectoVentaActivo)
+                        sProyectoProyectoVentaActivo = .get_getProyectoVenta(IdCuentaOrden, "")
+                        gxVenta = .get_VentaPrestamo(sIdPrestamo, sProyectoProyectoVentaActivo)
                     End If
                 End If
                 ' This runs even without an IdPrestamo, so non-empty XML additional charges
@@ -118,7 +117,7 @@ Partial Public Class PRSTSM
                             oPres.IdProyectoVenta = sIdProYVentaIn
                             oPres.sProyectoProyectoVentaActivo = sIdProYVentaIn
                         End If
-                        gxVenta = .VentaPrestamo(oPres.IdPrestamo, oPres.IdProyectoVenta)
+                        gxVenta = .get_VentaPrestamo(oPres.IdPrestamo, oPres.IdProyectoVenta)
                         If Not gxVenta.SelectSingleNode("//VXF") Is Nothing Then
                             If Not gxVenta.SelectSingleNode("//VXF").Attributes.GetNamedItem("CapitalInicial") Is Nothing Then
                                 oPres.CapitalInicial = CDbl(gxVenta.SelectSingleNode("//VXF").Attributes.GetNamedItem("CapitalInicial").Value)
@@ -273,7 +272,7 @@ Partial Public Class PRSTSM
                         gxVenta = New XmlDocument()
                         ' This branch looks up the sale by this instance's IdProyectoVenta.
                         ' sIdProYVentaIn is not applied here.
-                        gxVenta = .VentaPrestamo(sIdPrestamo, IdProyectoVenta)
+                        gxVenta = .get_VentaPrestamo(sIdPrestamo, IdProyectoVenta)
                         If Not gxVenta.SelectSingleNode("//VXF") Is Nothing Then
                             If Not gxVenta.SelectSingleNode("//VXF").Attributes.GetNamedItem("CapitalInicial") Is Nothing Then
                                 ' oPres may be Nothing in this branch, so each value is
@@ -422,8 +421,8 @@ Partial Public Class PRSTSM
     Public Function cargarAdministrativos(ByVal oCmdEjecutar As SqlCommand, ByRef lError As Long) As Boolean
         Dim lPrestamosCargos As New List(Of PrestamosCargos)
         Dim bHayCP As Boolean = False
-        Dim oFachadaFRNLorrinix As New Fachada.DAO.FRNLorrinix(gsIdLorrinix)
-        lPrestamosCargos = oFachadaFRNLorrinix.PrestamosCargos(IdPrestamo, oCmdEjecutar, lError, Me)
+        Dim oFachadaFRNLorrinix As New FRNLorrinix(gsIdLorrinix)
+        lPrestamosCargos = oFachadaFRNLorrinix.get_PrestamosCargos(IdPrestamo, oCmdEjecutar, lError, Me)
         For Each oPCAR As PrestamosCargos In lPrestamosCargos
             If bHayCP = False Then
                 bHayCP = True
@@ -440,8 +439,8 @@ Partial Public Class PRSTSM
     Public Function cargarAdministrativos() As Boolean
         Dim lPrestamosCargos As New List(Of PrestamosCargos)
         Dim bHayCP As Boolean = False
-        With New Fachada.DAO.FRNLorrinix(gsIdLorrinix)
-            lPrestamosCargos = .PrestamosCargos(IdPrestamo, Me)
+        With New FRNLorrinix(gsIdLorrinix)
+            lPrestamosCargos = .get_PrestamosCargos(IdPrestamo, Me)
             For Each oPCAR As PrestamosCargos In lPrestamosCargos
                 If bHayCP = False Then
                     bHayCP = True

@@ -15,7 +15,7 @@ Partial Public Class PRSTSM
         Dim i, lt As Integer
         Dim c As Boolean
         c = True
-        Dim FRN As New ElraZo.FRNLorrinix(gsIdLorrinix)
+        Dim FRN As New FRNLorrinix(gsIdLorrinix)
 
         Dim tx As New XmlDocument
         Try
@@ -213,7 +213,7 @@ Partial Public Class PRSTSM
         Dim datos As String
         Dim c As Boolean
         c = True
-        Dim FRN As New ElraZo.FRNLorrinix(gsIdLorrinix)
+        Dim FRN As New FRNLorrinix(gsIdLorrinix)
         Dim IdCuentaCobrarDestino, tipoNegociacion, IdCuenta, dii As String
         Dim DescripcionCuenta, ndocTercero, TdocTercero, ValorPendiente As String
         Dim ValorSobrante, retanqueos As String

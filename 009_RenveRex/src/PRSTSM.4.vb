@@ -12,7 +12,15 @@ Partial Public Class PRSTSM
 
 #Region "Member Variables"
 
-    Private gsIdKatios As String
+    ' gsIdKatios and gsIdLorrinix are one company id under two names: both use gsIdLorrinix.
+    Private Property gsIdKatios As String
+        Get
+            Return gsIdLorrinix
+        End Get
+        Set(value As String)
+            gsIdLorrinix = value
+        End Set
+    End Property
 
 #End Region
 

@@ -10,26 +10,6 @@ Imports ElraZo
 Partial Public Class PRSTSM
 
 
-    Private hmCargosValor As New Dictionary(Of Integer, Double)
-    Private hmCargosString As New Dictionary(Of Integer, String)
-
-    Private gxImpuestos As New XmlDocument()
-
-    Private aoStorage As ABSStorage = New Storage().getStorage()
-
-
-    Private gxPagos As New XmlDocument()
-    Private gxAdicionales As New XmlDocument()
-    Private gxADDinamicos As New XmlDocument()
-    Private gxVenta As New XmlDocument()
-
-    Private oFestivos As New List(Of Festivos)
-
-    Public xCuotaVentaPago As New XmlDocument()
-    Public xAmortizacionRPago As New XmlDocument()
-    Public xXMLConfigPagos As New XmlDocument()
-
-    Private dFechaPagoReferencia As DateTime = New DateTime
 
     ''' <summary>
     ''' Builds the loan from the stored record when the XML header names an existing loan and no

@@ -3,9 +3,6 @@ Imports System.Xml
 Imports PrisaDex
 
 
-Imports RenveRex.wvTabla
-Imports ElraZo.GALNERELDatos
-Imports RenveRex.Generales
 
 Partial Public Class PRSTSM
 

@@ -325,6 +325,15 @@ Partial Public Class PRSTSM
             gsIdLorrinix = value
         End Set
     End Property
+    <Xml.Serialization.XmlIgnore()>
+    Public Property IdKatios As String
+        Get
+            Return gsIdLorrinix
+        End Get
+        Set(value As String)
+            gsIdLorrinix = value
+        End Set
+    End Property
     <Runtime.Serialization.DataMember()> <Xml.Serialization.XmlAttribute("Solicitud")>
     Public Property Solicitud As String
         Get

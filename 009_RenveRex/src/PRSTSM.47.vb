@@ -2,9 +2,6 @@ Imports System.Data.SqlClient
 Imports System.Security
 Imports System.Xml
 Imports System.Xml.Serialization
-Imports GS.SQL
-Imports KTS.KatiosXML
-Imports KTS.Plano
 
 Partial Public Class PRSTSM
 

@@ -5,10 +5,7 @@ Imports PrisaDex
 Imports Microsoft.VisualBasic.ApplicationServices.ApplicationBase
 Imports System.DirectoryServices
 Imports System.Management
-Imports System.Web.UI.WebControls
 Imports System.Web
-Imports Fachada.PRESTAMOS
-Imports Fachada.LORRINIX
 Partial Public Class PRSTSM
     ''' <summary>
     ''' Applies a favourable-balance amount to the loan. It offsets the payable and receivable

@@ -2,7 +2,6 @@ Imports System.Xml
 Imports PrisaDex
 Imports ElraZo
 Imports System.Web
-Imports Trace.CLSTrace
 
 Partial Public Class PRSTSM
 

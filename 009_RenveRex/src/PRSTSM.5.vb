@@ -15,7 +15,7 @@ Partial Public Class PRSTSM
     Dim oPrestamosCargos As New List(Of PrestamosCargos)
     Dim lPrestamosCargosA As New List(Of PrestamosCargos)
     Dim lPRSTMSCC As New List(Of PrstmsCC)
-    Dim aoStorage As ABSStorage = (New Storage.Storage).getStorage
+    Dim aoStorage As ABSStorage = (New Storage).getStorage
     Dim gxPagos As New Xml.XmlDocument
     Dim gxAdicionales As New Xml.XmlDocument
     Dim gxADDinamicos As New Xml.XmlDocument

@@ -1,7 +1,5 @@
 Imports System.Data.SqlClient
 Imports System.Xml
-Imports RenveRex.XMLResult
-Imports RenveRex.Utils
 
 Imports System
 Imports System.Collections
@@ -124,7 +122,7 @@ Partial Public Class PRSTSM
             specxrproducto = XProductoO
         End If
 
-        ndConceptosPrestamo = oLorrinix.VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
+        ndConceptosPrestamo = oLorrinix.get_VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
 
         ' Without a product configuration nothing is posted, and lError is set to 1000.
         If Not specxrproducto Is Nothing Then

@@ -1,5 +1,4 @@
 Imports GALNERELEntidad = PrisaDex
-Imports ElraZo = ElraZo.SQLDBLib
 Imports System.Xml.Serialization
 Partial Public Class PRSTSM
 
@@ -23,7 +22,7 @@ Partial Public Class PRSTSM
             Else
                 ' The result is kept in gxAdicionales, so later calls with the charges already
                 ' loaded skip this query.
-                gxAdicionales = oFrnKt.AdicionalesPrestamoTrx(IdPrestamo, oCmdEjecutar)
+                gxAdicionales = oFrnKt.get_AdicionalesPrestamoTrx(IdPrestamo, oCmdEjecutar)
                 nodoStr += Adicionales.OuterXml
             End If
             If Not gxVenta.OuterXml = "" Then
@@ -31,7 +30,7 @@ Partial Public Class PRSTSM
                 ' added.
                 If Not gxVenta.SelectSingleNode("RESPUESTA/VXF") Is Nothing Then nodoStr += gxVenta.SelectSingleNode("RESPUESTA/VXF").OuterXml
             Else
-                gxVenta = oFrnKt.VentaPrestamoTrx(IdPrestamo, oCmdEjecutar)
+                gxVenta = oFrnKt.get_VentaPrestamoTrx(IdPrestamo, oCmdEjecutar)
                 If Not gxVenta.SelectSingleNode("RESPUESTA/VXF") Is Nothing Then nodoStr += gxVenta.SelectSingleNode("RESPUESTA/VXF").OuterXml
             End If
         End If

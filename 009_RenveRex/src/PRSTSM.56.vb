@@ -1,11 +1,8 @@
 Imports PrisaDex
-Imports DAConexion
 Imports System.Xml
 Imports System.Xml.Serialization
 Imports System.Math
 Imports System.IO
-Imports ElraZo.LitExtension
-Imports ElraZo.FuncExtension
 
 Partial Public Class PRSTSM
 

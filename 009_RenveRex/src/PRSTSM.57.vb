@@ -2,10 +2,18 @@ Imports System.Data.SqlClient
 Imports System.Xml.XPath
 Imports PrisaDex
 Imports Entidades = PrisaDex
-Imports ElraZo.GSQL
 
 Partial Public Class PRSTSM
 
+    ' The FRNKatios that loaded this loan (FRNKatios.76 sets it), so the project registrations
+    ' below run on that instance instead of a new one.
+    <NonSerialized()> Private goFrnKatios As FRNKatios
+    Public Sub setFrnKatios(ByVal ioFrnKatios As FRNKatios)
+        goFrnKatios = ioFrnKatios
+    End Sub
+    Public Function getFrnKatios() As FRNKatios
+        Return goFrnKatios
+    End Function
 
 
     ''' <summary>

@@ -238,7 +238,7 @@ Partial Public Class PRSTSM
     ''' Funcion que procesa la contabilidad y crea el movimiento del diario
     ''' </summary>
     Public Function calcularContabilidad(ByVal idfecha As Date, ByVal isBeneficiario As String, ByVal isDescripcion As String, ByVal ixCategorias As XmlDocument _
-           , ByVal idTotal As Double, ByVal isCuentaOrigen As String, ByVal isDato1 As String, ByVal isDato2 As String, ByVal oNCuenta As Cuenta, ByVal gsConexion As String, Optional ByVal idSegimiento As Double = 0) As XmlDocument
+           , ByVal idTotal As Double, ByVal isCuentaOrigen As String, ByVal isDato1 As String, ByVal isDato2 As String, ByVal oNCuenta As PrisaDex.Cuenta, ByVal gsConexion As String, Optional ByVal idSegimiento As Double = 0) As XmlDocument
 
         Dim gxDocumentoMovimiento As New XmlDocument
 

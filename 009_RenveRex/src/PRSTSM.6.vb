@@ -1,23 +1,8 @@
 Imports System.Xml
-Imports RenveRex.Fachada
 Imports System.Xml.Serialization
 Partial Public Class PRSTSM
 
 #Region "Propiedades"
-    Private hmCargosValor As New Dictionary(Of Integer, Double), hmCargosString As New Dictionary(Of Integer, String) 'Diccionarios usados para guardar los conceptos como la clave y el valor
-    Private gxImpuestos As New XmlDocument() 'Documento XML que contiene los impuestos de la clase prestamos
-    Private oPrestamosCargos As New List(Of PrisaDex.PrestamosCargos) 'Objeto tipo PrestCargos que guarda los prestamos relacionados con los cargos de los prestamos
-    Private lPrestamosCargosA As New List(Of PrisaDex.PrestamosCargos)
-    Private lPRSTMSCC As New List(Of PrisaDex.PrstmsCC)
-    Dim aoStorage As ElraZo.ABSStorage = New Storage().getStorage()
-
-    Private gxPagos As New XmlDocument() 'Objeto XMLDocument para resguardar los pagos del documento
-    Private gxAdicionales As New XmlDocument()
-    Private gxADDinamicos As New XmlDocument()
-    Private gxVenta As New XmlDocument()
-    Public xCuotaVentaPago As New XmlDocument() 'Variable que almacena el pago de la cuota y de los costos de venta
-    Public xAmortizacionRPago As New XmlDocument()
-    Public xXMLConfigPagos As New XmlDocument()
 
 #End Region
 
@@ -333,7 +318,7 @@ Partial Public Class PRSTSM
     ''' and applies its concepts to the loan. Any exception is caught and discarded, so this step
     ''' never stops the status change.
     ''' </summary>
-    Public Sub AcutalizarExcepcion(ByVal loRnLorrinix As FRNLorrinix, sEstado As String, sSubEstado As String, ByVal oCmdEjecutar As SqlClient.SqlCommand)
+    Public Sub AcutalizarExcepcion(ByVal loRnLorrinix As FRNKatios, sEstado As String, sSubEstado As String, ByVal oCmdEjecutar As SqlClient.SqlCommand)
         Try
             Dim oDataSet As New XmlDocument
             Dim oDataSetXmlEstados As New XmlDocument

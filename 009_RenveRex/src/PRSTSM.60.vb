@@ -32,9 +32,9 @@ Partial Public Class PRSTSM
         Dim XmlEntrada As New Xml.XmlDocument
         Dim XmlSalida As New Xml.XmlDocument
         Dim XmlCP As New Xml.XmlDocument
-        Dim olCuentas As New PrisaDex.ListaCuentas(gsConexion, gsIdKatios)
-        Dim osCuenta As PrisaDex.Cuenta
-        Dim oCRA As PrisaDex.Movimiento
+        Dim olCuentas As New ListaCuentas(gsConexion, gsIdKatios)
+        Dim osCuenta As Cuenta
+        Dim oCRA As Movimiento
         Dim gsIdCuenta As String = ""
         Dim Descripcion As String = ""
         Dim xTrxC As New Xml.XmlDocument
@@ -99,10 +99,10 @@ Partial Public Class PRSTSM
                 Else
                     Trace.we7Trace.GetInstance.escribir(1, "no EXISTE Cuenta=" & sIdCuentaOrden & " CREDITO: " & Ctivo, "Salio")
                     ' The new account number is the part of the fund counter before the first "-".
-                    sIdCuentaOrden = ofrnFondo.CtivoFondo("0804", True).Split("-")(0)
+                    sIdCuentaOrden = ofrnFondo.get_CtivoFondo("0804", True).Split("-")(0)
                     ' IdUsuario must hold a "-", because GetValue(1) reads the part after it and
                     ' raises without one.
-                    osCuenta = New PrisaDex.Cuenta(gsConexion, gsIdKatios, oNCuenta.IdCuenta, oNCuenta.Nombre,
+                    osCuenta = New Cuenta(gsConexion, gsIdKatios, oNCuenta.IdCuenta, oNCuenta.Nombre,
                                                        oNCuenta.Categoria,
                                                        0,
                                                        oNCuenta.FechaInicial,
@@ -132,8 +132,8 @@ Partial Public Class PRSTSM
                 End If
             Else
                 If Not ixCategorias.DocumentElement.SelectSingleNode("CATEGORIAS[@Categoria='0']") Is Nothing Then
-                    sIdCuentaOrden = ofrnFondo.CtivoFondo("0804", True).Split("-")(0)
-                    osCuenta = New PrisaDex.Cuenta(gsConexion, gsIdKatios, oNCuenta.IdCuenta, oNCuenta.Nombre,
+                    sIdCuentaOrden = ofrnFondo.get_CtivoFondo("0804", True).Split("-")(0)
+                    osCuenta = New Cuenta(gsConexion, gsIdKatios, oNCuenta.IdCuenta, oNCuenta.Nombre,
                                                        oNCuenta.Categoria,
                                                        0,
                                                        oNCuenta.FechaInicial,
@@ -194,7 +194,7 @@ Partial Public Class PRSTSM
             IdProyectoVenta = ioProyectoVentaDetalle.Proyecto
             ' Funder balances are reloaded from the fund before they are logged and reset, so the
             ' audit rows hold the stored values.
-            PRSTMSSALDOS = ofrnFondo.OPrestamoObj(IdPrestamo, "").PRSTMSSALDOS
+            PRSTMSSALDOS = ofrnFondo.get_OPrestamoObj(IdPrestamo, "").PRSTMSSALDOS
 
             'tomamos el valor de la cuota pagada de fondeador para mandar en la tabla de diferidas
             oDetalle.addValor("CPagadasFVC", "Actualizacion", "0", PRSTMSSALDOS.CPagadasF,

@@ -22,7 +22,7 @@ Partial Public Class PRSTSM
         Dim loFestivos As New List(Of Festivos)
         Dim lsValidacion As String = ""
 
-        loFestivos = oFRNKatios.Festivos
+        loFestivos = oFRNKatios.get_Festivos
         Dim XmlValida As New XmlDocument
         XmlValida.LoadXml("<VALIDACIONES/>")
 
@@ -59,7 +59,7 @@ Partial Public Class PRSTSM
             Dim oFondeador As New Fondeador()
             ' The funder is looked up by the key TDocF-NDocF. Its Habiles, DAnualidad and NoDoc
             ' drive the date shifting, day count and tax rules below.
-            oFondeador = oFRNKatios.FondeadoreXDocumento(oProyventasD.TDocF & "-" & oProyventasD.NDocF)
+            oFondeador = oFRNKatios.get_FondeadoreXDocumento(oProyventasD.TDocF & "-" & oProyventasD.NDocF)
             Dim liFReserva As Double = 0
 
             Dim iCuotaT As Integer = 1

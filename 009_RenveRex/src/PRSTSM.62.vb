@@ -2,7 +2,6 @@ Imports System.Xml
 Imports System.Xml.Serialization
 Imports System.IO
 Imports PrisaDex
-Imports Fachada.Flujos
 
 
 Partial Public Class PRSTSM
@@ -147,7 +146,7 @@ Partial Public Class PRSTSM
 
         Dim xRes As XmlDocument = New XmlDocument
         Try
-            ltFestivos = oFlujo.Festivos
+            ltFestivos = oFlujo.get_Festivos
             Dim ldCI As Double
             Dim ldInteres As Double
             Dim ldDesembolso As Double

@@ -60,7 +60,7 @@ Partial Public Class PRSTSM
                 End Select
             End If
 
-            laFestivos = aoFRN.Festivos
+            laFestivos = aoFRN.get_Festivos
 
             loVal.LoadXml("<VALIDACIONES/>")
             ao.NoPrestamo = CType(Ctivo, Int64)
@@ -139,7 +139,7 @@ Partial Public Class PRSTSM
                     loAmort.LoadXml("<AmortizacionAlDia>" & loPrestamo.SelectSingleNode("PRESTAMO/AmortizacionAlDia").InnerXml & "</AmortizacionAlDia>")
                 End If
 
-                aoFondeador = aoFRN.FondeadoreXDocumento(ioProyecto.TDocFondeador & "-" & ioProyecto.NDocFondeador)
+                aoFondeador = aoFRN.get_FondeadoreXDocumento(ioProyecto.TDocFondeador & "-" & ioProyecto.NDocFondeador)
                 ' With exact days, counting starts one month before the first pay date. Otherwise
                 ' it starts from the purchase date.
                 If aoFondeador.DiasExactos Then

@@ -2,8 +2,6 @@ Imports System.Web.Services
 Imports System.Xml.Serialization
 Imports PrisaDex
 Imports ElraZo
-Imports RenveRex.utils
-Imports PrisaDex.utils
 
 Partial Public Class PRSTSM
 
@@ -181,10 +179,10 @@ Partial Public Class PRSTSM
                 Try
 
                     lDPTitulos1.Interes = Math.Round(lDPTitulos1.ValorTitulo - lValorTituloDesc, oloParametros.Decimales)                              'Calculo intereses
-                    ' This is the present value of the remaining level payments, Plazo - Cuota + 1
-                    ' of them, including this one. Interes is a percentage per period. The two -1
-                    ' factors cancel out.
-                    lDPTitulos1.AbonoK = PV(Interes / 100, Plazo - lDPTitulos1.Cuota + 1, , Pmt(Interes / 100, Plazo, Math.Round(CapitalInicial, oloParametros.Decimales), , DueDate.EndOfPeriod) * -1 * -1, DueDate.EndOfPeriod)
+                    ' This is the capital part of this cuota: the level payment discounted over the
+                    ' Plazo - Cuota + 1 periods left, this one included. Interes is a percentage per
+                    ' period. The two -1 factors cancel out.
+                    lDPTitulos1.AbonoK = PV(Interes / 100, Plazo - lDPTitulos1.Cuota + 1, 0, Pmt(Interes / 100, Plazo, Math.Round(CapitalInicial, oloParametros.Decimales), , DueDate.EndOfPeriod) * -1 * -1, DueDate.EndOfPeriod)
                     lDPTitulos1.InteresKI = lDPTitulos1.ValorTitulo - lDPTitulos1.AbonoK
 
                     lDPTitulos1.FReserva = Math.Round(lDPTitulos1.VDesembolso * (ioProyectoVenta.PFR1 / 100), oloParametros.Decimales)
@@ -210,7 +208,7 @@ Partial Public Class PRSTSM
                     If ioProyectoVenta.PFR2 <> 0 Then
                         ' A zero PFR2 also resets the running total, so FReserva2 on the detail
                         ' reflects only the titles after the last zero.
-                        lDPTitulos1.FReserva2 = PV((ioProyectoVenta.PFR2 / 100), lDPTitulos1.DiasVenta / ioProyectoVenta.ValorAnualidad, , lDPTitulos1.ValorTitulo) * -1
+                        lDPTitulos1.FReserva2 = PV((ioProyectoVenta.PFR2 / 100), lDPTitulos1.DiasVenta / ioProyectoVenta.ValorAnualidad, 0, lDPTitulos1.ValorTitulo) * -1
                         lFReserva2 += lDPTitulos1.FReserva2
                     Else
                         lDPTitulos1.FReserva2 = 0

@@ -126,7 +126,7 @@ Partial Public Class PRSTSM
         End If
 
         Dim oFondeador As Fondeador = New Fondeador
-        oFondeador = oLorrinix.FondeadoreXDocumento(TDocFondeador & "-" & NDocFondeador)
+        oFondeador = oLorrinix.get_FondeadoreXDocumento(TDocFondeador & "-" & NDocFondeador)
         ' fechaTitulo still holds FPPago here because the loop has not run yet. With DiasExactos,
         ' days are counted from one month before the first payment; otherwise they are counted
         ' from the purchase date.

@@ -11,10 +11,8 @@ Imports PrisaDex
 
 Imports System.Data.SqlClient
 Imports System.Web.UI.Page
-Imports RenveRex.AdminComunXML
 Imports System.Security.Cryptography
 Partial Public Class PRSTSM
-    Dim gsIdLorrinix As String
 
     ''' <summary>
     ''' Only the first detail is read and saved, so Detalle must hold at least one element whose

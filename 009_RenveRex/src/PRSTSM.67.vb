@@ -49,7 +49,7 @@ Partial Public Class PRSTSM
         lsCuentaCliente = "5019"
         lxmlPEN = New XmlDocument()
         Try
-            oRS = oKatios.CtivoFondo(lsCuentaCliente, oCommand, lErrores)
+            oRS = oKatios.get_CtivoFondo(lsCuentaCliente, oCommand, lErrores)
             ' The fund lookup returns "account-period", for example "7-3" gives lCtaFondo 7 and
             ' lPeriodo 3. A value without "-" throws and is reported as error 10006.
             lCtaFondo = CLng(oRS.Split("-"c)(0))
@@ -65,7 +65,7 @@ Partial Public Class PRSTSM
             Me.procesar(lsCuentaCliente, lIddiario, oCommand, lErrores, True, False, "", "", Nothing, False)
             ''Indica si puedo reversar el endoso.
             Dim bPuedoEndosar As Boolean = True
-            lxmlPEN = oKatios.ProyendososxCredito(Me.IdPrestamo)
+            lxmlPEN = oKatios.get_ProyendososxCredito(Me.IdPrestamo)
             ' This is only decided by a PEN with the same custody ND and TD. With no such PEN, the
             ' endorsement stays allowed.
             If Not lxmlPEN.SelectSingleNode("RESPUESTA/PEN[@NDOCCUSTODIO='" & oProyEndoso.NDoc & "' and @TDOCCUSTODIO='" & oProyEndoso.TDoc & "']") Is Nothing Then

@@ -27,10 +27,10 @@ Partial Public Class PRSTSM
             Me.sProyectoProyectoVentaActivo = ioProyecto.ProyVentaAsoc
         Else
             If Me.IdCuentaOrden <> "0" Then
-                Me.sProyectoProyectoVentaActivo = olo.getProyectoVenta(Me.IdCuentaOrden, Me.IdPrestamo)
+                Me.sProyectoProyectoVentaActivo = olo.get_getProyectoVenta(Me.IdCuentaOrden, Me.IdPrestamo)
             Else
                 ''************SE IMPLEMENTA ESTE PARA CONSULTAR LA VENTA DE UN CREDITO SIN             
-                Me.sProyectoProyectoVentaActivo = olo.getProyectoVenta("", Me.IdPrestamo)
+                Me.sProyectoProyectoVentaActivo = olo.get_getProyectoVenta("", Me.IdPrestamo)
             End If
         End If
         ' Trim turns Nothing into an empty string, so a missing sale project also ends here.
@@ -39,7 +39,7 @@ Partial Public Class PRSTSM
             Return o.ArmarRtaError("10004", "No tiene venta activa")
         End If
         '''''' Carga de Parametros
-        Me.gxVenta = olo.VentaPrestamo(Me.IdPrestamo, Me.sProyectoProyectoVentaActivo)
+        Me.gxVenta = olo.get_VentaPrestamo(Me.IdPrestamo, Me.sProyectoProyectoVentaActivo)
         If gxVenta.SelectSingleNode("//VXF") IsNot Nothing Then
 
             If gxVenta.SelectSingleNode("//VXF").Attributes.GetNamedItem("Estado") IsNot Nothing AndAlso gxVenta.SelectSingleNode("//VXF").Attributes.GetNamedItem("Estado").InnerText.ToUpper = "TERMINADO" Then
@@ -81,9 +81,9 @@ Partial Public Class PRSTSM
         End If
         '' carga venta del pagare para compra dpcf
         Dim ActivoDet As New Xml.XmlDocument
-        ActivoDet = olo.VentaDetallexIdPrestamo(Me.IdPrestamo, Me.sProyectoProyectoVentaActivo, "ACTIVO")
+        ActivoDet = olo.get_VentaDetallexIdPrestamo(Me.IdPrestamo, Me.sProyectoProyectoVentaActivo, "ACTIVO")
         '' carga de retenidos del activo
-        Dim xRenditoRetenidoActivo As Xml.XmlDocument = olo.SpreadRetenidoxProyecto(Me.IdPrestamo, Me.sProyectoProyectoVentaActivo)
+        Dim xRenditoRetenidoActivo As Xml.XmlDocument = olo.get_SpreadRetenidoxProyecto(Me.IdPrestamo, Me.sProyectoProyectoVentaActivo)
         Dim obganciaRetenido As Decimal = 0.0
         If ActivoDet.SelectSingleNode("/RESPUESTA/VentaDetalle/@Proyecto") IsNot Nothing Then
             Dim ProyDet As New ProyCompraDetalle
@@ -173,7 +173,7 @@ Partial Public Class PRSTSM
             Dim lstrCuenta As String = Me.gxVenta.SelectSingleNode("RESPUESTA/VXF").Attributes("NDoc").Value
             Dim lstrTipodocumento As String = Me.gxVenta.SelectSingleNode("RESPUESTA/VXF").Attributes("TDocF").Value
 
-            lofondeador = olo.FondeadoreXDocumento(lstrTipodocumento & "-" & lstrCuenta)
+            lofondeador = olo.get_FondeadoreXDocumento(lstrTipodocumento & "-" & lstrCuenta)
 
             Dim lstrMetodologia As String
             Dim lblnCuotaTotal As Boolean

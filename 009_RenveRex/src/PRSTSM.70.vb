@@ -34,7 +34,7 @@ Partial Public Class PRSTSM
         Dim lVFacialPropio As Double = 0
 
         Try
-            llfest = olFRNLorrinix.Festivos
+            llfest = olFRNLorrinix.get_Festivos
 
             xmlCuenta.LoadXml("<VALIDACIONES/>")   'Archivo que contiene las validaciones
 
@@ -52,7 +52,7 @@ Partial Public Class PRSTSM
             lProyectoVentasDetalle.Desembolso = CapitalInicial
 
             'Obtenemos la información de la cartera que se va a vender en esta venta
-            xmlTitulos = olFRNLorrinix.VentaDetallexIdPrestamo(IdPrestamo, "", "")
+            xmlTitulos = olFRNLorrinix.get_VentaDetallexIdPrestamo(IdPrestamo, "", "")
             Dim xmlAmortizacionActivo As New XmlDocument
             xmlAmortizacionActivo = getAmortizacionInicial()
 
@@ -300,12 +300,12 @@ Partial Public Class PRSTSM
 
             Dim oListaCuenta As ListaCuentas
             Dim loFRNLorrinix As New FRNLorrinix(gsIdLorrinix)
-            Dim oNCuenta As Cuenta
+            Dim oNCuenta As PrisaDex.Cuenta
 
 
             oListaCuenta = New ListaCuentas(gsConexion, gsIdLorrinix)
             lxmlMovimiento = New XmlDocument
-            oNCuenta = New Cuenta
+            oNCuenta = New PrisaDex.Cuenta
             xmlRta = New XmlDocument
 
 
@@ -356,9 +356,9 @@ Partial Public Class PRSTSM
     ''' state, all in one SQL transaction. The commit happens only when every step succeeds. Any
     ''' failure rolls back all three steps and returns error 10008.
     ''' </summary>
-    Public Function CRIngresoReVentaV2(ByVal idfecha As Date, ByVal isBeneficiario As String, ByVal isDescripcion As String, ByVal ixCategorias As XmlDocument, ByVal idTotal As Double, ByVal isCuentaOrigen As String, isDato1 As String, isDato2 As String, ByVal isIdTrxPCuota As String, oNCuenta As Cuenta, ByVal gsConexion As String, ioProyectoVentaDetalle As ProyVentasDetalle, ByVal ioProyectoVenta As ProyVentas) As XmlDocument
+    Public Function CRIngresoReVentaV2(ByVal idfecha As Date, ByVal isBeneficiario As String, ByVal isDescripcion As String, ByVal ixCategorias As XmlDocument, ByVal idTotal As Double, ByVal isCuentaOrigen As String, isDato1 As String, isDato2 As String, ByVal isIdTrxPCuota As String, oNCuenta As PrisaDex.Cuenta, ByVal gsConexion As String, ioProyectoVentaDetalle As ProyVentasDetalle, ByVal ioProyectoVenta As ProyVentas) As XmlDocument
 
-        Dim loGlobal As New Globales
+        Dim loGlobal As Globales = Globales.GetInstance()
         Dim lxmlRtaSalNat As New XmlDocument
 
         Dim loSQL As New GSQL(gsConexion)
@@ -401,7 +401,7 @@ Partial Public Class PRSTSM
 
             ' The loan is read through the open transaction so that its update joins the same unit
             ' of work.
-            lOPrestamo = loFRNLorrinix.OPrestamo(IdPrestamo, losqlTrans, lIdSistema, "1")
+            lOPrestamo = loFRNLorrinix.get_OPrestamo(IdPrestamo, losqlTrans, lIdSistema, "1")
             lOPrestamo.IdEstado = "ACTIVO"
             lOPrestamo.SubEstado = "Venta"
             lOPrestamo.TDocFondeador = ioProyectoVentaDetalle.TDocF

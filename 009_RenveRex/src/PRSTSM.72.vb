@@ -54,7 +54,7 @@ Partial Public Class PRSTSM
         lofondeador = New Fondeador()
 
 
-        gxVenta = frn.VentaPrestamo(IdPrestamo, idProyecto)
+        gxVenta = frn.get_VentaPrestamo(IdPrestamo, idProyecto)
 
         If Not gxVenta.SelectSingleNode("//VXF") Is Nothing Then
 
@@ -90,7 +90,7 @@ Partial Public Class PRSTSM
         doc = gxVenta.SelectSingleNode("RESPUESTA/VXF").Attributes.GetNamedItem("NDoc").Value
         Dim tipodoc As String = gxVenta.SelectSingleNode("RESPUESTA/VXF").Attributes.GetNamedItem("TDocF").Value
 
-        lofondeador = frn.FondeadoreXDocumento(tipodoc & "-" & doc)
+        lofondeador = frn.get_FondeadoreXDocumento(tipodoc & "-" & doc)
         ' The sale's own methodology wins. The funder's applies only when the attribute is absent.
         If Not gxVenta.SelectSingleNode("//VXF").Attributes.GetNamedItem("Metodologia") Is Nothing Then
             metodologia = gxVenta.SelectSingleNode("//VXF").Attributes.GetNamedItem("Metodologia").Value
@@ -369,7 +369,7 @@ Partial Public Class PRSTSM
         'Capital del pagado inicial 
         Dim TablaAmortizacionInicial As New XmlDocument
         TablaAmortizacionInicial = getAmortizacionInicial()
-        gxVenta = frn.VentaPrestamo(IdPrestamo, proyecto)
+        gxVenta = frn.get_VentaPrestamo(IdPrestamo, proyecto)
 
         tasaAjuste = frn.getDTFTasaUltimoAjuste(fechacalculo, IdPrestamo, idCuentaOrden, gxVenta.SelectSingleNode("RESPUESTA/VXF").Attributes.GetNamedItem("TDocF").Value, gxVenta.SelectSingleNode("RESPUESTA/VXF").Attributes.GetNamedItem("NDoc").Value)
         periodoActual = Plazo - cuotas
@@ -508,7 +508,7 @@ Partial Public Class PRSTSM
     Public Function getFechaReal(ByVal fecha As Date, ByVal proyecto As String)
         Dim frn As New FRNLorrinix(gsIdLorrinix)
 
-        gxVenta = frn.VentaPrestamo(IdPrestamo, proyecto)
+        gxVenta = frn.get_VentaPrestamo(IdPrestamo, proyecto)
 
         Dim fechaRes As Date
         fechaRes = CDate(gxVenta.SelectSingleNode("RESPUESTA/VXF").Attributes.GetNamedItem("FCompra").Value)

@@ -1,6 +1,4 @@
-Imports GALNEREL.Reporteria
 Imports PrisaDex
-Imports GALNERELDatos
 Imports System.Xml
 Imports System.Xml.Serialization
 Imports System.Data.SqlClient

@@ -65,7 +65,7 @@ Partial Public Class PRSTSM
         Try
 
 
-            xFConceptos = DirectCast(oNegocio.VConceptosPrestamo(Me.IdPrestamo, oCmdEjecutar), XmlDocument)
+            xFConceptos = DirectCast(oNegocio.get_VConceptosPrestamo(Me.IdPrestamo, oCmdEjecutar), XmlDocument)
 
 
             ' Nothing is reversed when the caller passes a nonzero lError.
@@ -79,7 +79,7 @@ Partial Public Class PRSTSM
 
                 Dim xDetalleEncabezado As XmlDocument
 
-                xDetalleEncabezado = DirectCast(oNegocio.DetallePrestamoEncabezado(sIdDiario, oCmdEjecutar), XmlDocument)
+                xDetalleEncabezado = DirectCast(oNegocio.get_DetallePrestamoEncabezado(sIdDiario, oCmdEjecutar), XmlDocument)
                 ' The header count is used to tell procesar which header is the last.
                 iItem = xDetalleEncabezado.DocumentElement.SelectNodes("PRSTMSENC").Count
 
@@ -110,7 +110,7 @@ Partial Public Class PRSTSM
 
                         'Detalle del encabezado qe se va a reversar...
 
-                        xCtaDoc = DirectCast(oNegocio.DetallePrestamo(sIdDiario, dIdEncabezado, oCmdEjecutar), XmlDocument)
+                        xCtaDoc = DirectCast(oNegocio.get_DetallePrestamo(sIdDiario, dIdEncabezado, oCmdEjecutar), XmlDocument)
 
                         For Each xdNodeL As XmlNode In xCtaDoc.DocumentElement.SelectNodes("PrstmsDetalle")
                             Dim dValor As Double = 0

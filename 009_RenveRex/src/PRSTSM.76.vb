@@ -358,3 +358,11 @@ Partial Public Class PRSTSM
 
 
 End Class
+
+''' <summary>
+''' Kind of a novelty detail (ProyNovedadDetalle.TipoNovedad), the Nivel of its TBLParametros row in
+''' Grupo 50.
+''' </summary>
+Public Enum TipoNovedad
+    DevICCE = 1
+End Enum

@@ -6,7 +6,7 @@ Partial Public Class PRSTSM
     ''' Returns an XmlDocument rooted at PRESTAMOS with one PRESTAMO child. That child holds
     ''' ENCABEZADO, SALDOS, CARGOS and then the transactions, in that order.
     ''' </summary>
-    Public Function getXMLSimulacion(oNegocio As FRNLorrinix, xTRXSSimuladosEnPresentacion As Xml.XmlDocument)
+    Public Function getXMLSimulacion(oNegocio As FRNKatios, xTRXSSimuladosEnPresentacion As Xml.XmlDocument)
         Dim s As String
         Dim xL1 As Xml.XmlAttribute
         Dim xL2, xL3, xL4, xL6 As Xml.XmlNode

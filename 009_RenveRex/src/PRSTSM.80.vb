@@ -14,18 +14,12 @@ Partial Public Class PRSTSM
 
 
 
-    Public Property Venta As XmlDocument
-    Public Property NDocFondeador As String
-    Public Property TDocFondeador As String
-
-    Public Property IdPrestamo As String
-    Public Property Nombre As String
     ''' <summary>
     ''' Totals the ENCABEZADO elements of /DIARIO/TIPOTRX into a TOTALES element appended under the
     ''' root of xContabilidad, so the input document itself is changed. Calling it twice appends a
     ''' second TOTALES. On any exception the document is returned as it stands, without TOTALES.
     ''' </summary>
-    Public Function totalizarCuotas(ByVal xContabilidad As XmlDocument, ByVal oRNegocio As FRNLorrinix) As XmlDocument
+    Public Function totalizarCuotas(ByVal xContabilidad As XmlDocument, ByVal oRNegocio As FRNKatios) As XmlDocument
         Try
 
             Dim lsCad As String = "<TOTALES>"
@@ -272,7 +266,7 @@ Partial Public Class PRSTSM
     ''' Returns a FONDEADOR element, or "" when either funder document field is empty, no funder is
     ''' found, or the lookup throws.
     ''' </summary>
-    Public Function getNodoFondeador(ByVal oRNegocio As FRNLorrinix) As String
+    Public Function getNodoFondeador(ByVal oRNegocio As FRNKatios) As String
         Try
             Dim lcFondeador As New PrisaDex.Fondeador
             Dim lsCad As String = ""
@@ -280,7 +274,7 @@ Partial Public Class PRSTSM
 
                 ' The key is the type and number joined by "-". TDocFondeador "A" with
                 ' NDocFondeador "7" gives "A-7".
-                lcFondeador = oRNegocio.FondeadoreXDocumento(TDocFondeador & "-" & NDocFondeador)
+                lcFondeador = oRNegocio.get_FondeadoreXDocumento(TDocFondeador & "-" & NDocFondeador)
                 If Not lcFondeador Is Nothing Then
                     lsCad = "<FONDEADOR NOMBRE='" & lcFondeador.Nombre & "' IDCUENTA='" & lcFondeador.FDCuentaRecaudo & "' />"
                     Return lsCad
@@ -307,7 +301,7 @@ Partial Public Class PRSTSM
         Try
             VConceptos = New XmlDocument
             oRNegocio = New FRNLorrinix(gsIdLorrinix)
-            VConceptos = oRNegocio.VConceptosPrestamo(Me.IdPrestamo, oCmdEjecutar)
+            VConceptos = oRNegocio.get_VConceptosPrestamo(Me.IdPrestamo, oCmdEjecutar)
 
 
             xAjuste = New XmlDocument
@@ -411,7 +405,7 @@ Partial Public Class PRSTSM
             Return Nothing
         Else
             ' The result is read as "fund-ctivo". "12-345" gives liCtivoFondo 12 and liCtivo 345.
-            lsCtivo = oRNegocio.CtivoFondo(lsIdFondo, oCmdEjecutar, lsError)
+            lsCtivo = oRNegocio.get_CtivoFondo(lsIdFondo, oCmdEjecutar, lsError)
             liCtivoFondo = CLng(lsCtivo.Split("-"c)(0))
             liCtivo = CLng(lsCtivo.Split("-"c)(1))
 

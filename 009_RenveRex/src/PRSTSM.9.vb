@@ -154,8 +154,8 @@ Partial Public Class PRSTSM
                                     Exit For
                                 End If
                             Next
-                            dictListJSON(CuentaOKey) += Math.Round(vFPagosC.Attributes("Debito").Value, oloParametros.Decimales)
-                            iTotalPagado += Math.Round(vFPagosC.Attributes("Debito").Value, oloParametros.Decimales)
+                            dictListJSON(CuentaOKey) += Math.Round(CDec(vFPagosC.Attributes("Debito").Value), oloParametros.Decimales)
+                            iTotalPagado += Math.Round(CDec(vFPagosC.Attributes("Debito").Value), oloParametros.Decimales)
                         End If
                     Next
 
@@ -197,8 +197,8 @@ Partial Public Class PRSTSM
                         ' Verificamos si la cuenta pagada es mora
                         If lvsMoraParaMadurada Then
                             If Not oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='IMTOTAL']") Is Nothing Then
-                                If Math.Round(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='IMTOTAL']").Attributes("Valor").Value, oloParametros.Decimales) > 0 Then
-                                    dCValorCuota = Math.Round(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='IMTOTAL']").Attributes("Valor").Value, oloParametros.Decimales)
+                                If Math.Round(CDec(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='IMTOTAL']").Attributes("Valor").Value), oloParametros.Decimales) > 0 Then
+                                    dCValorCuota = Math.Round(CDec(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='IMTOTAL']").Attributes("Valor").Value), oloParametros.Decimales)
                                 End If
                             End If
                         End If
@@ -207,8 +207,8 @@ Partial Public Class PRSTSM
                         For Each vCCorrienteC In oListMoraC.Keys
                             If oListMoraC(vCCorrienteC) = True Then
                                 If Not oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='" & vCCorrienteC & "']") Is Nothing Then
-                                    If Math.Round(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='" & vCCorrienteC & "']").Attributes("Valor").Value, oloParametros.Decimales) > 0 Then
-                                        lstdicCCCTemp.Add(vCCorrienteC, Math.Round(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='" & vCCorrienteC & "']").Attributes("Valor").Value, oloParametros.Decimales))
+                                    If Math.Round(CDec(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='" & vCCorrienteC & "']").Attributes("Valor").Value), oloParametros.Decimales) > 0 Then
+                                        lstdicCCCTemp.Add(vCCorrienteC, Math.Round(CDec(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='" & vCCorrienteC & "']").Attributes("Valor").Value), oloParametros.Decimales))
                                     Else
                                         lstdicCCCTemp.Add(vCCorrienteC, New Decimal(loParametros.Decimales))
                                     End If
@@ -228,18 +228,18 @@ Partial Public Class PRSTSM
                         If Not oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']") Is Nothing Then
                             ' A negative SaldoAFavor is read as a partial suspension. The running
                             ' credit is floored at zero rather than going negative.
-                            If Math.Round(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Valor").Value, oloParametros.Decimales) < 0 Then
+                            If Math.Round(CDec(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Valor").Value), oloParametros.Decimales) < 0 Then
                                 ' Quiere decir que el saldo a favor genero una suspension parcial
                                 dCuotaTotal = -Math.Round(CDec(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Valor").Value), oloParametros.Decimales)
-                                If dSaldoAfavorA + Math.Round(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Valor").Value, oloParametros.Decimales) < 0 Then
+                                If dSaldoAfavorA + Math.Round(CDec(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Valor").Value), oloParametros.Decimales) < 0 Then
                                     dSaldoAfavorA = 0.0
                                 Else
-                                    dSaldoAfavorA += Math.Round(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Valor").Value, oloParametros.Decimales)
+                                    dSaldoAfavorA += Math.Round(CDec(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Valor").Value), oloParametros.Decimales)
                                 End If
                             Else
-                                dSaldoAfavorA += Math.Round(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Valor").Value, oloParametros.Decimales)
+                                dSaldoAfavorA += Math.Round(CDec(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Valor").Value), oloParametros.Decimales)
                             End If
-                            dUSaldoAFavor = Math.Round(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Valor").Value, oloParametros.Decimales)
+                            dUSaldoAFavor = Math.Round(CDec(oNodoTC.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Valor").Value), oloParametros.Decimales)
                         End If
                     End If
                 End If

@@ -89,9 +89,9 @@ Partial Public Class PRSTSM
     Private xConfEmpresa As XmlDocument
     Private gxTrxCuotaT As XmlDocument
     Private oloParametros As PrisaDex.Parametros
-    Private gFRNLorrinix As FRNLorrinix
+    Private gFRNLorrinix As FRNKatios
 
-    Public Sub setFrnLorrinix(oFrnLorrinix As FRNLorrinix)
+    Public Sub setFrnLorrinix(oFrnLorrinix As FRNKatios)
         gFRNLorrinix = oFrnLorrinix
     End Sub
 
@@ -99,7 +99,7 @@ Partial Public Class PRSTSM
     ''' Private, so the instance passed to setFrnLorrinix is only readable inside this class; it
     ''' stays Nothing until setFrnLorrinix is called.
     ''' </summary>
-    Private Function getFrnLorrinix() As FRNLorrinix
+    Private Function getFrnLorrinix() As FRNKatios
         Return gFRNLorrinix
     End Function
 

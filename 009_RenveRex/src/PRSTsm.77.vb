@@ -107,9 +107,9 @@ Partial Public Class PRSTSM
             esFavor = esFavor + IPAGADO
         End If
 
-        oXMLTmpSimulacionSinAjuste = oFRNegocio.VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
+        oXMLTmpSimulacionSinAjuste = oFRNegocio.get_VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
 
-        oXMLSimulacionConAjuste = oFRNegocio.VConceptosPrestamo(oPrestamoSimulacion.IdPrestamo, oCmdEjecutar)
+        oXMLSimulacionConAjuste = oFRNegocio.get_VConceptosPrestamo(oPrestamoSimulacion.IdPrestamo, oCmdEjecutar)
 
         For Each nodePrestamoOrigen In oXMLTmpSimulacionSinAjuste.SelectNodes("/RESPUESTA/CONCEPTOSXFONDO[@SIGLA !='K' and @SIGLA !='I']")
             name = nodePrestamoOrigen.Attributes("NOMBRE").Value
@@ -270,7 +270,7 @@ Partial Public Class PRSTSM
 
             Dim XMLTMPDIARIO As XmlDocument = loRNAKatios.homologarEstructura(oXMLDiferenciaConceptos)
             loRNAKatios.appendXMLContabilidadCuenta(oXMLDiferenciaConceptos, XMLTMPDIARIO)
-            loRNAKatios.procesarAjusteCreditoTRX(CDate(dFechaAj), "AJUSTE POR FECHA", "SIMULACION", XMLTMPDIARIO, loRNAKatios.OPrestamoXML(Me.IdPrestamo, Me.UrlStorage, "1", False, "", True))
+            loRNAKatios.procesarAjusteCreditoTRX(CDate(dFechaAj), "AJUSTE POR FECHA", "SIMULACION", XMLTMPDIARIO, loRNAKatios.get_OPrestamoXML(Me.IdPrestamo, Me.UrlStorage, "1", False, "", True))
             ' Posting continues only when recordsAffected is still 0 after crearTransaccion.
             ' Otherwise everything is rolled back.
             If recordsAffected = 0 Then
@@ -369,7 +369,7 @@ Partial Public Class PRSTSM
             resp = oRNegocio.getPrestamosConsulta("-" & Me.Ctivo)
             idPrestamoSM = resp.SelectSingleNode("/RESPUESTA/Prestamos/@idprestamo").InnerText
             'Realizamos la diferencia
-            oPrestamoSimulacion = oRNegocio.OPrestamo(idPrestamoSM, "1")
+            oPrestamoSimulacion = oRNegocio.get_OPrestamo(idPrestamoSM, "1")
             oXmlRespuesta = New Xml.XmlDocument
             oXmlRespuesta = ajustePago(oPrestamoSimulacion, oRNegocio, sCuota, bEsPresentacion, dFechaAj, xConceptosXML)
             ' The statement is built and the simulation deleted whatever ajustePago returned.
@@ -385,7 +385,7 @@ Partial Public Class PRSTSM
         ' Errors are swallowed, so a failed statement never stops the simulation from being
         ' deleted.
         Try
-            Dim oPrestamoSimulacion As PRSTSM = oNegocio.OPrestamo(sCtivo, "2")
+            Dim oPrestamoSimulacion As PRSTSM = oNegocio.get_OPrestamo(sCtivo, "2")
             ' The statement date is the start date plus one month per paid installment. For
             ' example, three paid installments from the 15th give the 15th three months later.
             oNegocio.armarXMLExtracto(oPrestamoSimulacion, oPrestamoSimulacion.FechaInicial.AddMonths(oPrestamoSimulacion.PRSTMSSALDOS.Cpagadas), xConceptosXMLSIM)

@@ -1,6 +1,4 @@
-Imports ElraZo.GSQL
 Imports PrisaDex
-Imports Trace.trace
 Imports System.Security 'importa esta clase para poder usar  la encriptacion par el password
 Public Class Personas
 

@@ -1,4 +1,3 @@
-Imports ElraZo.GSQL
 Imports PrisaDex
 Public Class Predefinida
 

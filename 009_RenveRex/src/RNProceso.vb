@@ -27,6 +27,10 @@ Public Class RNProceso
     Public Const CambiaEstado As Integer = 2
     Public Const ActivaEnUso As Integer = 3
     Public Const InactivaEnUso As Integer = 4
+    ' cambiarEstado returns 7 when the call keeps the state and no TProcesos row exists for it.
+    Public Enum Resul
+        NOHAYPROCESO = 7
+    End Enum
 
     Public ReadOnly Property Idkatios() As String
         Get

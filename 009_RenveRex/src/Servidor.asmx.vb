@@ -2,11 +2,8 @@ Imports System.Web.Services
 Imports System.Web.Services.Protocols
 Imports System.Xml.Serialization
 Imports PrisaDex
-Imports PrisaDex.Comun
 Imports System.Xml
-Imports PrisaDex.ComponenteId
 Imports ElraZo
-Imports RenveRex.KatiosException
 
 Partial Public Class FRNKatios
 

@@ -1,0 +1,89 @@
+Imports System.IO
+Imports RenveRex
+
+' Jobs of the loan engine that need no database: schedule arithmetic, amounts in words, the
+' journal detail document and the CSV of balances.
+Public Class CalculosTests
+
+    <Fact>
+    Public Sub CuotaFija_EsLaAnualidadRedondeadaALosDecimales()
+        Dim oPrestamo As New PRSTSM()
+        oPrestamo.CapitalInicial = 1000000
+        oPrestamo.Interes = 2
+        oPrestamo.Plazo = 12
+        ' C*i*(1+i)^n/((1+i)^n-1) = 94559.60, rounded to the 0 decimals of a new loan.
+        Assert.Equal(94560.0, oPrestamo.CalculoCuotaFija())
+        oPrestamo.Interes = 0
+        Assert.Equal(0.0, oPrestamo.CalculoCuotaFija())
+    End Sub
+
+    <Fact>
+    Public Sub CuotaVariable_ReparteElCapitalDesdeLaCuotaDelCambio()
+        Dim oPrestamo As New PRSTSM()
+        oPrestamo.CapitalInicial = 1000000
+        oPrestamo.Interes = 2
+        oPrestamo.Plazo = 12
+        Dim xVariable As New XmlDocument
+        xVariable.LoadXml("<RESPUESTA><PVAR Concepto=""CAPITAL"" Cuota=""4"" Valor=""1""/><PVAR Concepto=""TASA"" Cuota=""1"" Valor=""2""/><PVAR Concepto=""TASA"" Cuota=""6"" Valor=""3""/></RESPUESTA>")
+        Dim dCuota As Double = -1
+        Assert.Equal("CUOTAEXACTA", oPrestamo.getCuotaVariable(4, xVariable, dCuota))
+        Assert.Equal(-1.0, dCuota)
+        ' From cuota 5 the capital is spread over the 9 payments left from cuota 4.
+        Assert.Equal("CUOTAFIJA", oPrestamo.getCuotaVariable(5, xVariable, dCuota))
+        Assert.Equal(Math.Round(-Pmt(0.02, 9, 1000000), 0), dCuota)
+        ' The rate of the last TASA row at or before the cuota applies.
+        Assert.Equal(20000.0, oPrestamo.getInteresVariable(xVariable, 5, 1000000))
+        Assert.Equal(30000.0, oPrestamo.getInteresVariable(xVariable, 6, 1000000))
+    End Sub
+
+    <Fact>
+    Public Sub DividirConcepto_DescuentaElValorYLoDejaEnCero()
+        Dim oPrestamo As New PRSTSM()
+        Dim dValor As Double = 1000
+        Assert.Equal("INT=""0""", oPrestamo.dividirConcepto("INT=""150.5""", dValor))
+        Assert.Equal(849.5, dValor)
+        Assert.Equal("", oPrestamo.dividirConcepto("SIN_VALOR", dValor))
+    End Sub
+
+    <Fact>
+    Public Sub Dias360_CuentaMesesDeTreintaDias()
+        Dim oDias As New PrisaDex.Days360
+        Assert.Equal(60, oDias.Days360(#1/31/2024#, #3/31/2024#))
+        Assert.Equal(-60, oDias.Days360(#3/31/2024#, #1/31/2024#))
+        Assert.Equal(0, oDias.Days360(#2/28/2023#, #2/28/2023#))
+    End Sub
+
+    <Fact>
+    Public Sub NumerosALetras_EscribeElValorDelCertificado()
+        Dim o As New clsNumerosALetras
+        Dim m = clsNumerosALetras.eSexo.Masculino
+        Assert.Equal("UN MILLON SESENTA Y DOS MIL QUINIENTOS PESOS", o.Numero2Letra(1062500, 0, 2, "peso", "centavo", m, m))
+        Assert.Equal("UN MILLON DE PESOS", o.Numero2Letra(1000000, 0, 2, "peso", "centavo", m, m))
+        Assert.Equal("VEINTIUN MIL CIENTO UN PESOS", o.Numero2Letra(21101, 0, 2, "peso", "centavo", m, m))
+        Assert.Equal("cien pesos con cincuenta centavos", o.Numero2Letra(100.5, 1, 2, "peso", "centavo", m, m))
+        Assert.Equal("UN PESO", o.Numero2Letra(1, 0, 2, "peso", "centavo", m, m))
+    End Sub
+
+    <Fact>
+    Public Sub Detalle_ArmaElDocumentoDeActualizacion()
+        Dim oDetalle As New ADetalle
+        Assert.True(oDetalle.isEmpty("ACTUALIZACION"))
+        oDetalle.addValor("Ccausadas", "DB", "1", , "1", "", "N1", "T1")
+        Dim xNodo As XmlNode = oDetalle.getXMLActualizacion().SelectSingleNode("/DETALLES/DETALLE")
+        Assert.Equal("Ccausadas", xNodo.Attributes("NOMBRE").Value)
+        Assert.Equal("", xNodo.Attributes("VALORA").Value)
+        Assert.Equal("0", xNodo.Attributes("IDCUENTA").Value)
+        Assert.Equal("N1", xNodo.Attributes("NDOCT").Value)
+    End Sub
+
+    <Fact>
+    Public Sub CsvFileWriter_CitaLosValoresEspeciales()
+        Dim sArchivo As String = Path.GetTempFileName()
+        Using oEscritor As New CsvFile.CsvFileWriter(sArchivo)
+            oEscritor.WriteRow(New List(Of String) From {"123", "a,b", "di ""si""", " x", Nothing})
+        End Using
+        Assert.Equal("123,""a,b"",""di """"si"""""","" x"",", File.ReadAllLines(sArchivo)(0))
+        File.Delete(sArchivo)
+    End Sub
+
+End Class
