@@ -25,5 +25,15 @@ End Class
     <DataMember()> <XmlAttribute("Valor")> Public Property Valor As Decimal
     <DataMember()> <XmlAttribute("Canal")> Public Property Canal As String
     <DataMember()> <XmlAttribute("DetalleCanal")> Public Property DetalleCanal As String
+    <DataMember()> <XmlAttribute("IdGiro")> Public Property IdGiro As String
+    <DataMember()> <XmlAttribute("DescripcionCanal")> Public Property DescripcionCanal As String
+    <DataMember()> <XmlAttribute("DescripcionInstruccion")> Public Property DescripcionInstruccion As String
+    <DataMember()> <XmlAttribute("Nombre")> Public Property Nombre As String
+    <DataMember()> <XmlAttribute("TDoc")> Public Property TDoc As String
+    <DataMember()> <XmlAttribute("NumeroCuenta")> Public Property NumeroCuenta As String
+    <DataMember()> <XmlAttribute("NombreCuenta")> Public Property NombreCuenta As String
+    <DataMember()> <XmlAttribute("TipoCuenta")> Public Property TipoCuenta As String
+    <DataMember()> <XmlAttribute("IdBanco")> Public Property IdBanco As String
+    <DataMember()> <XmlAttribute("Banco")> Public Property Banco As String
 
 End Class

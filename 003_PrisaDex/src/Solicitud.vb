@@ -715,4 +715,6 @@ Public Class Solicitud
 
 
     <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("Segmento")> Public Property Segmento As String
+    ' The request's disbursement instructions (giro); CRUDInstruccionGiroSolicitud stores them apart.
+    <System.Runtime.Serialization.DataMember()> Public Property InstruccionGiro As New List(Of InstruccionGiroDetalleBD)
 End Class

@@ -152,6 +152,8 @@ Imports System.Xml.Serialization
     Private gbChequeado As Boolean
 
 
-    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("ctivo")> Public Property ctivo As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("ctivo")> Public Property Ctivo As String
     <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("TipoDetalle")> Public Property TipoDetalle As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("IdProceso")> Public Property IdProceso As String
+    <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("CrearDetalle")> Public Property CrearDetalle As Boolean
 End Class

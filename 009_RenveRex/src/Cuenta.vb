@@ -296,7 +296,8 @@ Public Class Cuenta
                    Optional ByVal bInserta As Boolean = True,
                    Optional ByVal sCtaContable As String = "",
                    Optional ByVal sKAsociado As String = "",
-                   Optional ByVal sIdCuenta As String = "-1")
+                   Optional ByVal sIdCuenta As String = "-1",
+                   Optional ByVal sEstado As String = "Abierta")
 
         Dim sNaturaleza As String
         FormFicherosSingleton.GetInstance.iniciarTrace()
@@ -357,7 +358,7 @@ Public Class Cuenta
             gdTotal = idSaldoIncial
             gdFechaActual = idFechaInicial
         End If
-        Me.gsEstado = "Abierta"
+        Me.gsEstado = sEstado
         ' The status document from Insertar is discarded. On success, Insertar also replaces
         ' IdCuenta with the id read back from the database.
         If bInserta Then Insertar()
