@@ -252,7 +252,7 @@ namespace ImportarEngine
                                 string sMensajeError = "";
 
                                 //Obtener info de la consulta V3
-                                SqlExecutor oGSQLQuery = new SqlExecutor(sConexionToken);
+                                GSQL oGSQLQuery = new GSQL(sConexionToken);
 
                                 // Single quotes are doubled in every value spliced into the SQL
                                 // text.
@@ -434,14 +434,14 @@ namespace ImportarEngine
         public XmlDocument getPlantillaProcesaArchivo(string PrefijoArchivo)
         {
             long iNumeroCampos;
-            SqlExecutor oGSQLQuery;
+            GSQL oGSQLQuery;
             string sQuery;
             string sMensajeError = "";
             XmlDocument xRetorno;
             try
             {
                 we7Trace.GetInstance.escribir(0, "ImpEngine - getPlantillaProcesaArchivo", "Entra");
-                oGSQLQuery = new SqlExecutor(gsConexion);
+                oGSQLQuery = new GSQL(gsConexion);
                 //Obtener los datos del requerimiento
                 sQuery = "SELECT CAST(CODREP.Codigo AS xml) AS INFO FROM CodReportes CODREP INNER JOIN RPTemplate rp ON rp.IdCodigo=CODREP.IdCodigo WHERE rp.IdLorrinix='" + gsIdLorrinix.Replace("'", "''") + "' AND rp.IdRep='" + PrefijoArchivo.Replace("'", "''") + "' FOR XML AUTO, ROOT ('RESPUESTA')";
                 iNumeroCampos = 0;

@@ -316,7 +316,7 @@ namespace ImportarEngine.Clases
         private XmlDocument ejecutarScriptsFromFile(string pathDirectory)
         {
             XmlDocument xResp;
-            SqlExecutor PersistenciaSQL = new SqlExecutor(gsConexion);
+            GSQL PersistenciaSQL = new GSQL(gsConexion);
             long lNroError = 0;
             string lMensajeError = "";
 
@@ -1393,7 +1393,7 @@ namespace ImportarEngine.Clases
                         }
                         break;
                     case "IDBYCODIGO":
-                        SqlExecutor PersistenciaSQL1 = new SqlExecutor(gsConexion);
+                        GSQL PersistenciaSQL1 = new GSQL(gsConexion);
                         string lSQL1 = "SELECT SKU FROM M3CodsXPRD WHERE IdLorrinix='" + gsIdLorrinix + "' AND IdCodigo='" + EscaparSql(sParametros[0]) + "' AND Valor='" + EscaparSql(sValorElemento) + "' FOR XML AUTO, ROOT ('RESPUESTA')";
                         XmlDocument respuesta1 = PersistenciaSQL1.sql_SeleccionRegistrosXMLV2(lSQL1, ref lNroError, ref lMensajeError);
                         PersistenciaSQL1.closeConnection();
@@ -1433,7 +1433,7 @@ namespace ImportarEngine.Clases
                         }
                         break;
                     case "QUERY":
-                        SqlExecutor PersistenciaSQL = new SqlExecutor(gsConexion);
+                        GSQL PersistenciaSQL = new GSQL(gsConexion);
                         string lSQL = sParametros[0].ToString().ToUpper();
                         foreach (string strparam in sParametros)
                         {

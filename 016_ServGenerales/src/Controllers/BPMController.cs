@@ -5,17 +5,12 @@ using System.Web.Http;
 using System.Web.Http.Results;
 using System.Web.Script.Services;
 using System.Xml;
-using PrisaDex.Entidades;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using ServGenerales.Controllers.BPM;
 using ServGenerales.Models;
 using ServGenerales.Models.BPM;
 using ServGenerales.Negocio;
-using ServGenerales.Tool;
-using WE8Encriptacion;
 using WE8Generales;
-using static ServGenerales.Models.BPM.ListM3XMLACargar;
 
 namespace ServGenerales.Controllers
 {

@@ -19,7 +19,7 @@ namespace ServGenerales.Controllers
             HttpRequest oHttpRequest = HttpContext.Current.Request;
             string idLorrinix = oHttpRequest.Params["idLorrinix"].ToString();
             string stringJsonResult;
-            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+            WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
             oXMLDocument = objetoRN.getEventos();
@@ -37,7 +37,7 @@ namespace ServGenerales.Controllers
             HttpRequest oHttpRequest = HttpContext.Current.Request;
             string idLorrinix = oHttpRequest.Params["idLorrinix"].ToString();
             string stringJsonResult;
-            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+            WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
             oXMLDocument = objetoRN.getSolicitudesporProducto();
@@ -56,7 +56,7 @@ namespace ServGenerales.Controllers
             string idLorrinix = oHttpRequest.Params["idLorrinix"].ToString();
             string fecha = oHttpRequest.Params["fecha"].ToString(); 
             string stringJsonResult;
-            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+            WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
             oXMLDocument = objetoRN.getTodosCreditosconSaldo(fecha);
@@ -77,7 +77,7 @@ namespace ServGenerales.Controllers
             string NDoc = oHttpRequest.Params["NDoc"].ToString();
             XmlDocument oXMLDocument = new XmlDocument();
             string stringJsonResult;
-            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+            WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
             oXMLDocument = objetoRN.getCreditosByEstudiante(TDoc, NDoc);
@@ -97,7 +97,7 @@ namespace ServGenerales.Controllers
             string idSolicitud = oHttpRequest.Params["idSolicitud"].ToString();
             XmlDocument oXMLDocument = new XmlDocument();
             string stringJsonResult;
-            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+            WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
             oXMLDocument = objetoRN.GetDetalleConceptos(idSolicitud);
@@ -123,7 +123,7 @@ namespace ServGenerales.Controllers
 
             XmlDocument oXMLDocument = new XmlDocument();
             string stringJsonResult;
-            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+            WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idkatios);
             oXMLDocument = objetoRN.buscarInvitacion(email, celular);
@@ -143,7 +143,7 @@ namespace ServGenerales.Controllers
             string sBusqueda = oHttpRequest.Params["Busqueda"].ToString();
             XmlDocument oXMLDocument = new XmlDocument();
             string stringJsonResult;
-            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+            WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
             oXMLDocument = objetoRN.getBusqueda(sBusqueda);
@@ -163,7 +163,7 @@ namespace ServGenerales.Controllers
             NDoc = "";
             XmlDocument oXMLDocument = new XmlDocument();
             string stringJsonResult;
-            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+            WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
 
@@ -188,7 +188,7 @@ namespace ServGenerales.Controllers
             NDoc = oHttpRequest.Params["NDoc"].ToString();
             XmlDocument oXMLDocument = new XmlDocument();
             string stringJsonResult;
-            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+            WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
 
@@ -209,7 +209,7 @@ namespace ServGenerales.Controllers
             NDoc = "";
             XmlDocument oXMLDocument = new XmlDocument();
             string stringJsonResult;
-            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+            WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
 
@@ -230,7 +230,7 @@ namespace ServGenerales.Controllers
             NDoc = "";
             XmlDocument oXMLDocument = new XmlDocument();
             string stringJsonResult;
-            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+            WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
 
@@ -251,7 +251,7 @@ namespace ServGenerales.Controllers
             NDoc = "";
             XmlDocument oXMLDocument = new XmlDocument();
             string stringJsonResult;
-            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+            WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
 
@@ -272,7 +272,7 @@ namespace ServGenerales.Controllers
             NDoc = "";
             XmlDocument oXMLDocument = new XmlDocument();
             string stringJsonResult;
-            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+            WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
 
@@ -295,7 +295,7 @@ namespace ServGenerales.Controllers
             Usuario = oHttpRequest.Params["Usuario"].ToString();
             XmlDocument oXMLDocument = new XmlDocument();
             string stringJsonResult;
-            PrisaDex.ConvertJson convert = new PrisaDex.ConvertJson();
+            WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
 

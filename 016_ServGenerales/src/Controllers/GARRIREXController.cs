@@ -1,7 +1,6 @@
 using System.Net.Http;
 using System.Web.Http;
 using System.Web.Security;
-using ktsEnt = PrisaDex.Entidades;
 using ServGenerales.Negocio;
 using ServGenerales.Models;
 using Newtonsoft.Json;
@@ -11,8 +10,6 @@ using System.Web.Script.Services;
 using RenveRex;
 using WE8Generales;
 using System.Web.Http.Results;
-using prisaDex = PrisaDex.Entidades;
-using ServGenerales.Control;
 using Newtonsoft.Json.Linq;
 using System.Net.Mail;
 using System.Net.Http.Headers;

@@ -5,8 +5,6 @@ using ServGenerales.Models.PerTipoDEF;
 using ServGenerales.Negocio;
 using System;
 using WE7EncCLV;
-using Stimulsoft.Base;
-using Stimulsoft.Report;
 using System.Collections.Generic;
 using System.IO;
 using System.Net;
@@ -21,7 +19,6 @@ using WE8Generales;
 using System.Configuration;
 using RenveRex;
 using PrisaDex;
-using WE8Generales.LogServe;
 using ServGenerales.Negocio.RNStimulsoft;
 
 namespace ServGenerales.Controllers
@@ -589,7 +586,7 @@ namespace ServGenerales.Controllers
             bsolidario = req.Params["BSOLIDARIOS"].ToString();
 
             negocio = new FRNLorrinix(idLorrinix);
-            resp = negocio.get_tableroControlProcesos(int.Parse(tipo), procesos, tablero, tdoc, ndoc, busqueda, ncausal, bool.Parse(bsolidario));
+            resp = negocio.get_tableroControlProcesos(int.Parse(tipo), procesos, tablero, tdoc, ndoc, busqueda, ncausal);
 
             cadenaJson = json.convertXMLToJson(resp);
 
@@ -1423,7 +1420,7 @@ namespace ServGenerales.Controllers
             ConvertJson convertJson = new ConvertJson();
             XmlDocument result = new XmlDocument();
             negocio = new FRNLorrinix(idLorrinix);
-            result = negocio.getAllPagadurias();
+            result = negocio.get_PagaduriasInfoMovil();
             return Ok(convertJson.convertXMLToJson(result));
         }
 
@@ -1527,7 +1524,7 @@ namespace ServGenerales.Controllers
             FRNLorrinix frnLorrinix;
             List<Fondeador> lstFondeadores = new List<Fondeador>();
             frnLorrinix = new FRNLorrinix(idLorrinix);
-            lstFondeadores = frnLorrinix.Fondeadores;
+            lstFondeadores = frnLorrinix.get_Fondeadores();
 
             if(lstFondeadores != null)
             {

@@ -203,7 +203,7 @@ namespace ServGenerales.Controllers
         }
 
         [HttpGet, Route("GetUsuarioSistema/{tdoc}/{ndoc}/{idLorrinix}"), ScriptMethod(ResponseFormat = ResponseFormat.Json)]
-        public UsuarioSistema GetUsuarioSistema(string tdoc, string ndoc, string idLorrinix)
+        public WE8Generales.UsuarioSistema GetUsuarioSistema(string tdoc, string ndoc, string idLorrinix)
         {
             WE8Generales.UsuarioSistema resultado;
 

@@ -8,6 +8,7 @@ using System.Web.Http;
 using System.Web.Script.Services;
 using System.Xml;
 using WE8Persistencia;
+using WE8Generales;
 
 namespace ServGenerales.Controllers
 {
@@ -82,7 +83,7 @@ namespace ServGenerales.Controllers
             var neGen = new RNReporteBI(idLorrinix,nDocActivo,tDocActivo);
             XmlDocument xDocument;
             var converter = new ConvertJson();
-            xDocument = neGen.GetInfoReportesXLorrinix(tipoReporte, idReporte);
+            xDocument = neGen.GetInfoReportesXKatios(tipoReporte, idReporte);
 
             if (xDocument.SelectSingleNode("/RESPUESTA/ERROR") == null)
             {
@@ -209,7 +210,7 @@ namespace ServGenerales.Controllers
             var ctxt = HttpContext.Current.Request;
             var neRBI = new RNReporteBI(idLorrinix,"","");
             var converter = new ConvertJson();
-            var xResp = neRBI.crearReporteNotificacionLorrinix(ctxt);
+            var xResp = neRBI.crearReporteNotificacionKatios(ctxt);
             if(xResp.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0")
             {
                 Trace.we7Trace.GetInstance.escribir(1, "crearReporteNotificacionLorrinix", "salio ok");
@@ -259,7 +260,7 @@ namespace ServGenerales.Controllers
             
             var neRBI = new RNReporteBI(idLorrinix, "", "");
             var converter = new ConvertJson();
-            var xResp = neRBI.editarReporteNotificacionLorrinix(ctxt);
+            var xResp = neRBI.editarReporteNotificacionKatios(ctxt);
             if (xResp.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0")
             {
                 return Ok(xResp);

@@ -4,7 +4,6 @@ using System.Net.Http;
 using WE8Generales;
 using System.Web.Script.Serialization;
 using ServGenerales.Negocio;
-using PrisaDex.Mensajeria;
 using System.Web.Http.Results;
 using System.Net.Http.Formatting;
 using System.Web;

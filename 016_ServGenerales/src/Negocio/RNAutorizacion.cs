@@ -68,7 +68,7 @@ namespace ServGenerales.Negocio
             }
                 
 
-            RNDiario goRNTrx = new RNDiario(gsIdkatios);
+            WE8Generales.RNDiario goRNTrx = new WE8Generales.RNDiario(gsIdkatios);
             gsIdTrxAUTH = GetIdTrxFromLorrinixAsociados(trxName);
 
             // An empty transaction id means the AUTH setup was not found, and a 1001 error

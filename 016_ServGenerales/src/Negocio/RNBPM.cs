@@ -116,7 +116,7 @@ namespace ServGenerales.Negocio
             System.Xml.XmlDocument loXMLResult = new XmlDocument();
             SqlCommand loCmdEjecutar = loSQL.crearTransaccion(ref ldError, ref lsError);
             RNGral loGeneral = new RNGral(gsIdkatios);
-            RNDiario loDiario = new RNDiario(gsIdkatios);
+            WE8Generales.RNDiario loDiario = new WE8Generales.RNDiario(gsIdkatios);
             try
             {
                 lsTrx = loGeneral.GetIdTrxPPalByName("DEFAULT", "UPDPROCESO");

@@ -2,13 +2,13 @@ using System;
 using PrisaDex;
 using RenveRex;
 using WE8Persistencia;
+using GSQL = WE8Persistencia.GSQL;
 using System.Xml;
 using System.Data.SqlClient;
 using Newtonsoft.Json.Linq;
 using System.Collections.Generic;
 using System.Data;
 using System.Diagnostics;
-using ServGenerales.helpers;
 using ServGenerales.Models;
 
 namespace ServGenerales.Negocio

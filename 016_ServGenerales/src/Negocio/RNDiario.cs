@@ -1,7 +1,6 @@
 using System;
 using RenveRex;
 using PrisaDex;
-using Stimulsoft.Report;
 using System.Xml;
 using System.Data.SqlClient;
 using System.Data;
@@ -9,11 +8,10 @@ using System.Text;
 using Newtonsoft.Json.Linq;
 using Newtonsoft.Json;
 using WE8Persistencia;
+using GSQL = WE8Persistencia.GSQL;
 using Stripe;
 using System.Linq;
-using Stimulsoft.Report.Export;
 using System.Net.Http.Headers;
-using ServGenerales.helpers;
 using ServGenerales.Models;
 
 namespace ServGenerales.Negocio
@@ -49,8 +47,7 @@ namespace ServGenerales.Negocio
             objKatios.TDocUsuarioActual = uActivo.Split('-')[0];
             objKatios.UsuarioActual = uActivo.Split('-')[1];
             XmlDocument xmlRespuesta = new XmlDocument();
-            // The third argument is passed as "-1".
-            xmlRespuesta = objKatios.procesarReversoXIDDiario(idDiario, null, "-1");
+            xmlRespuesta = objKatios.procesarReversoXIDDiario(idDiario);
             return xmlRespuesta;
         }
 
@@ -70,7 +67,7 @@ namespace ServGenerales.Negocio
             string lsJsonAtributosTrx = string.Empty;
             try
             {
-                xmlListaTrx = objKatios.TRXs;
+                xmlListaTrx = objKatios.trx_Lista();
                 // A null XML document leaves the envelope at its defaults, with no code and no
                 // data.
                 if (xmlListaTrx != null)

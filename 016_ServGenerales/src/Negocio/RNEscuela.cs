@@ -34,7 +34,7 @@ namespace ServGenerales.Negocio
             long lnRetorno = 0;                                         // Variable para el código devuelto
             string lsMensaje = string.Empty;                            // Para mensajes de vuelta de funciones            
             XmlDocument loResult = new XmlDocument();
-            SqlCommand loCom = loSQL.crearComando(out lnRetorno, out lsMensaje);    // Creamos el comando
+            SqlCommand loCom = loSQL.crearComando(ref lnRetorno, ref lsMensaje);    // Creamos el comando
             SqlParameter loParam = new SqlParameter();
 
             loCom.CommandType = System.Data.CommandType.StoredProcedure;
@@ -44,7 +44,7 @@ namespace ServGenerales.Negocio
             loParam.Value = gsIdLorrinix;
 
             // Ejecutamos la consulta
-            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, out lnRetorno, out lsMensaje, false, false);
+            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, ref lnRetorno, ref lsMensaje, false, false);
 
             // Cerramos la conexión
             loSQL.closeConnection();
@@ -69,10 +69,10 @@ namespace ServGenerales.Negocio
             string lsRetorno;
             string lsCommand = "";
             long lnRetorno = 0;
-            string lsMensaje;
+            string lsMensaje = "";
 
             GSQL loSQL = new GSQL(gsConexion);
-            SqlCommand loCom = loSQL.crearComando(out lnRetorno, out lsMensaje);
+            SqlCommand loCom = loSQL.crearComando(ref lnRetorno, ref lsMensaje);
             // No CommandType is set, so the command stays as text and runs the SQL built below.
             // @IDKATIOS is referenced twice in that SQL but bound once.
             SqlParameter loParam = loCom.Parameters.Add("@IDKATIOS", System.Data.SqlDbType.VarChar);
@@ -101,7 +101,7 @@ namespace ServGenerales.Negocio
             lsCommand += " for xml auto, type ";
 
             // Ejecutamos la consulta
-            lsRetorno = loSQL.sql_SeleccionValor(lsCommand, loCom, out lnRetorno, out lsMensaje);
+            lsRetorno = loSQL.sql_SeleccionValor(lsCommand, loCom, ref lnRetorno, ref lsMensaje);
 
             // Cerramos la Conexión
             loCom.Connection.Close();
@@ -128,7 +128,7 @@ namespace ServGenerales.Negocio
             long lnRetorno = 0;                                         // Variable para el código devuelto
             string lsMensaje = string.Empty;                            // Para mensajes de vuelta de funciones
             XmlDocument loResult = new XmlDocument();
-            SqlCommand loCom = loSQL.crearComando(out lnRetorno, out lsMensaje);    // Creamos el comando
+            SqlCommand loCom = loSQL.crearComando(ref lnRetorno, ref lsMensaje);    // Creamos el comando
             SqlParameter loParam = new SqlParameter();
 
             loCom.CommandType = System.Data.CommandType.StoredProcedure;
@@ -142,7 +142,7 @@ namespace ServGenerales.Negocio
             loParam.Value = sFecha;
 
             // Ejecutamos la consulta
-            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, out lnRetorno, out lsMensaje, false, false);
+            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, ref lnRetorno, ref lsMensaje, false, false);
 
             // Cerramos la conexión
             loSQL.closeConnection();
@@ -167,7 +167,7 @@ namespace ServGenerales.Negocio
             long lnRetorno = 0;                                         // Variable para el código devuelto
             string lsMensaje = string.Empty;                            // Para mensajes de vuelta de funciones
             XmlDocument loResult = new XmlDocument();
-            SqlCommand loCom = loSQL.crearComando(out lnRetorno, out lsMensaje);    // Creamos el comando
+            SqlCommand loCom = loSQL.crearComando(ref lnRetorno, ref lsMensaje);    // Creamos el comando
             SqlParameter loParam = new SqlParameter();
 
             loCom.CommandType = System.Data.CommandType.StoredProcedure;
@@ -181,7 +181,7 @@ namespace ServGenerales.Negocio
             loParam.Value = ndoc;
 
             // Ejecutamos la consulta
-            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, out lnRetorno, out lsMensaje, false, false);
+            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, ref lnRetorno, ref lsMensaje, false, false);
 
             // Cerramos la conexión
             loSQL.closeConnection();
@@ -206,7 +206,7 @@ namespace ServGenerales.Negocio
             long lnRetorno = 0;                                         // Variable para el código devuelto
             string lsMensaje = string.Empty;                            // Para mensajes de vuelta de funciones
             XmlDocument loResult = new XmlDocument();
-            SqlCommand loCom = loSQL.crearComando(out lnRetorno, out lsMensaje);    // Creamos el comando
+            SqlCommand loCom = loSQL.crearComando(ref lnRetorno, ref lsMensaje);    // Creamos el comando
             SqlParameter loParam = new SqlParameter();
 
             loCom.CommandType = System.Data.CommandType.StoredProcedure;
@@ -219,7 +219,7 @@ namespace ServGenerales.Negocio
             loParam.Value = idSolicitud;
 
             // Ejecutamos la consulta
-            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, out lnRetorno, out lsMensaje, false, false);
+            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, ref lnRetorno, ref lsMensaje, false, false);
 
             // Cerramos la conexión
             loSQL.closeConnection();
@@ -239,7 +239,7 @@ namespace ServGenerales.Negocio
             long lnRetorno = 0;                                         // Variable para el código devuelto
             string lsMensaje = string.Empty;                            // Para mensajes de vuelta de funciones
             XmlDocument loResult = new XmlDocument();
-            SqlCommand loCom = loSQL.crearComando(out lnRetorno, out lsMensaje);    // Creamos el comando
+            SqlCommand loCom = loSQL.crearComando(ref lnRetorno, ref lsMensaje);    // Creamos el comando
             SqlParameter loParam = new SqlParameter();
 
             loCom.CommandType = System.Data.CommandType.StoredProcedure;
@@ -254,7 +254,7 @@ namespace ServGenerales.Negocio
 
 
             // Ejecutamos la consulta
-            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, out lnRetorno, out lsMensaje, false, false);
+            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, ref lnRetorno, ref lsMensaje, false, false);
 
             // Cerramos la conexión
             loSQL.closeConnection();
@@ -277,7 +277,7 @@ namespace ServGenerales.Negocio
             long lnRetorno = 0;                                         // Variable para el código devuelto
             string lsMensaje = string.Empty;                            // Para mensajes de vuelta de funciones
             XmlDocument loResult = new XmlDocument();
-            SqlCommand loCom = loSQL.crearComando(out lnRetorno, out lsMensaje);    // Creamos el comando
+            SqlCommand loCom = loSQL.crearComando(ref lnRetorno, ref lsMensaje);    // Creamos el comando
             SqlParameter loParam = new SqlParameter();
 
             loCom.CommandType = System.Data.CommandType.StoredProcedure;
@@ -290,7 +290,7 @@ namespace ServGenerales.Negocio
             loParam.Value = busqueda;
 
             // Ejecutamos la consulta
-            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, out lnRetorno, out lsMensaje, false, false);
+            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, ref lnRetorno, ref lsMensaje, false, false);
 
             // Cerramos la conexión
             loSQL.closeConnection();
@@ -312,7 +312,7 @@ namespace ServGenerales.Negocio
             long lnRetorno = 0;                                         // Variable para el código devuelto
             string lsMensaje = string.Empty;                            // Para mensajes de vuelta de funciones
             XmlDocument loResult = new XmlDocument();
-            SqlCommand loCom = loSQL.crearComando(out lnRetorno, out lsMensaje);    // Creamos el comando
+            SqlCommand loCom = loSQL.crearComando(ref lnRetorno, ref lsMensaje);    // Creamos el comando
             SqlParameter loParam = new SqlParameter();
 
             loCom.CommandType = System.Data.CommandType.StoredProcedure;
@@ -322,7 +322,7 @@ namespace ServGenerales.Negocio
             loParam.Value = gsIdLorrinix;
 
             // Ejecutamos la consulta
-            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, out lnRetorno, out lsMensaje, false, false);
+            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, ref lnRetorno, ref lsMensaje, false, false);
 
             // Cerramos la conexión
             loSQL.closeConnection();
@@ -347,7 +347,7 @@ namespace ServGenerales.Negocio
             long lnRetorno = 0;                                         // Variable para el código devuelto
             string lsMensaje = string.Empty;                            // Para mensajes de vuelta de funciones
             XmlDocument loResult = new XmlDocument();
-            SqlCommand loCom = loSQL.crearComando(out lnRetorno, out lsMensaje);    // Creamos el comando
+            SqlCommand loCom = loSQL.crearComando(ref lnRetorno, ref lsMensaje);    // Creamos el comando
             SqlParameter loParam = new SqlParameter();
 
             loCom.CommandType = System.Data.CommandType.StoredProcedure;
@@ -364,7 +364,7 @@ namespace ServGenerales.Negocio
             loParam.Value = producto;
 
             // Ejecutamos la consulta
-            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, out lnRetorno, out lsMensaje, false, false);
+            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, ref lnRetorno, ref lsMensaje, false, false);
 
             // Cerramos la conexión
             loSQL.closeConnection();
@@ -387,7 +387,7 @@ namespace ServGenerales.Negocio
             long lnRetorno = 0;                                         // Variable para el código devuelto
             string lsMensaje = string.Empty;                            // Para mensajes de vuelta de funciones
             XmlDocument loResult = new XmlDocument();
-            SqlCommand loCom = loSQL.crearComando(out lnRetorno, out lsMensaje);    // Creamos el comando
+            SqlCommand loCom = loSQL.crearComando(ref lnRetorno, ref lsMensaje);    // Creamos el comando
             SqlParameter loParam = new SqlParameter();
 
             loCom.CommandType = System.Data.CommandType.StoredProcedure;
@@ -400,7 +400,7 @@ namespace ServGenerales.Negocio
             loParam.Value = tipo;
 
             // Ejecutamos la consulta
-            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, out lnRetorno, out lsMensaje, false, false);
+            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, ref lnRetorno, ref lsMensaje, false, false);
 
             // Cerramos la conexión
             loSQL.closeConnection();
@@ -423,7 +423,7 @@ namespace ServGenerales.Negocio
             long lnRetorno = 0;                                         // Variable para el código devuelto
             string lsMensaje = string.Empty;                            // Para mensajes de vuelta de funciones
             XmlDocument loResult = new XmlDocument();
-            SqlCommand loCom = loSQL.crearComando(out lnRetorno, out lsMensaje);    // Creamos el comando
+            SqlCommand loCom = loSQL.crearComando(ref lnRetorno, ref lsMensaje);    // Creamos el comando
             SqlParameter loParam = new SqlParameter();
 
             loCom.CommandType = System.Data.CommandType.StoredProcedure;
@@ -436,7 +436,7 @@ namespace ServGenerales.Negocio
             loParam.Value = Oficina;
 
             // Ejecutamos la consulta
-            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, out lnRetorno, out lsMensaje, false, false);
+            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, ref lnRetorno, ref lsMensaje, false, false);
 
             // Cerramos la conexión
             loSQL.closeConnection();
@@ -460,7 +460,7 @@ namespace ServGenerales.Negocio
             long lnRetorno = 0;                                         // Variable para el código devuelto
             string lsMensaje = string.Empty;                            // Para mensajes de vuelta de funciones
             XmlDocument loResult = new XmlDocument();
-            SqlCommand loCom = loSQL.crearComando(out lnRetorno, out lsMensaje);    // Creamos el comando
+            SqlCommand loCom = loSQL.crearComando(ref lnRetorno, ref lsMensaje);    // Creamos el comando
             SqlParameter loParam = new SqlParameter();
 
             loCom.CommandType = System.Data.CommandType.StoredProcedure;
@@ -477,7 +477,7 @@ namespace ServGenerales.Negocio
             loParam.Value = sNdoc;
 
             // Ejecutamos la consulta
-            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, out lnRetorno, out lsMensaje, false, false);
+            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, ref lnRetorno, ref lsMensaje, false, false);
 
             // Cerramos la conexión
             loSQL.closeConnection();
@@ -499,7 +499,7 @@ namespace ServGenerales.Negocio
             long lnRetorno = 0;                                         // Variable para el código devuelto
             string lsMensaje = string.Empty;                            // Para mensajes de vuelta de funciones
             XmlDocument loResult = new XmlDocument();
-            SqlCommand loCom = loSQL.crearComando(out lnRetorno, out lsMensaje);    // Creamos el comando
+            SqlCommand loCom = loSQL.crearComando(ref lnRetorno, ref lsMensaje);    // Creamos el comando
             SqlParameter loParam = new SqlParameter();
 
             loCom.CommandType = System.Data.CommandType.StoredProcedure;
@@ -510,7 +510,7 @@ namespace ServGenerales.Negocio
             loParam.Value = gsIdLorrinix;
 
             // Ejecutamos la consulta
-            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, out lnRetorno, out lsMensaje, false, false);
+            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, ref lnRetorno, ref lsMensaje, false, false);
 
             // Cerramos la conexión
             loSQL.closeConnection();
@@ -533,7 +533,7 @@ namespace ServGenerales.Negocio
             long lnRetorno = 0;                                         // Variable para el código devuelto
             string lsMensaje = string.Empty;                            // Para mensajes de vuelta de funciones
             XmlDocument loResult = new XmlDocument();
-            SqlCommand loCom = loSQL.crearComando(out lnRetorno, out lsMensaje);    // Creamos el comando
+            SqlCommand loCom = loSQL.crearComando(ref lnRetorno, ref lsMensaje);    // Creamos el comando
             SqlParameter loParam = new SqlParameter();
 
             loCom.CommandType = System.Data.CommandType.StoredProcedure;
@@ -548,7 +548,7 @@ namespace ServGenerales.Negocio
             loParam.Value = usuario;
 
             // Ejecutamos la consulta
-            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, out lnRetorno, out lsMensaje, false, false);
+            loResult = loSQL.sql_SeleccionRegistrosXMLExplicit(loCom, ref lnRetorno, ref lsMensaje, false, false);
 
             // Cerramos la conexión
             loSQL.closeConnection();

@@ -14,10 +14,10 @@ using System.Web;
 using System.Xml;
 using Trace;
 using WE8Persistencia;
+using GSQL = WE8Persistencia.GSQL;
 using WE8Generales;
 using RenveRex;
 using PrisaDex;
-using PrisaDex.reporting;
 using System.Reflection;
 
 #endregion
@@ -1386,7 +1386,7 @@ namespace ServGenerales.Negocio
 
         public XmlDocument sendMailFromPath(JObject data)
         {
-            RNDiario rnDiario = new RNDiario(gsIdkatios);
+            WE8Generales.RNDiario rnDiario = new WE8Generales.RNDiario(gsIdkatios);
             XmlDocument xmlResultado;
             try
             {

@@ -57,7 +57,7 @@ namespace ServGenerales.Negocio
             // finds no IDTRX and ends in error 1001.
             sNameTrx = GetNameTrx(sParam);
             
-            RNDiario oRnDiario = new RNDiario(gsIdkatios);
+            WE8Generales.RNDiario oRnDiario = new WE8Generales.RNDiario(gsIdkatios);
             sIdTRX = GetIdTrxFromLorrinixAsociados(sNameTrx);
             GSQL loSQL;
             if (sIdTRX != "")

@@ -89,10 +89,12 @@ namespace ServGenerales.Negocio
             // copies under Respuesta.
             xAmortizacion.SelectSingleNode("Respuesta").AppendChild(xAmortizacion.ImportNode(xObject.DocumentElement, true));
             xAmortizacion.SelectSingleNode("Respuesta").AppendChild(xAmortizacion.ImportNode(xObject.DocumentElement, true));
-            AdmXml.AddElement(xAmortizacion, "CORREO", "/Respuesta", seMail);
+            RenveRex.AdminXml AdmXml = new RenveRex.AdminXml(ref xAmortizacion);
+            AdmXml.XmlInsertarValor("/Respuesta", "CORREO", seMail);
             // The attribute goes on /Respuesta/SEC, so the amortization JSON must yield an SEC
             // element or there is no node to attach it to.
-            AdmXml.AddAttribute(xAmortizacion, "CuotaCorriente", "/Respuesta/SEC", dCuotacorriente.ToString());
+            AdmXml.SeleccionarNodo("/Respuesta/SEC");
+            AdmXml.AdicionarAtributo("CuotaCorriente", dCuotacorriente.ToString());
             xResp = xAmortizacion;
             return xResp;
         }
@@ -152,7 +154,7 @@ namespace ServGenerales.Negocio
                 gsIdkatios,
                 sNameXsl);
 
-            RNDiario oRnDiario = new RNDiario(gsIdkatios);
+            WE8Generales.RNDiario oRnDiario = new WE8Generales.RNDiario(gsIdkatios);
 
             XmlDocument xResp = oRnDiario.AddDiarioNotificacionn_con_xsl_body(gsTdocActivo,
                 gsNdocActivo, sIdPrestamo, sCorreo, bObligaAdjunto, sDescripcion, sPathSaved, xBody,

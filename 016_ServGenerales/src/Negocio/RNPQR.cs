@@ -10,6 +10,7 @@ using System.Xml;
 using Trace;
 using WE8Generales;
 using WE8Persistencia;
+using GSQL = WE8Persistencia.GSQL;
 
 namespace ServGenerales.Negocio
 {

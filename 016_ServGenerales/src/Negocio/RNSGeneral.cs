@@ -1,11 +1,9 @@
-using ServGenerales.Models.Recaudos;
 using System;
 using System.Xml;
 using System.Data.SqlClient;
 using System.Data;
 using Trace;
 using WE8Persistencia;
-using WE8EncCLV;
 using WE8Generales;
 
 namespace ServGenerales.Negocio

@@ -4,7 +4,6 @@ using System.Xml;
 using System.Xml.XPath;
 using System.Xml.Xsl;
 using System.Configuration;
-using TraductorEngine.Interfaz;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 
