@@ -159,7 +159,7 @@ Public Class Causacion
         Else
             Exit Sub
         End If
-        xmlRes = loFrnLorrinix.crearTransaccionDiario("0903", 0, oPrestamo.TDoc & "-" & oPrestamo.NDoc, "Facturación " & oPrestamo.Ctivo.ToString(), oPrestamo.IdPrestamo, "FREDFACTURACION", "", oCmdEjecutar, "P", "0", oPrestamo.Solicitud, "", "", "", "GENADJUNTOS", "1", sNitPromotora, "<CATEGORIAS></CATEGORIAS>", "")
+        xmlRes = loFrnLorrinix.crearTransaccionDiario("0903", 0, oPrestamo.TDoc & "-" & oPrestamo.NDoc, "Facturación " & oPrestamo.Ctivo.ToString(), oPrestamo.IdPrestamo, "FREDFACTURACION", "", oCmdEjecutar, "P", "0", oPrestamo.Solicitud, "", "", "", "GENADJUNTOS", "1", sNitPromotora)
 
         ' Files are produced only when the journal response has an ERROR node that is not above 0
         ' and carries an IdDiario, since that id names the folder.

@@ -1810,7 +1810,7 @@ Public Class RNProceso
     ''' Used by cambiarEstado. It filters by CodCtivo, writes FTerminado on state changes, honours
     ''' RETUsuario and throws when the statement fails.
     ''' </summary>
-    Function updProceso(ByVal oCmdEjecutar As Data.SqlClient.SqlCommand,
+    Private Function updProceso(ByVal oCmdEjecutar As Data.SqlClient.SqlCommand,
                                ByVal Operacion As Integer,
                                ByVal IdKatios As String,
                                ByVal IdProceso As String,

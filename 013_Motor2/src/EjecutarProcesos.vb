@@ -114,7 +114,7 @@ Public Class EjecutarProcesos
                     FR = New RenveRex.FRNLorrinix(loParametros.Carpeta)
                     ' Only the presence of an ERROR node matters here. On error, the caller
                     ' receives the engine response.
-                    xCausales = FR.empresa_SolicitudesSinAsignar(loParametros.Carpeta, "", "", "-1", "", UTNumeroProceso)
+                    xCausales = FR.empresa_SolicitudesSinAsignar("", "", "-1", "", UTNumeroProceso, "", "")
 
                     If Not xCausales.SelectSingleNode("/RESPUESTA/ERROR") Is Nothing Then
                         Trace.we7Trace.GetInstance.escribir(0, "ejecutarLogicaProcesosORG", "Salio Error " & xReturn.InnerXml)

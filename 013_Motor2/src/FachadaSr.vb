@@ -8,7 +8,7 @@ Public Class FachadaSr
 
     Public Sub New(ByVal sIdLorrinix As String)
         gsIdLorrinix = sIdLorrinix
-        gRNProceso = New RenveRex.RNProceso(gsIdLorrinix)
+        gRNProceso = New RenveRex.RNProceso(gsIdLorrinix, "", "")
     End Sub
 
     Public Function EjecutaQuery(ByVal Query As String) As DataSet

@@ -3,11 +3,8 @@ Imports WE7Fachada.FachadaWeb
 Imports System.Configuration.ConfigurationSettings
 Imports System.Data.SqlClient
 Imports System.Xml
-Imports RenveRex.General
-Imports ElraZo.Tablas
 Imports ElraZo
 Imports Trace
-Imports wnvhtmlconvert
 
 Partial Public Class OriginarRN
 

@@ -1,5 +1,4 @@
-Imports Motor2.WE7.Storage
-Imports wvw = Motor2.Trace
+Imports wvw = Trace
 Imports System.Xml.Serialization
 Partial Public Class OriginarRN
 

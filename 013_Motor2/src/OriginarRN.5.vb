@@ -1,7 +1,4 @@
 Imports Trace
-Imports PrisaDex.PrisaDex
-Imports WE7Fachada.WE7Fachada
-Imports RenveRex.RenveRex
 
 
 Partial Public Class OriginarRN

@@ -1,22 +1,13 @@
 Imports System.Security.Cryptography
 Imports System.Web
 Imports System.Xml.Serialization
-Imports RenveRex.ws_GALNEREL
 Imports System.Xml
 
-Imports GALNEREL.disFirmaDigital
-Imports GALNEREL.disAutenticacion
-Imports GALNEREL.disValidacion
-Imports GALNEREL.disGeneracion
 
 
-Imports RenveRex.flujoNegocioRN
 Imports Motor2.OriginarRN
 
-Imports RenveRex.OriginarRN
-Imports RenveRex.homologacionRN
 Imports WE7Fachada
-Imports PrisaDex.wvSolicitudVarios
 
 
 

@@ -1,5 +1,5 @@
 Imports System.Xml
-Imports Winnovative.WnvHtmlConvert
+Imports Winnovative
 
 Partial Public Class OriginarRN
 

@@ -1,7 +1,5 @@
 Imports PrisaDex
 Imports Trace
-Imports Infragistics.Win.UltraWinGrid
-Imports Motor2.BusinessLogic.BDConsultas
 
 Partial Public Class OriginarRN
 

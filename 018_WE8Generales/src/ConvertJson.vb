@@ -3,6 +3,7 @@ Imports System.Xml
 Imports RenveRex.Globales
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
+Imports Formatting = Newtonsoft.Json.Formatting
 
 Public Class ConvertJson
     Public Function convertToJson(xmlData As Xml.XmlDocument) As String

@@ -26,10 +26,10 @@ Public Class Cuentas
             If lID = 0 Then
                 Return oXML
             Else
-                Return gInst.ArmarRtaError("-1", sDesError, False)
+                Return gInst.ArmarRtaError("-1", sDesError)
             End If
         Catch ex As Exception
-            Return gInst.ArmarRtaError("-1", ex.Message, False)
+            Return gInst.ArmarRtaError("-1", ex.Message)
         End Try
     End Function
     Public Function getDetalleCuenta(ByVal idCuenta As String) As Xml.XmlDocument

@@ -8,7 +8,6 @@ Imports RenveRex
 Imports PrisaDex
 Imports ElraZo
 Imports System.Data.Common
-Imports wnvhtmltopdf
 Imports Trace
 
 ''' <summary>
@@ -360,7 +359,7 @@ Public Class RNDiario
                 xRtaDiario = objCaja.crearTransaccionDiario(CType(sFPago, Date), isBeneficiario, isDescripcion, lxCat, _
                                                             idValor, isCuentaOrigen, _
                                                         0D, iIdTrxPPal, sDato1, sRef, oCmdEjecutar, KAsociada, sHerencia,
-                                                        sIdSeguimiento, sXMLGiro, sTDocUsuario, sNDocUsuario, sRef2, sObservacion, sDato3, id_ubicacion, id_hub, "", oSQL)
+                                                        sIdSeguimiento, sXMLGiro, sTDocUsuario, sNDocUsuario, sRef2, sObservacion, sDato3)
 
                 If Not xRtaDiario.SelectSingleNode("//TRANSACCION/@IdDiario") Is Nothing Then
                     sIdDiario = xRtaDiario.SelectSingleNode("//TRANSACCION/@IdDiario").Value

@@ -1,6 +1,7 @@
 Imports RenveRex
 Imports PrisaDex
 Imports WE8Persistencia
+Imports GSQL = WE8Persistencia.GSQL
 Imports System.IO
 Imports System.Xml
 Imports System.Xml.Serialization
@@ -12,7 +13,6 @@ Imports Newtonsoft.Json
 Imports System.Configuration
 
 Imports System.Security.Cryptography
-Imports WE8Generales.Trace
 Imports System.Xml.Xsl
 Imports ElraZo
 Imports System.Collections.Generic
@@ -132,7 +132,7 @@ Public Class RNGeneral
             End If
             Select Case sTipoAuth
                 Case "1"
-                    ofrnLorrinix.crearTransaccionDiario("0035", 0, oUser.TDOC + "-" + oUser.NDOC, "Ingreso Aplicacion: " + xDatos.SelectSingleNode("/RESPUESTA/RES/@Descripcion").InnerText, "6901", "", Now.Date, oCmdEjecutar, "P", "0", "0", "", oUser.TDOC, oUser.NDOC, "", "", "", "<CATEGORIAS></CATEGORIAS>", "", Nothing)
+                    ofrnLorrinix.crearTransaccionDiario("0035", 0, oUser.TDOC + "-" + oUser.NDOC, "Ingreso Aplicacion: " + xDatos.SelectSingleNode("/RESPUESTA/RES/@Descripcion").InnerText, "6901", "", Now.Date, oCmdEjecutar, "P", "0", "0", "", oUser.TDOC, oUser.NDOC, "", "", "")
             End Select
             Return oUser
         End If
@@ -274,7 +274,7 @@ Public Class RNGeneral
         oUser.ErrorD.Descripcion = sDescripcion
         Select Case sTipoAuth
             Case "1"
-                xDocRta = ofrnLorrinix.crearTransaccionDiario("0035", 0, isTDoc + "-" + isNDoc, "Ingreso Aplicacion: " + sDescripcion, "6901", "", Now.Date, oCmdEjecutar, "P", "0", "0", "", isTDoc, isNDoc, , , , "<CATEGORIAS></CATEGORIAS>")
+                xDocRta = ofrnLorrinix.crearTransaccionDiario("0035", 0, isTDoc + "-" + isNDoc, "Ingreso Aplicacion: " + sDescripcion, "6901", "", Now.Date, oCmdEjecutar, "P", "0", "0", "", isTDoc, isNDoc)
         End Select
         If oUser IsNot Nothing Then
             Return oUser
@@ -344,7 +344,7 @@ Public Class RNGeneral
             xml.ErrorD.Descripcion = xDatos.SelectSingleNode("/RESPUESTA/RES/@Descripcion").InnerText
 
             Dim xDocRta As XmlDocument
-            xDocRta = ofrnLorrinix.crearTransaccionDiario("0035", 0, sTDoc + "-" + isUser, "Ingreso Aplicacion: " + xDatos.SelectSingleNode("/RESPUESTA/RES/@Codigo").InnerText, "6901", "", Now.Date, oCmdEjecutar, "P", "0", "0", "", sTDoc, isUser, "", "", "", "<CATEGORIAS></CATEGORIAS>", "", Nothing)
+            xDocRta = ofrnLorrinix.crearTransaccionDiario("0035", 0, sTDoc + "-" + isUser, "Ingreso Aplicacion: " + xDatos.SelectSingleNode("/RESPUESTA/RES/@Codigo").InnerText, "6901", "", Now.Date, oCmdEjecutar, "P", "0", "0", "", sTDoc, isUser, "", "", "")
             If xml IsNot Nothing Then
                 Return xml
             Else
@@ -360,7 +360,7 @@ Public Class RNGeneral
                 oUser.TDOC = xDatos.SelectSingleNode("/RESPUESTA/RES/@TDoc").InnerText
                 sTDoc = oUser.TDOC
                 Dim xDocRta As XmlDocument
-                xDocRta = ofrnLorrinix.crearTransaccionDiario("0035", 0, sTDoc + "-" + isUser, "Ingreso Aplicacion: " + xDatos.SelectSingleNode("/RESPUESTA/RES/@Codigo").InnerText, "6901", "", Now.Date, oCmdEjecutar, "P", "0", "0", "", sTDoc, isUser, "", "", "", "<CATEGORIAS></CATEGORIAS>", "", Nothing)
+                xDocRta = ofrnLorrinix.crearTransaccionDiario("0035", 0, sTDoc + "-" + isUser, "Ingreso Aplicacion: " + xDatos.SelectSingleNode("/RESPUESTA/RES/@Codigo").InnerText, "6901", "", Now.Date, oCmdEjecutar, "P", "0", "0", "", sTDoc, isUser, "", "", "")
             End If
             If xDatos.SelectSingleNode("/RESPUESTA/RES/@NDoc") IsNot Nothing Then
                 oUser.NDOC = xDatos.SelectSingleNode("/RESPUESTA/RES/@NDoc").InnerText
@@ -612,7 +612,7 @@ Public Class RNGeneral
                     Case "IDSOLICITUD"
                         If sCtivo = "-1" Then
                             Dim xDocTrx As New XmlDocument
-                            xDocTrx = ofrnLorrinix.crearTransaccionDiario("0055", 0, "", "", "6901", "", Now.Date, oCmdEjecutar, "P", "0", "0", "", isTDocUsu, isNDocUsu, "", "", "", "<CATEGORIAS></CATEGORIAS>", "", Nothing)
+                            xDocTrx = ofrnLorrinix.crearTransaccionDiario("0055", 0, "", "", "6901", "", Now.Date, oCmdEjecutar, "P", "0", "0", "", isTDocUsu, isNDocUsu, "", "", "")
                             sCtivo = xDocTrx.SelectSingleNode("//TRANSACCION/@Ctivo").Value
                         End If
                         sValor = sCtivo
@@ -1130,7 +1130,7 @@ Public Class RNGeneral
             End If
             sIdDiario = xDocTrx.SelectSingleNode("//TRANSACCION/@IdDiario").Value
             If lError = 0 AndAlso estado <> "" And subestado <> "" Then
-                iResultado = oRNProceso.cambiarEstado(gsIdLorrinix, sTipoProceso, IDProceso, estado, subestado, estadoAnt, subEstadoAnt, "PROCESO", TDocUsuarioActual, UsuarioActual, sIdDiario, False, False, False, "", "", oCmdEjecutar, "", "", "", -1, "H", Nothing)
+                iResultado = oRNProceso.cambiarEstado(gsIdLorrinix, sTipoProceso, IDProceso, estado, subestado, estadoAnt, subEstadoAnt, "PROCESO", TDocUsuarioActual, UsuarioActual, sIdDiario, False, False, False, "", "", oCmdEjecutar, "")
                 If iResultado <> 0 Then
                     lError = 100
                     sError = "Error al crear proceso"

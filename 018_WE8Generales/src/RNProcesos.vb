@@ -138,7 +138,7 @@ Public Class RNProcesos
         oRNProceso = New RenveRex.RNProceso(gsIDLorrinix, gsTdocActivo, gsNdocActivo)
 
         Return oRNProceso.cambiarEstado(gsIDLorrinix, IdProceso, NumeroProceso, Estado, SubEstado, EstadoAnt, SubEstadoAnt, sEstadoGeneral, TDoc, NDoc, IdDiario, Reasignar, CEstado,
-                                        bTrace, sAplicacion, sEstadoGenralAnt, oCmdEjecutar, sOutputMensajeAEnviar, sTDocUsuActivo, sNDocUsuActivo, iTiempoEstimado, sTEUnidad, loSQL)
+                                        bTrace, sAplicacion, sEstadoGenralAnt, oCmdEjecutar, sOutputMensajeAEnviar)
     End Function
 
     Public Function GetAccionByProceso(ByVal IdProceso As String, ByVal NumeroProceso As String, ByVal Estado As String, ByVal SubEstado As String, ByVal EstadoAnt As String,
@@ -154,6 +154,6 @@ Public Class RNProcesos
         ' Despite its name, this makes the same state change as cambiarEstado; the only
         ' difference is that it never passes a GSQL instance.
         Return oRNProceso.cambiarEstado(gsIDLorrinix, IdProceso, NumeroProceso, Estado, SubEstado, EstadoAnt, SubEstadoAnt, sEstadoGeneral, TDoc, NDoc, IdDiario, Reasignar, CEstado,
-                                        bTrace, sAplicacion, sEstadoGenralAnt, oCmdEjecutar, sOutputMensajeAEnviar, sTDocUsuActivo, sNDocUsuActivo, iTiempoEstimado, sTEUnidad, Nothing)
+                                        bTrace, sAplicacion, sEstadoGenralAnt, oCmdEjecutar, sOutputMensajeAEnviar)
     End Function
 End Class

@@ -11,10 +11,15 @@ Namespace Scripting
         ForAppending = 8
     End Enum
 
+    ''' <summary>Format of OpenTextFile (TristateFalse: ASCII); the text written here is the callers' plain lines either way.</summary>
+    Public Enum Tristate
+        TristateFalse = 0
+    End Enum
+
     <ProgId("Scripting.FileSystemObject")>
     Public Class FileSystemObject
         ''' <summary>Opens a text file for writing or appending; Create makes a missing file.</summary>
-        Public Function OpenTextFile(ByVal FileName As String, Optional ByVal IOMode As IOMode = IOMode.ForWriting, Optional ByVal Create As Boolean = False) As TextStream
+        Public Function OpenTextFile(ByVal FileName As String, Optional ByVal IOMode As IOMode = IOMode.ForWriting, Optional ByVal Create As Boolean = False, Optional ByVal Format As Tristate = Tristate.TristateFalse) As TextStream
             If Not Create AndAlso Not File.Exists(FileName) Then Throw New FileNotFoundException(FileName)
             Return New TextStream(New StreamWriter(FileName, IOMode = IOMode.ForAppending))
         End Function
