@@ -19,7 +19,6 @@ using Microsoft.VisualBasic;
 using BitMiracle.LibTiff;
 using BitMiracle.LibTiff.Classic;
 using BitMiracle.TiffCP;
-using Trace = Trace.we7Trace;
 using WE7CodeBarReader;
 using restSharp = RestSharp;
 using System.Net.Http;
@@ -28,9 +27,12 @@ using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Documentos.Negocio.AdminM3;
 using System.Web.Http;
+using GSQL = WE8Persistencia.GSQL;
 
 namespace Documentos.Negocio
 {
+    using Trace = global::Trace.we7Trace;
+    using AdminXml = WE8Generales.AdminXml;
     public class RNDocumentos
     {
         private string gsIdKatios;
@@ -297,7 +299,7 @@ namespace Documentos.Negocio
                                         if (unirDocIndentidad(datosaux,sPath,nombreArchivo,datos,datos)=="OK")
                                         {
                                             sID = datos;
-                                            var client = new RestClient("https://uploads.example/Documentos/Documentos/UploadFileSolicitud/" + gsIdKatios);
+                                            var client = new RestClient(ConfigurationManager.AppSettings["URLUploads"] + "Documentos/Documentos/UploadFileSolicitud/" + gsIdKatios);
                                             client.Timeout = -1;
                                             var request = new RestRequest(Method.POST);
                                             request.AddFile("uploadFile_1_0", nombreArchivo);
@@ -351,7 +353,7 @@ namespace Documentos.Negocio
                                             datos = xRta.SelectSingleNode("/RESPUESTA/CONTENIDO/CC").InnerText;
                                             Trace.GetInstance.escribir(0, "saveFileToSystemURLStorageAnalizandoImagen", "LEE OK:" + datos);
 
-                                            var client = new RestClient("https://uploads.example/Documentos/Documentos/UploadFileSolicitud/" + gsIdKatios);
+                                            var client = new RestClient(ConfigurationManager.AppSettings["URLUploads"] + "Documentos/Documentos/UploadFileSolicitud/" + gsIdKatios);
                                             client.Timeout = -1;
                                             var request = new RestRequest(Method.POST);
                                             request.AddFile("uploadFile_1_0", path + nombreArchivo);
@@ -618,14 +620,14 @@ namespace Documentos.Negocio
                     //sacar fichas
                     string sQuery = @"select CAST(Documentos as xml) from ProductosxFondo with(nolock) "
                         + "where IdKatios = '" + this.gsIdKatios + "' and Nombre = '" + xSoli.SelectSingleNode("SolicitudesxFondo/@Producto").InnerText + "'";
-                    xMD = oSQL.sql_SeleccionRegistrosXMLExplicit(sQuery, out cod_Error, out desc_Error);
+                    xMD = oSQL.sql_SeleccionRegistrosXMLExplicit(sQuery, ref cod_Error, ref desc_Error);
                 }
                 else
                 {
                     oPrestamo = oRNKatios.get_OPrestamo(sidPrstms, "1", null, null);
                     string sQuery = @"select CAST(Documentos as xml) from ProductosxFondo with(nolock) "
                         + "where IdKatios = '" + this.gsIdKatios + "' and Nombre = '" + oPrestamo.Producto + "'";
-                    xMD = oSQL.sql_SeleccionRegistrosXMLExplicit(sQuery, out cod_Error, out desc_Error);
+                    xMD = oSQL.sql_SeleccionRegistrosXMLExplicit(sQuery, ref cod_Error, ref desc_Error);
                 }
 
                 String respFull = "<RESPUESTA>";
@@ -941,7 +943,7 @@ namespace Documentos.Negocio
                         parameter.Value = this.gsIdKatios;
                         parameter = oCmdEjecutarSP.Parameters.Add("@CODIGO", SqlDbType.VarChar);
                         parameter.Value = o["Codigo"];
-                        oSQL.sql_SeleccionRegistrosXMLExplicit(oCmdEjecutarSP, out cod_Error, out desc_Error, false);
+                        oSQL.sql_SeleccionRegistrosXMLExplicit(oCmdEjecutarSP, ref cod_Error, ref desc_Error, false);
                         if (cod_Error != 0) { throw new Exception(desc_Error); }
                     }
                 }
@@ -973,7 +975,7 @@ namespace Documentos.Negocio
                 parameter.Value = this.gsIdKatios;
                 parameter = oCmdEjecutarSP.Parameters.Add("@NODOC", SqlDbType.VarChar);
                 parameter.Value = sNodoc;
-                RTA = oSQL.sql_SeleccionRegistrosXMLExplicit(oCmdEjecutarSP, out cod_Error, out desc_Error, false);
+                RTA = oSQL.sql_SeleccionRegistrosXMLExplicit(oCmdEjecutarSP, ref cod_Error, ref desc_Error, false);
                 if (cod_Error != 0) { throw new Exception(desc_Error); }
             }
             catch (Exception e)
@@ -1004,7 +1006,7 @@ namespace Documentos.Negocio
                 parameter = oCmdEjecutarSP.Parameters.Add("@NODOC", SqlDbType.VarChar);
                 parameter.Value = sNodoc;
 
-                oSQL.sql_EjecutaSPQuery(oCmdEjecutarSP, out cod_Error, out desc_Error);
+                oSQL.sql_EjecutaSPQuery(oCmdEjecutarSP, ref cod_Error, ref desc_Error);
                 if (cod_Error != 0) throw new Exception("Error en comando: " + desc_Error);
 
                 SqlDataReader reader = oCmdEjecutarSP.ExecuteReader();
@@ -1057,7 +1059,7 @@ namespace Documentos.Negocio
                         parameter.Value = o["Codigo"].ToString();
                         parameter = oCmdEjecutarSP.Parameters.Add("@ORDEN", SqlDbType.VarChar);
                         parameter.Value = o["Orden"].ToString();
-                        oSQL.sql_SeleccionRegistrosXMLExplicit(oCmdEjecutarSP, out cod_Error, out desc_Error, false);
+                        oSQL.sql_SeleccionRegistrosXMLExplicit(oCmdEjecutarSP, ref cod_Error, ref desc_Error, false);
                         if (cod_Error != 0) { throw new Exception(desc_Error); }
                     }
                 }
@@ -1181,7 +1183,7 @@ namespace Documentos.Negocio
                 parameter = oComando.Parameters.Add("@respuesta", SqlDbType.Xml);
                 oComando.Parameters["@respuesta"].Direction = ParameterDirection.Output;
 
-                oSQL.sql_EjecutaSPQuery(oComando, out contErr, out msgErr);
+                oSQL.sql_EjecutaSPQuery(oComando, ref contErr, ref msgErr);
                 if (contErr != 0) throw new Exception(msgErr);
 
                 xRTA.LoadXml(oComando.Parameters["@respuesta"].Value.ToString());

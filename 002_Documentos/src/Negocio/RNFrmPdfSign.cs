@@ -38,6 +38,9 @@ using System.Data.SqlClient;
 
 using Documentos.Models;
 using trace = Trace.we7Trace;
+using GSQL = WE8Persistencia.GSQL;
+using Respuesta = Documentos.Models.Respuesta;
+using RNDiario = WE8Generales.RNDiario;
 
 
 
@@ -2575,6 +2578,17 @@ namespace Documentos.Negocio
 
             trace.GetInstance.escribir(0, "valOTP", "salio IdDoc:" + sIdDoc + " sNoDoc: " + sNoDoc);
             return xRespuesta;
+        }
+
+        /// <summary>
+        /// Signs the document as valOTP does (its diary entry is "wrSignPDF"): the kind of code
+        /// (tipoAutenticacion, when sTipo is empty) and the code (codigoVerificacion) come in jParams.
+        /// </summary>
+        public XmlDocument wrSignPdf(string sIdDoc, string sNoDoc, string sTdoc, string sNdoc, string sTipo, JObject jParams)
+        {
+            if (sTipo == "")
+                sTipo = jParams["tipoAutenticacion"].ToString();
+            return valOTP(sIdDoc, sNoDoc, sTdoc, sNdoc, sTipo, jParams["codigoVerificacion"].ToString());
         }
 
         public XmlDocument SignCertificate(JObject jParams)

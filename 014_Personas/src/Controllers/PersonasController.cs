@@ -889,7 +889,7 @@ namespace Personas.Controllers
         {
             try
             {
-                RNPersona mRN = new RNPersona(p.IdLorrinix);
+                RNPersona mRN = new RNPersona(p.IdKatios);
                 bool ret = mRN.UpdatePJGeneral_Simple(p);
                 if (ret)
                 {

@@ -2,8 +2,6 @@ using System;
 using System.Web;
 using System.Runtime.Serialization;
 using System.Xml.Serialization;
-using WE8Generales.Parametros;
-using WE8Generales.Modelos;
 
 namespace Personas.Models
 {

@@ -8,7 +8,6 @@ using Trace;
 using Personas.Models;
 using Personas.Models.TCI;
 using Personas.Models.Tipos;
-using Personas.Negocio.clases;
 using WE8Persistencia;
 using System.Data;
 using System.Data.SqlClient;

@@ -20,7 +20,7 @@ using DateTimeExtensions;
 using Documentos.Controllers;
 using Documentos.Models;
 using System.Web;
-using Personas.Models.PagoMovil;
+using Encripcion = WE8Generales.Encripcion;
 
 namespace Personas.Negocio
 {
@@ -44,7 +44,7 @@ namespace Personas.Negocio
                 oCmdEjecutar.CommandText = "SP_AUUsuarioSistema";
 
                 loPar = oCmdEjecutar.Parameters.Add("@IDKATIOS", SqlDbType.VarChar);
-                loPar.Value = gsIdKatios;  //idkatios 
+                loPar.Value = gsIdLorrinix;  //idkatios 
                 loPar = oCmdEjecutar.Parameters.Add("@TDOC", SqlDbType.VarChar);
                 loPar.Value = oUser.TDOC;
                 loPar = oCmdEjecutar.Parameters.Add("@NDOC", SqlDbType.VarChar);
@@ -104,7 +104,7 @@ namespace Personas.Negocio
                 oCmdEjecutar.CommandText = "SP_AUComercial";
 
                 loPar = oCmdEjecutar.Parameters.Add("@IDKATIOS", SqlDbType.VarChar);
-                loPar.Value = gsIdKatios;  //idkatios 
+                loPar.Value = gsIdLorrinix;  //idkatios 
                 loPar = oCmdEjecutar.Parameters.Add("@TDOC", SqlDbType.VarChar);
                 loPar.Value = oComercial.TDoc;
                 loPar = oCmdEjecutar.Parameters.Add("@NDOC", SqlDbType.VarChar);
@@ -253,7 +253,7 @@ namespace Personas.Negocio
                 we7Trace.GetInstance.escribir(0, "registrarPersonaTCI", "catch: " + ex.Message);
             }
 
-            if (lError == 0 && gsIdKatios.ToUpper().Trim() == "NIETO")
+            if (lError == 0 && gsIdLorrinix.ToUpper().Trim() == "NIETO")
             {
                 we7Trace.GetInstance.escribir(0, "registrarPersonaTCI", "entro enviar correo nieto");
 
@@ -379,7 +379,7 @@ namespace Personas.Negocio
             oCmdEjecutar.Parameters.AddWithValue("@Email", oPersona.Email ?? "");
             oCmdEjecutar.Parameters.AddWithValue("@Celular", oPersona.Celular ?? "");
             oCmdEjecutar.Parameters.AddWithValue("@PERCLVENC", sClave ?? "");
-            oCmdEjecutar.Parameters.AddWithValue("@IdKatios", gsIdKatios ?? "");
+            oCmdEjecutar.Parameters.AddWithValue("@IdKatios", gsIdLorrinix ?? "");
             oCmdEjecutar.Parameters.AddWithValue("@TDoc", oPersona.TipoDoc ?? "");
             oCmdEjecutar.Parameters.AddWithValue("@NDoc", oPersona.NoDoc ?? "");
             oCmdEjecutar.CommandText = sSQL;
@@ -425,7 +425,7 @@ namespace Personas.Negocio
             oCmdEjecutar.Parameters.Clear();
             oCmdEjecutar.Parameters.AddWithValue("@Valor", sValor ?? "");
             oCmdEjecutar.Parameters.AddWithValue("@IdKey", sKey ?? "");
-            oCmdEjecutar.Parameters.AddWithValue("@IdKatios", gsIdKatios ?? "");
+            oCmdEjecutar.Parameters.AddWithValue("@IdKatios", gsIdLorrinix ?? "");
             oCmdEjecutar.Parameters.AddWithValue("@TDoc", oPersona.TipoDoc ?? "");
             oCmdEjecutar.Parameters.AddWithValue("@NDoc", oPersona.NoDoc ?? "");
             oCmdEjecutar.Parameters.AddWithValue("@Tipo", sTipo);
@@ -459,13 +459,13 @@ namespace Personas.Negocio
             sSQL += "Valor=@Valor,";
             sSQL += "IdKey=@IdKey,";
             sSQL += "FechaAct='" + DateTime.Now.ToString("yyyy/MM/dd", CultureInfo.InvariantCulture) + "',";
-            sSQL += "Verificacion=@Verificacion";
+            sSQL += "Verificacion=@Verificacion ";
             sSQL += "WHERE IdKatios=@IdKatios AND TDoc=@TDoc AND NDoc=@NDoc AND IdContacto=@IdContacto AND Tipo=@Tipo";
             oCmdEjecutar.Parameters.Clear();
             oCmdEjecutar.Parameters.AddWithValue("@Valor", oPContacto.Valor1 ?? "");
             oCmdEjecutar.Parameters.AddWithValue("@IdKey", oPContacto.IdKey ?? "");
             oCmdEjecutar.Parameters.AddWithValue("@Verificacion", oPContacto.Verificacion);
-            oCmdEjecutar.Parameters.AddWithValue("@IdKatios", gsIdKatios ?? "");
+            oCmdEjecutar.Parameters.AddWithValue("@IdKatios", gsIdLorrinix ?? "");
             oCmdEjecutar.Parameters.AddWithValue("@TDoc", oPContacto.TDoc ?? "");
             oCmdEjecutar.Parameters.AddWithValue("@NDoc", oPContacto.NDoc ?? "");
             oCmdEjecutar.Parameters.AddWithValue("@IdContacto", (object)oPContacto.IdContacto ?? "");
@@ -554,11 +554,11 @@ namespace Personas.Negocio
             String xXML = "<DATOS>";
             String xPath;
             XmlDocument xDoc = new XmlDocument();
-            RNGeneral oNGenral = new RNGeneral(this.gsIdKatios);
+            RNGeneral oNGenral = new RNGeneral(this.gsIdLorrinix);
 
             try
             {
-                xPath = ConfigurationManager.AppSettings["pathBase"].ToString() + "/Docs/" + gsIdKatios + "/" + nombrexsl;
+                xPath = ConfigurationManager.AppSettings["pathBase"].ToString() + "/Docs/" + gsIdLorrinix + "/" + nombrexsl;
 
 
                 if (oPersona.TipoDoc != "3")
@@ -571,7 +571,7 @@ namespace Personas.Negocio
                 }
 
                 xXML += "<NDOC>" + oPersona.NoDoc + "</NDOC>";
-                xXML += "<EMPRESA>" + gsIdKatios.Trim() + "</EMPRESA>";
+                xXML += "<EMPRESA>" + gsIdLorrinix.Trim() + "</EMPRESA>";
                 xXML += "<CODIGO>" + sCodigo + "</CODIGO>";
                 xXML += "<URLSTORAGE>" + ConfigurationManager.AppSettings["URLStorage"].ToString() + "</URLSTORAGE>";
                 if (ConfigurationManager.AppSettings["URLBase"] != null)
@@ -605,11 +605,11 @@ namespace Personas.Negocio
             String xXML = "<DATOS>";
             String xPath;
             XmlDocument xDoc = new XmlDocument();
-            RNGeneral oNGenral = new RNGeneral(this.gsIdKatios);
+            RNGeneral oNGenral = new RNGeneral(this.gsIdLorrinix);
 
             try
             {
-                xPath = ConfigurationManager.AppSettings["pathBase"].ToString() + "/Docs/" + gsIdKatios + "/RecuperacionClaveEmail.xsl";
+                xPath = ConfigurationManager.AppSettings["pathBase"].ToString() + "/Docs/" + gsIdLorrinix + "/RecuperacionClaveEmail.xsl";
 
                 xXML += "<CODIGO>" + sCodigo + "</CODIGO>";
                 xXML += "<EMAIL>" + sEmail + "</EMAIL>";
@@ -632,11 +632,11 @@ namespace Personas.Negocio
             String xXML = "<DATOS>";
             String xPath;
             XmlDocument xDoc = new XmlDocument();
-            RNGeneral oNGenral = new RNGeneral(this.gsIdKatios);
+            RNGeneral oNGenral = new RNGeneral(this.gsIdLorrinix);
 
             try
             {
-                xPath = ConfigurationManager.AppSettings["pathBase"].ToString() + "/Docs/" + gsIdKatios + "/RegistrarColoniaEmail.xsl";
+                xPath = ConfigurationManager.AppSettings["pathBase"].ToString() + "/Docs/" + gsIdLorrinix + "/RegistrarColoniaEmail.xsl";
                 xXML += "<COLONIA>" + sColonia + "</COLONIA>";
                 xXML += "<CODPOSTAL>" + sCodPostal + "</CODPOSTAL>";
                 xXML += "</DATOS>";
@@ -677,12 +677,12 @@ namespace Personas.Negocio
             if (aplicaUSistsema)
             {
                 sSQL += " INNER  JOIN UsuariosSistema USM WITH(NOLOCK) ON PER.IdKatios=USM.idKatios AND PER.TDoc=USM.TDoc AND PER.NDoc=USM.NDoc " +
-                " WHERE (PER.idkatios='" + gsIdKatios + "'  OR (1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS='" + gsIdKatios + "') AND PER.IdKatios='NOAPLICA'))";
+                " WHERE (PER.idkatios='" + gsIdLorrinix + "'  OR (1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS='" + gsIdLorrinix + "') AND PER.IdKatios='NOAPLICA'))";
             }
             else
             {
                 sSQL += " LEFT JOIN UsuariosSistema USM WITH(NOLOCK) ON PER.IdKatios=USM.idKatios AND PER.TDoc=USM.TDoc AND PER.NDoc=USM.NDoc" +
-                " WHERE (PER.idkatios='" + gsIdKatios + "'  OR (1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS='"+ gsIdKatios + "') AND PER.IdKatios='NOAPLICA'))";
+                " WHERE (PER.idkatios='" + gsIdLorrinix + "'  OR (1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS='"+ gsIdLorrinix + "') AND PER.IdKatios='NOAPLICA'))";
             }
             if (!Todo)
             {

@@ -32,7 +32,7 @@ namespace Personas.Negocio
             cmd.CommandType = CommandType.StoredProcedure;
             cmd.CommandText = "SP_GETCUENTASPERSONA";
 
-            pr = cmd.Parameters.Add("@IDKATIOS", SqlDbType.VarChar); pr.Value = gsIdKatios;
+            pr = cmd.Parameters.Add("@IDKATIOS", SqlDbType.VarChar); pr.Value = gsIdLorrinix;
             pr = cmd.Parameters.Add("@TIPO", SqlDbType.VarChar); pr.Value = sTipo;
             pr = cmd.Parameters.Add("@NDOC", SqlDbType.VarChar); pr.Value = sNdoc;
             pr = cmd.Parameters.Add("@TDOC", SqlDbType.VarChar); pr.Value = sTdoc;
@@ -78,7 +78,7 @@ namespace Personas.Negocio
                 oCmdEjecutar.CommandType = CommandType.StoredProcedure;
                 oCmdEjecutar.CommandText = "SP_AUPCuentas";
 
-                pr = oCmdEjecutar.Parameters.Add("@idKatios", SqlDbType.VarChar); pr.Value = gsIdKatios;
+                pr = oCmdEjecutar.Parameters.Add("@idKatios", SqlDbType.VarChar); pr.Value = gsIdLorrinix;
                 pr = oCmdEjecutar.Parameters.Add("@TDoc", SqlDbType.VarChar); pr.Value = oPCuentas.tDocumento;
                 pr = oCmdEjecutar.Parameters.Add("@NDoc", SqlDbType.VarChar); pr.Value = oPCuentas.nDococumento;
                 pr = oCmdEjecutar.Parameters.Add("@PCIdCuenta", SqlDbType.VarChar); pr.Value = oPCuentas.PCIdCuenta;
@@ -132,7 +132,7 @@ namespace Personas.Negocio
             {
                 // Usuario is matched against "TDoc-NDoc" of another person in the same IdKatios.
                 // When no such person exists, NombresUsuario is 'NN'.
-                sConsulta = " SELECT PER.Nombres, ISNULL(PERUSU.Nombres, 'NN') NombresUsuario, PContacto.IdKatios,PContacto.TDoc,PContacto.NDoc,PContacto.Tipo,PContacto.Nombre,PContacto.Pais,PContacto.CodArea,PContacto.Valor As Valor1,PContacto.Valor2,PContacto.Principal,PContacto.FechaCreacion,PContacto.FechaAct,PContacto.Usuario,PContacto.Verificacion,PContacto.IdKey,PContacto.IdContacto FROM Personas PER WITH(NOLOCK) INNER JOIN PContacto ON PContacto.NDoc = PER.NDoc AND PContacto.TDoc = PER.TDoc AND PER.IdKatios = PContacto.IdKatios LEFT JOIN Personas PERUSU ON PContacto.Usuario = PERUSU.TDoc + '-' + PERUSU.NDoc AND PER.IdKatios = PERUSU.IdKatios WHERE PER.IdKatios = '" + gsIdKatios + "' AND PER.TDoc = '" + escaparSql(sTdoc) + "' AND PER.NDoc = '" + escaparSql(sNdoc) + "'  FOR XML RAW ('PContacto'), ROOT('PContactos')";
+                sConsulta = " SELECT PER.Nombres, ISNULL(PERUSU.Nombres, 'NN') NombresUsuario, PContacto.IdKatios,PContacto.TDoc,PContacto.NDoc,PContacto.Tipo,PContacto.Nombre,PContacto.Pais,PContacto.CodArea,PContacto.Valor As Valor1,PContacto.Valor2,PContacto.Principal,PContacto.FechaCreacion,PContacto.FechaAct,PContacto.Usuario,PContacto.Verificacion,PContacto.IdKey,PContacto.IdContacto FROM Personas PER WITH(NOLOCK) INNER JOIN PContacto ON PContacto.NDoc = PER.NDoc AND PContacto.TDoc = PER.TDoc AND PER.IdKatios = PContacto.IdKatios LEFT JOIN Personas PERUSU ON PContacto.Usuario = PERUSU.TDoc + '-' + PERUSU.NDoc AND PER.IdKatios = PERUSU.IdKatios WHERE PER.IdKatios = '" + gsIdLorrinix + "' AND PER.TDoc = '" + escaparSql(sTdoc) + "' AND PER.NDoc = '" + escaparSql(sNdoc) + "'  FOR XML RAW ('PContacto'), ROOT('PContactos')";
 
                 oXmlDocument = oSQL.sql_SeleccionRegistros(sConsulta, ref lCodigo, ref sMensaje);
                 return oXmlDocument;
@@ -163,7 +163,7 @@ namespace Personas.Negocio
 
             cmd.CommandType = CommandType.StoredProcedure;
             cmd.CommandText = "PRS_GetPContactoByTipo";
-            pr = cmd.Parameters.Add("@IDKATIOS", SqlDbType.VarChar); pr.Value = gsIdKatios;
+            pr = cmd.Parameters.Add("@IDKATIOS", SqlDbType.VarChar); pr.Value = gsIdLorrinix;
             pr = cmd.Parameters.Add("@TDOC", SqlDbType.VarChar); pr.Value = sTdoc;
             pr = cmd.Parameters.Add("@NDOC", SqlDbType.VarChar); pr.Value = sNdoc;
             pr = cmd.Parameters.Add("@TIPO", SqlDbType.VarChar); pr.Value = sTipo;
@@ -197,7 +197,7 @@ namespace Personas.Negocio
 
             cmd.CommandType = CommandType.StoredProcedure;
             cmd.CommandText = "PRS_getPDirecciones";
-            pr = cmd.Parameters.Add("@IDKATIOS", SqlDbType.VarChar); pr.Value = gsIdKatios;
+            pr = cmd.Parameters.Add("@IDKATIOS", SqlDbType.VarChar); pr.Value = gsIdLorrinix;
             pr = cmd.Parameters.Add("@TDOC", SqlDbType.VarChar); pr.Value = sTdoc;
             pr = cmd.Parameters.Add("@NDOC", SqlDbType.VarChar); pr.Value = sNdoc;
 
@@ -242,7 +242,7 @@ namespace Personas.Negocio
             oCmdEjecutar.CommandType = CommandType.StoredProcedure;
             oCmdEjecutar.CommandText = "SP_GetPersonasXSol";
             pr = oCmdEjecutar.Parameters.Add("@SOL", SqlDbType.VarChar); pr.Value = sIdSolicitud.Trim();
-            pr = oCmdEjecutar.Parameters.Add("@IDKatios", SqlDbType.VarChar); pr.Value = gsIdKatios;
+            pr = oCmdEjecutar.Parameters.Add("@IDKatios", SqlDbType.VarChar); pr.Value = gsIdLorrinix;
 
             XmlDocument oXmlDocument = new XmlDocument();
             oXmlDocument = oSQL.sql_SeleccionRegistrosXMLExplicit(oCmdEjecutar, ref lnCodigo, ref sMensaje, false, false);
@@ -272,7 +272,7 @@ namespace Personas.Negocio
                 oSQL.closeConnection();
                 return null;
             }
-            sTipoPersona = "SELECT TIPOPERSONA FROM PERSONAS WITHNOLOCK WHERE IdKatios ='" + gsIdKatios + "' AND TDOC='" + escaparSql(sTDoc) + "' AND NDOC='" + escaparSql(sNDoc) + "'";
+            sTipoPersona = "SELECT TIPOPERSONA FROM PERSONAS WITHNOLOCK WHERE IdKatios ='" + gsIdLorrinix + "' AND TDOC='" + escaparSql(sTDoc) + "' AND NDOC='" + escaparSql(sNDoc) + "'";
             sTipoPersona = oSQL.sql_SeleccionValor(sTipoPersona, cmd, ref lCodigo, ref sMensaje);
             // A missing person type is only traced. The procedure still runs, receiving the empty
             // value.
@@ -285,7 +285,7 @@ namespace Personas.Negocio
             cmd.CommandText = "SP_GETPersona";
             pr = cmd.Parameters.Add("@ISTDOC", SqlDbType.VarChar); pr.Value = sTDoc;
             pr = cmd.Parameters.Add("@ISNDOC", SqlDbType.VarChar); pr.Value = sNDoc;
-            pr = cmd.Parameters.Add("@IDKatios", SqlDbType.VarChar); pr.Value = gsIdKatios;
+            pr = cmd.Parameters.Add("@IDKatios", SqlDbType.VarChar); pr.Value = gsIdLorrinix;
             pr = cmd.Parameters.Add("@TIPOPERSONA", SqlDbType.VarChar); pr.Value = sTipoPersona;
             pr = cmd.Parameters.Add("@Detalle", SqlDbType.Bit); pr.Value = 1;
 
@@ -332,7 +332,7 @@ namespace Personas.Negocio
             // caller's earlier statement.
             oCmdEjecutar.Parameters.Clear();
             oCmdEjecutar.CommandType = CommandType.Text;
-            sTipoPersona = "SELECT TIPOPERSONA FROM PERSONAS WITH(NOLOCK) WHERE IdKatios ='" + gsIdKatios + "' AND TDOC='" + escaparSql(sTDoc) + "' AND NDOC='" + escaparSql(sNDoc) + "'";
+            sTipoPersona = "SELECT TIPOPERSONA FROM PERSONAS WITH(NOLOCK) WHERE IdKatios ='" + gsIdLorrinix + "' AND TDOC='" + escaparSql(sTDoc) + "' AND NDOC='" + escaparSql(sNDoc) + "'";
             sTipoPersona = loSQL.sql_SeleccionValor(sTipoPersona, oCmdEjecutar, ref lCodigo, ref sMensaje);
             if (sTipoPersona.Trim() == string.Empty)
             {
@@ -344,7 +344,7 @@ namespace Personas.Negocio
             oCmdEjecutar.CommandText = "SP_GETPersona";
             pr = oCmdEjecutar.Parameters.Add("@ISTDOC", SqlDbType.VarChar); pr.Value = sTDoc;
             pr = oCmdEjecutar.Parameters.Add("@ISNDOC", SqlDbType.VarChar); pr.Value = sNDoc;
-            pr = oCmdEjecutar.Parameters.Add("@IDKatios", SqlDbType.VarChar); pr.Value = gsIdKatios;
+            pr = oCmdEjecutar.Parameters.Add("@IDKatios", SqlDbType.VarChar); pr.Value = gsIdLorrinix;
             pr = oCmdEjecutar.Parameters.Add("@TIPOPERSONA", SqlDbType.VarChar); pr.Value = sTipoPersona;
             pr = oCmdEjecutar.Parameters.Add("@Detalle", SqlDbType.Bit); pr.Value = 0;
 
@@ -395,7 +395,7 @@ namespace Personas.Negocio
             cmd.Parameters.Clear();
             cmd.CommandType = CommandType.StoredProcedure;
             cmd.CommandText = "GET_PGENERALSIMPLE";
-            pr = cmd.Parameters.Add("@IDKATIOS", SqlDbType.VarChar); pr.Value = gsIdKatios;
+            pr = cmd.Parameters.Add("@IDKATIOS", SqlDbType.VarChar); pr.Value = gsIdLorrinix;
             pr = cmd.Parameters.Add("@TDOC", SqlDbType.VarChar); pr.Value = Tdoc;
             pr = cmd.Parameters.Add("@NDOC", SqlDbType.VarChar); pr.Value = Ndoc;
 
@@ -418,7 +418,7 @@ namespace Personas.Negocio
                 // Spaces become wildcards, so "ana maria" searches Nombre LIKE '%ana%maria%'. The
                 // value "1" means no name filter. At most 20 rows are returned, ordered by name.
                 sBusqueda = sBusqueda.Replace(' ', '%');
-                sSqlSelect = "SELECT Top 20 NDoc,IdReferencia,CelularReferencia,IdRefValidado,IdKey,FechaSolicitud,Nombre,Obsv1,Obsv2,TDoc,IdKatios,Telefono,Direccion,Parentezco,TiempoConocer,Actividad,Email,TipoReferencia,Ciudad,HorarioReferenciacion FROM Referencias WITH(NOLOCK) WHERE IdKatios='" + gsIdKatios + "' and tdoc='" + escaparSql(tdoc) + "' and ndoc='" + escaparSql(ndoc) + "' ";
+                sSqlSelect = "SELECT Top 20 NDoc,IdReferencia,CelularReferencia,IdRefValidado,IdKey,FechaSolicitud,Nombre,Obsv1,Obsv2,TDoc,IdKatios,Telefono,Direccion,Parentezco,TiempoConocer,Actividad,Email,TipoReferencia,Ciudad,HorarioReferenciacion FROM Referencias WITH(NOLOCK) WHERE IdKatios='" + gsIdLorrinix + "' and tdoc='" + escaparSql(tdoc) + "' and ndoc='" + escaparSql(ndoc) + "' ";
                 if (sBusqueda != "1")
                 {
                     sSqlSelect = sSqlSelect + "AND Nombre like '%" + escaparSql(sBusqueda) + "%'";
@@ -496,7 +496,7 @@ namespace Personas.Negocio
             string sMensaje = string.Empty;
             string sLag = "";
             string sLag1 = "";
-            RNGeneral oRN = new RNGeneral(gsIdKatios);
+            RNGeneral oRN = new RNGeneral(gsIdLorrinix);
 
             foreach (CMPVRFPersona item in oCMPVRFPersonaList)
             {
@@ -507,13 +507,13 @@ namespace Personas.Negocio
                     case "CELULAR":
                         // Rows stored under IdKatios 'NOAPLICA' count only when PERSONAGLOBAL is 1
                         // for this IdKatios. Contacts whose Usuario is 'INV' never count.
-                        sLag = "SELECT " + sGetCampo + " FROM PContacto WITH(NOLOCK) WHERE ((1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS= '" + gsIdKatios + "') AND IdKatios='NOAPLICA') OR IdKatios =  '" + gsIdKatios + "') AND ISNULL(Usuario,'') <> 'INV' AND Tipo='MOVIL' AND Valor='" + escaparSql(item.Valor) + "'";
+                        sLag = "SELECT " + sGetCampo + " FROM PContacto WITH(NOLOCK) WHERE ((1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS= '" + gsIdLorrinix + "') AND IdKatios='NOAPLICA') OR IdKatios =  '" + gsIdLorrinix + "') AND ISNULL(Usuario,'') <> 'INV' AND Tipo='MOVIL' AND Valor='" + escaparSql(item.Valor) + "'";
                         break;
                     case "EMAIL":
-                        sLag = "SELECT " + sGetCampo + " FROM PContacto WITH(NOLOCK) WHERE ((1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS= '" + gsIdKatios + "') AND IdKatios='NOAPLICA') OR IdKatios =  '" + gsIdKatios + "') AND ISNULL(Usuario,'') <> 'INV' AND Tipo='CORREO' AND Valor='" + escaparSql(item.Valor) + "'";
+                        sLag = "SELECT " + sGetCampo + " FROM PContacto WITH(NOLOCK) WHERE ((1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS= '" + gsIdLorrinix + "') AND IdKatios='NOAPLICA') OR IdKatios =  '" + gsIdLorrinix + "') AND ISNULL(Usuario,'') <> 'INV' AND Tipo='CORREO' AND Valor='" + escaparSql(item.Valor) + "'";
                         break;
                     default:
-                        sLag = "SELECT " + sGetCampo + " FROM Personas WITH(NOLOCK) WHERE ((1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS= '" + gsIdKatios + "') AND IdKatios='NOAPLICA') OR IdKatios =  '" + gsIdKatios + "')  AND " + citarIdentificador(item.Columna) + "='" + escaparSql(item.Valor) + "'"; break;
+                        sLag = "SELECT " + sGetCampo + " FROM Personas WITH(NOLOCK) WHERE ((1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS= '" + gsIdLorrinix + "') AND IdKatios='NOAPLICA') OR IdKatios =  '" + gsIdLorrinix + "')  AND " + citarIdentificador(item.Columna) + "='" + escaparSql(item.Valor) + "'"; break;
                 }
 
                 sDBRta = oSQL.sql_SeleccionValor(sLag, ref lCodigo, ref sMensaje);
@@ -555,12 +555,12 @@ namespace Personas.Negocio
             SqlCommand oCmdEjecutar = oSQL.crearTransaccion(ref lCodigo, ref sMensaje);
             oCmdEjecutar.Parameters.Clear();
             oCmdEjecutar.CommandType = CommandType.Text;
-            sSente = "INSERT INTO PerXTipo VALUES('" + gsIdKatios + "','" + escaparSql(tdoc) + "','" + escaparSql(ndoc) + "','" + escaparSql(idRol) + "',NULL,NULL,NULL)";
+            sSente = "INSERT INTO PerXTipo VALUES('" + gsIdLorrinix + "','" + escaparSql(tdoc) + "','" + escaparSql(ndoc) + "','" + escaparSql(idRol) + "',NULL,NULL,NULL)";
             oSQL.SQL_EjecutaSentencia(sSente, oCmdEjecutar, ref lCodigo, ref sMensaje);
 
             oCmdEjecutar.Parameters.Clear();
             oCmdEjecutar.CommandType = CommandType.Text;
-            sSente = "INSERT INTO PerXTipoAdicionales VALUES('" + gsIdKatios + "','" + escaparSql(tdoc) + "','" + escaparSql(ndoc) + "','" + escaparSql(idRol) + "','1','"+DateTime.Today.ToString("yyyy-MM-dd")+"')";
+            sSente = "INSERT INTO PerXTipoAdicionales VALUES('" + gsIdLorrinix + "','" + escaparSql(tdoc) + "','" + escaparSql(ndoc) + "','" + escaparSql(idRol) + "','1','"+DateTime.Today.ToString("yyyy-MM-dd")+"')";
             oSQL.SQL_EjecutaSentencia(sSente, oCmdEjecutar, ref lCodigo, ref sMensaje);
 
             if (lCodigo != 0)
@@ -584,7 +584,7 @@ namespace Personas.Negocio
             GSQL oSQL = new GSQL(gsConexion);
             long lCodigo = 0;
             string sMensaje = string.Empty;
-            string sSqlSelect = "SELECT VALOR FROM KatiosM3 WITH(NOLOCK) WHERE IDKATIOS= '" + gsIdKatios + "' AND LLAVE='MAILRC'";
+            string sSqlSelect = "SELECT VALOR FROM KatiosM3 WITH(NOLOCK) WHERE IDKATIOS= '" + gsIdLorrinix + "' AND LLAVE='MAILRC'";
             string sDBRta = oSQL.sql_SeleccionValor(sSqlSelect, ref lCodigo, ref sMensaje);
             if (lCodigo == 0)
             {
@@ -600,7 +600,7 @@ namespace Personas.Negocio
             XmlDocument RetornoXML = new XmlDocument();
             XmlDocument RetornoDif = new XmlDocument();
 
-            RNDiario oRNDiario = new RNDiario(gsIdKatios);
+            RNDiario oRNDiario = new RNDiario(gsIdLorrinix);
             Random generador = new Random();
             WE8Generales.Encripcion meto = new WE8Generales.Encripcion();
             int rand_num = generador.Next(1, 13);
@@ -680,7 +680,7 @@ namespace Personas.Negocio
             XmlDocument RetornoXML = new XmlDocument();
             XmlDocument RetornoDif = new XmlDocument();
 
-            RNDiario oRNDiario = new RNDiario(gsIdKatios);
+            RNDiario oRNDiario = new RNDiario(gsIdLorrinix);
 
             // The recipient comes from the MAILRC configuration. An unset key gives an empty
             // recipient.
@@ -717,7 +717,7 @@ namespace Personas.Negocio
             oCmdEjecutar.CommandText = "UPD_CodigoRecuperacion";
 
             SqlParameter pr = new SqlParameter();
-            pr = oCmdEjecutar.Parameters.Add("@IDKATIOS", SqlDbType.VarChar); pr.Value = gsIdKatios;
+            pr = oCmdEjecutar.Parameters.Add("@IDKATIOS", SqlDbType.VarChar); pr.Value = gsIdLorrinix;
             pr = oCmdEjecutar.Parameters.Add("@EMAIL", SqlDbType.VarChar); pr.Value = sEmail;
             pr = oCmdEjecutar.Parameters.Add("@CODIGOENC", SqlDbType.VarChar); pr.Value = sCodigoEnc;
             oXmlDocument = oManageConnectionGQK.sql_SeleccionRegistrosXMLExplicit(oCmdEjecutar, ref lnCodigo, ref sMensaje, false, false);

@@ -197,7 +197,7 @@ namespace Personas.Negocio
             if (oPersona.Celular.Trim() != string.Empty)
             {
                 oContacto = new PContacto();
-                oContacto.IdLorrinix = oPersona.IdLorrinix;
+                oContacto.IdLorrinix = oPersona.IdKatios;
                 oContacto.TDoc = oPersona.TipoDoc;
                 oContacto.NDoc = oPersona.NoDoc;
                 oContacto.Tipo = "MOVIL";
@@ -214,7 +214,7 @@ namespace Personas.Negocio
             if (oPersona.Email.Trim() != string.Empty)
             {
                 oContacto = new PContacto();
-                oContacto.IdLorrinix = oPersona.IdLorrinix;
+                oContacto.IdLorrinix = oPersona.IdKatios;
                 oContacto.TDoc = oPersona.TipoDoc;
                 oContacto.NDoc = oPersona.NoDoc;
                 oContacto.Tipo = "CORREO";
@@ -620,7 +620,7 @@ namespace Personas.Negocio
             if (Persona.Celular.Trim() != string.Empty)
             {
                 oContacto = new PContacto();
-                oContacto.IdLorrinix = Persona.IdLorrinix;
+                oContacto.IdLorrinix = Persona.IdKatios;
                 oContacto.TDoc = Persona.TipoDoc;
                 oContacto.NDoc = Persona.NoDoc;
                 oContacto.Tipo = "MOVIL";
@@ -636,7 +636,7 @@ namespace Personas.Negocio
             if (Persona.Email.Trim() != string.Empty)
             {
                 oContacto = new PContacto();
-                oContacto.IdLorrinix = Persona.IdLorrinix;
+                oContacto.IdLorrinix = Persona.IdKatios;
                 oContacto.TDoc = Persona.TipoDoc;
                 oContacto.NDoc = Persona.NoDoc;
                 oContacto.Tipo = "CORREO";

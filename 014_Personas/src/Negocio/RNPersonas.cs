@@ -11,7 +11,6 @@ using Documentos.Models;
 using Personas.Models.Tipos;
 using RestSharp;
 using Newtonsoft.Json;
-using WE7EncCLV.Cifrado;
 using Newtonsoft.Json.Linq;
 using System.Web.Security;
 using System.Web;
@@ -34,7 +33,7 @@ namespace Personas.Negocio
             Random r = new Random();
             int num = r.Next(1, 13);
 
-            RNDiario = new RNDiario(gsIdKatios);
+            RNDiario = new RNDiario(gsIdLorrinix);
 
             Trace.we7Trace.GetInstance.escribir(0, "registrarPersona", "entro");
             //Generamos el keymail, porque registrarPersona es utilizado tanto por admin como por fondo.
@@ -188,7 +187,7 @@ namespace Personas.Negocio
                 oCmdEjecutar.CommandType = CommandType.StoredProcedure;
                 oCmdEjecutar.CommandText = "SP_AUDetalleAsociados";
                 parameter = oCmdEjecutar.Parameters.Add("@IDKATIOS", SqlDbType.VarChar);
-                parameter.Value = gsIdKatios;
+                parameter.Value = gsIdLorrinix;
                 parameter = oCmdEjecutar.Parameters.Add("@TDOC", SqlDbType.VarChar);
                 parameter.Value = oDetalleAsociado.TDoc;
                 parameter = oCmdEjecutar.Parameters.Add("@NDOC", SqlDbType.VarChar);
@@ -267,7 +266,7 @@ namespace Personas.Negocio
                 loCmd.CommandType = CommandType.StoredProcedure;
                 loCmd.CommandText = "USU_VERIFICARUSUARIOPORDATOSCONTACTO";
                 parameter = loCmd.Parameters.Add("@IDKATIOS", SqlDbType.VarChar);
-                parameter.Value = gsIdKatios;
+                parameter.Value = gsIdLorrinix;
                 parameter = loCmd.Parameters.Add("@EMAIL", SqlDbType.VarChar);
                 parameter.Value = email;
                 parameter = loCmd.Parameters.Add("@CELULAR", SqlDbType.VarChar);
@@ -313,7 +312,7 @@ namespace Personas.Negocio
                 loCmd.CommandType = CommandType.StoredProcedure;
                 loCmd.CommandText = "SP_VerificarCorreo";
                 parameter = loCmd.Parameters.Add("@IDKATIOS", SqlDbType.VarChar);
-                parameter.Value = gsIdKatios;
+                parameter.Value = gsIdLorrinix;
                 parameter = loCmd.Parameters.Add("@IDKEY", SqlDbType.VarChar);
                 parameter.Value = sIdKey;
 
@@ -357,7 +356,7 @@ namespace Personas.Negocio
                 loCmd.CommandType = CommandType.StoredProcedure;
                 loCmd.CommandText = "SP_VerificaCelularUsuariosSistema";
                 parameter = loCmd.Parameters.Add("@IDKATIOS", SqlDbType.VarChar);
-                parameter.Value = gsIdKatios;
+                parameter.Value = gsIdLorrinix;
                 parameter = loCmd.Parameters.Add("@IDKEY", SqlDbType.VarChar);
                 parameter.Value = sIdKey;
                 parameter = loCmd.Parameters.Add("@TDOC", SqlDbType.VarChar);
@@ -417,7 +416,7 @@ namespace Personas.Negocio
                 loCmd.CommandType = CommandType.StoredProcedure;
                 loCmd.CommandText = "VerificarPContacto";
                 parameter = loCmd.Parameters.Add("@IDKATIOS", SqlDbType.VarChar);
-                parameter.Value = gsIdKatios;
+                parameter.Value = gsIdLorrinix;
                 parameter = loCmd.Parameters.Add("@IDKEY", SqlDbType.VarChar);
                 parameter.Value = sIdKey;
                 parameter = loCmd.Parameters.Add("@TDOC", SqlDbType.VarChar);
@@ -475,7 +474,7 @@ namespace Personas.Negocio
                 oCmdEjecutar.CommandType = CommandType.StoredProcedure;
                 oCmdEjecutar.CommandText = "SP_getPersonaExist";
                 parameter = oCmdEjecutar.Parameters.Add("@IDKATIOS", SqlDbType.VarChar);
-                parameter.Value = gsIdKatios;
+                parameter.Value = gsIdLorrinix;
                 parameter = oCmdEjecutar.Parameters.Add("@TDOC", SqlDbType.VarChar);
                 parameter.Value = sTDoc;
                 parameter = oCmdEjecutar.Parameters.Add("@NDOC", SqlDbType.VarChar);
@@ -685,7 +684,7 @@ namespace Personas.Negocio
                 loCmd.CommandType = CommandType.StoredProcedure;
                 loCmd.CommandText = "getUbicacionesByNDocAdmin";
                 parameter = loCmd.Parameters.Add("@IdKatios", SqlDbType.VarChar);
-                parameter.Value = gsIdKatios;
+                parameter.Value = gsIdLorrinix;
                 parameter = loCmd.Parameters.Add("@NDoc", SqlDbType.VarChar);
                 parameter.Value = nDoc;
                 // A non-zero Error from this first run skips the read and returns the message

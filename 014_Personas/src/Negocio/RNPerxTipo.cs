@@ -4,11 +4,7 @@ using System.Net.Http;
 using Trace;
 using System.Xml;
 using WE8Persistencia;
-using Generales.Serializar;
 using System.Data.SqlClient;
-using ParametrosBD;
-using Generales.Conexion;
-using ServGenerales.Documentos;
 using Newtonsoft.Json.Linq;
 using Personas.Models.Tipos;
 

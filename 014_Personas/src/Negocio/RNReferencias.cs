@@ -6,9 +6,6 @@ using System.Reflection;
 using Trace;
 using WE8Persistencia;
 using System.Data.SqlClient;
-using ParametrosBD;
-using Generales.Serializar;
-using Generales.Conexion;
 using Newtonsoft.Json.Linq;
 
 namespace Personas.Negocio
