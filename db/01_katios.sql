@@ -12,5 +12,5 @@ CREATE TABLE IF NOT EXISTS "Katios" (
 
 INSERT INTO "Katios" ("IdKatios", "Empresa", "IUEmpresa", "BaseDatos", "XMLPreguntas")
 VALUES ('DEMO', 'Empresa Demo', '900000001', 'sistema',
-        '<PREGUNTAS><PREGUNTA Id="1" Texto="Nombre de su primera mascota"/><PREGUNTA Id="2" Texto="Ciudad de nacimiento"/></PREGUNTAS>')
+        '<RESPUESTA><PREGUNTA Id="1" Texto="Nombre de su primera mascota"/><PREGUNTA Id="2" Texto="Ciudad de nacimiento"/></RESPUESTA>')
 ON CONFLICT ("IdKatios") DO NOTHING;

@@ -70,5 +70,19 @@ namespace Host.Tests
             Assert.Contains("No HTTP resource was found that matches the request URI", sBody);
             Assert.Contains("/" + sVPath + "/api/noexiste", sBody);
         }
+
+        // A route whose action reads the database gets its answer through the SQL Server stand-in
+        // (test.sh starts it): the demo company's questions from W9_GETXMLPREGUNTAS.
+        [Fact]
+        public void XmlPreguntasReadsTheDemoCompanyThroughTheStandIn()
+        {
+            HttpRequestMessage oRequest = new HttpRequestMessage(HttpMethod.Get, "http://127.0.0.1:8080/ServGenerales/General/XmlPreguntas/DEMO");
+            oRequest.Headers.Add("Accept", "application/json");
+            HttpResponseMessage oResponse = goHost.Client.SendAsync(oRequest).Result;
+            string sBody = oResponse.Content.ReadAsStringAsync().Result;
+
+            Assert.Equal(HttpStatusCode.OK, oResponse.StatusCode);
+            Assert.Contains("PREGUNTA", sBody);
+        }
     }
 }

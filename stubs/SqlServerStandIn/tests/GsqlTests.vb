@@ -25,7 +25,7 @@ Public Class GsqlTests
         Assert.Equal(0L, lError)
         Dim xDoc As New XmlDocument
         xDoc.LoadXml(oCmd.Parameters("@respuesta").Value.ToString())
-        Assert.Equal(2, xDoc.SelectNodes("/PREGUNTAS/PREGUNTA").Count)
+        Assert.Equal(2, xDoc.SelectNodes("/RESPUESTA/PREGUNTA").Count)
     End Sub
 
     <Fact>
