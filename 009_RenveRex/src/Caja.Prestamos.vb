@@ -5,10 +5,10 @@ Imports PrisaDex
 Partial Public Class Caja
 
     ''' <summary>
-    ''' Administrativo's operation (the journal entry of isTransaccion and, by isDato2, the request's
-    ''' creation or update) with the journal entry created in the caller's oCmdEjecutar transaction,
-    ''' which the caller commits or rolls back. Returns the journal response (RESPUESTA/TRANSACCION
-    ''' with IdDiario) or that of the step that failed.
+    ''' Administrativo's operation (the journal entry of isTransaccion, its novelty and, by isDato2,
+    ''' the request's creation or update; the 0031 SMS aside) with the journal entry created in the
+    ''' caller's oCmdEjecutar transaction, which the caller commits or rolls back. Returns the journal
+    ''' response (RESPUESTA/TRANSACCION with IdDiario) or that of the step that failed.
     ''' </summary>
     Public Function AdministrativoTrx(ByVal idfecha As Date, ByVal isTDocBen As String, ByVal isNDocBen As String, ByVal isDescripcion As String, ByVal ixCategorias As XmlDocument, ByVal idTotal As Double, ByVal isCuentaOrigen As String, ByVal idTasa As Decimal, ByVal isTransaccion As String, ByVal isRef2 As String, ByVal isDato1 As String, ByVal isDato2 As String, ByVal xParametros As XmlDocument, ByVal ioSolicitud As Solicitud, ByVal oCmdEjecutar As SqlCommand) As XmlDocument
         Dim loingreso As New Movimiento(gsConexion, goListaCuentas, gsIdKatios, idfecha, gsTDocUsuarioActual, gsUsuarioActual, isTransaccion, isCuentaOrigen, 0, isDescripcion, isTDocBen & "-" & isNDocBen, ixCategorias, idTasa, "")
@@ -33,6 +33,11 @@ Partial Public Class Caja
 
         Dim respDiario As XmlDocument = loingreso.crearTransaccionDiario(oCmdEjecutar)
         If respDiario.SelectSingleNode("/RESPUESTA/ERROR").InnerText <> "0" Then Return respDiario
+        Dim xTransaccion As XmlNode = respDiario.SelectSingleNode("/RESPUESTA/TRANSACCION")
+        If xTransaccion IsNot Nothing AndAlso xTransaccion.Attributes.GetNamedItem("XMLNovedad") IsNot Nothing AndAlso xTransaccion.Attributes.GetNamedItem("XMLNovedad").Value <> String.Empty Then
+            Dim respNovedad As XmlDocument = loingreso.registrarNovedad("", xTransaccion.Attributes.GetNamedItem("XMLNovedad").Value, "Novedad " + isDescripcion)
+            If respNovedad.SelectSingleNode("/RESPUESTA/ERROR").InnerText <> "0" Then Return respNovedad
+        End If
 
         Dim respMovimiento As XmlDocument = respDiario
         Select Case isTransaccion.Trim()

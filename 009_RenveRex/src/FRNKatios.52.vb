@@ -25,7 +25,8 @@ Partial Public Class FRNKatios
                            ByVal isOrigen As String,
                            ByVal isTipoEjecucion As String,
                            ByVal isKAsociada As String,
-                           ByVal ilFileSize As Long) As XmlDocument
+                           ByVal ilFileSize As Long,
+                           Optional ByVal oCmdEjecutar As SqlClient.SqlCommand = Nothing) As XmlDocument
 
         Dim ilBordered As Long
         Dim olError As New Xml.XmlDocument
@@ -89,7 +90,8 @@ Partial Public Class FRNKatios
         lsSQL += "'" & ilFileSize & "',"
         lsSQL += "'" & NewTipoProd & "') SET IDENTITY_INSERT FileSystem OFF "
 
-        If loGsql.SQL_EjecutaSentencia(lsSQL, ilBordered, lsError) Then
+        ' With the caller's command the statements run inside its transaction.
+        If If(oCmdEjecutar Is Nothing, loGsql.SQL_EjecutaSentencia(lsSQL, ilBordered, lsError), loGsql.SQL_EjecutaSentencia(lsSQL, oCmdEjecutar, ilBordered, lsError)) Then
 
             olRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
             Return olRta
@@ -111,7 +113,7 @@ Partial Public Class FRNKatios
             lsSQL += "AND Idkatios='" & Replace(isIdKatios, "'", "''") & "'"
             lsSQL += "AND TipoEjecucion='" & Replace(isTipoEjecucion, "'", "''") & "'"
 
-            If loGsql.SQL_EjecutaSentencia(lsSQL, ilBordered, lsError) Then
+            If If(oCmdEjecutar Is Nothing, loGsql.SQL_EjecutaSentencia(lsSQL, ilBordered, lsError), loGsql.SQL_EjecutaSentencia(lsSQL, oCmdEjecutar, ilBordered, lsError)) Then
                 olRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
                 Return olRta
             Else

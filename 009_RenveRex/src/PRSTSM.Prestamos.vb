@@ -1,5 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Data.SqlClient
+Imports System.Runtime.Serialization
 Imports System.Xml
 Imports Contable.Negocio
 
@@ -7,7 +8,7 @@ Imports Contable.Negocio
 ' (DetalleVar), its payment type, the installment calculation and its recording in AMORTIZACIONVAR.
 Partial Public Class PRSTSM
 
-    Public Property DetalleVar As List(Of DetalleVar)
+    <DataMember()> Public Property DetalleVar As List(Of DetalleVar)
 
     Public Property TipoPago As AmortizacionVar
 

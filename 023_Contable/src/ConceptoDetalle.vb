@@ -1,10 +1,12 @@
+Imports System.Runtime.Serialization
+
 Namespace Negocio
 
     ''' <summary>One concept of a variable installment (DetalleVar) and its value, as text.</summary>
-    <Serializable()>
+    <Serializable(), DataContract()>
     Public Class ConceptoDetalle
-        Public Property concepto As String
-        Public Property valor As String
+        <DataMember()> Public Property concepto As String
+        <DataMember()> Public Property valor As String
     End Class
 
 End Namespace

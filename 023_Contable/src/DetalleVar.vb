@@ -1,4 +1,5 @@
 Imports System.Collections.Generic
+Imports System.Runtime.Serialization
 
 Namespace Negocio
 
@@ -7,11 +8,11 @@ Namespace Negocio
     ''' (Capital, Interes, FECHA, ...) with their values. It is the shape of the RESPUESTA/DetalleVar
     ''' XML that GetAmortizacionVarByNoCuota returns.
     ''' </summary>
-    <Serializable()>
+    <Serializable(), DataContract()>
     Public Class DetalleVar
-        Public Property NoCuota As Integer
-        Public Property FechaVencimiento As String
-        Public Property conceptos As New List(Of ConceptoDetalle)
+        <DataMember()> Public Property NoCuota As Integer
+        <DataMember()> Public Property FechaVencimiento As String
+        <DataMember()> Public Property conceptos As New List(Of ConceptoDetalle)
     End Class
 
 End Namespace

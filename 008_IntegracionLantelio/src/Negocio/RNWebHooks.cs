@@ -13,6 +13,7 @@ using Newtonsoft.Json.Linq;
 using RestSharp;
 using WE8Generales;
 using WE8Persistencia;
+using Formatting = Newtonsoft.Json.Formatting;
 
 namespace IntegracionLantelio.Negocio
 {

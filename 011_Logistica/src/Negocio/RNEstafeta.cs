@@ -7,6 +7,7 @@ using System.Xml;
 using RestSharp;
 using System.Net;
 using Newtonsoft.Json.Linq;
+using GSQL = WE8Persistencia.GSQL;
 
 namespace Logistica.Negocio
 {

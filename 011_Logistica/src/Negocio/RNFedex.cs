@@ -7,6 +7,7 @@ using System.Xml;
 using RestSharp;
 using System.Net;
 using Newtonsoft.Json.Linq;
+using GSQL = WE8Persistencia.GSQL;
 
 namespace Logistica.Negocio
 {
@@ -107,7 +108,7 @@ namespace Logistica.Negocio
 
             XmlDocument xmlRespuesta = new XmlDocument();
 
-            RenveRex.FRNGenerales objPDF = new RenveRex.FRNGenerales();
+            Documentos.Negocio.RNDocumentos objPDF = new Documentos.Negocio.RNDocumentos(gsIdkatios);
 
             sQuery = "SELECT TramaEntrada FROM Integraciones WITH(NOLOCK) WHERE IdLorrinix = '" + (this.gsIdkatios ?? "").Replace("'", "''") + "' AND Conexion ='FEDEX' AND TRX='OBTGUIA' for xml auto, TYPE";
 

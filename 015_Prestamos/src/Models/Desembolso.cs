@@ -187,14 +187,13 @@ namespace Prestamos.Models
             docReturn = oDesembolso.prestamos_Desembolso(UsuarioActivo.Split('-')[0], UsuarioActivo.Split('-')[1],
             "",
             IdPrestamo,
-            oInstruccionGiro.Valor,
+            (double)oInstruccionGiro.Valor,
             DateTime.Parse(gsFecha),
             oInstruccionGiro.DescripcionInstruccion,
-            sXmlGiro,
-            VentaAutomatica,
-            Fondeador,
-            DateTime.Parse(gsFecha).AddMonths(1).ToString(), //Para garantizar que la primera cuota se cobra un mes despues de la fecha de desembolso.
-            true, new DateTime(), "", false, ""
+            sXMLGiro: sXmlGiro,
+            bCreaDiario: true,
+            // Installment n falls due n months after FechaInicial.
+            dFechaInicial: DateTime.Parse(gsFecha) //Para garantizar que la primera cuota se cobra un mes despues de la fecha de desembolso.
             );
             return docReturn;
         }

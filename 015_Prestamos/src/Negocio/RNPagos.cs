@@ -6,6 +6,7 @@ using System.Collections.Generic;
 using System.Data.SqlClient;
 using System.Xml;
 using WE8Persistencia;
+using GSQL = WE8Persistencia.GSQL;
 
 namespace Prestamos.Negocio
 {

@@ -12,10 +12,12 @@ using System.Globalization;
 using System.Threading;
 using PrisaDex;
 using WE8Persistencia;
+using GSQL = WE8Persistencia.GSQL;
 using RenveRex;
 using WE8Generales;
 using Contable.Negocio;
 using Trace;
+using Cuenta = RenveRex.Cuenta;
 using Newtonsoft.Json.Linq;
 using System.IO;
 namespace Prestamos.Negocio
@@ -618,7 +620,7 @@ namespace Prestamos.Negocio
             }
             oSol.Adicionales = oPrestamo.Adicionales.OuterXml;
             setFechasPrstms(sFechas, ref oPrestamo);
-            oSol.Fecha = oPrestamo.FechaInicial.ToString();
+            oSol.Fecha = oPrestamo.FechaInicial;
             XmlDocument xProceso = new XmlDocument();
             xProceso = oRNGeneral.empresa_ProcesosV2("TRAMITE");
 
@@ -948,7 +950,7 @@ namespace Prestamos.Negocio
                                 oPrestLocal.PRSTMSSALDOS.SaldoCapital = dSC;
                             }
 
-                            oPrestLocal.procesar("5008", sNoDiario, oCmdEjecutar, ref lError, true, true, "", "", null, false, false, false);
+                            oPrestLocal.procesar("5008", sNoDiario, oCmdEjecutar, ref lError, true, true, "", "", null, false);
 
                             // The flag is reset to "0" and written back, so the same condition
                             // change is not posted again on the next update.
@@ -1454,7 +1456,7 @@ namespace Prestamos.Negocio
                 }
 
                 oPrestamo.oDetalle = oDetalle;
-                oPrestamo.procesar("5026", sIdDiario, oCmdEjecutar, ref l_Cf, true, true, "", "", null, false, false, false);
+                oPrestamo.procesar("5026", sIdDiario, oCmdEjecutar, ref l_Cf, true, true, "", "", null, false);
             }
             catch (Exception e)
             {
@@ -1746,7 +1748,7 @@ namespace Prestamos.Negocio
                     }
                     else
                     {
-                        oPrestamo.GenCXPCXC(oPrestamo.getFlagsCXPCXC(xNode.Attributes.GetNamedItem("NombreCuenta").Value, Convert.ToDecimal(xNode.Attributes.GetNamedItem("DB").Value), sIdDiario, "1", sMemo, oPrestamo.PRSTMSSALDOS.Cpagadas, bPrimerRegistro, false, true, true), oCmdEjecutar, ref lError, ref oPrestamo.oDetalle, (nReg == nTotReg), false, null);
+                        oPrestamo.GenCXPCXC(oPrestamo.getFlagsCXPCXC(xNode.Attributes.GetNamedItem("NombreCuenta").Value, Convert.ToDecimal(xNode.Attributes.GetNamedItem("DB").Value), sIdDiario, "1", sMemo, oPrestamo.PRSTMSSALDOS.Cpagadas, bPrimerRegistro, false, true, true), oCmdEjecutar, ref lError, ref oPrestamo.oDetalle, (nReg == nTotReg), false);
                     }
                     if (!bPrimerRegistro && !bAbonoCapital)
                     {
@@ -2554,7 +2556,9 @@ namespace Prestamos.Negocio
                 sParam = oRNGeneral.get_CtivoFondo("5008", oCmdEjecutar, ref l_Cf);
 
                 oPrstms.oDetalle.addEValor("1", "5008", "0", 0, oPrstms.PRSTMSSALDOS.Cpagadas, "CAMBIOCONDICIONES", sNoDiario, oPrstms.IdPrestamo, sParam.Split('-')[0], sParam.Split('-')[1]);
-                oPrstms.procesar("5008", sNoDiario, oCmdEjecutar, ref l_Cf, true, true, sConceptos, "", null, false, false, true);
+                oPrstms.procesar("5008", sNoDiario, oCmdEjecutar, ref l_Cf, true, true, sConceptos, "", null, false);
+                // The new variable installments (DetalleVar) are recorded with the change.
+                oPrstms.addAmortizacionVarFromDetalleVar(ref l_Cf, oCmdEjecutar, new FRNLorrinix(gsIdLorrinix));
 
                 oCmdEjecutar.Transaction.Commit();
                 oCmdEjecutar.Connection.Close();

@@ -21,9 +21,12 @@ using Newtonsoft.Json.Linq;
 using Newtonsoft.Json.Serialization;
 using Personas.Models;
 using Personas.Negocio;
+using PJuridica = Personas.Models.PJuridica;
+using PNatural = Personas.Models.PNatural;
 using Trace;
 using WE8Generales;
 using WE8Persistencia;
+using GSQL = WE8Persistencia.GSQL;
 
 namespace Prestamos.Negocio
 {
@@ -325,7 +328,7 @@ namespace Prestamos.Negocio
                             oSolicitud.EstadoP, oSolicitud.Estado,
                             "", "", estadoF,
                             isTDocUsu, isNDocUsu, sIdDiario, false, false, false, "", "",
-                            oSQlCommand, "", "", "", -1, "H");
+                            oSQlCommand, "");
 
                         if (nRespuestaCambio != 0)
                         {
@@ -410,7 +413,7 @@ namespace Prestamos.Negocio
             oSolicitd.TipoDesembolso = "";
             oSolicitd.KAsociada = "";
             oSolicitd.Descripcion = oSolicitd.Descripcion.Replace("{ctivo}", sIDTrxC);
-            oSolicitd.IdKatios = this.gsIdKatios;
+            oSolicitd.IdLorrinix = this.gsIdKatios;
             oSolicitd.IdSolicitud = sIDTrxC;
             oSolicitd.Estado = xConfigEmpresaP.SelectSingleNode("RESPUESTA/PRO/ESTADO/SUBESTADO/DESTINO[@SORIGEN='']").Attributes["SubEstadoDes"].Value;
             oSolicitd.EstadoP = xConfigEmpresaP.SelectSingleNode("RESPUESTA/PRO/ESTADO/SUBESTADO/DESTINO[@SORIGEN='']").Attributes["EstDestino"].Value;
