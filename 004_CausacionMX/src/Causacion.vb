@@ -572,7 +572,7 @@ Public Class Causacion
         oPrestamo.Adicionales.LoadXml("<ADICIONALES/>")
         ' The simulation runs with an empty IdPrestamo, and the credit is then rebuilt from its
         ' response, so every field set afterwards overrides the simulated values.
-        xRespuesta = rnPrestamos.prestamo_simulacion("1-1", oPrestamo)
+        xRespuesta = rnPrestamos.prestamo_simulacionXML("1-1", oPrestamo)
         oPrestamo = New PRSTSM(xRespuesta)
         ' Ctivo comes from NDoc converted to Decimal, so a non-numeric document number throws and
         ' ends the run as error 1000.

@@ -25,8 +25,7 @@ Partial Public Class FRNKatios
                            ByVal isOrigen As String,
                            ByVal isTipoEjecucion As String,
                            ByVal isKAsociada As String,
-                           ByVal ilFileSize As Long,
-                           Optional ByVal oCmdEjecutar As SqlClient.SqlCommand = Nothing) As XmlDocument
+                           ByVal ilFileSize As Long) As XmlDocument
 
         Dim ilBordered As Long
         Dim olError As New Xml.XmlDocument
@@ -90,8 +89,7 @@ Partial Public Class FRNKatios
         lsSQL += "'" & ilFileSize & "',"
         lsSQL += "'" & NewTipoProd & "') SET IDENTITY_INSERT FileSystem OFF "
 
-        ' With the caller's command the statements run inside its transaction.
-        If If(oCmdEjecutar Is Nothing, loGsql.SQL_EjecutaSentencia(lsSQL, ilBordered, lsError), loGsql.SQL_EjecutaSentencia(lsSQL, oCmdEjecutar, ilBordered, lsError)) Then
+        If loGsql.SQL_EjecutaSentencia(lsSQL, ilBordered, lsError) Then
 
             olRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
             Return olRta
@@ -113,7 +111,7 @@ Partial Public Class FRNKatios
             lsSQL += "AND Idkatios='" & Replace(isIdKatios, "'", "''") & "'"
             lsSQL += "AND TipoEjecucion='" & Replace(isTipoEjecucion, "'", "''") & "'"
 
-            If If(oCmdEjecutar Is Nothing, loGsql.SQL_EjecutaSentencia(lsSQL, ilBordered, lsError), loGsql.SQL_EjecutaSentencia(lsSQL, oCmdEjecutar, ilBordered, lsError)) Then
+            If loGsql.SQL_EjecutaSentencia(lsSQL, ilBordered, lsError) Then
                 olRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
                 Return olRta
             Else

@@ -8,8 +8,8 @@ Partial Public Class FRNKatios
 
     ''' <summary>
     ''' Accrues loan sIdPrestamo through the cut date dFechaCorte (procesarCausarTrx, with its
-    ''' CAUSACION journal entry) and returns its statement as of dFechaPago (getSaldoPrestamo). Everything runs on oCmdEjecutar; errors
-    ''' are left in lError and sError.
+    ''' CAUSACION journal entry) and returns its statement as of dFechaPago (getSaldoPrestamo).
+    ''' Everything runs on oCmdEjecutar; errors are left in lError and sError.
     ''' </summary>
     Public Function CausacionXPeriodosConceptos(ByVal dFechaPago As Date, ByVal sIdPrestamo As String, ByVal oCmdEjecutar As SqlCommand, ByRef lError As Long, ByRef sError As String, ByVal dFechaCorte As Date) As XmlDocument
         Dim oPrestamo As PRSTSM = get_OPrestamo(sIdPrestamo, oCmdEjecutar, lError, "1")
@@ -77,8 +77,8 @@ Partial Public Class FRNKatios
     ''' <summary>
     ''' What has been paid of installment iCuota of the loan's variable amortization under the
     ''' detail account sCuenta (KPAGADO capital, IPAGADO interest, BPAGADO blindaje, VPAGADO
-    ''' overdue, SPAGADO insurance), from SP_GETVALORPAGADOAMORTIZACIONVAR on its own connection.
-    ''' An empty string means nothing was found.
+    ''' overdue, SPAGADO insurance): the sum of its debits in the loan's journal details of that
+    ''' installment, read on its own connection. An empty string means nothing was paid.
     ''' </summary>
     Public Function prestamo_GetValorPagadoAmortizacionVariable(ByVal sIdPrestamo As String, ByVal iCuota As Integer, ByVal sCuenta As String) As String
         Dim oGsql As New GSQL(gsConexion)
@@ -87,23 +87,22 @@ Partial Public Class FRNKatios
         Dim parametro As SqlParameter
         Dim oCmdEjecutar As SqlCommand = oGsql.crearComando(lError, sError)
         If oCmdEjecutar Is Nothing Then Return ""
-        Try
-            oCmdEjecutar.CommandType = CommandType.StoredProcedure
-            oCmdEjecutar.CommandText = "SP_GETVALORPAGADOAMORTIZACIONVAR"
-            parametro = oCmdEjecutar.Parameters.Add("@IdKatios", SqlDbType.VarChar)
-            parametro.Value = gsIdKatios
-            parametro = oCmdEjecutar.Parameters.Add("@IdPrestamo", SqlDbType.BigInt)
-            parametro.Value = sIdPrestamo
-            parametro = oCmdEjecutar.Parameters.Add("@Cuota", SqlDbType.Int)
-            parametro.Value = iCuota
-            parametro = oCmdEjecutar.Parameters.Add("@NombreCuenta", SqlDbType.VarChar)
-            parametro.Value = sCuenta
-            Dim sValor As String = oGsql.sql_valorSPQuery(oCmdEjecutar, lError, sError)
-            If sValor Is Nothing Then Return ""
-            Return sValor
-        Finally
-            oGsql.closeConnection()
-        End Try
+        ' The header keeps the loan id in IdProducto and the installment in CUOTA.
+        Dim sSql As String = " SELECT SUM(DET.Debito) FROM PRSTMSENC ENC WITH(NOLOCK) INNER JOIN PrstmsDetalle DET WITH(NOLOCK) " &
+            " ON DET.IdPrestamo = ENC.IdProducto AND DET.IdDiario = ENC.IdDiario AND DET.IdEncabezado = ENC.IdEncabezado AND DET.IdKatios = ENC.IdKatios " &
+            " WHERE ENC.IdKatios = @IdKatios AND ENC.IdProducto = @IdPrestamo AND ENC.CUOTA = @Cuota AND DET.NombreCuenta = @NombreCuenta "
+        ' Prepare needs a size on every variable-length parameter.
+        parametro = oCmdEjecutar.Parameters.Add("@IdKatios", SqlDbType.VarChar, 50)
+        parametro.Value = gsIdKatios
+        parametro = oCmdEjecutar.Parameters.Add("@IdPrestamo", SqlDbType.VarChar, 50)
+        parametro.Value = sIdPrestamo
+        parametro = oCmdEjecutar.Parameters.Add("@Cuota", SqlDbType.Int)
+        parametro.Value = iCuota
+        parametro = oCmdEjecutar.Parameters.Add("@NombreCuenta", SqlDbType.VarChar, 50)
+        parametro.Value = sCuenta
+        Dim sValor As String = oGsql.sql_SeleccionValor(sSql, oCmdEjecutar, lError, sError)
+        oGsql.closeConnection()
+        Return sValor
     End Function
 
 End Class

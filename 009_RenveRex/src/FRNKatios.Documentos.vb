@@ -34,7 +34,7 @@ Partial Public Class FRNKatios
                                         ByVal isFechaMod As String, ByVal isNombre As String, ByVal isTag As String,
                                         ByVal isTipoProd As String, ByVal isIdProducto As String, ByVal isOrigen As String,
                                         ByVal isTipoEjecucion As String, ByVal isKAsociada As String, ByVal ilFileSize As Long,
-                                        ByVal oCmdEjecutar As SqlCommand, ByVal oSql As WE8Persistencia.GSQL) As XmlDocument
+                                        ByVal oCmdEjecutar As SqlCommand, Optional ByVal oSql As WE8Persistencia.GSQL = Nothing) As XmlDocument
         If oCmdEjecutar Is Nothing Then
             Return insertUpdateArchivo(isNDoc, isIdKatios, isTipo, isMemo, isFecha, isPath, isNInterno, isExtension, isTDoc,
                                        isFechaMod, isNombre, isTag, isTipoProd, isIdProducto, isOrigen, isTipoEjecucion,

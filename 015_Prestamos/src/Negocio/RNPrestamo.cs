@@ -2229,8 +2229,15 @@ namespace Prestamos.Negocio
         public string prestamo_simulacion(string sUsuarioActivo,
             PRSTSM oPrestamo)
         {
-            RNSolicitud oRN = new RNSolicitud(gsIdLorrinix);
             ConvertJson cv = new ConvertJson();
+            string sResultado = cv.convertXMLToJson(prestamo_simulacionXML(sUsuarioActivo, oPrestamo));
+            return sResultado;
+        }
+        // The simulated plan as XML, which CausacionMX builds its promoter credit from.
+        public XmlDocument prestamo_simulacionXML(string sUsuarioActivo,
+            PRSTSM oPrestamo)
+        {
+            RNSolicitud oRN = new RNSolicitud(gsIdLorrinix);
             XmlDocument xSol = new XmlDocument();
             XmlDocument xPrestamo = new XmlDocument();
             XmlDocument xCuotas = new XmlDocument();
@@ -2247,8 +2254,7 @@ namespace Prestamos.Negocio
                                 xPrestamo.OuterXml, //string xDoc,
                                 xCuotas.OuterXml, //in: string sCuotas = "", 
                                 xAdmin.OuterXml);//string sAdministrativos = "");
-            string sResultado = cv.convertXMLToJson(xRetorno);
-            return sResultado;
+            return xRetorno;
         }
         public XmlDocument prestamos_Simulacion(string sTDocUsuarioActivo,
                                         string sNDocUsuarioActivo,
