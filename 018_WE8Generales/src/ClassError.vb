@@ -23,7 +23,7 @@ Public Class ClassError
     ''' Funcion que recibe el codigo y la descripcion de un error y retorna un Xml formado.
     ''' Los textos van como InnerText, asi un mensaje con caracteres de marcado queda como texto.
     ''' </summary>
-    Public Function GetXmlError(ByVal sErrorCodigo As String, ByVal sErrorDescripcion As String) As XmlDocument
+    Public Function GetXmlError(ByVal sErrorCodigo As String, Optional ByVal sErrorDescripcion As String = "") As XmlDocument
         Dim xmlRespuesta As New XmlDocument
         xmlRespuesta.AppendChild(xmlRespuesta.CreateElement("RESPUESTA"))
         xmlRespuesta.DocumentElement.AppendChild(xmlRespuesta.CreateElement("ERROR")).InnerText = sErrorCodigo

@@ -11,14 +11,11 @@ using System.Web.Script.Serialization;
 using System.Web.Script.Services;
 using System.Web.SessionState;
 using System.Xml;
-using WE8Negocio;
 
 using WE8Generales;
 using ServGenerales;
 using Personas;
 using WE8Persistencia;
-using WE8Persistencia.Clases;
-using WE8Persistencia.Dalc;
 using System.Runtime.CompilerServices;
 
 namespace M3.Controllers

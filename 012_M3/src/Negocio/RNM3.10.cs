@@ -5,7 +5,6 @@ using System.Data.SqlClient;
 using System.Security.Cryptography;
 using System.Text;
 using System.Xml;
-using M3.Models;
 using M3.Models.Procesamiento;
 using M3.Models.Registro;
 using M3.Negocio.Acciones.OTClasificaciones;
@@ -13,11 +12,7 @@ using M3.Negocio.Pago;
 using M3.Negocio.Proceso;
 using M3.Negocio.Proceso.Eventos;
 using M3.Negocio.Registro;
-using M3.Negocio.Reglas.Ubicaciones;
-using M3.Negocio.Reglas.Ubicaciones.Detalle;
-using M3.Negocio.Traslados;
 using M3.Negocio.Ventas;
-using M3.Utilidades;
 using Newtonsoft.Json.Linq;
 using RenveRex;
 using ServGenerales.Models.BPM;
@@ -76,6 +71,15 @@ namespace M3.Negocio
             }
 
             return xdRespMultiple;
+        }
+
+        /// <summary>
+        /// Returns the cash closings of every location of the company for one process and date:
+        /// the location lookup with location "-1", the value the lookups take for all locations.
+        /// </summary>
+        public XmlDocument getCierresxEmpresa(String idProceso, String fecha)
+        {
+            return getCierresxUbicacion("-1", idProceso, fecha);
         }
 
         /// <summary>

@@ -6,18 +6,12 @@ using M3.Negocio.Registro;
 using ServGenerales.Models.BPM;
 using System.Data.SqlClient;
 using System.Diagnostics;
-using M3.Models.Respuestas;
-using M3.Models.Requests.HTTP;
-using M3.Models.Requests.SQL;
-using M3.Models.Requests.XML;
-using M3.Negocio.Validaciones;
 using System.Net.Http;
 using Newtonsoft.Json;
-using ConsolaPruebas.Models;
-using M3.Negocio.Pagos;
 using System.Data;
 using WE8Persistencia;
 using WE8Generales;
+using Trace;
 
 
 

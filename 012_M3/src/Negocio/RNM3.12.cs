@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Web;
-using M3.Accesorios;
 using WE8Persistencia;
 using System.Data.SqlClient;
 using System.Data;
@@ -9,8 +8,6 @@ using Trace;
 using System.Xml;
 using M3.Models.Configuracion;
 using M3.Models.Registro;
-using WE7EncCLV;
-using ServGenerales.ControlArchivos;
 using System.IO;
 using ServGenerales.Models.BPM;
 using Personas.Models;

@@ -9,11 +9,8 @@ using WE8Persistencia;
 using M3.Models.Registro;
 using M3.Models.Procesamiento;
 using Trace;
-using M3.Negocio.Acciones;
 using M3.Negocio.Acciones.Recepcion;
 using M3.Negocio.Acciones.Entrega;
-using Websites.Patcher;
-using ImportarEngine.Generador;
 using M3.Negocio.Acciones.RegistroTRX;
 
 namespace M3.Negocio

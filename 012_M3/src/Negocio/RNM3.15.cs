@@ -8,7 +8,6 @@ using System.Data.SqlClient;
 using System.Data;
 using M3.Models.Procesamiento;
 using M3.Models.Registro;
-using Swift.Models;
 using System.Net.Http;
 using System.Net;
 using System.Security.Cryptography;
@@ -17,16 +16,9 @@ using System.Net.Http.Headers;
 using System.Security;
 using static System.Net.WebRequestMethods;
 using ServGenerales.Negocio;
-using Procesamiento.Models.Comun;
-using Procesamiento.Negocio;
 using ServGenerales.Models;
-using ServGenerales.Models.Neutrino;
-using M3.Models.Datos;
-using Archivos.Negocio;
-using Archivos.Models.Datos;
 using ServGenerales.Models.BPM;
 using Newtonsoft.Json;
-using Older.Models.Datos.Otros;
 using Trace;
 
 namespace M3.Negocio

@@ -10,7 +10,6 @@ using System.Net.Http;
 using System.Web.Http;
 using System.Xml;
 using WE8Persistencia;
-using We7Rest;
 
 namespace M3.Negocio
 {

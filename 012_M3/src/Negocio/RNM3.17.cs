@@ -24,6 +24,7 @@ using CultureInfo = System.Globalization.CultureInfo;
 using WebRequest = System.Net.WebRequest;
 using WebResponse = System.Net.WebResponse;
 using System.Data.SqlClient;
+using Trace;
 using WE8Gen = WE8Generales;
 
 

@@ -1,20 +1,12 @@
 using ImportarEngine;
-using M3.Models;
 using M3.Models.Registro;
-using M3.Negocio.Programacion;
-using M3.Persistencia;
-using M3.Persistencia.Servicio;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using PCRepositorio.Negocio;
-using PCRepositorio.Persistencia;
 using Personas.Models;
 using Personas.Models.TCI;
 using Personas.Negocio;
-using PlantillaParser;
 using RestSharp;
 using ServGenerales.Negocio;
-using ServGenerales.Persistencia;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -25,11 +17,6 @@ using WE8Persistencia;
 using Trace;
 using IMIT;
 using Newtonsoft.Json.Schema;
-using EncripOraClass;
-using Helpers;
-using IMP.Negocio;
-using Commons.Util;
-using IMP.Models;
 
 
 namespace M3.Negocio

@@ -7,30 +7,17 @@ using System.IO;
 using System.Security.Cryptography;
 using Trace;
 using WE8Persistencia;
-using WE8Generales.Negocio;
 using WE8Generales;
 using IntegracionLantelio;
 using ServGenerales;
 using ServGenerales.Negocio;
 using Newtonsoft.Json.Linq;
 using System.Diagnostics;
-using WE8Generales.Models;
 using System.Configuration;
-using M3.Interface.M3;
-using M3.Modelo;
 using ServGenerales.Models.BPM;
 using Newtonsoft.Json;
-using IMIT.Negocio;
 using M3.Models.Registro;
 using System.Collections.Concurrent;
-using M3.Negocio.Email;
-using LogisticaAlmacen.Negocio.ModuloAPI.Parasoft.ApiParaSoft.Model.RequestBVP;
-using LogisticaAlmacen.Negocio.ModuloAPI.Parasoft.ApiParaSoft.Negocio;
-using M3.Bbva.negocio;
-using Personas.Negocio.Models.Servicios;
-using Personas.Negocio.Negocio;
-using Monitoreo.Negocio.Negocio;
-using Monitoreo.Negocio.Models.Servicios;
 
 namespace M3.Negocio
 {
@@ -285,7 +272,7 @@ namespace M3.Negocio
                     }
 
                     // The process JSON is saved only for online calls. Offline replays skip it.
-                    if(!offline)guardarJsonProceso(oM3Procesos);
+                    if(!offline)guardarJsonProceso(oM3Procesos, false);
 
                     we7Trace.GetInstance.escribir(Trace.TipoTraza.AtencionMuestra, "RegistroEventoM3", gsIdkatios + "-" + oM3Procesos?.IdM3 + " Traer acccionesM3");
 

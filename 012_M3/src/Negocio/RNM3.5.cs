@@ -11,10 +11,7 @@ using WE8Persistencia;
 using ServGenerales.Models.BPM;
 using Newtonsoft.Json.Linq;
 using Trace;
-using Websites.Models.Logische;
 using System.IO.Compression;
-using LogisticaWE8.Models;
-using WE7EncCLV;
 using Newtonsoft.Json;
 using System.Diagnostics;
 using IntegracionLantelio.Negocio;
@@ -488,7 +485,7 @@ namespace M3.Negocio
             try
             {
                 XmlDocument xM3 = oM3Procesos.serializar(oM3Procesos);
-                RNDiario oRNDiario = new RNDiario(gsIdkatios);
+                WE8Generales.RNDiario oRNDiario = new WE8Generales.RNDiario(gsIdkatios);
 
                 string path = System.Configuration.ConfigurationManager.AppSettings["pathBase"].ToString() + "/Docs/" + gsIdkatios;
                 string paramsEvent = path + "/CambioEstado.xsl";

@@ -10,16 +10,13 @@ using System.Diagnostics;
 
 
 
-using IMIT.Negocio;
 using Newtonsoft.Json;
-using M3.Models;
 using M3.Models.Procesamiento;
 using M3.Models.Registro;
 using ServGenerales.Models.BPM;
 
 using M3.Negocio.ConectCouch;
 using M3.Negocio.Notificaciones;
-using WE7EncCLV;
 
 namespace M3.Negocio
 {

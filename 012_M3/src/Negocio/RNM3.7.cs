@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Xml;
 using M3.Models.Procesamiento;
 using M3.Models.Registro;
@@ -608,5 +609,100 @@ namespace M3.Negocio
             return xRespuesta;
         }
 
+        /// <summary>
+        /// Action AFP: makes the payments add up to the net value of the process. The last payment
+        /// takes the difference; an excess paid is kept on it as change (ValCambio).
+        /// </summary>
+        private XmlDocument realizarAjusteFormaPago(M3Procesos oM3Procesos, ref long lError, ref string sError, GSQL loSQL, SqlCommand oCmdEjecutar)
+        {
+            if (oM3Procesos.lM3PEncFP.Count == 0)
+                return oError.GetXmlError("0", "OK AFP - sin formas de pago");
+            double dPagado = 0;
+            foreach (M3PEncFP oPago in oM3Procesos.lM3PEncFP)
+                dPagado += double.Parse(oPago.Valor, System.Globalization.CultureInfo.InvariantCulture);
+            double dDiferencia = Math.Round(dPagado - oM3Procesos.ValorNeto, 2);
+            M3PEncFP oUltimo = oM3Procesos.lM3PEncFP[oM3Procesos.lM3PEncFP.Count - 1];
+            double dUltimo = double.Parse(oUltimo.Valor, System.Globalization.CultureInfo.InvariantCulture) - dDiferencia;
+            if (dUltimo < 0)
+            {
+                lError = 10110;
+                sError = "ERROR ACCION AFP: la diferencia " + dDiferencia + " es mayor que la ultima forma de pago";
+                return oError.GetXmlError(lError.ToString(), sError);
+            }
+            oUltimo.Valor = dUltimo.ToString(System.Globalization.CultureInfo.InvariantCulture);
+            if (dDiferencia > 0)
+                oUltimo.ValCambio += dDiferencia;
+            return oError.GetXmlError("0", "OK AFP " + dDiferencia);
+        }
+
+        /// <summary>
+        /// Action LAYOUTXML: writes the process as XML (layout version sVersion) beside the
+        /// journal's files, in PathArchivosXIdDiario\IDKATIOS\IdDiario\.
+        /// </summary>
+        private XmlDocument generarProcesoLayoutXML(M3Procesos oM3Procesos, string sVersion, ref long lError, ref string sError, GSQL loSQL, SqlCommand oCmdEjecutar)
+        {
+            try
+            {
+                string sCarpeta = carpetaArchivosDiario(oM3Procesos);
+                XmlDocument xProceso = oM3Procesos.serializar(oM3Procesos);
+                xProceso.DocumentElement.SetAttribute("Layout", sVersion);
+                string sArchivo = System.IO.Path.Combine(sCarpeta, "Layout" + sVersion + "_" + oM3Procesos.IdM3 + ".xml");
+                xProceso.Save(sArchivo);
+                return oError.GetXmlError("0", sArchivo);
+            }
+            catch (Exception ex)
+            {
+                lError = 10111;
+                sError = "ERROR ACCION LAYOUTXML: " + ex.Message;
+                return oError.GetXmlError(lError.ToString(), sError);
+            }
+        }
+
+        /// <summary>
+        /// Action CSV: writes the items of the process as CSV (IdProducto, Lote, Nombre and one
+        /// column per detail concept of the first item) beside the journal's files. The setting
+        /// ARCHIVO names the file; without it the file is the IdM3.
+        /// </summary>
+        private XmlDocument generarCSVdesdeAccion(M3Procesos oM3Procesos, List<AdicAccionesProc> oAdicionales)
+        {
+            try
+            {
+                AdicAccionesProc oArchivo = oAdicionales.Find(x => x.Atributo == "ARCHIVO");
+                string sArchivo = System.IO.Path.Combine(carpetaArchivosDiario(oM3Procesos), (oArchivo != null ? oArchivo.Valor : oM3Procesos.IdM3) + ".csv");
+                var lConceptos = new List<string>();
+                if (oM3Procesos.M3ENC.Count > 0)
+                    oM3Procesos.M3ENC[0].DetalleItems.ForEach(x => lConceptos.Add(x.NombreConcepto));
+
+                var sbCSV = new System.Text.StringBuilder();
+                sbCSV.AppendLine(string.Join(",", new[] { "IdProducto", "Lote", "Nombre" }.Concat(lConceptos).Select(campoCSV)));
+                foreach (M3PEncItems oItem in oM3Procesos.M3ENC)
+                {
+                    var lValores = new List<string> { oItem.IdProducto, oItem.Lote, oItem.Nombre };
+                    foreach (string sConcepto in lConceptos)
+                        lValores.Add(oItem.DetalleItems.Find(x => x.NombreConcepto == sConcepto)?.Valor);
+                    sbCSV.AppendLine(string.Join(",", lValores.Select(campoCSV)));
+                }
+                System.IO.File.WriteAllText(sArchivo, sbCSV.ToString(), System.Text.Encoding.UTF8);
+                return oError.GetXmlError("0", sArchivo);
+            }
+            catch (Exception ex)
+            {
+                return oError.GetXmlError("10112", "ERROR ACCION CSV: " + ex.Message);
+            }
+        }
+
+        private static string campoCSV(string sValor)
+        {
+            sValor = sValor ?? "";
+            return sValor.IndexOfAny(new[] { ',', '"', '\n', '\r' }) >= 0 ? "\"" + sValor.Replace("\"", "\"\"") + "\"" : sValor;
+        }
+
+        /// <summary>Folder of the journal's files: PathArchivosXIdDiario\IDKATIOS\IdDiario, created when missing.</summary>
+        private string carpetaArchivosDiario(M3Procesos oM3Procesos)
+        {
+            string sCarpeta = System.IO.Path.Combine(System.Configuration.ConfigurationManager.AppSettings["PathArchivosXIdDiario"], gsIdkatios.ToUpper(), oM3Procesos.IDDiario);
+            System.IO.Directory.CreateDirectory(sCarpeta);
+            return sCarpeta;
+        }
     }
 }

@@ -1,6 +1,5 @@
 #region NameSpaces
 
-using M3.Config;
 using M3.Models.Registro;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -15,6 +14,7 @@ using System.Net;
 using System.Net.Http;
 using System.Xml;
 using WE8Persistencia;
+using Trace;
 
 #endregion NameSpaces
 
@@ -45,7 +45,7 @@ namespace M3.Negocio
                     // ServicePointManager is static, so this enables TLS 1.0 to 1.2 for every
                     // later connection in the process, not just this client.
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                    var client = new RestClient("https://hub.example/WebSites/Websites/cancelarOrden/FF/FFIFOOD/IFOOD");
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/cancelarOrden/FF/FFIFOOD/IFOOD");
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "cancelarOrden", "URL https://hub.example/WebSites/Websites/entregarPedido/FF/FFIFOOD/IFOOD");
 
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "cancelarOrden", "IDORDENIFOOD: " + jBody);
@@ -95,7 +95,7 @@ namespace M3.Negocio
                     string jBody = "{ \"id\" : " + JsonConvert.ToString(sID.Trim()) + " , \"shop_id\" : " + JsonConvert.ToString(sShopID.Trim()) + "}";
 
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;                    
-                    var client = new RestClient("https://hub.example/WebSites/Websites/confirmarPedido/FF/FFDIDI/DIDI");                   
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/confirmarPedido/FF/FFDIDI/DIDI");                   
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "confirmDidi", "IDORDENDIDI: " + jBody);
                     client.Timeout = -1;
                     var request = new RestRequest(Method.POST);
@@ -138,7 +138,7 @@ namespace M3.Negocio
                     string jBody = "{ \"id\" : " + JsonConvert.ToString(sID.Trim()) + " }";
 
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                    var client = new RestClient("https://hub.example/WebSites/Websites/denegarOrden/FF/FFUBER/UBER");                                       
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/denegarOrden/FF/FFUBER/UBER");                                       
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "uberDeny", "IDORDENUBER: " + jBody);
                     client.Timeout = -1;
                     var request = new RestRequest(Method.POST);
@@ -181,7 +181,7 @@ namespace M3.Negocio
                     string jBody = "{ \"id\" : " + JsonConvert.ToString(sID.Trim()) + " }";
 
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                    var client = new RestClient("https://hub.example/WebSites/Websites/cancelarOrden/FF/FFUBER/UBER");
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/cancelarOrden/FF/FFUBER/UBER");
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "uberCancel", "IDORDENUBER: " + jBody);
                     client.Timeout = -1;
                     var request = new RestRequest(Method.POST);
@@ -224,7 +224,7 @@ namespace M3.Negocio
                     string jBody = "{ \"id\" : " + JsonConvert.ToString(sID.Trim()) + " }";
 
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                    var client = new RestClient("https://hub.example/WebSites/Websites/confirmarPedido/FF/FFUBER/UBER");
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/confirmarPedido/FF/FFUBER/UBER");
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "confirmUber", "IDORDENUBER: " + jBody);
                     client.Timeout = -1;
                     var request = new RestRequest(Method.POST);
@@ -267,7 +267,7 @@ namespace M3.Negocio
                     string jBody = "{ \"orderId\" : " + JsonConvert.ToString(sID.Trim()) + " }";
 
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                    var client = new RestClient("https://hub.example/WebSites/Websites/confirmarPedido/FF/FFJUSTO/JUSTO");
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/confirmarPedido/FF/FFJUSTO/JUSTO");
                     client.Timeout = -1;
                     var request = new RestRequest(Method.POST);
                     request.AddHeader("Content-Type", "application/json");
@@ -309,7 +309,7 @@ namespace M3.Negocio
                     string jBody = "{ \"orderId\" : " + JsonConvert.ToString(sID.Trim()) + ", \"orderStatus\" : \"delivering\" }";
 
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                    var client = new RestClient("https://hub.example/WebSites/Websites/entregarPedido/FF/FFJUSTO/JUSTO");
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/entregarPedido/FF/FFJUSTO/JUSTO");
                     client.Timeout = -1;
                     var request = new RestRequest(Method.POST);
                     request.AddHeader("Content-Type", "application/json");
@@ -346,7 +346,7 @@ namespace M3.Negocio
                 System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
                 // A null IdM3 is sent as an empty trx value. Uri.EscapeDataString percent-encodes
                 // the id so it cannot break the query string.
-                var client = new RestClient("https://hub.example/WebSites/Websites/GenerarHelisa/QSM?trx=" + Uri.EscapeDataString(oM3Procesos.IdM3 ?? ""));
+                var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/GenerarHelisa/QSM?trx=" + Uri.EscapeDataString(oM3Procesos.IdM3 ?? ""));
                 client.Timeout = -1;
                 var request = new RestRequest(Method.POST);
                 request.AddHeader("Content-Type", "application/json");
@@ -383,7 +383,7 @@ namespace M3.Negocio
                 try
                 {
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                    var client = new RestClient("https://hub.example/ServGenerales/Mensajeria/addNotificationArmarMensaje/FF");
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/ServGenerales/Mensajeria/addNotificationArmarMensaje/FF");
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "enviarNotificacion", "URL https://hub.example/ServGenerales/Mensajeria/addNotificationArmarMensaje/FF");
 
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "enviarNotificacion", "MSG " + jBody);
@@ -424,7 +424,7 @@ namespace M3.Negocio
                 // string, matching the single-quoted 'MSG' key. The whole attribute text is then
                 // URL-encoded for the query string.
                 string sAtributos = "{DATOS:{'MSG':" + JsonConvert.ToString(sMSG, '\'') + "}}";
-                var client = new RestClient("https://hub.example/ServGenerales/General/ejecutar_stored_generico/FF?stored_name=marcarLeidoNotificacion&attributes=" + Uri.EscapeDataString(sAtributos));
+                var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/ServGenerales/General/ejecutar_stored_generico/FF?stored_name=marcarLeidoNotificacion&attributes=" + Uri.EscapeDataString(sAtributos));
                 client.Timeout = -1;
                 var request = new RestRequest(Method.GET);
                 IRestResponse response = client.Execute(request);
@@ -625,6 +625,83 @@ namespace M3.Negocio
             }
             Trace.we7Trace.GetInstance.escribir(LogLevel.informativo, "ejecutarStored", "Salio: " + oXmlDocSalida.InnerXml);
             return oXmlDocSalida;
+        }
+
+        /// <summary>
+        /// Takes a Rappi order notified by its webhook: the order is confirmed on the platform
+        /// through the hub's Rappi relay. An order of another partner returns code 0.
+        /// </summary>
+        private XmlDocument ejecutarWebHook(ref M3Procesos oM3Procesos, SqlCommand oCmdEjecutar, GSQL loSQL, ref long lError, ref string sError)
+        {
+            return enviarPedidoAliado(oM3Procesos, "ejecutarWebHook", "IDORDENRAPPI", "RAPPI", "confirmarPedido", "FFRAPPI/RAPPI");
+        }
+
+        /// <summary>Marks a Rappi order ready for pickup through the hub's Rappi relay.</summary>
+        private XmlDocument rappiPickUp(ref M3Procesos oM3Procesos, SqlCommand oCmdEjecutar, GSQL loSQL, ref long lError, ref string sError)
+        {
+            return enviarPedidoAliado(oM3Procesos, "rappiPickUp", "IDORDENRAPPI", "RAPPI", "entregarPedido", "FFRAPPI/RAPPI");
+        }
+
+        /// <summary>Confirms an iFood order (its preparation starts) through the hub's iFood relay.</summary>
+        private XmlDocument confirmIfood(ref M3Procesos oM3Procesos, SqlCommand oCmdEjecutar, GSQL loSQL, ref long lError, ref string sError)
+        {
+            return enviarPedidoAliado(oM3Procesos, "confirmIfood", "IDORDENIFOOD", "iFood", "confirmarPedido", "FFIFOOD/IFOOD");
+        }
+
+        /// <summary>Marks an iFood order ready for pickup through the hub's iFood relay.</summary>
+        private XmlDocument ifoodPickup(ref M3Procesos oM3Procesos, SqlCommand oCmdEjecutar, GSQL loSQL, ref long lError, ref string sError)
+        {
+            return enviarPedidoAliado(oM3Procesos, "ifoodPickup", "IDORDENIFOOD", "iFood", "entregarPedido", "FFIFOOD/IFOOD");
+        }
+
+        /// <summary>Marks a Didi order ready for pickup through the hub's Didi relay.</summary>
+        private XmlDocument pickUpDidi(ref M3Procesos oM3Procesos, SqlCommand oCmdEjecutar, GSQL loSQL, ref long lError, ref string sError)
+        {
+            return enviarPedidoAliado(oM3Procesos, "pickUpDidi", "IDORDENDIDI", "DIDI FOOD", "entregarPedido", "FFDIDI/DIDI", "SHOPID");
+        }
+
+        /// <summary>
+        /// Posts {"id": order} (with "shop_id" when the partner needs the shop's dynamic) to the hub's
+        /// relay action for the partner when the order carries the partner's order id dynamic and
+        /// belongs to it. Like the other partner actions, the relay's
+        /// answer is not read: code 0 unless an exception is thrown (999).
+        /// </summary>
+        private XmlDocument enviarPedidoAliado(M3Procesos oM3Procesos, string sMetodo, string sDinamica, string sAliado, string sAccion, string sConexion, string sDinamicaTienda = null)
+        {
+            XmlDocument oRespuesta;
+            try
+            {
+                if (oM3Procesos.lM3PDinamicas.Find(x => x.Nombre == sDinamica) != null && oM3Procesos.M3PerXProceso[0].Ndoc == sAliado
+                    && (sDinamicaTienda == null || oM3Procesos.lM3PDinamicas.Find(x => x.Nombre == sDinamicaTienda) != null))
+                {
+                    string sID = oM3Procesos.lM3PDinamicas.Find(x => x.Nombre == sDinamica).Valor;
+                    Trace.we7Trace.GetInstance.escribir(LogLevel.informativo, sMetodo, "Entro " + sID);
+                    string jBody = "{ \"id\" : " + JsonConvert.ToString(sID.Trim())
+                        + (sDinamicaTienda == null ? "" : " , \"shop_id\" : " + JsonConvert.ToString(oM3Procesos.lM3PDinamicas.Find(x => x.Nombre == sDinamicaTienda).Valor.Trim())) + " }";
+
+                    System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/" + sAccion + "/FF/" + sConexion);
+                    client.Timeout = -1;
+                    var request = new RestRequest(Method.POST);
+                    request.AddHeader("Content-Type", "application/json");
+                    request.AddParameter("application/json", jBody, ParameterType.RequestBody);
+                    IRestResponse response = client.Execute(request);
+
+                    oRespuesta = oError.GetXmlError("0", "OK");
+                    Trace.we7Trace.GetInstance.escribir(LogLevel.informativo, sMetodo, "Salio OK");
+                }
+                else
+                {
+                    Trace.we7Trace.GetInstance.escribir(LogLevel.informativo, sMetodo, "La orden no pertenece a " + sAliado);
+                    oRespuesta = oError.GetXmlError("0", "La orden no pertenece a " + sAliado);
+                }
+            }
+            catch (Exception ex)
+            {
+                oRespuesta = oError.GetXmlError("999", ex.Message);
+                Trace.we7Trace.GetInstance.escribir(LogLevel.error, sMetodo, "Exception: " + ex.Message);
+            }
+            return oRespuesta;
         }
     }
 }

@@ -1,7 +1,5 @@
 namespace M3.Negocio
 {
-    using ImportarEngine.Procesos;
-    using IntegracionLantelio.LantelioTransaccionesWS;
     using M3.Models.Registro;
     using Newtonsoft.Json;
     using Newtonsoft.Json.Linq;
@@ -176,6 +174,79 @@ namespace M3.Negocio
 			}
 
 			return respuesta;
+		}
+
+		/// <summary>
+		/// Action VALINV: the process must not leave any product with negative stock at the work
+		/// location. Every product whose requested quantity is above its stock there is listed as
+		/// id:name:available, and lError is set so the event is not applied.
+		/// </summary>
+		private XmlDocument validarInventarioNegativo(M3Procesos oM3Procesos, ref long lError, ref string sError, GSQL loSQL, SqlCommand oCmdEjecutar)
+		{
+			var productos = "";
+			foreach (var producto in oM3Procesos.M3ENC)
+			{
+				XmlNode saldo = consultarSaldoCantidad(producto.IdProducto, Convert.ToString(oM3Procesos.M3FTrabajo.IdUbic), loSQL, oCmdEjecutar, ref lError, ref sError);
+				if (lError != 0)
+					return oError.GetXmlError(lError.ToString(), "VALINV: " + sError);
+				double disponible = saldo == null ? 0 : double.Parse(saldo.Attributes["Valor"].InnerText);
+				if (double.Parse(producto.DetalleItems.Find(x => x.NombreConcepto == "CANTIDAD").Valor) > disponible)
+					productos += producto.IdProducto + ":" + producto.Nombre + ":" + disponible + ",";
+			}
+			if (productos == "")
+				return oError.GetXmlError("0", "OK");
+			lError = 1;
+			sError = "VALINV," + productos.TrimEnd(',');
+			return oError.GetXmlError("1", sError);
+		}
+
+		/// <summary>
+		/// Checks that one product's stock at a location is not negative: ERROR 0 when it is zero
+		/// or more (or the product has no stock row there), ERROR 1 with the stock otherwise.
+		/// </summary>
+		public XmlDocument validarInventarioNegativoProducto(string idProducto, string ubicacion)
+		{
+			long lError = 0;
+			string sError = "";
+			var loSQL = new GSQL(gsConexion);
+			try
+			{
+				SqlCommand oCmdEjecutar = loSQL.crearComando(ref lError, ref sError);
+				XmlNode saldo = consultarSaldoCantidad(idProducto, ubicacion, loSQL, oCmdEjecutar, ref lError, ref sError);
+				if (lError != 0)
+					return oError.GetXmlError(lError.ToString(), sError);
+				if (saldo != null && double.Parse(saldo.Attributes["Valor"].InnerText) < 0)
+					return oError.GetXmlError("1", "Inventario negativo " + idProducto + ": " + saldo.Attributes["Valor"].InnerText);
+				return oError.GetXmlError("0", "OK");
+			}
+			catch (Exception ex)
+			{
+				return oError.GetXmlError("999", "validarInventarioNegativoProducto: " + ex.Message);
+			}
+			finally
+			{
+				loSQL.closeConnection();
+			}
+		}
+
+		/// <summary>
+		/// The CANTIDAD stock row (M3SIU, attributes Item and Valor) of a product at a location, as
+		/// procesarValidacionInventarioEcc reads it, or null when there is none.
+		/// </summary>
+		private XmlNode consultarSaldoCantidad(string idProducto, string idUbic, GSQL loSQL, SqlCommand oCmdEjecutar, ref long lError, ref string sError)
+		{
+			oCmdEjecutar.Parameters.Clear();
+			oCmdEjecutar.CommandType = CommandType.Text;
+			oCmdEjecutar.Parameters.AddWithValue("@idLorrinix", gsIdkatios ?? "");
+			oCmdEjecutar.Parameters.AddWithValue("@item", idProducto ?? "");
+			oCmdEjecutar.Parameters.AddWithValue("@idUbic", idUbic ?? "");
+			var sql = @"SELECT M3SIU.Item,M3SIU.Valor FROM M3SaldosItemUb M3SIU WITH(NOLOCK) LEFT JOIN M3UbiInventario M3UIN WITH(NOLOCK) ON M3UIN.IDKATIOS=M3SIU.IDKATIOS AND M3UIN.IDUbiInventario=M3SIU.UBICACION WHERE M3SIU.IdLorrinix = @idLorrinix AND M3SIU.Item = @item AND M3SIU.Concepto='CANTIDAD' AND (M3UIN.IDUbicacion=@idUbic OR M3SIU.Ubicacion=@idUbic) for xml raw('M3SIU'),ROOT('RESPUESTA'), TYPE";
+			var lsRespuesta = loSQL.sql_SeleccionValor(sql, oCmdEjecutar, ref lError, ref sError);
+			if (lError != 0 || string.IsNullOrEmpty(lsRespuesta))
+				return null;
+			var resultado = new XmlDocument();
+			resultado.LoadXml(lsRespuesta);
+			return resultado.SelectSingleNode("/RESPUESTA/M3SIU");
 		}
 
 		/// <summary>
@@ -636,6 +707,39 @@ namespace M3.Negocio
 				respuesta = oError.GetXmlError("1", ex.Message);
 			}
 			return respuesta;
+		}
+
+		/// <summary>
+		/// Value of one REG setting read against the process, as the registration action reads it.
+		/// </summary>
+		private string GetValorAdicionales(List<AdicAccionesProc> oAdicionales, string sNombreAtr, XmlDocument xProceso)
+		{
+			return new Registro.M3RegistroRN(this).GetValorAdicionales(oAdicionales, sNombreAtr, xProceso);
+		}
+
+		/// <summary>
+		/// Detail lines of one paid invoice: the @DET_ settings, as in the registration action, but
+		/// with their XPaths read against the invoice node (FE) instead of the process.
+		/// </summary>
+		private List<M3PDetalleItems> CrearDetalleRegistroCP(XmlNode oFact, List<AdicAccionesProc> oAdicionales, XmlDocument docM3)
+		{
+			var docFact = new XmlDocument();
+			docFact.AppendChild(docFact.ImportNode(oFact, true));
+			return new Registro.M3RegistroRN(this).CrearDetalleRegistro(oAdicionales, docFact);
+		}
+
+		/// <summary>
+		/// One dynamic per attribute of the paid invoice node (IDM3, UUID, FOLIO, amounts, payment
+		/// number), named after the attribute.
+		/// </summary>
+		private List<M3PDinamByActividad> CrearDinamicasCP(XmlNode oFact)
+		{
+			var lDinamicas = new List<M3PDinamByActividad>();
+			foreach (XmlAttribute xAtributo in oFact.Attributes)
+			{
+				lDinamicas.Add(new M3PDinamByActividad { IdDinamica = xAtributo.Name, Nombre = xAtributo.Name, Valor = xAtributo.Value });
+			}
+			return lDinamicas;
 		}
 	}
 }

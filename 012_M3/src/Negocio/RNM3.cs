@@ -8,7 +8,6 @@ using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Xml;
-using M3.Models.M3DBCR;
 using M3.Models.Registro;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -639,6 +638,35 @@ namespace M3.Negocio
         }
 
         /// <summary>
+        /// State of one transaction in the offline V2 queue (the row M3_ADDPROCESO_OFFLINEV2
+        /// writes): {"data": {...row...}}, with "data" null when the transaction was never queued.
+        /// </summary>
+        public JObject getEstProcOff(string sIdM3, string sIdProceso)
+        {
+            var goGSQL = new GSQL(gsConexion);
+            var CodError = 0L;
+            var sDescripcion = "";
+            var com = goGSQL.crearComando(ref CodError, ref sDescripcion);
+
+            com.Parameters.Clear();
+            com.CommandType = CommandType.StoredProcedure;
+            com.CommandText = "M3_GETPROCESO_OFFLINEV2";
+            com.Parameters.Add("@iIdLorrinix", SqlDbType.VarChar).Value = gsIdkatios;
+            com.Parameters.Add("@iIdM3", SqlDbType.VarChar).Value = sIdM3;
+            com.Parameters.Add("@iIDProceso", SqlDbType.VarChar).Value = sIdProceso;
+
+            DataSet dsEstado = goGSQL.sql_SeleccionRegistrosDataSet(com, ref CodError, ref sDescripcion);
+            goGSQL.closeConnection();
+            if (CodError != 0)
+                throw new Exception("getEstProcOff: " + sDescripcion);
+
+            var jEstado = new JObject();
+            jEstado["data"] = dsEstado.Tables.Count > 0 && dsEstado.Tables[0].Rows.Count > 0
+                ? JArray.FromObject(dsEstado.Tables[0])[0] : JValue.CreateNull();
+            return jEstado;
+        }
+
+        /// <summary>
         /// Errors are traced or swallowed and nothing is returned, so callers cannot know whether
         /// the balance record was written.
         /// </summary>
@@ -793,15 +821,6 @@ namespace M3.Negocio
 
             return oM3Procesos;
 
-        }
-
-        /// <summary>
-        /// Doubles single quotes so a value stays inside its SQL string literal. For example, a'b
-        /// becomes a''b. Null is passed through as null.
-        /// </summary>
-        private static string EscaparValorSql(string valor)
-        {
-            return valor == null ? null : valor.Replace("'", "''");
         }
     }
 }

@@ -2,7 +2,6 @@ using Newtonsoft.Json.Linq;
 using System;
 using System.Data.SqlClient;
 using System.Xml;
-using M3.Models;
 using M3.Models.Maestro;
 using M3.Negocio.Interfaz;
 

@@ -1,4 +1,3 @@
-using M3.Models;
 using M3.Models.Maestro;
 using M3.Models.Registro;
 using Newtonsoft.Json;

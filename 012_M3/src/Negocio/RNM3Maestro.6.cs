@@ -4,7 +4,6 @@ using System.Data;
 using System.Data.SqlClient;
 using System.Diagnostics;
 using System.Xml;
-using M3.Infraestructura;
 using WE8Persistencia;
 using WE8Generales;
 using IntegracionLantelio;
@@ -13,18 +12,9 @@ using System.Net.Http;
 using System.Net.Http.Headers;
 using Personas;
 using ServGenerales;
-using imit.Negocio;
-using bbva.Negocio;
-using Imp.Negocio;
 using Personas.Negocio;
 using M3.Models.Maestro;
-using M3.Models.Common;
 using M3.Models.Promociones;
-using XM = M3.Traduccion.XMLMappings;
-using M3.Models.Sincronizacion;
-using M3.Models.TiendaLocal.Tables.Devoluciones;
-using M3.Models.Devoluciones;
-using KTS.Negocio;
 
 namespace M3.Negocio
 {

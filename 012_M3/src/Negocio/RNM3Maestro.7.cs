@@ -6,7 +6,6 @@ using Bbva;
 using Newtonsoft.Json.Linq;
 using System.Xml;
 using System.Data.SqlClient;
-using Integraciones.Bbva;
 using WE8Persistencia;
 using WE8Generales;
 

@@ -1,7 +1,5 @@
 using ImportarEngine;
 using M3.Models.Maestro;
-using M3.Models.Producto;
-using M3.RN.M3.Producto;
 using Newtonsoft.Json.Linq;
 using ServGenerales.Negocio;
 using System;
@@ -17,7 +15,7 @@ using WE8Persistencia;
 
 namespace M3.Negocio
 {
-    public class RNM3Maestro
+    public partial class RNM3Maestro
     {
         readonly string gsIdkatios;
         private conectBD goConectBD;
@@ -29,11 +27,6 @@ namespace M3.Negocio
             this.gsIdkatios = sIdKatios;
             this.goConectBD = new conectBD(sIdKatios);
             this.gsConexion = goConectBD.getEmpresaBDat();
-        }
-
-        private static string EscaparValorSql(string valor)
-        {
-            return valor == null ? null : valor.Replace("'", "''");
         }
 
         public XmlDocument M3GetListaProdByClasificacion(string sClasificacion)
@@ -315,7 +308,7 @@ namespace M3.Negocio
             {
                 goSQL = new GSQL(gsConexion);
 
-                XmlDocument resp = goRNGral.getConfiguracionKatios();
+                XmlDocument resp = goRNGral.getConfiguracionLorrinix();
 
                 JObject jsonResp = JObject.Parse(goConvertJson.convertXMLToJson(resp));
 

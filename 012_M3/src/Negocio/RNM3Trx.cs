@@ -49,7 +49,7 @@ namespace M3.Negocio
                 var oRNM3Maestro = new M3.Negocio.RNM3Maestro(this.gsIdkatios);
                 System.Data.SqlClient.SqlCommand loEjecutar = loLsql.crearComando(ref liError, ref lsError);
                 SqlParameter loParametro = new SqlParameter();
-                var sDiarioVersion = oRNM3Maestro.getValorFromLorrinixM3("VDIARIO");
+                var sDiarioVersion = oRNM3Maestro.getValorFromKatiosM3("VDIARIO");
                 var sWhere = "";
                 var traerHijos = false;
                 var mostrarJerarquia = true;

@@ -9,7 +9,6 @@ using System.Data.SqlClient;
 // Generales Lorrinix
 using WE8Persistencia;
 using WE8Generales;
-using ServGenerales.Services.ConfigParam;
 
 // Para Files
 using System.Xml;
@@ -169,6 +168,100 @@ namespace M3.Negocio
                 msgXML = this.oError.GetXmlError("999", ex.Message);
                 Trace.we7Trace.GetInstance.escribir((ushort)Trace.we7Trace.EnuTrace.I, "crearProcesoFromDinProd", "Exception: " + ex.Message);
             }
+            return msgXML;
+        }
+
+        /// <summary>
+        /// Action CREATEPROCDINP: creates a process of the type held in the process dynamic named by
+        /// the DinProcesoDestino setting, for the same person, with the items and dynamics of this
+        /// one. A process without that dynamic is left as it is.
+        /// </summary>
+        private XmlDocument crearProcesoFromDinProceso(ref M3Procesos oM3Procesos, List<ServGenerales.Models.BPM.AdicAccionesProc> adicAccionesProc, SqlCommand oCmdEjecutar, GSQL loSQL)
+        {
+            try
+            {
+                var adicDestino = adicAccionesProc.Find(x => x.Atributo == "DinProcesoDestino");
+                if (adicDestino == null)
+                    throw new Exception("AdicAccion DinProcesoDestino no configurada");
+                M3PDinamicas dinProceso = oM3Procesos.lM3PDinamicas.Find(x => x.Nombre == adicDestino.Valor);
+                if (dinProceso == null)
+                    return this.oError.GetXmlError("0", "");
+                return crearProcesoDerivado(oM3Procesos, dinProceso.Valor, oM3Procesos.M3ENC, oCmdEjecutar);
+            }
+            catch (Exception ex)
+            {
+                Trace.we7Trace.GetInstance.escribir((ushort)Trace.we7Trace.EnuTrace.I, "crearProcesoFromDinProceso", "Exception: " + ex.Message);
+                return this.oError.GetXmlError("999", ex.Message);
+            }
+        }
+
+        /// <summary>
+        /// Action CREATEPROC: for every item that carries the product dynamic named by the
+        /// DinProdDestino setting, creates a process of the type it holds with that item; items of
+        /// the same type go in one process.
+        /// </summary>
+        private XmlDocument crearProcesoFromDinProd(ref M3Procesos oM3Procesos, List<ServGenerales.Models.BPM.AdicAccionesProc> adicAccionesProc, SqlCommand oCmdEjecutar, GSQL loSQL)
+        {
+            XmlDocument msgXML = this.oError.GetXmlError("0", "");
+            try
+            {
+                var adicDestino = adicAccionesProc.Find(x => x.Atributo == "DinProdDestino");
+                if (adicDestino == null)
+                    throw new Exception("AdicAccion DinProdDestino no configurada");
+                var dicItems = new Dictionary<string, List<M3PEncItems>>();
+                foreach (M3PEncItems oItem in oM3Procesos.M3ENC)
+                {
+                    M3PDinamByActividad dinProd = oItem.M3PDinamByActividad.Find(x => x.Nombre == adicDestino.Valor || x.IdDinamica == adicDestino.Valor);
+                    if (dinProd == null || string.IsNullOrEmpty(dinProd.Valor))
+                        continue;
+                    if (!dicItems.ContainsKey(dinProd.Valor))
+                        dicItems[dinProd.Valor] = new List<M3PEncItems>();
+                    dicItems[dinProd.Valor].Add(oItem);
+                }
+                foreach (var par in dicItems)
+                {
+                    msgXML = crearProcesoDerivado(oM3Procesos, par.Key, par.Value, oCmdEjecutar);
+                    if (msgXML.SelectSingleNode("RESPUESTA/ERROR").InnerText != "0")
+                        break;
+                }
+            }
+            catch (Exception ex)
+            {
+                msgXML = this.oError.GetXmlError("999", ex.Message);
+                Trace.we7Trace.GetInstance.escribir((ushort)Trace.we7Trace.EnuTrace.I, "crearProcesoFromDinProd", "Exception: " + ex.Message);
+            }
+            return msgXML;
+        }
+
+        /// <summary>
+        /// Registers a new process of type sIdProceso from the source, as crearProcesoKAsociado does
+        /// (ACTIVO/REGISTRO, same person and values, source id in IdM3FCOrigen), and on success
+        /// keeps the new IDM3 on the source as IdM3Destino.
+        /// </summary>
+        private XmlDocument crearProcesoDerivado(M3Procesos oM3Procesos, string sIdProceso, List<M3PEncItems> lItems, SqlCommand oCmdEjecutar)
+        {
+            M3Procesos oM3ProcNuevo = new M3Procesos();
+            oM3ProcNuevo.TMIdProceso = sIdProceso;
+            oM3ProcNuevo.TDoc = oM3Procesos.TDoc;
+            oM3ProcNuevo.NDoc = oM3Procesos.NDoc;
+            oM3ProcNuevo.EstadoAnt = "";
+            oM3ProcNuevo.EstadoDes = "ACTIVO";
+            oM3ProcNuevo.SubEstadoAnt = "";
+            oM3ProcNuevo.SubEstadoDes = "REGISTRO";
+            oM3ProcNuevo.Valor = oM3Procesos.Valor;
+            oM3ProcNuevo.ValorNeto = oM3Procesos.ValorNeto;
+            oM3ProcNuevo.Fecha = oM3Procesos.Fecha;
+            oM3ProcNuevo.M3PerXProceso = oM3Procesos.M3PerXProceso;
+            oM3ProcNuevo.M3FTrabajo = oM3Procesos.M3FTrabajo;
+            oM3ProcNuevo.M3ENC = new List<M3PEncItems>(lItems);
+            oM3ProcNuevo.lM3PDinamicas = new List<M3PDinamicas>(oM3Procesos.lM3PDinamicas);
+            oM3ProcNuevo.lM3PDinamicas.Add(new M3PDinamicas() { Nombre = "IdM3FCOrigen", Valor = oM3Procesos.IdM3 });
+
+            XmlDocument msgXML = RegistroEventoM3(oM3ProcNuevo, oCmdEjecutar, false);
+            if (msgXML.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0")
+                oM3Procesos.lM3PDinamicas.Add(new M3PDinamicas("IdM3Destino", msgXML.SelectSingleNode("RESPUESTA/IDM3").InnerText));
+            else
+                Trace.we7Trace.GetInstance.escribir((ushort)Trace.we7Trace.EnuTrace.I, "crearProcesoDerivado", "No pude procesar: " + msgXML.SelectSingleNode("RESPUESTA/DESCRIPCION").InnerText);
             return msgXML;
         }
 
@@ -568,7 +661,7 @@ namespace M3.Negocio
                     case "INVECC":
                         return procesarValidacionInventarioEcc(oM3Procesos, accion, oCmdEjecutar, loSQL);
                     case "CIERRECTN":
-                        return procesarValidacionCierreContino(oM3Procesos, accion, oCmdEjecutar, loSQL);
+                        return procesarValidacionCierreTorvalio(oM3Procesos, accion, oCmdEjecutar, loSQL);
                     case "PROCHIJOS":
                         return procesarValidacionHijosProcesados(oM3Procesos, oAdicionales, accion, oCmdEjecutar,loSQL);
                     case "LIMITEVENTA":

@@ -1,5 +1,3 @@
-using M3.AccesoAtributosForm;
-using M3.Models.BASE;
 using M3.Models.Procesamiento;
 using M3.Models.Registro;
 using M3.Negocio.Acciones.Entrega;

@@ -492,5 +492,41 @@ namespace Personas.Negocio
         }
 
         #endregion
+
+        #region Consultas de M3
+
+        /// <summary>
+        /// The columns named in sColumnas (comma separated) of the person's PERSONAS row, as
+        /// RESPUESTA/Personas/@Columna; an empty RESPUESTA when there is no such person.
+        /// </summary>
+        public XmlDocument get_columnas_x_ntdoc(string sTDoc, string sNDoc, string sColumnas)
+        {
+            XmlDocument oRespuesta = new XmlDocument();
+            foreach (string sColumna in sColumnas.Split(','))
+            {
+                if (!System.Text.RegularExpressions.Regex.IsMatch(sColumna.Trim(), "^[A-Za-z_][A-Za-z0-9_]*$"))
+                {
+                    oRespuesta.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>Columna invalida</DESCRIPCION></RESPUESTA>");
+                    return oRespuesta;
+                }
+            }
+            long lError = 0;
+            string sError = "";
+            GSQL oSql = new GSQL(gsConexion);
+            SqlCommand oCmd = oSql.crearComando(ref lError, ref sError);
+            oCmd.Parameters.Clear();
+            oCmd.CommandType = CommandType.Text;
+            oCmd.CommandText = "SELECT " + sColumnas + " FROM PERSONAS AS Personas WITH(NOLOCK) WHERE IDKATIOS = @IDKATIOS AND TDOC = @TDOC AND NDOC = @NDOC FOR XML AUTO";
+            oCmd.Parameters.Add("@IDKATIOS", SqlDbType.VarChar).Value = gsIdLorrinix;
+            oCmd.Parameters.Add("@TDOC", SqlDbType.VarChar).Value = sTDoc;
+            oCmd.Parameters.Add("@NDOC", SqlDbType.VarChar).Value = sNDoc;
+            oRespuesta = oSql.sql_SeleccionRegistrosXMLExplicit(oCmd, ref lError, ref sError);
+            oSql.closeConnection();
+            if (lError != 0)
+                oRespuesta.LoadXml("<RESPUESTA><ERROR>" + lError + "</ERROR><DESCRIPCION>" + System.Security.SecurityElement.Escape(sError) + "</DESCRIPCION></RESPUESTA>");
+            return oRespuesta;
+        }
+
+        #endregion
     }
 }

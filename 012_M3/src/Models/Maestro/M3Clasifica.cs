@@ -1,7 +1,5 @@
 using System.Xml;
 using System.Xml.Serialization;
-using LibreriaGlobalHB.Funciones.utilidades;
-using Configuracion;
 using System.Runtime.Serialization;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;

@@ -5,8 +5,6 @@ using System.Xml.Serialization;
 using System.IO;
 using System.Text;
 using Newtonsoft.Json;
-using LibreriaGlobalHB.Funciones.utilidades;
-using Configuracion;
 using Newtonsoft.Json.Linq;
 using System.Runtime.Serialization;
 using System.ServiceModel;

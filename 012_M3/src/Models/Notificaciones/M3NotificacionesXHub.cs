@@ -4,11 +4,8 @@ using System.Xml.Serialization;
 using System.IO;
 using System.Text;
 using Newtonsoft.Json;
-using LibreriaGlobalHB.Funciones.utilidades;
-using Configuracion;
 using Newtonsoft.Json.Linq;
 using System.Data;
-using LibreriaGlobalHB.Conectividad;
 using System.Data.Common;
 using System.ServiceModel;
 

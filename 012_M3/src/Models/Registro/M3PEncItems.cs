@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Xml.Serialization;
 using Newtonsoft.Json;
 using System;
-using M3.Models;
 using Trace;
 
 namespace M3.Models.Registro

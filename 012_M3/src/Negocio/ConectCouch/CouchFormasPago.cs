@@ -25,7 +25,7 @@ namespace M3.Negocio.ConectCouch
         {
             this.sNameCouchDB = "maestro";
             this.gsIdkatios = isIdkatios;
-            this.goRNM3Couch = new RNM3Couch("http://couchdb.example:5984");
+            this.goRNM3Couch = new RNM3Couch(System.Configuration.ConfigurationManager.AppSettings["couchDB"]);
             // The document id is the client id plus the FormasPago suffix, so each client keeps a
             // single payment-methods document.
             this.gsIDCouch = this.gsIdkatios + "?FormasPago";

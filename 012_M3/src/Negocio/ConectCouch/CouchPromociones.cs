@@ -22,7 +22,7 @@ namespace M3.Negocio.ConectCouch
         public CouchPromociones(string isIdkatios)
         {
             this.gsIdkatios = isIdkatios;
-            this.goRNM3Couch = new RNM3Couch("http://couchdb.example:5984");
+            this.goRNM3Couch = new RNM3Couch(System.Configuration.ConfigurationManager.AppSettings["couchDB"]);
             // The document id is the company id plus "?Promociones". The '?' must be sent as %3F
             // in the URL, or CouchDB would read the rest as a query string.
             this.gsIDCouch = this.gsIdkatios + "?Promociones";

@@ -21,7 +21,7 @@ namespace M3.Negocio.ConectCouch
         public CouchUbicaciones(string isIdkatios)
         {
             this.gsIdkatios = isIdkatios;
-            this.goRNM3Couch = new RNM3Couch("http://couchdb.example:5984");
+            this.goRNM3Couch = new RNM3Couch(System.Configuration.ConfigurationManager.AppSettings["couchDB"]);
             this.gsIDCouch = this.gsIdkatios + "?UBIC";
         }
 

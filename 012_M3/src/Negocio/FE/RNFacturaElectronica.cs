@@ -1,11 +1,7 @@
-using ImportarEngine.Negocio;
 using M3.Negocio.Proceso;
-using M3.Negocio.Validaciones;
 using M3.Models.FE;
 using M3.Models.Maestro;
 using M3.Models.Registro;
-using M3.Models.Tipos;
-using M3.Negocio.Maestro;
 using M3.Negocio.Registro;
 using M3.WSTimbrado;
 using Newtonsoft.Json.Linq;
@@ -578,7 +574,7 @@ namespace M3.Negocio.FE
 
                 // The journal transaction is created on oCmdEjecutar, but desmarcarFEGenerada uses
                 // its own command. Nothing here commits oCmdEjecutar.
-                if (oRNM3.GenerarTrxDiarioCancelacionFE(idDiario, oCmdEjecutar, out xResp))
+                if (oRNM3.GenerarTrxDiarioCancelacionFE(idDiario, oCmdEjecutar, ref xResp))
                 {
                     //desmarcar FEGENERADA
                     xResp = desmarcarFEGenerada(idDiario);
@@ -1206,7 +1202,7 @@ namespace M3.Negocio.FE
                         // countered with a credit note to the general public that references it.
                         if (sNumUnico == "FEGENERADA")
                         {
-                            string sFEGeneraCancelacion = oRNM3Maestro.getValorFromLorrinixM3("FEGENERACANCELACION");
+                            string sFEGeneraCancelacion = oRNM3Maestro.getValorFromKatiosM3("FEGENERACANCELACION");
                             if (sFEGeneraCancelacion != null && sFEGeneraCancelacion.Equals("1"))
                             {
                                 we7Trace.GetInstance.escribir(0, "GenerarCancelacion", xResp.InnerXml);
@@ -1482,7 +1478,7 @@ namespace M3.Negocio.FE
                 // marked. All of these steps share the caller's transaction, so a rollback undoes
                 // them together. The stamped CFDI itself cannot be undone that way.
                 if (oRNM3.GenerarTrxDiarioFacturaE(oM3Proceso, oM3Proceso.IDDiario, oCmdEjecutar, sTipoComprobante,
-                    sUUIDentificador, out xDocRespDetalleDiario))
+                    sUUIDentificador, ref xDocRespDetalleDiario))
                 {
                     if (GeneraDetalleDiarioFacturaE(xDocRespDetalleDiario, xDocDiarioxNDoc, sTipoComprobante, ref oCmdEjecutar,
                         ref loSQL, sCorreo, GetDiarioAsociados(oM3Proceso, ref oRNM3, sIdDiarioFijos), ref oRNM3Maestro, sUUIDentificador,
@@ -1731,7 +1727,7 @@ namespace M3.Negocio.FE
 
                 // Its result is not checked, so the CFDI cancellation reply is returned even when
                 // the journal write fails.
-                oRNM3.GenerarTrxDiarioFacturaE(oM3Proceso, oM3Proceso.IDDiario, oCmdEjecutar, sTipoComprobante, sUUIDentificador, out xDocRespDetalleDiario);
+                oRNM3.GenerarTrxDiarioFacturaE(oM3Proceso, oM3Proceso.IDDiario, oCmdEjecutar, sTipoComprobante, sUUIDentificador, ref xDocRespDetalleDiario);
             }
             catch
             {

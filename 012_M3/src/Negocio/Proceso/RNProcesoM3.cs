@@ -1,16 +1,6 @@
-using BPM.Negocio;
-using ImportarEngine.Models;
-using M3.Models;
-using M3.Models._BDD;
-using M3.Models.Comandos;
 using M3.Models.Registro;
-using M3.Negocio.Proceso.Comandos;
-using M3.Negocio.Proceso.Consulta;
-using M3.Negocio.Proceso.Validaciones;
-using Modelos.Objetos.Compuestos.BPM;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using Personas.Models.BPM;
 using Personas.Negocio;
 using WE8Persistencia;
 using WE8Generales;

@@ -7,13 +7,8 @@ using System.Linq;
 using M3.Models.Registro;
 using WE8Persistencia;
 using ServGenerales.Models.BPM;
-using ServGenerales.Enumeraciones;
 using M3.Models.Procesamiento;
-using ServGenerales.comun;
-using M3.Utilidades;
 using M3.Negocio.Acciones.Cupones;
-using ServGenerales.GoDaddy;
-using M3.Utilidades.ModelosMandril;
 
 namespace M3.Negocio.Registro
 {

@@ -178,7 +178,7 @@ namespace M3.Negocio.Ventas
                 // An empty SPLIT_IDPROCESO turns off splitting even when SPLIT_TIPO matches, as
                 // the condition below shows.
                 oM3ProcesosSplit.TMIdProceso = adicAccSplitIdProceso != null ? adicAccSplitIdProceso.Valor : "";
-                string vIgnorarProcAdicionales = oRNM3Mto.getValorFromLorrinixM3("IGNORARPROCADICIONALES");
+                string vIgnorarProcAdicionales = oRNM3Mto.getValorFromKatiosM3("IGNORARPROCADICIONALES");
                 bool blIgnorarProcAdicionales = false;
                 // Only the exact value "1" turns on skipping of ADC_ concepts. A null value throws
                 // and ends in error 9999.

@@ -2,7 +2,7 @@ using System.Xml;
 
 using System.Xml.XPath;
 
-namespace PRITANEX.Negocio
+namespace M3.Negocio
 {
     public class ListaDiario
     {

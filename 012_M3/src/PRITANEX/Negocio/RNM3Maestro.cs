@@ -5,8 +5,9 @@ using WE8Generales;
 using System.Data;
 using System.Data.SqlClient;
 using Newtonsoft.Json.Linq;
+using Trace;
 
-namespace PRITANEX.Negocio
+namespace M3.Negocio
 {
     public partial class RNM3Maestro
     {
@@ -29,7 +30,7 @@ namespace PRITANEX.Negocio
 
                 glbExeCode = 0;
                 glbExeMessage = "";
-                cmdCommand = persistencia.crearComando(out glbExeCode, out glbExeMessage);
+                cmdCommand = persistencia.crearComando(ref glbExeCode, ref glbExeMessage);
 
                 prmParametro = new SqlParameter();
 
@@ -46,7 +47,7 @@ namespace PRITANEX.Negocio
 
                 
 
-                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, out glbExeCode, out glbExeMessage, false, false);
+                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, ref glbExeCode, ref glbExeMessage, false, false);
 
                 // A nonzero code from the persistence layer replaces any partial result with a
                 // RESPUESTA document holding that code and message. Callers test for
@@ -84,7 +85,7 @@ namespace PRITANEX.Negocio
 
                 glbExeCode = 0;
                 glbExeMessage = "";
-                cmdCommand = persistencia.crearComando(out glbExeCode, out glbExeMessage);
+                cmdCommand = persistencia.crearComando(ref glbExeCode, ref glbExeMessage);
 
                 prmParametro = new SqlParameter();
 
@@ -103,7 +104,7 @@ namespace PRITANEX.Negocio
                 prmParametro.Value = attribute;
 
 
-                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, out glbExeCode, out glbExeMessage, false, false);
+                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, ref glbExeCode, ref glbExeMessage, false, false);
 
                 if (glbExeCode != 0)
                 {
@@ -140,7 +141,7 @@ namespace PRITANEX.Negocio
 
                 glbExeCode = 0;
                 glbExeMessage = "";
-                cmdCommand = persistencia.crearComando(out glbExeCode, out glbExeMessage);
+                cmdCommand = persistencia.crearComando(ref glbExeCode, ref glbExeMessage);
 
                 prmParametro = new SqlParameter();
 
@@ -156,7 +157,7 @@ namespace PRITANEX.Negocio
                 prmParametro.Value = gsIdkatios;
 
 
-                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, out glbExeCode, out glbExeMessage, false, false);
+                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, ref glbExeCode, ref glbExeMessage, false, false);
 
                 if (glbExeCode != 0)
                 {
@@ -194,7 +195,7 @@ namespace PRITANEX.Negocio
 
                 glbExeCode = 0;
                 glbExeMessage = "";
-                cmdCommand = persistencia.crearComando(out glbExeCode, out glbExeMessage);
+                cmdCommand = persistencia.crearComando(ref glbExeCode, ref glbExeMessage);
 
                 prmParametro = new SqlParameter();
 
@@ -209,7 +210,7 @@ namespace PRITANEX.Negocio
                 prmParametro = cmdCommand.Parameters.Add("@IDKATIOS", System.Data.SqlDbType.VarChar);
                 prmParametro.Value = gsIdkatios;
 
-                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, out glbExeCode, out glbExeMessage, false, false);
+                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, ref glbExeCode, ref glbExeMessage, false, false);
 
                 if (glbExeCode != 0)
                 {
@@ -244,7 +245,7 @@ namespace PRITANEX.Negocio
 
                 glbExeCode = 0;
                 glbExeMessage = "";
-                cmdCommand = persistencia.crearComando(out glbExeCode, out glbExeMessage);
+                cmdCommand = persistencia.crearComando(ref glbExeCode, ref glbExeMessage);
 
                 prmParametro = new SqlParameter();
 
@@ -263,7 +264,7 @@ namespace PRITANEX.Negocio
                 prmParametro.Value = attribute;
 
 
-                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, out glbExeCode, out glbExeMessage, false, false);
+                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, ref glbExeCode, ref glbExeMessage, false, false);
 
                 if (glbExeCode != 0)
                 {
@@ -298,7 +299,7 @@ namespace PRITANEX.Negocio
 
                 glbExeCode = 0;
                 glbExeMessage = "";
-                cmdCommand = persistencia.crearComando(out glbExeCode, out glbExeMessage);
+                cmdCommand = persistencia.crearComando(ref glbExeCode, ref glbExeMessage);
 
                 prmParametro = new SqlParameter();
 
@@ -317,7 +318,7 @@ namespace PRITANEX.Negocio
                 prmParametro.Value = atributo;
 
 
-                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, out glbExeCode, out glbExeMessage, false, false);
+                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, ref glbExeCode, ref glbExeMessage, false, false);
 
                 if (glbExeCode != 0)
                 {
@@ -355,7 +356,7 @@ namespace PRITANEX.Negocio
 
                 glbExeCode = 0;
                 glbExeMessage = "";
-                cmdCommand = persistencia.crearComando(out glbExeCode, out glbExeMessage);
+                cmdCommand = persistencia.crearComando(ref glbExeCode, ref glbExeMessage);
 
                 prmParametro = new SqlParameter();
 
@@ -390,7 +391,7 @@ namespace PRITANEX.Negocio
                     prmParametro.Value = filtrarInvUbic;
                 }
 
-                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, out glbExeCode, out glbExeMessage, false, false);
+                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, ref glbExeCode, ref glbExeMessage, false, false);
 
                 if (glbExeCode != 0)
                 {
@@ -427,7 +428,7 @@ namespace PRITANEX.Negocio
 
                 glbExeCode = 0;
                 glbExeMessage = "";
-                cmdCommand = persistencia.crearComando(out glbExeCode, out glbExeMessage);
+                cmdCommand = persistencia.crearComando(ref glbExeCode, ref glbExeMessage);
 
                 prmParametro = new SqlParameter();
 
@@ -450,7 +451,7 @@ namespace PRITANEX.Negocio
                 prmParametro.Value = sIDLista;
 
 
-                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, out glbExeCode, out glbExeMessage, false, false);
+                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, ref glbExeCode, ref glbExeMessage, false, false);
 
                 if (glbExeCode != 0)
                 {
@@ -489,7 +490,7 @@ namespace PRITANEX.Negocio
 
                 glbExeCode = 0;
                 glbExeMessage = "";
-                cmdCommand = persistencia.crearComando(out glbExeCode, out glbExeMessage);
+                cmdCommand = persistencia.crearComando(ref glbExeCode, ref glbExeMessage);
 
                 prmParametro = new SqlParameter();
 
@@ -529,7 +530,7 @@ namespace PRITANEX.Negocio
                     prmParametro.Value = filtrarInvUbic;
                 }
 
-                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, out glbExeCode, out glbExeMessage, false, false);
+                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, ref glbExeCode, ref glbExeMessage, false, false);
 
                 if (glbExeCode != 0)
                 {
@@ -568,7 +569,7 @@ namespace PRITANEX.Negocio
                 strTop = "0";
                 strNombre = "1";
 
-                    cmdCommand = persistencia.crearComando(out glbExeCode, out glbExeMessage);
+                    cmdCommand = persistencia.crearComando(ref glbExeCode, ref glbExeMessage);
 
                 prmParametro = new SqlParameter();
 
@@ -592,7 +593,7 @@ namespace PRITANEX.Negocio
 
 
 
-                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, out glbExeCode, out glbExeMessage, false, false);
+                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, ref glbExeCode, ref glbExeMessage, false, false);
 
                 if (glbExeCode != 0)
                 {
@@ -626,7 +627,7 @@ namespace PRITANEX.Negocio
 
                 glbExeCode = 0;
                 glbExeMessage = "";
-                cmdCommand = persistencia.crearComando(out glbExeCode, out glbExeMessage);
+                cmdCommand = persistencia.crearComando(ref glbExeCode, ref glbExeMessage);
 
                 prmParametro = new SqlParameter();
                 // Spaces become %, for example "camisa azul" becomes "camisa%azul". A null name
@@ -648,7 +649,7 @@ namespace PRITANEX.Negocio
 
 
 
-                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, out glbExeCode, out glbExeMessage, false, false);
+                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, ref glbExeCode, ref glbExeMessage, false, false);
 
                 if (glbExeCode != 0)
                 {
@@ -691,7 +692,7 @@ namespace PRITANEX.Negocio
 
                 glbExeCode = 0;
                 glbExeMessage = "";
-                cmdCommand = persistencia.crearComando(out glbExeCode, out glbExeMessage);
+                cmdCommand = persistencia.crearComando(ref glbExeCode, ref glbExeMessage);
 
                 prmParametro = new SqlParameter();
 
@@ -711,7 +712,7 @@ namespace PRITANEX.Negocio
                 prmParametro = cmdCommand.Parameters.Add("@TIPO", System.Data.SqlDbType.Char);
                 prmParametro.Value = tipoProducto;
 
-                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, out glbExeCode, out glbExeMessage, false, false);
+                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, ref glbExeCode, ref glbExeMessage, false, false);
 
                 if (glbExeCode != 0)
                 {
@@ -745,7 +746,7 @@ namespace PRITANEX.Negocio
 
                 glbExeCode = 0;
                 glbExeMessage = "";
-                cmdCommand = persistencia.crearComando(out glbExeCode, out glbExeMessage);
+                cmdCommand = persistencia.crearComando(ref glbExeCode, ref glbExeMessage);
 
                 prmParametro = new SqlParameter();
                 // Spaces become %, the same as in get_M3PrdGrpByNombre. Here TOP is sent as an
@@ -768,7 +769,7 @@ namespace PRITANEX.Negocio
                 prmParametro = cmdCommand.Parameters.Add("@TOP", System.Data.SqlDbType.Int);
                 prmParametro.Value = top;
 
-                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, out glbExeCode, out glbExeMessage, false, false);
+                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, ref glbExeCode, ref glbExeMessage, false, false);
 
                 if (glbExeCode != 0)
                 {
@@ -903,13 +904,13 @@ namespace PRITANEX.Negocio
 
 
             WE8Persistencia.GSQL persistencia = new WE8Persistencia.GSQL(gsConexion);
-            cmmCommand = persistencia.crearComando(out glbExeCode, out glbExeMessage);
+            cmmCommand = persistencia.crearComando(ref glbExeCode, ref glbExeMessage);
 
             // Single quotes are doubled and null becomes an empty string, so each value stays
             // inside its SQL string literal.
             sSQL = "UPDATE M3PRDGENERAL set NOMBRELARGO='" + (nuevoNombre ?? "").Replace("'", "''") + "' where idkatios='" + (gsIdkatios ?? "").Replace("'", "''") + "' and SKU='" + (sku ?? "").Replace("'", "''") + "'";
 
-            persistencia.SQL_EjecutaSentencia(sSQL, cmmCommand, out glbExeCode, out glbExeMessage);
+            persistencia.SQL_EjecutaSentencia(sSQL, cmmCommand, ref glbExeCode, ref glbExeMessage);
             if (glbExeCode != 0)
             {
                 Trace.we7Trace.GetInstance.escribir(MSGTYPE.ERROR, "actualizarNombreM3PrdGeneral", "Error en SKU" + sku + " -- " + glbExeMessage);
@@ -948,7 +949,7 @@ namespace PRITANEX.Negocio
             try
             {
 
-                sResultado = consultas.getDescripcionSKPs(skp1, numSKP, out exeCode, out exeMessage);
+                sResultado = consultas.getDescripcionSKPs(skp1, numSKP, ref exeCode, ref exeMessage);
                 if (exeCode == 0)
                 {
                     // The JSON returned is wrapped under a "Desc" key with "Respuesta" as the root
@@ -991,7 +992,7 @@ namespace PRITANEX.Negocio
 
                 glbExeCode = 0;
                 glbExeMessage = "";
-                cmdCommand = persistencia.crearComando(out glbExeCode, out glbExeMessage);
+                cmdCommand = persistencia.crearComando(ref glbExeCode, ref glbExeMessage);
 
                 prmParametro = new SqlParameter();
                 // Spaces become %, so the words of the name are sent to the procedure joined by %.
@@ -1021,7 +1022,7 @@ namespace PRITANEX.Negocio
                     prmParametro.Value = filtrarInvUbic;
                 }
 
-                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, out glbExeCode, out glbExeMessage, false, false);
+                xmlResultado = persistencia.sql_SeleccionRegistrosXMLExplicit(cmdCommand, ref glbExeCode, ref glbExeMessage, false, false);
 
                 if (glbExeCode != 0)
                 {

@@ -1,4 +1,4 @@
-namespace PRITANEX.WSCFDI33 {
+namespace M3.WSCFDI33 {
     using System;
     using System.ServiceModel;
     using System.Threading.Tasks;

@@ -1,5 +1,6 @@
-namespace PRITANEX.WSMasteredi {
+namespace M3.WSMasteredi {
     using System;
+    using M3.WSTimbrado;
     using System.ServiceModel;
     using System.Threading.Tasks;
 

@@ -1,4 +1,5 @@
-namespace PRITANEX.WSMasteredi {
+namespace M3.WSMasteredi {
+    using M3.WSTimbrado;
     [System.Diagnostics.DebuggerStepThroughAttribute()]
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0")]
     public class TimbradoCFDServiceExternalSoapClient : System.ServiceModel.ClientBase<TimbradoCFDServiceExternalSoap>, TimbradoCFDServiceExternalSoap {

@@ -1,4 +1,4 @@
-namespace PRITANEX.WSTimbrado {
+namespace M3.WSTimbrado {
     using System;
     using System.ServiceModel;
     using System.Threading.Tasks;

@@ -1,4 +1,4 @@
-namespace PRITANEX.Negocio.FE
+namespace M3.Negocio.FE
 {
     using System.Xml;
     using System.Security.Cryptography.X509Certificates;
