@@ -9,7 +9,7 @@ dotnet build Sistema.slnx -v q -nologo
 bash stubs/SqlServerStandIn/start.sh
 log=$(mktemp)
 set +e
-dotnet test Sistema.slnx --no-build -nologo 2>&1 | tee "$log"
+dotnet test Sistema.slnx --no-build -nologo -m:1 2>&1 | tee "$log"
 rc=${PIPESTATUS[0]}
 set -e
 # One closing line over all test assemblies.

@@ -1,7 +1,7 @@
 #!/bin/bash
 # Starts WinSocket (a WinForms tray program) with mono under Xvfb, in the background, and prints
 # its websocket address. WINSOCKET_BIN: the build output holding WinSocket.exe (built if missing).
-# Stop it with: kill $(cat <bin>/winsocket.pid) $(cat <bin>/xvfb.pid) $(cat <bin>/tarjetaamiga.pid)
+# Stop it with: kill $(cat <bin>/winsocket.pid) $(cat <bin>/trayer.pid) $(cat <bin>/xvfb.pid) $(cat <bin>/tarjetaamiga.pid)
 set -e
 cd "$(dirname "$0")"
 BIN="${WINSOCKET_BIN:-src/bin/Debug}"
@@ -30,6 +30,10 @@ while [ -e /tmp/.X$D-lock ]; do D=$((D + 1)); done
 Xvfb :$D -screen 0 1024x768x24 -nolisten tcp >/dev/null 2>&1 &
 echo $! > xvfb.pid
 sleep 1
+# The tray icon docks in a system tray (Debian's trayer, top left); its menu holds Abrir and Salir.
+DISPLAY=:$D trayer --edge top --align left --widthtype request --height 32 >/dev/null 2>&1 &
+echo $! > trayer.pid
+sleep 1
 DISPLAY=:$D nohup mono WinSocket.exe > winsocket.log 2>&1 &
 echo $! > winsocket.pid
 for i in $(seq 1 60); do
@@ -42,5 +46,5 @@ for i in $(seq 1 60); do
 done
 echo "WinSocket did not start; see $(pwd)/winsocket.log" >&2
 cat winsocket.log >&2
-kill "$(cat xvfb.pid)" $(cat tarjetaamiga.pid 2>/dev/null) 2>/dev/null
+kill "$(cat trayer.pid)" "$(cat xvfb.pid)" $(cat tarjetaamiga.pid 2>/dev/null) 2>/dev/null
 exit 1

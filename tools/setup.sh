@@ -3,7 +3,7 @@
 set -euo pipefail
 export DEBIAN_FRONTEND=noninteractive
 need=""
-for p in mono-complete mono-fastcgi-server4 nginx-light xvfb postgresql wkhtmltopdf cups printer-driver-cups-pdf; do
+for p in mono-complete mono-fastcgi-server4 nginx-light xvfb postgresql wkhtmltopdf cups printer-driver-cups-pdf trayer xdotool; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 if [ -n "$need" ]; then

@@ -18,6 +18,7 @@ namespace WinSocket.Tests
     {
         public readonly string Carpeta = AppDomain.CurrentDomain.BaseDirectory;
         public readonly int Puerto;
+        public readonly string Pantalla;
 
         private static int PuertoLibre()
         {
@@ -41,6 +42,7 @@ namespace WinSocket.Tests
                 string salida = script.StandardOutput.ReadToEnd() + script.StandardError.ReadToEnd();
                 script.WaitForExit();
                 if (script.ExitCode != 0) throw new InvalidOperationException(salida);
+                Pantalla = Regex.Match(salida, "display (:\\d+)").Groups[1].Value;
             }
         }
 
@@ -63,9 +65,22 @@ namespace WinSocket.Tests
             }
         }
 
+        /// <summary>Runs xdotool on the program's display and returns what it prints.</summary>
+        public string Xdotool(string argumentos)
+        {
+            ProcessStartInfo inicio = new ProcessStartInfo("xdotool", argumentos) { UseShellExecute = false, RedirectStandardOutput = true };
+            inicio.EnvironmentVariables["DISPLAY"] = Pantalla;
+            using (Process xdotool = Process.Start(inicio))
+            {
+                string salida = xdotool.StandardOutput.ReadToEnd();
+                xdotool.WaitForExit();
+                return salida;
+            }
+        }
+
         public void Dispose()
         {
-            foreach (string pid in new[] { "winsocket.pid", "xvfb.pid", "tarjetaamiga.pid" })
+            foreach (string pid in new[] { "winsocket.pid", "trayer.pid", "xvfb.pid", "tarjetaamiga.pid" })
                 try { Process.GetProcessById(int.Parse(File.ReadAllText(Path.Combine(Carpeta, pid)).Trim())).Kill(); } catch (Exception) { }
         }
     }
@@ -87,6 +102,17 @@ namespace WinSocket.Tests
         private static string Param(string nombre, string valor)
         {
             return "{\"nombre\":\"" + nombre + "\",\"valor\":\"" + valor + "\"}";
+        }
+
+        [Fact]
+        public void AbrirEnElMenuDeLaBandejaMuestraLaVentana()
+        {
+            Func<int> ventanas = () => programa.Xdotool("search --onlyvisible --name WinSocket").Split('\n').Count(l => l != "");
+            int antes = ventanas();
+            // Right click on the tray icon (the tray is at the top left), then on Abrir, the menu's first item.
+            programa.Xdotool("search --onlyvisible --class trayer mousemove --window %1 13 16 click 3 sleep 1 mousemove_relative 30 10 click 1");
+            for (int i = 0; i < 40 && ventanas() == antes; i++) Thread.Sleep(250);
+            Assert.Equal(antes + 1, ventanas());
         }
 
         [Fact]
