@@ -7,9 +7,6 @@ using System.Web;
 using Newtonsoft.Json.Linq;
 using M3;
 using System.Security.Cryptography.X509Certificates;
-using M3.Modelo;
-using M3.Modelo.Custom;
-using M3.Servicios;
 using ServGenerales;
 using System.Web.Http.Cors;
 using System.Web.Http.Results;
@@ -194,7 +191,7 @@ namespace Websites.Controllers
             }
             catch(Exception e)
             {
-                oRetorno = new JObject(new JProperty("error", e));
+                oRetorno = new JObject(new JProperty("error", e.Message));
             }
 
             Console.WriteLine("json");

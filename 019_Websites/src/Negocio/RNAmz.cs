@@ -7,7 +7,6 @@ using System.Net;
 using WE8Persistencia;
 using System.Data.SqlClient;
 using System.Xml;
-using WE8Generales.soporte;
 using System.Diagnostics;
 using RestSharp;
 using RestSharp.Authenticators;
@@ -476,7 +475,7 @@ namespace Websites.Negocio
             {
                 ClientId = clientId,
                 ClientSecret = clientSecret,
-                Endpoint = new Uri("https://api.amazon.com/auth/o2/token"),
+                Endpoint = new Uri(System.Configuration.ConfigurationManager.AppSettings["URLTokenLWA"]),
                 RefreshToken = refreshToken
             };
 

@@ -31,7 +31,7 @@ namespace Websites.Negocio
             this.goConectBD = new conectBD(gsIdkatios);
             this.goRNM3Maestro = new RNM3Maestro(gsIdkatios);
 
-            this.oPRDCouch = new CouchPRDV2(gsIdkatios, "http://couchdb.example:5984");
+            this.oPRDCouch = new CouchPRDV2(gsIdkatios, goConectBD.getSTRCouchDB());
         }
 
         private static String escaparSQL(String sValor)

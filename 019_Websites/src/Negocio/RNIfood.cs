@@ -386,7 +386,7 @@ namespace Websites.Negocio
             try
             {
                 System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls | System.Net.SecurityProtocolType.Tls11 | System.Net.SecurityProtocolType.Tls12;
-                var client = new RestClient("https://orders-hub.example/ServGenerales/General/importarData/FF/VENTAIFOOD");
+                var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/ServGenerales/General/importarData/FF/VENTAIFOOD");
                 client.Timeout = -1;
                 var request = new RestRequest(Method.POST);
                 request.AddHeader("Content-Type", "application/json");
@@ -414,7 +414,7 @@ namespace Websites.Negocio
             {
                 string oCancelar = "{ \"idOrden\" : \"" + idOrden + "\" }";
                 System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls | System.Net.SecurityProtocolType.Tls11 | System.Net.SecurityProtocolType.Tls12;
-                var client = new RestClient("https://orders-hub.example/ServGenerales/General/importarData/FF/CANCELARORDEN");
+                var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/ServGenerales/General/importarData/FF/CANCELARORDEN");
                 client.Timeout = -1;
                 var request = new RestRequest(Method.POST);
                 request.AddHeader("Content-Type", "application/json");
@@ -586,9 +586,9 @@ namespace Websites.Negocio
                 JObject jParams = JObject.Parse(lsResultado);
 
                 System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls | System.Net.SecurityProtocolType.Tls11 | System.Net.SecurityProtocolType.Tls12;
-                // The authentication URL is fixed here, not taken from the configured URL used by
-                // the other calls.
-                var client = new RestClient("https://merchant-api.ifood.com.br/authentication/v1.0/oauth/token");
+                // The authentication URL is its own setting, not the configured URL used by the
+                // other calls.
+                var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLTokenIfood"]);
                 client.Timeout = -1;
 
                 var request = new RestRequest(Method.POST);

@@ -19,7 +19,7 @@ namespace Websites.Negocio
             if (_instance == null)
                 _instance = new RNMySQL();
 
-            _instance.Server = "203.0.113.10";
+            _instance.Server = System.Configuration.ConfigurationManager.AppSettings["MySQLServer"];
             _instance.DatabaseName = "dbtienda1";
             _instance.UserName = "usuario_db";
             _instance.Password = "<DB_PASSWORD>";

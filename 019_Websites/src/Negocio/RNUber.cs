@@ -179,7 +179,7 @@ namespace Websites.Negocio
 
 
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                var client = new RestClient("https://auth.uber.com/oauth/v2/token");
+                var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLTokenUber"]);
                 client.Timeout = -1;
                 var request = new RestRequest(Method.POST);
                 request.AddHeader("Content-Type", "application/x-www-form-urlencoded");

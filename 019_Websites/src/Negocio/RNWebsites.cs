@@ -8,7 +8,6 @@ using Trace;
 using WE8Persistencia;
 using Newtonsoft.Json.Linq;
 using M3.Negocio;
-using M3.Models.Integraciones;
 using M3.Models.Registro;
 using WE8Generales;
 using M3.Models;
@@ -347,7 +346,7 @@ namespace Websites.Negocio
                     o = RNWOO_CPRD.CrearProducto(sIdConexion, jParams, en);
                     break;
                 case "SHIFY":
-                    RNShify RNSHIFY_CPRD = new RNShify(gsIdkatios);
+                    RNShopify RNSHIFY_CPRD = new RNShopify(gsIdkatios, sIdConexion);
                     o = RNSHIFY_CPRD.CrearProducto(sIdConexion, jParams, en);
                     break;
                 case "SPML":
@@ -418,7 +417,7 @@ namespace Websites.Negocio
                     o = RNWOO_CPRD.traerProductos(sIdConexion);
                     break;
                 case "SHIFY":
-                    RNShify RNSHIFY_CPRD = new RNShify(gsIdkatios);
+                    RNShopify RNSHIFY_CPRD = new RNShopify(gsIdkatios, sIdConexion);
                     break;
                 case "SPML":
                     RNML RNML_CPRD = new RNML(gsIdkatios);
@@ -904,7 +903,7 @@ namespace Websites.Negocio
                         o = RNWOO_CPRD.actualizarOferta(sIdConexion, jParams, mtsql);
                         break;
                     case "SHIFY":
-                        RNShify RNSHIFY_CPRD = new RNShify(gsIdkatios);
+                        RNShopify RNSHIFY_CPRD = new RNShopify(gsIdkatios, sIdConexion);
                         o = RNSHIFY_CPRD.actualizarOferta(sIdConexion, jParams, mtsql);
                         break;
                     case "SPML":
@@ -1136,7 +1135,7 @@ namespace Websites.Negocio
         {
             Trace.we7Trace.GetInstance.escribir(1, "GenerarHelisa", "Entro");
 
-            string endpointApi = "https://transacciones-api.example/Transactions/Helisa/";
+            string endpointApi = ConfigurationManager.AppSettings["URLTransaccionesApi"] + "/Transactions/Helisa/";
 
             // This setting is process-wide and affects every later HTTPS call made by the
             // application, not just this one.
