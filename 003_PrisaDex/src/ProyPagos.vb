@@ -21,7 +21,6 @@ Imports System.Xml.Serialization
             MyBase.EstadoGeneral = value
         End Set
     End Property
-    Private gsEstadoGeneral As String
 
     <System.Runtime.Serialization.DataMember()> <XmlAttribute("EstadoPA")> Public Property EstadoPA() As String
         Get
@@ -31,7 +30,6 @@ Imports System.Xml.Serialization
             MyBase.EstadoPA = value
         End Set
     End Property
-    Private gsEstadoPA As String
 
     <System.Runtime.Serialization.DataMember()> <XmlIgnore()> Public Property CodCtivo() As Decimal
         Get
@@ -41,7 +39,6 @@ Imports System.Xml.Serialization
             MyBase.CodCtivo = CInt(value)
         End Set
     End Property
-    Private gdCodCtivo As Decimal
 
     <System.Runtime.Serialization.DataMember()> <XmlAttribute("RCaja")> Public Property RCaja() As Decimal
         Get
@@ -61,7 +58,6 @@ Imports System.Xml.Serialization
             MyBase.EstadoA = value
         End Set
     End Property
-    Private gsEstadoA As String
 
     <System.Runtime.Serialization.DataMember()> <XmlAttribute("EstadoP")> Public Property EstadoP() As String
         Get
@@ -71,7 +67,6 @@ Imports System.Xml.Serialization
             MyBase.EstadoP = value
         End Set
     End Property
-    Private gsEstadoP As String
 
     ''' <summary>
     ''' Items are repeated DPAGO elements directly under the root, with no wrapper element. DPago
@@ -105,7 +100,6 @@ Imports System.Xml.Serialization
             MyBase.Nombre = value
         End Set
     End Property
-    Private gsNombre As String
 
     <System.Runtime.Serialization.DataMember()> <XmlAttribute("IdLorrinix")> Public Property IdLorrinix() As String
         Get
@@ -115,7 +109,6 @@ Imports System.Xml.Serialization
             MyBase.IdLorrinix = value
         End Set
     End Property
-    Private gsIdLorrinix As String
 
     <System.Runtime.Serialization.DataMember()> <XmlAttribute("TDocPag")> Public Property TDocPagaduria() As String
         Get
@@ -146,7 +139,6 @@ Imports System.Xml.Serialization
             MyBase.Ctivo = value
         End Set
     End Property
-    Private gsCtivo As String
 
     ''' <summary>
     ''' Date attributes are always written. An unset FCreacion or FProceso goes out as
@@ -160,7 +152,6 @@ Imports System.Xml.Serialization
             MyBase.FCreacion = value
         End Set
     End Property
-    Private gsFCreacion As Date
 
     <System.Runtime.Serialization.DataMember()> <XmlAttribute("FProceso")> Public Property FProceso() As Date
         Get
@@ -183,7 +174,6 @@ Imports System.Xml.Serialization
             MyBase.NoOperaciones = value
         End Set
     End Property
-    Private gsNoOperaciones As String
 
     ''' <summary>
     ''' ValorPago and ValorPagaduria are Double while RCaja is Decimal. Arithmetic mixing them
@@ -217,7 +207,6 @@ Imports System.Xml.Serialization
             MyBase.Estado = value
         End Set
     End Property
-    Private gsEstado As String
 
     <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("Proyecto")> Public Property Proyecto As String
     <System.Runtime.Serialization.DataMember()> <System.Xml.Serialization.XmlAttribute("IdDiario")> Public Property IdDiario As Long

@@ -543,9 +543,4 @@ Partial Public Class FRNKatios
 
     End Function
 
-    ''' <summary>
-    ''' Doubles each apostrophe so the value can sit inside a '...' literal. For example, a'b
-    ''' becomes a''b. Values that are not passed through here are spliced in exactly as they are.
-    ''' </summary>
-
 End Class

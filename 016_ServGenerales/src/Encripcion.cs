@@ -1,14 +1,10 @@
 namespace ServGenerales
 {
     /// <summary>
-    /// PrisaDex's encryption (PrisaDex.Encripcion), reached through an instance as its C# callers
-    /// use it.
+    /// WE8Generales.Encripcion (PrisaDex's encryption through an instance) under the name that
+    /// WinSocket's classes reach through ServGenerales.
     /// </summary>
-    public class Encripcion
+    public class Encripcion : WE8Generales.Encripcion
     {
-        public string Encrypt(string sTexto, string sClave)
-        {
-            return PrisaDex.Encripcion.Encrypt(sTexto, sClave);
-        }
     }
 }

@@ -1,5 +1,3 @@
-Imports System.Globalization
-Imports System.Threading
 Imports System.Xml
 Imports PrisaDex
 Imports RenveRex
@@ -39,10 +37,10 @@ Public Class FachadaWeb
     End Property
 
     ''' <summary>
-    ''' Deja el hilo en la cultura con que RenveRex lee y escribe fechas y numeros (en-US).
+    ''' Deja el hilo en la cultura con que RenveRex lee y escribe fechas y numeros (FRNKatios.culture).
     ''' </summary>
     Public Sub Culture()
-        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
+        goFrnLorrinix.culture()
     End Sub
 
     Private Function nuevoRNProceso() As RNProceso

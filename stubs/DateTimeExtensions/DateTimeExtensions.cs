@@ -21,7 +21,6 @@ namespace DateTimeExtensions.WorkingDays
 {
     public class WorkingDayCultureInfo
     {
-        private readonly string name;
         private readonly List<DateTime> extraHolidays = new List<DateTime>();
 
         // extraHolidays: further days off of the caller's own (may be null).
@@ -29,19 +28,16 @@ namespace DateTimeExtensions.WorkingDays
         {
             if (!string.Equals(name, "es-CO", StringComparison.OrdinalIgnoreCase))
                 throw new NotSupportedException("No holidays known for culture " + name);
-            this.name = name;
             if (extraHolidays != null)
                 foreach (DateTime d in extraHolidays) this.extraHolidays.Add(d.Date);
         }
-
-        public string Name { get { return name; } }
 
         public bool IsHoliday(DateTime day)
         {
             return extraHolidays.Contains(day.Date) || HolidaysOf(day.Year).Contains(day.Date);
         }
 
-        public static List<DateTime> HolidaysOf(int year)
+        private static List<DateTime> HolidaysOf(int year)
         {
             var days = new List<DateTime>
             {

@@ -103,7 +103,7 @@ namespace FirmaSAT
         }
 
         /// <summary>"||a|b|...||" from every attribute value in document order, without Sello and Certificado.</summary>
-        public static string CadenaOriginal(XmlDocument xDoc)
+        private static string CadenaOriginal(XmlDocument xDoc)
         {
             List<string> lValores = new List<string>();
             Recorrer(xDoc.DocumentElement, lValores);

@@ -10,14 +10,9 @@ namespace IMIT
         /// <summary>Set only by a test's own call; the program never sets it.</summary>
         public static bool PagoAprobado = false;
 
-        private readonly string gsIdLorrinix;
+        public MITIntegracion() { }
 
-        public MITIntegracion() : this("") { }
-
-        public MITIntegracion(string sIdLorrinix)
-        {
-            gsIdLorrinix = sIdLorrinix;
-        }
+        public MITIntegracion(string sIdLorrinix) { }
 
         /// <summary>Asks the gateway for a card-payment link: the stand-in answers that no payment can be made.</summary>
         public XmlDocument CrearPagoTarjeta(XmlDocument xReqParam)

@@ -10,12 +10,7 @@ namespace IMP
         /// <summary>Set only by a test's own call; the program never sets it.</summary>
         public static bool PagoAprobado = false;
 
-        private readonly string gsIdLorrinix;
-
-        public IMercadoPago(string sIdLorrinix)
-        {
-            gsIdLorrinix = sIdLorrinix;
-        }
+        public IMercadoPago(string sIdLorrinix) { }
 
         /// <summary>Answers RESPUESTA/ERROR 0 with the payment link, or an error when no payment can be made.</summary>
         public XmlDocument CrearPagoTarjeta(XmlDocument xReqParam)

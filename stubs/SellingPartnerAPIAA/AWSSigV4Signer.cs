@@ -20,13 +20,10 @@ namespace Amazon.SellingPartnerAPIAA
 
     public class AWSSigV4Signer
     {
-        public const string Algorithm = "AWS4-HMAC-SHA256";
-        public const string ServiceName = "execute-api";
+        private const string Algorithm = "AWS4-HMAC-SHA256";
+        private const string ServiceName = "execute-api";
 
-        public AWSAuthenticationCredentials Credentials { get; private set; }
-
-        /// <summary>Time of the signature; taken from the clock when not set.</summary>
-        public Func<DateTime> Clock { get; set; } = () => DateTime.UtcNow;
+        private readonly AWSAuthenticationCredentials Credentials;
 
         public AWSSigV4Signer(AWSAuthenticationCredentials credentials)
         {
@@ -35,7 +32,7 @@ namespace Amazon.SellingPartnerAPIAA
 
         public IRestRequest Sign(IRestRequest request, string host)
         {
-            DateTime now = Clock();
+            DateTime now = DateTime.UtcNow;
             string amzDate = now.ToString("yyyyMMdd'T'HHmmss'Z'", CultureInfo.InvariantCulture);
             string date = now.ToString("yyyyMMdd", CultureInfo.InvariantCulture);
             request.AddOrUpdateParameter("x-amz-date", amzDate, ParameterType.HttpHeader);
@@ -101,7 +98,7 @@ namespace Amazon.SellingPartnerAPIAA
         }
 
         /// <summary>RFC 3986 encoding: every byte but A-Z a-z 0-9 - _ . ~ becomes %XX.</summary>
-        public static string Encode(string value)
+        private static string Encode(string value)
         {
             StringBuilder sb = new StringBuilder();
             foreach (byte b in Encoding.UTF8.GetBytes(value ?? ""))

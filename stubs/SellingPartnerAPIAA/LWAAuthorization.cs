@@ -17,9 +17,9 @@ namespace Amazon.SellingPartnerAPIAA
 
     public class LWAAuthorizationSigner
     {
-        public const string AccessTokenHeaderName = "x-amz-access-token";
+        private const string AccessTokenHeaderName = "x-amz-access-token";
 
-        public LWAAuthorizationCredentials Credentials { get; private set; }
+        private readonly LWAAuthorizationCredentials Credentials;
 
         public LWAAuthorizationSigner(LWAAuthorizationCredentials credentials)
         {
@@ -35,7 +35,7 @@ namespace Amazon.SellingPartnerAPIAA
         /// <summary>
         /// POSTs the refresh_token grant as JSON and returns access_token; a refused grant throws.
         /// </summary>
-        public string GetAccessToken()
+        private string GetAccessToken()
         {
             var client = new RestClient(Credentials.Endpoint.GetLeftPart(UriPartial.Authority));
             var request = new RestRequest(Credentials.Endpoint.AbsolutePath, Method.POST);

@@ -639,7 +639,7 @@ namespace M3.Negocio
 
         /// <summary>
         /// State of one transaction in the offline V2 queue (the row M3_ADDPROCESO_OFFLINEV2
-        /// writes): {"data": {...row...}}, with "data" null when the transaction was never queued.
+        /// writes): {"data": {...row...}}, without "data" when the transaction was never queued.
         /// </summary>
         public JObject getEstProcOff(string sIdM3, string sIdProceso)
         {
@@ -661,8 +661,8 @@ namespace M3.Negocio
                 throw new Exception("getEstProcOff: " + sDescripcion);
 
             var jEstado = new JObject();
-            jEstado["data"] = dsEstado.Tables.Count > 0 && dsEstado.Tables[0].Rows.Count > 0
-                ? JArray.FromObject(dsEstado.Tables[0])[0] : JValue.CreateNull();
+            if (dsEstado.Tables.Count > 0 && dsEstado.Tables[0].Rows.Count > 0)
+                jEstado["data"] = JArray.FromObject(dsEstado.Tables[0])[0];
             return jEstado;
         }
 

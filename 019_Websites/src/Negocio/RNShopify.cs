@@ -586,7 +586,7 @@ namespace Websites.Negocio
         /// sIdConexion. It returns [TramaEntrada, RPTEMPLATEIN] parsed as JSON. A missing row makes
         /// SelectSingleNode return null, and the call throws ApplicationException.
         /// </summary>
-        private List<JObject> traerConfig(string metodo)
+        internal List<JObject> traerConfig(string metodo)
         {
             conectBD _conectBD = new conectBD(gsIdkatios);
             string connStrConf = _conectBD.getEmpresaBDat();

@@ -63,34 +63,12 @@ namespace Websites.Negocio
         }
 
         /// <summary>
-        /// [TramaEntrada, RPTEMPLATEIN] of the connection's row for the transaction, as JSON.
+        /// [TramaEntrada, RPTEMPLATEIN] of the connection's row for the transaction, as JSON, read
+        /// as RNShopify reads its own.
         /// </summary>
         protected List<JObject> traerConfig(string sIdConexion, string sTrx)
         {
-            GSQL loSql = new GSQL(goConectBD.getEmpresaBDat());
-            long lFilas = 0;
-            string sError = "";
-            try
-            {
-                SqlCommand cmd = loSql.crearComando(ref lFilas, ref sError);
-                cmd.CommandText = "SELECT TramaEntrada,RPTEMPLATEIN FROM Integraciones I WITH(NOLOCK) INNER JOIN TrxIntegraciones TI WITH(NOLOCK) ON I.IDKATIOS = TI.IDKATIOS AND I.IDCONEXION = TI.IDCONEXION WHERE I.IdLorrinix = @IDKATIOS AND I.CANAL = 'WS' AND TI.TRX = @TRX AND I.IDCONEXION = @IDCONEXION for xml RAW('Integraciones'), ROOT('RESPUESTA'), TYPE";
-                agregar(cmd, "@IDKATIOS", gsIdkatios);
-                agregar(cmd, "@TRX", sTrx);
-                agregar(cmd, "@IDCONEXION", sIdConexion);
-                XmlNode oFila = consultar(loSql, cmd, ref lFilas, ref sError).SelectSingleNode("RESPUESTA/Integraciones");
-                string sPlantillas = oFila.Attributes["RPTEMPLATEIN"]?.Value;
-                return new List<JObject> {
-                    JObject.Parse(oFila.Attributes["TramaEntrada"].Value),
-                    String.IsNullOrEmpty(sPlantillas) ? new JObject() : JObject.Parse(sPlantillas) };
-            }
-            catch (Exception e)
-            {
-                throw new ApplicationException("ERROR AL TRAER CONFIGURACION " + sIdConexion + " " + sTrx + ": " + e.Message + " " + sError);
-            }
-            finally
-            {
-                loSql.closeConnection();
-            }
+            return new RNShopify(gsIdkatios, sIdConexion).traerConfig(sTrx);
         }
 
         /// <summary>

@@ -12,11 +12,9 @@ Namespace Negocio
     ''' </summary>
     Public Class RNContable
 
-        Private ReadOnly gsIdKatios As String
         Private ReadOnly goKatios As FRNKatios
 
         Public Sub New(ByVal isIdKatios As String)
-            gsIdKatios = isIdKatios
             goKatios = New FRNKatios(isIdKatios)
         End Sub
 
@@ -40,13 +38,9 @@ Namespace Negocio
 
         ' The journal entry's consecutive (Ctivo), read inside the caller's transaction.
         Private Function ctivoDiario(ByVal isIdDiario As String, ByVal oCmdEjecutar As SqlCommand) As String
-            Using oCmd As New SqlCommand("SELECT Ctivo FROM Diario WHERE IdKatios = @IdKatios AND IdDiario = @IdDiario", oCmdEjecutar.Connection, oCmdEjecutar.Transaction)
-                oCmd.Parameters.AddWithValue("@IdKatios", gsIdKatios)
-                oCmd.Parameters.AddWithValue("@IdDiario", isIdDiario)
-                Dim oValor As Object = oCmd.ExecuteScalar()
-                If oValor Is Nothing OrElse IsDBNull(oValor) Then Return String.Empty
-                Return Convert.ToString(oValor).Trim()
-            End Using
+            Dim xDiario As XmlDocument = goKatios.get_DetalleDiario(isIdDiario, oCmdEjecutar)
+            Dim xCtivo As XmlNode = If(xDiario Is Nothing, Nothing, xDiario.SelectSingleNode("RESPUESTA/DIARIO/@Ctivo"))
+            Return If(xCtivo Is Nothing, String.Empty, xCtivo.Value.Trim())
         End Function
 
     End Class

@@ -43,11 +43,18 @@ Module Ejemplo
 
         oGSQL = New GSQL(sConexion)
         oCmd = oGSQL.crearTransaccion(lError, sError)
-        oGSQL.SQL_EjecutaSentencia("UPDATE Katios SET Empresa = '" & sOriginal & " (confirmada)' WHERE IdKatios = 'DEMO'", oCmd, lError, sError)
+        oCmd.CommandText = "UPDATE Katios SET Empresa = @EMPRESA WHERE IdKatios = 'DEMO'"
+        oCmd.Parameters.Add("@EMPRESA", SqlDbType.NVarChar, 100).Value = sOriginal & " (confirmada)"
+        oGSQL.SQL_EjecutaSentencia(oCmd, lError, sError)
         oCmd.Transaction.Commit()
         oGSQL.closeConnection()
         Console.WriteLine("tras Commit: " & New GSQL(sConexion).sql_SeleccionValor(sEmpresa))
-        Call New GSQL(sConexion).SQL_EjecutaSentencia("UPDATE Katios SET Empresa = '" & sOriginal & "' WHERE IdKatios = 'DEMO'")
+        oGSQL = New GSQL(sConexion)
+        oCmd = oGSQL.crearComando(lError, sError)
+        oCmd.CommandText = "UPDATE Katios SET Empresa = @EMPRESA WHERE IdKatios = 'DEMO'"
+        oCmd.Parameters.Add("@EMPRESA", SqlDbType.NVarChar, 100).Value = sOriginal
+        oGSQL.SQL_EjecutaSentencia(oCmd, lError, sError)
+        oGSQL.closeConnection()
     End Sub
 
 End Module

@@ -115,7 +115,12 @@ Public Class GsqlTests
             oGSQL.closeConnection()
             Assert.Equal("Guardada", New GSQL(Conexion()).sql_SeleccionValor(sQuery))
         Finally
-            Call New GSQL(Conexion()).SQL_EjecutaSentencia("UPDATE Katios SET Empresa = '" & sOriginal & "' WHERE IdKatios = 'DEMO'")
+            Dim oGSQLFin As New GSQL(Conexion())
+            Dim oCmdFin As SqlCommand = oGSQLFin.crearComando(lError, sError)
+            oCmdFin.CommandText = "UPDATE Katios SET Empresa = @EMPRESA WHERE IdKatios = 'DEMO'"
+            oCmdFin.Parameters.Add("@EMPRESA", SqlDbType.NVarChar, 100).Value = sOriginal
+            oGSQLFin.SQL_EjecutaSentencia(oCmdFin, lError, sError)
+            oGSQLFin.closeConnection()
         End Try
     End Sub
 

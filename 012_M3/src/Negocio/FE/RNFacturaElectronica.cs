@@ -2379,7 +2379,7 @@ namespace M3.Negocio.FE
                 // "02".
                 string jsonrequest = @"{""MOTIVO"": ""02"", ""PETICION"": """ + uuid + "\"}";
                 we7Trace.GetInstance.escribir(0, "GenerarCancelacion", jsonrequest);
-                var client = new RestClient("https://cancelaciones.example/FEMX/FEMX/CancelarFE/" + gsIdkatios + "/5/usuario1");
+                var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLCancelaciones"] + "/FEMX/FEMX/CancelarFE/" + gsIdkatios + "/5/usuario1");
                 var request = new RestRequest(Method.POST);
                 // A 300000 ms (five minute) timeout on the synchronous call, which blocks the
                 // caller and its open SQL transaction meanwhile.
