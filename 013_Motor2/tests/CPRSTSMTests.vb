@@ -1,0 +1,34 @@
+' The loan document (CPRSTSM.TraerPlanXML) that the printed notes of a product are filled from: the
+' loan's header and the note's own sheets (Notas\<company>\<Descripcion>.Xml, an XML workbook) in the
+' company's storage.
+Public Class CPRSTSMTests
+
+    <Fact>
+    Public Sub TraerPlanXML_LlenaElPrestamoConLasHojasDeSuNota()
+        Dim sNota As String = Path.Combine("Notas", "DEMO", "Pagare.Xml")
+        Directory.CreateDirectory(Path.GetDirectoryName(sNota))
+        File.WriteAllText(sNota, "<Workbook xmlns='urn:schemas-microsoft-com:office:spreadsheet' xmlns:ss='urn:schemas-microsoft-com:office:spreadsheet'>" &
+            "<Worksheet ss:Name='Adicionales'><Table><Row><Cell><Data>CAMPO</Data></Cell></Row>" &
+            "<Row><Cell><Data>Ciudad</Data></Cell><Cell><Data>Bogota</Data></Cell></Row></Table></Worksheet>" &
+            "<Worksheet ss:Name='Titulos'><Table><Row><Cell><Data>A</Data></Cell><Cell><Data>B</Data></Cell><Cell><Data>C</Data></Cell></Row>" &
+            "<Row><Cell ss:Index='3'><Data>X</Data></Cell></Row></Table></Worksheet>" &
+            "<Worksheet ss:Name='Presentacion'><Table><Row><Cell><Data>Titulo</Data></Cell><Cell><Data>PAGARE</Data></Cell></Row></Table></Worksheet>" &
+            "</Workbook>")
+        Try
+            Dim oPrestamo As New CPRSTSM("DEMO", "1-1000")
+            oPrestamo.Descripcion = "Pagare"
+            oPrestamo.IdTipoPrestamo = "PFIJA"
+            oPrestamo.Interes = 2.123456
+            oPrestamo.CapitalInicial = 1000000
+            Dim xPlan As XmlDocument = oPrestamo.TraerPlanXML()
+            Assert.Equal("2.1235", xPlan.SelectSingleNode("/PRESTAMO/ENCABEZADO/Intereses").InnerText)
+            Assert.Equal("Bogota", xPlan.SelectSingleNode("/PRESTAMO/ADICIONALES/ADICIONAL[@Indice='1']/row[@Descripcion='Ciudad']/@Valor").Value)
+            Assert.Equal("X", xPlan.SelectSingleNode("/PRESTAMO/TITULOS/Row[2]/@C3").Value)
+            Assert.Equal("", xPlan.SelectSingleNode("/PRESTAMO/TITULOS/Row[2]/@C1").Value)
+            Assert.Equal("PAGARE", xPlan.SelectSingleNode("/PRESTAMO/PRESENTACION/row[@Descripcion='Titulo']/@Valor").Value)
+        Finally
+            File.Delete(sNota)
+        End Try
+    End Sub
+
+End Class

@@ -1,0 +1,77 @@
+' The origination engine's choice of an application's next state from the causes found in a
+' phase (complementarRespuesta, with PrioridadGrupo), and the bureau report's PDF (transformarXml).
+Public Class OriginarRNTests
+
+    ' Cause catalog and group actions: group 1 rejects, group 2 sends to committee, which goes first.
+    Private Const CATALOGO As String = "<CAUSALES><CAUSAL ID='101' Descripcion='Monto fuera de rango' Grupo='1'/>" &
+        "<CAUSAL ID='140' Descripcion='Politica general' Grupo='2'/><CAUSAL ID='2' Descripcion='Datos negativos' Grupo='2'/>" &
+        "<CAUSAL ID='300' Descripcion='Sin accion' Grupo='3'/></CAUSALES>"
+    Private Const ACCIONES As String = "<ACCIONESGRUPO>" &
+        "<GRUPO ID='1' ESTADO='Rechazado' SUBESTADO='RechazoFabrica'><DETALLE SUBESTADO_OR='POSTANALISIS' ESTADO='Rechazado' SUBESTADO='Rechazo'/></GRUPO>" &
+        "<GRUPO ID='2' ESTADO='Activo' SUBESTADO='Estudio'><DETALLE SUBESTADO_OR='POSTANALISIS' ESTADO='Verificacion' SUBESTADO='Comite'/></GRUPO>" &
+        "<PRIORIZACION><ESTADO ESTADO='Rechazado' SUBESTADO='Rechazo' PRIORIDAD='2'/><ESTADO ESTADO='Verificacion' SUBESTADO='Comite' PRIORIDAD='1'/></PRIORIZACION>" &
+        "</ACCIONESGRUPO>"
+
+    Private Shared Function Xml(ByVal sXml As String) As XmlDocument
+        Dim xDoc As New XmlDocument
+        xDoc.LoadXml(sXml)
+        Return xDoc
+    End Function
+
+    Private Shared Function Siguiente(ByVal sCausales As String, ByVal sFase As String, Optional ByVal bCambia As Boolean = True) As XmlDocument
+        Dim xCalculadas As XmlDocument = Xml("<RESPUESTA><CAUSALES>" & sCausales & "</CAUSALES></RESPUESTA>")
+        Return New OriginarRN().complementarRespuesta(xCalculadas, Xml(CATALOGO), Xml(ACCIONES), bCambia, sFase, "Activo", "Radicacion")
+    End Function
+
+    Private Shared Function Estado(ByVal xRespuesta As XmlDocument) As String
+        Dim xSig As XmlNode = xRespuesta.SelectSingleNode("/RESPUESTA/SIGUIENTE")
+        Return If(xSig Is Nothing, xRespuesta.SelectSingleNode("/RESPUESTA").InnerText, xSig.Attributes("ESTADO").Value & "/" & xSig.Attributes("SUBESTADO").Value)
+    End Function
+
+    <Fact>
+    Public Sub ElSiguienteEstadoEsElDeLaCausalDeMayorPrioridad()
+        Dim xRespuesta As XmlDocument = Siguiente("<CAUSAL ID='101'/><CAUSAL ID='140'/>", "PostAnalisis")
+        Assert.Equal("Verificacion/Comite", Estado(xRespuesta))
+        Assert.Equal("Politica general", xRespuesta.SelectSingleNode("//CAUSAL[@ID='140']/@DESCRIPCION").Value)
+        Assert.Equal("Monto fuera de rango", xRespuesta.SelectSingleNode("//CAUSAL[@ID='101']/@DESCRIPCION").Value)
+    End Sub
+
+    <Fact>
+    Public Sub LaCausal2EnPostAnalisisLlevaAlComite()
+        Assert.Equal("Activo/Comite", Estado(Siguiente("<CAUSAL ID='101'/><CAUSAL ID='2'/>", "POSTANALISIS")))
+    End Sub
+
+    <Fact>
+    Public Sub SinPrioridadDecidenElGrupoMenorOElEstadoDeLaFase()
+        ' No causes: the phase's own next state.
+        Assert.Equal("Activo/Radicacion", Estado(Siguiente("", "PREVALIDACION")))
+        ' A group with no action for the phase: the group's own state.
+        Assert.Equal("Rechazado/RechazoFabrica", Estado(Siguiente("<CAUSAL ID='140'/><CAUSAL ID='101'/>", "POSTRADICACION")))
+        ' A group with no action at all: no change of state.
+        Dim xError As XmlDocument = Siguiente("<CAUSAL ID='300'/>", "POSTRADICACION")
+        Assert.Equal("1", xError.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        ' A phase that changes no state only describes the causes.
+        Dim xSinCambio As XmlDocument = Siguiente("<CAUSAL ID='101'/>", "POSTRADICACION", False)
+        Assert.Null(xSinCambio.SelectSingleNode("/RESPUESTA/SIGUIENTE"))
+        Assert.Equal("Monto fuera de rango", xSinCambio.SelectSingleNode("//CAUSAL/@DESCRIPCION").Value)
+    End Sub
+
+    <Fact>
+    Public Sub TransformarXml_EscribeElInformeEnPdfOInformaError()
+        Dim sCarpeta As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sCarpeta)
+        Try
+            Dim sXsl As String = Path.Combine(sCarpeta, "insp.xsl")
+            File.WriteAllText(sXsl, "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform"">" &
+                "<xsl:template match=""/""><html><body><p class=""doc""><xsl:value-of select=""ENVIO/DOCUMENTO""/></p></body></html></xsl:template></xsl:stylesheet>")
+            Dim sPdf As String = Path.Combine(sCarpeta, "INSPTemporal.pdf")
+            Dim oRN As New OriginarRN()
+            Assert.Equal("OK", oRN.transformarXml(Xml("<ENVIO><DOCUMENTO>79123456</DOCUMENTO></ENVIO>"), sXsl, sPdf))
+            Assert.Equal("%PDF", File.ReadAllText(sPdf).Substring(0, 4))
+            Assert.Equal("Error", oRN.transformarXml(Xml("<ENVIO/>"), Path.Combine(sCarpeta, "noesta.xsl"), sPdf))
+        Finally
+            Directory.Delete(sCarpeta, True)
+        End Try
+    End Sub
+
+End Class
