@@ -5,8 +5,8 @@ cd "$(dirname "$0")"
 tools/setup.sh
 export MONO_IOMAP=all
 dotnet build Sistema.slnx -v q -nologo
-# The tests reach the database through the SQL Server stand-in (PostgreSQL behind it).
-bash stubs/SqlServerStandIn/start.sh
+# The tests reach the database through the SQL Server stand-in (PostgreSQL behind it) and the other local servers.
+tools/servers.sh
 log=$(mktemp)
 set +e
 dotnet test Sistema.slnx --no-build -nologo -m:1 2>&1 | tee "$log"

@@ -34,6 +34,17 @@ namespace Host.Tests
             }
         }
 
+        /// <summary>Calls a route of the running apps (sPath under http://127.0.0.1:8080/, such as
+        /// "Personas/..."), with a JSON body when one is given; answers the status and the body.</summary>
+        public (HttpStatusCode Status, string Body) Call(HttpMethod oMethod, string sPath, string sJson = null)
+        {
+            HttpRequestMessage oRequest = new HttpRequestMessage(oMethod, "http://127.0.0.1:8080/" + sPath);
+            oRequest.Headers.Add("Accept", "application/json");
+            if (sJson != null) oRequest.Content = new StringContent(sJson, System.Text.Encoding.UTF8, "application/json");
+            HttpResponseMessage oResponse = Client.SendAsync(oRequest).Result;
+            return (oResponse.StatusCode, oResponse.Content.ReadAsStringAsync().Result);
+        }
+
         public void Dispose()
         {
             Client.Dispose();
@@ -41,7 +52,12 @@ namespace Host.Tests
         }
     }
 
-    public class HostTests : IClassFixture<HostFixture>
+    /// <summary>Every test class that calls the running apps joins this collection: the apps start once.</summary>
+    [CollectionDefinition("Host")]
+    public class HostCollection : ICollectionFixture<HostFixture> { }
+
+    [Collection("Host")]
+    public class HostTests
     {
         private readonly HostFixture goHost;
 
@@ -76,13 +92,10 @@ namespace Host.Tests
         [Fact]
         public void XmlPreguntasReadsTheDemoCompanyThroughTheStandIn()
         {
-            HttpRequestMessage oRequest = new HttpRequestMessage(HttpMethod.Get, "http://127.0.0.1:8080/ServGenerales/General/XmlPreguntas/DEMO");
-            oRequest.Headers.Add("Accept", "application/json");
-            HttpResponseMessage oResponse = goHost.Client.SendAsync(oRequest).Result;
-            string sBody = oResponse.Content.ReadAsStringAsync().Result;
+            var oAnswer = goHost.Call(HttpMethod.Get, "ServGenerales/General/XmlPreguntas/DEMO");
 
-            Assert.Equal(HttpStatusCode.OK, oResponse.StatusCode);
-            Assert.Contains("PREGUNTA", sBody);
+            Assert.Equal(HttpStatusCode.OK, oAnswer.Status);
+            Assert.Contains("PREGUNTA", oAnswer.Body);
         }
     }
 }
