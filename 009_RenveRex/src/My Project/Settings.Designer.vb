@@ -26,7 +26,7 @@ Namespace My
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.WebServiceUrl),
-         Global.System.Configuration.DefaultSettingValueAttribute("http://localhost/elibom/sendmessagews")>
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8131/elibom/sendmessagews")>
         Public ReadOnly Property RenveRex_elibom_SendMessageWSService() As String
             Get
                 Return CType(Me("RenveRex_elibom_SendMessageWSService"), String)
