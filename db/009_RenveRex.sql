@@ -170,11 +170,91 @@ CREATE TABLE IF NOT EXISTS "ProductosxFondo" (
     "xAPLPago"          text,
     "Administrativos"   text,
     "ADICIONALES"       text,
+    "PagoCuota"         text,
     "MetodologiaCompra" varchar(50),
     "IdSiglaPrd"        varchar(20),
     "IdLorrinix"        varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
     PRIMARY KEY ("IdKatios", "Nombre")
 );
+
+-- A loan's charges (administrative, per instalment, co-debtors) by TipoCargo and Nombre.
+CREATE TABLE IF NOT EXISTS "PrestamosCargos" (
+    "IdKatios"       varchar(20) NOT NULL,
+    "IdPrestamo"     varchar(30) NOT NULL,
+    "TipoCargo"      varchar(30) NOT NULL,
+    "Nombre"         varchar(100) NOT NULL,
+    "Valor"          numeric(18,2) DEFAULT 0,
+    "FinIncluido"    integer DEFAULT 0,
+    "Metodo"         varchar(30),
+    "Cuenta"         varchar(30),
+    "Sigla"          varchar(30),
+    "Metodologia"    varchar(30),
+    "Regla"          varchar(100),
+    "Activo"         integer DEFAULT 1,
+    "Orden"          integer DEFAULT 0,
+    "Descripcion"    varchar(200),
+    "ValorCargo"     numeric(18,2),
+    "AplicaAmortVar" varchar(10),
+    "XMLConfig"      text,
+    "IdLorrinix"     varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdPrestamo", "TipoCargo", "Nombre")
+);
+
+-- Loans: one row a loan (SP_ADDPRESTAMO), its conditions, state and balances. IdPrestamo is the
+-- number of the loan's account. Prstms is the same table under the name the other code uses.
+CREATE TABLE IF NOT EXISTS "Prestamos" (
+    "IdKatios"            varchar(20) NOT NULL,
+    "IdPrestamo"          bigint      NOT NULL,
+    "TDoc"                varchar(30),
+    "NDoc"                varchar(30),
+    "Descripcion"         varchar(200),
+    "IdTipoPrestamo"      varchar(20),
+    "FechaCreacion"       date,
+    "FechaInicial"        date,
+    "FechaDesembolso"     date,
+    "CapitalSolicitado"   numeric(18,2),
+    "CapitalInicial"      numeric(18,2),
+    "Interes"             numeric(18,6),
+    "Plazo"               integer,
+    "IdEstado"            varchar(30),
+    "Solidarios"          text,
+    "Producto"            varchar(50),
+    "Ctivo"               numeric(18,0),
+    "Linea"               varchar(50),
+    "CExtras"             text,
+    "Empresa"             varchar(100),
+    "Asociado1"           varchar(100),
+    "Asociado2"           varchar(100),
+    "Asociado3"           varchar(100),
+    "TDocPagaduria"       varchar(30),
+    "NDocPagaduria"       varchar(30),
+    "TDocFondeador"       varchar(30),
+    "NDocFondeador"       varchar(30),
+    "Solicitud"           varchar(30),
+    "SubEstado"           varchar(30),
+    "PGCodigo"            varchar(30),
+    "OFCodigo"            numeric(18,0),
+    "KAsociada"           varchar(30),
+    "Comercial"           varchar(60),
+    "Parametros"          text,
+    "Ccausadas"           integer DEFAULT 0,
+    "Cpagadas"            integer DEFAULT 0,
+    "Cvencidas"           integer DEFAULT 0,
+    "SaldoAFavor"         numeric(18,2) DEFAULT 0,
+    "ValorCuotaCorriente" numeric(18,2),
+    "ValorCuotaTotal"     numeric(18,2),
+    "FechaUltimoPago"     date,
+    "CapitalVencido"      numeric(18,2) DEFAULT 0,
+    "DiasIncorporacion"   integer DEFAULT 0,
+    "MetodoIncorporacion" text,
+    "IdProyectoVenta"     varchar(30),
+    "SaldoCapital"        numeric(18,2),
+    "Impuestos"           text,
+    "XSolicitud"          xml,
+    "IdLorrinix"          varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdPrestamo")
+);
+CREATE OR REPLACE VIEW "Prstms" AS SELECT * FROM "Prestamos";
 
 -- ----- procedures -----
 
@@ -216,6 +296,26 @@ SELECT xmlelement(name "PRO", xmlattributes(p."IDProceso" AS "IDProceso"),
           FROM (SELECT DISTINCT m."EstOrigen" FROM "TMatrizProceso" m WHERE m."IDKatios" = p."IDKatios" AND m."IDProceso" = p."IDProceso") e))::text
 FROM (SELECT DISTINCT "IDKatios", "IDProceso" FROM "TMatrizProceso" WHERE "IDKatios" = $1 AND "IDProceso" = $2) p $$;
 
+-- SP_ADDPRESTAMO (FRNKatios.addPrestamos): writes the loan with its conditions and first balances.
+CREATE OR REPLACE PROCEDURE "SP_ADDPRESTAMO"("IdKatios" varchar, "NDoc" varchar, "TDoc" varchar, "IdPrestamo" bigint, "Descripcion" varchar,
+    "IdTipoPrestamo" varchar, "FechaCreacion" date, "FechaInicial" date, "FechaDesembolso" date, "CapitalSolicitado" numeric,
+    "CapitalInicial" numeric, "Interes" numeric, "Plazo" integer, "IdEstado" varchar, "Solidarios" text, "Producto" text, "Ctivo" numeric,
+    "Linea" varchar, "CExtras" text, "Empresa" varchar, "Asociado1" varchar, "Asociado2" varchar, "Asociado3" varchar,
+    "TDocPagaduria" varchar, "NDocPagaduria" varchar, "TDocFondeador" varchar, "NDocForndedador" varchar, "Solicitud" varchar,
+    "SubEstado" varchar, "PGCodigo" varchar, "OFCodigo" numeric, "KAsociada" varchar, "Comercial" varchar, "Parametros" text,
+    "Ccausadas" integer, "Cpagadas" integer, "Cvencidas" integer, "SaldoAFavor" numeric, "ValorCuotaCorriente" numeric,
+    "ValorCuotaTotal" numeric, "FechaUltimoPago" date, "CapitalVencido" numeric, "DiasIncorporacion" integer,
+    "MetodoIncorporacion" text, "IdProyectoVenta" varchar, "SaldoCapital" numeric, "Impuestos" text, "XSolicitud" xml)
+LANGUAGE plpgsql AS $$
+BEGIN
+    INSERT INTO "Prestamos" VALUES ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion", "IdTipoPrestamo", "FechaCreacion", "FechaInicial",
+        "FechaDesembolso", "CapitalSolicitado", "CapitalInicial", "Interes", "Plazo", "IdEstado", "Solidarios", "Producto", "Ctivo", "Linea",
+        "CExtras", "Empresa", "Asociado1", "Asociado2", "Asociado3", "TDocPagaduria", "NDocPagaduria", "TDocFondeador", "NDocForndedador",
+        "Solicitud", "SubEstado", "PGCodigo", "OFCodigo", "KAsociada", "Comercial", "Parametros", coalesce("Ccausadas", 0), coalesce("Cpagadas", 0),
+        coalesce("Cvencidas", 0), coalesce("SaldoAFavor", 0), "ValorCuotaCorriente", "ValorCuotaTotal", "FechaUltimoPago", coalesce("CapitalVencido", 0),
+        coalesce("DiasIncorporacion", 0), "MetodoIncorporacion", "IdProyectoVenta", coalesce("SaldoCapital", "CapitalInicial"), "Impuestos", "XSolicitud");
+END $$;
+
 -- ----- demo rows of DEMO -----
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
     ('DEMO', '0803', 'Consecutivo del diario', 0),
@@ -237,15 +337,17 @@ INSERT INTO "Usura" ("IdKatios", "FechaI", "FechaF", "Valor") VALUES
     ('DEMO', '2020-01-01', '2099-12-31', 3.2275)
 ON CONFLICT DO NOTHING;
 
-INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago") VALUES
+INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago", "PagoCuota") VALUES
     ('DEMO', 'LIBRANZA', 'FIJA', 0, 2.5, 'CONSUMO', 'LIBRANZA',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/><DOC FORMA="WEB" NOMBRE="DESPRENDIBLE" DESCRIPCION="Desprendible de nomina"/><DOC FORMA="OFICINA" NOMBRE="PAGARE" DESCRIPCION="Pagare firmado"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO VENDER="true"><CUENTAS FILTRO="TIPO=''AHORROS''" VENDER="true"/></DESEMBOLSO></DEFINICION>',
      '<TRXS><TRX TRX="CATEGORIAPRESTAMO" VALOR="CONSUMO"/></TRXS>',
      '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/></TRXS>',
-     '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"/>'),
+     '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"/>',
+     '<PGCUOTA><PCUOTA NOMBRE="Capital" ACTIVO="true"/><PCUOTA NOMBRE="Intereses" ACTIVO="true"/></PGCUOTA>'),
     ('DEMO', 'MICROCREDITO', 'FIJA', 0, 2.0, 'MICROCREDITO', 'MICRO',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO><CUENTAS FILTRO="TIPO=''CORRIENTE''"/></DESEMBOLSO></DEFINICION>',
-     '<TRXS/>', '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/></TRXS>', '<PAGOS USURA="0"/>')
+     '<TRXS/>', '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/></TRXS>', '<PAGOS USURA="0"/>',
+     '<PGCUOTA><PCUOTA NOMBRE="Capital" ACTIVO="true"/><PCUOTA NOMBRE="Intereses" ACTIVO="true"/></PGCUOTA>')
 ON CONFLICT DO NOTHING;

@@ -35,6 +35,30 @@ namespace Host.Tests
             Assert.Contains("AHORROS", oFiltro.Body);
         }
 
+        // Job 3: the simulation computes the instalment and the total interest from the caller's
+        // capital, rate and term, with the product's instalment concepts.
+        [Fact]
+        public void SimulationComputesTheInstalmentFromTheInput()
+        {
+            var oAnswer = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/prestamo_simulacion/sIdKatios/sUsuarioActivo?sIdKatios=DEMO&sUsuarioActivo=1-900",
+                "{\"IdKatios\":\"DEMO\",\"Producto\":\"LIBRANZA\",\"IdTipoPrestamo\":\"FIJA\",\"CapitalSolicitado\":2000000,\"CapitalInicial\":2000000,\"Interes\":2,\"Plazo\":12,\"TDoc\":\"1\",\"NDoc\":\"77\",\"FechaCreacion\":\"2026-12-15T00:00:00\",\"FechaInicial\":\"2027-01-15T00:00:00\",\"PrestamosCargos\":[]}");
+
+            Assert.Equal(HttpStatusCode.OK, oAnswer.Status);
+            Assert.Contains("\\\"VCuotaCorriente\\\": \\\"189119\\\"", oAnswer.Body);
+            Assert.Contains("\\\"InteresesT\\\": \\\"269428\\\"", oAnswer.Body);
+        }
+
+        // Job 1's checked mistake: a loan for a debtor who is not registered answers the code's own error.
+        [Fact]
+        public void LoanForAnUnknownDebtorAnswersTheCodesError()
+        {
+            var oAnswer = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/prestamo_add/DEMO/1-900/ADD",
+                "{\"oSol\":{},\"oPrestamo\":{\"IdKatios\":\"DEMO\",\"Producto\":\"LIBRANZA\",\"IdTipoPrestamo\":\"FIJA\",\"CapitalInicial\":1000000,\"Interes\":2,\"Plazo\":12,\"TDoc\":\"1\",\"NDoc\":\"99999999\",\"Solicitud\":\"\",\"PrestamosCargos\":[]},"
+                + "\"sAdicionales\":\"null\",\"sFechas\":\"{}\",\"sGrupoADC\":\"\",\"sSolidarios\":\"[]\"}");
+
+            Assert.Contains("El deudor registrado, est", oAnswer.Body);
+        }
+
         // Job 9: a user's simulator configuration is written with its details and read back by e-mail.
         [Fact]
         public void SimulatorConfigurationIsSavedAndReadByMail()
