@@ -160,7 +160,8 @@ namespace WinSocket.Tests
             Assert.Contains("\"Total\": 25", File.ReadAllText(guardado));
         }
 
-        /// <summary>pdfinfo and pdftotext of the ticket that the CUPS PDF queue wrote since desde and that holds id, or "".</summary>
+        /// <summary>pdfinfo and pdftotext of the ticket that the CUPS PDF queue wrote since desde and that holds id (digits: the
+        /// font's ligatures come back from the PDF as other letters), or "".</summary>
         private static string TicketImpreso(DateTime desde, string id)
         {
             string carpeta = Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF");
@@ -188,7 +189,7 @@ namespace WinSocket.Tests
         public void ImpSocketImprimeElTicketYGuardaLaVenta()
         {
             DateTime desde = DateTime.Now.AddSeconds(-1);
-            string id = Guid.NewGuid().ToString("N");
+            string id = desde.Ticks.ToString();
             Assert.Equal("", programa.Enviar(Mensaje("IMPSOCKET/x", "{\"Data\":" + Venta(id) + "},{\"MRT\":\"<Report/>\"},{\"Conf\":{\"Impresion\":{}}}")));
             string guardado = Directory.GetFiles(Path.Combine(programa.Carpeta, "json", DateTime.Now.ToString("yyyyMMdd")), "Katios_" + id + "_*.json").Single();
             Assert.Contains("\"Total\": 25", File.ReadAllText(guardado));
@@ -199,7 +200,7 @@ namespace WinSocket.Tests
         public void ImpSocketImprimeLasCopiasEnElPapelDeLaImpresoraNombradaSiLaVentaPasaLaValidacion()
         {
             DateTime desde = DateTime.Now.AddSeconds(-1);
-            string id = Guid.NewGuid().ToString("N");
+            string id = desde.Ticks.ToString();
             string impresora = new System.Drawing.Printing.PrinterSettings().PrinterName;
             programa.Enviar(Mensaje("IMPSOCKET/x", "{\"Data\":" + Venta(id) + "},{\"MRT\":\"<Report/>\"},{\"Conf\":{\"Impresion\":{\"RawKind\":\"1\",\"Nombre\":\"" + impresora + "\",\"NoCopias\":\"2\",\"Validacion\":\"Estado:PAGADA\"}}}"));
             string ticket = TicketImpreso(desde, id);
