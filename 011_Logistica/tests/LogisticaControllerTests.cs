@@ -7,8 +7,8 @@ namespace Logistica.Tests
 {
     // The Logistica routes hand a quote, a label or a tracking request to the carrier named in the
     // URL (RNFedex, RNEstafeta), which find the demo company's database through the SQL Server
-    // stand-in. The carriers' request frames (Integraciones) are not in db/ yet, so no carrier is
-    // called here.
+    // stand-in. These tests run without the carriers' settings, so no carrier is reached here
+    // (host/tests/LogisticaTests.cs calls them through the running app).
     public class LogisticaControllerTests
     {
         private readonly LogisticaController goControlador = new LogisticaController();
@@ -22,8 +22,8 @@ namespace Logistica.Tests
         [Fact]
         public void RastreoLlegaAlOperadorSinImportarMayusculas()
         {
-            Assert.Equal("1000", (string)Respuesta(goControlador.Rastreo("DEMO", "fedex", gjParams))["RESPUESTA"]);
-            Assert.Equal("1000", (string)Respuesta(goControlador.Rastreo("DEMO", "Estafeta", gjParams))["RESPUESTA"]);
+            Assert.Equal("FEDEX", (string)Respuesta(goControlador.Rastreo("DEMO", "fedex", gjParams))["OPERADOR"]);
+            Assert.Equal("ESTAFETA", (string)Respuesta(goControlador.Rastreo("DEMO", "Estafeta", gjParams))["OPERADOR"]);
         }
 
         [Fact]
@@ -35,7 +35,7 @@ namespace Logistica.Tests
         }
 
         [Fact]
-        public void SinTramaDelOperadorLaCotizacionYLaGuiaRespondenError()
+        public void SinRespuestaDelOperadorLaCotizacionYLaGuiaRespondenError()
         {
             JObject jFedex = Respuesta(goControlador.Cotizar("DEMO", "FEDEX", gjParams));
             Assert.Equal("FEDEX", (string)jFedex["OPERADOR"]);

@@ -181,13 +181,16 @@ namespace iTextSharp.text
 
         extension(iTextSharp.text.Image)
         {
-            // The picture is written in the given format and read back by the served package.
+            // The picture is written in the given format and read back by the served package; Mono's
+            // TIFF writer leaves the resolution out, so the picture's own is kept.
             public static iTextSharp.text.Image GetInstance(System.Drawing.Image image, System.Drawing.Imaging.ImageFormat format)
             {
                 using (var ms = new MemoryStream())
                 {
                     image.Save(ms, format);
-                    return iTextSharp.text.Image.GetInstance(ms.ToArray());
+                    var oImagen = iTextSharp.text.Image.GetInstance(ms.ToArray());
+                    if (oImagen.DpiX == 0) oImagen.SetDpi((int)image.HorizontalResolution, (int)image.VerticalResolution);
+                    return oImagen;
                 }
             }
         }

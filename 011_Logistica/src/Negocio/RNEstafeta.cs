@@ -62,7 +62,7 @@ namespace Logistica.Negocio
 
                 String Header = "<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\" xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\" xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"> <soap:Body> ";
                 String Footer = "</soap:Body> </soap:Envelope> ";
-                var client = new RestClient("https://frecuenciacotizadorqa.estafeta.com/Service.asmx");
+                var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLEstafetaCotizador"] + "/Service.asmx");
                 var request = new RestRequest(Method.POST);
                 request.AddHeader("cache-control", "no-cache");
                 request.AddHeader("content-type", "text/xml");
@@ -125,7 +125,7 @@ namespace Logistica.Negocio
 
                 String Header = "<soapenv:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\" xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\" xmlns:soapenv=\"http://schemas.xmlsoap.org/soap/envelope/\" xmlns:est=\"http://estafetalabel.webservices.estafeta.com\"> <soapenv:Header/> <soapenv:Body> <est:createLabel soapenv:encodingStyle=\"http://schemas.xmlsoap.org/soap/encoding/\">";
                 String Footer = "</est:createLabel> </soapenv:Body> </soapenv:Envelope> ";
-                var client = new RestClient("https://labelqa.estafeta.com/EstafetaLabel20/services/EstafetaLabelWS?wsdl");
+                var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLEstafetaLabel"] + "/EstafetaLabel20/services/EstafetaLabelWS?wsdl");
                 var request = new RestRequest(Method.POST);
                 request.AddHeader("cache-control", "no-cache");
                 request.AddHeader("SOAPAction", "https://labelqa.estafeta.com/EstafetaLabel20/services/EstafetaLabelWS");
@@ -166,18 +166,38 @@ namespace Logistica.Negocio
 
         public JObject Rastreo(JObject jParams)
         {
-            return JObject.Parse("{'RESPUESTA': '1000'}");
+            try
+            {
+                XmlDocument xmlRespuesta = RNLogistica.EnviarTrama(gsIdkatios, "ESTAFETA", "RASTREO", jParams, System.Configuration.ConfigurationManager.AppSettings["URLEstafetaRastreo"] + "/Service.asmx",
+                    "<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\" xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\" xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"> <soap:Body> {0}</soap:Body> </soap:Envelope> ");
+
+                var xnmManager = new XmlNamespaceManager(xmlRespuesta.NameTable);
+                xnmManager.AddNamespace("soap", "http://schemas.xmlsoap.org/soap/envelope/");
+                xnmManager.AddNamespace("si", "http://www.estafeta.com/");
+
+                // An unknown waybill comes back with the carrier's error description and no tracking data.
+                XmlNode xResultado = xmlRespuesta.SelectSingleNode("//soap:Envelope/soap:Body/si:ExecuteQueryResponse/si:ExecuteQueryResult", xnmManager);
+                String Mensaje = xResultado.SelectSingleNode("si:errorCodeDescriptionSPA", xnmManager).InnerText;
+                XmlNode xDatos = xResultado.SelectSingleNode("si:trackingData/si:TrackingData", xnmManager);
+
+                return new JObject(new JProperty("OPERADOR", "ESTAFETA"), new JProperty("ACCION", "RASTREO"), new JProperty("MENSAJE", Mensaje),
+                    new JProperty("TRACKING", xDatos?.SelectSingleNode("si:waybill", xnmManager).InnerText ?? "ERROR"), new JProperty("ESTATUS", xDatos?.SelectSingleNode("si:statusSPA", xnmManager).InnerText ?? "ERROR"));
+            }
+            catch (Exception ex)
+            {
+                return new JObject(new JProperty("OPERADOR", "ESTAFETA"), new JProperty("ACCION", "RASTREO"), new JProperty("MENSAJE", ex.Message), new JProperty("TRACKING", "ERROR"), new JProperty("ESTATUS", "ERROR"));
+            }
         }
 
         private static string CarpetaGuias(string sIdEmpresa)
         {
-            string sBase = Path.GetFullPath("G:\\FTP\\SYNC\\Imagenes\\");
+            string sBase = Path.GetFullPath(Path.Combine(System.Configuration.ConfigurationManager.AppSettings["SYNC"], "Imagenes") + Path.DirectorySeparatorChar);
             string sEmpresa = Path.GetFullPath(Path.Combine(sBase, sIdEmpresa ?? ""));
-            if (!string.Equals(Path.GetDirectoryName(sEmpresa), sBase.TrimEnd('\\'), StringComparison.OrdinalIgnoreCase))
+            if (!string.Equals(Path.GetDirectoryName(sEmpresa), sBase.TrimEnd(Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase))
             {
                 throw new ArgumentException("Ruta de guias no valida");
             }
-            return sEmpresa.TrimEnd('\\') + "\\Guias\\";
+            return Directory.CreateDirectory(Path.Combine(sEmpresa, "Guias")).FullName + Path.DirectorySeparatorChar;
         }
 
         #endregion

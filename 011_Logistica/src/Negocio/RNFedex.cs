@@ -62,7 +62,7 @@ namespace Logistica.Negocio
 
                 String Header = "<SOAP-ENV:Envelope xmlns:SOAP-ENV=\"http://schemas.xmlsoap.org/soap/envelope/\" xmlns:SOAPENC=\"http://schemas.xmlsoap.org/soap/encoding/\" xmlns:xsi=\"http://www.w3.org/2001/XMLSchemainstance\" xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\" xmlns=\"http://fedex.com/ws/rate/v28\">  <SOAP-ENV:Body>";
                 String Footer = "</SOAP-ENV:Body></SOAP-ENV:Envelope>";
-                var client = new RestClient("https://wsbeta.fedex.com/web-services/");
+                var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLFedex"] + "/web-services/");
                 client.Authenticator = new RestSharp.Authenticators.HttpBasicAuthenticator("FEDEX_USER", "FEDEX_PASSWORD");
                 var request = new RestRequest(Method.POST);
                 request.AddHeader("cache-control", "no-cache");
@@ -130,7 +130,7 @@ namespace Logistica.Negocio
 
                 String Header = "<soapenv:Envelope xmlns:soapenv=\"http://schemas.xmlsoap.org/soap/envelope/\" xmlns:v25=\"http://fedex.com/ws/ship/v25\"> <soapenv:Header/> <soapenv:Body>";
                 String Footer = "</soapenv:Body> </soapenv:Envelope>";
-                var client = new RestClient("https://wsbeta.fedex.com/web-services/");
+                var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLFedex"] + "/web-services/");
                 client.Authenticator = new RestSharp.Authenticators.HttpBasicAuthenticator("FEDEX_USER", "FEDEX_PASSWORD");
                 var request = new RestRequest(Method.POST);
                 request.AddHeader("cache-control", "no-cache");
@@ -181,18 +181,38 @@ namespace Logistica.Negocio
 
         public JObject Rastreo(JObject jParams)
         {
-            return JObject.Parse("{'RESPUESTA': '1000'}");
+            try
+            {
+                XmlDocument xmlRespuesta = RNLogistica.EnviarTrama(gsIdkatios, "FEDEX", "RASTREO", jParams, System.Configuration.ConfigurationManager.AppSettings["URLFedex"] + "/web-services/",
+                    "<soapenv:Envelope xmlns:soapenv=\"http://schemas.xmlsoap.org/soap/envelope/\" xmlns:v19=\"http://fedex.com/ws/track/v19\"> <soapenv:Header/> <soapenv:Body>{0}</soapenv:Body> </soapenv:Envelope>");
+
+                var xnmManager = new XmlNamespaceManager(xmlRespuesta.NameTable);
+                xnmManager.AddNamespace("SOAP-ENV", "http://schemas.xmlsoap.org/soap/envelope/");
+                xnmManager.AddNamespace("si", "http://fedex.com/ws/track/v19");
+
+                // An unknown tracking number comes back with the carrier's notification and no status.
+                XmlNode xDetalle = xmlRespuesta.SelectSingleNode("//SOAP-ENV:Envelope/SOAP-ENV:Body/si:TrackReply/si:CompletedTrackDetails/si:TrackDetails", xnmManager);
+                String Notifications = xDetalle.SelectSingleNode("si:Notification/si:Message", xnmManager).InnerText;
+                String Tracking = xDetalle.SelectSingleNode("si:TrackingNumber", xnmManager).InnerText;
+                String Estatus = xDetalle.SelectSingleNode("si:StatusDetail/si:Description", xnmManager)?.InnerText ?? "ERROR";
+
+                return new JObject(new JProperty("OPERADOR", "FEDEX"), new JProperty("ACCION", "RASTREO"), new JProperty("MENSAJE", Notifications), new JProperty("TRACKING", Tracking), new JProperty("ESTATUS", Estatus));
+            }
+            catch (Exception ex)
+            {
+                return new JObject(new JProperty("OPERADOR", "FEDEX"), new JProperty("ACCION", "RASTREO"), new JProperty("MENSAJE", ex.Message), new JProperty("TRACKING", "ERROR"), new JProperty("ESTATUS", "ERROR"));
+            }
         }
 
         private static string CarpetaGuias(string sIdEmpresa)
         {
-            string sBase = Path.GetFullPath("G:\\FTP\\SYNC\\Imagenes\\");
+            string sBase = Path.GetFullPath(Path.Combine(System.Configuration.ConfigurationManager.AppSettings["SYNC"], "Imagenes") + Path.DirectorySeparatorChar);
             string sEmpresa = Path.GetFullPath(Path.Combine(sBase, sIdEmpresa ?? ""));
-            if (!string.Equals(Path.GetDirectoryName(sEmpresa), sBase.TrimEnd('\\'), StringComparison.OrdinalIgnoreCase))
+            if (!string.Equals(Path.GetDirectoryName(sEmpresa), sBase.TrimEnd(Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase))
             {
                 throw new ArgumentException("Ruta de guias no valida");
             }
-            return sEmpresa.TrimEnd('\\') + "\\Guias\\";
+            return Directory.CreateDirectory(Path.Combine(sEmpresa, "Guias")).FullName + Path.DirectorySeparatorChar;
         }
 
         #endregion
