@@ -11,14 +11,14 @@ CREATE TABLE IF NOT EXISTS "Integraciones" (
     "IdConexion"   varchar(30) NOT NULL,
     "Conexion"     varchar(30) NOT NULL,
     "Canal"        varchar(10) NOT NULL DEFAULT 'WS',
-    "Trx"          varchar(30) NOT NULL DEFAULT '',
+    "TRX"          varchar(30) NOT NULL DEFAULT '',
     "TramaEntrada" text,
-    PRIMARY KEY ("IdKatios", "IdConexion", "Trx")
+    PRIMARY KEY ("IdKatios", "IdConexion", "TRX")
 );
 
 -- The demo company's carriers: SOAP frames for FedEx (rate v28, ship v25, track v19) and Estafeta
 -- (quote, label, tracking). The callers' fields: CPOrigen, CPDestino, Peso, Guia.
-INSERT INTO "Integraciones" ("IdKatios", "IdConexion", "Conexion", "Trx", "TramaEntrada") VALUES
+INSERT INTO "Integraciones" ("IdKatios", "IdConexion", "Conexion", "TRX", "TramaEntrada") VALUES
 ('DEMO', 'FEDEX', 'FEDEX', 'COTIZAR',
  '<RateRequest><WebAuthenticationDetail><UserCredential><Key>DEMOKEY</Key><Password>DEMOPWD</Password></UserCredential></WebAuthenticationDetail>'
  '<ClientDetail><AccountNumber>100000001</AccountNumber><MeterNumber>200000001</MeterNumber></ClientDetail><Version><ServiceId>crs</ServiceId><Major>28</Major><Intermediate>0</Intermediate><Minor>0</Minor></Version>'
