@@ -3,10 +3,15 @@
 set -euo pipefail
 export DEBIAN_FRONTEND=noninteractive
 need=""
-for p in mono-complete mono-fastcgi-server4 nginx-light xvfb postgresql wkhtmltopdf cups printer-driver-cups-pdf trayer xdotool; do
+for p in mono-complete mono-fastcgi-server4 nginx-light xvfb postgresql wkhtmltopdf cups printer-driver-cups-pdf trayer xdotool mariadb-server; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
+command -v node >/dev/null || need="$need nodejs npm"
 if [ -n "$need" ]; then
   apt-get update -q
   apt-get install -y -q $need
 fi
+# The local servers' npm packages (maildev, pouchdb-server, azurite: tools/services/package-lock.json).
+services=$(dirname "$0")/services
+[ -d "$services/node_modules" ] || (cd "$services" && npm ci --no-audit --no-fund) ||
+  { echo "npm ci in $services failed: it needs the npm registry (outside the sandbox)" >&2; exit 1; }

@@ -499,7 +499,7 @@ Public Class SM1968
 
             Select Case sCarpeta
                 Case "ORG", "CERT", "VENTAS", "FABRICAM2", "ORIGINAR", "USC", "CEXP"
-                    client = New SmtpClient("smtp.office365.com", 587)
+                    client = New SmtpClient(System.Configuration.ConfigurationManager.AppSettings("SMTPServer"), CInt(System.Configuration.ConfigurationManager.AppSettings("SMTPPort")))
                     client.UseDefaultCredentials = False
 
                     If remitente = "" Then
@@ -508,10 +508,10 @@ Public Class SM1968
                         client.Credentials = New Net.NetworkCredential(remitente, clave)
                     End If
 
-                    client.EnableSsl = True
+                    client.EnableSsl = (System.Configuration.ConfigurationManager.AppSettings("SMTPEnableSsl") = "true")
                 Case Else
 
-                    client = New SmtpClient("smtp.office365.com", 587)
+                    client = New SmtpClient(System.Configuration.ConfigurationManager.AppSettings("SMTPServer"), CInt(System.Configuration.ConfigurationManager.AppSettings("SMTPPort")))
                     client.UseDefaultCredentials = False
                     If xConfig.SelectSingleNode("/CONFIGURACION/USUARIOS[ID='soporte@support-vendor.example']") IsNot Nothing AndAlso _
                     xConfig.SelectSingleNode("/CONFIGURACION/USUARIOS[ID='soporte@support-vendor.example']").Attributes("Clave") IsNot Nothing Then
@@ -522,7 +522,7 @@ Public Class SM1968
 
                     client.Credentials = New Net.NetworkCredential("soporte@support-vendor.example", sclave)
 
-                    client.EnableSsl = True
+                    client.EnableSsl = (System.Configuration.ConfigurationManager.AppSettings("SMTPEnableSsl") = "true")
 
             End Select
             client.Send(mail)

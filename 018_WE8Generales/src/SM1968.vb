@@ -181,16 +181,16 @@ Public Class SM1968
       Dim sClave As String = ""
       Select Case sIdKatios
         Case "ORG", "CERT", "VENTAS", "FABRICAM2", "ORIGINAR", "USC", "CEXP"
-          SmtpMail = New System.Net.Mail.SmtpClient("smtp.office365.com", 587)
+          SmtpMail = New System.Net.Mail.SmtpClient(System.Configuration.ConfigurationManager.AppSettings("SMTPServer"), CInt(System.Configuration.ConfigurationManager.AppSettings("SMTPPort")))
           SmtpMail.UseDefaultCredentials = False
           If remitente = "" Then
             SmtpMail.Credentials = New Net.NetworkCredential("notificaciones@remitente.example", "<SMTP_PASSWORD>")
           Else
             SmtpMail.Credentials = New Net.NetworkCredential(remitente, clave)
           End If
-          SmtpMail.EnableSsl = True
+          SmtpMail.EnableSsl = (System.Configuration.ConfigurationManager.AppSettings("SMTPEnableSsl") = "true")
         Case Else
-          SmtpMail = New System.Net.Mail.SmtpClient("smtp.office365.com", 587)
+          SmtpMail = New System.Net.Mail.SmtpClient(System.Configuration.ConfigurationManager.AppSettings("SMTPServer"), CInt(System.Configuration.ConfigurationManager.AppSettings("SMTPPort")))
           SmtpMail.UseDefaultCredentials = False
           If oXML.SelectSingleNode("/CONFIGURACION/USUARIOS[ID='soporte@notificador.example']") IsNot Nothing Then
             If oXML.SelectSingleNode("/CONFIGURACION/USUARIOS[ID='soporte@notificador.example']").Attributes("Clave") IsNot Nothing Then
@@ -202,7 +202,7 @@ Public Class SM1968
             sClave = "<SMTP_SUPPORT_PASSWORD>"
           End If
           SmtpMail.Credentials = New Net.NetworkCredential("soporte@notificador.example", sClave)
-          SmtpMail.EnableSsl = True
+          SmtpMail.EnableSsl = (System.Configuration.ConfigurationManager.AppSettings("SMTPEnableSsl") = "true")
       End Select
       SmtpMail.Send(Correo)
       Me.NError = 0

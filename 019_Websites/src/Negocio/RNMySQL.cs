@@ -22,7 +22,7 @@ namespace Websites.Negocio
             _instance.Server = System.Configuration.ConfigurationManager.AppSettings["MySQLServer"];
             _instance.DatabaseName = "dbtienda1";
             _instance.UserName = "usuario_db";
-            _instance.Password = "<DB_PASSWORD>";
+            _instance.Password = System.Configuration.ConfigurationManager.AppSettings["MySQLPassword"];
             return _instance;
         }
 
