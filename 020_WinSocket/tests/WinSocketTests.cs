@@ -65,6 +65,12 @@ namespace WinSocket.Tests
             }
         }
 
+        /// <summary>The value of one of the program's appSettings.</summary>
+        public string Ajuste(string clave)
+        {
+            return Regex.Match(File.ReadAllText(Path.Combine(Carpeta, "WinSocket.exe.config")), "key=\"" + clave + "\" value=\"([^\"]*)\"").Groups[1].Value;
+        }
+
         /// <summary>Runs xdotool on the program's display and returns what it prints.</summary>
         public string Xdotool(string argumentos)
         {
@@ -131,8 +137,7 @@ namespace WinSocket.Tests
         [Fact]
         public void ClaveDevuelveLaPersonaSoloSiLasClavesCoinciden()
         {
-            string claveAes = Regex.Match(File.ReadAllText(Path.Combine(programa.Carpeta, "WinSocket.exe.config")), "key=\"ClaveAES\" value=\"([^\"]*)\"").Groups[1].Value;
-            byte[] clave = Encoding.UTF8.GetBytes(claveAes);
+            byte[] clave = Encoding.UTF8.GetBytes(programa.Ajuste("ClaveAES"));
             string clave1;
             using (Aes aes = Aes.Create())
             using (ICryptoTransform cifrador = aes.CreateEncryptor(clave, clave.Take(16).ToArray()))
@@ -155,14 +160,52 @@ namespace WinSocket.Tests
             Assert.Contains("\"Total\": 25", File.ReadAllText(guardado));
         }
 
-        [Fact]
-        public void ImpSocketImprimeYGuardaLaVenta()
+        /// <summary>pdfinfo and pdftotext of the ticket that the CUPS PDF queue wrote since desde and that holds id (digits: the
+        /// font's ligatures come back from the PDF as other letters), or "".</summary>
+        private static string TicketImpreso(DateTime desde, string id)
         {
-            string id = Guid.NewGuid().ToString("N");
-            string datos = "{\"Data\":{\"Venta\":{\"IdM3\":\"" + id + "\",\"Total\":25},\"User\":{\"UsuarioSistema\":{\"IDKATIOS\":\"Katios\"}}}}";
-            Assert.Equal("", programa.Enviar(Mensaje("IMPSOCKET/x", "{\"Data\":" + datos + "},{\"MRT\":\"<Report/>\"},{\"Conf\":{\"Impresion\":{}}}")));
+            string carpeta = Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF");
+            for (int i = 0; i < 60; i++, Thread.Sleep(500))
+                foreach (string pdf in Directory.Exists(carpeta) ? Directory.GetFiles(carpeta, "*.pdf") : new string[0])
+                {
+                    if (File.GetLastWriteTime(pdf) < desde) continue;
+                    ProcessStartInfo inicio = new ProcessStartInfo("bash", "-c 'pdfinfo \"$0\"; pdftotext -layout \"$0\" -' \"" + pdf + "\"") { UseShellExecute = false, RedirectStandardOutput = true };
+                    using (Process pdftotext = Process.Start(inicio))
+                    {
+                        string texto = pdftotext.StandardOutput.ReadToEnd();
+                        pdftotext.WaitForExit();
+                        if (texto.Contains(id)) return texto;
+                    }
+                }
+            return "";
+        }
+
+        private static string Venta(string id)
+        {
+            return "{\"Data\":{\"Venta\":{\"IdM3\":\"" + id + "\",\"Total\":25,\"M3ENC\":[{\"IdEncPadre\":\"0\",\"Estado\":\"PAGADA\"}],\"M3DET\":[{\"Producto\":\"Cafe " + id + "\",\"Cantidad\":2}]},\"User\":{\"UsuarioSistema\":{\"IDKATIOS\":\"Katios\"}}}}";
+        }
+
+        [Fact]
+        public void ImpSocketImprimeElTicketYGuardaLaVenta()
+        {
+            DateTime desde = DateTime.Now.AddSeconds(-1);
+            string id = desde.Ticks.ToString();
+            Assert.Equal("", programa.Enviar(Mensaje("IMPSOCKET/x", "{\"Data\":" + Venta(id) + "},{\"MRT\":\"<Report/>\"},{\"Conf\":{\"Impresion\":{}}}")));
             string guardado = Directory.GetFiles(Path.Combine(programa.Carpeta, "json", DateTime.Now.ToString("yyyyMMdd")), "Katios_" + id + "_*.json").Single();
             Assert.Contains("\"Total\": 25", File.ReadAllText(guardado));
+            Assert.Contains("\"Producto\": \"Cafe " + id + "\"", TicketImpreso(desde, id));
+        }
+
+        [Fact]
+        public void ImpSocketImprimeLasCopiasEnElPapelDeLaImpresoraNombradaSiLaVentaPasaLaValidacion()
+        {
+            DateTime desde = DateTime.Now.AddSeconds(-1);
+            string id = desde.Ticks.ToString();
+            string impresora = new System.Drawing.Printing.PrinterSettings().PrinterName;
+            programa.Enviar(Mensaje("IMPSOCKET/x", "{\"Data\":" + Venta(id) + "},{\"MRT\":\"<Report/>\"},{\"Conf\":{\"Impresion\":{\"RawKind\":\"1\",\"Nombre\":\"" + impresora + "\",\"NoCopias\":\"2\",\"Validacion\":\"Estado:PAGADA\"}}}"));
+            string ticket = TicketImpreso(desde, id);
+            Assert.Matches("Pages: +2\n", ticket);
+            Assert.Contains("(letter)", ticket);
         }
 
         [Fact]
@@ -174,11 +217,23 @@ namespace WinSocket.Tests
         }
 
         [Fact]
-        public void MposAvisaQueNoHayBascula()
+        public void MposLeeElPesoDeLaBasculaOAvisaDelTiempoAgotado()
         {
-            string respuesta = programa.Enviar(Mensaje("MPOS/x", ""));
-            Assert.Contains("\"estado\": \"ERROR\"", respuesta);
-            Assert.Contains("No hay bascula conectada", respuesta);
+            string archivo = Path.Combine(programa.Carpeta, programa.Ajuste("ArchivoPesoBascula"));
+            File.WriteAllText(archivo, "1.375");
+            Assert.Contains("\"peso\": 1.375,", programa.Enviar(Mensaje("MPOS/x", Param("timeout", "1000"))));
+            File.Delete(archivo);
+            Assert.Contains("Tiempo de espera agotado", programa.Enviar(Mensaje("MPOS/x", Param("timeout", "200"))));
+        }
+
+        [Fact]
+        public void HuelleroCoincideSoloConLaHuellaDelLector()
+        {
+            byte[] huella = Guid.NewGuid().ToByteArray();
+            File.WriteAllBytes(Path.Combine(programa.Carpeta, programa.Ajuste("ArchivoHuellaLector")), huella);
+            Func<byte[], string> autenticar = h => programa.Enviar(Mensaje("Dispositivo/Huellero/DigitalPersona/Autenticacion", Param("cedula", "123") + "," + Param("posicion", "2") + "," + Param("huella", Convert.ToBase64String(h))));
+            Assert.Equal("Hay huellas que coinciden", autenticar(huella));
+            Assert.Equal("No hay huellas que coincidan", autenticar(Guid.NewGuid().ToByteArray()));
         }
 
         [Fact]
@@ -197,6 +252,15 @@ namespace WinSocket.Tests
         public void PinpadContestaNoPagado(string proveedor)
         {
             Assert.Equal("RECHAZADA,123,Pago no realizado: no hay pinpad conectado", programa.Enviar(Mensaje(proveedor + "/x", Param("trama", "VENTA,123,100.00"))));
+        }
+
+        [Fact]
+        public void VPinpadBbvaTraeLaRespuestaGuardadaDeLaReferencia()
+        {
+            string referencia = Guid.NewGuid().ToString("N");
+            programa.Enviar(Mensaje("PINPADBBVA/x", Param("trama", "VENTA," + referencia + ",100.00")));
+            Assert.Equal("RECHAZADA," + referencia + ",Pago no realizado: no hay pinpad conectado", programa.Enviar(Mensaje("V-PINPADBBVA/x", Param("trama", "CONSULTA," + referencia))));
+            Assert.Equal("no existe archivo: " + programa.Ajuste("CarpetaRespuestas") + "x" + referencia + ".txt", programa.Enviar(Mensaje("V-PINPADBBVA/x", Param("trama", "CONSULTA,x" + referencia))));
         }
 
         [Fact]

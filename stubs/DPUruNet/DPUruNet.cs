@@ -1,7 +1,13 @@
 // Stand-in for the DigitalPersona U.are.U fingerprint reader SDK (DPUruNet, not served by a
-// registry). Devices are not rebuilt: only the members WinSocket calls, and no reader is attached.
+// registry). Devices are not rebuilt: only the members WinSocket calls. One reader is attached: a
+// finger is on it while the template file that the setting ArchivoHuellaLector names exists, and
+// its capture is that file's bytes. Two templates are the same finger when their bytes are equal.
 using System;
 using System.Collections.Generic;
+using System.Configuration;
+using System.IO;
+using System.Linq;
+using System.Threading;
 
 namespace DPUruNet
 {
@@ -21,6 +27,8 @@ namespace DPUruNet
 
     public class Fid
     {
+        public Fid(byte[] bytes) { Bytes = bytes; }
+        public byte[] Bytes { get; }
     }
 
     public class Fmd
@@ -57,29 +65,43 @@ namespace DPUruNet
         public int[] Resolutions { get; set; } = new int[0];
     }
 
-    /// <summary>A reader; none is ever attached, so no instance is handed out.</summary>
+    /// <summary>The attached reader.</summary>
     public class Reader : IDisposable
     {
         public delegate void CaptureCallback(CaptureResult result);
         public event CaptureCallback On_Captured;
+        private volatile bool capturando;
 
-        private Reader() { }
+        internal Reader() { }
 
-        public Capabilities Capabilities { get; } = new Capabilities();
-        public ReaderStatus Status { get; } = new ReaderStatus { Status = Constants.ReaderStatuses.DP_STATUS_FAILURE };
-        public Constants.ResultCode Open(Constants.CapturePriority priority) { return Constants.ResultCode.DP_DEVICE_FAILURE; }
-        public Constants.ResultCode Calibrate() { return Constants.ResultCode.DP_DEVICE_FAILURE; }
-        public Constants.ResultCode GetStatus() { return Constants.ResultCode.DP_DEVICE_FAILURE; }
-        public Constants.ResultCode CaptureAsync(Constants.Formats.Fid format, Constants.CaptureProcessing processing, int resolution) { return Constants.ResultCode.DP_DEVICE_FAILURE; }
-        public Constants.ResultCode CancelCapture() { return Constants.ResultCode.DP_DEVICE_FAILURE; }
-        public Constants.ResultCode Reset() { return Constants.ResultCode.DP_DEVICE_FAILURE; }
-        public void Dispose() { }
+        public Capabilities Capabilities { get; } = new Capabilities { Resolutions = new[] { 500 } };
+        public ReaderStatus Status { get; } = new ReaderStatus { Status = Constants.ReaderStatuses.DP_STATUS_READY };
+        public Constants.ResultCode Open(Constants.CapturePriority priority) { return Constants.ResultCode.DP_SUCCESS; }
+        public Constants.ResultCode Calibrate() { return Constants.ResultCode.DP_SUCCESS; }
+        public Constants.ResultCode GetStatus() { return Constants.ResultCode.DP_SUCCESS; }
+
+        /// <summary>Waits, until cancelled, for a finger (the template file) and then raises On_Captured with it.</summary>
+        public Constants.ResultCode CaptureAsync(Constants.Formats.Fid format, Constants.CaptureProcessing processing, int resolution)
+        {
+            string archivo = ConfigurationManager.AppSettings["ArchivoHuellaLector"];
+            capturando = true;
+            new Thread(() =>
+            {
+                while (capturando && !File.Exists(archivo)) Thread.Sleep(100);
+                if (capturando && On_Captured != null) On_Captured(new CaptureResult { Data = new Fid(File.ReadAllBytes(archivo)) });
+            }) { IsBackground = true }.Start();
+            return Constants.ResultCode.DP_SUCCESS;
+        }
+
+        public Constants.ResultCode CancelCapture() { capturando = false; return Constants.ResultCode.DP_SUCCESS; }
+        public Constants.ResultCode Reset() { return Constants.ResultCode.DP_SUCCESS; }
+        public void Dispose() { capturando = false; }
     }
 
     public class ReaderCollection : List<Reader>
     {
-        /// <summary>No reader is attached: the list is always empty.</summary>
-        public static ReaderCollection GetReaders() { return new ReaderCollection(); }
+        /// <summary>The one attached reader.</summary>
+        public static ReaderCollection GetReaders() { return new ReaderCollection { new Reader() }; }
     }
 
     public static class Importer
@@ -93,18 +115,19 @@ namespace DPUruNet
 
     public static class FeatureExtraction
     {
-        /// <summary>Only a reader's capture gives a Fid, and no reader is attached.</summary>
+        /// <summary>The capture already is the finger's template.</summary>
         public static DataResult<Fmd> CreateFmdFromFid(Fid fid, Constants.Formats.Fmd format)
         {
-            return new DataResult<Fmd> { ResultCode = Constants.ResultCode.DP_DEVICE_FAILURE };
+            return new DataResult<Fmd> { Data = new Fmd(fid.Bytes, format), ResultCode = Constants.ResultCode.DP_SUCCESS };
         }
     }
 
     public static class Comparison
     {
+        /// <summary>The score is the dissimilarity: 0 for the same finger, int.MaxValue for another.</summary>
         public static CompareResult Compare(Fmd first, int firstView, Fmd second, int secondView)
         {
-            return new CompareResult { ResultCode = Constants.ResultCode.DP_DEVICE_FAILURE, Score = int.MaxValue };
+            return new CompareResult { ResultCode = Constants.ResultCode.DP_SUCCESS, Score = first.Bytes.SequenceEqual(second.Bytes) ? 0 : int.MaxValue };
         }
     }
 }

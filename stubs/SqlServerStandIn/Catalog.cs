@@ -20,8 +20,17 @@ namespace SqlServerStandIn
         readonly Dictionary<string, string> names = new(StringComparer.OrdinalIgnoreCase);
         readonly Dictionary<string, ProcInfo> procs = new(StringComparer.OrdinalIgnoreCase);
         readonly Dictionary<uint, string> tables = new();
+        // Each column name's spelling in each table that declares it (tables may spell it in other cases).
+        readonly Dictionary<string, Dictionary<string, string>> spellings = new(StringComparer.OrdinalIgnoreCase);
 
         public string Declared(string n) => names.TryGetValue(n, out var d) ? d : null;
+        /// <summary>The spelling of a column in the first of the statement's tables that declares it.</summary>
+        public string Declared(string n, IEnumerable<string> inTables)
+        {
+            if (spellings.TryGetValue(n, out var byTable))
+                foreach (var t in inTables) if (byTable.TryGetValue(t, out var d)) return d;
+            return Declared(n);
+        }
         public string Function(string n) => procs.TryGetValue(n, out var p) ? p.Name : null;
         public ProcInfo Proc(string n) => procs.TryGetValue(n, out var p) ? p : null;
         public string Table(uint oid) => tables.TryGetValue(oid, out var t) ? t : null;
@@ -37,10 +46,16 @@ namespace SqlServerStandIn
             using (var r = cmd.ExecuteReader())
                 while (r.Read()) { c.tables[r.GetFieldValue<uint>(0)] = r.GetString(1); c.names.TryAdd(r.GetString(1), r.GetString(1)); }
             using (var cmd = new NpgsqlCommand(
-                "select distinct a.attname from pg_attribute a join pg_class c on c.oid = a.attrelid join pg_namespace n on n.oid = c.relnamespace " +
+                "select a.attname, c.relname from pg_attribute a join pg_class c on c.oid = a.attrelid join pg_namespace n on n.oid = c.relnamespace " +
                 "where n.nspname = 'public' and c.relkind in ('r','v','m','p','f') and a.attnum > 0 and not a.attisdropped", conn))
             using (var r = cmd.ExecuteReader())
-                while (r.Read()) c.names.TryAdd(r.GetString(0), r.GetString(0));
+                while (r.Read())
+                {
+                    string col = r.GetString(0);
+                    c.names.TryAdd(col, col);
+                    if (!c.spellings.TryGetValue(col, out var byTable)) c.spellings[col] = byTable = new(StringComparer.OrdinalIgnoreCase);
+                    byTable[r.GetString(1)] = col;
+                }
             using (var cmd = new NpgsqlCommand(
                 "select p.proname, p.prokind = 'p', p.proretset, format_type(p.prorettype, null), coalesce(p.proargnames, '{}'), " +
                 "coalesce(p.proargmodes::text[], '{}'), array(select format_type(t, null) from unnest(coalesce(p.proallargtypes, p.proargtypes::oid[])) t) " +

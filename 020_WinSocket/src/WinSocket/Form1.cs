@@ -236,6 +236,10 @@ namespace WinSocket
                         PinPadBbva pinpadBbva = new PinPadBbva();
                         finalMessage = pinpadBbva.EnviaTramaPinPadBbva(servicio.encontrarParametro("trama").valor);
                         break;
+                    case "V-PINPADBBVA":
+                        PinPadBbva oPinPadBbva = new PinPadBbva();
+                        finalMessage = oPinPadBbva.TraerTramaPinPadBbva(servicio.encontrarParametro("trama").valor);
+                        break;
                     case "MERCADOPAGO":
                         Clases.MercadoPago MercadoPago = new Clases.MercadoPago();
                         finalMessage = MercadoPago.EnviaTramaMercadoPago(servicio.encontrarParametro("trama").valor);

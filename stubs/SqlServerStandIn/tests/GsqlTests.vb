@@ -65,6 +65,16 @@ Public Class GsqlTests
         Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/K/@Empresa").Value)
     End Sub
 
+    ' Katios spells IdKatios, the journal (009_RenveRex.sql) IDKatios: each table's column is named
+    ' as that table declares it.
+    <Fact>
+    Public Sub ColumnSpelledInOtherCasesByTwoTables_TakesEachTablesSpelling()
+        Dim lError As Long, sError As String = ""
+        Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("SELECT Empresa FROM Katios WHERE IDKATIOS = 'DEMO'", lError, sError))
+        Assert.Equal("0", New GSQL(Conexion()).sql_SeleccionValor("SELECT COUNT(*) FROM Diario WITH(NOLOCK) WHERE idkatios = 'NO-EXISTE'", lError, sError))
+        Assert.Equal(0L, lError)
+    End Sub
+
     <Fact>
     Public Sub ForXmlRaw_LongResultSplitOverRowsIsJoinedAgain()
         Dim lError As Long, sError As String = ""

@@ -1,8 +1,9 @@
 // Stand-in for the Stimulsoft report renderer (not rebuilt here): it writes a plain HTML page with
 // the report's data where the renderer would write its HTML or PDF, and answers as the callers
-// read it (RESPUESTA/ERROR 0, DESCRIPCION the file written). Printing to a roll-paper printer only
-// answers; no device is driven.
+// read it (RESPUESTA/ERROR 0, DESCRIPCION the file written). Printing to a roll-paper printer
+// prints the report's data as plain text on the printer named (or the default one).
 using System;
+using System.Drawing;
 using System.Drawing.Printing;
 using System.IO;
 using System.Net;
@@ -41,7 +42,36 @@ namespace ServGenerales.Negocio.RNStimulsoft
 
         public XmlDocument generateReportToPrintRollPaper(string sJson, string sMrt, bool bVistaPrevia, int iCopias, PaperSize oPaperSize, string sImpresora)
         {
-            return respuesta("0", iCopias + " copia(s) para " + (sImpresora == "" ? "la impresora predeterminada" : sImpresora));
+            try
+            {
+                string[] lineas = sJson.Replace("\r", "").Split('\n');
+                int iLinea = 0;
+                using (PrintDocument oDocumento = new PrintDocument())
+                using (Font oFuente = new Font(FontFamily.GenericMonospace, 8))
+                {
+                    if (sImpresora != "")
+                        oDocumento.PrinterSettings.PrinterName = sImpresora;
+                    if (!oDocumento.PrinterSettings.IsValid)
+                        throw new InvalidPrinterException(oDocumento.PrinterSettings);
+                    oDocumento.PrinterSettings.Copies = (short)iCopias;
+                    foreach (PaperSize oPapel in oDocumento.PrinterSettings.PaperSizes)
+                        if (oPapel.RawKind == oPaperSize.RawKind)
+                            oDocumento.DefaultPageSettings.PaperSize = oPapel;
+                    oDocumento.PrintPage += (s, e) =>
+                    {
+                        float y = e.MarginBounds.Top, alto = oFuente.GetHeight(e.Graphics);
+                        for (; iLinea < lineas.Length && y + alto <= e.MarginBounds.Bottom; y += alto)
+                            e.Graphics.DrawString(lineas[iLinea++], oFuente, Brushes.Black, e.MarginBounds.Left, y);
+                        e.HasMorePages = iLinea < lineas.Length;
+                    };
+                    oDocumento.Print();
+                }
+                return respuesta("0", iCopias + " copia(s) para " + (sImpresora == "" ? "la impresora predeterminada" : sImpresora));
+            }
+            catch (Exception ex)
+            {
+                return respuesta("1", ex.Message);
+            }
         }
 
         public HtmlStimulsoft getHtmlFromStimulsofServer(JObject jParams)

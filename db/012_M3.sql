@@ -1,0 +1,950 @@
+-- M3, the retail and point-of-sale engine: the store (locations, hubs, price lists, products,
+-- packs, payment and shipping forms), its stock, loyalty and coupons, and the M3 processes.
+-- Tables, then procedures, then the demo company's store. Names are declared quoted, in one case
+-- for the whole database (the SQL Server stand-in maps every name without case to its declared
+-- form). IdLorrinix is IdKatios under its other name: tables that the code reads by both carry it
+-- as a generated column.
+
+-- ============================================================ tables: the catalogue
+CREATE TABLE IF NOT EXISTS "M3PRDGRP" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "SKP1"          varchar(50)  NOT NULL,
+    "Tipo"          varchar(20)  NOT NULL DEFAULT '',
+    "Nombre"        varchar(200),
+    "MARCA"         varchar(100),
+    "FICHATECNICA"  text,
+    "CLASIFICACION" text,
+    "RATING"        numeric(5,2) NOT NULL DEFAULT 0,
+    "Estado"        boolean      NOT NULL DEFAULT true,
+    PRIMARY KEY ("IdKatios", "SKP1")
+);
+
+CREATE TABLE IF NOT EXISTS "M3PRDGENERAL" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "SKU"         varchar(50)  NOT NULL,
+    "Lote"        varchar(20)  NOT NULL DEFAULT '1',
+    "NOMBRE1"     varchar(200),
+    "ACT1CTBL"    varchar(50),
+    "ACT2CTBL"    varchar(50),
+    "CTBLDPRD"    varchar(50),
+    "CTBLDIMPPRD" text,
+    "SKP1"        varchar(50),
+    "SKP2"        varchar(50),
+    "SKP3"        varchar(50),
+    "SKP4"        varchar(50),
+    "SKP5"        varchar(50),
+    "Tipo"        varchar(20),
+    "NOMBRELARGO" varchar(400),
+    PRIMARY KEY ("IdKatios", "SKU", "Lote")
+);
+
+-- A price of an item in a list; LB, LC and LD are its other price levels.
+CREATE TABLE IF NOT EXISTS "M3PRDLISTA" (
+    "IdKatios" varchar(20)   NOT NULL,
+    "IDLISTA"  varchar(20)   NOT NULL,
+    "SKU"      varchar(50)   NOT NULL,
+    "Lote"     varchar(20)   NOT NULL DEFAULT '1',
+    "PRECIO"   numeric(18,2) NOT NULL DEFAULT 0,
+    "LB"       numeric(18,2),
+    "LC"       numeric(18,2),
+    "LD"       numeric(18,2),
+    PRIMARY KEY ("IdKatios", "IDLISTA", "SKU", "Lote")
+);
+
+-- Presentations of a list price: from NIVELPRS units on, up to TOPE, the unit price is Valor.
+CREATE TABLE IF NOT EXISTS "M3PrcPresent" (
+    "IdKatios" varchar(20)   NOT NULL,
+    "IDLISTA"  varchar(20)   NOT NULL,
+    "SKU"      varchar(50)   NOT NULL,
+    "Lote"     varchar(20)   NOT NULL DEFAULT '1',
+    "NIVELPRS" varchar(20)   NOT NULL,
+    "Valor"    numeric(18,2) NOT NULL,
+    "TOPE"     integer,
+    PRIMARY KEY ("IdKatios", "IDLISTA", "SKU", "Lote", "NIVELPRS")
+);
+
+-- Extra fields of an item (Websites inserts its rows by position: company, SKU, lot, name, value).
+CREATE TABLE IF NOT EXISTS "M3PGenAdicionales" (
+    "IdKatios" varchar(20)  NOT NULL,
+    "SKU"      varchar(50)  NOT NULL,
+    "Lote"     varchar(20)  NOT NULL DEFAULT '1',
+    "Atributo" varchar(100) NOT NULL,
+    "Valor"    text,
+    PRIMARY KEY ("IdKatios", "SKU", "Lote", "Atributo")
+);
+
+-- Extra fields of a family (Websites inserts its rows by position, the last one NULL).
+CREATE TABLE IF NOT EXISTS "M3PRDADICIONALES" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "SKP1"          varchar(50)  NOT NULL,
+    "Atributo"      varchar(100) NOT NULL,
+    "Valor"         text,
+    "NIVEL1"        integer      NOT NULL DEFAULT 0,
+    "NIVEL2"        integer      NOT NULL DEFAULT 0,
+    "Tipo"          varchar(20),
+    "FechaRegistro" timestamp    DEFAULT now(),
+    PRIMARY KEY ("IdKatios", "SKP1", "Atributo", "NIVEL1", "NIVEL2")
+);
+
+-- Codes of an item (barcodes, outside ids): IdCodigo names the kind of code.
+CREATE TABLE IF NOT EXISTS "M3CodsXPRD" (
+    "IdKatios"   varchar(20)  NOT NULL,
+    "IdCodigo"   varchar(50)  NOT NULL,
+    "SKU"        varchar(50)  NOT NULL,
+    "Lote"       varchar(20)  NOT NULL DEFAULT '1',
+    "Valor"      varchar(100) NOT NULL,
+    "Cantidad"   varchar(20)  NOT NULL DEFAULT '1',
+    "IdLorrinix" varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdCodigo", "SKU", "Lote")
+);
+
+-- Balances of an item at a location, one row a concept (CANTIDAD, COSTO, DISPONIBILIDAD ...).
+CREATE TABLE IF NOT EXISTS "M3SaldosItemUb" (
+    "IdKatios"   varchar(20) NOT NULL,
+    "Ubicacion"  varchar(20) NOT NULL,
+    "Item"       varchar(50) NOT NULL,
+    "Lote"       varchar(20) NOT NULL DEFAULT '1',
+    "Concepto"   varchar(50) NOT NULL,
+    "Valor"      varchar(50) NOT NULL DEFAULT '0',
+    "IdLorrinix" varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "Ubicacion", "Item", "Lote", "Concepto")
+);
+
+-- A pack: the child items a parent SKU holds.
+CREATE TABLE IF NOT EXISTS "M3PRDPACKDET" (
+    "IdKatios"       varchar(20)   NOT NULL,
+    "SKU"            varchar(50)   NOT NULL,
+    "Lote"           varchar(20)   NOT NULL DEFAULT '1',
+    "SKUHIJO"        varchar(50)   NOT NULL,
+    "LOTEHIJO"       varchar(20)   NOT NULL DEFAULT '1',
+    "Cantidad"       integer       NOT NULL DEFAULT 1,
+    "TIPOPACK"       varchar(20),
+    "IDGRP"          varchar(50),
+    "Orden"          integer       NOT NULL DEFAULT 0,
+    "VALORADICIONAL" numeric(18,2) NOT NULL DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "SKU", "Lote", "SKUHIJO", "LOTEHIJO")
+);
+
+CREATE TABLE IF NOT EXISTS "M3PRDPACKREGLAS" (
+    "IdKatios"       varchar(20) NOT NULL,
+    "IDGRP"          varchar(50) NOT NULL,
+    "JConfiguracion" text,
+    PRIMARY KEY ("IdKatios", "IDGRP")
+);
+
+-- How the SKU of a product type is built (DEFSKU is its JSON definition: CARACTERES, INTERFAZ ...).
+CREATE TABLE IF NOT EXISTS "M3SKPlantilla" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "SKUID"       varchar(20)  NOT NULL,
+    "Plantilla"   varchar(20)  NOT NULL DEFAULT '1',
+    "Descripcion" varchar(200),
+    "Caracteres"  integer,
+    "CLAImagenes" varchar(100),
+    "DEFSKU"      text,
+    PRIMARY KEY ("IdKatios", "SKUID", "Plantilla")
+);
+
+-- Families (and SKP2 variants, or '*' for all) that a location does not sell.
+CREATE TABLE IF NOT EXISTS "M3ExcPrdXUbic" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "IDUbicacion" varchar(20) NOT NULL,
+    "SKP1"        varchar(50) NOT NULL,
+    "SKP2"        varchar(50) NOT NULL DEFAULT '*',
+    PRIMARY KEY ("IdKatios", "IDUbicacion", "SKP1", "SKP2")
+);
+
+-- The classification tree: PADRE groups HIJO; Tipo names the tree (ECOMMERCE ...); Atributo is the
+-- family attribute (M3PRDADICIONALES) whose value places a family in it.
+CREATE TABLE IF NOT EXISTS "M3CLASIFICA" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "PADRE"       varchar(50)  NOT NULL,
+    "HIJO"        varchar(50)  NOT NULL,
+    "Descripcion" varchar(200),
+    "Atributo"    varchar(100),
+    "Tipo"        varchar(50)  NOT NULL,
+    PRIMARY KEY ("IdKatios", "Tipo", "PADRE", "HIJO")
+);
+
+-- Multimedia of a product (images, videos) kept under a path of the storage.
+CREATE TABLE IF NOT EXISTS "M3Multimedia" (
+    "IdKatios"   varchar(20)  NOT NULL,
+    "IdProducto" varchar(50)  NOT NULL,
+    "Path"       varchar(200) NOT NULL,
+    "Codigo"     varchar(100) NOT NULL,
+    "Orden"      integer      NOT NULL DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "IdProducto", "Path", "Codigo")
+);
+
+-- ============================================================ tables: the store
+CREATE TABLE IF NOT EXISTS "M3Ubicaciones" (
+    "IdKatios"        varchar(20)  NOT NULL,
+    "IDUbicacion"     varchar(20)  NOT NULL,
+    "Nombre"          varchar(200),
+    "TipoUbicacion"   integer      NOT NULL DEFAULT 1,
+    "TDocAdmin"       varchar(10),
+    "NDocAdmin"       varchar(30),
+    "JConfiguracion"  text,
+    "Estado"          integer      NOT NULL DEFAULT 1,
+    "DocumentoID"     varchar(50),
+    "FechaTrabajo"    timestamp,
+    "APLUbicExternas" boolean      NOT NULL DEFAULT false,
+    "CodPostal"       varchar(10),
+    "Direccion"       varchar(300),
+    "APLWeb"          boolean      NOT NULL DEFAULT true,
+    "XMLConfig"       text,
+    "FechaUltTrxInte" timestamp,
+    "IdLorrinix"      varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IDUbicacion")
+);
+
+-- Hubs (tills, counters) of a location; TdocActivo/NdocActivo is the user who has it open.
+CREATE TABLE IF NOT EXISTS "M3Hubs" (
+    "IdKatios"      varchar(20)   NOT NULL,
+    "IDUbicacion"   varchar(20)   NOT NULL,
+    "IdHub"         varchar(20)   NOT NULL,
+    "APLPropios"    varchar(10),
+    "Configuracion" text,
+    "Tipo"          varchar(20)   NOT NULL DEFAULT 'HUB',
+    "Estado"        integer       NOT NULL DEFAULT 1,
+    "Base"          numeric(18,2) NOT NULL DEFAULT 0,
+    "TdocActivo"    varchar(10),
+    "NdocActivo"    varchar(30),
+    "IdLorrinix"    varchar(20)   GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IDUbicacion", "IdHub")
+);
+
+CREATE TABLE IF NOT EXISTS "M3UbiAdicionales" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "IDUbicacion" varchar(20)  NOT NULL,
+    "Atributo"    varchar(100) NOT NULL,
+    "Valor"       text,
+    "IdLorrinix"  varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IDUbicacion", "Atributo")
+);
+
+-- Stock places of a location (a location may count another one's stock as its own).
+CREATE TABLE IF NOT EXISTS "M3UbiInventario" (
+    "IdKatios"        varchar(20) NOT NULL,
+    "IDUbicacion"     varchar(20) NOT NULL,
+    "IDUbiInventario" varchar(20) NOT NULL,
+    PRIMARY KEY ("IdKatios", "IDUbicacion", "IDUbiInventario")
+);
+
+-- Price lists and the order in which they apply.
+CREATE TABLE IF NOT EXISTS "M3ListaPrecios" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "IDLISTA"     varchar(20)  NOT NULL,
+    "Nombre"      varchar(100),
+    "PRECEDENCIA" integer      NOT NULL DEFAULT 1,
+    PRIMARY KEY ("IdKatios", "IDLISTA")
+);
+
+CREATE TABLE IF NOT EXISTS "M3FormasPago" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "ID"            integer      NOT NULL,
+    "Nombre"        varchar(100) NOT NULL,
+    "Propiedades"   text,
+    "Configuracion" text,
+    "ConfigFE"      varchar(20),
+    PRIMARY KEY ("IdKatios", "ID")
+);
+
+-- The payment forms a process offers in a sub-state, at every location ('*') or one.
+CREATE TABLE IF NOT EXISTS "M3FPagoXProceso" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "IdProceso"   varchar(50) NOT NULL,
+    "SubEstado"   varchar(20) NOT NULL DEFAULT '*',
+    "IDUbicacion" varchar(20) NOT NULL DEFAULT '*',
+    "IdFormaPago" integer     NOT NULL,
+    "Orden"       integer     NOT NULL DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "IdProceso", "SubEstado", "IDUbicacion", "IdFormaPago")
+);
+
+-- Shipping forms; a cost that is waived from MontoMinimo on, for the postal codes that match.
+CREATE TABLE IF NOT EXISTS "M3FormasEnvio" (
+    "IdKatios"      varchar(20)   NOT NULL,
+    "IdFormaEnvio"  integer       NOT NULL,
+    "Nombre"        varchar(100)  NOT NULL,
+    "Costo"         numeric(18,2) NOT NULL DEFAULT 0,
+    "MontoMinimo"   numeric(18,2),
+    "CodPostales"   varchar(200)  NOT NULL DEFAULT '*',
+    "SKUEnvio"      varchar(50),
+    "Configuracion" text,
+    PRIMARY KEY ("IdKatios", "IdFormaEnvio")
+);
+
+-- The company's M3 settings by key (MAILRC ...). LorrinixM3 is the same table under its other name.
+CREATE TABLE IF NOT EXISTS "KatiosM3" (
+    "IdKatios" varchar(20)  NOT NULL,
+    "Llave"    varchar(100) NOT NULL,
+    "Valor"    text,
+    PRIMARY KEY ("IdKatios", "Llave")
+);
+CREATE OR REPLACE VIEW "LorrinixM3" AS SELECT * FROM "KatiosM3";
+
+-- The company's general M3 settings by name: Trxs and TrxsPPal are the journal transactions of
+-- each kind (JSON), read by the engine and by ServGenerales' BPM.
+CREATE TABLE IF NOT EXISTS "M3GENERALES" (
+    "IdLorrinix" varchar(20)  NOT NULL,
+    "Nombre"     varchar(100) NOT NULL,
+    "Trxs"       text,
+    "TrxsPPal"   text,
+    "IdKatios"   varchar(20)  GENERATED ALWAYS AS ("IdLorrinix") STORED,
+    PRIMARY KEY ("IdLorrinix", "Nombre")
+);
+
+-- Configuration of the price lists a location applies (M3_GetConfigLP).
+CREATE TABLE IF NOT EXISTS "M3ConfigLP" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "IDUbicacion" varchar(20) NOT NULL DEFAULT '*',
+    "IDLISTA"     varchar(20) NOT NULL,
+    "Condiciones" text,
+    PRIMARY KEY ("IdKatios", "IDUbicacion", "IDLISTA")
+);
+
+-- Billing data of customers by RFC (e-invoicing).
+CREATE TABLE IF NOT EXISTS "M3DatosFacturacion" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "RFC"         varchar(20)  NOT NULL,
+    "RazonSocial" varchar(300),
+    "RegFiscal"   varchar(10),
+    "CodPostal"   varchar(10),
+    "Fecha"       timestamp    NOT NULL DEFAULT now(),
+    PRIMARY KEY ("IdKatios", "RFC")
+);
+
+-- ============================================================ procedures: the catalogue
+-- The product documents the routes read (the elements and attributes of M3PrdGrp's model):
+-- M3GRP (a family) holds M3PGL (its items), and each item its default list price (M3PrdLista),
+-- every list price (M3ListaPrecio), extra fields, codes, the balances at the location (Saldos)
+-- and its pack lines (M3PACK, which the code fills with the child product). A location of '-1'
+-- means all of them; DISPONIBLE is the item's CANTIDAD there.
+CREATE OR REPLACE FUNCTION "M3XmlLista"(pk varchar, psku varchar, plote varchar, plista varchar, ptag text)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlagg(CASE ptag WHEN 'M3PrdLista' THEN
+               xmlelement(name "M3PrdLista", xmlattributes(l."IDLISTA" AS "IDLISTA", l."SKU" AS "SKU", l."Lote" AS "LOTE", l."PRECIO" AS "PRECIO"),
+                   (SELECT xmlagg(xmlelement(name "M3Presentaciones", xmlattributes(p."NIVELPRS" AS "NIVELPRS", p."Valor" AS "VALOR", p."TOPE" AS "TOPE")) ORDER BY p."NIVELPRS")
+                      FROM "M3PrcPresent" p WHERE p."IdKatios" = l."IdKatios" AND p."IDLISTA" = l."IDLISTA" AND p."SKU" = l."SKU" AND p."Lote" = l."Lote"))
+           ELSE
+               xmlelement(name "M3ListaPrecio", xmlattributes(l."IDLISTA" AS "IDLISTA", l."SKU" AS "SKU", l."Lote" AS "LOTE", l."PRECIO" AS "PRECIO"),
+                   (SELECT xmlagg(xmlelement(name "M3Presentaciones", xmlattributes(p."NIVELPRS" AS "NIVELPRS", p."Valor" AS "VALOR", p."TOPE" AS "TOPE")) ORDER BY p."NIVELPRS")
+                      FROM "M3PrcPresent" p WHERE p."IdKatios" = l."IdKatios" AND p."IDLISTA" = l."IDLISTA" AND p."SKU" = l."SKU" AND p."Lote" = l."Lote"))
+           END ORDER BY lp."PRECEDENCIA", l."IDLISTA")
+      FROM "M3PRDLISTA" l
+      LEFT JOIN "M3ListaPrecios" lp ON lp."IdKatios" = l."IdKatios" AND lp."IDLISTA" = l."IDLISTA"
+     WHERE l."IdKatios" = pk AND l."SKU" = psku AND l."Lote" = plote
+       AND (ptag <> 'M3PrdLista' OR l."IDLISTA" = coalesce(nullif(nullif(plista, ''), '-1'),
+            (SELECT l2."IDLISTA" FROM "M3PRDLISTA" l2 LEFT JOIN "M3ListaPrecios" lp2 ON lp2."IdKatios" = l2."IdKatios" AND lp2."IDLISTA" = l2."IDLISTA"
+              WHERE l2."IdKatios" = pk AND l2."SKU" = psku AND l2."Lote" = plote ORDER BY lp2."PRECEDENCIA", l2."IDLISTA" LIMIT 1)))
+$$;
+
+CREATE OR REPLACE FUNCTION "M3XmlPGL"(pk varchar, psku varchar, plote varchar, pubic varchar, plista varchar DEFAULT NULL)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "M3PGL", xmlattributes(g."SKU" AS "SKU", g."Lote" AS "LOTE", g."NOMBRE1" AS "NOMBRE1", g."NOMBRELARGO" AS "NOMBRELARGO",
+               g."Tipo" AS "TIPO", g."ACT1CTBL" AS "ACT1CTBL", g."ACT2CTBL" AS "ACT2CTBL", g."CTBLDPRD" AS "CTBLDPRD", g."CTBLDIMPPRD" AS "CTBLDIMPPRD",
+               g."SKP1" AS "SKP1", coalesce(g."SKP2", '') AS "SKP2", coalesce(g."SKP3", '') AS "SKP3", g."SKP4" AS "SKP4", g."SKP5" AS "SKP5",
+               (SELECT coalesce(sum(s."Valor"::numeric), 0) FROM "M3SaldosItemUb" s WHERE s."IdKatios" = pk AND s."Item" = g."SKU" AND s."Lote" = g."Lote"
+                   AND s."Concepto" = 'CANTIDAD' AND (coalesce(pubic, '-1') IN ('-1', '') OR s."Ubicacion" = pubic)) AS "DISPONIBLE"),
+           "M3XmlLista"(pk, g."SKU", g."Lote", plista, 'M3PrdLista'),
+           "M3XmlLista"(pk, g."SKU", g."Lote", plista, 'M3ListaPrecio'),
+           (SELECT xmlagg(xmlelement(name "M3PGenAdicionales", xmlattributes(a."SKU" AS "SKU", a."Lote" AS "LOTE", a."Atributo" AS "ATRIBUTO", a."Valor" AS "VALOR")) ORDER BY a."Atributo")
+              FROM "M3PGenAdicionales" a WHERE a."IdKatios" = pk AND a."SKU" = g."SKU" AND a."Lote" = g."Lote"),
+           (SELECT xmlagg(xmlelement(name "M3CodsXPRD", xmlattributes(c."IdCodigo" AS "IdCodigo", c."SKU" AS "SKU", c."Lote" AS "LOTE", c."Valor" AS "Valor", c."Cantidad" AS "Cantidad")) ORDER BY c."IdCodigo")
+              FROM "M3CodsXPRD" c WHERE c."IdKatios" = pk AND c."SKU" = g."SKU" AND c."Lote" = g."Lote"),
+           (SELECT xmlagg(xmlelement(name "Saldos", xmlattributes(s."Ubicacion" AS "Ubicacion", s."Item" AS "Item", s."Lote" AS "Lote", s."Concepto" AS "Concepto", s."Valor" AS "Valor")) ORDER BY s."Ubicacion", s."Concepto")
+              FROM "M3SaldosItemUb" s WHERE s."IdKatios" = pk AND s."Item" = g."SKU" AND s."Lote" = g."Lote" AND (coalesce(pubic, '-1') IN ('-1', '') OR s."Ubicacion" = pubic)),
+           (SELECT xmlagg(xmlelement(name "M3PACK", xmlattributes(d."Lote" AS "LOTE", d."SKUHIJO" AS "SKUHIJO", d."LOTEHIJO" AS "LOTEHIJO", d."Cantidad" AS "CANTIDAD",
+                      d."TIPOPACK" AS "TIPOPACK", d."IDGRP" AS "IDGRP", d."Orden" AS "ORDEN")) ORDER BY d."Orden", d."SKUHIJO")
+              FROM "M3PRDPACKDET" d WHERE d."IdKatios" = pk AND d."SKU" = g."SKU" AND d."Lote" = g."Lote"),
+           (SELECT xmlagg(xmlelement(name "M3PackReglas", xmlattributes(r."IDGRP" AS "IDGRP", r."JConfiguracion" AS "JCONFIGURACION")))
+              FROM "M3PRDPACKREGLAS" r WHERE r."IdKatios" = pk AND r."IDGRP" IN (SELECT d."IDGRP" FROM "M3PRDPACKDET" d WHERE d."IdKatios" = pk AND d."SKU" = g."SKU")))
+      FROM "M3PRDGENERAL" g WHERE g."IdKatios" = pk AND g."SKU" = psku AND g."Lote" = plote
+$$;
+
+-- One family with the items that psku names (all when NULL), leaving out those that the location
+-- excludes when paplexc.
+CREATE OR REPLACE FUNCTION "M3XmlGrp"(pk varchar, pskp1 varchar, psku varchar, pubic varchar, plista varchar DEFAULT NULL, paplexc boolean DEFAULT false)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "M3GRP", xmlattributes(p."SKP1" AS "SKP1", p."Tipo" AS "TIPO", p."Nombre" AS "NOMBRE", p."MARCA" AS "MARCA",
+               p."FICHATECNICA" AS "FICHATECNICA", p."CLASIFICACION" AS "CLASIFICACION", p."RATING" AS "RATING", p."Estado" AS "ESTADO"),
+           (SELECT xmlagg("M3XmlPGL"(pk, g."SKU", g."Lote", pubic, plista) ORDER BY g."SKU", g."Lote")
+              FROM "M3PRDGENERAL" g WHERE g."IdKatios" = pk AND g."SKP1" = p."SKP1" AND (psku IS NULL OR g."SKU" = psku)
+               AND NOT (coalesce(paplexc, false) AND EXISTS (SELECT 1 FROM "M3ExcPrdXUbic" e WHERE e."IdKatios" = pk AND e."IDUbicacion" = pubic
+                        AND e."SKP1" = g."SKP1" AND e."SKP2" IN ('*', coalesce(g."SKP2", ''))))),
+           (SELECT xmlagg(xmlelement(name "M3PrdAdicionales", xmlattributes(a."SKP1" AS "SKP1", a."Atributo" AS "ATRIBUTO", a."Valor" AS "VALOR", a."NIVEL1" AS "NIVEL1", a."NIVEL2" AS "NIVEL2")) ORDER BY a."Atributo")
+              FROM "M3PRDADICIONALES" a WHERE a."IdKatios" = pk AND a."SKP1" = p."SKP1"))::text
+      FROM "M3PRDGRP" p WHERE p."IdKatios" = pk AND p."SKP1" = pskp1
+$$;
+
+-- addProducto's steps, each inside the caller's transaction: insert or update one row.
+CREATE OR REPLACE FUNCTION "M3_AUM3PRDGRP"("IDKATIOS" varchar, "SKP1" varchar, "TIPO" varchar, "RATING" numeric DEFAULT 0, "FICHATECNICA" varchar DEFAULT NULL,
+    "MARCA" varchar DEFAULT NULL, "CLASIFICACION" text DEFAULT NULL, "NOMBRE" varchar DEFAULT NULL, "ESTADO" boolean DEFAULT true)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    IF coalesce("SKP1", '') = '' THEN RAISE EXCEPTION 'El SKP1 es obligatorio'; END IF;
+    INSERT INTO "M3PRDGRP" VALUES ("IDKATIOS", "SKP1", coalesce("TIPO", ''), "NOMBRE", "MARCA", "FICHATECNICA", "CLASIFICACION", coalesce("RATING", 0), coalesce("ESTADO", true))
+    ON CONFLICT ("IdKatios", "SKP1") DO UPDATE SET "Tipo" = EXCLUDED."Tipo", "Nombre" = EXCLUDED."Nombre", "MARCA" = EXCLUDED."MARCA",
+        "FICHATECNICA" = EXCLUDED."FICHATECNICA", "CLASIFICACION" = EXCLUDED."CLASIFICACION", "RATING" = EXCLUDED."RATING", "Estado" = EXCLUDED."Estado";
+END $$;
+
+CREATE OR REPLACE FUNCTION "M3_AUM3PRDGENERAL"("IDKATIOS" varchar, "SKU" varchar, "LOTE" varchar, "NOMBRE1" varchar, "ACT1CTBL" varchar, "ACT2CTBL" varchar,
+    "CTBLDPRD" varchar, "CTBLDIMPPRD" varchar, "SKP1" varchar, "SKP2" varchar, "SKP3" varchar, "SKP4" varchar, "SKP5" varchar, "TIPO" varchar, "NOMBRELARGO" varchar)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    IF coalesce("SKU", '') = '' THEN RAISE EXCEPTION 'El SKU es obligatorio'; END IF;
+    IF NOT EXISTS (SELECT 1 FROM "M3PRDGRP" g WHERE g."IdKatios" = "IDKATIOS" AND g."SKP1" = "M3_AUM3PRDGENERAL"."SKP1") THEN
+        RAISE EXCEPTION 'La familia % no existe', "SKP1";
+    END IF;
+    INSERT INTO "M3PRDGENERAL" VALUES ("IDKATIOS", "SKU", coalesce(nullif("LOTE", ''), '1'), "NOMBRE1", "ACT1CTBL", "ACT2CTBL", "CTBLDPRD", nullif("CTBLDIMPPRD", ''),
+        "SKP1", "SKP2", "SKP3", "SKP4", "SKP5", "TIPO", nullif("NOMBRELARGO", 'null'))
+    ON CONFLICT ("IdKatios", "SKU", "Lote") DO UPDATE SET "NOMBRE1" = EXCLUDED."NOMBRE1", "ACT1CTBL" = EXCLUDED."ACT1CTBL", "ACT2CTBL" = EXCLUDED."ACT2CTBL",
+        "CTBLDPRD" = EXCLUDED."CTBLDPRD", "CTBLDIMPPRD" = EXCLUDED."CTBLDIMPPRD", "SKP1" = EXCLUDED."SKP1", "SKP2" = EXCLUDED."SKP2", "SKP3" = EXCLUDED."SKP3",
+        "SKP4" = EXCLUDED."SKP4", "SKP5" = EXCLUDED."SKP5", "Tipo" = EXCLUDED."Tipo", "NOMBRELARGO" = coalesce(EXCLUDED."NOMBRELARGO", "M3PRDGENERAL"."NOMBRELARGO");
+END $$;
+
+-- LB, LC and LD keep their value when the caller leaves them out.
+CREATE OR REPLACE FUNCTION "M3_AUM3PRDLISTA"("IDKATIOS" varchar, "IDLISTA" varchar, "SKU" varchar, "LOTE" varchar, "PRECIO" numeric,
+    "LB" numeric DEFAULT NULL, "LC" numeric DEFAULT NULL, "LD" numeric DEFAULT NULL)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "M3PRDGENERAL" g WHERE g."IdKatios" = "IDKATIOS" AND g."SKU" = "M3_AUM3PRDLISTA"."SKU") THEN
+        RAISE EXCEPTION 'El producto % no existe', "SKU";
+    END IF;
+    INSERT INTO "M3PRDLISTA" VALUES ("IDKATIOS", "IDLISTA", "SKU", coalesce(nullif("LOTE", ''), '1'), coalesce("PRECIO", 0), "LB", "LC", "LD")
+    ON CONFLICT ("IdKatios", "IDLISTA", "SKU", "Lote") DO UPDATE SET "PRECIO" = EXCLUDED."PRECIO", "LB" = coalesce(EXCLUDED."LB", "M3PRDLISTA"."LB"),
+        "LC" = coalesce(EXCLUDED."LC", "M3PRDLISTA"."LC"), "LD" = coalesce(EXCLUDED."LD", "M3PRDLISTA"."LD");
+END $$;
+
+CREATE OR REPLACE FUNCTION "M3_AUM3PRDPRESENTACIONES"("IDKATIOS" varchar, "IDLISTA" varchar, "SKU" varchar, "LOTE" varchar, "NIVELPRS" varchar, "VALOR" numeric, "TOPE" integer)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3PrcPresent" VALUES ("IDKATIOS", "IDLISTA", "SKU", coalesce(nullif("LOTE", ''), '1'), "NIVELPRS", "VALOR", "TOPE")
+    ON CONFLICT ("IdKatios", "IDLISTA", "SKU", "Lote", "NIVELPRS") DO UPDATE SET "Valor" = EXCLUDED."Valor", "TOPE" = EXCLUDED."TOPE"
+    RETURNING NULL::text;
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_AUM3PGenAdicionales"("IDKATIOS" varchar, "SKU" varchar, "LOTE" varchar, "ATRIBUTO" varchar, "VALOR" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3PGenAdicionales" VALUES ("IDKATIOS", "SKU", coalesce(nullif("LOTE", ''), '1'), "ATRIBUTO", "VALOR")
+    ON CONFLICT ("IdKatios", "SKU", "Lote", "Atributo") DO UPDATE SET "Valor" = EXCLUDED."Valor"
+    RETURNING NULL::text;
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_AUM3PRDADICIONALES"("IDKATIOS" varchar, "SKP1" varchar, "ATRIBUTO" varchar, "VALOR" varchar, "NIVEL1" integer, "NIVEL2" integer, "TIPO" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3PRDADICIONALES" VALUES ("IDKATIOS", "SKP1", "ATRIBUTO", "VALOR", coalesce("NIVEL1", 0), coalesce("NIVEL2", 0), "TIPO", now())
+    ON CONFLICT ("IdKatios", "SKP1", "Atributo", "NIVEL1", "NIVEL2") DO UPDATE SET "Valor" = EXCLUDED."Valor", "Tipo" = EXCLUDED."Tipo", "FechaRegistro" = now()
+    RETURNING NULL::text;
+$$;
+
+CREATE OR REPLACE FUNCTION "m3_auCodsXPrd"("ID_LORRINIX" varchar, "ID_CODIGO" varchar, "SKU" varchar, "LOTE" varchar, "VALOR" varchar, "CANTIDAD" varchar DEFAULT '1')
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    IF EXISTS (SELECT 1 FROM "M3CodsXPRD" c WHERE c."IdKatios" = "ID_LORRINIX" AND c."IdCodigo" = "ID_CODIGO" AND c."Valor" = "VALOR" AND c."SKU" <> "m3_auCodsXPrd"."SKU") THEN
+        RAISE EXCEPTION 'El codigo % ya pertenece a otro producto', "VALOR";
+    END IF;
+    INSERT INTO "M3CodsXPRD" VALUES ("ID_LORRINIX", "ID_CODIGO", "SKU", coalesce(nullif("LOTE", ''), '1'), "VALOR", coalesce("CANTIDAD", '1'))
+    ON CONFLICT ("IdKatios", "IdCodigo", "SKU", "Lote") DO UPDATE SET "Valor" = EXCLUDED."Valor", "Cantidad" = EXCLUDED."Cantidad";
+END $$;
+
+CREATE OR REPLACE FUNCTION "M3_AUM3SaldosItemUb"("IDKATIOS" varchar, "UBICACION" varchar, "ITEM" varchar, "LOTE" varchar, "CONCEPTO" varchar, "VALOR" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3SaldosItemUb" VALUES ("IDKATIOS", "UBICACION", "ITEM", coalesce(nullif("LOTE", ''), '1'), "CONCEPTO", coalesce("VALOR", '0'))
+    ON CONFLICT ("IdKatios", "Ubicacion", "Item", "Lote", "Concepto") DO UPDATE SET "Valor" = EXCLUDED."Valor"
+    RETURNING NULL::text;
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_AUM3PRDPACKDET"("IDKATIOS" varchar, "SKU" varchar, "LOTE" varchar, "SKUHIJO" varchar, "LOTEHIJO" varchar, "CANTIDAD" integer,
+    "TIPOPACK" varchar, "IDGRP" varchar, "ORDEN" integer, "VALORADICIONAL" numeric DEFAULT 0)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "M3PRDGENERAL" g WHERE g."IdKatios" = "IDKATIOS" AND g."SKU" = "SKUHIJO") THEN
+        RAISE EXCEPTION 'El producto % del paquete no existe', "SKUHIJO";
+    END IF;
+    INSERT INTO "M3PRDPACKDET" VALUES ("IDKATIOS", "SKU", coalesce(nullif("LOTE", ''), '1'), "SKUHIJO", coalesce(nullif("LOTEHIJO", ''), '1'), coalesce("CANTIDAD", 1),
+        "TIPOPACK", "IDGRP", coalesce("ORDEN", 0), coalesce("VALORADICIONAL", 0))
+    ON CONFLICT ("IdKatios", "SKU", "Lote", "SKUHIJO", "LOTEHIJO") DO UPDATE SET "Cantidad" = EXCLUDED."Cantidad", "TIPOPACK" = EXCLUDED."TIPOPACK",
+        "IDGRP" = EXCLUDED."IDGRP", "Orden" = EXCLUDED."Orden", "VALORADICIONAL" = EXCLUDED."VALORADICIONAL";
+END $$;
+
+CREATE OR REPLACE FUNCTION "M3_AUM3PRDPACKREGLAS"("IDKATIOS" varchar, "IDGRP" varchar, "JCONFIGURACION" text)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3PRDPACKREGLAS" VALUES ("IDKATIOS", "IDGRP", "JCONFIGURACION")
+    ON CONFLICT ("IdKatios", "IDGRP") DO UPDATE SET "JConfiguracion" = EXCLUDED."JConfiguracion"
+    RETURNING NULL::text;
+$$;
+
+-- A family hidden from the web is excluded at every location that sells on the web; shown again,
+-- those exclusions go.
+CREATE OR REPLACE FUNCTION "excluirProductosXUbicacionWeb"("IDKATIOS" varchar, "SKP1" varchar, "DISABLED" boolean DEFAULT false)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    IF "DISABLED" THEN
+        INSERT INTO "M3ExcPrdXUbic" SELECT u."IdKatios", u."IDUbicacion", "SKP1", '*' FROM "M3Ubicaciones" u WHERE u."IdKatios" = "IDKATIOS" AND u."APLWeb"
+        ON CONFLICT DO NOTHING;
+    ELSE
+        DELETE FROM "M3ExcPrdXUbic" e USING "M3Ubicaciones" u WHERE e."IdKatios" = "IDKATIOS" AND e."SKP1" = "excluirProductosXUbicacionWeb"."SKP1" AND e."SKP2" = '*'
+            AND u."IdKatios" = e."IdKatios" AND u."IDUbicacion" = e."IDUbicacion" AND u."APLWeb";
+    END IF;
+END $$;
+
+-- Product lookups. Each answers one M3GRP a family (nothing when none matches: the route then
+-- answers its own "No hay informacion").
+CREATE OR REPLACE FUNCTION "Get_M3ProductoEspecBySKU"("IDKATIOS" varchar, "SKU" varchar, "IDUBICACION" varchar DEFAULT '-1', "APLEXC" boolean DEFAULT true,
+    "IDPAQUETE" varchar DEFAULT '-1', "FechaLPrecio" varchar DEFAULT '')
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlGrp"("IDKATIOS", g."SKP1", g."SKU", "IDUBICACION", "IDPAQUETE", "APLEXC")
+      FROM "M3PRDGENERAL" g WHERE g."IdKatios" = "IDKATIOS" AND g."SKU" = "Get_M3ProductoEspecBySKU"."SKU" LIMIT 1
+$$;
+
+CREATE OR REPLACE FUNCTION "GET_M3ProductoBySKU"("IDKATIOS" varchar, "SKP1" varchar, "TIPO" varchar DEFAULT NULL, "ID_UBICACION" varchar DEFAULT '-1', "APLEXC" boolean DEFAULT true)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlGrp"("IDKATIOS", p."SKP1", NULL, "ID_UBICACION", NULL, "APLEXC")
+      FROM "M3PRDGRP" p WHERE p."IdKatios" = "IDKATIOS" AND p."SKP1" = "GET_M3ProductoBySKU"."SKP1" AND coalesce("TIPO", '') IN ('', p."Tipo")
+$$;
+
+CREATE OR REPLACE FUNCTION "GET_M3ProductoBySKP2"("IDKATIOS" varchar, "SKP1" varchar, "SKP2" varchar, "TIPO" varchar DEFAULT NULL, "ID_UBICACION" varchar DEFAULT '-1', "APLEXC" boolean DEFAULT true)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg("M3XmlGrp"("IDKATIOS", g."SKP1", g."SKU", "ID_UBICACION", NULL, "APLEXC"), '' ORDER BY g."SKU")
+      FROM "M3PRDGENERAL" g WHERE g."IdKatios" = "IDKATIOS" AND g."SKP1" = "GET_M3ProductoBySKP2"."SKP1" AND g."SKP2" = "GET_M3ProductoBySKP2"."SKP2"
+       AND coalesce("TIPO", '') IN ('', g."Tipo")
+    HAVING count(*) > 0
+$$;
+
+-- A family chosen at random among those with stock at the location.
+CREATE OR REPLACE FUNCTION "GET_M3ProductoRandomBySKU"("IDKATIOS" varchar, "ID_UBICACION" varchar)
+RETURNS SETOF text LANGUAGE sql VOLATILE AS $$
+    SELECT "M3XmlGrp"("IDKATIOS", x."SKP1", NULL, "ID_UBICACION", NULL, true)
+      FROM (SELECT DISTINCT g."SKP1" FROM "M3PRDGENERAL" g JOIN "M3SaldosItemUb" s ON s."IdKatios" = g."IdKatios" AND s."Item" = g."SKU"
+             WHERE g."IdKatios" = "IDKATIOS" AND s."Ubicacion" = "ID_UBICACION" AND s."Concepto" = 'CANTIDAD' AND s."Valor"::numeric > 0) x
+     ORDER BY random() LIMIT 1
+$$;
+
+-- An item by its SKU or by one of its codes.
+CREATE OR REPLACE FUNCTION "Get_M3ProductoEspecByCode"("IDKATIOS" varchar, "CODIGO" varchar, "ID_UBICACION" varchar DEFAULT '-1', "FechaLPrecio" varchar DEFAULT '')
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlGrp"("IDKATIOS", g."SKP1", g."SKU", "ID_UBICACION", NULL, false)
+      FROM "M3PRDGENERAL" g WHERE g."IdKatios" = "IDKATIOS"
+       AND (g."SKU" = "CODIGO" OR g."SKU" IN (SELECT c."SKU" FROM "M3CodsXPRD" c WHERE c."IdKatios" = "IDKATIOS" AND c."Valor" = "CODIGO"))
+     ORDER BY g."SKU"
+$$;
+
+CREATE OR REPLACE FUNCTION "GET_M3PrdListaBySKU"("IDKATIOS" varchar, "SKU" varchar, "IDLISTA" varchar DEFAULT NULL)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlGrp"("IDKATIOS", g."SKP1", g."SKU", '-1', "IDLISTA", false)
+      FROM "M3PRDGENERAL" g WHERE g."IdKatios" = "IDKATIOS" AND g."SKU" = "GET_M3PrdListaBySKU"."SKU" LIMIT 1
+$$;
+
+-- The families a search finds: by name (SQL Server LIKE wildcards), by type (a comma list), priced
+-- in the list asked, and with stock at the location (1) or anywhere (2) when asked.
+CREATE OR REPLACE FUNCTION "M3BuscarFamilias"(pk varchar, pbusqueda varchar, pubic varchar, ptipos varchar, plista varchar, pfiltrar numeric, pcodigos boolean)
+RETURNS SETOF varchar LANGUAGE sql STABLE AS $$
+    SELECT p."SKP1" FROM "M3PRDGRP" p
+     WHERE p."IdKatios" = pk AND p."Estado"
+       AND (coalesce(pbusqueda, '') = '' OR p."Nombre" ILIKE '%' || pbusqueda || '%' OR p."SKP1" ILIKE pbusqueda
+            OR EXISTS (SELECT 1 FROM "M3PRDGENERAL" g WHERE g."IdKatios" = pk AND g."SKP1" = p."SKP1"
+                       AND (g."NOMBRE1" ILIKE '%' || pbusqueda || '%' OR (pcodigos AND (g."SKU" ILIKE pbusqueda
+                            OR EXISTS (SELECT 1 FROM "M3CodsXPRD" c WHERE c."IdKatios" = pk AND c."SKU" = g."SKU" AND c."Valor" = pbusqueda))))))
+       AND (coalesce(ptipos, '') = '' OR p."Tipo" = ANY (string_to_array(replace(ptipos, ' ', ''), ',')))
+       AND (coalesce(plista, '') IN ('', '-1') OR EXISTS (SELECT 1 FROM "M3PRDGENERAL" g JOIN "M3PRDLISTA" l ON l."IdKatios" = g."IdKatios" AND l."SKU" = g."SKU"
+                WHERE g."IdKatios" = pk AND g."SKP1" = p."SKP1" AND l."IDLISTA" = plista))
+       AND (coalesce(pfiltrar, 0) = 0 OR EXISTS (SELECT 1 FROM "M3PRDGENERAL" g JOIN "M3SaldosItemUb" s ON s."IdKatios" = g."IdKatios" AND s."Item" = g."SKU"
+                WHERE g."IdKatios" = pk AND g."SKP1" = p."SKP1" AND s."Concepto" = 'CANTIDAD' AND s."Valor"::numeric > 0 AND (pfiltrar = 2 OR s."Ubicacion" = pubic)))
+     ORDER BY p."Nombre", p."SKP1"
+$$;
+
+CREATE OR REPLACE FUNCTION "GET_M3PrdListaByNombre"("IDKATIOS" varchar, "NOMBRE" varchar, "IDUBICACION" varchar DEFAULT '-1', "TIPOS" varchar DEFAULT '',
+    "IDLISTA" varchar DEFAULT '-1', "FILTRARINVUBIC" numeric DEFAULT 0)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlGrp"("IDKATIOS", f, NULL, "IDUBICACION", "IDLISTA", true)
+      FROM "M3BuscarFamilias"("IDKATIOS", "NOMBRE", "IDUBICACION", "TIPOS", "IDLISTA", "FILTRARINVUBIC", false) f
+$$;
+
+CREATE OR REPLACE FUNCTION "cargarListPrdByGeneric"("IDKATIOS" varchar, "BUSQUEDA" varchar, "IDUBICACION" varchar DEFAULT '-1', "TIPOS" varchar DEFAULT '',
+    "IDLISTA" varchar DEFAULT '-1', "FILTRARINVUBIC" numeric DEFAULT 0)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlGrp"("IDKATIOS", f, NULL, "IDUBICACION", "IDLISTA", true)
+      FROM "M3BuscarFamilias"("IDKATIOS", "BUSQUEDA", "IDUBICACION", "TIPOS", "IDLISTA", "FILTRARINVUBIC", true) f
+$$;
+
+-- Families by name; TOP limits how many (0: all).
+CREATE OR REPLACE FUNCTION "Get_M3PrdGrpByNombre"("IDKATIOS" varchar, "NOMBRE" varchar, "TOP" varchar DEFAULT '0')
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlGrp"("IDKATIOS", f, NULL, '-1', NULL, false)
+      FROM "M3BuscarFamilias"("IDKATIOS", "NOMBRE", '-1', '', '-1', 0, false) f
+     LIMIT nullif(coalesce(nullif("TOP", ''), '0')::int, 0)
+$$;
+
+-- The items whose name matches, grouped under their family.
+CREATE OR REPLACE FUNCTION "get_m3_prd_by_nombre_agrupado"("IDKATIOS" varchar, "NOMBRE" varchar, "IDUBICACION" varchar DEFAULT '0', "FILTRARINVUBIC" numeric DEFAULT 0)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlGrp"("IDKATIOS", f, NULL, nullif("IDUBICACION", '0'), NULL, false)
+      FROM "M3BuscarFamilias"("IDKATIOS", "NOMBRE", "IDUBICACION", '', '-1', "FILTRARINVUBIC", false) f
+$$;
+
+CREATE OR REPLACE FUNCTION "GET_M3PrdListaByClasificacion"("IDKATIOS" varchar, "CLASIFICACION" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlGrp"("IDKATIOS", p."SKP1", NULL, '-1', NULL, false)
+      FROM "M3PRDGRP" p WHERE p."IdKatios" = "IDKATIOS" AND p."Estado"
+       AND ("CLASIFICACION" = ANY (string_to_array(replace(p."CLASIFICACION", ' ', ''), ','))
+            OR EXISTS (SELECT 1 FROM "M3PRDADICIONALES" a WHERE a."IdKatios" = p."IdKatios" AND a."SKP1" = p."SKP1" AND a."Valor" = "CLASIFICACION"))
+     ORDER BY p."Nombre"
+$$;
+
+-- The families that hold an item with the code; WITHOUTREG when none.
+CREATE OR REPLACE FUNCTION "GET_M3PRDSWITHFILTERS"("IDKATIOS" varchar, "VALUECOD" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT coalesce(string_agg(DISTINCT xmlelement(name "M3GRP", xmlattributes(g."SKP1" AS "SKP1", g."Tipo" AS "TIPO"))::text, ''), '<WITHOUTREG/>')
+      FROM "M3CodsXPRD" c JOIN "M3PRDGENERAL" g ON g."IdKatios" = c."IdKatios" AND g."SKU" = c."SKU"
+     WHERE c."IdKatios" = "IDKATIOS" AND c."Valor" = "VALUECOD"
+$$;
+
+-- How many of each item of the family there are at the location.
+CREATE OR REPLACE FUNCTION "M3_GETCANTIDADBYSKP1"("IDKATIOS" varchar, "UBICACION" numeric, "SKP1" varchar, "TIPO" varchar DEFAULT NULL)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "DISPONIBILIDAD", xmlattributes(g."SKU" AS "SKU", g."Lote" AS "LOTE", coalesce(g."SKP2", '') AS "SKP2", coalesce(g."SKP3", '') AS "SKP3",
+               (SELECT coalesce(sum(s."Valor"::numeric), 0) FROM "M3SaldosItemUb" s WHERE s."IdKatios" = g."IdKatios" AND s."Item" = g."SKU" AND s."Lote" = g."Lote"
+                   AND s."Concepto" = 'CANTIDAD' AND s."Ubicacion" = "UBICACION"::text) AS "CANTIDAD"))::text, '' ORDER BY g."SKU")
+      FROM "M3PRDGENERAL" g WHERE g."IdKatios" = "IDKATIOS" AND g."SKP1" = "M3_GETCANTIDADBYSKP1"."SKP1" AND coalesce("TIPO", '') IN ('', g."Tipo")
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "GetCategoriasAsociadasBySKP1"("IDKATIOS" varchar, "SKP1" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "CATEGORIA", xmlattributes(c."Tipo" AS "TIPO", c."PADRE" AS "PADRE", c."HIJO" AS "HIJO", c."Descripcion" AS "DESCRIPCION", c."Atributo" AS "ATRIBUTO"))::text, '' ORDER BY c."Tipo", c."HIJO")
+      FROM "M3CLASIFICA" c JOIN "M3PRDGRP" p ON p."IdKatios" = c."IdKatios" AND p."SKP1" = "GetCategoriasAsociadasBySKP1"."SKP1"
+     WHERE c."IdKatios" = "IDKATIOS"
+       AND (c."HIJO" = ANY (string_to_array(replace(p."CLASIFICACION", ' ', ''), ','))
+            OR EXISTS (SELECT 1 FROM "M3PRDADICIONALES" a WHERE a."IdKatios" = p."IdKatios" AND a."SKP1" = p."SKP1" AND a."Atributo" = c."Atributo" AND a."Valor" = c."HIJO"))
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "Get_M3SKPlantillaBySKUID"("IDKATIOS" varchar, "SKUID" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "M3SKPlantilla", xmlattributes(t."SKUID" AS "SKUID", t."Plantilla" AS "Plantilla", t."Descripcion" AS "Descripcion",
+               t."Caracteres" AS "Caracteres", t."CLAImagenes" AS "CLAImagenes", t."DEFSKU" AS "DEFSKU"))::text, '' ORDER BY t."Plantilla")
+      FROM "M3SKPlantilla" t WHERE t."IdKatios" = "IDKATIOS" AND t."SKUID" = "Get_M3SKPlantillaBySKUID"."SKUID"
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "getSKPlantillaByTipo"("IDKATIOS" varchar, "TIPOSK" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$ SELECT "Get_M3SKPlantillaBySKUID"("IDKATIOS", "TIPOSK") $$;
+
+CREATE OR REPLACE FUNCTION "Get_M3MultimediaByPath"("IDKATIOS" varchar, "IDPRODUCTO" varchar, "PATH" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "MULTIMEDIA", xmlattributes(m."Path" || '/' || m."Codigo" AS "FullPath", m."Codigo" AS "Codigo", m."Orden" AS "Orden"))::text, '' ORDER BY m."Orden")
+      FROM "M3Multimedia" m WHERE m."IdKatios" = "IDKATIOS" AND m."IdProducto" = "IDPRODUCTO" AND (coalesce("PATH", '') = '' OR m."Path" = "PATH")
+    HAVING count(*) > 0
+$$;
+
+-- The pack lines of a SKU.
+CREATE OR REPLACE FUNCTION "GetPackDetBySKU"("IDKATIOS" varchar, "SKU" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "M3PACK", xmlattributes(d."SKU" AS "SKU", d."Lote" AS "LOTE", d."SKUHIJO" AS "SKUHIJO", d."LOTEHIJO" AS "LOTEHIJO",
+               g."NOMBRE1" AS "NOMBRE", d."Cantidad" AS "CANTIDAD", d."TIPOPACK" AS "TIPOPACK", d."IDGRP" AS "IDGRP", d."Orden" AS "ORDEN"))::text, '' ORDER BY d."Orden")
+      FROM "M3PRDPACKDET" d LEFT JOIN "M3PRDGENERAL" g ON g."IdKatios" = d."IdKatios" AND g."SKU" = d."SKUHIJO" AND g."Lote" = d."LOTEHIJO"
+     WHERE d."IdKatios" = "IDKATIOS" AND d."SKU" = "GetPackDetBySKU"."SKU"
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_GETPRDPACKREGLAS"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "M3PackReglas", xmlattributes(r."IDGRP" AS "IDGRP", r."JConfiguracion" AS "JCONFIGURACION"))::text, '' ORDER BY r."IDGRP")
+      FROM "M3PRDPACKREGLAS" r WHERE r."IdKatios" = "IDKATIOS" HAVING count(*) > 0
+$$;
+
+-- Classifications: the attributes that classify families, the categories under one, the extra
+-- options (attributes with their values) and the families that carry an attribute.
+CREATE OR REPLACE FUNCTION "get_clasification_attributes"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "ATRIBUTO", xmlattributes(x."Atributo" AS "NOMBRE", x.n AS "CATEGORIAS"))::text, '' ORDER BY x."Atributo")
+      FROM (SELECT c."Atributo", count(*) n FROM "M3CLASIFICA" c WHERE c."IdKatios" = "IDKATIOS" AND c."Atributo" IS NOT NULL GROUP BY c."Atributo") x
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "get_clasification_categories"("IDKATIOS" varchar, "ATTRIBUTE" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "CATEGORIA", xmlattributes(c."HIJO" AS "ID", c."Descripcion" AS "DESCRIPCION", c."PADRE" AS "PADRE",
+               (SELECT count(DISTINCT a."SKP1") FROM "M3PRDADICIONALES" a WHERE a."IdKatios" = c."IdKatios" AND a."Atributo" = c."Atributo" AND a."Valor" = c."HIJO") AS "PRODUCTOS"))::text, '' ORDER BY c."HIJO")
+      FROM "M3CLASIFICA" c WHERE c."IdKatios" = "IDKATIOS" AND c."Atributo" = "ATTRIBUTE"
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "getOpcionesAdicionales"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "OPCION", xmlattributes(x."Atributo" AS "ATRIBUTO", x.v AS "VALORES"))::text, '' ORDER BY x."Atributo")
+      FROM (SELECT a."Atributo", string_agg(DISTINCT a."Valor", '|') v FROM "M3PRDADICIONALES" a WHERE a."IdKatios" = "IDKATIOS" AND a."Atributo" NOT LIKE '\_%' GROUP BY a."Atributo") x
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "getAtributosAdicionales"("IDKATIOS" varchar, "ATTRIBUTE" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "VALOR", xmlattributes(x."Valor" AS "VALOR", x.n AS "PRODUCTOS"))::text, '' ORDER BY x."Valor")
+      FROM (SELECT a."Valor", count(DISTINCT a."SKP1") n FROM "M3PRDADICIONALES" a WHERE a."IdKatios" = "IDKATIOS" AND a."Atributo" = "ATTRIBUTE" GROUP BY a."Valor") x
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "getAdicionalesBySKP1"("IDKATIOS" varchar, "ATRIBUTO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "M3PrdAdicionales", xmlattributes(a."SKP1" AS "SKP1", p."Nombre" AS "NOMBRE", a."Atributo" AS "ATRIBUTO", a."Valor" AS "VALOR"))::text, '' ORDER BY a."SKP1")
+      FROM "M3PRDADICIONALES" a JOIN "M3PRDGRP" p ON p."IdKatios" = a."IdKatios" AND p."SKP1" = a."SKP1"
+     WHERE a."IdKatios" = "IDKATIOS" AND a."Atributo" = "getAdicionalesBySKP1"."ATRIBUTO"
+    HAVING count(*) > 0
+$$;
+
+-- ServGenerales' RNGral.M3GetClasificacion, called by M3's classification route: the tree of one
+-- type as CLASIFICACIONES/CATEGORIA.
+CREATE OR REPLACE FUNCTION "GET_M3CLASIFICACION"("IDKATIOS" varchar, "TIPO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "CLASIFICACIONES", xmlattributes("TIPO" AS "TIPO"),
+               xmlagg(xmlelement(name "CATEGORIA", xmlattributes(c."PADRE" AS "PADRE", c."HIJO" AS "HIJO", c."Descripcion" AS "DESCRIPCION", c."Atributo" AS "ATRIBUTO")) ORDER BY c."PADRE", c."HIJO"))::text
+      FROM "M3CLASIFICA" c WHERE c."IdKatios" = "IDKATIOS" AND c."Tipo" = "GET_M3CLASIFICACION"."TIPO"
+    HAVING count(*) > 0
+$$;
+
+-- The image server of the company: the CUNAIMGS row of its application versions.
+CREATE TABLE IF NOT EXISTS "TVersionApl" (
+    "IdKatios"     varchar(20)  NOT NULL,
+    "APL"          varchar(50)  NOT NULL,
+    "TipoConexion" varchar(10)  NOT NULL DEFAULT 'http',
+    "FTPDescarga"  varchar(200),
+    "Version"      varchar(50),
+    PRIMARY KEY ("IdKatios", "APL")
+);
+
+CREATE OR REPLACE FUNCTION "Get_PathServidorImagenes"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "TVERSIONAPL", xmlattributes(concat(v."TipoConexion", '://', v."FTPDescarga", '/Imagenes/', v."IdKatios", '/') AS "PATHSERV"))::text
+      FROM "TVersionApl" v WHERE v."IdKatios" = "IDKATIOS" AND v."APL" = 'CUNAIMGS'
+$$;
+
+-- ============================================================ procedures: the store
+-- A location as M3UBICACION (M3Ubicacion's model), with its extra fields and its hubs (one hub
+-- when phub is given; none when not pcompleta).
+CREATE OR REPLACE FUNCTION "M3XmlUbicacion"(pk varchar, pubic varchar, phub varchar, pcompleta boolean)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "M3UBICACION", xmlattributes(u."IDUbicacion" AS "IDUbicacion", u."Nombre" AS "Nombre", u."TipoUbicacion" AS "TipoUbicacion",
+               u."TDocAdmin" AS "TDocAdmin", u."NDocAdmin" AS "NDocAdmin", u."JConfiguracion" AS "JConfiguracion", u."Estado" AS "Estado",
+               u."DocumentoID" AS "DocumentoID", coalesce(u."FechaTrabajo", date_trunc('day', localtimestamp)) AS "FechaTrabajo", u."APLUbicExternas" AS "APLUbicExternas",
+               u."CodPostal" AS "CodPostal", u."Direccion" AS "Direccion"),
+           CASE WHEN pcompleta THEN (SELECT xmlagg(xmlelement(name "M3UbiAdicionales", xmlattributes(a."Atributo" AS "Atributo", a."Valor" AS "Valor")) ORDER BY a."Atributo")
+              FROM "M3UbiAdicionales" a WHERE a."IdKatios" = u."IdKatios" AND a."IDUbicacion" = u."IDUbicacion") END,
+           CASE WHEN pcompleta THEN (SELECT xmlagg(xmlelement(name "M3HUBS", xmlattributes(h."IdHub" AS "IdHub", h."APLPropios" AS "APLPropios", h."Configuracion" AS "Configuracion",
+                      h."Tipo" AS "Tipo", h."Estado" AS "Estado", h."Base" AS "Base", h."TdocActivo" AS "TdocActivo", h."NdocActivo" AS "NdocActivo")) ORDER BY h."IdHub")
+              FROM "M3Hubs" h WHERE h."IdKatios" = u."IdKatios" AND h."IDUbicacion" = u."IDUbicacion" AND (phub IS NULL OR h."IdHub" = phub)) END)
+      FROM "M3Ubicaciones" u WHERE u."IdKatios" = pk AND u."IDUbicacion" = pubic
+$$;
+
+-- '*' answers every location.
+CREATE OR REPLACE FUNCTION "Get_M3Ubicaciones"("IDKATIOS" varchar, "IDUBICACION" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlagg("M3XmlUbicacion"(u."IdKatios", u."IDUbicacion", NULL, true) ORDER BY u."IDUbicacion")
+        FROM "M3Ubicaciones" u WHERE u."IdKatios" = "IDKATIOS" AND "IDUBICACION" IN ('*', u."IDUbicacion")))::text
+$$;
+
+CREATE OR REPLACE FUNCTION "M3Get_M3UbicacionesCompleta"("IDKATIOS" varchar, "IDUBICACION" varchar, "IDHUB" numeric)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlUbicacion"("IDKATIOS", "IDUBICACION", "IDHUB"::text, true)::text
+      FROM "M3Hubs" h WHERE h."IdKatios" = "IDKATIOS" AND h."IDUbicacion" = "IDUBICACION" AND h."IdHub" = "IDHUB"::text
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_GETUBICACIONYHUB"("IDKATIOS" varchar, "IDUBICACION" varchar, "IDHUB" numeric)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$ SELECT "M3Get_M3UbicacionesCompleta"("IDKATIOS", "IDUBICACION", "IDHUB") $$;
+
+CREATE OR REPLACE FUNCTION "M3_GETUBICACIONCOMPLETE"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlUbicacion"(u."IdKatios", u."IDUbicacion", NULL, true)::text FROM "M3Ubicaciones" u WHERE u."IdKatios" = "IDKATIOS" ORDER BY u."IDUbicacion"
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_GETUBICACIONSIMPLE"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlUbicacion"(u."IdKatios", u."IDUbicacion", NULL, false)::text FROM "M3Ubicaciones" u WHERE u."IdKatios" = "IDKATIOS" AND u."Estado" = 1 ORDER BY u."IDUbicacion"
+$$;
+
+-- The open locations that sell on the web, and those that serve a postal code.
+CREATE OR REPLACE FUNCTION "m3_getUbicacionesWeb"("IDKATIOS" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlagg("M3XmlUbicacion"(u."IdKatios", u."IDUbicacion", NULL, false) ORDER BY u."IDUbicacion")
+        FROM "M3Ubicaciones" u WHERE u."IdKatios" = "IDKATIOS" AND u."APLWeb" AND u."Estado" = 1))::text
+$$;
+
+CREATE OR REPLACE FUNCTION "m3_getUbicacionesByCodPostal"("IDKATIOS" varchar, "CODPOSTAL" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlagg("M3XmlUbicacion"(u."IdKatios", u."IDUbicacion", NULL, false) ORDER BY u."IDUbicacion")
+        FROM "M3Ubicaciones" u WHERE u."IdKatios" = "IDKATIOS" AND u."Estado" = 1
+         AND (u."CodPostal" = "CODPOSTAL" OR EXISTS (SELECT 1 FROM "M3UbiAdicionales" a WHERE a."IdKatios" = u."IdKatios" AND a."IDUbicacion" = u."IDUbicacion"
+              AND a."Atributo" = 'COD_POSTALES' AND "CODPOSTAL" = ANY (string_to_array(replace(a."Valor", ' ', ''), ','))))))::text
+$$;
+
+CREATE OR REPLACE FUNCTION "get_XmlConfig_x_IdUbicacion"("IDKATIOS" varchar, "IDUBICACION" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT u."XMLConfig" FROM "M3Ubicaciones" u WHERE u."IdKatios" = "IDKATIOS" AND u."IDUbicacion" = "IDUBICACION"
+$$;
+
+-- The location's JSON configuration, replaced whole (the CRUD of banners and carousels).
+CREATE OR REPLACE FUNCTION "upd_JConf_M3Ubicaciones"("IDKATIOS" varchar, "IDUBICACION" varchar, "JCONF" text)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    UPDATE "M3Ubicaciones" u SET "JConfiguracion" = "JCONF" WHERE u."IdKatios" = "IDKATIOS" AND u."IDUbicacion" = "IDUBICACION";
+    IF NOT FOUND THEN RAISE EXCEPTION 'La ubicacion % no existe', "IDUBICACION"; END IF;
+END $$;
+
+-- Creates or updates a hub of an existing location.
+CREATE OR REPLACE PROCEDURE "M3_IUHUB"("IDKATIOS" varchar, "IDUBICACION" varchar, "IDHUB" varchar, "APLPROPIOS" varchar, "CONFIGURACION" text, "TIPO" varchar,
+    "ESTADO" varchar, "BASE" numeric, "TDOCACTIVO" varchar DEFAULT '', "NDOCACTIVO" varchar DEFAULT '')
+LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "M3Ubicaciones" u WHERE u."IdKatios" = "IDKATIOS" AND u."IDUbicacion" = "IDUBICACION") THEN
+        RAISE EXCEPTION 'La ubicacion % no existe', "IDUBICACION";
+    END IF;
+    INSERT INTO "M3Hubs" VALUES ("IDKATIOS", "IDUBICACION", "IDHUB", "APLPROPIOS", "CONFIGURACION", coalesce(nullif("TIPO", ''), 'HUB'), coalesce(nullif("ESTADO", ''), '1')::int,
+        coalesce("BASE", 0), nullif("TDOCACTIVO", ''), nullif("NDOCACTIVO", ''))
+    ON CONFLICT ("IdKatios", "IDUbicacion", "IdHub") DO UPDATE SET "APLPropios" = EXCLUDED."APLPropios", "Configuracion" = EXCLUDED."Configuracion",
+        "Tipo" = EXCLUDED."Tipo", "Estado" = EXCLUDED."Estado", "Base" = EXCLUDED."Base", "TdocActivo" = EXCLUDED."TdocActivo", "NdocActivo" = EXCLUDED."NdocActivo";
+END $$;
+
+CREATE OR REPLACE FUNCTION "M3GET_LISTAPRECIOS"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "ROOT", xmlagg(xmlelement(name "PRECEDENCIA", xmlattributes(l."IDLISTA" AS "IDLISTA", l."Nombre" AS "NOMBRE", l."PRECEDENCIA" AS "PRECEDENCIA"))
+               ORDER BY l."PRECEDENCIA", l."IDLISTA"))::text
+      FROM "M3ListaPrecios" l WHERE l."IdKatios" = "IDKATIOS" HAVING count(*) > 0
+$$;
+
+-- The price lists that apply at a location (its own and the company's '*'), as CONFIGLP.
+CREATE OR REPLACE FUNCTION "M3_GetConfigLP"("IDKATIOS" varchar, "UBICACION" varchar DEFAULT NULL)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT CASE WHEN "UBICACION" IS NULL THEN xmlelement(name "RESPUESTA", x)::text ELSE x::text END
+      FROM (SELECT xmlagg(xmlelement(name "CONFIGLP", xmlattributes(c."IDUbicacion" AS "IDUBICACION", c."IDLISTA" AS "IDLISTA", l."Nombre" AS "NOMBRE",
+                       l."PRECEDENCIA" AS "PRECEDENCIA", c."Condiciones" AS "CONDICIONES")) ORDER BY l."PRECEDENCIA", c."IDLISTA") x
+              FROM "M3ConfigLP" c JOIN "M3ListaPrecios" l ON l."IdKatios" = c."IdKatios" AND l."IDLISTA" = c."IDLISTA"
+             WHERE c."IdKatios" = "IDKATIOS" AND ("UBICACION" IS NULL OR c."IDUbicacion" IN ('*', "UBICACION"))) t
+$$;
+
+CREATE OR REPLACE FUNCTION "M3get_formas_Envio"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "M3FormasEnvio", xmlattributes(f."IdFormaEnvio" AS "IdFormaEnvio", f."Nombre" AS "Nombre", f."Costo" AS "Costo",
+               f."MontoMinimo" AS "MontoMinimo", f."CodPostales" AS "CodPostales", f."SKUEnvio" AS "SKUEnvio", f."Configuracion" AS "Configuracion"))::text, '' ORDER BY f."IdFormaEnvio")
+      FROM "M3FormasEnvio" f WHERE f."IdKatios" = "IDKATIOS" HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "M3XmlFormaPago"(pk varchar, pid integer)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "M3FormasPago", xmlattributes(f."ID" AS "ID", f."Nombre" AS "Nombre", f."Propiedades" AS "Propiedades",
+               f."Configuracion" AS "Configuracion", f."ConfigFE" AS "ConfigFE"))
+      FROM "M3FormasPago" f WHERE f."IdKatios" = pk AND f."ID" = pid
+$$;
+
+-- The payment forms a process offers in a sub-state ('*' rows for any), at a location; without a
+-- process, every form of the company.
+CREATE OR REPLACE FUNCTION "get_formas_pago_x_proceso_y_ubic"("IDKATIOS" varchar, "IDPROCESO" varchar, "SUBESTADO" varchar, "IDUBICACION" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg("M3XmlFormaPago"("IDKATIOS", f."ID")::text, '' ORDER BY f."ID")
+      FROM "M3FormasPago" f
+     WHERE f."IdKatios" = "IDKATIOS"
+       AND ("IDPROCESO" IS NULL OR EXISTS (SELECT 1 FROM "M3FPagoXProceso" x WHERE x."IdKatios" = f."IdKatios" AND x."IdFormaPago" = f."ID"
+            AND x."IdProceso" = "IDPROCESO" AND x."SubEstado" IN ('*', coalesce(nullif("SUBESTADO", ''), '*')) AND x."IDUbicacion" IN ('*', coalesce("IDUBICACION", '*'))))
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "get_formas_pago_x_proceso"("IDKATIOS" varchar, "IDPROCESO" varchar DEFAULT NULL, "SUBESTADO" varchar DEFAULT '')
+RETURNS SETOF text LANGUAGE sql STABLE AS $$ SELECT "get_formas_pago_x_proceso_y_ubic"("IDKATIOS", "IDPROCESO", "SUBESTADO", '*') $$;
+
+CREATE OR REPLACE FUNCTION "m3_getFormaPago"("IDKATIOS" varchar, "ID" bigint)
+RETURNS text LANGUAGE sql STABLE AS $$ SELECT xmlelement(name "RESPUESTA", "M3XmlFormaPago"("IDKATIOS", "ID"::int))::text $$;
+
+-- ============================================================ demo rows: the store of DEMO
+-- Two locations, each with a hub; one price list; three products (coffee, a mug and a pack of
+-- both); their stock; three payment forms and two shipping forms; the product classification.
+INSERT INTO "M3Ubicaciones" ("IdKatios", "IDUbicacion", "Nombre", "TipoUbicacion", "TDocAdmin", "NDocAdmin", "JConfiguracion", "Estado", "DocumentoID",
+    "APLUbicExternas", "CodPostal", "Direccion", "APLWeb", "XMLConfig") VALUES
+    ('DEMO', '1', 'Tienda Centro', 1, 'CC', '1000000001', '{"BANNERPROMO":[],"CAROUSEL":[]}', 1, 'DEMO-CENTRO', false, '06000', 'Av. Juarez 10, Centro', true,
+     '<CONFIG><IMPRESORA>TICKET</IMPRESORA><LISTA>1</LISTA></CONFIG>'),
+    ('DEMO', '2', 'Tienda Norte', 1, 'CC', '1000000002', '{"BANNERPROMO":[],"CAROUSEL":[]}', 1, 'DEMO-NORTE', false, '64000', 'Av. Constitucion 200, Monterrey', true,
+     '<CONFIG><IMPRESORA>TICKET</IMPRESORA><LISTA>1</LISTA></CONFIG>')
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3Hubs" ("IdKatios", "IDUbicacion", "IdHub", "APLPropios", "Configuracion", "Tipo", "Estado", "Base") VALUES
+    ('DEMO', '1', '1', '1', '{"IMPRESORA":"TICKET"}', 'HUB', 1, 500),
+    ('DEMO', '2', '1', '1', '{"IMPRESORA":"TICKET"}', 'HUB', 1, 500)
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3UbiAdicionales" ("IdKatios", "IDUbicacion", "Atributo", "Valor") VALUES
+    ('DEMO', '1', 'COD_POSTALES', '06000,06010,06020'),
+    ('DEMO', '2', 'COD_POSTALES', '64000,64010')
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3UbiInventario" VALUES ('DEMO', '1', '1'), ('DEMO', '2', '2') ON CONFLICT DO NOTHING;
+INSERT INTO "M3ListaPrecios" VALUES ('DEMO', '1', 'Lista general', 1) ON CONFLICT DO NOTHING;
+INSERT INTO "M3ConfigLP" VALUES ('DEMO', '*', '1', NULL) ON CONFLICT DO NOTHING;
+INSERT INTO "TVersionApl" VALUES ('DEMO', 'CUNAIMGS', 'http', '127.0.0.1:8080/Storage', '1') ON CONFLICT DO NOTHING;
+INSERT INTO "M3SKPlantilla" VALUES
+    ('DEMO', 'PRD', '1', 'Producto de la tienda', 6, 'CUNA_PRD', '{"CARACTERES":"6"}'),
+    ('DEMO', 'PAQ', '1', 'Paquete de productos', 6, 'CUNA_PRD', '{"CARACTERES":"6"}')
+ON CONFLICT DO NOTHING;
+
+INSERT INTO "M3PRDGRP" VALUES
+    ('DEMO', 'CAFE', 'PRD', 'Cafe de altura', 'Finca Demo', 'Cafe tostado en grano', 'BEBIDAS', 4.5, true),
+    ('DEMO', 'TAZA', 'PRD', 'Taza de ceramica', 'Demo Casa', 'Taza de 350 ml', 'ACCESORIOS', 4.0, true),
+    ('DEMO', 'PAQCAFE', 'PAQ', 'Paquete cafe y taza', 'Finca Demo', 'Cafe de altura con su taza', 'BEBIDAS,ACCESORIOS', 5.0, true)
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3PRDGENERAL" VALUES
+    ('DEMO', 'CAF250', '1', 'Cafe de altura 250 g', '4101', '4102', '6101', '<IMPUESTOS><IMPUESTO CodImpuesto="002" Porcentaje="0"/></IMPUESTOS>', 'CAFE', '250G', 'GRANO', NULL, NULL, 'PRD', 'Cafe de altura 250 g grano'),
+    ('DEMO', 'TAZ350', '1', 'Taza de ceramica 350 ml', '4101', '4102', '6101', '<IMPUESTOS><IMPUESTO CodImpuesto="002" Porcentaje="16"/></IMPUESTOS>', 'TAZA', '350ML', 'BLANCA', NULL, NULL, 'PRD', 'Taza de ceramica 350 ml blanca'),
+    ('DEMO', 'PAQ001', '1', 'Paquete cafe y taza', '4101', '4102', '6101', '<IMPUESTOS><IMPUESTO CodImpuesto="002" Porcentaje="16"/></IMPUESTOS>', 'PAQCAFE', 'UNICO', 'UNICO', NULL, NULL, 'PAQ', 'Paquete cafe de altura 250 g y taza')
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3PRDLISTA" VALUES
+    ('DEMO', '1', 'CAF250', '1', 120.00, 110.00, NULL, NULL),
+    ('DEMO', '1', 'TAZ350', '1', 80.00, NULL, NULL, NULL),
+    ('DEMO', '1', 'PAQ001', '1', 180.00, NULL, NULL, NULL)
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3PrcPresent" VALUES ('DEMO', '1', 'CAF250', '1', '6', 105.00, 24) ON CONFLICT DO NOTHING;
+INSERT INTO "M3PRDPACKDET" VALUES
+    ('DEMO', 'PAQ001', '1', 'CAF250', '1', 1, 'FIJO', 'PAQCAFE', 1, 0),
+    ('DEMO', 'PAQ001', '1', 'TAZ350', '1', 1, 'FIJO', 'PAQCAFE', 2, 0)
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3CodsXPRD" ("IdKatios", "IdCodigo", "SKU", "Lote", "Valor", "Cantidad") VALUES
+    ('DEMO', 'EAN', 'CAF250', '1', '7501000000011', '1'),
+    ('DEMO', 'EAN', 'TAZ350', '1', '7501000000028', '1'),
+    ('DEMO', 'EAN', 'PAQ001', '1', '7501000000035', '1')
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3PGenAdicionales" VALUES
+    ('DEMO', 'CAF250', '1', 'UNIDAD', 'PIEZA'), ('DEMO', 'TAZ350', '1', 'UNIDAD', 'PIEZA'), ('DEMO', 'PAQ001', '1', 'UNIDAD', 'PAQUETE')
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3PRDADICIONALES" VALUES
+    ('DEMO', 'CAFE', 'CATEGORIA', 'BEBIDAS', 0, 0, 'PRD', now()),
+    ('DEMO', 'TAZA', 'CATEGORIA', 'ACCESORIOS', 0, 0, 'PRD', now()),
+    ('DEMO', 'PAQCAFE', 'CATEGORIA', 'BEBIDAS', 0, 0, 'PAQ', now()),
+    ('DEMO', 'CAFE', 'PROVEEDOR', '900100200', 0, 0, 'PRD', now()),
+    ('DEMO', 'TAZA', 'PROVEEDOR', '900100300', 0, 0, 'PRD', now()),
+    ('DEMO', 'CAFE', 'APLINVENTARIO', '1', 0, 0, 'PRD', now())
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3SaldosItemUb" ("IdKatios", "Ubicacion", "Item", "Lote", "Concepto", "Valor") VALUES
+    ('DEMO', '1', 'CAF250', '1', 'CANTIDAD', '40'), ('DEMO', '1', 'TAZ350', '1', 'CANTIDAD', '25'), ('DEMO', '1', 'PAQ001', '1', 'CANTIDAD', '10'),
+    ('DEMO', '2', 'CAF250', '1', 'CANTIDAD', '15'), ('DEMO', '2', 'TAZ350', '1', 'CANTIDAD', '8'),
+    ('DEMO', '1', 'CAF250', '1', 'COSTO', '70'), ('DEMO', '1', 'TAZ350', '1', 'COSTO', '35')
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3CLASIFICA" VALUES
+    ('DEMO', 'TIENDA', 'BEBIDAS', 'Bebidas', 'CATEGORIA', 'ECOMMERCE'),
+    ('DEMO', 'TIENDA', 'ACCESORIOS', 'Accesorios', 'CATEGORIA', 'ECOMMERCE')
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3Multimedia" VALUES
+    ('DEMO', 'CAFE', 'Imagenes/DEMO/CAFE', 'cafe-frente.jpg', 1), ('DEMO', 'CAFE', 'Imagenes/DEMO/CAFE', 'cafe-lado.jpg', 2)
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3FormasPago" VALUES
+    ('DEMO', 1, 'Efectivo', '{"CAMBIO":"1"}', '{"TIPO":"EFECTIVO"}', '01'),
+    ('DEMO', 2, 'Tarjeta', '{"CAMBIO":"0"}', '{"TIPO":"TARJETA","PINPAD":"BBVA"}', '04'),
+    ('DEMO', 3, 'Pago en linea', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MP"}', '03')
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3FPagoXProceso" VALUES
+    ('DEMO', 'TicketVenta', '*', '*', 1, 1), ('DEMO', 'TicketVenta', '*', '*', 2, 2), ('DEMO', 'TicketVenta', '*', '2', 3, 3),
+    ('DEMO', 'PedidoWeb', '*', '*', 3, 1)
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3FormasEnvio" VALUES
+    ('DEMO', 1, 'Recoger en tienda', 0, NULL, '*', NULL, '{"TIPO":"PICKUP"}'),
+    ('DEMO', 2, 'Envio a domicilio', 99, 500, '06000,06010,06020,64000,64010', 'ENVIO', '{"TIPO":"DOMICILIO"}')
+ON CONFLICT DO NOTHING;
+INSERT INTO "KatiosM3" VALUES ('DEMO', 'MAILRC', 'registro@demo.example') ON CONFLICT DO NOTHING;
