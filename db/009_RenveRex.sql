@@ -117,7 +117,7 @@ CREATE TABLE IF NOT EXISTS "TMatrizProceso" (
     "Accion"        varchar(50),
     "TRX"           varchar(20),
     "RETUsuario"    varchar(10),
-    "Notificacion"  varchar(10),
+    "Notifica"      integer DEFAULT 0,
     "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IDKatios") STORED,
     PRIMARY KEY ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes")
 );
@@ -171,6 +171,7 @@ CREATE TABLE IF NOT EXISTS "ProductosxFondo" (
     "Administrativos"   text,
     "ADICIONALES"       text,
     "PagoCuota"         text,
+    "PagoTotal"         text,
     "MetodologiaCompra" varchar(50),
     "IdSiglaPrd"        varchar(20),
     "IdLorrinix"        varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
@@ -316,6 +317,24 @@ BEGIN
         coalesce("DiasIncorporacion", 0), "MetodoIncorporacion", "IdProyectoVenta", coalesce("SaldoCapital", "CapitalInicial"), "Impuestos", "XSolicitud");
 END $$;
 
+-- SP_GETPRESTAMO (FRNKatios.get_OPrestamo): the loan as the XmlSerializer of PRSTSM reads it,
+-- <PRESTAMOS .../> with its balances in <PRSTMSSALDOS .../>; no row for an unknown loan.
+CREATE OR REPLACE FUNCTION "SP_GETPRESTAMO"("IDKatios" varchar, "IdPrestamo" integer, "Tipo" integer DEFAULT 1) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "PRESTAMOS", xmlattributes(p."IdKatios" AS "IdLorrinix", p."IdPrestamo" AS "IdPrestamo", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
+           p."Descripcion" AS "Descripcion", p."IdTipoPrestamo" AS "IdTipoPrestamo", to_char(p."FechaCreacion", 'YYYY-MM-DD"T"00:00:00') AS "FechaCreacion",
+           to_char(p."FechaInicial", 'YYYY-MM-DD"T"00:00:00') AS "FechaInicial", to_char(p."FechaDesembolso", 'YYYY-MM-DD"T"00:00:00') AS "FechaDesembolso",
+           p."CapitalSolicitado" AS "CapitalSolicitado", p."CapitalInicial" AS "CapitalInicial", p."Interes" AS "Interes", p."Plazo" AS "Plazo",
+           p."IdEstado" AS "IdEstado", p."Solidarios" AS "Solidarios", p."Producto" AS "Producto", p."Ctivo" AS "Ctivo", p."Empresa" AS "Empresa",
+           p."Asociado1" AS "Asociado1", p."Asociado2" AS "Asociado2", p."Asociado3" AS "Asociado3", p."TDocPagaduria" AS "TDocPagaduria",
+           p."NDocPagaduria" AS "NDocPagaduria", p."TDocFondeador" AS "TDocFondeador", p."NDocFondeador" AS "NDocForndedador", p."Solicitud" AS "Solicitud",
+           p."SubEstado" AS "SubEstado", p."PGCodigo" AS "PGCodigo", p."OFCodigo" AS "OFCodigo", p."KAsociada" AS "KAsociada", p."Comercial" AS "Comercial",
+           p."Parametros" AS "Parametros", p."DiasIncorporacion" AS "DiasIncorporacion", p."MetodoIncorporacion" AS "MetodoIncorporacion",
+           p."ValorCuotaCorriente" AS "ValorCuotaCorriente", p."ValorCuotaTotal" AS "ValorCuotaTotal", p."IdProyectoVenta" AS "IdProyectoVenta"),
+       xmlelement(name "PRSTMSSALDOS", xmlattributes(p."Ccausadas" AS "Ccausadas", p."Cpagadas" AS "Cpagadas", p."Cvencidas" AS "Cvencidas",
+           to_char(p."FechaUltimoPago", 'YYYY-MM-DD"T"00:00:00') AS "FechaUltimoPago", p."CapitalVencido" AS "CapitalVencido",
+           p."SaldoAFavor" AS "SaldoAFavor", p."SaldoCapital" AS "SaldoCapital")))::text
+FROM "Prestamos" p WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $2 $$;
+
 -- ----- demo rows of DEMO -----
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
     ('DEMO', '0803', 'Consecutivo del diario', 0),
@@ -337,17 +356,19 @@ INSERT INTO "Usura" ("IdKatios", "FechaI", "FechaF", "Valor") VALUES
     ('DEMO', '2020-01-01', '2099-12-31', 3.2275)
 ON CONFLICT DO NOTHING;
 
-INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago", "PagoCuota") VALUES
+INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago", "PagoCuota", "PagoTotal") VALUES
     ('DEMO', 'LIBRANZA', 'FIJA', 0, 2.5, 'CONSUMO', 'LIBRANZA',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/><DOC FORMA="WEB" NOMBRE="DESPRENDIBLE" DESCRIPCION="Desprendible de nomina"/><DOC FORMA="OFICINA" NOMBRE="PAGARE" DESCRIPCION="Pagare firmado"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO VENDER="true"><CUENTAS FILTRO="TIPO=''AHORROS''" VENDER="true"/></DESEMBOLSO></DEFINICION>',
      '<TRXS><TRX TRX="CATEGORIAPRESTAMO" VALOR="CONSUMO"/></TRXS>',
      '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/></TRXS>',
      '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"/>',
-     '<PGCUOTA><PCUOTA NOMBRE="Capital" ACTIVO="true"/><PCUOTA NOMBRE="Intereses" ACTIVO="true"/></PGCUOTA>'),
+     '<PGCUOTA><PCUOTA NOMBRE="Capital" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
+     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>'),
     ('DEMO', 'MICROCREDITO', 'FIJA', 0, 2.0, 'MICROCREDITO', 'MICRO',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO><CUENTAS FILTRO="TIPO=''CORRIENTE''"/></DESEMBOLSO></DEFINICION>',
      '<TRXS/>', '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/></TRXS>', '<PAGOS USURA="0"/>',
-     '<PGCUOTA><PCUOTA NOMBRE="Capital" ACTIVO="true"/><PCUOTA NOMBRE="Intereses" ACTIVO="true"/></PGCUOTA>')
+     '<PGCUOTA><PCUOTA NOMBRE="Capital" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
+     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>')
 ON CONFLICT DO NOTHING;

@@ -331,6 +331,7 @@ namespace Prestamos.Negocio
                 validacionPersona(xDoc);
                 loParametros = new Parametros();
                 PRSTSM oPrstm = new PRSTSM(gsIdLorrinix, sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, false, bIncorporacion, sCuotas, sAdministrativos, "", this.loParametros, false, "");
+                oPrstm.CrearCuenta = 1; // the plan XML does not carry the CrearCuenta that prestamo_add, the one caller, sets
                 oCmdEjecutar = oSQL.crearTransaccion(ref l_Cf, ref sError);
                 if (oCmdEjecutar == null)
                 {
@@ -431,7 +432,7 @@ namespace Prestamos.Negocio
                 {
                     throw (new Exception("Error al cargar la informacion variable"));
                 }
-                xContableTotal.LoadXml(oPrstm.TraerPlanXML(false).OuterXml);
+                xContableTotal = oPrstm.TraerPlanXML(false); // a new document: the product row came in an XmlDataDocument, which loads once
                 try
                 {
                     // A missing DIARIO node is tolerated, and the plan is then posted without it.

@@ -75,6 +75,31 @@ Public Class GsqlTests
         Assert.Equal(0L, lError)
     End Sub
 
+    ' A parameter name written with a trailing space ("@Tipo ", as RNGeneral does) still names its parameter.
+    <Fact>
+    Public Sub StoredProcedure_ParameterNameWithTrailingSpace()
+        Dim oGSQL As New GSQL(Conexion())
+        Dim lError As Long, sError As String = ""
+        Dim oCmd As SqlCommand = oGSQL.crearComando(lError, sError)
+        oCmd.CommandType = CommandType.StoredProcedure
+        oCmd.CommandText = "W9_GETXMLPREGUNTAS"
+        oCmd.Parameters.Add("@IDKATIOS ", SqlDbType.VarChar).Value = "DEMO"
+        oCmd.Parameters.Add("@respuesta", SqlDbType.Xml).Direction = ParameterDirection.Output
+        oGSQL.sql_EjecutaSPQuery(oCmd, lError, sError)
+        oGSQL.closeConnection()
+        Assert.Equal(0L, lError)
+        Assert.Contains("PREGUNTA", oCmd.Parameters("@respuesta").Value.ToString())
+    End Sub
+
+    ' SET LANGUAGE and SET DATEFORMAT before a statement in the same batch leave it to run.
+    <Fact>
+    Public Sub SetLanguageOrDateformat_TheStatementAfterRuns()
+        Dim lError As Long, sError As String = ""
+        Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("set language us_english SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'", lError, sError))
+        Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("set dateformat ymd; SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'", lError, sError))
+        Assert.Equal(0L, lError)
+    End Sub
+
     <Fact>
     Public Sub ForXmlRaw_LongResultSplitOverRowsIsJoinedAgain()
         Dim lError As Long, sError As String = ""
