@@ -20,8 +20,13 @@ namespace SqlServerStandIn
         readonly Dictionary<string, string> names = new(StringComparer.OrdinalIgnoreCase);
         readonly Dictionary<string, ProcInfo> procs = new(StringComparer.OrdinalIgnoreCase);
         readonly Dictionary<uint, string> tables = new();
+        // A column name declared in several cases (IdKatios in one table, IDKatios in another): each
+        // case with the tables that declare it, so a statement gets the case of the tables it names.
+        readonly Dictionary<string, List<(string Name, HashSet<string> Tables)>> cases = new(StringComparer.OrdinalIgnoreCase);
 
         public string Declared(string n) => names.TryGetValue(n, out var d) ? d : null;
+        public string Declared(string n, IEnumerable<string> named) =>
+            cases.TryGetValue(n, out var l) && l.Count > 1 && l.FirstOrDefault(c => named.Any(c.Tables.Contains)).Name is string d ? d : Declared(n);
         public string Function(string n) => procs.TryGetValue(n, out var p) ? p.Name : null;
         public ProcInfo Proc(string n) => procs.TryGetValue(n, out var p) ? p : null;
         public string Table(uint oid) => tables.TryGetValue(oid, out var t) ? t : null;
@@ -37,10 +42,17 @@ namespace SqlServerStandIn
             using (var r = cmd.ExecuteReader())
                 while (r.Read()) { c.tables[r.GetFieldValue<uint>(0)] = r.GetString(1); c.names.TryAdd(r.GetString(1), r.GetString(1)); }
             using (var cmd = new NpgsqlCommand(
-                "select distinct a.attname from pg_attribute a join pg_class c on c.oid = a.attrelid join pg_namespace n on n.oid = c.relnamespace " +
+                "select a.attname, c.relname from pg_attribute a join pg_class c on c.oid = a.attrelid join pg_namespace n on n.oid = c.relnamespace " +
                 "where n.nspname = 'public' and c.relkind in ('r','v','m','p','f') and a.attnum > 0 and not a.attisdropped", conn))
             using (var r = cmd.ExecuteReader())
-                while (r.Read()) c.names.TryAdd(r.GetString(0), r.GetString(0));
+                while (r.Read())
+                {
+                    c.names.TryAdd(r.GetString(0), r.GetString(0));
+                    if (!c.cases.TryGetValue(r.GetString(0), out var l)) c.cases[r.GetString(0)] = l = new();
+                    var v = l.FirstOrDefault(x => x.Name == r.GetString(0));
+                    if (v.Name == null) l.Add(v = (r.GetString(0), new HashSet<string>(StringComparer.OrdinalIgnoreCase)));
+                    v.Tables.Add(r.GetString(1));
+                }
             using (var cmd = new NpgsqlCommand(
                 "select p.proname, p.prokind = 'p', p.proretset, format_type(p.prorettype, null), coalesce(p.proargnames, '{}'), " +
                 "coalesce(p.proargmodes::text[], '{}'), array(select format_type(t, null) from unnest(coalesce(p.proallargtypes, p.proargtypes::oid[])) t) " +

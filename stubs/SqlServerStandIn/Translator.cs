@@ -405,7 +405,7 @@ namespace SqlServerStandIn
                         if (!names.TryGetValue(i, out var n)) return t.Text;
                         if (Aliases.Contains(i)) return "\"" + n + "\"";
                         if (funcs.Contains(i)) return cat.Function(n) is string f ? "\"" + f + "\"" : n;
-                        return "\"" + (cat.Declared(n) ?? n.ToLowerInvariant()) + "\"";
+                        return "\"" + (cat.Declared(n, names.Values) ?? n.ToLowerInvariant()) + "\"";
                     case TSqlTokenType.Variable:
                         if (vars != null && vars.TryGetValue(t.Text.ToLowerInvariant(), out var p))
                         {

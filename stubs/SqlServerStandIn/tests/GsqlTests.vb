@@ -44,6 +44,29 @@ Public Class GsqlTests
         Assert.Contains("NO-EXISTE", sError)
     End Sub
 
+    ' Names compare as SQL Server compares them: a column declared IdKatios in one table and IDKatios
+    ' in another gets the case of the table the query names; a parameter name's trailing space is
+    ' not part of it.
+    <Fact>
+    Public Sub Names_TakeTheCaseOfTheNamedTableAndIgnoreTrailingSpaces()
+        Dim lError As Long, sError As String = ""
+        Dim oGSQL As New GSQL(Conexion())
+        Dim sValor = oGSQL.sql_SeleccionValor("SELECT Descripcion FROM TBLParametros WITH(NOLOCK) WHERE IDKATIOS = 'DEMO' AND Grupo = '1' AND Nivel = '3'", lError, sError)
+        Dim sProcesos = oGSQL.sql_SeleccionValor("SELECT COUNT(*) FROM TProcesos WITH(NOLOCK) WHERE IdKatios = 'NO-EXISTE'", lError, sError)
+        Dim oCmd As SqlCommand = oGSQL.crearComando(lError, sError)
+        oCmd.CommandType = CommandType.StoredProcedure
+        oCmd.CommandText = "W9_GETXMLPREGUNTAS"
+        oCmd.Parameters.Add("@IDKATIOS ", SqlDbType.VarChar).Value = "DEMO"
+        oCmd.Parameters.Add("@respuesta", SqlDbType.Xml).Direction = ParameterDirection.Output
+        oGSQL.sql_EjecutaSPQuery(oCmd, lError, sError)
+        oGSQL.closeConnection()
+
+        Assert.Equal("NIT", sValor)
+        Assert.Equal("0", sProcesos)
+        Assert.Equal(0L, lError)
+        Assert.Contains("PREGUNTA", oCmd.Parameters("@respuesta").Value.ToString())
+    End Sub
+
     <Fact>
     Public Sub UnknownTable_GivesSqlServerErrorNumber()
         Dim lError As Long, sError As String = ""
