@@ -20,13 +20,17 @@ namespace SqlServerStandIn
         readonly Dictionary<string, string> names = new(StringComparer.OrdinalIgnoreCase);
         readonly Dictionary<string, ProcInfo> procs = new(StringComparer.OrdinalIgnoreCase);
         readonly Dictionary<uint, string> tables = new();
-        // A column name declared in several cases (IdKatios in one table, IDKatios in another): each
-        // case with the tables that declare it, so a statement gets the case of the tables it names.
-        readonly Dictionary<string, List<(string Name, HashSet<string> Tables)>> cases = new(StringComparer.OrdinalIgnoreCase);
+        // Each column name's spelling in each table that declares it (tables may spell it in other cases).
+        readonly Dictionary<string, Dictionary<string, string>> spellings = new(StringComparer.OrdinalIgnoreCase);
 
         public string Declared(string n) => names.TryGetValue(n, out var d) ? d : null;
-        public string Declared(string n, IEnumerable<string> named) =>
-            cases.TryGetValue(n, out var l) && l.Count > 1 && l.FirstOrDefault(c => named.Any(c.Tables.Contains)).Name is string d ? d : Declared(n);
+        /// <summary>The spelling of a column in the first of the statement's tables that declares it.</summary>
+        public string Declared(string n, IEnumerable<string> inTables)
+        {
+            if (spellings.TryGetValue(n, out var byTable))
+                foreach (var t in inTables) if (byTable.TryGetValue(t, out var d)) return d;
+            return Declared(n);
+        }
         public string Function(string n) => procs.TryGetValue(n, out var p) ? p.Name : null;
         public ProcInfo Proc(string n) => procs.TryGetValue(n, out var p) ? p : null;
         public string Table(uint oid) => tables.TryGetValue(oid, out var t) ? t : null;
@@ -47,11 +51,10 @@ namespace SqlServerStandIn
             using (var r = cmd.ExecuteReader())
                 while (r.Read())
                 {
-                    c.names.TryAdd(r.GetString(0), r.GetString(0));
-                    if (!c.cases.TryGetValue(r.GetString(0), out var l)) c.cases[r.GetString(0)] = l = new();
-                    var v = l.FirstOrDefault(x => x.Name == r.GetString(0));
-                    if (v.Name == null) l.Add(v = (r.GetString(0), new HashSet<string>(StringComparer.OrdinalIgnoreCase)));
-                    v.Tables.Add(r.GetString(1));
+                    string col = r.GetString(0);
+                    c.names.TryAdd(col, col);
+                    if (!c.spellings.TryGetValue(col, out var byTable)) c.spellings[col] = byTable = new(StringComparer.OrdinalIgnoreCase);
+                    byTable[r.GetString(1)] = col;
                 }
             using (var cmd = new NpgsqlCommand(
                 "select p.proname, p.prokind = 'p', p.proretset, format_type(p.prorettype, null), coalesce(p.proargnames, '{}'), " +

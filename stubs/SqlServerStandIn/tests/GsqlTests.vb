@@ -44,15 +44,11 @@ Public Class GsqlTests
         Assert.Contains("NO-EXISTE", sError)
     End Sub
 
-    ' Names compare as SQL Server compares them: a column declared IdKatios in one table and IDKatios
-    ' in another gets the case of the table the query names; a parameter name's trailing space is
-    ' not part of it.
+    ' A parameter name's trailing space is not part of it, as SQL Server compares names.
     <Fact>
-    Public Sub Names_TakeTheCaseOfTheNamedTableAndIgnoreTrailingSpaces()
+    Public Sub StoredProcedure_ParameterNameWithTrailingSpace()
         Dim lError As Long, sError As String = ""
         Dim oGSQL As New GSQL(Conexion())
-        Dim sValor = oGSQL.sql_SeleccionValor("SELECT Descripcion FROM TBLParametros WITH(NOLOCK) WHERE IDKATIOS = 'DEMO' AND Grupo = '1' AND Nivel = '3'", lError, sError)
-        Dim sProcesos = oGSQL.sql_SeleccionValor("SELECT COUNT(*) FROM TProcesos WITH(NOLOCK) WHERE IdKatios = 'NO-EXISTE'", lError, sError)
         Dim oCmd As SqlCommand = oGSQL.crearComando(lError, sError)
         oCmd.CommandType = CommandType.StoredProcedure
         oCmd.CommandText = "W9_GETXMLPREGUNTAS"
@@ -61,8 +57,6 @@ Public Class GsqlTests
         oGSQL.sql_EjecutaSPQuery(oCmd, lError, sError)
         oGSQL.closeConnection()
 
-        Assert.Equal("NIT", sValor)
-        Assert.Equal("0", sProcesos)
         Assert.Equal(0L, lError)
         Assert.Contains("PREGUNTA", oCmd.Parameters("@respuesta").Value.ToString())
     End Sub
@@ -86,6 +80,16 @@ Public Class GsqlTests
         Assert.NotNull(oNodo)
         Assert.Equal("sistema", oNodo.Attributes("BaseDatos").Value)
         Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/K/@Empresa").Value)
+    End Sub
+
+    ' Katios spells IdKatios, the journal (009_RenveRex.sql) IDKatios: each table's column is named
+    ' as that table declares it.
+    <Fact>
+    Public Sub ColumnSpelledInOtherCasesByTwoTables_TakesEachTablesSpelling()
+        Dim lError As Long, sError As String = ""
+        Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("SELECT Empresa FROM Katios WHERE IDKATIOS = 'DEMO'", lError, sError))
+        Assert.Equal("0", New GSQL(Conexion()).sql_SeleccionValor("SELECT COUNT(*) FROM Diario WITH(NOLOCK) WHERE idkatios = 'NO-EXISTE'", lError, sError))
+        Assert.Equal(0L, lError)
     End Sub
 
     <Fact>
