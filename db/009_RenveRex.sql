@@ -344,3 +344,82 @@ INSERT INTO "Causales" ("IdKatios", "CNo", "Descripcion", "Producto") VALUES
     ('DEMO', 2, 'Capacidad de pago insuficiente', ''),
     ('DEMO', 3, 'Cliente desiste', '')
 ON CONFLICT DO NOTHING;
+
+
+-- The stored password is WE7EncCLV's digest (EncClv.EncripcionClave): the SHA-256 of its UTF-8
+-- text in upper-case hex, as Personas.PERCLVENC holds it.
+CREATE OR REPLACE FUNCTION "fnDigestoClave"("Clave" varchar) RETURNS varchar LANGUAGE sql IMMUTABLE AS $$
+    SELECT upper(encode(sha256(convert_to(coalesce($1, ''), 'UTF8')), 'hex'))
+$$;
+
+-- SP_LoginPersonaReglas (RenveRex Personas, the WE8 login): RES Codigo 0 when the system user's
+-- stored digest is that of the password given; 1 for an unknown or inactive user, 2 for a wrong
+-- password.
+CREATE OR REPLACE FUNCTION "SP_LoginPersonaReglas"("IdKatios" varchar, "TDoc" varchar, "NDoc" varchar,
+    "ClaveIn" varchar, "ClaveEncIn" varchar DEFAULT NULL)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "RES", xmlattributes(r.c AS "Codigo", r.d AS "Descripcion", $2 AS "TDoc", $3 AS "NDoc"))
+    FROM (SELECT CASE WHEN p."NDoc" IS NULL OR u."NDoc" IS NULL OR u."Estado" <> 1 THEN 1
+                      WHEN p."PERCLVENC" = "fnDigestoClave"($4) THEN 0 ELSE 2 END AS c,
+                 CASE WHEN p."NDoc" IS NULL OR u."NDoc" IS NULL OR u."Estado" <> 1 THEN 'Usuario no existe o inactivo'
+                      WHEN p."PERCLVENC" = "fnDigestoClave"($4) THEN 'Ingreso exitoso' ELSE 'Usuario o clave incorrectos' END AS d
+          FROM (SELECT 1) x
+          LEFT JOIN "Personas" p ON p."IdKatios" = $1 AND p."TDoc" = $2 AND p."NDoc" = $3
+          LEFT JOIN "UsuariosSistema" u ON u."IdKatios" = p."IdKatios" AND u."TDoc" = p."TDoc" AND u."NDoc" = p."NDoc") r
+$$;
+
+-- SP_GetUsuarioSistema: the system user with its person's name and its profile, as USU (WE8Generales,
+-- called with @IdLorrinix) or UsuarioSistema (RenveRex, called with @IdKatios).
+CREATE OR REPLACE FUNCTION "SP_GetUsuarioSistema"("IdLorrinix" varchar DEFAULT NULL, "TDOC" varchar DEFAULT NULL,
+    "Ndoc" varchar DEFAULT NULL, "IdKatios" varchar DEFAULT NULL)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT CASE WHEN $1 IS NULL THEN replace(x::text, '<USU ', '<UsuarioSistema ')::xml ELSE x END
+    FROM (SELECT xmlelement(name "USU", xmlattributes(u."TDoc" AS "TDOC", u."NDoc" AS "NDOC", p."Nombres" AS "NOMBRES", p."Email" AS "EMAIL",
+                 u."IdKatios" AS "idKatios", u."IdKatios" AS "IDKATIOS", k."Empresa" AS "NOMBREEMPRESAA", u."IdKatios" AS "EMPRESAA",
+                 u."NomPerfil" AS "NOMBREPERFIL", f."TipoPerfil" AS "TIPOPERFIL", f."PaginaHome" AS "PAGINAHOME",
+                 u."Cargo" AS "Cargo", u."Estado" AS "Estado", u."Oficina" AS "OFICINA", u."PerCausales" AS "PERCAUSALES")) AS x
+          FROM "UsuariosSistema" u
+          JOIN "Personas" p ON p."IdKatios" = u."IdKatios" AND p."TDoc" = u."TDoc" AND p."NDoc" = u."NDoc"
+          LEFT JOIN "Perfiles" f ON f."IdKatios" = u."IdKatios" AND f."NomPerfil" = u."NomPerfil"
+          LEFT JOIN "Katios" k ON k."IdKatios" = u."IdKatios"
+          WHERE u."IdKatios" = coalesce($1, $4) AND u."TDoc" = $2 AND u."NDoc" = $3) s
+$$;
+
+
+-- ValidaAuthByToken: the person whose key (Personas.IdKey) is the token, as USUARIO with TDOC and
+-- NDOC; an unknown token is refused.
+CREATE OR REPLACE FUNCTION "ValidaAuthByToken"("IDKATIOS" varchar, "TOKEN" varchar)
+RETURNS SETOF xml LANGUAGE plpgsql AS $$
+BEGIN
+    RETURN QUERY SELECT xmlelement(name "USUARIO", xmlattributes(p."TDoc" AS "TDOC", p."NDoc" AS "NDOC", p."Nombres" AS "NOMBRES"))
+        FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND coalesce("TOKEN", '') <> '' AND p."IdKey" = "TOKEN";
+    IF NOT FOUND THEN
+        RAISE EXCEPTION 'Token no valido';
+    END IF;
+END $$;
+
+
+-- SECOpciones: the company's menu options and buttons (a tree by IdPadre); SECOpcionesXPerfil:
+-- those each profile has, with its authorisation document (RNGral.CRUD_SecOpcionesMenuxPerfil,
+-- RenveRex's profile copy).
+CREATE TABLE IF NOT EXISTS "SECOpciones" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "IdSec"         varchar(20)  NOT NULL,
+    "Descripcion"   varchar(200) NOT NULL,
+    "Tipo"          varchar(20)  NOT NULL,
+    "IdPadre"       varchar(20),
+    "Aplicacion"    varchar(20),
+    "Url"           varchar(200),
+    "Orden"         integer DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "IdSec")
+);
+CREATE TABLE IF NOT EXISTS "SECOpcionesXPerfil" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "NomPerfil"     varchar(50)  NOT NULL,
+    "IdSec"         varchar(20)  NOT NULL,
+    "Tipo"          varchar(20),
+    "Seleccion"     varchar(10),
+    "JAutorizacion" text,
+    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "NomPerfil", "IdSec")
+);

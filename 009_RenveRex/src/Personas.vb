@@ -88,7 +88,7 @@ Public Class Personas
             If Not loDatos.DocumentElement.SelectSingleNode("//RES") Is Nothing AndAlso Not loDatos.DocumentElement.SelectSingleNode("//RES").Attributes.GetNamedItem("Descripcion") Is Nothing Then
                 lsErrorDes = loDatos.DocumentElement.SelectSingleNode("//RES").Attributes.GetNamedItem("Descripcion").Value.Trim()
             End If
-            loDatos.LoadXml("<RESPUESTA><ERROR>" & lsErrorCodigo & "</ERROR><DESCRIPCION>" & lsErrorDes & "</DESCRIPCION></RESPUESTA>")
+            loDatos.LoadXml("<RESPUESTA><ERROR>" & lsErrorCodigo & "</ERROR><DESCRIPCION>" & lsErrorDes & "</DESCRIPCION><TDOC>" & SecurityElement.Escape(isTDoc) & "</TDOC></RESPUESTA>")
             xRespuesta = loDatos
 
         Else

@@ -15,6 +15,28 @@ namespace Host.Tests
 
         private static string Unico() { return DateTime.Now.Ticks.ToString(); }
 
+        // Log in: the demo user's password is compared with its stored digest (sent plain by the
+        // WE8 login, encrypted by the TCI one); a wrong one answers the procedure's refusal, and the
+        // user's token gives the user back.
+        [Fact]
+        public void LoginChecksThePasswordAndTheToken()
+        {
+            var oWE8 = goHost.Call(HttpMethod.Get, "ServGenerales/Login/loginWE8/80000001/Demo.1234/DEMO");
+            var oMala = goHost.Call(HttpMethod.Get, "ServGenerales/Login/loginWE8/80000001/Demo.4321/DEMO");
+            var oTCI = goHost.Call(HttpMethod.Get, "ServGenerales/Login/loginTCI/DEMO?User=ana@demo.local&Pass=Demo.1234");
+            var oTCIMala = goHost.Call(HttpMethod.Get, "ServGenerales/Login/loginTCI/DEMO?User=ana@demo.local&Pass=Demo.4321");
+            var oToken = goHost.Call(HttpMethod.Get, "ServGenerales/Login/loginTokenWE8/DEMO?Token=TKN-DEMO-80000001");
+            var oTokenMalo = goHost.Call(HttpMethod.Get, "ServGenerales/Login/ValidarToken/DEMO?TOKEN=NOEXISTE");
+
+            Assert.Contains("\"Nivel\":\"0\"", oWE8.Body);
+            Assert.Contains("\"NOMBREPERFIL\":\"ADMINISTRADOR\"", oWE8.Body);
+            Assert.Contains("Usuario o clave incorrectos", oMala.Body);
+            Assert.Contains("\"NDOC\":\"80000001\"", oTCI.Body);
+            Assert.Equal(HttpStatusCode.BadRequest, oTCIMala.Status);
+            Assert.Contains("Ana Administradora", oToken.Body);
+            Assert.Contains("Token no valido", oTokenMalo.Body);
+        }
+
         // Parameters: a group's rows of the company (v1, XML to JSON), of the application (v2), and
         // the financial configuration with its JSON documents parsed; an unknown company is refused.
         [Fact]
@@ -62,6 +84,85 @@ namespace Host.Tests
             Assert.Contains("Capacidad de pago insuficiente", oRta.Body);
             Assert.Contains("Cliente desiste", oRta.Body);
             Assert.DoesNotContain("Documentos incompletos", oRta.Body);
+        }
+
+        // Security admin: the options given to a profile are seen in the profiles' permissions; an
+        // unknown option is refused with the database's reason, and the users list their profiles.
+        [Fact]
+        public void SecurityAdminGivesAProfileItsOptions()
+        {
+            string sMenu = "{\"IdSec\":\"100\",\"Tipo\":\"MENU\",\"Seleccion\":\"1\",\"Autorizacion\":\"{}\",\"children\":{\"IdSec\":\"110\",\"Tipo\":\"BOTON\",\"Seleccion\":\"" + Unico() + "\",\"Autorizacion\":\"\"}}";
+            var oMod = goHost.Call(HttpMethod.Post, "ServGenerales/General/CRUD_SecOpcionesMenu",
+                "{\"idLorrinix\":\"DEMO\",\"sOpciones\":\"" + ("{\"NOMPERFIL\":\"ASESOR\",\"ACCION\":\"MOD\",\"Menu\":" + sMenu + "}").Replace("\"", "\\\"") + "\"}");
+            var oMenu = goHost.Call(HttpMethod.Get, "ServGenerales/General/PERFILACIONMENU?idLorrinix=DEMO");
+            var oMala = goHost.Call(HttpMethod.Post, "ServGenerales/General/CRUD_SecOpcionesMenu",
+                "{\"idLorrinix\":\"DEMO\",\"sOpciones\":\"{\\\"NOMPERFIL\\\":\\\"ASESOR\\\",\\\"ACCION\\\":\\\"MOD\\\",\\\"Menu\\\":{\\\"IdSec\\\":\\\"999\\\",\\\"Tipo\\\":\\\"MENU\\\",\\\"Seleccion\\\":\\\"1\\\",\\\"Autorizacion\\\":\\\"\\\"}}\"}");
+            var oUsuarios = goHost.Call(HttpMethod.Get, "ServGenerales/General/getUsuariosSistema?idLorrinix=DEMO");
+
+            Assert.Equal("\"OK\"", oMod.Body);
+            Assert.Contains("Nuevo cliente", oMenu.Body);
+            Assert.Contains("La opcion 999 no existe", oMala.Body);
+            Assert.Contains("Luis Asesor", oUsuarios.Body);
+        }
+
+        // Messaging: a push notification is queued and reaches the notification server; one without
+        // a title is refused by the code.
+        [Fact]
+        public void PushNotificationIsQueuedAndSent()
+        {
+            string sTitulo = "Caja " + Unico();
+            var oRta = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/addNotificationArmarMensaje/DEMO",
+                "{\"title\":\"" + sTitulo + "\",\"body\":\"Hay demasiado efectivo\",\"ubicacion\":\"1\",\"hub\":\"2\"}");
+            string sRecibidas = goHost.Client.GetStringAsync("http://127.0.0.1:8101/notificaciones").Result;
+
+            Assert.Equal(HttpStatusCode.OK, oRta.Status);
+            Assert.Contains(sTitulo, sRecibidas);
+        }
+
+        // Tenant tables: a new table with a column and a record written through the routes is read
+        // back with that record; a value for a column the table lacks is refused.
+        [Fact]
+        public void TenantTableKeepsItsRecords()
+        {
+            string sTabla = "T" + Unico();
+            var oTabla = goHost.Call(HttpMethod.Post, "ServGenerales/tablasxemp/tablas/DEMO/ADD", "{\"tabla\":{\"nombre\":\"" + sTabla + "\",\"descripcion\":\"Prueba\",\"grupo\":1}}");
+            var oCols = goHost.Call(HttpMethod.Put, "ServGenerales/tablasxemp/columnas/DEMO/" + sTabla + "/ADD", "{\"columnas\":[{\"nombre\":\"Ciudad\",\"orden\":1,\"tipoDato\":\"varchar\"}]}");
+            var oReg = goHost.Call(HttpMethod.Put, "ServGenerales/tablasxemp/registros/DEMO/ADD",
+                "{\"tabla\":{\"nombre\":\"" + sTabla + "\",\"totalRegistros\":0,\"columnas\":[{\"nombre\":\"Ciudad\",\"tipoDato\":\"varchar\"}],\"registros\":[{\"Ciudad\":\"Cali\"}]}}");
+            var oLeida = goHost.Call(HttpMethod.Get, "ServGenerales/tablasxemp/DEMO/" + sTabla);
+            var oMala = goHost.Call(HttpMethod.Put, "ServGenerales/tablasxemp/registros/DEMO/ADD",
+                "{\"tabla\":{\"nombre\":\"" + sTabla + "\",\"totalRegistros\":1,\"columnas\":[],\"registros\":[{\"Pais\":\"CO\"}]}}");
+
+            Assert.Equal(HttpStatusCode.OK, oTabla.Status);
+            Assert.Equal(HttpStatusCode.OK, oCols.Status);
+            Assert.Equal(HttpStatusCode.OK, oReg.Status);
+            Assert.Contains("\"registros\":[{\"Ciudad\":\"Cali\",\"NoRegistro\":1}]", oLeida.Body);
+            Assert.Contains("La columna Pais no existe", oMala.Body);
+        }
+
+        // Biometrics, card charge and crypto: the enrolled template is given back for the document;
+        // an unknown person can't be enrolled; the card charge reaches the payment server and stays
+        // unpaid; a text encrypted with a key is decrypted with it.
+        [Fact]
+        public void FingerprintCardChargeAndCrypto()
+        {
+            string sHuella = "H" + Unico();
+            var oEnrolar = goHost.Call(HttpMethod.Post, "ServGenerales/Huella/EnrolarPersona/DEMO?Tdoc=1&Ndoc=80000002&PHuella=" + sHuella);
+            var oValidar = goHost.Call(HttpMethod.Get, "ServGenerales/Huella/ValidarHuella/DEMO?Ndoc=80000002");
+            var oMala = goHost.Call(HttpMethod.Post, "ServGenerales/Huella/EnrolarPersona/DEMO?Tdoc=1&Ndoc=99999999&PHuella=x");
+            var oCargo = goHost.Call(HttpMethod.Post, "ServGenerales/Stripe/procesar/DEMO/1/80000001", "{}");
+            string sCargos = goHost.Client.GetStringAsync("http://127.0.0.1:8102/v1/charges").Result;
+            var oCifrado = goHost.Call(HttpMethod.Get, "ServGenerales/General/Encriptar?aEncriptar=secreto&key=llave");
+            string sCifrado = oCifrado.Body.Trim('"');
+            var oClaro = goHost.Call(HttpMethod.Get, "ServGenerales/General/desencriptar?key=llave&aEncriptar=" + Uri.EscapeDataString(sCifrado));
+
+            Assert.Contains("ERROR\\\": \\\"0", oEnrolar.Body);
+            Assert.Contains(sHuella, oValidar.Body);
+            Assert.Contains("La persona 1-99999999 no existe", oMala.Body);
+            Assert.Equal(HttpStatusCode.OK, oCargo.Status);
+            Assert.Contains("\"amount\":2000,\"currency\":\"usd\"", sCargos);
+            Assert.Contains("\"paid\":false", sCargos);
+            Assert.Equal("\"secreto\"", oClaro.Body);
         }
 
         // CRUD form definitions: the form's schemas as lists; an unknown form is refused.

@@ -22,6 +22,7 @@ namespace ServGenerales.Controllers
             string json = "";
 
             StripeConfiguration.ApiKey = "YOUR_STRIPE_API_KEY";
+            StripeConfiguration.StripeClient = new StripeClient(StripeConfiguration.ApiKey, apiBase: System.Configuration.ConfigurationManager.AppSettings["StripeApiBase"]);
             var options         = new ChargeCreateOptions
             {
                 Amount   = 2000,

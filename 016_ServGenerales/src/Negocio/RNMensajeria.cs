@@ -176,7 +176,7 @@ namespace ServGenerales.Negocio
         {
 
             var httpContent = new StringContent(mensaje, Encoding.UTF8, "application/json");
-            var response = await client.PostAsync("https://push.example/notificaciones/myapp/sendnotiV2",
+            var response = await client.PostAsync(ConfigurationManager.AppSettings["HostNotificacionesPush"] + "/notificaciones/myapp/sendnotiV2",
                     httpContent);
 
             string responseString = await response.Content.ReadAsStringAsync();
@@ -206,7 +206,10 @@ namespace ServGenerales.Negocio
         public XmlDocument addNotificacion(string msg, string ubicacion = "", string hub = "", GSQL loSQL = null,
             SqlCommand oCmdEjecutar = null) 
         {
-            return addNotificacion("PUSH", "GOOGLEPUSH", "<DESTINATARIO><NULL></NULL></DESTINATARIO>", msg, "", ubicacion, hub, loSQL , oCmdEjecutar);
+            XmlDocument xResp = addNotificacion("PUSH", "GOOGLEPUSH", "<DESTINATARIO><NULL></NULL></DESTINATARIO>", msg, "", ubicacion, hub, loSQL , oCmdEjecutar);
+            // The queued push goes out to the notification server (nothing else sends it).
+            if (xResp.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0") enviarNotificacionPush(msg).Wait();
+            return xResp;
         }
 
         /// <summary>
