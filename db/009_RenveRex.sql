@@ -1,0 +1,381 @@
+-- ===================================================================================================
+-- Persons (personas): the person, its natural or legal details, occupation and finances, contacts,
+-- addresses, bank accounts, references, sales agents and their offices, person types.
+-- Callers: Personas (RNPersona, RNReferencias, RNPerxTipo), RenveRex (FRNKatios, NPersona),
+-- Documentos, Prestamos, M3 and ServGenerales read them by IdKatios, TDoc and NDoc.
+-- ===================================================================================================
+CREATE TABLE IF NOT EXISTS "Personas" (
+    "IdKatios"             varchar(20)  NOT NULL,
+    "TDoc"                 varchar(5)   NOT NULL,
+    "NDoc"                 varchar(30)  NOT NULL,
+    "Nombres"              varchar(200),
+    "Apellidos"            varchar(200),
+    "NOMBRECORTO"          varchar(100),
+    "Celular"              varchar(30),
+    "Email"                varchar(150),
+    "TipoPersona"          varchar(20),
+    "IdKey"                varchar(60),
+    "CiuDoc"               varchar(30),
+    "Clave"                varchar(200),
+    "IdTercero"            varchar(30),
+    "PERCodigoLector"      varchar(200),
+    "PERFechaExpedicion"   varchar(30),
+    "Estado"               varchar(5)   DEFAULT '1',
+    "PERIdUsuarioValidado" varchar(5),
+    "RecibirInformacion"   varchar(5),
+    "FechaInscripcion"     timestamp    DEFAULT now(),
+    "PERDocDane"           varchar(30),
+    "Perfil"               varchar(50),
+    "Tipo"                 varchar(10),
+    "PERCLVENC"            varchar(200),
+    "PERCLVFECHA"          timestamp,
+    "CambioClave"          varchar(5),
+    "CodigoRecuperacion"   varchar(200),
+    "IdLorrinix"           varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
+CREATE TABLE IF NOT EXISTS "PNGeneral" (
+    "IdKatios"           varchar(20) NOT NULL,
+    "TDoc"               varchar(5)  NOT NULL,
+    "NDoc"               varchar(30) NOT NULL,
+    "PERNombres"         varchar(200),
+    "PERApellidos"       varchar(200),
+    "PERNombre1"         varchar(60),
+    "PERNombre2"         varchar(60),
+    "PERApellido1"       varchar(60),
+    "PERApellido2"       varchar(60),
+    "PEREstadoCivil"     varchar(20),
+    "PERFechaNacimiento" date,
+    "PERSexo"            varchar(10),
+    "PERNacionalidad"    varchar(50),
+    "PERLugarNacimiento" varchar(60),
+    "PEREmailConyige"    varchar(150),
+    "PERNdocCYG"         varchar(30),
+    "PERNTdocCYG"        varchar(5),
+    "PERTVivienda"       varchar(20),
+    "PERDocCiudad"       varchar(30),
+    "PEREstrato"         varchar(10),
+    "PERCodigoLector"    varchar(200),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
+CREATE TABLE IF NOT EXISTS "PJGeneral" (
+    "IdKatios"          varchar(20) NOT NULL,
+    "TDoc"              varchar(5)  NOT NULL,
+    "NDoc"              varchar(30) NOT NULL,
+    "TipoEntidad"       varchar(50),
+    "ActividaEconomica" varchar(100),
+    "TdocRL"            varchar(5),
+    "NdocRL"            varchar(30),
+    "InfTributaria"     varchar(200),
+    "CodigoEscalafon"   integer DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
+CREATE TABLE IF NOT EXISTS "POcupacion" (
+    "IdKatios"       varchar(20) NOT NULL,
+    "TDoc"           varchar(5)  NOT NULL,
+    "NDoc"           varchar(30) NOT NULL,
+    "NivelEducacion" varchar(50),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
+CREATE TABLE IF NOT EXISTS "PFinancieros" (
+    "IdKatios"     varchar(20) NOT NULL,
+    "TDoc"         varchar(5)  NOT NULL,
+    "NDoc"         varchar(30) NOT NULL,
+    "Ingresos"     numeric(18,2) DEFAULT 0,
+    "Egresos"      numeric(18,2) DEFAULT 0,
+    "Activos"      numeric(18,2) DEFAULT 0,
+    "Pasivos"      numeric(18,2) DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
+CREATE TABLE IF NOT EXISTS "PContacto" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "TDoc"          varchar(5)  NOT NULL,
+    "NDoc"          varchar(30) NOT NULL,
+    "IdContacto"    integer     NOT NULL,
+    "Tipo"          varchar(20),
+    "Nombre"        varchar(200),
+    "Pais"          varchar(10),
+    "CodArea"       varchar(10),
+    "Valor"         varchar(200),
+    "Valor2"        varchar(200),
+    "Principal"     integer DEFAULT 0,
+    "FechaCreacion" date,
+    "FechaAct"      date,
+    "Usuario"       varchar(60),
+    "Verificacion"  varchar(5) DEFAULT '0',
+    "IdKey"         varchar(60),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "IdContacto")
+);
+
+CREATE TABLE IF NOT EXISTS "PDirecciones" (
+    "IdKatios"     varchar(20) NOT NULL,
+    "TDoc"         varchar(5)  NOT NULL,
+    "NDoc"         varchar(30) NOT NULL,
+    "PCNoContrato" integer     NOT NULL,
+    "TDireccion"   varchar(20),
+    "Linea1"       varchar(200),
+    "Linea2"       varchar(200),
+    "CodPais"      varchar(10),
+    "CodDane"      varchar(20),
+    "Telefono"     varchar(30),
+    "CodEstado"    varchar(20),
+    "CodCiudad"    varchar(20),
+    "Barrio"       varchar(100),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "PCNoContrato")
+);
+
+CREATE TABLE IF NOT EXISTS "PCuentas" (
+    "IdKatios"         varchar(20) NOT NULL,
+    "TDoc"             varchar(5)  NOT NULL,
+    "NDoc"             varchar(30) NOT NULL,
+    "PCIdCuenta"       varchar(30) NOT NULL,
+    "PCIdBanco"        varchar(20),
+    "PCNombreBanco"    varchar(100),
+    "PCTipoCuenta"     integer,
+    "PCNoCuenta"       varchar(40),
+    "PCDescTipoCuenta" varchar(50),
+    "TDocC"            varchar(5),
+    "NDocC"            varchar(30),
+    "Alias"            varchar(100),
+    "Referencia"       varchar(100),
+    "TipoPago"         varchar(20),
+    "PRINCIPAL"        boolean DEFAULT false,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "PCIdCuenta")
+);
+
+CREATE TABLE IF NOT EXISTS "Referencias" (
+    "IdKatios"              varchar(20) NOT NULL,
+    "TDoc"                  varchar(5)  NOT NULL,
+    "NDoc"                  varchar(30) NOT NULL,
+    "IdReferencia"          varchar(30) NOT NULL,
+    "CelularReferencia"     varchar(30),
+    "IdRefValidado"         varchar(5),
+    "IdKey"                 varchar(60),
+    "FechaSolicitud"        varchar(30),
+    "Nombre"                varchar(200),
+    "Obsv1"                 varchar(500),
+    "Obsv2"                 varchar(500),
+    "Telefono"              varchar(30),
+    "Direccion"             varchar(200),
+    "Parentezco"            integer,
+    "TiempoConocer"         integer,
+    "Actividad"             integer,
+    "Email"                 varchar(150),
+    "TipoReferencia"        integer,
+    "Ciudad"                varchar(60),
+    "HorarioReferenciacion" varchar(60),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "IdReferencia")
+);
+
+CREATE TABLE IF NOT EXISTS "Comerciales" (
+    "IdKatios"   varchar(20) NOT NULL,
+    "TDoc"       varchar(5)  NOT NULL,
+    "NDoc"       varchar(30) NOT NULL,
+    "codOficina" integer,
+    "Estado"     boolean DEFAULT true,
+    "Cargo"      integer,
+    "PComision"  numeric(9,4) DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
+CREATE TABLE IF NOT EXISTS "OficinasXComercial" (
+    "IdKatios"  varchar(20) NOT NULL,
+    "TDoc"      varchar(5)  NOT NULL,
+    "NDoc"      varchar(30) NOT NULL,
+    "OFCodigo"  integer     NOT NULL,
+    "Principal" boolean DEFAULT false,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "OFCodigo")
+);
+
+CREATE TABLE IF NOT EXISTS "OficinasXUsuario" (
+    "IdKatios"  varchar(20) NOT NULL,
+    "TDoc"      varchar(5)  NOT NULL,
+    "NDoc"      varchar(30) NOT NULL,
+    "OFCodigo"  integer     NOT NULL,
+    "Principal" boolean DEFAULT false,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "OFCodigo")
+);
+
+-- Person types: the definitions (PerTipoDef with their extra attributes PerTipoDefAdicional) and
+-- the types each person holds (PerXTipo with their values PerXTipoAdicionales).
+CREATE TABLE IF NOT EXISTS "PerTipoDef" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "Id"          varchar(20) NOT NULL,
+    "Descripcion" varchar(100),
+    PRIMARY KEY ("IdKatios", "Id")
+);
+
+CREATE TABLE IF NOT EXISTS "PerTipoDefAdicional" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "Id"          varchar(20) NOT NULL,
+    "IdDetalle"   varchar(20) NOT NULL,
+    "Descripcion" varchar(100),
+    PRIMARY KEY ("IdKatios", "Id", "IdDetalle")
+);
+
+CREATE TABLE IF NOT EXISTS "PerXTipo" (
+    "IdKatios"         varchar(20) NOT NULL,
+    "TDoc"             varchar(5)  NOT NULL,
+    "NDoc"             varchar(30) NOT NULL,
+    "Id"               varchar(20) NOT NULL,
+    "NdocOwner"        varchar(30),
+    "TdocOwner"        varchar(5),
+    "IDUbicacionOwner" varchar(30),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "Id")
+);
+
+CREATE TABLE IF NOT EXISTS "PerXTipoAdicionales" (
+    "IdKatios"  varchar(20) NOT NULL,
+    "TDoc"      varchar(5)  NOT NULL,
+    "NDoc"      varchar(30) NOT NULL,
+    "Id"        varchar(20) NOT NULL,
+    "IdDetalle" varchar(20) NOT NULL,
+    "Valor"     varchar(500),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "Id", "IdDetalle")
+);
+
+-- A date kept as text (PERFechaExpedicion), as the xs:dateTime that the entities' XmlSerializer
+-- reads; NULL (so no attribute) when it is not a date.
+CREATE OR REPLACE FUNCTION "PER_FechaXml"(s text) RETURNS text LANGUAGE plpgsql IMMUTABLE AS $$
+BEGIN
+    RETURN to_char(s::timestamp, 'YYYY-MM-DD"T"HH24:MI:SS');
+EXCEPTION WHEN others THEN RETURN NULL;
+END $$;
+
+-- SP_AUPNGeneral (callers: Personas auPNGeneralTrx, RenveRex FRNKatios): the natural person's
+-- details, inserted or updated.
+CREATE OR REPLACE PROCEDURE "SP_AUPNGeneral"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar,
+    "PERNombres" varchar DEFAULT NULL, "PERApellidos" varchar DEFAULT NULL, "PEREstadoCivil" varchar DEFAULT NULL,
+    "PERFechaNacimiento" date DEFAULT NULL, "PERSexo" varchar DEFAULT NULL, "PERNacionalidad" varchar DEFAULT NULL,
+    "PERLugarNacimiento" varchar DEFAULT NULL, "PEREmailConyige" varchar DEFAULT NULL, "PERNdocCYG" varchar DEFAULT NULL,
+    "PERTVivienda" varchar DEFAULT NULL, "PERNTdocCYG" varchar DEFAULT NULL, "PERDocCiudad" varchar DEFAULT NULL,
+    "PEREstrato" varchar DEFAULT NULL, "PERNombre1" varchar DEFAULT NULL, "PERNombre2" varchar DEFAULT NULL,
+    "PERApellido1" varchar DEFAULT NULL, "PERApellido2" varchar DEFAULT NULL, "PERCodigoLector" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    INSERT INTO "PNGeneral" AS g ("IdKatios", "TDoc", "NDoc", "PERNombres", "PERApellidos", "PEREstadoCivil",
+        "PERFechaNacimiento", "PERSexo", "PERNacionalidad", "PERLugarNacimiento", "PEREmailConyige", "PERNdocCYG",
+        "PERTVivienda", "PERNTdocCYG", "PERDocCiudad", "PEREstrato", "PERNombre1", "PERNombre2", "PERApellido1",
+        "PERApellido2", "PERCodigoLector")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", "PERNombres", "PERApellidos", "PEREstadoCivil", "PERFechaNacimiento",
+        "PERSexo", "PERNacionalidad", "PERLugarNacimiento", "PEREmailConyige", "PERNdocCYG", "PERTVivienda",
+        "PERNTdocCYG", "PERDocCiudad", "PEREstrato", "PERNombre1", "PERNombre2", "PERApellido1", "PERApellido2",
+        "PERCodigoLector")
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc") DO UPDATE SET
+        "PERNombres" = EXCLUDED."PERNombres", "PERApellidos" = EXCLUDED."PERApellidos",
+        "PEREstadoCivil" = EXCLUDED."PEREstadoCivil", "PERFechaNacimiento" = EXCLUDED."PERFechaNacimiento",
+        "PERSexo" = EXCLUDED."PERSexo", "PERNacionalidad" = EXCLUDED."PERNacionalidad",
+        "PERLugarNacimiento" = EXCLUDED."PERLugarNacimiento", "PEREmailConyige" = EXCLUDED."PEREmailConyige",
+        "PERNdocCYG" = EXCLUDED."PERNdocCYG", "PERTVivienda" = EXCLUDED."PERTVivienda",
+        "PERNTdocCYG" = EXCLUDED."PERNTdocCYG", "PERDocCiudad" = EXCLUDED."PERDocCiudad",
+        "PEREstrato" = EXCLUDED."PEREstrato", "PERNombre1" = EXCLUDED."PERNombre1", "PERNombre2" = EXCLUDED."PERNombre2",
+        "PERApellido1" = EXCLUDED."PERApellido1", "PERApellido2" = EXCLUDED."PERApellido2",
+        "PERCodigoLector" = EXCLUDED."PERCodigoLector";
+END $$;
+
+-- SP_AUPJGeneral (callers: Personas auPJGeneralTrx, RenveRex FRNKatios): the legal person's details;
+-- a call with the key alone keeps (or creates) the row.
+CREATE OR REPLACE PROCEDURE "SP_AUPJGeneral"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar,
+    "TipoEntidad" varchar DEFAULT NULL, "ActividadEconomica" varchar DEFAULT NULL, "TDocRL" varchar DEFAULT NULL,
+    "NDocRL" varchar DEFAULT NULL, "InfTributaria" varchar DEFAULT NULL, "CodigoEscalafon" numeric DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    INSERT INTO "PJGeneral" ("IdKatios", "TDoc", "NDoc", "TipoEntidad", "ActividaEconomica", "TdocRL", "NdocRL",
+        "InfTributaria", "CodigoEscalafon")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", "TipoEntidad", "ActividadEconomica", "TDocRL", "NDocRL", "InfTributaria",
+        coalesce("CodigoEscalafon", 0))
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc") DO UPDATE SET
+        "TipoEntidad" = coalesce(EXCLUDED."TipoEntidad", "PJGeneral"."TipoEntidad"),
+        "ActividaEconomica" = coalesce(EXCLUDED."ActividaEconomica", "PJGeneral"."ActividaEconomica"),
+        "TdocRL" = coalesce(EXCLUDED."TdocRL", "PJGeneral"."TdocRL"),
+        "NdocRL" = coalesce(EXCLUDED."NdocRL", "PJGeneral"."NdocRL"),
+        "InfTributaria" = coalesce(EXCLUDED."InfTributaria", "PJGeneral"."InfTributaria"),
+        "CodigoEscalafon" = coalesce("CodigoEscalafon", "PJGeneral"."CodigoEscalafon");
+END $$;
+
+-- SP_AUPCuentas (callers: Personas addCuenta, RenveRex FRNKatios): a person's bank account,
+-- inserted or updated by PCIdCuenta; an empty PCIdCuenta takes the next number of the person.
+CREATE OR REPLACE PROCEDURE "SP_AUPCuentas"("idKatios" varchar, "TDoc" varchar, "NDoc" varchar,
+    "PCIdCuenta" varchar, "PCIdBanco" varchar DEFAULT NULL, "PCNombreBanco" varchar DEFAULT NULL,
+    "PCTipoCuenta" integer DEFAULT NULL, "PCNoCuenta" varchar DEFAULT NULL, "PCDescTipoCuenta" varchar DEFAULT NULL,
+    "TDocC" varchar DEFAULT NULL, "NDocC" varchar DEFAULT NULL, "Alias" varchar DEFAULT NULL,
+    "Referencia" varchar DEFAULT NULL, "PRINCIPAL" boolean DEFAULT false, "TipoPago" xml DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+DECLARE sId varchar := nullif(trim(coalesce("PCIdCuenta", '')), '');
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "idKatios" AND p."TDoc" = "TDoc" AND p."NDoc" = "NDoc") THEN
+        RAISE EXCEPTION 'La persona %-% no existe', "TDoc", "NDoc";
+    END IF;
+    IF sId IS NULL OR sId = '0' THEN
+        SELECT (coalesce(max(CASE WHEN c."PCIdCuenta" ~ '^\d+$' THEN c."PCIdCuenta"::int END), 0) + 1)::varchar INTO sId
+        FROM "PCuentas" c WHERE c."IdKatios" = "idKatios" AND c."TDoc" = "TDoc" AND c."NDoc" = "NDoc";
+    END IF;
+    IF coalesce("PRINCIPAL", false) THEN
+        UPDATE "PCuentas" c SET "PRINCIPAL" = false WHERE c."IdKatios" = "idKatios" AND c."TDoc" = "TDoc" AND c."NDoc" = "NDoc";
+    END IF;
+    INSERT INTO "PCuentas" AS c ("IdKatios", "TDoc", "NDoc", "PCIdCuenta", "PCIdBanco", "PCNombreBanco", "PCTipoCuenta",
+        "PCNoCuenta", "PCDescTipoCuenta", "TDocC", "NDocC", "Alias", "Referencia", "TipoPago", "PRINCIPAL")
+    VALUES ("idKatios", "TDoc", "NDoc", sId, "PCIdBanco", "PCNombreBanco", "PCTipoCuenta", "PCNoCuenta",
+        "PCDescTipoCuenta", "TDocC", "NDocC", "Alias", "Referencia", "TipoPago"::text, coalesce("PRINCIPAL", false))
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "PCIdCuenta") DO UPDATE SET
+        "PCIdBanco" = EXCLUDED."PCIdBanco", "PCNombreBanco" = EXCLUDED."PCNombreBanco",
+        "PCTipoCuenta" = EXCLUDED."PCTipoCuenta", "PCNoCuenta" = EXCLUDED."PCNoCuenta",
+        "PCDescTipoCuenta" = EXCLUDED."PCDescTipoCuenta", "TDocC" = EXCLUDED."TDocC", "NDocC" = EXCLUDED."NDocC",
+        "Alias" = EXCLUDED."Alias", "Referencia" = EXCLUDED."Referencia", "TipoPago" = EXCLUDED."TipoPago",
+        "PRINCIPAL" = EXCLUDED."PRINCIPAL";
+END $$;
+
+-- SP_GETPersona (callers: Personas get_PersonaxIDGeneralN/J, RenveRex NPersona, Documentos RNFiles):
+-- the person as the entities' XmlSerializer reads it, PNGENERAL for a natural person and PJGENERAL
+-- for a legal one (TIPOPERSONA, else the person's own type), with its contacts; NULL when none.
+CREATE OR REPLACE FUNCTION "SP_GETPersona"("ISTDOC" varchar, "ISNDOC" varchar, "IDKatios" varchar,
+    "TIPOPERSONA" varchar DEFAULT NULL, "Detalle" boolean DEFAULT false) RETURNS xml
+LANGUAGE sql AS $$
+SELECT CASE WHEN coalesce(nullif("TIPOPERSONA", ''), p."TipoPersona") = 'JURIDICA' THEN
+    xmlelement(name "PJGENERAL", xmlattributes(p."IdKatios" AS "IdKatios", p."IdKatios" AS "IdLorrinix",
+        p."TDoc" AS "TipoDoc", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc", p."Nombres" AS "Nombres", p."Nombres" AS "RazonSocial",
+        p."Email" AS "Email", p."Celular" AS "Celular", p."Estado" AS "Estado", p."NOMBRECORTO" AS "NOMBRECORTO",
+        p."IdTercero" AS "IdTercero", p."TipoPersona" AS "TipoPersona", p."IdKey" AS "KeyMail",
+        j."TipoEntidad" AS "TipoEntidad", j."ActividaEconomica" AS "ActividaEconomica", j."TdocRL" AS "TdocRL",
+        j."NdocRL" AS "NdocRL", j."InfTributaria" AS "InfTributaria", coalesce(j."CodigoEscalafon", 0) AS "CodigoEscalafon"),
+        (SELECT xmlagg(xmlelement(name "PContactoList", xmlattributes(c."TDoc" AS "TDoc", c."NDoc" AS "NDoc",
+            c."Tipo" AS "Tipo", c."Nombre" AS "Nombre", c."Valor" AS "Valor", c."Valor2" AS "Valor2",
+            c."Verificacion" AS "Verificacion", c."Principal" AS "Principal", c."IdContacto" AS "IdContacto")) ORDER BY c."IdContacto")
+         FROM "PContacto" c WHERE c."IdKatios" = p."IdKatios" AND c."TDoc" = p."TDoc" AND c."NDoc" = p."NDoc"))
+ELSE
+    xmlelement(name "PNGENERAL", xmlattributes(p."IdKatios" AS "IdKatios", p."IdKatios" AS "IdLorrinix",
+        p."TDoc" AS "TipoDoc", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc", p."Nombres" AS "Nombres", p."Email" AS "Email",
+        p."Celular" AS "Celular", p."Estado" AS "Estado", p."NOMBRECORTO" AS "NOMBRECORTO", p."IdTercero" AS "IdTercero",
+        p."TipoPersona" AS "TipoPersona", p."IdKey" AS "KeyMail", p."PERIdUsuarioValidado" AS "PERIdUsuarioValidado",
+        p."PERDocDane" AS "PERDocDane", "PER_FechaXml"(p."PERFechaExpedicion") AS "PERFechaExpedicion",
+        p."PERFechaExpedicion" AS "PerFechaExp",
+        g."PERNombre1" AS "Nombre1", g."PERNombre2" AS "Nombre2", g."PERApellido1" AS "Apellido1",
+        g."PERApellido2" AS "Apellido2", g."PERNombres" AS "PERNombres", g."PERApellidos" AS "PERApellidos",
+        to_char(g."PERFechaNacimiento", 'YYYY-MM-DD') AS "FechaNac",
+        to_char(g."PERFechaNacimiento", 'YYYY-MM-DD"T"HH24:MI:SS') AS "PERFechaNacimiento",
+        g."PERSexo" AS "Sexo", g."PERSexo" AS "PERSexo", g."PERNacionalidad" AS "Nacionalidad",
+        g."PERNacionalidad" AS "PERNacionalidad", g."PEREstadoCivil" AS "EstadoCivil", g."PEREstadoCivil" AS "PEREstadoCivil",
+        g."PERLugarNacimiento" AS "LugarNacimiento", g."PERLugarNacimiento" AS "PERLugarNacimiento",
+        g."PEREmailConyige" AS "EmailConyige", g."PEREmailConyige" AS "PEREmailConyige",
+        g."PERNdocCYG" AS "DocumentoConyuge", g."PERNdocCYG" AS "PERNdocCYG",
+        g."PERNTdocCYG" AS "TipoDocumentoConyuge", g."PERNTdocCYG" AS "PERNTdocCYG",
+        g."PERTVivienda" AS "TipoVivienda", g."PERTVivienda" AS "PERTVivienda", g."PERDocCiudad" AS "PERDocCiudad",
+        g."PEREstrato" AS "PEREstrato", coalesce(g."PERCodigoLector", p."PERCodigoLector") AS "PERCodigoLector"),
+        (SELECT xmlagg(xmlelement(name "PContactoList", xmlattributes(c."TDoc" AS "TDoc", c."NDoc" AS "NDoc",
+            c."Tipo" AS "Tipo", c."Nombre" AS "Nombre", c."Valor" AS "Valor", c."Valor2" AS "Valor2",
+            c."Verificacion" AS "Verificacion", c."Principal" AS "Principal", c."IdContacto" AS "IdContacto")) ORDER BY c."IdContacto")
+         FROM "PContacto" c WHERE c."IdKatios" = p."IdKatios" AND c."TDoc" = p."TDoc" AND c."NDoc" = p."NDoc"),
+        CASE WHEN o."NivelEducacion" IS NOT NULL THEN xmlelement(name "NivelEducacion", o."NivelEducacion") END)
+END
+FROM "Personas" p
+LEFT JOIN "PNGeneral" g ON g."IdKatios" = p."IdKatios" AND g."TDoc" = p."TDoc" AND g."NDoc" = p."NDoc"
+LEFT JOIN "PJGeneral" j ON j."IdKatios" = p."IdKatios" AND j."TDoc" = p."TDoc" AND j."NDoc" = p."NDoc"
+LEFT JOIN "POcupacion" o ON o."IdKatios" = p."IdKatios" AND o."TDoc" = p."TDoc" AND o."NDoc" = p."NDoc"
+WHERE p."IdKatios" = "IDKatios" AND p."TDoc" = "ISTDOC" AND p."NDoc" = "ISNDOC"
+$$;

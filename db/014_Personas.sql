@@ -1,0 +1,226 @@
+-- Personas (014): the procedures that only Personas calls, over the persons' tables of
+-- db/009_RenveRex.sql, then the Personas-only tables and the demo rows of its jobs.
+
+-- SP_AUPersonas (caller: RNPersona.auPersonaTrx): the person's row, inserted or updated. An empty
+-- @CLAVE keeps the stored password.
+CREATE OR REPLACE PROCEDURE "SP_AUPersonas"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar,
+    "NOMBRES" varchar DEFAULT NULL, "APELLIDOS" varchar DEFAULT NULL, "CELULAR" varchar DEFAULT NULL,
+    "TIPOPERSONA" varchar DEFAULT NULL, "IDKEY" varchar DEFAULT NULL, "CIUDOC" varchar DEFAULT NULL,
+    "EMAIL" varchar DEFAULT NULL, "CLAVE" varchar DEFAULT NULL, "NOMBRECORTO" varchar DEFAULT NULL,
+    "IDTERCERO" varchar DEFAULT NULL, "PERCodigoLector" varchar DEFAULT NULL,
+    "PERFechaExpedicion" varchar DEFAULT NULL, "ESTADO" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF coalesce(trim("NDOC"), '') = '' OR coalesce(trim("TDOC"), '') = '' THEN
+        RAISE EXCEPTION 'El tipo y el numero de documento son obligatorios';
+    END IF;
+    INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "Celular", "TipoPersona", "IdKey",
+        "CiuDoc", "Email", "Clave", "NOMBRECORTO", "IdTercero", "PERCodigoLector", "PERFechaExpedicion", "Estado")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", trim("NOMBRES"), trim("APELLIDOS"), "CELULAR", "TIPOPERSONA", "IDKEY", "CIUDOC",
+        "EMAIL", "CLAVE", "NOMBRECORTO", "IDTERCERO", "PERCodigoLector", "PERFechaExpedicion", coalesce("ESTADO", '1'))
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc") DO UPDATE SET
+        "Nombres" = EXCLUDED."Nombres", "Apellidos" = EXCLUDED."Apellidos", "Celular" = EXCLUDED."Celular",
+        "TipoPersona" = EXCLUDED."TipoPersona", "IdKey" = coalesce(nullif(EXCLUDED."IdKey", ''), "Personas"."IdKey"),
+        "CiuDoc" = EXCLUDED."CiuDoc", "Email" = EXCLUDED."Email",
+        "Clave" = coalesce(nullif(EXCLUDED."Clave", ''), "Personas"."Clave"),
+        "NOMBRECORTO" = EXCLUDED."NOMBRECORTO", "IdTercero" = EXCLUDED."IdTercero",
+        "PERCodigoLector" = EXCLUDED."PERCodigoLector", "PERFechaExpedicion" = EXCLUDED."PERFechaExpedicion",
+        "Estado" = EXCLUDED."Estado";
+END $$;
+
+-- SP_AddPOcupacion / SP_AddPFinancieros (callers: addPOcupacionTrx, addPFinancierosTrx): the
+-- person's occupation (education level) and its financial row.
+CREATE OR REPLACE PROCEDURE "SP_AddPOcupacion"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "NIVELEDUCACION" varchar DEFAULT NULL)
+LANGUAGE sql AS $$
+    INSERT INTO "POcupacion" ("IdKatios", "TDoc", "NDoc", "NivelEducacion") VALUES ("IDKATIOS", "TDOC", "NDOC", "NIVELEDUCACION")
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc") DO UPDATE SET "NivelEducacion" = EXCLUDED."NivelEducacion";
+$$;
+
+CREATE OR REPLACE PROCEDURE "SP_AddPFinancieros"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+LANGUAGE sql AS $$
+    INSERT INTO "PFinancieros" ("IdKatios", "TDoc", "NDoc") VALUES ("IDKATIOS", "TDOC", "NDOC")
+    ON CONFLICT DO NOTHING;
+$$;
+
+-- add_perXTipo / au_perXTipoAdicional (callers: addPerXTipo, addPerXTipoAdicional): a type held by
+-- the person, with its owner, and one value of the type's extra fields.
+CREATE OR REPLACE PROCEDURE "add_perXTipo"("ID_LORRINIX" varchar, "TDOC" varchar, "NDOC" varchar, "ID" varchar,
+    "NdocOwner" varchar DEFAULT NULL, "TdocOwner" varchar DEFAULT NULL, "IDUbicacionOwner" varchar DEFAULT NULL)
+LANGUAGE sql AS $$
+    INSERT INTO "PerXTipo" ("IdKatios", "TDoc", "NDoc", "Id", "NdocOwner", "TdocOwner", "IDUbicacionOwner")
+    VALUES ("ID_LORRINIX", "TDOC", "NDOC", "ID", "NdocOwner", "TdocOwner", "IDUbicacionOwner")
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "Id") DO UPDATE SET "NdocOwner" = EXCLUDED."NdocOwner",
+        "TdocOwner" = EXCLUDED."TdocOwner", "IDUbicacionOwner" = EXCLUDED."IDUbicacionOwner";
+$$;
+
+CREATE OR REPLACE PROCEDURE "au_perXTipoAdicional"("ID_LORRINIX" varchar, "TDOC" varchar, "NDOC" varchar, "ID" varchar,
+    "IDDETALLE" varchar, "VALOR" varchar)
+LANGUAGE sql AS $$
+    INSERT INTO "PerXTipoAdicionales" ("IdKatios", "TDoc", "NDoc", "Id", "IdDetalle", "Valor")
+    VALUES ("ID_LORRINIX", "TDOC", "NDOC", "ID", "IDDETALLE", "VALOR")
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "Id", "IdDetalle") DO UPDATE SET "Valor" = EXCLUDED."Valor";
+$$;
+
+-- SP_AUPContactoV2 (caller: auPContactoTrx): saves a contact, or deletes it with @DELETE = 1. A new
+-- contact (@IDCONTACTO 0) of a type and value the person already has updates that one; else it
+-- takes the person's next IdContacto.
+CREATE OR REPLACE PROCEDURE "SP_AUPContactoV2"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "Tipo" varchar,
+    "Nombre" varchar, "Pais" varchar, "CodArea" varchar, "Valor" varchar, "Valor2" varchar, "Principal" integer,
+    "FechaCreacion" date, "FechaAct" date, "Usuario" varchar, "Verificacion" varchar, "IdKey" varchar,
+    "IDCONTACTO" integer DEFAULT 0, "DELETE" integer DEFAULT 0)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+DECLARE iId integer := coalesce("IDCONTACTO", 0);
+BEGIN
+    IF coalesce("DELETE", 0) = 1 THEN
+        DELETE FROM "PContacto" c WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC" AND c."NDoc" = "NDOC" AND c."IdContacto" = iId;
+        IF NOT FOUND THEN RAISE EXCEPTION 'El contacto % no existe', iId; END IF;
+        RETURN;
+    END IF;
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC") THEN
+        RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC";
+    END IF;
+    IF iId = 0 THEN
+        SELECT c."IdContacto" INTO iId FROM "PContacto" c WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC"
+            AND c."NDoc" = "NDOC" AND c."Tipo" = "Tipo" AND c."Valor" = "Valor";
+        IF iId IS NULL THEN
+            SELECT coalesce(max(c."IdContacto"), 0) + 1 INTO iId FROM "PContacto" c
+            WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC" AND c."NDoc" = "NDOC";
+        END IF;
+    END IF;
+    INSERT INTO "PContacto" AS c ("IdKatios", "TDoc", "NDoc", "IdContacto", "Tipo", "Nombre", "Pais", "CodArea", "Valor",
+        "Valor2", "Principal", "FechaCreacion", "FechaAct", "Usuario", "Verificacion", "IdKey")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", iId, "Tipo", "Nombre", "Pais", "CodArea", "Valor", "Valor2", "Principal",
+        "FechaCreacion", "FechaAct", "Usuario", "Verificacion", "IdKey")
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "IdContacto") DO UPDATE SET "Tipo" = EXCLUDED."Tipo",
+        "Nombre" = EXCLUDED."Nombre", "Pais" = EXCLUDED."Pais", "CodArea" = EXCLUDED."CodArea", "Valor" = EXCLUDED."Valor",
+        "Valor2" = EXCLUDED."Valor2", "Principal" = EXCLUDED."Principal", "FechaAct" = EXCLUDED."FechaAct",
+        "Usuario" = EXCLUDED."Usuario", "Verificacion" = EXCLUDED."Verificacion", "IdKey" = EXCLUDED."IdKey";
+END $$;
+
+-- ADDPCONTACTOEMAIL (caller: addPContactoEmail): one more e-mail of the person.
+CREATE OR REPLACE PROCEDURE "ADDPCONTACTOEMAIL"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "Valor" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF coalesce("Valor", '') NOT LIKE '%@%' THEN RAISE EXCEPTION 'Correo no valido: %', "Valor"; END IF;
+    CALL "SP_AUPContactoV2"("IDKATIOS", "TDOC", "NDOC", 'CORREO', 'CORREO ADICIONAL', '', '', "Valor", '', 0,
+        current_date, current_date, "TDOC" || '-' || "NDOC", '0', '', 0, 0);
+END $$;
+
+-- The contacts as the PContacto model reads them (PRS_GetPContactoByTipo and others).
+CREATE OR REPLACE FUNCTION "PER_PContactoXml"(c "PContacto") RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "PContacto", xmlattributes(c."IdKatios" AS "IdLorrinix", c."TDoc" AS "TDoc", c."NDoc" AS "NDoc",
+        c."Tipo" AS "Tipo", c."Nombre" AS "Nombre", c."Pais" AS "Pais", c."CodArea" AS "CodArea", c."Valor" AS "Valor",
+        c."Valor2" AS "Valor2", c."Principal" AS "Principal", c."Verificacion" AS "Verificacion", c."IdKey" AS "IdKey",
+        c."Usuario" AS "Usuario", c."IdContacto" AS "IdContacto"))
+$$;
+
+-- PRS_GetPContactoByTipo (caller: getPContactoByTipo): the person's contacts of a type (all with
+-- an empty type).
+CREATE OR REPLACE FUNCTION "PRS_GetPContactoByTipo"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "TIPO" varchar DEFAULT '')
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlagg("PER_PContactoXml"(c) ORDER BY c."IdContacto") FROM "PContacto" c
+    WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC" AND c."NDoc" = "NDOC" AND (coalesce("TIPO", '') = '' OR c."Tipo" = "TIPO")
+$$;
+
+-- PRS_addPDirecciones / PRS_getPDirecciones / TF_delPDireccion (callers: addPDirecciones,
+-- getPDirecciones, delPDireccion): the person's addresses, numbered by PCNoContrato (0 takes the
+-- next number).
+CREATE OR REPLACE PROCEDURE "PRS_addPDirecciones"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "TDIRECCION" varchar,
+    "LINEA1" varchar, "LINEA2" varchar DEFAULT NULL, "CODPAIS" varchar DEFAULT NULL, "CODDANE" varchar DEFAULT NULL,
+    "TELEFONO" varchar DEFAULT NULL, "CODESTADO" varchar DEFAULT NULL, "CODCIUDAD" varchar DEFAULT NULL,
+    "PCNOCONTRATO" integer DEFAULT 0, "BARRIO" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+DECLARE iNo integer := coalesce("PCNOCONTRATO", 0);
+BEGIN
+    IF coalesce(trim("LINEA1"), '') = '' THEN RAISE EXCEPTION 'La direccion es obligatoria'; END IF;
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC") THEN
+        RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC";
+    END IF;
+    IF iNo = 0 THEN
+        SELECT coalesce(max(d."PCNoContrato"), 0) + 1 INTO iNo FROM "PDirecciones" d
+        WHERE d."IdKatios" = "IDKATIOS" AND d."TDoc" = "TDOC" AND d."NDoc" = "NDOC";
+    END IF;
+    INSERT INTO "PDirecciones" ("IdKatios", "TDoc", "NDoc", "PCNoContrato", "TDireccion", "Linea1", "Linea2", "CodPais",
+        "CodDane", "Telefono", "CodEstado", "CodCiudad", "Barrio")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", iNo, "TDIRECCION", "LINEA1", "LINEA2", "CODPAIS", "CODDANE", "TELEFONO",
+        "CODESTADO", "CODCIUDAD", "BARRIO")
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "PCNoContrato") DO UPDATE SET "TDireccion" = EXCLUDED."TDireccion",
+        "Linea1" = EXCLUDED."Linea1", "Linea2" = EXCLUDED."Linea2", "CodPais" = EXCLUDED."CodPais",
+        "CodDane" = EXCLUDED."CodDane", "Telefono" = EXCLUDED."Telefono", "CodEstado" = EXCLUDED."CodEstado",
+        "CodCiudad" = EXCLUDED."CodCiudad", "Barrio" = EXCLUDED."Barrio";
+END $$;
+
+CREATE OR REPLACE FUNCTION "PRS_getPDirecciones"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlagg(xmlelement(name "PDirecciones", xmlattributes(d."TDoc" AS "TDoc", d."NDoc" AS "NDoc",
+        d."TDireccion" AS "TDireccion", d."Linea1" AS "Linea1", d."Linea2" AS "Linea2", d."CodPais" AS "CodPais",
+        d."CodDane" AS "CodDane", d."Telefono" AS "Telefono", d."CodEstado" AS "CodEstado", d."CodCiudad" AS "CodCiudad",
+        d."PCNoContrato" AS "PCNoContrato", d."Barrio" AS "Barrio")) ORDER BY d."PCNoContrato")
+    FROM "PDirecciones" d WHERE d."IdKatios" = "IDKATIOS" AND d."TDoc" = "TDOC" AND d."NDoc" = "NDOC"
+$$;
+
+CREATE OR REPLACE PROCEDURE "TF_delPDireccion"("ID_LORRINIX" varchar, "TDOC" varchar, "NDOC" varchar, "PCNoContrato" varchar)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+BEGIN
+    DELETE FROM "PDirecciones" d WHERE d."IdKatios" = "ID_LORRINIX" AND d."TDoc" = "TDOC" AND d."NDoc" = "NDOC"
+        AND d."PCNoContrato"::text = "PCNoContrato";
+    IF NOT FOUND THEN RAISE EXCEPTION 'La direccion % no existe', "PCNoContrato"; END IF;
+END $$;
+
+-- SP_getPersonaExist (caller: getPersonaExist): the person as a Per element with its names, birth
+-- date, mobile, e-mail and whether they are verified; NULL when none.
+CREATE OR REPLACE FUNCTION "SP_getPersonaExist"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "Per", xmlattributes(p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
+        coalesce(g."PERNombre1", p."Nombres", '') AS "Nombre1", coalesce(g."PERNombre2", '') AS "Nombre2",
+        coalesce(g."PERApellido1", p."Apellidos", '') AS "Apellido1", coalesce(g."PERApellido2", '') AS "Apellido2",
+        coalesce(to_char(g."PERFechaNacimiento", 'YYYY-MM-DD'), '') AS "FechaNac", coalesce(p."Celular", '') AS "Celular",
+        coalesce(p."Email", '') AS "Email", coalesce(p."Nombres", '') AS "RazonSocial", p."NOMBRECORTO" AS "NOMBRECORTO",
+        g."PERSexo" AS "Sexo",
+        coalesce((SELECT max(c."Verificacion") FROM "PContacto" c WHERE c."IdKatios" = p."IdKatios" AND c."TDoc" = p."TDoc"
+            AND c."NDoc" = p."NDoc" AND c."Tipo" = 'CORREO' AND c."Valor" = p."Email"), '0') AS "VerifEmail",
+        coalesce((SELECT max(c."Verificacion") FROM "PContacto" c WHERE c."IdKatios" = p."IdKatios" AND c."TDoc" = p."TDoc"
+            AND c."NDoc" = p."NDoc" AND c."Tipo" = 'MOVIL' AND c."Valor" = p."Celular"), '0') AS "VerifCel"))
+    FROM "Personas" p
+    LEFT JOIN "PNGeneral" g ON g."IdKatios" = p."IdKatios" AND g."TDoc" = p."TDoc" AND g."NDoc" = p."NDoc"
+    WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC"
+$$;
+
+-- GET_PGENERALSIMPLE (caller: GetPNGeneralSimple): the natural person as SP_GETPersona gives it.
+CREATE OR REPLACE FUNCTION "GET_PGENERALSIMPLE"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$ SELECT "SP_GETPersona"("TDOC", "NDOC", "IDKATIOS", 'NATURAL', false) $$;
+
+-- GET_PersonaByEmail (caller: RNPersona.GET_PersonaByEmail): the persons with that e-mail.
+CREATE OR REPLACE FUNCTION "GET_PersonaByEmail"("IDKATIOS" varchar, "EMAIL" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlagg(xmlelement(name "Personas", xmlattributes(p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
+        p."Nombres" AS "Nombres", p."Email" AS "Email", p."Celular" AS "Celular")))
+    FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND lower(p."Email") = lower("EMAIL")
+$$;
+
+-- SP_GETCUENTASPERSONA / SP_DELCuentas (callers: getCuentasxTNDoc, delPCuenta): the person's bank
+-- accounts (of one account type, or all with an empty, 0 or T type), and one deleted.
+CREATE OR REPLACE FUNCTION "SP_GETCUENTASPERSONA"("IDKATIOS" varchar, "TIPO" varchar, "NDOC" varchar, "TDOC" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlagg(xmlelement(name "PCUENTA", xmlattributes(c."PCIdCuenta" AS "PCIdCuenta",
+        CASE WHEN c."PRINCIPAL" THEN 1 ELSE 0 END AS "Principal", c."TDoc" AS "tDocumento", c."NDoc" AS "nDococumento",
+        c."TDocC" AS "tDocumentoTercero", c."NDocC" AS "nDococumentoTercero", c."Referencia" AS "Referencia",
+        c."PCTipoCuenta" AS "PCTipoCuenta", c."PCNombreBanco" AS "PCNombreBanco", c."PCNoCuenta" AS "PCNoCuenta",
+        c."PCIdBanco" AS "PCIdBanco", c."PCDescTipoCuenta" AS "PCDescTipoCuenta", t."Nombres" AS "NombreTercero",
+        c."Alias" AS "AliasC")) ORDER BY c."PCIdCuenta")
+    FROM "PCuentas" c
+    LEFT JOIN "Personas" t ON t."IdKatios" = c."IdKatios" AND t."TDoc" = c."TDocC" AND t."NDoc" = c."NDocC"
+    WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC" AND c."NDoc" = "NDOC"
+      AND (coalesce("TIPO", '') IN ('', '0', 'T') OR c."PCTipoCuenta"::text = "TIPO")
+$$;
+
+CREATE OR REPLACE PROCEDURE "SP_DELCuentas"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "PCIdCuenta" varchar)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+BEGIN
+    DELETE FROM "PCuentas" c WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC" AND c."NDoc" = "NDOC" AND c."PCIdCuenta" = "PCIdCuenta";
+    IF NOT FOUND THEN RAISE EXCEPTION 'La cuenta % no existe', "PCIdCuenta"; END IF;
+END $$;
