@@ -224,3 +224,106 @@ BEGIN
     DELETE FROM "PCuentas" c WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC" AND c."NDoc" = "NDOC" AND c."PCIdCuenta" = "PCIdCuenta";
     IF NOT FOUND THEN RAISE EXCEPTION 'La cuenta % no existe', "PCIdCuenta"; END IF;
 END $$;
+
+-- Person types (PerXTiposController, RNPerxTipo). Each answer is one document (ExecuteXmlReader):
+-- RESPUESTA holding a PERXTIPO per type held, with its ADICIONALES values, or the PERTIPODEF
+-- definitions with their extra fields.
+CREATE OR REPLACE FUNCTION "PER_PerXTipoXml"(t "PerXTipo") RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "PERXTIPO", xmlattributes(t."TDoc" AS "TDoc", t."NDoc" AS "NDoc", t."Id" AS "Id",
+        d."Descripcion" AS "Descripcion", t."TdocOwner" AS "tdocOwner", t."NdocOwner" AS "ndocOwner",
+        t."IDUbicacionOwner" AS "IDUbicacionOwner", p."Nombres" AS "Nombres"),
+        (SELECT xmlagg(xmlelement(name "ADICIONALES", xmlattributes(a."IdDetalle" AS "IdDetalle", a."Valor" AS "Valor")) ORDER BY a."IdDetalle")
+         FROM "PerXTipoAdicionales" a WHERE a."IdKatios" = t."IdKatios" AND a."TDoc" = t."TDoc" AND a."NDoc" = t."NDoc" AND a."Id" = t."Id"))
+    FROM (SELECT 1) x
+    LEFT JOIN "PerTipoDef" d ON d."IdKatios" = t."IdKatios" AND d."Id" = t."Id"
+    LEFT JOIN "Personas" p ON p."IdKatios" = t."IdKatios" AND p."TDoc" = t."TDoc" AND p."NDoc" = t."NDoc"
+$$;
+
+-- PER_GETPERSONASXTIPO (caller: GetPersonasXTipo): the person's type, read as one PerXTipo.
+CREATE OR REPLACE FUNCTION "PER_GETPERSONASXTIPO"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "TIPO" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT coalesce((SELECT "PER_PerXTipoXml"(t) FROM "PerXTipo" t WHERE t."IdKatios" = "IDKATIOS" AND t."TDoc" = "TDOC"
+        AND t."NDoc" = "NDOC" AND t."Id" = "TIPO"),
+        xmlelement(name "RESPUESTA", xmlelement(name "ERROR", 1), xmlelement(name "DESCRIPCION",
+            'La persona ' || "TDOC" || '-' || "NDOC" || ' no tiene el tipo ' || "TIPO")))
+$$;
+
+-- PER_GETPERSONASXTIPOBYNOMBRE (caller: GetPersonasXTipoBYNombre): the persons of a type whose name
+-- holds NOMBRES.
+CREATE OR REPLACE FUNCTION "PER_GETPERSONASXTIPOBYNOMBRE"("IDKATIOS" varchar, "NOMBRES" varchar, "TIPO" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg("PER_PerXTipoXml"(t) ORDER BY p."Nombres"))
+    FROM "PerXTipo" t JOIN "Personas" p ON p."IdKatios" = t."IdKatios" AND p."TDoc" = t."TDoc" AND p."NDoc" = t."NDoc"
+    WHERE t."IdKatios" = "IDKATIOS" AND t."Id" = "TIPO"
+      AND (p."Nombres" || ' ' || coalesce(p."Apellidos", '')) ILIKE '%' || coalesce("NOMBRES", '') || '%'
+$$;
+
+-- PER_getPerTipoDef / PER_GetTiposPersonasById: the type definitions (one, or all with an empty
+-- type) with the extra fields each allows.
+CREATE OR REPLACE FUNCTION "PER_getPerTipoDef"("IDKATIOS" varchar, "TIPO" varchar DEFAULT '')
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "PERTIPODEF", xmlattributes(d."Id" AS "Id", d."Descripcion" AS "Descripcion"),
+        (SELECT xmlagg(xmlelement(name "ADICIONALES", xmlattributes(a."IdDetalle" AS "IdDetalle", a."Descripcion" AS "Descripcion")) ORDER BY a."IdDetalle")
+         FROM "PerTipoDefAdicional" a WHERE a."IdKatios" = d."IdKatios" AND a."Id" = d."Id")) ORDER BY d."Id"))
+    FROM "PerTipoDef" d WHERE d."IdKatios" = "IDKATIOS" AND (coalesce("TIPO", '') = '' OR d."Id" = "TIPO")
+$$;
+
+CREATE OR REPLACE FUNCTION "PER_GetTiposPersonasById"("IDKATIOS" varchar, "ID" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$ SELECT "PER_getPerTipoDef"("IDKATIOS", "ID") $$;
+
+-- PER_getPerXTipo / PER_getPerTipoDefByNdoc: the types held by a person (all with an empty type),
+-- or by whoever has that document number.
+CREATE OR REPLACE FUNCTION "PER_getPerXTipo"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "TIPO" varchar DEFAULT '')
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg("PER_PerXTipoXml"(t) ORDER BY t."Id")) FROM "PerXTipo" t
+    WHERE t."IdKatios" = "IDKATIOS" AND t."TDoc" = "TDOC" AND t."NDoc" = "NDOC" AND (coalesce("TIPO", '') = '' OR t."Id" = "TIPO")
+$$;
+
+CREATE OR REPLACE FUNCTION "PER_getPerTipoDefByNdoc"("IDKATIOS" varchar, "NDOC" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg("PER_PerXTipoXml"(t) ORDER BY t."Id")) FROM "PerXTipo" t
+    WHERE t."IdKatios" = "IDKATIOS" AND t."NDoc" = "NDOC"
+$$;
+
+-- PER_auPerXTipo / PER_auPerXTipoAdicional (caller: auPerXTipo): gives the person a type defined for
+-- the company, and one value of the type's extra fields.
+CREATE OR REPLACE PROCEDURE "PER_auPerXTipo"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "TIPO" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC") THEN
+        RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC";
+    END IF;
+    IF NOT EXISTS (SELECT 1 FROM "PerTipoDef" d WHERE d."IdKatios" = "IDKATIOS" AND d."Id" = "TIPO") THEN
+        RAISE EXCEPTION 'El tipo de persona % no existe', "TIPO";
+    END IF;
+    INSERT INTO "PerXTipo" ("IdKatios", "TDoc", "NDoc", "Id") VALUES ("IDKATIOS", "TDOC", "NDOC", "TIPO") ON CONFLICT DO NOTHING;
+END $$;
+
+CREATE OR REPLACE PROCEDURE "PER_auPerXTipoAdicional"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "TIPO" varchar,
+    "ATRIBUTO" varchar, "VALOR" varchar)
+LANGUAGE sql AS $$ CALL "au_perXTipoAdicional"("IDKATIOS", "TDOC", "NDOC", "TIPO", "ATRIBUTO", "VALOR") $$;
+
+-- PER_delPerXTipo / PER_delPerXTipoAdicional (caller: delPerXTipo): takes the type from the person,
+-- after its extra values (IDDETALLE '*' is all of them).
+CREATE OR REPLACE PROCEDURE "PER_delPerXTipoAdicional"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "ID" varchar, "IDDETALLE" varchar)
+LANGUAGE sql AS $$
+    DELETE FROM "PerXTipoAdicionales" a WHERE a."IdKatios" = "IDKATIOS" AND a."TDoc" = "TDOC" AND a."NDoc" = "NDOC"
+        AND a."Id" = "ID" AND ("IDDETALLE" = '*' OR a."IdDetalle" = "IDDETALLE");
+$$;
+
+CREATE OR REPLACE PROCEDURE "PER_delPerXTipo"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "ID" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    DELETE FROM "PerXTipo" t WHERE t."IdKatios" = "IDKATIOS" AND t."TDoc" = "TDOC" AND t."NDoc" = "NDOC" AND t."Id" = "ID";
+    IF NOT FOUND THEN RAISE EXCEPTION 'La persona %-% no tiene el tipo %', "TDOC", "NDOC", "ID"; END IF;
+END $$;
+
+-- Demo rows of the company DEMO: the person types it defines, with the extra fields each allows.
+INSERT INTO "PerTipoDef" ("IdKatios", "Id", "Descripcion") VALUES
+    ('DEMO', 'CLIENTE', 'Cliente'), ('DEMO', 'COMERCIAL', 'Asesor comercial'), ('DEMO', 'PROVEEDOR', 'Proveedor'),
+    ('DEMO', 'EMPLEADO', 'Empleado')
+ON CONFLICT DO NOTHING;
+INSERT INTO "PerTipoDefAdicional" ("IdKatios", "Id", "IdDetalle", "Descripcion") VALUES
+    ('DEMO', 'CLIENTE', 'SEGMENTO', 'Segmento del cliente'), ('DEMO', 'CLIENTE', 'CUPO', 'Cupo aprobado'),
+    ('DEMO', 'PROVEEDOR', 'PLAZOPAGO', 'Dias de plazo de pago'), ('DEMO', 'EMPLEADO', 'CARGO', 'Cargo')
+ON CONFLICT DO NOTHING;

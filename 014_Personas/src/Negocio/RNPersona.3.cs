@@ -277,9 +277,7 @@ namespace Personas.Negocio
 
                 if (oCmdEjecutar == null)
                 {
-                    // A fresh command comes from crearComando, not crearTransaccion, yet commit
-                    // and rollback below go through oCmdEjecutar.Transaction.
-                    oCmdEjecutar = loSQL.crearComando(ref lError, ref sError);
+                    oCmdEjecutar = loSQL.crearTransaccion(ref lError, ref sError);
                     bCloseTrans = true;
                 }
 
