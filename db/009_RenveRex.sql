@@ -424,6 +424,24 @@ CREATE TABLE IF NOT EXISTS "Referencias" (
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "IdReferencia")
 );
 
+-- Offices (oficinas) of the company, where sales agents and system users work.
+CREATE TABLE IF NOT EXISTS "Oficinas" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "OFCodigo"      integer     NOT NULL,
+    "OFNombre"      varchar(100),
+    "OFDireccion"   varchar(200),
+    "OFTelefono"    varchar(30),
+    "OFUbicacion"   varchar(30),
+    "OFTDocGerente" varchar(5),
+    "OFNDocGerente" varchar(30),
+    "OFEstado"      varchar(5) DEFAULT '1',
+    "Nivel1"        varchar(30),
+    "Nivel2"        varchar(30),
+    "Nivel3"        varchar(30),
+    "Productos"     text,
+    PRIMARY KEY ("IdKatios", "OFCodigo")
+);
+
 CREATE TABLE IF NOT EXISTS "Comerciales" (
     "IdKatios"   varchar(20) NOT NULL,
     "TDoc"       varchar(5)  NOT NULL,
@@ -536,7 +554,11 @@ CREATE OR REPLACE PROCEDURE "SP_AUPJGeneral"("IDKATIOS" varchar, "TDOC" varchar,
     "TipoEntidad" varchar DEFAULT NULL, "ActividadEconomica" varchar DEFAULT NULL, "TDocRL" varchar DEFAULT NULL,
     "NDocRL" varchar DEFAULT NULL, "InfTributaria" varchar DEFAULT NULL, "CodigoEscalafon" numeric DEFAULT NULL)
 LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
 BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC") THEN
+        RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC";
+    END IF;
     INSERT INTO "PJGeneral" ("IdKatios", "TDoc", "NDoc", "TipoEntidad", "ActividaEconomica", "TdocRL", "NdocRL",
         "InfTributaria", "CodigoEscalafon")
     VALUES ("IDKATIOS", "TDOC", "NDOC", "TipoEntidad", "ActividadEconomica", "TDocRL", "NDocRL", "InfTributaria",
@@ -575,7 +597,7 @@ BEGIN
         "PCNoCuenta", "PCDescTipoCuenta", "TDocC", "NDocC", "Alias", "Referencia", "TipoPago", "PRINCIPAL")
     VALUES ("idKatios", "TDoc", "NDoc", sId, "PCIdBanco", "PCNombreBanco", "PCTipoCuenta", "PCNoCuenta",
         "PCDescTipoCuenta", "TDocC", "NDocC", "Alias", "Referencia", "TipoPago"::text, coalesce("PRINCIPAL", false))
-    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "PCIdCuenta") DO UPDATE SET
+    ON CONFLICT ON CONSTRAINT "PCuentas_pkey" DO UPDATE SET
         "PCIdBanco" = EXCLUDED."PCIdBanco", "PCNombreBanco" = EXCLUDED."PCNombreBanco",
         "PCTipoCuenta" = EXCLUDED."PCTipoCuenta", "PCNoCuenta" = EXCLUDED."PCNoCuenta",
         "PCDescTipoCuenta" = EXCLUDED."PCDescTipoCuenta", "TDocC" = EXCLUDED."TDocC", "NDocC" = EXCLUDED."NDocC",

@@ -1,6 +1,45 @@
 -- Personas (014): the procedures that only Personas calls, over the persons' tables of
 -- db/009_RenveRex.sql, then the Personas-only tables and the demo rows of its jobs.
 
+-- Work shifts (RNJornadas.udpjornadas writes them with plain INSERTs): the shift, each worker's
+-- hours split into classes (HL ordinary, HED/HEN day and night overtime, RN night surcharge, and
+-- their holiday forms FHL, FHED, FHEN, FRN) and the clock entries they came from.
+CREATE TABLE IF NOT EXISTS "jornadaenc" (
+    "idkatios"  varchar(20) NOT NULL,
+    "idjornada" varchar(30) NOT NULL,
+    "fhinicio"  timestamp,
+    "fhfin"     timestamp,
+    "rol"       varchar(50),
+    PRIMARY KEY ("idkatios", "idjornada")
+);
+
+CREATE TABLE IF NOT EXISTS "jornadaper" (
+    "idkatios"  varchar(20) NOT NULL,
+    "idjornada" varchar(30) NOT NULL,
+    "tdoc"      varchar(5)  NOT NULL,
+    "ndoc"      varchar(30) NOT NULL,
+    "HL"        numeric(9,2) DEFAULT 0,
+    "RN"        numeric(9,2) DEFAULT 0,
+    "HED"       numeric(9,2) DEFAULT 0,
+    "HEN"       numeric(9,2) DEFAULT 0,
+    "FRN"       numeric(9,2) DEFAULT 0,
+    "FHED"      numeric(9,2) DEFAULT 0,
+    "FHL"       numeric(9,2) DEFAULT 0,
+    "FHEN"      numeric(9,2) DEFAULT 0,
+    PRIMARY KEY ("idkatios", "idjornada", "tdoc", "ndoc")
+);
+
+CREATE TABLE IF NOT EXISTS "jornadaperdet" (
+    "idkatios"      varchar(20) NOT NULL,
+    "idjornada"     varchar(30) NOT NULL,
+    "tdoc"          varchar(5)  NOT NULL,
+    "ndoc"          varchar(30) NOT NULL,
+    "fhentrada"     timestamp,
+    "fhsalida"      timestamp,
+    "tiempo"        varchar(20),
+    "observaciones" varchar(500)
+);
+
 -- SP_AUPersonas (caller: RNPersona.auPersonaTrx): the person's row, inserted or updated. An empty
 -- @CLAVE keeps the stored password.
 CREATE OR REPLACE PROCEDURE "SP_AUPersonas"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar,
@@ -327,3 +366,160 @@ INSERT INTO "PerTipoDefAdicional" ("IdKatios", "Id", "IdDetalle", "Descripcion")
     ('DEMO', 'CLIENTE', 'SEGMENTO', 'Segmento del cliente'), ('DEMO', 'CLIENTE', 'CUPO', 'Cupo aprobado'),
     ('DEMO', 'PROVEEDOR', 'PLAZOPAGO', 'Dias de plazo de pago'), ('DEMO', 'EMPLEADO', 'CARGO', 'Cargo')
 ON CONFLICT DO NOTHING;
+
+-- Sales agents (comerciales) and their offices (callers: addComercial and registrarPersonaTCI):
+-- the agent, registered (or updated) at an office of the company, and the offices the agent and the
+-- agent's user work at.
+CREATE OR REPLACE PROCEDURE "SP_AddComerciales"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "CODOFICINA" integer,
+    "ESTADO" boolean DEFAULT true, "CARGO" integer DEFAULT NULL, "PCOMISION" numeric DEFAULT 0)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC") THEN
+        RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC";
+    END IF;
+    IF NOT EXISTS (SELECT 1 FROM "Oficinas" o WHERE o."IdKatios" = "IDKATIOS" AND o."OFCodigo" = "CODOFICINA") THEN
+        RAISE EXCEPTION 'La oficina % no existe', "CODOFICINA";
+    END IF;
+    INSERT INTO "Comerciales" ("IdKatios", "TDoc", "NDoc", "codOficina", "Estado", "Cargo", "PComision")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", "CODOFICINA", coalesce("ESTADO", true), "CARGO", coalesce("PCOMISION", 0))
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc") DO UPDATE SET "codOficina" = EXCLUDED."codOficina",
+        "Estado" = EXCLUDED."Estado", "Cargo" = EXCLUDED."Cargo", "PComision" = EXCLUDED."PComision";
+    INSERT INTO "PerXTipo" ("IdKatios", "TDoc", "NDoc", "Id") VALUES ("IDKATIOS", "TDOC", "NDOC", 'COMERCIAL') ON CONFLICT DO NOTHING;
+END $$;
+
+CREATE OR REPLACE PROCEDURE "SP_AUComercial"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "CODOFICINA" integer,
+    "ESTADO" boolean DEFAULT true, "CARGO" integer DEFAULT NULL, "PCOMISION" numeric DEFAULT 0)
+LANGUAGE sql AS $$ CALL "SP_AddComerciales"("IDKATIOS", "TDOC", "NDOC", "CODOFICINA", "ESTADO", "CARGO", "PCOMISION") $$;
+
+CREATE OR REPLACE PROCEDURE "SP_AddOficinaXComercial"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "OFCOGIDO" integer,
+    "PRINCIPAL" boolean DEFAULT false)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "Comerciales" c WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC" AND c."NDoc" = "NDOC") THEN
+        RAISE EXCEPTION 'El comercial %-% no existe', "TDOC", "NDOC";
+    END IF;
+    IF NOT EXISTS (SELECT 1 FROM "Oficinas" o WHERE o."IdKatios" = "IDKATIOS" AND o."OFCodigo" = "OFCOGIDO") THEN
+        RAISE EXCEPTION 'La oficina % no existe', "OFCOGIDO";
+    END IF;
+    INSERT INTO "OficinasXComercial" ("IdKatios", "TDoc", "NDoc", "OFCodigo", "Principal")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", "OFCOGIDO", coalesce("PRINCIPAL", false))
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "OFCodigo") DO UPDATE SET "Principal" = EXCLUDED."Principal";
+END $$;
+
+CREATE OR REPLACE PROCEDURE "SP_AddOficinaXUsuario"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "OFCOGIDO" integer,
+    "PRINCIPAL" boolean DEFAULT false)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "Oficinas" o WHERE o."IdKatios" = "IDKATIOS" AND o."OFCodigo" = "OFCOGIDO") THEN
+        RAISE EXCEPTION 'La oficina % no existe', "OFCOGIDO";
+    END IF;
+    INSERT INTO "OficinasXUsuario" ("IdKatios", "TDoc", "NDoc", "OFCodigo", "Principal")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", "OFCOGIDO", coalesce("PRINCIPAL", false))
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "OFCodigo") DO UPDATE SET "Principal" = EXCLUDED."Principal";
+END $$;
+
+INSERT INTO "Oficinas" ("IdKatios", "OFCodigo", "OFNombre", "OFDireccion", "OFTelefono", "OFEstado") VALUES
+    ('DEMO', 1, 'Oficina principal', 'Calle 10 # 5-20', '6015550101', '1'),
+    ('DEMO', 2, 'Oficina norte', 'Carrera 15 # 120-30', '6015550102', '1')
+ON CONFLICT DO NOTHING;
+
+-- Personal references (callers: RNPersona.auReferenciaTrx and auReferenciaDesdeContactos,
+-- RNReferencias.auReferencia and deleteReferencias). A reference without an id takes the person's
+-- next number; SP_AUReferenciaV2 answers the id it saved (or deleted with @DELETE).
+CREATE OR REPLACE FUNCTION "SP_AUReferenciaV2"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "IdReferencia" varchar,
+    "CelularReferencia" varchar, "IdRefValidado" varchar, "IdKey" varchar, "FechaSolicitud" varchar, "Nombre" varchar,
+    "Obsv1" varchar, "Obsv2" varchar, "Telefono" varchar, "Direccion" varchar, "Parentezco" integer, "TiempoConocer" integer,
+    "Actividad" integer, "Email" varchar, "TipoReferencia" integer, "Ciudad" varchar, "HorarioReferenciacion" varchar,
+    "DELETE" boolean DEFAULT false) RETURNS text
+LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+DECLARE sId varchar := nullif(trim(coalesce("IdReferencia", '')), '');
+BEGIN
+    IF coalesce("DELETE", false) THEN
+        DELETE FROM "Referencias" r WHERE r."IdKatios" = "IDKATIOS" AND r."TDoc" = "TDOC" AND r."NDoc" = "NDOC" AND r."IdReferencia" = sId;
+        IF NOT FOUND THEN RAISE EXCEPTION 'La referencia % no existe', sId; END IF;
+        RETURN sId;
+    END IF;
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC") THEN
+        RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC";
+    END IF;
+    IF coalesce(trim("Nombre"), '') = '' THEN RAISE EXCEPTION 'El nombre de la referencia es obligatorio'; END IF;
+    IF sId IS NULL THEN
+        SELECT (coalesce(max(CASE WHEN r."IdReferencia" ~ '^\d+$' THEN r."IdReferencia"::bigint END), 0) + 1)::varchar INTO sId
+        FROM "Referencias" r WHERE r."IdKatios" = "IDKATIOS" AND r."TDoc" = "TDOC" AND r."NDoc" = "NDOC";
+    END IF;
+    INSERT INTO "Referencias" AS r ("IdKatios", "TDoc", "NDoc", "IdReferencia", "CelularReferencia", "IdRefValidado", "IdKey",
+        "FechaSolicitud", "Nombre", "Obsv1", "Obsv2", "Telefono", "Direccion", "Parentezco", "TiempoConocer", "Actividad",
+        "Email", "TipoReferencia", "Ciudad", "HorarioReferenciacion")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", sId, "CelularReferencia", "IdRefValidado", "IdKey",
+        coalesce(nullif("FechaSolicitud", ''), to_char(now(), 'YYYY-MM-DD')), "Nombre", "Obsv1", "Obsv2", "Telefono",
+        "Direccion", "Parentezco", "TiempoConocer", "Actividad", "Email", "TipoReferencia", "Ciudad", "HorarioReferenciacion")
+    ON CONFLICT ON CONSTRAINT "Referencias_pkey" DO UPDATE SET "CelularReferencia" = EXCLUDED."CelularReferencia",
+        "IdRefValidado" = EXCLUDED."IdRefValidado", "IdKey" = EXCLUDED."IdKey", "Nombre" = EXCLUDED."Nombre",
+        "Obsv1" = EXCLUDED."Obsv1", "Obsv2" = EXCLUDED."Obsv2", "Telefono" = EXCLUDED."Telefono",
+        "Direccion" = EXCLUDED."Direccion", "Parentezco" = EXCLUDED."Parentezco", "TiempoConocer" = EXCLUDED."TiempoConocer",
+        "Actividad" = EXCLUDED."Actividad", "Email" = EXCLUDED."Email", "TipoReferencia" = EXCLUDED."TipoReferencia",
+        "Ciudad" = EXCLUDED."Ciudad", "HorarioReferenciacion" = EXCLUDED."HorarioReferenciacion";
+    RETURN sId;
+END $$;
+
+CREATE OR REPLACE PROCEDURE "SF_AUREFERENCIA"("idLorrinix" varchar, "tdoc" varchar, "ndoc" varchar, "idreferencia" varchar,
+    "celular" varchar, "nombre" varchar, "obs1" varchar, "obs2" varchar, "tiporef" integer, "tiempoconocer" integer,
+    "email" varchar, "ciudad" varchar, "horarioref" varchar, "telefono" varchar, "direccion" varchar,
+    "parentezco" varchar, "actividad" varchar, "idkey" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    PERFORM "SP_AUReferenciaV2"("idLorrinix", "tdoc", "ndoc", "idreferencia", "celular", '0', "idkey", '', "nombre", "obs1",
+        "obs2", "telefono", "direccion", nullif("parentezco", '')::integer, "tiempoconocer", nullif("actividad", '')::integer,
+        "email", "tiporef", "ciudad", "horarioref", false);
+END $$;
+
+CREATE OR REPLACE PROCEDURE "SF_DELETEREFERENCIAS"("idLorrinix" varchar, "tdoc" varchar, "ndoc" varchar)
+LANGUAGE sql AS $$
+    DELETE FROM "Referencias" r WHERE r."IdKatios" = "idLorrinix" AND r."TDoc" = "tdoc" AND r."NDoc" = "ndoc";
+$$;
+
+CREATE OR REPLACE FUNCTION "AUReferenciaDesdeContactos"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "Nombre" varchar,
+    "Telefono" varchar, "Email" varchar) RETURNS text
+LANGUAGE sql AS $$
+    SELECT "SP_AUReferenciaV2"("IDKATIOS", "TDOC", "NDOC", '', "Telefono", '0', '', '', "Nombre", '', '', "Telefono", '',
+        0, 0, 0, "Email", 2, '', '', false)
+$$;
+
+-- Work shifts (JornadasController): DEL_jornadas clears a shift before udpjornadas writes it again;
+-- get_jornadas answers in @result the shifts (one by id, else those starting between FECHAINI and
+-- FECHAFIN) as JSON in the shape postJornadas takes, each worker with the hour classes computed;
+-- get_lastidjornada the highest shift number.
+CREATE OR REPLACE PROCEDURE "DEL_jornadas"("IDKATIOS" varchar, "IDJORNADA" varchar)
+LANGUAGE sql AS $$
+    DELETE FROM "jornadaperdet" d WHERE d."idkatios" = "IDKATIOS" AND d."idjornada" = "IDJORNADA";
+    DELETE FROM "jornadaper" p WHERE p."idkatios" = "IDKATIOS" AND p."idjornada" = "IDJORNADA";
+    DELETE FROM "jornadaenc" e WHERE e."idkatios" = "IDKATIOS" AND e."idjornada" = "IDJORNADA";
+$$;
+
+CREATE OR REPLACE PROCEDURE "get_jornadas"("IDKATIOS" varchar, "IDJORNADA" varchar, "FECHAINI" varchar, "FECHAFIN" varchar,
+    INOUT "result" text DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    SELECT json_build_object('Jornadas', coalesce(json_agg(json_build_object('idjornada', e."idjornada",
+        'fhinicio', e."fhinicio", 'fhfin', e."fhfin", 'rol', e."rol",
+        'detalle', (SELECT coalesce(json_agg(json_build_object('tdoc', p."tdoc", 'ndoc', p."ndoc", 'nombres', per."Nombres",
+                'HL', p."HL", 'HED', p."HED", 'HEN', p."HEN", 'RN', p."RN", 'FHL', p."FHL", 'FHED', p."FHED", 'FHEN', p."FHEN", 'FRN', p."FRN",
+                'detallehoras', (SELECT coalesce(json_agg(json_build_object('fhentrada', d."fhentrada", 'fhsalida', d."fhsalida",
+                        'difhoras', d."tiempo", 'observacion', d."observaciones") ORDER BY d."fhentrada"), '[]')
+                    FROM "jornadaperdet" d WHERE d."idkatios" = p."idkatios" AND d."idjornada" = p."idjornada"
+                      AND d."tdoc" = p."tdoc" AND d."ndoc" = p."ndoc")) ORDER BY p."ndoc"), '[]')
+            FROM "jornadaper" p
+            LEFT JOIN "Personas" per ON per."IdKatios" = p."idkatios" AND per."TDoc" = p."tdoc" AND per."NDoc" = p."ndoc"
+            WHERE p."idkatios" = e."idkatios" AND p."idjornada" = e."idjornada")) ORDER BY e."fhinicio"), '[]'))::text
+    INTO "result"
+    FROM "jornadaenc" e
+    WHERE e."idkatios" = "IDKATIOS" AND CASE WHEN coalesce("IDJORNADA", '') <> '' THEN e."idjornada" = "IDJORNADA"
+        ELSE e."fhinicio" >= "FECHAINI"::date AND e."fhinicio" < "FECHAFIN"::date + 1 END;
+END $$;
+
+CREATE OR REPLACE FUNCTION "get_lastidjornada"("IDKATIOS" varchar) RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "JORNADA", xmlattributes(max(e."idjornada"::bigint) AS "idjornada"))
+    FROM "jornadaenc" e WHERE e."idkatios" = "IDKATIOS" AND e."idjornada" ~ '^\d+$'
+    HAVING count(*) > 0
+$$;

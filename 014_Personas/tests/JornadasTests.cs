@@ -6,8 +6,8 @@ using Xunit;
 namespace Personas.Tests
 {
     // postJornadas (JornadasController) saves each worker's hours through RNJornadas.udpjornadas,
-    // which splits the clock entries into hour classes with HorasExtras before the inserts. The
-    // jornada tables are not in db/ yet, so the split is called on its own.
+    // which splits the clock entries into hour classes with HorasExtras before the inserts; the
+    // split's rules are checked here on their own.
     // Result order: HL, HED, HEN, RN, FHED, FHEN, FRN, FHL.
     public class JornadasTests
     {

@@ -60,5 +60,115 @@ namespace Host.Tests
             Assert.Contains(sNDoc, oExacto.Body);
             Assert.Contains("Zoila", oExacto.Body);
         }
+            [Fact]
+        public void LaEmpresaSeRegistraSeActualizaYSeLee()
+        {
+            string sNDoc = NuevoDoc();
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Personas/Personas/CRU_PERSONAS", "{IdLorrinix:'DEMO',TDOC:'3',oPersona:{TipoDoc:'3',NoDoc:'" +
+                sNDoc + "',RazonSocial:'ACME SAS',Celular:'6015551234',Email:'acme@demo.test',Clave:'',TipoEntidad:'SAS',ActividaEconomica:'Comercio',PerXTipo:[]}}").Status);
+
+            var oAnswer = goHost.Call(HttpMethod.Put, "Personas/Personas/PJuridica", "{IdKatios:'DEMO',TipoDoc:'3',NoDoc:'" + sNDoc + "',TipoEntidad:'SA',ActividaEconomica:'Industria'}");
+            Assert.Equal(HttpStatusCode.OK, oAnswer.Status);
+            oAnswer = goHost.Call(HttpMethod.Get, "Personas/Personas/getPJuridicaSimple/DEMO?TDoc=3&NDoc=" + sNDoc);
+            Assert.Contains("\"TipoEntidad\":\"SA\",\"ActividaEconomica\":\"Industria\"", oAnswer.Body);
+            Assert.Contains("\"RazonSocial\":\"ACME SAS\"", oAnswer.Body);
+            // A company that was never registered is not updated.
+            Assert.Equal(HttpStatusCode.BadRequest, goHost.Call(HttpMethod.Put, "Personas/Personas/PJuridica", "{IdKatios:'DEMO',TipoDoc:'3',NoDoc:'0000',TipoEntidad:'SA'}").Status);
+        }
+
+        [Fact]
+        public void ContactosYDireccionesSeAgreganListanYBorran()
+        {
+            string sNDoc = RegistrarPersona(goHost, "Ana", "Contactos");
+            goHost.Call(HttpMethod.Post, "Personas/Personas/addPContacto/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',Tipo:'MOVIL',Nombre:'CELULAR',Valor1:'3109998877',Principal:'0'}");
+            goHost.Call(HttpMethod.Post, "Personas/Personas/addPDirecciones/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',TDireccion:'CASA',Linea1:'Calle 1 # 2-3',PCNoContrato:0}");
+            goHost.Call(HttpMethod.Post, "Personas/Personas/addPDirecciones/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',TDireccion:'OFICINA',Linea1:'Carrera 7 # 8-9',PCNoContrato:0}");
+
+            Assert.Contains("\"Valor1\":\"3109998877\"", goHost.Call(HttpMethod.Get, "Personas/Personas/getPContactoByTipo/DEMO?NDOC=" + sNDoc + "&TDOC=1&TIPO=MOVIL").Body);
+            Assert.Contains("\"Linea1\":\"Carrera 7 # 8-9\"", goHost.Call(HttpMethod.Get, "Personas/Personas/getPDirecciones/DEMO?NDOC=" + sNDoc + "&TDOC=1").Body);
+
+            goHost.Call(HttpMethod.Post, "Personas/Personas/delPContacto/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',Tipo:'MOVIL',Principal:'0',IdContacto:2}");
+            Assert.Equal("[]", goHost.Call(HttpMethod.Get, "Personas/Personas/getPContactoByTipo/DEMO?NDOC=" + sNDoc + "&TDOC=1&TIPO=MOVIL").Body);
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Personas/Personas/delPDireccion/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',PCNoContrato:1}").Status);
+            var oOtraVez = goHost.Call(HttpMethod.Post, "Personas/Personas/delPDireccion/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',PCNoContrato:1}");
+            Assert.Equal(HttpStatusCode.BadRequest, oOtraVez.Status);
+            Assert.Contains("Error al eliminar direccion", oOtraVez.Body);
+        }
+
+        [Fact]
+        public void LasCuentasBancariasSeRegistranListanYBorran()
+        {
+            string sNDoc = RegistrarPersona(goHost, "Ana", "Cuentas");
+            foreach (string sCuenta in new[] { "PCIdBanco:'07',PCNombreBanco:'Bancolombia',PCTipoCuenta:'1',PCNoCuenta:'123',Principal:1", "PCIdBanco:'51',PCNombreBanco:'Davivienda',PCTipoCuenta:'2',PCNoCuenta:'987',Principal:0" })
+                Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Personas/Personas/registrarCuentaV2/DEMO", "{pCuenta:{tDocumento:'1',nDococumento:'" + sNDoc + "',PCIdCuenta:''," + sCuenta + "}}").Status);
+
+            Assert.Contains("Davivienda", goHost.Call(HttpMethod.Get, "Personas/Personas/getCuentasxTNDoc/DEMO/1/" + sNDoc + "/0").Body);
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Personas/Personas/delCuenta/DEMO", "{pCuentas:[{TDoc:'1',NDoc:'" + sNDoc + "',PCIdCuenta:'2'}]}").Status);
+            string sCuentas = goHost.Call(HttpMethod.Get, "Personas/Personas/getCuentasxTNDoc/DEMO/1/" + sNDoc + "/0").Body;
+            Assert.Contains("Bancolombia", sCuentas);
+            Assert.DoesNotContain("Davivienda", sCuentas);
+            Assert.Equal(HttpStatusCode.BadRequest, goHost.Call(HttpMethod.Post, "Personas/Personas/delCuenta/DEMO", "{pCuentas:[{TDoc:'1',NDoc:'" + sNDoc + "',PCIdCuenta:'2'}]}").Status);
+        }
+
+        [Fact]
+        public void ElComercialQuedaEnSusOficinas()
+        {
+            string sNDoc = RegistrarPersona(goHost, "Carlos", "Comercial");
+            var oAnswer = goHost.Call(HttpMethod.Post, "Personas/Personas/addComercial/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',CodOficina:1,Estado:true,Cargo:1,PComision:1.5," +
+                "OficinasXComercial:[{OfCodigo:'2',Principal:'true',TDoc:'1',NDoc:'" + sNDoc + "'}],OficinasXUsuario:[{OfCodigo:'1',Principal:'true',TDoc:'1',NDoc:'" + sNDoc + "'}]}");
+            Assert.Contains("Comercial Creado", oAnswer.Body);
+            // The agent now holds the COMERCIAL type.
+            Assert.Contains("Asesor comercial", goHost.Call(HttpMethod.Get, "Personas/PerXTipos/getBusquedaPersonaXTipo/DEMO?NDOC=" + sNDoc + "&TDOC=1&TIPO=COMERCIAL").Body);
+            // An office the company does not have is refused.
+            Assert.Equal(HttpStatusCode.BadRequest, goHost.Call(HttpMethod.Post, "Personas/Personas/addComercial/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',CodOficina:99,Estado:true,OficinasXComercial:[],OficinasXUsuario:[]}").Status);
+        }
+
+        [Fact]
+        public void LasReferenciasSeReemplazanYSeLeen()
+        {
+            string sNDoc = RegistrarPersona(goHost, "Ana", "Referencias");
+            goHost.Call(HttpMethod.Post, "Personas/Personas/auReferencia/DEMO", "{TDoc:1,NDoc:'" + sNDoc + "',Nombre:'Pedro Perez',CelularReferencia:'3005551111',TipoReferencia:1}");
+            var oAnswer = goHost.Call(HttpMethod.Post, "Personas/Referencia/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',Referencias:[{Ndoc:'111',Nombre:'Luisa Gomez',Celular:'3001112233',tiempoconocer:'5'}]," +
+                "Referenciasc:[{Ndoc:'900',Nombre:'Almacen X',Celular:'6015550000',tiempoconocer:'2'}]}");
+            Assert.Equal(HttpStatusCode.OK, oAnswer.Status);
+
+            string sLista = goHost.Call(HttpMethod.Get, "Personas/Personas/getPerReferencias/DEMO/1/" + sNDoc + "/1").Body;
+            Assert.Contains("Luisa Gomez", sLista);
+            Assert.Contains("Almacen X", sLista);
+            Assert.DoesNotContain("Pedro Perez", sLista);
+            // A reference of a person that was never registered is refused.
+            Assert.Equal(HttpStatusCode.BadRequest, goHost.Call(HttpMethod.Post, "Personas/Referencia/DEMO", "{TDoc:'1',NDoc:'0000',Referencias:[{Ndoc:'1',Nombre:'X',tiempoconocer:'1'}]}").Status);
+        }
+
+        [Fact]
+        public void LaJornadaSeGuardaYSeLeeConSusClasesDeHoras()
+        {
+            string sNDoc = RegistrarPersona(goHost, "Julio", "Turnos");
+            string sId = sNDoc.Substring(2);
+            var oAnswer = goHost.Call(HttpMethod.Post, "Personas/Jornadas/postJornadas/DEMO", "{Jornadas:[{idjornada:'" + sId + "',fhinicio:'2024-03-04 07:00',fhfin:'2024-03-04 17:00',rol:'CAJA'," +
+                "detalle:[{tdoc:'1',ndoc:'" + sNDoc + "',detallehoras:[{fhentrada:'2024-03-04 07:00',fhsalida:'2024-03-04 17:00',difhoras:'10'}]}]}]}");
+            Assert.Equal(HttpStatusCode.OK, oAnswer.Status);
+
+            oAnswer = goHost.Call(HttpMethod.Get, "Personas/Jornadas/jornada/DEMO/" + sId);
+            Assert.Contains("\"ndoc\":\"" + sNDoc + "\",\"nombres\":\"Julio\",\"HL\":8.5,\"HED\":1.5", oAnswer.Body);
+            Assert.Contains("\"idjornada\"", goHost.Call(HttpMethod.Get, "Personas/Jornadas/getLastIdJornadas/DEMO").Body);
+        }
+
+        [Fact]
+        public void LosTiposDeUnaPersonaSeAsignanLeenYQuitan()
+        {
+            string sNDoc = RegistrarPersona(goHost, "Pablo", "Proveedor");
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Personas/PerXTipos/auPerXTipo/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',Id:'PROVEEDOR',ADICIONALES:[{IdDetalle:'PLAZOPAGO',Valor:'30'}]}").Status);
+
+            var oAnswer = goHost.Call(HttpMethod.Get, "Personas/PerXTipos/getBusquedaPersonaXTipo/DEMO?NDOC=" + sNDoc + "&TDOC=1&TIPO=PROVEEDOR");
+            Assert.Contains("\"ADICIONALES\":[{\"IdDetalle\":\"PLAZOPAGO\",\"Valor\":\"30\"}],\"Nombres\":\"Pablo\"", oAnswer.Body);
+            Assert.Contains("CLIENTE", goHost.Call(HttpMethod.Get, "Personas/Personas/getPerTipoDefByNdoc/DEMO/" + sNDoc).Body);
+
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Personas/PerXTipos/delPerXTipo/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',Id:'PROVEEDOR'}").Status);
+            oAnswer = goHost.Call(HttpMethod.Get, "Personas/PerXTipos/getBusquedaPersonaXTipo/DEMO?NDOC=" + sNDoc + "&TDOC=1&TIPO=PROVEEDOR");
+            Assert.Equal(HttpStatusCode.BadRequest, oAnswer.Status);
+            // A type the company does not define is refused.
+            Assert.Contains("NOEXISTE no existe", goHost.Call(HttpMethod.Post, "Personas/PerXTipos/auPerXTipo/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',Id:'NOEXISTE',ADICIONALES:[]}").Body);
+        }
     }
 }

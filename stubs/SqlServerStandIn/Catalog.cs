@@ -21,7 +21,17 @@ namespace SqlServerStandIn
         readonly Dictionary<string, ProcInfo> procs = new(StringComparer.OrdinalIgnoreCase);
         readonly Dictionary<uint, string> tables = new();
 
-        public string Declared(string n) => names.TryGetValue(n, out var d) ? d : null;
+        // A column declared in several cases (IdKatios, IDKatios) takes the case of the statement's own tables.
+        readonly Dictionary<string, List<string>> spellings = new(StringComparer.OrdinalIgnoreCase);
+        readonly HashSet<string> columns = new();
+
+        public string Declared(string n, ICollection<string> tables = null)
+        {
+            if (!names.TryGetValue(n, out var d)) return null;
+            if (tables != null && spellings.TryGetValue(n, out var l) && l.Count > 1)
+                foreach (var s in l) if (tables.Any(t => columns.Contains(t + "." + s))) return s;
+            return d;
+        }
         public string Function(string n) => procs.TryGetValue(n, out var p) ? p.Name : null;
         public ProcInfo Proc(string n) => procs.TryGetValue(n, out var p) ? p : null;
         public string Table(uint oid) => tables.TryGetValue(oid, out var t) ? t : null;
@@ -37,10 +47,17 @@ namespace SqlServerStandIn
             using (var r = cmd.ExecuteReader())
                 while (r.Read()) { c.tables[r.GetFieldValue<uint>(0)] = r.GetString(1); c.names.TryAdd(r.GetString(1), r.GetString(1)); }
             using (var cmd = new NpgsqlCommand(
-                "select distinct a.attname from pg_attribute a join pg_class c on c.oid = a.attrelid join pg_namespace n on n.oid = c.relnamespace " +
+                "select c.relname, a.attname from pg_attribute a join pg_class c on c.oid = a.attrelid join pg_namespace n on n.oid = c.relnamespace " +
                 "where n.nspname = 'public' and c.relkind in ('r','v','m','p','f') and a.attnum > 0 and not a.attisdropped", conn))
             using (var r = cmd.ExecuteReader())
-                while (r.Read()) c.names.TryAdd(r.GetString(0), r.GetString(0));
+                while (r.Read())
+                {
+                    string col = r.GetString(1);
+                    c.names.TryAdd(col, col);
+                    c.columns.Add(r.GetString(0) + "." + col);
+                    if (!c.spellings.TryGetValue(col, out var l)) c.spellings[col] = l = new List<string>();
+                    if (!l.Contains(col)) l.Add(col);
+                }
             using (var cmd = new NpgsqlCommand(
                 "select p.proname, p.prokind = 'p', p.proretset, format_type(p.prorettype, null), coalesce(p.proargnames, '{}'), " +
                 "coalesce(p.proargmodes::text[], '{}'), array(select format_type(t, null) from unnest(coalesce(p.proallargtypes, p.proargtypes::oid[])) t) " +

@@ -250,6 +250,7 @@ namespace SqlServerStandIn
             readonly Dictionary<int, (int last, Func<string> gen)> nodes = new();
             readonly Dictionary<int, List<Func<string>>> after = new();
             public readonly HashSet<int> Aliases = new();
+            readonly HashSet<string> Tables = new();
             public readonly List<int> Used = new();
 
             public Rewriter(IList<TSqlParserToken> tokens, Catalog c, IDictionary<string, string> v) { tk = tokens; cat = c; vars = v; }
@@ -328,6 +329,7 @@ namespace SqlServerStandIn
 
             public override void Visit(NamedTableReference node)
             {
+                if (cat.Declared(node.SchemaObject.BaseIdentifier.Value) is string t) Tables.Add(t);
                 if (node.TableHints.Count == 0) return;
                 int open = Skip(node.TableHints[0].FirstTokenIndex - 1, -1);
                 int with = Skip(open - 1, -1);
@@ -405,7 +407,7 @@ namespace SqlServerStandIn
                         if (!names.TryGetValue(i, out var n)) return t.Text;
                         if (Aliases.Contains(i)) return "\"" + n + "\"";
                         if (funcs.Contains(i)) return cat.Function(n) is string f ? "\"" + f + "\"" : n;
-                        return "\"" + (cat.Declared(n) ?? n.ToLowerInvariant()) + "\"";
+                        return "\"" + (cat.Declared(n, Tables) ?? n.ToLowerInvariant()) + "\"";
                     case TSqlTokenType.Variable:
                         if (vars != null && vars.TryGetValue(t.Text.ToLowerInvariant(), out var p))
                         {

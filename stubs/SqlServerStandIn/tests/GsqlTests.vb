@@ -53,6 +53,15 @@ Public Class GsqlTests
     End Sub
 
     <Fact>
+    Public Sub ColumnDeclaredInTwoCases_TakesTheCaseOfTheStatementsTable()
+        ' Katios declares IdKatios and TProcesos IDKatios: each statement finds its own table's column.
+        Dim lError As Long, sError As String = ""
+        Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("SELECT Empresa FROM Katios WHERE IDKATIOS = 'DEMO'", lError, sError))
+        Assert.Equal("0", New GSQL(Conexion()).sql_SeleccionValor("SELECT COUNT(*) FROM TProcesos WHERE IdKatios = 'NO-EXISTE'", lError, sError))
+        Assert.Equal(0L, lError)
+    End Sub
+
+    <Fact>
     Public Sub ForXmlAutoType_NestsJoinedTablesUnderTheirAliases()
         Dim lError As Long, sError As String = ""
         Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLTrx(
