@@ -20,17 +20,16 @@ namespace SqlServerStandIn
         readonly Dictionary<string, string> names = new(StringComparer.OrdinalIgnoreCase);
         readonly Dictionary<string, ProcInfo> procs = new(StringComparer.OrdinalIgnoreCase);
         readonly Dictionary<uint, string> tables = new();
+        // Each column name's spelling in each table that declares it (tables may spell it in other cases).
+        readonly Dictionary<string, Dictionary<string, string>> spellings = new(StringComparer.OrdinalIgnoreCase);
 
-        // A column declared in several cases (IdKatios, IDKatios) takes the case of the statement's own tables.
-        readonly Dictionary<string, List<string>> spellings = new(StringComparer.OrdinalIgnoreCase);
-        readonly HashSet<string> columns = new();
-
-        public string Declared(string n, ICollection<string> tables = null)
+        public string Declared(string n) => names.TryGetValue(n, out var d) ? d : null;
+        /// <summary>The spelling of a column in the first of the statement's tables that declares it.</summary>
+        public string Declared(string n, IEnumerable<string> inTables)
         {
-            if (!names.TryGetValue(n, out var d)) return null;
-            if (tables != null && spellings.TryGetValue(n, out var l) && l.Count > 1)
-                foreach (var s in l) if (tables.Any(t => columns.Contains(t + "." + s))) return s;
-            return d;
+            if (spellings.TryGetValue(n, out var byTable))
+                foreach (var t in inTables) if (byTable.TryGetValue(t, out var d)) return d;
+            return Declared(n);
         }
         public string Function(string n) => procs.TryGetValue(n, out var p) ? p.Name : null;
         public ProcInfo Proc(string n) => procs.TryGetValue(n, out var p) ? p : null;
@@ -47,16 +46,15 @@ namespace SqlServerStandIn
             using (var r = cmd.ExecuteReader())
                 while (r.Read()) { c.tables[r.GetFieldValue<uint>(0)] = r.GetString(1); c.names.TryAdd(r.GetString(1), r.GetString(1)); }
             using (var cmd = new NpgsqlCommand(
-                "select c.relname, a.attname from pg_attribute a join pg_class c on c.oid = a.attrelid join pg_namespace n on n.oid = c.relnamespace " +
+                "select a.attname, c.relname from pg_attribute a join pg_class c on c.oid = a.attrelid join pg_namespace n on n.oid = c.relnamespace " +
                 "where n.nspname = 'public' and c.relkind in ('r','v','m','p','f') and a.attnum > 0 and not a.attisdropped", conn))
             using (var r = cmd.ExecuteReader())
                 while (r.Read())
                 {
-                    string col = r.GetString(1);
+                    string col = r.GetString(0);
                     c.names.TryAdd(col, col);
-                    c.columns.Add(r.GetString(0) + "." + col);
-                    if (!c.spellings.TryGetValue(col, out var l)) c.spellings[col] = l = new List<string>();
-                    if (!l.Contains(col)) l.Add(col);
+                    if (!c.spellings.TryGetValue(col, out var byTable)) c.spellings[col] = byTable = new(StringComparer.OrdinalIgnoreCase);
+                    byTable[r.GetString(1)] = col;
                 }
             using (var cmd = new NpgsqlCommand(
                 "select p.proname, p.prokind = 'p', p.proretset, format_type(p.prorettype, null), coalesce(p.proargnames, '{}'), " +
