@@ -1,0 +1,525 @@
+-- Personas (014): the procedures that only Personas calls, over the persons' tables of
+-- db/009_RenveRex.sql, then the Personas-only tables and the demo rows of its jobs.
+
+-- Work shifts (RNJornadas.udpjornadas writes them with plain INSERTs): the shift, each worker's
+-- hours split into classes (HL ordinary, HED/HEN day and night overtime, RN night surcharge, and
+-- their holiday forms FHL, FHED, FHEN, FRN) and the clock entries they came from.
+CREATE TABLE IF NOT EXISTS "jornadaenc" (
+    "idkatios"  varchar(20) NOT NULL,
+    "idjornada" varchar(30) NOT NULL,
+    "fhinicio"  timestamp,
+    "fhfin"     timestamp,
+    "rol"       varchar(50),
+    PRIMARY KEY ("idkatios", "idjornada")
+);
+
+CREATE TABLE IF NOT EXISTS "jornadaper" (
+    "idkatios"  varchar(20) NOT NULL,
+    "idjornada" varchar(30) NOT NULL,
+    "tdoc"      varchar(5)  NOT NULL,
+    "ndoc"      varchar(30) NOT NULL,
+    "HL"        numeric(9,2) DEFAULT 0,
+    "RN"        numeric(9,2) DEFAULT 0,
+    "HED"       numeric(9,2) DEFAULT 0,
+    "HEN"       numeric(9,2) DEFAULT 0,
+    "FRN"       numeric(9,2) DEFAULT 0,
+    "FHED"      numeric(9,2) DEFAULT 0,
+    "FHL"       numeric(9,2) DEFAULT 0,
+    "FHEN"      numeric(9,2) DEFAULT 0,
+    PRIMARY KEY ("idkatios", "idjornada", "tdoc", "ndoc")
+);
+
+CREATE TABLE IF NOT EXISTS "jornadaperdet" (
+    "idkatios"      varchar(20) NOT NULL,
+    "idjornada"     varchar(30) NOT NULL,
+    "tdoc"          varchar(5)  NOT NULL,
+    "ndoc"          varchar(30) NOT NULL,
+    "fhentrada"     timestamp,
+    "fhsalida"      timestamp,
+    "tiempo"        varchar(20),
+    "observaciones" varchar(500)
+);
+
+-- SP_AUPersonas (caller: RNPersona.auPersonaTrx): the person's row, inserted or updated. An empty
+-- @CLAVE keeps the stored password.
+CREATE OR REPLACE PROCEDURE "SP_AUPersonas"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar,
+    "NOMBRES" varchar DEFAULT NULL, "APELLIDOS" varchar DEFAULT NULL, "CELULAR" varchar DEFAULT NULL,
+    "TIPOPERSONA" varchar DEFAULT NULL, "IDKEY" varchar DEFAULT NULL, "CIUDOC" varchar DEFAULT NULL,
+    "EMAIL" varchar DEFAULT NULL, "CLAVE" varchar DEFAULT NULL, "NOMBRECORTO" varchar DEFAULT NULL,
+    "IDTERCERO" varchar DEFAULT NULL, "PERCodigoLector" varchar DEFAULT NULL,
+    "PERFechaExpedicion" varchar DEFAULT NULL, "ESTADO" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF coalesce(trim("NDOC"), '') = '' OR coalesce(trim("TDOC"), '') = '' THEN
+        RAISE EXCEPTION 'El tipo y el numero de documento son obligatorios';
+    END IF;
+    INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "Celular", "TipoPersona", "IdKey",
+        "CiuDoc", "Email", "Clave", "NOMBRECORTO", "IdTercero", "PERCodigoLector", "PERFechaExpedicion", "Estado")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", trim("NOMBRES"), trim("APELLIDOS"), "CELULAR", "TIPOPERSONA", "IDKEY", "CIUDOC",
+        "EMAIL", "CLAVE", "NOMBRECORTO", "IDTERCERO", "PERCodigoLector", "PERFechaExpedicion", coalesce("ESTADO", '1'))
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc") DO UPDATE SET
+        "Nombres" = EXCLUDED."Nombres", "Apellidos" = EXCLUDED."Apellidos", "Celular" = EXCLUDED."Celular",
+        "TipoPersona" = EXCLUDED."TipoPersona", "IdKey" = coalesce(nullif(EXCLUDED."IdKey", ''), "Personas"."IdKey"),
+        "CiuDoc" = EXCLUDED."CiuDoc", "Email" = EXCLUDED."Email",
+        "Clave" = coalesce(nullif(EXCLUDED."Clave", ''), "Personas"."Clave"),
+        "NOMBRECORTO" = EXCLUDED."NOMBRECORTO", "IdTercero" = EXCLUDED."IdTercero",
+        "PERCodigoLector" = EXCLUDED."PERCodigoLector", "PERFechaExpedicion" = EXCLUDED."PERFechaExpedicion",
+        "Estado" = EXCLUDED."Estado";
+END $$;
+
+-- SP_AddPOcupacion / SP_AddPFinancieros (callers: addPOcupacionTrx, addPFinancierosTrx): the
+-- person's occupation (education level) and its financial row.
+CREATE OR REPLACE PROCEDURE "SP_AddPOcupacion"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "NIVELEDUCACION" varchar DEFAULT NULL)
+LANGUAGE sql AS $$
+    INSERT INTO "POcupacion" ("IdKatios", "TDoc", "NDoc", "NivelEducacion") VALUES ("IDKATIOS", "TDOC", "NDOC", "NIVELEDUCACION")
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc") DO UPDATE SET "NivelEducacion" = EXCLUDED."NivelEducacion";
+$$;
+
+CREATE OR REPLACE PROCEDURE "SP_AddPFinancieros"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+LANGUAGE sql AS $$
+    INSERT INTO "PFinancieros" ("IdKatios", "TDoc", "NDoc") VALUES ("IDKATIOS", "TDOC", "NDOC")
+    ON CONFLICT DO NOTHING;
+$$;
+
+-- add_perXTipo / au_perXTipoAdicional (callers: addPerXTipo, addPerXTipoAdicional): a type held by
+-- the person, with its owner, and one value of the type's extra fields.
+CREATE OR REPLACE PROCEDURE "add_perXTipo"("ID_LORRINIX" varchar, "TDOC" varchar, "NDOC" varchar, "ID" varchar,
+    "NdocOwner" varchar DEFAULT NULL, "TdocOwner" varchar DEFAULT NULL, "IDUbicacionOwner" varchar DEFAULT NULL)
+LANGUAGE sql AS $$
+    INSERT INTO "PerXTipo" ("IdKatios", "TDoc", "NDoc", "Id", "NdocOwner", "TdocOwner", "IDUbicacionOwner")
+    VALUES ("ID_LORRINIX", "TDOC", "NDOC", "ID", "NdocOwner", "TdocOwner", "IDUbicacionOwner")
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "Id") DO UPDATE SET "NdocOwner" = EXCLUDED."NdocOwner",
+        "TdocOwner" = EXCLUDED."TdocOwner", "IDUbicacionOwner" = EXCLUDED."IDUbicacionOwner";
+$$;
+
+CREATE OR REPLACE PROCEDURE "au_perXTipoAdicional"("ID_LORRINIX" varchar, "TDOC" varchar, "NDOC" varchar, "ID" varchar,
+    "IDDETALLE" varchar, "VALOR" varchar)
+LANGUAGE sql AS $$
+    INSERT INTO "PerXTipoAdicionales" ("IdKatios", "TDoc", "NDoc", "Id", "IdDetalle", "Valor")
+    VALUES ("ID_LORRINIX", "TDOC", "NDOC", "ID", "IDDETALLE", "VALOR")
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "Id", "IdDetalle") DO UPDATE SET "Valor" = EXCLUDED."Valor";
+$$;
+
+-- SP_AUPContactoV2 (caller: auPContactoTrx): saves a contact, or deletes it with @DELETE = 1. A new
+-- contact (@IDCONTACTO 0) of a type and value the person already has updates that one; else it
+-- takes the person's next IdContacto.
+CREATE OR REPLACE PROCEDURE "SP_AUPContactoV2"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "Tipo" varchar,
+    "Nombre" varchar, "Pais" varchar, "CodArea" varchar, "Valor" varchar, "Valor2" varchar, "Principal" integer,
+    "FechaCreacion" date, "FechaAct" date, "Usuario" varchar, "Verificacion" varchar, "IdKey" varchar,
+    "IDCONTACTO" integer DEFAULT 0, "DELETE" integer DEFAULT 0)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+DECLARE iId integer := coalesce("IDCONTACTO", 0);
+BEGIN
+    IF coalesce("DELETE", 0) = 1 THEN
+        DELETE FROM "PContacto" c WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC" AND c."NDoc" = "NDOC" AND c."IdContacto" = iId;
+        IF NOT FOUND THEN RAISE EXCEPTION 'El contacto % no existe', iId; END IF;
+        RETURN;
+    END IF;
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC") THEN
+        RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC";
+    END IF;
+    IF iId = 0 THEN
+        SELECT c."IdContacto" INTO iId FROM "PContacto" c WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC"
+            AND c."NDoc" = "NDOC" AND c."Tipo" = "Tipo" AND c."Valor" = "Valor";
+        IF iId IS NULL THEN
+            SELECT coalesce(max(c."IdContacto"), 0) + 1 INTO iId FROM "PContacto" c
+            WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC" AND c."NDoc" = "NDOC";
+        END IF;
+    END IF;
+    INSERT INTO "PContacto" AS c ("IdKatios", "TDoc", "NDoc", "IdContacto", "Tipo", "Nombre", "Pais", "CodArea", "Valor",
+        "Valor2", "Principal", "FechaCreacion", "FechaAct", "Usuario", "Verificacion", "IdKey")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", iId, "Tipo", "Nombre", "Pais", "CodArea", "Valor", "Valor2", "Principal",
+        "FechaCreacion", "FechaAct", "Usuario", "Verificacion", "IdKey")
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "IdContacto") DO UPDATE SET "Tipo" = EXCLUDED."Tipo",
+        "Nombre" = EXCLUDED."Nombre", "Pais" = EXCLUDED."Pais", "CodArea" = EXCLUDED."CodArea", "Valor" = EXCLUDED."Valor",
+        "Valor2" = EXCLUDED."Valor2", "Principal" = EXCLUDED."Principal", "FechaAct" = EXCLUDED."FechaAct",
+        "Usuario" = EXCLUDED."Usuario", "Verificacion" = EXCLUDED."Verificacion", "IdKey" = EXCLUDED."IdKey";
+END $$;
+
+-- ADDPCONTACTOEMAIL (caller: addPContactoEmail): one more e-mail of the person.
+CREATE OR REPLACE PROCEDURE "ADDPCONTACTOEMAIL"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "Valor" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF coalesce("Valor", '') NOT LIKE '%@%' THEN RAISE EXCEPTION 'Correo no valido: %', "Valor"; END IF;
+    CALL "SP_AUPContactoV2"("IDKATIOS", "TDOC", "NDOC", 'CORREO', 'CORREO ADICIONAL', '', '', "Valor", '', 0,
+        current_date, current_date, "TDOC" || '-' || "NDOC", '0', '', 0, 0);
+END $$;
+
+-- The contacts as the PContacto model reads them (PRS_GetPContactoByTipo and others).
+CREATE OR REPLACE FUNCTION "PER_PContactoXml"(c "PContacto") RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "PContacto", xmlattributes(c."IdKatios" AS "IdLorrinix", c."TDoc" AS "TDoc", c."NDoc" AS "NDoc",
+        c."Tipo" AS "Tipo", c."Nombre" AS "Nombre", c."Pais" AS "Pais", c."CodArea" AS "CodArea", c."Valor" AS "Valor",
+        c."Valor2" AS "Valor2", c."Principal" AS "Principal", c."Verificacion" AS "Verificacion", c."IdKey" AS "IdKey",
+        c."Usuario" AS "Usuario", c."IdContacto" AS "IdContacto"))
+$$;
+
+-- PRS_GetPContactoByTipo (caller: getPContactoByTipo): the person's contacts of a type (all with
+-- an empty type).
+CREATE OR REPLACE FUNCTION "PRS_GetPContactoByTipo"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "TIPO" varchar DEFAULT '')
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlagg("PER_PContactoXml"(c) ORDER BY c."IdContacto") FROM "PContacto" c
+    WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC" AND c."NDoc" = "NDOC" AND (coalesce("TIPO", '') = '' OR c."Tipo" = "TIPO")
+$$;
+
+-- PRS_addPDirecciones / PRS_getPDirecciones / TF_delPDireccion (callers: addPDirecciones,
+-- getPDirecciones, delPDireccion): the person's addresses, numbered by PCNoContrato (0 takes the
+-- next number).
+CREATE OR REPLACE PROCEDURE "PRS_addPDirecciones"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "TDIRECCION" varchar,
+    "LINEA1" varchar, "LINEA2" varchar DEFAULT NULL, "CODPAIS" varchar DEFAULT NULL, "CODDANE" varchar DEFAULT NULL,
+    "TELEFONO" varchar DEFAULT NULL, "CODESTADO" varchar DEFAULT NULL, "CODCIUDAD" varchar DEFAULT NULL,
+    "PCNOCONTRATO" integer DEFAULT 0, "BARRIO" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+DECLARE iNo integer := coalesce("PCNOCONTRATO", 0);
+BEGIN
+    IF coalesce(trim("LINEA1"), '') = '' THEN RAISE EXCEPTION 'La direccion es obligatoria'; END IF;
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC") THEN
+        RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC";
+    END IF;
+    IF iNo = 0 THEN
+        SELECT coalesce(max(d."PCNoContrato"), 0) + 1 INTO iNo FROM "PDirecciones" d
+        WHERE d."IdKatios" = "IDKATIOS" AND d."TDoc" = "TDOC" AND d."NDoc" = "NDOC";
+    END IF;
+    INSERT INTO "PDirecciones" ("IdKatios", "TDoc", "NDoc", "PCNoContrato", "TDireccion", "Linea1", "Linea2", "CodPais",
+        "CodDane", "Telefono", "CodEstado", "CodCiudad", "Barrio")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", iNo, "TDIRECCION", "LINEA1", "LINEA2", "CODPAIS", "CODDANE", "TELEFONO",
+        "CODESTADO", "CODCIUDAD", "BARRIO")
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "PCNoContrato") DO UPDATE SET "TDireccion" = EXCLUDED."TDireccion",
+        "Linea1" = EXCLUDED."Linea1", "Linea2" = EXCLUDED."Linea2", "CodPais" = EXCLUDED."CodPais",
+        "CodDane" = EXCLUDED."CodDane", "Telefono" = EXCLUDED."Telefono", "CodEstado" = EXCLUDED."CodEstado",
+        "CodCiudad" = EXCLUDED."CodCiudad", "Barrio" = EXCLUDED."Barrio";
+END $$;
+
+CREATE OR REPLACE FUNCTION "PRS_getPDirecciones"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlagg(xmlelement(name "PDirecciones", xmlattributes(d."TDoc" AS "TDoc", d."NDoc" AS "NDoc",
+        d."TDireccion" AS "TDireccion", d."Linea1" AS "Linea1", d."Linea2" AS "Linea2", d."CodPais" AS "CodPais",
+        d."CodDane" AS "CodDane", d."Telefono" AS "Telefono", d."CodEstado" AS "CodEstado", d."CodCiudad" AS "CodCiudad",
+        d."PCNoContrato" AS "PCNoContrato", d."Barrio" AS "Barrio")) ORDER BY d."PCNoContrato")
+    FROM "PDirecciones" d WHERE d."IdKatios" = "IDKATIOS" AND d."TDoc" = "TDOC" AND d."NDoc" = "NDOC"
+$$;
+
+CREATE OR REPLACE PROCEDURE "TF_delPDireccion"("ID_LORRINIX" varchar, "TDOC" varchar, "NDOC" varchar, "PCNoContrato" varchar)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+BEGIN
+    DELETE FROM "PDirecciones" d WHERE d."IdKatios" = "ID_LORRINIX" AND d."TDoc" = "TDOC" AND d."NDoc" = "NDOC"
+        AND d."PCNoContrato"::text = "PCNoContrato";
+    IF NOT FOUND THEN RAISE EXCEPTION 'La direccion % no existe', "PCNoContrato"; END IF;
+END $$;
+
+-- SP_getPersonaExist (caller: getPersonaExist): the person as a Per element with its names, birth
+-- date, mobile, e-mail and whether they are verified; NULL when none.
+CREATE OR REPLACE FUNCTION "SP_getPersonaExist"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "Per", xmlattributes(p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
+        coalesce(g."PERNombre1", p."Nombres", '') AS "Nombre1", coalesce(g."PERNombre2", '') AS "Nombre2",
+        coalesce(g."PERApellido1", p."Apellidos", '') AS "Apellido1", coalesce(g."PERApellido2", '') AS "Apellido2",
+        coalesce(to_char(g."PERFechaNacimiento", 'YYYY-MM-DD'), '') AS "FechaNac", coalesce(p."Celular", '') AS "Celular",
+        coalesce(p."Email", '') AS "Email", coalesce(p."Nombres", '') AS "RazonSocial", p."NOMBRECORTO" AS "NOMBRECORTO",
+        g."PERSexo" AS "Sexo",
+        coalesce((SELECT max(c."Verificacion") FROM "PContacto" c WHERE c."IdKatios" = p."IdKatios" AND c."TDoc" = p."TDoc"
+            AND c."NDoc" = p."NDoc" AND c."Tipo" = 'CORREO' AND c."Valor" = p."Email"), '0') AS "VerifEmail",
+        coalesce((SELECT max(c."Verificacion") FROM "PContacto" c WHERE c."IdKatios" = p."IdKatios" AND c."TDoc" = p."TDoc"
+            AND c."NDoc" = p."NDoc" AND c."Tipo" = 'MOVIL' AND c."Valor" = p."Celular"), '0') AS "VerifCel"))
+    FROM "Personas" p
+    LEFT JOIN "PNGeneral" g ON g."IdKatios" = p."IdKatios" AND g."TDoc" = p."TDoc" AND g."NDoc" = p."NDoc"
+    WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC"
+$$;
+
+-- GET_PGENERALSIMPLE (caller: GetPNGeneralSimple): the natural person as SP_GETPersona gives it.
+CREATE OR REPLACE FUNCTION "GET_PGENERALSIMPLE"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$ SELECT "SP_GETPersona"("TDOC", "NDOC", "IDKATIOS", 'NATURAL', false) $$;
+
+-- GET_PersonaByEmail (caller: RNPersona.GET_PersonaByEmail): the persons with that e-mail.
+CREATE OR REPLACE FUNCTION "GET_PersonaByEmail"("IDKATIOS" varchar, "EMAIL" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlagg(xmlelement(name "Personas", xmlattributes(p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
+        p."Nombres" AS "Nombres", p."Email" AS "Email", p."Celular" AS "Celular")))
+    FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND lower(p."Email") = lower("EMAIL")
+$$;
+
+-- SP_GETCUENTASPERSONA / SP_DELCuentas (callers: getCuentasxTNDoc, delPCuenta): the person's bank
+-- accounts (of one account type, or all with an empty, 0 or T type), and one deleted.
+CREATE OR REPLACE FUNCTION "SP_GETCUENTASPERSONA"("IDKATIOS" varchar, "TIPO" varchar, "NDOC" varchar, "TDOC" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlagg(xmlelement(name "PCUENTA", xmlattributes(c."PCIdCuenta" AS "PCIdCuenta",
+        CASE WHEN c."PRINCIPAL" THEN 1 ELSE 0 END AS "Principal", c."TDoc" AS "tDocumento", c."NDoc" AS "nDococumento",
+        c."TDocC" AS "tDocumentoTercero", c."NDocC" AS "nDococumentoTercero", c."Referencia" AS "Referencia",
+        c."PCTipoCuenta" AS "PCTipoCuenta", c."PCNombreBanco" AS "PCNombreBanco", c."PCNoCuenta" AS "PCNoCuenta",
+        c."PCIdBanco" AS "PCIdBanco", c."PCDescTipoCuenta" AS "PCDescTipoCuenta", t."Nombres" AS "NombreTercero",
+        c."Alias" AS "AliasC")) ORDER BY c."PCIdCuenta")
+    FROM "PCuentas" c
+    LEFT JOIN "Personas" t ON t."IdKatios" = c."IdKatios" AND t."TDoc" = c."TDocC" AND t."NDoc" = c."NDocC"
+    WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC" AND c."NDoc" = "NDOC"
+      AND (coalesce("TIPO", '') IN ('', '0', 'T') OR c."PCTipoCuenta"::text = "TIPO")
+$$;
+
+CREATE OR REPLACE PROCEDURE "SP_DELCuentas"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "PCIdCuenta" varchar)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+BEGIN
+    DELETE FROM "PCuentas" c WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC" AND c."NDoc" = "NDOC" AND c."PCIdCuenta" = "PCIdCuenta";
+    IF NOT FOUND THEN RAISE EXCEPTION 'La cuenta % no existe', "PCIdCuenta"; END IF;
+END $$;
+
+-- Person types (PerXTiposController, RNPerxTipo). Each answer is one document (ExecuteXmlReader):
+-- RESPUESTA holding a PERXTIPO per type held, with its ADICIONALES values, or the PERTIPODEF
+-- definitions with their extra fields.
+CREATE OR REPLACE FUNCTION "PER_PerXTipoXml"(t "PerXTipo") RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "PERXTIPO", xmlattributes(t."TDoc" AS "TDoc", t."NDoc" AS "NDoc", t."Id" AS "Id",
+        d."Descripcion" AS "Descripcion", t."TdocOwner" AS "tdocOwner", t."NdocOwner" AS "ndocOwner",
+        t."IDUbicacionOwner" AS "IDUbicacionOwner", p."Nombres" AS "Nombres"),
+        (SELECT xmlagg(xmlelement(name "ADICIONALES", xmlattributes(a."IdDetalle" AS "IdDetalle", a."Valor" AS "Valor")) ORDER BY a."IdDetalle")
+         FROM "PerXTipoAdicionales" a WHERE a."IdKatios" = t."IdKatios" AND a."TDoc" = t."TDoc" AND a."NDoc" = t."NDoc" AND a."Id" = t."Id"))
+    FROM (SELECT 1) x
+    LEFT JOIN "PerTipoDef" d ON d."IdKatios" = t."IdKatios" AND d."Id" = t."Id"
+    LEFT JOIN "Personas" p ON p."IdKatios" = t."IdKatios" AND p."TDoc" = t."TDoc" AND p."NDoc" = t."NDoc"
+$$;
+
+-- PER_GETPERSONASXTIPO (caller: GetPersonasXTipo): the person's type, read as one PerXTipo.
+CREATE OR REPLACE FUNCTION "PER_GETPERSONASXTIPO"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "TIPO" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT coalesce((SELECT "PER_PerXTipoXml"(t) FROM "PerXTipo" t WHERE t."IdKatios" = "IDKATIOS" AND t."TDoc" = "TDOC"
+        AND t."NDoc" = "NDOC" AND t."Id" = "TIPO"),
+        xmlelement(name "RESPUESTA", xmlelement(name "ERROR", 1), xmlelement(name "DESCRIPCION",
+            'La persona ' || "TDOC" || '-' || "NDOC" || ' no tiene el tipo ' || "TIPO")))
+$$;
+
+-- PER_GETPERSONASXTIPOBYNOMBRE (caller: GetPersonasXTipoBYNombre): the persons of a type whose name
+-- holds NOMBRES.
+CREATE OR REPLACE FUNCTION "PER_GETPERSONASXTIPOBYNOMBRE"("IDKATIOS" varchar, "NOMBRES" varchar, "TIPO" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg("PER_PerXTipoXml"(t) ORDER BY p."Nombres"))
+    FROM "PerXTipo" t JOIN "Personas" p ON p."IdKatios" = t."IdKatios" AND p."TDoc" = t."TDoc" AND p."NDoc" = t."NDoc"
+    WHERE t."IdKatios" = "IDKATIOS" AND t."Id" = "TIPO"
+      AND (p."Nombres" || ' ' || coalesce(p."Apellidos", '')) ILIKE '%' || coalesce("NOMBRES", '') || '%'
+$$;
+
+-- PER_getPerTipoDef / PER_GetTiposPersonasById: the type definitions (one, or all with an empty
+-- type) with the extra fields each allows.
+CREATE OR REPLACE FUNCTION "PER_getPerTipoDef"("IDKATIOS" varchar, "TIPO" varchar DEFAULT '')
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "PERTIPODEF", xmlattributes(d."Id" AS "Id", d."Descripcion" AS "Descripcion"),
+        (SELECT xmlagg(xmlelement(name "ADICIONALES", xmlattributes(a."IdDetalle" AS "IdDetalle", a."Descripcion" AS "Descripcion")) ORDER BY a."IdDetalle")
+         FROM "PerTipoDefAdicional" a WHERE a."IdKatios" = d."IdKatios" AND a."Id" = d."Id")) ORDER BY d."Id"))
+    FROM "PerTipoDef" d WHERE d."IdKatios" = "IDKATIOS" AND (coalesce("TIPO", '') = '' OR d."Id" = "TIPO")
+$$;
+
+CREATE OR REPLACE FUNCTION "PER_GetTiposPersonasById"("IDKATIOS" varchar, "ID" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$ SELECT "PER_getPerTipoDef"("IDKATIOS", "ID") $$;
+
+-- PER_getPerXTipo / PER_getPerTipoDefByNdoc: the types held by a person (all with an empty type),
+-- or by whoever has that document number.
+CREATE OR REPLACE FUNCTION "PER_getPerXTipo"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "TIPO" varchar DEFAULT '')
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg("PER_PerXTipoXml"(t) ORDER BY t."Id")) FROM "PerXTipo" t
+    WHERE t."IdKatios" = "IDKATIOS" AND t."TDoc" = "TDOC" AND t."NDoc" = "NDOC" AND (coalesce("TIPO", '') = '' OR t."Id" = "TIPO")
+$$;
+
+CREATE OR REPLACE FUNCTION "PER_getPerTipoDefByNdoc"("IDKATIOS" varchar, "NDOC" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg("PER_PerXTipoXml"(t) ORDER BY t."Id")) FROM "PerXTipo" t
+    WHERE t."IdKatios" = "IDKATIOS" AND t."NDoc" = "NDOC"
+$$;
+
+-- PER_auPerXTipo / PER_auPerXTipoAdicional (caller: auPerXTipo): gives the person a type defined for
+-- the company, and one value of the type's extra fields.
+CREATE OR REPLACE PROCEDURE "PER_auPerXTipo"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "TIPO" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC") THEN
+        RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC";
+    END IF;
+    IF NOT EXISTS (SELECT 1 FROM "PerTipoDef" d WHERE d."IdKatios" = "IDKATIOS" AND d."Id" = "TIPO") THEN
+        RAISE EXCEPTION 'El tipo de persona % no existe', "TIPO";
+    END IF;
+    INSERT INTO "PerXTipo" ("IdKatios", "TDoc", "NDoc", "Id") VALUES ("IDKATIOS", "TDOC", "NDOC", "TIPO") ON CONFLICT DO NOTHING;
+END $$;
+
+CREATE OR REPLACE PROCEDURE "PER_auPerXTipoAdicional"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "TIPO" varchar,
+    "ATRIBUTO" varchar, "VALOR" varchar)
+LANGUAGE sql AS $$ CALL "au_perXTipoAdicional"("IDKATIOS", "TDOC", "NDOC", "TIPO", "ATRIBUTO", "VALOR") $$;
+
+-- PER_delPerXTipo / PER_delPerXTipoAdicional (caller: delPerXTipo): takes the type from the person,
+-- after its extra values (IDDETALLE '*' is all of them).
+CREATE OR REPLACE PROCEDURE "PER_delPerXTipoAdicional"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "ID" varchar, "IDDETALLE" varchar)
+LANGUAGE sql AS $$
+    DELETE FROM "PerXTipoAdicionales" a WHERE a."IdKatios" = "IDKATIOS" AND a."TDoc" = "TDOC" AND a."NDoc" = "NDOC"
+        AND a."Id" = "ID" AND ("IDDETALLE" = '*' OR a."IdDetalle" = "IDDETALLE");
+$$;
+
+CREATE OR REPLACE PROCEDURE "PER_delPerXTipo"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "ID" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    DELETE FROM "PerXTipo" t WHERE t."IdKatios" = "IDKATIOS" AND t."TDoc" = "TDOC" AND t."NDoc" = "NDOC" AND t."Id" = "ID";
+    IF NOT FOUND THEN RAISE EXCEPTION 'La persona %-% no tiene el tipo %', "TDOC", "NDOC", "ID"; END IF;
+END $$;
+
+-- Demo rows of the company DEMO: the person types it defines, with the extra fields each allows.
+INSERT INTO "PerTipoDef" ("IdKatios", "Id", "Descripcion") VALUES
+    ('DEMO', 'CLIENTE', 'Cliente'), ('DEMO', 'COMERCIAL', 'Asesor comercial'), ('DEMO', 'PROVEEDOR', 'Proveedor'),
+    ('DEMO', 'EMPLEADO', 'Empleado')
+ON CONFLICT DO NOTHING;
+INSERT INTO "PerTipoDefAdicional" ("IdKatios", "Id", "IdDetalle", "Descripcion") VALUES
+    ('DEMO', 'CLIENTE', 'SEGMENTO', 'Segmento del cliente'), ('DEMO', 'CLIENTE', 'CUPO', 'Cupo aprobado'),
+    ('DEMO', 'PROVEEDOR', 'PLAZOPAGO', 'Dias de plazo de pago'), ('DEMO', 'EMPLEADO', 'CARGO', 'Cargo')
+ON CONFLICT DO NOTHING;
+
+-- Sales agents (comerciales) and their offices (callers: addComercial and registrarPersonaTCI):
+-- the agent, registered (or updated) at an office of the company, and the offices the agent and the
+-- agent's user work at.
+CREATE OR REPLACE PROCEDURE "SP_AddComerciales"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "CODOFICINA" integer,
+    "ESTADO" boolean DEFAULT true, "CARGO" integer DEFAULT NULL, "PCOMISION" numeric DEFAULT 0)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC") THEN
+        RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC";
+    END IF;
+    IF NOT EXISTS (SELECT 1 FROM "Oficinas" o WHERE o."IdKatios" = "IDKATIOS" AND o."OFCodigo" = "CODOFICINA") THEN
+        RAISE EXCEPTION 'La oficina % no existe', "CODOFICINA";
+    END IF;
+    INSERT INTO "Comerciales" ("IdKatios", "TDoc", "NDoc", "codOficina", "Estado", "Cargo", "PComision")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", "CODOFICINA", coalesce("ESTADO", true), "CARGO", coalesce("PCOMISION", 0))
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc") DO UPDATE SET "codOficina" = EXCLUDED."codOficina",
+        "Estado" = EXCLUDED."Estado", "Cargo" = EXCLUDED."Cargo", "PComision" = EXCLUDED."PComision";
+    INSERT INTO "PerXTipo" ("IdKatios", "TDoc", "NDoc", "Id") VALUES ("IDKATIOS", "TDOC", "NDOC", 'COMERCIAL') ON CONFLICT DO NOTHING;
+END $$;
+
+CREATE OR REPLACE PROCEDURE "SP_AUComercial"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "CODOFICINA" integer,
+    "ESTADO" boolean DEFAULT true, "CARGO" integer DEFAULT NULL, "PCOMISION" numeric DEFAULT 0)
+LANGUAGE sql AS $$ CALL "SP_AddComerciales"("IDKATIOS", "TDOC", "NDOC", "CODOFICINA", "ESTADO", "CARGO", "PCOMISION") $$;
+
+CREATE OR REPLACE PROCEDURE "SP_AddOficinaXComercial"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "OFCOGIDO" integer,
+    "PRINCIPAL" boolean DEFAULT false)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "Comerciales" c WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC" AND c."NDoc" = "NDOC") THEN
+        RAISE EXCEPTION 'El comercial %-% no existe', "TDOC", "NDOC";
+    END IF;
+    IF NOT EXISTS (SELECT 1 FROM "Oficinas" o WHERE o."IdKatios" = "IDKATIOS" AND o."OFCodigo" = "OFCOGIDO") THEN
+        RAISE EXCEPTION 'La oficina % no existe', "OFCOGIDO";
+    END IF;
+    INSERT INTO "OficinasXComercial" ("IdKatios", "TDoc", "NDoc", "OFCodigo", "Principal")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", "OFCOGIDO", coalesce("PRINCIPAL", false))
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "OFCodigo") DO UPDATE SET "Principal" = EXCLUDED."Principal";
+END $$;
+
+CREATE OR REPLACE PROCEDURE "SP_AddOficinaXUsuario"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "OFCOGIDO" integer,
+    "PRINCIPAL" boolean DEFAULT false)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "Oficinas" o WHERE o."IdKatios" = "IDKATIOS" AND o."OFCodigo" = "OFCOGIDO") THEN
+        RAISE EXCEPTION 'La oficina % no existe', "OFCOGIDO";
+    END IF;
+    INSERT INTO "OficinasXUsuario" ("IdKatios", "TDoc", "NDoc", "OFCodigo", "Principal")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", "OFCOGIDO", coalesce("PRINCIPAL", false))
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "OFCodigo") DO UPDATE SET "Principal" = EXCLUDED."Principal";
+END $$;
+
+INSERT INTO "Oficinas" ("IdKatios", "OFCodigo", "OFNombre", "OFDireccion", "OFTelefono", "OFEstado") VALUES
+    ('DEMO', 1, 'Oficina principal', 'Calle 10 # 5-20', '6015550101', '1'),
+    ('DEMO', 2, 'Oficina norte', 'Carrera 15 # 120-30', '6015550102', '1')
+ON CONFLICT DO NOTHING;
+
+-- Personal references (callers: RNPersona.auReferenciaTrx and auReferenciaDesdeContactos,
+-- RNReferencias.auReferencia and deleteReferencias). A reference without an id takes the person's
+-- next number; SP_AUReferenciaV2 answers the id it saved (or deleted with @DELETE).
+CREATE OR REPLACE FUNCTION "SP_AUReferenciaV2"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "IdReferencia" varchar,
+    "CelularReferencia" varchar, "IdRefValidado" varchar, "IdKey" varchar, "FechaSolicitud" varchar, "Nombre" varchar,
+    "Obsv1" varchar, "Obsv2" varchar, "Telefono" varchar, "Direccion" varchar, "Parentezco" integer, "TiempoConocer" integer,
+    "Actividad" integer, "Email" varchar, "TipoReferencia" integer, "Ciudad" varchar, "HorarioReferenciacion" varchar,
+    "DELETE" boolean DEFAULT false) RETURNS text
+LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+DECLARE sId varchar := nullif(trim(coalesce("IdReferencia", '')), '');
+BEGIN
+    IF coalesce("DELETE", false) THEN
+        DELETE FROM "Referencias" r WHERE r."IdKatios" = "IDKATIOS" AND r."TDoc" = "TDOC" AND r."NDoc" = "NDOC" AND r."IdReferencia" = sId;
+        IF NOT FOUND THEN RAISE EXCEPTION 'La referencia % no existe', sId; END IF;
+        RETURN sId;
+    END IF;
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC") THEN
+        RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC";
+    END IF;
+    IF coalesce(trim("Nombre"), '') = '' THEN RAISE EXCEPTION 'El nombre de la referencia es obligatorio'; END IF;
+    IF sId IS NULL THEN
+        SELECT (coalesce(max(CASE WHEN r."IdReferencia" ~ '^\d+$' THEN r."IdReferencia"::bigint END), 0) + 1)::varchar INTO sId
+        FROM "Referencias" r WHERE r."IdKatios" = "IDKATIOS" AND r."TDoc" = "TDOC" AND r."NDoc" = "NDOC";
+    END IF;
+    INSERT INTO "Referencias" AS r ("IdKatios", "TDoc", "NDoc", "IdReferencia", "CelularReferencia", "IdRefValidado", "IdKey",
+        "FechaSolicitud", "Nombre", "Obsv1", "Obsv2", "Telefono", "Direccion", "Parentezco", "TiempoConocer", "Actividad",
+        "Email", "TipoReferencia", "Ciudad", "HorarioReferenciacion")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", sId, "CelularReferencia", "IdRefValidado", "IdKey",
+        coalesce(nullif("FechaSolicitud", ''), to_char(now(), 'YYYY-MM-DD')), "Nombre", "Obsv1", "Obsv2", "Telefono",
+        "Direccion", "Parentezco", "TiempoConocer", "Actividad", "Email", "TipoReferencia", "Ciudad", "HorarioReferenciacion")
+    ON CONFLICT ON CONSTRAINT "Referencias_pkey" DO UPDATE SET "CelularReferencia" = EXCLUDED."CelularReferencia",
+        "IdRefValidado" = EXCLUDED."IdRefValidado", "IdKey" = EXCLUDED."IdKey", "Nombre" = EXCLUDED."Nombre",
+        "Obsv1" = EXCLUDED."Obsv1", "Obsv2" = EXCLUDED."Obsv2", "Telefono" = EXCLUDED."Telefono",
+        "Direccion" = EXCLUDED."Direccion", "Parentezco" = EXCLUDED."Parentezco", "TiempoConocer" = EXCLUDED."TiempoConocer",
+        "Actividad" = EXCLUDED."Actividad", "Email" = EXCLUDED."Email", "TipoReferencia" = EXCLUDED."TipoReferencia",
+        "Ciudad" = EXCLUDED."Ciudad", "HorarioReferenciacion" = EXCLUDED."HorarioReferenciacion";
+    RETURN sId;
+END $$;
+
+CREATE OR REPLACE PROCEDURE "SF_AUREFERENCIA"("idLorrinix" varchar, "tdoc" varchar, "ndoc" varchar, "idreferencia" varchar,
+    "celular" varchar, "nombre" varchar, "obs1" varchar, "obs2" varchar, "tiporef" integer, "tiempoconocer" integer,
+    "email" varchar, "ciudad" varchar, "horarioref" varchar, "telefono" varchar, "direccion" varchar,
+    "parentezco" varchar, "actividad" varchar, "idkey" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    PERFORM "SP_AUReferenciaV2"("idLorrinix", "tdoc", "ndoc", "idreferencia", "celular", '0', "idkey", '', "nombre", "obs1",
+        "obs2", "telefono", "direccion", nullif("parentezco", '')::integer, "tiempoconocer", nullif("actividad", '')::integer,
+        "email", "tiporef", "ciudad", "horarioref", false);
+END $$;
+
+CREATE OR REPLACE PROCEDURE "SF_DELETEREFERENCIAS"("idLorrinix" varchar, "tdoc" varchar, "ndoc" varchar)
+LANGUAGE sql AS $$
+    DELETE FROM "Referencias" r WHERE r."IdKatios" = "idLorrinix" AND r."TDoc" = "tdoc" AND r."NDoc" = "ndoc";
+$$;
+
+CREATE OR REPLACE FUNCTION "AUReferenciaDesdeContactos"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "Nombre" varchar,
+    "Telefono" varchar, "Email" varchar) RETURNS text
+LANGUAGE sql AS $$
+    SELECT "SP_AUReferenciaV2"("IDKATIOS", "TDOC", "NDOC", '', "Telefono", '0', '', '', "Nombre", '', '', "Telefono", '',
+        0, 0, 0, "Email", 2, '', '', false)
+$$;
+
+-- Work shifts (JornadasController): DEL_jornadas clears a shift before udpjornadas writes it again;
+-- get_jornadas answers in @result the shifts (one by id, else those starting between FECHAINI and
+-- FECHAFIN) as JSON in the shape postJornadas takes, each worker with the hour classes computed;
+-- get_lastidjornada the highest shift number.
+CREATE OR REPLACE PROCEDURE "DEL_jornadas"("IDKATIOS" varchar, "IDJORNADA" varchar)
+LANGUAGE sql AS $$
+    DELETE FROM "jornadaperdet" d WHERE d."idkatios" = "IDKATIOS" AND d."idjornada" = "IDJORNADA";
+    DELETE FROM "jornadaper" p WHERE p."idkatios" = "IDKATIOS" AND p."idjornada" = "IDJORNADA";
+    DELETE FROM "jornadaenc" e WHERE e."idkatios" = "IDKATIOS" AND e."idjornada" = "IDJORNADA";
+$$;
+
+CREATE OR REPLACE PROCEDURE "get_jornadas"("IDKATIOS" varchar, "IDJORNADA" varchar, "FECHAINI" varchar, "FECHAFIN" varchar,
+    INOUT "result" text DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    SELECT json_build_object('Jornadas', coalesce(json_agg(json_build_object('idjornada', e."idjornada",
+        'fhinicio', e."fhinicio", 'fhfin', e."fhfin", 'rol', e."rol",
+        'detalle', (SELECT coalesce(json_agg(json_build_object('tdoc', p."tdoc", 'ndoc', p."ndoc", 'nombres', per."Nombres",
+                'HL', p."HL", 'HED', p."HED", 'HEN', p."HEN", 'RN', p."RN", 'FHL', p."FHL", 'FHED', p."FHED", 'FHEN', p."FHEN", 'FRN', p."FRN",
+                'detallehoras', (SELECT coalesce(json_agg(json_build_object('fhentrada', d."fhentrada", 'fhsalida', d."fhsalida",
+                        'difhoras', d."tiempo", 'observacion', d."observaciones") ORDER BY d."fhentrada"), '[]')
+                    FROM "jornadaperdet" d WHERE d."idkatios" = p."idkatios" AND d."idjornada" = p."idjornada"
+                      AND d."tdoc" = p."tdoc" AND d."ndoc" = p."ndoc")) ORDER BY p."ndoc"), '[]')
+            FROM "jornadaper" p
+            LEFT JOIN "Personas" per ON per."IdKatios" = p."idkatios" AND per."TDoc" = p."tdoc" AND per."NDoc" = p."ndoc"
+            WHERE p."idkatios" = e."idkatios" AND p."idjornada" = e."idjornada")) ORDER BY e."fhinicio"), '[]'))::text
+    INTO "result"
+    FROM "jornadaenc" e
+    WHERE e."idkatios" = "IDKATIOS" AND CASE WHEN coalesce("IDJORNADA", '') <> '' THEN e."idjornada" = "IDJORNADA"
+        ELSE e."fhinicio" >= "FECHAINI"::date AND e."fhinicio" < "FECHAFIN"::date + 1 END;
+END $$;
+
+CREATE OR REPLACE FUNCTION "get_lastidjornada"("IDKATIOS" varchar) RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "JORNADA", xmlattributes(max(e."idjornada"::bigint) AS "idjornada"))
+    FROM "jornadaenc" e WHERE e."idkatios" = "IDKATIOS" AND e."idjornada" ~ '^\d+$'
+    HAVING count(*) > 0
+$$;
