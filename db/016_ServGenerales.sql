@@ -292,7 +292,7 @@ BEGIN
     IF "Tipo" = 'ADD' THEN
         INSERT INTO "W9TF_Columnas" VALUES ("IDKATIOS", "NOMBRETABLA", "NombreColumnaNew", "tipoDato", coalesce(nullif("Orden", ''), '0')::integer);
     ELSIF "Tipo" = 'MOD' THEN
-        UPDATE "W9TF_Columnas" SET "NombreColumna" = "NombreColumnaNew", "TipoDato" = "tipoDato", "Orden" = coalesce(nullif("Orden", ''), '0')::integer
+        UPDATE "W9TF_Columnas" SET "NombreColumna" = "NombreColumnaNew", "TipoDato" = "tipoDato", "Orden" = coalesce(nullif($6, ''), '0')::integer
         WHERE "IdKatios" = "IDKATIOS" AND "NombreTabla" = "NOMBRETABLA" AND "NombreColumna" = "NOMBRECOLUMNAANT";
     ELSIF "Tipo" = 'DEL' THEN
         DELETE FROM "W9TF_Columnas" WHERE "IdKatios" = "IDKATIOS" AND "NombreTabla" = "NOMBRETABLA" AND "NombreColumna" = "NOMBRECOLUMNAANT";

@@ -66,11 +66,12 @@ CREATE TABLE IF NOT EXISTS "HuellasPersona" (
 -- SP_EnrolarPersona: keeps the person's template (again on a new enrolment); an unknown person is refused.
 CREATE OR REPLACE PROCEDURE "SP_EnrolarPersona"("IdLorrinix" varchar, "TDoc" varchar, "NDoc" varchar, "Huella" text)
 LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
-    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "IdLorrinix" AND p."TDoc" = "TDoc" AND p."NDoc" = "NDoc") THEN
-        RAISE EXCEPTION 'La persona %-% no existe', "TDoc", "NDoc";
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = $1 AND p."TDoc" = $2 AND p."NDoc" = $3) THEN
+        RAISE EXCEPTION 'La persona %-% no existe', $2, $3;
     END IF;
-    INSERT INTO "HuellasPersona" ("IdKatios", "TDoc", "NDoc", "Huella") VALUES ("IdLorrinix", "TDoc", "NDoc", "Huella")
+    INSERT INTO "HuellasPersona" ("IdKatios", "TDoc", "NDoc", "Huella") VALUES ($1, $2, $3, $4)
     ON CONFLICT ("IdKatios", "TDoc", "NDoc") DO UPDATE SET "Huella" = EXCLUDED."Huella", "Fecha" = now();
 END $$;
 

@@ -91,7 +91,7 @@ namespace Host.Tests
         [Fact]
         public void SecurityAdminGivesAProfileItsOptions()
         {
-            string sMenu = "{\"IdSec\":\"100\",\"Tipo\":\"MENU\",\"Seleccion\":\"1\",\"Autorizacion\":\"{}\",\"children\":{\"IdSec\":\"110\",\"Tipo\":\"BOTON\",\"Seleccion\":\"" + Unico() + "\",\"Autorizacion\":\"\"}}";
+            string sMenu = "{\"IdSec\":\"100\",\"Tipo\":\"MENU\",\"Seleccion\":\"1\",\"Autorizacion\":\"{}\",\"children\":{\"IdSec\":\"110\",\"Tipo\":\"BOTON\",\"Seleccion\":\"1\",\"Autorizacion\":\"\"}}";
             var oMod = goHost.Call(HttpMethod.Post, "ServGenerales/General/CRUD_SecOpcionesMenu",
                 "{\"idLorrinix\":\"DEMO\",\"sOpciones\":\"" + ("{\"NOMPERFIL\":\"ASESOR\",\"ACCION\":\"MOD\",\"Menu\":" + sMenu + "}").Replace("\"", "\\\"") + "\"}");
             var oMenu = goHost.Call(HttpMethod.Get, "ServGenerales/General/PERFILACIONMENU?idLorrinix=DEMO");
