@@ -249,3 +249,186 @@ INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "mora", "C
      '<DEFINICION><DESEMBOLSO><CUENTAS FILTRO="TIPO=''CORRIENTE''"/></DESEMBOLSO></DEFINICION>',
      '<TRXS/>', '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/></TRXS>', '<PAGOS USURA="0"/>')
 ON CONFLICT DO NOTHING;
+
+-- ===================================================================================================
+-- Cash desk and accounts (renverex): the company's accounts and their balances (Cuentas, the line
+-- data of a bank or card account in CuentasLinea), the lines that each journal entry posts on them
+-- (Detalle, and ContaENC/ContaDetalle for the postings made inside the entry's transaction), the
+-- chart of accounts (PUC1) and the error texts that Globales.ArmarRtaError answers with (Errores).
+-- Callers: RenveRex (Caja, Movimiento, Cuenta, ListaCuentas, Globales), WE8Generales (RNDiario).
+-- ===================================================================================================
+
+-- An account: its nature comes from the first digit of Categoria (1, 5-8 debit; 2, 4, 9 credit);
+-- Saldo is moved by each posting (Cuenta.Credito/Debito).
+CREATE TABLE IF NOT EXISTS "Cuentas" (
+    "IdKatios"         varchar(20)   NOT NULL,
+    "IdCuenta"         bigint        NOT NULL,
+    "Categoria"        varchar(20),
+    "Nombre"           varchar(100),
+    "Saldo"            numeric(18,2) NOT NULL DEFAULT 0,
+    "Ref1"             varchar(100),
+    "Ref2"             varchar(100),
+    "Ref3"             varchar(100),
+    "Ref4"             varchar(100),
+    "Ref5"             varchar(100),
+    "Numero"           varchar(50),
+    "FechaInicial"     timestamp,
+    "SaldoInicial"     numeric(18,2) DEFAULT 0,
+    "Moneda"           varchar(20)   DEFAULT 'COPESO',
+    "CuentaConversion" varchar(50),
+    "Tipo"             varchar(30),
+    "UltTasa"          numeric(18,6) DEFAULT 1,
+    "UltCosto"         numeric(18,6) DEFAULT 0,
+    "TDoc"             varchar(30),
+    "NDoc"             varchar(30),
+    "Estado"           varchar(20)   DEFAULT 'Abierta',
+    "CtaContable"      varchar(30),
+    "KAsociada"        varchar(30),
+    "IdUsuario"        varchar(50),
+    "IdLorrinix"       varchar(20)   GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdCuenta")
+);
+
+-- The line of a bank or card account (by its Numero): totals and dates read by Cuenta.
+CREATE TABLE IF NOT EXISTS "CuentasLinea" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "Numero"        varchar(50) NOT NULL,
+    "IdNomConexion" varchar(50),
+    "DescGeneral"   varchar(200),
+    "Tipo"          varchar(30),
+    "Nombre"        varchar(100),
+    "Banco"         varchar(100),
+    "FechaActual"   timestamp,
+    "FechaPago"     timestamp,
+    "Disponible"    numeric(18,2) DEFAULT 0,
+    "Canje"         numeric(18,2) DEFAULT 0,
+    "Total"         numeric(18,2) DEFAULT 0,
+    "Variable1"     numeric(18,2) DEFAULT 0,
+    "Moneda"        varchar(20),
+    "IdConexion"    varchar(50),
+    "Conexion"      varchar(100),
+    "NomCuenta"     varchar(100),
+    "IdPlantilla"   varchar(50),
+    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "Numero")
+);
+
+-- One line of a journal entry on an account (DBCR 1 credit, 2 debit), written by Cuenta.Actualizar.
+CREATE TABLE IF NOT EXISTS "Detalle" (
+    "IdDetalle"   bigserial PRIMARY KEY,
+    "IdKatios"    varchar(20) NOT NULL,
+    "IdDiario"    bigint      NOT NULL,
+    "IdCuenta"    bigint      NOT NULL,
+    "DBCR"        integer,
+    "Valor"       numeric(18,2) DEFAULT 0,
+    "Debito"      numeric(18,2) DEFAULT 0,
+    "Credito"     numeric(18,2) DEFAULT 0,
+    "CtoPromedio" numeric(18,6) DEFAULT 0,
+    "Retoma"      varchar(30),
+    "IdLorrinix"  varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+);
+
+-- The accounting header of a journal entry (Movimiento.Ejecutar, ejecutarTransaccionContabilidad)
+-- and its lines on the accounts (Cuenta.Actualizar with the entry's command).
+CREATE TABLE IF NOT EXISTS "ContaENC" (
+    "IdKatios"     varchar(20) NOT NULL,
+    "IdEncabezado" bigint      NOT NULL DEFAULT 0,
+    "IdDiario"     bigint      NOT NULL,
+    "IdTrx"        varchar(20),
+    "Valor"        numeric(18,2) DEFAULT 0,
+    "Saldo"        numeric(18,2) DEFAULT 0,
+    "Referencia"   varchar(256),
+    "CodCtivo"     integer,
+    "Ctivo"        bigint,
+    "IdProducto"   varchar(50),
+    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdDiario", "IdEncabezado")
+);
+CREATE TABLE IF NOT EXISTS "ContaDetalle" (
+    "IdDetalle"      bigserial PRIMARY KEY,
+    "IdKatios"       varchar(20) NOT NULL,
+    "IdEncabezado"   bigint      DEFAULT 0,
+    "IdCuenta"       bigint      NOT NULL,
+    "Valor"          numeric(18,2) DEFAULT 0,
+    "Debito"         numeric(18,2) DEFAULT 0,
+    "Credito"        numeric(18,2) DEFAULT 0,
+    "NDocT"          varchar(30),
+    "TDocT"          varchar(30),
+    "Memo"           varchar(256),
+    "NombreCuenta"   varchar(100),
+    "CuentaContable" varchar(30),
+    "Estado"         varchar(20) DEFAULT '',
+    "Retoma"         varchar(30),
+    "IdDiario"       varchar(30),
+    "IDPrestamo"     varchar(30),
+    "IdLorrinix"     varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+);
+
+-- The chart of accounts by plan (Nombre: PERSONAL, SFD, CORP): Nivel is the level of the row
+-- (1 class ... 4 subaccount) and Pre its parent level, as FOR XML EXPLICIT reads them.
+CREATE TABLE IF NOT EXISTS "PUC1" (
+    "Nombre"      varchar(20) NOT NULL,
+    "Nivel"       integer     NOT NULL,
+    "Pre"         integer,
+    "Clase"       varchar(2)  NOT NULL,
+    "Grupo"       varchar(2)  NOT NULL DEFAULT '',
+    "Cuenta"      varchar(2)  NOT NULL DEFAULT '',
+    "SubCuenta"   varchar(2)  NOT NULL DEFAULT '',
+    "Descripcion" varchar(100),
+    "Nombre1"     varchar(100),
+    "Nombre2"     varchar(100),
+    PRIMARY KEY ("Nombre", "Clase", "Grupo", "Cuenta", "SubCuenta")
+);
+
+-- Error texts by code (Globales loads them once: Select * from Errores for xml auto).
+CREATE TABLE IF NOT EXISTS "Errores" (
+    "CodError"    varchar(10) PRIMARY KEY,
+    "Descripcion" varchar(200) NOT NULL
+);
+
+-- ----- demo rows of DEMO (cash desk and accounts) -----
+INSERT INTO "Errores" ("CodError", "Descripcion") VALUES
+    ('0', 'Transaccion exitosa'),
+    ('00000', 'Transaccion exitosa'),
+    ('1', 'Error inesperado'),
+    ('9999', 'La transaccion ya fue reversada'),
+    ('10000', 'La suma de las categorias no coincide con el total'),
+    ('10001', 'Error registrando la transaccion'),
+    ('10002', 'No hay conexion con la base de datos'),
+    ('10003', 'Error actualizando la base de datos'),
+    ('10004', 'Error actualizando el saldo de la cuenta'),
+    ('10005', 'Debe cambiar la clave'),
+    ('10007', 'El usuario esta vacio'),
+    ('10008', 'Error inesperado en el proceso'),
+    ('10009', 'Error consultando la cuenta creada'),
+    ('10010', 'No existe un prestamo para la cuenta'),
+    ('10012', 'La obligacion no esta en estado CREADO'),
+    ('10020', 'No existe la cuenta de linea'),
+    ('10021', 'Error consultando la informacion'),
+    ('888888', 'Error al reversar')
+ON CONFLICT DO NOTHING;
+
+INSERT INTO "Cuentas" ("IdKatios", "IdCuenta", "Categoria", "Nombre", "Saldo", "Numero", "FechaInicial", "SaldoInicial", "Moneda", "Tipo", "UltTasa", "CtaContable", "Estado") VALUES
+    ('DEMO', 1001, '1105', 'Caja General',           0, '',           '2024-01-01', 0, 'COPESO', 'CAJA',     1, '110505', 'Abierta'),
+    ('DEMO', 1002, '1110', 'Banco Demo Ahorros',     0, '0012345678', '2024-01-01', 0, 'COPESO', 'AHORROS',  1, '111005', 'Abierta'),
+    ('DEMO', 1003, '4295', 'Ingresos Varios',        0, '',           '2024-01-01', 0, 'COPESO', 'INGRESO',  1, '429595', 'Abierta'),
+    ('DEMO', 1004, '5195', 'Gastos Diversos',        0, '',           '2024-01-01', 0, 'COPESO', 'GASTO',    1, '519595', 'Abierta'),
+    ('DEMO', 1005, '2205', 'Proveedores',            0, '',           '2024-01-01', 0, 'COPESO', 'PASIVO',   1, '220505', 'Abierta'),
+    ('DEMO', 1006, '3105', 'Capital',                0, '',           '2024-01-01', 0, 'COPESO', 'PATRIMONIO', 1, '310505', 'Abierta')
+ON CONFLICT DO NOTHING;
+
+INSERT INTO "CuentasLinea" ("IdKatios", "Numero", "Tipo", "Nombre", "Banco", "FechaActual", "FechaPago", "Disponible", "Canje", "Total", "Moneda") VALUES
+    ('DEMO', '0012345678', 'AHORROS', 'Banco Demo Ahorros', 'Banco Demo', '2024-01-01', '2024-01-01', 0, 0, 0, 'COPESO')
+ON CONFLICT DO NOTHING;
+
+INSERT INTO "PUC1" ("Nombre", "Nivel", "Pre", "Clase", "Grupo", "Cuenta", "SubCuenta", "Descripcion") VALUES
+    ('PERSONAL', 1, NULL, '1', '', '',   '', 'Activo'),
+    ('PERSONAL', 2, 1,    '1', '', '05', '', 'Caja'),
+    ('PERSONAL', 2, 1,    '1', '', '10', '', 'Bancos'),
+    ('PERSONAL', 1, NULL, '2', '', '',   '', 'Pasivo'),
+    ('PERSONAL', 2, 1,    '2', '', '05', '', 'Proveedores'),
+    ('PERSONAL', 1, NULL, '4', '', '',   '', 'Ingresos'),
+    ('PERSONAL', 2, 1,    '4', '', '95', '', 'Ingresos varios'),
+    ('PERSONAL', 1, NULL, '5', '', '',   '', 'Gastos'),
+    ('PERSONAL', 2, 1,    '5', '', '95', '', 'Gastos diversos')
+ON CONFLICT DO NOTHING;

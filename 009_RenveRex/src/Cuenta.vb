@@ -958,8 +958,8 @@ Public Class Cuenta
                 oXml.LoadXml("<RESPUESTA><ERROR>00000</ERROR><DESCRIPCION>" & lRegistros & sError & "</DESCRIPCION></RESPUESTA>")
                 Return oXml
             Else
-                ' An empty product id is stored as 0, and a Nothing value throws on Trim.
-                If isIDProducto.Trim.Equals(String.Empty) Then
+                ' An empty or missing product id is stored as 0.
+                If Trim(isIDProducto).Equals(String.Empty) Then
                     isIDProducto = "0"
                 End If
                 sSql = "INSERT INTO ContaDetalle ( IdKatios, IdEncabezado, IdCuenta, Valor, Debito, Credito,NDocT, TDocT,Memo,NombreCuenta,CuentaContable, Estado, Retoma, IdDiario, IDPrestamo ) values ("

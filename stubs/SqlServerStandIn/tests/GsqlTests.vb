@@ -53,6 +53,14 @@ Public Class GsqlTests
     End Sub
 
     <Fact>
+    Public Sub SetLanguageBeforeAStatement_RunsTheStatement()
+        Dim lError As Long, sError As String = ""
+        Dim sValor = New GSQL(Conexion()).sql_SeleccionValor("set language us_english SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'", lError, sError)
+        Assert.Equal(0L, lError)
+        Assert.StartsWith("Empresa Demo", sValor)
+    End Sub
+
+    <Fact>
     Public Sub ForXmlAutoType_NestsJoinedTablesUnderTheirAliases()
         Dim lError As Long, sError As String = ""
         Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLTrx(

@@ -1,0 +1,48 @@
+Imports RenveRex
+
+''' <summary>
+''' The README's example of RenveRex: its purposes that no other part calls, each through its public
+''' call on the demo company DEMO. Needs the local servers first (tools/servers.sh).
+''' </summary>
+Module Ejemplo
+
+    Private Function Xml(ByVal s As String) As XmlDocument
+        Dim x As New XmlDocument
+        x.LoadXml(s)
+        Return x
+    End Function
+
+    Sub Main()
+        Dim sConexion As String = New FRNKatios("DEMO").getEmpresaBDat()
+        Dim oCuentas As New ListaCuentas(sConexion, "DEMO")
+
+        ' 1. The cash desk: an opening balance, a receipt, a payment, a notice by SMS.
+        Dim oCaja As New Caja(oCuentas, sConexion, "DEMO", "CC", "1000", "127.0.0.1")
+        Console.WriteLine("Caja.SaldoInicial: " & oCaja.SaldoInicial(Now, "Socio", "Apertura de caja",
+            Xml("<RESPUESTA><CATEGORIAS Categoria=""1001"" Valor=""500000"" Operacion=""DB"" NDocT=""1000"" TDocT=""CC""/><CATEGORIAS Categoria=""1006"" Valor=""500000"" Operacion=""CR"" NDocT=""1000"" TDocT=""CC""/></RESPUESTA>"),
+            500000, "1001", 1).OuterXml)
+        Console.WriteLine("Caja.Deposito: " & oCaja.Deposito(Now, "Cliente", "Venta de contado",
+            Xml("<RESPUESTA><CATEGORIAS Categoria=""1003"" Valor=""150000""/></RESPUESTA>"), 150000, "1001", "Varios", 1).SelectSingleNode("//TRANSACCION").OuterXml)
+        Console.WriteLine("Caja.Pago: " & oCaja.Pago(Now, "Proveedor", "Papeleria",
+            Xml("<RESPUESTA><CATEGORIAS Categoria=""1004"" Valor=""40000""/></RESPUESTA>"), 40000, "1001", 1).SelectSingleNode("/RESPUESTA/ERROR").OuterXml)
+        Console.WriteLine("Caja.Pago descuadrado: " & oCaja.Pago(Now, "Proveedor", "Papeleria",
+            Xml("<RESPUESTA><CATEGORIAS Categoria=""1004"" Valor=""40000""/></RESPUESTA>"), 45000, "1001", 1).OuterXml)
+        Console.WriteLine("Caja.AdministrativoProyVentasMGR 0031 (SMS): " & oCaja.AdministrativoProyVentasMGR(Now, "CC", "1000", "Su pago fue recibido",
+            Xml("<RESPUESTA/>"), 0, "1001", 1, "0031", "", "", "300-555 1234").SelectSingleNode("/RESPUESTA/ERROR").OuterXml)
+        Console.WriteLine("  SMS recibidos: " & New Net.WebClient().DownloadString("http://127.0.0.1:8131/messages?telefono=3005551234"))
+
+        ' 3. Accounts: the balances after the movements above.
+        For Each sId As String In {"1001", "1003", "1004", "1006"}
+            Dim oCuenta As Cuenta = oCuentas.Item(sId)
+            Console.WriteLine("Cuenta " & sId & " " & oCuenta.Nombre & ": saldo " & oCuenta.Saldo)
+        Next
+
+        ' 10. CsvFile: a CSV of the balances.
+        Using oCsv As New CsvFile.CsvFileWriter("saldos.csv")
+            oCsv.WriteRow(New List(Of String) From {"Cuenta", "Saldo"})
+            oCsv.WriteRow(New List(Of String) From {oCuentas.Item("1001").Nombre, oCuentas.Item("1001").Saldo.ToString()})
+        End Using
+        Console.WriteLine("CsvFile: " & IO.File.ReadAllText("saldos.csv").Replace(vbCrLf, " | ").Replace(vbLf, " | "))
+    End Sub
+
+End Module

@@ -1,0 +1,80 @@
+Imports System.Net
+Imports RenveRex
+
+' The cash desk (Caja) and the accounts it posts on (Cuenta, ListaCuentas, Movimiento), on the demo
+' company through the SQL Server stand-in; the SMS it sends goes to the SMS stand-in on 8131.
+Public Class CajaTests
+
+    Private Shared ReadOnly gsConexion As String = New FRNKatios("DEMO").getEmpresaBDat()
+
+    Shared Sub New()
+        ConservarAppSettings()
+    End Sub
+
+    ' A new account of the demo company, so that each run sees its own balance.
+    Private Shared Function NuevaCuenta(ByVal sNombre As String, ByVal sCategoria As String) As Cuenta
+        Dim sId As String = (DateTime.Now.Ticks Mod 900000000000L + 100000000000L).ToString()
+        Return New Cuenta(gsConexion, "DEMO", sId, sNombre & " " & sId, sCategoria, 0, Today, 0, "", "", "", "COPESO", "", "CAJA", 1,
+                          "", "", "", "CC", "1000", True, sCategoria & "05", "", sId)
+    End Function
+
+    Private Shared Function Categorias(ByVal sXml As String) As XmlDocument
+        Dim xCat As New XmlDocument
+        xCat.LoadXml("<RESPUESTA>" & sXml & "</RESPUESTA>")
+        Return xCat
+    End Function
+
+    <Fact>
+    Public Sub Deposito_SubeElSaldoDeLaCajaYUnTotalQueNoCuadraDa10000()
+        Dim oCaja As Cuenta = NuevaCuenta("Caja deposito", "1105")
+        Dim oLista As New ListaCuentas(gsConexion, "DEMO")
+        Dim oDesk As New Caja(oLista, gsConexion, "DEMO", "CC", "1000", "127.0.0.1")
+
+        Dim xRta = oDesk.Deposito(Now, "Cliente", "Venta de contado", Categorias("<CATEGORIAS Categoria=""1003"" Valor=""125000""/>"), 125000, oCaja.IdCuenta, "Varios", 1)
+        Assert.Equal("0", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Assert.Equal("0004", xRta.SelectSingleNode("/RESPUESTA/TRANSACCION/@IdTrx").Value)
+        Assert.Equal(125000D, oLista.Item(oCaja.IdCuenta).Saldo)
+
+        xRta = oDesk.Deposito(Now, "Cliente", "Venta de contado", Categorias("<CATEGORIAS Categoria=""1003"" Valor=""100""/>"), 125000, oCaja.IdCuenta, "Varios", 1)
+        Assert.Equal("10000", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Assert.Equal("La suma de las categorias no coincide con el total", xRta.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText)
+        Assert.Equal(125000D, oLista.Item(oCaja.IdCuenta).Saldo)
+    End Sub
+
+    <Fact>
+    Public Sub AvisoDePago_EnviaElSmsAlNumeroSinEspaciosNiGuiones()
+        Dim sTelefono As String = "31" & (DateTime.Now.Ticks Mod 100000000L).ToString("00000000")
+        Dim oDesk As New Caja(New ListaCuentas(gsConexion, "DEMO"), gsConexion, "DEMO", "CC", "1000", "127.0.0.1")
+        Dim xRta = oDesk.AdministrativoProyVentasMGR(Now, "CC", "1000", "Su pago fue recibido", Categorias(""), 0, "1001", 1, "0031", "", "",
+                                                     sTelefono.Substring(0, 3) & "-" & sTelefono.Substring(3, 3) & " " & sTelefono.Substring(6))
+        Assert.Equal("0", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Dim sMensajes As String = New WebClient().DownloadString("http://127.0.0.1:8131/messages?telefono=" & sTelefono)
+        Assert.Contains("""mensaje"":""Su pago fue recibido""", sMensajes)
+        ' The notice's movement is worth what the SMS service answered: the id of the message.
+        Assert.Contains("""id"":" & xRta.SelectSingleNode("/RESPUESTA/TRANSACCION/@Valor").Value & ",", sMensajes)
+    End Sub
+
+    <Fact>
+    Public Sub Movimiento_AsientaEnLaCuentaQueLuegoSeMueveSolaYUnaCuentaQueNoExisteDa10001()
+        Dim oLista As New ListaCuentas(gsConexion, "DEMO")
+        Dim oIngresos As Cuenta = NuevaCuenta("Ingresos", "4295")
+        Dim oMov As New Movimiento(gsConexion, oLista, "DEMO", Now, "CC", "1000", "0004", CStr(oIngresos.IdCuenta), 70000, "Venta", "Cliente", Categorias(""), 1)
+        oMov.AdicionarContabilidad(oLista.Item(oIngresos.IdCuenta), "CR", 70000)
+        Dim xRta = oMov.Ejecutar()
+        Assert.Equal("0", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Dim lIdDiario As Long = CLng(xRta.SelectSingleNode("/RESPUESTA/TRANSACCION/@IdDiario").Value)
+
+        ' The account read back holds the posting; a debit of its own (nature C, category 4) lowers it.
+        Dim oCuenta As Cuenta = oLista.Item(oIngresos.IdCuenta)
+        Assert.Equal(70000D, oCuenta.Saldo)
+        Assert.Equal("00000", oCuenta.Debito(20000D, lIdDiario).SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Assert.Equal(50000D, oLista.Item(oIngresos.IdCuenta).Saldo)
+        Assert.Equal(lIdDiario, oCuenta.IdDiarioUltimaTransaccion())
+
+        oMov = New Movimiento(gsConexion, oLista, "DEMO", Now, "CC", "1000", "0004", "999999999999", 5, "Venta", "Cliente", Categorias(""), 1)
+        xRta = oMov.Ejecutar()
+        Assert.Equal("10001", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Assert.Equal("La cuenta no existe", xRta.SelectSingleNode("/RESPUESTA/TECNICA").InnerText)
+    End Sub
+
+End Class
