@@ -365,8 +365,8 @@ namespace SqlServerStandIn
 
             public override void Visit(SelectScalarExpression node)
             {
-                // SELECT Alias = expr  ->  expr AS "Alias"
-                if (node.ColumnName != null && node.ColumnName.LastTokenIndex < node.Expression.FirstTokenIndex)
+                // SELECT Alias = expr, or expr 'Alias' (a string as the alias)  ->  expr AS "Alias"
+                if (node.ColumnName != null && (node.ColumnName.LastTokenIndex < node.Expression.FirstTokenIndex || node.ColumnName.ValueExpression != null))
                     nodes[node.FirstTokenIndex] = (node.LastTokenIndex,
                         () => Emit(node.Expression.FirstTokenIndex, node.Expression.LastTokenIndex) + " AS \"" + node.ColumnName.Value + "\"");
             }

@@ -749,14 +749,15 @@ namespace IntegracionLantelio.Negocio
                 oCmdEjecutar.Parameters.Clear();
                 // NOLOCK reads may see uncommitted rows. A record written by a concurrent post can
                 // therefore already count as processed.
+                // Prepare() asks a size of each text parameter: -1, any length.
                 oCmdEjecutar.CommandText = "SELECT Valor '@Valor' FROM M3PDinamicas WITH(NOLOCK) WHERE IDKatios=@IDKATIOS AND IdM3=@IDM3 AND @IDPROCESO IN (TMIdProceso, '*') AND Nombre=@NOMBRE FOR XML PATH('RESPUESTA'), TYPE";
-                SqlParameter param = oCmdEjecutar.Parameters.Add("@IDKATIOS", SqlDbType.VarChar);
+                SqlParameter param = oCmdEjecutar.Parameters.Add("@IDKATIOS", SqlDbType.VarChar, -1);
                 param.Value = (object)this.gsIdkatios ?? DBNull.Value;
-                param = oCmdEjecutar.Parameters.Add("@IDM3", SqlDbType.VarChar);
+                param = oCmdEjecutar.Parameters.Add("@IDM3", SqlDbType.VarChar, -1);
                 param.Value = (object)idM3 ?? DBNull.Value;
-                param = oCmdEjecutar.Parameters.Add("@IDPROCESO", SqlDbType.VarChar);
+                param = oCmdEjecutar.Parameters.Add("@IDPROCESO", SqlDbType.VarChar, -1);
                 param.Value = (object)idProceso ?? DBNull.Value;
-                param = oCmdEjecutar.Parameters.Add("@NOMBRE", SqlDbType.VarChar);
+                param = oCmdEjecutar.Parameters.Add("@NOMBRE", SqlDbType.VarChar, -1);
                 param.Value = (object)nombre ?? DBNull.Value;
 
                 xmlEx = loSQL.sql_SeleccionRegistrosXMLExplicitV2(oCmdEjecutar, ref lError, ref sError, false, false);
@@ -2068,10 +2069,11 @@ namespace IntegracionLantelio.Negocio
 
                 oCmdEjecutar.CommandType = CommandType.Text;
                 oCmdEjecutar.Parameters.Clear();
+                // Prepare() asks a size of each text parameter: -1, any length.
                 oCmdEjecutar.CommandText = "SELECT CAST(Config AS XML) FROM ConfigWebhooks WITH(NOLOCK) WHERE IDKatios=@IDKATIOS AND IdWebhook=@IDWEBHOOK FOR XML PATH('RESPUESTA'), TYPE";
-                SqlParameter param = oCmdEjecutar.Parameters.Add("@IDKATIOS", SqlDbType.VarChar);
+                SqlParameter param = oCmdEjecutar.Parameters.Add("@IDKATIOS", SqlDbType.VarChar, -1);
                 param.Value = (object)this.gsIdkatios ?? DBNull.Value;
-                param = oCmdEjecutar.Parameters.Add("@IDWEBHOOK", SqlDbType.VarChar);
+                param = oCmdEjecutar.Parameters.Add("@IDWEBHOOK", SqlDbType.VarChar, -1);
                 param.Value = (object)idWebhook ?? DBNull.Value;
 
                 xmlEx = loSQL.sql_SeleccionRegistrosXMLExplicitV2(oCmdEjecutar, ref lError, ref sError, false, false);

@@ -97,9 +97,9 @@ Public Class GsqlTests
     Public Sub ForXmlPathType_ReadThroughXmlReader()
         Dim lError As Long, sError As String = ""
         Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLV2(
-            "SELECT IdKatios AS [@Id], Empresa AS [DATOS/Nombre] FROM Katios WHERE IdKatios = 'DEMO' FOR XML PATH('EMPRESA'), ROOT('RESPUESTA'), TYPE", lError, sError)
+            "SELECT IdKatios AS [@Id], IUEmpresa '@IU', Empresa AS [DATOS/Nombre] FROM Katios WHERE IdKatios = 'DEMO' FOR XML PATH('EMPRESA'), ROOT('RESPUESTA'), TYPE", lError, sError)
         Assert.Equal(0L, lError)
-        Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO']/DATOS/Nombre").InnerText)
+        Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO'][@IU='900000001']/DATOS/Nombre").InnerText)
     End Sub
 
     <Fact>
