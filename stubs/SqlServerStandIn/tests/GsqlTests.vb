@@ -70,6 +70,14 @@ Public Class GsqlTests
     End Sub
 
     <Fact>
+    Public Sub SetLanguageBeforeAStatement_RunsTheStatement()
+        Dim lError As Long, sError As String = ""
+        Dim sValor = New GSQL(Conexion()).sql_SeleccionValor("set language us_english SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'", lError, sError)
+        Assert.Equal(0L, lError)
+        Assert.StartsWith("Empresa Demo", sValor)
+    End Sub
+
+    <Fact>
     Public Sub ForXmlAutoType_NestsJoinedTablesUnderTheirAliases()
         Dim lError As Long, sError As String = ""
         Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLTrx(
@@ -114,9 +122,9 @@ Public Class GsqlTests
     Public Sub ForXmlPathType_ReadThroughXmlReader()
         Dim lError As Long, sError As String = ""
         Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLV2(
-            "SELECT IdKatios AS [@Id], Empresa AS [DATOS/Nombre] FROM Katios WHERE IdKatios = 'DEMO' FOR XML PATH('EMPRESA'), ROOT('RESPUESTA'), TYPE", lError, sError)
+            "SELECT IdKatios AS [@Id], IUEmpresa '@IU', Empresa AS [DATOS/Nombre] FROM Katios WHERE IdKatios = 'DEMO' FOR XML PATH('EMPRESA'), ROOT('RESPUESTA'), TYPE", lError, sError)
         Assert.Equal(0L, lError)
-        Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO']/DATOS/Nombre").InnerText)
+        Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO'][@IU='900000001']/DATOS/Nombre").InnerText)
     End Sub
 
     <Fact>
