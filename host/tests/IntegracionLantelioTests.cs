@@ -89,5 +89,17 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.BadRequest, oDesconocido.Status);
             Assert.Contains("No hay informaci", oDesconocido.Body);
         }
+
+        [Fact]
+        public void LosClientesSeMigranYSeMarcan()
+        {
+            string sNDoc = PersonasTests.RegistrarPersona(goHost, "Luis", "Perez");
+
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "IntegracionLantelio/LANTELIO/migrarPersonas/DEMO").Status);
+
+            JObject jErp = JObject.Parse(goHost.Client.GetStringAsync("http://127.0.0.1:8153/erp/BusinessPartners").Result);
+            Assert.Equal("Luis Perez", (string)jErp["value"].Single(p => (string)p["CardCode"] == sNDoc)["CardName"]);
+            Assert.Contains("No hay informaci", goHost.Call(HttpMethod.Post, "IntegracionLantelio/LANTELIO/migrarPersonas/DEMO").Body);
+        }
     }
 }
