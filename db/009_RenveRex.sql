@@ -372,3 +372,803 @@ INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "mora", "C
      '<PGCUOTA><PCUOTA NOMBRE="Capital" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
      '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>')
 ON CONFLICT DO NOTHING;
+
+-- ===================================================================================================
+-- Persons (personas): the person, its natural or legal details, occupation and finances, contacts,
+-- addresses, bank accounts, references, sales agents and their offices, person types.
+-- Callers: Personas (RNPersona, RNReferencias, RNPerxTipo), RenveRex (FRNKatios, NPersona),
+-- Documentos, Prestamos, M3 and ServGenerales read them by IdKatios, TDoc and NDoc.
+-- ===================================================================================================
+CREATE TABLE IF NOT EXISTS "Personas" (
+    "IdKatios"             varchar(20)  NOT NULL,
+    "TDoc"                 varchar(5)   NOT NULL,
+    "NDoc"                 varchar(30)  NOT NULL,
+    "Nombres"              varchar(200),
+    "Apellidos"            varchar(200),
+    "NOMBRECORTO"          varchar(100),
+    "Celular"              varchar(30),
+    "Email"                varchar(150),
+    "TipoPersona"          varchar(20),
+    "IdKey"                varchar(60),
+    "CiuDoc"               varchar(30),
+    "Clave"                varchar(200),
+    "IdTercero"            varchar(30),
+    "PERCodigoLector"      varchar(200),
+    "PERFechaExpedicion"   varchar(30),
+    "Estado"               varchar(5)   DEFAULT '1',
+    "PERIdUsuarioValidado" varchar(5),
+    "RecibirInformacion"   varchar(5),
+    "FechaInscripcion"     timestamp    DEFAULT now(),
+    "PERDocDane"           varchar(30),
+    "Perfil"               varchar(50),
+    "Tipo"                 varchar(10),
+    "PERCLVENC"            varchar(200),
+    "PERCLVFECHA"          timestamp,
+    "CambioClave"          varchar(5),
+    "CodigoRecuperacion"   varchar(200),
+    "IdLorrinix"           varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
+CREATE TABLE IF NOT EXISTS "PNGeneral" (
+    "IdKatios"           varchar(20) NOT NULL,
+    "TDoc"               varchar(5)  NOT NULL,
+    "NDoc"               varchar(30) NOT NULL,
+    "PERNombres"         varchar(200),
+    "PERApellidos"       varchar(200),
+    "PERNombre1"         varchar(60),
+    "PERNombre2"         varchar(60),
+    "PERApellido1"       varchar(60),
+    "PERApellido2"       varchar(60),
+    "PEREstadoCivil"     varchar(20),
+    "PERFechaNacimiento" date,
+    "PERSexo"            varchar(10),
+    "PERNacionalidad"    varchar(50),
+    "PERLugarNacimiento" varchar(60),
+    "PEREmailConyige"    varchar(150),
+    "PERNdocCYG"         varchar(30),
+    "PERNTdocCYG"        varchar(5),
+    "PERTVivienda"       varchar(20),
+    "PERDocCiudad"       varchar(30),
+    "PEREstrato"         varchar(10),
+    "PERCodigoLector"    varchar(200),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
+CREATE TABLE IF NOT EXISTS "PJGeneral" (
+    "IdKatios"          varchar(20) NOT NULL,
+    "TDoc"              varchar(5)  NOT NULL,
+    "NDoc"              varchar(30) NOT NULL,
+    "TipoEntidad"       varchar(50),
+    "ActividaEconomica" varchar(100),
+    "TdocRL"            varchar(5),
+    "NdocRL"            varchar(30),
+    "InfTributaria"     varchar(200),
+    "CodigoEscalafon"   integer DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
+CREATE TABLE IF NOT EXISTS "POcupacion" (
+    "IdKatios"       varchar(20) NOT NULL,
+    "TDoc"           varchar(5)  NOT NULL,
+    "NDoc"           varchar(30) NOT NULL,
+    "NivelEducacion" varchar(50),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
+CREATE TABLE IF NOT EXISTS "PFinancieros" (
+    "IdKatios"     varchar(20) NOT NULL,
+    "TDoc"         varchar(5)  NOT NULL,
+    "NDoc"         varchar(30) NOT NULL,
+    "Ingresos"     numeric(18,2) DEFAULT 0,
+    "Egresos"      numeric(18,2) DEFAULT 0,
+    "Activos"      numeric(18,2) DEFAULT 0,
+    "Pasivos"      numeric(18,2) DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
+CREATE TABLE IF NOT EXISTS "PContacto" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "TDoc"          varchar(5)  NOT NULL,
+    "NDoc"          varchar(30) NOT NULL,
+    "IdContacto"    integer     NOT NULL,
+    "Tipo"          varchar(20),
+    "Nombre"        varchar(200),
+    "Pais"          varchar(10),
+    "CodArea"       varchar(10),
+    "Valor"         varchar(200),
+    "Valor2"        varchar(200),
+    "Principal"     integer DEFAULT 0,
+    "FechaCreacion" date,
+    "FechaAct"      date,
+    "Usuario"       varchar(60),
+    "Verificacion"  varchar(5) DEFAULT '0',
+    "IdKey"         varchar(60),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "IdContacto")
+);
+
+CREATE TABLE IF NOT EXISTS "PDirecciones" (
+    "IdKatios"     varchar(20) NOT NULL,
+    "TDoc"         varchar(5)  NOT NULL,
+    "NDoc"         varchar(30) NOT NULL,
+    "PCNoContrato" integer     NOT NULL,
+    "TDireccion"   varchar(20),
+    "Linea1"       varchar(200),
+    "Linea2"       varchar(200),
+    "CodPais"      varchar(10),
+    "CodDane"      varchar(20),
+    "Telefono"     varchar(30),
+    "CodEstado"    varchar(20),
+    "CodCiudad"    varchar(20),
+    "Barrio"       varchar(100),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "PCNoContrato")
+);
+
+CREATE TABLE IF NOT EXISTS "PCuentas" (
+    "IdKatios"         varchar(20) NOT NULL,
+    "TDoc"             varchar(5)  NOT NULL,
+    "NDoc"             varchar(30) NOT NULL,
+    "PCIdCuenta"       varchar(30) NOT NULL,
+    "PCIdBanco"        varchar(20),
+    "PCNombreBanco"    varchar(100),
+    "PCTipoCuenta"     integer,
+    "PCNoCuenta"       varchar(40),
+    "PCDescTipoCuenta" varchar(50),
+    "TDocC"            varchar(5),
+    "NDocC"            varchar(30),
+    "Alias"            varchar(100),
+    "Referencia"       varchar(100),
+    "TipoPago"         varchar(20),
+    "PRINCIPAL"        boolean DEFAULT false,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "PCIdCuenta")
+);
+
+CREATE TABLE IF NOT EXISTS "Referencias" (
+    "IdKatios"              varchar(20) NOT NULL,
+    "TDoc"                  varchar(5)  NOT NULL,
+    "NDoc"                  varchar(30) NOT NULL,
+    "IdReferencia"          varchar(30) NOT NULL,
+    "CelularReferencia"     varchar(30),
+    "IdRefValidado"         varchar(5),
+    "IdKey"                 varchar(60),
+    "FechaSolicitud"        varchar(30),
+    "Nombre"                varchar(200),
+    "Obsv1"                 varchar(500),
+    "Obsv2"                 varchar(500),
+    "Telefono"              varchar(30),
+    "Direccion"             varchar(200),
+    "Parentezco"            integer,
+    "TiempoConocer"         integer,
+    "Actividad"             integer,
+    "Email"                 varchar(150),
+    "TipoReferencia"        integer,
+    "Ciudad"                varchar(60),
+    "HorarioReferenciacion" varchar(60),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "IdReferencia")
+);
+
+-- Offices (oficinas) of the company, where sales agents and system users work.
+CREATE TABLE IF NOT EXISTS "Oficinas" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "OFCodigo"      integer     NOT NULL,
+    "OFNombre"      varchar(100),
+    "OFDireccion"   varchar(200),
+    "OFTelefono"    varchar(30),
+    "OFUbicacion"   varchar(30),
+    "OFTDocGerente" varchar(5),
+    "OFNDocGerente" varchar(30),
+    "OFEstado"      varchar(5) DEFAULT '1',
+    "Nivel1"        varchar(30),
+    "Nivel2"        varchar(30),
+    "Nivel3"        varchar(30),
+    "Productos"     text,
+    PRIMARY KEY ("IdKatios", "OFCodigo")
+);
+
+CREATE TABLE IF NOT EXISTS "Comerciales" (
+    "IdKatios"   varchar(20) NOT NULL,
+    "TDoc"       varchar(5)  NOT NULL,
+    "NDoc"       varchar(30) NOT NULL,
+    "codOficina" integer,
+    "Estado"     boolean DEFAULT true,
+    "Cargo"      integer,
+    "PComision"  numeric(9,4) DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
+CREATE TABLE IF NOT EXISTS "OficinasXComercial" (
+    "IdKatios"  varchar(20) NOT NULL,
+    "TDoc"      varchar(5)  NOT NULL,
+    "NDoc"      varchar(30) NOT NULL,
+    "OFCodigo"  integer     NOT NULL,
+    "Principal" boolean DEFAULT false,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "OFCodigo")
+);
+
+CREATE TABLE IF NOT EXISTS "OficinasXUsuario" (
+    "IdKatios"  varchar(20) NOT NULL,
+    "TDoc"      varchar(5)  NOT NULL,
+    "NDoc"      varchar(30) NOT NULL,
+    "OFCodigo"  integer     NOT NULL,
+    "Principal" boolean DEFAULT false,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "OFCodigo")
+);
+
+-- Person types: the definitions (PerTipoDef with their extra attributes PerTipoDefAdicional) and
+-- the types each person holds (PerXTipo with their values PerXTipoAdicionales).
+CREATE TABLE IF NOT EXISTS "PerTipoDef" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "Id"          varchar(20) NOT NULL,
+    "Descripcion" varchar(100),
+    PRIMARY KEY ("IdKatios", "Id")
+);
+
+CREATE TABLE IF NOT EXISTS "PerTipoDefAdicional" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "Id"          varchar(20) NOT NULL,
+    "IdDetalle"   varchar(20) NOT NULL,
+    "Descripcion" varchar(100),
+    PRIMARY KEY ("IdKatios", "Id", "IdDetalle")
+);
+
+CREATE TABLE IF NOT EXISTS "PerXTipo" (
+    "IdKatios"         varchar(20) NOT NULL,
+    "TDoc"             varchar(5)  NOT NULL,
+    "NDoc"             varchar(30) NOT NULL,
+    "Id"               varchar(20) NOT NULL,
+    "NdocOwner"        varchar(30),
+    "TdocOwner"        varchar(5),
+    "IDUbicacionOwner" varchar(30),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "Id")
+);
+
+CREATE TABLE IF NOT EXISTS "PerXTipoAdicionales" (
+    "IdKatios"  varchar(20) NOT NULL,
+    "TDoc"      varchar(5)  NOT NULL,
+    "NDoc"      varchar(30) NOT NULL,
+    "Id"        varchar(20) NOT NULL,
+    "IdDetalle" varchar(20) NOT NULL,
+    "Valor"     varchar(500),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "Id", "IdDetalle")
+);
+
+-- A date kept as text (PERFechaExpedicion), as the xs:dateTime that the entities' XmlSerializer
+-- reads; NULL (so no attribute) when it is not a date.
+CREATE OR REPLACE FUNCTION "PER_FechaXml"(s text) RETURNS text LANGUAGE plpgsql IMMUTABLE AS $$
+BEGIN
+    RETURN to_char(s::timestamp, 'YYYY-MM-DD"T"HH24:MI:SS');
+EXCEPTION WHEN others THEN RETURN NULL;
+END $$;
+
+-- SP_AUPNGeneral (callers: Personas auPNGeneralTrx, RenveRex FRNKatios): the natural person's
+-- details, inserted or updated.
+CREATE OR REPLACE PROCEDURE "SP_AUPNGeneral"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar,
+    "PERNombres" varchar DEFAULT NULL, "PERApellidos" varchar DEFAULT NULL, "PEREstadoCivil" varchar DEFAULT NULL,
+    "PERFechaNacimiento" date DEFAULT NULL, "PERSexo" varchar DEFAULT NULL, "PERNacionalidad" varchar DEFAULT NULL,
+    "PERLugarNacimiento" varchar DEFAULT NULL, "PEREmailConyige" varchar DEFAULT NULL, "PERNdocCYG" varchar DEFAULT NULL,
+    "PERTVivienda" varchar DEFAULT NULL, "PERNTdocCYG" varchar DEFAULT NULL, "PERDocCiudad" varchar DEFAULT NULL,
+    "PEREstrato" varchar DEFAULT NULL, "PERNombre1" varchar DEFAULT NULL, "PERNombre2" varchar DEFAULT NULL,
+    "PERApellido1" varchar DEFAULT NULL, "PERApellido2" varchar DEFAULT NULL, "PERCodigoLector" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    INSERT INTO "PNGeneral" AS g ("IdKatios", "TDoc", "NDoc", "PERNombres", "PERApellidos", "PEREstadoCivil",
+        "PERFechaNacimiento", "PERSexo", "PERNacionalidad", "PERLugarNacimiento", "PEREmailConyige", "PERNdocCYG",
+        "PERTVivienda", "PERNTdocCYG", "PERDocCiudad", "PEREstrato", "PERNombre1", "PERNombre2", "PERApellido1",
+        "PERApellido2", "PERCodigoLector")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", "PERNombres", "PERApellidos", "PEREstadoCivil", "PERFechaNacimiento",
+        "PERSexo", "PERNacionalidad", "PERLugarNacimiento", "PEREmailConyige", "PERNdocCYG", "PERTVivienda",
+        "PERNTdocCYG", "PERDocCiudad", "PEREstrato", "PERNombre1", "PERNombre2", "PERApellido1", "PERApellido2",
+        "PERCodigoLector")
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc") DO UPDATE SET
+        "PERNombres" = EXCLUDED."PERNombres", "PERApellidos" = EXCLUDED."PERApellidos",
+        "PEREstadoCivil" = EXCLUDED."PEREstadoCivil", "PERFechaNacimiento" = EXCLUDED."PERFechaNacimiento",
+        "PERSexo" = EXCLUDED."PERSexo", "PERNacionalidad" = EXCLUDED."PERNacionalidad",
+        "PERLugarNacimiento" = EXCLUDED."PERLugarNacimiento", "PEREmailConyige" = EXCLUDED."PEREmailConyige",
+        "PERNdocCYG" = EXCLUDED."PERNdocCYG", "PERTVivienda" = EXCLUDED."PERTVivienda",
+        "PERNTdocCYG" = EXCLUDED."PERNTdocCYG", "PERDocCiudad" = EXCLUDED."PERDocCiudad",
+        "PEREstrato" = EXCLUDED."PEREstrato", "PERNombre1" = EXCLUDED."PERNombre1", "PERNombre2" = EXCLUDED."PERNombre2",
+        "PERApellido1" = EXCLUDED."PERApellido1", "PERApellido2" = EXCLUDED."PERApellido2",
+        "PERCodigoLector" = EXCLUDED."PERCodigoLector";
+END $$;
+
+-- SP_AUPJGeneral (callers: Personas auPJGeneralTrx, RenveRex FRNKatios): the legal person's details;
+-- a call with the key alone keeps (or creates) the row.
+CREATE OR REPLACE PROCEDURE "SP_AUPJGeneral"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar,
+    "TipoEntidad" varchar DEFAULT NULL, "ActividadEconomica" varchar DEFAULT NULL, "TDocRL" varchar DEFAULT NULL,
+    "NDocRL" varchar DEFAULT NULL, "InfTributaria" varchar DEFAULT NULL, "CodigoEscalafon" numeric DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC") THEN
+        RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC";
+    END IF;
+    INSERT INTO "PJGeneral" ("IdKatios", "TDoc", "NDoc", "TipoEntidad", "ActividaEconomica", "TdocRL", "NdocRL",
+        "InfTributaria", "CodigoEscalafon")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", "TipoEntidad", "ActividadEconomica", "TDocRL", "NDocRL", "InfTributaria",
+        coalesce("CodigoEscalafon", 0))
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc") DO UPDATE SET
+        "TipoEntidad" = coalesce(EXCLUDED."TipoEntidad", "PJGeneral"."TipoEntidad"),
+        "ActividaEconomica" = coalesce(EXCLUDED."ActividaEconomica", "PJGeneral"."ActividaEconomica"),
+        "TdocRL" = coalesce(EXCLUDED."TdocRL", "PJGeneral"."TdocRL"),
+        "NdocRL" = coalesce(EXCLUDED."NdocRL", "PJGeneral"."NdocRL"),
+        "InfTributaria" = coalesce(EXCLUDED."InfTributaria", "PJGeneral"."InfTributaria"),
+        "CodigoEscalafon" = coalesce("CodigoEscalafon", "PJGeneral"."CodigoEscalafon");
+END $$;
+
+-- SP_AUPCuentas (callers: Personas addCuenta, RenveRex FRNKatios): a person's bank account,
+-- inserted or updated by PCIdCuenta; an empty PCIdCuenta takes the next number of the person.
+CREATE OR REPLACE PROCEDURE "SP_AUPCuentas"("idKatios" varchar, "TDoc" varchar, "NDoc" varchar,
+    "PCIdCuenta" varchar, "PCIdBanco" varchar DEFAULT NULL, "PCNombreBanco" varchar DEFAULT NULL,
+    "PCTipoCuenta" integer DEFAULT NULL, "PCNoCuenta" varchar DEFAULT NULL, "PCDescTipoCuenta" varchar DEFAULT NULL,
+    "TDocC" varchar DEFAULT NULL, "NDocC" varchar DEFAULT NULL, "Alias" varchar DEFAULT NULL,
+    "Referencia" varchar DEFAULT NULL, "PRINCIPAL" boolean DEFAULT false, "TipoPago" xml DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+DECLARE sId varchar := nullif(trim(coalesce("PCIdCuenta", '')), '');
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "idKatios" AND p."TDoc" = "TDoc" AND p."NDoc" = "NDoc") THEN
+        RAISE EXCEPTION 'La persona %-% no existe', "TDoc", "NDoc";
+    END IF;
+    IF sId IS NULL OR sId = '0' THEN
+        SELECT (coalesce(max(CASE WHEN c."PCIdCuenta" ~ '^\d+$' THEN c."PCIdCuenta"::int END), 0) + 1)::varchar INTO sId
+        FROM "PCuentas" c WHERE c."IdKatios" = "idKatios" AND c."TDoc" = "TDoc" AND c."NDoc" = "NDoc";
+    END IF;
+    IF coalesce("PRINCIPAL", false) THEN
+        UPDATE "PCuentas" c SET "PRINCIPAL" = false WHERE c."IdKatios" = "idKatios" AND c."TDoc" = "TDoc" AND c."NDoc" = "NDoc";
+    END IF;
+    INSERT INTO "PCuentas" AS c ("IdKatios", "TDoc", "NDoc", "PCIdCuenta", "PCIdBanco", "PCNombreBanco", "PCTipoCuenta",
+        "PCNoCuenta", "PCDescTipoCuenta", "TDocC", "NDocC", "Alias", "Referencia", "TipoPago", "PRINCIPAL")
+    VALUES ("idKatios", "TDoc", "NDoc", sId, "PCIdBanco", "PCNombreBanco", "PCTipoCuenta", "PCNoCuenta",
+        "PCDescTipoCuenta", "TDocC", "NDocC", "Alias", "Referencia", "TipoPago"::text, coalesce("PRINCIPAL", false))
+    ON CONFLICT ON CONSTRAINT "PCuentas_pkey" DO UPDATE SET
+        "PCIdBanco" = EXCLUDED."PCIdBanco", "PCNombreBanco" = EXCLUDED."PCNombreBanco",
+        "PCTipoCuenta" = EXCLUDED."PCTipoCuenta", "PCNoCuenta" = EXCLUDED."PCNoCuenta",
+        "PCDescTipoCuenta" = EXCLUDED."PCDescTipoCuenta", "TDocC" = EXCLUDED."TDocC", "NDocC" = EXCLUDED."NDocC",
+        "Alias" = EXCLUDED."Alias", "Referencia" = EXCLUDED."Referencia", "TipoPago" = EXCLUDED."TipoPago",
+        "PRINCIPAL" = EXCLUDED."PRINCIPAL";
+END $$;
+
+-- SP_GETPersona (callers: Personas get_PersonaxIDGeneralN/J, RenveRex NPersona, Documentos RNFiles):
+-- the person as the entities' XmlSerializer reads it, PNGENERAL for a natural person and PJGENERAL
+-- for a legal one (TIPOPERSONA, else the person's own type), with its contacts; NULL when none.
+CREATE OR REPLACE FUNCTION "SP_GETPersona"("ISTDOC" varchar, "ISNDOC" varchar, "IDKatios" varchar,
+    "TIPOPERSONA" varchar DEFAULT NULL, "Detalle" boolean DEFAULT false) RETURNS xml
+LANGUAGE sql AS $$
+SELECT CASE WHEN coalesce(nullif("TIPOPERSONA", ''), p."TipoPersona") = 'JURIDICA' THEN
+    xmlelement(name "PJGENERAL", xmlattributes(p."IdKatios" AS "IdKatios", p."IdKatios" AS "IdLorrinix",
+        p."TDoc" AS "TipoDoc", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc", p."Nombres" AS "Nombres", p."Nombres" AS "RazonSocial",
+        p."Email" AS "Email", p."Celular" AS "Celular", p."Estado" AS "Estado", p."NOMBRECORTO" AS "NOMBRECORTO",
+        p."IdTercero" AS "IdTercero", p."TipoPersona" AS "TipoPersona", p."IdKey" AS "KeyMail",
+        j."TipoEntidad" AS "TipoEntidad", j."ActividaEconomica" AS "ActividaEconomica", j."TdocRL" AS "TdocRL",
+        j."NdocRL" AS "NdocRL", j."InfTributaria" AS "InfTributaria", coalesce(j."CodigoEscalafon", 0) AS "CodigoEscalafon"),
+        (SELECT xmlagg(xmlelement(name "PContactoList", xmlattributes(c."TDoc" AS "TDoc", c."NDoc" AS "NDoc",
+            c."Tipo" AS "Tipo", c."Nombre" AS "Nombre", c."Valor" AS "Valor", c."Valor2" AS "Valor2",
+            c."Verificacion" AS "Verificacion", c."Principal" AS "Principal", c."IdContacto" AS "IdContacto")) ORDER BY c."IdContacto")
+         FROM "PContacto" c WHERE c."IdKatios" = p."IdKatios" AND c."TDoc" = p."TDoc" AND c."NDoc" = p."NDoc"))
+ELSE
+    xmlelement(name "PNGENERAL", xmlattributes(p."IdKatios" AS "IdKatios", p."IdKatios" AS "IdLorrinix",
+        p."TDoc" AS "TipoDoc", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc", p."Nombres" AS "Nombres", p."Email" AS "Email",
+        p."Celular" AS "Celular", p."Estado" AS "Estado", p."NOMBRECORTO" AS "NOMBRECORTO", p."IdTercero" AS "IdTercero",
+        p."TipoPersona" AS "TipoPersona", p."IdKey" AS "KeyMail", p."PERIdUsuarioValidado" AS "PERIdUsuarioValidado",
+        p."PERDocDane" AS "PERDocDane", "PER_FechaXml"(p."PERFechaExpedicion") AS "PERFechaExpedicion",
+        p."PERFechaExpedicion" AS "PerFechaExp",
+        g."PERNombre1" AS "Nombre1", g."PERNombre2" AS "Nombre2", g."PERApellido1" AS "Apellido1",
+        g."PERApellido2" AS "Apellido2", g."PERNombres" AS "PERNombres", g."PERApellidos" AS "PERApellidos",
+        to_char(g."PERFechaNacimiento", 'YYYY-MM-DD') AS "FechaNac",
+        to_char(g."PERFechaNacimiento", 'YYYY-MM-DD"T"HH24:MI:SS') AS "PERFechaNacimiento",
+        g."PERSexo" AS "Sexo", g."PERSexo" AS "PERSexo", g."PERNacionalidad" AS "Nacionalidad",
+        g."PERNacionalidad" AS "PERNacionalidad", g."PEREstadoCivil" AS "EstadoCivil", g."PEREstadoCivil" AS "PEREstadoCivil",
+        g."PERLugarNacimiento" AS "LugarNacimiento", g."PERLugarNacimiento" AS "PERLugarNacimiento",
+        g."PEREmailConyige" AS "EmailConyige", g."PEREmailConyige" AS "PEREmailConyige",
+        g."PERNdocCYG" AS "DocumentoConyuge", g."PERNdocCYG" AS "PERNdocCYG",
+        g."PERNTdocCYG" AS "TipoDocumentoConyuge", g."PERNTdocCYG" AS "PERNTdocCYG",
+        g."PERTVivienda" AS "TipoVivienda", g."PERTVivienda" AS "PERTVivienda", g."PERDocCiudad" AS "PERDocCiudad",
+        g."PEREstrato" AS "PEREstrato", coalesce(g."PERCodigoLector", p."PERCodigoLector") AS "PERCodigoLector"),
+        (SELECT xmlagg(xmlelement(name "PContactoList", xmlattributes(c."TDoc" AS "TDoc", c."NDoc" AS "NDoc",
+            c."Tipo" AS "Tipo", c."Nombre" AS "Nombre", c."Valor" AS "Valor", c."Valor2" AS "Valor2",
+            c."Verificacion" AS "Verificacion", c."Principal" AS "Principal", c."IdContacto" AS "IdContacto")) ORDER BY c."IdContacto")
+         FROM "PContacto" c WHERE c."IdKatios" = p."IdKatios" AND c."TDoc" = p."TDoc" AND c."NDoc" = p."NDoc"),
+        CASE WHEN o."NivelEducacion" IS NOT NULL THEN xmlelement(name "NivelEducacion", o."NivelEducacion") END)
+END
+FROM "Personas" p
+LEFT JOIN "PNGeneral" g ON g."IdKatios" = p."IdKatios" AND g."TDoc" = p."TDoc" AND g."NDoc" = p."NDoc"
+LEFT JOIN "PJGeneral" j ON j."IdKatios" = p."IdKatios" AND j."TDoc" = p."TDoc" AND j."NDoc" = p."NDoc"
+LEFT JOIN "POcupacion" o ON o."IdKatios" = p."IdKatios" AND o."TDoc" = p."TDoc" AND o."NDoc" = p."NDoc"
+WHERE p."IdKatios" = "IDKatios" AND p."TDoc" = "ISTDOC" AND p."NDoc" = "ISNDOC"
+$$;
+
+-- ===================================================================================================
+-- Documents (personas): the files of the document store (FileSystem): where each lies under the
+-- SYNC folder (Path, Nombre), whose it is (a person TDoc/NDoc, a product TipoProd/IdProducto, a
+-- process), its kind, state and order. Callers: RenveRex (FRNKatios.insertUpdateArchivo),
+-- Documentos, M3 (product images).
+-- ===================================================================================================
+CREATE TABLE IF NOT EXISTS "FileSystem" (
+    "Codigo"        bigint GENERATED BY DEFAULT AS IDENTITY PRIMARY KEY,
+    "IdKatios"      varchar(20) NOT NULL,
+    "NDoc"          varchar(30),
+    "TDoc"          varchar(5),
+    "Tipo"          varchar(50),
+    "Memo"          varchar(500),
+    "Fecha"         varchar(30),
+    "FechaSubida"   varchar(30),
+    "FechaMod"      varchar(30),
+    "Path"          varchar(500),
+    "Nombre"        varchar(200),
+    "Extension"     varchar(20),
+    "NInterno"      varchar(50),
+    "Tag"           varchar(200),
+    "TipoProd"      varchar(50),
+    "IdProducto"    varchar(50),
+    "NProducto"     varchar(50),
+    "Origen"        varchar(20),
+    "TipoEjecucion" varchar(5),
+    "KASOCIADA"     varchar(50),
+    "fileSize"      bigint,
+    "Cons"          integer DEFAULT 0,
+    "Orden"         integer DEFAULT 0,
+    "Estado"        varchar(20) DEFAULT 'ACTIVO',
+    "Acceso"        varchar(20),
+    "Ctivo"         varchar(30),
+    "Numero"        varchar(30),
+    "Ubicacion"     varchar(100),
+    "UbicFisica"    varchar(100),
+    "EstadoFisico"  varchar(20),
+    "IdUsuario"     varchar(40)
+);
+
+-- Cash desk and accounts (renverex): the company's accounts and their balances (Cuentas, the line
+-- data of a bank or card account in CuentasLinea), the lines that each journal entry posts on them
+-- (Detalle, and ContaENC/ContaDetalle for the postings made inside the entry's transaction), the
+-- chart of accounts (PUC1) and the error texts that Globales.ArmarRtaError answers with (Errores).
+-- Callers: RenveRex (Caja, Movimiento, Cuenta, ListaCuentas, Globales), WE8Generales (RNDiario).
+-- ===================================================================================================
+
+-- An account: its nature comes from the first digit of Categoria (1, 5-8 debit; 2, 4, 9 credit);
+-- Saldo is moved by each posting (Cuenta.Credito/Debito).
+CREATE TABLE IF NOT EXISTS "Cuentas" (
+    "IdKatios"         varchar(20)   NOT NULL,
+    "IdCuenta"         bigint        NOT NULL,
+    "Categoria"        varchar(20),
+    "Nombre"           varchar(100),
+    "Saldo"            numeric(18,2) NOT NULL DEFAULT 0,
+    "Ref1"             varchar(100),
+    "Ref2"             varchar(100),
+    "Ref3"             varchar(100),
+    "Ref4"             varchar(100),
+    "Ref5"             varchar(100),
+    "Numero"           varchar(50),
+    "FechaInicial"     timestamp,
+    "SaldoInicial"     numeric(18,2) DEFAULT 0,
+    "Moneda"           varchar(20)   DEFAULT 'COPESO',
+    "CuentaConversion" varchar(50),
+    "Tipo"             varchar(30),
+    "UltTasa"          numeric(18,6) DEFAULT 1,
+    "UltCosto"         numeric(18,6) DEFAULT 0,
+    "TDoc"             varchar(30),
+    "NDoc"             varchar(30),
+    "Estado"           varchar(20)   DEFAULT 'Abierta',
+    "CtaContable"      varchar(30),
+    "KAsociada"        varchar(30),
+    "IdUsuario"        varchar(50),
+    "IdLorrinix"       varchar(20)   GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdCuenta")
+);
+
+-- The line of a bank or card account (by its Numero): totals and dates read by Cuenta.
+CREATE TABLE IF NOT EXISTS "CuentasLinea" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "Numero"        varchar(50) NOT NULL,
+    "IdNomConexion" varchar(50),
+    "DescGeneral"   varchar(200),
+    "Tipo"          varchar(30),
+    "Nombre"        varchar(100),
+    "Banco"         varchar(100),
+    "FechaActual"   timestamp,
+    "FechaPago"     timestamp,
+    "Disponible"    numeric(18,2) DEFAULT 0,
+    "Canje"         numeric(18,2) DEFAULT 0,
+    "Total"         numeric(18,2) DEFAULT 0,
+    "Variable1"     numeric(18,2) DEFAULT 0,
+    "Moneda"        varchar(20),
+    "IdConexion"    varchar(50),
+    "Conexion"      varchar(100),
+    "NomCuenta"     varchar(100),
+    "IdPlantilla"   varchar(50),
+    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "Numero")
+);
+
+-- One line of a journal entry on an account (DBCR 1 credit, 2 debit), written by Cuenta.Actualizar.
+CREATE TABLE IF NOT EXISTS "Detalle" (
+    "IdDetalle"   bigserial PRIMARY KEY,
+    "IdKatios"    varchar(20) NOT NULL,
+    "IdDiario"    bigint      NOT NULL,
+    "IdCuenta"    bigint      NOT NULL,
+    "DBCR"        integer,
+    "Valor"       numeric(18,2) DEFAULT 0,
+    "Debito"      numeric(18,2) DEFAULT 0,
+    "Credito"     numeric(18,2) DEFAULT 0,
+    "CtoPromedio" numeric(18,6) DEFAULT 0,
+    "Retoma"      varchar(30),
+    "IdLorrinix"  varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+);
+
+-- The accounting header of a journal entry (Movimiento.Ejecutar, ejecutarTransaccionContabilidad)
+-- and its lines on the accounts (Cuenta.Actualizar with the entry's command).
+CREATE TABLE IF NOT EXISTS "ContaENC" (
+    "IdKatios"     varchar(20) NOT NULL,
+    "IdEncabezado" bigint      NOT NULL DEFAULT 0,
+    "IdDiario"     bigint      NOT NULL,
+    "IdTrx"        varchar(20),
+    "Valor"        numeric(18,2) DEFAULT 0,
+    "Saldo"        numeric(18,2) DEFAULT 0,
+    "Referencia"   varchar(256),
+    "CodCtivo"     integer,
+    "Ctivo"        bigint,
+    "IdProducto"   varchar(50),
+    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdDiario", "IdEncabezado")
+);
+CREATE TABLE IF NOT EXISTS "ContaDetalle" (
+    "IdDetalle"      bigserial PRIMARY KEY,
+    "IdKatios"       varchar(20) NOT NULL,
+    "IdEncabezado"   bigint      DEFAULT 0,
+    "IdCuenta"       bigint      NOT NULL,
+    "Valor"          numeric(18,2) DEFAULT 0,
+    "Debito"         numeric(18,2) DEFAULT 0,
+    "Credito"        numeric(18,2) DEFAULT 0,
+    "NDocT"          varchar(30),
+    "TDocT"          varchar(30),
+    "Memo"           varchar(256),
+    "NombreCuenta"   varchar(100),
+    "CuentaContable" varchar(30),
+    "Estado"         varchar(20) DEFAULT '',
+    "Retoma"         varchar(30),
+    "IdDiario"       varchar(30),
+    "IDPrestamo"     varchar(30),
+    "IdLorrinix"     varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+);
+
+-- The chart of accounts by plan (Nombre: PERSONAL, SFD, CORP): Nivel is the level of the row
+-- (1 class ... 4 subaccount) and Pre its parent level, as FOR XML EXPLICIT reads them.
+CREATE TABLE IF NOT EXISTS "PUC1" (
+    "Nombre"      varchar(20) NOT NULL,
+    "Nivel"       integer     NOT NULL,
+    "Pre"         integer,
+    "Clase"       varchar(2)  NOT NULL,
+    "Grupo"       varchar(2)  NOT NULL DEFAULT '',
+    "Cuenta"      varchar(2)  NOT NULL DEFAULT '',
+    "SubCuenta"   varchar(2)  NOT NULL DEFAULT '',
+    "Descripcion" varchar(100),
+    "Nombre1"     varchar(100),
+    "Nombre2"     varchar(100),
+    PRIMARY KEY ("Nombre", "Clase", "Grupo", "Cuenta", "SubCuenta")
+);
+
+-- Error texts by code (Globales loads them once: Select * from Errores for xml auto).
+CREATE TABLE IF NOT EXISTS "Errores" (
+    "CodError"    varchar(10) PRIMARY KEY,
+    "Descripcion" varchar(200) NOT NULL
+);
+
+-- ----- demo rows of DEMO (cash desk and accounts) -----
+INSERT INTO "Errores" ("CodError", "Descripcion") VALUES
+    ('0', 'Transaccion exitosa'),
+    ('00000', 'Transaccion exitosa'),
+    ('1', 'Error inesperado'),
+    ('9999', 'La transaccion ya fue reversada'),
+    ('10000', 'La suma de las categorias no coincide con el total'),
+    ('10001', 'Error registrando la transaccion'),
+    ('10002', 'No hay conexion con la base de datos'),
+    ('10003', 'Error actualizando la base de datos'),
+    ('10004', 'Error actualizando el saldo de la cuenta'),
+    ('10005', 'Debe cambiar la clave'),
+    ('10007', 'El usuario esta vacio'),
+    ('10008', 'Error inesperado en el proceso'),
+    ('10009', 'Error consultando la cuenta creada'),
+    ('10010', 'No existe un prestamo para la cuenta'),
+    ('10012', 'La obligacion no esta en estado CREADO'),
+    ('10020', 'No existe la cuenta de linea'),
+    ('10021', 'Error consultando la informacion'),
+    ('888888', 'Error al reversar')
+ON CONFLICT DO NOTHING;
+
+INSERT INTO "Cuentas" ("IdKatios", "IdCuenta", "Categoria", "Nombre", "Saldo", "Numero", "FechaInicial", "SaldoInicial", "Moneda", "Tipo", "UltTasa", "CtaContable", "Estado") VALUES
+    ('DEMO', 1001, '1105', 'Caja General',           0, '',           '2024-01-01', 0, 'COPESO', 'CAJA',     1, '110505', 'Abierta'),
+    ('DEMO', 1002, '1110', 'Banco Demo Ahorros',     0, '0012345678', '2024-01-01', 0, 'COPESO', 'AHORROS',  1, '111005', 'Abierta'),
+    ('DEMO', 1003, '4295', 'Ingresos Varios',        0, '',           '2024-01-01', 0, 'COPESO', 'INGRESO',  1, '429595', 'Abierta'),
+    ('DEMO', 1004, '5195', 'Gastos Diversos',        0, '',           '2024-01-01', 0, 'COPESO', 'GASTO',    1, '519595', 'Abierta'),
+    ('DEMO', 1005, '2205', 'Proveedores',            0, '',           '2024-01-01', 0, 'COPESO', 'PASIVO',   1, '220505', 'Abierta'),
+    ('DEMO', 1006, '3105', 'Capital',                0, '',           '2024-01-01', 0, 'COPESO', 'PATRIMONIO', 1, '310505', 'Abierta')
+ON CONFLICT DO NOTHING;
+
+INSERT INTO "CuentasLinea" ("IdKatios", "Numero", "Tipo", "Nombre", "Banco", "FechaActual", "FechaPago", "Disponible", "Canje", "Total", "Moneda") VALUES
+    ('DEMO', '0012345678', 'AHORROS', 'Banco Demo Ahorros', 'Banco Demo', '2024-01-01', '2024-01-01', 0, 0, 0, 'COPESO')
+ON CONFLICT DO NOTHING;
+
+INSERT INTO "PUC1" ("Nombre", "Nivel", "Pre", "Clase", "Grupo", "Cuenta", "SubCuenta", "Descripcion") VALUES
+    ('PERSONAL', 1, NULL, '1', '', '',   '', 'Activo'),
+    ('PERSONAL', 2, 1,    '1', '', '05', '', 'Caja'),
+    ('PERSONAL', 2, 1,    '1', '', '10', '', 'Bancos'),
+    ('PERSONAL', 1, NULL, '2', '', '',   '', 'Pasivo'),
+    ('PERSONAL', 2, 1,    '2', '', '05', '', 'Proveedores'),
+    ('PERSONAL', 1, NULL, '4', '', '',   '', 'Ingresos'),
+    ('PERSONAL', 2, 1,    '4', '', '95', '', 'Ingresos varios'),
+    ('PERSONAL', 1, NULL, '5', '', '',   '', 'Gastos'),
+    ('PERSONAL', 2, 1,    '5', '', '95', '', 'Gastos diversos')
+ON CONFLICT DO NOTHING;
+
+-- ===== ServGenerales' domain (servgen): system users, profiles, company parameters, reason codes =====
+-- UsuariosSistema: the company's system users (a person of Personas with a profile); callers:
+-- RenveRex Personas.Lista and SP_GetUsuarioSistema, WE8Generales' login.
+CREATE TABLE IF NOT EXISTS "UsuariosSistema" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "TDoc"          varchar(5)  NOT NULL,
+    "NDoc"          varchar(30) NOT NULL,
+    "NomPerfil"     varchar(50),
+    "PerfilProcesos" varchar(50),
+    "Oficina"       integer     DEFAULT 0,
+    "Cargo"         varchar(100),
+    "Estado"        integer     DEFAULT 1,
+    "PerCausales"   varchar(200),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
+-- Perfiles: the company's profiles (WE8Generales Perfil, RenveRex Personas.Lista).
+CREATE TABLE IF NOT EXISTS "Perfiles" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "NomPerfil"     varchar(50) NOT NULL,
+    "Nivel"         integer     DEFAULT 1,
+    "PaginaHome"    varchar(200),
+    "TipoPerfil"    varchar(20),
+    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "NomPerfil")
+);
+
+-- TBLParametros: the parameter lists of each company by group (WE8Generales TblParametros,
+-- RenveRex FRNKatios); the rows of the company TECFINANZAS are the application's own.
+CREATE TABLE IF NOT EXISTS "TBLParametros" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "Grupo"         varchar(20)  NOT NULL,
+    "Nivel"         varchar(20)  NOT NULL,
+    "Descripcion"   varchar(200),
+    "Valor"         varchar(500),
+    "IdLorrinix"    varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "Grupo", "Nivel")
+);
+
+-- Causales: the company's reason codes; CausalesXProceso: those marked on one consecutive (a
+-- loan, an application) by RNCausales.GuardarCausales, read by RenveRex's process boards.
+CREATE TABLE IF NOT EXISTS "Causales" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "CNo"           integer      NOT NULL,
+    "Descripcion"   varchar(200) NOT NULL,
+    "Producto"      varchar(20)  DEFAULT '',
+    "TipoDetalle"   varchar(20)  DEFAULT '',
+    PRIMARY KEY ("IdKatios", "CNo")
+);
+CREATE TABLE IF NOT EXISTS "CausalesXProceso" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "CNo"           integer      NOT NULL,
+    "Ctivo"         varchar(30)  NOT NULL,
+    "CPObservacion" varchar(1000),
+    "CPDetalle"     varchar(1000),
+    "CPEstado"      varchar(20),
+    "CPNivelEstado" integer,
+    "TDoc"          varchar(5),
+    "NDoc"          varchar(30),
+    "IdProceso"     varchar(20),
+    "FechaC"        timestamp    DEFAULT now(),
+    "FechaA"        timestamp    DEFAULT now(),
+    PRIMARY KEY ("IdKatios", "CNo", "Ctivo")
+);
+
+-- SP_GetCausales: the company's reason codes, of the product when one is given and among the
+-- user's permitted ones (PerCausales, numbers split by commas) when given, as CAUSALES elements.
+CREATE OR REPLACE FUNCTION "SP_GetCausales"("IdKatios" varchar, "Producto" varchar DEFAULT '', "PerCausales" varchar DEFAULT '')
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "CAUSALES", xmlattributes(c."CNo" AS "NoCausal", c."Descripcion" AS "Descripcion", c."TipoDetalle" AS "TipoDetalle"))
+    FROM "Causales" c
+    WHERE c."IdKatios" = $1
+      AND (coalesce($2, '') = '' OR c."Producto" IN ('', $2))
+      AND (coalesce($3, '') = '' OR c."CNo"::text = ANY (string_to_array(replace($3, ' ', ''), ',')))
+    ORDER BY c."CNo"
+$$;
+
+-- Demo rows of the company DEMO.
+INSERT INTO "Perfiles" ("IdKatios", "NomPerfil", "Nivel", "PaginaHome", "TipoPerfil") VALUES
+    ('DEMO', 'ADMINISTRADOR', 1, 'home/admin', '1'),
+    ('DEMO', 'ASESOR', 2, 'home/asesor', '2')
+ON CONFLICT DO NOTHING;
+INSERT INTO "TBLParametros" ("IdKatios", "Grupo", "Nivel", "Descripcion", "Valor") VALUES
+    ('DEMO', '1', '1', 'Cedula de ciudadania', 'CC'),
+    ('DEMO', '1', '3', 'NIT', 'NIT'),
+    ('DEMO', '1', '5', 'Pasaporte', 'PA'),
+    ('TECFINANZAS', '1', '1', 'Cedula de ciudadania', 'CC'),
+    ('TECFINANZAS', '1', '3', 'NIT', 'NIT')
+ON CONFLICT DO NOTHING;
+INSERT INTO "Causales" ("IdKatios", "CNo", "Descripcion", "Producto") VALUES
+    ('DEMO', 1, 'Documentos incompletos', ''),
+    ('DEMO', 2, 'Capacidad de pago insuficiente', ''),
+    ('DEMO', 3, 'Cliente desiste', '')
+ON CONFLICT DO NOTHING;
+
+
+-- The stored password is WE7EncCLV's digest (EncClv.EncripcionClave): the SHA-256 of its UTF-8
+-- text in upper-case hex, as Personas.PERCLVENC holds it.
+CREATE OR REPLACE FUNCTION "fnDigestoClave"("Clave" varchar) RETURNS varchar LANGUAGE sql IMMUTABLE AS $$
+    SELECT upper(encode(sha256(convert_to(coalesce($1, ''), 'UTF8')), 'hex'))
+$$;
+
+-- SP_LoginPersonaReglas (RenveRex Personas, the WE8 login): RES Codigo 0 when the system user's
+-- stored digest is that of the password given; 1 for an unknown or inactive user, 2 for a wrong
+-- password.
+CREATE OR REPLACE FUNCTION "SP_LoginPersonaReglas"("IdKatios" varchar, "TDoc" varchar, "NDoc" varchar,
+    "ClaveIn" varchar, "ClaveEncIn" varchar DEFAULT NULL)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "RES", xmlattributes(r.c AS "Codigo", r.d AS "Descripcion", $2 AS "TDoc", $3 AS "NDoc"))
+    FROM (SELECT CASE WHEN p."NDoc" IS NULL OR u."NDoc" IS NULL OR u."Estado" <> 1 THEN 1
+                      WHEN p."PERCLVENC" = "fnDigestoClave"($4) THEN 0 ELSE 2 END AS c,
+                 CASE WHEN p."NDoc" IS NULL OR u."NDoc" IS NULL OR u."Estado" <> 1 THEN 'Usuario no existe o inactivo'
+                      WHEN p."PERCLVENC" = "fnDigestoClave"($4) THEN 'Ingreso exitoso' ELSE 'Usuario o clave incorrectos' END AS d
+          FROM (SELECT 1) x
+          LEFT JOIN "Personas" p ON p."IdKatios" = $1 AND p."TDoc" = $2 AND p."NDoc" = $3
+          LEFT JOIN "UsuariosSistema" u ON u."IdKatios" = p."IdKatios" AND u."TDoc" = p."TDoc" AND u."NDoc" = p."NDoc") r
+$$;
+
+-- SP_GetUsuarioSistema: the system user with its person's name and its profile, as USU (WE8Generales,
+-- called with @IdLorrinix) or UsuarioSistema (RenveRex, called with @IdKatios).
+CREATE OR REPLACE FUNCTION "SP_GetUsuarioSistema"("IdLorrinix" varchar DEFAULT NULL, "TDOC" varchar DEFAULT NULL,
+    "Ndoc" varchar DEFAULT NULL, "IdKatios" varchar DEFAULT NULL)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT CASE WHEN $1 IS NULL THEN replace(x::text, '<USU ', '<UsuarioSistema ')::xml ELSE x END
+    FROM (SELECT xmlelement(name "USU", xmlattributes(u."TDoc" AS "TDOC", u."NDoc" AS "NDOC", p."Nombres" AS "NOMBRES", p."Email" AS "EMAIL",
+                 u."IdKatios" AS "idKatios", u."IdKatios" AS "IDKATIOS", k."Empresa" AS "NOMBREEMPRESAA", u."IdKatios" AS "EMPRESAA",
+                 u."NomPerfil" AS "NOMBREPERFIL", f."TipoPerfil" AS "TIPOPERFIL", f."PaginaHome" AS "PAGINAHOME",
+                 u."Cargo" AS "Cargo", u."Estado" AS "Estado", u."Oficina" AS "OFICINA", u."PerCausales" AS "PERCAUSALES")) AS x
+          FROM "UsuariosSistema" u
+          JOIN "Personas" p ON p."IdKatios" = u."IdKatios" AND p."TDoc" = u."TDoc" AND p."NDoc" = u."NDoc"
+          LEFT JOIN "Perfiles" f ON f."IdKatios" = u."IdKatios" AND f."NomPerfil" = u."NomPerfil"
+          LEFT JOIN "Katios" k ON k."IdKatios" = u."IdKatios"
+          WHERE u."IdKatios" = coalesce($1, $4) AND u."TDoc" = $2 AND u."NDoc" = $3) s
+$$;
+
+
+-- ValidaAuthByToken: the person whose key (Personas.IdKey) is the token, as USUARIO with TDOC and
+-- NDOC; an unknown token is refused.
+CREATE OR REPLACE FUNCTION "ValidaAuthByToken"("IDKATIOS" varchar, "TOKEN" varchar)
+RETURNS SETOF xml LANGUAGE plpgsql AS $$
+BEGIN
+    RETURN QUERY SELECT xmlelement(name "USUARIO", xmlattributes(p."TDoc" AS "TDOC", p."NDoc" AS "NDOC", p."Nombres" AS "NOMBRES"))
+        FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND coalesce("TOKEN", '') <> '' AND p."IdKey" = "TOKEN";
+    IF NOT FOUND THEN
+        RAISE EXCEPTION 'Token no valido';
+    END IF;
+END $$;
+
+
+-- SECOpciones: the company's menu options and buttons (a tree by IdPadre); SECOpcionesXPerfil:
+-- those each profile has, with its authorisation document (RNGral.CRUD_SecOpcionesMenuxPerfil,
+-- RenveRex's profile copy).
+CREATE TABLE IF NOT EXISTS "SECOpciones" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "IdSec"         varchar(20)  NOT NULL,
+    "Descripcion"   varchar(200) NOT NULL,
+    "Tipo"          varchar(20)  NOT NULL,
+    "IdPadre"       varchar(20),
+    "Aplicacion"    varchar(20),
+    "Url"           varchar(200),
+    "Orden"         integer DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "IdSec")
+);
+CREATE TABLE IF NOT EXISTS "SECOpcionesXPerfil" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "NomPerfil"     varchar(50)  NOT NULL,
+    "IdSec"         varchar(20)  NOT NULL,
+    "Tipo"          varchar(20),
+    "Seleccion"     varchar(10),
+    "JAutorizacion" text,
+    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "NomPerfil", "IdSec")
+);

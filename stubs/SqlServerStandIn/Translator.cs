@@ -65,6 +65,7 @@ namespace SqlServerStandIn
                 case PredicateSetStatement ps:
                     if (ps.Options.HasFlag(SetOptions.NoCount)) return new Stmt { Kind = ps.IsOn ? "nocount-on" : "nocount-off" };
                     return new Stmt { Kind = "nop" };
+                // SET LANGUAGE, DATEFORMAT ... only change how SQL Server reads dates; PostgreSQL reads the ISO forms the code writes.
                 case SetTransactionIsolationLevelStatement: case UseStatement: case SetCommandStatement: return new Stmt { Kind = "nop" };
             }
             var r = new Rewriter(tokens, cat, vars);
@@ -365,8 +366,8 @@ namespace SqlServerStandIn
 
             public override void Visit(SelectScalarExpression node)
             {
-                // SELECT Alias = expr  ->  expr AS "Alias"
-                if (node.ColumnName != null && node.ColumnName.LastTokenIndex < node.Expression.FirstTokenIndex)
+                // SELECT Alias = expr, or expr 'Alias' (a string as the alias)  ->  expr AS "Alias"
+                if (node.ColumnName != null && (node.ColumnName.LastTokenIndex < node.Expression.FirstTokenIndex || node.ColumnName.ValueExpression != null))
                     nodes[node.FirstTokenIndex] = (node.LastTokenIndex,
                         () => Emit(node.Expression.FirstTokenIndex, node.Expression.LastTokenIndex) + " AS \"" + node.ColumnName.Value + "\"");
             }

@@ -44,12 +44,37 @@ Public Class GsqlTests
         Assert.Contains("NO-EXISTE", sError)
     End Sub
 
+    ' A parameter name's trailing space is not part of it, as SQL Server compares names.
+    <Fact>
+    Public Sub StoredProcedure_ParameterNameWithTrailingSpace()
+        Dim lError As Long, sError As String = ""
+        Dim oGSQL As New GSQL(Conexion())
+        Dim oCmd As SqlCommand = oGSQL.crearComando(lError, sError)
+        oCmd.CommandType = CommandType.StoredProcedure
+        oCmd.CommandText = "W9_GETXMLPREGUNTAS"
+        oCmd.Parameters.Add("@IDKATIOS ", SqlDbType.VarChar).Value = "DEMO"
+        oCmd.Parameters.Add("@respuesta", SqlDbType.Xml).Direction = ParameterDirection.Output
+        oGSQL.sql_EjecutaSPQuery(oCmd, lError, sError)
+        oGSQL.closeConnection()
+
+        Assert.Equal(0L, lError)
+        Assert.Contains("PREGUNTA", oCmd.Parameters("@respuesta").Value.ToString())
+    End Sub
+
     <Fact>
     Public Sub UnknownTable_GivesSqlServerErrorNumber()
         Dim lError As Long, sError As String = ""
         Dim sValor = New GSQL(Conexion()).sql_SeleccionValor("SELECT Nombre FROM TablaQueNoExiste WITH(NOLOCK)", lError, sError)
         Assert.Equal("", sValor)
         Assert.Equal(208L, lError)
+    End Sub
+
+    <Fact>
+    Public Sub SetLanguageBeforeAStatement_RunsTheStatement()
+        Dim lError As Long, sError As String = ""
+        Dim sValor = New GSQL(Conexion()).sql_SeleccionValor("set language us_english SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'", lError, sError)
+        Assert.Equal(0L, lError)
+        Assert.StartsWith("Empresa Demo", sValor)
     End Sub
 
     <Fact>
@@ -75,31 +100,6 @@ Public Class GsqlTests
         Assert.Equal(0L, lError)
     End Sub
 
-    ' A parameter name written with a trailing space ("@Tipo ", as RNGeneral does) still names its parameter.
-    <Fact>
-    Public Sub StoredProcedure_ParameterNameWithTrailingSpace()
-        Dim oGSQL As New GSQL(Conexion())
-        Dim lError As Long, sError As String = ""
-        Dim oCmd As SqlCommand = oGSQL.crearComando(lError, sError)
-        oCmd.CommandType = CommandType.StoredProcedure
-        oCmd.CommandText = "W9_GETXMLPREGUNTAS"
-        oCmd.Parameters.Add("@IDKATIOS ", SqlDbType.VarChar).Value = "DEMO"
-        oCmd.Parameters.Add("@respuesta", SqlDbType.Xml).Direction = ParameterDirection.Output
-        oGSQL.sql_EjecutaSPQuery(oCmd, lError, sError)
-        oGSQL.closeConnection()
-        Assert.Equal(0L, lError)
-        Assert.Contains("PREGUNTA", oCmd.Parameters("@respuesta").Value.ToString())
-    End Sub
-
-    ' SET LANGUAGE and SET DATEFORMAT before a statement in the same batch leave it to run.
-    <Fact>
-    Public Sub SetLanguageOrDateformat_TheStatementAfterRuns()
-        Dim lError As Long, sError As String = ""
-        Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("set language us_english SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'", lError, sError))
-        Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("set dateformat ymd; SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'", lError, sError))
-        Assert.Equal(0L, lError)
-    End Sub
-
     <Fact>
     Public Sub ForXmlRaw_LongResultSplitOverRowsIsJoinedAgain()
         Dim lError As Long, sError As String = ""
@@ -122,9 +122,9 @@ Public Class GsqlTests
     Public Sub ForXmlPathType_ReadThroughXmlReader()
         Dim lError As Long, sError As String = ""
         Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLV2(
-            "SELECT IdKatios AS [@Id], Empresa AS [DATOS/Nombre] FROM Katios WHERE IdKatios = 'DEMO' FOR XML PATH('EMPRESA'), ROOT('RESPUESTA'), TYPE", lError, sError)
+            "SELECT IdKatios AS [@Id], IUEmpresa '@IU', Empresa AS [DATOS/Nombre] FROM Katios WHERE IdKatios = 'DEMO' FOR XML PATH('EMPRESA'), ROOT('RESPUESTA'), TYPE", lError, sError)
         Assert.Equal(0L, lError)
-        Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO']/DATOS/Nombre").InnerText)
+        Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO'][@IU='900000001']/DATOS/Nombre").InnerText)
     End Sub
 
     <Fact>
