@@ -139,7 +139,7 @@ CREATE TABLE IF NOT EXISTS "ProductosxFondo" (
     "Nombre"            varchar(50)  NOT NULL,
     "Tipo"              varchar(20),
     "Ctivo"             bigint       DEFAULT 0,
-    "mora"              numeric(10,4),
+    "Mora"              numeric(10,4),
     "Observ1"           varchar(200),
     "Observ2"           varchar(200),
     "ctaIntCorrientes"  varchar(30),
@@ -257,6 +257,11 @@ CREATE TABLE IF NOT EXISTS "Prestamos" (
 );
 CREATE OR REPLACE VIEW "Prstms" AS SELECT * FROM "Prestamos";
 
+-- The company's configuration that the loan engine reads from its Katios row (SP_GETConfiguracionV2):
+-- its legal representative and its payment settings (CONFIG CODIGO/VALOR: MCVENC, ARMORA, CMORAT).
+ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "IURepresentante" varchar(30);
+ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "XMLConfigPagos" text;
+
 -- ----- procedures -----
 
 -- SPObtenerCtivo (RNGeneral.get_CtivoFondo, Movimiento.crearTransaccionDiario): takes the next
@@ -335,7 +340,17 @@ SELECT xmlelement(name "PRESTAMOS", xmlattributes(p."IdKatios" AS "IdLorrinix", 
            p."SaldoAFavor" AS "SaldoAFavor", p."SaldoCapital" AS "SaldoCapital")))::text
 FROM "Prestamos" p WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $2 $$;
 
+-- SP_GETConfiguracionV2 (empresa_Configuracionv2): the company's configuration as <lorrinix .../>.
+CREATE OR REPLACE FUNCTION "SP_GETConfiguracionV2"("IDLorrinix" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "lorrinix", xmlattributes(k."IdKatios" AS "IdLorrinix", k."Empresa" AS "Empresa", k."IUEmpresa" AS "IUEmpresa",
+       k."IURepresentante" AS "IURepresentante", k."XMLConfigPagos" AS "XMLConfigPagos"))::text
+FROM "Katios" k WHERE k."IdKatios" = $1 $$;
+
 -- ----- demo rows of DEMO -----
+UPDATE "Katios" SET "IURepresentante" = '80000001',
+    "XMLConfigPagos" = '<CONFIGS><CONFIG CODIGO="MCVENC" VALOR="true"/><CONFIG CODIGO="ARMORA" VALOR="true"/><CONFIG CODIGO="CMORAT" VALOR="false"/></CONFIGS>'
+WHERE "IdKatios" = 'DEMO' AND "XMLConfigPagos" IS NULL;
+
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
     ('DEMO', '0803', 'Consecutivo del diario', 0),
     ('DEMO', '0804', 'Consecutivo de cuentas de prestamo', 0),
@@ -356,11 +371,11 @@ INSERT INTO "Usura" ("IdKatios", "FechaI", "FechaF", "Valor") VALUES
     ('DEMO', '2020-01-01', '2099-12-31', 3.2275)
 ON CONFLICT DO NOTHING;
 
-INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago", "PagoCuota", "PagoTotal") VALUES
+INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago", "PagoCuota", "PagoTotal") VALUES
     ('DEMO', 'LIBRANZA', 'FIJA', 0, 2.5, 'CONSUMO', 'LIBRANZA',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/><DOC FORMA="WEB" NOMBRE="DESPRENDIBLE" DESCRIPCION="Desprendible de nomina"/><DOC FORMA="OFICINA" NOMBRE="PAGARE" DESCRIPCION="Pagare firmado"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO VENDER="true"><CUENTAS FILTRO="TIPO=''AHORROS''" VENDER="true"/></DESEMBOLSO></DEFINICION>',
-     '<TRXS><TRX TRX="CATEGORIAPRESTAMO" VALOR="CONSUMO"/></TRXS>',
+     '<TRXS><TRX TRX="CATEGORIAPRESTAMO" VALOR="1411"/></TRXS>',
      '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/></TRXS>',
      '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"/>',
      '<PGCUOTA><PCUOTA NOMBRE="Capital" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',

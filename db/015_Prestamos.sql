@@ -88,3 +88,13 @@ END $$;
 
 CREATE OR REPLACE FUNCTION "get_config_by_id"("IDCONFIG" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
 SELECT "SimConfiguracionXML"(c."ID")::text FROM "ConfiguracionesSim" c WHERE c."ID"::text = trim("IDCONFIG") $$;
+
+-- ===== Demo debtors of DEMO's loans (natural persons, read by SP_GETPersona) =====
+INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "Email", "Celular", "TipoPersona") VALUES
+    ('DEMO', '1', '1020304050', 'Ana', 'Perez', 'ana.perez@demo.local', '3001234567', 'NATURAL'),
+    ('DEMO', '1', '1030405060', 'Carlos', 'Gomez', 'carlos.gomez@demo.local', '3007654321', 'NATURAL')
+ON CONFLICT DO NOTHING;
+INSERT INTO "PNGeneral" ("IdKatios", "TDoc", "NDoc", "PERNombres", "PERApellidos") VALUES
+    ('DEMO', '1', '1020304050', 'Ana', 'Perez'),
+    ('DEMO', '1', '1030405060', 'Carlos', 'Gomez')
+ON CONFLICT DO NOTHING;

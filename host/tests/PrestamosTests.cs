@@ -1,6 +1,7 @@
 using System;
 using System.Net;
 using System.Net.Http;
+using System.Text.RegularExpressions;
 using Xunit;
 
 namespace Host.Tests
@@ -46,6 +47,42 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.OK, oAnswer.Status);
             Assert.Contains("\\\"VCuotaCorriente\\\": \\\"189119\\\"", oAnswer.Body);
             Assert.Contains("\\\"InteresesT\\\": \\\"269428\\\"", oAnswer.Body);
+        }
+
+        // Creates a loan for a demo debtor through prestamo_add (job 1) and answers its id.
+        private string CrearPrestamo(int iCapital)
+        {
+            var oAnswer = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/prestamo_add/DEMO/1-80000001/ADD",
+                "{\"oSol\":{},\"oPrestamo\":{\"IdKatios\":\"DEMO\",\"Producto\":\"LIBRANZA\",\"IdTipoPrestamo\":\"FIJA\",\"CapitalSolicitado\":" + iCapital
+                + ",\"CapitalInicial\":" + iCapital + ",\"Interes\":2,\"Plazo\":12,\"TDoc\":\"1\",\"NDoc\":\"1030405060\",\"Descripcion\":\"Prueba\",\"Solicitud\":\"\",\"PrestamosCargos\":[]},"
+                + "\"sAdicionales\":\"null\",\"sFechas\":\"{\\\"FechaCreacion\\\":\\\"2026/12/15\\\",\\\"FechaInicial\\\":\\\"2027/01/15\\\"}\",\"sGrupoADC\":\"\",\"sSolidarios\":\"[]\"}");
+            Assert.Contains("\\\"ERROR\\\": \\\"00000\\\"", oAnswer.Body);
+            return Regex.Match(oAnswer.Body, "IDPRESTAMO\\\\\": \\\\\"(\\d+)").Groups[1].Value;
+        }
+
+        // Job 1: the loan is written with the caller's conditions and read back (get_OPrestamoXML, job 5).
+        [Fact]
+        public void LoanIsCreatedAndReadBack()
+        {
+            int iCapital = new Random().Next(100, 999) * 10000;
+            string sId = CrearPrestamo(iCapital);
+
+            var oLoan = goHost.Call(HttpMethod.Get, "Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sId);
+
+            Assert.Contains("\\\"CapitalSolicitado\\\": \\\"" + iCapital + "\\\"", oLoan.Body);
+            Assert.Contains("1030405060", oLoan.Body);
+        }
+
+        // Job 3: the created loan's schedule, its 12 instalments computed from its conditions.
+        [Fact]
+        public void LoanScheduleHasTheInstalmentsOfItsTerm()
+        {
+            string sId = CrearPrestamo(1200000);
+
+            var oPlan = goHost.Call(HttpMethod.Get, "Prestamos/PRSTMS/get_Amortizacion/DEMO/" + sId);
+
+            Assert.Contains("\\\"NoCuota\\\": \\\"12\\\"", oPlan.Body);
+            Assert.Contains("\\\"CuotaCorriente\\\": \\\"113472\\\"", oPlan.Body);
         }
 
         // Job 1's checked mistake: a loan for a debtor who is not registered answers the code's own error.

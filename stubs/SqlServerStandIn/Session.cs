@@ -566,7 +566,8 @@ namespace SqlServerStandIn
             foreach (var prm in ps)
             {
                 var pn = prm.Name.TrimStart('@').Trim();
-                var arg = pn != "" ? pi.Args.FirstOrDefault(a => string.Equals(a.Name, pn, StringComparison.OrdinalIgnoreCase))
+                // Katios and Lorrinix are one name (DESIGN.md): callers of one procedure pass its company either way.
+                var arg = pn != "" ? pi.Args.FirstOrDefault(a => string.Equals(KatiosName(a.Name), KatiosName(pn), StringComparison.OrdinalIgnoreCase))
                                    : pi.Args.Where(a => a.Mode is 'i' or 'b').ElementAtOrDefault(position);
                 position++;
                 if (arg.Name == null) throw new SqlError(8145, $"{prm.Name} is not a parameter for procedure {name}.");
@@ -611,6 +612,8 @@ namespace SqlServerStandIn
                 throw;
             }
         }
+
+        static string KatiosName(string n) => Regex.Replace(n, "lorrinix", "katios", RegexOptions.IgnoreCase);
 
         void Cursor(string name)
         {

@@ -61,6 +61,16 @@ Public Class GsqlTests
         Assert.Contains("PREGUNTA", oCmd.Parameters("@respuesta").Value.ToString())
     End Sub
 
+    ' Katios and Lorrinix are one name: a procedure's @IDKATIOS may be passed as @IDLorrinix (as RNGeneral does).
+    <Fact>
+    Public Sub StoredProcedure_LorrinixNamesTheKatiosParameter()
+        Dim oCmd As New SqlCommand("W9_GETXMLPREGUNTAS", New SqlConnection(Conexion())) With {.CommandType = CommandType.StoredProcedure}
+        oCmd.Parameters.Add("@IDLorrinix", SqlDbType.VarChar).Value = "DEMO"
+        oCmd.Parameters.Add("@respuesta", SqlDbType.Xml).Direction = ParameterDirection.Output
+        oCmd.Connection.Open() : oCmd.ExecuteNonQuery() : oCmd.Connection.Close()
+        Assert.Contains("PREGUNTA", oCmd.Parameters("@respuesta").Value.ToString())
+    End Sub
+
     <Fact>
     Public Sub UnknownTable_GivesSqlServerErrorNumber()
         Dim lError As Long, sError As String = ""
