@@ -567,7 +567,8 @@ namespace SqlServerStandIn
             {
                 var pn = prm.Name.TrimStart('@').Trim();
                 // Katios and Lorrinix are one name (DESIGN.md): callers of one procedure pass its company either way.
-                var arg = pn != "" ? pi.Args.FirstOrDefault(a => string.Equals(KatiosName(a.Name), KatiosName(pn), StringComparison.OrdinalIgnoreCase))
+                var arg = pn != "" ? pi.Args.Where(a => string.Equals(a.Name, pn, StringComparison.OrdinalIgnoreCase))
+                                       .Concat(pi.Args.Where(a => string.Equals(KatiosName(a.Name), KatiosName(pn), StringComparison.OrdinalIgnoreCase))).FirstOrDefault()
                                    : pi.Args.Where(a => a.Mode is 'i' or 'b').ElementAtOrDefault(position);
                 position++;
                 if (arg.Name == null) throw new SqlError(8145, $"{prm.Name} is not a parameter for procedure {name}.");
