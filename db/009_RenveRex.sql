@@ -931,6 +931,129 @@ CREATE TABLE IF NOT EXISTS "Errores" (
     "Descripcion" varchar(200) NOT NULL
 );
 
+-- Holidays: one row a day, as text (Ano '2026', Mes '01', Dia '06'), read by NFestivos
+-- (SP_GETFestivos), FRNKatios (the month's holidays) and M3 (getDiasFestivos).
+CREATE TABLE IF NOT EXISTS "DiasFestivos" (
+    "Ano"         varchar(4)  NOT NULL,
+    "Mes"         varchar(2)  NOT NULL,
+    "Dia"         varchar(2)  NOT NULL,
+    "Descripcion" varchar(100),
+    PRIMARY KEY ("Ano", "Mes", "Dia")
+);
+
+-- Associates of a company by group (TipoAsociado), persons of Personas with their own data
+-- fields (DS1-DS5 text, DN1-DN5 numbers), and the template that names those fields for a group
+-- (NAsociado, NPersona.empresa_get_AsociadoxID).
+CREATE TABLE IF NOT EXISTS "Asociados" (
+    "IdKatios"     varchar(20) NOT NULL,
+    "TipoAsociado" varchar(20) NOT NULL,
+    "TDoc"         varchar(5)  NOT NULL,
+    "NDoc"         varchar(30) NOT NULL,
+    "DS1"          varchar(200),
+    "DS2"          varchar(200),
+    "DS3"          varchar(200),
+    "DS4"          varchar(200),
+    "DS5"          varchar(200),
+    "DN1"          numeric(18,2) DEFAULT 0,
+    "DN2"          numeric(18,2) DEFAULT 0,
+    "DN3"          numeric(18,2) DEFAULT 0,
+    "DN4"          numeric(18,2) DEFAULT 0,
+    "DN5"          numeric(18,2) DEFAULT 0,
+    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "TipoAsociado", "TDoc", "NDoc")
+);
+CREATE TABLE IF NOT EXISTS "PlantillasxAsociado" (
+    "IdKatios"     varchar(20) NOT NULL,
+    "TipoAsociado" varchar(20) NOT NULL,
+    "Campo"        varchar(10) NOT NULL,
+    "Descripcion"  varchar(100),
+    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "TipoAsociado", "Campo")
+);
+
+-- The extra data of a journal entry (NDiario.registrarDetalleTRX, Movimiento's state changes).
+CREATE TABLE IF NOT EXISTS "DetalleRegistroTRX" (
+    "Id"         bigserial PRIMARY KEY,
+    "IdKatios"   varchar(20) NOT NULL,
+    "IdDiario"   bigint      NOT NULL,
+    "DIDesc1"    varchar(500),
+    "DIDesc2"    varchar(500),
+    "DIDesc3"    varchar(500),
+    "DIDesc4"    varchar(500),
+    "DIDesc5"    varchar(500),
+    "DIFecha1"   timestamp,
+    "DIFecha2"   timestamp,
+    "DIFecha3"   timestamp,
+    "DIValorR1"  numeric(18,2),
+    "DIValorR2"  numeric(18,2),
+    "DIValorR3"  numeric(18,2),
+    "DIValorE1"  integer,
+    "DIValorE2"  integer,
+    "DIValorE3"  integer,
+    "DIRef1"     varchar(200),
+    "DIRef2"     varchar(200),
+    "DITipoReg"  varchar(30),
+    "IdLorrinix" varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+);
+
+-- ----- procedures (holidays, associates, journal detail) -----
+
+-- SP_GETFestivos (NFestivos.get_Festivos): every holiday as a Festivos element, oldest first.
+CREATE OR REPLACE FUNCTION "SP_GETFestivos"() RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "Festivos", xmlattributes(
+           to_char(make_date(f."Ano"::int, f."Mes"::int, f."Dia"::int), 'YYYY-MM-DD"T"00:00:00') AS "Fecha",
+           f."Ano" AS "Anio", f."Mes" AS "Mes", f."Dia" AS "Dia", f."Descripcion" AS "Descripcion"))::text
+FROM "DiasFestivos" f ORDER BY f."Ano", f."Mes", f."Dia" $$;
+
+-- The ASOCIADOS element of an associate: the person's attributes (Personas) and its own fields.
+CREATE OR REPLACE FUNCTION "ASO_Elemento"(a "Asociados") RETURNS text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "ASOCIADOS", xmlattributes(a."IdKatios" AS "IdLorrinix", a."TDoc" AS "TDoc", a."NDoc" AS "NDoc",
+           p."Nombres" AS "Nombres", p."Email" AS "Email", p."Celular" AS "Celular", p."Estado" AS "Estado",
+           p."TipoPersona" AS "TipoPersona", p."NOMBRECORTO" AS "NOMBRECORTO", a."TipoAsociado" AS "TipoAsociado",
+           a."DS1" AS "DS1", a."DS2" AS "DS2", a."DS3" AS "DS3", a."DS4" AS "DS4", a."DS5" AS "DS5",
+           a."DN1" AS "DN1", a."DN2" AS "DN2", a."DN3" AS "DN3", a."DN4" AS "DN4", a."DN5" AS "DN5"))::text
+FROM "Personas" p WHERE p."IdKatios" = a."IdKatios" AND p."TDoc" = a."TDoc" AND p."NDoc" = a."NDoc" $$;
+
+-- SP_GETAsociadosxGrupo (NAsociado.AsociadosxGrupo): the associates of a group, by name.
+CREATE OR REPLACE FUNCTION "SP_GETAsociadosxGrupo"("TASOCIADO" varchar, "IDLorrinix" varchar) RETURNS SETOF text
+LANGUAGE sql STABLE AS $$
+SELECT "ASO_Elemento"(a) FROM "Asociados" a JOIN "Personas" p ON p."IdKatios" = a."IdKatios" AND p."TDoc" = a."TDoc" AND p."NDoc" = a."NDoc"
+WHERE a."IdKatios" = "IDLorrinix" AND a."TipoAsociado" = "TASOCIADO" ORDER BY p."Nombres" $$;
+
+-- SP_GETPersonasxID (NPersona.empresa_get_AsociadoxID): the associate with that document.
+CREATE OR REPLACE FUNCTION "SP_GETPersonasxID"("TDOC" varchar, "NDOC" varchar, "IDKatios" varchar) RETURNS SETOF text
+LANGUAGE sql STABLE AS $$
+SELECT "ASO_Elemento"(a) FROM "Asociados" a WHERE a."IdKatios" = "IDKatios" AND a."TDoc" = "TDOC" AND a."NDoc" = "NDOC" LIMIT 1 $$;
+
+-- SP_GETPlantillaXAsociado (NAsociado.PlantillasXAsociado): the fields a group's associates use.
+CREATE OR REPLACE FUNCTION "SP_GETPlantillaXAsociado"("TASOCIADO" varchar, "IDLorrinix" varchar) RETURNS SETOF text
+LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "PlatillaxAsociado", xmlattributes(t."IdKatios" AS "IdLorrinix", t."TipoAsociado" AS "TipoAsociado",
+           t."Campo" AS "Campo", t."Descripcion" AS "Descripcion"))::text
+FROM "PlantillasxAsociado" t WHERE t."IdKatios" = "IDLorrinix" AND t."TipoAsociado" = "TASOCIADO" ORDER BY t."Campo" $$;
+
+-- SP_ADDDetalleRegistroTRX (NDiario.registrarDetalleTRX): one detail row of a journal entry; the
+-- entry must exist.
+CREATE OR REPLACE PROCEDURE "SP_ADDDetalleRegistroTRX"("IdLorrinix" varchar, "IdDiario" bigint,
+    "DIDesc1" varchar, "DIDesc2" varchar, "DIDesc3" varchar, "DIDesc4" varchar, "DIDesc5" varchar,
+    "DIFecha1" timestamp, "DIFecha2" timestamp, "DIFecha3" timestamp,
+    "DIValorR1" numeric, "DIValorR2" numeric, "DIValorR3" numeric,
+    "DIValorE1" integer, "DIValorE2" integer, "DIValorE3" integer,
+    "DIRef1" varchar, "DIRef2" varchar, "DITipoReg" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "Diario" d WHERE d."IdKatios" = "SP_ADDDetalleRegistroTRX"."IdLorrinix"
+                   AND d."IdDiario" = "SP_ADDDetalleRegistroTRX"."IdDiario") THEN
+        RAISE EXCEPTION 'No existe la transaccion % del diario', "IdDiario";
+    END IF;
+    INSERT INTO "DetalleRegistroTRX" ("IdKatios", "IdDiario", "DIDesc1", "DIDesc2", "DIDesc3", "DIDesc4", "DIDesc5",
+        "DIFecha1", "DIFecha2", "DIFecha3", "DIValorR1", "DIValorR2", "DIValorR3", "DIValorE1", "DIValorE2", "DIValorE3",
+        "DIRef1", "DIRef2", "DITipoReg")
+    VALUES ("IdLorrinix", "IdDiario", "DIDesc1", "DIDesc2", "DIDesc3", "DIDesc4", "DIDesc5",
+        "DIFecha1", "DIFecha2", "DIFecha3", "DIValorR1", "DIValorR2", "DIValorR3", "DIValorE1", "DIValorE2", "DIValorE3",
+        "DIRef1", "DIRef2", "DITipoReg");
+END $$;
+
 -- ----- demo rows of DEMO (cash desk and accounts) -----
 INSERT INTO "Errores" ("CodError", "Descripcion") VALUES
     ('0', 'Transaccion exitosa'),
@@ -976,4 +1099,28 @@ INSERT INTO "PUC1" ("Nombre", "Nivel", "Pre", "Clase", "Grupo", "Cuenta", "SubCu
     ('PERSONAL', 2, 1,    '4', '', '95', '', 'Ingresos varios'),
     ('PERSONAL', 1, NULL, '5', '', '',   '', 'Gastos'),
     ('PERSONAL', 2, 1,    '5', '', '95', '', 'Gastos diversos')
+ON CONFLICT DO NOTHING;
+
+INSERT INTO "DiasFestivos" ("Ano", "Mes", "Dia", "Descripcion") VALUES
+    ('2026', '01', '01', 'Ano nuevo'), ('2026', '01', '12', 'Reyes magos'), ('2026', '03', '23', 'San Jose'),
+    ('2026', '04', '02', 'Jueves santo'), ('2026', '04', '03', 'Viernes santo'), ('2026', '05', '01', 'Dia del trabajo'),
+    ('2026', '07', '20', 'Independencia'), ('2026', '08', '07', 'Batalla de Boyaca'), ('2026', '12', '08', 'Inmaculada concepcion'),
+    ('2026', '12', '25', 'Navidad'), ('2027', '01', '01', 'Ano nuevo'), ('2027', '12', '25', 'Navidad')
+ON CONFLICT DO NOTHING;
+
+-- Two associates of the group SOCIOS, persons of the demo company.
+INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "Celular", "Email", "TipoPersona", "NOMBRECORTO") VALUES
+    ('DEMO', 'CC', '79000001', 'Carlos Perez', 'Perez', '3001110001', 'carlos.perez@demo.example', 'NATURAL', 'Carlos'),
+    ('DEMO', 'CC', '52000002', 'Marta Gomez', 'Gomez', '3001110002', 'marta.gomez@demo.example', 'NATURAL', 'Marta')
+ON CONFLICT DO NOTHING;
+INSERT INTO "PNGeneral" ("IdKatios", "TDoc", "NDoc", "PERNombres", "PERApellidos", "PERNombre1", "PERApellido1", "PERFechaNacimiento", "PERSexo") VALUES
+    ('DEMO', 'CC', '79000001', 'Carlos', 'Perez', 'Carlos', 'Perez', '1980-05-10', 'M'),
+    ('DEMO', 'CC', '52000002', 'Marta', 'Gomez', 'Marta', 'Gomez', '1985-09-21', 'F')
+ON CONFLICT DO NOTHING;
+INSERT INTO "Asociados" ("IdKatios", "TipoAsociado", "TDoc", "NDoc", "DS1", "DN1") VALUES
+    ('DEMO', '1', 'CC', '79000001', 'Bogota', 2500000),
+    ('DEMO', '1', 'CC', '52000002', 'Medellin', 1800000)
+ON CONFLICT DO NOTHING;
+INSERT INTO "PlantillasxAsociado" ("IdKatios", "TipoAsociado", "Campo", "Descripcion") VALUES
+    ('DEMO', '1', 'DN1', 'Aporte mensual'), ('DEMO', '1', 'DS1', 'Ciudad')
 ON CONFLICT DO NOTHING;

@@ -31,11 +31,39 @@ Module Ejemplo
             Xml("<RESPUESTA/>"), 0, "1001", 1, "0031", "", "", "300-555 1234").SelectSingleNode("/RESPUESTA/ERROR").OuterXml)
         Console.WriteLine("  SMS recibidos: " & New Net.WebClient().DownloadString("http://127.0.0.1:8131/messages?telefono=3005551234"))
 
+        ' 2. Mail: the validation mail through the SMTP server, and the notification the mail engine sends.
+        Dim oEnvio As New EnvioCorreos("DEMO")
+        oEnvio.sIDKEY = "K1"
+        oEnvio.enviarMailValidacion("ana@cliente.example", "VC", "Ana")
+        Console.WriteLine("EnvioCorreos.enviarMailValidacion: correos en el servidor SMTP: " &
+                          New Net.WebClient().DownloadString("http://127.0.0.1:1080/api/email").Split({"""subject"":"}, StringSplitOptions.None).Length - 1)
+        Dim oNotif As New CorreoMotorNotif()
+        Dim sError As String = ""
+        Dim sIdDiario As String = oNotif.GenerarTrasaccionDiarioVC("DEMO", "CC", "1000", "ana@cliente.example", "K1", sError)
+        oNotif.CuerpoMsjValidacionCorreo("DEMO", "ana@cliente.example", "http://127.0.0.1:8080", "K1", sIdDiario, sError)
+        Console.WriteLine("CorreoMotorNotif: " & oNotif.ArmarXMLNotificacion("DEMO", sIdDiario, "ana@cliente.example", "OUTPUT", "Validacion de correo", sError))
+
         ' 3. Accounts: the balances after the movements above.
         For Each sId As String In {"1001", "1003", "1004", "1006"}
             Dim oCuenta As Cuenta = oCuentas.Item(sId)
             Console.WriteLine("Cuenta " & sId & " " & oCuenta.Nombre & ": saldo " & oCuenta.Saldo)
         Next
+
+        ' 6. Holidays, associates, persons, the journal's extra data.
+        Dim lFestivos = New NFestivos(sConexion, "DEMO").get_Festivos()
+        Console.WriteLine("NFestivos: " & lFestivos.Count & " festivos, el primero " & lFestivos(0).Fecha.ToString("yyyy-MM-dd") & " " & lFestivos(0).Descripcion)
+        For Each oAsociado In New NAsociado(sConexion, "DEMO").AsociadosxGrupo("1")
+            Console.WriteLine("NAsociado: " & oAsociado.Nombre & " aporte " & oAsociado.DN1)
+        Next
+        Console.WriteLine("NPersona: " & New NPersona(sConexion, "DEMO").get_PersonaxIDGeneralN("CC", "79000001").Nombre1)
+        Dim oGSQL As New GSQL(sConexion)
+        Dim lError As Long
+        Dim oDetalle As New PrisaDex.DetalleRegistroTRX With {.IdDiario = sIdDiario, .Data1 = "Entrega de pagare", .Data2 = "", .Data3 = "", .Data4 = "",
+            .Data5 = "", .Ref1 = "", .Ref2 = "", .Tipo = "DOCUMENTO", .Fecha1 = Today, .Fecha2 = Today, .Fecha3 = Today}
+        Dim oDiario As New NDiario(sConexion, "DEMO")
+        oDiario.registrarDetalleTRX(oGSQL.crearComando(lError, sError), oDetalle, lError, sError)
+        oGSQL.closeConnection()
+        Console.WriteLine("NDiario.registrarDetalleTRX: error " & lError)
 
         ' 10. CsvFile: a CSV of the balances.
         Using oCsv As New CsvFile.CsvFileWriter("saldos.csv")

@@ -1,0 +1,55 @@
+Imports RenveRex
+
+' Holidays, associates, persons and the journal's extra data of the demo company (NFestivos,
+' NAsociado, NPersona, NDiario) through the SQL Server stand-in.
+Public Class CatalogosTests
+
+    Private Shared ReadOnly gsConexion As String = New FRNKatios("DEMO").getEmpresaBDat()
+
+    <Fact>
+    Public Sub Festivos_ListaLosDiasConSuFecha()
+        Dim lFestivos As List(Of PrisaDex.Festivos) = New NFestivos(gsConexion, "DEMO").get_Festivos()
+        Dim oNavidad As PrisaDex.Festivos = lFestivos.Find(Function(f) f.Anio = "2026" AndAlso f.Mes = "12" AndAlso f.Dia = "25")
+        Assert.Equal(#12/25/2026#, oNavidad.Fecha)
+        Assert.Equal("Navidad", oNavidad.Descripcion)
+        Assert.True(lFestivos.Count > 1)
+    End Sub
+
+    <Fact>
+    Public Sub Asociados_DelGrupoConSuPlantillaYLaPersonaDeCadaUno()
+        Dim oAsociado As New NAsociado(gsConexion, "DEMO")
+        Dim lAsociados = oAsociado.AsociadosxGrupo("1")
+        Assert.True(lAsociados.Count >= 2)
+        Assert.Equal(2500000D, lAsociados.Find(Function(a) a.NoDoc = "79000001").DN1)
+        Assert.Equal("Aporte mensual", oAsociado.PlantillasXAsociado("1").Find(Function(t) t.Campo = "DN1").Descripcion)
+        Assert.Empty(oAsociado.AsociadosxGrupo("99"))
+
+        Dim oPersonas As New NPersona(gsConexion, "DEMO")
+        Assert.Equal("Medellin", CType(oPersonas.empresa_get_AsociadoxID("CC", "52000002"), PrisaDex.Asociados).DS1)
+        Assert.Equal("Carlos", oPersonas.get_PersonaxIDGeneralN("CC", "79000001").Nombre1)
+    End Sub
+
+    <Fact>
+    Public Sub DetalleDelDiario_SeGuardaSoloParaUnaTransaccionQueExiste()
+        Dim oLista As New ListaCuentas(gsConexion, "DEMO")
+        Dim oMov As New Movimiento(gsConexion, oLista, "DEMO", Now, "CC", "1000", "0004", "1001", 0, "Aviso", "Cliente", New XmlDocument, 1)
+        Dim lIdDiario As Long = CLng(oMov.Ejecutar().SelectSingleNode("//TRANSACCION/@IdDiario").Value)
+
+        Dim oGSQL As New GSQL(gsConexion)
+        Dim lError As Long, sError As String = ""
+        Dim oCmd = oGSQL.crearComando(lError, sError)
+        Dim oDetalle As New PrisaDex.DetalleRegistroTRX With {.IdDiario = lIdDiario, .Data1 = "Entrega de pagare", .Data2 = "", .Data3 = "", .Data4 = "",
+            .Data5 = "", .Ref1 = "", .Ref2 = "", .ValorR1 = 1500, .Tipo = "DOCUMENTO", .Fecha1 = Today, .Fecha2 = Today, .Fecha3 = Today}
+        Dim oDiario As New NDiario(gsConexion, "DEMO")
+        oDiario.registrarDetalleTRX(oCmd, oDetalle, lError, sError)
+        Assert.Equal(0L, lError)
+        Assert.Equal("Entrega de pagare", New GSQL(gsConexion).sql_SeleccionValor("SELECT DIDesc1 FROM DetalleRegistroTRX WHERE IdDiario = " & lIdDiario))
+
+        oDetalle.IdDiario = -1
+        oDiario.registrarDetalleTRX(oCmd, oDetalle, lError, sError)
+        Assert.NotEqual(0L, lError)
+        Assert.Contains("No existe la transaccion -1 del diario", sError)
+        oGSQL.closeConnection()
+    End Sub
+
+End Class
