@@ -1054,6 +1054,208 @@ BEGIN
         "DIRef1", "DIRef2", "DITipoReg");
 END $$;
 
+-- Audits (renverex): values that differ between what the system holds and what it should
+-- (FRNKatios.insUpdDelValoresDiferentes, getAuditoriaGeneral), the status of the background
+-- services (FRNKatios.getStatusServicio, NExportarA.UpdateStatusServicio), the novelties of loans
+-- (Movimiento.registrarNovedad, FRNKatios.buscarNovedades) and the loan movements that a migration
+-- brings in (FRNMigracion, FRNKatios.prestamosMovimientos_add / getPrstmsMovimientos).
+CREATE TABLE IF NOT EXISTS "AuditoriaGen" (
+    "IdAuditoria"  bigserial PRIMARY KEY,
+    "IdKatios"     varchar(20) NOT NULL,
+    "IdProducto"   varchar(50) NOT NULL,
+    "TipoProducto" varchar(30) NOT NULL,
+    "Concepto"     varchar(50) NOT NULL,
+    "ValorActual"  varchar(200),
+    "ValorReal"    varchar(200),
+    "Tipo"         varchar(30) NOT NULL,
+    "Status"       integer     DEFAULT 0,
+    "Observacion"  varchar(500),
+    "Fecha"        timestamp   DEFAULT now(),
+    UNIQUE ("IdKatios", "IdProducto", "TipoProducto", "Concepto", "Tipo")
+);
+CREATE TABLE IF NOT EXISTS "StatusServicios" (
+    "IDServicio"   varchar(50) PRIMARY KEY,
+    "Descripcion"  varchar(200),
+    "HilosActivos" integer     DEFAULT 0,
+    "FechaAct"     timestamp,
+    "Error"        varchar(500)
+);
+CREATE TABLE IF NOT EXISTS "Novedades" (
+    "IdNovedad"      bigserial PRIMARY KEY,
+    "IdKatios"       varchar(20) NOT NULL,
+    "IdPrestamo"     bigint,
+    "Tipo"           integer,
+    "Estado"         varchar(20),
+    "TipoGeneracion" integer,
+    "TipoTercero"    integer,
+    "Nombre"         varchar(500),
+    "Fecha"          timestamp   DEFAULT now(),
+    "IdLorrinix"     varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+);
+CREATE TABLE IF NOT EXISTS "PRSTMSMovimientos" (
+    "Id"          bigserial PRIMARY KEY,
+    "IdKatios"    varchar(20) NOT NULL,
+    "IdProceso"   varchar(20) NOT NULL DEFAULT '-1',
+    "Ctivo"       varchar(30) NOT NULL,
+    "Tipo"        varchar(20) NOT NULL,
+    "SubTipo"     varchar(30),
+    "Referencia"  varchar(100),
+    "Fecha"       date        NOT NULL,
+    "Valor"       numeric(18,2) DEFAULT 0,
+    "CANTICIPADA" varchar(10),
+    "Comprobante" varchar(30),
+    "HONORARIOS"  numeric(18,2),
+    "FECHAAPL"    varchar(30),
+    "CUENTA"      varchar(30),
+    "IdLorrinix"  varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+);
+
+-- ----- procedures (audits, service status, novelties, processes, migration) -----
+
+-- SP_AUDAuditoriaGen (FRNKatios.insUpdDelValoresDiferentes): keeps one audit row a product,
+-- concept and type while its current and real values differ, and drops it once they agree;
+-- answers the row as an AUD element (none when dropped).
+CREATE OR REPLACE FUNCTION "SP_AUDAuditoriaGen"("IdKatios" varchar, "IdProducto" varchar, "TipoProducto" varchar, "Concepto" varchar,
+    "ValorActual" varchar, "ValorReal" varchar, "Tipo" varchar, "Status" integer, "Observacion" varchar) RETURNS SETOF text
+LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    IF coalesce($5, '') = coalesce($6, '') THEN
+        DELETE FROM "AuditoriaGen" a WHERE a."IdKatios" = $1 AND a."IdProducto" = $2 AND a."TipoProducto" = $3 AND a."Concepto" = $4 AND a."Tipo" = $7;
+        RETURN;
+    END IF;
+    RETURN QUERY
+    INSERT INTO "AuditoriaGen" AS a ("IdKatios", "IdProducto", "TipoProducto", "Concepto", "ValorActual", "ValorReal", "Tipo", "Status", "Observacion")
+    VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9)
+    ON CONFLICT ("IdKatios", "IdProducto", "TipoProducto", "Concepto", "Tipo") DO UPDATE SET
+        "ValorActual" = EXCLUDED."ValorActual", "ValorReal" = EXCLUDED."ValorReal", "Status" = EXCLUDED."Status",
+        "Observacion" = EXCLUDED."Observacion", "Fecha" = now()
+    RETURNING xmlelement(name "AUD", xmlattributes(a."IdAuditoria" AS "IdAuditoria", a."IdProducto" AS "IdProducto",
+        a."TipoProducto" AS "TipoProducto", a."Concepto" AS "Concepto", a."ValorActual" AS "ValorActual",
+        a."ValorReal" AS "ValorReal", a."Tipo" AS "Tipo", a."Status" AS "Status", a."Observacion" AS "Observacion"))::text;
+END $$;
+
+-- SP_GetAuditoriaGen (FRNKatios.getAuditoriaGeneral): the company's audit rows of a type and
+-- status, newest first, as AUD elements in one xml value.
+CREATE OR REPLACE FUNCTION "SP_GetAuditoriaGen"("IdKatios" varchar, "Tipo" varchar, "Status" integer) RETURNS xml
+LANGUAGE sql STABLE AS $$
+SELECT xmlagg(xmlelement(name "AUD", xmlattributes(a."IdAuditoria" AS "IdAuditoria", a."IdProducto" AS "IdProducto",
+        a."TipoProducto" AS "TipoProducto", a."Concepto" AS "Concepto", a."ValorActual" AS "ValorActual",
+        a."ValorReal" AS "ValorReal", a."Tipo" AS "Tipo", a."Status" AS "Status", a."Observacion" AS "Observacion",
+        to_char(a."Fecha", 'YYYY-MM-DD"T"HH24:MI:SS') AS "Fecha")) ORDER BY a."Fecha" DESC, a."IdAuditoria" DESC)
+FROM "AuditoriaGen" a WHERE a."IdKatios" = $1 AND a."Tipo" = $2 AND a."Status" = $3 $$;
+
+-- SP_ADDNovedad (Movimiento.registrarNovedad): a novelty of a loan; the loan id is required.
+CREATE OR REPLACE PROCEDURE "SP_ADDNovedad"("IdLorrinix" varchar, "IdPrestamo" bigint, "Tipo" integer, "Estado" varchar,
+    "TipoGeneracion" integer, "TipoTercero" integer, "Nombre" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF "IdPrestamo" IS NULL THEN
+        RAISE EXCEPTION 'La novedad debe indicar el prestamo';
+    END IF;
+    INSERT INTO "Novedades" ("IdKatios", "IdPrestamo", "Tipo", "Estado", "TipoGeneracion", "TipoTercero", "Nombre")
+    VALUES ("IdLorrinix", "IdPrestamo", "Tipo", "Estado", "TipoGeneracion", "TipoTercero", "Nombre");
+END $$;
+
+-- SP_BuscarNovedades (FRNKatios.buscarNovedades): the novelties whose name contains the text, of a
+-- type, state and third-party type, recorded between two dates, as NOVEDAD elements.
+CREATE OR REPLACE FUNCTION "SP_BuscarNovedades"("IdKatios" varchar, "Descripcion" varchar, "Tipo" integer, "Estado" integer,
+    "FechaI" timestamp, "FechaF" timestamp, "TipoTercero" integer) RETURNS SETOF text
+LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "NOVEDAD", xmlattributes(n."IdNovedad" AS "IdNovedad", n."IdPrestamo" AS "IdPrestamo", n."Tipo" AS "Tipo",
+        n."Estado" AS "Estado", n."TipoTercero" AS "TipoTercero", n."Nombre" AS "Nombre",
+        to_char(n."Fecha", 'YYYY-MM-DD"T"HH24:MI:SS') AS "Fecha"))::text
+FROM "Novedades" n
+WHERE n."IdKatios" = $1 AND n."Nombre" ILIKE '%' || coalesce($2, '') || '%' AND n."Tipo" = $3 AND n."Estado" = $4::text
+  AND n."Fecha" >= $5 AND n."Fecha" < $6 + interval '1 day' AND n."TipoTercero" = $7
+ORDER BY n."Fecha", n."IdNovedad" $$;
+
+-- A process (ProcesosEA) as the row element that PrisaDex.ProcesosEA reads.
+CREATE OR REPLACE FUNCTION "PRO_Fila"(p "ProcesosEA") RETURNS xml LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "row", xmlattributes(p."IdProceso" AS "IdProceso", p."IdKatios" AS "IdLorrinix", p."Data1" AS "Data1",
+        p."IdPlantilla" AS "IdPlantilla", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc", p."Estado" AS "Estado", p."Archivo" AS "Archivo",
+        p."TipoArchivo" AS "TipoArchivo", p."TipoProceso" AS "TipoProceso",
+        to_char(p."FechaI", 'YYYY-MM-DD"T"HH24:MI:SS') AS "FechaInicio", to_char(p."FechaF", 'YYYY-MM-DD"T"HH24:MI:SS') AS "FechaFinal",
+        p."Avance" AS "Avance", p."NombreArchivo" AS "NombreArchivoE", p."TipoServicio" AS "TipoServicio", p."ErrDesc" AS "ErrDesc")) $$;
+
+-- SP_UPDProcesoEA (NExportarA.updateProceso): a process's state, progress, files and error.
+CREATE OR REPLACE PROCEDURE "SP_UPDProcesoEA"("Archivo" varchar, "IdKatios" varchar, "Estado" varchar, "IdProceso" integer,
+    "TipoProceso" varchar, "FEchaF" timestamp, "Avance" integer, "nombreArchivo" varchar, "Error" varchar, "IdPlantilla" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "ProcesosEA" p SET "Archivo" = nullif(trim($1), ''), "Estado" = coalesce($3, p."Estado"), "TipoProceso" = coalesce($5, p."TipoProceso"),
+        "FechaF" = $6, "Avance" = coalesce($7, p."Avance"), "NombreArchivo" = coalesce($8, p."NombreArchivo"), "ErrDesc" = $9,
+        "IdPlantilla" = coalesce(nullif($10, ''), p."IdPlantilla")
+    WHERE p."IdKatios" = $2 AND p."IdProceso" = $4;
+    IF NOT FOUND THEN
+        RAISE EXCEPTION 'No existe el proceso %', $4;
+    END IF;
+END $$;
+
+-- SP_GETProcesoEA (NExportarA.get_ProcesosxEstado): the company's processes in a state, of a
+-- service type, oldest first.
+CREATE OR REPLACE FUNCTION "SP_GETProcesoEA"("Estado" varchar, "IdKatios" varchar, "TipoServicio" varchar) RETURNS SETOF text
+LANGUAGE sql STABLE AS $$
+SELECT "PRO_Fila"(p)::text FROM "ProcesosEA" p
+WHERE p."IdKatios" = $2 AND p."Estado" = $1 AND coalesce(p."TipoServicio", '') = coalesce($3, '') ORDER BY p."IdProceso" $$;
+
+-- SP_GETProcesoEAR (NExportarA.get_ProcesosServicioProcecos): the processes of a service type
+-- that are still to run or running (neither finished nor failed).
+CREATE OR REPLACE FUNCTION "SP_GETProcesoEAR"("IdKatios" varchar, "TipoServicio" varchar) RETURNS SETOF text
+LANGUAGE sql STABLE AS $$
+SELECT "PRO_Fila"(p)::text FROM "ProcesosEA" p
+WHERE p."IdKatios" = $1 AND coalesce(p."TipoServicio", '') = coalesce($2, '') AND coalesce(p."Estado", '') NOT IN ('TERMINADO', 'ERROR')
+ORDER BY p."IdProceso" $$;
+
+-- SP_GETProcesoOEA (NExportarA.getOProcesoEA): one process by its id.
+CREATE OR REPLACE FUNCTION "SP_GETProcesoOEA"("Proceso" varchar, "IdKatios" varchar) RETURNS SETOF text
+LANGUAGE sql STABLE AS $$
+SELECT "PRO_Fila"(p)::text FROM "ProcesosEA" p WHERE p."IdKatios" = $2 AND p."IdProceso"::text = $1 $$;
+
+-- SP_GETProcesoVencidas (NExportarA.get_ProcesosServicioVencidas): the processes started more than
+-- a day ago that have not finished, in one xml value.
+CREATE OR REPLACE FUNCTION "SP_GETProcesoVencidas"("IdKatios" varchar) RETURNS xml
+LANGUAGE sql STABLE AS $$
+SELECT xmlagg("PRO_Fila"(p) ORDER BY p."IdProceso") FROM "ProcesosEA" p
+WHERE p."IdKatios" = $1 AND coalesce(p."Estado", '') NOT IN ('TERMINADO', 'ERROR') AND p."FechaI" < localtimestamp - interval '1 day' $$;
+
+-- SP_ADDPRSTMMovimientos (FRNKatios.prestamosMovimientos_add, FRNMigracion): stores the movements
+-- of a MOVIMIENTOS document (one MOVIMIENTO element each, as FRNMigracion builds them) for a
+-- process; a movement needs its loan (CTIVO), type, date and value.
+CREATE OR REPLACE PROCEDURE "SP_ADDPRSTMMovimientos"("IdKatios" varchar, "XMovimiento" text, "IdProceso" numeric)
+LANGUAGE plpgsql AS $$
+DECLARE m record;
+BEGIN
+    FOR m IN SELECT * FROM xmltable('/MOVIMIENTOS/MOVIMIENTO' PASSING CAST($2 AS xml) COLUMNS
+        ctivo text PATH '@CTIVO', tipo text PATH '@TIPO', subtipo text PATH '@SUBTIPO', referencia text PATH '@REFERENCIA',
+        fecha text PATH '@FECHA', valor text PATH '@VALOR', canticipada text PATH '@CANTICIPADA', comprobante text PATH '@COMPROBANTE',
+        honorarios text PATH '@HONORARIOS', fechaapl text PATH '@FECHAAPL', cuenta text PATH '@CUENTA') LOOP
+        IF coalesce(m.ctivo, '') = '' OR coalesce(m.tipo, '') = '' OR coalesce(m.fecha, '') = '' THEN
+            RAISE EXCEPTION 'Un movimiento no tiene prestamo, tipo o fecha';
+        END IF;
+        INSERT INTO "PRSTMSMovimientos" ("IdKatios", "IdProceso", "Ctivo", "Tipo", "SubTipo", "Referencia", "Fecha", "Valor",
+            "CANTICIPADA", "Comprobante", "HONORARIOS", "FECHAAPL", "CUENTA")
+        VALUES ($1, coalesce($3, -1)::bigint::text, m.ctivo, m.tipo, m.subtipo, m.referencia, m.fecha::date,
+            coalesce(nullif(m.valor, ''), '0')::numeric, m.canticipada, m.comprobante, nullif(m.honorarios, '')::numeric, m.fechaapl, m.cuenta);
+    END LOOP;
+END $$;
+
+-- SP_SECOpcionesMenu (FRNKatios.traerMenuDinamicoSECOpciones, ServGenerales getMenu): the options of
+-- an application that a profile may use, nested under their parent option, below the menu's root
+-- OPCION IDElemento="WE7" that the reader selects.
+CREATE OR REPLACE FUNCTION "SEC_OpcionesMenu"("IdKatios" varchar, "IdAplicacion" varchar, "NomPerfil" varchar, "IdPadre" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+SELECT xmlagg(xmlelement(name "OPCION", xmlattributes(o."IdSec" AS "IDElemento", o."Descripcion" AS "Descripcion",
+        o."Tipo" AS "Tipo", o."Url" AS "Url", o."Orden" AS "Orden"),
+        "SEC_OpcionesMenu"($1, $2, $3, o."IdSec")) ORDER BY o."Orden", o."IdSec")
+FROM "SECOpciones" o
+JOIN "SECOpcionesXPerfil" x ON x."IdKatios" = o."IdKatios" AND x."IdSec" = o."IdSec" AND x."NomPerfil" = $3
+WHERE o."IdKatios" = $1 AND o."Aplicacion" = $2 AND coalesce(o."IdPadre", '') = coalesce($4, '') $$;
+CREATE OR REPLACE FUNCTION "SP_SECOpcionesMenu"("IdKatios" varchar, "IdAplicacion" varchar, "NomPerfil" varchar) RETURNS SETOF text
+LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "MENU", xmlelement(name "OPCION", xmlattributes('WE7' AS "IDElemento", $2 AS "Aplicacion", $3 AS "Perfil"),
+        "SEC_OpcionesMenu"($1, $2, $3, NULL)))::text $$;
+
 -- ----- demo rows of DEMO (cash desk and accounts) -----
 INSERT INTO "Errores" ("CodError", "Descripcion") VALUES
     ('0', 'Transaccion exitosa'),
@@ -1123,6 +1325,11 @@ INSERT INTO "Asociados" ("IdKatios", "TipoAsociado", "TDoc", "NDoc", "DS1", "DN1
 ON CONFLICT DO NOTHING;
 INSERT INTO "PlantillasxAsociado" ("IdKatios", "TipoAsociado", "Campo", "Descripcion") VALUES
     ('DEMO', '1', 'DN1', 'Aporte mensual'), ('DEMO', '1', 'DS1', 'Ciudad')
+ON CONFLICT DO NOTHING;
+INSERT INTO "StatusServicios" ("IDServicio", "Descripcion", "HilosActivos", "FechaAct", "Error") VALUES
+    ('NOTIFICACIONES', 'Envio de correos y mensajes', 0, now(), ''),
+    ('CTIVO_DIARIO', 'Control de consecutivos del diario', 0, now(), ''),
+    ('EXPORTACION', 'Exportacion e importacion de archivos', 0, now(), '')
 ON CONFLICT DO NOTHING;
 
 -- ===== ServGenerales' domain (servgen): system users, profiles, company parameters, reason codes =====
@@ -1298,3 +1505,4 @@ CREATE TABLE IF NOT EXISTS "SECOpcionesXPerfil" (
     "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
     PRIMARY KEY ("IdKatios", "NomPerfil", "IdSec")
 );
+

@@ -7,8 +7,9 @@ repo=$(cd "$(dirname "$0")/.." && pwd)
 run=/tmp/sistema
 work=$run/host
 mkdir -p "$work/tmp" "$run/files/SYNC" "$run/ftp" "$run/diario" "$run/fe" "$run/identidad" "$run/reconocer" "$run/trace"
-# The demo company's configuration document (SMS and mail settings), in the apps' storage folder.
-cp "$repo/009_RenveRex/src/Configuracion.xml" "$run/files/"
+# The demo company's configuration documents (SMS and mail settings, the state changes refused
+# while an application has an active reason), in the apps' storage folder.
+cp "$repo/009_RenveRex/src/Configuracion.xml" "$repo/009_RenveRex/src/ConfigValidaCausales.xml" "$run/files/"
 "$repo/host/stop.sh" >/dev/null 2>&1 || true
 cd "$repo"
 nohup fastcgi-mono-server4 --root="$repo" --appconfigfile="$repo/host/apps.webapp" \

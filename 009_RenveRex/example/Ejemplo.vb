@@ -65,6 +65,34 @@ Module Ejemplo
         oGSQL.closeConnection()
         Console.WriteLine("NDiario.registrarDetalleTRX: error " & lError)
 
+        ' 4 and 5. A migration file run as a process: its movements are stored and the process ends at 100.
+        Dim oExportar As New NExportarA(sConexion, "DEMO")
+        Dim oProceso As New PrisaDex.ProcesosEA With {.IdKatios = "DEMO", .TDoc = "CC", .NDoc = "1000", .Estado = "PENDIENTE",
+            .TipoProceso = "IMPORTACION", .TipoServicio = "MIGRACION", .Data1 = "<RESPUESTA/>", .IdPlantilla = "1", .NombreArchivoE = "datos.xml"}
+        oProceso.IdProceso = oExportar.InsertProceso(oProceso)
+        IO.Directory.CreateDirectory("MIGRACION")
+        IO.File.WriteAllText("MIGRACION/datos&param.xml", "<PRESTAMOS TIMPORTACION='ACTUALIZACION'><PRESTAMO><ENCABEZADO><CTIVO>1501</CTIVO></ENCABEZADO>" &
+            "<TRXS><TRX TIPO='PAGO' REFERENCIA='VENTANILLA' FECHA='2026/03/10' VALOR='150000'/></TRXS></PRESTAMO></PRESTAMOS>")
+        IO.File.WriteAllText("MIGRACION/param.xml", "<PARAMETROS><DESDE>20260301</DESDE><HASTA>20260331</HASTA><CORTE>False</CORTE><PROCESO>False</PROCESO></PARAMETROS>")
+        Console.WriteLine("FRNMigracion.migrarTRX: " & New FRNMigracion("DEMO").migrarTRX("MIGRACION/datos&param.xml", oProceso).OuterXml &
+                          ", avance " & oExportar.getOProcesoEA(oProceso.IdProceso).Avance & ", " &
+                          New FRNKatios("DEMO").getPrstmsMovimientos(#3/31/2026#, #3/1/2026#, oProceso.IdProceso).SelectSingleNode("//PRSTMSMovimientos").OuterXml)
+
+        ' 7. Application checks: a change to DESEMBOLSO with an active reason is refused.
+        Console.WriteLine("ValidaSolicitud.validaCuasales: " & New ValidaSolicitud().validaCuasales(New PrisaDex.Solicitud With {.EstadoA = "RADICACION",
+            .Estado = "DESEMBOLSO", .Causales = New List(Of PrisaDex.Causales) From {New PrisaDex.Causales With {.Estado = "ACTIVO"}}}))
+
+        ' 9. Servidor.asmx: audits, service status, novelties, the dynamic menu.
+        Dim oKatios As New FRNKatios("DEMO")
+        oKatios.insUpdDelValoresDiferentes("1501", "PRESTAMO", "TASA", "2.10", "2.00", "TASA", "1", "Tasa distinta a la pactada")
+        Console.WriteLine("FRNKatios.getAuditoriaGeneral: " & oKatios.getAuditoriaGeneral("TASA", 1).OuterXml)
+        Console.WriteLine("FRNKatios.getStatusServicio: " & oKatios.getStatusServicio().SelectSingleNode("//StatusServicios").OuterXml)
+        Dim oMov As New Movimiento(sConexion, oCuentas, "DEMO", Now, "CC", "1000", "0004", "1001", 0, "", "", New XmlDocument, 1)
+        oMov.registrarNovedad("1501", "<NOVEDAD Tipo=""2"" Estado=""1"" TipoTercero=""1""/>", "Cambio de pagaduria")
+        Console.WriteLine("FRNKatios.buscarNovedades: " & oKatios.buscarNovedades("<B><Descripcion>pagaduria</Descripcion><Tipo>2</Tipo><Estado>1</Estado><FechaI>" &
+            Today.ToString("yyyy-MM-dd") & "</FechaI><FechaF>" & Today.ToString("yyyy-MM-dd") & "</FechaF><TipoTercero>1</TipoTercero></B>").DocumentElement.ChildNodes.Count & " novedades hoy")
+        Console.WriteLine("FRNKatios.traerMenuDinamicoSECOpciones: " & oKatios.traerMenuDinamicoSECOpciones("WEB", "ADMINISTRADOR").OuterXml)
+
         ' 10. CsvFile: a CSV of the balances.
         Using oCsv As New CsvFile.CsvFileWriter("saldos.csv")
             oCsv.WriteRow(New List(Of String) From {"Cuenta", "Saldo"})

@@ -33,6 +33,7 @@ namespace SqlServerStandIn
         {
             bool b => b ? "1" : "0",
             DateTime d => d.ToString(d.Millisecond == 0 ? "yyyy-MM-dd'T'HH:mm:ss" : "yyyy-MM-dd'T'HH:mm:ss.fff", CultureInfo.InvariantCulture),
+            DateOnly d => d.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture),
             byte[] bytes => Convert.ToBase64String(bytes),
             Guid g => g.ToString().ToUpperInvariant(),
             IFormattable f => f.ToString(null, CultureInfo.InvariantCulture),

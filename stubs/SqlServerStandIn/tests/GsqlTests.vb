@@ -78,6 +78,13 @@ Public Class GsqlTests
     End Sub
 
     <Fact>
+    Public Sub ForXmlRaw_WritesADateColumnAsSqlServerDoes()
+        Dim lError As Long, sError As String = ""
+        Dim sXml = New GSQL(Conexion()).sql_SeleccionValor("SELECT FechaI FROM Usura WHERE IdKatios = 'DEMO' FOR XML RAW('U')", lError, sError)
+        Assert.Contains("FechaI=""2020-01-01""", sXml)
+    End Sub
+
+    <Fact>
     Public Sub ForXmlAutoType_NestsJoinedTablesUnderTheirAliases()
         Dim lError As Long, sError As String = ""
         Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLTrx(

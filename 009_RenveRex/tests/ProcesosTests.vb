@@ -1,0 +1,68 @@
+Imports System.IO
+Imports RenveRex
+
+' Processes and migration (NExportarA, FRNMigracion) and the application checks (ValidaSolicitud)
+' of the demo company.
+Public Class ProcesosTests
+
+    Private Shared ReadOnly gsConexion As String = New FRNKatios("DEMO").getEmpresaBDat()
+
+    Private Shared Function NuevoProceso(ByVal sTipoServicio As String) As PrisaDex.ProcesosEA
+        Dim oProceso As New PrisaDex.ProcesosEA With {.IdKatios = "DEMO", .TDoc = "CC", .NDoc = "1000", .Estado = "PENDIENTE",
+            .TipoProceso = "IMPORTACION", .TipoServicio = sTipoServicio, .Data1 = "<RESPUESTA/>", .IdPlantilla = "1", .NombreArchivoE = "datos.xml"}
+        oProceso.IdProceso = New NExportarA(gsConexion, "DEMO").InsertProceso(oProceso)
+        Return oProceso
+    End Function
+
+    <Fact>
+    Public Sub Proceso_AvanzaTerminaYDejaSuArchivo()
+        Dim sServicio As String = "S" & (DateTime.Now.Ticks Mod 100000000L)
+        Dim oExportar As New NExportarA(gsConexion, "DEMO")
+        Dim oProceso = NuevoProceso(sServicio)
+        Assert.Equal(oProceso.IdProceso, oExportar.get_ProcesosxEstado("PENDIENTE", sServicio).Single().IdProceso)
+
+        oProceso.Estado = "EN PROCESO" : oProceso.Avance = 40
+        oExportar.updateProceso(oProceso)
+        Assert.Equal(40, oExportar.getOProcesoEA(oProceso.IdProceso).Avance)
+        Assert.Equal("EN PROCESO", oExportar.get_ProcesosServicioProcecos(sServicio).Single().Estado)
+        Assert.Equal("", oExportar.validarProceso(oProceso.IdProceso))
+
+        oProceso.Estado = "TERMINADO" : oProceso.Avance = 100 : oProceso.Archivo = "salida/datos.csv"
+        oExportar.updateProceso(oProceso)
+        Assert.Equal("salida/datos.csv", oExportar.validarProceso(oProceso.IdProceso))
+        Assert.Empty(oExportar.get_ProcesosServicioProcecos(sServicio))
+    End Sub
+
+    <Fact>
+    Public Sub Migracion_GuardaLosMovimientosDelArchivoYTerminaElProceso()
+        Dim sCtivo As String = (DateTime.Now.Ticks Mod 100000000L).ToString()
+        Directory.CreateDirectory("MIGRACION")
+        File.WriteAllText("MIGRACION/datos" & sCtivo & "&param.xml",
+            "<PRESTAMOS TIMPORTACION='ACTUALIZACION'><PRESTAMO><ENCABEZADO><CTIVO>" & sCtivo & "</CTIVO></ENCABEZADO><TRXS>" &
+            "<TRX TIPO='PAGO' REFERENCIA='VENTANILLA' FECHA='2026/03/10' VALOR='150000'/></TRXS></PRESTAMO></PRESTAMOS>")
+        File.WriteAllText("MIGRACION/param.xml", "<PARAMETROS><DESDE>20260301</DESDE><HASTA>20260331</HASTA><CORTE>False</CORTE><PROCESO>False</PROCESO></PARAMETROS>")
+        Dim oProceso = NuevoProceso("MIGRACION")
+
+        Dim xRta = New FRNMigracion("DEMO").migrarTRX("MIGRACION/datos" & sCtivo & "&param.xml", oProceso)
+        Assert.Equal("0", xRta.SelectSingleNode("//ERROR").InnerText)
+        Assert.Equal(100, New NExportarA(gsConexion, "DEMO").getOProcesoEA(oProceso.IdProceso).Avance)
+        Dim xMov = New FRNKatios("DEMO").getPrstmsMovimientos(#3/31/2026#, #3/1/2026#, oProceso.IdProceso).SelectSingleNode("//PRSTMSMovimientos")
+        Assert.Equal(sCtivo, xMov.Attributes("Ctivo").Value)
+        Assert.Equal("150000.00", xMov.Attributes("Valor").Value)
+
+        xRta = New FRNMigracion("DEMO").migrarTRX("NOEXISTE/datos&param.xml", oProceso)
+        Assert.Equal("Directorio no existe", xRta.SelectSingleNode("//DESCRIPCION").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub ValidaCausales_NoDejaPasarAlDesembolsoConUnaCausalActiva()
+        Dim oSolicitud As New PrisaDex.Solicitud With {.EstadoA = "RADICACION", .Estado = "DESEMBOLSO",
+            .Causales = New List(Of PrisaDex.Causales) From {New PrisaDex.Causales With {.Estado = "ACTIVO"}}}
+        Assert.False(New ValidaSolicitud().validaCuasales(oSolicitud))
+        oSolicitud.Causales(0).Estado = "INACTIVO"
+        Assert.True(New ValidaSolicitud().validaCuasales(oSolicitud))
+        oSolicitud.Causales(0).Estado = "ACTIVO" : oSolicitud.Estado = "ANALISIS"
+        Assert.True(New ValidaSolicitud().validaCuasales(oSolicitud))
+    End Sub
+
+End Class
