@@ -13,5 +13,5 @@ if [ -n "$need" ]; then
 fi
 # The local servers' npm packages (maildev, pouchdb-server, azurite: tools/services/package-lock.json).
 services=$(dirname "$0")/services
-[ -d "$services/node_modules" ] || (cd "$services" && npm ci --no-audit --no-fund) ||
-  { echo "npm ci in $services failed: it needs the npm registry (outside the sandbox)" >&2; exit 1; }
+[ -d "$services/node_modules" ] || (cd "$services" && npm ci --prefer-offline --no-audit --no-fund) ||
+  { echo "npm ci in $services failed: it needs the npm registry or its packages in the npm cache" >&2; exit 1; }
