@@ -977,3 +977,177 @@ INSERT INTO "PUC1" ("Nombre", "Nivel", "Pre", "Clase", "Grupo", "Cuenta", "SubCu
     ('PERSONAL', 1, NULL, '5', '', '',   '', 'Gastos'),
     ('PERSONAL', 2, 1,    '5', '', '95', '', 'Gastos diversos')
 ON CONFLICT DO NOTHING;
+
+-- ===== ServGenerales' domain (servgen): system users, profiles, company parameters, reason codes =====
+-- UsuariosSistema: the company's system users (a person of Personas with a profile); callers:
+-- RenveRex Personas.Lista and SP_GetUsuarioSistema, WE8Generales' login.
+CREATE TABLE IF NOT EXISTS "UsuariosSistema" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "TDoc"          varchar(5)  NOT NULL,
+    "NDoc"          varchar(30) NOT NULL,
+    "NomPerfil"     varchar(50),
+    "PerfilProcesos" varchar(50),
+    "Oficina"       integer     DEFAULT 0,
+    "Cargo"         varchar(100),
+    "Estado"        integer     DEFAULT 1,
+    "PerCausales"   varchar(200),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
+-- Perfiles: the company's profiles (WE8Generales Perfil, RenveRex Personas.Lista).
+CREATE TABLE IF NOT EXISTS "Perfiles" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "NomPerfil"     varchar(50) NOT NULL,
+    "Nivel"         integer     DEFAULT 1,
+    "PaginaHome"    varchar(200),
+    "TipoPerfil"    varchar(20),
+    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "NomPerfil")
+);
+
+-- TBLParametros: the parameter lists of each company by group (WE8Generales TblParametros,
+-- RenveRex FRNKatios); the rows of the company TECFINANZAS are the application's own.
+CREATE TABLE IF NOT EXISTS "TBLParametros" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "Grupo"         varchar(20)  NOT NULL,
+    "Nivel"         varchar(20)  NOT NULL,
+    "Descripcion"   varchar(200),
+    "Valor"         varchar(500),
+    "IdLorrinix"    varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "Grupo", "Nivel")
+);
+
+-- Causales: the company's reason codes; CausalesXProceso: those marked on one consecutive (a
+-- loan, an application) by RNCausales.GuardarCausales, read by RenveRex's process boards.
+CREATE TABLE IF NOT EXISTS "Causales" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "CNo"           integer      NOT NULL,
+    "Descripcion"   varchar(200) NOT NULL,
+    "Producto"      varchar(20)  DEFAULT '',
+    "TipoDetalle"   varchar(20)  DEFAULT '',
+    PRIMARY KEY ("IdKatios", "CNo")
+);
+CREATE TABLE IF NOT EXISTS "CausalesXProceso" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "CNo"           integer      NOT NULL,
+    "Ctivo"         varchar(30)  NOT NULL,
+    "CPObservacion" varchar(1000),
+    "CPDetalle"     varchar(1000),
+    "CPEstado"      varchar(20),
+    "CPNivelEstado" integer,
+    "TDoc"          varchar(5),
+    "NDoc"          varchar(30),
+    "IdProceso"     varchar(20),
+    "FechaC"        timestamp    DEFAULT now(),
+    "FechaA"        timestamp    DEFAULT now(),
+    PRIMARY KEY ("IdKatios", "CNo", "Ctivo")
+);
+
+-- SP_GetCausales: the company's reason codes, of the product when one is given and among the
+-- user's permitted ones (PerCausales, numbers split by commas) when given, as CAUSALES elements.
+CREATE OR REPLACE FUNCTION "SP_GetCausales"("IdKatios" varchar, "Producto" varchar DEFAULT '', "PerCausales" varchar DEFAULT '')
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "CAUSALES", xmlattributes(c."CNo" AS "NoCausal", c."Descripcion" AS "Descripcion", c."TipoDetalle" AS "TipoDetalle"))
+    FROM "Causales" c
+    WHERE c."IdKatios" = $1
+      AND (coalesce($2, '') = '' OR c."Producto" IN ('', $2))
+      AND (coalesce($3, '') = '' OR c."CNo"::text = ANY (string_to_array(replace($3, ' ', ''), ',')))
+    ORDER BY c."CNo"
+$$;
+
+-- Demo rows of the company DEMO.
+INSERT INTO "Perfiles" ("IdKatios", "NomPerfil", "Nivel", "PaginaHome", "TipoPerfil") VALUES
+    ('DEMO', 'ADMINISTRADOR', 1, 'home/admin', '1'),
+    ('DEMO', 'ASESOR', 2, 'home/asesor', '2')
+ON CONFLICT DO NOTHING;
+INSERT INTO "TBLParametros" ("IdKatios", "Grupo", "Nivel", "Descripcion", "Valor") VALUES
+    ('DEMO', '1', '1', 'Cedula de ciudadania', 'CC'),
+    ('DEMO', '1', '3', 'NIT', 'NIT'),
+    ('DEMO', '1', '5', 'Pasaporte', 'PA'),
+    ('TECFINANZAS', '1', '1', 'Cedula de ciudadania', 'CC'),
+    ('TECFINANZAS', '1', '3', 'NIT', 'NIT')
+ON CONFLICT DO NOTHING;
+INSERT INTO "Causales" ("IdKatios", "CNo", "Descripcion", "Producto") VALUES
+    ('DEMO', 1, 'Documentos incompletos', ''),
+    ('DEMO', 2, 'Capacidad de pago insuficiente', ''),
+    ('DEMO', 3, 'Cliente desiste', '')
+ON CONFLICT DO NOTHING;
+
+
+-- The stored password is WE7EncCLV's digest (EncClv.EncripcionClave): the SHA-256 of its UTF-8
+-- text in upper-case hex, as Personas.PERCLVENC holds it.
+CREATE OR REPLACE FUNCTION "fnDigestoClave"("Clave" varchar) RETURNS varchar LANGUAGE sql IMMUTABLE AS $$
+    SELECT upper(encode(sha256(convert_to(coalesce($1, ''), 'UTF8')), 'hex'))
+$$;
+
+-- SP_LoginPersonaReglas (RenveRex Personas, the WE8 login): RES Codigo 0 when the system user's
+-- stored digest is that of the password given; 1 for an unknown or inactive user, 2 for a wrong
+-- password.
+CREATE OR REPLACE FUNCTION "SP_LoginPersonaReglas"("IdKatios" varchar, "TDoc" varchar, "NDoc" varchar,
+    "ClaveIn" varchar, "ClaveEncIn" varchar DEFAULT NULL)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "RES", xmlattributes(r.c AS "Codigo", r.d AS "Descripcion", $2 AS "TDoc", $3 AS "NDoc"))
+    FROM (SELECT CASE WHEN p."NDoc" IS NULL OR u."NDoc" IS NULL OR u."Estado" <> 1 THEN 1
+                      WHEN p."PERCLVENC" = "fnDigestoClave"($4) THEN 0 ELSE 2 END AS c,
+                 CASE WHEN p."NDoc" IS NULL OR u."NDoc" IS NULL OR u."Estado" <> 1 THEN 'Usuario no existe o inactivo'
+                      WHEN p."PERCLVENC" = "fnDigestoClave"($4) THEN 'Ingreso exitoso' ELSE 'Usuario o clave incorrectos' END AS d
+          FROM (SELECT 1) x
+          LEFT JOIN "Personas" p ON p."IdKatios" = $1 AND p."TDoc" = $2 AND p."NDoc" = $3
+          LEFT JOIN "UsuariosSistema" u ON u."IdKatios" = p."IdKatios" AND u."TDoc" = p."TDoc" AND u."NDoc" = p."NDoc") r
+$$;
+
+-- SP_GetUsuarioSistema: the system user with its person's name and its profile, as USU (WE8Generales,
+-- called with @IdLorrinix) or UsuarioSistema (RenveRex, called with @IdKatios).
+CREATE OR REPLACE FUNCTION "SP_GetUsuarioSistema"("IdLorrinix" varchar DEFAULT NULL, "TDOC" varchar DEFAULT NULL,
+    "Ndoc" varchar DEFAULT NULL, "IdKatios" varchar DEFAULT NULL)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT CASE WHEN $1 IS NULL THEN replace(x::text, '<USU ', '<UsuarioSistema ')::xml ELSE x END
+    FROM (SELECT xmlelement(name "USU", xmlattributes(u."TDoc" AS "TDOC", u."NDoc" AS "NDOC", p."Nombres" AS "NOMBRES", p."Email" AS "EMAIL",
+                 u."IdKatios" AS "idKatios", u."IdKatios" AS "IDKATIOS", k."Empresa" AS "NOMBREEMPRESAA", u."IdKatios" AS "EMPRESAA",
+                 u."NomPerfil" AS "NOMBREPERFIL", f."TipoPerfil" AS "TIPOPERFIL", f."PaginaHome" AS "PAGINAHOME",
+                 u."Cargo" AS "Cargo", u."Estado" AS "Estado", u."Oficina" AS "OFICINA", u."PerCausales" AS "PERCAUSALES")) AS x
+          FROM "UsuariosSistema" u
+          JOIN "Personas" p ON p."IdKatios" = u."IdKatios" AND p."TDoc" = u."TDoc" AND p."NDoc" = u."NDoc"
+          LEFT JOIN "Perfiles" f ON f."IdKatios" = u."IdKatios" AND f."NomPerfil" = u."NomPerfil"
+          LEFT JOIN "Katios" k ON k."IdKatios" = u."IdKatios"
+          WHERE u."IdKatios" = coalesce($1, $4) AND u."TDoc" = $2 AND u."NDoc" = $3) s
+$$;
+
+
+-- ValidaAuthByToken: the person whose key (Personas.IdKey) is the token, as USUARIO with TDOC and
+-- NDOC; an unknown token is refused.
+CREATE OR REPLACE FUNCTION "ValidaAuthByToken"("IDKATIOS" varchar, "TOKEN" varchar)
+RETURNS SETOF xml LANGUAGE plpgsql AS $$
+BEGIN
+    RETURN QUERY SELECT xmlelement(name "USUARIO", xmlattributes(p."TDoc" AS "TDOC", p."NDoc" AS "NDOC", p."Nombres" AS "NOMBRES"))
+        FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND coalesce("TOKEN", '') <> '' AND p."IdKey" = "TOKEN";
+    IF NOT FOUND THEN
+        RAISE EXCEPTION 'Token no valido';
+    END IF;
+END $$;
+
+
+-- SECOpciones: the company's menu options and buttons (a tree by IdPadre); SECOpcionesXPerfil:
+-- those each profile has, with its authorisation document (RNGral.CRUD_SecOpcionesMenuxPerfil,
+-- RenveRex's profile copy).
+CREATE TABLE IF NOT EXISTS "SECOpciones" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "IdSec"         varchar(20)  NOT NULL,
+    "Descripcion"   varchar(200) NOT NULL,
+    "Tipo"          varchar(20)  NOT NULL,
+    "IdPadre"       varchar(20),
+    "Aplicacion"    varchar(20),
+    "Url"           varchar(200),
+    "Orden"         integer DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "IdSec")
+);
+CREATE TABLE IF NOT EXISTS "SECOpcionesXPerfil" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "NomPerfil"     varchar(50)  NOT NULL,
+    "IdSec"         varchar(20)  NOT NULL,
+    "Tipo"          varchar(20),
+    "Seleccion"     varchar(10),
+    "JAutorizacion" text,
+    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "NomPerfil", "IdSec")
+);

@@ -44,6 +44,23 @@ Public Class GsqlTests
         Assert.Contains("NO-EXISTE", sError)
     End Sub
 
+    ' A parameter name's trailing space is not part of it, as SQL Server compares names.
+    <Fact>
+    Public Sub StoredProcedure_ParameterNameWithTrailingSpace()
+        Dim lError As Long, sError As String = ""
+        Dim oGSQL As New GSQL(Conexion())
+        Dim oCmd As SqlCommand = oGSQL.crearComando(lError, sError)
+        oCmd.CommandType = CommandType.StoredProcedure
+        oCmd.CommandText = "W9_GETXMLPREGUNTAS"
+        oCmd.Parameters.Add("@IDKATIOS ", SqlDbType.VarChar).Value = "DEMO"
+        oCmd.Parameters.Add("@respuesta", SqlDbType.Xml).Direction = ParameterDirection.Output
+        oGSQL.sql_EjecutaSPQuery(oCmd, lError, sError)
+        oGSQL.closeConnection()
+
+        Assert.Equal(0L, lError)
+        Assert.Contains("PREGUNTA", oCmd.Parameters("@respuesta").Value.ToString())
+    End Sub
+
     <Fact>
     Public Sub UnknownTable_GivesSqlServerErrorNumber()
         Dim lError As Long, sError As String = ""
