@@ -9,7 +9,8 @@ dotnet build Sistema.slnx -v q -nologo
 tools/servers.sh
 log=$(mktemp)
 set +e
-dotnet test Sistema.slnx --no-build -nologo -m:1 2>&1 | tee "$log"
+# Test classes run one at a time: Mono 6.8 was seen to crash now and then starting them in parallel.
+dotnet test Sistema.slnx --no-build -nologo -m:1 -- xUnit.ParallelizeTestCollections=false 2>&1 | tee "$log"
 rc=${PIPESTATUS[0]}
 set -e
 # One closing line over all test assemblies.
