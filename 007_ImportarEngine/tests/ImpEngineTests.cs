@@ -31,5 +31,21 @@ namespace ImportarEngine.Tests
             Assert.Equal(2, xResp.SelectNodes("RESPUESTA/Producto").Count);
             Assert.Equal("Leche-Entera", xResp.SelectSingleNode("RESPUESTA/Producto[@Codigo='A2']/@Nombre").Value);
         }
+
+        // The demo company's catalogue template is read from the database by the file's prefix (CAT@...).
+        [Fact]
+        public void GetXmlImport_TakesTheTemplateOfTheFilesPrefixFromTheDatabase()
+        {
+            string sDir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+            Directory.CreateDirectory(sDir);
+            string sDatos = Path.Combine(sDir, "CAT@lista.txt");
+            File.WriteAllText(sDatos, "Codigo;Nombre;Marca\nB7;Arroz;Diana\nB8;Cafe;Sello Rojo\n");
+
+            ProcesosEA oProceso = new ProcesosEA { IdLorrinix = "DEMO", Data1 = sDatos };
+            XmlDocument xResp = new ImpEngine("DEMO", false).GetXmlImport(ref oProceso);
+
+            Assert.Null(xResp.SelectSingleNode("RESPUESTA/ERROR"));
+            Assert.Equal("Sello Rojo", xResp.SelectSingleNode("RESPUESTA/Producto[@Codigo='B8']/@Marca").Value);
+        }
     }
 }

@@ -35,5 +35,21 @@ namespace TraductorEngine.Tests
             Assert.Equal(new[] { "Rojo", "Azul" }, jResp["color"].ToObject<string[]>());
             Assert.False(File.Exists(sDatos));
         }
+
+        // The demo company's order template is read from the database by the file's prefix (PED).
+        [Fact]
+        public void GetTraduccion_TakesTheTemplateOfTheFilesPrefixFromTheDatabase()
+        {
+            string sDir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+            Directory.CreateDirectory(sDir);
+            string sDatos = Path.Combine(sDir, "PED_2.xml");
+            File.WriteAllText(sDatos, "<Pedido><Cliente>Luis</Cliente><Item><Color>A</Color></Item></Pedido>");
+            string sRespuesta = "";
+            XmlDocument xResp = new TradEngine("DEMO", false).GetTraduccion(ref sRespuesta, null, "", sDatos, "", "");
+
+            Assert.Equal("0", xResp.SelectSingleNode("RESPUESTA/ERROR").InnerText);
+            Assert.Equal("Luis", (string)JObject.Parse(sRespuesta)["cliente"]);
+            Assert.Equal("Azul", (string)JObject.Parse(sRespuesta)["color"][0]);
+        }
     }
 }

@@ -165,6 +165,20 @@ namespace Host.Tests
             Assert.Equal("\"secreto\"", oClaro.Body);
         }
 
+        // Data import: the posted data is spooled under pathFTP, named by its template, for
+        // ImportarEngine to import by the template the database holds (ImportarEngine's tests).
+        [Fact]
+        public void ImportarDataSpoolsTheFileForItsTemplate()
+        {
+            string sCodigo = "P" + Unico();
+            var oRta = goHost.Call(HttpMethod.Post, "ServGenerales/General/importarData/DEMO/CAT", "{\"Codigo\":\"" + sCodigo + "\"}");
+            string sArchivo = Newtonsoft.Json.Linq.JObject.Parse(Newtonsoft.Json.Linq.JToken.Parse(oRta.Body).ToString())["RESPUESTA"]["DESCRIPCION"].ToString();
+
+            Assert.Equal(HttpStatusCode.OK, oRta.Status);
+            Assert.StartsWith("CAT_", System.IO.Path.GetFileName(sArchivo.Replace('\\', '/')));
+            Assert.Contains(sCodigo, System.IO.File.ReadAllText(sArchivo.Replace('\\', '/')));
+        }
+
         // CRUD form definitions: the form's schemas as lists; an unknown form is refused.
         [Fact]
         public void CrudFormsGiveTheEntitysSchemas()

@@ -1,0 +1,32 @@
+-- ImportarEngine's templates (servgen): CodReportes holds each template's document (an import's
+-- PROCESAMIENTO, a translation's TRADUCCION, a report's definition) and RPTemplate names it for
+-- the company by its prefix or report id (IdRep). ImpEngine and TradEngine read the document of
+-- the file's prefix; ServGenerales' reports read it by report id.
+CREATE TABLE IF NOT EXISTS "CodReportes" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "IdCodigo"      integer      NOT NULL,
+    "Tipo"          varchar(20),
+    "Descripcion"   varchar(200),
+    "Codigo"        text         NOT NULL,
+    PRIMARY KEY ("IdKatios", "IdCodigo")
+);
+CREATE TABLE IF NOT EXISTS "RPTemplate" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "IdRep"         varchar(50)  NOT NULL,
+    "IdCodigo"      integer      NOT NULL,
+    "Descripcion"   varchar(200),
+    "IdLorrinix"    varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdRep")
+);
+
+-- Demo rows: the catalogue import of DEMO (files CAT_*.txt: code;name;brand, from the second line).
+INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES
+    ('DEMO', 701, 'IMPORTAR', 'Catalogo de productos (txt)',
+     '<PROCESAMIENTO><CONFIG><TipoEjecucion>COMPLETO</TipoEjecucion><Separador>;</Separador><LineaInicialInformacion>2</LineaInicialInformacion>'
+     '<TipoArchivo>txt</TipoArchivo><TipoProcesoaRealizar>CATALOGO</TipoProcesoaRealizar><PrefijoGeneracion>CAT</PrefijoGeneracion></CONFIG>'
+     '<PLANTILLA><NODOS><NODO KEY="Codigo" NOMBREELEMENTO="Producto" NOCOLUMNA="N/A"><ATRIBUTOS>'
+     '<ATR NOMBREELEMENTO="Codigo" NOCOLUMNA="0"/><ATR NOMBREELEMENTO="Nombre" NOCOLUMNA="1"/><ATR NOMBREELEMENTO="Marca" NOCOLUMNA="2"/>'
+     '</ATRIBUTOS></NODO></NODOS></PLANTILLA></PROCESAMIENTO>')
+ON CONFLICT DO NOTHING;
+INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion") VALUES ('DEMO', 'CAT', 701, 'Importacion del catalogo')
+ON CONFLICT DO NOTHING;
