@@ -1243,14 +1243,15 @@ END $$;
 -- SP_SECOpcionesMenu (FRNKatios.traerMenuDinamicoSECOpciones, ServGenerales getMenu): the options of
 -- an application that a profile may use, nested under their parent option, below the menu's root
 -- OPCION IDElemento="WE7" that the reader selects.
+-- (plpgsql: SECOpciones is created further down this file, in ServGenerales' block.)
 CREATE OR REPLACE FUNCTION "SEC_OpcionesMenu"("IdKatios" varchar, "IdAplicacion" varchar, "NomPerfil" varchar, "IdPadre" varchar)
-RETURNS xml LANGUAGE sql STABLE AS $$
+RETURNS xml LANGUAGE plpgsql STABLE AS $$ BEGIN RETURN (
 SELECT xmlagg(xmlelement(name "OPCION", xmlattributes(o."IdSec" AS "IDElemento", o."Descripcion" AS "Descripcion",
         o."Tipo" AS "Tipo", o."Url" AS "Url", o."Orden" AS "Orden"),
         "SEC_OpcionesMenu"($1, $2, $3, o."IdSec")) ORDER BY o."Orden", o."IdSec")
 FROM "SECOpciones" o
 JOIN "SECOpcionesXPerfil" x ON x."IdKatios" = o."IdKatios" AND x."IdSec" = o."IdSec" AND x."NomPerfil" = $3
-WHERE o."IdKatios" = $1 AND o."Aplicacion" = $2 AND coalesce(o."IdPadre", '') = coalesce($4, '') $$;
+WHERE o."IdKatios" = $1 AND o."Aplicacion" = $2 AND coalesce(o."IdPadre", '') = coalesce($4, '')); END $$;
 CREATE OR REPLACE FUNCTION "SP_SECOpcionesMenu"("IdKatios" varchar, "IdAplicacion" varchar, "NomPerfil" varchar) RETURNS SETOF text
 LANGUAGE sql STABLE AS $$
 SELECT xmlelement(name "MENU", xmlelement(name "OPCION", xmlattributes('WE7' AS "IDElemento", $2 AS "Aplicacion", $3 AS "Perfil"),
