@@ -25,6 +25,25 @@ namespace Host.Tests
         }
 
         [Fact]
+        public void CadaCanalEntregaSuToken()
+        {
+            foreach (string sCanal in new[] { "FFRAPPI/RAPPI", "FFIFOOD/IFOOD", "FFUBER/UBER", "FFDIDI/DIDI" })
+                Assert.Equal("OK", (string)Llamar(HttpMethod.Get, "token/DEMO/" + sCanal)["RESPUESTA"]);
+            Assert.Equal("NO SE ENCONTRO IDCONEXION", (string)Llamar(HttpMethod.Get, "token/DEMO/FFJUSTO/JUSTO")["RESPUESTA"]);
+        }
+
+        [Fact]
+        public void LaTiendaDeIfoodDiceSiEstaAbiertaYQuienEs()
+        {
+            Llamar(HttpMethod.Get, "token/DEMO/FFIFOOD/IFOOD");
+            int nHora = DateTime.Now.Hour;
+            Assert.Equal(nHora >= 8 && nHora < 22, (bool)Llamar(HttpMethod.Get, "storeStatus/DEMO/FFIFOOD/IFOOD/100")["RESPUESTA"][0]["available"]);
+            Assert.False((bool)Llamar(HttpMethod.Get, "storeStatus/DEMO/FFIFOOD/IFOOD/200")["RESPUESTA"][0]["available"]);
+            Assert.Equal("Empresa Demo Centro", (string)Llamar(HttpMethod.Get, "infoMerchant/DEMO/FFIFOOD/IFOOD/100")["RESPUESTA"]["name"]);
+            Assert.Equal("NO HICE NADA", (string)Llamar(HttpMethod.Get, "infoMerchant/DEMO/FFIFOOD/IFOOD/999")["RESPUESTA"]);
+        }
+
+        [Fact]
         public void DiagnosticoTrazaElWebhookYLeeMySQL()
         {
             Assert.Equal(gsId, (string)Llamar(HttpMethod.Post, "testWebHook/DEMO", "{pedido: '" + gsId + "'}")["pedido"]);
