@@ -35,3 +35,16 @@ RETURNS bigint LANGUAGE sql AS $$
     VALUES (coalesce($1, $2), $3, $4, $5, $6, $7, $8, $9, coalesce($10, localtimestamp), $11, $12, $13, coalesce($14, 0), $15)
     RETURNING "IdProceso"
 $$;
+
+-- SP_GETProcesosEATblControl (servgen; ProcesosEa.tableroControl_ProcesosEA, ServGenerales'
+-- process board): the company's processes started between the two dates (yyyy-MM-dd, both
+-- included), of the person when ndoc is given, newest first.
+CREATE OR REPLACE FUNCTION "SP_GETProcesosEATblControl"("IdLorrinix" varchar, "fechaIni" varchar, "fechaFin" varchar, "ndoc" varchar DEFAULT '')
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "ProcesosEA", xmlattributes(p."IdProceso" AS "IdProceso", p."IdPlantilla" AS "IdPlantilla", p."Estado" AS "Estado",
+                      p."TipoProceso" AS "TipoProceso", p."TipoServicio" AS "TipoServicio", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
+                      p."NombreArchivo" AS "NombreArchivo", p."Avance" AS "Avance", p."FechaI" AS "FechaI", p."FechaF" AS "FechaF", p."ErrDesc" AS "ErrDesc"))
+    FROM "ProcesosEA" p
+    WHERE p."IdKatios" = $1 AND p."FechaI"::date BETWEEN $2::date AND $3::date AND (coalesce($4, '') = '' OR p."NDoc" = $4)
+    ORDER BY p."IdProceso" DESC
+$$;

@@ -179,6 +179,19 @@ namespace Host.Tests
             Assert.Contains(sCodigo, System.IO.File.ReadAllText(sArchivo.Replace('\\', '/')));
         }
 
+        // Process records: a process added is listed on the day's board of its person.
+        [Fact]
+        public void ProcesoAddedIsOnTheDaysBoard()
+        {
+            var oAdd = goHost.Call(HttpMethod.Post, "ServGenerales/ProcesosEA/AddProcesosEA",
+                "{\"IdLorrinix\":\"DEMO\",\"IdPlantilla\":\"CAT\",\"TDoc\":\"1\",\"NDoc\":\"80000001\",\"Estado\":\"PROCESO\",\"TipoProceso\":\"IMPORTAR\",\"Data1\":\"x\"}");
+            string sHoy = DateTime.Now.ToString("yyyy-MM-dd");
+            var oTablero = goHost.Call(HttpMethod.Get, "ServGenerales/ProcesosEA/getProcesosEA/DEMO/" + sHoy + "/" + sHoy + "/1?ndoc=80000001");
+
+            Assert.Matches("^\"[0-9]+\"$", oAdd.Body);
+            Assert.Contains("\\\"IdProceso\\\":\\\"" + oAdd.Body.Trim('"') + "\\\"", oTablero.Body);
+        }
+
         // CRUD form definitions: the form's schemas as lists; an unknown form is refused.
         [Fact]
         public void CrudFormsGiveTheEntitysSchemas()
