@@ -8,8 +8,9 @@ run=/tmp/sistema
 work=$run/host
 mkdir -p "$work/tmp" "$run/files/SYNC" "$run/ftp" "$run/diario" "$run/fe" "$run/identidad" "$run/reconocer" "$run/trace"
 # The demo company's configuration documents (SMS and mail settings, the state changes refused
-# while an application has an active reason), in the apps' storage folder.
+# while an application has an active reason, the notices' stylesheets), in the apps' storage folder.
 cp "$repo/009_RenveRex/src/Configuracion.xml" "$repo/009_RenveRex/src/ConfigValidaCausales.xml" "$run/files/"
+mkdir -p "$run/files/XSL" && cp "$repo"/009_RenveRex/src/XSL/*.xsl "$run/files/XSL/"
 "$repo/host/stop.sh" >/dev/null 2>&1 || true
 cd "$repo"
 nohup fastcgi-mono-server4 --root="$repo" --appconfigfile="$repo/host/apps.webapp" \

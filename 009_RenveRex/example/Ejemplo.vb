@@ -93,6 +93,22 @@ Module Ejemplo
             Today.ToString("yyyy-MM-dd") & "</FechaI><FechaF>" & Today.ToString("yyyy-MM-dd") & "</FechaF><TipoTercero>1</TipoTercero></B>").DocumentElement.ChildNodes.Count & " novedades hoy")
         Console.WriteLine("FRNKatios.traerMenuDinamicoSECOpciones: " & oKatios.traerMenuDinamicoSECOpciones("WEB", "ADMINISTRADOR").OuterXml)
 
+        ' 10. frmEnviarMensajes: a notice's PDF and body from the company's stylesheets, under its journal entry.
+        Dim xSolicitud As New XmlDocument
+        xSolicitud.LoadXml("<SOLICITUD IdSolicitud=""77"" Nombres=""Ana Ruiz"" TDoc=""CC"" NDoc=""52000009"" Valor=""3500000"" Estado=""APROBADA""/>")
+        Call New frmEnviarMensajes().generarCorreo("DEMO", "Notificacion.xsl", "NotificacionCuerpo.xsl", xSolicitud, sIdDiario, "77", sError)
+        For Each sArchivo In IO.Directory.GetFiles("/tmp/sistema/diario/DEMO/" & sIdDiario, "77_*", IO.SearchOption.AllDirectories)
+            Console.WriteLine("frmEnviarMensajes.generarCorreo: " & sArchivo & " (" & New IO.FileInfo(sArchivo).Length & " bytes)")
+        Next
+
+        ' 11. PrisaDex's account statement from an amortization and the payment of its first installment.
+        Dim xAmortizacion = Xml("<EXTRACTO><PRESTAMO><ENCABEZADO><Valor>1000000</Valor></ENCABEZADO><PRESTAMOSCARGOS/><AmortizacionAlDia>" &
+            "<Cuota NoCuota='1' Estado='2' FechaVencimiento='2026/02/15' Capital='80000' Interes='20000' CuotaTotal='100000'>" &
+            "<Diario FechaEfectiva='2026/02/14' Dato2='VENTANILLA'><PrstmsEnc REFERENCIA='NORMAL' IdTrx='5003' SALDO='0' IdDiario='10' VALOR='100000'>" &
+            "<Detalle NombreCuenta='KPAGADO' Debito='80000' Credito='0'/><Detalle NombreCuenta='IPAGADO' Debito='20000' Credito='0'/></PrstmsEnc></Diario></Cuota>" &
+            "</AmortizacionAlDia></PRESTAMO></EXTRACTO>")
+        Console.WriteLine("Extracto.crearXMLExtracto: " & New PrisaDex.Extracto().crearXMLExtracto(xAmortizacion).SelectSingleNode("//Cuota").OuterXml)
+
         ' 10. CsvFile: a CSV of the balances.
         Using oCsv As New CsvFile.CsvFileWriter("saldos.csv")
             oCsv.WriteRow(New List(Of String) From {"Cuenta", "Saldo"})

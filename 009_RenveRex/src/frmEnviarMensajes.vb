@@ -43,9 +43,9 @@ Public Class frmEnviarMensajes
             oXsl = New XslCompiledTransform()
             oXsl2 = New XslCompiledTransform()
 
-            sPathHTML = ConfigurationManager.AppSettings("pathBase").ToString & "\TEMP\" & idSolicitud & "_" & Format(Now, "yyyyMMddHHmmSS") & ".html"
-            sPathCuerpoHTML = ConfigurationManager.AppSettings("pathBase").ToString & "\TEMP\" & "InfoCorreo" & idSolicitud & "_" & Format(Now, "yyyyMMddHHmmSS") & ".html"
-            sPathPDF = ConfigurationManager.AppSettings("pathBase").ToString & "\TEMP\" & idSolicitud & "_" & Format(Now, "yyyyMMddHHmmSS") & ".pdf"
+            sPathHTML = ConfigurationManager.AppSettings("pathBase").ToString & "\TEMP\" & idSolicitud & "_" & Format(Now, "yyyyMMddHHmmss") & ".html"
+            sPathCuerpoHTML = ConfigurationManager.AppSettings("pathBase").ToString & "\TEMP\" & "InfoCorreo" & idSolicitud & "_" & Format(Now, "yyyyMMddHHmmss") & ".html"
+            sPathPDF = ConfigurationManager.AppSettings("pathBase").ToString & "\TEMP\" & idSolicitud & "_" & Format(Now, "yyyyMMddHHmmss") & ".pdf"
             sPathXsl = ConfigurationManager.AppSettings("pathBase").ToString & "\XSL\"
             sPathXml = ConfigurationManager.AppSettings("pathBase").ToString & "\TEMP\" & idSolicitud & "XMLSolicitud.xml"
 

@@ -43,6 +43,8 @@ Namespace Winnovative
         ''' <summary>Writes the HTML as a PDF file; a base URL resolves the page's relative links.</summary>
         Public Sub SavePdfFromHtmlStringToFile(ByVal htmlString As String, ByVal outFile As String, ByVal baseURL As String)
             Dim sHtml As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".html")
+            ' The code writes Windows paths; MONO_IOMAP maps them for Mono, not for wkhtmltopdf.
+            If Path.DirectorySeparatorChar = "/"c Then outFile = outFile.Replace("\"c, "/"c)
             If Not String.IsNullOrEmpty(baseURL) Then htmlString = "<base href=""" & baseURL & """/>" & htmlString
             File.WriteAllText(sHtml, htmlString, Text.Encoding.UTF8)
             Try

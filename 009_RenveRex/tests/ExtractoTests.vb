@@ -1,0 +1,37 @@
+' PrisaDex's account statement (Extracto.crearXMLExtracto), as RenveRex calls it with a loan's
+' amortization and the journal entries paid against each installment.
+Public Class ExtractoTests
+
+    <Fact>
+    Public Sub Extracto_AplicaLosPagosDeCadaCuotaYMuestraLaMoraDeLaVencida()
+        Dim xAmortizacion As New XmlDocument
+        xAmortizacion.LoadXml(
+            "<EXTRACTO><PRESTAMO><ENCABEZADO><Valor>1000000</Valor></ENCABEZADO><PRESTAMOSCARGOS>" &
+            "<CARGO TIPOCARGO='CUOTA' DESCRIPCION='Seguro' NOMBRE='SEGURO' SIGLA='S' REGLA='MORA' ACTIVO='TRUE' ORDEN='1'/></PRESTAMOSCARGOS><AmortizacionAlDia>" &
+            "<Cuota NoCuota='1' Estado='2' FechaVencimiento='2026/02/15' Capital='80000' Interes='20000' SEGURO='1500' CuotaTotal='101500'>" &
+            "<Diario FechaEfectiva='2026/02/14' Dato2='TERCEROS'><PrstmsEnc REFERENCIA='NORMAL' IdTrx='5003' SALDO='0' IdDiario='10' VALOR='101500'>" &
+            "<Detalle NombreCuenta='KPAGADO' Debito='80000' Credito='0'/><Detalle NombreCuenta='IPAGADO' Debito='20000' Credito='0'/>" &
+            "<Detalle NombreCuenta='SPAGADO' Debito='1500' Credito='0'/></PrstmsEnc></Diario></Cuota>" &
+            "<Cuota NoCuota='2' Estado='3' FechaVencimiento='2026/03/15' Capital='81600' Interes='18400' SEGURO='1500' CuotaTotal='101500' DiasMoraTotal='5' ValorMoraC='300'/>" &
+            "</AmortizacionAlDia></PRESTAMO></EXTRACTO>")
+
+        Dim xExtracto As XmlDocument = New PrisaDex.Extracto().crearXMLExtracto(xAmortizacion)
+
+        Dim xPagada = xExtracto.SelectSingleNode("/RESPUESTA/Cuota[@Cuota='1']")
+        Assert.Equal("920000", xPagada.Attributes("nvoSdo").Value)
+        Assert.Equal("1500", xPagada.Attributes("SEGURO").Value)
+        Dim xPago = xPagada.SelectSingleNode("Trx")
+        Assert.Equal("NOMINA", xPago.Attributes("REFERENCIA").Value)
+        Assert.Equal("80000", xPago.SelectSingleNode("Aplicacion/@Capital").Value)
+        Assert.Equal("1500", xPago.SelectSingleNode("Aplicacion/@Seguro").Value)
+        Assert.Equal("101500", xPago.SelectSingleNode("Aplicacion/@Total").Value)
+        Assert.Equal("920000", xPago.SelectSingleNode("Saldos/@NvoSaldo").Value)
+
+        Dim xVencida = xExtracto.SelectSingleNode("/RESPUESTA/Cuota[@Cuota='2']")
+        Assert.Equal("838400", xVencida.Attributes("nvoSdo").Value)
+        Assert.Equal("5", xVencida.SelectSingleNode("Trx/Moras/@DiasCuota").Value)
+        Assert.Equal("300", xVencida.SelectSingleNode("Trx/Moras/@IMTOTAL").Value)
+        Assert.NotNull(xExtracto.SelectSingleNode("/RESPUESTA/Columnas[Titulo='Sdo Seguro']"))
+    End Sub
+
+End Class
