@@ -313,6 +313,240 @@ CREATE TABLE IF NOT EXISTS "M3DatosFacturacion" (
     PRIMARY KEY ("IdKatios", "RFC")
 );
 
+-- ============================================================ tables: the M3 processes
+-- A process of the engine (a sale ticket, an order, a reception ...): one row a process, keyed by
+-- its IdM3 and process type (TMIdProceso, the TProcesos process of 009_RenveRex.sql). IDDiario is
+-- its journal entry; IDDiarioCierre the entry of the action that closed it.
+CREATE TABLE IF NOT EXISTS "M3Procesos" (
+    "IdKatios"       varchar(20)   NOT NULL,
+    "IdM3"           varchar(50)   NOT NULL,
+    "TMIdProceso"    varchar(50)   NOT NULL,
+    "Fecha"          timestamp     NOT NULL DEFAULT now(),
+    "TipoTercero"    integer       NOT NULL DEFAULT 0,
+    "TDoc"           varchar(30),
+    "NDoc"           varchar(30),
+    "Ubic1"          numeric(18,0) NOT NULL DEFAULT 0,
+    "Ubic2"          numeric(18,0) NOT NULL DEFAULT 0,
+    "ValorNeto"      numeric(18,2) NOT NULL DEFAULT 0,
+    "Valor"          numeric(18,2) NOT NULL DEFAULT 0,
+    "IDDiario"       varchar(30),
+    "IDDiarioCierre" varchar(30),
+    "IDHub"          numeric(18,0) NOT NULL DEFAULT 0,
+    "ValOtraClasi"   numeric(18,2) NOT NULL DEFAULT 0,
+    "IdLorrinix"     varchar(20)   GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso")
+);
+
+-- The items of a process (M3ENC) and their values by concept (M3DET: CANTIDAD, PRECIO ...).
+CREATE TABLE IF NOT EXISTS "M3PEncItems" (
+    "IdKatios"     varchar(20)   NOT NULL,
+    "IdM3"         varchar(50)   NOT NULL,
+    "TMIdProceso"  varchar(50)   NOT NULL,
+    "IdProducto"   varchar(50)   NOT NULL,
+    "ID"           numeric(18,0) NOT NULL,
+    "Lote"         varchar(20),
+    "Nombre"       varchar(200),
+    "CodigoBarras" varchar(100),
+    "IdEnvio"      numeric(18,0),
+    "IdEncPadre"   numeric(18,0) NOT NULL DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "IdProducto", "ID")
+);
+CREATE TABLE IF NOT EXISTS "M3PDetItems" (
+    "IdKatios"       varchar(20)  NOT NULL,
+    "IdM3"           varchar(50)  NOT NULL,
+    "TMIdProceso"    varchar(50)  NOT NULL,
+    "IdProducto"     varchar(50)  NOT NULL,
+    "ID"             numeric(18,0) NOT NULL,
+    "Lote"           varchar(20),
+    "NombreConcepto" varchar(100) NOT NULL,
+    "Valor"          varchar(200),
+    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "IdProducto", "ID", "NombreConcepto")
+);
+
+-- The dynamic values of a process (inserted by position by the loyalty actions). TMIdProceso '*'
+-- holds for every process of that IdM3.
+CREATE TABLE IF NOT EXISTS "M3PDinamicas" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "IdM3"        varchar(50)  NOT NULL,
+    "TMIdProceso" varchar(50)  NOT NULL,
+    "Nombre"      varchar(100) NOT NULL,
+    "Valor"       text,
+    "IdLorrinix"  varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "Nombre")
+);
+
+-- The payments of a process (lM3PEncFP).
+CREATE TABLE IF NOT EXISTS "M3PENCFP" (
+    "IdKatios"     varchar(20)   NOT NULL,
+    "IdM3"         varchar(50)   NOT NULL,
+    "TMIdProceso"  varchar(50)   NOT NULL,
+    "ID"           integer       NOT NULL,
+    "IdTipoPago"   integer       NOT NULL,
+    "Descripcion"  varchar(200),
+    "Valor"        numeric(18,2) NOT NULL DEFAULT 0,
+    "ValCambio"    numeric(18,2) NOT NULL DEFAULT 0,
+    "ValOtraClasi" numeric(18,2) NOT NULL DEFAULT 0,
+    "Estado"       varchar(20),
+    "IdLorrinix"   varchar(20)   GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "ID")
+);
+
+-- Its deliveries (M3PEnvios), receptions (M3PRecepcion), persons (M3PerXProceso), taxes, and the
+-- dynamic values of each of those activities (M3PDinamByActividad).
+CREATE TABLE IF NOT EXISTS "M3PEnvios" (
+    "IdKatios"     varchar(20)   NOT NULL,
+    "IdM3"         varchar(50)   NOT NULL,
+    "TMIdProceso"  varchar(50)   NOT NULL,
+    "IdEnvio"      numeric(18,0) NOT NULL,
+    "IdFormaEnvio" numeric(18,0),
+    "NombreFEnvio" varchar(100),
+    "Direccion"    varchar(300),
+    "Pais"         varchar(50),
+    "Ciudad"       varchar(100),
+    "Estado"       varchar(20)   NOT NULL DEFAULT 'ACTIVO',
+    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "IdEnvio")
+);
+CREATE TABLE IF NOT EXISTS "M3PRECEPCION" (
+    "IdKatios"    varchar(20)   NOT NULL,
+    "IdM3"        varchar(50)   NOT NULL,
+    "TMIdProceso" varchar(50)   NOT NULL,
+    "IdRecepcion" numeric(18,0) NOT NULL,
+    "IdEnc"       numeric(18,0) NOT NULL,
+    "Cantidad"    numeric(18,2) NOT NULL DEFAULT 0,
+    "Fecha"       timestamp,
+    "Estado"      varchar(20)   NOT NULL DEFAULT 'ACTIVO',
+    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "IdRecepcion")
+);
+CREATE TABLE IF NOT EXISTS "M3PerXProceso" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "IdM3"        varchar(50)  NOT NULL,
+    "TMIdProceso" varchar(50)  NOT NULL,
+    "TipoPersona" varchar(20)  NOT NULL,
+    "Tdoc"        varchar(10),
+    "Ndoc"        varchar(30),
+    "Nombre"      varchar(200),
+    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "TipoPersona")
+);
+CREATE TABLE IF NOT EXISTS "M3PImpuestos" (
+    "IdKatios"    varchar(20)   NOT NULL,
+    "IdM3"        varchar(50)   NOT NULL,
+    "TMIdProceso" varchar(50)   NOT NULL,
+    "IdProducto"  varchar(50)   NOT NULL,
+    "ID"          numeric(18,0) NOT NULL,
+    "Lote"        varchar(20),
+    "CodImpuesto" varchar(20)   NOT NULL,
+    "Valor"       numeric(18,2) NOT NULL DEFAULT 0,
+    "Porcentaje"  numeric(9,4)  NOT NULL DEFAULT 0,
+    "Base"        numeric(18,2) NOT NULL DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "IdProducto", "ID", "CodImpuesto")
+);
+CREATE TABLE IF NOT EXISTS "M3PDinamByActividad" (
+    "IdKatios"    varchar(20)   NOT NULL,
+    "IdM3"        varchar(50)   NOT NULL,
+    "TMIdProceso" varchar(50)   NOT NULL,
+    "Actividad"   varchar(50)   NOT NULL,
+    "IDActividad" numeric(18,0) NOT NULL,
+    "IdDinamica"  varchar(50)   NOT NULL,
+    "Nombre"      varchar(100),
+    "Valor"       text,
+    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "Actividad", "IDActividad", "IdDinamica")
+);
+CREATE TABLE IF NOT EXISTS "M3PRegistroTrx" (
+    "IdKatios"    varchar(20)   NOT NULL,
+    "IdM3"        varchar(50)   NOT NULL,
+    "TMIdProceso" varchar(50)   NOT NULL,
+    "ID"          numeric(18,0) NOT NULL,
+    "Actividad"   varchar(50),
+    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "ID")
+);
+
+-- Where a process is worked (location and hub, and where it was before) and its history.
+CREATE TABLE IF NOT EXISTS "M3FTrabajo" (
+    "IdKatios"    varchar(20)   NOT NULL,
+    "IdM3"        varchar(50)   NOT NULL,
+    "TMIdProceso" varchar(50)   NOT NULL,
+    "IdUbic"      numeric(18,0) NOT NULL DEFAULT 0,
+    "IdHub"       numeric(18,0) NOT NULL DEFAULT 0,
+    "IdUbicPre"   numeric(18,0) NOT NULL DEFAULT -1,
+    "IdHubPre"    numeric(18,0) NOT NULL DEFAULT -1,
+    "IDDiario"    varchar(30),
+    "Fecha"       timestamp     NOT NULL DEFAULT now(),
+    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso")
+);
+CREATE TABLE IF NOT EXISTS "M3FTrabajoDet" (
+    "Id"          bigserial     PRIMARY KEY,
+    "IdKatios"    varchar(20)   NOT NULL,
+    "IdM3"        varchar(50)   NOT NULL,
+    "TMIdProceso" varchar(50)   NOT NULL,
+    "IdUbic"      numeric(18,0),
+    "IdHub"       numeric(18,0),
+    "IdUbicPre"   numeric(18,0),
+    "IdHubPre"    numeric(18,0),
+    "IDDiario"    varchar(30),
+    "Fecha"       timestamp     NOT NULL DEFAULT now()
+);
+
+-- The balance postings of a journal entry: a header an item (M3_EncItems) and its lines by
+-- concept (M3_Detalle), each a debit or credit on a balance (M3SIU_: stock of the item at the
+-- location; M3SXC_: an account's balance).
+CREATE TABLE IF NOT EXISTS "M3_EncItems" (
+    "IdKatios"     varchar(20)   NOT NULL,
+    "IdDiario"     varchar(30)   NOT NULL,
+    "IdEncabezado" numeric(18,0) NOT NULL,
+    "Valor"        numeric(18,2) NOT NULL DEFAULT 0,
+    "Referencia"   varchar(200),
+    "IdEntidad"    varchar(50),
+    "IdProceso"    varchar(50),
+    "IdM3"         varchar(50),
+    PRIMARY KEY ("IdKatios", "IdDiario", "IdEncabezado")
+);
+CREATE TABLE IF NOT EXISTS "M3_Detalle" (
+    "IdKatios"       varchar(20)   NOT NULL,
+    "IdDiario"       varchar(30)   NOT NULL,
+    "IdEncabezado"   numeric(18,0) NOT NULL,
+    "IdDetalle"      numeric(18,0) NOT NULL,
+    "NombreConcepto" varchar(100)  NOT NULL,
+    "Valor"          varchar(50),
+    "Debito"         varchar(50),
+    "Credito"        varchar(50),
+    "Memo"           varchar(200),
+    "Accion"         varchar(20),
+    "Ubicacion"      varchar(20),
+    "Item"           varchar(50),
+    "Lote"           varchar(20),
+    "IdProceso"      varchar(50),
+    "IdM3"           varchar(50),
+    "TMAccion"       varchar(50),
+    "IdTrxSaldos"    integer,
+    PRIMARY KEY ("IdKatios", "IdDiario", "IdEncabezado", "IdDetalle")
+);
+
+-- What each action posts: for the item concept Valor (@CANTIDAD), a movement (Accion + or -, ACT
+-- sets) on Concepto of a balance table.
+CREATE TABLE IF NOT EXISTS "M3TrxProcesamiento" (
+    "IdKatios" varchar(20)  NOT NULL,
+    "Id"       integer      NOT NULL,
+    "TMAccion" varchar(50)  NOT NULL,
+    "Concepto" varchar(100) NOT NULL,
+    "Tabla"    varchar(50)  NOT NULL,
+    "Accion"   varchar(20)  NOT NULL,
+    "Valor"    varchar(100) NOT NULL,
+    PRIMARY KEY ("IdKatios", "Id")
+);
+
+-- Loyalty and other account balances of a document (a person, a bonus, a gift card).
+CREATE TABLE IF NOT EXISTS "M3SaldosXCuenta" (
+    "IdKatios"   varchar(20)   NOT NULL,
+    "Documento"  varchar(50)   NOT NULL,
+    "TDoc"       varchar(10),
+    "NDoc"       varchar(30),
+    "NomCuenta"  varchar(50)   NOT NULL,
+    "ValCuenta"  numeric(18,2) NOT NULL DEFAULT 0,
+    "Fecha"      timestamp     NOT NULL DEFAULT now(),
+    "IdLorrinix" varchar(20)   GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "Documento", "NomCuenta")
+);
+
 -- ============================================================ procedures: the catalogue
 -- The product documents the routes read (the elements and attributes of M3PrdGrp's model):
 -- M3GRP (a family) holds M3PGL (its items), and each item its default list price (M3PrdLista),
@@ -948,3 +1182,306 @@ INSERT INTO "M3FormasEnvio" VALUES
     ('DEMO', 2, 'Envio a domicilio', 99, 500, '06000,06010,06020,64000,64010', 'ENVIO', '{"TIPO":"DOMICILIO"}')
 ON CONFLICT DO NOTHING;
 INSERT INTO "KatiosM3" VALUES ('DEMO', 'MAILRC', 'registro@demo.example') ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: the M3 engine
+-- A process as M3P (M3Procesos' model): its header with the current state of its TProcesos row
+-- as the state it changes from, where it is worked, its items, dynamics, payments, deliveries,
+-- receptions and persons.
+CREATE OR REPLACE FUNCTION "M3XmlProceso"(pk varchar, pidm3 varchar, pproceso varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "M3P", xmlattributes(p."IdM3" AS "IdM3", p."Fecha" AS "Fecha", p."TipoTercero" AS "TipoTercero", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
+               p."Ubic1" AS "Ubic1", p."Ubic2" AS "Ubic2", p."ValorNeto" AS "ValorNeto", p."Valor" AS "Valor", p."ValOtraClasi" AS "ValOtraClasi",
+               coalesce(p."IDDiario", '') AS "IDDiario", coalesce(p."IDDiarioCierre", '') AS "IDDiarioCierre",
+               coalesce(t."SubEstado", '') AS "SubEstadoDes", coalesce(t."Estado", '') AS "EstadoDes", coalesce(t."SubEstado", '') AS "SubEstadoAnt",
+               coalesce(t."Estado", '') AS "EstadoAnt", p."TMIdProceso" AS "TMIdProceso", p."IDHub" AS "IDHub", t."FechaHoraEstado" AS "FechaHoraEstado"),
+           (SELECT xmlelement(name "M3FTrabajo", xmlattributes(f."IdHub" AS "IdHub", f."IdUbic" AS "IdUbic", f."IdHubPre" AS "IdHubPre", f."IdUbicPre" AS "IdUbicPre"))
+              FROM "M3FTrabajo" f WHERE f."IdKatios" = pk AND f."IdM3" = p."IdM3" AND f."TMIdProceso" = p."TMIdProceso"),
+           (SELECT xmlagg(xmlelement(name "M3ENC", xmlattributes(e."IdProducto" AS "IdProducto", e."Lote" AS "Lote", e."ID" AS "ID", e."Nombre" AS "Nombre",
+                      e."CodigoBarras" AS "CodigoBarras", coalesce(e."IdEnvio", 0) AS "IdEnvio", e."IdEncPadre" AS "IdEncPadre"),
+                      (SELECT xmlagg(xmlelement(name "M3DET", xmlattributes(d."NombreConcepto" AS "NombreConcepto", d."Valor" AS "Valor")) ORDER BY d."NombreConcepto")
+                         FROM "M3PDetItems" d WHERE d."IdKatios" = pk AND d."IdM3" = e."IdM3" AND d."TMIdProceso" = e."TMIdProceso" AND d."IdProducto" = e."IdProducto" AND d."ID" = e."ID"),
+                      (SELECT xmlagg(xmlelement(name "M3PImpuestos", xmlattributes(i."Porcentaje" AS "Porcentaje", i."Valor" AS "Valor", i."CodImpuesto" AS "CodImpuesto", i."Base" AS "Base")))
+                         FROM "M3PImpuestos" i WHERE i."IdKatios" = pk AND i."IdM3" = e."IdM3" AND i."TMIdProceso" = e."TMIdProceso" AND i."IdProducto" = e."IdProducto" AND i."ID" = e."ID"))
+                  ORDER BY e."ID")
+              FROM "M3PEncItems" e WHERE e."IdKatios" = pk AND e."IdM3" = p."IdM3" AND e."TMIdProceso" = p."TMIdProceso"),
+           (SELECT xmlagg(xmlelement(name "lM3PDinamicas", xmlattributes(d."Valor" AS "Valor", d."Nombre" AS "Nombre")) ORDER BY d."Nombre")
+              FROM "M3PDinamicas" d WHERE d."IdKatios" = pk AND d."IdM3" = p."IdM3" AND d."TMIdProceso" IN (p."TMIdProceso", '*')),
+           (SELECT xmlagg(xmlelement(name "lM3PEncFP", xmlattributes(f."Valor" AS "Valor", f."Descripcion" AS "Descripcion", f."Estado" AS "Estado", f."IdTipoPago" AS "IdTipoPago",
+                      f."ID" AS "ID", f."ValCambio" AS "ValCambio", f."ValOtraClasi" AS "ValOtraClasi")) ORDER BY f."ID")
+              FROM "M3PENCFP" f WHERE f."IdKatios" = pk AND f."IdM3" = p."IdM3" AND f."TMIdProceso" = p."TMIdProceso"),
+           (SELECT xmlagg(xmlelement(name "M3PEnvios", xmlattributes(v."IdEnvio" AS "IdEnvio", v."IdFormaEnvio" AS "IdFormaEnvio", v."NombreFEnvio" AS "NombreFEnvio",
+                      v."Direccion" AS "Direccion", v."Pais" AS "Pais", v."Ciudad" AS "Ciudad")) ORDER BY v."IdEnvio")
+              FROM "M3PEnvios" v WHERE v."IdKatios" = pk AND v."IdM3" = p."IdM3" AND v."TMIdProceso" = p."TMIdProceso"),
+           (SELECT xmlagg(xmlelement(name "M3PRecepcion", xmlattributes(r."IdRecepcion" AS "IdRecepcion", r."IdEnc" AS "IdEnc", r."Cantidad" AS "Cantidad", r."Fecha" AS "Fecha", r."Estado" AS "Estado")) ORDER BY r."IdRecepcion")
+              FROM "M3PRECEPCION" r WHERE r."IdKatios" = pk AND r."IdM3" = p."IdM3" AND r."TMIdProceso" = p."TMIdProceso"),
+           (SELECT xmlagg(xmlelement(name "M3PerXProceso", xmlattributes(x."TipoPersona" AS "TipoPersona", x."Tdoc" AS "Tdoc", x."Ndoc" AS "Ndoc", x."Nombre" AS "Nombre")) ORDER BY x."TipoPersona")
+              FROM "M3PerXProceso" x WHERE x."IdKatios" = pk AND x."IdM3" = p."IdM3" AND x."TMIdProceso" = p."TMIdProceso"))
+      FROM "M3Procesos" p
+      LEFT JOIN "TProcesos" t ON t."IDKatios" = p."IdKatios" AND t."IDProceso" = p."TMIdProceso" AND t."Ctivo" = p."IdM3"
+     WHERE p."IdKatios" = pk AND p."IdM3" = pidm3 AND p."TMIdProceso" = pproceso
+$$;
+
+CREATE OR REPLACE FUNCTION "GET_PROCESOSM3BYID"("iIdLorrinix" varchar, "iIdM3" varchar, "iIDProceso" varchar, "APLPagosPD" boolean DEFAULT false)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT x::text FROM "M3XmlProceso"("iIdLorrinix", "iIdM3", "iIDProceso") x WHERE x IS NOT NULL
+$$;
+
+-- Whether the process already exists: how many processes of that type hold the IdM3 ("0": none).
+CREATE OR REPLACE FUNCTION "validarExistenciaProceso"("IDKATIOS" varchar, "IDPROCESO" varchar, "IDM3" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", count(*))::text FROM "TProcesos" t
+     WHERE t."IDKatios" = "IDKATIOS" AND t."IDProceso" = "IDPROCESO" AND t."Ctivo" = "IDM3"
+$$;
+
+-- The process header, created or brought up to date; answers the location it is at.
+CREATE OR REPLACE FUNCTION "ADDM3PROCESOS"("iIdLorrinix" varchar, "iIdM3" varchar, "iTMIdProceso" varchar, "iFecha" date, "iTipoTercero" integer, "iTDoc" varchar,
+    "iNDoc" varchar, "iUbic1" numeric, "iUbic2" numeric, "iValorNeto" numeric, "iValor" numeric, "iIDDiario" numeric, "iIDhub" numeric, "iValOtraClasi" numeric DEFAULT 0)
+RETURNS text LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    IF coalesce("iIdM3", '') = '' THEN RAISE EXCEPTION 'El proceso no tiene IdM3'; END IF;
+    INSERT INTO "M3Procesos" ("IdKatios", "IdM3", "TMIdProceso", "Fecha", "TipoTercero", "TDoc", "NDoc", "Ubic1", "Ubic2", "ValorNeto", "Valor", "IDDiario", "IDHub", "ValOtraClasi")
+    VALUES ("iIdLorrinix", "iIdM3", "iTMIdProceso", coalesce("iFecha", localtimestamp), coalesce("iTipoTercero", 0), "iTDoc", "iNDoc", coalesce("iUbic1", 0), coalesce("iUbic2", 0),
+            coalesce("iValorNeto", 0), coalesce("iValor", 0), "iIDDiario"::text, coalesce("iIDhub", 0), coalesce("iValOtraClasi", 0))
+    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso") DO UPDATE SET "TipoTercero" = EXCLUDED."TipoTercero", "TDoc" = EXCLUDED."TDoc", "NDoc" = EXCLUDED."NDoc",
+        "Ubic2" = EXCLUDED."Ubic2", "ValorNeto" = EXCLUDED."ValorNeto", "Valor" = EXCLUDED."Valor", "ValOtraClasi" = EXCLUDED."ValOtraClasi";
+    RETURN (SELECT xmlelement(name "RESPUESTA", p."Ubic1")::text FROM "M3Procesos" p WHERE p."IdKatios" = "iIdLorrinix" AND p."IdM3" = "iIdM3" AND p."TMIdProceso" = "iTMIdProceso");
+END $$;
+
+CREATE OR REPLACE FUNCTION "ADDM3PENCITEMS"("iIdLorrinix" varchar, "iIdM3" varchar, "iTMIdProceso" varchar, "iIdProducto" varchar, "iID" numeric, "iLote" varchar,
+    "iNombre" varchar, "iCodigoBarras" varchar, "iIDENVIO" varchar DEFAULT NULL, "iIdEncPadre" numeric DEFAULT 0)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3PEncItems" VALUES ("iIdLorrinix", "iIdM3", "iTMIdProceso", "iIdProducto", "iID", "iLote", "iNombre", "iCodigoBarras", nullif("iIDENVIO", '')::numeric, coalesce("iIdEncPadre", 0))
+    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "IdProducto", "ID") DO UPDATE SET "Lote" = EXCLUDED."Lote", "Nombre" = EXCLUDED."Nombre",
+        "CodigoBarras" = EXCLUDED."CodigoBarras", "IdEnvio" = EXCLUDED."IdEnvio", "IdEncPadre" = EXCLUDED."IdEncPadre"
+    RETURNING NULL::text
+$$;
+
+CREATE OR REPLACE FUNCTION "delM3PEncItems"("iIdLorrinix" varchar, "iIdM3" varchar, "iTMIdProceso" varchar, "iIdProducto" varchar, "iID" numeric)
+RETURNS SETOF text LANGUAGE sql AS $$
+    DELETE FROM "M3PDetItems" WHERE "IdKatios" = "iIdLorrinix" AND "IdM3" = "iIdM3" AND "TMIdProceso" = "iTMIdProceso" AND "IdProducto" = "iIdProducto" AND "ID" = "iID";
+    DELETE FROM "M3PEncItems" WHERE "IdKatios" = "iIdLorrinix" AND "IdM3" = "iIdM3" AND "TMIdProceso" = "iTMIdProceso" AND "IdProducto" = "iIdProducto" AND "ID" = "iID"
+    RETURNING NULL::text
+$$;
+
+CREATE OR REPLACE FUNCTION "ADDM3PDETITEMS"("iIdLorrinix" varchar, "iIdM3" varchar, "iTMIdProceso" varchar, "iIdProducto" varchar, "iID" varchar, "iLote" varchar,
+    "iNombreConcepto" varchar, "iValor" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3PDetItems" VALUES ("iIdLorrinix", "iIdM3", "iTMIdProceso", "iIdProducto", "iID"::numeric, "iLote", "iNombreConcepto", "iValor")
+    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "IdProducto", "ID", "NombreConcepto") DO UPDATE SET "Valor" = EXCLUDED."Valor", "Lote" = EXCLUDED."Lote"
+    RETURNING NULL::text
+$$;
+
+CREATE OR REPLACE FUNCTION "M3AU_PImpuestos"("iIdLorrinix" varchar, "iIdM3" varchar, "iTMIdProceso" varchar, "iIdProducto" varchar, "iID" varchar, "iLote" varchar,
+    "iCodImpuesto" varchar, "iValor" numeric, "iPorcentaje" numeric, "iBase" numeric)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3PImpuestos" VALUES ("iIdLorrinix", "iIdM3", "iTMIdProceso", "iIdProducto", "iID"::numeric, "iLote", "iCodImpuesto", coalesce("iValor", 0), coalesce("iPorcentaje", 0), coalesce("iBase", 0))
+    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "IdProducto", "ID", "CodImpuesto") DO UPDATE SET "Valor" = EXCLUDED."Valor", "Porcentaje" = EXCLUDED."Porcentaje", "Base" = EXCLUDED."Base"
+    RETURNING NULL::text
+$$;
+
+-- The item's taxes from its product's tax settings (CTBLDIMPPRD: IMPUESTOS/IMPUESTO CodImpuesto,
+-- Porcentaje; only the tax named when one is), over the item's value: VALOR, else CANTIDAD x PRECIO.
+CREATE OR REPLACE FUNCTION "VerificarImpuestos"("iIdLorrinix" varchar, "iIdM3" varchar, "iTMIdProceso" varchar, "iIdProducto" varchar, "iID" varchar, "iLote" varchar,
+    "iCodImpuesto" varchar DEFAULT NULL)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+DECLARE base numeric; imp xml;
+BEGIN
+    SELECT coalesce(max(CASE WHEN d."NombreConcepto" = 'VALOR' THEN d."Valor" END)::numeric,
+                    max(CASE WHEN d."NombreConcepto" = 'CANTIDAD' THEN d."Valor" END)::numeric * max(CASE WHEN d."NombreConcepto" = 'PRECIO' THEN d."Valor" END)::numeric, 0)
+      INTO base FROM "M3PDetItems" d
+     WHERE d."IdKatios" = "iIdLorrinix" AND d."IdM3" = "iIdM3" AND d."TMIdProceso" = "iTMIdProceso" AND d."IdProducto" = "iIdProducto" AND d."ID" = "iID"::numeric;
+    FOR imp IN SELECT unnest(xpath('/IMPUESTOS/IMPUESTO', g."CTBLDIMPPRD"::xml)) FROM "M3PRDGENERAL" g
+                WHERE g."IdKatios" = "iIdLorrinix" AND g."SKU" = "iIdProducto" AND g."CTBLDIMPPRD" LIKE '<IMPUESTOS%' LIMIT 50 LOOP
+        CONTINUE WHEN "iCodImpuesto" IS NOT NULL AND (xpath('@CodImpuesto', imp))[1]::text <> "iCodImpuesto";
+        PERFORM "M3AU_PImpuestos"("iIdLorrinix", "iIdM3", "iTMIdProceso", "iIdProducto", "iID", "iLote", (xpath('@CodImpuesto', imp))[1]::text,
+            round(base * (xpath('@Porcentaje', imp))[1]::text::numeric / 100, 2), (xpath('@Porcentaje', imp))[1]::text::numeric, base);
+    END LOOP;
+END $$;
+
+CREATE OR REPLACE FUNCTION "M3_AUDINAMICAS"("iIdLorrinix" varchar, "iIdM3" varchar, "iTMIdProceso" varchar, "iNombre" varchar, "iValor" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3PDinamicas" VALUES ("iIdLorrinix", "iIdM3", "iTMIdProceso", "iNombre", "iValor")
+    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "Nombre") DO UPDATE SET "Valor" = EXCLUDED."Valor"
+    RETURNING NULL::text
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_AUPERXPROCESO"("iIdLorrinix" varchar, "iIdM3" varchar, "iTMIdProceso" varchar, "iTipoPersona" varchar, "iTdoc" varchar, "iNdoc" varchar, "iNombre" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3PerXProceso" VALUES ("iIdLorrinix", "iIdM3", "iTMIdProceso", "iTipoPersona", "iTdoc", "iNdoc", "iNombre")
+    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "TipoPersona") DO UPDATE SET "Tdoc" = EXCLUDED."Tdoc", "Ndoc" = EXCLUDED."Ndoc", "Nombre" = EXCLUDED."Nombre"
+    RETURNING NULL::text
+$$;
+
+-- A payment of the process; its type must be one of the company's payment forms.
+CREATE OR REPLACE FUNCTION "M3_AUFPAGO"("iIdKatios" varchar, "iIdM3" varchar, "Estado" varchar, "iIdTipoPago" integer, "iID" numeric, "iTMIdProceso" varchar,
+    "iDescripcion" varchar, "iValor" numeric, "iValCambio" numeric DEFAULT 0, "iValOtraClasi" numeric DEFAULT 0)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "M3FormasPago" f WHERE f."IdKatios" = "iIdKatios" AND f."ID" = "iIdTipoPago") THEN
+        RAISE EXCEPTION 'La forma de pago % no existe', "iIdTipoPago";
+    END IF;
+    INSERT INTO "M3PENCFP" ("IdKatios", "IdM3", "TMIdProceso", "ID", "IdTipoPago", "Descripcion", "Valor", "ValCambio", "ValOtraClasi", "Estado")
+    VALUES ("iIdKatios", "iIdM3", "iTMIdProceso", "iID", "iIdTipoPago", "iDescripcion", coalesce("iValor", 0), coalesce("iValCambio", 0), coalesce("iValOtraClasi", 0), "M3_AUFPAGO"."Estado")
+    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "ID") DO UPDATE SET "IdTipoPago" = EXCLUDED."IdTipoPago", "Descripcion" = EXCLUDED."Descripcion",
+        "Valor" = EXCLUDED."Valor", "ValCambio" = EXCLUDED."ValCambio", "ValOtraClasi" = EXCLUDED."ValOtraClasi", "Estado" = EXCLUDED."Estado";
+END $$;
+
+CREATE OR REPLACE FUNCTION "M3_AUFENVIO"("IIdLorrinix" varchar, "iIdM3" varchar, "IdEnvio" numeric, "IdFormaEnvio" numeric, "NombreFEnvio" varchar, "Direccion" varchar,
+    "Pais" varchar, "Ciudad" varchar, "IdProceso" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3PEnvios" ("IdKatios", "IdM3", "TMIdProceso", "IdEnvio", "IdFormaEnvio", "NombreFEnvio", "Direccion", "Pais", "Ciudad")
+    VALUES ($1, $2, $9, $3, $4, $5, $6, $7, $8)
+    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "IdEnvio") DO UPDATE SET "IdFormaEnvio" = EXCLUDED."IdFormaEnvio", "NombreFEnvio" = EXCLUDED."NombreFEnvio",
+        "Direccion" = EXCLUDED."Direccion", "Pais" = EXCLUDED."Pais", "Ciudad" = EXCLUDED."Ciudad", "Estado" = 'ACTIVO'
+    RETURNING NULL::text
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_AUM3PRecepcion"("IDKATIOS" varchar, "IdM3" varchar, "IdRecepcion" numeric, "IdEnc" numeric, "TMIdProceso" varchar, "Cantidad" numeric, "Fecha" timestamp)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3PRECEPCION" ("IdKatios", "IdM3", "TMIdProceso", "IdRecepcion", "IdEnc", "Cantidad", "Fecha") VALUES ($1, $2, $5, $3, $4, coalesce($6, 0), coalesce($7, localtimestamp))
+    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "IdRecepcion") DO UPDATE SET "IdEnc" = EXCLUDED."IdEnc", "Cantidad" = EXCLUDED."Cantidad", "Fecha" = EXCLUDED."Fecha", "Estado" = 'ACTIVO'
+    RETURNING NULL::text
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_AURegistroTrx"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar, "ID" numeric, "Actividad" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3PRegistroTrx" VALUES ($1, $2, $3, $4, $5) ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "ID") DO UPDATE SET "Actividad" = EXCLUDED."Actividad"
+    RETURNING NULL::text
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_AUM3PDinamByActividad"("IdKatios" varchar, "IdDinamica" varchar, "IdM3" varchar, "IDActividad" numeric, "TMIdProceso" varchar,
+    "Actividad" varchar, "Valor" varchar, "Nombre" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3PDinamByActividad" VALUES ($1, $3, $5, $6, $4, $2, $8, $7)
+    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "Actividad", "IDActividad", "IdDinamica") DO UPDATE SET "Nombre" = EXCLUDED."Nombre", "Valor" = EXCLUDED."Valor"
+    RETURNING NULL::text
+$$;
+
+-- Where the process is now worked; the change is kept in its history.
+CREATE OR REPLACE FUNCTION "M3AUFlujoTrabajo"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar, "IDUBICACION" numeric, "IDHUB" numeric, "IDUBICACIONPRE" numeric,
+    "IDHUBPRE" numeric, "IDDIARIO" numeric)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3FTrabajo" VALUES ($1, $2, $3, coalesce($4, 0), coalesce($5, 0), coalesce($6, -1), coalesce($7, -1), $8::text, localtimestamp)
+    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso") DO UPDATE SET "IdUbic" = EXCLUDED."IdUbic", "IdHub" = EXCLUDED."IdHub", "IdUbicPre" = EXCLUDED."IdUbicPre",
+        "IdHubPre" = EXCLUDED."IdHubPre", "IDDiario" = EXCLUDED."IDDiario", "Fecha" = EXCLUDED."Fecha";
+    INSERT INTO "M3FTrabajoDet" ("IdKatios", "IdM3", "TMIdProceso", "IdUbic", "IdHub", "IdUbicPre", "IdHubPre", "IDDiario") VALUES ($1, $2, $3, $4, $5, $6, $7, $8::text)
+    RETURNING NULL::text
+$$;
+
+-- The postings an action makes (M3TrxSaldos' model).
+CREATE OR REPLACE FUNCTION "SP_GETM3TrxProcesamiento"("iIdLorrinix" varchar, "iTMAccion" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "M3TrxSaldos", xmlattributes(t."Concepto" AS "Concepto", t."Tabla" AS "Tabla", t."Accion" AS "Accion", t."TMAccion" AS "TMAccion",
+               t."Valor" AS "Valor", t."Id" AS "Id"))::text, '' ORDER BY t."Id")
+      FROM "M3TrxProcesamiento" t WHERE t."IdKatios" = "iIdLorrinix" AND t."TMAccion" = "iTMAccion"
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "SP_M3ADDENCITEMS"("iIdLorrinix" varchar, "iIdEncabezado" numeric, "iIdDiario" numeric, "iValor" numeric, "iReferencia" varchar,
+    "iIdEntidad" varchar, "iIdProceso" varchar, "iIdM3" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3_EncItems" VALUES ($1, $3::text, $2, coalesce($4, 0), $5, $6, $7, $8)
+    ON CONFLICT ("IdKatios", "IdDiario", "IdEncabezado") DO UPDATE SET "Valor" = EXCLUDED."Valor", "Referencia" = EXCLUDED."Referencia", "IdEntidad" = EXCLUDED."IdEntidad"
+    RETURNING NULL::text
+$$;
+
+-- Applies one posting line to its balance: M3SIU_<concept> on the item's stock at the location
+-- ('+' adds the debit, '-' takes the credit, ACT sets the debit).
+CREATE OR REPLACE FUNCTION "UPDATE_M3SALDOS_M3SaldosItemUb"("iIdLorrinix" varchar, "iNombreConcepto" varchar, "iDebito" varchar, "iCredito" varchar, "iAccion" varchar,
+    "iUbicacion" varchar, "iItem" varchar, "iLote" varchar, "iIdProceso" varchar DEFAULT NULL, "iIdM3" varchar DEFAULT NULL, "iTMAccion" varchar DEFAULT NULL, "iIdTrxSaldos" integer DEFAULT 0)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+DECLARE concepto text := substr("iNombreConcepto", 7); mov numeric;
+BEGIN
+    IF "iNombreConcepto" NOT LIKE 'M3SIU\_%' OR coalesce("iItem", '') = '' THEN RETURN; END IF;
+    mov := CASE trim("iAccion") WHEN '+' THEN coalesce(nullif("iDebito", ''), '0')::numeric WHEN '-' THEN -coalesce(nullif("iCredito", ''), '0')::numeric ELSE NULL END;
+    INSERT INTO "M3SaldosItemUb" ("IdKatios", "Ubicacion", "Item", "Lote", "Concepto", "Valor")
+    VALUES ("iIdLorrinix", "iUbicacion", "iItem", coalesce(nullif("iLote", ''), '1'), concepto, coalesce(mov, coalesce(nullif("iDebito", ''), '0')::numeric)::text)
+    ON CONFLICT ("IdKatios", "Ubicacion", "Item", "Lote", "Concepto") DO UPDATE
+        SET "Valor" = CASE WHEN mov IS NULL THEN EXCLUDED."Valor" ELSE ("M3SaldosItemUb"."Valor"::numeric + mov)::text END;
+END $$;
+
+-- The same for every line of a JSON array of posting lines (M3_ProcDetalle).
+CREATE OR REPLACE FUNCTION "UPDATE_M3SALDOS_M3SaldosItemUbV2"("iIdLorrinix" varchar, "detItems" text, "iUbicacion" varchar, "iItem" varchar, "iLote" varchar,
+    "iIdProceso" varchar DEFAULT NULL, "iIdM3" varchar DEFAULT NULL, "iTMAccion" varchar DEFAULT NULL, "iIdTrxSaldos" integer DEFAULT 0)
+RETURNS SETOF text LANGUAGE sql AS $$
+    SELECT "UPDATE_M3SALDOS_M3SaldosItemUb"($1, d->>'NombreConcepto', d->>'Debito', d->>'Credito', d->>'Accion', $3, $4, $5, $6, $7, d->>'TMAccion', (d->>'IdTrxSaldos')::int)
+      FROM jsonb_array_elements($2::jsonb) d;
+    SELECT NULL::text WHERE false
+$$;
+
+-- The lines of a posting header; the item and location are the header's.
+CREATE OR REPLACE FUNCTION "SP_M3ADDDETALLEITEMS"("iIdLorrinix" varchar, "iIdDiario" numeric, "iIdEncabezado" numeric, "iIdDetalle" numeric, "iNombreConcepto" varchar,
+    "iValor" varchar, "iDebito" varchar, "iCredito" varchar, "iMemo" varchar, "iAccion" varchar, "iUbicacion" varchar, "iItem" varchar, "iLote" varchar,
+    "iIdProceso" varchar, "iIdM3" varchar, "iTMAccion" varchar, "iIdTrxSaldos" integer DEFAULT 0)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3_Detalle" VALUES ($1, $2::text, $3, $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, $16, $17)
+    ON CONFLICT ("IdKatios", "IdDiario", "IdEncabezado", "IdDetalle") DO UPDATE SET "NombreConcepto" = EXCLUDED."NombreConcepto", "Valor" = EXCLUDED."Valor",
+        "Debito" = EXCLUDED."Debito", "Credito" = EXCLUDED."Credito", "Memo" = EXCLUDED."Memo", "Accion" = EXCLUDED."Accion"
+    RETURNING NULL::text
+$$;
+
+CREATE OR REPLACE FUNCTION "SP_M3ADDDETALLEITEMSV2"("iIdLorrinix" varchar, "iIdDiario" numeric, "iIdEncabezado" numeric, "detItems" text)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3_Detalle"
+    SELECT $1, $2::text, $3, (d->>'IdDetalle')::numeric, d->>'NombreConcepto', d->>'Valor', d->>'Debito', d->>'Credito', d->>'Memo', d->>'Accion',
+           f."IdUbic"::text, e."IdEntidad", NULL, e."IdProceso", e."IdM3", d->>'TMAccion', (d->>'IdTrxSaldos')::int
+      FROM jsonb_array_elements($4::jsonb) d
+      JOIN "M3_EncItems" e ON e."IdKatios" = $1 AND e."IdDiario" = $2::text AND e."IdEncabezado" = $3
+      LEFT JOIN "M3FTrabajo" f ON f."IdKatios" = $1 AND f."IdM3" = e."IdM3" AND f."TMIdProceso" = e."IdProceso"
+    ON CONFLICT ("IdKatios", "IdDiario", "IdEncabezado", "IdDetalle") DO UPDATE SET "NombreConcepto" = EXCLUDED."NombreConcepto", "Valor" = EXCLUDED."Valor",
+        "Debito" = EXCLUDED."Debito", "Credito" = EXCLUDED."Credito", "Memo" = EXCLUDED."Memo", "Accion" = EXCLUDED."Accion"
+    RETURNING NULL::text
+$$;
+
+-- A posting on an account balance (M3SXC_<account>) of the process's customer; iIdDetalle is the
+-- line's number, or the line itself as JSON.
+CREATE OR REPLACE FUNCTION "UPDATE_M3SALDOS_M3SaldosXCuenta"("iIdLorrinix" varchar, "iIdDiario" numeric, "iIdEncabezado" numeric, "iIdDetalle" text,
+    "iNombreConcepto" varchar DEFAULT NULL, "iDebito" varchar DEFAULT NULL, "iCredito" varchar DEFAULT NULL, "iAccion" varchar DEFAULT NULL,
+    "iIdProceso" varchar DEFAULT NULL, "iIdM3" varchar DEFAULT NULL, "iTMAccion" varchar DEFAULT NULL, "iIdTrxSaldos" integer DEFAULT 0)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+DECLARE j jsonb; cuenta text; mov numeric; p record;
+BEGIN
+    IF "iIdDetalle" LIKE '{%' THEN
+        j := "iIdDetalle"::jsonb;
+        "iNombreConcepto" := j->>'NombreConcepto'; "iDebito" := j->>'Debito'; "iCredito" := j->>'Credito'; "iAccion" := j->>'Accion';
+    END IF;
+    IF "iNombreConcepto" NOT LIKE 'M3SXC\_%' THEN RETURN; END IF;
+    cuenta := substr("iNombreConcepto", 7);
+    SELECT m."TDoc", m."NDoc" INTO p FROM "M3Procesos" m WHERE m."IdKatios" = "iIdLorrinix" AND m."IdM3" = "iIdM3" AND m."TMIdProceso" = "iIdProceso";
+    IF p."NDoc" IS NULL THEN RETURN; END IF;
+    mov := CASE trim("iAccion") WHEN '+' THEN coalesce(nullif("iDebito", ''), '0')::numeric WHEN '-' THEN -coalesce(nullif("iCredito", ''), '0')::numeric ELSE NULL END;
+    INSERT INTO "M3SaldosXCuenta" ("IdKatios", "Documento", "TDoc", "NDoc", "NomCuenta", "ValCuenta")
+    VALUES ("iIdLorrinix", p."NDoc", p."TDoc", p."NDoc", cuenta, coalesce(mov, coalesce(nullif("iDebito", ''), '0')::numeric))
+    ON CONFLICT ("IdKatios", "Documento", "NomCuenta") DO UPDATE
+        SET "ValCuenta" = CASE WHEN mov IS NULL THEN EXCLUDED."ValCuenta" ELSE "M3SaldosXCuenta"."ValCuenta" + mov END, "Fecha" = now();
+END $$;
+
+-- Moves a transaction's counter one on (the engine's retry after a taken number).
+CREATE OR REPLACE PROCEDURE "AumentarCtivoM3"("IdLorrinix" varchar, "IdTrx" varchar, "Ubic" varchar DEFAULT NULL, "Hub" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "TRX" t SET "Ctivo" = t."Ctivo" + 1 WHERE t."IdKatios" = "IdLorrinix" AND t."IdTrx" = "AumentarCtivoM3"."IdTrx";
+    IF NOT FOUND THEN RAISE EXCEPTION 'La transaccion % no existe', "IdTrx"; END IF;
+END $$;
+
+-- The demo store's sale ticket (TicketVenta): sold (items registered and taken from stock), paid,
+-- delivered; each change posts its journal transaction.
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
+    ('DEMO', '3001', 'Venta de mostrador M3', 4), ('DEMO', '3002', 'Pago de venta M3', 4), ('DEMO', '3003', 'Entrega de venta M3', 4)
+ON CONFLICT DO NOTHING;
+INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
+    ('DEMO', 'TicketVenta', '', '', 'Activo', 'Venta', 'PROCESO', 'VEN_REG', '3001'),
+    ('DEMO', 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'PROCESO', 'PAG', '3002'),
+    ('DEMO', 'TicketVenta', 'Activo', 'Pagado', 'Cerrado', 'Entregado', 'PROCESO', 'ENV', '3003')
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3GENERALES" ("IdLorrinix", "Nombre", "Trxs", "TrxsPPal") VALUES
+    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/></TRXPPAL>')
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3TrxProcesamiento" VALUES
+    ('DEMO', 1, 'VEN_REG', 'CANTIDAD', 'M3SALDOSITEMUB', '-', '@CANTIDAD')
+ON CONFLICT DO NOTHING;
