@@ -65,7 +65,7 @@ namespace SqlServerStandIn
                 case PredicateSetStatement ps:
                     if (ps.Options.HasFlag(SetOptions.NoCount)) return new Stmt { Kind = ps.IsOn ? "nocount-on" : "nocount-off" };
                     return new Stmt { Kind = "nop" };
-                case SetTransactionIsolationLevelStatement: case UseStatement: return new Stmt { Kind = "nop" };
+                case SetTransactionIsolationLevelStatement: case UseStatement: case SetCommandStatement: return new Stmt { Kind = "nop" };
             }
             var r = new Rewriter(tokens, cat, vars);
             var stmt = new Stmt { Ddl = st is CreateTableStatement or AlterTableStatement or DropTableStatement or CreateViewStatement };

@@ -75,6 +75,14 @@ Public Class GsqlTests
         Assert.Equal(0L, lError)
     End Sub
 
+    ' The journal's insert comes after a SET LANGUAGE in the same batch (Movimiento).
+    <Fact>
+    Public Sub SetLanguageBeforeAStatementIsLeftOut()
+        Dim lError As Long, sError As String = ""
+        Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("set language us_english SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'", lError, sError))
+        Assert.Equal(0L, lError)
+    End Sub
+
     <Fact>
     Public Sub ForXmlRaw_LongResultSplitOverRowsIsJoinedAgain()
         Dim lError As Long, sError As String = ""
