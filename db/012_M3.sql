@@ -547,6 +547,17 @@ CREATE TABLE IF NOT EXISTS "M3SaldosXCuenta" (
     PRIMARY KEY ("IdKatios", "Documento", "NomCuenta")
 );
 
+-- Attributes of a journal entry (Diario, 009_RenveRex.sql): its location and hub, the e-invoice's
+-- UUID, SERIE and FOLIO ...
+CREATE TABLE IF NOT EXISTS "DiarioAdicionales" (
+    "IdKatios"   varchar(20)  NOT NULL,
+    "IdDiario"   varchar(30)  NOT NULL,
+    "Atributo"   varchar(100) NOT NULL,
+    "Valor"      text,
+    "IdLorrinix" varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdDiario", "Atributo")
+);
+
 -- ============================================================ procedures: the catalogue
 -- The product documents the routes read (the elements and attributes of M3PrdGrp's model):
 -- M3GRP (a family) holds M3PGL (its items), and each item its default list price (M3PrdLista),
@@ -1294,9 +1305,9 @@ BEGIN
      WHERE d."IdKatios" = "iIdLorrinix" AND d."IdM3" = "iIdM3" AND d."TMIdProceso" = "iTMIdProceso" AND d."IdProducto" = "iIdProducto" AND d."ID" = "iID"::numeric;
     FOR imp IN SELECT unnest(xpath('/IMPUESTOS/IMPUESTO', g."CTBLDIMPPRD"::xml)) FROM "M3PRDGENERAL" g
                 WHERE g."IdKatios" = "iIdLorrinix" AND g."SKU" = "iIdProducto" AND g."CTBLDIMPPRD" LIKE '<IMPUESTOS%' LIMIT 50 LOOP
-        CONTINUE WHEN "iCodImpuesto" IS NOT NULL AND (xpath('@CodImpuesto', imp))[1]::text <> "iCodImpuesto";
-        PERFORM "M3AU_PImpuestos"("iIdLorrinix", "iIdM3", "iTMIdProceso", "iIdProducto", "iID", "iLote", (xpath('@CodImpuesto', imp))[1]::text,
-            round(base * (xpath('@Porcentaje', imp))[1]::text::numeric / 100, 2), (xpath('@Porcentaje', imp))[1]::text::numeric, base);
+        CONTINUE WHEN "iCodImpuesto" IS NOT NULL AND (xpath('/*/@CodImpuesto', imp))[1]::text <> "iCodImpuesto";
+        PERFORM "M3AU_PImpuestos"("iIdLorrinix", "iIdM3", "iTMIdProceso", "iIdProducto", "iID", "iLote", (xpath('/*/@CodImpuesto', imp))[1]::text,
+            round(base * (xpath('/*/@Porcentaje', imp))[1]::text::numeric / 100, 2), (xpath('/*/@Porcentaje', imp))[1]::text::numeric, base);
     END LOOP;
 END $$;
 
@@ -1460,6 +1471,13 @@ BEGIN
     ON CONFLICT ("IdKatios", "Documento", "NomCuenta") DO UPDATE
         SET "ValCuenta" = CASE WHEN mov IS NULL THEN EXCLUDED."ValCuenta" ELSE "M3SaldosXCuenta"."ValCuenta" + mov END, "Fecha" = now();
 END $$;
+
+-- WE8Generales' RNDiario.auDiarioAdicionales: sets one attribute of a journal entry.
+CREATE OR REPLACE FUNCTION "auDiarioAdicionales"("IDKATIOS" varchar, "IDDIARIO" varchar, "ATRIBUTO" varchar, "VALOR" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "DiarioAdicionales" VALUES ($1, $2, $3, $4) ON CONFLICT ("IdKatios", "IdDiario", "Atributo") DO UPDATE SET "Valor" = EXCLUDED."Valor"
+    RETURNING NULL::text
+$$;
 
 -- Moves a transaction's counter one on (the engine's retry after a taken number).
 CREATE OR REPLACE PROCEDURE "AumentarCtivoM3"("IdLorrinix" varchar, "IdTrx" varchar, "Ubic" varchar DEFAULT NULL, "Hub" varchar DEFAULT NULL)

@@ -6,7 +6,8 @@ Imports Newtonsoft.Json.Linq
 ''' <summary>
 ''' Wraps one SqlConnection per instance, shared by every method. Methods that take only sQuery open
 ''' it themselves. Methods that take a SqlCommand run on the caller's connection and transaction and
-''' never open it.
+''' never open it, and unprepared: Prepare wants an explicit type and size on every parameter,
+''' which the callers' parameters (AddWithValue) do not have.
 ''' </summary>
 Public Class GSQL
 
@@ -223,7 +224,6 @@ Public Class GSQL
 
         Try
 
-            oCmdEjecutar.Prepare()
             oCmdEjecutar.CommandTimeout = 0
             Dim iEje As String = oCmdEjecutar.ExecuteNonQuery()
 
@@ -253,7 +253,6 @@ Public Class GSQL
         Try
 
             oCmdEjecutar.CommandType = CommandType.Text
-            oCmdEjecutar.Prepare()
             oCmdEjecutar.CommandTimeout = 0
             Dim iReg As Integer = oCmdEjecutar.ExecuteNonQuery
             ' ExecuteNonQuery returns -1 for statements that are not INSERT, UPDATE or DELETE, and
@@ -519,7 +518,6 @@ Public Class GSQL
 
         Try
 
-            iCmdEjecutar.Prepare()
             iCmdEjecutar.CommandTimeout = 0
             ' Returns the first column of the first row, or Nothing when there are no rows. On
             ' SqlException the function ends without a Return, so it also yields Nothing.
@@ -543,7 +541,6 @@ Public Class GSQL
 
         Try
 
-            iCmdEjecutar.Prepare()
             iCmdEjecutar.CommandTimeout = 0
             iCmdEjecutar.ExecuteNonQuery()
 
@@ -566,7 +563,6 @@ Public Class GSQL
 
         Try
 
-            oCmdEjecutar.Prepare()
             oCmdEjecutar.CommandTimeout = 0
             oDr = oCmdEjecutar.ExecuteReader
 
@@ -623,7 +619,6 @@ Public Class GSQL
         Try
 
             'Execute query.
-            oCmdEjecutar.Prepare()
             oCmdEjecutar.CommandTimeout = 0
             ' ExecuteXmlReader expects a single-column XML result, as produced by FOR XML. The
             ' query's own top element becomes the document root, so the output needs exactly one
@@ -665,7 +660,6 @@ Public Class GSQL
         Try
 
             'Ejecuta el Select dinámico
-            oCmdEjecutarx.Prepare()
             oCmdEjecutarx.CommandTimeout = 0
 
             ' Only oCmdEjecutarx runs the query. oCmdEjecutar is used only for its Transaction
@@ -780,7 +774,6 @@ Public Class GSQL
 
         Try
 
-            oCmdEjecutar.Prepare()
             oCmdEjecutar.CommandTimeout = 0
             oDr = oCmdEjecutar.ExecuteReader
 
@@ -1095,11 +1088,9 @@ Public Class GSQL
         Try
 
             oCmdEjecutar.CommandType = CommandType.Text
-            ' Parameters from earlier calls on this command are removed, so sQuery cannot refer to
-            ' them.
-            oCmdEjecutar.Parameters.Clear()
+            ' The parameters already on the command go with sQuery: its callers add them first
+            ' (by value, so the command is not prepared).
             oCmdEjecutar.CommandText = sQuery
-            oCmdEjecutar.Prepare()
             oCmdEjecutar.CommandTimeout = 0
             Dim iReg As Integer = oCmdEjecutar.ExecuteNonQuery
             ' Also reached when ExecuteNonQuery returns -1, as it does with NOCOUNT on or for
@@ -1139,7 +1130,6 @@ Public Class GSQL
             ' Unlike the overloads that clear them, this one keeps the parameters already on the
             ' command, and sQuery may use them. CommandType is also left as the caller set it.
             oCmdEjecutar.CommandText = sQuery
-            oCmdEjecutar.Prepare()
             oCmdEjecutar.CommandTimeout = 0
             oDr = oCmdEjecutar.ExecuteReader
 
@@ -1204,7 +1194,6 @@ Public Class GSQL
 
             ' Parameters and CommandType already on the command are kept and sent with sQuery.
             oCmdEjecutar.CommandText = sQuery
-            oCmdEjecutar.Prepare()
             oCmdEjecutar.CommandTimeout = 0
 
             oDr = oCmdEjecutar.ExecuteReader

@@ -780,6 +780,10 @@ Public Class RNProceso
             oCmdEjecutar = loSql.crearTransaccion(liError, lsError)
             bCrearTrans = True
         End If
+        ' The steps below run text statements on the caller's command, which its last stored
+        ' procedure call may have left with that command type and its parameters.
+        oCmdEjecutar.CommandType = Data.CommandType.Text
+        oCmdEjecutar.Parameters.Clear()
 
         Dim xmlAsignUsuario As New Xml.XmlDocument
 

@@ -565,7 +565,7 @@ namespace SqlServerStandIn
             int position = 0;
             foreach (var prm in ps)
             {
-                var pn = prm.Name.TrimStart('@');
+                var pn = prm.Name.Trim().TrimStart('@');
                 var arg = pn != "" ? pi.Args.FirstOrDefault(a => string.Equals(a.Name, pn, StringComparison.OrdinalIgnoreCase))
                                    : pi.Args.Where(a => a.Mode is 'i' or 'b').ElementAtOrDefault(position);
                 position++;

@@ -125,7 +125,9 @@ Public Class GsqlTests
 
             oGSQL = New GSQL(Conexion())
             oCmd = oGSQL.crearTransaccion(lError, sError)
-            Assert.True(oGSQL.SQL_EjecutaSentencia("UPDATE Katios SET Empresa = 'Guardada' WHERE IdKatios = 'DEMO'", oCmd, lError, sError))
+            ' The statement takes the parameters its caller put on the command.
+            oCmd.Parameters.AddWithValue("@EMPRESA", "Guardada")
+            Assert.True(oGSQL.SQL_EjecutaSentencia("UPDATE Katios SET Empresa = @EMPRESA WHERE IdKatios = 'DEMO'", oCmd, lError, sError))
             ' SQL Server goes on after a failed statement; the transaction stays usable.
             Assert.False(oGSQL.SQL_EjecutaSentencia("UPDATE Katios SET Empresa = NULL WHERE IdKatios = 'DEMO'", oCmd, lError, sError))
             Assert.Equal(515L, lError)
