@@ -52,6 +52,8 @@ CREATE TABLE IF NOT EXISTS "Diario" (
     "KAsociada"       varchar(30),
     "APLPagoAnterior" text,         -- RNPagos.procesarPagoWeb: the payment applied before
     "XMLNovedad"      text,
+    "TipoTRX"         varchar(10),  -- M3's ReversoM3.UpdateDiarioARV: RV once the entry is reversed
+    "IdReverso"       varchar(30),  -- M3's ReversoM3.UpdateDiarioARV: the entry that reversed it
     "IdLorrinix"      varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
     PRIMARY KEY ("IdKatios", "IdDiario")
 );

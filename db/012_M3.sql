@@ -558,6 +558,20 @@ CREATE TABLE IF NOT EXISTS "DiarioAdicionales" (
     PRIMARY KEY ("IdKatios", "IdDiario", "Atributo")
 );
 
+-- The dynamic captures a process (and sub-process) asks for (M3DinXP).
+CREATE TABLE IF NOT EXISTS "M3DinXProcesos" (
+    "IdKatios"          varchar(20)  NOT NULL,
+    "IdProceso"         varchar(50)  NOT NULL,
+    "IdSubProceso"      varchar(50)  NOT NULL DEFAULT '',
+    "IdDinamica"        varchar(50)  NOT NULL,
+    "TipoDinam"         varchar(20),
+    "Titulo"            varchar(200),
+    "EstructuraDestino" varchar(50),
+    "VDefault"          varchar(200),
+    "Requerido"         boolean      NOT NULL DEFAULT false,
+    PRIMARY KEY ("IdKatios", "IdProceso", "IdSubProceso", "IdDinamica")
+);
+
 -- ============================================================ procedures: the catalogue
 -- The product documents the routes read (the elements and attributes of M3PrdGrp's model):
 -- M3GRP (a family) holds M3PGL (its items), and each item its default list price (M3PrdLista),
@@ -1127,7 +1141,7 @@ INSERT INTO "M3ListaPrecios" VALUES ('DEMO', '1', 'Lista general', 1) ON CONFLIC
 INSERT INTO "M3ConfigLP" VALUES ('DEMO', '*', '1', NULL) ON CONFLICT DO NOTHING;
 INSERT INTO "TVersionApl" VALUES ('DEMO', 'CUNAIMGS', 'http', '127.0.0.1:8080/Storage', '1') ON CONFLICT DO NOTHING;
 INSERT INTO "M3SKPlantilla" VALUES
-    ('DEMO', 'PRD', '1', 'Producto de la tienda', 6, 'CUNA_PRD', '{"CARACTERES":"6"}'),
+    ('DEMO', 'PRD', '1', 'Producto de la tienda', 6, 'CUNA_PRD', '{"CARACTERES":"6","SKP2":{"Data":[{"Cod":"250G","Desc":"250 gramos"},{"Cod":"350ML","Desc":"350 mililitros"}]},"SKP3":{"Data":{"Atri":"PRESENTACIONES"}}}'),
     ('DEMO', 'PAQ', '1', 'Paquete de productos', 6, 'CUNA_PRD', '{"CARACTERES":"6"}')
 ON CONFLICT DO NOTHING;
 
@@ -1165,7 +1179,8 @@ INSERT INTO "M3PRDADICIONALES" VALUES
     ('DEMO', 'PAQCAFE', 'CATEGORIA', 'BEBIDAS', 0, 0, 'PAQ', now()),
     ('DEMO', 'CAFE', 'PROVEEDOR', '900100200', 0, 0, 'PRD', now()),
     ('DEMO', 'TAZA', 'PROVEEDOR', '900100300', 0, 0, 'PRD', now()),
-    ('DEMO', 'CAFE', 'APLINVENTARIO', '1', 0, 0, 'PRD', now())
+    ('DEMO', 'CAFE', 'APLINVENTARIO', '1', 0, 0, 'PRD', now()),
+    ('DEMO', 'CAFE', 'PRESENTACIONES', '{"Data":[{"Cod":"GRANO","Desc":"Cafe en grano"},{"Cod":"MOLIDO","Desc":"Cafe molido"}]}', 0, 0, 'PRD', now())
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3SaldosItemUb" ("IdKatios", "Ubicacion", "Item", "Lote", "Concepto", "Valor") VALUES
     ('DEMO', '1', 'CAF250', '1', 'CANTIDAD', '40'), ('DEMO', '1', 'TAZ350', '1', 'CANTIDAD', '25'), ('DEMO', '1', 'PAQ001', '1', 'CANTIDAD', '10'),
@@ -1503,3 +1518,320 @@ ON CONFLICT DO NOTHING;
 INSERT INTO "M3TrxProcesamiento" VALUES
     ('DEMO', 1, 'VEN_REG', 'CANTIDAD', 'M3SALDOSITEMUB', '-', '@CANTIDAD')
 ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: the processes as queried
+-- A process summary row (REGISTRO) with its current state.
+CREATE OR REPLACE FUNCTION "M3XmlRegistro"(pk varchar, pidm3 varchar, pproceso varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "REGISTRO", xmlattributes(p."IdM3" AS "IdM3", p."TMIdProceso" AS "IdProceso", p."Fecha" AS "Fecha", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
+               p."Ubic1" AS "Ubicacion", p."IDHub" AS "Hub", p."ValorNeto" AS "ValorNeto", p."IDDiario" AS "IDDiario", p."IDDiarioCierre" AS "IDDiarioCierre",
+               t."Estado" AS "Estado", t."SubEstado" AS "SubEstado", t."EstadoGeneral" AS "EstadoGeneral"))
+      FROM "M3Procesos" p LEFT JOIN "TProcesos" t ON t."IDKatios" = p."IdKatios" AND t."IDProceso" = p."TMIdProceso" AND t."Ctivo" = p."IdM3"
+     WHERE p."IdKatios" = pk AND p."IdM3" = pidm3 AND p."TMIdProceso" = pproceso
+$$;
+
+-- The processes of a type still in course (GET_INFOREGISTROENPROCESO) and all of them (GET_INFOREGISTROS).
+CREATE OR REPLACE FUNCTION "GET_INFOREGISTROENPROCESO"("IDKATIOS" varchar, "IDPROCESO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg("M3XmlRegistro"(p."IdKatios", p."IdM3", p."TMIdProceso")::text, '' ORDER BY p."Fecha", p."IdM3")
+      FROM "M3Procesos" p JOIN "TProcesos" t ON t."IDKatios" = p."IdKatios" AND t."IDProceso" = p."TMIdProceso" AND t."Ctivo" = p."IdM3"
+     WHERE p."IdKatios" = "IDKATIOS" AND p."TMIdProceso" = "IDPROCESO" AND coalesce(t."EstadoGeneral", '') <> 'TERMINADO'
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "GET_INFOREGISTROS"("IDKATIOS" varchar, "IDPROCESO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg("M3XmlRegistro"(p."IdKatios", p."IdM3", p."TMIdProceso")::text, '' ORDER BY p."Fecha", p."IdM3")
+      FROM "M3Procesos" p WHERE p."IdKatios" = "IDKATIOS" AND p."TMIdProceso" = "IDPROCESO"
+    HAVING count(*) > 0
+$$;
+
+-- The processes of a type (in a state, when given) as a JSON array.
+CREATE OR REPLACE FUNCTION "sf_getM3Procesos"("IDKATIOS" varchar, "IDPROCESO" varchar, "ESTADO" varchar DEFAULT NULL)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT json_agg(json_build_object('IdM3', p."IdM3", 'IdProceso', p."TMIdProceso", 'Fecha', p."Fecha", 'TDoc', p."TDoc", 'NDoc', p."NDoc", 'Ubicacion', p."Ubic1",
+               'Hub', p."IDHub", 'ValorNeto', p."ValorNeto", 'Estado', t."Estado", 'SubEstado', t."SubEstado") ORDER BY p."Fecha", p."IdM3")::text
+      FROM "M3Procesos" p LEFT JOIN "TProcesos" t ON t."IDKatios" = p."IdKatios" AND t."IDProceso" = p."TMIdProceso" AND t."Ctivo" = p."IdM3"
+     WHERE p."IdKatios" = "IDKATIOS" AND p."TMIdProceso" = "IDPROCESO" AND ("ESTADO" IS NULL OR t."Estado" = "ESTADO")
+    HAVING count(*) > 0
+$$;
+
+-- The loan processes: the processes of a type grouped by the loan their IdPrestamo dynamic names.
+CREATE OR REPLACE FUNCTION "M3_GETPROCESOBYPRSTMS"("IDKATIOS" varchar, "IDPROCESO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "PRESTAMO", xmlattributes(x.v AS "IdPrestamo"), x.m)::text, '' ORDER BY x.v)
+      FROM (SELECT d."Valor" v, xmlagg("M3XmlRegistro"(p."IdKatios", p."IdM3", p."TMIdProceso") ORDER BY p."Fecha") m
+              FROM "M3Procesos" p JOIN "M3PDinamicas" d ON d."IdKatios" = p."IdKatios" AND d."IdM3" = p."IdM3" AND d."TMIdProceso" = p."TMIdProceso" AND d."Nombre" = 'IdPrestamo'
+             WHERE p."IdKatios" = "IDKATIOS" AND p."TMIdProceso" = "IDPROCESO" GROUP BY d."Valor") x
+    HAVING count(*) > 0
+$$;
+
+-- The items of a process with their concepts.
+CREATE OR REPLACE FUNCTION "m3_detalleProcesoByProceso"("IDKATIOS" varchar, "IDPROCESO" varchar, "IDM3" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(x::text, '') FROM unnest(xpath('/M3P/M3ENC', "M3XmlProceso"("IDKATIOS", "IDM3", "IDPROCESO"))) x HAVING count(*) > 0
+$$;
+
+-- The products a process holds, as the catalogue answers them (M3PGL), and one of them by SKU.
+CREATE OR REPLACE FUNCTION "getPrdsGeneralFromM3Proceso"("IDKATIOS" varchar, "IDPROCESO" varchar, "IDM3" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlagg("M3XmlPGL"(e."IdKatios", g."SKU", g."Lote", '-1') ORDER BY e."ID")
+        FROM "M3PEncItems" e JOIN "M3PRDGENERAL" g ON g."IdKatios" = e."IdKatios" AND g."SKU" = e."IdProducto" AND g."Lote" = coalesce(e."Lote", '1')
+       WHERE e."IdKatios" = "IDKATIOS" AND e."IdM3" = "IDM3" AND e."TMIdProceso" = "IDPROCESO"))::text
+$$;
+
+-- The balance postings of a process (M3_ProcEncItems with their M3_ProcDetalle lines), by item.
+CREATE OR REPLACE FUNCTION "getDetalleBySKUFromM3Proceso"("IDKATIOS" varchar, "IDPROCESO" varchar, "IDM3" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlagg(xmlelement(name "M3_ProcEncItems", xmlattributes(e."IdEncabezado" AS "IdEncabezado", e."IdDiario" AS "IdDiario",
+               e."Valor" AS "Valor", e."Referencia" AS "Referencia", e."IdEntidad" AS "IdEntidad", e."IdM3" AS "IdM3", e."IdProceso" AS "IdProceso"),
+               (SELECT xmlagg(xmlelement(name "M3_ProcDetalle", xmlattributes(d."IdDetalle" AS "IdDetalle", d."NombreConcepto" AS "NombreConcepto", d."Valor" AS "Valor",
+                      d."Debito" AS "Debito", d."Credito" AS "Credito", d."Memo" AS "Memo", d."Accion" AS "Accion", d."TMAccion" AS "TMAccion", d."IdTrxSaldos" AS "IdTrxSaldos")) ORDER BY d."IdDetalle")
+                  FROM "M3_Detalle" d WHERE d."IdKatios" = e."IdKatios" AND d."IdDiario" = e."IdDiario" AND d."IdEncabezado" = e."IdEncabezado"))
+           ORDER BY e."IdEntidad", e."IdDiario"::numeric, e."IdEncabezado")
+        FROM "M3_EncItems" e WHERE e."IdKatios" = "IDKATIOS" AND e."IdM3" = "IDM3" AND e."IdProceso" = "IDPROCESO"))::text
+$$;
+
+-- Processes as M3P documents: by dates, by journal entry (its own or its closing one), resumed from
+-- another, by person, by closing entries.
+CREATE OR REPLACE FUNCTION "SP_GetProcesosM3ByFechas"("IdLorrinix" varchar, "FechaI" varchar, "FechaS" varchar, "IDProceso" varchar DEFAULT '*')
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg("M3XmlProceso"(p."IdKatios", p."IdM3", p."TMIdProceso")::text, '' ORDER BY p."Fecha", p."IdM3")
+      FROM "M3Procesos" p WHERE p."IdKatios" = "IdLorrinix" AND coalesce("IDProceso", '*') IN ('*', '', p."TMIdProceso")
+       AND p."Fecha" >= "FechaI"::timestamp AND p."Fecha" < "FechaS"::date + 1
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_GETPROCESOSM3BYIDDIARIO"("IDKATIOS" varchar, "IDDIARIO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlProceso"(p."IdKatios", p."IdM3", p."TMIdProceso")::text FROM "M3Procesos" p
+     WHERE p."IdKatios" = "IDKATIOS" AND "IDDIARIO" IN (p."IDDiario", p."IDDiarioCierre") LIMIT 1
+$$;
+
+CREATE OR REPLACE FUNCTION "M3GET_PROCESOSM3BYDIARIOCIERRE"("IDKATIOS" varchar, "IDDIARIO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg("M3XmlProceso"(p."IdKatios", p."IdM3", p."TMIdProceso")::text, '' ORDER BY p."IdM3") FROM "M3Procesos" p
+     WHERE p."IdKatios" = "IDKATIOS" AND p."IDDiarioCierre" = ANY (string_to_array(replace("IDDIARIO", ' ', ''), ','))
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "M3GET_PROCESOSM3BYPERSONA"("iIdLorrinix" varchar, "tdoc" varchar, "ndoc" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg("M3XmlProceso"(p."IdKatios", p."IdM3", p."TMIdProceso")::text, '' ORDER BY p."Fecha", p."IdM3") FROM "M3Procesos" p
+     WHERE p."IdKatios" = "iIdLorrinix" AND ((p."TDoc" = "tdoc" AND p."NDoc" = "ndoc")
+        OR EXISTS (SELECT 1 FROM "M3PerXProceso" x WHERE x."IdKatios" = p."IdKatios" AND x."IdM3" = p."IdM3" AND x."TMIdProceso" = p."TMIdProceso" AND x."Tdoc" = "tdoc" AND x."Ndoc" = "ndoc"))
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "getIdM3ByIdM3Retomado"("IDKATIOS" varchar, "IDM3RETOMADO" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT d."IdM3" FROM "M3PDinamicas" d WHERE d."IdKatios" = "IDKATIOS" AND d."Nombre" = 'IdM3Retomado' AND d."Valor" = "IDM3RETOMADO" LIMIT 1))::text
+$$;
+
+-- The processes of a journal entry and of the entries that follow it (IdSeguimiento).
+CREATE OR REPLACE FUNCTION "M3BusquedaByIdDiario"("IDKATIOS" varchar, "IDDIARIO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg("M3XmlRegistro"(p."IdKatios", p."IdM3", p."TMIdProceso")::text, '' ORDER BY p."IdM3") FROM "M3Procesos" p
+     WHERE p."IdKatios" = "IDKATIOS" AND (p."IDDiario" = "IDDIARIO" OR p."IDDiarioCierre" = "IDDIARIO"
+        OR p."IDDiario" IN (SELECT d."IdDiario"::text FROM "Diario" d WHERE d."IdKatios" = "IDKATIOS" AND d."IdSeguimiento" = "IDDIARIO"))
+    HAVING count(*) > 0
+$$;
+
+-- How many processes of each type there are in each state.
+CREATE OR REPLACE FUNCTION "M3Get_ProcesosPorCantidad"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "TP", xmlattributes(x."TMIdProceso" AS "IdProceso", x."Estado" AS "Estado", x."SubEstado" AS "SubEstado", x.n AS "Cantidad", x.v AS "Valor"))::text, ''
+               ORDER BY x."TMIdProceso", x."Estado", x."SubEstado")
+      FROM (SELECT p."TMIdProceso", t."Estado", t."SubEstado", count(*) n, sum(p."ValorNeto") v FROM "M3Procesos" p
+              LEFT JOIN "TProcesos" t ON t."IDKatios" = p."IdKatios" AND t."IDProceso" = p."TMIdProceso" AND t."Ctivo" = p."IdM3"
+             WHERE p."IdKatios" = "IDKATIOS" GROUP BY 1, 2, 3) x
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "m3_get_data_capt_dinam"("IDKATIOS" varchar, "IDPROCESO" varchar, "IDSUBPROCESO" varchar DEFAULT '')
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "M3DinXP", xmlattributes(d."IdProceso" AS "IdProceso", d."IdSubProceso" AS "IdSubProceso", d."IdDinamica" AS "IdDinamica",
+               d."TipoDinam" AS "TipoDinam", d."Titulo" AS "Titulo", d."EstructuraDestino" AS "EstructuraDestino", d."VDefault" AS "VDefault", d."Requerido" AS "Requerido"))::text, '' ORDER BY d."IdDinamica")
+      FROM "M3DinXProcesos" d WHERE d."IdKatios" = "IDKATIOS" AND d."IdProceso" = "IDPROCESO" AND coalesce("IDSUBPROCESO", '') IN ('', d."IdSubProceso")
+    HAVING count(*) > 0
+$$;
+
+-- ============================================================ procedures: closings
+-- The processes of a closing type (IDPROCESO) of a day at a location ('-1': every location).
+CREATE OR REPLACE FUNCTION "ADMIN_GETCIERRECAJA"("IDKATIOS" varchar, "IDUBIC" varchar, "IDPROCESO" varchar, "FECHA" date)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "CIERRE", xmlattributes(p."IdM3" AS "IdM3", p."TMIdProceso" AS "IdProceso", p."Ubic1" AS "Ubicacion", p."IDHub" AS "Hub",
+               p."Fecha" AS "Fecha", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc", p."ValorNeto" AS "ValorNeto", t."Estado" AS "Estado", t."SubEstado" AS "SubEstado"))::text, ''
+               ORDER BY p."Ubic1", p."IDHub", p."Fecha")
+      FROM "M3Procesos" p LEFT JOIN "TProcesos" t ON t."IDKatios" = p."IdKatios" AND t."IDProceso" = p."TMIdProceso" AND t."Ctivo" = p."IdM3"
+     WHERE p."IdKatios" = "IDKATIOS" AND p."TMIdProceso" = "IDPROCESO" AND p."Fecha"::date = "FECHA" AND coalesce("IDUBIC", '-1') IN ('-1', p."Ubic1"::text)
+    HAVING count(*) > 0
+$$;
+
+-- The payments taken at a location and hub between two dates, by payment form: how many, how much
+-- and the change given; USUARIO (when given) the cashier whose journal entries they are.
+CREATE OR REPLACE FUNCTION "M3_TOTALESCIERRECAJA"("IDKATIOS" varchar, "UBICACION" varchar, "HUB" varchar, "USUARIO" varchar, "FECHAI" timestamp, "FECHAF" timestamp)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "TOTAL", xmlattributes(x."IdTipoPago" AS "IdFormaPago", x."Nombre" AS "FormaPago", x.n AS "Cantidad", x.v AS "Valor", x.c AS "Cambio"))::text, ''
+               ORDER BY x."IdTipoPago")
+      FROM (SELECT f."IdTipoPago", fp."Nombre", count(*) n, sum(f."Valor") v, sum(f."ValCambio") c
+              FROM "M3PENCFP" f JOIN "M3Procesos" p ON p."IdKatios" = f."IdKatios" AND p."IdM3" = f."IdM3" AND p."TMIdProceso" = f."TMIdProceso"
+              LEFT JOIN "M3FormasPago" fp ON fp."IdKatios" = f."IdKatios" AND fp."ID" = f."IdTipoPago"
+             WHERE f."IdKatios" = "IDKATIOS" AND coalesce(f."Estado", '') <> 'REVERSADO' AND p."Ubic1"::text = "UBICACION" AND coalesce("HUB", '') IN ('', '-1', p."IDHub"::text)
+               AND p."Fecha" >= "FECHAI" AND p."Fecha" <= "FECHAF"
+               AND (coalesce("USUARIO", '') IN ('', '-1') OR EXISTS (SELECT 1 FROM "Diario" d WHERE d."IdKatios" = p."IdKatios" AND d."IdDiario"::text = p."IDDiario" AND d."NDoc" = "USUARIO"))
+             GROUP BY 1, 2) x
+    HAVING count(*) > 0
+$$;
+
+-- The day of a location: its processes by type and state (operational closing) and its takings by
+-- hub and payment form, as JSON.
+CREATE OR REPLACE FUNCTION "M3_TOTALESCIERREOPERATIVO"("IDKATIOS" varchar, "UBICACION" varchar, "FECHA" date)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT json_agg(json_build_object('IdProceso', x."TMIdProceso", 'Estado', x."Estado", 'SubEstado', x."SubEstado", 'Cantidad', x.n, 'Valor', x.v)
+               ORDER BY x."TMIdProceso", x."Estado", x."SubEstado")::text
+      FROM (SELECT p."TMIdProceso", t."Estado", t."SubEstado", count(*) n, sum(p."ValorNeto") v FROM "M3Procesos" p
+              LEFT JOIN "TProcesos" t ON t."IDKatios" = p."IdKatios" AND t."IDProceso" = p."TMIdProceso" AND t."Ctivo" = p."IdM3"
+             WHERE p."IdKatios" = "IDKATIOS" AND p."Ubic1"::text = "UBICACION" AND p."Fecha"::date = "FECHA" GROUP BY 1, 2, 3) x
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_TOTALESCIERREXHUB"("IDKATIOS" varchar, "UBICACION" varchar, "FECHA" date)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT json_agg(json_build_object('Hub', x."IDHub", 'IdFormaPago', x."IdTipoPago", 'FormaPago', x."Nombre", 'Cantidad', x.n, 'Valor', x.v, 'Cambio', x.c)
+               ORDER BY x."IDHub", x."IdTipoPago")::text
+      FROM (SELECT p."IDHub", f."IdTipoPago", fp."Nombre", count(*) n, sum(f."Valor") v, sum(f."ValCambio") c
+              FROM "M3PENCFP" f JOIN "M3Procesos" p ON p."IdKatios" = f."IdKatios" AND p."IdM3" = f."IdM3" AND p."TMIdProceso" = f."TMIdProceso"
+              LEFT JOIN "M3FormasPago" fp ON fp."IdKatios" = f."IdKatios" AND fp."ID" = f."IdTipoPago"
+             WHERE f."IdKatios" = "IDKATIOS" AND coalesce(f."Estado", '') <> 'REVERSADO' AND p."Ubic1"::text = "UBICACION" AND p."Fecha"::date = "FECHA" GROUP BY 1, 2, 3) x
+    HAVING count(*) > 0
+$$;
+
+-- ============================================================ procedures: reversal
+-- A journal entry and, nested under it, the entries that follow it (IdSeguimiento), as DIARIO.
+CREATE OR REPLACE FUNCTION "M3XmlDiario"(pk varchar, pid bigint)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "DIARIO", xmlattributes(d."IdDiario" AS "IdDiario", d."IdTrx" AS "IdTrx", coalesce(d."Dato1", '') AS "Dato1", coalesce(d."Ctivo", 0) AS "Ctivo",
+               coalesce(d."KAsociada", '') AS "KAsociada", d."Valor" AS "Valor", d."FechaEfectiva" AS "FechaEfectiva", d."THerencia" AS "THerencia",
+               d."IdSeguimiento" AS "IdSeguimiento", d."Observacion" AS "IdM3", d."TipoTRX" AS "TipoTRX"),
+           (SELECT xmlagg("M3XmlDiario"(pk, h."IdDiario") ORDER BY h."IdDiario") FROM "Diario" h
+             WHERE h."IdKatios" = pk AND h."IdSeguimiento" = pid::text AND h."IdDiario" <> pid AND h."TipoTRX" IS DISTINCT FROM 'RV'))
+      FROM "Diario" d WHERE d."IdKatios" = pk AND d."IdDiario" = pid
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_GETDIARIOSBYIDDIARIO"("IDKATIOS" varchar, "IDDIARIO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT x::text FROM "M3XmlDiario"("IDKATIOS", "IDDIARIO"::bigint) x
+     WHERE x IS NOT NULL AND NOT EXISTS (SELECT 1 FROM "Diario" d WHERE d."IdKatios" = "IDKATIOS" AND d."IdDiario" = "IDDIARIO"::bigint AND d."TipoTRX" = 'RV')
+$$;
+
+-- The entry a child entry of a process follows (its parent), when it has one.
+CREATE OR REPLACE FUNCTION "getIdDiarioPapaByProcesoHijo"("IDKATIOS" varchar, "IDDIARIO" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlelement(name "IdSeguimiento", d."IdSeguimiento") FROM "Diario" d
+        WHERE d."IdKatios" = "IDKATIOS" AND d."IdDiario" = "IDDIARIO"::bigint AND d."THerencia" = 'H'
+          AND EXISTS (SELECT 1 FROM "M3Procesos" p WHERE p."IdKatios" = d."IdKatios" AND p."IDDiario" = d."IdSeguimiento")))::text
+$$;
+
+-- The balance postings of one journal entry.
+CREATE OR REPLACE FUNCTION "M3_GETPROCESAMIENTOM3"("iIdLorrinix" varchar, "iIdDiario" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "M3_ProcEncItems", xmlattributes(e."IdEncabezado" AS "IdEncabezado", e."IdDiario" AS "IdDiario", e."Valor" AS "Valor",
+               e."Referencia" AS "Referencia", e."IdEntidad" AS "IdEntidad", e."IdM3" AS "IdM3", e."IdProceso" AS "IdProceso"),
+               (SELECT xmlagg(xmlelement(name "M3_ProcDetalle", xmlattributes(d."IdDetalle" AS "IdDetalle", d."NombreConcepto" AS "NombreConcepto", d."Valor" AS "Valor",
+                      d."Debito" AS "Debito", d."Credito" AS "Credito", coalesce(d."Memo", '') AS "Memo", d."Accion" AS "Accion", d."TMAccion" AS "TMAccion",
+                      d."IdTrxSaldos" AS "IdTrxSaldos")) ORDER BY d."IdDetalle")
+                  FROM "M3_Detalle" d WHERE d."IdKatios" = e."IdKatios" AND d."IdDiario" = e."IdDiario" AND d."IdEncabezado" = e."IdEncabezado"))::text, '' ORDER BY e."IdEncabezado")
+      FROM "M3_EncItems" e WHERE e."IdKatios" = "iIdLorrinix" AND e."IdDiario" = "iIdDiario"
+    HAVING count(*) > 0
+$$;
+
+-- Where the process was worked by the change of a journal entry.
+CREATE OR REPLACE FUNCTION "M3_GETFTRABAJODETALLE"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar, "IDDIARIO" numeric)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "M3FTrabajoDet", xmlattributes(f."IdUbic" AS "IdUbic", f."IdHub" AS "IdHub", f."IdUbicPre" AS "IdUbicPre", f."IdHubPre" AS "IdHubPre", f."IDDiario" AS "IDDiario"))::text
+      FROM "M3FTrabajoDet" f WHERE f."IdKatios" = "IDKATIOS" AND f."IdM3" = "IDM3" AND f."TMIdProceso" = "IDPROCESO" AND f."IDDiario" = "IDDIARIO"::text
+     ORDER BY f."Id" DESC LIMIT 1
+$$;
+
+-- Takes the process back to the state it had before the entry's change (a process reversed from
+-- its creation ends REVERSADO); the history keeps the reversing entry.
+CREATE OR REPLACE FUNCTION "M3_RVTPROCESO"("IDKATIOS" varchar, "IDDIARIO" numeric, "IDM3" varchar, "IDPROCESO" varchar, "IDDIARIORV" varchar)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+DECLARE h record;
+BEGIN
+    SELECT * INTO h FROM "TDetalleProcesos" d WHERE d."IDKatios" = "IDKATIOS" AND d."IDProceso" = "IDPROCESO" AND d."CTivo" = "IDM3" AND d."IDDiario" = "IDDIARIO"::text
+     ORDER BY d."Id" DESC LIMIT 1;
+    IF NOT FOUND THEN RETURN; END IF;
+    UPDATE "TProcesos" t SET "Estado" = coalesce(nullif(h."EstadoPre", ''), t."Estado"), "SubEstado" = coalesce(nullif(h."SubEstadoPre", ''), t."SubEstado"),
+           "EstadoGeneral" = CASE WHEN coalesce(h."EstadoPre", '') = '' THEN 'REVERSADO' ELSE 'PROCESO' END, "FechaHoraEstado" = localtimestamp
+     WHERE t."IDKatios" = "IDKATIOS" AND t."IDProceso" = "IDPROCESO" AND t."Ctivo" = "IDM3";
+    INSERT INTO "TDetalleProcesos" ("IDKatios", "IDProceso", "CTivo", "CodCtivo", "Estado", "SubEstado", "EstadoPre", "SubEstadoPre", "FechaHoraIni", "IDDiario")
+    VALUES ("IDKATIOS", "IDPROCESO", "IDM3", h."CodCtivo", coalesce(nullif(h."EstadoPre", ''), 'REVERSADO'), coalesce(nullif(h."SubEstadoPre", ''), 'REVERSADO'),
+            h."Estado", h."SubEstado", localtimestamp, "IDDIARIORV");
+END $$;
+
+CREATE OR REPLACE FUNCTION "M3ReversarPago"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar, "IDPAGO" numeric)
+RETURNS SETOF text LANGUAGE sql AS $$
+    UPDATE "M3PENCFP" SET "Estado" = 'REVERSADO' WHERE "IdKatios" = $1 AND "IdM3" = $2 AND "TMIdProceso" = $3 AND "ID" = $4 RETURNING NULL::text
+$$;
+CREATE OR REPLACE FUNCTION "M3ReversarEnvio"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar, "IDENVIO" numeric)
+RETURNS SETOF text LANGUAGE sql AS $$
+    UPDATE "M3PEnvios" SET "Estado" = 'REVERSADO' WHERE "IdKatios" = $1 AND "IdM3" = $2 AND "TMIdProceso" = $3 AND "IdEnvio" = $4 RETURNING NULL::text
+$$;
+CREATE OR REPLACE FUNCTION "M3ReversarRecepcion"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar, "IDRECEPCION" numeric)
+RETURNS SETOF text LANGUAGE sql AS $$
+    UPDATE "M3PRECEPCION" SET "Estado" = 'REVERSADO' WHERE "IdKatios" = $1 AND "IdM3" = $2 AND "TMIdProceso" = $3 AND "IdRecepcion" = $4 RETURNING NULL::text
+$$;
+
+-- ============================================================ procedures: inventory queries
+-- How many of each pack of a family can be made at a location from its items' stock.
+CREATE OR REPLACE FUNCTION "M3_GETINVENTARIOBYPACK"("iIdLorrinix" varchar, "IdUbicacion" varchar, "SKP1" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "PACK", xmlattributes(x."SKU" AS "SKU", x."NOMBRE1" AS "NOMBRE", $2 AS "Ubicacion", x.n AS "Disponible"))::text, '' ORDER BY x."SKU")
+      FROM (SELECT g."SKU", g."NOMBRE1", min(floor(coalesce((SELECT sum(s."Valor"::numeric) FROM "M3SaldosItemUb" s WHERE s."IdKatios" = d."IdKatios" AND s."Item" = d."SKUHIJO"
+                       AND s."Lote" = d."LOTEHIJO" AND s."Concepto" = 'CANTIDAD' AND s."Ubicacion" = $2), 0) / d."Cantidad")) n
+              FROM "M3PRDGENERAL" g JOIN "M3PRDPACKDET" d ON d."IdKatios" = g."IdKatios" AND d."SKU" = g."SKU" AND d."Lote" = g."Lote"
+             WHERE g."IdKatios" = $1 AND g."SKP1" = $3 GROUP BY 1, 2) x
+    HAVING count(*) > 0
+$$;
+
+-- The balances of a SKU at every location.
+CREATE OR REPLACE FUNCTION "M3_GETINVENTARIOBYSKU"("iIdLorrinix" varchar, "SKU" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "INVENTARIO", xmlattributes(s."Ubicacion" AS "Ubicacion", u."Nombre" AS "NombreUbicacion", s."Item" AS "SKU", s."Lote" AS "Lote",
+               s."Concepto" AS "Concepto", s."Valor" AS "Valor"))::text, '' ORDER BY s."Ubicacion", s."Concepto")
+      FROM "M3SaldosItemUb" s LEFT JOIN "M3Ubicaciones" u ON u."IdKatios" = s."IdKatios" AND u."IDUbicacion" = s."Ubicacion"
+     WHERE s."IdKatios" = $1 AND s."Item" = $2
+    HAVING count(*) > 0
+$$;
+
+-- One concept of every item at a location.
+CREATE OR REPLACE FUNCTION "M3_GETConceptoFromSIU"("iIdLorrinix" varchar, "Ubicacion" varchar, "Concepto" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "SIU", xmlattributes(s."Item" AS "SKU", s."Lote" AS "Lote", g."NOMBRE1" AS "Nombre", s."Valor" AS "Valor"))::text, '' ORDER BY s."Item")
+      FROM "M3SaldosItemUb" s LEFT JOIN "M3PRDGENERAL" g ON g."IdKatios" = s."IdKatios" AND g."SKU" = s."Item" AND g."Lote" = s."Lote"
+     WHERE s."IdKatios" = $1 AND s."Ubicacion" = $2 AND s."Concepto" = $3
+    HAVING count(*) > 0
+$$;
+
+-- Sets one concept of an item at a location.
+CREATE OR REPLACE FUNCTION "M3_actualizarConceptoSIU"("iIdLorrinix" varchar, "sku" varchar, "ubicacion" varchar, "concepto" varchar, "valor" varchar)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "M3PRDGENERAL" g WHERE g."IdKatios" = "iIdLorrinix" AND g."SKU" = "sku") THEN
+        RAISE EXCEPTION 'El producto % no existe', "sku";
+    END IF;
+    PERFORM "M3_AUM3SaldosItemUb"("iIdLorrinix", "ubicacion", "sku", '1', "concepto", "valor");
+END $$;
+
+-- The descriptions of a family's SKP codes: from its type's template (DEFSKU's entry for the SKP)
+-- or, when the template names an attribute, from that family attribute (VALOR).
+CREATE OR REPLACE FUNCTION "getDescripcionSKPs"("IDKATIOS" varchar, "SKP1" varchar, "SKPTOFIND" varchar, "FROMADICIONALES" boolean DEFAULT false, "ADICATRIBUTO" varchar DEFAULT NULL)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlattributes(CASE WHEN "FROMADICIONALES"
+               THEN (SELECT json_build_object('VALOR', a."Valor"::json)::text FROM "M3PRDADICIONALES" a WHERE a."IdKatios" = $1 AND a."SKP1" = $2 AND a."Atributo" = $5 LIMIT 1)
+               ELSE (SELECT (t."DEFSKU"::jsonb -> $3)::text FROM "M3PRDGRP" p JOIN "M3SKPlantilla" t ON t."IdKatios" = p."IdKatios" AND t."SKUID" = p."Tipo" AND t."Plantilla" = '1'
+                      WHERE p."IdKatios" = $1 AND p."SKP1" = $2) END AS "DATA"))::text
+$$;

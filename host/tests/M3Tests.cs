@@ -1,6 +1,7 @@
 using System;
 using System.Net;
 using System.Net.Http;
+using System.Text.RegularExpressions;
 using Xunit;
 
 namespace Host.Tests
@@ -14,6 +15,31 @@ namespace Host.Tests
         public M3Tests(HostFixture oHost) { goHost = oHost; }
 
         private static string Unico() { return Guid.NewGuid().ToString("N").Substring(0, 8).ToUpperInvariant(); }
+
+        private static string Valor(string sBody, string sNombre) { return Regex.Match(sBody, sNombre + @"\\?""\s*:\s*\\?""([^""\\]*)").Groups[1].Value; }
+
+        // A TicketVenta event of the demo store's location 2, hub 1, for the customer sNDoc; sFinal
+        // is the rest of the process (its items, payments, deliveries).
+        private (HttpStatusCode Status, string Body) Evento(string sIdM3, string sIdDiario, string sDe, string sA, string sNDoc, string sFinal)
+        {
+            string[] aDe = sDe.Split('/'), aA = sA.Split('/');
+            return goHost.Call(HttpMethod.Post, "M3/M3/RegistroEventoM3/DEMO/1000000001/1", "{\"IdM3\":\"" + sIdM3 + "\",\"Fecha\":\"" + DateTime.Now.ToString("s") +
+                "\",\"TipoTercero\":1,\"TDoc\":\"CC\",\"NDoc\":\"" + sNDoc + "\",\"Ubic1\":2,\"ValorNeto\":160,\"Valor\":160,\"IDDiario\":\"" + sIdDiario +
+                "\",\"EstadoAnt\":\"" + aDe[0] + "\",\"SubEstadoAnt\":\"" + aDe[1] + "\",\"EstadoDes\":\"" + aA[0] + "\",\"SubEstadoDes\":\"" + aA[1] +
+                "\",\"TMIdProceso\":\"TicketVenta\",\"IDHub\":1,\"M3FTrabajo\":{\"IdUbic\":2,\"IdHub\":1,\"IdUbicPre\":-1,\"IdHubPre\":-1}," + sFinal + "}");
+        }
+
+        private const string Taza = "\"M3ENC\":[{\"IdProducto\":\"TAZ350\",\"Lote\":\"1\",\"ID\":1,\"Nombre\":\"Taza\",\"IdEnvio\":1,\"M3DET\":[{\"NombreConcepto\":\"CANTIDAD\",\"Valor\":\"2\"},{\"NombreConcepto\":\"PRECIO\",\"Valor\":\"80\"}]}]";
+
+        // A sale of two mugs: answers its IdM3 and journal entry.
+        private (string IdM3, string IdDiario) Venta(string sNDoc)
+        {
+            var oVenta = Evento("", "", "/", "Activo/Venta", sNDoc, Taza);
+            Assert.Equal(HttpStatusCode.OK, oVenta.Status);
+            return (Valor(oVenta.Body, "IDM3"), Valor(oVenta.Body, "IDDIARIO"));
+        }
+
+        private decimal Tazas() { return decimal.Parse(Valor(goHost.Call(HttpMethod.Get, "M3/M3Maestro/M3GetCantidadBySKP1/DEMO?UBICACION=2&SKP1=TAZA&TIPO=PRD").Body, "CANTIDAD"), System.Globalization.CultureInfo.InvariantCulture); }
 
         // Job 12: a family with an item and a pack of it and a demo mug; the pack is read back
         // and the item found by its barcode. A family without SKP1 answers the code's own error.
@@ -63,6 +89,71 @@ namespace Host.Tests
             Assert.Contains(s, goHost.Call(HttpMethod.Get, "M3/M3Maestro/get_M3UbicacionesCompleta/DEMO/2/9").Body);
             Assert.Contains("no existe", goHost.Call(HttpMethod.Post, "M3/M3Maestro/IU_Hub", "{\"idLorrinix\":\"DEMO\",\"uTActivo\":\"CC\",\"uNActivo\":\"1\",\"oHub\":{\"IDUbicacion\":\"99\",\"M3HUBS\":[{\"IdHub\":\"1\"}]}}").Body);
             Assert.Contains("Pago en linea", goHost.Call(HttpMethod.Get, "M3/M3Maestro/get_formas_pago_x_proceso_y_ubic/DEMO?id_proceso=TicketVenta&idUbicacion=2").Body);
+        }
+
+        // Job 1: a sale takes its items from the location's stock; its payment and its delivery
+        // move it on through the configured actions. A change the process matrix doesn't hold
+        // answers the engine's own error.
+        [Fact]
+        public void MotorRegistraVentaPagoYEntrega()
+        {
+            decimal dAntes = Tazas();
+            var oVenta = Venta(Unico());
+            Assert.Equal(dAntes - 2, Tazas());
+            Assert.Equal(HttpStatusCode.OK, Evento(oVenta.IdM3, oVenta.IdDiario, "Activo/Venta", "Activo/Pagado", "1",
+                "\"lM3PEncFP\":[{\"ID\":1,\"IdTipoPago\":1,\"Descripcion\":\"Efectivo\",\"Valor\":\"160\",\"Estado\":\"OK\",\"M3PDinamByActividad\":[]}]").Status);
+            Assert.Equal(HttpStatusCode.OK, Evento(oVenta.IdM3, oVenta.IdDiario, "Activo/Pagado", "Cerrado/Entregado", "1",
+                Taza + ",\"M3PEnvios\":[{\"IdEnvio\":1,\"IdFormaEnvio\":2,\"NombreFEnvio\":\"Envio a domicilio\",\"Direccion\":\"Av. Reforma 1\",\"M3PDinamByActividad\":[]}]").Status);
+            Assert.Contains("\"EstadoDes\":\"Cerrado\"", goHost.Call(HttpMethod.Get, "M3/M3/getProceso/DEMO/TicketVenta/" + oVenta.IdM3).Body);
+            Assert.Contains("MATRIZ DE PROCESO", Evento("", "", "/", "Activo/NoExiste", "1", Taza).Body);
+        }
+
+        // Job 2: the sale is among the registrations of its process and is read whole by its IdM3.
+        [Fact]
+        public void ConsultaProcesosYRegistros()
+        {
+            var oVenta = Venta(Unico());
+            Assert.Contains(oVenta.IdM3, goHost.Call(HttpMethod.Get, "M3/M3/get_RegistrosEnProceso/DEMO?idProceso=TicketVenta").Body);
+            Assert.Contains("TAZ350", goHost.Call(HttpMethod.Get, "M3/M3/m3_detalleProcesoByProceso/DEMO?id_m3=" + oVenta.IdM3 + "&id_proceso=TicketVenta").Body);
+            Assert.Contains("Proceso no encontrado", goHost.Call(HttpMethod.Get, "M3/M3/getProceso/DEMO/TicketVenta/NOEXISTE").Body);
+        }
+
+        // Job 4: a payment shows in the cash closing of its location and day.
+        [Fact]
+        public void CierreDeCajaSumaLosPagos()
+        {
+            string sHoy = DateTime.Now.ToString("yyyy-MM-dd"), sCierre = "M3/M3/getTotalesCierreXHub?idLorrinix=DEMO&ubicacion=2&fecha=" + sHoy;
+            Func<decimal> fTarjeta = () => { var m = Regex.Match(goHost.Call(HttpMethod.Get, sCierre).Body, @"""IdFormaPago"":2,[^}]*""Valor"":([0-9.]+)"); return m.Success ? decimal.Parse(m.Groups[1].Value, System.Globalization.CultureInfo.InvariantCulture) : 0; };
+            decimal dAntes = fTarjeta();
+            var oVenta = Venta(Unico());
+            Evento(oVenta.IdM3, oVenta.IdDiario, "Activo/Venta", "Activo/Pagado", "1",
+                "\"lM3PEncFP\":[{\"ID\":1,\"IdTipoPago\":2,\"Descripcion\":\"Tarjeta\",\"Valor\":\"160\",\"Estado\":\"OK\",\"M3PDinamByActividad\":[]}]");
+            Assert.Equal(dAntes + 160, fTarjeta());
+            Assert.Contains("CONSULTA SIN REGISTROS", goHost.Call(HttpMethod.Get, "M3/M3/getCierresxUbicacion?idLorrinix=DEMO&ubicacion=2&idProceso=TicketVenta&Fecha=1990-01-01").Body);
+        }
+
+        // Job 16: the customer's processes and the stock of an item at every location.
+        [Fact]
+        public void ReportesDeProcesosEInventario()
+        {
+            string sNDoc = Unico();
+            var oVenta = Venta(sNDoc);
+            Assert.Contains(oVenta.IdM3, goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3GetProcesoByPersona/DEMO?tdoc=CC&ndoc=" + sNDoc).Body);
+            Assert.Contains("Tienda Norte", goHost.Call(HttpMethod.Get, "M3/M3Consultas/M3_GETINVENTARIOBYSKU/DEMO/TAZ350").Body);
+            Assert.Contains("Consulta sin registro", goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3GetProcesoByPersona/DEMO?tdoc=CC&ndoc=NOEXISTE").Body);
+        }
+
+        // Job 17: a sale is reversed from its parent journal entry and its items go back to stock;
+        // its child entry alone is refused.
+        [Fact]
+        public void ReversoDeUnaVenta()
+        {
+            decimal dAntes = Tazas();
+            var oVenta = Venta(Unico());
+            string sHija = Valor(goHost.Call(HttpMethod.Get, "M3/M3/getProceso/DEMO/TicketVenta/" + oVenta.IdM3).Body, "IDDiarioCierre");
+            Assert.Contains("reverse la transacción papá", goHost.Call(HttpMethod.Post, "M3/M3Reverso/Reversar/DEMO/1000000001/1", "{\"IdDiario\":\"" + sHija + "\"}").Body);
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3Reverso/Reversar/DEMO/1000000001/1", "{\"IdDiario\":\"" + oVenta.IdDiario + "\"}").Status);
+            Assert.Equal(dAntes, Tazas());
         }
     }
 }
