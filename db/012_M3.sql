@@ -314,82 +314,9 @@ CREATE TABLE IF NOT EXISTS "M3DatosFacturacion" (
 );
 
 -- ============================================================ tables: the M3 processes
--- A process of the engine (a sale ticket, an order, a reception ...): one row a process, keyed by
--- its IdM3 and process type (TMIdProceso, the TProcesos process of 009_RenveRex.sql). IDDiario is
--- its journal entry; IDDiarioCierre the entry of the action that closed it.
-CREATE TABLE IF NOT EXISTS "M3Procesos" (
-    "IdKatios"       varchar(20)   NOT NULL,
-    "IdM3"           varchar(50)   NOT NULL,
-    "TMIdProceso"    varchar(50)   NOT NULL,
-    "Fecha"          timestamp     NOT NULL DEFAULT now(),
-    "TipoTercero"    integer       NOT NULL DEFAULT 0,
-    "TDoc"           varchar(30),
-    "NDoc"           varchar(30),
-    "Ubic1"          numeric(18,0) NOT NULL DEFAULT 0,
-    "Ubic2"          numeric(18,0) NOT NULL DEFAULT 0,
-    "ValorNeto"      numeric(18,2) NOT NULL DEFAULT 0,
-    "Valor"          numeric(18,2) NOT NULL DEFAULT 0,
-    "IDDiario"       varchar(30),
-    "IDDiarioCierre" varchar(30),
-    "IDHub"          numeric(18,0) NOT NULL DEFAULT 0,
-    "ValOtraClasi"   numeric(18,2) NOT NULL DEFAULT 0,
-    "IdLorrinix"     varchar(20)   GENERATED ALWAYS AS ("IdKatios") STORED,
-    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso")
-);
-
--- The items of a process (M3ENC) and their values by concept (M3DET: CANTIDAD, PRECIO ...).
-CREATE TABLE IF NOT EXISTS "M3PEncItems" (
-    "IdKatios"     varchar(20)   NOT NULL,
-    "IdM3"         varchar(50)   NOT NULL,
-    "TMIdProceso"  varchar(50)   NOT NULL,
-    "IdProducto"   varchar(50)   NOT NULL,
-    "ID"           numeric(18,0) NOT NULL,
-    "Lote"         varchar(20),
-    "Nombre"       varchar(200),
-    "CodigoBarras" varchar(100),
-    "IdEnvio"      numeric(18,0),
-    "IdEncPadre"   numeric(18,0) NOT NULL DEFAULT 0,
-    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "IdProducto", "ID")
-);
-CREATE TABLE IF NOT EXISTS "M3PDetItems" (
-    "IdKatios"       varchar(20)  NOT NULL,
-    "IdM3"           varchar(50)  NOT NULL,
-    "TMIdProceso"    varchar(50)  NOT NULL,
-    "IdProducto"     varchar(50)  NOT NULL,
-    "ID"             numeric(18,0) NOT NULL,
-    "Lote"           varchar(20),
-    "NombreConcepto" varchar(100) NOT NULL,
-    "Valor"          varchar(200),
-    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "IdProducto", "ID", "NombreConcepto")
-);
-
--- The dynamic values of a process (inserted by position by the loyalty actions). TMIdProceso '*'
--- holds for every process of that IdM3.
-CREATE TABLE IF NOT EXISTS "M3PDinamicas" (
-    "IdKatios"    varchar(20)  NOT NULL,
-    "IdM3"        varchar(50)  NOT NULL,
-    "TMIdProceso" varchar(50)  NOT NULL,
-    "Nombre"      varchar(100) NOT NULL,
-    "Valor"       text,
-    "IdLorrinix"  varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
-    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "Nombre")
-);
-
--- The payments of a process (lM3PEncFP).
-CREATE TABLE IF NOT EXISTS "M3PENCFP" (
-    "IdKatios"     varchar(20)   NOT NULL,
-    "IdM3"         varchar(50)   NOT NULL,
-    "TMIdProceso"  varchar(50)   NOT NULL,
-    "ID"           integer       NOT NULL,
-    "IdTipoPago"   integer       NOT NULL,
-    "Descripcion"  varchar(200),
-    "Valor"        numeric(18,2) NOT NULL DEFAULT 0,
-    "ValCambio"    numeric(18,2) NOT NULL DEFAULT 0,
-    "ValOtraClasi" numeric(18,2) NOT NULL DEFAULT 0,
-    "Estado"       varchar(20),
-    "IdLorrinix"   varchar(20)   GENERATED ALWAYS AS ("IdKatios") STORED,
-    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "ID")
-);
+-- The processes themselves (M3Procesos), their items (M3PEncItems) and the items' values by concept
+-- (M3PDetalleItems), payments (M3PEncFP) and dynamics (M3PDinamicas) are in 008_IntegracionLantelio.sql,
+-- whose webhooks are their lowest-numbered reader.
 
 -- Its deliveries (M3PEnvios), receptions (M3PRecepcion), persons (M3PerXProceso), taxes, and the
 -- dynamic values of each of those activities (M3PDinamByActividad).
@@ -1225,7 +1152,7 @@ RETURNS xml LANGUAGE sql STABLE AS $$
            (SELECT xmlagg(xmlelement(name "M3ENC", xmlattributes(e."IdProducto" AS "IdProducto", e."Lote" AS "Lote", e."ID" AS "ID", e."Nombre" AS "Nombre",
                       e."CodigoBarras" AS "CodigoBarras", coalesce(e."IdEnvio", 0) AS "IdEnvio", e."IdEncPadre" AS "IdEncPadre"),
                       (SELECT xmlagg(xmlelement(name "M3DET", xmlattributes(d."NombreConcepto" AS "NombreConcepto", d."Valor" AS "Valor")) ORDER BY d."NombreConcepto")
-                         FROM "M3PDetItems" d WHERE d."IdKatios" = pk AND d."IdM3" = e."IdM3" AND d."TMIdProceso" = e."TMIdProceso" AND d."IdProducto" = e."IdProducto" AND d."ID" = e."ID"),
+                         FROM "M3PDetalleItems" d WHERE d."IdKatios" = pk AND d."IdM3" = e."IdM3" AND d."TMIdProceso" = e."TMIdProceso" AND d."IdEnc" = e."ID"),
                       (SELECT xmlagg(xmlelement(name "M3PImpuestos", xmlattributes(i."Porcentaje" AS "Porcentaje", i."Valor" AS "Valor", i."CodImpuesto" AS "CodImpuesto", i."Base" AS "Base")))
                          FROM "M3PImpuestos" i WHERE i."IdKatios" = pk AND i."IdM3" = e."IdM3" AND i."TMIdProceso" = e."TMIdProceso" AND i."IdProducto" = e."IdProducto" AND i."ID" = e."ID"))
                   ORDER BY e."ID")
@@ -1234,7 +1161,7 @@ RETURNS xml LANGUAGE sql STABLE AS $$
               FROM "M3PDinamicas" d WHERE d."IdKatios" = pk AND d."IdM3" = p."IdM3" AND d."TMIdProceso" IN (p."TMIdProceso", '*')),
            (SELECT xmlagg(xmlelement(name "lM3PEncFP", xmlattributes(f."Valor" AS "Valor", f."Descripcion" AS "Descripcion", f."Estado" AS "Estado", f."IdTipoPago" AS "IdTipoPago",
                       f."ID" AS "ID", f."ValCambio" AS "ValCambio", f."ValOtraClasi" AS "ValOtraClasi")) ORDER BY f."ID")
-              FROM "M3PENCFP" f WHERE f."IdKatios" = pk AND f."IdM3" = p."IdM3" AND f."TMIdProceso" = p."TMIdProceso"),
+              FROM "M3PEncFP" f WHERE f."IdKatios" = pk AND f."IdM3" = p."IdM3" AND f."TMIdProceso" = p."TMIdProceso"),
            (SELECT xmlagg(xmlelement(name "M3PEnvios", xmlattributes(v."IdEnvio" AS "IdEnvio", v."IdFormaEnvio" AS "IdFormaEnvio", v."NombreFEnvio" AS "NombreFEnvio",
                       v."Direccion" AS "Direccion", v."Pais" AS "Pais", v."Ciudad" AS "Ciudad")) ORDER BY v."IdEnvio")
               FROM "M3PEnvios" v WHERE v."IdKatios" = pk AND v."IdM3" = p."IdM3" AND v."TMIdProceso" = p."TMIdProceso"),
@@ -1277,24 +1204,26 @@ END $$;
 CREATE OR REPLACE FUNCTION "ADDM3PENCITEMS"("iIdLorrinix" varchar, "iIdM3" varchar, "iTMIdProceso" varchar, "iIdProducto" varchar, "iID" numeric, "iLote" varchar,
     "iNombre" varchar, "iCodigoBarras" varchar, "iIDENVIO" varchar DEFAULT NULL, "iIdEncPadre" numeric DEFAULT 0)
 RETURNS SETOF text LANGUAGE sql AS $$
-    INSERT INTO "M3PEncItems" VALUES ("iIdLorrinix", "iIdM3", "iTMIdProceso", "iIdProducto", "iID", "iLote", "iNombre", "iCodigoBarras", nullif("iIDENVIO", '')::numeric, coalesce("iIdEncPadre", 0))
-    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "IdProducto", "ID") DO UPDATE SET "Lote" = EXCLUDED."Lote", "Nombre" = EXCLUDED."Nombre",
+    INSERT INTO "M3PEncItems" ("IdKatios", "IdM3", "TMIdProceso", "ID", "IdProducto", "Lote", "Nombre", "CodigoBarras", "IdEnvio", "IdEncPadre")
+    VALUES ($1, $2, $3, $5, $4, $6, $7, $8, coalesce(nullif($9, '')::numeric, 0), coalesce($10, 0))
+    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "ID") DO UPDATE SET "IdProducto" = EXCLUDED."IdProducto", "Lote" = EXCLUDED."Lote", "Nombre" = EXCLUDED."Nombre",
         "CodigoBarras" = EXCLUDED."CodigoBarras", "IdEnvio" = EXCLUDED."IdEnvio", "IdEncPadre" = EXCLUDED."IdEncPadre"
     RETURNING NULL::text
 $$;
 
 CREATE OR REPLACE FUNCTION "delM3PEncItems"("iIdLorrinix" varchar, "iIdM3" varchar, "iTMIdProceso" varchar, "iIdProducto" varchar, "iID" numeric)
 RETURNS SETOF text LANGUAGE sql AS $$
-    DELETE FROM "M3PDetItems" WHERE "IdKatios" = "iIdLorrinix" AND "IdM3" = "iIdM3" AND "TMIdProceso" = "iTMIdProceso" AND "IdProducto" = "iIdProducto" AND "ID" = "iID";
-    DELETE FROM "M3PEncItems" WHERE "IdKatios" = "iIdLorrinix" AND "IdM3" = "iIdM3" AND "TMIdProceso" = "iTMIdProceso" AND "IdProducto" = "iIdProducto" AND "ID" = "iID"
+    DELETE FROM "M3PDetalleItems" WHERE "IdKatios" = $1 AND "IdM3" = $2 AND "TMIdProceso" = $3 AND "IdEnc" = $5
+       AND EXISTS (SELECT 1 FROM "M3PEncItems" e WHERE e."IdKatios" = $1 AND e."IdM3" = $2 AND e."TMIdProceso" = $3 AND e."ID" = $5 AND e."IdProducto" = $4);
+    DELETE FROM "M3PEncItems" WHERE "IdKatios" = $1 AND "IdM3" = $2 AND "TMIdProceso" = $3 AND "IdProducto" = $4 AND "ID" = $5
     RETURNING NULL::text
 $$;
 
 CREATE OR REPLACE FUNCTION "ADDM3PDETITEMS"("iIdLorrinix" varchar, "iIdM3" varchar, "iTMIdProceso" varchar, "iIdProducto" varchar, "iID" varchar, "iLote" varchar,
     "iNombreConcepto" varchar, "iValor" varchar)
 RETURNS SETOF text LANGUAGE sql AS $$
-    INSERT INTO "M3PDetItems" VALUES ("iIdLorrinix", "iIdM3", "iTMIdProceso", "iIdProducto", "iID"::numeric, "iLote", "iNombreConcepto", "iValor")
-    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "IdProducto", "ID", "NombreConcepto") DO UPDATE SET "Valor" = EXCLUDED."Valor", "Lote" = EXCLUDED."Lote"
+    INSERT INTO "M3PDetalleItems" ("IdKatios", "IdM3", "TMIdProceso", "IdEnc", "NombreConcepto", "Valor") VALUES ($1, $2, $3, $5::numeric, $7, $8)
+    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "IdEnc", "NombreConcepto") DO UPDATE SET "Valor" = EXCLUDED."Valor"
     RETURNING NULL::text
 $$;
 
@@ -1316,8 +1245,8 @@ DECLARE base numeric; imp xml;
 BEGIN
     SELECT coalesce(max(CASE WHEN d."NombreConcepto" = 'VALOR' THEN d."Valor" END)::numeric,
                     max(CASE WHEN d."NombreConcepto" = 'CANTIDAD' THEN d."Valor" END)::numeric * max(CASE WHEN d."NombreConcepto" = 'PRECIO' THEN d."Valor" END)::numeric, 0)
-      INTO base FROM "M3PDetItems" d
-     WHERE d."IdKatios" = "iIdLorrinix" AND d."IdM3" = "iIdM3" AND d."TMIdProceso" = "iTMIdProceso" AND d."IdProducto" = "iIdProducto" AND d."ID" = "iID"::numeric;
+      INTO base FROM "M3PDetalleItems" d
+     WHERE d."IdKatios" = "iIdLorrinix" AND d."IdM3" = "iIdM3" AND d."TMIdProceso" = "iTMIdProceso" AND d."IdEnc" = "iID"::numeric;
     FOR imp IN SELECT unnest(xpath('/IMPUESTOS/IMPUESTO', g."CTBLDIMPPRD"::xml)) FROM "M3PRDGENERAL" g
                 WHERE g."IdKatios" = "iIdLorrinix" AND g."SKU" = "iIdProducto" AND g."CTBLDIMPPRD" LIKE '<IMPUESTOS%' LIMIT 50 LOOP
         CONTINUE WHEN "iCodImpuesto" IS NOT NULL AND (xpath('/*/@CodImpuesto', imp))[1]::text <> "iCodImpuesto";
@@ -1325,13 +1254,6 @@ BEGIN
             round(base * (xpath('/*/@Porcentaje', imp))[1]::text::numeric / 100, 2), (xpath('/*/@Porcentaje', imp))[1]::text::numeric, base);
     END LOOP;
 END $$;
-
-CREATE OR REPLACE FUNCTION "M3_AUDINAMICAS"("iIdLorrinix" varchar, "iIdM3" varchar, "iTMIdProceso" varchar, "iNombre" varchar, "iValor" varchar)
-RETURNS SETOF text LANGUAGE sql AS $$
-    INSERT INTO "M3PDinamicas" VALUES ("iIdLorrinix", "iIdM3", "iTMIdProceso", "iNombre", "iValor")
-    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "Nombre") DO UPDATE SET "Valor" = EXCLUDED."Valor"
-    RETURNING NULL::text
-$$;
 
 CREATE OR REPLACE FUNCTION "M3_AUPERXPROCESO"("iIdLorrinix" varchar, "iIdM3" varchar, "iTMIdProceso" varchar, "iTipoPersona" varchar, "iTdoc" varchar, "iNdoc" varchar, "iNombre" varchar)
 RETURNS SETOF text LANGUAGE sql AS $$
@@ -1349,7 +1271,7 @@ BEGIN
     IF NOT EXISTS (SELECT 1 FROM "M3FormasPago" f WHERE f."IdKatios" = "iIdKatios" AND f."ID" = "iIdTipoPago") THEN
         RAISE EXCEPTION 'La forma de pago % no existe', "iIdTipoPago";
     END IF;
-    INSERT INTO "M3PENCFP" ("IdKatios", "IdM3", "TMIdProceso", "ID", "IdTipoPago", "Descripcion", "Valor", "ValCambio", "ValOtraClasi", "Estado")
+    INSERT INTO "M3PEncFP" ("IdKatios", "IdM3", "TMIdProceso", "ID", "IdTipoPago", "Descripcion", "Valor", "ValCambio", "ValOtraClasi", "Estado")
     VALUES ("iIdKatios", "iIdM3", "iTMIdProceso", "iID", "iIdTipoPago", "iDescripcion", coalesce("iValor", 0), coalesce("iValCambio", 0), coalesce("iValOtraClasi", 0), "M3_AUFPAGO"."Estado")
     ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "ID") DO UPDATE SET "IdTipoPago" = EXCLUDED."IdTipoPago", "Descripcion" = EXCLUDED."Descripcion",
         "Valor" = EXCLUDED."Valor", "ValCambio" = EXCLUDED."ValCambio", "ValOtraClasi" = EXCLUDED."ValOtraClasi", "Estado" = EXCLUDED."Estado";
@@ -1674,8 +1596,8 @@ CREATE OR REPLACE FUNCTION "M3_TOTALESCIERRECAJA"("IDKATIOS" varchar, "UBICACION
 RETURNS SETOF text LANGUAGE sql STABLE AS $$
     SELECT string_agg(xmlelement(name "TOTAL", xmlattributes(x."IdTipoPago" AS "IdFormaPago", x."Nombre" AS "FormaPago", x.n AS "Cantidad", x.v AS "Valor", x.c AS "Cambio"))::text, ''
                ORDER BY x."IdTipoPago")
-      FROM (SELECT f."IdTipoPago", fp."Nombre", count(*) n, sum(f."Valor") v, sum(f."ValCambio") c
-              FROM "M3PENCFP" f JOIN "M3Procesos" p ON p."IdKatios" = f."IdKatios" AND p."IdM3" = f."IdM3" AND p."TMIdProceso" = f."TMIdProceso"
+      FROM (SELECT f."IdTipoPago", fp."Nombre", count(*) n, sum(f."Valor"::numeric) v, sum(f."ValCambio") c
+              FROM "M3PEncFP" f JOIN "M3Procesos" p ON p."IdKatios" = f."IdKatios" AND p."IdM3" = f."IdM3" AND p."TMIdProceso" = f."TMIdProceso"
               LEFT JOIN "M3FormasPago" fp ON fp."IdKatios" = f."IdKatios" AND fp."ID" = f."IdTipoPago"
              WHERE f."IdKatios" = "IDKATIOS" AND coalesce(f."Estado", '') <> 'REVERSADO' AND p."Ubic1"::text = "UBICACION" AND coalesce("HUB", '') IN ('', '-1', p."IDHub"::text)
                AND p."Fecha" >= "FECHAI" AND p."Fecha" <= "FECHAF"
@@ -1700,8 +1622,8 @@ CREATE OR REPLACE FUNCTION "M3_TOTALESCIERREXHUB"("IDKATIOS" varchar, "UBICACION
 RETURNS SETOF text LANGUAGE sql STABLE AS $$
     SELECT json_agg(json_build_object('Hub', x."IDHub", 'IdFormaPago', x."IdTipoPago", 'FormaPago', x."Nombre", 'Cantidad', x.n, 'Valor', x.v, 'Cambio', x.c)
                ORDER BY x."IDHub", x."IdTipoPago")::text
-      FROM (SELECT p."IDHub", f."IdTipoPago", fp."Nombre", count(*) n, sum(f."Valor") v, sum(f."ValCambio") c
-              FROM "M3PENCFP" f JOIN "M3Procesos" p ON p."IdKatios" = f."IdKatios" AND p."IdM3" = f."IdM3" AND p."TMIdProceso" = f."TMIdProceso"
+      FROM (SELECT p."IDHub", f."IdTipoPago", fp."Nombre", count(*) n, sum(f."Valor"::numeric) v, sum(f."ValCambio") c
+              FROM "M3PEncFP" f JOIN "M3Procesos" p ON p."IdKatios" = f."IdKatios" AND p."IdM3" = f."IdM3" AND p."TMIdProceso" = f."TMIdProceso"
               LEFT JOIN "M3FormasPago" fp ON fp."IdKatios" = f."IdKatios" AND fp."ID" = f."IdTipoPago"
              WHERE f."IdKatios" = "IDKATIOS" AND coalesce(f."Estado", '') <> 'REVERSADO' AND p."Ubic1"::text = "UBICACION" AND p."Fecha"::date = "FECHA" GROUP BY 1, 2, 3) x
     HAVING count(*) > 0
@@ -1774,7 +1696,7 @@ END $$;
 
 CREATE OR REPLACE FUNCTION "M3ReversarPago"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar, "IDPAGO" numeric)
 RETURNS SETOF text LANGUAGE sql AS $$
-    UPDATE "M3PENCFP" SET "Estado" = 'REVERSADO' WHERE "IdKatios" = $1 AND "IdM3" = $2 AND "TMIdProceso" = $3 AND "ID" = $4 RETURNING NULL::text
+    UPDATE "M3PEncFP" SET "Estado" = 'REVERSADO' WHERE "IdKatios" = $1 AND "IdM3" = $2 AND "TMIdProceso" = $3 AND "ID" = $4 RETURNING NULL::text
 $$;
 CREATE OR REPLACE FUNCTION "M3ReversarEnvio"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar, "IDENVIO" numeric)
 RETURNS SETOF text LANGUAGE sql AS $$
