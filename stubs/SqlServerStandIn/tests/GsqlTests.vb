@@ -108,6 +108,13 @@ Public Class GsqlTests
     End Sub
 
     <Fact>
+    Public Sub SetLanguageBeforeAStatementIsLeftOut()
+        Dim lError As Long, sError As String = ""
+        Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("set language us_english SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'", lError, sError))
+        Assert.Equal(0L, lError)
+    End Sub
+
+    <Fact>
     Public Sub ForXmlRaw_LongResultSplitOverRowsIsJoinedAgain()
         Dim lError As Long, sError As String = ""
         Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistros(
@@ -149,7 +156,9 @@ Public Class GsqlTests
 
             oGSQL = New GSQL(Conexion())
             oCmd = oGSQL.crearTransaccion(lError, sError)
-            Assert.True(oGSQL.SQL_EjecutaSentencia("UPDATE Katios SET Empresa = 'Guardada' WHERE IdKatios = 'DEMO'", oCmd, lError, sError))
+            ' The statement takes the parameters its caller put on the command.
+            oCmd.Parameters.AddWithValue("@EMPRESA", "Guardada")
+            Assert.True(oGSQL.SQL_EjecutaSentencia("UPDATE Katios SET Empresa = @EMPRESA WHERE IdKatios = 'DEMO'", oCmd, lError, sError))
             ' SQL Server goes on after a failed statement; the transaction stays usable.
             Assert.False(oGSQL.SQL_EjecutaSentencia("UPDATE Katios SET Empresa = NULL WHERE IdKatios = 'DEMO'", oCmd, lError, sError))
             Assert.Equal(515L, lError)
