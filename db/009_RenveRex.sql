@@ -1259,6 +1259,110 @@ LANGUAGE sql STABLE AS $$
 SELECT xmlelement(name "MENU", xmlelement(name "OPCION", xmlattributes('WE7' AS "IDElemento", $2 AS "Aplicacion", $3 AS "Perfil"),
         "SEC_OpcionesMenu"($1, $2, $3, NULL)))::text $$;
 
+-- Graphs by level (FRNKatios.cargarGraficasNiv1-3): the loans of the offices a user works in,
+-- counted and summed by regional (the office's Nivel1), then by office of a regional, then by
+-- state in one office, each bar a GRAFICA element, all in one xml value.
+CREATE OR REPLACE FUNCTION "SP_GETClasN1"("IdKatios" varchar, "TDoc" varchar, "NDoc" varchar) RETURNS xml
+LANGUAGE sql STABLE AS $$
+SELECT xmlagg(xmlelement(name "GRAFICA", xmlattributes(g.id AS "Id", g.id AS "Nombre", g.n AS "Cantidad", g.v AS "Valor")) ORDER BY g.id)
+FROM (SELECT o."Nivel1" AS id, count(p."IdPrestamo") AS n, coalesce(sum(p."SaldoCapital"), 0) AS v
+      FROM "OficinasXUsuario" u JOIN "Oficinas" o ON o."IdKatios" = u."IdKatios" AND o."OFCodigo" = u."OFCodigo"
+      LEFT JOIN "Prestamos" p ON p."IdKatios" = o."IdKatios" AND p."OFCodigo" = o."OFCodigo"
+      WHERE u."IdKatios" = $1 AND u."TDoc" = $2 AND u."NDoc" = $3 AND o."Nivel1" IS NOT NULL GROUP BY o."Nivel1") g $$;
+CREATE OR REPLACE FUNCTION "SP_GETClasN2"("IdKatios" varchar, "IdRegional" varchar, "TDoc" varchar, "NDoc" varchar) RETURNS xml
+LANGUAGE sql STABLE AS $$
+SELECT xmlagg(xmlelement(name "GRAFICA", xmlattributes(g.id AS "Id", g.nombre AS "Nombre", g.n AS "Cantidad", g.v AS "Valor")) ORDER BY g.id)
+FROM (SELECT o."OFCodigo" AS id, o."OFNombre" AS nombre, count(p."IdPrestamo") AS n, coalesce(sum(p."SaldoCapital"), 0) AS v
+      FROM "OficinasXUsuario" u JOIN "Oficinas" o ON o."IdKatios" = u."IdKatios" AND o."OFCodigo" = u."OFCodigo"
+      LEFT JOIN "Prestamos" p ON p."IdKatios" = o."IdKatios" AND p."OFCodigo" = o."OFCodigo"
+      WHERE u."IdKatios" = $1 AND o."Nivel1" = $2 AND u."TDoc" = $3 AND u."NDoc" = $4 GROUP BY o."OFCodigo", o."OFNombre") g $$;
+CREATE OR REPLACE FUNCTION "SP_GETClasN3"("IdKatios" varchar, "IdOficina" varchar) RETURNS xml
+LANGUAGE sql STABLE AS $$
+SELECT xmlagg(xmlelement(name "GRAFICA", xmlattributes(g.id AS "Id", g.id AS "Nombre", g.n AS "Cantidad", g.v AS "Valor")) ORDER BY g.id)
+FROM (SELECT coalesce(p."IdEstado", '') AS id, count(*) AS n, coalesce(sum(p."SaldoCapital"), 0) AS v
+      FROM "Prestamos" p WHERE p."IdKatios" = $1 AND p."OFCodigo"::text = $2 GROUP BY p."IdEstado") g $$;
+
+-- Funders (NFondeador). Fondeador is the loan engine's table (prestamos' claim); it is created
+-- here, with the columns PrisaDex.Fondeador reads, because NFondeador needs it first. A funder is a
+-- person of Personas (TDoc, NDoc) with its rate, reserve funds, accounts and templates.
+CREATE TABLE IF NOT EXISTS "Fondeador" (
+    "IdKatios"              varchar(20) NOT NULL,
+    "TDoc"                  varchar(5)  NOT NULL,
+    "NDoc"                  varchar(30) NOT NULL,
+    "TipoFondeador"         varchar(20),
+    "Tasa"                  numeric(18,6) DEFAULT 0,
+    "Anualidad"             integer DEFAULT 0,
+    "DAnualidad"            varchar(20),
+    "Habiles"               boolean DEFAULT false,
+    "FReserva"              numeric(18,6) DEFAULT 0,
+    "FReserva2"             numeric(18,6) DEFAULT 0,
+    "AplicaIva"             boolean DEFAULT false,
+    "ISeguros"              boolean DEFAULT false,
+    "PRetenida"             numeric(18,6) DEFAULT 0,
+    "Metodologia"           varchar(30),
+    "MetodologiaSpread"     varchar(30),
+    "DiasExactos"           boolean DEFAULT false,
+    "ValorFondeador"        numeric(18,2) DEFAULT 0,
+    "CuotaTotal"            boolean DEFAULT false,
+    "Cantidad"              integer DEFAULT 0,
+    "ProcesoFR"             varchar(30),
+    "ProcesoFRDesc"         varchar(100),
+    "PlantillaE"            varchar(100),
+    "PlantillaT"            varchar(100),
+    "FDPlantillas"          varchar(500),
+    "FDPlantillasDesc"      varchar(500),
+    "FDPlantillasN1"        varchar(500),
+    "IdCuentaFR"            bigint DEFAULT 0,
+    "IdCuentaFR2"           bigint DEFAULT 0,
+    "NombreContacto"        varchar(100),
+    "CargoContacto"         varchar(100),
+    "FDCuentaRecaudo"       varchar(30),
+    "XMilContable"          boolean DEFAULT false,
+    "IncrementaDTF"         boolean DEFAULT false,
+    "FechaLimiteVTA"        timestamp,
+    "tipoCtivo"             varchar(20),
+    "CodCtivo"              numeric(18,0) DEFAULT 0,
+    "XMLValidaciones"       text,
+    "FDMetodologiaPago"     varchar(20),
+    "CondicionesOperacion"  text,
+    "AplicaReCompraParcial" boolean DEFAULT false,
+    "XMLATRIBUTOS"          text,
+    "IdLorrinix"            varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
+-- SP_GETFondeadores (NFondeador.Fondeadores, FondeadoreXDocumento): the company's funders, or the
+-- one with that document, as FONDEADOR elements with the person's attributes.
+CREATE OR REPLACE FUNCTION "SP_GETFondeadores"("IDKatios" varchar, "IDDocumento" varchar DEFAULT NULL, "TDDocumento" varchar DEFAULT NULL)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "FONDEADOR", xmlattributes(f."IdKatios" AS "IdLorrinix", f."TDoc" AS "TDoc", f."NDoc" AS "NDoc",
+        p."Nombres" AS "Nombres", p."Email" AS "Email", p."Celular" AS "Celular", f."TipoFondeador" AS "TipoFondeador",
+        f."Tasa" AS "Tasa", f."Anualidad" AS "Anualidad", f."DAnualidad" AS "DAnualidad", f."Habiles" AS "Habiles",
+        f."FReserva" AS "FReserva", f."FReserva2" AS "FReserva2", f."AplicaIva" AS "AplicaIva", f."ISeguros" AS "ISeguros",
+        f."PRetenida" AS "PRetenida", f."Metodologia" AS "Metodologia", f."MetodologiaSpread" AS "MetodologiaSpread",
+        f."DiasExactos" AS "DiasExactos", f."ValorFondeador" AS "ValorFondeador", f."CuotaTotal" AS "CuotaTotal",
+        f."Cantidad" AS "Cantidad", f."ProcesoFR" AS "ProcesoFR", f."ProcesoFRDesc" AS "ProcesoFRDesc",
+        f."PlantillaE" AS "PlantillaE", f."PlantillaT" AS "PlantillaT", f."FDPlantillas" AS "FDPlantillas",
+        f."FDPlantillasDesc" AS "FDPlantillasDesc", f."FDPlantillasN1" AS "FDPlantillasN1", f."IdCuentaFR" AS "IdCuentaFR",
+        f."IdCuentaFR2" AS "IdCuentaFR2", f."NombreContacto" AS "NombreContacto", f."CargoContacto" AS "CargoContacto",
+        f."FDCuentaRecaudo" AS "FDCuentaRecaudo", f."XMilContable" AS "XMilContable", f."IncrementaDTF" AS "IncrementaDTF",
+        to_char(coalesce(f."FechaLimiteVTA", '0001-01-01'), 'YYYY-MM-DD"T"HH24:MI:SS') AS "FechaLimiteVTA", f."tipoCtivo" AS "tipoCtivo",
+        f."CodCtivo" AS "CodCtivo", f."XMLValidaciones" AS "XMLValidaciones", f."FDMetodologiaPago" AS "FDMetodologiaPago",
+        f."CondicionesOperacion" AS "CondicionesOperacion", f."AplicaReCompraParcial" AS "AplicaReCompraParcial",
+        f."XMLATRIBUTOS" AS "XMLATRIBUTOS"))::text
+FROM "Fondeador" f LEFT JOIN "Personas" p ON p."IdKatios" = f."IdKatios" AND p."TDoc" = f."TDoc" AND p."NDoc" = f."NDoc"
+WHERE f."IdKatios" = $1 AND ($2 IS NULL OR (f."NDoc" = $2 AND f."TDoc" = $3)) ORDER BY p."Nombres", f."NDoc" $$;
+
+-- SP_GETPlantillasFondeadores (NFondeador.getPlantillasFondeador): a funder's templates, one
+-- PLANTILLA element each, from its list of names and the matching list of descriptions.
+CREATE OR REPLACE FUNCTION "SP_GETPlantillasFondeadores"("IDKatios" varchar, "IDDocumento" varchar, "TDDocumento" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "PLANTILLA", xmlattributes(trim(n.nombre) AS "Nombre", trim(d.descripcion) AS "Descripcion", n.orden AS "Orden"))::text
+FROM "Fondeador" f
+CROSS JOIN LATERAL unnest(string_to_array(f."FDPlantillas", ',')) WITH ORDINALITY AS n(nombre, orden)
+LEFT JOIN LATERAL unnest(string_to_array(f."FDPlantillasDesc", ',')) WITH ORDINALITY AS d(descripcion, orden) ON d.orden = n.orden
+WHERE f."IdKatios" = $1 AND f."NDoc" = $2 AND f."TDoc" = $3 ORDER BY n.orden $$;
+
 -- ----- demo rows of DEMO (cash desk and accounts) -----
 INSERT INTO "Errores" ("CodError", "Descripcion") VALUES
     ('0', 'Transaccion exitosa'),
@@ -1333,6 +1437,29 @@ INSERT INTO "StatusServicios" ("IDServicio", "Descripcion", "HilosActivos", "Fec
     ('NOTIFICACIONES', 'Envio de correos y mensajes', 0, now(), ''),
     ('CTIVO_DIARIO', 'Control de consecutivos del diario', 0, now(), ''),
     ('EXPORTACION', 'Exportacion e importacion de archivos', 0, now(), '')
+ON CONFLICT DO NOTHING;
+-- Two funders of the demo company.
+INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Email", "TipoPersona") VALUES
+    ('DEMO', 'NIT', '900100200', 'Fondo Inversor Andino', 'fondos@andino.example', 'JURIDICA'),
+    ('DEMO', 'NIT', '900300400', 'Banco Aliado Demo', 'cartera@aliado.example', 'JURIDICA')
+ON CONFLICT DO NOTHING;
+INSERT INTO "Fondeador" ("IdKatios", "TDoc", "NDoc", "TipoFondeador", "Tasa", "Anualidad", "Habiles", "FReserva", "Metodologia",
+    "DiasExactos", "IdCuentaFR", "FDPlantillas", "FDPlantillasDesc", "FDMetodologiaPago") VALUES
+    ('DEMO', 'NIT', '900100200', 'EXTERNO', 1.45, 12, true, 5, 'TIR', true, 1002, 'CARTAVENTA,CERTIFICADO', 'Carta de venta,Certificado de cartera', '1'),
+    ('DEMO', 'NIT', '900300400', 'EXTERNO', 1.30, 12, false, 3, 'TASA', false, 1002, 'CARTAVENTA', 'Carta de venta', '2')
+ON CONFLICT DO NOTHING;
+-- The offices of two regionals where the demo user (CC 1000) works, and loans placed in them.
+INSERT INTO "Oficinas" ("IdKatios", "OFCodigo", "OFNombre", "OFEstado", "Nivel1") VALUES
+    ('DEMO', 11, 'Oficina Centro', '1', 'R1'), ('DEMO', 12, 'Oficina Sur', '1', 'R1'), ('DEMO', 13, 'Oficina Costa', '1', 'R2')
+ON CONFLICT DO NOTHING;
+INSERT INTO "OficinasXUsuario" ("IdKatios", "TDoc", "NDoc", "OFCodigo") VALUES
+    ('DEMO', 'CC', '1000', 11), ('DEMO', 'CC', '1000', 12), ('DEMO', 'CC', '1000', 13)
+ON CONFLICT DO NOTHING;
+INSERT INTO "Prestamos" ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion", "CapitalInicial", "SaldoCapital", "IdEstado", "OFCodigo", "Producto") VALUES
+    ('DEMO', 990001, 'CC', '79000001', 'Libranza Carlos Perez', 5000000, 4200000, 'VIGENTE', 11, 'LIBRANZA'),
+    ('DEMO', 990002, 'CC', '52000002', 'Libranza Marta Gomez', 3000000, 2500000, 'VIGENTE', 11, 'LIBRANZA'),
+    ('DEMO', 990003, 'CC', '79000001', 'Microcredito Carlos Perez', 1000000, 0, 'TERMINADO', 12, 'MICROCREDITO'),
+    ('DEMO', 990004, 'CC', '52000002', 'Microcredito Marta Gomez', 2000000, 1800000, 'VIGENTE', 13, 'MICROCREDITO')
 ON CONFLICT DO NOTHING;
 
 -- ===== ServGenerales' domain (servgen): system users, profiles, company parameters, reason codes =====

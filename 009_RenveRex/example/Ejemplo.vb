@@ -55,6 +55,9 @@ Module Ejemplo
         For Each oAsociado In New NAsociado(sConexion, "DEMO").AsociadosxGrupo("1")
             Console.WriteLine("NAsociado: " & oAsociado.Nombre & " aporte " & oAsociado.DN1)
         Next
+        Dim oFondeadores As New NFondeador(sConexion, "DEMO")
+        Console.WriteLine("NFondeador: " & oFondeadores.Fondeadores.Count & " fondeadores; " & oFondeadores.FondeadoreXDocumento("NIT-900100200").Nombre &
+                          ", plantillas " & oFondeadores.getPlantillasFondeador("NIT-900100200").OuterXml)
         Console.WriteLine("NPersona: " & New NPersona(sConexion, "DEMO").get_PersonaxIDGeneralN("CC", "79000001").Nombre1)
         Dim oGSQL As New GSQL(sConexion)
         Dim lError As Long
@@ -91,6 +94,8 @@ Module Ejemplo
         oMov.registrarNovedad("1501", "<NOVEDAD Tipo=""2"" Estado=""1"" TipoTercero=""1""/>", "Cambio de pagaduria")
         Console.WriteLine("FRNKatios.buscarNovedades: " & oKatios.buscarNovedades("<B><Descripcion>pagaduria</Descripcion><Tipo>2</Tipo><Estado>1</Estado><FechaI>" &
             Today.ToString("yyyy-MM-dd") & "</FechaI><FechaF>" & Today.ToString("yyyy-MM-dd") & "</FechaF><TipoTercero>1</TipoTercero></B>").DocumentElement.ChildNodes.Count & " novedades hoy")
+        Console.WriteLine("FRNKatios.cargarGraficasNiv1: " & oKatios.cargarGraficasNiv1("CC", "1000").OuterXml)
+        Console.WriteLine("FRNKatios.cargarGraficasNiv2: " & oKatios.cargarGraficasNiv2("R1", "CC", "1000").OuterXml)
         Console.WriteLine("FRNKatios.traerMenuDinamicoSECOpciones: " & oKatios.traerMenuDinamicoSECOpciones("WEB", "ADMINISTRADOR").OuterXml)
 
         ' 10. frmEnviarMensajes: a notice's PDF and body from the company's stylesheets, under its journal entry.

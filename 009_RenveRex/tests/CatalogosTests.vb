@@ -30,6 +30,18 @@ Public Class CatalogosTests
     End Sub
 
     <Fact>
+    Public Sub Fondeadores_LaListaElDeUnDocumentoYSusPlantillas()
+        Dim oFondeadores As New NFondeador(gsConexion, "DEMO")
+        Assert.True(oFondeadores.Fondeadores.Count >= 2)
+        Dim oAndino As PrisaDex.Fondeador = oFondeadores.FondeadoreXDocumento("NIT-900100200")
+        Assert.Equal("Fondo Inversor Andino", oAndino.Nombre)
+        Assert.Equal(1.45D, oAndino.Tasa)
+        Assert.True(oAndino.Habiles)
+        Assert.Equal("Certificado de cartera", oFondeadores.getPlantillasFondeador("NIT-900100200").SelectSingleNode("//PLANTILLA[@Nombre='CERTIFICADO']/@Descripcion").Value)
+        Assert.Null(oFondeadores.FondeadoreXDocumento("NIT-1").NoDoc)
+    End Sub
+
+    <Fact>
     Public Sub DetalleDelDiario_SeGuardaSoloParaUnaTransaccionQueExiste()
         Dim oLista As New ListaCuentas(gsConexion, "DEMO")
         Dim oMov As New Movimiento(gsConexion, oLista, "DEMO", Now, "CC", "1000", "0004", "1001", 0, "Aviso", "Cliente", New XmlDocument, 1)

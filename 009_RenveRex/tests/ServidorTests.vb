@@ -56,6 +56,17 @@ Public Class ServidorTests
     End Sub
 
     <Fact>
+    Public Sub GraficasPorNivel_BajanDeLaRegionalALaOficinaYASusEstados()
+        Dim oKatios As New FRNKatios("DEMO")
+        Dim xRegional = oKatios.cargarGraficasNiv1("CC", "1000").SelectSingleNode("/RESPUESTA/GRAFICA[@Id='R1']")
+        Assert.Equal("3", xRegional.Attributes("Cantidad").Value)
+        Assert.Equal("6700000.00", xRegional.Attributes("Valor").Value)
+        Assert.Equal("2", oKatios.cargarGraficasNiv2("R1", "CC", "1000").SelectSingleNode("/RESPUESTA/GRAFICA[@Nombre='Oficina Centro']/@Cantidad").Value)
+        Assert.Equal("2", oKatios.cargarGraficasNiv3("11").SelectSingleNode("/RESPUESTA/GRAFICA[@Id='VIGENTE']/@Cantidad").Value)
+        Assert.Null(oKatios.cargarGraficasNiv1("CC", "999").SelectSingleNode("//GRAFICA"))
+    End Sub
+
+    <Fact>
     Public Sub FlujosDePrestamo_AsientanCadaValorEnSuCuentaYElNegativoAlOtroLado()
         Dim oPrestamo As New PRSTSM()
         oPrestamo.IdPrestamo = 1501 : oPrestamo.TDoc = "CC" : oPrestamo.NDoc = "79000001"
