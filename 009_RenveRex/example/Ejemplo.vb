@@ -29,6 +29,14 @@ Module Ejemplo
             Xml("<RESPUESTA><CATEGORIAS Categoria=""1004"" Valor=""40000""/></RESPUESTA>"), 45000, "1001", 1).OuterXml)
         Console.WriteLine("Caja.AdministrativoProyVentasMGR 0031 (SMS): " & oCaja.AdministrativoProyVentasMGR(Now, "CC", "1000", "Su pago fue recibido",
             Xml("<RESPUESTA/>"), 0, "1001", 1, "0031", "", "", "300-555 1234").SelectSingleNode("/RESPUESTA/ERROR").OuterXml)
+        Console.WriteLine("GestorCaja.AdministrativoProyVentas 0031 (SMS): " & oCaja.AdministrativoProyVentas(Now, "CC", "1000", "Su cuota vence manana",
+            Xml("<RESPUESTA/>"), 0, "1001", 1, "0031", "", "", "300 555-1234").SelectSingleNode("/RESPUESTA/ERROR").OuterXml)
+        Dim oTrx As New GSQL(sConexion)
+        Dim oCmd = oTrx.crearTransaccion()
+        Console.WriteLine("Caja.AdministrativoTrx (en la transaccion del llamador): " & oCaja.AdministrativoTrx(Now, "CC", "79000001", "Gestion de cobro",
+            Xml("<RESPUESTA/>"), 25000, "1001", 1, "0004", "", "", "", Nothing, Nothing, oCmd).SelectSingleNode("//TRANSACCION/@IdDiario").Value)
+        oCmd.Transaction.Commit()
+        oTrx.closeConnection()
         Console.WriteLine("  SMS recibidos: " & New Net.WebClient().DownloadString("http://127.0.0.1:8131/messages?telefono=3005551234"))
 
         ' 2. Mail: the validation mail through the SMTP server, and the notification the mail engine sends.

@@ -55,6 +55,22 @@ Public Class CajaTests
     End Sub
 
     <Fact>
+    Public Sub AdministrativoTrx_AsientaEnLaTransaccionDelLlamadorYSeDeshaceConElla()
+        Dim oDesk As New Caja(New ListaCuentas(gsConexion, "DEMO"), gsConexion, "DEMO", "CC", "1000", "127.0.0.1")
+        For Each bConfirmar As Boolean In {False, True}
+            Dim oGSQL As New GSQL(gsConexion)
+            Dim oCmd = oGSQL.crearTransaccion()
+            Dim sMemo As String = "Gestion " & DateTime.Now.Ticks
+            Dim xRta = oDesk.AdministrativoTrx(Now, "CC", "79000001", sMemo, Categorias(""), 25000, "1001", 1, "0004", "", "", "", Nothing, Nothing, oCmd)
+            Dim sIdDiario As String = xRta.SelectSingleNode("/RESPUESTA/TRANSACCION/@IdDiario").Value
+            If bConfirmar Then oCmd.Transaction.Commit() Else oCmd.Transaction.Rollback()
+            oGSQL.closeConnection()
+            Dim sLeido As String = New GSQL(gsConexion).sql_SeleccionValor("SELECT Memo FROM Diario WHERE IdKatios = 'DEMO' AND IdDiario = " & sIdDiario)
+            Assert.Equal(If(bConfirmar, sMemo, ""), sLeido)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub Movimiento_AsientaEnLaCuentaQueLuegoSeMueveSolaYUnaCuentaQueNoExisteDa10001()
         Dim oLista As New ListaCuentas(gsConexion, "DEMO")
         Dim oIngresos As Cuenta = NuevaCuenta("Ingresos", "4295")

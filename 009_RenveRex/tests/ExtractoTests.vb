@@ -1,5 +1,6 @@
 ' PrisaDex's account statement (Extracto.crearXMLExtracto), as RenveRex calls it with a loan's
-' amortization and the journal entries paid against each installment.
+' amortization and the journal entries paid against each installment, and the portfolio a batch of
+' statements belongs to (FRNKatiosMC.getKASociada).
 Public Class ExtractoTests
 
     <Fact>
@@ -32,6 +33,15 @@ Public Class ExtractoTests
         Assert.Equal("5", xVencida.SelectSingleNode("Trx/Moras/@DiasCuota").Value)
         Assert.Equal("300", xVencida.SelectSingleNode("Trx/Moras/@IMTOTAL").Value)
         Assert.NotNull(xExtracto.SelectSingleNode("/RESPUESTA/Columnas[Titulo='Sdo Seguro']"))
+    End Sub
+
+    <Fact>
+    Public Sub KAsociada_LaCarteraDeUnaEmpresaAsociadaVaComoCEXP()
+        Dim xPrestamos As New XmlDocument
+        xPrestamos.LoadXml("<PRESTAMOS><Prstms IdPrestamo=""1"" KAsociada=""ORG""/><Prstms IdPrestamo=""2"" KAsociada="" usc ""/></PRESTAMOS>")
+        Assert.Equal("CEXP", New RenveRex.FRNKatios().getKASociada(xPrestamos.DocumentElement))
+        xPrestamos.DocumentElement.LastChild.Attributes("KAsociada").Value = "ORG"
+        Assert.Equal("ORG", New RenveRex.FRNKatios().getKASociada(xPrestamos.DocumentElement))
     End Sub
 
 End Class
