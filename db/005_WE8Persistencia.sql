@@ -7,8 +7,12 @@ CREATE TABLE IF NOT EXISTS "Katios" (
     "Empresa"      varchar(100) NOT NULL,
     "IUEmpresa"    varchar(20),
     "BaseDatos"    varchar(50)  NOT NULL,
-    "XMLPreguntas" xml
+    "XMLPreguntas" xml,
+    "XMLMascaraDIR" text,           -- WE8Generales RNGeneral.getMascaraDirecciones, FRNKatios' update
+    "XMLDocLocal"  text             -- ServGenerales RNGral.getPlantillasHtml: the company's HTML templates
 );
+-- Lorrinix: the same table under its other name, as the code reads it (IdLorrinix is IdKatios).
+CREATE OR REPLACE VIEW "Lorrinix" AS SELECT "IdKatios" AS "IdLorrinix", * FROM "Katios";
 
 INSERT INTO "Katios" ("IdKatios", "Empresa", "IUEmpresa", "BaseDatos", "XMLPreguntas")
 VALUES ('DEMO', 'Empresa Demo', '900000001', 'sistema',

@@ -1298,3 +1298,23 @@ CREATE TABLE IF NOT EXISTS "SECOpcionesXPerfil" (
     "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
     PRIMARY KEY ("IdKatios", "NomPerfil", "IdSec")
 );
+
+-- ClaEmpresas: the company's classification tree of offices (regions, zones, areas: Nivel1, Nivel2,
+-- Nivel3, "0" for a level not used); FRNKatios.get_ListaOficinas names each office's levels.
+CREATE TABLE IF NOT EXISTS "ClaEmpresas" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "Nivel1"        varchar(30)  NOT NULL,
+    "Nivel2"        varchar(30)  NOT NULL DEFAULT '0',
+    "Nivel3"        varchar(30)  NOT NULL DEFAULT '0',
+    "Descripcion"   varchar(200),
+    PRIMARY KEY ("IdKatios", "Nivel1", "Nivel2", "Nivel3")
+);
+
+-- KatiosAsociados: the companies linked to a company (Origen) for moving work to them (Destino),
+-- with the counter kind they use (FRNKatios.empresasClaEmpresa, RNGral.getLorrinixAsociada).
+CREATE TABLE IF NOT EXISTS "KatiosAsociados" (
+    "Origen"        varchar(20)  NOT NULL,
+    "Destino"       varchar(20)  NOT NULL,
+    "CodCtivo"      varchar(20)  DEFAULT '0',
+    PRIMARY KEY ("Origen", "Destino")
+);

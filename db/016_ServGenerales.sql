@@ -342,6 +342,68 @@ RETURNS SETOF text LANGUAGE sql AS $$
     HAVING count(*) > 0
 $$;
 
+-- ----- Tenant configuration and reference data (servgen) -----
+-- getConfiguracionLorrinix: the company's configuration, its row and the companies linked to it;
+-- an unknown company gives RESPUESTA without children.
+CREATE OR REPLACE FUNCTION "getConfiguracionLorrinix"("IDKATIOS" varchar)
+RETURNS xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "RESPUESTA",
+        (SELECT xmlelement(name "LORRINIX", xmlattributes(k."IdKatios" AS "IdLorrinix", k."Empresa" AS "Empresa", k."IUEmpresa" AS "IUEmpresa"),
+                (SELECT xmlagg(xmlelement(name "ASOCIADA", xmlattributes(a."Destino" AS "IdLorrinix", d."Empresa" AS "Empresa", a."CodCtivo" AS "CodCtivo")))
+                 FROM "KatiosAsociados" a JOIN "Katios" d ON d."IdKatios" = a."Destino" WHERE a."Origen" = k."IdKatios"),
+                (SELECT xmlagg(xmlelement(name "CONFIGFINANCIERA", xmlattributes(c."TasaMaxima" AS "TasaMaxima", c."PlazoMaximo" AS "PlazoMaximo")))
+                 FROM "ConfigFinanciera" c WHERE c."IdKatios" = k."IdKatios"))
+         FROM "Katios" k WHERE k."IdKatios" = $1))
+$$;
+
+-- SF_getLorrinixAsociada: the companies linked to the company, as a JSON array.
+CREATE OR REPLACE FUNCTION "SF_getLorrinixAsociada"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    SELECT json_agg(json_build_object('IdLorrinix', a."Destino", 'Empresa', k."Empresa", 'CodCtivo', a."CodCtivo") ORDER BY a."Destino")::text
+    FROM "KatiosAsociados" a JOIN "Katios" k ON k."IdKatios" = a."Destino" WHERE a."Origen" = $1
+    HAVING count(*) > 0
+$$;
+
+-- TFM_GET_OFICINASXUSUARIO: the offices given to the system user, the principal one first.
+CREATE OR REPLACE FUNCTION "TFM_GET_OFICINASXUSUARIO"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "OFICINA", xmlattributes(o."OFCodigo" AS "OFCodigo", o."OFNombre" AS "OFNombre", o."OFDireccion" AS "OFDireccion",
+                      o."OFTelefono" AS "OFTelefono", CASE WHEN x."Principal" THEN 1 ELSE 0 END AS "Principal"))
+    FROM "OficinasXUsuario" x JOIN "Oficinas" o ON o."IdKatios" = x."IdKatios" AND o."OFCodigo" = x."OFCodigo"
+    WHERE x."IdKatios" = $1 AND x."TDoc" = $2 AND x."NDoc" = $3
+    ORDER BY x."Principal" DESC, o."OFNombre"
+$$;
+
+-- GET_OFICINA: one office of the company as a JSON object, with its manager's name; none when the
+-- code is unknown.
+CREATE OR REPLACE FUNCTION "GET_OFICINA"("IdLorrinix" varchar, "OFCODIGO" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    SELECT json_build_object('OFCodigo', o."OFCodigo", 'OFNombre', o."OFNombre", 'OFDireccion', o."OFDireccion", 'OFTelefono', o."OFTelefono",
+                             'OFEstado', o."OFEstado", 'Gerente', p."Nombres",
+                             'Comerciales', (SELECT count(*) FROM "Comerciales" c WHERE c."IdKatios" = o."IdKatios" AND c."codOficina" = o."OFCodigo"))::text
+    FROM "Oficinas" o LEFT JOIN "Personas" p ON p."IdKatios" = o."IdKatios" AND p."TDoc" = o."OFTDocGerente" AND p."NDoc" = o."OFNDocGerente"
+    WHERE o."IdKatios" = $1 AND o."OFCodigo"::text = $2
+$$;
+
+-- SP_ComercialesLista: the company's sales agents as Comerciales elements (estado 1 active), by
+-- name or document (BUSQUEDA), office, state and a product their office sells, each filter when given.
+CREATE OR REPLACE FUNCTION "SP_ComercialesLista"("IDKATIOS" varchar, "BUSQUEDA" varchar DEFAULT '', "OFICINA" varchar DEFAULT '',
+    "Estado" varchar DEFAULT '', "Producto" varchar DEFAULT '')
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "Comerciales", xmlattributes(c."TDoc" AS "TDoc", c."NDoc" AS "NDoc", p."Nombres" AS "Nombre",
+                      c."codOficina" AS "codOficina", o."OFNombre" AS "Oficina", CASE WHEN c."Estado" THEN 1 ELSE 0 END AS "estado",
+                      c."Cargo" AS "Cargo", c."PComision" AS "PComision"))
+    FROM "Comerciales" c JOIN "Personas" p ON p."IdKatios" = c."IdKatios" AND p."TDoc" = c."TDoc" AND p."NDoc" = c."NDoc"
+    LEFT JOIN "Oficinas" o ON o."IdKatios" = c."IdKatios" AND o."OFCodigo" = c."codOficina"
+    WHERE c."IdKatios" = $1
+      AND (coalesce($2, '') = '' OR p."Nombres" ILIKE '%' || $2 || '%' OR c."NDoc" LIKE $2 || '%')
+      AND (coalesce($3, '') IN ('', '0') OR c."codOficina"::text = $3
+           OR EXISTS (SELECT 1 FROM "OficinasXComercial" x WHERE x."IdKatios" = c."IdKatios" AND x."TDoc" = c."TDoc" AND x."NDoc" = c."NDoc" AND x."OFCodigo"::text = $3))
+      AND (coalesce($4, '') = '' OR (CASE WHEN c."Estado" THEN '1' ELSE '0' END) = $4)
+      AND (coalesce($5, '') = '' OR o."Productos" LIKE '%' || $5 || '%')
+    ORDER BY p."Nombres"
+$$;
+
 -- ===== Demo rows of ServGenerales (servgen) =====
 INSERT INTO "ConfigFinanciera" ("IdKatios", "TasaMaxima", "PlazoMaximo", "MARGENA", "ADCN", "CARGOS") VALUES
     ('DEMO', 2.1, 48, '{"Minimo": 0.5, "Maximo": 1.5}', '{"Seguro": 0.12, "Aval": 3}', '{"Estudio": 25000, "Cobranza": 0.05}')
@@ -376,4 +438,25 @@ INSERT INTO "W9TF_Columnas" VALUES ('DEMO', 'SUCURSALES', 'Nombre', 'varchar', 1
 ON CONFLICT DO NOTHING;
 INSERT INTO "W9TF_Registros" VALUES ('DEMO', 'SUCURSALES', 'Nombre', 1, 'Centro'), ('DEMO', 'SUCURSALES', 'Apertura', 1, '20200115'),
     ('DEMO', 'SUCURSALES', 'Nombre', 2, 'Norte'), ('DEMO', 'SUCURSALES', 'Apertura', 2, '20220301')
+ON CONFLICT DO NOTHING;
+
+-- Tenant configuration of DEMO: its regions, the offices' levels and products, the linked company,
+-- the address mask, the users' offices and the sales agents.
+INSERT INTO "Katios" ("IdKatios", "Empresa", "IUEmpresa", "BaseDatos") VALUES ('DEMO2', 'Empresa Demo Asociada', '900000002', 'sistema')
+ON CONFLICT DO NOTHING;
+INSERT INTO "KatiosAsociados" ("Origen", "Destino", "CodCtivo") VALUES ('DEMO', 'DEMO2', '4') ON CONFLICT DO NOTHING;
+UPDATE "Katios" SET "XMLMascaraDIR" = '<MASCARA><CAMPO Nombre="Via" Valores="Calle,Carrera,Avenida"/><CAMPO Nombre="Numero"/><CAMPO Nombre="Placa"/></MASCARA>'
+WHERE "IdKatios" = 'DEMO' AND "XMLMascaraDIR" IS NULL;
+INSERT INTO "ClaEmpresas" ("IdKatios", "Nivel1", "Nivel2", "Nivel3", "Descripcion") VALUES
+    ('DEMO', '1', '0', '0', 'Region Andina'), ('DEMO', '1', '1', '0', 'Zona Bogota'), ('DEMO', '1', '1', '1', 'Area Centro'),
+    ('DEMO', '1', '1', '2', 'Area Norte')
+ON CONFLICT DO NOTHING;
+UPDATE "Oficinas" SET "Nivel1" = '1', "Nivel2" = '1', "Nivel3" = "OFCodigo"::text, "Productos" = 'LIBRANZA,MICROCREDITO',
+    "OFTDocGerente" = '1', "OFNDocGerente" = '80000001'
+WHERE "IdKatios" = 'DEMO' AND "OFCodigo" IN (1, 2) AND "Nivel1" IS NULL;
+INSERT INTO "OficinasXUsuario" ("IdKatios", "TDoc", "NDoc", "OFCodigo", "Principal") VALUES
+    ('DEMO', '1', '80000001', 1, true), ('DEMO', '1', '80000001', 2, false), ('DEMO', '1', '80000002', 1, true)
+ON CONFLICT DO NOTHING;
+INSERT INTO "Comerciales" ("IdKatios", "TDoc", "NDoc", "codOficina", "Estado", "Cargo", "PComision") VALUES
+    ('DEMO', 'CC', '79000001', 1, true, 1, 1.5), ('DEMO', 'CC', '52000002', 2, true, 1, 2), ('DEMO', '1', '80000002', 1, false, 2, 0)
 ON CONFLICT DO NOTHING;

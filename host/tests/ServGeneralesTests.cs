@@ -203,5 +203,24 @@ namespace Host.Tests
             Assert.Contains("\"registros\":[{\"Ciudad\":\"Bogota\"", oForm.Body);
             Assert.Equal(HttpStatusCode.BadRequest, oNada.Status);
         }
+        // Tenant configuration: the user's offices, the offices' list with their levels, an office's
+        // sales agents and the linked company; an unknown office is refused by the code.
+        [Fact]
+        public void TenantConfigurationGivesOfficesAgentsAndLinkedCompanies()
+        {
+            var oDelUsuario = goHost.Call(HttpMethod.Get, "ServGenerales/General/getOficinasxUsuario/DEMO?sTdocUsuario=1&sNdocUsuario=80000001");
+            var oLista = goHost.Call(HttpMethod.Get, "ServGenerales/General/get_ListaOficinas/DEMO?idOficina=2&sTdocUsuario=1&sNdocUsuario=80000002");
+            var oComerciales = goHost.Call(HttpMethod.Get, "ServGenerales/General/Comerciales_lista/DEMO/2");
+            var oConfig = goHost.Call(HttpMethod.Get, "ServGenerales/General/getConfiguracionLorrinix/DEMO");
+            var oNoExiste = goHost.Call(HttpMethod.Get, "ServGenerales/General/oficina/DEMO/99");
+
+            Assert.Contains("\"Principal\":\"1\"},{\"OFCodigo\":\"2\"", oDelUsuario.Body);
+            Assert.Contains("Area Norte", oLista.Body);
+            Assert.Contains("Area Centro", oLista.Body);
+            Assert.Contains("Marta Gomez", oComerciales.Body);
+            Assert.DoesNotContain("Carlos Perez", oComerciales.Body);
+            Assert.Contains("Empresa Demo Asociada", oConfig.Body);
+            Assert.Contains("No existe la oficina con codigo 99", oNoExiste.Body);
+        }
     }
 }

@@ -301,6 +301,13 @@ namespace SqlServerStandIn
                     if (gen != null) nodes[node.FirstTokenIndex] = (node.LastTokenIndex, gen);
                 }
                 if (name == "ISNULL") replace[nameTok] = "COALESCE";
+                // ISNULL(x, '') of a number or a date gives x as text, '' where it is NULL (PostgreSQL
+                // can't take '' as a number): the code writes it for columns it reads as text.
+                if (name == "ISNULL" && node.Parameters.Count == 2 && node.Parameters[1] is StringLiteral { Value: "" })
+                {
+                    replace[Skip(nameTok + 1, 1)] = "(CAST(";
+                    (after.TryGetValue(node.Parameters[0].LastTokenIndex, out var l) ? l : after[node.Parameters[0].LastTokenIndex] = new()).Add(() => " AS text)");
+                }
                 if (name is "DATEDIFF" or "DATEADD" or "DATEPART" or "DATENAME" && node.Parameters.Count > 0
                     && node.Parameters[0] is IdentifierLiteral or ColumnReferenceExpression)
                 {

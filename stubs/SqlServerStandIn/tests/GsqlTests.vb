@@ -100,6 +100,14 @@ Public Class GsqlTests
         Assert.Equal(0L, lError)
     End Sub
 
+    ' ISNULL(number, '') gives the number as text (FRNKatios.get_ListaOficinas reads office codes so).
+    <Fact>
+    Public Sub IsNullOfANumberWithEmptyText_GivesTheNumber()
+        Dim lError As Long, sError As String = ""
+        Assert.Equal("7", New GSQL(Conexion()).sql_SeleccionValor("SELECT ISNULL(3 + 4, '') AS N FROM Katios WHERE IdKatios = 'DEMO'", lError, sError))
+        Assert.Equal(0L, lError)
+    End Sub
+
     <Fact>
     Public Sub ForXmlRaw_LongResultSplitOverRowsIsJoinedAgain()
         Dim lError As Long, sError As String = ""
