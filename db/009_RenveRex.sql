@@ -1318,3 +1318,18 @@ CREATE TABLE IF NOT EXISTS "KatiosAsociados" (
     "CodCtivo"      varchar(20)  DEFAULT '0',
     PRIMARY KEY ("Origen", "Destino")
 );
+
+-- ProcesosXPerfil: the state changes of a process that a profile may make (RNGral.CRUD_ProcesosxPerfil),
+-- with their rules and action; the process boards of a profile show those (SP_GETProcesosEmpresaV2Tbl).
+CREATE TABLE IF NOT EXISTS "ProcesosXPerfil" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "NomPerfil"     varchar(50)  NOT NULL,
+    "IdProceso"     varchar(50)  NOT NULL,
+    "EstOrigen"     varchar(50)  NOT NULL DEFAULT '',
+    "SubEstOrigen"  varchar(50)  NOT NULL DEFAULT '',
+    "EstDestino"    varchar(50)  NOT NULL,
+    "SubEstDestino" varchar(50)  NOT NULL,
+    "XMLReglas"     text,
+    "Accion"        varchar(50),
+    PRIMARY KEY ("IdKatios", "NomPerfil", "IdProceso", "EstOrigen", "SubEstOrigen", "EstDestino", "SubEstDestino")
+);

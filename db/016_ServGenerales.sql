@@ -404,6 +404,73 @@ RETURNS SETOF xml LANGUAGE sql AS $$
     ORDER BY p."Nombres"
 $$;
 
+-- ----- Product and financial configuration (servgen) -----
+-- GET_TODASUSURA: the company's usury rates by period, the latest first.
+CREATE OR REPLACE FUNCTION "GET_TODASUSURA"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "USURA", xmlattributes(to_char(u."FechaI", 'YYYY-MM-DD') AS "FechaI", to_char(u."FechaF", 'YYYY-MM-DD') AS "FechaF",
+                      u."Valor" AS "Valor"))
+    FROM "Usura" u WHERE u."IdKatios" = $1 ORDER BY u."FechaI" DESC
+$$;
+
+-- SP_GetProductosEmpresa: the company's loan products with their kind, line and late rate.
+CREATE OR REPLACE FUNCTION "SP_GetProductosEmpresa"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "PRODUCTO", xmlattributes(p."Nombre" AS "Nombre", p."Tipo" AS "Tipo", p."Clasificacion" AS "Clasificacion",
+                      p."Linea" AS "Linea", p."mora" AS "Mora",
+                      (SELECT count(*) FROM "Prestamos" x WHERE x."IdKatios" = p."IdKatios" AND x."Producto" = p."Nombre") AS "Prestamos"))
+    FROM "ProductosxFondo" p WHERE p."IdKatios" = $1 ORDER BY p."Nombre"
+$$;
+
+-- SP_GETProcesosEmpresaV2Tbl (RNGral.empresa_Procesos, FRNLorrinix.empresa_ProcesosV3): the process's
+-- state matrix as SP_GETProcesosEmpresa gives it, with only the changes the profile may make when a
+-- profile is given.
+CREATE OR REPLACE FUNCTION "SP_GETProcesosEmpresaV2Tbl"("IdLorrinix" varchar, "NomPerfil" varchar, "Tipo" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+WITH m AS (SELECT m.* FROM "TMatrizProceso" m WHERE m."IDKatios" = $1 AND m."IDProceso" = $3
+           AND (coalesce($2, '') = '' OR EXISTS (SELECT 1 FROM "ProcesosXPerfil" x WHERE x."IdKatios" = m."IDKatios" AND x."NomPerfil" = $2
+                AND x."IdProceso" = m."IDProceso" AND x."EstOrigen" = m."EstOrigen" AND x."SubEstOrigen" = m."SubEstadoOri"
+                AND x."EstDestino" = m."EstDestino" AND x."SubEstDestino" = m."SubEstadoDes")))
+SELECT xmlelement(name "PRO", xmlattributes($3 AS "IDProceso"),
+       (SELECT xmlagg(xmlelement(name "ESTADO", xmlattributes(e."EstOrigen" AS "EstOrigen"),
+               (SELECT xmlagg(xmlelement(name "SUBESTADO", xmlattributes(s."SubEstadoOri" AS "SubEstadoOri"),
+                       (SELECT xmlagg(xmlelement(name "DESTINO", xmlattributes(d."SubEstadoOri" AS "SORIGEN", d."EstDestino" AS "EstDestino",
+                                   d."SubEstadoDes" AS "SubEstadoDes", d."EstadoGeneral" AS "EstadoGeneral", d."Accion" AS "Accion", d."TRX" AS "TRX")))
+                        FROM m d WHERE d."EstOrigen" = e."EstOrigen" AND d."SubEstadoOri" = s."SubEstadoOri")))
+                FROM (SELECT DISTINCT "SubEstadoOri" FROM m WHERE m."EstOrigen" = e."EstOrigen") s)))
+        FROM (SELECT DISTINCT "EstOrigen" FROM m) e))::text
+WHERE EXISTS (SELECT 1 FROM m)
+$$;
+
+-- ADMIN_DELETESECPROCESOSXPERFIL / ADMIN_ADDPROCESOSXPERFIL: the profile's state changes are taken
+-- away and given again; a change the process's matrix lacks is refused.
+CREATE OR REPLACE PROCEDURE "ADMIN_DELETESECPROCESOSXPERFIL"("IDKATIOS" varchar, "NOMPERFIL" varchar)
+LANGUAGE sql AS $$
+    DELETE FROM "ProcesosXPerfil" WHERE "IdKatios" = "IDKATIOS" AND "NomPerfil" = "NOMPERFIL"
+$$;
+CREATE OR REPLACE PROCEDURE "ADMIN_ADDPROCESOSXPERFIL"("IDKATIOS" varchar, "IDPROCESO" varchar, "NOMPERFIL" varchar, "ESTORIGEN" varchar,
+    "SUBESTORIGEN" varchar, "ESTDESTINO" varchar, "SUBESTDESTINO" varchar, "XMLREGLAS" text DEFAULT '', "ACCION" varchar DEFAULT '1')
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "TMatrizProceso" WHERE "IDKatios" = "IDKATIOS" AND "IDProceso" = "IDPROCESO" AND "EstOrigen" = coalesce("ESTORIGEN", '')
+                   AND "SubEstadoOri" = coalesce("SUBESTORIGEN", '') AND "EstDestino" = "ESTDESTINO" AND "SubEstadoDes" = "SUBESTDESTINO") THEN
+        RAISE EXCEPTION 'El proceso % no pasa de % % a % %', "IDPROCESO", "ESTORIGEN", "SUBESTORIGEN", "ESTDESTINO", "SUBESTDESTINO";
+    END IF;
+    INSERT INTO "ProcesosXPerfil" VALUES ("IDKATIOS", "NOMPERFIL", "IDPROCESO", coalesce("ESTORIGEN", ''), coalesce("SUBESTORIGEN", ''),
+        "ESTDESTINO", "SUBESTDESTINO", "XMLREGLAS", "ACCION")
+    ON CONFLICT DO NOTHING;
+END $$;
+
+-- ADMIN_PERFILACIONPROCESOS: each profile with the state changes it may make.
+CREATE OR REPLACE FUNCTION "ADMIN_PERFILACIONPROCESOS"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "PERFIL", xmlattributes(x."NomPerfil" AS "NomPerfil"),
+                      xmlagg(xmlelement(name "PROCESO", xmlattributes(x."IdProceso" AS "IdProceso", x."EstOrigen" AS "EstOrigen",
+                             x."SubEstOrigen" AS "SubEstOrigen", x."EstDestino" AS "EstDestino", x."SubEstDestino" AS "SubEstDestino",
+                             x."Accion" AS "Accion")) ORDER BY x."IdProceso", x."EstOrigen", x."EstDestino"))
+    FROM "ProcesosXPerfil" x WHERE x."IdKatios" = $1 GROUP BY x."NomPerfil" ORDER BY x."NomPerfil"
+$$;
+
 -- ===== Demo rows of ServGenerales (servgen) =====
 INSERT INTO "ConfigFinanciera" ("IdKatios", "TasaMaxima", "PlazoMaximo", "MARGENA", "ADCN", "CARGOS") VALUES
     ('DEMO', 2.1, 48, '{"Minimo": 0.5, "Maximo": 1.5}', '{"Seguro": 0.12, "Aval": 3}', '{"Estudio": 25000, "Cobranza": 0.05}')
@@ -459,4 +526,7 @@ INSERT INTO "OficinasXUsuario" ("IdKatios", "TDoc", "NDoc", "OFCodigo", "Princip
 ON CONFLICT DO NOTHING;
 INSERT INTO "Comerciales" ("IdKatios", "TDoc", "NDoc", "codOficina", "Estado", "Cargo", "PComision") VALUES
     ('DEMO', 'CC', '79000001', 1, true, 1, 1.5), ('DEMO', 'CC', '52000002', 2, true, 1, 2), ('DEMO', '1', '80000002', 1, false, 2, 0)
+ON CONFLICT DO NOTHING;
+INSERT INTO "ProcesosXPerfil" ("IdKatios", "NomPerfil", "IdProceso", "EstOrigen", "SubEstOrigen", "EstDestino", "SubEstDestino", "Accion") VALUES
+    ('DEMO', 'ASESOR', 'SOLICITUDES', '', '', 'RADICACION', 'RADICADA', 'CREAR')
 ON CONFLICT DO NOTHING;

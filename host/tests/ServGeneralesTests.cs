@@ -222,5 +222,25 @@ namespace Host.Tests
             Assert.Contains("Empresa Demo Asociada", oConfig.Body);
             Assert.Contains("No existe la oficina con codigo 99", oNoExiste.Body);
         }
+        // Product and financial configuration: a usury rate added for a new period is listed and one
+        // overlapping it is refused by the code; the products, and the process changes of a profile.
+        [Fact]
+        public void UsuryProductsAndTheProfilesProcesses()
+        {
+            DateTime dInicio = new DateTime(2200, 1, 1).AddDays(DateTime.Now.Ticks / TimeSpan.TicksPerSecond % 2000000);
+            string sUsura = "{\"oJUsura\":{\"FechaI\":\"" + dInicio.ToString("yyyy-MM-dd") + "\",\"FechaF\":\"" + dInicio.ToString("yyyy-MM-dd") + "\",\"Valor\":\"2.75\"}}";
+            var oAdd = goHost.Call(HttpMethod.Post, "ServGenerales/General/empresa_AddUsura/DEMO", sUsura);
+            var oOtra = goHost.Call(HttpMethod.Post, "ServGenerales/General/empresa_AddUsura/DEMO", sUsura);
+            var oUsuras = goHost.Call(HttpMethod.Get, "ServGenerales/General/getUsuraCargada/DEMO");
+            var oProductos = goHost.Call(HttpMethod.Get, "ServGenerales/General/configuracionProductos/DEMO");
+            var oProcesos = goHost.Call(HttpMethod.Get, "ServGenerales/General/empresa_Procesos/DEMO?tipo=SOLICITUDES&Perfil=ASESOR");
+
+            Assert.Contains("\\\"ERROR\\\": \\\"0\\\"", oAdd.Body);
+            Assert.Contains("Fecha Inicial ya existe en BD", oOtra.Body);
+            Assert.Contains(dInicio.ToString("yyyy-MM-dd"), oUsuras.Body);
+            Assert.Contains("\"Nombre\":\"MICROCREDITO\"", oProductos.Body);
+            Assert.Contains("RADICADA", oProcesos.Body);
+            Assert.DoesNotContain("PORDESEMBOLSAR", oProcesos.Body);
+        }
     }
 }
