@@ -1333,3 +1333,41 @@ CREATE TABLE IF NOT EXISTS "ProcesosXPerfil" (
     "Accion"        varchar(50),
     PRIMARY KEY ("IdKatios", "NomPerfil", "IdProceso", "EstOrigen", "SubEstOrigen", "EstDestino", "SubEstDestino")
 );
+
+-- TEstadosXActividad: the states of each process's activities (FRNKatios.empresa_EstadosPosibles),
+-- with the documents of the people allowed to move them (CedulasPermisos, empty for anyone).
+CREATE TABLE IF NOT EXISTS "TEstadosXActividad" (
+    "IdKatios"         varchar(20)  NOT NULL,
+    "IDProceso"        varchar(50)  NOT NULL,
+    "Actividad"        varchar(50)  NOT NULL,
+    "Estado"           varchar(50)  NOT NULL,
+    "EstadoGeneral"    varchar(50),
+    "CedulasPermisos"  varchar(500),
+    PRIMARY KEY ("IdKatios", "IDProceso", "Actividad", "Estado")
+);
+
+-- SP_GETTABLEROCONTROL (FRNKatios.get_tableroControlProcesos): the board of the company's process
+-- instances (TProcesos) of the processes listed (Procesos, by commas; all when empty), of the person,
+-- of a consecutive beginning with Busqueda and marked with the reason code NCausal, each filter when
+-- given. Tipo 1 counts them by state (TABLERO); any other Tipo lists those of the state Tablero (PROCESO).
+CREATE OR REPLACE FUNCTION "SP_GETTABLEROCONTROL"("IDKatios" varchar, "Procesos" varchar, "Tipo" integer, "Tablero" varchar,
+    "TDoc" varchar DEFAULT '', "NDoc" varchar DEFAULT '', "Busqueda" varchar DEFAULT '', "NCausal" varchar DEFAULT '')
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+WITH p AS (SELECT t.* FROM "TProcesos" t WHERE t."IDKatios" = $1
+    AND (coalesce($2, '') = '' OR t."IDProceso" = ANY (string_to_array(replace($2, ' ', ''), ',')))
+    AND (coalesce($6, '') = '' OR (t."NDoc" = $6 AND (coalesce($5, '') = '' OR t."TDoc" = $5)))
+    AND (coalesce($7, '') = '' OR t."Ctivo" LIKE $7 || '%')
+    AND (coalesce($8, '') = '' OR EXISTS (SELECT 1 FROM "CausalesXProceso" c WHERE c."IdKatios" = t."IDKatios" AND c."Ctivo" = t."Ctivo" AND c."CNo"::text = $8)))
+SELECT x FROM (
+    SELECT 1 AS o, p."IDProceso", p."Estado", p."SubEstado", NULL AS "Ctivo",
+           xmlelement(name "TABLERO", xmlattributes(p."IDProceso" AS "IDProceso", p."Estado" AS "Estado", p."SubEstado" AS "SubEstado", count(*) AS "Cantidad")) AS x
+    FROM p WHERE $3 = 1 GROUP BY p."IDProceso", p."Estado", p."SubEstado"
+    UNION ALL
+    SELECT 2, p."IDProceso", p."Estado", p."SubEstado", p."Ctivo",
+           xmlelement(name "PROCESO", xmlattributes(p."IDProceso" AS "IDProceso", p."Ctivo" AS "Ctivo", p."Estado" AS "Estado", p."SubEstado" AS "SubEstado",
+                      p."EstadoGeneral" AS "EstadoGeneral", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc", n."Nombres" AS "Nombres",
+                      to_char(p."FechaHoraEstado", 'YYYY-MM-DD"T"HH24:MI:SS') AS "FechaHoraEstado"))
+    FROM p LEFT JOIN "Personas" n ON n."IdKatios" = p."IDKatios" AND n."TDoc" = p."TDoc" AND n."NDoc" = p."NDoc"
+    WHERE $3 <> 1 AND (coalesce($4, '') = '' OR p."Estado" = $4)) s
+ORDER BY "IDProceso", "Estado", "SubEstado", "Ctivo"
+$$;

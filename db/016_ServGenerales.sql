@@ -107,6 +107,23 @@ CREATE TABLE IF NOT EXISTS "W9TF_Registros" (
     FOREIGN KEY ("IdKatios", "NombreTabla", "NombreColumna") REFERENCES "W9TF_Columnas" ON UPDATE CASCADE ON DELETE CASCADE
 );
 
+-- TasksSchedule: the company's scheduled tasks (RNGral.CRUD_TAREAS, getTasksSchedule): the service
+-- and template each runs, at what hour, and the process of its last run.
+CREATE TABLE IF NOT EXISTS "TasksSchedule" (
+    "Id"              serial PRIMARY KEY,
+    "IdLorrinix"      varchar(20)  NOT NULL,
+    "NombreTarea"     varchar(100) NOT NULL,
+    "Servicio"        varchar(200),
+    "CodPlantilla"    varchar(50),
+    "TipoProceso"     varchar(50),
+    "Estado"          integer      DEFAULT 1,
+    "HoraEjecucion"   varchar(10),
+    "ConfEntrada"     text,
+    "ConfSalida"      text,
+    "IDPROCESO"       varchar(50),
+    "UltimaEjecucion" timestamp
+);
+
 -- ===== Procedures of ServGenerales (servgen) =====
 -- W9_GETCONFIGFINANCIERA: the company's financial configuration as a JSON array of one object.
 CREATE OR REPLACE FUNCTION "W9_GETCONFIGFINANCIERA"("IDKATIOS" varchar)
@@ -471,6 +488,47 @@ RETURNS SETOF xml LANGUAGE sql AS $$
     FROM "ProcesosXPerfil" x WHERE x."IdKatios" = $1 GROUP BY x."NomPerfil" ORDER BY x."NomPerfil"
 $$;
 
+-- ----- Process monitoring (servgen) -----
+-- GEN_ActividaxProceso: the activities of the process with their states.
+CREATE OR REPLACE FUNCTION "GEN_ActividaxProceso"("IdLorrinix" varchar, "IdProcesos" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "ACTIVIDAD", xmlattributes(a."Actividad" AS "Actividad", string_agg(a."Estado", ',' ORDER BY a."Estado") AS "Estados"))
+    FROM "TEstadosXActividad" a WHERE a."IdKatios" = $1 AND a."IDProceso" = $2 GROUP BY a."Actividad" ORDER BY a."Actividad"
+$$;
+
+-- ADMIN_CUtasksSchedule: creates a scheduled task (Id empty or 0) or changes one; an unknown task or a
+-- time that is not HH:MM is refused.
+CREATE OR REPLACE PROCEDURE "ADMIN_CUtasksSchedule"("IDKATIOS" varchar, "Id" varchar, "NombreTarea" varchar, "Servicio" varchar,
+    "CodPlantilla" varchar, "TipoProceso" varchar, "Estado" varchar, "HoraEjecucion" varchar, "ConfEntrada" varchar, "ConfSalida" varchar)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    IF coalesce($8, '') !~ '^([01][0-9]|2[0-3]):[0-5][0-9]$' THEN
+        RAISE EXCEPTION 'La hora de ejecucion % no es valida', $8;
+    END IF;
+    IF coalesce($2, '') IN ('', '0') THEN
+        INSERT INTO "TasksSchedule" ("IdLorrinix", "NombreTarea", "Servicio", "CodPlantilla", "TipoProceso", "Estado", "HoraEjecucion", "ConfEntrada", "ConfSalida")
+        VALUES ($1, $3, $4, $5, $6, $7::integer, $8, $9, $10);
+    ELSE
+        UPDATE "TasksSchedule" SET "NombreTarea" = $3, "Servicio" = $4, "CodPlantilla" = $5, "TipoProceso" = $6, "Estado" = $7::integer,
+            "HoraEjecucion" = $8, "ConfEntrada" = $9, "ConfSalida" = $10
+        WHERE "IdLorrinix" = $1 AND "Id"::text = $2;
+        IF NOT FOUND THEN
+            RAISE EXCEPTION 'La tarea % no existe', $2;
+        END IF;
+    END IF;
+END $$;
+
+-- ADMIN_Tareas: the company's scheduled tasks.
+CREATE OR REPLACE FUNCTION "ADMIN_Tareas"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "TAREA", xmlattributes(t."Id" AS "Id", t."NombreTarea" AS "NombreTarea", t."Servicio" AS "Servicio",
+                      t."CodPlantilla" AS "CodPlantilla", t."TipoProceso" AS "TipoProceso", t."Estado" AS "Estado",
+                      t."HoraEjecucion" AS "HoraEjecucion", t."IDPROCESO" AS "IdProceso",
+                      to_char(t."UltimaEjecucion", 'YYYY-MM-DD"T"HH24:MI:SS') AS "UltimaEjecucion"))
+    FROM "TasksSchedule" t WHERE t."IdLorrinix" = $1 ORDER BY t."Id"
+$$;
+
 -- ===== Demo rows of ServGenerales (servgen) =====
 INSERT INTO "ConfigFinanciera" ("IdKatios", "TasaMaxima", "PlazoMaximo", "MARGENA", "ADCN", "CARGOS") VALUES
     ('DEMO', 2.1, 48, '{"Minimo": 0.5, "Maximo": 1.5}', '{"Seguro": 0.12, "Aval": 3}', '{"Estudio": 25000, "Cobranza": 0.05}')
@@ -529,4 +587,16 @@ INSERT INTO "Comerciales" ("IdKatios", "TDoc", "NDoc", "codOficina", "Estado", "
 ON CONFLICT DO NOTHING;
 INSERT INTO "ProcesosXPerfil" ("IdKatios", "NomPerfil", "IdProceso", "EstOrigen", "SubEstOrigen", "EstDestino", "SubEstDestino", "Accion") VALUES
     ('DEMO', 'ASESOR', 'SOLICITUDES', '', '', 'RADICACION', 'RADICADA', 'CREAR')
+ON CONFLICT DO NOTHING;
+-- Process monitoring of DEMO: the activities' states and three process instances, one with a reason code.
+INSERT INTO "TEstadosXActividad" ("IdKatios", "IDProceso", "Actividad", "Estado", "EstadoGeneral", "CedulasPermisos") VALUES
+    ('DEMO', 'SOLICITUDES', 'ESTUDIO', 'RADICACION', 'PROCESO', ''), ('DEMO', 'SOLICITUDES', 'ESTUDIO', 'DESEMBOLSO', 'PROCESO', '80000001'),
+    ('DEMO', 'TRAMITE', 'CARTERA', 'VIGENTE', 'PROCESO', '')
+ON CONFLICT DO NOTHING;
+INSERT INTO "TProcesos" ("IDKatios", "IDProceso", "Ctivo", "Estado", "SubEstado", "EstadoGeneral", "FechaHoraCreacion", "FechaHoraEstado", "TDoc", "NDoc") VALUES
+    ('DEMO', 'SOLICITUDES', '900001', 'RADICACION', 'RADICADA', 'PROCESO', '2026-01-10 09:00', '2026-01-10 09:00', 'CC', '79000001'),
+    ('DEMO', 'SOLICITUDES', '900002', 'RADICACION', 'RADICADA', 'PROCESO', '2026-01-11 10:00', '2026-01-11 10:00', 'CC', '52000002'),
+    ('DEMO', 'SOLICITUDES', '900003', 'DESEMBOLSO', 'PORDESEMBOLSAR', 'PROCESO', '2026-01-12 11:00', '2026-01-13 08:30', 'CC', '79000001')
+ON CONFLICT DO NOTHING;
+INSERT INTO "CausalesXProceso" ("IdKatios", "CNo", "Ctivo", "CPObservacion") VALUES ('DEMO', 1, '900002', 'Falta desprendible')
 ON CONFLICT DO NOTHING;

@@ -242,5 +242,26 @@ namespace Host.Tests
             Assert.Contains("RADICADA", oProcesos.Body);
             Assert.DoesNotContain("PORDESEMBOLSAR", oProcesos.Body);
         }
+        // Process monitoring: the board counts the instances by state and lists those of a state with
+        // a reason code; a scheduled task saved is listed, and one at an impossible hour is refused.
+        [Fact]
+        public void ProcessBoardAndScheduledTasks()
+        {
+            string sFiltro = "&TDoc=&NDoc=&Busqueda=90000&BSOLIDARIOS=";
+            var oResumen = goHost.Call(HttpMethod.Get, "ServGenerales/General/GetTableroControl?idLorrinix=DEMO&Procesos=SOLICITUDES&Tipo=1&Tablero=&NCausal=" + sFiltro);
+            var oCausal = goHost.Call(HttpMethod.Get, "ServGenerales/General/GetTableroControl?idLorrinix=DEMO&Procesos=&Tipo=2&Tablero=RADICACION&NCausal=1" + sFiltro);
+            string sTarea = "Cierre " + Unico();
+            string sJson = "{\"idLorrinix\":\"DEMO\",\"Tarea\":{\"Id\":\"0\",\"NombreTarea\":\"" + sTarea + "\",\"Servicio\":\"importarData\",\"CodPlantilla\":\"CAT\",\"TipoProceso\":\"IMPORTAR\",\"Estado\":true,\"HoraEjecucion\":\"@\",\"ConfEntrada\":\"\",\"ConfSalida\":\"\"}}";
+            var oTarea = goHost.Call(HttpMethod.Post, "ServGenerales/General/CRUD_Tareas", sJson.Replace("@", "23:30"));
+            var oMala = goHost.Call(HttpMethod.Post, "ServGenerales/General/CRUD_Tareas", sJson.Replace("@", "25:30"));
+            var oTareas = goHost.Call(HttpMethod.Get, "ServGenerales/General/getTareas?idLorrinix=DEMO");
+
+            Assert.Contains("\\\"SubEstado\\\": \\\"RADICADA\\\",\\n        \\\"Cantidad\\\": \\\"2\\\"", oResumen.Body);
+            Assert.Contains("Marta Gomez", oCausal.Body);
+            Assert.DoesNotContain("Carlos Perez", oCausal.Body);
+            Assert.Equal("\"OK\"", oTarea.Body);
+            Assert.Contains("La hora de ejecucion 25:30 no es valida", oMala.Body);
+            Assert.Contains(sTarea, oTareas.Body);
+        }
     }
 }
