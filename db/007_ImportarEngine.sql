@@ -15,6 +15,9 @@ CREATE TABLE IF NOT EXISTS "RPTemplate" (
     "IdRep"         varchar(50)  NOT NULL,
     "IdCodigo"      integer      NOT NULL,
     "Descripcion"   varchar(200),
+    "ClaveValid"    varchar(50),    -- get_template_reporte: the validation key of the mail a report goes in
+    "Adicionales"   text,           -- M3's hub notifications: the report's extra definition
+    "Accion"        varchar(50),    -- RNReporteBI.getReportesByFiltrHub
     "IdLorrinix"    varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
     PRIMARY KEY ("IdKatios", "IdRep")
 );
@@ -36,6 +39,16 @@ CREATE TABLE IF NOT EXISTS "TRXINTEGRACIONES" (
     "IdLorrinix"        varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
     PRIMARY KEY ("IdKatios", "IdConexion", "TRX")
 );
+
+-- get_template_reporte (RNReporteBI, M3's RNProcesoM3): the report's template (CodeHTML, its document
+-- in CodReportes) with its extras and validation key; every template of the company when IDREP is empty.
+CREATE OR REPLACE FUNCTION "get_template_reporte"("IDKATIOS" varchar, "IDREP" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "RPTemplate", xmlattributes(r."IdRep" AS "IdRep", r."Descripcion" AS "Descripcion", c."Codigo" AS "CodeHTML",
+                      c."Tipo" AS "Tipo", coalesce(r."Adicionales", '') AS "Adicionales", coalesce(r."ClaveValid", '') AS "ClaveValid", r."Accion" AS "Accion"))
+    FROM "RPTemplate" r JOIN "CodReportes" c ON c."IdKatios" = r."IdKatios" AND c."IdCodigo" = r."IdCodigo"
+    WHERE r."IdKatios" = $1 AND (coalesce($2, '') = '' OR r."IdRep" = $2) ORDER BY r."IdRep"
+$$;
 
 -- Demo rows: the catalogue import of DEMO (files CAT_*.txt: code;name;brand, from the second line).
 INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES

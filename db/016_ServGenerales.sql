@@ -124,6 +124,36 @@ CREATE TABLE IF NOT EXISTS "TasksSchedule" (
     "UltimaEjecucion" timestamp
 );
 
+-- The BI reports of the company (RNReporteBI): NotificacionXKatios holds each report (its template
+-- RPTemplate.IdRep, the procedure that gives its data and the parameters it asks, XMLAtributo),
+-- ReportesAdic its extra attributes, SECProcesosExpXPerfil the profiles that may run it.
+CREATE TABLE IF NOT EXISTS "NotificacionXKatios" (
+    "IdKatios"        varchar(20)  NOT NULL,
+    "IdNotificacion"  bigint       NOT NULL,
+    "IdRep"           varchar(50)  NOT NULL,
+    "Tipo"            varchar(20)  DEFAULT 'BI',
+    "Nombre"          varchar(100) NOT NULL,
+    "Descripcion"     varchar(200),
+    "StoredName"      varchar(100) NOT NULL,
+    "XMLAtributo"     text,
+    PRIMARY KEY ("IdKatios", "IdNotificacion")
+);
+CREATE TABLE IF NOT EXISTS "ReportesAdic" (
+    "IdKatios"        varchar(20)  NOT NULL,
+    "IdNotificacion"  bigint       NOT NULL,
+    "IdRep"           varchar(50)  NOT NULL,
+    "Atributo"        varchar(100) NOT NULL,
+    "Valor"           varchar(500),
+    PRIMARY KEY ("IdKatios", "IdNotificacion", "Atributo")
+);
+CREATE TABLE IF NOT EXISTS "SECProcesosExpXPerfil" (
+    "IdKatios"        varchar(20)  NOT NULL,
+    "NomPerfil"       varchar(50)  NOT NULL,
+    "IdProceso"       varchar(20)  NOT NULL DEFAULT 'BI',
+    "IdExportar"      varchar(50)  NOT NULL,
+    PRIMARY KEY ("IdKatios", "NomPerfil", "IdProceso", "IdExportar")
+);
+
 -- ===== Procedures of ServGenerales (servgen) =====
 -- W9_GETCONFIGFINANCIERA: the company's financial configuration as a JSON array of one object.
 CREATE OR REPLACE FUNCTION "W9_GETCONFIGFINANCIERA"("IDKATIOS" varchar)
@@ -529,6 +559,102 @@ RETURNS SETOF xml LANGUAGE sql AS $$
     FROM "TasksSchedule" t WHERE t."IdLorrinix" = $1 ORDER BY t."Id"
 $$;
 
+-- ----- Reports (servgen) -----
+-- REP_GETREPORTESXKATIOS: the company's report of the kind given by its id or template (expT, as
+-- RNReporteBI.enviarReporteCorreo reads it); an unknown report is refused.
+CREATE OR REPLACE FUNCTION "REP_GETREPORTESXKATIOS"("iIdKatios" varchar, "TDOC" varchar, "NDOC" varchar, "TIPOREPORTE" varchar, "IDREPORTE" varchar)
+RETURNS SETOF xml LANGUAGE plpgsql AS $$
+BEGIN
+    RETURN QUERY SELECT xmlelement(name "expT", xmlattributes(n."IdNotificacion" AS "IDNOTIFICACION", n."IdRep" AS "IDREP", n."Nombre" AS "NOMBRE",
+                        n."Descripcion" AS "DESCRIPCION", n."StoredName" AS "STOREDNAME", n."XMLAtributo" AS "XMLATRIBUTO"))
+        FROM "NotificacionXKatios" n WHERE n."IdKatios" = "iIdKatios" AND coalesce(n."Tipo", 'BI') = coalesce(nullif("TIPOREPORTE", ''), 'BI')
+          AND (coalesce("IDREPORTE", '') = '' OR n."IdNotificacion"::text = "IDREPORTE" OR n."IdRep" = "IDREPORTE")
+        ORDER BY n."IdNotificacion";
+    IF NOT FOUND THEN
+        RAISE EXCEPTION 'El reporte % no existe', "IDREPORTE";
+    END IF;
+END $$;
+
+-- REP_GETREPORTESBI: one BI report with its template's description.
+CREATE OR REPLACE FUNCTION "REP_GETREPORTESBI"("IdKatios" varchar, "IDBI" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "REPORTEBI", xmlattributes(n."IdNotificacion" AS "IdNotificacion", n."IdRep" AS "IdRep", n."Nombre" AS "Nombre",
+                      n."Descripcion" AS "Descripcion", n."StoredName" AS "StoredName", r."Descripcion" AS "Plantilla"))
+    FROM "NotificacionXKatios" n LEFT JOIN "RPTemplate" r ON r."IdKatios" = n."IdKatios" AND r."IdRep" = n."IdRep"
+    WHERE n."IdKatios" = $1 AND (n."IdNotificacion"::text = $2 OR n."IdRep" = $2)
+$$;
+
+-- getSPReportes: the procedures the company's reports may run.
+CREATE OR REPLACE FUNCTION "getSPReportes"("IDKATIOS" varchar, "TIPO" varchar DEFAULT '')
+RETURNS xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "SP", xmlattributes(r."SP" AS "SP", r."Descripcion" AS "Descripcion")) ORDER BY r."SP"))
+    FROM "RepSPXReportes" r WHERE r."IdKatios" = $1
+$$;
+
+-- crearReporteNotificacionKatios: keeps the report's template (CodReportes, RPTemplate) and the report;
+-- answers its ids. A procedure the company's reports may not run is refused.
+CREATE OR REPLACE FUNCTION "crearReporteNotificacionKatios"("IDKATIOS" varchar, "NOMBRE" varchar, "DESCRIPCION" varchar, "STORED" varchar,
+    "VALIDACIONES" text, "MRT" text)
+RETURNS xml LANGUAGE plpgsql AS $$
+DECLARE iCodigo integer; iNotificacion bigint; sRep varchar;
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "RepSPXReportes" WHERE "IdKatios" = "IDKATIOS" AND "SP" = "STORED") THEN
+        RAISE EXCEPTION 'El procedimiento % no esta habilitado para reportes', "STORED";
+    END IF;
+    SELECT coalesce(max("IdCodigo"), 0) + 1 INTO iCodigo FROM "CodReportes" WHERE "IdKatios" = "IDKATIOS";
+    SELECT coalesce(max("IdNotificacion"), 0) + 1 INTO iNotificacion FROM "NotificacionXKatios" WHERE "IdKatios" = "IDKATIOS";
+    sRep := 'RPT-' || iNotificacion;
+    INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES ("IDKATIOS", iCodigo, '2', "NOMBRE", "MRT");
+    INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion", "ClaveValid") VALUES ("IDKATIOS", sRep, iCodigo, "DESCRIPCION", 'REPORTE');
+    INSERT INTO "NotificacionXKatios" VALUES ("IDKATIOS", iNotificacion, sRep, 'BI', "NOMBRE", "DESCRIPCION", "STORED", '<VALIDACIONES>' || coalesce("VALIDACIONES", '') || '</VALIDACIONES>');
+    RETURN xmlelement(name "RESPUESTA", xmlattributes(iNotificacion AS "IdNotificacion", sRep AS "IdRep"));
+END $$;
+
+-- insertarReportesAdicionales / getReporteAdicionalesById: a report's extra attributes.
+CREATE OR REPLACE PROCEDURE "insertarReportesAdicionales"("IDKATIOS" varchar, "IDNOTIFICACION" bigint, "IDREP" varchar, "ATRIBUTO" varchar, "VALOR" varchar)
+LANGUAGE sql AS $$
+    INSERT INTO "ReportesAdic" VALUES ("IDKATIOS", "IDNOTIFICACION", "IDREP", "ATRIBUTO", "VALOR")
+    ON CONFLICT ("IdKatios", "IdNotificacion", "Atributo") DO UPDATE SET "Valor" = EXCLUDED."Valor"
+$$;
+CREATE OR REPLACE FUNCTION "getReporteAdicionalesById"("IDKATIOS" varchar, "IDNOTIFICACION" bigint, "IDREPORTE" varchar)
+RETURNS xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "ADICIONAL", xmlattributes(a."Atributo" AS "Atributo", a."Valor" AS "Valor")) ORDER BY a."Atributo"))
+    FROM "ReportesAdic" a WHERE a."IdKatios" = $1 AND a."IdNotificacion" = $2 AND (coalesce($3, '') = '' OR a."IdRep" = $3)
+$$;
+
+-- eliminarReporte: deletes the report with its extras and profiles; an unknown one is refused.
+CREATE OR REPLACE PROCEDURE "eliminarReporte"("IDKATIOS" varchar, "TIPOREPORTE" varchar, "IDREP" varchar)
+LANGUAGE plpgsql AS $$
+DECLARE iNotificacion bigint;
+BEGIN
+    DELETE FROM "NotificacionXKatios" WHERE "IdKatios" = "IDKATIOS" AND "IdRep" = "IDREP" RETURNING "IdNotificacion" INTO iNotificacion;
+    IF iNotificacion IS NULL THEN
+        RAISE EXCEPTION 'El reporte % no existe', "IDREP";
+    END IF;
+    DELETE FROM "ReportesAdic" WHERE "IdKatios" = "IDKATIOS" AND "IdNotificacion" = iNotificacion;
+    DELETE FROM "SECProcesosExpXPerfil" WHERE "IdKatios" = "IDKATIOS" AND "IdExportar" = iNotificacion::text;
+END $$;
+
+-- ADD_SECProcesosExpXPerfil / DEL_SECProcesosExpXPerfil: the BI reports a profile may run.
+CREATE OR REPLACE PROCEDURE "ADD_SECProcesosExpXPerfil"("IdKatios" varchar, "NomPerfil" varchar, "IdExportar" varchar)
+LANGUAGE sql AS $$
+    INSERT INTO "SECProcesosExpXPerfil" VALUES ($1, $2, 'BI', $3) ON CONFLICT DO NOTHING
+$$;
+CREATE OR REPLACE PROCEDURE "DEL_SECProcesosExpXPerfil"("IdKatios" varchar, "NomPerfil" varchar)
+LANGUAGE sql AS $$
+    DELETE FROM "SECProcesosExpXPerfil" WHERE "IdKatios" = $1 AND "NomPerfil" = $2
+$$;
+
+-- REP_PROCESOSXESTADO: a report's data, the company's process instances in the state given (all
+-- when empty) with their person.
+CREATE OR REPLACE FUNCTION "REP_PROCESOSXESTADO"("IDKATIOS" varchar, "Estado" varchar DEFAULT '')
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "PROCESO", xmlattributes(t."IDProceso" AS "IDProceso", t."Ctivo" AS "Ctivo", t."Estado" AS "Estado",
+                      t."SubEstado" AS "SubEstado", n."Nombres" AS "Nombres"))
+    FROM "TProcesos" t LEFT JOIN "Personas" n ON n."IdKatios" = t."IDKatios" AND n."TDoc" = t."TDoc" AND n."NDoc" = t."NDoc"
+    WHERE t."IDKatios" = $1 AND (coalesce($2, '') = '' OR t."Estado" = $2) ORDER BY t."IDProceso", t."Ctivo"
+$$;
+
 -- ===== Demo rows of ServGenerales (servgen) =====
 INSERT INTO "ConfigFinanciera" ("IdKatios", "TasaMaxima", "PlazoMaximo", "MARGENA", "ADCN", "CARGOS") VALUES
     ('DEMO', 2.1, 48, '{"Minimo": 0.5, "Maximo": 1.5}', '{"Seguro": 0.12, "Aval": 3}', '{"Estudio": 25000, "Cobranza": 0.05}')
@@ -600,3 +726,18 @@ INSERT INTO "TProcesos" ("IDKatios", "IDProceso", "Ctivo", "Estado", "SubEstado"
 ON CONFLICT DO NOTHING;
 INSERT INTO "CausalesXProceso" ("IdKatios", "CNo", "Ctivo", "CPObservacion") VALUES ('DEMO', 1, '900002', 'Falta desprendible')
 ON CONFLICT DO NOTHING;
+-- Reports of DEMO: the processes by state (a BI report mailed with its data), its template, and the
+-- company's HTML templates (XMLDocLocal, JSON).
+INSERT INTO "RepSPXReportes" ("IdKatios", "SP", "Descripcion") VALUES ('DEMO', 'REP_PROCESOSXESTADO', 'Procesos por estado')
+ON CONFLICT DO NOTHING;
+INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES
+    ('DEMO', 702, '2', 'Procesos por estado (mrt)', '<StiSerializer type="Net" application="StiReport"><ReportName>ProcesosXEstado</ReportName></StiSerializer>')
+ON CONFLICT DO NOTHING;
+INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion", "ClaveValid") VALUES ('DEMO', 'RPT-1', 702, 'Procesos por estado', 'REPORTE')
+ON CONFLICT DO NOTHING;
+INSERT INTO "NotificacionXKatios" VALUES ('DEMO', 1, 'RPT-1', 'BI', 'Procesos por estado', 'Los procesos de un estado', 'REP_PROCESOSXESTADO',
+    '<VALIDACIONES><VALIDACION NOMBRE="Estado" ID="Estado" CAMPO="texto"/></VALIDACIONES>')
+ON CONFLICT DO NOTHING;
+INSERT INTO "SECProcesosExpXPerfil" VALUES ('DEMO', 'ADMINISTRADOR', 'BI', '1') ON CONFLICT DO NOTHING;
+UPDATE "Katios" SET "XMLDocLocal" = '{"plantillas": [{"nombre": "Recibo de pago", "archivo": "ReciboPago.html"}, {"nombre": "Extracto", "archivo": "Extracto.html"}]}'
+WHERE "IdKatios" = 'DEMO' AND "XMLDocLocal" IS NULL;

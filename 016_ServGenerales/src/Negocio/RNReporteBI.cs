@@ -167,7 +167,7 @@ namespace ServGenerales.Negocio
                                 objReportes = new ServGenerales.Negocio.RNStimulsoft.RNStimulsoft(gsIdKatios);
                                 string mrtContentsCorreo = xFRPTemplate.SelectSingleNode("RESPUESTA/RPTemplate").Attributes["CodeHTML"].Value;
                                 string jsonDataSourceCorreo = objConvertJson.convertXMLToJson(xJsonDataReporte);
-                                string pathPDFCorreo = "G:\\desarrollo\\BD\\Docs\\" + gsIdKatios + "\\EnvioCorreo\\Asunto-" + xInfoReporte.SelectSingleNode("RESPUESTA/expT").Attributes["IDREP"].Value + "-" + now.ToString("yyyyMMdd mmssfff") + ".html";
+                                string pathPDFCorreo = ConfigurationManager.AppSettings["pathBase"] + "\\Docs\\" + gsIdKatios + "\\EnvioCorreo\\Asunto-" + xInfoReporte.SelectSingleNode("RESPUESTA/expT").Attributes["IDREP"].Value + "-" + now.ToString("yyyyMMdd mmssfff") + ".html";
                                 xRpta = objReportes.generateReportFromSources(jsonDataSourceCorreo, mrtContentsCorreo, pathPDFCorreo, false);
                                 objNotificacion.ClaveValidacion = xFRPTemplate.SelectSingleNode("RESPUESTA/RPTemplate").Attributes["ClaveValid"].Value;
                                 objNotificacion.HtmlAsunto = File.ReadAllText(pathPDFCorreo);
