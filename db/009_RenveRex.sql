@@ -1348,6 +1348,8 @@ CREATE TABLE IF NOT EXISTS "UsuariosSistema" (
     "Cargo"         varchar(100),
     "Estado"        integer     DEFAULT 1,
     "PerCausales"   varchar(200),
+    "PERProcesosExp" varchar(50),   -- RNReporteBI.getReportesByFiltroKatios: the profile of the reports the user runs
+    "PERDocumentos" varchar(50),    -- the same, where PERProcesosExp is empty
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 

@@ -150,7 +150,7 @@ CREATE TABLE IF NOT EXISTS "SECProcesosExpXPerfil" (
     "IdKatios"        varchar(20)  NOT NULL,
     "NomPerfil"       varchar(50)  NOT NULL,
     "IdProceso"       varchar(20)  NOT NULL DEFAULT 'BI',
-    "IdExportar"      varchar(50)  NOT NULL,
+    "IdExportar"      bigint       NOT NULL,
     PRIMARY KEY ("IdKatios", "NomPerfil", "IdProceso", "IdExportar")
 );
 
@@ -632,13 +632,13 @@ BEGIN
         RAISE EXCEPTION 'El reporte % no existe', "IDREP";
     END IF;
     DELETE FROM "ReportesAdic" WHERE "IdKatios" = "IDKATIOS" AND "IdNotificacion" = iNotificacion;
-    DELETE FROM "SECProcesosExpXPerfil" WHERE "IdKatios" = "IDKATIOS" AND "IdExportar" = iNotificacion::text;
+    DELETE FROM "SECProcesosExpXPerfil" WHERE "IdKatios" = "IDKATIOS" AND "IdExportar" = iNotificacion;
 END $$;
 
 -- ADD_SECProcesosExpXPerfil / DEL_SECProcesosExpXPerfil: the BI reports a profile may run.
 CREATE OR REPLACE PROCEDURE "ADD_SECProcesosExpXPerfil"("IdKatios" varchar, "NomPerfil" varchar, "IdExportar" varchar)
 LANGUAGE sql AS $$
-    INSERT INTO "SECProcesosExpXPerfil" VALUES ($1, $2, 'BI', $3) ON CONFLICT DO NOTHING
+    INSERT INTO "SECProcesosExpXPerfil" VALUES ($1, $2, 'BI', $3::bigint) ON CONFLICT DO NOTHING
 $$;
 CREATE OR REPLACE PROCEDURE "DEL_SECProcesosExpXPerfil"("IdKatios" varchar, "NomPerfil" varchar)
 LANGUAGE sql AS $$
@@ -670,9 +670,9 @@ INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Email", "PERCLVE
     ('DEMO', '1', '80000001', 'Ana Administradora', 'ana@demo.local', "fnDigestoClave"('Demo.1234'), 'TKN-DEMO-80000001'),
     ('DEMO', '1', '80000002', 'Luis Asesor', 'luis@demo.local', "fnDigestoClave"('Demo.1234'), NULL)
 ON CONFLICT DO NOTHING;
-INSERT INTO "UsuariosSistema" ("IdKatios", "TDoc", "NDoc", "NomPerfil", "Oficina", "Cargo", "Estado", "PerCausales") VALUES
-    ('DEMO', '1', '80000001', 'ADMINISTRADOR', 1, 'Gerente', 1, '1,2,3'),
-    ('DEMO', '1', '80000002', 'ASESOR', 1, 'Asesor', 0, '1')
+INSERT INTO "UsuariosSistema" ("IdKatios", "TDoc", "NDoc", "NomPerfil", "Oficina", "Cargo", "Estado", "PerCausales", "PERProcesosExp", "PERDocumentos") VALUES
+    ('DEMO', '1', '80000001', 'ADMINISTRADOR', 1, 'Gerente', 1, '1,2,3', '', 'ADMINISTRADOR'),
+    ('DEMO', '1', '80000002', 'ASESOR', 1, 'Asesor', 0, '1', 'ASESOR', '')
 ON CONFLICT DO NOTHING;
 
 INSERT INTO "SECOpciones" ("IdKatios", "IdSec", "Descripcion", "Tipo", "IdPadre", "Aplicacion", "Url", "Orden") VALUES
@@ -738,6 +738,6 @@ ON CONFLICT DO NOTHING;
 INSERT INTO "NotificacionXKatios" VALUES ('DEMO', 1, 'RPT-1', 'BI', 'Procesos por estado', 'Los procesos de un estado', 'REP_PROCESOSXESTADO',
     '<VALIDACIONES><VALIDACION NOMBRE="Estado" ID="Estado" CAMPO="texto"/></VALIDACIONES>')
 ON CONFLICT DO NOTHING;
-INSERT INTO "SECProcesosExpXPerfil" VALUES ('DEMO', 'ADMINISTRADOR', 'BI', '1') ON CONFLICT DO NOTHING;
+INSERT INTO "SECProcesosExpXPerfil" VALUES ('DEMO', 'ADMINISTRADOR', 'BI', 1) ON CONFLICT DO NOTHING;
 UPDATE "Katios" SET "XMLDocLocal" = '{"plantillas": [{"nombre": "Recibo de pago", "archivo": "ReciboPago.html"}, {"nombre": "Extracto", "archivo": "Extracto.html"}]}'
 WHERE "IdKatios" = 'DEMO' AND "XMLDocLocal" IS NULL;

@@ -263,5 +263,22 @@ namespace Host.Tests
             Assert.Contains("La hora de ejecucion 25:30 no es valida", oMala.Body);
             Assert.Contains(sTarea, oTareas.Body);
         }
+        // Reports: a BI report runs its procedure with the caller's parameter and queues its page in a
+        // journal notification; an unknown report is refused; the company's HTML templates.
+        [Fact]
+        public void BiReportIsFilledFromTheDatabaseAndQueued()
+        {
+            string sJson = "{\"TDocUsuario\":\"1\",\"NDocUsuario\":\"80000001\",\"Correo\":\"ana@cliente.example\",\"Parametros\":{\"Estado\":\"RADICACION\"}}";
+            var oReporte = goHost.Call(HttpMethod.Post, "ServGenerales/ReporteBI/enviarReporteCorreo/DEMO/1", sJson);
+            var oNoExiste = goHost.Call(HttpMethod.Post, "ServGenerales/ReporteBI/enviarReporteCorreo/DEMO/99", sJson);
+            var oPlantillas = goHost.Call(HttpMethod.Get, "ServGenerales/General/getPlantillasHtml/DEMO");
+            string sIdDiario = Newtonsoft.Json.Linq.JObject.Parse(oReporte.Body)["RESPUESTA"]["TRANSACCION"]["@IdDiario"].ToString();
+            string sPagina = System.IO.File.ReadAllText("/tmp/sistema/diario/DEMO/" + sIdDiario + "/CMENSAJE/CMensaje.html");
+
+            Assert.Contains("Marta Gomez", sPagina);
+            Assert.DoesNotContain("PORDESEMBOLSAR", sPagina);
+            Assert.Contains("El reporte 99 no existe", oNoExiste.Body);
+            Assert.Contains("Recibo de pago", oPlantillas.Body);
+        }
     }
 }
