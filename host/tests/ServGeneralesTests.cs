@@ -280,5 +280,24 @@ namespace Host.Tests
             Assert.Contains("El reporte 99 no existe", oNoExiste.Body);
             Assert.Contains("Recibo de pago", oPlantillas.Body);
         }
+        // Messaging, mail: a file sent by mail is queued in the journal and the notification engine
+        // delivers it to the SMTP server with the file attached; a missing file is refused.
+        [Fact]
+        public void MailQueuedFromAPathReachesTheMailServer()
+        {
+            var oArchivo = goHost.Call(HttpMethod.Post, "ServGenerales/General/generateReportFromSources/DEMO", "{\"json\":\"{\\\"saldo\\\":1500}\",\"mrt\":\"x\"}");
+            string sArchivo = Newtonsoft.Json.Linq.JObject.Parse(Newtonsoft.Json.Linq.JToken.Parse(oArchivo.Body).ToString())["RESPUESTA"]["DESCRIPCION"].ToString();
+            string sAsunto = "Extracto " + Unico(), sCorreo = "{\"tDoc\":\"1\",\"nDoc\":\"80000001\",\"idPrestamo\":\"6901\",\"email\":\"luis@cliente.example\",\"texto\":\"" + sAsunto + "\",\"claveValidacion\":\"EXTRACTO\",\"path\":\"";
+            var oRta = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/sendMailFromPath/DEMO", sCorreo + sArchivo + "\"}");
+            var oMala = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/sendMailFromPath/DEMO", sCorreo + "/tmp/noexiste.pdf\"}");
+            string sCorreos = "";
+            for (int i = 0; i < 40 && !sCorreos.Contains(sAsunto); i++, System.Threading.Thread.Sleep(250))
+                sCorreos = goHost.Client.GetStringAsync("http://127.0.0.1:1080/api/email").Result;
+
+            Assert.Equal(HttpStatusCode.OK, oRta.Status);
+            Assert.Contains(sAsunto, sCorreos);
+            Assert.Contains("\"filename\":\"" + System.IO.Path.GetFileName(sArchivo) + "\"", sCorreos);
+            Assert.Contains("No se encuentra el archivo: /tmp/noexiste.pdf", oMala.Body);
+        }
     }
 }
