@@ -464,7 +464,7 @@ $$;
 CREATE OR REPLACE FUNCTION "SP_GetProductosEmpresa"("IDKATIOS" varchar)
 RETURNS SETOF xml LANGUAGE sql AS $$
     SELECT xmlelement(name "PRODUCTO", xmlattributes(p."Nombre" AS "Nombre", p."Tipo" AS "Tipo", p."Clasificacion" AS "Clasificacion",
-                      p."Linea" AS "Linea", p."mora" AS "Mora",
+                      p."Linea" AS "Linea", p."Mora" AS "Mora",
                       (SELECT count(*) FROM "Prestamos" x WHERE x."IdKatios" = p."IdKatios" AND x."Producto" = p."Nombre") AS "Prestamos"))
     FROM "ProductosxFondo" p WHERE p."IdKatios" = $1 ORDER BY p."Nombre"
 $$;
