@@ -107,6 +107,53 @@ CREATE TABLE IF NOT EXISTS "W9TF_Registros" (
     FOREIGN KEY ("IdKatios", "NombreTabla", "NombreColumna") REFERENCES "W9TF_Columnas" ON UPDATE CASCADE ON DELETE CASCADE
 );
 
+-- TasksSchedule: the company's scheduled tasks (RNGral.CRUD_TAREAS, getTasksSchedule): the service
+-- and template each runs, at what hour, and the process of its last run.
+CREATE TABLE IF NOT EXISTS "TasksSchedule" (
+    "Id"              serial PRIMARY KEY,
+    "IdLorrinix"      varchar(20)  NOT NULL,
+    "NombreTarea"     varchar(100) NOT NULL,
+    "Servicio"        varchar(200),
+    "CodPlantilla"    varchar(50),
+    "TipoProceso"     varchar(50),
+    "Estado"          integer      DEFAULT 1,
+    "HoraEjecucion"   varchar(10),
+    "ConfEntrada"     text,
+    "ConfSalida"      text,
+    "IDPROCESO"       varchar(50),
+    "UltimaEjecucion" timestamp
+);
+
+-- The BI reports of the company (RNReporteBI): NotificacionXKatios holds each report (its template
+-- RPTemplate.IdRep, the procedure that gives its data and the parameters it asks, XMLAtributo),
+-- ReportesAdic its extra attributes, SECProcesosExpXPerfil the profiles that may run it.
+CREATE TABLE IF NOT EXISTS "NotificacionXKatios" (
+    "IdKatios"        varchar(20)  NOT NULL,
+    "IdNotificacion"  bigint       NOT NULL,
+    "IdRep"           varchar(50)  NOT NULL,
+    "Tipo"            varchar(20)  DEFAULT 'BI',
+    "Nombre"          varchar(100) NOT NULL,
+    "Descripcion"     varchar(200),
+    "StoredName"      varchar(100) NOT NULL,
+    "XMLAtributo"     text,
+    PRIMARY KEY ("IdKatios", "IdNotificacion")
+);
+CREATE TABLE IF NOT EXISTS "ReportesAdic" (
+    "IdKatios"        varchar(20)  NOT NULL,
+    "IdNotificacion"  bigint       NOT NULL,
+    "IdRep"           varchar(50)  NOT NULL,
+    "Atributo"        varchar(100) NOT NULL,
+    "Valor"           varchar(500),
+    PRIMARY KEY ("IdKatios", "IdNotificacion", "Atributo")
+);
+CREATE TABLE IF NOT EXISTS "SECProcesosExpXPerfil" (
+    "IdKatios"        varchar(20)  NOT NULL,
+    "NomPerfil"       varchar(50)  NOT NULL,
+    "IdProceso"       varchar(20)  NOT NULL DEFAULT 'BI',
+    "IdExportar"      bigint       NOT NULL,
+    PRIMARY KEY ("IdKatios", "NomPerfil", "IdProceso", "IdExportar")
+);
+
 -- ===== Procedures of ServGenerales (servgen) =====
 -- W9_GETCONFIGFINANCIERA: the company's financial configuration as a JSON array of one object.
 CREATE OR REPLACE FUNCTION "W9_GETCONFIGFINANCIERA"("IDKATIOS" varchar)
@@ -342,6 +389,272 @@ RETURNS SETOF text LANGUAGE sql AS $$
     HAVING count(*) > 0
 $$;
 
+-- ----- Tenant configuration and reference data (servgen) -----
+-- getConfiguracionLorrinix: the company's configuration, its row and the companies linked to it;
+-- an unknown company gives RESPUESTA without children.
+CREATE OR REPLACE FUNCTION "getConfiguracionLorrinix"("IDKATIOS" varchar)
+RETURNS xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "RESPUESTA",
+        (SELECT xmlelement(name "LORRINIX", xmlattributes(k."IdKatios" AS "IdLorrinix", k."Empresa" AS "Empresa", k."IUEmpresa" AS "IUEmpresa"),
+                (SELECT xmlagg(xmlelement(name "ASOCIADA", xmlattributes(a."Destino" AS "IdLorrinix", d."Empresa" AS "Empresa", a."CodCtivo" AS "CodCtivo")))
+                 FROM "KatiosAsociados" a JOIN "Katios" d ON d."IdKatios" = a."Destino" WHERE a."Origen" = k."IdKatios"),
+                (SELECT xmlagg(xmlelement(name "CONFIGFINANCIERA", xmlattributes(c."TasaMaxima" AS "TasaMaxima", c."PlazoMaximo" AS "PlazoMaximo")))
+                 FROM "ConfigFinanciera" c WHERE c."IdKatios" = k."IdKatios"))
+         FROM "Katios" k WHERE k."IdKatios" = $1))
+$$;
+
+-- SF_getLorrinixAsociada: the companies linked to the company, as a JSON array.
+CREATE OR REPLACE FUNCTION "SF_getLorrinixAsociada"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    SELECT json_agg(json_build_object('IdLorrinix', a."Destino", 'Empresa', k."Empresa", 'CodCtivo', a."CodCtivo") ORDER BY a."Destino")::text
+    FROM "KatiosAsociados" a JOIN "Katios" k ON k."IdKatios" = a."Destino" WHERE a."Origen" = $1
+    HAVING count(*) > 0
+$$;
+
+-- TFM_GET_OFICINASXUSUARIO: the offices given to the system user, the principal one first.
+CREATE OR REPLACE FUNCTION "TFM_GET_OFICINASXUSUARIO"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "OFICINA", xmlattributes(o."OFCodigo" AS "OFCodigo", o."OFNombre" AS "OFNombre", o."OFDireccion" AS "OFDireccion",
+                      o."OFTelefono" AS "OFTelefono", CASE WHEN x."Principal" THEN 1 ELSE 0 END AS "Principal"))
+    FROM "OficinasXUsuario" x JOIN "Oficinas" o ON o."IdKatios" = x."IdKatios" AND o."OFCodigo" = x."OFCodigo"
+    WHERE x."IdKatios" = $1 AND x."TDoc" = $2 AND x."NDoc" = $3
+    ORDER BY x."Principal" DESC, o."OFNombre"
+$$;
+
+-- GET_OFICINA: one office of the company as a JSON object, with its manager's name; none when the
+-- code is unknown.
+CREATE OR REPLACE FUNCTION "GET_OFICINA"("IdLorrinix" varchar, "OFCODIGO" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    SELECT json_build_object('OFCodigo', o."OFCodigo", 'OFNombre', o."OFNombre", 'OFDireccion', o."OFDireccion", 'OFTelefono', o."OFTelefono",
+                             'OFEstado', o."OFEstado", 'Gerente', p."Nombres",
+                             'Comerciales', (SELECT count(*) FROM "Comerciales" c WHERE c."IdKatios" = o."IdKatios" AND c."codOficina" = o."OFCodigo"))::text
+    FROM "Oficinas" o LEFT JOIN "Personas" p ON p."IdKatios" = o."IdKatios" AND p."TDoc" = o."OFTDocGerente" AND p."NDoc" = o."OFNDocGerente"
+    WHERE o."IdKatios" = $1 AND o."OFCodigo"::text = $2
+$$;
+
+-- SP_ComercialesLista: the company's sales agents as Comerciales elements (estado 1 active), by
+-- name or document (BUSQUEDA), office, state and a product their office sells, each filter when given.
+CREATE OR REPLACE FUNCTION "SP_ComercialesLista"("IDKATIOS" varchar, "BUSQUEDA" varchar DEFAULT '', "OFICINA" varchar DEFAULT '',
+    "Estado" varchar DEFAULT '', "Producto" varchar DEFAULT '')
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "Comerciales", xmlattributes(c."TDoc" AS "TDoc", c."NDoc" AS "NDoc", p."Nombres" AS "Nombre",
+                      c."codOficina" AS "codOficina", o."OFNombre" AS "Oficina", CASE WHEN c."Estado" THEN 1 ELSE 0 END AS "estado",
+                      c."Cargo" AS "Cargo", c."PComision" AS "PComision"))
+    FROM "Comerciales" c JOIN "Personas" p ON p."IdKatios" = c."IdKatios" AND p."TDoc" = c."TDoc" AND p."NDoc" = c."NDoc"
+    LEFT JOIN "Oficinas" o ON o."IdKatios" = c."IdKatios" AND o."OFCodigo" = c."codOficina"
+    WHERE c."IdKatios" = $1
+      AND (coalesce($2, '') = '' OR p."Nombres" ILIKE '%' || $2 || '%' OR c."NDoc" LIKE $2 || '%')
+      AND (coalesce($3, '') IN ('', '0') OR c."codOficina"::text = $3
+           OR EXISTS (SELECT 1 FROM "OficinasXComercial" x WHERE x."IdKatios" = c."IdKatios" AND x."TDoc" = c."TDoc" AND x."NDoc" = c."NDoc" AND x."OFCodigo"::text = $3))
+      AND (coalesce($4, '') = '' OR (CASE WHEN c."Estado" THEN '1' ELSE '0' END) = $4)
+      AND (coalesce($5, '') = '' OR o."Productos" LIKE '%' || $5 || '%')
+    ORDER BY p."Nombres"
+$$;
+
+-- ----- Product and financial configuration (servgen) -----
+-- GET_TODASUSURA: the company's usury rates by period, the latest first.
+CREATE OR REPLACE FUNCTION "GET_TODASUSURA"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "USURA", xmlattributes(to_char(u."FechaI", 'YYYY-MM-DD') AS "FechaI", to_char(u."FechaF", 'YYYY-MM-DD') AS "FechaF",
+                      u."Valor" AS "Valor"))
+    FROM "Usura" u WHERE u."IdKatios" = $1 ORDER BY u."FechaI" DESC
+$$;
+
+-- SP_GetProductosEmpresa: the company's loan products with their kind, line and late rate.
+CREATE OR REPLACE FUNCTION "SP_GetProductosEmpresa"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "PRODUCTO", xmlattributes(p."Nombre" AS "Nombre", p."Tipo" AS "Tipo", p."Clasificacion" AS "Clasificacion",
+                      p."Linea" AS "Linea", p."Mora" AS "Mora",
+                      (SELECT count(*) FROM "Prestamos" x WHERE x."IdKatios" = p."IdKatios" AND x."Producto" = p."Nombre") AS "Prestamos"))
+    FROM "ProductosxFondo" p WHERE p."IdKatios" = $1 ORDER BY p."Nombre"
+$$;
+
+-- SP_GETProcesosEmpresaV2Tbl (RNGral.empresa_Procesos, FRNLorrinix.empresa_ProcesosV3): the process's
+-- state matrix as SP_GETProcesosEmpresa gives it, with only the changes the profile may make when a
+-- profile is given.
+CREATE OR REPLACE FUNCTION "SP_GETProcesosEmpresaV2Tbl"("IdLorrinix" varchar, "NomPerfil" varchar, "Tipo" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+WITH m AS (SELECT m.* FROM "TMatrizProceso" m WHERE m."IDKatios" = $1 AND m."IDProceso" = $3
+           AND (coalesce($2, '') = '' OR EXISTS (SELECT 1 FROM "ProcesosXPerfil" x WHERE x."IdKatios" = m."IDKatios" AND x."NomPerfil" = $2
+                AND x."IdProceso" = m."IDProceso" AND x."EstOrigen" = m."EstOrigen" AND x."SubEstOrigen" = m."SubEstadoOri"
+                AND x."EstDestino" = m."EstDestino" AND x."SubEstDestino" = m."SubEstadoDes")))
+SELECT xmlelement(name "PRO", xmlattributes($3 AS "IDProceso"),
+       (SELECT xmlagg(xmlelement(name "ESTADO", xmlattributes(e."EstOrigen" AS "EstOrigen"),
+               (SELECT xmlagg(xmlelement(name "SUBESTADO", xmlattributes(s."SubEstadoOri" AS "SubEstadoOri"),
+                       (SELECT xmlagg(xmlelement(name "DESTINO", xmlattributes(d."SubEstadoOri" AS "SORIGEN", d."EstDestino" AS "EstDestino",
+                                   d."SubEstadoDes" AS "SubEstadoDes", d."EstadoGeneral" AS "EstadoGeneral", d."Accion" AS "Accion", d."TRX" AS "TRX")))
+                        FROM m d WHERE d."EstOrigen" = e."EstOrigen" AND d."SubEstadoOri" = s."SubEstadoOri")))
+                FROM (SELECT DISTINCT "SubEstadoOri" FROM m WHERE m."EstOrigen" = e."EstOrigen") s)))
+        FROM (SELECT DISTINCT "EstOrigen" FROM m) e))::text
+WHERE EXISTS (SELECT 1 FROM m)
+$$;
+
+-- ADMIN_DELETESECPROCESOSXPERFIL / ADMIN_ADDPROCESOSXPERFIL: the profile's state changes are taken
+-- away and given again; a change the process's matrix lacks is refused.
+CREATE OR REPLACE PROCEDURE "ADMIN_DELETESECPROCESOSXPERFIL"("IDKATIOS" varchar, "NOMPERFIL" varchar)
+LANGUAGE sql AS $$
+    DELETE FROM "ProcesosXPerfil" WHERE "IdKatios" = "IDKATIOS" AND "NomPerfil" = "NOMPERFIL"
+$$;
+CREATE OR REPLACE PROCEDURE "ADMIN_ADDPROCESOSXPERFIL"("IDKATIOS" varchar, "IDPROCESO" varchar, "NOMPERFIL" varchar, "ESTORIGEN" varchar,
+    "SUBESTORIGEN" varchar, "ESTDESTINO" varchar, "SUBESTDESTINO" varchar, "XMLREGLAS" text DEFAULT '', "ACCION" varchar DEFAULT '1')
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "TMatrizProceso" WHERE "IDKatios" = "IDKATIOS" AND "IDProceso" = "IDPROCESO" AND "EstOrigen" = coalesce("ESTORIGEN", '')
+                   AND "SubEstadoOri" = coalesce("SUBESTORIGEN", '') AND "EstDestino" = "ESTDESTINO" AND "SubEstadoDes" = "SUBESTDESTINO") THEN
+        RAISE EXCEPTION 'El proceso % no pasa de % % a % %', "IDPROCESO", "ESTORIGEN", "SUBESTORIGEN", "ESTDESTINO", "SUBESTDESTINO";
+    END IF;
+    INSERT INTO "ProcesosXPerfil" VALUES ("IDKATIOS", "NOMPERFIL", "IDPROCESO", coalesce("ESTORIGEN", ''), coalesce("SUBESTORIGEN", ''),
+        "ESTDESTINO", "SUBESTDESTINO", "XMLREGLAS", "ACCION")
+    ON CONFLICT DO NOTHING;
+END $$;
+
+-- ADMIN_PERFILACIONPROCESOS: each profile with the state changes it may make.
+CREATE OR REPLACE FUNCTION "ADMIN_PERFILACIONPROCESOS"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "PERFIL", xmlattributes(x."NomPerfil" AS "NomPerfil"),
+                      xmlagg(xmlelement(name "PROCESO", xmlattributes(x."IdProceso" AS "IdProceso", x."EstOrigen" AS "EstOrigen",
+                             x."SubEstOrigen" AS "SubEstOrigen", x."EstDestino" AS "EstDestino", x."SubEstDestino" AS "SubEstDestino",
+                             x."Accion" AS "Accion")) ORDER BY x."IdProceso", x."EstOrigen", x."EstDestino"))
+    FROM "ProcesosXPerfil" x WHERE x."IdKatios" = $1 GROUP BY x."NomPerfil" ORDER BY x."NomPerfil"
+$$;
+
+-- ----- Process monitoring (servgen) -----
+-- GEN_ActividaxProceso: the activities of the process with their states.
+CREATE OR REPLACE FUNCTION "GEN_ActividaxProceso"("IdLorrinix" varchar, "IdProcesos" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "ACTIVIDAD", xmlattributes(a."Actividad" AS "Actividad", string_agg(a."Estado", ',' ORDER BY a."Estado") AS "Estados"))
+    FROM "TEstadosXActividad" a WHERE a."IdKatios" = $1 AND a."IDProceso" = $2 GROUP BY a."Actividad" ORDER BY a."Actividad"
+$$;
+
+-- ADMIN_CUtasksSchedule: creates a scheduled task (Id empty or 0) or changes one; an unknown task or a
+-- time that is not HH:MM is refused.
+CREATE OR REPLACE PROCEDURE "ADMIN_CUtasksSchedule"("IDKATIOS" varchar, "Id" varchar, "NombreTarea" varchar, "Servicio" varchar,
+    "CodPlantilla" varchar, "TipoProceso" varchar, "Estado" varchar, "HoraEjecucion" varchar, "ConfEntrada" varchar, "ConfSalida" varchar)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    IF coalesce($8, '') !~ '^([01][0-9]|2[0-3]):[0-5][0-9]$' THEN
+        RAISE EXCEPTION 'La hora de ejecucion % no es valida', $8;
+    END IF;
+    IF coalesce($2, '') IN ('', '0') THEN
+        INSERT INTO "TasksSchedule" ("IdLorrinix", "NombreTarea", "Servicio", "CodPlantilla", "TipoProceso", "Estado", "HoraEjecucion", "ConfEntrada", "ConfSalida")
+        VALUES ($1, $3, $4, $5, $6, $7::integer, $8, $9, $10);
+    ELSE
+        UPDATE "TasksSchedule" SET "NombreTarea" = $3, "Servicio" = $4, "CodPlantilla" = $5, "TipoProceso" = $6, "Estado" = $7::integer,
+            "HoraEjecucion" = $8, "ConfEntrada" = $9, "ConfSalida" = $10
+        WHERE "IdLorrinix" = $1 AND "Id"::text = $2;
+        IF NOT FOUND THEN
+            RAISE EXCEPTION 'La tarea % no existe', $2;
+        END IF;
+    END IF;
+END $$;
+
+-- ADMIN_Tareas: the company's scheduled tasks.
+CREATE OR REPLACE FUNCTION "ADMIN_Tareas"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "TAREA", xmlattributes(t."Id" AS "Id", t."NombreTarea" AS "NombreTarea", t."Servicio" AS "Servicio",
+                      t."CodPlantilla" AS "CodPlantilla", t."TipoProceso" AS "TipoProceso", t."Estado" AS "Estado",
+                      t."HoraEjecucion" AS "HoraEjecucion", t."IDPROCESO" AS "IdProceso",
+                      to_char(t."UltimaEjecucion", 'YYYY-MM-DD"T"HH24:MI:SS') AS "UltimaEjecucion"))
+    FROM "TasksSchedule" t WHERE t."IdLorrinix" = $1 ORDER BY t."Id"
+$$;
+
+-- ----- Reports (servgen) -----
+-- REP_GETREPORTESXKATIOS: the company's report of the kind given by its id or template (expT, as
+-- RNReporteBI.enviarReporteCorreo reads it); an unknown report is refused.
+CREATE OR REPLACE FUNCTION "REP_GETREPORTESXKATIOS"("iIdKatios" varchar, "TDOC" varchar, "NDOC" varchar, "TIPOREPORTE" varchar, "IDREPORTE" varchar)
+RETURNS SETOF xml LANGUAGE plpgsql AS $$
+BEGIN
+    RETURN QUERY SELECT xmlelement(name "expT", xmlattributes(n."IdNotificacion" AS "IDNOTIFICACION", n."IdRep" AS "IDREP", n."Nombre" AS "NOMBRE",
+                        n."Descripcion" AS "DESCRIPCION", n."StoredName" AS "STOREDNAME", n."XMLAtributo" AS "XMLATRIBUTO"))
+        FROM "NotificacionXKatios" n WHERE n."IdKatios" = "iIdKatios" AND coalesce(n."Tipo", 'BI') = coalesce(nullif("TIPOREPORTE", ''), 'BI')
+          AND (coalesce("IDREPORTE", '') = '' OR n."IdNotificacion"::text = "IDREPORTE" OR n."IdRep" = "IDREPORTE")
+        ORDER BY n."IdNotificacion";
+    IF NOT FOUND THEN
+        RAISE EXCEPTION 'El reporte % no existe', "IDREPORTE";
+    END IF;
+END $$;
+
+-- REP_GETREPORTESBI: one BI report with its template's description.
+CREATE OR REPLACE FUNCTION "REP_GETREPORTESBI"("IdKatios" varchar, "IDBI" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "REPORTEBI", xmlattributes(n."IdNotificacion" AS "IdNotificacion", n."IdRep" AS "IdRep", n."Nombre" AS "Nombre",
+                      n."Descripcion" AS "Descripcion", n."StoredName" AS "StoredName", r."Descripcion" AS "Plantilla"))
+    FROM "NotificacionXKatios" n LEFT JOIN "RPTemplate" r ON r."IdKatios" = n."IdKatios" AND r."IdRep" = n."IdRep"
+    WHERE n."IdKatios" = $1 AND (n."IdNotificacion"::text = $2 OR n."IdRep" = $2)
+$$;
+
+-- getSPReportes: the procedures the company's reports may run.
+CREATE OR REPLACE FUNCTION "getSPReportes"("IDKATIOS" varchar, "TIPO" varchar DEFAULT '')
+RETURNS xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "SP", xmlattributes(r."SP" AS "SP", r."Descripcion" AS "Descripcion")) ORDER BY r."SP"))
+    FROM "RepSPXReportes" r WHERE r."IdKatios" = $1
+$$;
+
+-- crearReporteNotificacionKatios: keeps the report's template (CodReportes, RPTemplate) and the report;
+-- answers its ids. A procedure the company's reports may not run is refused.
+CREATE OR REPLACE FUNCTION "crearReporteNotificacionKatios"("IDKATIOS" varchar, "NOMBRE" varchar, "DESCRIPCION" varchar, "STORED" varchar,
+    "VALIDACIONES" text, "MRT" text)
+RETURNS xml LANGUAGE plpgsql AS $$
+DECLARE iCodigo integer; iNotificacion bigint; sRep varchar;
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "RepSPXReportes" WHERE "IdKatios" = "IDKATIOS" AND "SP" = "STORED") THEN
+        RAISE EXCEPTION 'El procedimiento % no esta habilitado para reportes', "STORED";
+    END IF;
+    SELECT coalesce(max("IdCodigo"), 0) + 1 INTO iCodigo FROM "CodReportes" WHERE "IdKatios" = "IDKATIOS";
+    SELECT coalesce(max("IdNotificacion"), 0) + 1 INTO iNotificacion FROM "NotificacionXKatios" WHERE "IdKatios" = "IDKATIOS";
+    sRep := 'RPT-' || iNotificacion;
+    INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES ("IDKATIOS", iCodigo, '2', "NOMBRE", "MRT");
+    INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion", "ClaveValid") VALUES ("IDKATIOS", sRep, iCodigo, "DESCRIPCION", 'REPORTE');
+    INSERT INTO "NotificacionXKatios" VALUES ("IDKATIOS", iNotificacion, sRep, 'BI', "NOMBRE", "DESCRIPCION", "STORED", '<VALIDACIONES>' || coalesce("VALIDACIONES", '') || '</VALIDACIONES>');
+    RETURN xmlelement(name "RESPUESTA", xmlattributes(iNotificacion AS "IdNotificacion", sRep AS "IdRep"));
+END $$;
+
+-- insertarReportesAdicionales / getReporteAdicionalesById: a report's extra attributes.
+CREATE OR REPLACE PROCEDURE "insertarReportesAdicionales"("IDKATIOS" varchar, "IDNOTIFICACION" bigint, "IDREP" varchar, "ATRIBUTO" varchar, "VALOR" varchar)
+LANGUAGE sql AS $$
+    INSERT INTO "ReportesAdic" VALUES ("IDKATIOS", "IDNOTIFICACION", "IDREP", "ATRIBUTO", "VALOR")
+    ON CONFLICT ("IdKatios", "IdNotificacion", "Atributo") DO UPDATE SET "Valor" = EXCLUDED."Valor"
+$$;
+CREATE OR REPLACE FUNCTION "getReporteAdicionalesById"("IDKATIOS" varchar, "IDNOTIFICACION" bigint, "IDREPORTE" varchar)
+RETURNS xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "ADICIONAL", xmlattributes(a."Atributo" AS "Atributo", a."Valor" AS "Valor")) ORDER BY a."Atributo"))
+    FROM "ReportesAdic" a WHERE a."IdKatios" = $1 AND a."IdNotificacion" = $2 AND (coalesce($3, '') = '' OR a."IdRep" = $3)
+$$;
+
+-- eliminarReporte: deletes the report with its extras and profiles; an unknown one is refused.
+CREATE OR REPLACE PROCEDURE "eliminarReporte"("IDKATIOS" varchar, "TIPOREPORTE" varchar, "IDREP" varchar)
+LANGUAGE plpgsql AS $$
+DECLARE iNotificacion bigint;
+BEGIN
+    DELETE FROM "NotificacionXKatios" WHERE "IdKatios" = "IDKATIOS" AND "IdRep" = "IDREP" RETURNING "IdNotificacion" INTO iNotificacion;
+    IF iNotificacion IS NULL THEN
+        RAISE EXCEPTION 'El reporte % no existe', "IDREP";
+    END IF;
+    DELETE FROM "ReportesAdic" WHERE "IdKatios" = "IDKATIOS" AND "IdNotificacion" = iNotificacion;
+    DELETE FROM "SECProcesosExpXPerfil" WHERE "IdKatios" = "IDKATIOS" AND "IdExportar" = iNotificacion;
+END $$;
+
+-- ADD_SECProcesosExpXPerfil / DEL_SECProcesosExpXPerfil: the BI reports a profile may run.
+CREATE OR REPLACE PROCEDURE "ADD_SECProcesosExpXPerfil"("IdKatios" varchar, "NomPerfil" varchar, "IdExportar" varchar)
+LANGUAGE sql AS $$
+    INSERT INTO "SECProcesosExpXPerfil" VALUES ($1, $2, 'BI', $3::bigint) ON CONFLICT DO NOTHING
+$$;
+CREATE OR REPLACE PROCEDURE "DEL_SECProcesosExpXPerfil"("IdKatios" varchar, "NomPerfil" varchar)
+LANGUAGE sql AS $$
+    DELETE FROM "SECProcesosExpXPerfil" WHERE "IdKatios" = $1 AND "NomPerfil" = $2
+$$;
+
+-- REP_PROCESOSXESTADO: a report's data, the company's process instances in the state given (all
+-- when empty) with their person.
+CREATE OR REPLACE FUNCTION "REP_PROCESOSXESTADO"("IDKATIOS" varchar, "Estado" varchar DEFAULT '')
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "PROCESO", xmlattributes(t."IDProceso" AS "IDProceso", t."Ctivo" AS "Ctivo", t."Estado" AS "Estado",
+                      t."SubEstado" AS "SubEstado", n."Nombres" AS "Nombres"))
+    FROM "TProcesos" t LEFT JOIN "Personas" n ON n."IdKatios" = t."IDKatios" AND n."TDoc" = t."TDoc" AND n."NDoc" = t."NDoc"
+    WHERE t."IDKatios" = $1 AND (coalesce($2, '') = '' OR t."Estado" = $2) ORDER BY t."IDProceso", t."Ctivo"
+$$;
+
 -- ===== Demo rows of ServGenerales (servgen) =====
 INSERT INTO "ConfigFinanciera" ("IdKatios", "TasaMaxima", "PlazoMaximo", "MARGENA", "ADCN", "CARGOS") VALUES
     ('DEMO', 2.1, 48, '{"Minimo": 0.5, "Maximo": 1.5}', '{"Seguro": 0.12, "Aval": 3}', '{"Estudio": 25000, "Cobranza": 0.05}')
@@ -357,9 +670,9 @@ INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Email", "PERCLVE
     ('DEMO', '1', '80000001', 'Ana Administradora', 'ana@demo.local', "fnDigestoClave"('Demo.1234'), 'TKN-DEMO-80000001'),
     ('DEMO', '1', '80000002', 'Luis Asesor', 'luis@demo.local', "fnDigestoClave"('Demo.1234'), NULL)
 ON CONFLICT DO NOTHING;
-INSERT INTO "UsuariosSistema" ("IdKatios", "TDoc", "NDoc", "NomPerfil", "Oficina", "Cargo", "Estado", "PerCausales") VALUES
-    ('DEMO', '1', '80000001', 'ADMINISTRADOR', 1, 'Gerente', 1, '1,2,3'),
-    ('DEMO', '1', '80000002', 'ASESOR', 1, 'Asesor', 0, '1')
+INSERT INTO "UsuariosSistema" ("IdKatios", "TDoc", "NDoc", "NomPerfil", "Oficina", "Cargo", "Estado", "PerCausales", "PERProcesosExp", "PERDocumentos") VALUES
+    ('DEMO', '1', '80000001', 'ADMINISTRADOR', 1, 'Gerente', 1, '1,2,3', '', 'ADMINISTRADOR'),
+    ('DEMO', '1', '80000002', 'ASESOR', 1, 'Asesor', 0, '1', 'ASESOR', '')
 ON CONFLICT DO NOTHING;
 
 INSERT INTO "SECOpciones" ("IdKatios", "IdSec", "Descripcion", "Tipo", "IdPadre", "Aplicacion", "Url", "Orden") VALUES
@@ -377,3 +690,54 @@ ON CONFLICT DO NOTHING;
 INSERT INTO "W9TF_Registros" VALUES ('DEMO', 'SUCURSALES', 'Nombre', 1, 'Centro'), ('DEMO', 'SUCURSALES', 'Apertura', 1, '20200115'),
     ('DEMO', 'SUCURSALES', 'Nombre', 2, 'Norte'), ('DEMO', 'SUCURSALES', 'Apertura', 2, '20220301')
 ON CONFLICT DO NOTHING;
+
+-- Tenant configuration of DEMO: its regions, the offices' levels and products, the linked company,
+-- the address mask, the users' offices and the sales agents.
+INSERT INTO "Katios" ("IdKatios", "Empresa", "IUEmpresa", "BaseDatos") VALUES ('DEMO2', 'Empresa Demo Asociada', '900000002', 'sistema')
+ON CONFLICT DO NOTHING;
+INSERT INTO "KatiosAsociados" ("Origen", "Destino", "CodCtivo") VALUES ('DEMO', 'DEMO2', '4') ON CONFLICT DO NOTHING;
+UPDATE "Katios" SET "XMLMascaraDIR" = '<MASCARA><CAMPO Nombre="Via" Valores="Calle,Carrera,Avenida"/><CAMPO Nombre="Numero"/><CAMPO Nombre="Placa"/></MASCARA>'
+WHERE "IdKatios" = 'DEMO' AND "XMLMascaraDIR" IS NULL;
+INSERT INTO "ClaEmpresas" ("IdKatios", "Nivel1", "Nivel2", "Nivel3", "Descripcion") VALUES
+    ('DEMO', '1', '0', '0', 'Region Andina'), ('DEMO', '1', '1', '0', 'Zona Bogota'), ('DEMO', '1', '1', '1', 'Area Centro'),
+    ('DEMO', '1', '1', '2', 'Area Norte')
+ON CONFLICT DO NOTHING;
+UPDATE "Oficinas" SET "Nivel1" = '1', "Nivel2" = '1', "Nivel3" = "OFCodigo"::text, "Productos" = 'LIBRANZA,MICROCREDITO',
+    "OFTDocGerente" = '1', "OFNDocGerente" = '80000001'
+WHERE "IdKatios" = 'DEMO' AND "OFCodigo" IN (1, 2) AND "Nivel1" IS NULL;
+INSERT INTO "OficinasXUsuario" ("IdKatios", "TDoc", "NDoc", "OFCodigo", "Principal") VALUES
+    ('DEMO', '1', '80000001', 1, true), ('DEMO', '1', '80000001', 2, false), ('DEMO', '1', '80000002', 1, true)
+ON CONFLICT DO NOTHING;
+INSERT INTO "Comerciales" ("IdKatios", "TDoc", "NDoc", "codOficina", "Estado", "Cargo", "PComision") VALUES
+    ('DEMO', 'CC', '79000001', 1, true, 1, 1.5), ('DEMO', 'CC', '52000002', 2, true, 1, 2), ('DEMO', '1', '80000002', 1, false, 2, 0)
+ON CONFLICT DO NOTHING;
+INSERT INTO "ProcesosXPerfil" ("IdKatios", "NomPerfil", "IdProceso", "EstOrigen", "SubEstOrigen", "EstDestino", "SubEstDestino", "Accion") VALUES
+    ('DEMO', 'ASESOR', 'SOLICITUDES', '', '', 'RADICACION', 'RADICADA', 'CREAR')
+ON CONFLICT DO NOTHING;
+-- Process monitoring of DEMO: the activities' states and three process instances, one with a reason code.
+INSERT INTO "TEstadosXActividad" ("IdKatios", "IDProceso", "Actividad", "Estado", "EstadoGeneral", "CedulasPermisos") VALUES
+    ('DEMO', 'SOLICITUDES', 'ESTUDIO', 'RADICACION', 'PROCESO', ''), ('DEMO', 'SOLICITUDES', 'ESTUDIO', 'DESEMBOLSO', 'PROCESO', '80000001'),
+    ('DEMO', 'TRAMITE', 'CARTERA', 'VIGENTE', 'PROCESO', '')
+ON CONFLICT DO NOTHING;
+INSERT INTO "TProcesos" ("IDKatios", "IDProceso", "Ctivo", "Estado", "SubEstado", "EstadoGeneral", "FechaHoraCreacion", "FechaHoraEstado", "TDoc", "NDoc") VALUES
+    ('DEMO', 'SOLICITUDES', '900001', 'RADICACION', 'RADICADA', 'PROCESO', '2026-01-10 09:00', '2026-01-10 09:00', 'CC', '79000001'),
+    ('DEMO', 'SOLICITUDES', '900002', 'RADICACION', 'RADICADA', 'PROCESO', '2026-01-11 10:00', '2026-01-11 10:00', 'CC', '52000002'),
+    ('DEMO', 'SOLICITUDES', '900003', 'DESEMBOLSO', 'PORDESEMBOLSAR', 'PROCESO', '2026-01-12 11:00', '2026-01-13 08:30', 'CC', '79000001')
+ON CONFLICT DO NOTHING;
+INSERT INTO "CausalesXProceso" ("IdKatios", "CNo", "Ctivo", "CPObservacion") VALUES ('DEMO', 1, '900002', 'Falta desprendible')
+ON CONFLICT DO NOTHING;
+-- Reports of DEMO: the processes by state (a BI report mailed with its data), its template, and the
+-- company's HTML templates (XMLDocLocal, JSON).
+INSERT INTO "RepSPXReportes" ("IdKatios", "SP", "Descripcion") VALUES ('DEMO', 'REP_PROCESOSXESTADO', 'Procesos por estado')
+ON CONFLICT DO NOTHING;
+INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES
+    ('DEMO', 702, '2', 'Procesos por estado (mrt)', '<StiSerializer type="Net" application="StiReport"><ReportName>ProcesosXEstado</ReportName></StiSerializer>')
+ON CONFLICT DO NOTHING;
+INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion", "ClaveValid") VALUES ('DEMO', 'RPT-1', 702, 'Procesos por estado', 'REPORTE')
+ON CONFLICT DO NOTHING;
+INSERT INTO "NotificacionXKatios" VALUES ('DEMO', 1, 'RPT-1', 'BI', 'Procesos por estado', 'Los procesos de un estado', 'REP_PROCESOSXESTADO',
+    '<VALIDACIONES><VALIDACION NOMBRE="Estado" ID="Estado" CAMPO="texto"/></VALIDACIONES>')
+ON CONFLICT DO NOTHING;
+INSERT INTO "SECProcesosExpXPerfil" VALUES ('DEMO', 'ADMINISTRADOR', 'BI', 1) ON CONFLICT DO NOTHING;
+UPDATE "Katios" SET "XMLDocLocal" = '{"plantillas": [{"nombre": "Recibo de pago", "archivo": "ReciboPago.html"}, {"nombre": "Extracto", "archivo": "Extracto.html"}]}'
+WHERE "IdKatios" = 'DEMO' AND "XMLDocLocal" IS NULL;

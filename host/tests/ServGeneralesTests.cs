@@ -203,5 +203,101 @@ namespace Host.Tests
             Assert.Contains("\"registros\":[{\"Ciudad\":\"Bogota\"", oForm.Body);
             Assert.Equal(HttpStatusCode.BadRequest, oNada.Status);
         }
+        // Tenant configuration: the user's offices, the offices' list with their levels, an office's
+        // sales agents and the linked company; an unknown office is refused by the code.
+        [Fact]
+        public void TenantConfigurationGivesOfficesAgentsAndLinkedCompanies()
+        {
+            var oDelUsuario = goHost.Call(HttpMethod.Get, "ServGenerales/General/getOficinasxUsuario/DEMO?sTdocUsuario=1&sNdocUsuario=80000001");
+            var oLista = goHost.Call(HttpMethod.Get, "ServGenerales/General/get_ListaOficinas/DEMO?idOficina=2&sTdocUsuario=1&sNdocUsuario=80000002");
+            var oComerciales = goHost.Call(HttpMethod.Get, "ServGenerales/General/Comerciales_lista/DEMO/2");
+            var oConfig = goHost.Call(HttpMethod.Get, "ServGenerales/General/getConfiguracionLorrinix/DEMO");
+            var oNoExiste = goHost.Call(HttpMethod.Get, "ServGenerales/General/oficina/DEMO/99");
+
+            Assert.Contains("\"Principal\":\"1\"},{\"OFCodigo\":\"2\"", oDelUsuario.Body);
+            Assert.Contains("Area Norte", oLista.Body);
+            Assert.Contains("Area Centro", oLista.Body);
+            Assert.Contains("Marta Gomez", oComerciales.Body);
+            Assert.DoesNotContain("Carlos Perez", oComerciales.Body);
+            Assert.Contains("Empresa Demo Asociada", oConfig.Body);
+            Assert.Contains("No existe la oficina con codigo 99", oNoExiste.Body);
+        }
+        // Product and financial configuration: a usury rate added for a new period is listed and one
+        // overlapping it is refused by the code; the products, and the process changes of a profile.
+        [Fact]
+        public void UsuryProductsAndTheProfilesProcesses()
+        {
+            DateTime dInicio = new DateTime(2200, 1, 1).AddDays(DateTime.Now.Ticks / TimeSpan.TicksPerSecond % 2000000);
+            string sUsura = "{\"oJUsura\":{\"FechaI\":\"" + dInicio.ToString("yyyy-MM-dd") + "\",\"FechaF\":\"" + dInicio.ToString("yyyy-MM-dd") + "\",\"Valor\":\"2.75\"}}";
+            var oAdd = goHost.Call(HttpMethod.Post, "ServGenerales/General/empresa_AddUsura/DEMO", sUsura);
+            var oOtra = goHost.Call(HttpMethod.Post, "ServGenerales/General/empresa_AddUsura/DEMO", sUsura);
+            var oUsuras = goHost.Call(HttpMethod.Get, "ServGenerales/General/getUsuraCargada/DEMO");
+            var oProductos = goHost.Call(HttpMethod.Get, "ServGenerales/General/configuracionProductos/DEMO");
+            var oProcesos = goHost.Call(HttpMethod.Get, "ServGenerales/General/empresa_Procesos/DEMO?tipo=SOLICITUDES&Perfil=ASESOR");
+
+            Assert.Contains("\\\"ERROR\\\": \\\"0\\\"", oAdd.Body);
+            Assert.Contains("Fecha Inicial ya existe en BD", oOtra.Body);
+            Assert.Contains(dInicio.ToString("yyyy-MM-dd"), oUsuras.Body);
+            Assert.Contains("\"Nombre\":\"MICROCREDITO\"", oProductos.Body);
+            Assert.Contains("RADICADA", oProcesos.Body);
+            Assert.DoesNotContain("PORDESEMBOLSAR", oProcesos.Body);
+        }
+        // Process monitoring: the board counts the instances by state and lists those of a state with
+        // a reason code; a scheduled task saved is listed, and one at an impossible hour is refused.
+        [Fact]
+        public void ProcessBoardAndScheduledTasks()
+        {
+            string sFiltro = "&TDoc=&NDoc=&Busqueda=90000&BSOLIDARIOS=";
+            var oResumen = goHost.Call(HttpMethod.Get, "ServGenerales/General/GetTableroControl?idLorrinix=DEMO&Procesos=SOLICITUDES&Tipo=1&Tablero=&NCausal=" + sFiltro);
+            var oCausal = goHost.Call(HttpMethod.Get, "ServGenerales/General/GetTableroControl?idLorrinix=DEMO&Procesos=&Tipo=2&Tablero=RADICACION&NCausal=1" + sFiltro);
+            string sTarea = "Cierre " + Unico();
+            string sJson = "{\"idLorrinix\":\"DEMO\",\"Tarea\":{\"Id\":\"0\",\"NombreTarea\":\"" + sTarea + "\",\"Servicio\":\"importarData\",\"CodPlantilla\":\"CAT\",\"TipoProceso\":\"IMPORTAR\",\"Estado\":true,\"HoraEjecucion\":\"@\",\"ConfEntrada\":\"\",\"ConfSalida\":\"\"}}";
+            var oTarea = goHost.Call(HttpMethod.Post, "ServGenerales/General/CRUD_Tareas", sJson.Replace("@", "23:30"));
+            var oMala = goHost.Call(HttpMethod.Post, "ServGenerales/General/CRUD_Tareas", sJson.Replace("@", "25:30"));
+            var oTareas = goHost.Call(HttpMethod.Get, "ServGenerales/General/getTareas?idLorrinix=DEMO");
+
+            Assert.Contains("\\\"SubEstado\\\": \\\"RADICADA\\\",\\n        \\\"Cantidad\\\": \\\"2\\\"", oResumen.Body);
+            Assert.Contains("Marta Gomez", oCausal.Body);
+            Assert.DoesNotContain("Carlos Perez", oCausal.Body);
+            Assert.Equal("\"OK\"", oTarea.Body);
+            Assert.Contains("La hora de ejecucion 25:30 no es valida", oMala.Body);
+            Assert.Contains(sTarea, oTareas.Body);
+        }
+        // Reports: a BI report runs its procedure with the caller's parameter and queues its page in a
+        // journal notification; an unknown report is refused; the company's HTML templates.
+        [Fact]
+        public void BiReportIsFilledFromTheDatabaseAndQueued()
+        {
+            string sJson = "{\"TDocUsuario\":\"1\",\"NDocUsuario\":\"80000001\",\"Correo\":\"ana@cliente.example\",\"Parametros\":{\"Estado\":\"RADICACION\"}}";
+            var oReporte = goHost.Call(HttpMethod.Post, "ServGenerales/ReporteBI/enviarReporteCorreo/DEMO/1", sJson);
+            var oNoExiste = goHost.Call(HttpMethod.Post, "ServGenerales/ReporteBI/enviarReporteCorreo/DEMO/99", sJson);
+            var oPlantillas = goHost.Call(HttpMethod.Get, "ServGenerales/General/getPlantillasHtml/DEMO");
+            string sIdDiario = Newtonsoft.Json.Linq.JObject.Parse(oReporte.Body)["RESPUESTA"]["TRANSACCION"]["@IdDiario"].ToString();
+            string sPagina = System.IO.File.ReadAllText("/tmp/sistema/diario/DEMO/" + sIdDiario + "/CMENSAJE/CMensaje.html");
+
+            Assert.Contains("Marta Gomez", sPagina);
+            Assert.DoesNotContain("PORDESEMBOLSAR", sPagina);
+            Assert.Contains("El reporte 99 no existe", oNoExiste.Body);
+            Assert.Contains("Recibo de pago", oPlantillas.Body);
+        }
+        // Messaging, mail: a file sent by mail is queued in the journal and the notification engine
+        // delivers it to the SMTP server with the file attached; a missing file is refused.
+        [Fact]
+        public void MailQueuedFromAPathReachesTheMailServer()
+        {
+            var oArchivo = goHost.Call(HttpMethod.Post, "ServGenerales/General/generateReportFromSources/DEMO", "{\"json\":\"{\\\"saldo\\\":1500}\",\"mrt\":\"x\"}");
+            string sArchivo = Newtonsoft.Json.Linq.JObject.Parse(Newtonsoft.Json.Linq.JToken.Parse(oArchivo.Body).ToString())["RESPUESTA"]["DESCRIPCION"].ToString();
+            string sAsunto = "Extracto " + Unico(), sCorreo = "{\"tDoc\":\"1\",\"nDoc\":\"80000001\",\"idPrestamo\":\"6901\",\"email\":\"luis@cliente.example\",\"texto\":\"" + sAsunto + "\",\"claveValidacion\":\"EXTRACTO\",\"path\":\"";
+            var oRta = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/sendMailFromPath/DEMO", sCorreo + sArchivo + "\"}");
+            var oMala = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/sendMailFromPath/DEMO", sCorreo + "/tmp/noexiste.pdf\"}");
+            string sCorreos = "";
+            for (int i = 0; i < 40 && !sCorreos.Contains(sAsunto); i++, System.Threading.Thread.Sleep(250))
+                sCorreos = goHost.Client.GetStringAsync("http://127.0.0.1:1080/api/email").Result;
+
+            Assert.Equal(HttpStatusCode.OK, oRta.Status);
+            Assert.Contains(sAsunto, sCorreos);
+            Assert.Contains("\"filename\":\"" + System.IO.Path.GetFileName(sArchivo) + "\"", sCorreos);
+            Assert.Contains("No se encuentra el archivo: /tmp/noexiste.pdf", oMala.Body);
+        }
     }
 }
