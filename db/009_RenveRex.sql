@@ -252,12 +252,72 @@ CREATE TABLE IF NOT EXISTS "Prestamos" (
     "MetodoIncorporacion" text,
     "IdProyectoVenta"     varchar(30),
     "SaldoCapital"        numeric(18,2),
+    "SCActual"            numeric(18,2) DEFAULT 0,
+    "InteresesCapital"    numeric(18,2) DEFAULT 0,
+    "SCAK"                numeric(18,2) DEFAULT 0,
+    "SCAI"                numeric(18,2) DEFAULT 0,
+    "IMTOTAL"             numeric(18,2) DEFAULT 0,
+    "KPAGADO"             numeric(18,2) DEFAULT 0,
+    "IPAGADO"             numeric(18,2) DEFAULT 0,
+    "PIncorporacion"      numeric(18,6) DEFAULT 0,
+    "SaldoDesembolsado"   numeric(18,2) DEFAULT 0,
+    "FDMetodologiaPagoFond" varchar(30),
+    "FDCuentaRecaudoFond" varchar(30),
+    "SaldoEfectivo"       numeric(18,2) DEFAULT 0,
+    "SaldoTitulos"        numeric(18,2) DEFAULT 0,
+    "CPagadasF"           integer DEFAULT 0,
+    "SKFondeador"         numeric(18,2) DEFAULT 0,
+    "BUSURA"              varchar(30),
+    "CodCtivoCompra"      numeric(18,0),
+    "CtivoCompra"         varchar(30),
+    "IdCuentaOrden"       numeric(18,0),
+    "TDocEmpresa"         varchar(30),
+    "NDocEmpresa"         varchar(30),
     "Impuestos"           text,
     "XSolicitud"          xml,
     "IdLorrinix"          varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
     PRIMARY KEY ("IdKatios", "IdPrestamo")
 );
 CREATE OR REPLACE VIEW "Prstms" AS SELECT * FROM "Prestamos";
+
+-- What each transaction did to a loan (ADetalle): its headers (PRSTMSENC: the transaction, value,
+-- instalment and journal entry, on the loan IdProducto) and their detail lines (PrstmsDetalle: each
+-- field or concept changed, with its new and former value).
+CREATE TABLE IF NOT EXISTS "PRSTMSENC" (
+    "Id"           bigserial PRIMARY KEY,
+    "IdKatios"     varchar(20) NOT NULL,
+    "IdEncabezado" bigint,
+    "IdTrx"        varchar(20),
+    "VALOR"        numeric(18,2) DEFAULT 0,
+    "SALDO"        numeric(18,2) DEFAULT 0,
+    "CUOTA"        integer DEFAULT 0,
+    "REFERENCIA"   varchar(200),
+    "IdDiario"     bigint,
+    "IdProducto"   bigint,
+    "CodCtivo"     varchar(30),
+    "Ctivo"        varchar(30),
+    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+);
+CREATE TABLE IF NOT EXISTS "PrstmsDetalle" (
+    "Id"           bigserial PRIMARY KEY,
+    "IdKatios"     varchar(20) NOT NULL,
+    "IdPrestamo"   bigint,
+    "IdTRX"        varchar(20),
+    "IdDiario"     bigint,
+    "IdEncabezado" bigint,
+    "NOMBRE"       varchar(100),
+    "ACCION"       varchar(30),
+    "VALOR"        text,
+    "VALORA"       text,
+    "VALORG"       numeric(18,2) DEFAULT 0,
+    "IDCUENTA"     varchar(30),
+    "NDOCT"        varchar(30),
+    "TDOCT"        varchar(30),
+    "ORDEN"        integer DEFAULT 0,
+    "IMPUESTO"     numeric(18,2) DEFAULT 0,
+    "MEMO"         varchar(256),
+    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+);
 
 -- The company's configuration that the loan engine reads from its Katios row (SP_GETConfiguracionV2):
 -- its legal representative and its payment settings (CONFIG CODIGO/VALOR: MCVENC, ARMORA, CMORAT).
@@ -316,7 +376,13 @@ CREATE OR REPLACE PROCEDURE "SP_ADDPRESTAMO"("IdKatios" varchar, "NDoc" varchar,
     "MetodoIncorporacion" text, "IdProyectoVenta" varchar, "SaldoCapital" numeric, "Impuestos" text, "XSolicitud" xml)
 LANGUAGE plpgsql AS $$
 BEGIN
-    INSERT INTO "Prestamos" VALUES ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion", "IdTipoPrestamo", "FechaCreacion", "FechaInicial",
+    INSERT INTO "Prestamos" ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion", "IdTipoPrestamo", "FechaCreacion", "FechaInicial",
+        "FechaDesembolso", "CapitalSolicitado", "CapitalInicial", "Interes", "Plazo", "IdEstado", "Solidarios", "Producto", "Ctivo", "Linea",
+        "CExtras", "Empresa", "Asociado1", "Asociado2", "Asociado3", "TDocPagaduria", "NDocPagaduria", "TDocFondeador", "NDocFondeador",
+        "Solicitud", "SubEstado", "PGCodigo", "OFCodigo", "KAsociada", "Comercial", "Parametros", "Ccausadas", "Cpagadas", "Cvencidas",
+        "SaldoAFavor", "ValorCuotaCorriente", "ValorCuotaTotal", "FechaUltimoPago", "CapitalVencido", "DiasIncorporacion",
+        "MetodoIncorporacion", "IdProyectoVenta", "SaldoCapital", "Impuestos", "XSolicitud")
+    VALUES ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion", "IdTipoPrestamo", "FechaCreacion", "FechaInicial",
         "FechaDesembolso", "CapitalSolicitado", "CapitalInicial", "Interes", "Plazo", "IdEstado", "Solidarios", "Producto", "Ctivo", "Linea",
         "CExtras", "Empresa", "Asociado1", "Asociado2", "Asociado3", "TDocPagaduria", "NDocPagaduria", "TDocFondeador", "NDocForndedador",
         "Solicitud", "SubEstado", "PGCodigo", "OFCodigo", "KAsociada", "Comercial", "Parametros", coalesce("Ccausadas", 0), coalesce("Cpagadas", 0),
@@ -349,6 +415,71 @@ SELECT x || replace(x, '<lorrinix ', '<katios ')
 FROM (SELECT xmlelement(name "lorrinix", xmlattributes(k."IdKatios" AS "IdLorrinix", k."Empresa" AS "Empresa", k."IUEmpresa" AS "IUEmpresa",
        k."IURepresentante" AS "IURepresentante", k."XMLConfigPagos" AS "XMLConfigPagos"))::text AS x
       FROM "Katios" k WHERE k."IdKatios" = $1) c $$;
+
+-- SP_ADDEncabezadoPRSTMS (EncabezadoPrstms_add): the headers of <ENCABEZADOS><ENCABEZADO .../></ENCABEZADOS>.
+CREATE OR REPLACE PROCEDURE "SP_ADDEncabezadoPRSTMS"("IdKatios" varchar, "XEncabezado" text) LANGUAGE plpgsql AS $$
+BEGIN
+    INSERT INTO "PRSTMSENC" ("IdKatios", "IdEncabezado", "IdTrx", "VALOR", "SALDO", "CUOTA", "REFERENCIA", "IdDiario", "IdProducto", "CodCtivo", "Ctivo")
+    SELECT $1, nullif((xpath('/*/@IdEncabezado', e))[1]::text, '')::bigint, (xpath('/*/@IdTrx', e))[1]::text,
+           coalesce(nullif((xpath('/*/@VALOR', e))[1]::text, ''), '0')::numeric, coalesce(nullif((xpath('/*/@SALDO', e))[1]::text, ''), '0')::numeric,
+           coalesce(nullif((xpath('/*/@CUOTA', e))[1]::text, ''), '0')::integer, (xpath('/*/@REFERENCIA', e))[1]::text,
+           nullif((xpath('/*/@IdDiario', e))[1]::text, '')::bigint, nullif((xpath('/*/@IdPrestamo', e))[1]::text, '')::bigint,
+           (xpath('/*/@CodCtivo', e))[1]::text, (xpath('/*/@Ctivo', e))[1]::text
+    FROM unnest(xpath('/ENCABEZADOS/ENCABEZADO', $2::xml)) e;
+END $$;
+
+-- SP_ADDPRSTMDetalle (prestamosDetalle_add): the lines of <DETALLES><DETALLE .../></DETALLES> of one transaction.
+CREATE OR REPLACE PROCEDURE "SP_ADDPRSTMDetalle"("IdKatios" varchar, "IdPrestamo" numeric, "IdTRX" numeric, "IdDiario" numeric, "XDetalle" text, "IdEncabezado" numeric)
+LANGUAGE plpgsql AS $$
+BEGIN
+    INSERT INTO "PrstmsDetalle" ("IdKatios", "IdPrestamo", "IdTRX", "IdDiario", "IdEncabezado", "NOMBRE", "ACCION", "VALOR", "VALORA", "VALORG", "IDCUENTA", "NDOCT", "TDOCT", "ORDEN", "IMPUESTO", "MEMO")
+    SELECT $1, $2, $3::text, $4, $6, (xpath('/*/@NOMBRE', d))[1]::text, (xpath('/*/@ACCION', d))[1]::text, (xpath('/*/@VALOR', d))[1]::text,
+           (xpath('/*/@VALORA', d))[1]::text, coalesce(nullif((xpath('/*/@VALORG', d))[1]::text, ''), '0')::numeric, (xpath('/*/@IDCUENTA', d))[1]::text,
+           (xpath('/*/@NDOCT', d))[1]::text, (xpath('/*/@TDOCT', d))[1]::text, coalesce(nullif((xpath('/*/@ORDEN', d))[1]::text, ''), '0')::integer,
+           coalesce(nullif((xpath('/*/@IMPUESTO', d))[1]::text, ''), '0')::numeric, (xpath('/*/@MEMO', d))[1]::text
+    FROM unnest(xpath('/DETALLES/DETALLE', $5::xml)) d;
+END $$;
+
+-- SP_UPDPRESTAMO (FRNKatios.prestamos_upd): the loan's conditions and state as the engine holds them.
+CREATE OR REPLACE PROCEDURE "SP_UPDPRESTAMO"("IdKatios" varchar, "NDoc" varchar, "TDoc" varchar, "IdPrestamo" bigint, "Descripcion" varchar,
+    "IdTipoPrestamo" varchar, "PIncoporacion" numeric, "FechaCreacion" date, "FechaInicial" date, "FechaDesembolso" date,
+    "CapitalSolicitado" numeric, "CapitalInicial" numeric, "Interes" numeric, "Plazo" integer, "ValorCuotaCorriente" numeric,
+    "ValorCuotaTotal" numeric, "IdEstado" varchar, "Solidarios" text, "Producto" text, "Ctivo" numeric, "Linea" varchar, "CExtras" text,
+    "Empresa" varchar, "Asociado1" varchar, "Asociado2" varchar, "Asociado3" varchar, "TDocPagaduria" varchar, "NDocPagaduria" varchar,
+    "TDocFondeador" varchar, "NDocForndedador" varchar, "Solicitud" varchar, "SubEstado" varchar, "PGCodigo" varchar, "OFCodigo" numeric,
+    "KAsociada" varchar, "Comercial" varchar, "Parametros" text, "DiasIncorporacion" integer, "MetodoIncorporacion" text,
+    "IdProyectoVenta" varchar, "CodCtivoCompra" numeric DEFAULT NULL, "CtivoCompra" varchar DEFAULT NULL, "IdCuentaOrden" numeric DEFAULT NULL,
+    "TDocEmpresa" varchar DEFAULT NULL, "NDocEmpresa" varchar DEFAULT NULL, "SaldoDesembolsado" numeric DEFAULT NULL,
+    "FDMetodologiaPagoFond" varchar DEFAULT NULL, "FDCuentaRecaudoFond" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "Prestamos" p SET "NDoc" = $2, "TDoc" = $3, "Descripcion" = $5, "IdTipoPrestamo" = $6, "PIncorporacion" = $7, "FechaCreacion" = $8,
+        "FechaInicial" = $9, "FechaDesembolso" = $10, "CapitalSolicitado" = $11, "CapitalInicial" = $12, "Interes" = $13, "Plazo" = $14,
+        "ValorCuotaCorriente" = $15, "ValorCuotaTotal" = $16, "IdEstado" = $17, "Solidarios" = $18, "Producto" = $19, "Ctivo" = $20,
+        "Linea" = $21, "CExtras" = $22, "Empresa" = $23, "Asociado1" = $24, "Asociado2" = $25, "Asociado3" = $26, "TDocPagaduria" = $27,
+        "NDocPagaduria" = $28, "TDocFondeador" = $29, "NDocFondeador" = $30, "Solicitud" = $31, "SubEstado" = $32, "PGCodigo" = $33,
+        "OFCodigo" = $34, "KAsociada" = $35, "Comercial" = $36, "Parametros" = $37, "DiasIncorporacion" = $38, "MetodoIncorporacion" = $39,
+        "IdProyectoVenta" = $40, "CodCtivoCompra" = $41, "CtivoCompra" = $42, "IdCuentaOrden" = $43, "TDocEmpresa" = $44, "NDocEmpresa" = $45,
+        "SaldoDesembolsado" = coalesce($46, p."SaldoDesembolsado"), "FDMetodologiaPagoFond" = $47, "FDCuentaRecaudoFond" = $48
+    WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $4;
+    IF NOT FOUND THEN RAISE EXCEPTION 'El prestamo % no existe', $4; END IF;
+END $$;
+
+-- SP_UPDPRESTAMOSSALDOS (FRNKatios.prestamos_updSaldosP): the loan's balances after a transaction.
+CREATE OR REPLACE PROCEDURE "SP_UPDPRESTAMOSSALDOS"("IdKatios" varchar, "IdPrestamo" bigint, "Ctivo" numeric, "Ccausadas" integer, "Cpagadas" integer,
+    "Cvencidas" integer, "FechaUltimoPago" date, "CapitalVencido" numeric, "SaldoAFavor" numeric, "SCActual" numeric, "InteresesCapital" numeric,
+    "SaldoCapital" numeric, "SCAK" numeric, "SCAI" numeric, "IMTOTAL" numeric, "KPAGADO" numeric, "IPAGADO" numeric,
+    "SaldoEfectivo" numeric DEFAULT NULL, "SaldoTitulos" numeric DEFAULT NULL, "CPAGADASF" integer DEFAULT NULL,
+    "SKFONDEADOR" numeric DEFAULT NULL, "BUSURA" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "Prestamos" p SET "Ccausadas" = $4, "Cpagadas" = $5, "Cvencidas" = $6, "FechaUltimoPago" = $7, "CapitalVencido" = $8,
+        "SaldoAFavor" = $9, "SCActual" = $10, "InteresesCapital" = $11, "SaldoCapital" = $12, "SCAK" = $13, "SCAI" = $14,
+        "IMTOTAL" = $15, "KPAGADO" = $16, "IPAGADO" = $17, "SaldoEfectivo" = $18, "SaldoTitulos" = $19, "CPagadasF" = $20,
+        "SKFondeador" = $21, "BUSURA" = $22
+    WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $2;
+    IF NOT FOUND THEN RAISE EXCEPTION 'El prestamo % no existe', $2; END IF;
+END $$;
 
 -- ----- demo rows of DEMO -----
 UPDATE "Katios" SET "IURepresentante" = '80000001',

@@ -85,6 +85,20 @@ namespace Host.Tests
             Assert.Contains("\\\"CuotaCorriente\\\": \\\"113472\\\"", oPlan.Body);
         }
 
+        // Job 4: the loan's state and substate change as asked, read back with the loan.
+        [Fact]
+        public void LoanStateChangesAsAsked()
+        {
+            string sId = CrearPrestamo(1400000);
+
+            goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/cambioEstadoCredito", "{\"idKatios\":\"DEMO\",\"idPrestamo\":\"" + sId
+                + "\",\"tDocUActivo\":\"1\",\"nDocUActivo\":\"80000001\",\"CONSECUTIVO\":\"1\",\"ESTADO\":\"VIGENTE\",\"SUBESTADO\":\"APROBADO\"}");
+            var oLoan = goHost.Call(HttpMethod.Get, "Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sId);
+
+            Assert.Contains("\\\"IdEstado\\\": \\\"VIGENTE\\\"", oLoan.Body);
+            Assert.Contains("\\\"SubEstadoPR\\\": \\\"APROBADO\\\"", oLoan.Body);
+        }
+
         // Job 5: the debtor's home lists the loan just created, with its totals and its journal entry.
         [Fact]
         public void HomeDashboardsShowTheDebtorsLoans()
