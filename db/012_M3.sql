@@ -1757,3 +1757,225 @@ RETURNS text LANGUAGE sql STABLE AS $$
                ELSE (SELECT (t."DEFSKU"::jsonb -> $3)::text FROM "M3PRDGRP" p JOIN "M3SKPlantilla" t ON t."IdKatios" = p."IdKatios" AND t."SKUID" = p."Tipo" AND t."Plantilla" = '1'
                       WHERE p."IdKatios" = $1 AND p."SKP1" = $2) END AS "DATA"))::text
 $$;
+-- ============================================================ E-invoicing (CFDI)
+-- The company's issuers (FEIdXEmpresa: RFC, certificate number, key file, XMLConfig the
+-- CONFIGURACION document with FACTURAMX's stamping, signing and receiver settings and the CFDI
+-- uses catalogue, xDocumentos the templates), the folio packages bought (FEPaqFolio: stamps
+-- TimbreInic..TimbreFin, TimbreAct used), the series (FESeries: the next Folio) and the series each
+-- location issues per document type (FESeriesXUbic.IdTrx: I invoice, E credit note, P payment).
+CREATE TABLE IF NOT EXISTS "FEIdXEmpresa" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "Id"          varchar(13)  NOT NULL,
+    "Certificado" varchar(20)  NOT NULL,
+    "LLave"       varchar(100) NOT NULL,
+    "XMLConfig"   text         NOT NULL,
+    "xDocumentos" text         NOT NULL DEFAULT '<DOCUMENTOS><DOC Id="FElectronica" Plantilla="FacturaElectronica"/><DOC Id="NCElectronica" Plantilla="NotaCredito"/></DOCUMENTOS>',
+    PRIMARY KEY ("IdKatios", "Id")
+);
+
+CREATE TABLE IF NOT EXISTS "FEPaqFolio" (
+    "IdKatios"   varchar(20) NOT NULL,
+    "IdPaquete"  numeric     NOT NULL,
+    "TimbreAct"  numeric     NOT NULL DEFAULT 0,
+    "TimbreInic" numeric     NOT NULL DEFAULT 0,
+    "TimbreFin"  numeric     NOT NULL DEFAULT 0,
+    "Fecha"      timestamp   NOT NULL DEFAULT localtimestamp,
+    PRIMARY KEY ("IdKatios", "IdPaquete")
+);
+
+CREATE TABLE IF NOT EXISTS "FESeries" (
+    "IdKatios"  varchar(20) NOT NULL,
+    "Serie"     varchar(25) NOT NULL,
+    "IdEmpresa" varchar(13) NOT NULL,
+    "IdPaquete" numeric     NOT NULL,
+    "Folio"     numeric     NOT NULL DEFAULT 1,
+    PRIMARY KEY ("IdKatios", "Serie")
+);
+
+CREATE TABLE IF NOT EXISTS "FESeriesXUbic" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "IDUbicacion" varchar(20) NOT NULL,
+    "IdTrx"       varchar(5)  NOT NULL,
+    "Serie"       varchar(25) NOT NULL,
+    PRIMARY KEY ("IdKatios", "IDUbicacion", "IdTrx")
+);
+
+-- A payment form's e-invoice settings are a JSON object ({"IdPagFe", "Descripcion", "MetodoPago",
+-- "Restringido"}, FacturaEMX.getConfigFETipoPago).
+ALTER TABLE "M3FormasPago" ALTER COLUMN "ConfigFE" TYPE text;
+
+-- IU_InfoFacturaElectronica: the issuer (its XMLConfig must be XML), then each series with its package.
+CREATE OR REPLACE PROCEDURE "FE_CUFEIdXEmpresa"("IDKATIOS" varchar, "IDEMPRESA" varchar, "CERTIFICADO" varchar, "LLAVE" varchar, "XMLCONFIG" text)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF coalesce("IDEMPRESA", '') = '' OR coalesce("CERTIFICADO", '') = '' THEN RAISE EXCEPTION 'El RFC y el certificado del emisor son obligatorios'; END IF;
+    PERFORM "XMLCONFIG"::xml;
+    INSERT INTO "FEIdXEmpresa" ("IdKatios", "Id", "Certificado", "LLave", "XMLConfig") VALUES ("IDKATIOS", "IDEMPRESA", "CERTIFICADO", "LLAVE", "XMLCONFIG")
+    ON CONFLICT ("IdKatios", "Id") DO UPDATE SET "Certificado" = EXCLUDED."Certificado", "LLave" = EXCLUDED."LLave", "XMLConfig" = EXCLUDED."XMLConfig";
+END $$;
+
+-- A Folio of 0 keeps the series' next folio (1 for a new series).
+CREATE OR REPLACE PROCEDURE "FE_CUSERIESYPAQFOLIO"("IDKATIOS" varchar, "IEMPRESA" varchar, "SERIE" varchar, "PAQUETE" float8, "TIMBREACT" float8,
+    "TIMBREINI" float8, "TIMBREFIN" float8, "FECHA" date, "FOLIO" float8)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "FEIdXEmpresa" e WHERE e."IdKatios" = "IDKATIOS" AND e."Id" = "IEMPRESA") THEN RAISE EXCEPTION 'El emisor % no existe', "IEMPRESA"; END IF;
+    IF coalesce("SERIE", '') = '' OR "TIMBREINI" > "TIMBREFIN" THEN RAISE EXCEPTION 'Serie % o paquete de folios % no validos', "SERIE", "PAQUETE"; END IF;
+    INSERT INTO "FEPaqFolio" VALUES ("IDKATIOS", "PAQUETE", "TIMBREACT", "TIMBREINI", "TIMBREFIN", "FECHA")
+    ON CONFLICT ("IdKatios", "IdPaquete") DO UPDATE SET "TimbreAct" = EXCLUDED."TimbreAct", "TimbreInic" = EXCLUDED."TimbreInic", "TimbreFin" = EXCLUDED."TimbreFin", "Fecha" = EXCLUDED."Fecha";
+    INSERT INTO "FESeries" VALUES ("IDKATIOS", "SERIE", "IEMPRESA", "PAQUETE", coalesce(nullif("FOLIO", 0), 1))
+    ON CONFLICT ("IdKatios", "Serie") DO UPDATE SET "IdEmpresa" = EXCLUDED."IdEmpresa", "IdPaquete" = EXCLUDED."IdPaquete",
+        "Folio" = coalesce(nullif("FOLIO", 0), "FESeries"."Folio");
+END $$;
+
+-- The issuers as IU_InfoFacturaElectronica takes them, with their series and the locations' series.
+CREATE OR REPLACE FUNCTION "FE_GETINFOFACTURA"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "FACTURA", xmlforest(e."Id" AS "Id", e."Certificado" AS "Certificado", e."LLave" AS "Llave"),
+               xmlelement(name "xmlConfig", e."XMLConfig"::xml),
+               (SELECT xmlagg(xmlelement(name "FESeries", xmlforest(s."Serie" AS "Serie", s."IdPaquete" AS "IdPaquete", p."TimbreAct" AS "TimbreActual",
+                          p."TimbreInic" AS "TimbreInic", p."TimbreFin" AS "TimbreFin", p."Fecha"::date AS "Fecha", s."Folio" AS "Folio")) ORDER BY s."Serie")
+                  FROM "FESeries" s JOIN "FEPaqFolio" p ON p."IdKatios" = s."IdKatios" AND p."IdPaquete" = s."IdPaquete"
+                 WHERE s."IdKatios" = e."IdKatios" AND s."IdEmpresa" = e."Id"),
+               (SELECT xmlagg(xmlelement(name "SerieXUbic", xmlforest(x."IDUbicacion" AS "IdUbicacion", x."Serie" AS "Serie", x."IdTrx" AS "IdTrx")) ORDER BY x."IDUbicacion", x."IdTrx")
+                  FROM "FESeriesXUbic" x JOIN "FESeries" s ON s."IdKatios" = x."IdKatios" AND s."Serie" = x."Serie" WHERE x."IdKatios" = e."IdKatios" AND s."IdEmpresa" = e."Id"))::text
+      FROM "FEIdXEmpresa" e WHERE e."IdKatios" = "IDKATIOS" ORDER BY e."Id"
+$$;
+
+-- delInsSeriesxUbic: the location's series are deleted and given again, in one transaction.
+CREATE OR REPLACE FUNCTION "FE_DelSeriesxUbic"("IDKATIOS" varchar, "IDUBICACION" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    DELETE FROM "FESeriesXUbic" x WHERE x."IdKatios" = "IDKATIOS" AND x."IDUbicacion" = "IDUBICACION" RETURNING NULL::text
+$$;
+
+CREATE OR REPLACE FUNCTION "FE_InsSeriesxUbic"("IDKATIOS" varchar, "IDUBICACION" varchar, "SERIE" varchar, "IDTRX" varchar)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "M3Ubicaciones" u WHERE u."IdKatios" = "IDKATIOS" AND u."IDUbicacion" = "IDUBICACION") THEN RAISE EXCEPTION 'La ubicacion % no existe', "IDUBICACION"; END IF;
+    IF NOT EXISTS (SELECT 1 FROM "FESeries" s WHERE s."IdKatios" = "IDKATIOS" AND s."Serie" = "SERIE") THEN RAISE EXCEPTION 'La serie % no existe', "SERIE"; END IF;
+    IF "IDTRX" NOT IN ('I', 'E', 'P') THEN RAISE EXCEPTION 'El tipo de comprobante % no existe', "IDTRX"; END IF;
+    INSERT INTO "FESeriesXUbic" VALUES ("IDKATIOS", "IDUBICACION", "IDTRX", "SERIE");
+END $$;
+
+-- A location as M3Ubicacion with its FESeries (each with its FEIdXEmpresa and FEPaqFolio) and its
+-- additional attributes (Direccion from the location when it has no such attribute).
+CREATE OR REPLACE FUNCTION "FEXmlUbicacion"(pk varchar, pubic varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "M3UBICACION", xmlattributes(u."IDUbicacion" AS "IDUbicacion", u."Nombre" AS "Nombre", u."TipoUbicacion" AS "TipoUbicacion", u."Estado" AS "Estado"),
+               (SELECT xmlagg(xmlelement(name "FESeries", xmlattributes(s."Serie" AS "Serie", s."IdPaquete" AS "IdPaquete", s."IdEmpresa" AS "IdEmpresa", x."IdTrx" AS "TRX", s."Folio" AS "Folio"),
+                          xmlelement(name "FEIdXEmpresa", xmlattributes(e."Id" AS "Id", e."Certificado" AS "Certificado", e."LLave" AS "LLave", e."XMLConfig" AS "XMLConfig", e."xDocumentos" AS "xDocumentos")),
+                          xmlelement(name "FEPaqFolio", xmlattributes(p."IdPaquete" AS "IdPaquete", p."TimbreAct" AS "TimbreAct", p."TimbreInic" AS "TimbreInic", p."TimbreFin" AS "TimbreFin", p."Fecha" AS "Fecha")))
+                          ORDER BY x."IdTrx")
+                  FROM "FESeriesXUbic" x JOIN "FESeries" s ON s."IdKatios" = x."IdKatios" AND s."Serie" = x."Serie"
+                  JOIN "FEIdXEmpresa" e ON e."IdKatios" = s."IdKatios" AND e."Id" = s."IdEmpresa" JOIN "FEPaqFolio" p ON p."IdKatios" = s."IdKatios" AND p."IdPaquete" = s."IdPaquete"
+                 WHERE x."IdKatios" = u."IdKatios" AND x."IDUbicacion" = u."IDUbicacion"),
+               (SELECT xmlagg(xmlelement(name "M3UbiAdicionales", xmlattributes(a."Atributo" AS "Atributo", a."Valor" AS "Valor")))
+                  FROM (SELECT a."Atributo", a."Valor" FROM "M3UbiAdicionales" a WHERE a."IdKatios" = u."IdKatios" AND a."IDUbicacion" = u."IDUbicacion"
+                        UNION ALL SELECT 'Direccion', u."Direccion" WHERE u."Direccion" IS NOT NULL AND NOT EXISTS (SELECT 1 FROM "M3UbiAdicionales" d
+                              WHERE d."IdKatios" = u."IdKatios" AND d."IDUbicacion" = u."IDUbicacion" AND d."Atributo" = 'Direccion')) a))
+      FROM "M3Ubicaciones" u WHERE u."IdKatios" = pk AND u."IDUbicacion" = pubic
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_GetUbicacionByFE"("IDKATIOS" varchar, "IDUBICACION" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$ SELECT "FEXmlUbicacion"("IDKATIOS", "IDUBICACION")::text $$;
+
+-- The locations that issue e-invoices (those with series).
+CREATE OR REPLACE FUNCTION "M3_GetAllUbicacionesByFE"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "FEXmlUbicacion"("IDKATIOS", x."IDUbicacion")::text FROM (SELECT DISTINCT "IDUbicacion" FROM "FESeriesXUbic" WHERE "IdKatios" = "IDKATIOS") x ORDER BY x."IDUbicacion"
+$$;
+
+-- CancelarFE: the journals stamped with these UUIDs (a comma-separated list) lose their mark; answers
+-- the processes of those journals (IdM3, comma-separated).
+CREATE OR REPLACE FUNCTION "desmarcarFEGeneradaV2"("IDKATIOS" varchar, "UUID" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    WITH d AS (UPDATE "Diario" d SET "Dato2" = '', "Dato3" = '' WHERE d."IdKatios" = "IDKATIOS" AND d."Dato3" <> ''
+                  AND upper(d."Dato3") = ANY (string_to_array(upper(replace("UUID", ' ', '')), ',')) RETURNING d."IdDiario"::varchar AS id)
+    SELECT string_agg(DISTINCT p."IdM3", ',') FROM "M3Procesos" p JOIN d ON d.id IN (p."IDDiario", p."IDDiarioCierre") WHERE p."IdKatios" = "IDKATIOS"
+$$;
+
+-- The invoice's folio package: one stamp more used and the next folio of its series, while stamps last.
+CREATE OR REPLACE FUNCTION "M3_UPDATE_PAQUETEFOLIOS"("IdLorrinix" varchar, "IdPaquete" numeric)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "FEPaqFolio" p SET "TimbreAct" = p."TimbreAct" + 1
+     WHERE p."IdKatios" = "IdLorrinix" AND p."IdPaquete" = "M3_UPDATE_PAQUETEFOLIOS"."IdPaquete" AND p."TimbreInic" + p."TimbreAct" <= p."TimbreFin";
+    IF NOT FOUND THEN RAISE EXCEPTION 'El paquete de folios % no existe o se agoto', "IdPaquete"; END IF;
+    UPDATE "FESeries" s SET "Folio" = s."Folio" + 1 WHERE s."IdKatios" = "IdLorrinix" AND s."IdPaquete" = "M3_UPDATE_PAQUETEFOLIOS"."IdPaquete";
+END $$;
+
+-- The journals (a comma-separated list) of a stamped document: Dato2 its mark (FEGENERADA,
+-- NCGENERADA, CPGENERADA), Dato3 its UUID; the folio is kept with the document's attributes.
+CREATE OR REPLACE FUNCTION "M3_UPDATEFEGENERADA"("iIdLorrinix" varchar, "IDDIARIO" varchar, "sUUIDentificador" varchar, "DATO2" varchar, "FOLIO" bigint DEFAULT NULL)
+RETURNS SETOF text LANGUAGE sql AS $$
+    UPDATE "Diario" d SET "Dato2" = "DATO2", "Dato3" = "sUUIDentificador"
+     WHERE d."IdKatios" = "iIdLorrinix" AND d."IdDiario"::text = ANY (string_to_array(replace("IDDIARIO", ' ', ''), ',')) RETURNING NULL::text
+$$;
+
+-- The e-invoice runs of the company: one FACTURAE per product code of KatiosM3's FACTURAE ('*' all products).
+CREATE OR REPLACE FUNCTION "M3_GetEjecucionFE"("iIdLorrinix" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "FACTURAE", xmlelement(name "CODFE", trim(c)))::text
+      FROM "KatiosM3" k, unnest(string_to_array(k."Valor", ',')) c WHERE k."IdKatios" = "iIdLorrinix" AND k."Llave" = 'FACTURAE'
+$$;
+
+-- The processes of a location not yet stamped (their journal not marked TipoExclusion) whose
+-- journal transaction is one of IDTRX, in the date range, not reversed, with an item of the run's
+-- product code (CODFE in the item's additional attributes; '*' any item): each as M3P.
+CREATE OR REPLACE FUNCTION "M3_GetM3ProcSinFactura"("iIdLorrinix" varchar, "IDTRX" varchar, "IdUbicacion" numeric, "TipoExclusion" varchar,
+    "FechaInicial" date, "FechaFinal" date, "CodigoConf" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlProceso"(p."IdKatios", p."IdM3", p."TMIdProceso")::text
+      FROM "M3Procesos" p JOIN "Diario" d ON d."IdKatios" = p."IdKatios" AND d."IdDiario"::text = p."IDDiario"
+      LEFT JOIN "TProcesos" t ON t."IDKatios" = p."IdKatios" AND t."IDProceso" = p."TMIdProceso" AND t."Ctivo" = p."IdM3"
+     WHERE p."IdKatios" = "iIdLorrinix" AND p."Ubic1" = "IdUbicacion"::text AND d."IdTrx" = ANY (string_to_array(replace("IDTRX", ' ', ''), ','))
+       AND coalesce(d."Dato2", '') <> "TipoExclusion" AND p."Fecha"::date BETWEEN "FechaInicial" AND "FechaFinal" AND coalesce(t."EstadoGeneral", '') <> 'REVERSADO'
+       AND (coalesce("CodigoConf", '*') IN ('', '*') OR EXISTS (SELECT 1 FROM "M3PEncItems" e JOIN "M3PGenAdicionales" a ON a."IdKatios" = e."IdKatios" AND a."SKU" = e."IdProducto"
+            AND a."Atributo" = 'CODFE' AND a."Valor" = "CodigoConf" WHERE e."IdKatios" = p."IdKatios" AND e."IdM3" = p."IdM3" AND e."TMIdProceso" = p."TMIdProceso"))
+     ORDER BY p."Fecha", p."IdM3"
+$$;
+
+-- CancelarFE by FOLIO: the UUIDs of the documents with these folios (FOLIO or SERIE-FOLIO, comma-separated).
+CREATE OR REPLACE FUNCTION "getUUIDfromFolio"("IDKATIOS" varchar, "FOLIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "Folios", xmlagg(xmlelement(name "Folio", xmlattributes(x.uuid AS "UUID"))))::text FROM (SELECT DISTINCT u."Valor" AS uuid
+      FROM "DiarioAdicionales" f JOIN "DiarioAdicionales" u ON u."IdKatios" = f."IdKatios" AND u."IdDiario" = f."IdDiario" AND u."Atributo" = 'UUID'
+      LEFT JOIN "DiarioAdicionales" s ON s."IdKatios" = f."IdKatios" AND s."IdDiario" = f."IdDiario" AND s."Atributo" = 'SERIE'
+     WHERE f."IdKatios" = "IDKATIOS" AND f."Atributo" = 'FOLIO'
+       AND (f."Valor" = ANY (string_to_array(replace("FOLIOS", ' ', ''), ',')) OR s."Valor" || '-' || f."Valor" = ANY (string_to_array(replace("FOLIOS", ' ', ''), ',')))) x
+    HAVING count(*) > 0
+$$;
+
+-- The demo company issues as EDE200101AB1 with the test certificate that stubs/Timbrado/start.sh
+-- makes (30001000000500000001.cer, CSD_DEMO.key and CSD_DEMO.pfx, password 12345678a), stamped by
+-- FoliosDigitales (the stand-in on 127.0.0.1:8091); both locations invoice in series A and credit in NC.
+INSERT INTO "FEIdXEmpresa" ("IdKatios", "Id", "Certificado", "LLave", "XMLConfig") VALUES
+    ('DEMO', 'EDE200101AB1', '30001000000500000001', 'CSD_DEMO.key', '<CONFIGURACION><FACTURAMX><TerceroCertificador>FOLIOSDIGITALES</TerceroCertificador>' ||
+     '<TimbradoUsuario>demo</TimbradoUsuario><TimbradoClave>demo2026</TimbradoClave><CertificadoClave>12345678a</CertificadoClave><PfxName>CSD_DEMO.pfx</PfxName>' ||
+     '<PfxPass>12345678a</PfxPass><DateTimeZoneId>America/Mexico_City</DateTimeZoneId><EmisorNombre>EMPRESA DEMO SA DE CV</EmisorNombre><RegimenFiscal>601</RegimenFiscal>' ||
+     '<DescRegimenFiscal>General de Ley Personas Morales</DescRegimenFiscal><CodigoPostal>06000</CodigoPostal>' ||
+     '<UsoCFDI>P01</UsoCFDI><UsoCFDINC>G02</UsoCFDINC><ReceptorRfc>XAXX010101000</ReceptorRfc><ReceptorNombre>PUBLICO EN GENERAL</ReceptorNombre></FACTURAMX>' ||
+     '<CFDI><CFDI><CODIGO>G01</CODIGO><DESCRIPCION>Adquisicion de mercancias</DESCRIPCION></CFDI><CFDI><CODIGO>G02</CODIGO><DESCRIPCION>Devoluciones, descuentos o bonificaciones</DESCRIPCION></CFDI>' ||
+     '<CFDI><CODIGO>G03</CODIGO><DESCRIPCION>Gastos en general</DESCRIPCION></CFDI><CFDI><CODIGO>P01</CODIGO><DESCRIPCION>Por definir</DESCRIPCION></CFDI></CFDI></CONFIGURACION>')
+ON CONFLICT DO NOTHING;
+INSERT INTO "FEPaqFolio" VALUES ('DEMO', 1, 0, 1, 1000, '2026-01-01'), ('DEMO', 2, 0, 1, 1000, '2026-01-01') ON CONFLICT DO NOTHING;
+INSERT INTO "FESeries" VALUES ('DEMO', 'A', 'EDE200101AB1', 1, 1), ('DEMO', 'NC', 'EDE200101AB1', 2, 1) ON CONFLICT DO NOTHING;
+INSERT INTO "FESeriesXUbic" VALUES ('DEMO', '1', 'I', 'A'), ('DEMO', '1', 'E', 'NC'), ('DEMO', '2', 'I', 'A'), ('DEMO', '2', 'E', 'NC') ON CONFLICT DO NOTHING;
+UPDATE "M3FormasPago" f SET "ConfigFE" = v.c FROM (VALUES (1, '{"IdPagFe":"01","Descripcion":"Efectivo"}'), (2, '{"IdPagFe":"04","Descripcion":"Tarjeta de credito"}'),
+    (3, '{"IdPagFe":"03","Descripcion":"Transferencia electronica de fondos"}')) v(id, c) WHERE f."IdKatios" = 'DEMO' AND f."ID" = v.id AND f."ConfigFE" NOT LIKE '{%';
+INSERT INTO "KatiosM3" VALUES ('DEMO', 'FACTURAE', '*') ON CONFLICT DO NOTHING;
+-- Sales (TicketVenta) are invoiced and returns (DevolucionTicket: the items come back to stock)
+-- credited, each run grouped into one M3AGRP process per location; the stamped documents post
+-- their journal transactions.
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
+    ('DEMO', '3004', 'Devolucion de mostrador M3', 4), ('DEMO', '3010', 'Factura electronica M3', 4), ('DEMO', '3011', 'Nota de credito electronica M3', 4),
+    ('DEMO', '3012', 'Comprobante global M3', 4)
+ON CONFLICT DO NOTHING;
+INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
+    ('DEMO', 'DevolucionTicket', '', '', 'Cerrado', 'Devuelto', 'PROCESO', 'DEV_REG', '3004'),
+    ('DEMO', 'M3AGRP', '', '', 'Activo', 'Registro', 'PROCESO', 'AGRP_REG', '3012')
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3TrxProcesamiento" VALUES ('DEMO', 101, 'DEV_REG', 'CANTIDAD', 'M3SALDOSITEMUB', '+', '@CANTIDAD') ON CONFLICT DO NOTHING;
+UPDATE "M3GENERALES" g SET "TrxsPPal" = replace(replace(g."TrxsPPal", '<TRX TRX="TicketVenta" IDTRX="3001"/>', '<TRX TRX="TicketVenta" IDTRX="3001" APLFE="1"/>'), '</TRXPPAL>',
+    '<TRX TRX="DevolucionTicket" IDTRX="3004" APLNC="1"/><TRX TRX="M3AGRP" IDTRX="3012"/><TRX TRX="Gen Factura Electronica" IDTRX="3010"/><TRX TRX="Gen NotaCredito Electronica" IDTRX="3011"/></TRXPPAL>')
+ WHERE g."IdLorrinix" = 'DEMO' AND g."Nombre" = 'DEFAULT' AND g."TrxsPPal" NOT LIKE '%APLFE%';

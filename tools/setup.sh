@@ -3,7 +3,7 @@
 set -euo pipefail
 export DEBIAN_FRONTEND=noninteractive
 need=""
-for p in mono-complete mono-fastcgi-server4 nginx-light xvfb postgresql wkhtmltopdf cups printer-driver-cups-pdf trayer xdotool mariadb-server; do
+for p in mono-complete mono-fastcgi-server4 nginx-light xvfb postgresql wkhtmltopdf cups printer-driver-cups-pdf trayer xdotool mariadb-server openssl; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 command -v node >/dev/null || need="$need nodejs npm"

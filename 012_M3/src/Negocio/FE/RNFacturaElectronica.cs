@@ -887,11 +887,10 @@ namespace M3.Negocio.FE
                 // connection, not only this one.
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12;  //Se agregó Debido al error de conexión al WSTimbrado por SSL/TLS
 
-                X509Certificate2 certificate = new X509Certificate2();
                 // MachineKeySet with PersistKeySet stores the private key in the machine key
                 // store, so it is still usable under a service account that has no loaded user
-                // profile.
-                certificate.Import(sPfxPath, pfxPassword, X509KeyStorageFlags.MachineKeySet | X509KeyStorageFlags.PersistKeySet);
+                // profile. Loaded by the constructor: Mono's certificates can't Import.
+                X509Certificate2 certificate = new X509Certificate2(sPfxPath, pfxPassword, X509KeyStorageFlags.MachineKeySet | X509KeyStorageFlags.PersistKeySet);
 
                 //Entrega la Llave Privada
                 RSACryptoServiceProvider rsaKey = certificate.PrivateKey as RSACryptoServiceProvider;
@@ -2184,7 +2183,7 @@ namespace M3.Negocio.FE
             prod.TipoProceso = "GenerarFE"; //La validacion de esto tambien esta dada por la clase ProcesoEA.cs
             prod.TipoServicio = "M3";
             prod = prod.addProcesosEa(prod);
-            return prod;
+            return procesarGenerarFE(prod, "I");
         }
 
         public ProcesosEA add_proceso_generarNC(string sData1)
@@ -2199,7 +2198,24 @@ namespace M3.Negocio.FE
             prod.TipoProceso = "GenerarFE"; //La validacion de esto tambien esta dada por la clase ProcesoEA.cs
             prod.TipoServicio = "M3";
             prod = prod.addProcesosEa(prod);
-            return prod;
+            return procesarGenerarFE(prod, "E");
+        }
+
+        /// <summary>
+        /// Runs the queued GenerarFE process as soon as it is queued (no program of the repository
+        /// takes it from the queue) and keeps on its row the outcome: TERMINADO with the grouped
+        /// IdM3 list in Archivo, or ERROR with the answer in ErrDesc.
+        /// </summary>
+        private ProcesosEA procesarGenerarFE(ProcesosEA oProceso, string sTipoComprobante)
+        {
+            if (string.IsNullOrEmpty(oProceso.IdProceso)) return oProceso;
+            XmlDocument xResp = GenerarFEAgrupado(sTipoComprobante, oProceso);
+            bool bOk = xResp.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0";
+            oProceso.Estado = bOk ? "TERMINADO" : "ERROR";
+            oProceso.Archivo = xResp.SelectSingleNode("RESPUESTA/LISTAIDM3") != null ? xResp.SelectSingleNode("RESPUESTA/LISTAIDM3").InnerText : "";
+            oProceso.ErrDesc = bOk ? "" : xResp.OuterXml;
+            new RNGeneral(gsIdkatios).updateProceso(oProceso);
+            return oProceso;
         }
 
         public string get_uu_id(string id_diario) {

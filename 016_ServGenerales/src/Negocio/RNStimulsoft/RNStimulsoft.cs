@@ -35,9 +35,10 @@ namespace ServGenerales.Negocio.RNStimulsoft
             return escribirReporte(xData.OuterXml, sPath);
         }
 
+        // The HTML goes beside the document that sPath names (M3 reads the invoice's .html back).
         public XmlDocument generate_html_from_report(string sAccion, string sJson, string sPath)
         {
-            return escribirReporte(sJson, sPath);
+            return escribirReporte(sJson, Path.ChangeExtension(sPath, ".html"));
         }
 
         public XmlDocument generateReportToPrintRollPaper(string sJson, string sMrt, bool bVistaPrevia, int iCopias, PaperSize oPaperSize, string sImpresora)
