@@ -342,11 +342,13 @@ SELECT xmlelement(name "PRESTAMOS", xmlattributes(p."IdKatios" AS "IdLorrinix", 
            p."SaldoAFavor" AS "SaldoAFavor", p."SaldoCapital" AS "SaldoCapital")))::text
 FROM "Prestamos" p WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $2 $$;
 
--- SP_GETConfiguracionV2 (empresa_Configuracionv2): the company's configuration as <lorrinix .../>.
+-- SP_GETConfiguracionV2 (empresa_Configuracionv2): the company's configuration as <lorrinix .../>, and
+-- again as <katios .../>, the other name of the same thing that the payment and refinancing code reads.
 CREATE OR REPLACE FUNCTION "SP_GETConfiguracionV2"("IDLorrinix" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
-SELECT xmlelement(name "lorrinix", xmlattributes(k."IdKatios" AS "IdLorrinix", k."Empresa" AS "Empresa", k."IUEmpresa" AS "IUEmpresa",
-       k."IURepresentante" AS "IURepresentante", k."XMLConfigPagos" AS "XMLConfigPagos"))::text
-FROM "Katios" k WHERE k."IdKatios" = $1 $$;
+SELECT x || replace(x, '<lorrinix ', '<katios ')
+FROM (SELECT xmlelement(name "lorrinix", xmlattributes(k."IdKatios" AS "IdLorrinix", k."Empresa" AS "Empresa", k."IUEmpresa" AS "IUEmpresa",
+       k."IURepresentante" AS "IURepresentante", k."XMLConfigPagos" AS "XMLConfigPagos"))::text AS x
+      FROM "Katios" k WHERE k."IdKatios" = $1) c $$;
 
 -- ----- demo rows of DEMO -----
 UPDATE "Katios" SET "IURepresentante" = '80000001',
@@ -359,7 +361,9 @@ INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
     ('DEMO', '0055', 'Creacion de solicitud', 4),
     ('DEMO', '0801', 'Creacion de prestamo', 4),
     ('DEMO', '0802', 'Cambio de estado de prestamo', 4),
-    ('DEMO', '5006', 'Creacion del plan', 6)
+    ('DEMO', '5006', 'Creacion del plan', 6),
+    ('DEMO', '0805', 'Desembolso de prestamo', 0),
+    ('DEMO', '0810', 'Pago de cuota', 0)
 ON CONFLICT DO NOTHING;
 
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
@@ -378,15 +382,15 @@ INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "C
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/><DOC FORMA="WEB" NOMBRE="DESPRENDIBLE" DESCRIPCION="Desprendible de nomina"/><DOC FORMA="OFICINA" NOMBRE="PAGARE" DESCRIPCION="Pagare firmado"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO VENDER="true"><CUENTAS FILTRO="TIPO=''AHORROS''" VENDER="true"/></DESEMBOLSO></DEFINICION>',
      '<TRXS><TRX TRX="CATEGORIAPRESTAMO" VALOR="1411"/></TRXS>',
-     '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/></TRXS>',
-     '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"/>',
-     '<PGCUOTA><PCUOTA NOMBRE="Capital" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
+     '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/><TRX TRX="PAGOCLIENTE" IDTRX="0810"/><TRX TRX="DESEMBOLSO" IDTRX="0805"/></TRXS>',
+     '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"><VALORES><VALOR NOMBRE="REFERENCIAS"><REFERENCIA NOMBRE="Convenio Banco Demo" CODIGO="7701234" TIPO="BANCO"/><REFERENCIA NOMBRE="Pago en linea" CODIGO="PSE-DEMO" TIPO="PSE"/></VALOR></VALORES></PAGOS>',
+     '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" SIGLA="I" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
      '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>'),
     ('DEMO', 'MICROCREDITO', 'FIJA', 0, 2.0, 'MICROCREDITO', 'MICRO',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO><CUENTAS FILTRO="TIPO=''CORRIENTE''"/></DESEMBOLSO></DEFINICION>',
      '<TRXS/>', '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/></TRXS>', '<PAGOS USURA="0"/>',
-     '<PGCUOTA><PCUOTA NOMBRE="Capital" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
+     '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" SIGLA="I" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
      '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>')
 ON CONFLICT DO NOTHING;
 

@@ -89,6 +89,36 @@ END $$;
 CREATE OR REPLACE FUNCTION "get_config_by_id"("IDCONFIG" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
 SELECT "SimConfiguracionXML"(c."ID")::text FROM "ConfiguracionesSim" c WHERE c."ID"::text = trim("IDCONFIG") $$;
 
+-- ===== The debtor's home dashboards (RNPrestamo.Prestamo_GetHomePrstmsP1 and its kin) =====
+-- A person's loans, those whose description, product or number holds @BUSQUEDA (all when empty).
+CREATE OR REPLACE FUNCTION "GET_INFOHOMEPRSRTMSP1"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "BUSQUEDA" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "PRESTAMO", xmlattributes(p."IdPrestamo" AS "IdPrestamo", p."Ctivo" AS "Ctivo", p."Descripcion" AS "Descripcion",
+       p."Producto" AS "Producto", p."FechaCreacion" AS "FechaCreacion", p."CapitalInicial" AS "CapitalInicial", p."Interes" AS "Interes",
+       p."Plazo" AS "Plazo", p."ValorCuotaCorriente" AS "ValorCuota", p."Cpagadas" AS "Cpagadas", p."Cvencidas" AS "Cvencidas",
+       p."SaldoCapital" AS "SaldoCapital", t."Estado" AS "Estado", t."SubEstado" AS "SubEstado"))::text
+FROM "Prestamos" p LEFT JOIN "TProcesos" t ON t."IDKatios" = p."IdKatios" AND t."IDProceso" = 'TRAMITE' AND t."Ctivo" = p."IdPrestamo"::text
+WHERE p."IdKatios" = $1 AND p."TDoc" = $2 AND p."NDoc" = $3
+  AND (coalesce($4, '') = '' OR p."Descripcion" ILIKE '%' || $4 || '%' OR p."Producto" ILIKE '%' || $4 || '%' OR p."IdPrestamo"::text = $4)
+ORDER BY p."IdPrestamo" $$;
+
+-- The totals of those loans: how many, the capital lent, the capital owed and the instalments due a month.
+CREATE OR REPLACE FUNCTION "GET_SALDOSENCABEZADOSTCI"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "BUSQUEDA" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "SALDOS", xmlattributes(count(*) AS "Prestamos", coalesce(sum(p."CapitalInicial"), 0) AS "CapitalInicial",
+       coalesce(sum(p."SaldoCapital"), 0) AS "SaldoCapital", coalesce(sum(p."ValorCuotaCorriente"), 0) AS "ValorCuotas",
+       coalesce(sum(p."Cvencidas"), 0) AS "Cvencidas"))::text
+FROM "Prestamos" p WHERE p."IdKatios" = $1 AND p."TDoc" = $2 AND p."NDoc" = $3
+  AND (coalesce($4, '') = '' OR p."Descripcion" ILIKE '%' || $4 || '%' OR p."Producto" ILIKE '%' || $4 || '%' OR p."IdPrestamo"::text = $4) $$;
+
+-- The journal's entries on those loans (their accounts), the newest first.
+CREATE OR REPLACE FUNCTION "GET_EVENTOSHOMETCI"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "BUSQUEDA" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "EVENTO", xmlattributes(d."IdDiario" AS "IdDiario", to_char(d."FechaEfectiva", 'YYYY/MM/DD') AS "Fecha", d."IdTrx" AS "IdTrx",
+       x."Descripcion" AS "Transaccion", d."Memo" AS "Memo", d."Valor" AS "Valor", d."Cuenta" AS "IdPrestamo"))::text
+FROM "Diario" d JOIN "Prestamos" p ON p."IdKatios" = d."IdKatios" AND p."IdPrestamo"::text = d."Cuenta"
+LEFT JOIN "TRX" x ON x."IdKatios" = d."IdKatios" AND x."IdTrx" = d."IdTrx"
+WHERE p."IdKatios" = $1 AND p."TDoc" = $2 AND p."NDoc" = $3
+  AND (coalesce($4, '') = '' OR p."Descripcion" ILIKE '%' || $4 || '%' OR p."Producto" ILIKE '%' || $4 || '%' OR p."IdPrestamo"::text = $4)
+ORDER BY d."IdDiario" DESC $$;
+
 -- ===== Demo debtors of DEMO's loans (natural persons, read by SP_GETPersona) =====
 INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "Email", "Celular", "TipoPersona") VALUES
     ('DEMO', '1', '1020304050', 'Ana', 'Perez', 'ana.perez@demo.local', '3001234567', 'NATURAL'),

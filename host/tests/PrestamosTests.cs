@@ -85,6 +85,35 @@ namespace Host.Tests
             Assert.Contains("\\\"CuotaCorriente\\\": \\\"113472\\\"", oPlan.Body);
         }
 
+        // Job 5: the debtor's home lists the loan just created, with its totals and its journal entry.
+        [Fact]
+        public void HomeDashboardsShowTheDebtorsLoans()
+        {
+            string sId = CrearPrestamo(1500000);
+
+            var oHome = goHost.Call(HttpMethod.Get, "Prestamos/PRSTMS/Prestamo_GetHomePrstmsP1/DEMO/1030405060/1/Prueba");
+            var oSaldos = goHost.Call(HttpMethod.Get, "Prestamos/PRSTMS/Prestamo_getEncabezadoHomeP1/DEMO/1030405060/1/Prueba");
+            var oEventos = goHost.Call(HttpMethod.Get, "Prestamos/PRSTMS/Prestamo_getEventosHomeP1/DEMO/1030405060/1/Prueba");
+
+            Assert.Contains("\\\"IdPrestamo\\\": \\\"" + sId + "\\\"", oHome.Body);
+            Assert.Contains("\\\"SubEstado\\\": \\\"CREADO\\\"", oHome.Body);
+            Assert.Matches("Prestamos\\\\\":\\\\\"[1-9]", oSaldos.Body);
+            Assert.Contains("\\\"IdPrestamo\\\":\\\"" + sId + "\\\"", oEventos.Body);
+        }
+
+        // Job 8: a loan's payment references come from its product; an unknown loan answers the code's error.
+        [Fact]
+        public void PaymentReferencesComeFromTheLoansProduct()
+        {
+            string sId = CrearPrestamo(1100000);
+
+            var oRefs = goHost.Call(HttpMethod.Get, "Prestamos/PAGOS/getReferenciasPago/DEMO/" + sId);
+            var oNone = goHost.Call(HttpMethod.Get, "Prestamos/PAGOS/getReferenciasPago/DEMO/999999");
+
+            Assert.Contains("7701234", oRefs.Body);
+            Assert.Contains("10004", oNone.Body);
+        }
+
         // Job 1's checked mistake: a loan for a debtor who is not registered answers the code's own error.
         [Fact]
         public void LoanForAnUnknownDebtorAnswersTheCodesError()
