@@ -53,6 +53,15 @@ Public Class GsqlTests
     End Sub
 
     <Fact>
+    Public Sub IdentityInsert_TakesTheGivenValue()
+        Dim lError As Long, sError As String = ""
+        Assert.True(New GSQL(Conexion()).SQL_EjecutaSentencia("SET IDENTITY_INSERT FileSystem ON INSERT INTO FileSystem(IdKatios,Codigo,Nombre) VALUES('DEMO',-7,'identidad.txt') SET IDENTITY_INSERT FileSystem OFF", lError, sError), sError)
+        Assert.Equal("identidad.txt", New GSQL(Conexion()).sql_SeleccionValor("SELECT Nombre FROM FileSystem WHERE Codigo = -7", lError, sError))
+        Dim oFin As New GSQL(Conexion())
+        oFin.SQL_EjecutaSentencia("DELETE FROM FileSystem WHERE Codigo = -7", lError, sError)
+    End Sub
+
+    <Fact>
     Public Sub ForXmlAutoType_NestsJoinedTablesUnderTheirAliases()
         Dim lError As Long, sError As String = ""
         Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLTrx(

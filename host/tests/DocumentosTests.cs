@@ -1,0 +1,102 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Net;
+using System.Net.Http;
+using System.Text;
+using System.Text.RegularExpressions;
+using Xunit;
+
+namespace Host.Tests
+{
+    /// <summary>Documentos' jobs through the running app, for the demo company; the files land under
+    /// the folders its Web.config names (SYNC and pathBase under /tmp/sistema/files).</summary>
+    [Collection("Host")]
+    public class DocumentosTests
+    {
+        private readonly HostFixture goHost;
+
+        public DocumentosTests(HostFixture oHost) { goHost = oHost; }
+
+        /// <summary>Posts a form with its fields, in order, and one file.</summary>
+        private (HttpStatusCode Status, string Body) Subir(string sPath, string sArchivo, string sContenido, params KeyValuePair<string, string>[] aCampos)
+        {
+            var oForm = new MultipartFormDataContent();
+            foreach (var oCampo in aCampos) oForm.Add(new StringContent(oCampo.Value), oCampo.Key);
+            oForm.Add(new ByteArrayContent(Encoding.UTF8.GetBytes(sContenido)), "file_1", sArchivo);
+            HttpResponseMessage oResponse = goHost.Client.PostAsync("http://127.0.0.1:8080/" + sPath, oForm).Result;
+            return (oResponse.StatusCode, oResponse.Content.ReadAsStringAsync().Result);
+        }
+
+        private static KeyValuePair<string, string> Campo(string sNombre, string sValor) { return new KeyValuePair<string, string>(sNombre, sValor); }
+
+        [Fact]
+        public void ElDocumentoDeLaSolicitudQuedaEnSuCarpetaYSeLista()
+        {
+            string sNDoc = PersonasTests.RegistrarPersona(goHost, "Dora", "Documentos");
+            var oAnswer = Subir("Documentos/Documentos/UploadFileSolicitud/DEMO", "cedula.pdf", "cedula de " + sNDoc,
+                Campo("data", "{data:[{id:'1',ndoc:'" + sNDoc + "',tdoc:'1',documento:'CEDULA'}]}"));
+            Assert.Contains("Documento guardado CEDULA_" + sNDoc + "_1", oAnswer.Body);
+            Assert.Equal("cedula de " + sNDoc, File.ReadAllText("/tmp/sistema/files/SYNC/Imagenes/DEMO/Persona/1/" + sNDoc + "/Cliente/CEDULA/CEDULA_" + sNDoc + "_1.pdf"));
+
+            // The folders of a client that the action shows, with the file in its folder.
+            oAnswer = goHost.Call(HttpMethod.Get, "Documentos/AdminDocs/getCarptasByAccion?Accion=CARGAR&Entidad=PERSONA&IdKatios=DEMO&TDoc=1&NDoc=" + sNDoc + "&Solicitud=&perfilDocumentos=ASESOR");
+            Assert.Contains("CEDULA_" + sNDoc + "_1.pdf", oAnswer.Body);
+            Assert.Contains("RUT", oAnswer.Body);
+            Assert.DoesNotContain("EXTRACTOS", oAnswer.Body);
+        }
+
+        [Fact]
+        public void ElEstadoDeUnArchivoSeActualiza()
+        {
+            string sNDoc = PersonasTests.RegistrarPersona(goHost, "Ema", "Estados");
+            Subir("Documentos/Documentos/UploadFileSolicitud/DEMO", "rut.pdf", "rut", Campo("data", "{data:[{id:'1',ndoc:'" + sNDoc + "',tdoc:'1',documento:'RUT'}]}"));
+            string sCarpetas = goHost.Call(HttpMethod.Get, "Documentos/AdminDocs/getCarptasByAccion?Accion=CARGAR&Entidad=PERSONA&IdKatios=DEMO&TDoc=1&NDoc=" + sNDoc + "&Solicitud=&perfilDocumentos=ASESOR").Body;
+            string sCodigo = Regex.Match(sCarpetas, @"Codigo\D+(\d+)").Groups[1].Value;
+
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Get, "Documentos/AdminDocs/updateEstadoFileSystemByCodigo?codigo=" + sCodigo + "&estado=aprobado&idKatios=DEMO").Status);
+            Assert.Contains("APROBADO", goHost.Call(HttpMethod.Get, "Documentos/AdminDocs/getCarptasByAccion?Accion=CARGAR&Entidad=PERSONA&IdKatios=DEMO&TDoc=1&NDoc=" + sNDoc + "&Solicitud=&perfilDocumentos=ASESOR").Body);
+            // A file that is not there is the procedure's error.
+            Assert.Contains("no existe", goHost.Call(HttpMethod.Get, "Documentos/AdminDocs/updateEstadoFileSystemByCodigo?codigo=999999&estado=aprobado&idKatios=DEMO").Body);
+        }
+
+        [Fact]
+        public void LasImagenesDelProductoSeAgreganOrdenanYBorran()
+        {
+            string sProducto = "PRD" + PersonasTests.NuevoDoc();
+            var aCodigos = new List<string>();
+            foreach (string sCons in new[] { "1", "2" })
+            {
+                var oAnswer = Subir("Documentos/Documentos/newImgPrd/DEMO", "foto.png", "imagen " + sCons, Campo("SKP1", sProducto), Campo("SKP2", "ROJO"),
+                    Campo("TIPO", "CUNA_PRD"), Campo("Extension", ".png"), Campo("KASOCIADA", ""), Campo("Cons", sCons));
+                Assert.Equal(HttpStatusCode.OK, oAnswer.Status);
+                aCodigos.Add(Regex.Match(oAnswer.Body, @"Codigo\D+(\d+)").Groups[1].Value);
+            }
+            Assert.Equal("imagen 2", File.ReadAllText("/tmp/sistema/files/SYNC/Imagenes/DEMO/Productos/" + sProducto + "/" + sProducto + "_ROJO_2.png"));
+
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Documentos/Documentos/procesarImagenesPorOrdenar/DEMO",
+                "{images:[{Codigo:'" + aCodigos[0] + "',Orden:'2'},{Codigo:'" + aCodigos[1] + "',Orden:'1'}]}").Status);
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Documentos/Documentos/procesarImagenesPorBorrar/DEMO", "{images:[{Codigo:'" + aCodigos[0] + "'}]}").Status);
+            // The deleted image is gone: ordering or deleting it again is refused.
+            var oOtraVez = goHost.Call(HttpMethod.Post, "Documentos/Documentos/procesarImagenesPorBorrar/DEMO", "{images:[{Codigo:'" + aCodigos[0] + "'}]}");
+            Assert.Equal(HttpStatusCode.BadRequest, oOtraVez.Status);
+            Assert.Contains("no existe", oOtraVez.Body);
+        }
+
+        [Fact]
+        public void LosArchivosSeSubenALaRutaYSeDescargan()
+        {
+            string sCarpeta = "crud/c" + PersonasTests.NuevoDoc();
+            var oAnswer = Subir("Documentos/Documentos/uploadFileCRUD/DEMO", "nota.txt", "nota de prueba", Campo("ruta", sCarpeta));
+            Assert.Contains("/tmp/sistema/files/SYNC/" + sCarpeta + "/nota.txt", oAnswer.Body);
+            oAnswer = Subir("Documentos/Documentos/upload_file_to_path_base/DEMO", "base.txt", "en la base", Campo("ruta", sCarpeta));
+            Assert.Contains("/tmp/sistema/files/" + sCarpeta + "/base.txt", oAnswer.Body);
+
+            Assert.Equal("nota de prueba", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getFilexPath?path=/tmp/sistema/files/SYNC/" + sCarpeta + "/nota.txt").Body);
+            Assert.Equal("en la base", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getFilexPath?path=/tmp/sistema/files/" + sCarpeta + "/base.txt").Body);
+            Assert.Equal("file not found", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getFilexPath?path=/tmp/sistema/files/" + sCarpeta + "/otro.txt").Body);
+            // upload_file takes images only.
+            Assert.Contains("La extension no es permitida", Subir("Documentos/Documentos/upload_file/DEMO", "nota.txt", "x", Campo("ruta", sCarpeta)).Body);
+        }
+    }
+}
