@@ -209,11 +209,11 @@ Public Class FRNGenerales
     End Function
     Private Function rutaDentroDe(ByVal sBase As String, ByVal sRuta As String) As Boolean
         Try
-            Dim sBaseFull As String = Path.GetFullPath(sBase.Replace("/", "\") & "\")
-            If Not sBaseFull.EndsWith("\") Then
-                sBaseFull = sBaseFull & "\"
+            Dim sBaseFull As String = Path.GetFullPath(rutaLocal(sBase & "\"))
+            If Not sBaseFull.EndsWith(Path.DirectorySeparatorChar) Then
+                sBaseFull = sBaseFull & Path.DirectorySeparatorChar
             End If
-            Return Path.GetFullPath(sRuta.Replace("/", "\")).StartsWith(sBaseFull, StringComparison.OrdinalIgnoreCase)
+            Return Path.GetFullPath(rutaLocal(sRuta)).StartsWith(sBaseFull, StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception
             Return False
         End Try
