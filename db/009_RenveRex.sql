@@ -385,6 +385,7 @@ CREATE TABLE IF NOT EXISTS "Personas" (
     "PERCLVFECHA"          timestamp,
     "CambioClave"          varchar(5),
     "CodigoRecuperacion"   varchar(200),
+    "Identidad"            text,          -- the identity check's last answer (Upd_ValIdentidad)
     "IdLorrinix"           varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );

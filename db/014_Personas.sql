@@ -523,3 +523,12 @@ CREATE OR REPLACE FUNCTION "get_lastidjornada"("IDKATIOS" varchar) RETURNS xml L
     FROM "jornadaenc" e WHERE e."idkatios" = "IDKATIOS" AND e."idjornada" ~ '^\d+$'
     HAVING count(*) > 0
 $$;
+
+-- Upd_ValIdentidad (caller: RNIdentidad.EvidenteStep2): keeps the identity check's answer (the
+-- gateway's evaluation with the document and date) on the person, where GetStatusIdentidad reads it.
+CREATE OR REPLACE PROCEDURE "Upd_ValIdentidad"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "RESPUESTA" text)
+LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "Personas" p SET "Identidad" = "RESPUESTA" WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC";
+    IF NOT FOUND THEN RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC"; END IF;
+END $$;

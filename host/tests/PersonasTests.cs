@@ -1,6 +1,7 @@
 using System;
 using System.Net;
 using System.Net.Http;
+using System.Text.RegularExpressions;
 using Xunit;
 
 namespace Host.Tests
@@ -169,6 +170,27 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.BadRequest, oAnswer.Status);
             // A type the company does not define is refused.
             Assert.Contains("NOEXISTE no existe", goHost.Call(HttpMethod.Post, "Personas/PerXTipos/auPerXTipo/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',Id:'NOEXISTE',ADICIONALES:[]}").Body);
+        }
+
+        [Fact]
+        public void LaIdentidadSeValidaConElCuestionarioDelGateway()
+        {
+            string sNDoc = NuevoDoc();
+            goHost.Call(HttpMethod.Post, "Personas/Personas/CRU_PERSONAS", "{IdLorrinix:'DEMO',TDOC:'1',oPersona:{TipoDoc:'1',NoDoc:'" + sNDoc +
+                "',Nombre1:'Ivan',Apellido1:'Valida',Celular:'3001112222',Email:'ivan@demo.test',Clave:'',PerFechaExp:'2010-03-15',PerXTipo:[]}}");
+
+            string sPaso1 = goHost.Call(HttpMethod.Post, "Personas/Identidad/ValidaStep1/DEMO", "{Proveedor:'Evidente',TDoc:'1',NDoc:'" + sNDoc + "'}").Body;
+            Assert.Contains("\"resultado\":\"01\"", sPaso1);
+            string Id(string sClave) => Regex.Match(sPaso1, "\"" + sClave + "\":\"(\\w+)\"").Groups[1].Value;
+            string Respuesta(string sTexto) => Regex.Match(sPaso1, "\"id\":\"(\\d)\",\"texto\":\"" + sTexto + "\"").Groups[1].Value;
+            string sRespuestas(string sAnio) => "{idCuestionario:'" + Regex.Match(sPaso1, "Cuestionario\":\\{\"id\":\"(\\w+)").Groups[1].Value + "',regCuestionario:'" + Id("regValidacion") +
+                "',identificacion:{tipo:'1',numero:'" + sNDoc + "'},respuesta:[{idPregunta:'1',idRespuesta:'" + Respuesta("VALIDA") + "'},{idPregunta:'2',idRespuesta:'" +
+                Respuesta(sAnio) + "'},{idPregunta:'3',idRespuesta:'" + Respuesta(sNDoc.Substring(sNDoc.Length - 3)) + "'}]}";
+
+            // A wrong year fails the check; the right answers pass it, and the person keeps the result.
+            Assert.Contains("\"aprobacion\":\"false\"", goHost.Call(HttpMethod.Post, "Personas/Identidad/ValidaStep2/DEMO", sRespuestas("2011")).Body);
+            Assert.Contains("\"aprobacion\":\"true\"", goHost.Call(HttpMethod.Post, "Personas/Identidad/ValidaStep2/DEMO", sRespuestas("2010")).Body);
+            Assert.Contains("aprobacion\\\": \\\"true", goHost.Call(HttpMethod.Post, "Personas/Identidad/GetStatusIdentidad/DEMO", "{oDataSend:[{Documento:'" + sNDoc + "'}]}").Body);
         }
     }
 }

@@ -302,12 +302,12 @@ namespace Personas.Negocio
             string snombre = "";
             snombre = "VI" + "-" + sNDoc + "-" + DateTime.Now.ToString("yyyyMMddHHmmss");
 
-            if (!System.IO.Directory.Exists("G:\\Desarrollo\\BD\\Docs\\" + this.gsIdKatios + "\\Evidente"))
+            if (!System.IO.Directory.Exists(Path.Combine(ConfigurationManager.AppSettings["pathIdentidad"], this.gsIdKatios, "Evidente")))
             {
-                System.IO.Directory.CreateDirectory("G:\\Desarrollo\\BD\\Docs\\" + this.gsIdKatios + "\\Evidente");
+                System.IO.Directory.CreateDirectory(Path.Combine(ConfigurationManager.AppSettings["pathIdentidad"], this.gsIdKatios, "Evidente"));
             }
 
-            System.IO.File.WriteAllText(RutaDentroDeCarpeta("G:\\Desarrollo\\BD\\Docs\\" + this.gsIdKatios + "\\Evidente", @"G:\\Desarrollo\\BD\\Docs\\" + this.gsIdKatios + @"\Evidente\" + snombre + ".txt"), jValIdentidad.ToString());
+            System.IO.File.WriteAllText(RutaDentroDeCarpeta(Path.Combine(ConfigurationManager.AppSettings["pathIdentidad"], this.gsIdKatios, "Evidente"), Path.Combine(ConfigurationManager.AppSettings["pathIdentidad"], this.gsIdKatios, "Evidente", snombre + ".txt")), jValIdentidad.ToString());
             //***********************PARA RESPUESTAS SIMULADAS********************************
             if (System.IO.File.Exists(@"g:\Desarrollo\BD\" + "Simulacion Validacion 2" + ".JSON"))
                 jValIdentidad = JObject.Parse(System.IO.File.ReadAllText(@"g:\Desarrollo\BD\" + "Simulacion Validacion 2" + ".JSON"));
@@ -365,14 +365,14 @@ namespace Personas.Negocio
                 snombre1 = "P" + "-" + sNDoc + "-" + DateTime.Now.ToString("yyyyMMddHHmmss");
                 jpreguntas.Add(new JProperty("Documento", new JObject()));
 
-                if (!System.IO.Directory.Exists("G:\\Desarrollo\\BD\\Docs\\" + this.gsIdKatios + "\\Evidente"))
+                if (!System.IO.Directory.Exists(Path.Combine(ConfigurationManager.AppSettings["pathIdentidad"], this.gsIdKatios, "Evidente")))
                 {
-                    System.IO.Directory.CreateDirectory("G:\\Desarrollo\\BD\\Docs\\" + this.gsIdKatios + "\\Evidente");
+                    System.IO.Directory.CreateDirectory(Path.Combine(ConfigurationManager.AppSettings["pathIdentidad"], this.gsIdKatios, "Evidente"));
                 }
 
 
 
-                System.IO.File.WriteAllText(RutaDentroDeCarpeta("G:\\Desarrollo\\BD\\Docs\\" + this.gsIdKatios + "\\Evidente", @"G:\\Desarrollo\\BD\\Docs\\" + this.gsIdKatios + @"\Evidente\" + snombre1 + ".txt"), jpreguntas.ToString());
+                System.IO.File.WriteAllText(RutaDentroDeCarpeta(Path.Combine(ConfigurationManager.AppSettings["pathIdentidad"], this.gsIdKatios, "Evidente"), Path.Combine(ConfigurationManager.AppSettings["pathIdentidad"], this.gsIdKatios, "Evidente", snombre1 + ".txt")), jpreguntas.ToString());
 
                 if (System.IO.File.Exists(@"g:\Desarrollo\BD\" + "Simulacion Identidad" + ".JSON"))
                     jpreguntas = JObject.Parse(System.IO.File.ReadAllText(@"g:\Desarrollo\BD\" + "Simulacion Identidad" + ".JSON"));
@@ -475,12 +475,12 @@ namespace Personas.Negocio
             string snombre = "";
             snombre = "VP" + "-" + sNDoc + "-" + DateTime.Now.ToString("yyyyMMddHHmmss");
 
-            if (!System.IO.Directory.Exists("G:\\Desarrollo\\BD\\Docs\\" + this.gsIdKatios + "\\Evidente"))
+            if (!System.IO.Directory.Exists(Path.Combine(ConfigurationManager.AppSettings["pathIdentidad"], this.gsIdKatios, "Evidente")))
             {
-                System.IO.Directory.CreateDirectory("G:\\Desarrollo\\BD\\Docs\\" + this.gsIdKatios + "\\Evidente");
+                System.IO.Directory.CreateDirectory(Path.Combine(ConfigurationManager.AppSettings["pathIdentidad"], this.gsIdKatios, "Evidente"));
             }
 
-            System.IO.File.WriteAllText(RutaDentroDeCarpeta("G:\\Desarrollo\\BD\\Docs\\" + this.gsIdKatios + "\\Evidente", @"G:\\Desarrollo\\BD\\Docs\\" + this.gsIdKatios + @"\Evidente\" + snombre + ".txt"), joutv.ToString());
+            System.IO.File.WriteAllText(RutaDentroDeCarpeta(Path.Combine(ConfigurationManager.AppSettings["pathIdentidad"], this.gsIdKatios, "Evidente"), Path.Combine(ConfigurationManager.AppSettings["pathIdentidad"], this.gsIdKatios, "Evidente", snombre + ".txt")), joutv.ToString());
 
 
             var goSqlCmd = goSql.crearComando(ref nids, ref sw_eof);
@@ -506,14 +506,14 @@ namespace Personas.Negocio
             if (joutv["Evaluacion"]["aprobacion"].ToString().ToUpper() == "TRUE")
             {
 
-                sRutaTemp = "G:\\Temp\\Documentos\\Evidente";
+                sRutaTemp = Path.Combine(ConfigurationManager.AppSettings["pathIdentidad"], this.gsIdKatios, "Temp");
 
                 if (!System.IO.Directory.Exists(sRutaTemp))
                 {
                     System.IO.Directory.CreateDirectory(sRutaTemp);
                 }
 
-                sruDoc = RutaDentroDeCarpeta(sRutaTemp, sRutaTemp + "\\" + sNDoc + "_" + DateTime.Now.ToString("yyyyMMddHHmmss") + ".PDF");
+                sruDoc = RutaDentroDeCarpeta(sRutaTemp, Path.Combine(sRutaTemp, sNDoc + "_" + DateTime.Now.ToString("yyyyMMddHHmmss") + ".PDF"));
 
                 string scodeHTML = cargarMrt("3");
 
@@ -632,7 +632,7 @@ namespace Personas.Negocio
             {
                 we7Trace.GetInstance.escribir(0, "linkSignDoc", "Entro IdDoc:" + sTDoc + " sNoDoc: " + sNDoc);
 
-                sLink = "https://portal.example/G/vident/" + this.gsIdKatios + "/" + sTDoc + "/" + sNDoc + "/" + sProveedor;
+                sLink = ConfigurationManager.AppSettings["urlPortal"] + "G/vident/" + this.gsIdKatios + "/" + sTDoc + "/" + sNDoc + "/" + sProveedor;
 
                 sLinkHtml = armarHtmlLinkDoc("Validar", sLink);
 
