@@ -78,6 +78,13 @@ Public Class GsqlTests
     End Sub
 
     <Fact>
+    Public Sub ForXmlRaw_WritesADateColumnAsSqlServerDoes()
+        Dim lError As Long, sError As String = ""
+        Dim sXml = New GSQL(Conexion()).sql_SeleccionValor("SELECT FechaI FROM Usura WHERE IdKatios = 'DEMO' FOR XML RAW('U')", lError, sError)
+        Assert.Contains("FechaI=""2020-01-01""", sXml)
+    End Sub
+
+    <Fact>
     Public Sub IdentityInsert_TakesTheGivenValue()
         Dim lError As Long, sError As String = ""
         Assert.True(New GSQL(Conexion()).SQL_EjecutaSentencia("SET IDENTITY_INSERT FileSystem ON INSERT INTO FileSystem(IdKatios,Codigo,Nombre) VALUES('DEMO',-7,'identidad.txt') SET IDENTITY_INSERT FileSystem OFF", lError, sError), sError)
@@ -106,6 +113,13 @@ Public Class GsqlTests
         Dim lError As Long, sError As String = ""
         Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("SELECT Empresa FROM Katios WHERE IDKATIOS = 'DEMO'", lError, sError))
         Assert.Equal("0", New GSQL(Conexion()).sql_SeleccionValor("SELECT COUNT(*) FROM Diario WITH(NOLOCK) WHERE idkatios = 'NO-EXISTE'", lError, sError))
+        Assert.Equal(0L, lError)
+    End Sub
+
+    <Fact>
+    Public Sub SetLanguageBeforeAStatementIsLeftOut()
+        Dim lError As Long, sError As String = ""
+        Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("set language us_english SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'", lError, sError))
         Assert.Equal(0L, lError)
     End Sub
 
@@ -151,7 +165,9 @@ Public Class GsqlTests
 
             oGSQL = New GSQL(Conexion())
             oCmd = oGSQL.crearTransaccion(lError, sError)
-            Assert.True(oGSQL.SQL_EjecutaSentencia("UPDATE Katios SET Empresa = 'Guardada' WHERE IdKatios = 'DEMO'", oCmd, lError, sError))
+            ' The statement takes the parameters its caller put on the command.
+            oCmd.Parameters.AddWithValue("@EMPRESA", "Guardada")
+            Assert.True(oGSQL.SQL_EjecutaSentencia("UPDATE Katios SET Empresa = @EMPRESA WHERE IdKatios = 'DEMO'", oCmd, lError, sError))
             ' SQL Server goes on after a failed statement; the transaction stays usable.
             Assert.False(oGSQL.SQL_EjecutaSentencia("UPDATE Katios SET Empresa = NULL WHERE IdKatios = 'DEMO'", oCmd, lError, sError))
             Assert.Equal(515L, lError)
