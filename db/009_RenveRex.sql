@@ -466,6 +466,7 @@ CREATE TABLE IF NOT EXISTS "PContacto" (
     "Usuario"       varchar(60),
     "Verificacion"  varchar(5) DEFAULT '0',
     "IdKey"         varchar(60),
+    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "IdContacto")
 );
 

@@ -40,6 +40,13 @@ CREATE TABLE IF NOT EXISTS "jornadaperdet" (
     "observaciones" varchar(500)
 );
 
+-- KatiosConfiguracion: the company's options that Personas reads; PERSONAGLOBAL 1 makes the persons
+-- kept under IdKatios 'NOAPLICA' count as the company's own (validarCamposPersonas).
+CREATE TABLE IF NOT EXISTS "KatiosConfiguracion" (
+    "IdKatios"      varchar(20) PRIMARY KEY,
+    "PERSONAGLOBAL" integer DEFAULT 0
+);
+
 -- SP_AUPersonas (caller: RNPersona.auPersonaTrx): the person's row, inserted or updated. An empty
 -- @CLAVE keeps the stored password.
 CREATE OR REPLACE PROCEDURE "SP_AUPersonas"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar,
@@ -357,16 +364,6 @@ BEGIN
     IF NOT FOUND THEN RAISE EXCEPTION 'La persona %-% no tiene el tipo %', "TDOC", "NDOC", "ID"; END IF;
 END $$;
 
--- Demo rows of the company DEMO: the person types it defines, with the extra fields each allows.
-INSERT INTO "PerTipoDef" ("IdKatios", "Id", "Descripcion") VALUES
-    ('DEMO', 'CLIENTE', 'Cliente'), ('DEMO', 'COMERCIAL', 'Asesor comercial'), ('DEMO', 'PROVEEDOR', 'Proveedor'),
-    ('DEMO', 'EMPLEADO', 'Empleado')
-ON CONFLICT DO NOTHING;
-INSERT INTO "PerTipoDefAdicional" ("IdKatios", "Id", "IdDetalle", "Descripcion") VALUES
-    ('DEMO', 'CLIENTE', 'SEGMENTO', 'Segmento del cliente'), ('DEMO', 'CLIENTE', 'CUPO', 'Cupo aprobado'),
-    ('DEMO', 'PROVEEDOR', 'PLAZOPAGO', 'Dias de plazo de pago'), ('DEMO', 'EMPLEADO', 'CARGO', 'Cargo')
-ON CONFLICT DO NOTHING;
-
 -- Sales agents (comerciales) and their offices (callers: addComercial and registrarPersonaTCI):
 -- the agent, registered (or updated) at an office of the company, and the offices the agent and the
 -- agent's user work at.
@@ -417,11 +414,6 @@ BEGIN
     VALUES ("IDKATIOS", "TDOC", "NDOC", "OFCOGIDO", coalesce("PRINCIPAL", false))
     ON CONFLICT ("IdKatios", "TDoc", "NDoc", "OFCodigo") DO UPDATE SET "Principal" = EXCLUDED."Principal";
 END $$;
-
-INSERT INTO "Oficinas" ("IdKatios", "OFCodigo", "OFNombre", "OFDireccion", "OFTelefono", "OFEstado") VALUES
-    ('DEMO', 1, 'Oficina principal', 'Calle 10 # 5-20', '6015550101', '1'),
-    ('DEMO', 2, 'Oficina norte', 'Carrera 15 # 120-30', '6015550102', '1')
-ON CONFLICT DO NOTHING;
 
 -- Personal references (callers: RNPersona.auReferenciaTrx and auReferenciaDesdeContactos,
 -- RNReferencias.auReferencia and deleteReferencias). A reference without an id takes the person's
@@ -532,3 +524,95 @@ BEGIN
     UPDATE "Personas" p SET "Identidad" = "RESPUESTA" WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC";
     IF NOT FOUND THEN RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC"; END IF;
 END $$;
+
+-- Verifying a contact (callers: verificarPContacto, verificarCorreo, verificaCelularUsuariosSistema):
+-- the key sent to the contact (its IdKey) marks it verified. VerificarPContacto answers 1, or I for
+-- a key no contact of the person has; SP_VerificaCelularUsuariosSistema 1 for the mobile's key, else
+-- A; SP_VerificarCorreo verifies the e-mail whose key it is and answers the person's mobile (PCCel)
+-- to verify next.
+CREATE OR REPLACE FUNCTION "VerificarPContacto"("IDKATIOS" varchar, "IDKEY" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS varchar LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "PContacto" c SET "Verificacion" = '1', "FechaAct" = current_date
+    WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC" AND c."NDoc" = "NDOC" AND c."IdKey" = "IDKEY" AND coalesce("IDKEY", '') <> '';
+    IF NOT FOUND THEN RETURN 'I'; END IF;
+    UPDATE "Personas" p SET "PERIdUsuarioValidado" = 'V' WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC";
+    RETURN '1';
+END $$;
+
+CREATE OR REPLACE FUNCTION "SP_VerificaCelularUsuariosSistema"("IDKATIOS" varchar, "IDKEY" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS varchar LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "PContacto" c SET "Verificacion" = '1', "FechaAct" = current_date
+    WHERE c."IdKatios" = "IDKATIOS" AND c."TDoc" = "TDOC" AND c."NDoc" = "NDOC" AND c."Tipo" = 'MOVIL'
+      AND c."IdKey" = "IDKEY" AND coalesce("IDKEY", '') <> '';
+    RETURN CASE WHEN FOUND THEN '1' ELSE 'A' END;
+END $$;
+
+CREATE OR REPLACE FUNCTION "SP_VerificarCorreo"("IDKATIOS" varchar, "IDKEY" varchar) RETURNS xml
+LANGUAGE sql AS $$
+    WITH u AS (UPDATE "PContacto" x SET "Verificacion" = '1', "FechaAct" = current_date
+        WHERE x."IdKatios" = "IDKATIOS" AND x."Tipo" = 'CORREO' AND x."IdKey" = "IDKEY" AND coalesce("IDKEY", '') <> ''
+        RETURNING x."IdKatios", x."TDoc", x."NDoc")
+    SELECT xmlelement(name "PCCel", xmlattributes(m."TDoc" AS "TDoc", m."NDoc" AS "NDoc", m."Verificacion" AS "Verificacion",
+        m."IdKey" AS "IdKey", m."Valor" AS "Celular", m."IdContacto" AS "IdContacto"))
+    FROM u JOIN "PContacto" m ON m."IdKatios" = u."IdKatios" AND m."TDoc" = u."TDoc" AND m."NDoc" = u."NDoc" AND m."Tipo" = 'MOVIL'
+    ORDER BY m."Principal" DESC, m."IdContacto" LIMIT 1
+$$;
+
+-- SP_AUUsuarioSistema (caller: RNPersona.addUsuarioSistema, when a person is registered or invited
+-- with a profile): the person's system user, with its profile, processes profile, office and post.
+CREATE OR REPLACE PROCEDURE "SP_AUUsuarioSistema"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "ESTADO" integer DEFAULT 1,
+    "NOMPERFIL" varchar DEFAULT NULL, "PERMENU" varchar DEFAULT NULL, "PERPROCESOS" varchar DEFAULT NULL,
+    "PERDOCUMENTOS" varchar DEFAULT NULL, "PEREXPORTAR" varchar DEFAULT NULL, "PERCAPTURAS" varchar DEFAULT NULL,
+    "PERACTIVIDADES" varchar DEFAULT NULL, "EMPRESAA" varchar DEFAULT NULL, "NIVEL1" varchar DEFAULT NULL,
+    "OFICINA" integer DEFAULT 0, "Cargo" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC") THEN
+        RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC";
+    END IF;
+    IF coalesce(trim("NOMPERFIL"), '') = '' THEN RAISE EXCEPTION 'El perfil del usuario es obligatorio'; END IF;
+    INSERT INTO "UsuariosSistema" AS u ("IdKatios", "TDoc", "NDoc", "NomPerfil", "PerfilProcesos", "Oficina", "Cargo", "Estado")
+    VALUES ("IDKATIOS", "TDOC", "NDOC", "NOMPERFIL", coalesce("PERPROCESOS", "NOMPERFIL"), coalesce("OFICINA", 0), "Cargo", coalesce("ESTADO", 1))
+    ON CONFLICT ON CONSTRAINT "UsuariosSistema_pkey" DO UPDATE SET "NomPerfil" = EXCLUDED."NomPerfil",
+        "PerfilProcesos" = EXCLUDED."PerfilProcesos", "Oficina" = EXCLUDED."Oficina", "Cargo" = EXCLUDED."Cargo",
+        "Estado" = EXCLUDED."Estado";
+END $$;
+
+-- USU_VERIFICARUSUARIOPORDATOSCONTACTO (caller: verificarUsuarioByDatosContacto, invitarPersona):
+-- the person whose mobile or e-mail contact is given, and whether it has a system user already
+-- (UsuarioSistema 1) or not (0); NULL when no person has those contacts.
+CREATE OR REPLACE FUNCTION "USU_VERIFICARUSUARIOPORDATOSCONTACTO"("IDKATIOS" varchar, "EMAIL" varchar, "CELULAR" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "UsuariosSistema", xmlattributes(c."TDoc" AS "TDoc", c."NDoc" AS "NDoc",
+        CASE WHEN EXISTS (SELECT 1 FROM "UsuariosSistema" u WHERE u."IdKatios" = c."IdKatios" AND u."TDoc" = c."TDoc" AND u."NDoc" = c."NDoc")
+             THEN 1 ELSE 0 END AS "UsuarioSistema"))
+    FROM "PContacto" c
+    WHERE c."IdKatios" = "IDKATIOS" AND ((c."Tipo" = 'CORREO' AND c."Valor" = nullif("EMAIL", ''))
+       OR (c."Tipo" = 'MOVIL' AND c."Valor" = nullif("CELULAR", '')))
+    ORDER BY c."TDoc", c."NDoc" LIMIT 1
+$$;
+
+-- Demo rows: the company's options, and the counter that numbers invited persons (company ESCUELAS,
+-- transaction 2, as invitarPersona asks for it) started where the numbers have six digits.
+INSERT INTO "KatiosConfiguracion" ("IdKatios", "PERSONAGLOBAL") VALUES ('DEMO', 0) ON CONFLICT DO NOTHING;
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CtivoFondeador") VALUES ('ESCUELAS', '2', 'Personas invitadas', 100000)
+ON CONFLICT DO NOTHING;
+
+-- Demo rows of the company DEMO: the person types it defines, with the extra fields each allows.
+INSERT INTO "PerTipoDef" ("IdKatios", "Id", "Descripcion") VALUES
+    ('DEMO', 'CLIENTE', 'Cliente'), ('DEMO', 'COMERCIAL', 'Asesor comercial'), ('DEMO', 'PROVEEDOR', 'Proveedor'),
+    ('DEMO', 'EMPLEADO', 'Empleado')
+ON CONFLICT DO NOTHING;
+INSERT INTO "PerTipoDefAdicional" ("IdKatios", "Id", "IdDetalle", "Descripcion") VALUES
+    ('DEMO', 'CLIENTE', 'SEGMENTO', 'Segmento del cliente'), ('DEMO', 'CLIENTE', 'CUPO', 'Cupo aprobado'),
+    ('DEMO', 'PROVEEDOR', 'PLAZOPAGO', 'Dias de plazo de pago'), ('DEMO', 'EMPLEADO', 'CARGO', 'Cargo')
+ON CONFLICT DO NOTHING;
+
+-- The company's offices.
+INSERT INTO "Oficinas" ("IdKatios", "OFCodigo", "OFNombre", "OFDireccion", "OFTelefono", "OFEstado") VALUES
+    ('DEMO', 1, 'Oficina principal', 'Calle 10 # 5-20', '6015550101', '1'),
+    ('DEMO', 2, 'Oficina norte', 'Carrera 15 # 120-30', '6015550102', '1')
+ON CONFLICT DO NOTHING;

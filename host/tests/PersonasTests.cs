@@ -192,5 +192,38 @@ namespace Host.Tests
             Assert.Contains("\"aprobacion\":\"true\"", goHost.Call(HttpMethod.Post, "Personas/Identidad/ValidaStep2/DEMO", sRespuestas("2010")).Body);
             Assert.Contains("aprobacion\\\": \\\"true", goHost.Call(HttpMethod.Post, "Personas/Identidad/GetStatusIdentidad/DEMO", "{oDataSend:[{Documento:'" + sNDoc + "'}]}").Body);
         }
+            [Fact]
+        public void LaInvitacionRegistraALaPersonaConSuUsuarioYNoSeRepite()
+        {
+            string sMarca = NuevoDoc();
+            string sInvitacion = "{IdLorrinix:'DEMO',Nombre:'Invitada " + sMarca + "',Apellido:'Portal',Celular:'31" + sMarca.Substring(2) + "',Email:'i" + sMarca +
+                "@demo.test',PERFIL:'CLIENTE',Usuario:'1-admin',URL:'registro'}";
+            var oAnswer = goHost.Call(HttpMethod.Post, "Personas/Personas/invitarPersona", sInvitacion);
+            Assert.Equal(HttpStatusCode.OK, oAnswer.Status);
+
+            string sNDoc = Regex.Match(goHost.Call(HttpMethod.Get, "Personas/Personas/getPersonas/DEMO?busqueda=" + sMarca).Body, "\"ID\":\"(\\d+)\"").Groups[1].Value;
+            Assert.Contains("i" + sMarca + "@demo.test", goHost.Call(HttpMethod.Get, "Personas/Personas/getPContactoByTipo/DEMO?NDOC=" + sNDoc + "&TDOC=8&TIPO=CORREO").Body);
+            // Invited again with the same contacts: the person has a user already.
+            oAnswer = goHost.Call(HttpMethod.Post, "Personas/Personas/invitarPersona", sInvitacion);
+            Assert.Equal(HttpStatusCode.BadRequest, oAnswer.Status);
+            Assert.Contains("Ya se envio invitación", oAnswer.Body);
+        }
+
+        [Fact]
+        public void ElCorreoYElCelularSeVerificanConSusClaves()
+        {
+            string sNDoc = NuevoDoc();
+            goHost.Call(HttpMethod.Post, "Personas/Personas/CRU_PERSONAS", "{IdLorrinix:'DEMO',TDOC:'1',oPersona:{TipoDoc:'1',NoDoc:'" + sNDoc + "',Nombre1:'Vera',Apellido1:'Verifica'," +
+                "Celular:'300" + sNDoc.Substring(3) + "',Email:'v" + sNDoc + "@demo.test',Clave:'',KeyMail:'M" + sNDoc + "',KeySMS:'S" + sNDoc + "',PerXTipo:[]," +
+                "PContactoList:[{Tipo:'CORREO',Nombre:'CORREO',Valor1:'v" + sNDoc + "@demo.test',Principal:'1'},{Tipo:'MOVIL',Nombre:'CELULAR',Valor1:'300" + sNDoc.Substring(3) + "',Principal:'1'}]}}");
+
+            // The mail's key verifies the mail and gives the mobile to verify next.
+            Assert.Contains("S" + sNDoc, goHost.Call(HttpMethod.Get, "Personas/Personas/verificarCorreo/DEMO/M" + sNDoc).Body);
+            Assert.Contains("Validacion Exitosa", goHost.Call(HttpMethod.Post, "Personas/Personas/verificarCelular/DEMO/S" + sNDoc + "/" + sNDoc + "/1").Body);
+            Assert.Contains("Validacion Exitosa", goHost.Call(HttpMethod.Post, "Personas/Personas/verificarPContacto/DEMO/M" + sNDoc + "/" + sNDoc + "/1").Body);
+            Assert.DoesNotContain("\"Verificacion\":\"0\"", goHost.Call(HttpMethod.Get, "Personas/Personas/getPContactoByTipo/DEMO?NDOC=" + sNDoc + "&TDOC=1&TIPO=").Body);
+            // A key the person was not sent is refused.
+            Assert.Equal(HttpStatusCode.BadRequest, goHost.Call(HttpMethod.Post, "Personas/Personas/verificarCelular/DEMO/X" + sNDoc + "/" + sNDoc + "/1").Status);
+        }
     }
 }
