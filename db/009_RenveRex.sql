@@ -342,11 +342,13 @@ SELECT xmlelement(name "PRESTAMOS", xmlattributes(p."IdKatios" AS "IdLorrinix", 
            p."SaldoAFavor" AS "SaldoAFavor", p."SaldoCapital" AS "SaldoCapital")))::text
 FROM "Prestamos" p WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $2 $$;
 
--- SP_GETConfiguracionV2 (empresa_Configuracionv2): the company's configuration as <lorrinix .../>.
+-- SP_GETConfiguracionV2 (empresa_Configuracionv2): the company's configuration as <lorrinix .../>, and
+-- again as <katios .../>, the other name of the same thing that the payment and refinancing code reads.
 CREATE OR REPLACE FUNCTION "SP_GETConfiguracionV2"("IDLorrinix" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
-SELECT xmlelement(name "lorrinix", xmlattributes(k."IdKatios" AS "IdLorrinix", k."Empresa" AS "Empresa", k."IUEmpresa" AS "IUEmpresa",
-       k."IURepresentante" AS "IURepresentante", k."XMLConfigPagos" AS "XMLConfigPagos"))::text
-FROM "Katios" k WHERE k."IdKatios" = $1 $$;
+SELECT x || replace(x, '<lorrinix ', '<katios ')
+FROM (SELECT xmlelement(name "lorrinix", xmlattributes(k."IdKatios" AS "IdLorrinix", k."Empresa" AS "Empresa", k."IUEmpresa" AS "IUEmpresa",
+       k."IURepresentante" AS "IURepresentante", k."XMLConfigPagos" AS "XMLConfigPagos"))::text AS x
+      FROM "Katios" k WHERE k."IdKatios" = $1) c $$;
 
 -- ----- demo rows of DEMO -----
 UPDATE "Katios" SET "IURepresentante" = '80000001',
@@ -359,7 +361,9 @@ INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
     ('DEMO', '0055', 'Creacion de solicitud', 4),
     ('DEMO', '0801', 'Creacion de prestamo', 4),
     ('DEMO', '0802', 'Cambio de estado de prestamo', 4),
-    ('DEMO', '5006', 'Creacion del plan', 6)
+    ('DEMO', '5006', 'Creacion del plan', 6),
+    ('DEMO', '0805', 'Desembolso de prestamo', 0),
+    ('DEMO', '0810', 'Pago de cuota', 0)
 ON CONFLICT DO NOTHING;
 
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
@@ -378,15 +382,15 @@ INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "C
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/><DOC FORMA="WEB" NOMBRE="DESPRENDIBLE" DESCRIPCION="Desprendible de nomina"/><DOC FORMA="OFICINA" NOMBRE="PAGARE" DESCRIPCION="Pagare firmado"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO VENDER="true"><CUENTAS FILTRO="TIPO=''AHORROS''" VENDER="true"/></DESEMBOLSO></DEFINICION>',
      '<TRXS><TRX TRX="CATEGORIAPRESTAMO" VALOR="1411"/></TRXS>',
-     '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/></TRXS>',
-     '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"/>',
-     '<PGCUOTA><PCUOTA NOMBRE="Capital" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
+     '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/><TRX TRX="PAGOCLIENTE" IDTRX="0810"/><TRX TRX="DESEMBOLSO" IDTRX="0805"/></TRXS>',
+     '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"><VALORES><VALOR NOMBRE="REFERENCIAS"><REFERENCIA NOMBRE="Convenio Banco Demo" CODIGO="7701234" TIPO="BANCO"/><REFERENCIA NOMBRE="Pago en linea" CODIGO="PSE-DEMO" TIPO="PSE"/></VALOR></VALORES></PAGOS>',
+     '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" SIGLA="I" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
      '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>'),
     ('DEMO', 'MICROCREDITO', 'FIJA', 0, 2.0, 'MICROCREDITO', 'MICRO',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO><CUENTAS FILTRO="TIPO=''CORRIENTE''"/></DESEMBOLSO></DEFINICION>',
      '<TRXS/>', '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/></TRXS>', '<PAGOS USURA="0"/>',
-     '<PGCUOTA><PCUOTA NOMBRE="Capital" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
+     '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" SIGLA="I" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
      '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>')
 ON CONFLICT DO NOTHING;
 
@@ -1474,6 +1478,8 @@ CREATE TABLE IF NOT EXISTS "UsuariosSistema" (
     "Cargo"         varchar(100),
     "Estado"        integer     DEFAULT 1,
     "PerCausales"   varchar(200),
+    "PERProcesosExp" varchar(50),   -- RNReporteBI.getReportesByFiltroKatios: the profile of the reports the user runs
+    "PERDocumentos" varchar(50),    -- the same, where PERProcesosExp is empty
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 
@@ -1635,3 +1641,75 @@ CREATE TABLE IF NOT EXISTS "SECOpcionesXPerfil" (
     PRIMARY KEY ("IdKatios", "NomPerfil", "IdSec")
 );
 
+-- ClaEmpresas: the company's classification tree of offices (regions, zones, areas: Nivel1, Nivel2,
+-- Nivel3, "0" for a level not used); FRNKatios.get_ListaOficinas names each office's levels.
+CREATE TABLE IF NOT EXISTS "ClaEmpresas" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "Nivel1"        varchar(30)  NOT NULL,
+    "Nivel2"        varchar(30)  NOT NULL DEFAULT '0',
+    "Nivel3"        varchar(30)  NOT NULL DEFAULT '0',
+    "Descripcion"   varchar(200),
+    PRIMARY KEY ("IdKatios", "Nivel1", "Nivel2", "Nivel3")
+);
+
+-- KatiosAsociados: the companies linked to a company (Origen) for moving work to them (Destino),
+-- with the counter kind they use (FRNKatios.empresasClaEmpresa, RNGral.getLorrinixAsociada).
+CREATE TABLE IF NOT EXISTS "KatiosAsociados" (
+    "Origen"        varchar(20)  NOT NULL,
+    "Destino"       varchar(20)  NOT NULL,
+    "CodCtivo"      varchar(20)  DEFAULT '0',
+    PRIMARY KEY ("Origen", "Destino")
+);
+
+-- ProcesosXPerfil: the state changes of a process that a profile may make (RNGral.CRUD_ProcesosxPerfil),
+-- with their rules and action; the process boards of a profile show those (SP_GETProcesosEmpresaV2Tbl).
+CREATE TABLE IF NOT EXISTS "ProcesosXPerfil" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "NomPerfil"     varchar(50)  NOT NULL,
+    "IdProceso"     varchar(50)  NOT NULL,
+    "EstOrigen"     varchar(50)  NOT NULL DEFAULT '',
+    "SubEstOrigen"  varchar(50)  NOT NULL DEFAULT '',
+    "EstDestino"    varchar(50)  NOT NULL,
+    "SubEstDestino" varchar(50)  NOT NULL,
+    "XMLReglas"     text,
+    "Accion"        varchar(50),
+    PRIMARY KEY ("IdKatios", "NomPerfil", "IdProceso", "EstOrigen", "SubEstOrigen", "EstDestino", "SubEstDestino")
+);
+
+-- TEstadosXActividad: the states of each process's activities (FRNKatios.empresa_EstadosPosibles),
+-- with the documents of the people allowed to move them (CedulasPermisos, empty for anyone).
+CREATE TABLE IF NOT EXISTS "TEstadosXActividad" (
+    "IdKatios"         varchar(20)  NOT NULL,
+    "IDProceso"        varchar(50)  NOT NULL,
+    "Actividad"        varchar(50)  NOT NULL,
+    "Estado"           varchar(50)  NOT NULL,
+    "EstadoGeneral"    varchar(50),
+    "CedulasPermisos"  varchar(500),
+    PRIMARY KEY ("IdKatios", "IDProceso", "Actividad", "Estado")
+);
+
+-- SP_GETTABLEROCONTROL (FRNKatios.get_tableroControlProcesos): the board of the company's process
+-- instances (TProcesos) of the processes listed (Procesos, by commas; all when empty), of the person,
+-- of a consecutive beginning with Busqueda and marked with the reason code NCausal, each filter when
+-- given. Tipo 1 counts them by state (TABLERO); any other Tipo lists those of the state Tablero (PROCESO).
+CREATE OR REPLACE FUNCTION "SP_GETTABLEROCONTROL"("IDKatios" varchar, "Procesos" varchar, "Tipo" integer, "Tablero" varchar,
+    "TDoc" varchar DEFAULT '', "NDoc" varchar DEFAULT '', "Busqueda" varchar DEFAULT '', "NCausal" varchar DEFAULT '')
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+WITH p AS (SELECT t.* FROM "TProcesos" t WHERE t."IDKatios" = $1
+    AND (coalesce($2, '') = '' OR t."IDProceso" = ANY (string_to_array(replace($2, ' ', ''), ',')))
+    AND (coalesce($6, '') = '' OR (t."NDoc" = $6 AND (coalesce($5, '') = '' OR t."TDoc" = $5)))
+    AND (coalesce($7, '') = '' OR t."Ctivo" LIKE $7 || '%')
+    AND (coalesce($8, '') = '' OR EXISTS (SELECT 1 FROM "CausalesXProceso" c WHERE c."IdKatios" = t."IDKatios" AND c."Ctivo" = t."Ctivo" AND c."CNo"::text = $8)))
+SELECT x FROM (
+    SELECT 1 AS o, p."IDProceso", p."Estado", p."SubEstado", NULL AS "Ctivo",
+           xmlelement(name "TABLERO", xmlattributes(p."IDProceso" AS "IDProceso", p."Estado" AS "Estado", p."SubEstado" AS "SubEstado", count(*) AS "Cantidad")) AS x
+    FROM p WHERE $3 = 1 GROUP BY p."IDProceso", p."Estado", p."SubEstado"
+    UNION ALL
+    SELECT 2, p."IDProceso", p."Estado", p."SubEstado", p."Ctivo",
+           xmlelement(name "PROCESO", xmlattributes(p."IDProceso" AS "IDProceso", p."Ctivo" AS "Ctivo", p."Estado" AS "Estado", p."SubEstado" AS "SubEstado",
+                      p."EstadoGeneral" AS "EstadoGeneral", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc", n."Nombres" AS "Nombres",
+                      to_char(p."FechaHoraEstado", 'YYYY-MM-DD"T"HH24:MI:SS') AS "FechaHoraEstado"))
+    FROM p LEFT JOIN "Personas" n ON n."IdKatios" = p."IDKatios" AND n."TDoc" = p."TDoc" AND n."NDoc" = p."NDoc"
+    WHERE $3 <> 1 AND (coalesce($4, '') = '' OR p."Estado" = $4)) s
+ORDER BY "IDProceso", "Estado", "SubEstado", "Ctivo"
+$$;
