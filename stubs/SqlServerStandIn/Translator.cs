@@ -311,6 +311,25 @@ namespace SqlServerStandIn
                 }
             }
 
+            // SELECT ... FOR JSON PATH [, ROOT('r')] [, WITHOUT_ARRAY_WRAPPER] [, INCLUDE_NULL_VALUES]: the rows as one JSON
+            // text (json, so that a FOR JSON subquery is nested as JSON in its outer one).
+            void ForJson(QuerySpecification node)
+            {
+                if (node.ForClause is not JsonForClause fj) return;
+                var opts = fj.Options.Select(o => o.OptionKind).ToList();
+                var root = (fj.Options.FirstOrDefault(o => o.OptionKind == JsonForClauseOptions.Root)?.Value as StringLiteral)?.Value;
+                string row = opts.Contains(JsonForClauseOptions.IncludeNullValues) ? "row_to_json(\"j\")" : "json_strip_nulls(row_to_json(\"j\"))";
+                string agg = opts.Contains(JsonForClauseOptions.WithoutArrayWrapper) ? $"CAST(string_agg(CAST({row} AS text), ',') AS json)"
+                    : root != null ? $"json_build_object('{root.Replace("'", "''")}', coalesce(json_agg({row}), '[]'))" : $"json_agg({row})";
+                int forTok = fj.FirstTokenIndex;
+                while (tk[forTok].TokenType != TSqlTokenType.For) forTok--;
+                int last = Skip(forTok - 1, -1);
+                Delete(forTok, fj.LastTokenIndex);
+                replace[node.FirstTokenIndex] = $"SELECT {agg} FROM (SELECT";
+                if (!after.TryGetValue(last, out var l)) after[last] = l = new List<Func<string>>();
+                l.Add(() => ") \"j\"");
+            }
+
             public override void Visit(ConvertCall node) =>
                 nodes[node.FirstTokenIndex] = (node.LastTokenIndex, () => Convert(node));
 
@@ -375,12 +394,15 @@ namespace SqlServerStandIn
             public override void Visit(QuerySpecification node)
             {
                 var top = node.TopRowFilter;
-                if (top == null || top.Percent) return;
-                nodes[top.FirstTokenIndex] = (top.LastTokenIndex, () => "");
-                int end = new TSqlFragment[] { node.OrderByClause, node.HavingClause, node.GroupByClause, node.WhereClause, node.FromClause, node.SelectElements.Last() }
-                    .First(f => f != null).LastTokenIndex;
-                if (!after.TryGetValue(end, out var l)) after[end] = l = new();
-                l.Add(() => " LIMIT " + Emit(top.Expression.FirstTokenIndex, top.Expression.LastTokenIndex));
+                if (top != null && !top.Percent)
+                {
+                    nodes[top.FirstTokenIndex] = (top.LastTokenIndex, () => "");
+                    int end = new TSqlFragment[] { node.OrderByClause, node.HavingClause, node.GroupByClause, node.WhereClause, node.FromClause, node.SelectElements.Last() }
+                        .First(f => f != null).LastTokenIndex;
+                    if (!after.TryGetValue(end, out var l)) after[end] = l = new();
+                    l.Add(() => " LIMIT " + Emit(top.Expression.FirstTokenIndex, top.Expression.LastTokenIndex));
+                }
+                ForJson(node);
             }
 
             string Convert(ConvertCall c)

@@ -114,6 +114,14 @@ Public Class GsqlTests
         Assert.Equal(0L, lError)
     End Sub
 
+    ' FOR JSON PATH gives the rows as one JSON text; a FOR JSON subquery nests as JSON, not as a string.
+    <Fact>
+    Public Sub ForJsonPath_RootAndNestedSubquery()
+        Dim lError As Long, sError As String = ""
+        Assert.Equal("{""Empresas"":[{""Id"":""DEMO"",""BD"":[{""BaseDatos"":""sistema""}]}]}", New GSQL(Conexion()).sql_SeleccionValor(
+            "SELECT K.IdKatios AS Id, (SELECT A.BaseDatos FROM Katios A WHERE A.IdKatios = K.IdKatios FOR JSON PATH) AS BD FROM Katios K WHERE K.IdKatios = 'DEMO' FOR JSON PATH, ROOT('Empresas')", lError, sError).Replace(" ", ""))
+    End Sub
+
     <Fact>
     Public Sub ForXmlRaw_LongResultSplitOverRowsIsJoinedAgain()
         Dim lError As Long, sError As String = ""
