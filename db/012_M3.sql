@@ -499,6 +499,85 @@ CREATE TABLE IF NOT EXISTS "M3DinXProcesos" (
     PRIMARY KEY ("IdKatios", "IdProceso", "IdSubProceso", "IdDinamica")
 );
 
+-- The counters a location and hub keep of a kind of counter (CodCtivo) while they work offline.
+CREATE TABLE IF NOT EXISTS "DetalleCtivosXFondo" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "CodCtivo"    varchar(20) NOT NULL,
+    "IdUbicacion" varchar(20) NOT NULL,
+    "IdHub"       varchar(20) NOT NULL,
+    "Valor"       varchar(30) NOT NULL DEFAULT '0',
+    PRIMARY KEY ("IdKatios", "CodCtivo", "IdUbicacion", "IdHub")
+);
+
+-- Promotions: a header (M3ENCPROMO), its groups of conditions (M3CONDIAGRUPACION), the conditions
+-- (M3CONDIPROMO) and their detail (M3DETCONDIPROMO).
+CREATE TABLE IF NOT EXISTS "M3ENCPROMO" (
+    "IdKatios"     varchar(20)  NOT NULL,
+    "IdPromocion"  integer      NOT NULL,
+    "Nombre"       varchar(200),
+    "Tipo"         varchar(20),
+    "Tipo2"        varchar(20),
+    "Inicio"       timestamp,
+    "Vigencia"     timestamp,
+    "Estado"       boolean      NOT NULL DEFAULT true,
+    "JAdicionales" text,
+    "EsAplCupon"   boolean      NOT NULL DEFAULT false,
+    PRIMARY KEY ("IdKatios", "IdPromocion")
+);
+CREATE TABLE IF NOT EXISTS "M3CONDIAGRUPACION" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "IdPromocion"   integer     NOT NULL,
+    "IdAgrupacion"  integer     NOT NULL,
+    "IdCondiciones" text,
+    "Operador"      varchar(10),
+    PRIMARY KEY ("IdKatios", "IdPromocion", "IdAgrupacion")
+);
+CREATE TABLE IF NOT EXISTS "M3CONDIPROMO" (
+    "IdKatios"     varchar(20)  NOT NULL,
+    "IdPromocion"  integer      NOT NULL,
+    "IdCondicion"  integer      NOT NULL,
+    "Concepto"     varchar(100),
+    "Valor"        varchar(200),
+    "JAdicionales" text,
+    PRIMARY KEY ("IdKatios", "IdPromocion", "IdCondicion")
+);
+CREATE TABLE IF NOT EXISTS "M3DETCONDIPROMO" (
+    "IdKatios"     varchar(20)  NOT NULL,
+    "IdPromocion"  integer      NOT NULL,
+    "IdCondicion"  integer      NOT NULL,
+    "Concepto"     varchar(100) NOT NULL,
+    "Valor"        varchar(200),
+    "JAdicionales" text,
+    PRIMARY KEY ("IdKatios", "IdPromocion", "IdCondicion", "Concepto")
+);
+
+-- The activities of the store and the process types under each, with the dynamic fields each
+-- activity asks for.
+CREATE TABLE IF NOT EXISTS "M3TActividadesProcesos" (
+    "IdLorrinix"     varchar(20)  NOT NULL,
+    "IdActividad"    integer      NOT NULL,
+    "Actividad"      varchar(50)  NOT NULL,
+    "IdProceso"      varchar(50)  NOT NULL,
+    "Nombre"         varchar(100),
+    "Orden"          integer      NOT NULL DEFAULT 0,
+    "JConfiguracion" text,
+    "IdKatios"       varchar(20)  GENERATED ALWAYS AS ("IdLorrinix") STORED,
+    PRIMARY KEY ("IdLorrinix", "IdActividad", "IdProceso")
+);
+CREATE TABLE IF NOT EXISTS "M3DinByActividad" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "IDActividad"   integer      NOT NULL,
+    "Actividad"     varchar(50)  NOT NULL,
+    "IDDinamica"    varchar(50)  NOT NULL,
+    "TipoDinamica"  varchar(20),
+    "Nombre"        varchar(100),
+    "Configuracion" text,
+    "Requerido"     boolean      NOT NULL DEFAULT false,
+    "VDefault"      varchar(200),
+    "IdProceso"     varchar(50)  NOT NULL DEFAULT '*',
+    PRIMARY KEY ("IdKatios", "Actividad", "IDActividad", "IDDinamica", "IdProceso")
+);
+
 -- ============================================================ procedures: the catalogue
 -- The product documents the routes read (the elements and attributes of M3PrdGrp's model):
 -- M3GRP (a family) holds M3PGL (its items), and each item its default list price (M3PrdLista),
@@ -1057,7 +1136,7 @@ INSERT INTO "M3Ubicaciones" ("IdKatios", "IDUbicacion", "Nombre", "TipoUbicacion
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3Hubs" ("IdKatios", "IDUbicacion", "IdHub", "APLPropios", "Configuracion", "Tipo", "Estado", "Base") VALUES
     ('DEMO', '1', '1', '1', '{"IMPRESORA":"TICKET"}', 'HUB', 1, 500),
-    ('DEMO', '2', '1', '1', '{"IMPRESORA":"TICKET"}', 'HUB', 1, 500)
+    ('DEMO', '2', '1', '1', '{"IMPRESORA":"TICKET","Procesos":{"OFF":[{"Proceso":"TicketVenta"}]}}', 'HUB', 1, 500)
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3UbiAdicionales" ("IdKatios", "IDUbicacion", "Atributo", "Valor") VALUES
     ('DEMO', '1', 'COD_POSTALES', '06000,06010,06020'),
@@ -1757,3 +1836,132 @@ RETURNS text LANGUAGE sql STABLE AS $$
                ELSE (SELECT (t."DEFSKU"::jsonb -> $3)::text FROM "M3PRDGRP" p JOIN "M3SKPlantilla" t ON t."IdKatios" = p."IdKatios" AND t."SKUID" = p."Tipo" AND t."Plantilla" = '1'
                       WHERE p."IdKatios" = $1 AND p."SKP1" = $2) END AS "DATA"))::text
 $$;
+
+-- ============================================================ procedures: consecutives
+-- A transaction's counter at a location and hub, as (CodCtivo, Ctivo): the one the hub keeps
+-- offline when it has one, else the transaction's own; pAumentar takes the next number.
+CREATE OR REPLACE FUNCTION "M3_SPObtenerCtivo"("IdKatios" varchar, "IdTrx" varchar, "Ubicacion" varchar, "Hub" varchar, "Aumentar" integer DEFAULT 0)
+RETURNS TABLE("CodCtivo" integer, "Ctivo" bigint) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    IF "Aumentar" = 1 THEN RETURN QUERY SELECT * FROM "SPObtenerCtivo"("IdKatios", "IdTrx"); RETURN; END IF;
+    RETURN QUERY SELECT t."CodCtivo", coalesce((SELECT d."Valor"::bigint FROM "DetalleCtivosXFondo" d WHERE d."IdKatios" = t."IdKatios" AND d."CodCtivo" = t."CodCtivo"::text
+                          AND d."IdUbicacion" = "Ubicacion" AND d."IdHub" = "Hub"), t."Ctivo")
+      FROM "TRX" t WHERE t."IdKatios" = "M3_SPObtenerCtivo"."IdKatios" AND t."IdTrx" = "M3_SPObtenerCtivo"."IdTrx";
+END $$;
+
+-- The highest counter a transaction has posted at a location and hub.
+CREATE OR REPLACE FUNCTION "Get_MaxCtivoByTRX_Ubic_Hub"("IDKATIOS" varchar, "IDHUB" varchar, "UBICACION" varchar, "IDTRX" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT coalesce(max(d."Ctivo"), 0)::text FROM "Diario" d
+     WHERE d."IdKatios" = $1 AND d."IdTrx" = $4
+       AND EXISTS (SELECT 1 FROM "DiarioAdicionales" u WHERE u."IdKatios" = d."IdKatios" AND u."IdDiario" = d."IdDiario"::text AND u."Atributo" = 'UBICACION' AND u."Valor" = $3)
+       AND EXISTS (SELECT 1 FROM "DiarioAdicionales" h WHERE h."IdKatios" = d."IdKatios" AND h."IdDiario" = d."IdDiario"::text AND h."Atributo" = 'HUB' AND h."Valor" = $2)
+$$;
+
+-- ============================================================ procedures: promotions, activities, store validations
+CREATE OR REPLACE FUNCTION "M3_GetPromocionesMaestro"("IdLorrinix" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlagg(xmlelement(name "M3ENCPROMO", xmlattributes(e."IdPromocion" AS "IdPromocion", e."Nombre" AS "Nombre", e."Tipo" AS "Tipo",
+               e."Tipo2" AS "Tipo2", e."Vigencia" AS "Vigencia", e."Inicio" AS "Inicio", e."Estado" AS "Estado", e."JAdicionales" AS "JAdicionales", e."EsAplCupon" AS "EsAplCupon"),
+               (SELECT xmlagg(xmlelement(name "M3CONDIAGRUPACION", xmlattributes(g."IdPromocion" AS "IdPromocion", g."IdAgrupacion" AS "IdAgrupacion",
+                      g."IdCondiciones" AS "IdCondiciones", g."Operador" AS "Operador"),
+                      (SELECT xmlagg(xmlelement(name "M3CONDIPROMO", xmlattributes(c."IdPromocion" AS "IdPromocion", c."IdCondicion" AS "IdCondicion", c."Concepto" AS "Concepto",
+                             c."Valor" AS "Valor", c."JAdicionales" AS "JAdicionales"),
+                             (SELECT xmlagg(xmlelement(name "M3DETCONDIPROMO", xmlattributes(d."IdPromocion" AS "IdPromocion", d."IdCondicion" AS "IdCondicion",
+                                    d."Concepto" AS "Concepto", d."Valor" AS "Valor", d."JAdicionales" AS "JAdicionales")) ORDER BY d."Concepto")
+                                FROM "M3DETCONDIPROMO" d WHERE d."IdKatios" = c."IdKatios" AND d."IdPromocion" = c."IdPromocion" AND d."IdCondicion" = c."IdCondicion")) ORDER BY c."IdCondicion")
+                         FROM "M3CONDIPROMO" c WHERE c."IdKatios" = g."IdKatios" AND c."IdPromocion" = g."IdPromocion"
+                          AND c."IdCondicion"::text = ANY (string_to_array(replace(g."IdCondiciones", ' ', ''), ',')))) ORDER BY g."IdAgrupacion")
+                  FROM "M3CONDIAGRUPACION" g WHERE g."IdKatios" = e."IdKatios" AND g."IdPromocion" = e."IdPromocion")) ORDER BY e."IdPromocion")
+        FROM "M3ENCPROMO" e WHERE e."IdKatios" = $1 AND e."Estado" AND localtimestamp BETWEEN coalesce(e."Inicio", '-infinity') AND coalesce(e."Vigencia", 'infinity')))::text
+$$;
+
+-- The process types of an activity, and the dynamic fields an activity (and process) asks for.
+CREATE OR REPLACE FUNCTION "get_TiposProceso"("IDKATIOS" varchar, "ACTIVIDAD" varchar DEFAULT 'Ventas')
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "TIPOPROCESO", xmlattributes(a."IdActividad" AS "IdActividad", a."Actividad" AS "Actividad", a."IdProceso" AS "IdProceso",
+               a."Nombre" AS "Nombre", a."Orden" AS "Orden"))::text, '' ORDER BY a."Orden", a."IdProceso")
+      FROM "M3TActividadesProcesos" a WHERE a."IdLorrinix" = $1 AND a."Actividad" = $2
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "M3GetDinByActividad"("IDKATIOS" varchar, "ACTIVIDAD" varchar, "idactividad" varchar DEFAULT NULL, "IDPROCESO" varchar DEFAULT '*')
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "M3DinByActividad", xmlattributes(d."IDActividad" AS "IDActividad", d."Actividad" AS "Actividad", d."IDDinamica" AS "IDDinamica",
+               d."TipoDinamica" AS "TipoDinamica", d."Nombre" AS "Nombre", d."Configuracion" AS "Configuracion", d."Requerido" AS "Requerido", d."VDefault" AS "VDefault"))::text, ''
+               ORDER BY d."IDDinamica")
+      FROM "M3DinByActividad" d WHERE d."IdKatios" = $1 AND d."Actividad" = $2 AND coalesce($3, '') IN ('', d."IDActividad"::text) AND d."IdProceso" IN ('*', coalesce($4, '*'))
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "M3GetAllDinByActividad"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(x, '' ORDER BY a) FROM (SELECT DISTINCT d."Actividad" a, "M3GetDinByActividad"($1, d."Actividad") x FROM "M3DinByActividad" d WHERE d."IdKatios" = $1) t
+    HAVING count(*) > 0
+$$;
+
+-- The processes of some types (a comma list) still in course at a location.
+CREATE OR REPLACE FUNCTION "get_ProcesosAbiertos"("IDKATIOS" varchar, "IDUBICACION" varchar, "IDPROCESOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg("M3XmlRegistro"(p."IdKatios", p."IdM3", p."TMIdProceso")::text, '' ORDER BY p."Fecha", p."IdM3")
+      FROM "M3Procesos" p JOIN "TProcesos" t ON t."IDKatios" = p."IdKatios" AND t."IDProceso" = p."TMIdProceso" AND t."Ctivo" = p."IdM3"
+     WHERE p."IdKatios" = $1 AND p."Ubic1"::text = $2 AND p."TMIdProceso" = ANY (string_to_array(replace($3, ' ', ''), ','))
+       AND coalesce(t."EstadoGeneral", '') NOT IN ('TERMINADO', 'REVERSADO')
+    HAVING count(*) > 0
+$$;
+
+-- The customer data a process is invoiced with: its billing data by RFC and the process's amount.
+CREATE OR REPLACE FUNCTION "get_InfoPersona_Proceso"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar, "VALOR_NETO" numeric, "RFC" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "PERSONA", xmlattributes(f."RFC" AS "RFC", f."RazonSocial" AS "RazonSocial", f."RegFiscal" AS "RegFiscal", f."CodPostal" AS "CodPostal",
+               p."IdM3" AS "IdM3", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc", coalesce(p."ValorNeto", $4) AS "ValorNeto"))::text
+      FROM "M3DatosFacturacion" f LEFT JOIN "M3Procesos" p ON p."IdKatios" = f."IdKatios" AND p."IdM3" = $2 AND p."TMIdProceso" = $3
+     WHERE f."IdKatios" = $1 AND f."RFC" = $5
+$$;
+
+-- Whether a family's supplier attribute (ADICIONAL) is the supplier given: 1, or 0.
+CREATE OR REPLACE FUNCTION "validarPrdsMismoProveedor"("IDKATIOS" varchar, "SKP1" varchar, "ADICIONAL" varchar, "NDOCPROVEEDOR" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", CASE WHEN EXISTS (SELECT 1 FROM "M3PRDADICIONALES" a JOIN "M3PRDGENERAL" g ON g."IdKatios" = a."IdKatios" AND g."SKP1" = a."SKP1"
+        WHERE a."IdKatios" = $1 AND (g."SKU" = $2 OR g."SKP1" = $2) AND a."Atributo" = $3 AND a."Valor" = $4) THEN 1 ELSE 0 END)::text
+$$;
+
+-- The stock an item would have at a location after taking the quantity.
+CREATE OR REPLACE FUNCTION "validarRestriccionInvNegativo"("IDKATIOS" varchar, "SKU" varchar, "CANTIDAD" numeric, "UBICACION" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", coalesce((SELECT sum(s."Valor"::numeric) FROM "M3SaldosItemUb" s WHERE s."IdKatios" = $1 AND s."Item" = $2 AND s."Concepto" = 'CANTIDAD'
+        AND (s."Ubicacion" = $4 OR s."Ubicacion" IN (SELECT i."IDUbiInventario" FROM "M3UbiInventario" i WHERE i."IdKatios" = $1 AND i."IDUbicacion" = $4))), 0) - $3)::text
+$$;
+
+-- The shipping an order pays: the shipping form's cost for the postal code, waived from its
+-- minimum amount on.
+CREATE OR REPLACE FUNCTION "getInfoPrdGastosEnvio"("IDKATIOS" varchar, "CODPOSTAL" varchar, "UBICACION" varchar, "VALORPEDIDO" numeric, "TIPOENVIO" varchar,
+    "PAIS" varchar DEFAULT '', "COLONIA" varchar DEFAULT '')
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlelement(name "ENVIO", xmlattributes(f."IdFormaEnvio" AS "IdFormaEnvio", f."Nombre" AS "Nombre", f."SKUEnvio" AS "SKU",
+               CASE WHEN f."MontoMinimo" IS NOT NULL AND $4 >= f."MontoMinimo" THEN 0 ELSE f."Costo" END AS "Costo", $2 AS "CodPostal", $3 AS "Ubicacion"))
+        FROM "M3FormasEnvio" f WHERE f."IdKatios" = $1 AND f."IdFormaEnvio"::text = $5 AND (f."CodPostales" = '*' OR $2 = ANY (string_to_array(replace(f."CodPostales", ' ', ''), ',')))))::text
+$$;
+
+-- Which of a list of IdM3 (a comma list) the server holds for a process type, and their journal entry.
+CREATE OR REPLACE FUNCTION "M3_AuditoriaCtivosServer"("IDKATIOS" varchar, "IDM3S" varchar, "IDPROCESO" varchar DEFAULT NULL)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "AUDITORIA", xmlattributes(i AS "IdM3", p."IDDiario" IS NOT NULL AS "Existe", p."IDDiario" AS "IDDiario"))::text, '' ORDER BY i)
+      FROM unnest(string_to_array(replace($2, ' ', ''), ',')) i
+      LEFT JOIN "M3Procesos" p ON p."IdKatios" = $1 AND p."IdM3" = i AND coalesce($3, p."TMIdProceso") = p."TMIdProceso"
+$$;
+
+-- The store's activities, a promotion, and the billing data of a demo customer.
+INSERT INTO "M3TActividadesProcesos" ("IdLorrinix", "IdActividad", "Actividad", "IdProceso", "Nombre", "Orden") VALUES
+    ('DEMO', 1, 'Ventas', 'TicketVenta', 'Venta de mostrador', 1), ('DEMO', 1, 'Ventas', 'PedidoWeb', 'Pedido en linea', 2)
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3DinByActividad" VALUES
+    ('DEMO', 1, 'Ventas', 'CANAL', 'LISTA', 'Canal de venta', '{"OPCIONES":["MOSTRADOR","TELEFONO"]}', true, 'MOSTRADOR', '*'),
+    ('DEMO', 1, 'Ventas', 'IdCuenta', 'TEXTO', 'Cuenta del cliente', NULL, false, NULL, 'TicketVenta')
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3ENCPROMO" VALUES ('DEMO', 1, 'Taza al 10%', 'DESCUENTO', 'PORCENTAJE', '2026-01-01', '2099-12-31', true, '{"PORCENTAJE":10}', false) ON CONFLICT DO NOTHING;
+INSERT INTO "M3CONDIAGRUPACION" VALUES ('DEMO', 1, 1, '1', 'Y') ON CONFLICT DO NOTHING;
+INSERT INTO "M3CONDIPROMO" VALUES ('DEMO', 1, 1, 'SKU', 'TAZ350', NULL) ON CONFLICT DO NOTHING;
+INSERT INTO "M3DETCONDIPROMO" VALUES ('DEMO', 1, 1, 'CANTIDADMINIMA', '1', NULL) ON CONFLICT DO NOTHING;
+INSERT INTO "M3DatosFacturacion" ("IdKatios", "RFC", "RazonSocial", "RegFiscal", "CodPostal") VALUES ('DEMO', 'RUAA800101AB1', 'Ana Ruiz', '612', '06000') ON CONFLICT DO NOTHING;
