@@ -578,6 +578,16 @@ CREATE TABLE IF NOT EXISTS "M3DinByActividad" (
     PRIMARY KEY ("IdKatios", "Actividad", "IDActividad", "IDDinamica", "IdProceso")
 );
 
+-- One-use authorisation codes of an account (their hash), from when they were issued.
+CREATE TABLE IF NOT EXISTS "M3CuentasAutorizacion" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "Documento"   varchar(50)  NOT NULL,
+    "NomCuenta"   varchar(50)  NOT NULL,
+    "FechaInicio" timestamp    NOT NULL,
+    "Valor"       varchar(200) NOT NULL,
+    PRIMARY KEY ("IdKatios", "Documento", "NomCuenta")
+);
+
 -- ============================================================ procedures: the catalogue
 -- The product documents the routes read (the elements and attributes of M3PrdGrp's model):
 -- M3GRP (a family) holds M3PGL (its items), and each item its default list price (M3PrdLista),
@@ -1506,7 +1516,8 @@ END $$;
 -- The demo store's sale ticket (TicketVenta): sold (items registered and taken from stock), paid,
 -- delivered; each change posts its journal transaction.
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
-    ('DEMO', '3001', 'Venta de mostrador M3', 4), ('DEMO', '3002', 'Pago de venta M3', 4), ('DEMO', '3003', 'Entrega de venta M3', 4)
+    ('DEMO', '3001', 'Venta de mostrador M3', 4), ('DEMO', '3002', 'Pago de venta M3', 4), ('DEMO', '3003', 'Entrega de venta M3', 4),
+    ('DEMO', '3004', 'Movimiento de monedero M3', 4), ('DEMO', '3005', 'Bono de devolucion M3', 4), ('DEMO', '3006', 'Saldo aleatorio M3', 4)
 ON CONFLICT DO NOTHING;
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
     ('DEMO', 'TicketVenta', '', '', 'Activo', 'Venta', 'PROCESO', 'VEN_REG', '3001'),
@@ -1514,7 +1525,7 @@ INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOr
     ('DEMO', 'TicketVenta', 'Activo', 'Pagado', 'Cerrado', 'Entregado', 'PROCESO', 'ENV', '3003')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3GENERALES" ("IdLorrinix", "Nombre", "Trxs", "TrxsPPal") VALUES
-    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/></TRXPPAL>')
+    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/><TRX TRX="MONEDERO" IDTRX="3004"/><TRX TRX="GEN_BONO_DEVOLUCION" IDTRX="3005"/><TRX TRX="GEN_SXC_ALEATORIO" IDTRX="3006"/></TRXPPAL>')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3TrxProcesamiento" VALUES
     ('DEMO', 1, 'VEN_REG', 'CANTIDAD', 'M3SALDOSITEMUB', '-', '@CANTIDAD')
@@ -1965,3 +1976,99 @@ INSERT INTO "M3CONDIAGRUPACION" VALUES ('DEMO', 1, 1, '1', 'Y') ON CONFLICT DO N
 INSERT INTO "M3CONDIPROMO" VALUES ('DEMO', 1, 1, 'SKU', 'TAZ350', NULL) ON CONFLICT DO NOTHING;
 INSERT INTO "M3DETCONDIPROMO" VALUES ('DEMO', 1, 1, 'CANTIDADMINIMA', '1', NULL) ON CONFLICT DO NOTHING;
 INSERT INTO "M3DatosFacturacion" ("IdKatios", "RFC", "RazonSocial", "RegFiscal", "CodPostal") VALUES ('DEMO', 'RUAA800101AB1', 'Ana Ruiz', '612', '06000') ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: loyalty accounts
+CREATE OR REPLACE FUNCTION "M3XmlSaldo"(x "M3SaldosXCuenta")
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "M3SaldosXCuenta", xmlattributes(x."Documento" AS "Documento", x."TDoc" AS "TDocTitular", x."NDoc" AS "NDocTitular",
+               x."NomCuenta" AS "NomCuenta", x."ValCuenta" AS "ValCuenta", x."Fecha" AS "Fecha"))
+$$;
+
+-- Takes a movement off an account's balance ('*': the document's account); a balance may not go
+-- below zero.
+CREATE OR REPLACE FUNCTION "actualizar_saldo_fidelizacion"("IDKATIOS" varchar, "DOCUMENTO" varchar, "VALORCUENTA" numeric, "NOMCUENTA" varchar DEFAULT '*')
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+DECLARE saldo numeric;
+BEGIN
+    UPDATE "M3SaldosXCuenta" s SET "ValCuenta" = s."ValCuenta" - "VALORCUENTA", "Fecha" = now()
+     WHERE s."IdKatios" = "IDKATIOS" AND s."Documento" = "DOCUMENTO" AND "NOMCUENTA" IN ('*', s."NomCuenta")
+       AND s."NomCuenta" = (SELECT min(c."NomCuenta") FROM "M3SaldosXCuenta" c WHERE c."IdKatios" = "IDKATIOS" AND c."Documento" = "DOCUMENTO" AND "NOMCUENTA" IN ('*', c."NomCuenta"))
+    RETURNING s."ValCuenta" INTO saldo;
+    IF saldo IS NULL THEN RAISE EXCEPTION 'La cuenta % del documento % no existe', "NOMCUENTA", "DOCUMENTO"; END IF;
+    IF saldo < 0 THEN RAISE EXCEPTION 'Saldo insuficiente en la cuenta % del documento %', "NOMCUENTA", "DOCUMENTO"; END IF;
+END $$;
+
+CREATE OR REPLACE FUNCTION "get_saldo_doc_fidelizacion"("IDKATIOS" varchar, "DOCUMENTO" varchar, "NOMCUENTA" varchar DEFAULT '*')
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg("M3XmlSaldo"(s)::text, '' ORDER BY s."NomCuenta") FROM "M3SaldosXCuenta" s
+     WHERE s."IdKatios" = $1 AND s."Documento" = $2 AND coalesce($3, '*') IN ('*', s."NomCuenta")
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "m3InsertSaldoXCuenta"("IDKATIOS" varchar, "DOCUMENTO" varchar, "TDOCTITULAR" varchar, "NDOCTITULAR" varchar, "NOMCUENTA" varchar, "VALCUENTA" numeric)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+BEGIN
+    IF EXISTS (SELECT 1 FROM "M3SaldosXCuenta" s WHERE s."IdKatios" = "IDKATIOS" AND s."Documento" = "DOCUMENTO" AND s."NomCuenta" = "NOMCUENTA") THEN
+        RAISE EXCEPTION 'La cuenta % del documento % ya existe', "NOMCUENTA", "DOCUMENTO";
+    END IF;
+    INSERT INTO "M3SaldosXCuenta" ("IdKatios", "Documento", "TDoc", "NDoc", "NomCuenta", "ValCuenta") VALUES ("IDKATIOS", "DOCUMENTO", "TDOCTITULAR", "NDOCTITULAR", "NOMCUENTA", coalesce("VALCUENTA", 0));
+END $$;
+
+-- The engine's forms of the same: a new account, and a balance set.
+CREATE OR REPLACE FUNCTION "m3_insert_saldo_x_cuenta"("IDKATIOS" varchar, "DOCUMENTO" varchar, "TDOC" varchar, "NDOC" varchar, "NOMBRECUENTA" varchar, "VALORCUENTA" numeric)
+RETURNS SETOF text LANGUAGE sql AS $$ SELECT "m3InsertSaldoXCuenta"($1, $2, $3, $4, $5, $6) $$;
+
+CREATE OR REPLACE FUNCTION "m3_update_saldo_x_cuenta"("IDKATIOS" varchar, "DOCUMENTO" varchar, "TDOC" varchar, "NDOC" varchar, "NOMBRECUENTA" varchar, "VALORCUENTA" numeric)
+RETURNS SETOF text LANGUAGE sql AS $$
+    UPDATE "M3SaldosXCuenta" SET "ValCuenta" = $6, "Fecha" = now() WHERE "IdKatios" = $1 AND "Documento" = $2 AND "NomCuenta" = $5 RETURNING NULL::text
+$$;
+
+-- Issues an account's one-use code (its hash; the caller answers the code itself), and checks one
+-- issued in the last ten minutes, which it uses up.
+CREATE OR REPLACE FUNCTION "M3_ADDCuentasAutorizacion"("IDKATIOS" varchar, "DOCUMENTO" varchar, "NOMCUENTA" varchar, "FECHAINICIO" timestamp, "VALOR" varchar)
+RETURNS text LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "M3SaldosXCuenta" s WHERE s."IdKatios" = "IDKATIOS" AND s."Documento" = "DOCUMENTO" AND s."NomCuenta" = "NOMCUENTA") THEN
+        RAISE EXCEPTION 'La cuenta % del documento % no existe', "NOMCUENTA", "DOCUMENTO";
+    END IF;
+    INSERT INTO "M3CuentasAutorizacion" VALUES ("IDKATIOS", "DOCUMENTO", "NOMCUENTA", "FECHAINICIO", "VALOR")
+    ON CONFLICT ("IdKatios", "Documento", "NomCuenta") DO UPDATE SET "FechaInicio" = EXCLUDED."FechaInicio", "Valor" = EXCLUDED."Valor";
+    RETURN xmlelement(name "RESPUESTA", xmlelement(name "M3CuentasAutorizacion", xmlattributes("DOCUMENTO" AS "Documento", "NOMCUENTA" AS "NomCuenta",
+        "FECHAINICIO" AS "FechaInicio", "VALOR" AS "Valor")))::text;
+END $$;
+
+CREATE OR REPLACE FUNCTION "validacionAutorizacionM3Cuentas"("IDKATIOS" varchar, "DOCUMENTO" varchar, "NOMCUENTA" varchar, "VALOR" varchar)
+RETURNS text LANGUAGE sql AS $$
+    WITH usada AS (DELETE FROM "M3CuentasAutorizacion" a WHERE a."IdKatios" = $1 AND a."Documento" = $2 AND a."NomCuenta" = $3 AND a."Valor" = $4
+                      AND a."FechaInicio" > localtimestamp - interval '10 minutes' RETURNING a.*)
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlelement(name "M3CuentasAutorizacion", xmlelement(name "Documento", u."Documento"), xmlelement(name "NomCuenta", u."NomCuenta")) FROM usada u))::text
+$$;
+
+-- The movements of an account: the journal's postings on it.
+CREATE OR REPLACE FUNCTION "m3_get_movimientos_fidelizacion"("IDKATIOS" varchar, "DOCUMENTO" varchar, "NOMCUENTA" varchar DEFAULT '*')
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "MOVIMIENTO", xmlattributes(e."IdDiario" AS "IdDiario", di."FechaDia" AS "Fecha", e."Referencia" AS "Referencia", e."IdM3" AS "IdM3",
+               d."NombreConcepto" AS "Cuenta", d."Debito" AS "Debito", d."Credito" AS "Credito", d."Accion" AS "Accion"))::text, '' ORDER BY e."IdDiario"::numeric, d."IdDetalle")
+      FROM "M3_EncItems" e JOIN "M3_Detalle" d ON d."IdKatios" = e."IdKatios" AND d."IdDiario" = e."IdDiario" AND d."IdEncabezado" = e."IdEncabezado"
+      LEFT JOIN "Diario" di ON di."IdKatios" = e."IdKatios" AND di."IdDiario"::text = e."IdDiario"
+     WHERE e."IdKatios" = $1 AND e."IdEntidad" = $2 AND coalesce($3, '*') IN ('*', d."Memo")
+    HAVING count(*) > 0
+$$;
+
+-- The accounts of a person (JSON) and the total of an account over every holder (JSON).
+CREATE OR REPLACE FUNCTION "m3_getSaldosByNdocAndNomCuenta"("IDKATIOS" varchar, "NDOC" varchar, "TDOC" varchar, "NOMCUENTA" varchar DEFAULT '*')
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT json_agg(json_build_object('Documento', s."Documento", 'TDoc', s."TDoc", 'NDoc', s."NDoc", 'NomCuenta', s."NomCuenta", 'ValCuenta', s."ValCuenta") ORDER BY s."NomCuenta", s."Documento")::text
+      FROM "M3SaldosXCuenta" s WHERE s."IdKatios" = $1 AND s."NDoc" = $2 AND coalesce($3, '') IN ('', s."TDoc") AND coalesce($4, '*') IN ('*', s."NomCuenta")
+    HAVING count(*) > 0
+$$;
+
+CREATE OR REPLACE FUNCTION "m3_getSaldoConsolidadoByTercero"("IDKATIOS" varchar, "NOMCUENTA" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT json_agg(json_build_object('TDoc', x."TDoc", 'NDoc', x."NDoc", 'NomCuenta', $2, 'Cuentas', x.n, 'Saldo', x.v) ORDER BY x."NDoc")::text
+      FROM (SELECT s."TDoc", s."NDoc", count(*) n, sum(s."ValCuenta") v FROM "M3SaldosXCuenta" s WHERE s."IdKatios" = $1 AND s."NomCuenta" = $2 GROUP BY 1, 2) x
+    HAVING count(*) > 0
+$$;
+INSERT INTO "M3SaldosXCuenta" ("IdKatios", "Documento", "TDoc", "NDoc", "NomCuenta", "ValCuenta") VALUES
+    ('DEMO', '52000111', 'CC', '52000111', 'MONEDERO', 150), ('DEMO', '52000222', 'CC', '52000222', 'MONEDERO', 40)
+ON CONFLICT DO NOTHING;

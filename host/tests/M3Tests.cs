@@ -155,5 +155,17 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3Reverso/Reversar/DEMO/1000000001/1", "{\"IdDiario\":\"" + oVenta.IdDiario + "\"}").Status);
             Assert.Equal(dAntes, Tazas());
         }
+        // Job 5: a wallet opened for a new document is credited by a movement of a sale's customer
+        // and shows its balance and movement; a debit beyond the balance answers the procedure's error.
+        [Fact]
+        public void MonederoSaldosYMovimientos()
+        {
+            string s = Unico(), sProceso = "{\"IdM3\":\"\",\"TDoc\":\"CC\",\"NDoc\":\"" + s + "\",\"Ubic1\":2,\"IDHub\":1,\"IDDiario\":\"\",\"TMIdProceso\":\"TicketVenta\",\"lM3PDinamicas\":[]}";
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/m3InsertSaldoXCuenta/DEMO", "{\"Documento\":\"M" + s + "\",\"TDocTitular\":\"CC\",\"NDocTitular\":\"" + s + "\",\"NomCuenta\":\"MONEDERO\",\"ValCuenta\":10}").Status);
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/actualizar_saldo_fidelizacion/DEMO", "{\"valor_movimiento\":-32.5,\"documento\":\"M" + s + "\",\"nombre_cuenta\":\"MONEDERO\",\"proceso\":" + sProceso + "}").Status);
+            Assert.Contains("42.50", goHost.Call(HttpMethod.Get, "M3/M3/validate_doc_fidelizacion/DEMO?documento=M" + s + "&nom_cuenta=MONEDERO").Body);
+            Assert.Contains("-32.5", goHost.Call(HttpMethod.Get, "M3/M3/m3_get_movimientos_fidelizacion/DEMO?documento=M" + s + "&NomCuenta=MONEDERO").Body);
+            Assert.Contains("Saldo insuficiente", goHost.Call(HttpMethod.Post, "M3/M3/actualizar_saldo_fidelizacion/DEMO", "{\"valor_movimiento\":50,\"documento\":\"M" + s + "\",\"nombre_cuenta\":\"MONEDERO\",\"proceso\":" + sProceso + "}").Body);
+        }
     }
 }
