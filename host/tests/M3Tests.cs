@@ -167,5 +167,21 @@ namespace Host.Tests
             Assert.Contains("-32.5", goHost.Call(HttpMethod.Get, "M3/M3/m3_get_movimientos_fidelizacion/DEMO?documento=M" + s + "&NomCuenta=MONEDERO").Body);
             Assert.Contains("Saldo insuficiente", goHost.Call(HttpMethod.Post, "M3/M3/actualizar_saldo_fidelizacion/DEMO", "{\"valor_movimiento\":50,\"documento\":\"M" + s + "\",\"nombre_cuenta\":\"MONEDERO\",\"proceso\":" + sProceso + "}").Body);
         }
+        // Job 6: a sale of mugs carrying the demo campaign gives two coupons, read by its process and
+        // by their number; the payment of a second sale redeems one, and a third can't redeem it again.
+        [Fact]
+        public void CuponesGeneradosYRedimidos()
+        {
+            var oVenta = Evento("", "", "/", "Activo/Venta", Unico(), Taza.Replace("\"M3DET\"", "\"M3DetCupones\":[{\"IdCupon\":\"1\",\"Cantidad\":2}],\"M3DET\""));
+            string sCupones = goHost.Call(HttpMethod.Get, "M3/M3/m3_get_cupones_generados_by_proceso/DEMO?id_proceso=TicketVenta&id_m3=" + Valor(oVenta.Body, "IDM3")).Body;
+            Assert.Equal(2, Regex.Matches(sCupones, "IdDetCupon").Count);
+            string sCupon = Valor(sCupones, "IdDetCupon");
+            Assert.Contains("\"IdReporte\":\"CUPON\"", goHost.Call(HttpMethod.Get, "M3/M3/getCuponByIdDet/DEMO?idDetCupon=" + sCupon).Body);
+            string sPago = "\"lM3PDinamicas\":[{\"Nombre\":\"CUPON\",\"Valor\":\"" + sCupon + "\"}],\"lM3PEncFP\":[{\"ID\":1,\"IdTipoPago\":1,\"Descripcion\":\"Efectivo\",\"Valor\":\"160\",\"Estado\":\"OK\",\"M3PDinamByActividad\":[]}]";
+            var oSegunda = Venta(Unico());
+            Assert.Equal(HttpStatusCode.OK, Evento(oSegunda.IdM3, oSegunda.IdDiario, "Activo/Venta", "Activo/Pagado", "1", sPago).Status);
+            var oTercera = Venta(Unico());
+            Assert.Contains("ya fue redimido", Evento(oTercera.IdM3, oTercera.IdDiario, "Activo/Venta", "Activo/Pagado", "1", sPago).Body);
+        }
     }
 }
