@@ -29,6 +29,14 @@ Module Ejemplo
             Xml("<RESPUESTA><CATEGORIAS Categoria=""1004"" Valor=""40000""/></RESPUESTA>"), 45000, "1001", 1).OuterXml)
         Console.WriteLine("Caja.AdministrativoProyVentasMGR 0031 (SMS): " & oCaja.AdministrativoProyVentasMGR(Now, "CC", "1000", "Su pago fue recibido",
             Xml("<RESPUESTA/>"), 0, "1001", 1, "0031", "", "", "300-555 1234").SelectSingleNode("/RESPUESTA/ERROR").OuterXml)
+        Console.WriteLine("GestorCaja.AdministrativoProyVentas 0031 (SMS): " & oCaja.AdministrativoProyVentas(Now, "CC", "1000", "Su cuota vence manana",
+            Xml("<RESPUESTA/>"), 0, "1001", 1, "0031", "", "", "300 555-1234").SelectSingleNode("/RESPUESTA/ERROR").OuterXml)
+        Dim oTrx As New GSQL(sConexion)
+        Dim oCmd = oTrx.crearTransaccion()
+        Console.WriteLine("Caja.AdministrativoTrx (en la transaccion del llamador): " & oCaja.AdministrativoTrx(Now, "CC", "79000001", "Gestion de cobro",
+            Xml("<RESPUESTA/>"), 25000, "1001", 1, "0004", "", "", "", Nothing, Nothing, oCmd).SelectSingleNode("//TRANSACCION/@IdDiario").Value)
+        oCmd.Transaction.Commit()
+        oTrx.closeConnection()
         Console.WriteLine("  SMS recibidos: " & New Net.WebClient().DownloadString("http://127.0.0.1:8131/messages?telefono=3005551234"))
 
         ' 2. Mail: the validation mail through the SMTP server, and the notification the mail engine sends.
@@ -55,6 +63,9 @@ Module Ejemplo
         For Each oAsociado In New NAsociado(sConexion, "DEMO").AsociadosxGrupo("1")
             Console.WriteLine("NAsociado: " & oAsociado.Nombre & " aporte " & oAsociado.DN1)
         Next
+        Dim oFondeadores As New NFondeador(sConexion, "DEMO")
+        Console.WriteLine("NFondeador: " & oFondeadores.Fondeadores.Count & " fondeadores; " & oFondeadores.FondeadoreXDocumento("NIT-900100200").Nombre &
+                          ", plantillas " & oFondeadores.getPlantillasFondeador("NIT-900100200").OuterXml)
         Console.WriteLine("NPersona: " & New NPersona(sConexion, "DEMO").get_PersonaxIDGeneralN("CC", "79000001").Nombre1)
         Dim oGSQL As New GSQL(sConexion)
         Dim lError As Long
@@ -91,7 +102,25 @@ Module Ejemplo
         oMov.registrarNovedad("1501", "<NOVEDAD Tipo=""2"" Estado=""1"" TipoTercero=""1""/>", "Cambio de pagaduria")
         Console.WriteLine("FRNKatios.buscarNovedades: " & oKatios.buscarNovedades("<B><Descripcion>pagaduria</Descripcion><Tipo>2</Tipo><Estado>1</Estado><FechaI>" &
             Today.ToString("yyyy-MM-dd") & "</FechaI><FechaF>" & Today.ToString("yyyy-MM-dd") & "</FechaF><TipoTercero>1</TipoTercero></B>").DocumentElement.ChildNodes.Count & " novedades hoy")
+        Console.WriteLine("FRNKatios.cargarGraficasNiv1: " & oKatios.cargarGraficasNiv1("CC", "1000").OuterXml)
+        Console.WriteLine("FRNKatios.cargarGraficasNiv2: " & oKatios.cargarGraficasNiv2("R1", "CC", "1000").OuterXml)
         Console.WriteLine("FRNKatios.traerMenuDinamicoSECOpciones: " & oKatios.traerMenuDinamicoSECOpciones("WEB", "ADMINISTRADOR").OuterXml)
+
+        ' 10. frmEnviarMensajes: a notice's PDF and body from the company's stylesheets, under its journal entry.
+        Dim xSolicitud As New XmlDocument
+        xSolicitud.LoadXml("<SOLICITUD IdSolicitud=""77"" Nombres=""Ana Ruiz"" TDoc=""CC"" NDoc=""52000009"" Valor=""3500000"" Estado=""APROBADA""/>")
+        Call New frmEnviarMensajes().generarCorreo("DEMO", "Notificacion.xsl", "NotificacionCuerpo.xsl", xSolicitud, sIdDiario, "77", sError)
+        For Each sArchivo In IO.Directory.GetFiles("/tmp/sistema/diario/DEMO/" & sIdDiario, "77_*", IO.SearchOption.AllDirectories)
+            Console.WriteLine("frmEnviarMensajes.generarCorreo: " & sArchivo & " (" & New IO.FileInfo(sArchivo).Length & " bytes)")
+        Next
+
+        ' 11. PrisaDex's account statement from an amortization and the payment of its first installment.
+        Dim xAmortizacion = Xml("<EXTRACTO><PRESTAMO><ENCABEZADO><Valor>1000000</Valor></ENCABEZADO><PRESTAMOSCARGOS/><AmortizacionAlDia>" &
+            "<Cuota NoCuota='1' Estado='2' FechaVencimiento='2026/02/15' Capital='80000' Interes='20000' CuotaTotal='100000'>" &
+            "<Diario FechaEfectiva='2026/02/14' Dato2='VENTANILLA'><PrstmsEnc REFERENCIA='NORMAL' IdTrx='5003' SALDO='0' IdDiario='10' VALOR='100000'>" &
+            "<Detalle NombreCuenta='KPAGADO' Debito='80000' Credito='0'/><Detalle NombreCuenta='IPAGADO' Debito='20000' Credito='0'/></PrstmsEnc></Diario></Cuota>" &
+            "</AmortizacionAlDia></PRESTAMO></EXTRACTO>")
+        Console.WriteLine("Extracto.crearXMLExtracto: " & New PrisaDex.Extracto().crearXMLExtracto(xAmortizacion).SelectSingleNode("//Cuota").OuterXml)
 
         ' 10. CsvFile: a CSV of the balances.
         Using oCsv As New CsvFile.CsvFileWriter("saldos.csv")
