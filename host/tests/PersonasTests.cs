@@ -1,6 +1,7 @@
 using System;
 using System.Net;
 using System.Net.Http;
+using System.Text.RegularExpressions;
 using Xunit;
 
 namespace Host.Tests
@@ -169,6 +170,60 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.BadRequest, oAnswer.Status);
             // A type the company does not define is refused.
             Assert.Contains("NOEXISTE no existe", goHost.Call(HttpMethod.Post, "Personas/PerXTipos/auPerXTipo/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',Id:'NOEXISTE',ADICIONALES:[]}").Body);
+        }
+
+        [Fact]
+        public void LaIdentidadSeValidaConElCuestionarioDelGateway()
+        {
+            string sNDoc = NuevoDoc();
+            goHost.Call(HttpMethod.Post, "Personas/Personas/CRU_PERSONAS", "{IdLorrinix:'DEMO',TDOC:'1',oPersona:{TipoDoc:'1',NoDoc:'" + sNDoc +
+                "',Nombre1:'Ivan',Apellido1:'Valida',Celular:'3001112222',Email:'ivan@demo.test',Clave:'',PerFechaExp:'2010-03-15',PerXTipo:[]}}");
+
+            string sPaso1 = goHost.Call(HttpMethod.Post, "Personas/Identidad/ValidaStep1/DEMO", "{Proveedor:'Evidente',TDoc:'1',NDoc:'" + sNDoc + "'}").Body;
+            Assert.Contains("\"resultado\":\"01\"", sPaso1);
+            string Id(string sClave) => Regex.Match(sPaso1, "\"" + sClave + "\":\"(\\w+)\"").Groups[1].Value;
+            string Respuesta(string sTexto) => Regex.Match(sPaso1, "\"id\":\"(\\d)\",\"texto\":\"" + sTexto + "\"").Groups[1].Value;
+            string sRespuestas(string sAnio) => "{idCuestionario:'" + Regex.Match(sPaso1, "Cuestionario\":\\{\"id\":\"(\\w+)").Groups[1].Value + "',regCuestionario:'" + Id("regValidacion") +
+                "',identificacion:{tipo:'1',numero:'" + sNDoc + "'},respuesta:[{idPregunta:'1',idRespuesta:'" + Respuesta("VALIDA") + "'},{idPregunta:'2',idRespuesta:'" +
+                Respuesta(sAnio) + "'},{idPregunta:'3',idRespuesta:'" + Respuesta(sNDoc.Substring(sNDoc.Length - 3)) + "'}]}";
+
+            // A wrong year fails the check; the right answers pass it, and the person keeps the result.
+            Assert.Contains("\"aprobacion\":\"false\"", goHost.Call(HttpMethod.Post, "Personas/Identidad/ValidaStep2/DEMO", sRespuestas("2011")).Body);
+            Assert.Contains("\"aprobacion\":\"true\"", goHost.Call(HttpMethod.Post, "Personas/Identidad/ValidaStep2/DEMO", sRespuestas("2010")).Body);
+            Assert.Contains("aprobacion\\\": \\\"true", goHost.Call(HttpMethod.Post, "Personas/Identidad/GetStatusIdentidad/DEMO", "{oDataSend:[{Documento:'" + sNDoc + "'}]}").Body);
+        }
+            [Fact]
+        public void LaInvitacionRegistraALaPersonaConSuUsuarioYNoSeRepite()
+        {
+            string sMarca = NuevoDoc();
+            string sInvitacion = "{IdLorrinix:'DEMO',Nombre:'Invitada " + sMarca + "',Apellido:'Portal',Celular:'31" + sMarca.Substring(2) + "',Email:'i" + sMarca +
+                "@demo.test',PERFIL:'CLIENTE',Usuario:'1-admin',URL:'registro'}";
+            var oAnswer = goHost.Call(HttpMethod.Post, "Personas/Personas/invitarPersona", sInvitacion);
+            Assert.Equal(HttpStatusCode.OK, oAnswer.Status);
+
+            string sNDoc = Regex.Match(goHost.Call(HttpMethod.Get, "Personas/Personas/getPersonas/DEMO?busqueda=" + sMarca).Body, "\"ID\":\"(\\d+)\"").Groups[1].Value;
+            Assert.Contains("i" + sMarca + "@demo.test", goHost.Call(HttpMethod.Get, "Personas/Personas/getPContactoByTipo/DEMO?NDOC=" + sNDoc + "&TDOC=8&TIPO=CORREO").Body);
+            // Invited again with the same contacts: the person has a user already.
+            oAnswer = goHost.Call(HttpMethod.Post, "Personas/Personas/invitarPersona", sInvitacion);
+            Assert.Equal(HttpStatusCode.BadRequest, oAnswer.Status);
+            Assert.Contains("Ya se envio invitación", oAnswer.Body);
+        }
+
+        [Fact]
+        public void ElCorreoYElCelularSeVerificanConSusClaves()
+        {
+            string sNDoc = NuevoDoc();
+            goHost.Call(HttpMethod.Post, "Personas/Personas/CRU_PERSONAS", "{IdLorrinix:'DEMO',TDOC:'1',oPersona:{TipoDoc:'1',NoDoc:'" + sNDoc + "',Nombre1:'Vera',Apellido1:'Verifica'," +
+                "Celular:'300" + sNDoc.Substring(3) + "',Email:'v" + sNDoc + "@demo.test',Clave:'',KeyMail:'M" + sNDoc + "',KeySMS:'S" + sNDoc + "',PerXTipo:[]," +
+                "PContactoList:[{Tipo:'CORREO',Nombre:'CORREO',Valor1:'v" + sNDoc + "@demo.test',Principal:'1'},{Tipo:'MOVIL',Nombre:'CELULAR',Valor1:'300" + sNDoc.Substring(3) + "',Principal:'1'}]}}");
+
+            // The mail's key verifies the mail and gives the mobile to verify next.
+            Assert.Contains("S" + sNDoc, goHost.Call(HttpMethod.Get, "Personas/Personas/verificarCorreo/DEMO/M" + sNDoc).Body);
+            Assert.Contains("Validacion Exitosa", goHost.Call(HttpMethod.Post, "Personas/Personas/verificarCelular/DEMO/S" + sNDoc + "/" + sNDoc + "/1").Body);
+            Assert.Contains("Validacion Exitosa", goHost.Call(HttpMethod.Post, "Personas/Personas/verificarPContacto/DEMO/M" + sNDoc + "/" + sNDoc + "/1").Body);
+            Assert.DoesNotContain("\"Verificacion\":\"0\"", goHost.Call(HttpMethod.Get, "Personas/Personas/getPContactoByTipo/DEMO?NDOC=" + sNDoc + "&TDOC=1&TIPO=").Body);
+            // A key the person was not sent is refused.
+            Assert.Equal(HttpStatusCode.BadRequest, goHost.Call(HttpMethod.Post, "Personas/Personas/verificarCelular/DEMO/X" + sNDoc + "/" + sNDoc + "/1").Status);
         }
     }
 }

@@ -95,6 +95,15 @@ Public Class GsqlTests
     End Sub
 
     <Fact>
+    Public Sub IdentityInsert_TakesTheGivenValue()
+        Dim lError As Long, sError As String = ""
+        Assert.True(New GSQL(Conexion()).SQL_EjecutaSentencia("SET IDENTITY_INSERT FileSystem ON INSERT INTO FileSystem(IdKatios,Codigo,Nombre) VALUES('DEMO',-7,'identidad.txt') SET IDENTITY_INSERT FileSystem OFF", lError, sError), sError)
+        Assert.Equal("identidad.txt", New GSQL(Conexion()).sql_SeleccionValor("SELECT Nombre FROM FileSystem WHERE Codigo = -7", lError, sError))
+        Dim oFin As New GSQL(Conexion())
+        oFin.SQL_EjecutaSentencia("DELETE FROM FileSystem WHERE Codigo = -7", lError, sError)
+    End Sub
+
+    <Fact>
     Public Sub ForXmlAutoType_NestsJoinedTablesUnderTheirAliases()
         Dim lError As Long, sError As String = ""
         Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLTrx(
@@ -130,6 +139,14 @@ Public Class GsqlTests
         Dim lError As Long, sError As String = ""
         Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("set language us_english SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'", lError, sError))
         Assert.Equal(0L, lError)
+    End Sub
+
+    ' FOR JSON PATH gives the rows as one JSON text; a FOR JSON subquery nests as JSON, not as a string.
+    <Fact>
+    Public Sub ForJsonPath_RootAndNestedSubquery()
+        Dim lError As Long, sError As String = ""
+        Assert.Equal("{""Empresas"":[{""Id"":""DEMO"",""BD"":[{""BaseDatos"":""sistema""}]}]}", New GSQL(Conexion()).sql_SeleccionValor(
+            "SELECT K.IdKatios AS Id, (SELECT A.BaseDatos FROM Katios A WHERE A.IdKatios = K.IdKatios FOR JSON PATH) AS BD FROM Katios K WHERE K.IdKatios = 'DEMO' FOR JSON PATH, ROOT('Empresas')", lError, sError).Replace(" ", ""))
     End Sub
 
     <Fact>
