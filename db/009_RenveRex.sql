@@ -546,6 +546,7 @@ CREATE TABLE IF NOT EXISTS "Personas" (
     "Clave"                varchar(200),
     "IdTercero"            varchar(30),
     "PERCodigoLector"      varchar(200),
+    "Calificacion"         varchar(10),  -- Motor2 (OriginarRN): the person's bureau score, read as PER/@CALIFICACION
     "PERFechaExpedicion"   varchar(30),
     "Estado"               varchar(5)   DEFAULT '1',
     "PERIdUsuarioValidado" varchar(5),
@@ -1844,3 +1845,281 @@ SELECT x FROM (
     WHERE $3 <> 1 AND (coalesce($4, '') = '' OR p."Estado" = $4)) s
 ORDER BY "IDProceso", "Estado", "SubEstado", "Ctivo"
 $$;
+
+-- ===================================================================================================
+-- Origination (Motor2 over RenveRex): the payroll payers (pagadurias) that the engine's rules read
+-- through get_PagaduriaBusqueda (sector 1 public, 2 private; Escalafon, the kind of payroll, picks
+-- the public-sector rules), their income and deductions, and a process's definition.
+-- Callers: RenveRex (FRNKatios get_PagaduriaBusqueda, empresa_defProcesos), Motor2 (OriginarRN
+-- through WE7Fachada), Documentos.
+-- ===================================================================================================
+CREATE TABLE IF NOT EXISTS "PagaduriaVF" (
+    "IdKatios"        varchar(20)  NOT NULL,
+    "CodigoPag"       bigint       NOT NULL,
+    "CodigoAlterno"   varchar(30),
+    "CodigoPropio"    varchar(30),
+    "CodPagaduriaAux" bigint,
+    "TDoc"            varchar(5)   DEFAULT '3',
+    "NDoc"            varchar(30)  NOT NULL,
+    "Nombre"          varchar(200) NOT NULL,
+    "sector"          integer      NOT NULL DEFAULT 1,
+    "Escalafon"       integer      NOT NULL DEFAULT 0,
+    "KaAsociada"      varchar(200),
+    "productos"       varchar(500),
+    "Segmentos"       varchar(200),
+    "TVinculacion"    varchar(50),
+    "FechaRenovacion" date,
+    "IdLorrinix"      varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "CodigoPag")
+);
+CREATE TABLE IF NOT EXISTS "PAGADURIAINGRESOSDEDUCCIONES" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "CodigoPag"   bigint      NOT NULL,
+    "PGContratos" text,
+    "IdLorrinix"  varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "CodigoPag")
+);
+
+-- A person's work contracts: the employer (PCTDocEmpresa/PCNDocEmpresa, a payroll payer's NDoc),
+-- the kind of contract (1 fixed term ... 5 pensioner, 6 free appointment), the levels of the
+-- payroll's scale, the dates of entry and exit and the income.
+CREATE TABLE IF NOT EXISTS "PContratos" (
+    "IdKatios"          varchar(20)  NOT NULL,
+    "TDoc"              varchar(5)   NOT NULL,
+    "NDoc"              varchar(30)  NOT NULL,
+    "PCTDocEmpresa"     varchar(5)   NOT NULL DEFAULT '3',
+    "PCNDocEmpresa"     varchar(30)  NOT NULL,
+    "PCTipoContrato"    varchar(5),
+    "PCEscalafonNivel1" varchar(100),
+    "PCEscalafonNivel2" varchar(100),
+    "PCFechaIngreso"    date,
+    "PCFechaSalida"     date,
+    "PCTotalIngresos"   numeric(18,2) DEFAULT 0,
+    "IdLorrinix"        varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "PCTDocEmpresa", "PCNDocEmpresa")
+);
+
+-- SP_GETDEFProceso (empresa_defProcesos): the process instance (TProcesos) of IdProceso and ctivo
+-- with its history, as <pro ...><dpr Estado SubEstado .../></pro>.
+CREATE OR REPLACE FUNCTION "SP_GETDEFProceso"("IdKatios" varchar, "ctivo" varchar, "IdProceso" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "pro", xmlattributes(p."IDProceso" AS "IDProceso", p."Ctivo" AS "Ctivo", p."Estado" AS "Estado",
+           p."SubEstado" AS "SubEstado", p."EstadoGeneral" AS "EstadoGeneral", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc"),
+       (SELECT xmlagg(xmlelement(name "dpr", xmlattributes(d."Estado" AS "Estado", d."SubEstado" AS "SubEstado",
+                   d."EstadoPre" AS "EstadoPre", d."SubEstadoPre" AS "SubEstadoPre", d."FechaHoraIni" AS "FechaHoraIni",
+                   d."TDoc" AS "TDoc", d."NDoc" AS "NDoc", d."IDDiario" AS "IDDiario")) ORDER BY d."Id")
+          FROM "TDetalleProcesos" d WHERE d."IDKatios" = p."IDKatios" AND d."IDProceso" = p."IDProceso" AND d."CTivo" = p."Ctivo"))::text
+FROM "TProcesos" p WHERE p."IDKatios" = $1 AND p."Ctivo" = trim($2) AND p."IDProceso" = $3 $$;
+
+-- ===================================================================================================
+-- Loan applications (solicitudes): the application (SolicitudesxFondo; its state is its process
+-- SOLICITUDES in TProcesos), the values captured for it (ValoresCapturasDinamicas) and the capture
+-- definitions of a product (CaptDinamicasXFondo, EstructuraXCapturas). Written here by motor2 for
+-- the origination engine (Motor2 over RenveRex's Caja, Movimiento and RNProceso); the prestamos
+-- claim on these names stands.
+-- ===================================================================================================
+CREATE TABLE IF NOT EXISTS "SolicitudesxFondo" (
+    "IdKatios"           varchar(20)  NOT NULL,
+    "IdSolicitud"        varchar(30)  NOT NULL,
+    "Fecha"              timestamp,
+    "Estado"             varchar(50),
+    "Dias"               numeric(18,2) DEFAULT 0,
+    "Valor"              numeric(18,2) DEFAULT 0,
+    "PlazoInicial"       integer,
+    "ValorInicial"       numeric(18,2),
+    "Plazo"              integer      DEFAULT 0,
+    "ValorCuota"         numeric(18,2) DEFAULT 0,
+    "ValorCuotaTotal"    numeric(18,2) DEFAULT 0,
+    "ValorAdmin"         numeric(18,2) DEFAULT 0,
+    "PValorAdmin"        numeric(18,6) DEFAULT 0,
+    "Interes"            numeric(10,4) DEFAULT 0,
+    "InteresInicial"     numeric(10,4),
+    "Producto"           varchar(50),
+    "ValorSeguro"        numeric(18,2) DEFAULT 0,
+    "SEGFactor"          numeric(18,6) DEFAULT 0,
+    "TDoc"               varchar(5),
+    "NDoc"               varchar(30),
+    "Solidarios"         text         DEFAULT '',
+    "Descripcion"        varchar(200),
+    "KAsociada"          varchar(30)  DEFAULT '',
+    "Comercial"          varchar(40)  DEFAULT '',
+    "Desembolso"         varchar(30)  DEFAULT '',
+    "PCIdCuenta"         varchar(30)  DEFAULT '',
+    "XCARGOS"            text         DEFAULT '',
+    "PGCodigo"           bigint,
+    "OFCodigo"           bigint,
+    "ParteSolicitud"     text         DEFAULT '',
+    "IDTipoAmortizacion" varchar(30),
+    "Segmento"           integer      DEFAULT 0,
+    "Adicionales"        text,
+    "VerificacionT"      text         DEFAULT '<VTELEFONICO/>',
+    "Causales"           text         DEFAULT '<CAUSALES/>',
+    "TRXHistorico"       text,
+    "Observacion"        text,
+    "IdLorrinix"         varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdSolicitud")
+);
+CREATE TABLE IF NOT EXISTS "ValoresCapturasDinamicas" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "NoProducto"  varchar(30)  NOT NULL,
+    "IdCaptura"   varchar(100) NOT NULL,
+    "Valor"       text,
+    "Descripcion" varchar(200) NOT NULL DEFAULT '',
+    "IdLorrinix"  varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "NoProducto", "IdCaptura", "Descripcion")
+);
+CREATE TABLE IF NOT EXISTS "EstructuraXCapturas" (
+    "IdKatios"       varchar(20)  NOT NULL,
+    "ESCodigo"       varchar(30)  NOT NULL,
+    "ESLabel"        varchar(100),
+    "ESMaxRegistros" integer      DEFAULT 1,
+    PRIMARY KEY ("IdKatios", "ESCodigo")
+);
+-- A product's capture fields (Tipo is the product, or VerificacionT); Nombre is TIPO_codigo.
+CREATE TABLE IF NOT EXISTS "CaptDinamicasXFondo" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "Tipo"        varchar(50)  NOT NULL,
+    "Nombre"      varchar(100) NOT NULL,
+    "Producto"    varchar(50),
+    "Descripcion" varchar(200),
+    "TipoDato"    varchar(30)  DEFAULT 'TXT',
+    "CDGrupos"    varchar(50),
+    "TABNombre"   varchar(100),
+    "ESCodigo"    varchar(30),
+    "Orden"       integer      DEFAULT 0,
+    "Opciones"    text,
+    "CDRequerido" boolean      DEFAULT false,
+    PRIMARY KEY ("IdKatios", "Tipo", "Nombre")
+);
+
+-- SP_GETSolicitud (empresa_SolicitudID): the application with its state (TProcesos: EstadoP the
+-- state, Estado the sub-state; TDocFuncionario/NDocFuncionario the user it is assigned to,
+-- TDocFuncionarioA/NDocFuncionarioA the one of its last change), its payroll payer (NDocJuridico,
+-- PGCodigoPropio, PGEscalafon), its captured values (VCD) and its stored causes (CAUSALES).
+CREATE OR REPLACE FUNCTION "SP_GETSolicitud"("IdSolicitud" varchar, "IDKatios" varchar, "TipoEntidad" varchar DEFAULT '')
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "SolicitudesxFondo", xmlattributes(s."IdKatios" AS "IdKatios", s."IdLorrinix" AS "IdLorrinix",
+           trim(s."IdSolicitud") AS "IdSolicitud", to_char(s."Fecha", 'YYYY/MM/DD HH24:MI:SS') AS "Fecha",
+           coalesce(p."Estado", '') AS "EstadoP", coalesce(p."SubEstado", s."Estado", '') AS "Estado", p."EstadoGeneral" AS "EstadoGeneral",
+           s."Dias" AS "Dias", s."Valor" AS "Valor", s."Plazo" AS "Plazo", s."ValorCuota" AS "ValorCuota", s."ValorCuotaTotal" AS "ValorCuotaTotal",
+           s."ValorAdmin" AS "ValorAdmin", s."PValorAdmin" AS "PValorAdmin", s."Interes" AS "Interes", s."Producto" AS "Producto",
+           s."ValorSeguro" AS "ValorSeguro", s."SEGFactor" AS "SEGFactor", s."TDoc" AS "TDoc", s."NDoc" AS "NDoc",
+           s."Solidarios" AS "Solidarios", s."Descripcion" AS "Descripcion", s."KAsociada" AS "KAsociada", s."Comercial" AS "Comercial",
+           s."Desembolso" AS "TipoDesembolso", s."PCIdCuenta" AS "CuentaDesembolso", s."XCARGOS" AS "XCARGOS",
+           coalesce(s."PGCodigo"::text, '') AS "PGCodigo", coalesce(s."OFCodigo"::text, '') AS "OFCodigo", s."ParteSolicitud" AS "ParteSolicitud",
+           s."IDTipoAmortizacion" AS "IDTipoAmortizacion", s."Segmento" AS "Segmento",
+           coalesce(s."Adicionales", '<ADICIONALES/>') AS "Adicionales", coalesce(s."VerificacionT", '<VTELEFONICO/>') AS "VerificacionT",
+           coalesce(s."Causales", '<CAUSALES/>') AS "Causales", s."TRXHistorico" AS "TRXHistorico", s."Observacion" AS "Observacion",
+           coalesce(p."TDoc", '') AS "TDocFuncionario", coalesce(p."NDoc", '') AS "NDocFuncionario",
+           coalesce(d."TDoc", p."TDoc", '') AS "TDocFuncionarioA", coalesce(d."NDoc", p."NDoc", '') AS "NDocFuncionarioA",
+           coalesce(g."NDoc", '') AS "NDocJuridico", coalesce(g."CodigoPropio", '') AS "PGCodigoPropio", coalesce(g."Escalafon", 0) AS "PGEscalafon"),
+       (SELECT xmlagg(xmlelement(name "VCD", xmlattributes(v."IdCaptura" AS "IdCaptura", v."Valor" AS "ValorVCD", v."Descripcion" AS "DescripcionVCD")))
+          FROM "ValoresCapturasDinamicas" v WHERE v."IdKatios" = s."IdKatios" AND v."NoProducto" = s."IdSolicitud"),
+       xmlparse(content coalesce(s."Causales", '<CAUSALES/>')))::text
+FROM "SolicitudesxFondo" s
+LEFT JOIN "TProcesos" p ON p."IDKatios" = s."IdKatios" AND p."IDProceso" = 'SOLICITUDES' AND p."Ctivo" = s."IdSolicitud"
+LEFT JOIN LATERAL (SELECT x."TDoc", x."NDoc" FROM "TDetalleProcesos" x WHERE x."IDKatios" = s."IdKatios" AND x."IDProceso" = 'SOLICITUDES'
+                     AND x."CTivo" = s."IdSolicitud" ORDER BY x."Id" DESC LIMIT 1) d ON true
+LEFT JOIN "PagaduriaVF" g ON g."IdKatios" = s."IdKatios" AND g."CodigoPag" = s."PGCodigo"
+WHERE s."IdKatios" = $2 AND trim(s."IdSolicitud") = trim($1) $$;
+
+-- SP_ADDSolicitudPropia (Movimiento.addSolicitudPropia, transaction CRSL): the application,
+-- written or rewritten whole.
+CREATE OR REPLACE PROCEDURE "SP_ADDSolicitudPropia"("IdKatios" varchar, "IdSolicitud" varchar, "Fecha" date, "Dias" float8, "Valor" float8,
+    "PlazoInicial" integer, "ValorInicial" float8, "Plazo" integer, "ValorCuota" float8, "ValorAdmin" float8, "Interes" float8,
+    "InteresInicial" float8, "Producto" varchar, "ValorSeguro" float8, "SEGFactor" float8, "NDoc" varchar, "TDoc" varchar,
+    "Solidarios" varchar, "Descripcion" varchar, "KAsociada" varchar, "Comercial" varchar, "PValorAdmin" float8,
+    "TipoDesembolso" varchar, "CuentaDesembolso" varchar, "XCARGOS" text, "parteSolicitud" text, "IDTipoAmortizacion" text,
+    "ValorCuotaTotal" float8, "Segmento" integer, "PGCodigo" bigint DEFAULT NULL, "OFCodigo" bigint DEFAULT NULL)
+LANGUAGE sql AS $$
+INSERT INTO "SolicitudesxFondo" ("IdKatios", "IdSolicitud", "Fecha", "Dias", "Valor", "PlazoInicial", "ValorInicial", "Plazo", "ValorCuota",
+    "ValorAdmin", "Interes", "InteresInicial", "Producto", "ValorSeguro", "SEGFactor", "NDoc", "TDoc", "Solidarios", "Descripcion",
+    "KAsociada", "Comercial", "PValorAdmin", "Desembolso", "PCIdCuenta", "XCARGOS", "ParteSolicitud", "IDTipoAmortizacion",
+    "ValorCuotaTotal", "Segmento", "PGCodigo", "OFCodigo")
+VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, $16, $17, coalesce($18, ''), $19, coalesce($20, ''),
+    coalesce($21, ''), $22, coalesce($23, ''), coalesce($24, ''), coalesce($25, ''), coalesce($26, ''), $27, $28, $29, $30, $31)
+ON CONFLICT ("IdKatios", "IdSolicitud") DO UPDATE SET "Fecha" = excluded."Fecha", "Dias" = excluded."Dias", "Valor" = excluded."Valor",
+    "PlazoInicial" = excluded."PlazoInicial", "ValorInicial" = excluded."ValorInicial", "Plazo" = excluded."Plazo",
+    "ValorCuota" = excluded."ValorCuota", "ValorAdmin" = excluded."ValorAdmin", "Interes" = excluded."Interes",
+    "InteresInicial" = excluded."InteresInicial", "Producto" = excluded."Producto", "ValorSeguro" = excluded."ValorSeguro",
+    "SEGFactor" = excluded."SEGFactor", "NDoc" = excluded."NDoc", "TDoc" = excluded."TDoc", "Solidarios" = excluded."Solidarios",
+    "Descripcion" = excluded."Descripcion", "KAsociada" = excluded."KAsociada", "Comercial" = excluded."Comercial",
+    "PValorAdmin" = excluded."PValorAdmin", "Desembolso" = excluded."Desembolso", "PCIdCuenta" = excluded."PCIdCuenta",
+    "XCARGOS" = excluded."XCARGOS", "ParteSolicitud" = excluded."ParteSolicitud", "IDTipoAmortizacion" = excluded."IDTipoAmortizacion",
+    "ValorCuotaTotal" = excluded."ValorCuotaTotal", "Segmento" = excluded."Segmento", "PGCodigo" = excluded."PGCodigo",
+    "OFCodigo" = excluded."OFCodigo" $$;
+
+-- SP_UPDSolicitudPropia (Movimiento.actualizarDatosSolicitudPropia, transaction ADSL): the
+-- application's conditions; a value not sent keeps the stored one.
+CREATE OR REPLACE PROCEDURE "SP_UPDSolicitudPropia"("IdLorrinix" varchar, "IdSolicitud" varchar, "Fecha" date DEFAULT NULL,
+    "Dias" float8 DEFAULT NULL, "Valor" float8 DEFAULT NULL, "Plazo" integer DEFAULT NULL, "ValorCuota" float8 DEFAULT NULL,
+    "ValorAdmin" float8 DEFAULT NULL, "Interes" float8 DEFAULT NULL, "Producto" varchar DEFAULT NULL, "ValorSeguro" float8 DEFAULT NULL,
+    "SEGFactor" float8 DEFAULT NULL, "Solidarios" varchar DEFAULT NULL, "Descripcion" varchar DEFAULT NULL, "KAsociada" varchar DEFAULT NULL,
+    "Comercial" varchar DEFAULT NULL, "PValorAdmin" float8 DEFAULT NULL, "TipoDesembolso" varchar DEFAULT NULL,
+    "CuentaDesembolso" varchar DEFAULT NULL, "NDocTitular" varchar DEFAULT NULL, "TDocTitular" varchar DEFAULT NULL,
+    "PGCodigo" bigint DEFAULT NULL, "OFCodigo" bigint DEFAULT NULL, "parteSolicitud" varchar DEFAULT NULL, "Cargos" text DEFAULT NULL,
+    "ValorCuotaTotal" float8 DEFAULT NULL, "Segmento" integer DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "SolicitudesxFondo" SET "Fecha" = coalesce($3, "Fecha"), "Dias" = coalesce($4, "Dias"), "Valor" = coalesce($5, "Valor"),
+        "Plazo" = coalesce($6, "Plazo"), "ValorCuota" = coalesce($7, "ValorCuota"), "ValorAdmin" = coalesce($8, "ValorAdmin"),
+        "Interes" = coalesce($9, "Interes"), "Producto" = coalesce($10, "Producto"), "ValorSeguro" = coalesce($11, "ValorSeguro"),
+        "SEGFactor" = coalesce($12, "SEGFactor"), "Solidarios" = coalesce($13, "Solidarios"), "Descripcion" = coalesce($14, "Descripcion"),
+        "KAsociada" = coalesce($15, "KAsociada"), "Comercial" = coalesce($16, "Comercial"), "PValorAdmin" = coalesce($17, "PValorAdmin"),
+        "Desembolso" = coalesce($18, "Desembolso"), "PCIdCuenta" = coalesce($19, "PCIdCuenta"), "NDoc" = coalesce(nullif($20, ''), "NDoc"),
+        "TDoc" = coalesce(nullif($21, ''), "TDoc"), "PGCodigo" = coalesce($22, "PGCodigo"), "OFCodigo" = coalesce($23, "OFCodigo"),
+        "ParteSolicitud" = coalesce($24, "ParteSolicitud"), "XCARGOS" = coalesce($25, "XCARGOS"),
+        "ValorCuotaTotal" = coalesce($26, "ValorCuotaTotal"), "Segmento" = coalesce($27, "Segmento")
+    WHERE "IdKatios" = $1 AND trim("IdSolicitud") = trim($2);
+    IF NOT FOUND THEN RAISE EXCEPTION 'No existe la solicitud %', $2; END IF;
+END $$;
+
+-- SP_UPDDatosXEstadoSP (Movimiento.actualizarDatosXEstadoSP, transaction AESL): the application's
+-- telephone verification and causes, as the documents the engine sends; one not sent is kept.
+CREATE OR REPLACE PROCEDURE "SP_UPDDatosXEstadoSP"("IdKatios" varchar, "IdSolicitud" varchar, "VerificacionT" varchar DEFAULT NULL, "Causal" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "SolicitudesxFondo" SET "VerificacionT" = coalesce($3, "VerificacionT"), "Causales" = coalesce($4, "Causales")
+    WHERE "IdKatios" = $1 AND trim("IdSolicitud") = trim($2);
+    IF NOT FOUND THEN RAISE EXCEPTION 'No existe la solicitud %', $2; END IF;
+END $$;
+
+-- SP_DELCapturasDProducto / SP_ADDCapturasDProducto (Movimiento): the values captured for an
+-- application (NoProducto), removed all and added one by one.
+CREATE OR REPLACE PROCEDURE "SP_DELCapturasDProducto"("IdKatios" varchar, "NoProducto" varchar, "IdPrestamo" numeric DEFAULT NULL)
+LANGUAGE sql AS $$
+DELETE FROM "ValoresCapturasDinamicas" WHERE "IdKatios" = $1 AND "NoProducto" = $2 $$;
+CREATE OR REPLACE PROCEDURE "SP_ADDCapturasDProducto"("IdKatios" varchar, "NoProducto" varchar, "IdCaptura" varchar, "Valor" varchar, "Descripcion" varchar)
+LANGUAGE sql AS $$
+INSERT INTO "ValoresCapturasDinamicas" ("IdKatios", "NoProducto", "IdCaptura", "Valor", "Descripcion")
+VALUES ($1, $2, $3, $4, coalesce($5, ''))
+ON CONFLICT ("IdKatios", "NoProducto", "IdCaptura", "Descripcion") DO UPDATE SET "Valor" = excluded."Valor" $$;
+
+-- SP_GetPersonasXSol (NPersona.empresa_get_PersonaxSol, read by getXmlSolicitud): the persons of
+-- an application, its holder and the co-signers of its Solidarios (Row TipoDoc/Documento), as
+-- PER (TDoc, NDoc, Tipo, CALIFICACION) with PERT: the natural person's PNGeneral and the work
+-- contracts (PContratos). Written by motor2 for the origination engine; the personas claim stands.
+CREATE OR REPLACE FUNCTION "SP_GetPersonasXSol"("SOL" varchar, "IDKatios" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+WITH s AS (SELECT * FROM "SolicitudesxFondo" WHERE "IdKatios" = $2 AND trim("IdSolicitud") = trim($1)),
+per AS (SELECT s."TDoc", s."NDoc", 'Titular' AS "Tipo", 0 AS "Orden" FROM s
+        UNION ALL
+        SELECT (xpath('/Row/TipoDoc/text()', r))[1]::text, (xpath('/Row/Documento/text()', r))[1]::text,
+               coalesce((xpath('/Row/Tipo/text()', r))[1]::text, 'Codeudor'), 1
+        FROM s, unnest(xpath('/SOLIDARIOS/Row', xmlparse(content coalesce(nullif(s."Solidarios", ''), '<SOLIDARIOS/>')))) r),
+per1 AS (SELECT DISTINCT ON ("TDoc", "NDoc") * FROM per ORDER BY "TDoc", "NDoc", "Orden")
+SELECT xmlelement(name "PER", xmlattributes(x."TDoc" AS "TDoc", x."NDoc" AS "NDoc", x."Tipo" AS "Tipo",
+           p."TipoPersona" AS "TipoPersona", coalesce(p."Calificacion", '') AS "CALIFICACION"),
+       xmlelement(name "PERT",
+           (SELECT xmlelement(name "PNGeneral", xmlattributes(g."PERNombres" AS "PERNombres", g."PERApellidos" AS "PERApellidos",
+                       to_char(g."PERFechaNacimiento", 'YYYY-MM-DD') AS "PERFechaNacimiento", g."PERSexo" AS "PERSexo",
+                       g."PEREstadoCivil" AS "PEREstadoCivil"))
+              FROM "PNGeneral" g WHERE g."IdKatios" = $2 AND g."TDoc" = x."TDoc" AND g."NDoc" = x."NDoc"),
+           (SELECT xmlagg(xmlelement(name "PContratos", xmlattributes(c."PCTDocEmpresa" AS "PCTDocEmpresa", c."PCNDocEmpresa" AS "PCNDocEmpresa",
+                       c."PCTipoContrato" AS "PCTipoContrato", c."PCEscalafonNivel1" AS "PCEscalafonNivel1",
+                       c."PCEscalafonNivel2" AS "PCEscalafonNivel2", to_char(c."PCFechaIngreso", 'YYYY-MM-DD') AS "PCFechaIngreso",
+                       to_char(c."PCFechaSalida", 'YYYY-MM-DD') AS "PCFechaSalida", c."PCTotalIngresos" AS "PCTotalIngresos")))
+              FROM "PContratos" c WHERE c."IdKatios" = $2 AND c."TDoc" = x."TDoc" AND c."NDoc" = x."NDoc")))::text
+FROM per1 x LEFT JOIN "Personas" p ON p."IdKatios" = $2 AND p."TDoc" = x."TDoc" AND p."NDoc" = x."NDoc"
+ORDER BY x."Orden" $$;
+

@@ -178,13 +178,13 @@ Public Class FRNGenerales
                     End If
                     sCarpetasTemp = ""
                     For ind = 0 To sTmp2.Split("\").Length - 2
-                        sCarpetasTemp = sCarpetasTemp & sTmp2.Split("\").GetValue(ind).ToString() & "\"
+                        sCarpetasTemp = sCarpetasTemp & sTmp2.Split("\").GetValue(ind).ToString() & "/"
                         If Not Directory.Exists(sCarpetasTemp) Then
                             Directory.CreateDirectory(sCarpetasTemp)
                         End If
                     Next
-                    If File.Exists(sTmp2) Then
-                        File.Delete(sTmp2)
+                    If File.Exists(rutaLocal(sTmp2)) Then
+                        File.Delete(rutaLocal(sTmp2))
                     End If
                     File.Copy(aoStorage2.PathBase & "\" & isPathLocal, sTmp2)
                 Catch ex As Exception

@@ -101,13 +101,13 @@ Public Class EjecutarProcesos
                     If Not xReturn.SelectSingleNode("/RESPUESTA/ANTERIOR") Is Nothing Then
                         ' If ANTERIOR or SIGUIENTE exists but lacks ESTADO or SUBESTADO, this
                         ' throws and ends in the generic Catch.
-                        sA_Estado = xReturn.SelectSingleNode("/RESPUESTA/ANTERIOR").Attributes.Item("ESTADO").InnerText
-                        sA_SubEstado = xReturn.SelectSingleNode("/RESPUESTA/ANTERIOR").Attributes.Item("SUBESTADO").InnerText
+                        sA_Estado = xReturn.SelectSingleNode("/RESPUESTA/ANTERIOR").Attributes("ESTADO").InnerText
+                        sA_SubEstado = xReturn.SelectSingleNode("/RESPUESTA/ANTERIOR").Attributes("SUBESTADO").InnerText
                     End If
 
                     If Not xReturn.SelectSingleNode("/RESPUESTA/SIGUIENTE") Is Nothing Then
-                        sS_Estado = xReturn.SelectSingleNode("/RESPUESTA/SIGUIENTE").Attributes.Item("ESTADO").InnerText
-                        sS_SubEstado = xReturn.SelectSingleNode("/RESPUESTA/SIGUIENTE").Attributes.Item("SUBESTADO").InnerText
+                        sS_Estado = xReturn.SelectSingleNode("/RESPUESTA/SIGUIENTE").Attributes("ESTADO").InnerText
+                        sS_SubEstado = xReturn.SelectSingleNode("/RESPUESTA/SIGUIENTE").Attributes("SUBESTADO").InnerText
                     End If
 
                     Dim FR As RenveRex.FRNLorrinix
@@ -279,7 +279,7 @@ Public Class EjecutarProcesos
             xCausalesSoli.LoadXml(ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@Causales").InnerText)
             For Each xNodeCancel As XmlNode In xCausalesSoli.SelectNodes("/CAUSALES/CAUSALES")
                 If Not xNodeCancel Is Nothing Then
-                    NoCausalExist = xNodeCancel.Attributes.Item("NoCausal").InnerText
+                    NoCausalExist = xNodeCancel.Attributes("NoCausal").InnerText
                     ' NoCausalExist must be set before each Find, because buscaCausal compares
                     ' against that field. The first cause with a given NoCausal wins, and later
                     ' duplicates are ignored.
@@ -291,20 +291,20 @@ Public Class EjecutarProcesos
                         ' "ACTIVO" and Descripcion "PENDIENTE".
                         oCausales.Chequeado = True
                         oCausales.Estado = "ACTIVO"
-                        If Not xNodeCancel.Attributes.Item("Estado") Is Nothing Then
-                            oCausales.Estado = xNodeCancel.Attributes.Item("Estado").InnerText
+                        If Not xNodeCancel.Attributes("Estado") Is Nothing Then
+                            oCausales.Estado = xNodeCancel.Attributes("Estado").InnerText
                         End If
                         oCausales.Descripcion = "PENDIENTE"
-                        If Not xNodeCancel.Attributes.Item("Descripcion") Is Nothing Then
-                            oCausales.Descripcion = xNodeCancel.Attributes.Item("Descripcion").InnerText
+                        If Not xNodeCancel.Attributes("Descripcion") Is Nothing Then
+                            oCausales.Descripcion = xNodeCancel.Attributes("Descripcion").InnerText
                         End If
-                        If Not xNodeCancel.Attributes.Item("Detalle") Is Nothing Then
-                            oCausales.Detalle = xNodeCancel.Attributes.Item("Detalle").InnerText
+                        If Not xNodeCancel.Attributes("Detalle") Is Nothing Then
+                            oCausales.Detalle = xNodeCancel.Attributes("Detalle").InnerText
                         End If
                         oCausales.NoCausal = NoCausalExist
                         oCausales.Observaciones = ""
-                        If Not xNodeCancel.Attributes.Item("Observaciones") Is Nothing Then
-                            oCausales.Observaciones = xNodeCancel.Attributes.Item("Observaciones").InnerText
+                        If Not xNodeCancel.Attributes("Observaciones") Is Nothing Then
+                            oCausales.Observaciones = xNodeCancel.Attributes("Observaciones").InnerText
                         End If
                         aCausales.Add(oCausales)
                     End If
@@ -317,12 +317,12 @@ Public Class EjecutarProcesos
                 If Not xNodeCausales Is Nothing Then
                     ' ID is required on every engine CAUSAL. Without it the loop throws and
                     ' setSolicitud returns False.
-                    NoCausalExist = xNodeCausales.Attributes.Item("ID").InnerText
-                    If Not xNodeCausales.Attributes.Item("DESCRIPCION") Is Nothing Then
-                        sDesc = xNodeCausales.Attributes.Item("DESCRIPCION").InnerText
+                    NoCausalExist = xNodeCausales.Attributes("ID").InnerText
+                    If Not xNodeCausales.Attributes("DESCRIPCION") Is Nothing Then
+                        sDesc = xNodeCausales.Attributes("DESCRIPCION").InnerText
                     End If
-                    If Not xNodeCausales.Attributes.Item("DETALLE") Is Nothing Then
-                        sDetalle = xNodeCausales.Attributes.Item("DETALLE").InnerText
+                    If Not xNodeCausales.Attributes("DETALLE") Is Nothing Then
+                        sDetalle = xNodeCausales.Attributes("DETALLE").InnerText
                     End If
                     ' Only causes not already on the stored request go into aCausalesTemp as well.
                     ' Causes already present just get their Detalle extended.

@@ -24,8 +24,8 @@ Partial Public Class OriginarRN
 
         Try
 
-            bvXSolicitudes.Save("C:\Desarrollo\BD\Trace\" + Format(Now, "yyyyMMdd HHmmss") + "-bvXSolicitudes.xml")
-            pixParam.Save("C:\Desarrollo\BD\Trace\" + Format(Now, "yyyyMMdd HHmmss") + "-pixParam.xml")
+            bvXSolicitudes.Save(System.Configuration.ConfigurationManager.AppSettings("PathArchivoTrace") + "\" + Format(Now, "yyyyMMdd HHmmss") + "-bvXSolicitudes.xml")
+            pixParam.Save(System.Configuration.ConfigurationManager.AppSettings("PathArchivoTrace") + "\" + Format(Now, "yyyyMMdd HHmmss") + "-pixParam.xml")
 
             If Not bvXSolicitudes.SelectSingleNode("/SolicitudesxFondo/@NDoc") Is Nothing Then
                 lsNDoc = bvXSolicitudes.SelectSingleNode("/SolicitudesxFondo/@NDoc").InnerText

@@ -99,6 +99,7 @@ Partial Public Class OriginarRN
                     If estadoAnterior = "Activo" Then
                         Select Case fase.ToUpper
                             Case "PREVALIDACION"
+                                validacionesSolicitudes &= validaSolicitudesPrevalidacion(xSolicitud, xParam)
                                 inCorrecto = True
                                 estado = "Activo"
                                 subEstado = "Radicacion"
@@ -205,9 +206,9 @@ Partial Public Class OriginarRN
 
             sNumProc = bvXSolicitudes.SelectSingleNode("/SolicitudesxFondo/@IdSolicitud").InnerText.Trim
             If Not (xTitular Is Nothing) Then
-                sNombre = xTitular.Attributes.Item("PERNombres").InnerText & " " & xTitular.Attributes.Item("PERApellidos").InnerText
+                sNombre = xTitular.Attributes("PERNombres").InnerText & " " & xTitular.Attributes("PERApellidos").InnerText
                 ' Only the first word of the surname is sent.
-                sApellido = xTitular.Attributes.Item("PERApellidos").InnerText.Split(" ")(0)
+                sApellido = xTitular.Attributes("PERApellidos").InnerText.Split(" ")(0)
 
             End If
 
@@ -275,7 +276,7 @@ Partial Public Class OriginarRN
 
             End If
 
-            If arrVariables(5) <> CFOPEP And CStr(arrVariables(6)).ToUpper = "RETANQUEO" And dAcierta < 550 Then
+            If arrVariables(3) <> CFOPEP And CStr(arrVariables(4)).ToUpper = "RETANQUEO" And dAcierta < 550 Then
                 sRespDataCred &= "<CAUSAL ID='108'/> "
             End If
 

@@ -1,6 +1,6 @@
 ' The loan document (CPRSTSM.TraerPlanXML) that the printed notes of a product are filled from: the
-' loan's header and the note's own sheets (Notas\<company>\<Descripcion>.Xml, an XML workbook) in the
-' company's storage.
+' loan's header with its debtor and the company (db/013_Motor2.sql), and the note's own sheets
+' (Notas\<company>\<Descripcion>.Xml, an XML workbook) in the company's storage.
 Public Class CPRSTSMTests
 
     <Fact>
@@ -20,8 +20,12 @@ Public Class CPRSTSMTests
             oPrestamo.IdTipoPrestamo = "PFIJA"
             oPrestamo.Interes = 2.123456
             oPrestamo.CapitalInicial = 1000000
+            oPrestamo.TDoc = "1"
+            oPrestamo.NDoc = "80123456"
             Dim xPlan As XmlDocument = oPrestamo.TraerPlanXML()
             Assert.Equal("2.1235", xPlan.SelectSingleNode("/PRESTAMO/ENCABEZADO/Intereses").InnerText)
+            Assert.Equal("3005550102", xPlan.SelectSingleNode("/PRESTAMO/ENCABEZADO/DEUDOR/CELULAR").InnerText)
+            Assert.Equal("Empresa Demo S.A.S.", xPlan.SelectSingleNode("/PRESTAMO/ENCABEZADO/ORIGEN/Empresa/Nombre").InnerText)
             Assert.Equal("Bogota", xPlan.SelectSingleNode("/PRESTAMO/ADICIONALES/ADICIONAL[@Indice='1']/row[@Descripcion='Ciudad']/@Valor").Value)
             Assert.Equal("X", xPlan.SelectSingleNode("/PRESTAMO/TITULOS/Row[2]/@C3").Value)
             Assert.Equal("", xPlan.SelectSingleNode("/PRESTAMO/TITULOS/Row[2]/@C1").Value)

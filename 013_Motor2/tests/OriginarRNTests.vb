@@ -28,6 +28,33 @@ Public Class OriginarRNTests
         Return If(xSig Is Nothing, xRespuesta.SelectSingleNode("/RESPUESTA").InnerText, xSig.Attributes("ESTADO").Value & "/" & xSig.Attributes("SUBESTADO").Value)
     End Function
 
+    ' The demo application 910001 (db/013_Motor2.sql), after radication: a patrol officer of the
+    ' police for more than two years asks for 80 months, and her score is 620.
+    <Fact>
+    Public Sub Procesar_AplicaLasReglasDeLaPagaduriaYDeLosBancos()
+        Dim xRespuesta As XmlDocument = New OriginarRN().procesar("SOLICITUDES", "910001", Xml(CATALOGO), Xml(ACCIONES), Xml("<RESPUESTA/>"), "DEMO")
+        Assert.NotNull(xRespuesta.SelectSingleNode("/RESPUESTA/CAUSALES/CAUSAL[@ID='422']"))
+        Assert.Equal("Fondeadores Permitidos COLTEFINANCIERA S.A.,PICHINCHA,POPULAR", xRespuesta.SelectSingleNode("//CAUSAL[@ID='468']/@DETALLE").Value)
+        Assert.Equal("1.8", xRespuesta.SelectSingleNode("/RESPUESTA/INTERES").InnerText.Trim())
+        Assert.Equal("Activo/PostRadicacion", xRespuesta.SelectSingleNode("/RESPUESTA/ANTERIOR/@ESTADO").Value & "/" & xRespuesta.SelectSingleNode("/RESPUESTA/ANTERIOR/@SUBESTADO").Value)
+    End Sub
+
+    ' The demo application 910002, before radication: 500,000 over 6 months, and the bureau (its
+    ' stand-in) not available; an application at a sub-state the engine has no phase for.
+    <Fact>
+    Public Sub Procesar_ValidaElBuroYLosRangosOInformaLaFaseDesconocida()
+        Dim oGSQL As New RenveRex.GSQL(New RenveRex.FRNLorrinix("DEMO").getEmpresaBDat())
+        Dim sPdfs As String = "SELECT COUNT(*) FROM FileSystem WHERE IdKatios='DEMO' AND IdProducto='910002' AND Tag='PDF DTC'"
+        Dim iPdfs As Integer = CInt(oGSQL.sql_SeleccionValor(sPdfs))
+        Dim xRespuesta As XmlDocument = New OriginarRN().procesar("SOLICITUDES", "910002", Xml(CATALOGO), Xml(ACCIONES), Xml("<RESPUESTA/>"), "DEMO")
+        Assert.Equal("131,121,101,103", String.Join(",", xRespuesta.SelectNodes("/RESPUESTA/CAUSALES/CAUSAL/@ID").Cast(Of XmlNode).Select(Function(n) n.Value)))
+        ' The bureau's report made a PDF and kept it among the application's files.
+        Assert.Equal(iPdfs + 1, CInt(oGSQL.sql_SeleccionValor(sPdfs)))
+        Assert.Equal("Rechazado/RechazoFabrica", Estado(xRespuesta))
+        Dim xFase As XmlDocument = New OriginarRN().procesar("SOLICITUDES", "910003", Xml(CATALOGO), Xml(ACCIONES), Xml("<RESPUESTA/>"), "DEMO")
+        Assert.Equal("<RESPUESTA><ERROR>2</ERROR><DESC>Digitalizacion</DESC></RESPUESTA>", xFase.OuterXml)
+    End Sub
+
     <Fact>
     Public Sub ElSiguienteEstadoEsElDeLaCausalDeMayorPrioridad()
         Dim xRespuesta As XmlDocument = Siguiente("<CAUSAL ID='101'/><CAUSAL ID='140'/>", "PostAnalisis")

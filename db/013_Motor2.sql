@@ -1,0 +1,69 @@
+-- Motor2 (origination engine over RenveRex): the demo company's rows that its purposes read.
+-- Tables and procedures are in db/009_RenveRex.sql (their lowest user is RenveRex).
+
+-- The company as a legal person (IUEmpresa), an adviser and two applicants.
+INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "Celular", "Email", "TipoPersona", "Calificacion") VALUES
+    ('DEMO', '3', '900000001', 'Empresa Demo S.A.S.', '', '6015550100', 'contacto@empresademo.example', 'JURIDICA', NULL),
+    ('DEMO', '1', '79000001', 'Carlos', 'Rojas Mejia', '3005550101', 'carlos.rojas@empresademo.example', 'NATURAL', NULL),
+    ('DEMO', '1', '80123456', 'Ana Maria', 'Perez Gomez', '3005550102', 'ana.perez@correo.example', 'NATURAL', '620'),
+    ('DEMO', '1', '52987654', 'Luisa', 'Martinez Ortiz', '3005550103', 'luisa.martinez@correo.example', 'NATURAL', '480')
+ON CONFLICT DO NOTHING;
+INSERT INTO "PJGeneral" ("IdKatios", "TDoc", "NDoc", "TipoEntidad", "TdocRL", "NdocRL") VALUES
+    ('DEMO', '3', '900000001', 'PRIVADA', '1', '79000001')
+ON CONFLICT DO NOTHING;
+INSERT INTO "PNGeneral" ("IdKatios", "TDoc", "NDoc", "PERNombres", "PERApellidos", "PERFechaNacimiento", "PERSexo", "PEREstadoCivil") VALUES
+    ('DEMO', '1', '79000001', 'Carlos', 'Rojas Mejia', '1970-08-20', '1', 'CASADO'),
+    ('DEMO', '1', '80123456', 'Ana Maria', 'Perez Gomez', '1985-03-15', '2', 'SOLTERO'),
+    ('DEMO', '1', '52987654', 'Luisa', 'Martinez Ortiz', '1968-11-02', '2', 'CASADO')
+ON CONFLICT DO NOTHING;
+
+-- Payroll payers: the National Police (public sector, payroll kind 1) and a private employer.
+INSERT INTO "PagaduriaVF" ("IdKatios", "CodigoPag", "CodigoPropio", "NDoc", "Nombre", "sector", "Escalafon", "productos") VALUES
+    ('DEMO', 6268, '6268', '899999001', 'Policia Nacional', 1, 1, 'LIBRANZA'),
+    ('DEMO', 9001, '9001', '900555001', 'Comercializadora Andina S.A.', 2, 0, 'LIBRANZA')
+ON CONFLICT DO NOTHING;
+
+-- Work contracts: Ana Maria is a patrol officer of the police since 2021; Luisa works for the
+-- private employer since 2012.
+INSERT INTO "PContratos" ("IdKatios", "TDoc", "NDoc", "PCNDocEmpresa", "PCTipoContrato", "PCEscalafonNivel1", "PCEscalafonNivel2",
+    "PCFechaIngreso", "PCTotalIngresos") VALUES
+    ('DEMO', '1', '80123456', '899999001', '2', 'NIVEL EJECUTIVO', 'PATRULLERO (PAT)', '2021-02-01', 3500000),
+    ('DEMO', '1', '52987654', '900555001', '1', '', '', '2012-06-01', 4200000)
+ON CONFLICT DO NOTHING;
+
+-- The payroll-loan product holds no extra captures (getAdicionalesxFondo reads ADICIONALES).
+UPDATE "ProductosxFondo" SET "ADICIONALES" = '<ADICIONALES/>' WHERE "IdKatios" = 'DEMO' AND "Nombre" = 'LIBRANZA' AND "ADICIONALES" IS NULL;
+
+-- Applications at the engine's phases: 910001 after radication (the payroll payer's rules),
+-- 910002 before it (the bureau's check and its PDF); 910003 waits for its documents, a sub-state
+-- the engine has no phase for.
+INSERT INTO "SolicitudesxFondo" ("IdKatios", "IdSolicitud", "Fecha", "Dias", "Valor", "Plazo", "ValorCuota", "Interes", "Producto",
+    "TDoc", "NDoc", "Descripcion", "PGCodigo", "OFCodigo", "Solidarios") VALUES
+    ('DEMO', '910001', '2025-01-10 09:30', 0, 20000000, 80, 520000, 2.1, 'LIBRANZA', '1', '80123456', 'Libranza Ana Maria Perez', 6268, 1,
+     '<SOLIDARIOS><Row><TipoDoc>1</TipoDoc><Documento>80123456</Documento><Tipo>Titular</Tipo></Row></SOLIDARIOS>'),
+    ('DEMO', '910002', '2025-01-12 11:00', 0, 500000, 6, 95000, 2.1, 'LIBRANZA', '1', '52987654', 'Libranza Luisa Martinez', 9001, 1,
+     '<SOLIDARIOS><Row><TipoDoc>1</TipoDoc><Documento>52987654</Documento><Tipo>Titular</Tipo></Row></SOLIDARIOS>'),
+    ('DEMO', '910003', '2025-01-13 15:00', 0, 3000000, 36, 120000, 2.1, 'LIBRANZA', '1', '52987654', 'Libranza Luisa Martinez', 9001, 1,
+     '<SOLIDARIOS><Row><TipoDoc>1</TipoDoc><Documento>52987654</Documento><Tipo>Titular</Tipo></Row></SOLIDARIOS>')
+ON CONFLICT DO NOTHING;
+INSERT INTO "TProcesos" ("IDKatios", "IDProceso", "Ctivo", "Estado", "SubEstado", "EstadoGeneral", "FechaHoraCreacion", "TDoc", "NDoc") VALUES
+    ('DEMO', 'SOLICITUDES', '910001', 'Activo', 'PostRadicacion', 'PROCESO', '2025-01-10 09:30', '1', '79000001'),
+    ('DEMO', 'SOLICITUDES', '910002', 'Activo', 'Prevalidacion', 'PROCESO', '2025-01-12 11:00', '1', '79000001'),
+    ('DEMO', 'SOLICITUDES', '910003', 'Activo', 'Digitalizacion', 'PROCESO', '2025-01-13 15:00', '1', '79000001')
+ON CONFLICT DO NOTHING;
+
+-- The origination flow of applications: a radicated application enters the engine at
+-- Prevalidacion; from each phase the engine moves it on, to the committee or to rejection.
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
+    ('DEMO', '0056', 'Cambio de estado de solicitud', 4),
+    ('DEMO', '0500', 'Actualizacion de solicitud', 4)
+ON CONFLICT DO NOTHING;
+INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
+    ('DEMO', 'SOLICITUDES', 'RADICACION', 'RADICADA', 'Activo', 'Prevalidacion', 'PROCESO', 'ORIGINAR', '0056'),
+    ('DEMO', 'SOLICITUDES', 'Activo', 'Prevalidacion', 'Activo', 'Radicacion', 'PROCESO', 'ORIGINAR', '0056'),
+    ('DEMO', 'SOLICITUDES', 'Activo', 'Prevalidacion', 'Rechazado', 'RechazoFabrica', 'TERMINADO', 'RECHAZAR', '0056'),
+    ('DEMO', 'SOLICITUDES', 'Activo', 'Prevalidacion', 'Verificacion', 'Comite', 'PROCESO', 'COMITE', '0056'),
+    ('DEMO', 'SOLICITUDES', 'Activo', 'PostRadicacion', 'Activo', 'Digitalizacion', 'PROCESO', 'ORIGINAR', '0056'),
+    ('DEMO', 'SOLICITUDES', 'Activo', 'PostRadicacion', 'Rechazado', 'RechazoFabrica', 'TERMINADO', 'RECHAZAR', '0056'),
+    ('DEMO', 'SOLICITUDES', 'Activo', 'PostRadicacion', 'Verificacion', 'Comite', 'PROCESO', 'COMITE', '0056')
+ON CONFLICT DO NOTHING;
