@@ -324,6 +324,94 @@ CREATE TABLE IF NOT EXISTS "PrstmsDetalle" (
 ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "IURepresentante" varchar(30);
 ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "XMLConfigPagos" text;
 
+-- Loan applications (SP_ADDSolicitudPropia), numbered by the journal's counter; their state is the
+-- SOLICITUDES process (TProcesos). Their dynamic captures are ValoresCapturasDinamicas rows (NoProducto is
+-- the application), defined per product by CaptDinamicasXFondo and its structures (EstructuraXCapturas).
+CREATE TABLE IF NOT EXISTS "SolicitudesxFondo" (
+    "IdKatios"           varchar(20) NOT NULL,
+    "IdSolicitud"        varchar(30) NOT NULL,
+    "Fecha"              date,
+    "Dias"               numeric(18,2),
+    "Valor"              numeric(18,2),
+    "PlazoInicial"       integer,
+    "ValorInicial"       numeric(18,2),
+    "Plazo"              integer,
+    "ValorCuota"         numeric(18,2),
+    "ValorAdmin"         numeric(18,2),
+    "Interes"            numeric(18,6),
+    "InteresInicial"     numeric(18,6),
+    "Producto"           varchar(50),
+    "ValorSeguro"        numeric(18,2),
+    "SEGFactor"          numeric(18,6),
+    "NDoc"               varchar(30),
+    "TDoc"               varchar(30),
+    "Solidarios"         text,
+    "Descripcion"        varchar(200),
+    "KAsociada"          varchar(30),
+    "Comercial"          varchar(60),
+    "PValorAdmin"        numeric(18,6),
+    "TipoDesembolso"     varchar(30),
+    "CuentaDesembolso"   varchar(30),
+    "Cargos"             text,
+    "PGCodigo"           bigint,
+    "OFCodigo"           bigint,
+    "ParteSolicitud"     text,
+    "IDTipoAmortizacion" text,
+    "ValorCuotaTotal"    numeric(18,2),
+    "Segmento"           integer,
+    "VerificacionT"      text DEFAULT '<VERIFICACIONT/>',
+    "Prioridad"          varchar(20),
+    "IdLorrinix"         varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdSolicitud")
+);
+CREATE TABLE IF NOT EXISTS "ValoresCapturasDinamicas" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "NoProducto"  varchar(30) NOT NULL,
+    "IdCaptura"   varchar(100) NOT NULL,
+    "Valor"       text,
+    "Descripcion" varchar(200),
+    "IdPrestamo"  numeric(18,0),
+    PRIMARY KEY ("IdKatios", "NoProducto", "IdCaptura")
+);
+CREATE TABLE IF NOT EXISTS "CaptDinamicasXFondo" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "Tipo"        varchar(50) NOT NULL,
+    "CDCodigo"    varchar(30) NOT NULL,
+    "CDGrupos"    varchar(50),
+    "ESCodigo"    varchar(30),
+    "CDNombre"    varchar(100),
+    "TABNombre"   varchar(100),
+    "Orden"       integer DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "Tipo", "CDCodigo")
+);
+CREATE TABLE IF NOT EXISTS "EstructuraXCapturas" (
+    "ESCodigo"    varchar(30) PRIMARY KEY,
+    "ESNombre"    varchar(100),
+    "ESDefinicion" text
+);
+
+-- Disbursement instructions (InstruccionGiroBD): one per entity (an application or a loan) and process,
+-- with its details (InstruccionGiroDetalle: how much goes by which channel, to which account).
+CREATE TABLE IF NOT EXISTS "InstruccionGiro" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "IdGiro"      varchar(30) NOT NULL,
+    "TipoEntidad" varchar(30),
+    "IdEntidad"   varchar(30),
+    "Valor"       numeric(18,2) DEFAULT 0,
+    "Fecha"       timestamp,
+    "Proceso"     varchar(30),
+    PRIMARY KEY ("IdKatios", "IdGiro")
+);
+CREATE TABLE IF NOT EXISTS "InstruccionGiroDetalle" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "IdGiro"        varchar(30) NOT NULL,
+    "IdGiroDetalle" varchar(30) NOT NULL,
+    "Valor"         numeric(18,2) DEFAULT 0,
+    "Canal"         varchar(30),
+    "DetalleCanal"  xml,
+    PRIMARY KEY ("IdKatios", "IdGiro", "IdGiroDetalle")
+);
+
 -- ----- procedures -----
 
 -- SPObtenerCtivo (RNGeneral.get_CtivoFondo, Movimiento.crearTransaccionDiario): takes the next
@@ -481,6 +569,68 @@ BEGIN
     IF NOT FOUND THEN RAISE EXCEPTION 'El prestamo % no existe', $2; END IF;
 END $$;
 
+-- SP_ADDSolicitudPropia (Movimiento.addSolicitudPropia): writes the application.
+CREATE OR REPLACE PROCEDURE "SP_ADDSolicitudPropia"("IdKatios" varchar, "IdSolicitud" varchar, "Fecha" date, "Dias" double precision,
+    "Valor" double precision, "PlazoInicial" integer, "ValorInicial" double precision, "Plazo" integer, "ValorCuota" double precision,
+    "ValorAdmin" double precision, "Interes" double precision, "InteresInicial" double precision, "Producto" varchar, "ValorSeguro" double precision,
+    "SEGFactor" double precision, "NDoc" varchar, "TDoc" varchar, "Solidarios" varchar, "Descripcion" varchar, "KAsociada" varchar,
+    "Comercial" varchar, "PValorAdmin" double precision, "TipoDesembolso" varchar, "CuentaDesembolso" varchar, "XCARGOS" text,
+    "PGCodigo" bigint DEFAULT NULL, "OFCodigo" bigint DEFAULT NULL, "parteSolicitud" text DEFAULT NULL, "IDTipoAmortizacion" text DEFAULT NULL,
+    "ValorCuotaTotal" double precision DEFAULT NULL, "Segmento" integer DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF coalesce(trim("NDoc"), '') = '' THEN RAISE EXCEPTION 'La solicitud no tiene solicitante'; END IF;
+    INSERT INTO "SolicitudesxFondo" ("IdKatios", "IdSolicitud", "Fecha", "Dias", "Valor", "PlazoInicial", "ValorInicial", "Plazo", "ValorCuota",
+        "ValorAdmin", "Interes", "InteresInicial", "Producto", "ValorSeguro", "SEGFactor", "NDoc", "TDoc", "Solidarios", "Descripcion", "KAsociada",
+        "Comercial", "PValorAdmin", "TipoDesembolso", "CuentaDesembolso", "Cargos", "PGCodigo", "OFCodigo", "ParteSolicitud",
+        "IDTipoAmortizacion", "ValorCuotaTotal", "Segmento")
+    VALUES ($1, $2, coalesce($3, current_date), $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, $16, $17, $18, $19, $20, $21, $22, $23,
+        $24, $25, $26, $27, $28, $29, $30, $31);
+END $$;
+
+-- SP_DELCapturasDProducto / SP_ADDCapturasDProducto: the dynamic captures of an application, replaced.
+CREATE OR REPLACE PROCEDURE "SP_DELCapturasDProducto"("IdKatios" varchar, "NoProducto" varchar, "IdPrestamo" numeric DEFAULT NULL) LANGUAGE sql AS $$
+DELETE FROM "ValoresCapturasDinamicas" WHERE "IdKatios" = $1 AND "NoProducto" = $2 $$;
+CREATE OR REPLACE PROCEDURE "SP_ADDCapturasDProducto"("IdKatios" varchar, "NoProducto" varchar, "IdCaptura" varchar, "Valor" varchar, "Descripcion" varchar) LANGUAGE sql AS $$
+INSERT INTO "ValoresCapturasDinamicas" ("IdKatios", "NoProducto", "IdCaptura", "Valor", "Descripcion") VALUES ($1, $2, $3, $4, $5)
+ON CONFLICT ("IdKatios", "NoProducto", "IdCaptura") DO UPDATE SET "Valor" = EXCLUDED."Valor", "Descripcion" = EXCLUDED."Descripcion" $$;
+
+-- SP_GETSolicitud (RNSolicitud.empresa_SolicitudID): the application with its state (Estado is the
+-- SOLICITUDES process's substate, EstadoP its state) and its captures as <VCD .../>.
+CREATE OR REPLACE FUNCTION "SP_GETSolicitud"("IdSolicitud" varchar, "IDKatios" varchar, "TipoEntidad" varchar DEFAULT NULL) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "SolicitudesxFondo", xmlattributes(s."IdKatios" AS "IdLorrinix", s."IdSolicitud" AS "IdSolicitud",
+           to_char(s."Fecha", 'YYYY/MM/DD') AS "Fecha", s."Valor" AS "Valor", s."Plazo" AS "Plazo", s."ValorCuota" AS "ValorCuota", s."Interes" AS "Interes",
+           s."Producto" AS "Producto", s."TDoc" AS "TDoc", s."NDoc" AS "NDoc", coalesce(s."Solidarios", '') AS "Solidarios", s."Descripcion" AS "Descripcion",
+           s."KAsociada" AS "KAsociada", s."Comercial" AS "Comercial", s."Cargos" AS "Cargos", s."PGCodigo" AS "PGCodigo", s."OFCodigo" AS "OFCodigo",
+           coalesce(s."VerificacionT", '<VERIFICACIONT/>') AS "VerificacionT", t."SubEstado" AS "Estado", t."Estado" AS "EstadoP",
+           t."EstadoGeneral" AS "EstadoGeneral"),
+       (SELECT xmlagg(xmlelement(name "VCD", xmlattributes(v."IdCaptura" AS "IdCaptura", v."Valor" AS "ValorVCD", v."Descripcion" AS "DescripcionVCD")))
+          FROM "ValoresCapturasDinamicas" v WHERE v."IdKatios" = s."IdKatios" AND v."NoProducto" = s."IdSolicitud"))::text
+FROM "SolicitudesxFondo" s LEFT JOIN "TProcesos" t ON t."IDKatios" = s."IdKatios" AND t."IDProceso" = 'SOLICITUDES' AND t."Ctivo" = s."IdSolicitud"
+WHERE s."IdKatios" = $2 AND s."IdSolicitud" = $1 $$;
+
+-- SP_AddInstruccionGiro / SP_AddInstruccionGiroDetalle / SP_DelInstruccionGiroDetalle (RNSolicitud.addModDelInstruccionGiro).
+CREATE OR REPLACE PROCEDURE "SP_AddInstruccionGiro"("IdKatios" varchar, "IdGiro" varchar, "TipoEntidad" varchar, "IdEntidad" varchar,
+    "Valor" numeric, "Fecha" timestamp, "Proceso" varchar) LANGUAGE sql AS $$
+INSERT INTO "InstruccionGiro" VALUES ($1, $2, $3, $4, coalesce($5, 0), $6, $7)
+ON CONFLICT ("IdKatios", "IdGiro") DO UPDATE SET "TipoEntidad" = $3, "IdEntidad" = $4, "Valor" = coalesce($5, 0), "Fecha" = $6, "Proceso" = $7 $$;
+CREATE OR REPLACE PROCEDURE "SP_AddInstruccionGiroDetalle"("IdKatios" varchar, "IdGiro" varchar, "IdGiroDetalle" varchar, "Valor" numeric,
+    "Canal" varchar, "DetalleCanal" xml) LANGUAGE sql AS $$
+INSERT INTO "InstruccionGiroDetalle" VALUES ($1, $2, coalesce(nullif($3, ''), (SELECT (count(*) + 1)::text FROM "InstruccionGiroDetalle" d WHERE d."IdKatios" = $1 AND d."IdGiro" = $2)),
+    coalesce($4, 0), $5, $6)
+ON CONFLICT ("IdKatios", "IdGiro", "IdGiroDetalle") DO UPDATE SET "Valor" = coalesce($4, 0), "Canal" = $5, "DetalleCanal" = $6 $$;
+CREATE OR REPLACE PROCEDURE "SP_DelInstruccionGiroDetalle"("IdKatios" varchar, "IdGiro" varchar, "IdGiroDetalle" varchar) LANGUAGE sql AS $$
+DELETE FROM "InstruccionGiroDetalle" WHERE "IdKatios" = $1 AND "IdGiro" = $2 AND "IdGiroDetalle" = $3 $$;
+
+-- SP_GetInstruccionIdGiro (RNPrestamo.getInstruccionGirobySolicitud): an entity's instruction with its details.
+CREATE OR REPLACE FUNCTION "SP_GetInstruccionIdGiro"("IdLorrinix" varchar, "TipoEntidad" varchar, "IdEntidad" varchar, "Proceso" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "InstruccionGiro", xmlattributes(g."IdGiro" AS "IdGiro", g."TipoEntidad" AS "TipoEntidad", g."IdEntidad" AS "IdEntidad",
+           g."Valor" AS "Valor", to_char(g."Fecha", 'YYYY-MM-DD"T"HH24:MI:SS') AS "Fecha", g."Proceso" AS "Proceso"),
+       (SELECT xmlagg(xmlelement(name "Detalle", xmlattributes(d."IdGiroDetalle" AS "IdGiroDetalle", d."Valor" AS "Valor", d."Canal" AS "Canal",
+               d."DetalleCanal"::text AS "DetalleCanal", d."IdGiro" AS "IdGiro")) ORDER BY d."IdGiroDetalle")
+          FROM "InstruccionGiroDetalle" d WHERE d."IdKatios" = g."IdKatios" AND d."IdGiro" = g."IdGiro"))::text
+FROM "InstruccionGiro" g WHERE g."IdKatios" = $1 AND g."TipoEntidad" = $2 AND g."IdEntidad" = $3 AND g."Proceso" = $4 $$;
+
 -- ----- demo rows of DEMO -----
 UPDATE "Katios" SET "IURepresentante" = '80000001',
     "XMLConfigPagos" = '<CONFIGS><CONFIG CODIGO="MCVENC" VALOR="true"/><CONFIG CODIGO="ARMORA" VALOR="true"/><CONFIG CODIGO="CMORAT" VALOR="false"/></CONFIGS>'
@@ -508,7 +658,7 @@ INSERT INTO "Usura" ("IdKatios", "FechaI", "FechaF", "Valor") VALUES
     ('DEMO', '2020-01-01', '2099-12-31', 3.2275)
 ON CONFLICT DO NOTHING;
 
-INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago", "PagoCuota", "PagoTotal") VALUES
+INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago", "PagoCuota", "PagoTotal", "ADICIONALES") VALUES
     ('DEMO', 'LIBRANZA', 'FIJA', 0, 2.5, 'CONSUMO', 'LIBRANZA',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/><DOC FORMA="WEB" NOMBRE="DESPRENDIBLE" DESCRIPCION="Desprendible de nomina"/><DOC FORMA="OFICINA" NOMBRE="PAGARE" DESCRIPCION="Pagare firmado"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO VENDER="true"><CUENTAS FILTRO="TIPO=''AHORROS''" VENDER="true"/></DESEMBOLSO></DEFINICION>',
@@ -516,13 +666,14 @@ INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "C
      '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/><TRX TRX="PAGOCLIENTE" IDTRX="0810"/><TRX TRX="DESEMBOLSO" IDTRX="0805"/></TRXS>',
      '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"><VALORES><VALOR NOMBRE="REFERENCIAS"><REFERENCIA NOMBRE="Convenio Banco Demo" CODIGO="7701234" TIPO="BANCO"/><REFERENCIA NOMBRE="Pago en linea" CODIGO="PSE-DEMO" TIPO="PSE"/></VALOR></VALORES></PAGOS>',
      '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" SIGLA="I" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
-     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>'),
+     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>',
+     '<ADICIONALES><TEXTOS><TEXTO ID="AUTORIZACION">Autorizo el descuento de la cuota por nomina</TEXTO></TEXTOS></ADICIONALES>'),
     ('DEMO', 'MICROCREDITO', 'FIJA', 0, 2.0, 'MICROCREDITO', 'MICRO',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO><CUENTAS FILTRO="TIPO=''CORRIENTE''"/></DESEMBOLSO></DEFINICION>',
      '<TRXS/>', '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/></TRXS>', '<PAGOS USURA="0"/>',
      '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" SIGLA="I" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
-     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>')
+     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>', '<ADICIONALES/>')
 ON CONFLICT DO NOTHING;
 
 -- ===================================================================================================

@@ -125,6 +125,7 @@ INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "Ema
     ('DEMO', '1', '1030405060', 'Carlos', 'Gomez', 'carlos.gomez@demo.local', '3007654321', 'NATURAL')
 ON CONFLICT DO NOTHING;
 INSERT INTO "PNGeneral" ("IdKatios", "TDoc", "NDoc", "PERNombres", "PERApellidos") VALUES
+    ('DEMO', '1', '80000001', 'Ana', 'Administradora'),  -- the demo user who registers applications (016's)
     ('DEMO', '1', '1020304050', 'Ana', 'Perez'),
     ('DEMO', '1', '1030405060', 'Carlos', 'Gomez')
 ON CONFLICT DO NOTHING;

@@ -128,6 +128,45 @@ namespace Host.Tests
             Assert.Contains("10004", oNone.Body);
         }
 
+        // Registers an application for a demo debtor (job 7) with a disbursement instruction; answers its id.
+        private string CrearSolicitud(string sPalabra)
+        {
+            var oAnswer = goHost.Call(HttpMethod.Post, "Prestamos/SOLICITUD/adicionarSolicitud/DEMO/1-80000001/ADD",
+                "{\"oSol\":{\"TDoc\":\"1\",\"NDoc\":\"1030405060\",\"Descripcion\":\"" + sPalabra + " {ctivo}\",\"Comercial\":\"1-80000001\",\"OFCodigo\":\"0\",\"Producto\":\"LIBRANZA\",\"Valor\":2000000,\"Plazo\":24,\"Interes\":2,\"PGCodigo\":\"\",\"KAsociada\":\"\"},"
+                + "\"sAdicionales\":\"[]\",\"sSolidarios\":\"[]\",\"sGrupoADC\":\"\",\"olCargos\":[],\"oInstruccionGiro\":[{\"IdGiroDetalle\":\"1\",\"Valor\":2000000,\"Canal\":\"TRANSFERENCIA\"}]}");
+            Assert.Contains("\\\"ERROR\\\": \\\"0\\\"", oAnswer.Body);
+            return Regex.Match(oAnswer.Body, "Dato2\\\\\": \\\\\"(\\d+)").Groups[1].Value;
+        }
+
+        // Job 7: an application is registered in its first state, read whole and found by a word.
+        [Fact]
+        public void ApplicationIsRegisteredReadAndFound()
+        {
+            string sPalabra = "Sol" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            string sId = CrearSolicitud(sPalabra);
+
+            var oSol = goHost.Call(HttpMethod.Get, "Prestamos/SOLICITUD/getSolicitud/DEMO/1-80000001/" + sId);
+            var oFind = goHost.Call(HttpMethod.Get, "Prestamos/SOLICITUD/FindSolicitud/DEMO/" + sPalabra);
+            var oLoan = goHost.Call(HttpMethod.Get, "Prestamos/SOLICITUD/TienePrestamoSolicitud/DEMO/" + sId);
+
+            Assert.Contains("\\\"Estado\\\": \\\"RADICADA\\\"", oSol.Body);
+            Assert.Contains(sPalabra, oSol.Body);
+            Assert.Contains("\\\"IdSolicitud\\\":\\\"" + sId + "\\\"", oFind.Body);
+            Assert.Equal("\"\"", oLoan.Body);
+        }
+
+        // Job 2: the disbursement instruction registered with the application is read by the application.
+        [Fact]
+        public void DisbursementInstructionIsReadByItsApplication()
+        {
+            string sId = CrearSolicitud("Giro");
+
+            var oGiro = goHost.Call(HttpMethod.Get, "Prestamos/PRSTMS/getInstruccionGirobySolicitud/DEMO/" + sId + "/SOLICITUD");
+
+            Assert.Contains("\\\"IdEntidad\\\":\\\"" + sId + "\\\"", oGiro.Body);
+            Assert.Contains("TRANSFERENCIA", oGiro.Body);
+        }
+
         // Job 1's checked mistake: a loan for a debtor who is not registered answers the code's own error.
         [Fact]
         public void LoanForAnUnknownDebtorAnswersTheCodesError()

@@ -324,7 +324,7 @@ namespace Personas.Negocio
 
             if (oCmdEjecutar == null)
             {
-                oCmdEjecutar = loSQL.crearComando(ref lCodigo, ref sMensaje);
+                oCmdEjecutar = loSQL.crearTransaccion(ref lCodigo, ref sMensaje); // committed below
                 blEjecuto = true;
             }
 
