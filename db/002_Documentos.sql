@@ -38,7 +38,7 @@ CREATE TABLE IF NOT EXISTS "FileSystem" (
     "UbicFisica"    varchar(100),
     "EstadoFisico"  varchar(20),
     "IdUsuario"     varchar(40),
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "Codigo")
 );
 

@@ -2,6 +2,37 @@
 -- the code writes them: the SQL Server stand-in gives them back in this case.
 -- getEmpresaBDat reads BaseDatos, which replaces %BDAT% in SQLSTRK; FRNKatios's constructor then
 -- reads the company's row from the company database (here the same database).
+-- Katios and Lorrinix are one company id under two names (DESIGN.md), and the code writes a
+-- table's company column under either name. A table whose callers use both names has both
+-- columns; this row trigger keeps them equal, and the event trigger after it puts the row trigger
+-- on every table created with both columns (whatever their case), in this file and the later ones.
+CREATE OR REPLACE FUNCTION katios_lorrinix() RETURNS trigger LANGUAGE plpgsql AS $$
+DECLARE
+    r jsonb := to_jsonb(NEW);
+    v text := COALESCE(r ->> TG_ARGV[0], r ->> TG_ARGV[1]);
+BEGIN
+    RETURN jsonb_populate_record(NEW, jsonb_build_object(TG_ARGV[0], v, TG_ARGV[1], v));
+END $$;
+
+CREATE OR REPLACE FUNCTION katios_lorrinix_tabla() RETURNS event_trigger LANGUAGE plpgsql AS $$
+DECLARE
+    t regclass;
+    k name;
+    l name;
+BEGIN
+    FOR t IN SELECT objid::regclass FROM pg_event_trigger_ddl_commands() WHERE object_type = 'table' LOOP
+        SELECT attname INTO k FROM pg_attribute WHERE attrelid = t AND lower(attname) = 'idkatios' AND NOT attisdropped;
+        SELECT attname INTO l FROM pg_attribute WHERE attrelid = t AND lower(attname) = 'idlorrinix' AND NOT attisdropped;
+        IF k IS NOT NULL AND l IS NOT NULL THEN
+            EXECUTE format('CREATE OR REPLACE TRIGGER katios_lorrinix BEFORE INSERT OR UPDATE ON %s FOR EACH ROW EXECUTE FUNCTION katios_lorrinix(%L, %L)', t, k, l);
+        END IF;
+    END LOOP;
+END $$;
+
+DROP EVENT TRIGGER IF EXISTS katios_lorrinix;
+CREATE EVENT TRIGGER katios_lorrinix ON ddl_command_end WHEN TAG IN ('CREATE TABLE')
+    EXECUTE FUNCTION katios_lorrinix_tabla();
+
 CREATE TABLE IF NOT EXISTS "Katios" (
     "IdKatios"     varchar(20)  PRIMARY KEY,
     "Empresa"      varchar(100) NOT NULL,

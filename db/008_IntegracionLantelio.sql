@@ -40,7 +40,7 @@ CREATE TABLE IF NOT EXISTS "M3Procesos" (
     "NombreArchivo"  varchar(200),
     "IDHub"          varchar(20),
     "Actividad"      varchar(30),
-    "IdLorrinix"     varchar(20)   GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"     varchar(20)  ,
     PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso")
 );
 

@@ -4,7 +4,7 @@
 -- Callers: RenveRex (Caja, Movimiento, RNProceso, PRSTSM, FRNKatios), WE8Generales (RNDiario,
 -- RNGeneral), Prestamos, and Motor2, CausacionMX, Contable and WE7Fachada over the same tables.
 -- A table's company key is IdKatios; where the code also reads it as IdLorrinix, that column is
--- the same value (generated).
+-- the same value (kept equal by the trigger of db/005_WE8Persistencia.sql).
 -- ===================================================================================================
 
 -- Transaction codes (TRX): their counters (SPObtenerCtivo), CodCtivo (the kind of counter, 4 and
@@ -17,7 +17,7 @@ CREATE TABLE IF NOT EXISTS "TRX" (
     "Ctivo"           bigint      NOT NULL DEFAULT 0,
     "CtivoFondeador"  bigint      NOT NULL DEFAULT 0,
     "XMLNovedad"      text,
-    "IdLorrinix"      varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"      varchar(20),
     PRIMARY KEY ("IdKatios", "IdTrx")
 );
 
@@ -54,7 +54,7 @@ CREATE TABLE IF NOT EXISTS "Diario" (
     "XMLNovedad"      text,
     "TipoTRX"         varchar(10),  -- M3's ReversoM3.UpdateDiarioARV: RV once the entry is reversed
     "IdReverso"       varchar(30),  -- M3's ReversoM3.UpdateDiarioARV: the entry that reversed it
-    "IdLorrinix"      varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"      varchar(20),
     PRIMARY KEY ("IdKatios", "IdDiario")
 );
 
@@ -76,7 +76,7 @@ CREATE TABLE IF NOT EXISTS "TProcesos" (
     "TDoc"              varchar(30),
     "NDoc"              varchar(30),
     "EnUso"             varchar(5) DEFAULT '0',
-    "IdLorrinix"        varchar(20) GENERATED ALWAYS AS ("IDKatios") STORED,
+    "IdLorrinix"        varchar(20),
     PRIMARY KEY ("IDKatios", "IDProceso", "Ctivo", "CodCtivo")
 );
 CREATE TABLE IF NOT EXISTS "TDetalleProcesos" (
@@ -120,7 +120,7 @@ CREATE TABLE IF NOT EXISTS "TMatrizProceso" (
     "TRX"           varchar(20),
     "RETUsuario"    varchar(10),
     "Notifica"      integer DEFAULT 0,
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IDKatios") STORED,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes")
 );
 
@@ -130,7 +130,7 @@ CREATE TABLE IF NOT EXISTS "Usura" (
     "FechaI"     date        NOT NULL,
     "FechaF"     date        NOT NULL,
     "Valor"      numeric(10,4) NOT NULL,
-    "IdLorrinix" varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix" varchar(20),
     PRIMARY KEY ("IdKatios", "FechaI")
 );
 
@@ -176,7 +176,7 @@ CREATE TABLE IF NOT EXISTS "ProductosxFondo" (
     "PagoTotal"         text,
     "MetodologiaCompra" varchar(50),
     "IdSiglaPrd"        varchar(20),
-    "IdLorrinix"        varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"        varchar(20) ,
     PRIMARY KEY ("IdKatios", "Nombre")
 );
 
@@ -199,7 +199,7 @@ CREATE TABLE IF NOT EXISTS "PrestamosCargos" (
     "ValorCargo"     numeric(18,2),
     "AplicaAmortVar" varchar(10),
     "XMLConfig"      text,
-    "IdLorrinix"     varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"     varchar(20),
     PRIMARY KEY ("IdKatios", "IdPrestamo", "TipoCargo", "Nombre")
 );
 
@@ -254,7 +254,7 @@ CREATE TABLE IF NOT EXISTS "Prestamos" (
     "SaldoCapital"        numeric(18,2),
     "Impuestos"           text,
     "XSolicitud"          xml,
-    "IdLorrinix"          varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"          varchar(20),
     PRIMARY KEY ("IdKatios", "IdPrestamo")
 );
 CREATE OR REPLACE VIEW "Prstms" AS SELECT * FROM "Prestamos";
@@ -428,7 +428,7 @@ CREATE TABLE IF NOT EXISTS "Personas" (
     "CambioClave"          varchar(5),
     "CodigoRecuperacion"   varchar(200),
     "Identidad"            text,          -- the identity check's last answer (Upd_ValIdentidad)
-    "IdLorrinix"           varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"           varchar(20) ,
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 
@@ -506,7 +506,7 @@ CREATE TABLE IF NOT EXISTS "PContacto" (
     "Usuario"       varchar(60),
     "Verificacion"  varchar(5) DEFAULT '0',
     "IdKey"         varchar(60),
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "IdContacto")
 );
 
@@ -835,7 +835,7 @@ CREATE TABLE IF NOT EXISTS "Cuentas" (
     "CtaContable"      varchar(30),
     "KAsociada"        varchar(30),
     "IdUsuario"        varchar(50),
-    "IdLorrinix"       varchar(20)   GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"       varchar(20)  ,
     PRIMARY KEY ("IdKatios", "IdCuenta")
 );
 
@@ -859,7 +859,7 @@ CREATE TABLE IF NOT EXISTS "CuentasLinea" (
     "Conexion"      varchar(100),
     "NomCuenta"     varchar(100),
     "IdPlantilla"   varchar(50),
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "Numero")
 );
 
@@ -875,7 +875,7 @@ CREATE TABLE IF NOT EXISTS "Detalle" (
     "Credito"     numeric(18,2) DEFAULT 0,
     "CtoPromedio" numeric(18,6) DEFAULT 0,
     "Retoma"      varchar(30),
-    "IdLorrinix"  varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"  varchar(20)
 );
 
 -- The accounting header of a journal entry (Movimiento.Ejecutar, ejecutarTransaccionContabilidad)
@@ -891,7 +891,7 @@ CREATE TABLE IF NOT EXISTS "ContaENC" (
     "CodCtivo"     integer,
     "Ctivo"        bigint,
     "IdProducto"   varchar(50),
-    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"   varchar(20),
     PRIMARY KEY ("IdKatios", "IdDiario", "IdEncabezado")
 );
 CREATE TABLE IF NOT EXISTS "ContaDetalle" (
@@ -911,7 +911,7 @@ CREATE TABLE IF NOT EXISTS "ContaDetalle" (
     "Retoma"         varchar(30),
     "IdDiario"       varchar(30),
     "IDPrestamo"     varchar(30),
-    "IdLorrinix"     varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"     varchar(20)
 );
 
 -- The chart of accounts by plan (Nombre: PERSONAL, SFD, CORP): Nivel is the level of the row
@@ -964,7 +964,7 @@ CREATE TABLE IF NOT EXISTS "Asociados" (
     "DN3"          numeric(18,2) DEFAULT 0,
     "DN4"          numeric(18,2) DEFAULT 0,
     "DN5"          numeric(18,2) DEFAULT 0,
-    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"   varchar(20),
     PRIMARY KEY ("IdKatios", "TipoAsociado", "TDoc", "NDoc")
 );
 CREATE TABLE IF NOT EXISTS "PlantillasxAsociado" (
@@ -972,7 +972,7 @@ CREATE TABLE IF NOT EXISTS "PlantillasxAsociado" (
     "TipoAsociado" varchar(20) NOT NULL,
     "Campo"        varchar(10) NOT NULL,
     "Descripcion"  varchar(100),
-    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"   varchar(20),
     PRIMARY KEY ("IdKatios", "TipoAsociado", "Campo")
 );
 
@@ -998,7 +998,7 @@ CREATE TABLE IF NOT EXISTS "DetalleRegistroTRX" (
     "DIRef1"     varchar(200),
     "DIRef2"     varchar(200),
     "DITipoReg"  varchar(30),
-    "IdLorrinix" varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix" varchar(20)
 );
 
 -- ----- procedures (holidays, associates, journal detail) -----
@@ -1095,7 +1095,7 @@ CREATE TABLE IF NOT EXISTS "Novedades" (
     "TipoTercero"    integer,
     "Nombre"         varchar(500),
     "Fecha"          timestamp   DEFAULT now(),
-    "IdLorrinix"     varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"     varchar(20)
 );
 CREATE TABLE IF NOT EXISTS "PRSTMSMovimientos" (
     "Id"          bigserial PRIMARY KEY,
@@ -1112,7 +1112,7 @@ CREATE TABLE IF NOT EXISTS "PRSTMSMovimientos" (
     "HONORARIOS"  numeric(18,2),
     "FECHAAPL"    varchar(30),
     "CUENTA"      varchar(30),
-    "IdLorrinix"  varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"  varchar(20)
 );
 
 -- ----- procedures (audits, service status, novelties, processes, migration) -----
@@ -1330,7 +1330,7 @@ CREATE TABLE IF NOT EXISTS "Fondeador" (
     "CondicionesOperacion"  text,
     "AplicaReCompraParcial" boolean DEFAULT false,
     "XMLATRIBUTOS"          text,
-    "IdLorrinix"            varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"            varchar(20),
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 
@@ -1490,7 +1490,7 @@ CREATE TABLE IF NOT EXISTS "Perfiles" (
     "Nivel"         integer     DEFAULT 1,
     "PaginaHome"    varchar(200),
     "TipoPerfil"    varchar(20),
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "NomPerfil")
 );
 
@@ -1502,7 +1502,7 @@ CREATE TABLE IF NOT EXISTS "TBLParametros" (
     "Nivel"         varchar(20)  NOT NULL,
     "Descripcion"   varchar(200),
     "Valor"         varchar(500),
-    "IdLorrinix"    varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20) ,
     PRIMARY KEY ("IdKatios", "Grupo", "Nivel")
 );
 
@@ -1637,7 +1637,7 @@ CREATE TABLE IF NOT EXISTS "SECOpcionesXPerfil" (
     "Tipo"          varchar(20),
     "Seleccion"     varchar(10),
     "JAutorizacion" text,
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "NomPerfil", "IdSec")
 );
 

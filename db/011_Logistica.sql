@@ -7,7 +7,7 @@
 -- IdLorrinix is IdKatios under its other name.
 CREATE TABLE IF NOT EXISTS "Integraciones" (
     "IdKatios"     varchar(20) NOT NULL,
-    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"   varchar(20),
     "IdConexion"   varchar(30) NOT NULL,
     "Conexion"     varchar(30) NOT NULL,
     "Canal"        varchar(10) NOT NULL DEFAULT 'WS',

@@ -2,8 +2,8 @@
 -- packs, payment and shipping forms), its stock, loyalty and coupons, and the M3 processes.
 -- Tables, then procedures, then the demo company's store. Names are declared quoted, in one case
 -- for the whole database (the SQL Server stand-in maps every name without case to its declared
--- form). IdLorrinix is IdKatios under its other name: tables that the code reads by both carry it
--- as a generated column.
+-- form). IdLorrinix is IdKatios under its other name: tables that the code reads by both carry
+-- both columns, kept equal by the trigger of db/005_WE8Persistencia.sql.
 
 -- ============================================================ tables: the catalogue
 CREATE TABLE IF NOT EXISTS "M3PRDGRP" (
@@ -94,7 +94,7 @@ CREATE TABLE IF NOT EXISTS "M3CodsXPRD" (
     "Lote"       varchar(20)  NOT NULL DEFAULT '1',
     "Valor"      varchar(100) NOT NULL,
     "Cantidad"   varchar(20)  NOT NULL DEFAULT '1',
-    "IdLorrinix" varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix" varchar(20) ,
     PRIMARY KEY ("IdKatios", "IdCodigo", "SKU", "Lote")
 );
 
@@ -106,7 +106,7 @@ CREATE TABLE IF NOT EXISTS "M3SaldosItemUb" (
     "Lote"       varchar(20) NOT NULL DEFAULT '1',
     "Concepto"   varchar(50) NOT NULL,
     "Valor"      varchar(50) NOT NULL DEFAULT '0',
-    "IdLorrinix" varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix" varchar(20),
     PRIMARY KEY ("IdKatios", "Ubicacion", "Item", "Lote", "Concepto")
 );
 
@@ -193,7 +193,7 @@ CREATE TABLE IF NOT EXISTS "M3Ubicaciones" (
     "APLWeb"          boolean      NOT NULL DEFAULT true,
     "XMLConfig"       text,
     "FechaUltTrxInte" timestamp,
-    "IdLorrinix"      varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"      varchar(20) ,
     PRIMARY KEY ("IdKatios", "IDUbicacion")
 );
 
@@ -209,7 +209,7 @@ CREATE TABLE IF NOT EXISTS "M3Hubs" (
     "Base"          numeric(18,2) NOT NULL DEFAULT 0,
     "TdocActivo"    varchar(10),
     "NdocActivo"    varchar(30),
-    "IdLorrinix"    varchar(20)   GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20)  ,
     PRIMARY KEY ("IdKatios", "IDUbicacion", "IdHub")
 );
 
@@ -218,7 +218,7 @@ CREATE TABLE IF NOT EXISTS "M3UbiAdicionales" (
     "IDUbicacion" varchar(20)  NOT NULL,
     "Atributo"    varchar(100) NOT NULL,
     "Valor"       text,
-    "IdLorrinix"  varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"  varchar(20) ,
     PRIMARY KEY ("IdKatios", "IDUbicacion", "Atributo")
 );
 
@@ -289,7 +289,7 @@ CREATE TABLE IF NOT EXISTS "M3GENERALES" (
     "Nombre"     varchar(100) NOT NULL,
     "Trxs"       text,
     "TrxsPPal"   text,
-    "IdKatios"   varchar(20)  GENERATED ALWAYS AS ("IdLorrinix") STORED,
+    "IdKatios"   varchar(20) ,
     PRIMARY KEY ("IdLorrinix", "Nombre")
 );
 
@@ -470,7 +470,7 @@ CREATE TABLE IF NOT EXISTS "M3SaldosXCuenta" (
     "NomCuenta"  varchar(50)   NOT NULL,
     "ValCuenta"  numeric(18,2) NOT NULL DEFAULT 0,
     "Fecha"      timestamp     NOT NULL DEFAULT now(),
-    "IdLorrinix" varchar(20)   GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix" varchar(20)  ,
     PRIMARY KEY ("IdKatios", "Documento", "NomCuenta")
 );
 
@@ -481,7 +481,7 @@ CREATE TABLE IF NOT EXISTS "DiarioAdicionales" (
     "IdDiario"   varchar(30)  NOT NULL,
     "Atributo"   varchar(100) NOT NULL,
     "Valor"      text,
-    "IdLorrinix" varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix" varchar(20) ,
     PRIMARY KEY ("IdKatios", "IdDiario", "Atributo")
 );
 
@@ -561,7 +561,7 @@ CREATE TABLE IF NOT EXISTS "M3TActividadesProcesos" (
     "Nombre"         varchar(100),
     "Orden"          integer      NOT NULL DEFAULT 0,
     "JConfiguracion" text,
-    "IdKatios"       varchar(20)  GENERATED ALWAYS AS ("IdLorrinix") STORED,
+    "IdKatios"       varchar(20) ,
     PRIMARY KEY ("IdLorrinix", "IdActividad", "IdProceso")
 );
 CREATE TABLE IF NOT EXISTS "M3DinByActividad" (
