@@ -58,6 +58,63 @@ CREATE TABLE IF NOT EXISTS "CarpetasXEntidad" (
     PRIMARY KEY ("IdKatios", "Entidad", "TipoEntidad", "Carpeta")
 );
 
+-- The fill-in PDF documents (FrmPdfSign): each kind a company defines (DocumentosDefinicion: its
+-- PDF form, the query that fills it, its conditions and configuration as JSON), each one made for a
+-- document number (DocumentosxNoDoc: an application or loan number, its form's data JFormulario, the
+-- file made, its key) and the persons who sign it (DocumentosxNoDocXTercero: the OTPs sent to their
+-- mobile and e-mail, their validation, the state PENDIENTE / FIRMADO / RECHAZADO).
+CREATE TABLE IF NOT EXISTS "DocumentosDefinicion" (
+    "IdKatios"            varchar(20)  NOT NULL,
+    "IdDoc"               varchar(30)  NOT NULL,
+    "Nombre"              varchar(200),
+    "PathPdf"             varchar(500),
+    "Query"               varchar(200),
+    "PathAdicionalGestor" varchar(500),
+    "JCondiciones"        text DEFAULT '{}',
+    "JConfiguracion"      text DEFAULT '{}',
+    PRIMARY KEY ("IdKatios", "IdDoc")
+);
+
+CREATE TABLE IF NOT EXISTS "DocumentosxNoDoc" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "IdDoc"         varchar(30)  NOT NULL,
+    "NoDoc"         varchar(30)  NOT NULL,
+    "FechaCreacion" timestamp,
+    "FechaCierre"   varchar(30),
+    "JFormulario"   text DEFAULT '{}',
+    "Codigo"        varchar(30),
+    "Estado"        varchar(20),
+    "Servidor"      varchar(500),
+    "Path"          varchar(500),
+    "Nombre"        varchar(200),
+    "Producto"      varchar(50),
+    "IdKey"         varchar(200),
+    PRIMARY KEY ("IdKatios", "IdDoc", "NoDoc")
+);
+
+CREATE TABLE IF NOT EXISTS "DocumentosxNoDocXTercero" (
+    "IdKatios"          varchar(20)  NOT NULL,
+    "IdDoc"             varchar(30)  NOT NULL,
+    "NoDoc"             varchar(30)  NOT NULL,
+    "Tdoc"              varchar(5)   NOT NULL,
+    "NDoc"              varchar(30)  NOT NULL,
+    "IdDocNoDocNDoc"    varchar(100),
+    "FechaFirma"        varchar(30),
+    "CelularOTP"        varchar(30),
+    "Celular"           varchar(30),
+    "CelularValidacion" varchar(5),
+    "CelularIP"         varchar(60),
+    "EmailOTP"          varchar(30),
+    "Email"             varchar(150),
+    "EmailValidacion"   varchar(5),
+    "ImailIP"           varchar(60),
+    "Orden"             integer DEFAULT 1,
+    "Estado"            varchar(20) DEFAULT 'PENDIENTE',
+    "Comentario"        varchar(500),
+    PRIMARY KEY ("IdKatios", "IdDoc", "NoDoc", "NDoc")
+);
+
+
 -- nbx_ADDFileSystem (caller: RNDocumentos.addImgToFileSystem, newImgPrd): records a product's
 -- image (SKP1, variant SKP2) under Productos/SKP1 as SKP1_SKP2_Cons.ext, Cons its order, and
 -- answers in @respuesta RESPUESTA/IMG with the row (IdKatios, Path, Nombre, Codigo).
@@ -157,6 +214,47 @@ BEGIN
     IF NOT FOUND THEN RAISE EXCEPTION 'El archivo % no existe', "CODIGO"; END IF;
 END $$;
 
+-- SP_GetFirmasDocs / SP_GetFirmasDocsV2 (callers: getFirmasDocumentos[v2], getDocsSign[v2]): the
+-- signers of the documents made for a document number, each with its name, state, date and how it
+-- was validated; as FIRMA elements, or (V2) as a JSON array.
+CREATE OR REPLACE FUNCTION "SP_GetFirmasDocs"("IDKATIOS" varchar, "NODOC" varchar) RETURNS xml
+LANGUAGE plpgsql STABLE AS $$
+BEGIN
+    RETURN (SELECT xmlagg(xmlelement(name "FIRMA", xmlattributes(t."IdDoc" AS "IdDoc", d."Nombre" AS "Documento", t."NoDoc" AS "NoDoc",
+            t."Tdoc" AS "TDoc", t."NDoc" AS "NDoc", p."Nombres" AS "Nombres", t."Estado" AS "Estado", t."FechaFirma" AS "FechaFirma",
+            t."CelularValidacion" AS "CelularValidacion", t."EmailValidacion" AS "EmailValidacion", t."Orden" AS "Orden")) ORDER BY t."IdDoc", t."Orden", t."NDoc")
+        FROM "DocumentosxNoDocXTercero" t
+        LEFT JOIN "DocumentosDefinicion" d ON d."IdKatios" = t."IdKatios" AND d."IdDoc" = t."IdDoc"
+        LEFT JOIN "Personas" p ON p."IdKatios" = t."IdKatios" AND p."TDoc" = t."Tdoc" AND p."NDoc" = t."NDoc"
+        WHERE t."IdKatios" = "IDKATIOS" AND t."NoDoc" = "NODOC");
+END $$;
+
+CREATE OR REPLACE FUNCTION "SP_GetFirmasDocsV2"("IDKATIOS" varchar, "NODOC" varchar) RETURNS SETOF text
+LANGUAGE plpgsql STABLE AS $$
+BEGIN
+    RETURN QUERY SELECT json_agg(json_build_object('IdDoc', t."IdDoc", 'Documento', d."Nombre", 'NoDoc', t."NoDoc", 'TDoc', t."Tdoc",
+            'NDoc', t."NDoc", 'Nombres', p."Nombres", 'Estado', t."Estado", 'FechaFirma', t."FechaFirma",
+            'CelularValidacion', t."CelularValidacion", 'EmailValidacion', t."EmailValidacion") ORDER BY t."IdDoc", t."Orden", t."NDoc")::text
+        FROM "DocumentosxNoDocXTercero" t
+        LEFT JOIN "DocumentosDefinicion" d ON d."IdKatios" = t."IdKatios" AND d."IdDoc" = t."IdDoc"
+        LEFT JOIN "Personas" p ON p."IdKatios" = t."IdKatios" AND p."TDoc" = t."Tdoc" AND p."NDoc" = t."NDoc"
+        WHERE t."IdKatios" = "IDKATIOS" AND t."NoDoc" = "NODOC"
+        HAVING count(*) > 0;
+END $$;
+
+-- SP_GetLogDocumentos (caller: RNFrmPdfSign.GetLogDocumento, stamped on a signed PDF): the trail of
+-- the document whose key is Token: when it was made and who signed it, how and when.
+CREATE OR REPLACE FUNCTION "SP_GetLogDocumentos"("IdKatios" varchar, "Token" varchar) RETURNS xml
+LANGUAGE plpgsql STABLE AS $$
+#variable_conflict use_variable
+BEGIN
+    RETURN (SELECT xmlelement(name "Log", 'Documento ' || d."IdDoc" || ' ' || d."NoDoc" || ' creado ' || to_char(d."FechaCreacion", 'YYYY-MM-DD HH24:MI')
+            || coalesce((SELECT string_agg('; ' || t."Tdoc" || '-' || t."NDoc" || ' ' || t."Estado" || coalesce(' ' || nullif(t."FechaFirma", ''), '')
+                || CASE WHEN t."CelularValidacion" = '1' THEN ' (SMS)' WHEN t."EmailValidacion" = '1' THEN ' (correo)' ELSE '' END, '' ORDER BY t."Orden")
+               FROM "DocumentosxNoDocXTercero" t WHERE t."IdKatios" = d."IdKatios" AND t."IdDoc" = d."IdDoc" AND t."NoDoc" = d."NoDoc"), ''))
+        FROM "DocumentosxNoDoc" d WHERE d."IdKatios" = "IdKatios" AND d."IdKey" = "Token" LIMIT 1);
+END $$;
+
 -- Demo rows of the company DEMO: the folders of a client's documents and of a loan application's.
 INSERT INTO "CarpetasXEntidad" ("IdKatios", "Entidad", "TipoEntidad", "Carpeta", "Descripcion", "Acciones", "Perfiles", "Obligatorio", "Orden") VALUES
     ('DEMO', 'PERSONA', 'CLIENTE', 'CEDULA', 'Documento de identidad', 'CARGAR,CONSULTAR', '', 1, 1),
@@ -164,4 +262,15 @@ INSERT INTO "CarpetasXEntidad" ("IdKatios", "Entidad", "TipoEntidad", "Carpeta",
     ('DEMO', 'PERSONA', 'CLIENTE', 'EXTRACTOS', 'Extractos bancarios', 'CONSULTAR', 'ANALISTA', 0, 3),
     ('DEMO', 'SOLICITUD', 'LIBRANZA', 'PAGARE', 'Pagare firmado', 'CARGAR,CONSULTAR', '', 1, 1),
     ('DEMO', 'SOLICITUD', 'LIBRANZA', 'SOPORTES', 'Soportes de ingresos', 'CARGAR,CONSULTAR', '', 0, 2)
+ON CONFLICT DO NOTHING;
+-- A promissory note made for the demo loan 990001, signed by its holder and waiting for its co-signer.
+INSERT INTO "DocumentosDefinicion" ("IdKatios", "IdDoc", "Nombre", "PathPdf", "Query", "JCondiciones", "JConfiguracion") VALUES
+    ('DEMO', 'PAGARE', 'Pagare', 'Docs/DEMO/Pagare.pdf', 'SP_GETSolicitud', '{}', '{}')
+ON CONFLICT DO NOTHING;
+INSERT INTO "DocumentosxNoDoc" ("IdKatios", "IdDoc", "NoDoc", "FechaCreacion", "JFormulario", "Estado", "Servidor", "Path", "Nombre", "Producto", "IdKey") VALUES
+    ('DEMO', 'PAGARE', '990001', '2024-03-01 10:00', '{}', 'ACTIVO', '/tmp/sistema/files/SYNC/IMAGENES/DEMO/', 'Producto/DEMO/LIBRANZA/990001/PAGARE/', 'Pagare990001', 'LIBRANZA', 'DEMO-PAGARE-990001')
+ON CONFLICT DO NOTHING;
+INSERT INTO "DocumentosxNoDocXTercero" ("IdKatios", "IdDoc", "NoDoc", "Tdoc", "NDoc", "IdDocNoDocNDoc", "FechaFirma", "Celular", "CelularValidacion", "Email", "Orden", "Estado") VALUES
+    ('DEMO', 'PAGARE', '990001', 'CC', '79000001', '79000001990001', '2024-03-02 09:30:00', '3001110001', '1', 'carlos.perez@demo.example', 1, 'FIRMADO'),
+    ('DEMO', 'PAGARE', '990001', 'CC', '52000002', '52000002990001', '', '3001110002', '', 'marta.gomez@demo.example', 2, 'PENDIENTE')
 ON CONFLICT DO NOTHING;

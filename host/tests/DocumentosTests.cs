@@ -98,5 +98,18 @@ namespace Host.Tests
             // upload_file takes images only.
             Assert.Contains("La extension no es permitida", Subir("Documentos/Documentos/upload_file/DEMO", "nota.txt", "x", Campo("ruta", sCarpeta)).Body);
         }
+            [Fact]
+        public void LasFirmasDeUnNumeroDeDocumentoSeListan()
+        {
+            // The demo loan 990001's promissory note: its holder signed, its co-signer has not.
+            string sFirmas = goHost.Call(HttpMethod.Get, "Documentos/Documentos/getDocsSign/DEMO/990001").Body;
+            Assert.Contains("Carlos Perez", sFirmas);
+            Assert.Contains("FIRMADO", sFirmas);
+            Assert.Contains("Marta Gomez", sFirmas);
+            Assert.Contains("PENDIENTE", sFirmas);
+            Assert.Contains("Marta Gomez", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getDocsSignv2/DEMO/990001").Body);
+            // A number with no documents answers the code's own error.
+            Assert.Contains("No data found", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getDocsSignv2/DEMO/000000").Body);
+        }
     }
 }

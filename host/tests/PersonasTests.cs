@@ -203,6 +203,11 @@ namespace Host.Tests
 
             string sNDoc = Regex.Match(goHost.Call(HttpMethod.Get, "Personas/Personas/getPersonas/DEMO?busqueda=" + sMarca).Body, "\"ID\":\"(\\d+)\"").Groups[1].Value;
             Assert.Contains("i" + sMarca + "@demo.test", goHost.Call(HttpMethod.Get, "Personas/Personas/getPContactoByTipo/DEMO?NDOC=" + sNDoc + "&TDOC=8&TIPO=CORREO").Body);
+            // The invitation mail, with the person's verification code, reaches the SMTP server (maildev).
+            string sCorreos = "";
+            for (int i = 0; i < 30 && !sCorreos.Contains("Hola INVITADA " + sMarca); i++, System.Threading.Thread.Sleep(500))
+                sCorreos = goHost.Client.GetStringAsync("http://127.0.0.1:1080/api/email").Result;
+            Assert.Contains("Hola INVITADA " + sMarca + ": DEMO te invita a registrarte", sCorreos);
             // Invited again with the same contacts: the person has a user already.
             oAnswer = goHost.Call(HttpMethod.Post, "Personas/Personas/invitarPersona", sInvitacion);
             Assert.Equal(HttpStatusCode.BadRequest, oAnswer.Status);
