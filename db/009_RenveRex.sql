@@ -296,7 +296,7 @@ CREATE TABLE IF NOT EXISTS "PRSTMSENC" (
     "IdProducto"   bigint,
     "CodCtivo"     varchar(30),
     "Ctivo"        varchar(30),
-    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"   varchar(20)
 );
 CREATE TABLE IF NOT EXISTS "PrstmsDetalle" (
     "Id"           bigserial PRIMARY KEY,
@@ -316,7 +316,7 @@ CREATE TABLE IF NOT EXISTS "PrstmsDetalle" (
     "ORDEN"        integer DEFAULT 0,
     "IMPUESTO"     numeric(18,2) DEFAULT 0,
     "MEMO"         varchar(256),
-    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"   varchar(20)
 );
 
 -- The company's configuration that the loan engine reads from its Katios row (SP_GETConfiguracionV2):
