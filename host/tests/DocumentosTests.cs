@@ -111,5 +111,23 @@ namespace Host.Tests
             // A number with no documents answers the code's own error.
             Assert.Contains("No data found", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getDocsSignv2/DEMO/000000").Body);
         }
+            [Fact]
+        public void LosDocumentosYReportesSeGeneran()
+        {
+            // The product of the demo loan 1 (LIBRANZA) lists its documents of a form.
+            string sLista = goHost.Call(HttpMethod.Get, "Documentos/Documentos/getReportesProducto/DEMO/1/WEB").Body;
+            Assert.Contains("CEDULA", sLista);
+            Assert.Contains("DESPRENDIBLE", sLista);
+            Assert.Contains("No se encontro informacion", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getReportesProducto/DEMO/1/NOEXISTE").Body);
+
+            // A PDF from the company's template and the data given, and a book from a report's rows.
+            string sArchivo = "reporte" + PersonasTests.NuevoDoc();
+            var oAnswer = goHost.Call(HttpMethod.Post, "Documentos/Documentos/generarArchivos", "{rep:{IdKatios:'DEMO',Tipo:'DEMO',Plantilla:'VerificacionEmail'," +
+                "Datos:'<DATOS><NOMBRE>Ana</NOMBRE><EMPRESA>DEMO</EMPRESA><CODIGO>4321</CODIGO></DATOS>',Carpeta:'',Archivo:'" + sArchivo + "'}}");
+            Assert.Contains(sArchivo + ".pdf", oAnswer.Body);
+            Assert.StartsWith("%PDF", File.ReadAllText("/tmp/sistema/files/LocalStorage/" + sArchivo + ".pdf"));
+            oAnswer = goHost.Call(HttpMethod.Post, "Documentos/Documentos/generate_xlsx/DEMO", "{fila:[{Cliente:'Ana',Saldo:'1000'},{Cliente:'Luis',Saldo:'2500'}]}");
+            Assert.StartsWith("PK", File.ReadAllText(oAnswer.Body.Trim('"')));
+        }
     }
 }
