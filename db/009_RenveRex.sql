@@ -17,6 +17,21 @@ CREATE TABLE IF NOT EXISTS "TRX" (
     "Ctivo"           bigint      NOT NULL DEFAULT 0,
     "CtivoFondeador"  bigint      NOT NULL DEFAULT 0,
     "XMLNovedad"      text,
+    "Tipo"            varchar(30),    -- FRNKatios.trx_Lista, TiposTRX, trxbyId (ServGenerales' journal): the transaction's kind
+    "PIN1"            varchar(50),    -- trx_Lista: the transaction's definition read by the journal screens
+    "PIN2"            varchar(50),
+    "PIN3"            varchar(50),
+    "PIN4"            varchar(50),
+    "PIN5"            varchar(50),
+    "CtivoDefault"    varchar(20),
+    "Xsl"             varchar(200),
+    "Sigla"           varchar(20),
+    "TRXForma"        varchar(50),
+    "TRXCuentas"      text,
+    "TRXDefinicion"   text,
+    "DocIMP"          text,           -- trxbyId: the documents the transaction prints (General/getDocumentosbyIdTrx)
+    "KAsociada"       varchar(30),
+    "Accion"          varchar(50),
     "IdLorrinix"      varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
     PRIMARY KEY ("IdKatios", "IdTrx")
 );
@@ -1745,4 +1760,31 @@ SELECT x FROM (
     FROM p LEFT JOIN "Personas" n ON n."IdKatios" = p."IDKatios" AND n."TDoc" = p."TDoc" AND n."NDoc" = p."NDoc"
     WHERE $3 <> 1 AND (coalesce($4, '') = '' OR p."Estado" = $4)) s
 ORDER BY "IDProceso", "Estado", "SubEstado", "Ctivo"
+$$;
+
+-- SP_GETDiarioContableV4 (FRNLorrinix.empresa_ListaTrxsV3, ServGenerales' journal search): the
+-- company's journal entries of the effective dates, by account, loan (its account or consecutive),
+-- transaction kind (TRX.Tipo), state, client, user, sales agent and office, each filter when given;
+-- Descripcion is the entry's memo, else its transaction's description.
+CREATE OR REPLACE FUNCTION "SP_GETDiarioContableV4"("IdLorrinix" varchar, "Cuenta" varchar, "FechaI" date, "FechaF" date,
+    "CtivoPrestamo" varchar DEFAULT NULL, "TP" varchar DEFAULT '', "Estado" varchar DEFAULT '', "NdocCliente" varchar DEFAULT '',
+    "TdocCliente" varchar DEFAULT '', "NdocUsuarioActivo" varchar DEFAULT '', "TdocUsuarioActivo" varchar DEFAULT '',
+    "NdocComercial" varchar DEFAULT '', "TdocComercial" varchar DEFAULT '', "Oficina" varchar DEFAULT '0',
+    "CuentaGen" varchar DEFAULT '', "EsPadre" varchar DEFAULT '-1')
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "Diario", xmlattributes(d."IdDiario" AS "IdDiario", d."IdTrx" AS "IdTrx", t."Tipo" AS "TipoTrx",
+                      to_char(d."FechaEfectiva", 'YYYY-MM-DD"T"HH24:MI:SS') AS "FechaEfectiva",
+                      to_char(coalesce(d."FechaDia", d."FechaEfectiva"), 'YYYY-MM-DD"T"HH24:MI:SS') AS "FechaTransaccion",
+                      d."Ctivo" AS "Ctivo", d."Valor" AS "Valor", d."Nombre" AS "Nombre", coalesce(d."Memo", '') AS "Memo", d."Cuenta" AS "Cuenta",
+                      d."TDoc" AS "TDoc", d."NDoc" AS "NDoc", coalesce(d."Ref2", '') AS "Estado", coalesce(d."IdSeguimiento", '') AS "IdSeguimiento",
+                      CASE WHEN coalesce(d."IdSeguimiento", '') = '' THEN 1 ELSE 0 END AS "EsPadre",
+                      coalesce(nullif(d."Memo", ''), t."Descripcion", '') AS "Descripcion"))
+    FROM "Diario" d LEFT JOIN "TRX" t ON t."IdKatios" = d."IdKatios" AND t."IdTrx" = d."IdTrx"
+    WHERE d."IdKatios" = $1 AND d."FechaEfectiva"::date BETWEEN $3 AND $4
+      AND (coalesce($2, '') = '' OR d."Cuenta" = $2)
+      AND (coalesce($5, '') = '' OR d."Cuenta" = $5 OR d."Ctivo"::text = $5)
+      AND (coalesce($6, '') = '' OR t."Tipo" = $6)
+      AND (coalesce($7, '') = '' OR d."Ref2" = $7)
+      AND (coalesce($8, '') = '' OR (d."NDoc" = $8 AND (coalesce($9, '') = '' OR d."TDoc" = $9)))
+    ORDER BY d."IdDiario"
 $$;

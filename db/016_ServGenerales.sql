@@ -655,6 +655,45 @@ RETURNS SETOF xml LANGUAGE sql AS $$
     WHERE t."IDKatios" = $1 AND (coalesce($2, '') = '' OR t."Estado" = $2) ORDER BY t."IDProceso", t."Ctivo"
 $$;
 
+-- ----- The accounting journal (servgen) -----
+-- SP_getDiarioEnc (RNDiario.getDiarioEnc): one journal entry as row Tabla="DIARIO", with its posting
+-- headers (CONTAENC) and its loan (PRSTMSENC, the loan of the entry's account), as rows.
+CREATE OR REPLACE FUNCTION "SP_getDiarioEnc"("IDKATIOS" varchar, "IDDIARIO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "row", xmlattributes('DIARIO' AS "Tabla", d."IdDiario" AS "IdDiario", d."IdTrx" AS "IdTrx", t."Descripcion" AS "Transaccion",
+                      to_char(d."FechaEfectiva", 'YYYY-MM-DD') AS "FechaEfectiva", d."Valor" AS "Valor", d."Nombre" AS "Nombre", d."Memo" AS "Memo",
+                      d."TDoc" AS "TDoc", d."NDoc" AS "NDoc", d."Cuenta" AS "Cuenta", d."Ref2" AS "Estado", d."Dato1" AS "Dato1", d."Dato2" AS "Dato2",
+                      d."Dato3" AS "Dato3"))::text
+    FROM "Diario" d LEFT JOIN "TRX" t ON t."IdKatios" = d."IdKatios" AND t."IdTrx" = d."IdTrx"
+    WHERE d."IdKatios" = $1 AND d."IdDiario"::text = $2
+    UNION ALL
+    SELECT xmlelement(name "row", xmlattributes('CONTAENC' AS "Tabla", c."IdEncabezado" AS "IdEncabezado", c."IdTrx" AS "IdTrx", c."Valor" AS "Valor",
+                      c."Referencia" AS "Referencia"))::text
+    FROM "ContaENC" c WHERE c."IdKatios" = $1 AND c."IdDiario"::text = $2
+    UNION ALL
+    SELECT xmlelement(name "row", xmlattributes('PRSTMSENC' AS "Tabla", p."IdPrestamo" AS "IdPrestamo", p."Producto" AS "Producto",
+                      p."IdEstado" AS "Estado", p."SaldoCapital" AS "SaldoCapital"))::text
+    FROM "Diario" d JOIN "Prestamos" p ON p."IdKatios" = d."IdKatios" AND p."IdPrestamo"::text = d."Cuenta"
+    WHERE d."IdKatios" = $1 AND d."IdDiario"::text = $2
+$$;
+
+-- getDiarioAdicionalesxDiario: the extra attributes of a journal entry (DiarioAdicionales).
+CREATE OR REPLACE FUNCTION "getDiarioAdicionalesxDiario"("IDKATIOS" varchar, "IDDIARIO" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "ADICIONAL", xmlattributes(a."Atributo" AS "Atributo", a."Valor" AS "Valor")) ORDER BY a."Atributo"))
+    FROM "DiarioAdicionales" a WHERE a."IdKatios" = $1 AND a."IdDiario" = $2
+$$;
+
+-- TFM_TransacionesPrestamo: the journal entries of a loan (its account), as a JSON array.
+CREATE OR REPLACE FUNCTION "TFM_TransacionesPrestamo"("IDKATIOS" varchar, "IdPrestamo" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT json_agg(json_build_object('IdDiario', d."IdDiario", 'IdTrx', d."IdTrx", 'Transaccion', t."Descripcion", 'Fecha', to_char(d."FechaEfectiva", 'YYYY-MM-DD'),
+                    'Valor', d."Valor", 'Memo', d."Memo") ORDER BY d."IdDiario")::text
+    FROM "Diario" d LEFT JOIN "TRX" t ON t."IdKatios" = d."IdKatios" AND t."IdTrx" = d."IdTrx"
+    WHERE d."IdKatios" = $1 AND d."Cuenta" = $2
+    HAVING count(*) > 0
+$$;
+
 -- ===== Demo rows of ServGenerales (servgen) =====
 INSERT INTO "ConfigFinanciera" ("IdKatios", "TasaMaxima", "PlazoMaximo", "MARGENA", "ADCN", "CARGOS") VALUES
     ('DEMO', 2.1, 48, '{"Minimo": 0.5, "Maximo": 1.5}', '{"Seguro": 0.12, "Aval": 3}', '{"Estudio": 25000, "Cobranza": 0.05}')
@@ -741,3 +780,7 @@ ON CONFLICT DO NOTHING;
 INSERT INTO "SECProcesosExpXPerfil" VALUES ('DEMO', 'ADMINISTRADOR', 'BI', 1) ON CONFLICT DO NOTHING;
 UPDATE "Katios" SET "XMLDocLocal" = '{"plantillas": [{"nombre": "Recibo de pago", "archivo": "ReciboPago.html"}, {"nombre": "Extracto", "archivo": "Extracto.html"}]}'
 WHERE "IdKatios" = 'DEMO' AND "XMLDocLocal" IS NULL;
+-- The kinds of DEMO's transaction types, as the journal screens list them.
+UPDATE "TRX" SET "Tipo" = CASE WHEN "CodCtivo" IN (4, 6) THEN 'PROCESO' ELSE 'SISTEMA' END WHERE "IdKatios" = 'DEMO' AND "Tipo" IS NULL;
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Tipo") VALUES ('DEMO', '0903', 'Notificacion', 0, 'NOTIFICACION')
+ON CONFLICT DO NOTHING;

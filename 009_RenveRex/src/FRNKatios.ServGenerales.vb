@@ -142,7 +142,7 @@ Partial Public Class FRNKatios
         oComando.CommandType = If(bProcedimiento, CommandType.StoredProcedure, CommandType.Text)
         oComando.CommandText = sComando
         For i As Integer = 0 To aParametros.Length - 1 Step 2
-            oComando.Parameters.Add(aParametros(i), SqlDbType.VarChar).Value = If(aParametros(i + 1), "")
+            oComando.Parameters.Add(aParametros(i), SqlDbType.VarChar, Math.Max(1, If(aParametros(i + 1), "").Length)).Value = If(aParametros(i + 1), "")
         Next
         Dim xRta As XmlDocument = oSQL.sql_SeleccionRegistrosXMLExplicit(oComando, lError, sError)
         oSQL.closeConnection()

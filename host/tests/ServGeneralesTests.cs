@@ -299,5 +299,25 @@ namespace Host.Tests
             Assert.Contains("\"filename\":\"" + System.IO.Path.GetFileName(sArchivo) + "\"", sCorreos);
             Assert.Contains("No se encuentra el archivo: /tmp/noexiste.pdf", oMala.Body);
         }
+        // The journal: a notification entry added is found by its description among the day's
+        // entries and read back with its transaction; an entry that doesn't exist answers the code's error.
+        [Fact]
+        public void JournalEntryAddedIsListedAndRead()
+        {
+            string sMemo = "Aviso " + Unico(), sHoy = DateTime.Now.ToString("yyyy-MM-dd");
+            var oAdd = goHost.Call(HttpMethod.Post, "ServGenerales/Diario/addDiarioNotificacion/DEMO",
+                "{\"TDoc\":\"1\",\"NDoc\":\"80000001\",\"Cuenta\":\"6901\",\"Dato3\":\"ana@cliente.example\",\"Descripcion\":\"" + sMemo + "\",\"Referencia\":\"AVISO\"}");
+            var oLista = goHost.Call(HttpMethod.Post, "ServGenerales/Diario/get_registros_diario/DEMO",
+                "{\"FechaInicio\":\"" + sHoy + "\",\"FechaFin\":\"" + sHoy + "\",\"Descripcion\":\"" + sMemo + "\"}");
+            var oMovimientos = Newtonsoft.Json.Linq.JObject.Parse(Newtonsoft.Json.Linq.JToken.Parse(oLista.Body).ToString())["Data"]["Movimientos"];
+            var oEntrada = goHost.Call(HttpMethod.Get, "ServGenerales/Diario/getDiarioEnc/DEMO/" + oMovimientos[0]["IDDIARIO"] + "/1");
+            var oNoExiste = goHost.Call(HttpMethod.Get, "ServGenerales/Diario/getDiarioEnc/DEMO/0/1");
+
+            Assert.Equal("\"OK\"", oAdd.Body);
+            Assert.Single(oMovimientos);
+            Assert.Contains("\\\"Transaccion\\\": \\\"Notificacion\\\"", oEntrada.Body);
+            Assert.Contains(sMemo, oEntrada.Body);
+            Assert.Contains("10003", oNoExiste.Body);
+        }
     }
 }
