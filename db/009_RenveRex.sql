@@ -1528,6 +1528,7 @@ CREATE TABLE IF NOT EXISTS "UsuariosSistema" (
     "PerCausales"   varchar(200),
     "PERProcesosExp" varchar(50),   -- RNReporteBI.getReportesByFiltroKatios: the profile of the reports the user runs
     "PERDocumentos" varchar(50),    -- the same, where PERProcesosExp is empty
+    "StatusIO"      varchar(10),    -- IO_ACUTALIZARSTATUSUSU: IN or OUT, the user's last entry or exit
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 
@@ -1706,8 +1707,11 @@ CREATE TABLE IF NOT EXISTS "KatiosAsociados" (
     "Origen"        varchar(20)  NOT NULL,
     "Destino"       varchar(20)  NOT NULL,
     "CodCtivo"      varchar(20)  DEFAULT '0',
+    "TrxsPPal"      text,           -- RNSGeneral.GetTrxsPPalFromLorrinixAsociados: the transactions of the company's flows by name
     PRIMARY KEY ("Origen", "Destino")
 );
+-- LorrinixAsociados: the same table under its other name, as ServGenerales reads it.
+CREATE OR REPLACE VIEW "LorrinixAsociados" AS SELECT * FROM "KatiosAsociados";
 
 -- ProcesosXPerfil: the state changes of a process that a profile may make (RNGral.CRUD_ProcesosxPerfil),
 -- with their rules and action; the process boards of a profile show those (SP_GETProcesosEmpresaV2Tbl).

@@ -694,6 +694,24 @@ RETURNS SETOF text LANGUAGE sql STABLE AS $$
     HAVING count(*) > 0
 $$;
 
+-- ----- Staff in/out (servgen) -----
+-- IO_ACUTALIZARSTATUSUSU: records the system user's entry (IN) or exit (OUT): row ERROR 0 when it
+-- changes the user's status, 1 when the user already has it; an unknown user is refused.
+CREATE OR REPLACE FUNCTION "IO_ACUTALIZARSTATUSUSU"("IdLorrinix" varchar, "NDoc" varchar, "TDoc" varchar, "Status" varchar)
+RETURNS SETOF xml LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+DECLARE sAnterior varchar;
+BEGIN
+    SELECT coalesce(u."StatusIO", '') INTO sAnterior FROM "UsuariosSistema" u WHERE u."IdKatios" = $1 AND u."TDoc" = $3 AND u."NDoc" = $2;
+    IF NOT FOUND THEN
+        RAISE EXCEPTION 'El usuario %-% no existe', $3, $2;
+    END IF;
+    IF sAnterior <> $4 THEN
+        UPDATE "UsuariosSistema" SET "StatusIO" = $4 WHERE "IdKatios" = $1 AND "TDoc" = $3 AND "NDoc" = $2;
+    END IF;
+    RETURN QUERY SELECT xmlelement(name "row", xmlattributes(CASE WHEN sAnterior <> $4 THEN 0 ELSE 1 END AS "ERROR", $4 AS "Status"));
+END $$;
+
 -- ===== Demo rows of ServGenerales (servgen) =====
 INSERT INTO "ConfigFinanciera" ("IdKatios", "TasaMaxima", "PlazoMaximo", "MARGENA", "ADCN", "CARGOS") VALUES
     ('DEMO', 2.1, 48, '{"Minimo": 0.5, "Maximo": 1.5}', '{"Seguro": 0.12, "Aval": 3}', '{"Estudio": 25000, "Cobranza": 0.05}')
@@ -784,3 +802,10 @@ WHERE "IdKatios" = 'DEMO' AND "XMLDocLocal" IS NULL;
 UPDATE "TRX" SET "Tipo" = CASE WHEN "CodCtivo" IN (4, 6) THEN 'PROCESO' ELSE 'SISTEMA' END WHERE "IdKatios" = 'DEMO' AND "Tipo" IS NULL;
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Tipo") VALUES ('DEMO', '0903', 'Notificacion', 0, 'NOTIFICACION')
 ON CONFLICT DO NOTHING;
+-- Staff in/out and authorisations of DEMO: their transactions, named in the company's flows.
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Tipo") VALUES
+    ('DEMO', '0910', 'Ingreso de personal', 0, 'PERSONAL'), ('DEMO', '0911', 'Salida de personal', 0, 'PERSONAL'),
+    ('DEMO', '0912', 'Autorizacion', 0, 'AUTORIZACION')
+ON CONFLICT DO NOTHING;
+UPDATE "KatiosAsociados" SET "TrxsPPal" = '<TRXPPAL><TRX TRX="INGRPERSONAL" IDTRX="0910"/><TRX TRX="OUTPERSONAL" IDTRX="0911"/><TRX TRX="AUTH" IDTRX="0912"/></TRXPPAL>'
+WHERE "Origen" = 'DEMO' AND "TrxsPPal" IS NULL;

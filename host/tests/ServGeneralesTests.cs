@@ -319,5 +319,26 @@ namespace Host.Tests
             Assert.Contains(sMemo, oEntrada.Body);
             Assert.Contains("10003", oNoExiste.Body);
         }
+        // Staff in/out and authorisations: an entry is posted in the journal once for the user's new
+        // status and refused when the user already has it; an authorisation hangs on that entry.
+        [Fact]
+        public void StaffEntryAndAuthorisationArePosted()
+        {
+            string sUsuario = "{\"NDOC\":\"80000001\",\"TDOC\":\"1\",\"UBIC\":\"1\",\"TRX\":\"";
+            goHost.Call(HttpMethod.Post, "ServGenerales/InOutPersonal/GenerarTRX/DEMO", sUsuario + "OUT\"}");
+            var oIn = goHost.Call(HttpMethod.Post, "ServGenerales/InOutPersonal/GenerarTRX/DEMO", sUsuario + "IN\"}");
+            var oOtraVez = goHost.Call(HttpMethod.Post, "ServGenerales/InOutPersonal/GenerarTRX/DEMO", sUsuario + "IN\"}");
+            string sIdIn = Newtonsoft.Json.Linq.JObject.Parse(oIn.Body)["RESPUESTA"]["TRANSACCION"]["@IdDiario"].ToString();
+            var oAuth = goHost.Call(HttpMethod.Post, "ServGenerales/Autorizaciones/GenerarTRX/DEMO",
+                "{\"NDOC\":\"80000002\",\"TDOC\":\"1\",\"UBIC\":\"1\",\"MSJ\":\"Descuento\",\"IdDiario\":\"" + sIdIn + "\"}");
+            string sIdAuth = Newtonsoft.Json.Linq.JObject.Parse(oAuth.Body)["RESPUESTA"]["TRANSACCION"]["@IdDiario"].ToString(), sHoy = DateTime.Now.ToString("yyyy-MM-dd");
+            var oLista = goHost.Call(HttpMethod.Post, "ServGenerales/Diario/get_registros_diario/DEMO",
+                "{\"FechaInicio\":\"" + sHoy + "\",\"FechaFin\":\"" + sHoy + "\",\"IdTRX\":\"0912\"}");
+
+            Assert.Contains("\"@IdTrx\":\"0910\"", oIn.Body);
+            Assert.Contains("ya se encuentra en el status", oOtraVez.Body);
+            Assert.Contains("\\\"IDDIARIO\\\":\\\"" + sIdAuth + "\\\",", oLista.Body);
+            Assert.Contains("\\\"IDSEGUIMIENTO\\\":\\\"" + sIdIn + "\\\"", oLista.Body);
+        }
     }
 }
