@@ -154,6 +154,34 @@ CREATE TABLE IF NOT EXISTS "SECProcesosExpXPerfil" (
     PRIMARY KEY ("IdKatios", "NomPerfil", "IdProceso", "IdExportar")
 );
 
+-- The catalogue portal (RNTCI): the catalogues each sales agent sells (CatalogosXComercial), the
+-- extra data each catalogue asks (InfoAdicionalxCatalogo) and the agent's values of it.
+CREATE TABLE IF NOT EXISTS "CatalogosXComercial" (
+    "IdLorrinix"    varchar(20)  NOT NULL,
+    "Tdoc"          varchar(5)   NOT NULL,
+    "Ndoc"          varchar(30)  NOT NULL,
+    "IdCatalogo"    varchar(20)  NOT NULL,
+    "Nombre"        varchar(100) NOT NULL,
+    "Fecha"         timestamp    DEFAULT now(),
+    PRIMARY KEY ("IdLorrinix", "Tdoc", "Ndoc", "IdCatalogo")
+);
+CREATE TABLE IF NOT EXISTS "InfoAdicionalxCatalogo" (
+    "IDKATIOS"      varchar(20)  NOT NULL,
+    "IDCATALOGO"    varchar(20)  NOT NULL,
+    "IDADICIONAL"   integer      NOT NULL,
+    "CONCEPTO"      varchar(100) NOT NULL,
+    PRIMARY KEY ("IDKATIOS", "IDCATALOGO", "IDADICIONAL")
+);
+CREATE TABLE IF NOT EXISTS "CatalogosXComercialAdicionales" (
+    "IdLorrinix"    varchar(20)  NOT NULL,
+    "Tdoc"          varchar(5)   NOT NULL,
+    "NDoc"          varchar(30)  NOT NULL,
+    "IdCatalogo"    varchar(20)  NOT NULL,
+    "IdAdicional"   integer      NOT NULL,
+    "Valor"         varchar(200),
+    PRIMARY KEY ("IdLorrinix", "Tdoc", "NDoc", "IdCatalogo", "IdAdicional")
+);
+
 -- ===== Procedures of ServGenerales (servgen) =====
 -- W9_GETCONFIGFINANCIERA: the company's financial configuration as a JSON array of one object.
 CREATE OR REPLACE FUNCTION "W9_GETCONFIGFINANCIERA"("IDKATIOS" varchar)
@@ -712,6 +740,48 @@ BEGIN
     RETURN QUERY SELECT xmlelement(name "row", xmlattributes(CASE WHEN sAnterior <> $4 THEN 0 ELSE 1 END AS "ERROR", $4 AS "Status"));
 END $$;
 
+-- ----- The loan-product portals (servgen) -----
+-- ESK_GETPRESTAMOSACTIVOS (schools): the company's active loans by product, how many and their balance.
+CREATE OR REPLACE FUNCTION "ESK_GETPRESTAMOSACTIVOS"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "PRESTAMOS", xmlattributes(p."Producto" AS "Producto", count(*) AS "Cantidad", sum(p."SaldoCapital") AS "Saldo"))
+    FROM "Prestamos" p WHERE p."IdKatios" = $1 AND p."IdEstado" = 'VIGENTE' GROUP BY p."Producto" ORDER BY p."Producto"
+$$;
+
+-- ESK_GETTODOSCREDITOSCONSALDOS (schools): the loans disbursed by the date given that still owe a balance.
+CREATE OR REPLACE FUNCTION "ESK_GETTODOSCREDITOSCONSALDOS"("IDKATIOS" varchar, "FECHA" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "CREDITO", xmlattributes(p."IdPrestamo" AS "IdPrestamo", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc", n."Nombres" AS "Nombres",
+                      p."Producto" AS "Producto", p."Linea" AS "Linea", to_char(p."FechaDesembolso", 'YYYY-MM-DD') AS "FechaDesembolso",
+                      p."SaldoCapital" AS "Saldo", p."ValorCuotaTotal" AS "Cuota"))
+    FROM "Prestamos" p LEFT JOIN "Personas" n ON n."IdKatios" = p."IdKatios" AND n."TDoc" = p."TDoc" AND n."NDoc" = p."NDoc"
+    WHERE p."IdKatios" = $1 AND p."SaldoCapital" > 0 AND p."FechaDesembolso" <= $2::date ORDER BY p."FechaDesembolso", p."IdPrestamo"
+$$;
+
+-- ESK_GETCREDITOSBYESTUDIANTE (schools): the student's loans that still owe a balance.
+CREATE OR REPLACE FUNCTION "ESK_GETCREDITOSBYESTUDIANTE"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "CREDITO", xmlattributes(p."IdPrestamo" AS "IdPrestamo", p."Producto" AS "Producto", p."Linea" AS "Linea",
+                      p."SaldoCapital" AS "Saldo", p."ValorCuotaTotal" AS "Cuota", p."IdEstado" AS "Estado"))
+    FROM "Prestamos" p WHERE p."IdKatios" = $1 AND p."TDoc" = $2 AND p."NDoc" = $3 AND p."SaldoCapital" > 0 ORDER BY p."IdPrestamo"
+$$;
+
+-- GET_ENCABEZADOAKZ (condos): the owner's heading, with how many loans are active and what they owe.
+CREATE OR REPLACE FUNCTION "GET_ENCABEZADOAKZ"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "ENCABEZADO", xmlattributes(n."TDoc" AS "TDoc", n."NDoc" AS "NDoc", n."Nombres" AS "Nombres",
+                      (SELECT count(*) FROM "Prestamos" p WHERE p."IdKatios" = n."IdKatios" AND p."TDoc" = n."TDoc" AND p."NDoc" = n."NDoc" AND p."IdEstado" = 'VIGENTE') AS "Creditos",
+                      (SELECT coalesce(sum(p."SaldoCapital"), 0) FROM "Prestamos" p WHERE p."IdKatios" = n."IdKatios" AND p."TDoc" = n."TDoc" AND p."NDoc" = n."NDoc") AS "Saldo"))
+    FROM "Personas" n WHERE n."IdKatios" = $1 AND n."TDoc" = $2 AND n."NDoc" = $3
+$$;
+
+-- GET_CATALOGOSXCOMERCIAL (catalogues): the catalogues the sales agent sells.
+CREATE OR REPLACE FUNCTION "GET_CATALOGOSXCOMERCIAL"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "CATALOGO", xmlattributes(c."IdCatalogo" AS "IdCatalogo", c."Nombre" AS "Nombre", to_char(c."Fecha", 'YYYY-MM-DD') AS "Fecha"))
+    FROM "CatalogosXComercial" c WHERE c."IdLorrinix" = $1 AND c."Tdoc" = $2 AND c."Ndoc" = $3 ORDER BY c."Nombre"
+$$;
+
 -- ===== Demo rows of ServGenerales (servgen) =====
 INSERT INTO "ConfigFinanciera" ("IdKatios", "TasaMaxima", "PlazoMaximo", "MARGENA", "ADCN", "CARGOS") VALUES
     ('DEMO', 2.1, 48, '{"Minimo": 0.5, "Maximo": 1.5}', '{"Seguro": 0.12, "Aval": 3}', '{"Estudio": 25000, "Cobranza": 0.05}')
@@ -809,3 +879,14 @@ INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Tipo") VALUE
 ON CONFLICT DO NOTHING;
 UPDATE "KatiosAsociados" SET "TrxsPPal" = '<TRXPPAL><TRX TRX="INGRPERSONAL" IDTRX="0910"/><TRX TRX="OUTPERSONAL" IDTRX="0911"/><TRX TRX="AUTH" IDTRX="0912"/></TRXPPAL>'
 WHERE "Origen" = 'DEMO' AND "TrxsPPal" IS NULL;
+-- The portals of DEMO: two school loans disbursed on different dates, and the catalogues of a sales agent.
+INSERT INTO "Prestamos" ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion", "Producto", "Linea", "FechaDesembolso", "CapitalInicial",
+    "SaldoCapital", "ValorCuotaTotal", "IdEstado", "OFCodigo") VALUES
+    ('DEMO', 990101, 'CC', '79000001', 'Matricula 2026-1', 'EDUCATIVO', 'MATRICULA', '2026-02-01', 3000000, 2400000, 250000, 'VIGENTE', 1),
+    ('DEMO', 990102, 'CC', '52000002', 'Matricula 2026-2', 'EDUCATIVO', 'MATRICULA', '2026-08-01', 1500000, 1500000, 125000, 'VIGENTE', 2)
+ON CONFLICT DO NOTHING;
+INSERT INTO "CatalogosXComercial" ("IdLorrinix", "Tdoc", "Ndoc", "IdCatalogo", "Nombre") VALUES
+    ('DEMO', 'CC', '79000001', 'HOGAR', 'Catalogo Hogar'), ('DEMO', 'CC', '79000001', 'MODA', 'Catalogo Moda'),
+    ('DEMO', 'CC', '52000002', 'MODA', 'Catalogo Moda')
+ON CONFLICT DO NOTHING;
+INSERT INTO "InfoAdicionalxCatalogo" VALUES ('DEMO', 'MODA', 1, 'Talla'), ('DEMO', 'HOGAR', 1, 'Direccion de entrega') ON CONFLICT DO NOTHING;

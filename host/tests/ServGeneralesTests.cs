@@ -340,5 +340,23 @@ namespace Host.Tests
             Assert.Contains("\\\"IDDIARIO\\\":\\\"" + sIdAuth + "\\\",", oLista.Body);
             Assert.Contains("\\\"IDSEGUIMIENTO\\\":\\\"" + sIdIn + "\\\"", oLista.Body);
         }
+        // The loan-product portals: the school loans with a balance at a date, an owner's heading in
+        // the condos' portal and a sales agent's catalogues, each for the person or date asked.
+        [Fact]
+        public void PortalsGiveLoansOwnersAndCatalogues()
+        {
+            var oEscuela = goHost.Call(HttpMethod.Get, "ServGenerales/Escuelas/getTodosCreditosconSaldo?idLorrinix=DEMO&fecha=2026-06-30");
+            var oEstudiante = goHost.Call(HttpMethod.Get, "ServGenerales/Escuelas/getCreditosByEstudiante?idLorrinix=DEMO&TDoc=CC&NDoc=52000002");
+            var oCondominio = goHost.Call(HttpMethod.Get, "ServGenerales/GARRIREX/getEncabezadoGARRIREX/DEMO?Tdoc=CC&Ndoc=79000001");
+            var oCatalogos = goHost.Call(HttpMethod.Get, "ServGenerales/TCI/getCatalogosbyComercial/DEMO/CC/79000001");
+
+            Assert.Contains("990101", oEscuela.Body);
+            Assert.DoesNotContain("990102", oEscuela.Body);
+            Assert.Contains("990102", oEstudiante.Body);
+            Assert.DoesNotContain("990101", oEstudiante.Body);
+            Assert.Contains("Carlos Perez", oCondominio.Body);
+            Assert.Contains("Catalogo Hogar", oCatalogos.Body);
+            Assert.Contains("Catalogo Moda", oCatalogos.Body);
+        }
     }
 }
