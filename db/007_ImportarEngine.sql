@@ -61,3 +61,22 @@ INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codig
 ON CONFLICT DO NOTHING;
 INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion") VALUES ('DEMO', 'CAT', 701, 'Importacion del catalogo')
 ON CONFLICT DO NOTHING;
+-- The customers' import of DEMO from JSON (files CLI@*.json: {"clientes": [{"doc", "nombre", "ciudad"}]}) and
+-- the offices' phone update from a text file turned into UPDATE statements (files TEL@*.txt: code;phone).
+INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES
+    ('DEMO', 703, 'IMPORTAR', 'Clientes (json)',
+     '<PROCESAMIENTO><CONFIG><TipoEjecucion>COMPLETO</TipoEjecucion><Separador>;</Separador><LineaInicialInformacion>1</LineaInicialInformacion>'
+     '<TipoArchivo>json</TipoArchivo><TipoProcesoaRealizar>PERSONAS</TipoProcesoaRealizar><PrefijoGeneracion>CLI</PrefijoGeneracion></CONFIG>'
+     '<PLANTILLA><NODOS><NODO NOMBREELEMENTO="Cliente" ARRAYROOT="clientes"><ATRIBUTOS>'
+     '<ATR NOMBREELEMENTO="Documento" VALOR="doc"/><ATR NOMBREELEMENTO="Nombre" VALOR="nombre"/><ATR NOMBREELEMENTO="Ciudad" VALOR="ciudad"/>'
+     '</ATRIBUTOS></NODO></NODOS></PLANTILLA></PROCESAMIENTO>'),
+    ('DEMO', 704, 'IMPORTAR', 'Telefonos de oficinas (query)',
+     '<PROCESAMIENTO><CONFIG><TipoEjecucion>COMPLETO</TipoEjecucion><Separador>;</Separador><LineaInicialInformacion>2</LineaInicialInformacion>'
+     '<TipoArchivo>query</TipoArchivo><TipoProcesoaRealizar>OFICINAS</TipoProcesoaRealizar><PrefijoGeneracion>TEL</PrefijoGeneracion></CONFIG>'
+     '<PLANTILLA><NODOS><NODO KEY="LLAVE_OFCodigo" NOMBREELEMENTO="Oficinas" NOCOLUMNA="N/A"><ATRIBUTOS>'
+     '<ATR NOMBREELEMENTO="LLAVE_OFCodigo" NOCOLUMNA="0"/><ATR NOMBREELEMENTO="OFTelefono" NOCOLUMNA="1"/>'
+     '</ATRIBUTOS></NODO></NODOS></PLANTILLA></PROCESAMIENTO>')
+ON CONFLICT DO NOTHING;
+INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion") VALUES
+    ('DEMO', 'CLI', 703, 'Importacion de clientes'), ('DEMO', 'TEL', 704, 'Actualizacion de telefonos de oficinas')
+ON CONFLICT DO NOTHING;
