@@ -155,5 +155,33 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3Reverso/Reversar/DEMO/1000000001/1", "{\"IdDiario\":\"" + oVenta.IdDiario + "\"}").Status);
             Assert.Equal(dAntes, Tazas());
         }
+        // Job 5: a wallet opened for a new document is credited by a movement of a sale's customer
+        // and shows its balance and movement; a debit beyond the balance answers the procedure's error.
+        [Fact]
+        public void MonederoSaldosYMovimientos()
+        {
+            string s = Unico(), sProceso = "{\"IdM3\":\"\",\"TDoc\":\"CC\",\"NDoc\":\"" + s + "\",\"Ubic1\":2,\"IDHub\":1,\"IDDiario\":\"\",\"TMIdProceso\":\"TicketVenta\",\"lM3PDinamicas\":[]}";
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/m3InsertSaldoXCuenta/DEMO", "{\"Documento\":\"M" + s + "\",\"TDocTitular\":\"CC\",\"NDocTitular\":\"" + s + "\",\"NomCuenta\":\"MONEDERO\",\"ValCuenta\":10}").Status);
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/actualizar_saldo_fidelizacion/DEMO", "{\"valor_movimiento\":-32.5,\"documento\":\"M" + s + "\",\"nombre_cuenta\":\"MONEDERO\",\"proceso\":" + sProceso + "}").Status);
+            Assert.Contains("42.50", goHost.Call(HttpMethod.Get, "M3/M3/validate_doc_fidelizacion/DEMO?documento=M" + s + "&nom_cuenta=MONEDERO").Body);
+            Assert.Contains("-32.5", goHost.Call(HttpMethod.Get, "M3/M3/m3_get_movimientos_fidelizacion/DEMO?documento=M" + s + "&NomCuenta=MONEDERO").Body);
+            Assert.Contains("Saldo insuficiente", goHost.Call(HttpMethod.Post, "M3/M3/actualizar_saldo_fidelizacion/DEMO", "{\"valor_movimiento\":50,\"documento\":\"M" + s + "\",\"nombre_cuenta\":\"MONEDERO\",\"proceso\":" + sProceso + "}").Body);
+        }
+        // Job 6: a sale of mugs carrying the demo campaign gives two coupons, read by its process and
+        // by their number; the payment of a second sale redeems one, and a third can't redeem it again.
+        [Fact]
+        public void CuponesGeneradosYRedimidos()
+        {
+            var oVenta = Evento("", "", "/", "Activo/Venta", Unico(), Taza.Replace("\"M3DET\"", "\"M3DetCupones\":[{\"IdCupon\":\"1\",\"Cantidad\":2}],\"M3DET\""));
+            string sCupones = goHost.Call(HttpMethod.Get, "M3/M3/m3_get_cupones_generados_by_proceso/DEMO?id_proceso=TicketVenta&id_m3=" + Valor(oVenta.Body, "IDM3")).Body;
+            Assert.Equal(2, Regex.Matches(sCupones, "IdDetCupon").Count);
+            string sCupon = Valor(sCupones, "IdDetCupon");
+            Assert.Contains("\"IdReporte\":\"CUPON\"", goHost.Call(HttpMethod.Get, "M3/M3/getCuponByIdDet/DEMO?idDetCupon=" + sCupon).Body);
+            string sPago = "\"lM3PDinamicas\":[{\"Nombre\":\"CUPON\",\"Valor\":\"" + sCupon + "\"}],\"lM3PEncFP\":[{\"ID\":1,\"IdTipoPago\":1,\"Descripcion\":\"Efectivo\",\"Valor\":\"160\",\"Estado\":\"OK\",\"M3PDinamByActividad\":[]}]";
+            var oSegunda = Venta(Unico());
+            Assert.Equal(HttpStatusCode.OK, Evento(oSegunda.IdM3, oSegunda.IdDiario, "Activo/Venta", "Activo/Pagado", "1", sPago).Status);
+            var oTercera = Venta(Unico());
+            Assert.Contains("ya fue redimido", Evento(oTercera.IdM3, oTercera.IdDiario, "Activo/Venta", "Activo/Pagado", "1", sPago).Body);
+        }
     }
 }
