@@ -4,7 +4,7 @@
 -- Callers: RenveRex (Caja, Movimiento, RNProceso, PRSTSM, FRNKatios), WE8Generales (RNDiario,
 -- RNGeneral), Prestamos, and Motor2, CausacionMX, Contable and WE7Fachada over the same tables.
 -- A table's company key is IdKatios; where the code also reads it as IdLorrinix, that column is
--- the same value (generated).
+-- the same value (kept equal by the trigger of db/005_WE8Persistencia.sql).
 -- ===================================================================================================
 
 -- Transaction codes (TRX): their counters (SPObtenerCtivo), CodCtivo (the kind of counter, 4 and
@@ -17,7 +17,22 @@ CREATE TABLE IF NOT EXISTS "TRX" (
     "Ctivo"           bigint      NOT NULL DEFAULT 0,
     "CtivoFondeador"  bigint      NOT NULL DEFAULT 0,
     "XMLNovedad"      text,
-    "IdLorrinix"      varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "Tipo"            varchar(30),    -- FRNKatios.trx_Lista, TiposTRX, trxbyId (ServGenerales' journal): the transaction's kind
+    "PIN1"            varchar(50),    -- trx_Lista: the transaction's definition read by the journal screens
+    "PIN2"            varchar(50),
+    "PIN3"            varchar(50),
+    "PIN4"            varchar(50),
+    "PIN5"            varchar(50),
+    "CtivoDefault"    varchar(20),
+    "Xsl"             varchar(200),
+    "Sigla"           varchar(20),
+    "TRXForma"        varchar(50),
+    "TRXCuentas"      text,
+    "TRXDefinicion"   text,
+    "DocIMP"          text,           -- trxbyId: the documents the transaction prints (General/getDocumentosbyIdTrx)
+    "KAsociada"       varchar(30),
+    "Accion"          varchar(50),
+    "IdLorrinix"      varchar(20),
     PRIMARY KEY ("IdKatios", "IdTrx")
 );
 
@@ -54,7 +69,7 @@ CREATE TABLE IF NOT EXISTS "Diario" (
     "XMLNovedad"      text,
     "TipoTRX"         varchar(10),  -- M3's ReversoM3.UpdateDiarioARV: RV once the entry is reversed
     "IdReverso"       varchar(30),  -- M3's ReversoM3.UpdateDiarioARV: the entry that reversed it
-    "IdLorrinix"      varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"      varchar(20),
     PRIMARY KEY ("IdKatios", "IdDiario")
 );
 
@@ -76,7 +91,7 @@ CREATE TABLE IF NOT EXISTS "TProcesos" (
     "TDoc"              varchar(30),
     "NDoc"              varchar(30),
     "EnUso"             varchar(5) DEFAULT '0',
-    "IdLorrinix"        varchar(20) GENERATED ALWAYS AS ("IDKatios") STORED,
+    "IdLorrinix"        varchar(20),
     PRIMARY KEY ("IDKatios", "IDProceso", "Ctivo", "CodCtivo")
 );
 CREATE TABLE IF NOT EXISTS "TDetalleProcesos" (
@@ -120,7 +135,7 @@ CREATE TABLE IF NOT EXISTS "TMatrizProceso" (
     "TRX"           varchar(20),
     "RETUsuario"    varchar(10),
     "Notifica"      integer DEFAULT 0,
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IDKatios") STORED,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes")
 );
 
@@ -130,7 +145,7 @@ CREATE TABLE IF NOT EXISTS "Usura" (
     "FechaI"     date        NOT NULL,
     "FechaF"     date        NOT NULL,
     "Valor"      numeric(10,4) NOT NULL,
-    "IdLorrinix" varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix" varchar(20),
     PRIMARY KEY ("IdKatios", "FechaI")
 );
 
@@ -176,7 +191,7 @@ CREATE TABLE IF NOT EXISTS "ProductosxFondo" (
     "PagoTotal"         text,
     "MetodologiaCompra" varchar(50),
     "IdSiglaPrd"        varchar(20),
-    "IdLorrinix"        varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"        varchar(20) ,
     PRIMARY KEY ("IdKatios", "Nombre")
 );
 
@@ -199,7 +214,7 @@ CREATE TABLE IF NOT EXISTS "PrestamosCargos" (
     "ValorCargo"     numeric(18,2),
     "AplicaAmortVar" varchar(10),
     "XMLConfig"      text,
-    "IdLorrinix"     varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"     varchar(20),
     PRIMARY KEY ("IdKatios", "IdPrestamo", "TipoCargo", "Nombre")
 );
 
@@ -275,7 +290,7 @@ CREATE TABLE IF NOT EXISTS "Prestamos" (
     "NDocEmpresa"         varchar(30),
     "Impuestos"           text,
     "XSolicitud"          xml,
-    "IdLorrinix"          varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"          varchar(20),
     PRIMARY KEY ("IdKatios", "IdPrestamo")
 );
 CREATE OR REPLACE VIEW "Prstms" AS SELECT * FROM "Prestamos";
@@ -296,7 +311,7 @@ CREATE TABLE IF NOT EXISTS "PRSTMSENC" (
     "IdProducto"   bigint,
     "CodCtivo"     varchar(30),
     "Ctivo"        varchar(30),
-    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"   varchar(20)
 );
 CREATE TABLE IF NOT EXISTS "PrstmsDetalle" (
     "Id"           bigserial PRIMARY KEY,
@@ -316,13 +331,102 @@ CREATE TABLE IF NOT EXISTS "PrstmsDetalle" (
     "ORDEN"        integer DEFAULT 0,
     "IMPUESTO"     numeric(18,2) DEFAULT 0,
     "MEMO"         varchar(256),
-    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"   varchar(20)
 );
 
 -- The company's configuration that the loan engine reads from its Katios row (SP_GETConfiguracionV2):
 -- its legal representative and its payment settings (CONFIG CODIGO/VALOR: MCVENC, ARMORA, CMORAT).
 ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "IURepresentante" varchar(30);
 ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "XMLConfigPagos" text;
+
+-- Loan applications (SP_ADDSolicitudPropia), numbered by the journal's counter; their state is the
+-- SOLICITUDES process (TProcesos). Their dynamic captures are ValoresCapturasDinamicas rows (NoProducto is
+-- the application), defined per product by CaptDinamicasXFondo and its structures (EstructuraXCapturas).
+CREATE TABLE IF NOT EXISTS "SolicitudesxFondo" (
+    "IdKatios"           varchar(20) NOT NULL,
+    "IdSolicitud"        varchar(30) NOT NULL,
+    "Fecha"              date,
+    "Dias"               numeric(18,2),
+    "Valor"              numeric(18,2),
+    "PlazoInicial"       integer,
+    "ValorInicial"       numeric(18,2),
+    "Plazo"              integer,
+    "ValorCuota"         numeric(18,2),
+    "ValorAdmin"         numeric(18,2),
+    "Interes"            numeric(18,6),
+    "InteresInicial"     numeric(18,6),
+    "Producto"           varchar(50),
+    "ValorSeguro"        numeric(18,2),
+    "SEGFactor"          numeric(18,6),
+    "NDoc"               varchar(30),
+    "TDoc"               varchar(30),
+    "Solidarios"         text,
+    "Descripcion"        varchar(200),
+    "KAsociada"          varchar(30),
+    "Comercial"          varchar(60),
+    "PValorAdmin"        numeric(18,6),
+    "TipoDesembolso"     varchar(30),
+    "CuentaDesembolso"   varchar(30),
+    "Cargos"             text,
+    "PGCodigo"           bigint,
+    "OFCodigo"           bigint,
+    "ParteSolicitud"     text,
+    "IDTipoAmortizacion" text,
+    "ValorCuotaTotal"    numeric(18,2),
+    "Segmento"           integer,
+    "VerificacionT"      text DEFAULT '<VERIFICACIONT/>',
+    "Prioridad"          varchar(20),
+    "Causales"           text DEFAULT '<CAUSALES/>', -- Motor2 (EjecutarProcesos, SP_UPDDatosXEstadoSP): the causes found, as CAUSALES
+    "IdLorrinix"         varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdSolicitud")
+);
+CREATE TABLE IF NOT EXISTS "ValoresCapturasDinamicas" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "NoProducto"  varchar(30) NOT NULL,
+    "IdCaptura"   varchar(100) NOT NULL,
+    "Valor"       text,
+    "Descripcion" varchar(200),
+    "IdPrestamo"  numeric(18,0),
+    PRIMARY KEY ("IdKatios", "NoProducto", "IdCaptura")
+);
+CREATE TABLE IF NOT EXISTS "CaptDinamicasXFondo" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "Tipo"        varchar(50) NOT NULL,
+    "CDCodigo"    varchar(30) NOT NULL,
+    "CDGrupos"    varchar(50),
+    "ESCodigo"    varchar(30),
+    "CDNombre"    varchar(100),
+    "TABNombre"   varchar(100),
+    "Orden"       integer DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "Tipo", "CDCodigo")
+);
+CREATE TABLE IF NOT EXISTS "EstructuraXCapturas" (
+    "ESCodigo"    varchar(30) PRIMARY KEY,
+    "ESNombre"    varchar(100),
+    "ESDefinicion" text
+);
+
+-- Disbursement instructions (InstruccionGiroBD): one per entity (an application or a loan) and process,
+-- with its details (InstruccionGiroDetalle: how much goes by which channel, to which account).
+CREATE TABLE IF NOT EXISTS "InstruccionGiro" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "IdGiro"      varchar(30) NOT NULL,
+    "TipoEntidad" varchar(30),
+    "IdEntidad"   varchar(30),
+    "Valor"       numeric(18,2) DEFAULT 0,
+    "Fecha"       timestamp,
+    "Proceso"     varchar(30),
+    PRIMARY KEY ("IdKatios", "IdGiro")
+);
+CREATE TABLE IF NOT EXISTS "InstruccionGiroDetalle" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "IdGiro"        varchar(30) NOT NULL,
+    "IdGiroDetalle" varchar(30) NOT NULL,
+    "Valor"         numeric(18,2) DEFAULT 0,
+    "Canal"         varchar(30),
+    "DetalleCanal"  xml,
+    PRIMARY KEY ("IdKatios", "IdGiro", "IdGiroDetalle")
+);
 
 -- ----- procedures -----
 
@@ -481,6 +585,80 @@ BEGIN
     IF NOT FOUND THEN RAISE EXCEPTION 'El prestamo % no existe', $2; END IF;
 END $$;
 
+-- SP_ADDSolicitudPropia (Movimiento.addSolicitudPropia): writes the application.
+CREATE OR REPLACE PROCEDURE "SP_ADDSolicitudPropia"("IdKatios" varchar, "IdSolicitud" varchar, "Fecha" date, "Dias" double precision,
+    "Valor" double precision, "PlazoInicial" integer, "ValorInicial" double precision, "Plazo" integer, "ValorCuota" double precision,
+    "ValorAdmin" double precision, "Interes" double precision, "InteresInicial" double precision, "Producto" varchar, "ValorSeguro" double precision,
+    "SEGFactor" double precision, "NDoc" varchar, "TDoc" varchar, "Solidarios" varchar, "Descripcion" varchar, "KAsociada" varchar,
+    "Comercial" varchar, "PValorAdmin" double precision, "TipoDesembolso" varchar, "CuentaDesembolso" varchar, "XCARGOS" text,
+    "PGCodigo" bigint DEFAULT NULL, "OFCodigo" bigint DEFAULT NULL, "parteSolicitud" text DEFAULT NULL, "IDTipoAmortizacion" text DEFAULT NULL,
+    "ValorCuotaTotal" double precision DEFAULT NULL, "Segmento" integer DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF coalesce(trim("NDoc"), '') = '' THEN RAISE EXCEPTION 'La solicitud no tiene solicitante'; END IF;
+    INSERT INTO "SolicitudesxFondo" ("IdKatios", "IdSolicitud", "Fecha", "Dias", "Valor", "PlazoInicial", "ValorInicial", "Plazo", "ValorCuota",
+        "ValorAdmin", "Interes", "InteresInicial", "Producto", "ValorSeguro", "SEGFactor", "NDoc", "TDoc", "Solidarios", "Descripcion", "KAsociada",
+        "Comercial", "PValorAdmin", "TipoDesembolso", "CuentaDesembolso", "Cargos", "PGCodigo", "OFCodigo", "ParteSolicitud",
+        "IDTipoAmortizacion", "ValorCuotaTotal", "Segmento")
+    VALUES ($1, $2, coalesce($3, current_date), $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, $16, $17, $18, $19, $20, $21, $22, $23,
+        $24, $25, $26, $27, $28, $29, $30, $31);
+END $$;
+
+-- SP_DELCapturasDProducto / SP_ADDCapturasDProducto: the dynamic captures of an application, replaced.
+CREATE OR REPLACE PROCEDURE "SP_DELCapturasDProducto"("IdKatios" varchar, "NoProducto" varchar, "IdPrestamo" numeric DEFAULT NULL) LANGUAGE sql AS $$
+DELETE FROM "ValoresCapturasDinamicas" WHERE "IdKatios" = $1 AND "NoProducto" = $2 $$;
+CREATE OR REPLACE PROCEDURE "SP_ADDCapturasDProducto"("IdKatios" varchar, "NoProducto" varchar, "IdCaptura" varchar, "Valor" varchar, "Descripcion" varchar) LANGUAGE sql AS $$
+INSERT INTO "ValoresCapturasDinamicas" ("IdKatios", "NoProducto", "IdCaptura", "Valor", "Descripcion") VALUES ($1, $2, $3, $4, $5)
+ON CONFLICT ("IdKatios", "NoProducto", "IdCaptura") DO UPDATE SET "Valor" = EXCLUDED."Valor", "Descripcion" = EXCLUDED."Descripcion" $$;
+
+-- SP_GETSolicitud (RNSolicitud.empresa_SolicitudID): the application with its state (Estado is the
+-- SOLICITUDES process's substate, EstadoP its state) and its captures as <VCD .../>.
+CREATE OR REPLACE FUNCTION "SP_GETSolicitud"("IdSolicitud" varchar, "IDKatios" varchar, "TipoEntidad" varchar DEFAULT NULL) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "SolicitudesxFondo", xmlattributes(s."IdKatios" AS "IdLorrinix", s."IdSolicitud" AS "IdSolicitud",
+           to_char(s."Fecha", 'YYYY/MM/DD') AS "Fecha", s."Valor" AS "Valor", s."Plazo" AS "Plazo", s."ValorCuota" AS "ValorCuota", s."Interes" AS "Interes",
+           s."Producto" AS "Producto", s."TDoc" AS "TDoc", s."NDoc" AS "NDoc", coalesce(s."Solidarios", '') AS "Solidarios", s."Descripcion" AS "Descripcion",
+           s."KAsociada" AS "KAsociada", s."Comercial" AS "Comercial", s."Cargos" AS "Cargos", s."PGCodigo" AS "PGCodigo", s."OFCodigo" AS "OFCodigo",
+           coalesce(s."VerificacionT", '<VERIFICACIONT/>') AS "VerificacionT", t."SubEstado" AS "Estado", t."Estado" AS "EstadoP",
+           t."EstadoGeneral" AS "EstadoGeneral",
+           -- Motor2 (OriginarRN, EjecutarProcesos): the conditions, the users it is assigned to and was last moved by,
+           -- its payroll payer's NIT, code and kind of payroll, and its causes.
+           s."Dias" AS "Dias", s."ValorAdmin" AS "ValorAdmin", s."ValorSeguro" AS "ValorSeguro", s."SEGFactor" AS "SEGFactor",
+           coalesce(s."TipoDesembolso", '') AS "TipoDesembolso", coalesce(s."CuentaDesembolso", '') AS "CuentaDesembolso", coalesce(s."Cargos", '') AS "XCARGOS",
+           coalesce(t."TDoc", '') AS "TDocFuncionario", coalesce(t."NDoc", '') AS "NDocFuncionario",
+           coalesce(d."TDoc", t."TDoc", '') AS "TDocFuncionarioA", coalesce(d."NDoc", t."NDoc", '') AS "NDocFuncionarioA",
+           coalesce(g."NDoc", '') AS "NDocJuridico", coalesce(g."CodigoPropio", '') AS "PGCodigoPropio", coalesce(g."Escalafon", 0) AS "PGEscalafon",
+           coalesce(s."Causales", '<CAUSALES/>') AS "Causales"),
+       (SELECT xmlagg(xmlelement(name "VCD", xmlattributes(v."IdCaptura" AS "IdCaptura", v."Valor" AS "ValorVCD", v."Descripcion" AS "DescripcionVCD")))
+          FROM "ValoresCapturasDinamicas" v WHERE v."IdKatios" = s."IdKatios" AND v."NoProducto" = s."IdSolicitud"),
+       xmlparse(content coalesce(s."Causales", '<CAUSALES/>')))::text
+FROM "SolicitudesxFondo" s LEFT JOIN "TProcesos" t ON t."IDKatios" = s."IdKatios" AND t."IDProceso" = 'SOLICITUDES' AND t."Ctivo" = s."IdSolicitud"
+LEFT JOIN LATERAL (SELECT x."TDoc", x."NDoc" FROM "TDetalleProcesos" x WHERE x."IDKatios" = s."IdKatios" AND x."IDProceso" = 'SOLICITUDES'
+                     AND x."CTivo" = s."IdSolicitud" ORDER BY x."Id" DESC LIMIT 1) d ON true
+LEFT JOIN "PagaduriaVF" g ON g."IdKatios" = s."IdKatios" AND g."CodigoPag" = s."PGCodigo"
+WHERE s."IdKatios" = $2 AND s."IdSolicitud" = $1 $$;
+
+-- SP_AddInstruccionGiro / SP_AddInstruccionGiroDetalle / SP_DelInstruccionGiroDetalle (RNSolicitud.addModDelInstruccionGiro).
+CREATE OR REPLACE PROCEDURE "SP_AddInstruccionGiro"("IdKatios" varchar, "IdGiro" varchar, "TipoEntidad" varchar, "IdEntidad" varchar,
+    "Valor" numeric, "Fecha" timestamp, "Proceso" varchar) LANGUAGE sql AS $$
+INSERT INTO "InstruccionGiro" VALUES ($1, $2, $3, $4, coalesce($5, 0), $6, $7)
+ON CONFLICT ("IdKatios", "IdGiro") DO UPDATE SET "TipoEntidad" = $3, "IdEntidad" = $4, "Valor" = coalesce($5, 0), "Fecha" = $6, "Proceso" = $7 $$;
+CREATE OR REPLACE PROCEDURE "SP_AddInstruccionGiroDetalle"("IdKatios" varchar, "IdGiro" varchar, "IdGiroDetalle" varchar, "Valor" numeric,
+    "Canal" varchar, "DetalleCanal" xml) LANGUAGE sql AS $$
+INSERT INTO "InstruccionGiroDetalle" VALUES ($1, $2, coalesce(nullif($3, ''), (SELECT (count(*) + 1)::text FROM "InstruccionGiroDetalle" d WHERE d."IdKatios" = $1 AND d."IdGiro" = $2)),
+    coalesce($4, 0), $5, $6)
+ON CONFLICT ("IdKatios", "IdGiro", "IdGiroDetalle") DO UPDATE SET "Valor" = coalesce($4, 0), "Canal" = $5, "DetalleCanal" = $6 $$;
+CREATE OR REPLACE PROCEDURE "SP_DelInstruccionGiroDetalle"("IdKatios" varchar, "IdGiro" varchar, "IdGiroDetalle" varchar) LANGUAGE sql AS $$
+DELETE FROM "InstruccionGiroDetalle" WHERE "IdKatios" = $1 AND "IdGiro" = $2 AND "IdGiroDetalle" = $3 $$;
+
+-- SP_GetInstruccionIdGiro (RNPrestamo.getInstruccionGirobySolicitud): an entity's instruction with its details.
+CREATE OR REPLACE FUNCTION "SP_GetInstruccionIdGiro"("IdLorrinix" varchar, "TipoEntidad" varchar, "IdEntidad" varchar, "Proceso" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "InstruccionGiro", xmlattributes(g."IdGiro" AS "IdGiro", g."TipoEntidad" AS "TipoEntidad", g."IdEntidad" AS "IdEntidad",
+           g."Valor" AS "Valor", to_char(g."Fecha", 'YYYY-MM-DD"T"HH24:MI:SS') AS "Fecha", g."Proceso" AS "Proceso"),
+       (SELECT xmlagg(xmlelement(name "Detalle", xmlattributes(d."IdGiroDetalle" AS "IdGiroDetalle", d."Valor" AS "Valor", d."Canal" AS "Canal",
+               d."DetalleCanal"::text AS "DetalleCanal", d."IdGiro" AS "IdGiro")) ORDER BY d."IdGiroDetalle")
+          FROM "InstruccionGiroDetalle" d WHERE d."IdKatios" = g."IdKatios" AND d."IdGiro" = g."IdGiro"))::text
+FROM "InstruccionGiro" g WHERE g."IdKatios" = $1 AND g."TipoEntidad" = $2 AND g."IdEntidad" = $3 AND g."Proceso" = $4 $$;
+
 -- ----- demo rows of DEMO -----
 UPDATE "Katios" SET "IURepresentante" = '80000001',
     "XMLConfigPagos" = '<CONFIGS><CONFIG CODIGO="MCVENC" VALOR="true"/><CONFIG CODIGO="ARMORA" VALOR="true"/><CONFIG CODIGO="CMORAT" VALOR="false"/></CONFIGS>'
@@ -508,7 +686,7 @@ INSERT INTO "Usura" ("IdKatios", "FechaI", "FechaF", "Valor") VALUES
     ('DEMO', '2020-01-01', '2099-12-31', 3.2275)
 ON CONFLICT DO NOTHING;
 
-INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago", "PagoCuota", "PagoTotal") VALUES
+INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago", "PagoCuota", "PagoTotal", "ADICIONALES") VALUES
     ('DEMO', 'LIBRANZA', 'FIJA', 0, 2.5, 'CONSUMO', 'LIBRANZA',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/><DOC FORMA="WEB" NOMBRE="DESPRENDIBLE" DESCRIPCION="Desprendible de nomina"/><DOC FORMA="OFICINA" NOMBRE="PAGARE" DESCRIPCION="Pagare firmado"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO VENDER="true"><CUENTAS FILTRO="TIPO=''AHORROS''" VENDER="true"/></DESEMBOLSO></DEFINICION>',
@@ -516,13 +694,14 @@ INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "C
      '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/><TRX TRX="PAGOCLIENTE" IDTRX="0810"/><TRX TRX="DESEMBOLSO" IDTRX="0805"/></TRXS>',
      '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"><VALORES><VALOR NOMBRE="REFERENCIAS"><REFERENCIA NOMBRE="Convenio Banco Demo" CODIGO="7701234" TIPO="BANCO"/><REFERENCIA NOMBRE="Pago en linea" CODIGO="PSE-DEMO" TIPO="PSE"/></VALOR></VALORES></PAGOS>',
      '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" SIGLA="I" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
-     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>'),
+     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>',
+     '<ADICIONALES><TEXTOS><TEXTO ID="AUTORIZACION">Autorizo el descuento de la cuota por nomina</TEXTO></TEXTOS></ADICIONALES>'),
     ('DEMO', 'MICROCREDITO', 'FIJA', 0, 2.0, 'MICROCREDITO', 'MICRO',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO><CUENTAS FILTRO="TIPO=''CORRIENTE''"/></DESEMBOLSO></DEFINICION>',
      '<TRXS/>', '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/></TRXS>', '<PAGOS USURA="0"/>',
      '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" SIGLA="I" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
-     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>')
+     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>', '<ADICIONALES/>')
 ON CONFLICT DO NOTHING;
 
 -- ===================================================================================================
@@ -560,7 +739,7 @@ CREATE TABLE IF NOT EXISTS "Personas" (
     "CambioClave"          varchar(5),
     "CodigoRecuperacion"   varchar(200),
     "Identidad"            text,          -- the identity check's last answer (Upd_ValIdentidad)
-    "IdLorrinix"           varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"           varchar(20) ,
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 
@@ -638,7 +817,7 @@ CREATE TABLE IF NOT EXISTS "PContacto" (
     "Usuario"       varchar(60),
     "Verificacion"  varchar(5) DEFAULT '0',
     "IdKey"         varchar(60),
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "IdContacto")
 );
 
@@ -967,7 +1146,7 @@ CREATE TABLE IF NOT EXISTS "Cuentas" (
     "CtaContable"      varchar(30),
     "KAsociada"        varchar(30),
     "IdUsuario"        varchar(50),
-    "IdLorrinix"       varchar(20)   GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"       varchar(20)  ,
     PRIMARY KEY ("IdKatios", "IdCuenta")
 );
 
@@ -991,7 +1170,7 @@ CREATE TABLE IF NOT EXISTS "CuentasLinea" (
     "Conexion"      varchar(100),
     "NomCuenta"     varchar(100),
     "IdPlantilla"   varchar(50),
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "Numero")
 );
 
@@ -1007,7 +1186,7 @@ CREATE TABLE IF NOT EXISTS "Detalle" (
     "Credito"     numeric(18,2) DEFAULT 0,
     "CtoPromedio" numeric(18,6) DEFAULT 0,
     "Retoma"      varchar(30),
-    "IdLorrinix"  varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"  varchar(20)
 );
 
 -- The accounting header of a journal entry (Movimiento.Ejecutar, ejecutarTransaccionContabilidad)
@@ -1023,7 +1202,7 @@ CREATE TABLE IF NOT EXISTS "ContaENC" (
     "CodCtivo"     integer,
     "Ctivo"        bigint,
     "IdProducto"   varchar(50),
-    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"   varchar(20),
     PRIMARY KEY ("IdKatios", "IdDiario", "IdEncabezado")
 );
 CREATE TABLE IF NOT EXISTS "ContaDetalle" (
@@ -1043,7 +1222,7 @@ CREATE TABLE IF NOT EXISTS "ContaDetalle" (
     "Retoma"         varchar(30),
     "IdDiario"       varchar(30),
     "IDPrestamo"     varchar(30),
-    "IdLorrinix"     varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"     varchar(20)
 );
 
 -- The chart of accounts by plan (Nombre: PERSONAL, SFD, CORP): Nivel is the level of the row
@@ -1096,7 +1275,7 @@ CREATE TABLE IF NOT EXISTS "Asociados" (
     "DN3"          numeric(18,2) DEFAULT 0,
     "DN4"          numeric(18,2) DEFAULT 0,
     "DN5"          numeric(18,2) DEFAULT 0,
-    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"   varchar(20),
     PRIMARY KEY ("IdKatios", "TipoAsociado", "TDoc", "NDoc")
 );
 CREATE TABLE IF NOT EXISTS "PlantillasxAsociado" (
@@ -1104,7 +1283,7 @@ CREATE TABLE IF NOT EXISTS "PlantillasxAsociado" (
     "TipoAsociado" varchar(20) NOT NULL,
     "Campo"        varchar(10) NOT NULL,
     "Descripcion"  varchar(100),
-    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"   varchar(20),
     PRIMARY KEY ("IdKatios", "TipoAsociado", "Campo")
 );
 
@@ -1130,7 +1309,7 @@ CREATE TABLE IF NOT EXISTS "DetalleRegistroTRX" (
     "DIRef1"     varchar(200),
     "DIRef2"     varchar(200),
     "DITipoReg"  varchar(30),
-    "IdLorrinix" varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix" varchar(20)
 );
 
 -- ----- procedures (holidays, associates, journal detail) -----
@@ -1227,7 +1406,7 @@ CREATE TABLE IF NOT EXISTS "Novedades" (
     "TipoTercero"    integer,
     "Nombre"         varchar(500),
     "Fecha"          timestamp   DEFAULT now(),
-    "IdLorrinix"     varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"     varchar(20)
 );
 CREATE TABLE IF NOT EXISTS "PRSTMSMovimientos" (
     "Id"          bigserial PRIMARY KEY,
@@ -1244,7 +1423,7 @@ CREATE TABLE IF NOT EXISTS "PRSTMSMovimientos" (
     "HONORARIOS"  numeric(18,2),
     "FECHAAPL"    varchar(30),
     "CUENTA"      varchar(30),
-    "IdLorrinix"  varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"  varchar(20)
 );
 
 -- ----- procedures (audits, service status, novelties, processes, migration) -----
@@ -1462,7 +1641,7 @@ CREATE TABLE IF NOT EXISTS "Fondeador" (
     "CondicionesOperacion"  text,
     "AplicaReCompraParcial" boolean DEFAULT false,
     "XMLATRIBUTOS"          text,
-    "IdLorrinix"            varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"            varchar(20),
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 
@@ -1612,6 +1791,7 @@ CREATE TABLE IF NOT EXISTS "UsuariosSistema" (
     "PerCausales"   varchar(200),
     "PERProcesosExp" varchar(50),   -- RNReporteBI.getReportesByFiltroKatios: the profile of the reports the user runs
     "PERDocumentos" varchar(50),    -- the same, where PERProcesosExp is empty
+    "StatusIO"      varchar(10),    -- IO_ACUTALIZARSTATUSUSU: IN or OUT, the user's last entry or exit
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 
@@ -1622,7 +1802,7 @@ CREATE TABLE IF NOT EXISTS "Perfiles" (
     "Nivel"         integer     DEFAULT 1,
     "PaginaHome"    varchar(200),
     "TipoPerfil"    varchar(20),
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "NomPerfil")
 );
 
@@ -1634,7 +1814,7 @@ CREATE TABLE IF NOT EXISTS "TBLParametros" (
     "Nivel"         varchar(20)  NOT NULL,
     "Descripcion"   varchar(200),
     "Valor"         varchar(500),
-    "IdLorrinix"    varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20) ,
     PRIMARY KEY ("IdKatios", "Grupo", "Nivel")
 );
 
@@ -1769,7 +1949,7 @@ CREATE TABLE IF NOT EXISTS "SECOpcionesXPerfil" (
     "Tipo"          varchar(20),
     "Seleccion"     varchar(10),
     "JAutorizacion" text,
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "NomPerfil", "IdSec")
 );
 
@@ -1790,8 +1970,11 @@ CREATE TABLE IF NOT EXISTS "KatiosAsociados" (
     "Origen"        varchar(20)  NOT NULL,
     "Destino"       varchar(20)  NOT NULL,
     "CodCtivo"      varchar(20)  DEFAULT '0',
+    "TrxsPPal"      text,           -- RNSGeneral.GetTrxsPPalFromLorrinixAsociados: the transactions of the company's flows by name
     PRIMARY KEY ("Origen", "Destino")
 );
+-- LorrinixAsociados: the same table under its other name, as ServGenerales reads it.
+CREATE OR REPLACE VIEW "LorrinixAsociados" AS SELECT * FROM "KatiosAsociados";
 
 -- ProcesosXPerfil: the state changes of a process that a profile may make (RNGral.CRUD_ProcesosxPerfil),
 -- with their rules and action; the process boards of a profile show those (SP_GETProcesosEmpresaV2Tbl).
@@ -1846,6 +2029,33 @@ SELECT x FROM (
 ORDER BY "IDProceso", "Estado", "SubEstado", "Ctivo"
 $$;
 
+-- SP_GETDiarioContableV4 (FRNLorrinix.empresa_ListaTrxsV3, ServGenerales' journal search): the
+-- company's journal entries of the effective dates, by account, loan (its account or consecutive),
+-- transaction kind (TRX.Tipo), state, client, user, sales agent and office, each filter when given;
+-- Descripcion is the entry's memo, else its transaction's description.
+CREATE OR REPLACE FUNCTION "SP_GETDiarioContableV4"("IdLorrinix" varchar, "Cuenta" varchar, "FechaI" date, "FechaF" date,
+    "CtivoPrestamo" varchar DEFAULT NULL, "TP" varchar DEFAULT '', "Estado" varchar DEFAULT '', "NdocCliente" varchar DEFAULT '',
+    "TdocCliente" varchar DEFAULT '', "NdocUsuarioActivo" varchar DEFAULT '', "TdocUsuarioActivo" varchar DEFAULT '',
+    "NdocComercial" varchar DEFAULT '', "TdocComercial" varchar DEFAULT '', "Oficina" varchar DEFAULT '0',
+    "CuentaGen" varchar DEFAULT '', "EsPadre" varchar DEFAULT '-1')
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "Diario", xmlattributes(d."IdDiario" AS "IdDiario", d."IdTrx" AS "IdTrx", t."Tipo" AS "TipoTrx",
+                      to_char(d."FechaEfectiva", 'YYYY-MM-DD"T"HH24:MI:SS') AS "FechaEfectiva",
+                      to_char(coalesce(d."FechaDia", d."FechaEfectiva"), 'YYYY-MM-DD"T"HH24:MI:SS') AS "FechaTransaccion",
+                      d."Ctivo" AS "Ctivo", d."Valor" AS "Valor", d."Nombre" AS "Nombre", coalesce(d."Memo", '') AS "Memo", d."Cuenta" AS "Cuenta",
+                      d."TDoc" AS "TDoc", d."NDoc" AS "NDoc", coalesce(d."Ref2", '') AS "Estado", coalesce(d."IdSeguimiento", '') AS "IdSeguimiento",
+                      CASE WHEN coalesce(d."IdSeguimiento", '') = '' THEN 1 ELSE 0 END AS "EsPadre",
+                      coalesce(nullif(d."Memo", ''), t."Descripcion", '') AS "Descripcion"))
+    FROM "Diario" d LEFT JOIN "TRX" t ON t."IdKatios" = d."IdKatios" AND t."IdTrx" = d."IdTrx"
+    WHERE d."IdKatios" = $1 AND d."FechaEfectiva"::date BETWEEN $3 AND $4
+      AND (coalesce($2, '') = '' OR d."Cuenta" = $2)
+      AND (coalesce($5, '') = '' OR d."Cuenta" = $5 OR d."Ctivo"::text = $5)
+      AND (coalesce($6, '') = '' OR t."Tipo" = $6)
+      AND (coalesce($7, '') = '' OR d."Ref2" = $7)
+      AND (coalesce($8, '') = '' OR (d."NDoc" = $8 AND (coalesce($9, '') = '' OR d."TDoc" = $9)))
+    ORDER BY d."IdDiario"
+$$;
+
 -- ===================================================================================================
 -- Origination (Motor2 over RenveRex): the payroll payers (pagadurias) that the engine's rules read
 -- through get_PagaduriaBusqueda (sector 1 public, 2 private; Escalafon, the kind of payroll, picks
@@ -1869,14 +2079,14 @@ CREATE TABLE IF NOT EXISTS "PagaduriaVF" (
     "Segmentos"       varchar(200),
     "TVinculacion"    varchar(50),
     "FechaRenovacion" date,
-    "IdLorrinix"      varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"      varchar(20),
     PRIMARY KEY ("IdKatios", "CodigoPag")
 );
 CREATE TABLE IF NOT EXISTS "PAGADURIAINGRESOSDEDUCCIONES" (
     "IdKatios"    varchar(20) NOT NULL,
     "CodigoPag"   bigint      NOT NULL,
     "PGContratos" text,
-    "IdLorrinix"  varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"  varchar(20),
     PRIMARY KEY ("IdKatios", "CodigoPag")
 );
 
@@ -1895,7 +2105,7 @@ CREATE TABLE IF NOT EXISTS "PContratos" (
     "PCFechaIngreso"    date,
     "PCFechaSalida"     date,
     "PCTotalIngresos"   numeric(18,2) DEFAULT 0,
-    "IdLorrinix"        varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"        varchar(20),
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "PCTDocEmpresa", "PCNDocEmpresa")
 );
 
@@ -1910,144 +2120,6 @@ SELECT xmlelement(name "pro", xmlattributes(p."IDProceso" AS "IDProceso", p."Cti
                    d."TDoc" AS "TDoc", d."NDoc" AS "NDoc", d."IDDiario" AS "IDDiario")) ORDER BY d."Id")
           FROM "TDetalleProcesos" d WHERE d."IDKatios" = p."IDKatios" AND d."IDProceso" = p."IDProceso" AND d."CTivo" = p."Ctivo"))::text
 FROM "TProcesos" p WHERE p."IDKatios" = $1 AND p."Ctivo" = trim($2) AND p."IDProceso" = $3 $$;
-
--- ===================================================================================================
--- Loan applications (solicitudes): the application (SolicitudesxFondo; its state is its process
--- SOLICITUDES in TProcesos), the values captured for it (ValoresCapturasDinamicas) and the capture
--- definitions of a product (CaptDinamicasXFondo, EstructuraXCapturas). Written here by motor2 for
--- the origination engine (Motor2 over RenveRex's Caja, Movimiento and RNProceso); the prestamos
--- claim on these names stands.
--- ===================================================================================================
-CREATE TABLE IF NOT EXISTS "SolicitudesxFondo" (
-    "IdKatios"           varchar(20)  NOT NULL,
-    "IdSolicitud"        varchar(30)  NOT NULL,
-    "Fecha"              timestamp,
-    "Estado"             varchar(50),
-    "Dias"               numeric(18,2) DEFAULT 0,
-    "Valor"              numeric(18,2) DEFAULT 0,
-    "PlazoInicial"       integer,
-    "ValorInicial"       numeric(18,2),
-    "Plazo"              integer      DEFAULT 0,
-    "ValorCuota"         numeric(18,2) DEFAULT 0,
-    "ValorCuotaTotal"    numeric(18,2) DEFAULT 0,
-    "ValorAdmin"         numeric(18,2) DEFAULT 0,
-    "PValorAdmin"        numeric(18,6) DEFAULT 0,
-    "Interes"            numeric(10,4) DEFAULT 0,
-    "InteresInicial"     numeric(10,4),
-    "Producto"           varchar(50),
-    "ValorSeguro"        numeric(18,2) DEFAULT 0,
-    "SEGFactor"          numeric(18,6) DEFAULT 0,
-    "TDoc"               varchar(5),
-    "NDoc"               varchar(30),
-    "Solidarios"         text         DEFAULT '',
-    "Descripcion"        varchar(200),
-    "KAsociada"          varchar(30)  DEFAULT '',
-    "Comercial"          varchar(40)  DEFAULT '',
-    "Desembolso"         varchar(30)  DEFAULT '',
-    "PCIdCuenta"         varchar(30)  DEFAULT '',
-    "XCARGOS"            text         DEFAULT '',
-    "PGCodigo"           bigint,
-    "OFCodigo"           bigint,
-    "ParteSolicitud"     text         DEFAULT '',
-    "IDTipoAmortizacion" varchar(30),
-    "Segmento"           integer      DEFAULT 0,
-    "Adicionales"        text,
-    "VerificacionT"      text         DEFAULT '<VTELEFONICO/>',
-    "Causales"           text         DEFAULT '<CAUSALES/>',
-    "TRXHistorico"       text,
-    "Observacion"        text,
-    "IdLorrinix"         varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
-    PRIMARY KEY ("IdKatios", "IdSolicitud")
-);
-CREATE TABLE IF NOT EXISTS "ValoresCapturasDinamicas" (
-    "IdKatios"    varchar(20)  NOT NULL,
-    "NoProducto"  varchar(30)  NOT NULL,
-    "IdCaptura"   varchar(100) NOT NULL,
-    "Valor"       text,
-    "Descripcion" varchar(200) NOT NULL DEFAULT '',
-    "IdLorrinix"  varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
-    PRIMARY KEY ("IdKatios", "NoProducto", "IdCaptura", "Descripcion")
-);
-CREATE TABLE IF NOT EXISTS "EstructuraXCapturas" (
-    "IdKatios"       varchar(20)  NOT NULL,
-    "ESCodigo"       varchar(30)  NOT NULL,
-    "ESLabel"        varchar(100),
-    "ESMaxRegistros" integer      DEFAULT 1,
-    PRIMARY KEY ("IdKatios", "ESCodigo")
-);
--- A product's capture fields (Tipo is the product, or VerificacionT); Nombre is TIPO_codigo.
-CREATE TABLE IF NOT EXISTS "CaptDinamicasXFondo" (
-    "IdKatios"    varchar(20)  NOT NULL,
-    "Tipo"        varchar(50)  NOT NULL,
-    "Nombre"      varchar(100) NOT NULL,
-    "Producto"    varchar(50),
-    "Descripcion" varchar(200),
-    "TipoDato"    varchar(30)  DEFAULT 'TXT',
-    "CDGrupos"    varchar(50),
-    "TABNombre"   varchar(100),
-    "ESCodigo"    varchar(30),
-    "Orden"       integer      DEFAULT 0,
-    "Opciones"    text,
-    "CDRequerido" boolean      DEFAULT false,
-    PRIMARY KEY ("IdKatios", "Tipo", "Nombre")
-);
-
--- SP_GETSolicitud (empresa_SolicitudID): the application with its state (TProcesos: EstadoP the
--- state, Estado the sub-state; TDocFuncionario/NDocFuncionario the user it is assigned to,
--- TDocFuncionarioA/NDocFuncionarioA the one of its last change), its payroll payer (NDocJuridico,
--- PGCodigoPropio, PGEscalafon), its captured values (VCD) and its stored causes (CAUSALES).
-CREATE OR REPLACE FUNCTION "SP_GETSolicitud"("IdSolicitud" varchar, "IDKatios" varchar, "TipoEntidad" varchar DEFAULT '')
-RETURNS SETOF text LANGUAGE sql STABLE AS $$
-SELECT xmlelement(name "SolicitudesxFondo", xmlattributes(s."IdKatios" AS "IdKatios", s."IdLorrinix" AS "IdLorrinix",
-           trim(s."IdSolicitud") AS "IdSolicitud", to_char(s."Fecha", 'YYYY/MM/DD HH24:MI:SS') AS "Fecha",
-           coalesce(p."Estado", '') AS "EstadoP", coalesce(p."SubEstado", s."Estado", '') AS "Estado", p."EstadoGeneral" AS "EstadoGeneral",
-           s."Dias" AS "Dias", s."Valor" AS "Valor", s."Plazo" AS "Plazo", s."ValorCuota" AS "ValorCuota", s."ValorCuotaTotal" AS "ValorCuotaTotal",
-           s."ValorAdmin" AS "ValorAdmin", s."PValorAdmin" AS "PValorAdmin", s."Interes" AS "Interes", s."Producto" AS "Producto",
-           s."ValorSeguro" AS "ValorSeguro", s."SEGFactor" AS "SEGFactor", s."TDoc" AS "TDoc", s."NDoc" AS "NDoc",
-           s."Solidarios" AS "Solidarios", s."Descripcion" AS "Descripcion", s."KAsociada" AS "KAsociada", s."Comercial" AS "Comercial",
-           s."Desembolso" AS "TipoDesembolso", s."PCIdCuenta" AS "CuentaDesembolso", s."XCARGOS" AS "XCARGOS",
-           coalesce(s."PGCodigo"::text, '') AS "PGCodigo", coalesce(s."OFCodigo"::text, '') AS "OFCodigo", s."ParteSolicitud" AS "ParteSolicitud",
-           s."IDTipoAmortizacion" AS "IDTipoAmortizacion", s."Segmento" AS "Segmento",
-           coalesce(s."Adicionales", '<ADICIONALES/>') AS "Adicionales", coalesce(s."VerificacionT", '<VTELEFONICO/>') AS "VerificacionT",
-           coalesce(s."Causales", '<CAUSALES/>') AS "Causales", s."TRXHistorico" AS "TRXHistorico", s."Observacion" AS "Observacion",
-           coalesce(p."TDoc", '') AS "TDocFuncionario", coalesce(p."NDoc", '') AS "NDocFuncionario",
-           coalesce(d."TDoc", p."TDoc", '') AS "TDocFuncionarioA", coalesce(d."NDoc", p."NDoc", '') AS "NDocFuncionarioA",
-           coalesce(g."NDoc", '') AS "NDocJuridico", coalesce(g."CodigoPropio", '') AS "PGCodigoPropio", coalesce(g."Escalafon", 0) AS "PGEscalafon"),
-       (SELECT xmlagg(xmlelement(name "VCD", xmlattributes(v."IdCaptura" AS "IdCaptura", v."Valor" AS "ValorVCD", v."Descripcion" AS "DescripcionVCD")))
-          FROM "ValoresCapturasDinamicas" v WHERE v."IdKatios" = s."IdKatios" AND v."NoProducto" = s."IdSolicitud"),
-       xmlparse(content coalesce(s."Causales", '<CAUSALES/>')))::text
-FROM "SolicitudesxFondo" s
-LEFT JOIN "TProcesos" p ON p."IDKatios" = s."IdKatios" AND p."IDProceso" = 'SOLICITUDES' AND p."Ctivo" = s."IdSolicitud"
-LEFT JOIN LATERAL (SELECT x."TDoc", x."NDoc" FROM "TDetalleProcesos" x WHERE x."IDKatios" = s."IdKatios" AND x."IDProceso" = 'SOLICITUDES'
-                     AND x."CTivo" = s."IdSolicitud" ORDER BY x."Id" DESC LIMIT 1) d ON true
-LEFT JOIN "PagaduriaVF" g ON g."IdKatios" = s."IdKatios" AND g."CodigoPag" = s."PGCodigo"
-WHERE s."IdKatios" = $2 AND trim(s."IdSolicitud") = trim($1) $$;
-
--- SP_ADDSolicitudPropia (Movimiento.addSolicitudPropia, transaction CRSL): the application,
--- written or rewritten whole.
-CREATE OR REPLACE PROCEDURE "SP_ADDSolicitudPropia"("IdKatios" varchar, "IdSolicitud" varchar, "Fecha" date, "Dias" float8, "Valor" float8,
-    "PlazoInicial" integer, "ValorInicial" float8, "Plazo" integer, "ValorCuota" float8, "ValorAdmin" float8, "Interes" float8,
-    "InteresInicial" float8, "Producto" varchar, "ValorSeguro" float8, "SEGFactor" float8, "NDoc" varchar, "TDoc" varchar,
-    "Solidarios" varchar, "Descripcion" varchar, "KAsociada" varchar, "Comercial" varchar, "PValorAdmin" float8,
-    "TipoDesembolso" varchar, "CuentaDesembolso" varchar, "XCARGOS" text, "parteSolicitud" text, "IDTipoAmortizacion" text,
-    "ValorCuotaTotal" float8, "Segmento" integer, "PGCodigo" bigint DEFAULT NULL, "OFCodigo" bigint DEFAULT NULL)
-LANGUAGE sql AS $$
-INSERT INTO "SolicitudesxFondo" ("IdKatios", "IdSolicitud", "Fecha", "Dias", "Valor", "PlazoInicial", "ValorInicial", "Plazo", "ValorCuota",
-    "ValorAdmin", "Interes", "InteresInicial", "Producto", "ValorSeguro", "SEGFactor", "NDoc", "TDoc", "Solidarios", "Descripcion",
-    "KAsociada", "Comercial", "PValorAdmin", "Desembolso", "PCIdCuenta", "XCARGOS", "ParteSolicitud", "IDTipoAmortizacion",
-    "ValorCuotaTotal", "Segmento", "PGCodigo", "OFCodigo")
-VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, $16, $17, coalesce($18, ''), $19, coalesce($20, ''),
-    coalesce($21, ''), $22, coalesce($23, ''), coalesce($24, ''), coalesce($25, ''), coalesce($26, ''), $27, $28, $29, $30, $31)
-ON CONFLICT ("IdKatios", "IdSolicitud") DO UPDATE SET "Fecha" = excluded."Fecha", "Dias" = excluded."Dias", "Valor" = excluded."Valor",
-    "PlazoInicial" = excluded."PlazoInicial", "ValorInicial" = excluded."ValorInicial", "Plazo" = excluded."Plazo",
-    "ValorCuota" = excluded."ValorCuota", "ValorAdmin" = excluded."ValorAdmin", "Interes" = excluded."Interes",
-    "InteresInicial" = excluded."InteresInicial", "Producto" = excluded."Producto", "ValorSeguro" = excluded."ValorSeguro",
-    "SEGFactor" = excluded."SEGFactor", "NDoc" = excluded."NDoc", "TDoc" = excluded."TDoc", "Solidarios" = excluded."Solidarios",
-    "Descripcion" = excluded."Descripcion", "KAsociada" = excluded."KAsociada", "Comercial" = excluded."Comercial",
-    "PValorAdmin" = excluded."PValorAdmin", "Desembolso" = excluded."Desembolso", "PCIdCuenta" = excluded."PCIdCuenta",
-    "XCARGOS" = excluded."XCARGOS", "ParteSolicitud" = excluded."ParteSolicitud", "IDTipoAmortizacion" = excluded."IDTipoAmortizacion",
-    "ValorCuotaTotal" = excluded."ValorCuotaTotal", "Segmento" = excluded."Segmento", "PGCodigo" = excluded."PGCodigo",
-    "OFCodigo" = excluded."OFCodigo" $$;
 
 -- SP_UPDSolicitudPropia (Movimiento.actualizarDatosSolicitudPropia, transaction ADSL): the
 -- application's conditions; a value not sent keeps the stored one.
@@ -2066,9 +2138,9 @@ BEGIN
         "Interes" = coalesce($9, "Interes"), "Producto" = coalesce($10, "Producto"), "ValorSeguro" = coalesce($11, "ValorSeguro"),
         "SEGFactor" = coalesce($12, "SEGFactor"), "Solidarios" = coalesce($13, "Solidarios"), "Descripcion" = coalesce($14, "Descripcion"),
         "KAsociada" = coalesce($15, "KAsociada"), "Comercial" = coalesce($16, "Comercial"), "PValorAdmin" = coalesce($17, "PValorAdmin"),
-        "Desembolso" = coalesce($18, "Desembolso"), "PCIdCuenta" = coalesce($19, "PCIdCuenta"), "NDoc" = coalesce(nullif($20, ''), "NDoc"),
+        "TipoDesembolso" = coalesce($18, "TipoDesembolso"), "CuentaDesembolso" = coalesce($19, "CuentaDesembolso"), "NDoc" = coalesce(nullif($20, ''), "NDoc"),
         "TDoc" = coalesce(nullif($21, ''), "TDoc"), "PGCodigo" = coalesce($22, "PGCodigo"), "OFCodigo" = coalesce($23, "OFCodigo"),
-        "ParteSolicitud" = coalesce($24, "ParteSolicitud"), "XCARGOS" = coalesce($25, "XCARGOS"),
+        "ParteSolicitud" = coalesce($24, "ParteSolicitud"), "Cargos" = coalesce($25, "Cargos"),
         "ValorCuotaTotal" = coalesce($26, "ValorCuotaTotal"), "Segmento" = coalesce($27, "Segmento")
     WHERE "IdKatios" = $1 AND trim("IdSolicitud") = trim($2);
     IF NOT FOUND THEN RAISE EXCEPTION 'No existe la solicitud %', $2; END IF;
@@ -2083,17 +2155,6 @@ BEGIN
     WHERE "IdKatios" = $1 AND trim("IdSolicitud") = trim($2);
     IF NOT FOUND THEN RAISE EXCEPTION 'No existe la solicitud %', $2; END IF;
 END $$;
-
--- SP_DELCapturasDProducto / SP_ADDCapturasDProducto (Movimiento): the values captured for an
--- application (NoProducto), removed all and added one by one.
-CREATE OR REPLACE PROCEDURE "SP_DELCapturasDProducto"("IdKatios" varchar, "NoProducto" varchar, "IdPrestamo" numeric DEFAULT NULL)
-LANGUAGE sql AS $$
-DELETE FROM "ValoresCapturasDinamicas" WHERE "IdKatios" = $1 AND "NoProducto" = $2 $$;
-CREATE OR REPLACE PROCEDURE "SP_ADDCapturasDProducto"("IdKatios" varchar, "NoProducto" varchar, "IdCaptura" varchar, "Valor" varchar, "Descripcion" varchar)
-LANGUAGE sql AS $$
-INSERT INTO "ValoresCapturasDinamicas" ("IdKatios", "NoProducto", "IdCaptura", "Valor", "Descripcion")
-VALUES ($1, $2, $3, $4, coalesce($5, ''))
-ON CONFLICT ("IdKatios", "NoProducto", "IdCaptura", "Descripcion") DO UPDATE SET "Valor" = excluded."Valor" $$;
 
 -- SP_GetPersonasXSol (NPersona.empresa_get_PersonaxSol, read by getXmlSolicitud): the persons of
 -- an application, its holder and the co-signers of its Solidarios (Row TipoDoc/Documento), as
