@@ -339,6 +339,59 @@ CREATE TABLE IF NOT EXISTS "PrstmsDetalle" (
 ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "IURepresentante" varchar(30);
 ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "XMLConfigPagos" text;
 
+-- ===================================================================================================
+-- Origination (Motor2 over RenveRex): the payroll payers (pagadurias) that the engine's rules read
+-- through get_PagaduriaBusqueda (sector 1 public, 2 private; Escalafon, the kind of payroll, picks
+-- the public-sector rules), their income and deductions, and a process's definition.
+-- Callers: RenveRex (FRNKatios get_PagaduriaBusqueda, empresa_defProcesos), Motor2 (OriginarRN
+-- through WE7Fachada), Documentos.
+-- ===================================================================================================
+CREATE TABLE IF NOT EXISTS "PagaduriaVF" (
+    "IdKatios"        varchar(20)  NOT NULL,
+    "CodigoPag"       bigint       NOT NULL,
+    "CodigoAlterno"   varchar(30),
+    "CodigoPropio"    varchar(30),
+    "CodPagaduriaAux" bigint,
+    "TDoc"            varchar(5)   DEFAULT '3',
+    "NDoc"            varchar(30)  NOT NULL,
+    "Nombre"          varchar(200) NOT NULL,
+    "sector"          integer      NOT NULL DEFAULT 1,
+    "Escalafon"       integer      NOT NULL DEFAULT 0,
+    "KaAsociada"      varchar(200),
+    "productos"       varchar(500),
+    "Segmentos"       varchar(200),
+    "TVinculacion"    varchar(50),
+    "FechaRenovacion" date,
+    "IdLorrinix"      varchar(20),
+    PRIMARY KEY ("IdKatios", "CodigoPag")
+);
+CREATE TABLE IF NOT EXISTS "PAGADURIAINGRESOSDEDUCCIONES" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "CodigoPag"   bigint      NOT NULL,
+    "PGContratos" text,
+    "IdLorrinix"  varchar(20),
+    PRIMARY KEY ("IdKatios", "CodigoPag")
+);
+
+-- A person's work contracts: the employer (PCTDocEmpresa/PCNDocEmpresa, a payroll payer's NDoc),
+-- the kind of contract (1 fixed term ... 5 pensioner, 6 free appointment), the levels of the
+-- payroll's scale, the dates of entry and exit and the income.
+CREATE TABLE IF NOT EXISTS "PContratos" (
+    "IdKatios"          varchar(20)  NOT NULL,
+    "TDoc"              varchar(5)   NOT NULL,
+    "NDoc"              varchar(30)  NOT NULL,
+    "PCTDocEmpresa"     varchar(5)   NOT NULL DEFAULT '3',
+    "PCNDocEmpresa"     varchar(30)  NOT NULL,
+    "PCTipoContrato"    varchar(5),
+    "PCEscalafonNivel1" varchar(100),
+    "PCEscalafonNivel2" varchar(100),
+    "PCFechaIngreso"    date,
+    "PCFechaSalida"     date,
+    "PCTotalIngresos"   numeric(18,2) DEFAULT 0,
+    "IdLorrinix"        varchar(20),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "PCTDocEmpresa", "PCNDocEmpresa")
+);
+
 -- Loan applications (SP_ADDSolicitudPropia), numbered by the journal's counter; their state is the
 -- SOLICITUDES process (TProcesos). Their dynamic captures are ValoresCapturasDinamicas rows (NoProducto is
 -- the application), defined per product by CaptDinamicasXFondo and its structures (EstructuraXCapturas).
@@ -2057,58 +2110,9 @@ RETURNS SETOF xml LANGUAGE sql STABLE AS $$
 $$;
 
 -- ===================================================================================================
--- Origination (Motor2 over RenveRex): the payroll payers (pagadurias) that the engine's rules read
--- through get_PagaduriaBusqueda (sector 1 public, 2 private; Escalafon, the kind of payroll, picks
--- the public-sector rules), their income and deductions, and a process's definition.
--- Callers: RenveRex (FRNKatios get_PagaduriaBusqueda, empresa_defProcesos), Motor2 (OriginarRN
--- through WE7Fachada), Documentos.
+-- Origination (Motor2 over RenveRex), its procedures: a process's definition, the application's
+-- updates by the engine's batch runner, the persons of an application.
 -- ===================================================================================================
-CREATE TABLE IF NOT EXISTS "PagaduriaVF" (
-    "IdKatios"        varchar(20)  NOT NULL,
-    "CodigoPag"       bigint       NOT NULL,
-    "CodigoAlterno"   varchar(30),
-    "CodigoPropio"    varchar(30),
-    "CodPagaduriaAux" bigint,
-    "TDoc"            varchar(5)   DEFAULT '3',
-    "NDoc"            varchar(30)  NOT NULL,
-    "Nombre"          varchar(200) NOT NULL,
-    "sector"          integer      NOT NULL DEFAULT 1,
-    "Escalafon"       integer      NOT NULL DEFAULT 0,
-    "KaAsociada"      varchar(200),
-    "productos"       varchar(500),
-    "Segmentos"       varchar(200),
-    "TVinculacion"    varchar(50),
-    "FechaRenovacion" date,
-    "IdLorrinix"      varchar(20),
-    PRIMARY KEY ("IdKatios", "CodigoPag")
-);
-CREATE TABLE IF NOT EXISTS "PAGADURIAINGRESOSDEDUCCIONES" (
-    "IdKatios"    varchar(20) NOT NULL,
-    "CodigoPag"   bigint      NOT NULL,
-    "PGContratos" text,
-    "IdLorrinix"  varchar(20),
-    PRIMARY KEY ("IdKatios", "CodigoPag")
-);
-
--- A person's work contracts: the employer (PCTDocEmpresa/PCNDocEmpresa, a payroll payer's NDoc),
--- the kind of contract (1 fixed term ... 5 pensioner, 6 free appointment), the levels of the
--- payroll's scale, the dates of entry and exit and the income.
-CREATE TABLE IF NOT EXISTS "PContratos" (
-    "IdKatios"          varchar(20)  NOT NULL,
-    "TDoc"              varchar(5)   NOT NULL,
-    "NDoc"              varchar(30)  NOT NULL,
-    "PCTDocEmpresa"     varchar(5)   NOT NULL DEFAULT '3',
-    "PCNDocEmpresa"     varchar(30)  NOT NULL,
-    "PCTipoContrato"    varchar(5),
-    "PCEscalafonNivel1" varchar(100),
-    "PCEscalafonNivel2" varchar(100),
-    "PCFechaIngreso"    date,
-    "PCFechaSalida"     date,
-    "PCTotalIngresos"   numeric(18,2) DEFAULT 0,
-    "IdLorrinix"        varchar(20),
-    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "PCTDocEmpresa", "PCNDocEmpresa")
-);
-
 -- SP_GETDEFProceso (empresa_defProcesos): the process instance (TProcesos) of IdProceso and ctivo
 -- with its history, as <pro ...><dpr Estado SubEstado .../></pro>.
 CREATE OR REPLACE FUNCTION "SP_GETDEFProceso"("IdKatios" varchar, "ctivo" varchar, "IdProceso" varchar)
