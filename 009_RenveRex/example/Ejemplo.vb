@@ -25,6 +25,8 @@ Module Ejemplo
             Xml("<RESPUESTA><CATEGORIAS Categoria=""1003"" Valor=""150000""/></RESPUESTA>"), 150000, "1001", "Varios", 1).SelectSingleNode("//TRANSACCION").OuterXml)
         Console.WriteLine("Caja.Pago: " & oCaja.Pago(Now, "Proveedor", "Papeleria",
             Xml("<RESPUESTA><CATEGORIAS Categoria=""1004"" Valor=""40000""/></RESPUESTA>"), 40000, "1001", 1).SelectSingleNode("/RESPUESTA/ERROR").OuterXml)
+        Console.WriteLine("CajaIC.TransferenciaM1 (consignacion de caja a banco): " & oCaja.TransferenciaM1(Now, "Consignacion", "Consignacion al banco",
+            Xml("<RESPUESTA><CATEGORIAS Categoria=""1002"" Valor=""60000""/></RESPUESTA>"), 60000, "1001", 1, "0006", "", "").OuterXml)
         Console.WriteLine("Caja.Pago descuadrado: " & oCaja.Pago(Now, "Proveedor", "Papeleria",
             Xml("<RESPUESTA><CATEGORIAS Categoria=""1004"" Valor=""40000""/></RESPUESTA>"), 45000, "1001", 1).OuterXml)
         Console.WriteLine("Caja.AdministrativoProyVentasMGR 0031 (SMS): " & oCaja.AdministrativoProyVentasMGR(Now, "CC", "1000", "Su pago fue recibido",
