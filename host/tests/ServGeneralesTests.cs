@@ -299,5 +299,64 @@ namespace Host.Tests
             Assert.Contains("\"filename\":\"" + System.IO.Path.GetFileName(sArchivo) + "\"", sCorreos);
             Assert.Contains("No se encuentra el archivo: /tmp/noexiste.pdf", oMala.Body);
         }
+        // The journal: a notification entry added is found by its description among the day's
+        // entries and read back with its transaction; an entry that doesn't exist answers the code's error.
+        [Fact]
+        public void JournalEntryAddedIsListedAndRead()
+        {
+            string sMemo = "Aviso " + Unico(), sHoy = DateTime.Now.ToString("yyyy-MM-dd");
+            var oAdd = goHost.Call(HttpMethod.Post, "ServGenerales/Diario/addDiarioNotificacion/DEMO",
+                "{\"TDoc\":\"1\",\"NDoc\":\"80000001\",\"Cuenta\":\"6901\",\"Dato3\":\"ana@cliente.example\",\"Descripcion\":\"" + sMemo + "\",\"Referencia\":\"AVISO\"}");
+            var oLista = goHost.Call(HttpMethod.Post, "ServGenerales/Diario/get_registros_diario/DEMO",
+                "{\"FechaInicio\":\"" + sHoy + "\",\"FechaFin\":\"" + sHoy + "\",\"Descripcion\":\"" + sMemo + "\"}");
+            var oMovimientos = Newtonsoft.Json.Linq.JObject.Parse(Newtonsoft.Json.Linq.JToken.Parse(oLista.Body).ToString())["Data"]["Movimientos"];
+            var oEntrada = goHost.Call(HttpMethod.Get, "ServGenerales/Diario/getDiarioEnc/DEMO/" + oMovimientos[0]["IDDIARIO"] + "/1");
+            var oNoExiste = goHost.Call(HttpMethod.Get, "ServGenerales/Diario/getDiarioEnc/DEMO/0/1");
+
+            Assert.Equal("\"OK\"", oAdd.Body);
+            Assert.Single(oMovimientos);
+            Assert.Contains("\\\"Transaccion\\\": \\\"Notificacion\\\"", oEntrada.Body);
+            Assert.Contains(sMemo, oEntrada.Body);
+            Assert.Contains("10003", oNoExiste.Body);
+        }
+        // Staff in/out and authorisations: an entry is posted in the journal once for the user's new
+        // status and refused when the user already has it; an authorisation hangs on that entry.
+        [Fact]
+        public void StaffEntryAndAuthorisationArePosted()
+        {
+            string sUsuario = "{\"NDOC\":\"80000001\",\"TDOC\":\"1\",\"UBIC\":\"1\",\"TRX\":\"";
+            goHost.Call(HttpMethod.Post, "ServGenerales/InOutPersonal/GenerarTRX/DEMO", sUsuario + "OUT\"}");
+            var oIn = goHost.Call(HttpMethod.Post, "ServGenerales/InOutPersonal/GenerarTRX/DEMO", sUsuario + "IN\"}");
+            var oOtraVez = goHost.Call(HttpMethod.Post, "ServGenerales/InOutPersonal/GenerarTRX/DEMO", sUsuario + "IN\"}");
+            string sIdIn = Newtonsoft.Json.Linq.JObject.Parse(oIn.Body)["RESPUESTA"]["TRANSACCION"]["@IdDiario"].ToString();
+            var oAuth = goHost.Call(HttpMethod.Post, "ServGenerales/Autorizaciones/GenerarTRX/DEMO",
+                "{\"NDOC\":\"80000002\",\"TDOC\":\"1\",\"UBIC\":\"1\",\"MSJ\":\"Descuento\",\"IdDiario\":\"" + sIdIn + "\"}");
+            string sIdAuth = Newtonsoft.Json.Linq.JObject.Parse(oAuth.Body)["RESPUESTA"]["TRANSACCION"]["@IdDiario"].ToString(), sHoy = DateTime.Now.ToString("yyyy-MM-dd");
+            var oLista = goHost.Call(HttpMethod.Post, "ServGenerales/Diario/get_registros_diario/DEMO",
+                "{\"FechaInicio\":\"" + sHoy + "\",\"FechaFin\":\"" + sHoy + "\",\"IdTRX\":\"0912\"}");
+
+            Assert.Contains("\"@IdTrx\":\"0910\"", oIn.Body);
+            Assert.Contains("ya se encuentra en el status", oOtraVez.Body);
+            Assert.Contains("\\\"IDDIARIO\\\":\\\"" + sIdAuth + "\\\",", oLista.Body);
+            Assert.Contains("\\\"IDSEGUIMIENTO\\\":\\\"" + sIdIn + "\\\"", oLista.Body);
+        }
+        // The loan-product portals: the school loans with a balance at a date, an owner's heading in
+        // the condos' portal and a sales agent's catalogues, each for the person or date asked.
+        [Fact]
+        public void PortalsGiveLoansOwnersAndCatalogues()
+        {
+            var oEscuela = goHost.Call(HttpMethod.Get, "ServGenerales/Escuelas/getTodosCreditosconSaldo?idLorrinix=DEMO&fecha=2026-06-30");
+            var oEstudiante = goHost.Call(HttpMethod.Get, "ServGenerales/Escuelas/getCreditosByEstudiante?idLorrinix=DEMO&TDoc=CC&NDoc=52000002");
+            var oCondominio = goHost.Call(HttpMethod.Get, "ServGenerales/GARRIREX/getEncabezadoGARRIREX/DEMO?Tdoc=CC&Ndoc=79000001");
+            var oCatalogos = goHost.Call(HttpMethod.Get, "ServGenerales/TCI/getCatalogosbyComercial/DEMO/CC/79000001");
+
+            Assert.Contains("990101", oEscuela.Body);
+            Assert.DoesNotContain("990102", oEscuela.Body);
+            Assert.Contains("990102", oEstudiante.Body);
+            Assert.DoesNotContain("990101", oEstudiante.Body);
+            Assert.Contains("Carlos Perez", oCondominio.Body);
+            Assert.Contains("Catalogo Hogar", oCatalogos.Body);
+            Assert.Contains("Catalogo Moda", oCatalogos.Body);
+        }
     }
 }
