@@ -135,6 +135,8 @@ CREATE TABLE IF NOT EXISTS "TMatrizProceso" (
     "TRX"           varchar(20),
     "RETUsuario"    varchar(10),
     "Notifica"      integer DEFAULT 0,
+    "TMPMensaje"    text,           -- ServGenerales RNBPM.auMatrizProcesos (BPM design): the change's message template
+    "TMPValidaciones" text,         -- the same: the change's validations
     "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes")
 );
@@ -1890,3 +1892,19 @@ RETURNS SETOF xml LANGUAGE sql STABLE AS $$
       AND (coalesce($8, '') = '' OR (d."NDoc" = $8 AND (coalesce($9, '') = '' OR d."TDoc" = $9)))
     ORDER BY d."IdDiario"
 $$;
+
+-- TActividadesProcesos: the activities (states) of each process with their times, in minutes, to be
+-- done on time (TiempoOK) and before a warning (TiempoAdvertencia) (RNBPM, FRNKatios' boards).
+CREATE TABLE IF NOT EXISTS "TActividadesProcesos" (
+    "IDKatios"          varchar(20)  NOT NULL,
+    "IDProceso"         varchar(50)  NOT NULL,
+    "Actividad"         varchar(50)  NOT NULL,
+    "TiempoOK"          integer      DEFAULT 0,
+    "TiempoAdvertencia" integer      DEFAULT 0,
+    "Orden"             integer      DEFAULT 0,
+    "Visible"           integer      DEFAULT 1,
+    "Causales"          varchar(200) DEFAULT '',
+    "MODIFICA"          integer      DEFAULT 1,
+    "Link"              varchar(200),
+    PRIMARY KEY ("IDKatios", "IDProceso", "Actividad")
+);

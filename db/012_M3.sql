@@ -561,6 +561,9 @@ CREATE TABLE IF NOT EXISTS "M3TActividadesProcesos" (
     "Nombre"         varchar(100),
     "Orden"          integer      NOT NULL DEFAULT 0,
     "JConfiguracion" text,
+    "CreaUsuario"    boolean      DEFAULT false,  -- ServGenerales RNBPM.crearActividadProceso (BPM design): the process creates its user
+    "XMLBpmn"        text,                        -- the same: the process's BPMN drawing
+    "IdDiario"       varchar(30),                 -- update_OldProceso: the journal entry of the definition's last change
     "IdKatios"       varchar(20) ,
     PRIMARY KEY ("IdLorrinix", "IdActividad", "IdProceso")
 );

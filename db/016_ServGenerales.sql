@@ -182,6 +182,16 @@ CREATE TABLE IF NOT EXISTS "CatalogosXComercialAdicionales" (
     PRIMARY KEY ("IdLorrinix", "Tdoc", "NDoc", "IdCatalogo", "IdAdicional")
 );
 
+-- RefsConfXProceso: the payment (PAGO) and shipping (ENVIO) forms an activity of a process offers.
+CREATE TABLE IF NOT EXISTS "RefsConfXProceso" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "IdProceso"     varchar(50)  NOT NULL,
+    "Actividad"     varchar(20)  NOT NULL,
+    "SubEstado"     varchar(50)  NOT NULL,
+    "IDActividad"   numeric(18,0) NOT NULL,
+    PRIMARY KEY ("IdKatios", "IdProceso", "Actividad", "SubEstado", "IDActividad")
+);
+
 -- ===== Procedures of ServGenerales (servgen) =====
 -- W9_GETCONFIGFINANCIERA: the company's financial configuration as a JSON array of one object.
 CREATE OR REPLACE FUNCTION "W9_GETCONFIGFINANCIERA"("IDKATIOS" varchar)
@@ -782,6 +792,136 @@ RETURNS SETOF xml LANGUAGE sql STABLE AS $$
     FROM "CatalogosXComercial" c WHERE c."IdLorrinix" = $1 AND c."Tdoc" = $2 AND c."Ndoc" = $3 ORDER BY c."Nombre"
 $$;
 
+-- ----- BPM process design (servgen) -----
+-- auM3TActividadProceso: a process of an activity, added with the activity's number (a new one for a
+-- new activity) or changed.
+CREATE OR REPLACE FUNCTION "auM3TActividadProceso"("IDKATIOS" varchar, "ACTIVIDAD" varchar, "IDPROCESO" varchar, "DESCPROCESO" varchar,
+    "JCONFIGURACION" varchar, "CreaUsuario" boolean, "XMLBpmn" text)
+RETURNS SETOF xml LANGUAGE plpgsql AS $$
+DECLARE iActividad integer;
+BEGIN
+    SELECT coalesce(max(a."IdActividad") FILTER (WHERE a."Actividad" = $2), max(a."IdActividad") + 1, 1) INTO iActividad
+    FROM "M3TActividadesProcesos" a WHERE a."IdLorrinix" = $1;
+    UPDATE "M3TActividadesProcesos" a SET "Nombre" = $4, "JConfiguracion" = $5, "CreaUsuario" = $6, "XMLBpmn" = $7
+    WHERE a."IdLorrinix" = $1 AND a."Actividad" = $2 AND a."IdProceso" = $3;
+    IF NOT FOUND THEN
+        INSERT INTO "M3TActividadesProcesos" ("IdLorrinix", "IdActividad", "Actividad", "IdProceso", "Nombre", "Orden", "JConfiguracion", "CreaUsuario", "XMLBpmn")
+        SELECT $1, iActividad, $2, $3, $4, coalesce(max(a."Orden"), 0) + 1, $5, $6, $7 FROM "M3TActividadesProcesos" a WHERE a."IdLorrinix" = $1 AND a."Actividad" = $2;
+    END IF;
+    RETURN QUERY SELECT xmlelement(name "PROCESO", xmlattributes($3 AS "IdProceso", iActividad AS "IdActividad"));
+END $$;
+
+-- update_OldProceso: the process definition keeps the journal entry of its change.
+CREATE OR REPLACE FUNCTION "update_OldProceso"("IDKATIOS" varchar, "IDDIARIO" varchar, "IDPROCESO" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    UPDATE "M3TActividadesProcesos" SET "IdDiario" = $2 WHERE "IdLorrinix" = $1 AND "IdProceso" = $3
+    RETURNING xmlelement(name "PROCESO", xmlattributes("IdProceso" AS "IdProceso", "IdDiario" AS "IdDiario"))
+$$;
+
+-- auTActividadProceso: an activity (state) of the process with its times in minutes.
+CREATE OR REPLACE FUNCTION "auTActividadProceso"("IDKATIOS" varchar, "IDPROCESO" varchar, "ACTIVIDAD" varchar, "TIEMPOOK" integer,
+    "TIEMPOADVERTENCIA" integer, "LINK" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    INSERT INTO "TActividadesProcesos" AS t ("IDKatios", "IDProceso", "Actividad", "TiempoOK", "TiempoAdvertencia", "Orden", "Link")
+    SELECT $1, $2, $3, $4, $5, (SELECT count(*) FROM "TActividadesProcesos" x WHERE x."IDKatios" = $1 AND x."IDProceso" = $2) + 1, $6
+    ON CONFLICT ("IDKatios", "IDProceso", "Actividad") DO UPDATE SET "TiempoOK" = EXCLUDED."TiempoOK",
+        "TiempoAdvertencia" = EXCLUDED."TiempoAdvertencia", "Link" = EXCLUDED."Link"
+    RETURNING xmlelement(name "ACTIVIDAD", xmlattributes(t."Actividad" AS "Actividad"))
+$$;
+
+-- adelRefsConfXProceso: a payment or shipping form offered at an activity of the process.
+CREATE OR REPLACE FUNCTION "adelRefsConfXProceso"("IDKATIOS" varchar, "IDActividad" numeric, "IdProceso" varchar, "Actividad" varchar, "SubEstado" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    INSERT INTO "RefsConfXProceso" VALUES ($1, $3, $4, $5, $2) ON CONFLICT DO NOTHING
+    RETURNING xmlelement(name "REF", xmlattributes("Actividad" AS "Actividad", "IDActividad" AS "IDActividad"))
+$$;
+
+-- auM3DinXProcesos: a dynamic field an activity of the process asks for.
+CREATE OR REPLACE FUNCTION "auM3DinXProcesos"("IDKATIOS" varchar, "IDPROCESO" varchar, "IDSUBPROCESO" varchar, "IDDINAMICA" varchar,
+    "TIPODINAM" varchar, "TITULO" varchar, "ESTRUCTURADESTINO" varchar, "VDEFAULT" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    INSERT INTO "M3DinXProcesos" AS d ("IdKatios", "IdProceso", "IdSubProceso", "IdDinamica", "TipoDinam", "Titulo", "EstructuraDestino", "VDefault")
+    VALUES ($1, $2, coalesce($3, ''), $4, $5, $6, $7, $8)
+    ON CONFLICT ("IdKatios", "IdProceso", "IdSubProceso", "IdDinamica") DO UPDATE SET "TipoDinam" = EXCLUDED."TipoDinam", "Titulo" = EXCLUDED."Titulo",
+        "EstructuraDestino" = EXCLUDED."EstructuraDestino", "VDefault" = EXCLUDED."VDefault"
+    RETURNING xmlelement(name "DINAMICA", xmlattributes(d."IdDinamica" AS "IdDinamica"))
+$$;
+
+-- auMatrizProcesos: a state change of the process (TMatrizProceso), answered with its action as the
+-- RESPUESTA's text; a transaction the company lacks is refused.
+CREATE OR REPLACE FUNCTION "auMatrizProcesos"("IDKATIOS" varchar, "IDPROCESO" varchar, "ESTORIGEN" varchar, "SUBESTADOORI" varchar, "ESTDESTINO" varchar,
+    "SUBESTADODES" varchar, "ACCION" varchar, "TRX" varchar, "TMPMENSAJE" varchar DEFAULT NULL, "TMPVALIDACIONES" varchar DEFAULT NULL)
+RETURNS xml LANGUAGE plpgsql AS $$
+BEGIN
+    IF coalesce($8, '') <> '' AND NOT EXISTS (SELECT 1 FROM "TRX" t WHERE t."IdKatios" = $1 AND t."IdTrx" = $8) THEN
+        RAISE EXCEPTION 'La transaccion % no existe', $8;
+    END IF;
+    INSERT INTO "TMatrizProceso" AS m ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "Accion", "TRX", "TMPMensaje", "TMPValidaciones")
+    VALUES ($1, $2, coalesce($3, ''), coalesce($4, ''), $5, $6, $7, $8, $9, $10)
+    ON CONFLICT ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes") DO UPDATE SET "Accion" = EXCLUDED."Accion",
+        "TRX" = EXCLUDED."TRX", "TMPMensaje" = EXCLUDED."TMPMensaje", "TMPValidaciones" = EXCLUDED."TMPValidaciones";
+    RETURN xmlelement(name "RESPUESTA", $7);
+END $$;
+
+-- auM3TrxSaldos: a posting the change's action makes on a balance (M3TrxProcesamiento).
+CREATE OR REPLACE FUNCTION "auM3TrxSaldos"("IDKATIOS" varchar, "CONCEPTO" varchar, "TABLA" varchar, "TMACCION" varchar, "ACCION" varchar, "VALOR" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    INSERT INTO "M3TrxProcesamiento" ("IdKatios", "Id", "TMAccion", "Concepto", "Tabla", "Accion", "Valor")
+    SELECT $1, coalesce(max(t."Id"), 0) + 1, $4, $2, $3, $5, $6 FROM "M3TrxProcesamiento" t WHERE t."IdKatios" = $1
+    RETURNING xmlelement(name "M3TrxSaldos", xmlattributes("Id" AS "Id"))
+$$;
+
+-- auSECProcesosXPerfil: the profile that may make the state change (ProcesosXPerfil).
+CREATE OR REPLACE FUNCTION "auSECProcesosXPerfil"("IDKATIOS" varchar, "IDPROCESO" varchar, "ESTORIGEN" varchar, "SUBESTADOORI" varchar, "ESTDESTINO" varchar,
+    "SUBESTADODES" varchar, "XMLREGLAS" varchar, "NOMPERFIL" varchar, "ACCION" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    INSERT INTO "ProcesosXPerfil" AS x VALUES ($1, $8, $2, coalesce($3, ''), coalesce($4, ''), $5, $6, $7, $9)
+    ON CONFLICT ("IdKatios", "NomPerfil", "IdProceso", "EstOrigen", "SubEstOrigen", "EstDestino", "SubEstDestino") DO UPDATE SET
+        "XMLReglas" = EXCLUDED."XMLReglas", "Accion" = EXCLUDED."Accion"
+    RETURNING xmlelement(name "PERFIL", xmlattributes(x."NomPerfil" AS "NomPerfil"))
+$$;
+
+-- get_M3TActividadesProcesosByIdProceso: the process's design as RNBPM reads it back: the process with
+-- its state changes (listTMatrizProceso) and its activities (listTActividadesProceso).
+CREATE OR REPLACE FUNCTION "get_M3TActividadesProcesosByIdProceso"("IDKATIOS" varchar, "IDPROCESO" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlelement(name "M3TActividadesProcesos", xmlattributes(a."Actividad" AS "Actividad", a."IdProceso" AS "IdProceso",
+               a."Nombre" AS "DescProceso", a."JConfiguracion" AS "JConfiguracion", a."XMLBpmn" AS "XMLBpmn",
+               CASE WHEN a."CreaUsuario" THEN 'true' ELSE 'false' END AS "CreaUsuario"),
+           (SELECT xmlagg(xmlelement(name "listTMatrizProceso", xmlattributes(m."EstOrigen" AS "Estado", m."SubEstadoOri" AS "SubEstado",
+                   m."EstDestino" AS "EstadoDes", m."SubEstadoDes" AS "SubEstadoDes", m."Accion" AS "Accion", m."TRX" AS "Trx",
+                   m."TMPMensaje" AS "TMPMensaje", m."TMPValidaciones" AS "TMPValidaciones")) ORDER BY m."EstOrigen", m."EstDestino")
+            FROM "TMatrizProceso" m WHERE m."IDKatios" = a."IdLorrinix" AND m."IDProceso" = a."IdProceso"),
+           (SELECT xmlagg(xmlelement(name "listTActividadesProceso", xmlattributes(t."IDProceso" AS "IDProceso", t."Actividad" AS "Actividad",
+                   t."TiempoOK" AS "TiempoOK", t."TiempoAdvertencia" AS "TiempoAdvertencia", 'MIN' AS "UnidadTiempo", t."Link" AS "Link")) ORDER BY t."Orden")
+            FROM "TActividadesProcesos" t WHERE t."IDKatios" = a."IdLorrinix" AND t."IDProceso" = a."IdProceso"))
+        FROM "M3TActividadesProcesos" a WHERE a."IdLorrinix" = $1 AND a."IdProceso" = $2 LIMIT 1))
+$$;
+
+-- GRL_GETALLTACTIVIDADESPROCESOS: every activity of the company's processes with its times.
+CREATE OR REPLACE FUNCTION "GRL_GETALLTACTIVIDADESPROCESOS"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "TActividadesProcesos", xmlattributes(t."IDProceso" AS "IDProceso", t."Actividad" AS "Actividad", t."TiempoOK" AS "TiempoOK",
+                      t."TiempoAdvertencia" AS "TiempoAdvertencia", 'MIN' AS "UnidadTiempo", t."Link" AS "Link"))
+    FROM "TActividadesProcesos" t WHERE t."IDKatios" = $1 ORDER BY t."IDProceso", t."Orden"
+$$;
+
+-- SF_GET_TRACKING_PROCESO: the history of one process instance, each state with the minutes it took
+-- (until now for the current one) against its activity's times: VERDE on time, AMARILLO past the
+-- time, ROJO past the warning.
+CREATE OR REPLACE FUNCTION "SF_GET_TRACKING_PROCESO"("IDKATIOS" varchar, "IDPROCESO" varchar, "CTIVO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT json_agg(json_build_object('Estado', d."Estado", 'SubEstado', d."SubEstado", 'Inicio', d."FechaHoraIni", 'Fin', d."FechaHoraFin",
+               'Minutos', m.minutos, 'TiempoOK', t."TiempoOK", 'TiempoAdvertencia', t."TiempoAdvertencia",
+               'Semaforo', CASE WHEN t."TiempoOK" IS NULL OR m.minutos <= t."TiempoOK" THEN 'VERDE'
+                                WHEN m.minutos <= t."TiempoAdvertencia" THEN 'AMARILLO' ELSE 'ROJO' END) ORDER BY d."FechaHoraIni", d."Id")::text
+    FROM "TDetalleProcesos" d
+    CROSS JOIN LATERAL (SELECT floor(extract(epoch FROM coalesce(d."FechaHoraFin", localtimestamp) - d."FechaHoraIni") / 60)::integer AS minutos) m
+    LEFT JOIN "TActividadesProcesos" t ON t."IDKatios" = d."IDKatios" AND t."IDProceso" = d."IDProceso" AND t."Actividad" = d."SubEstado"
+    WHERE d."IDKatios" = $1 AND d."IDProceso" = $2 AND d."CTivo" = $3
+    HAVING count(*) > 0
+$$;
+
 -- ===== Demo rows of ServGenerales (servgen) =====
 INSERT INTO "ConfigFinanciera" ("IdKatios", "TasaMaxima", "PlazoMaximo", "MARGENA", "ADCN", "CARGOS") VALUES
     ('DEMO', 2.1, 48, '{"Minimo": 0.5, "Maximo": 1.5}', '{"Seguro": 0.12, "Aval": 3}', '{"Estudio": 25000, "Cobranza": 0.05}')
@@ -890,3 +1030,16 @@ INSERT INTO "CatalogosXComercial" ("IdLorrinix", "Tdoc", "Ndoc", "IdCatalogo", "
     ('DEMO', 'CC', '52000002', 'MODA', 'Catalogo Moda')
 ON CONFLICT DO NOTHING;
 INSERT INTO "InfoAdicionalxCatalogo" VALUES ('DEMO', 'MODA', 1, 'Talla'), ('DEMO', 'HOGAR', 1, 'Direccion de entrega') ON CONFLICT DO NOTHING;
+-- BPM design of DEMO: the transaction a change of a process definition posts, named in the store's
+-- flows; the times of the applications' activities and the history of one application.
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Tipo") VALUES ('DEMO', '0920', 'Actualizacion de proceso', 0, 'PROCESO')
+ON CONFLICT DO NOTHING;
+UPDATE "M3GENERALES" SET "TrxsPPal" = replace("TrxsPPal", '</TRXPPAL>', '<TRX TRX="UPDPROCESO" IDTRX="0920"/></TRXPPAL>')
+WHERE "IdLorrinix" = 'DEMO' AND "Nombre" = 'DEFAULT' AND "TrxsPPal" NOT LIKE '%UPDPROCESO%';
+INSERT INTO "TActividadesProcesos" ("IDKatios", "IDProceso", "Actividad", "TiempoOK", "TiempoAdvertencia", "Orden") VALUES
+    ('DEMO', 'SOLICITUDES', 'RADICADA', 120, 240, 1), ('DEMO', 'SOLICITUDES', 'PORDESEMBOLSAR', 60, 1440, 2)
+ON CONFLICT DO NOTHING;
+INSERT INTO "TDetalleProcesos" ("IDKatios", "IDProceso", "CTivo", "Estado", "SubEstado", "FechaHoraIni", "FechaHoraFin", "TDoc", "NDoc")
+SELECT 'DEMO', 'SOLICITUDES', '900003', e, s, i::timestamp, f::timestamp, 'CC', '79000001'
+FROM (VALUES ('RADICACION', 'RADICADA', '2026-01-12 11:00', '2026-01-12 15:30'), ('DESEMBOLSO', 'PORDESEMBOLSAR', '2026-01-13 08:30', '2026-01-13 09:00')) v(e, s, i, f)
+WHERE NOT EXISTS (SELECT 1 FROM "TDetalleProcesos" WHERE "IDKatios" = 'DEMO' AND "CTivo" = '900003');

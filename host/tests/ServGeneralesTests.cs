@@ -358,5 +358,31 @@ namespace Host.Tests
             Assert.Contains("Catalogo Hogar", oCatalogos.Body);
             Assert.Contains("Catalogo Moda", oCatalogos.Body);
         }
+        // BPM design: a process saved with its activity (hours kept as minutes), a dynamic field and its
+        // first state change is read back and its change is allowed to the profile; a change that posts
+        // a transaction the company lacks is refused. The tracking marks a state done late.
+        [Fact]
+        public void ProcessDesignIsSavedAndReadBack()
+        {
+            string sProceso = "RECL" + Unico();
+            string sJson = "{\"IdProceso\":\"" + sProceso + "\",\"Actividad\":\"Servicio\",\"DescProceso\":\"Reclamos de clientes\",\"PantPrincipal\":\"app/procesos/\",\"XMLBpmn\":\"\",\"CreaUsuario\":false,\"IdTrx\":\"0921\","
+                + "\"listTActividadesProceso\":[{\"SubEstado\":\"RECIBIDO\",\"TiempoOK\":2,\"TiempoAdvertencia\":4,\"UnidadTiempo\":\"HO\",\"Link\":\"\",\"oFormasPago\":[],\"oFormasEnvio\":[],"
+                + "\"lM3DinXProcesos\":[{\"IdDinamica\":\"MOTIVO\",\"TipoDinam\":\"TEXTO\",\"Titulo\":\"Motivo\",\"EstructuraDestino\":\"\",\"VDefault\":\"\"}]}],"
+                + "\"listTMatrizProceso\":[{\"Estado\":\"\",\"SubEstado\":\"\",\"EstadoDes\":\"RECLAMO\",\"SubEstadoDes\":\"RECIBIDO\",\"Accion\":\"REG\",\"Trx\":\"@\","
+                + "\"M3TrxSaldos\":[],\"lM3NotificacionesXHub\":[],\"oSECProcesosXPerfil\":{\"NomPerfil\":\"ASESOR\",\"XMLReglas\":\"\",\"Accion\":\"1\"}}]}";
+            var oGuardar = goHost.Call(HttpMethod.Post, "ServGenerales/BPM/crearActividadProceso/DEMO", sJson.Replace("@", "0920"));
+            var oDiseno = goHost.Call(HttpMethod.Get, "ServGenerales/BPM/get_M3TActividadesProcesosByIdProceso/DEMO?idProceso=" + sProceso);
+            var oPerfil = goHost.Call(HttpMethod.Get, "ServGenerales/General/empresa_Procesos/DEMO?tipo=" + sProceso + "&Perfil=ASESOR");
+            var oMala = goHost.Call(HttpMethod.Post, "ServGenerales/BPM/crearActividadProceso/DEMO", sJson.Replace("@", "0999").Replace(sProceso, sProceso + "B"));
+            var oSeguimiento = goHost.Call(HttpMethod.Get, "ServGenerales/BPM/getTrackingProces/DEMO?idProceso=SOLICITUDES&ctivo=900003");
+
+            Assert.Equal(HttpStatusCode.OK, oGuardar.Status);
+            Assert.Contains("\"DescProceso\":\"Reclamos de clientes\"", oDiseno.Body);
+            Assert.Contains("\"SubEstado\":\"RECIBIDO\",\"TiempoOK\":120.0", oDiseno.Body);
+            Assert.Contains("RECLAMO", oPerfil.Body);
+            Assert.Contains("La transaccion 0999 no existe", oMala.Body);
+            Assert.Contains("\"SubEstado\":\"RADICADA\",\"Inicio\":\"2026-01-12T11:00:00\",\"Fin\":\"2026-01-12T15:30:00\",\"Minutos\":270", oSeguimiento.Body);
+            Assert.Contains("\"Semaforo\":\"ROJO\"", oSeguimiento.Body);
+        }
     }
 }
