@@ -260,6 +260,16 @@ CREATE TABLE IF NOT EXISTS "M3FPagoXProceso" (
     PRIMARY KEY ("IdKatios", "IdProceso", "SubEstado", "IDUbicacion", "IdFormaPago")
 );
 
+-- The gateway of each online payment form: its Integraciones row (Conexion, Trx), whose
+-- TramaEntrada (JSON) names the INTEGRACION (MIT, MP, BBVA ...) and holds its credentials.
+CREATE TABLE IF NOT EXISTS "M3FPInte" (
+    "IdLorrinix" varchar(20) NOT NULL,
+    "ID"         integer     NOT NULL,
+    "Conexion"   varchar(30) NOT NULL,
+    "TRX"        varchar(30) NOT NULL,  -- spelled as Integraciones spells it: the join names both "Trx"
+    PRIMARY KEY ("IdLorrinix", "ID")
+);
+
 -- Shipping forms; a cost that is waived from MontoMinimo on, for the postal codes that match.
 CREATE TABLE IF NOT EXISTS "M3FormasEnvio" (
     "IdKatios"      varchar(20)   NOT NULL,
@@ -1236,10 +1246,24 @@ ON CONFLICT DO NOTHING;
 INSERT INTO "M3FormasPago" VALUES
     ('DEMO', 1, 'Efectivo', '{"CAMBIO":"1"}', '{"TIPO":"EFECTIVO"}', '01'),
     ('DEMO', 2, 'Tarjeta', '{"CAMBIO":"0"}', '{"TIPO":"TARJETA","PINPAD":"BBVA"}', '04'),
-    ('DEMO', 3, 'Pago en linea', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MP"}', '03')
+    ('DEMO', 3, 'Pago en linea', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MP"}', '03'),
+    ('DEMO', 5, 'Liga de pago MIT', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MIT"}', '04'),
+    ('DEMO', 13, 'Tarjeta en linea BBVA', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"BBVA"}', '04')
+ON CONFLICT DO NOTHING;
+-- The online forms' gateways (their payment stand-ins answer unpaid: stubs/IMIT, stubs/IMP,
+-- stubs/BbvaSdk; Mercado Pago's payment notices are read from stubs/MercadoPago).
+INSERT INTO "M3FPInte" VALUES ('DEMO', 3, 'MERCADOPAGO', 'PAGOLINEA'), ('DEMO', 5, 'MIT', 'PAGOLINEA'), ('DEMO', 13, 'BBVA', 'PAGOLINEA')
+ON CONFLICT DO NOTHING;
+INSERT INTO "Integraciones" ("IdKatios", "IdConexion", "Conexion", "TRX", "TramaEntrada") VALUES
+    ('DEMO', 'M3_MP', 'MERCADOPAGO', 'PAGOLINEA', '{"INTEGRACION":"MP","PublicKey":"TEST-pk-demo","AccessToken":"TEST-4829100000-DEMO","AppId":"482910","Moneda":"MXN",'
+        '"Success":"http://127.0.0.1:8080/WebSites/pago/ok","Failure":"http://127.0.0.1:8080/WebSites/pago/error","Pending":"http://127.0.0.1:8080/WebSites/pago/pendiente"}'),
+    ('DEMO', 'M3_MIT', 'MIT', 'PAGOLINEA', '{"INTEGRACION":"MIT","id_company":"DEMO","id_branch":"0001","user":"demo","pwd":"demo","moneda":"MXN","canal":"W",'
+        '"omitir_notif_default":"1","promociones":"C","st_correo":"1","st_cr":"A"}'),
+    ('DEMO', 'M3_BBVA', 'BBVA', 'PAGOLINEA', '{"INTEGRACION":"BBVA","ApiKey":"sk_demo_bbva","MerchantId":"mdemobbva","Produccion":"0","affiliation_bbva":"720931",'
+        '"currency":"MXN","use_3d_secure":"true","RedirectUrl":"http://127.0.0.1:8080/WebSites/pago/bbva"}')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3FPagoXProceso" VALUES
-    ('DEMO', 'TicketVenta', '*', '*', 1, 1), ('DEMO', 'TicketVenta', '*', '*', 2, 2), ('DEMO', 'TicketVenta', '*', '2', 3, 3),
+    ('DEMO', 'TicketVenta', '*', '*', 1, 1), ('DEMO', 'TicketVenta', '*', '*', 2, 2), ('DEMO', 'TicketVenta', '*', '2', 3, 3), ('DEMO', 'TicketVenta', '*', '*', 5, 4), ('DEMO', 'TicketVenta', '*', '*', 13, 5),
     ('DEMO', 'PedidoWeb', '*', '*', 3, 1)
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3FormasEnvio" VALUES
@@ -1540,15 +1564,20 @@ END $$;
 -- delivered; each change posts its journal transaction.
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
     ('DEMO', '3001', 'Venta de mostrador M3', 4), ('DEMO', '3002', 'Pago de venta M3', 4), ('DEMO', '3003', 'Entrega de venta M3', 4),
-    ('DEMO', '3004', 'Movimiento de monedero M3', 4), ('DEMO', '3005', 'Bono de devolucion M3', 4), ('DEMO', '3006', 'Saldo aleatorio M3', 4), ('DEMO', '3007', 'Generacion de cupones M3', 4)
+    ('DEMO', '3020', 'Movimiento de monedero M3', 4), ('DEMO', '3021', 'Bono de devolucion M3', 4), ('DEMO', '3022', 'Saldo aleatorio M3', 4), ('DEMO', '3023', 'Generacion de cupones M3', 4)
 ON CONFLICT DO NOTHING;
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
     ('DEMO', 'TicketVenta', '', '', 'Activo', 'Venta', 'PROCESO', 'VEN_REG', '3001'),
     ('DEMO', 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'PROCESO', 'PAG', '3002'),
-    ('DEMO', 'TicketVenta', 'Activo', 'Pagado', 'Cerrado', 'Entregado', 'PROCESO', 'ENV', '3003')
+    ('DEMO', 'TicketVenta', 'Activo', 'Pagado', 'Cerrado', 'Entregado', 'PROCESO', 'ENV', '3003'),
+    -- Paid online: the gateway's link (PAGONLINE) leaves the payment pending (PD) in Espera; the
+    -- gateway's notice moves it to Entrega (approved) or Pago (refused, to pay again).
+    ('DEMO', 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Espera', 'PROCESO', 'PAGONLINE', '3002'),
+    ('DEMO', 'TicketVenta', 'Activo', 'Espera', 'Activo', 'Entrega', 'PROCESO', 'PAG', '3002'),
+    ('DEMO', 'TicketVenta', 'Activo', 'Espera', 'Activo', 'Pago', 'PROCESO', 'PAG', '3002')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3GENERALES" ("IdLorrinix", "Nombre", "Trxs", "TrxsPPal") VALUES
-    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/><TRX TRX="MONEDERO" IDTRX="3004"/><TRX TRX="GEN_BONO_DEVOLUCION" IDTRX="3005"/><TRX TRX="GEN_SXC_ALEATORIO" IDTRX="3006"/><TRX TRX="GEN_CUPON" IDTRX="3007"/></TRXPPAL>')
+    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/><TRX TRX="MONEDERO" IDTRX="3020"/><TRX TRX="GEN_BONO_DEVOLUCION" IDTRX="3021"/><TRX TRX="GEN_SXC_ALEATORIO" IDTRX="3022"/><TRX TRX="GEN_CUPON" IDTRX="3023"/></TRXPPAL>')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3TrxProcesamiento" VALUES
     ('DEMO', 1, 'VEN_REG', 'CANTIDAD', 'M3SALDOSITEMUB', '-', '@CANTIDAD')

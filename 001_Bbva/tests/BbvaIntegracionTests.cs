@@ -29,6 +29,7 @@ namespace Bbva.Tests
             Assert.Equal("CDMX", pago.SelectSingleNode("/RespCrearPago/customer/address/city").InnerText);
 
             var id = pago.SelectSingleNode("/RespCrearPago/id").InnerText;
+            Assert.Equal("http://127.0.0.1/ok?id=" + id, pago.SelectSingleNode("/RespCrearPago/payment_method/url").InnerText);
             var verificado = bbva.VerificarPagoTarjeta(id, "k", "m");
             Assert.Equal("unpaid", verificado.SelectSingleNode("/RespVerificaPago/status").InnerText);
         }

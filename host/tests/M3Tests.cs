@@ -183,5 +183,35 @@ namespace Host.Tests
             var oTercera = Venta(Unico());
             Assert.Contains("ya fue redimido", Evento(oTercera.IdM3, oTercera.IdDiario, "Activo/Venta", "Activo/Pagado", "1", sPago).Body);
         }
+        // Job 7: a sale paid online by BBVA gets its link and waits (Espera); BBVA's verification of
+        // the charge answers unpaid, and so does Mercado Pago's notice of the buyer's payment, which
+        // sends the sale back to Pago. MIT's link is refused (its stand-in pays nothing).
+        [Fact]
+        public void PagosEnLineaNoPagadosVuelvenAPago()
+        {
+            Func<int, (string IdM3, (HttpStatusCode Status, string Body) Pago)> fEnLinea = iForma =>
+            {
+                var oVenta = Venta(Unico());
+                return (oVenta.IdM3, Evento(oVenta.IdM3, oVenta.IdDiario, "Activo/Venta", "Activo/Espera", "1", "\"AplPagoEnLinea\":true,\"lM3PDinamicas\":[" +
+                    "{\"Nombre\":\"ENV_EMAIL\",\"Valor\":\"ana@demo.mx\"},{\"Nombre\":\"ENV_FIRSTNAME\",\"Valor\":\"Ana\"},{\"Nombre\":\"ENV_LASTNAME\",\"Valor\":\"Ruiz\"}," +
+                    "{\"Nombre\":\"ENV_DIRECCION\",\"Valor\":\"Reforma|1|Centro\"},{\"Nombre\":\"ENV_CIUDAD\",\"Valor\":\"CDMX\"},{\"Nombre\":\"ENV_PAIS\",\"Valor\":\"MX\"}]," +
+                    "\"lM3PEncFP\":[{\"ID\":1,\"IdTipoPago\":" + iForma + ",\"Descripcion\":\"En linea\",\"Valor\":\"160\",\"Estado\":\"PD\",\"M3PDinamByActividad\":[]}]"));
+            };
+            var oBbva = fEnLinea(13);
+            Assert.Equal(HttpStatusCode.OK, oBbva.Pago.Status);
+            string sCargo = Regex.Match(oBbva.Pago.Body, @"\?id=([0-9a-f]+)").Groups[1].Value;
+            Assert.Contains("\"status\":\"unpaid\"", goHost.Call(HttpMethod.Get, "M3/M3/VerificarPagoTarjetaBBVA?Idkatios=DEMO&idKey=" + sCargo).Body);
+
+            string sPago;
+            using (var oMP = new HttpClient())
+            {
+                oMP.DefaultRequestHeaders.Add("Authorization", "Bearer TEST-4829100000-DEMO");
+                sPago = oMP.PostAsync("http://127.0.0.1:8141/v1/payments", new StringContent("{\"transaction_amount\":160,\"external_reference\":\"DEMO-TicketVenta-" + oBbva.IdM3 + "\"}")).Result.Content.ReadAsStringAsync().Result;
+            }
+            goHost.Call(HttpMethod.Post, "M3/M3/ValidacionPagoMP", "{\"data\":{\"id\":\"" + Regex.Match(sPago, @"""id"":(\d+)").Groups[1].Value + "\"},\"user_id\":\"482910\"}");
+            Assert.Contains("\"SubEstadoDes\":\"Pago\"", goHost.Call(HttpMethod.Get, "M3/M3/getProceso/DEMO/TicketVenta/" + oBbva.IdM3).Body);
+
+            Assert.Contains("ERROR AL PROCESAR PAGO ONLINE", fEnLinea(5).Pago.Body);
+        }
     }
 }

@@ -39,6 +39,9 @@ namespace Bbva
             charge["merchant_id"] = merchantId;
             charge["status"] = Status;
             charge["creation_date"] = DateTime.Now.ToString("s");
+            // A 3-D Secure charge sends the buyer to the bank's page, which returns to redirect_url.
+            if (charge["redirect_url"] != null)
+                charge["payment_method"] = new JObject { ["type"] = "redirect", ["url"] = (string)charge["redirect_url"] + "?id=" + charge["id"] };
             lock (charges) charges[(string)charge["id"]] = charge;
             return charge.ToString(Formatting.None);
         }

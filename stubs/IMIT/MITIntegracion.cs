@@ -25,13 +25,15 @@ namespace IMIT
         }
 
         /// <summary>
-        /// Reads the gateway's payment notice. The stand-in takes the notice as plain XML (a
-        /// CENTEROFPAYMENTS document) and reports the payment as denied unless a test set it paid.
+        /// Reads the gateway's payment notice. The stand-in's cipher is Base64: the notice is a
+        /// CENTEROFPAYMENTS document in Base64 (or plain XML), and the payment is reported as
+        /// denied unless a test set it paid.
         /// </summary>
         public XmlDocument descifrarMensaje(string sMensaje)
         {
             XmlDocument xDoc = new XmlDocument();
-            try { xDoc.LoadXml(sMensaje); }
+            try { xDoc.LoadXml(sMensaje.TrimStart().StartsWith("<") ? sMensaje : System.Text.Encoding.UTF8.GetString(System.Convert.FromBase64String(sMensaje))); }
+            catch (System.FormatException) { xDoc.LoadXml("<CENTEROFPAYMENTS><reference></reference><response></response></CENTEROFPAYMENTS>"); }
             catch (XmlException) { xDoc.LoadXml("<CENTEROFPAYMENTS><reference></reference><response></response></CENTEROFPAYMENTS>"); }
             XmlNode xResponse = xDoc.SelectSingleNode("/CENTEROFPAYMENTS/response");
             if (xResponse == null && xDoc.DocumentElement != null)

@@ -1033,7 +1033,7 @@ namespace M3.Controllers
                 try
                 {
                     XmlDocument xmlLlaves = new XmlDocument();
-                    xmlLlaves.Load(@"F:\XMLS\llaves.XML");
+                    xmlLlaves.Load(System.Configuration.ConfigurationManager.AppSettings["PathLlavesMP"]);
                     IdPay = jParams["data"]["id"].ToString();
                     sUserId = jParams["user_id"].ToString();
                     XmlNode nodoLlave = null;
@@ -1047,8 +1047,8 @@ namespace M3.Controllers
                     }
                     llaveMp = nodoLlave.Attributes["llave"].Value;
 
-                    String finalUrl = "https://api.mercadopago.com/v1/payments/" + IdPay + "?access_token=" + llaveMp;
-                    Trace.we7Trace.GetInstance.escribir(1, "MP", "https://api.mercadopago.com/v1/payments/" + IdPay);
+                    String finalUrl = System.Configuration.ConfigurationManager.AppSettings["URLMercadoPago"] + "/v1/payments/" + IdPay + "?access_token=" + llaveMp;
+                    Trace.we7Trace.GetInstance.escribir(1, "MP", finalUrl.Split('?')[0]);
                     var client = new RestSharp.RestClient(finalUrl);
                     ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
                     client.Timeout = -1;
@@ -1121,14 +1121,14 @@ namespace M3.Controllers
                     {
                         IdPay = joResponse["resource"]["id"].ToString();
                         bool oResult = false;
-                        if (System.IO.File.Exists(@"F:\Xmls\" + IdPay + ".xml"))
+                        if (System.IO.File.Exists(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + IdPay + ".xml"))
                         {
-                            xmlRequest.Load(@"F:\Xmls\" + IdPay + ".xml");
+                            xmlRequest.Load(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + IdPay + ".xml");
                             if (xmlRequest.SelectSingleNode("RESPUESTA/STATUS").InnerText.Equals("COMPLETED"))
                                 oResult = true;
                         }
                         xmlRequest.LoadXml("<RESPUESTA><IDM3>" + joResponse["resource"]["purchase_units"][0]["description"].ToString() + "</IDM3><STATUS>APPROVED</STATUS></RESPUESTA>");
-                        xmlRequest.Save(@"F:\Xmls\" + IdPay + ".xml");
+                        xmlRequest.Save(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + IdPay + ".xml");
                         if (oResult)
                         {
                             Ref = xmlRequest.SelectSingleNode("RESPUESTA/IDM3").InnerText.Split('-').GetValue(0).ToString();
@@ -1149,9 +1149,9 @@ namespace M3.Controllers
                         }
 
 
-                        if (System.IO.File.Exists(@"F:\Xmls\" + IdPay + ".xml"))
+                        if (System.IO.File.Exists(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + IdPay + ".xml"))
                         {
-                            xmlRequest.Load(@"F:\Xmls\" + IdPay + ".xml");
+                            xmlRequest.Load(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + IdPay + ".xml");
                             Ref = xmlRequest.SelectSingleNode("RESPUESTA/IDM3").InnerText.Split('-').GetValue(0).ToString();
                             RNM3 _rnM3 = new RNM3(Ref, "-1", "PagoEnLinea");
                             _rnM3.procesarPagoCompletado(IdPay, xmlRequest.SelectSingleNode("RESPUESTA/IDM3").InnerText, "Entrega");
@@ -1159,7 +1159,7 @@ namespace M3.Controllers
                         else
                         {
                             xmlRequest.LoadXml("<RESPUESTA><ID>" + IdPay + "</ID><STATUS>COMPLETED</STATUS></RESPUESTA>");
-                            xmlRequest.Save(@"F:\Xmls\" + IdPay + ".xml");
+                            xmlRequest.Save(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + IdPay + ".xml");
                             Trace.we7Trace.GetInstance.escribir(1, "ValidacionPagoT2", "Error: No se encontro el XML perteneciente a la autorizacion " + IdPay + " pero se guardo el payment");
 
                         }
@@ -1357,7 +1357,7 @@ namespace M3.Controllers
 
             HttpRequest oRequest = HttpContext.Current.Request;
 
-            xr.Load(@"F:\Xmls\xT2RQ_" + sIdTrx + ".xml");
+            xr.Load(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + "xT2RQ_" + sIdTrx + ".xml");
 
             if (xr.SelectSingleNode("/RESPUESTA/ERROR") != null)
             {

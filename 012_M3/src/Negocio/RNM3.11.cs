@@ -66,9 +66,11 @@ namespace M3.Negocio
 
                 // The document description is built as TDoc + "-" + NDoc. For example, TDoc "FV"
                 // and NDoc "123" give "FV-123".
+                // The journal's user document is a number: the gateways' system user (NDoc
+                // "PagoEnLinea") books its entries without one (0).
                 xRespDiario  = oRNDiario.crearTransaccionDiario(sIDTrx, oM3Procesos.ValorNeto, oM3Procesos.TDoc + "-" + oM3Procesos.NDoc,
                      sPrefDesc + " M3 " + sTMAccion, "6901", "", "", oCmdEjecutar, sHerencia, sIDseguimiento, sTMAccion, "", gsTdocActivo,
-                     gsNdocActivo, "", oM3Procesos.IdM3, "", "<CATEGORIAS></CATEGORIAS>", oM3Procesos.Ubic1.ToString(), oM3Procesos.IDHub.ToString(),
+                     decimal.TryParse(gsNdocActivo, out decimal _) ? gsNdocActivo : "", "", oM3Procesos.IdM3, "", "<CATEGORIAS></CATEGORIAS>", oM3Procesos.Ubic1.ToString(), oM3Procesos.IDHub.ToString(),
                      kAsociada,oSQL);
 
                 Trace.we7Trace.GetInstance.escribir(0, "crearTransaccionDiario", "Salio " + oM3Procesos?.IdM3);

@@ -567,7 +567,7 @@ namespace M3.Negocio
             }
             else
             {
-                string sDirBase = System.IO.Path.GetFullPath(@"F:\Xmls\");
+                string sDirBase = System.IO.Path.GetFullPath(System.Configuration.ConfigurationManager.AppSettings["PathXmls"]);
                 string sRutaArchivo = System.IO.Path.GetFullPath(System.IO.Path.Combine(sDirBase, "V_" + sReference + ".xml"));
                 // The combined full path is checked to still lie under the base folder, so a
                 // reference with path segments cannot write elsewhere.

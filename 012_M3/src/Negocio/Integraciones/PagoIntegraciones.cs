@@ -150,7 +150,7 @@ namespace M3.Negocio.Integraciones
                 if (xDescifrado.SelectSingleNode("/CENTEROFPAYMENTS/reference") != null)
                 {
                     //Guardar y validar si llega con respuesta
-                    xDescifrado.Save("F:\\Xmls\\Procesado " + DateTime.Now.ToString("yyyyMMddHHmmss") + ".xml");
+                    xDescifrado.Save(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + "Procesado " + DateTime.Now.ToString("yyyyMMddHHmmss") + ".xml");
 
                     we7Trace.GetInstance.escribir(1, "reference", xDescifrado.SelectSingleNode("/CENTEROFPAYMENTS/reference").InnerText);//the payment merchant reference id
                     we7Trace.GetInstance.escribir(1, "response", xDescifrado.SelectSingleNode("/CENTEROFPAYMENTS/response").InnerText);//the payment response
@@ -559,14 +559,14 @@ namespace M3.Negocio.Integraciones
                 xnDocIntProceso2.AppendChild(generarAdicionalIdkatiosMIT(xReqParam, xnDocIntProceso2, "1", "IDPROCESO", oM3Procesos.TMIdProceso));
 
                 // Save failures are ignored so that logging to disk never blocks the payment.
-                try { xReqParam.Save("F:\\Xmls\\xMITRQ " + DateTime.Now.ToString("yyyyMMddHHmmss") + ".xml"); } catch { }
+                try { xReqParam.Save(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + "xMITRQ " + DateTime.Now.ToString("yyyyMMddHHmmss") + ".xml"); } catch { }
 
 
                 IMIT.MITIntegracion oMITIntegracion;
                 oMITIntegracion = new IMIT.MITIntegracion(gsIdLorrinix);
                 xRespParam = oMITIntegracion.CrearPagoTarjeta(xReqParam);
 
-                try { xRespParam.Save("F:\\Xmls\\xMITRT " + DateTime.Now.ToString("yyyyMMddHHmmss") + ".xml"); } catch { }
+                try { xRespParam.Save(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + "xMITRT " + DateTime.Now.ToString("yyyyMMddHHmmss") + ".xml"); } catch { }
 
 
                 if (xRespParam.DocumentElement.SelectSingleNode("cd_response") == null)
@@ -689,8 +689,8 @@ namespace M3.Negocio.Integraciones
 
                 try
                 {
-                    we7Trace.GetInstance.escribir(1, "ProcesarPagoOnLineTipo", "Save xml = F:\\Xmls\\xT2RQ_" + sid + ".xml");
-                    xDocIntProceso.Save("F:\\Xmls\\xT2RQ_" + sid + ".xml");
+                    we7Trace.GetInstance.escribir(1, "ProcesarPagoOnLineTipo", "Save xml = " + System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + "xT2RQ_" + sid + ".xml");
+                    xDocIntProceso.Save(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + "xT2RQ_" + sid + ".xml");
                 }
                 catch { }
 
@@ -822,12 +822,12 @@ namespace M3.Negocio.Integraciones
                 xnDatosReqParam.InnerText = oM3Procesos.lM3PDinamicas.Find(x => x.Nombre == "ENV_PAIS")?.Valor.Trim();
 
                 // These save files have fixed names, so each request overwrites the previous one.
-                try { xReqParam.Save("D:\\Xmls\\xDocReqParamBbva.xml"); } catch { }
+                try { xReqParam.Save(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + "xDocReqParamBbva.xml"); } catch { }
                 Bbva.BbvaIntegracion oBbvaIntegracion;
                 oBbvaIntegracion = new Bbva.BbvaIntegracion(gsIdLorrinix);
                 xRespParam = oBbvaIntegracion.CrearPagoTarjeta(xReqParam);
 
-                try { xRespParam.Save("D:\\Xmls\\xDocRespCrearPagoM3.xml"); } catch { }
+                try { xRespParam.Save(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + "xDocRespCrearPagoM3.xml"); } catch { }
 
                 // The response shapes are checked in order: http_code, error_code and description;
                 // then error_code and error_message; then an ERROR node returned as it is; and
@@ -969,12 +969,12 @@ namespace M3.Negocio.Integraciones
                 xnDatosReqParam2 = xnDatosReqParam.AppendChild(xReqParam.CreateElement("Pending"));
                 if (xDocIntProceso.DocumentElement.SelectSingleNode("Pending") != null) { xnDatosReqParam2.InnerText = xDocIntProceso.DocumentElement.SelectSingleNode("Pending").InnerText.Trim(); } else { xnDatosReqParam2.InnerText = ""; }
 
-                try { xReqParam.Save("F:\\Xmls\\xMPRQ " + DateTime.Now.ToString("yyyyMMddHHmmss") + ".xml"); } catch { }
+                try { xReqParam.Save(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + "xMPRQ " + DateTime.Now.ToString("yyyyMMddHHmmss") + ".xml"); } catch { }
                 IMP.IMercadoPago oIComd;
                 oIComd = new IMP.IMercadoPago(gsIdLorrinix);
                 xRespParam = oIComd.CrearPagoTarjeta(xReqParam);
 
-                try { xRespParam.Save("F:\\Xmls\\xMPRT " + DateTime.Now.ToString("yyyyMMddHHmmss") + ".xml"); } catch { }
+                try { xRespParam.Save(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + "xMPRT " + DateTime.Now.ToString("yyyyMMddHHmmss") + ".xml"); } catch { }
 
                 // The path is relative to the document node, so the gateway reply must have
                 // RESPUESTA as its root.
