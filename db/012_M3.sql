@@ -588,6 +588,40 @@ CREATE TABLE IF NOT EXISTS "M3DinByActividad" (
     PRIMARY KEY ("IdKatios", "Actividad", "IDActividad", "IDDinamica", "IdProceso")
 );
 
+-- The actions each change of state of a process runs, in order (when a change has none, the
+-- process matrix's own action runs), with their settings (TAccProcAdicionales); ServGenerales'
+-- RNBPM reads them for the engine. An interface action (I-SHY-<webhook>) pushes the process to
+-- the ERP and leaves its outcome in M3AccionPendiente (PENDIENTE until a retry succeeds).
+CREATE TABLE IF NOT EXISTS "TAccionesProceso" (
+    "IdKatios"     varchar(20) NOT NULL,
+    "IdAccion"     integer     NOT NULL,
+    "IDProceso"    varchar(50) NOT NULL,
+    "EstOrigen"    varchar(50) NOT NULL DEFAULT '',
+    "SubEstadoOri" varchar(50) NOT NULL DEFAULT '',
+    "EstDestino"   varchar(50) NOT NULL,
+    "SubEstadoDes" varchar(50) NOT NULL,
+    "Accion"       varchar(50) NOT NULL,
+    PRIMARY KEY ("IdKatios", "IdAccion")
+);
+CREATE TABLE IF NOT EXISTS "TAccProcAdicionales" (
+    "IdKatios"   varchar(20)  NOT NULL,
+    "IdAccion"   integer      NOT NULL,
+    "Atributo"   varchar(50)  NOT NULL,
+    "Valor"      varchar(500),
+    "Estructura" varchar(50),
+    PRIMARY KEY ("IdKatios", "IdAccion", "Atributo")
+);
+CREATE TABLE IF NOT EXISTS "M3AccionPendiente" (
+    "IDLorrinix"  varchar(20) NOT NULL,
+    "IdM3"        varchar(40) NOT NULL,
+    "TMIdProceso" varchar(50) NOT NULL,
+    "Accion"      varchar(50) NOT NULL,
+    "Estado"      varchar(20) NOT NULL,
+    "Intentos"    integer     NOT NULL DEFAULT 1,
+    "Fecha"       timestamp   NOT NULL DEFAULT localtimestamp,
+    PRIMARY KEY ("IDLorrinix", "IdM3", "TMIdProceso", "Accion")
+);
+
 -- One-use authorisation codes of an account (their hash), from when they were issued.
 CREATE TABLE IF NOT EXISTS "M3CuentasAutorizacion" (
     "IdKatios"    varchar(20)  NOT NULL,
@@ -2399,3 +2433,31 @@ INSERT INTO "M3TrxProcesamiento" VALUES ('DEMO', 101, 'DEV_REG', 'CANTIDAD', 'M3
 UPDATE "M3GENERALES" g SET "TrxsPPal" = replace(replace(g."TrxsPPal", '<TRX TRX="TicketVenta" IDTRX="3001"/>', '<TRX TRX="TicketVenta" IDTRX="3001" APLFE="1"/>'), '</TRXPPAL>',
     '<TRX TRX="DevolucionTicket" IDTRX="3004" APLNC="1"/><TRX TRX="M3AGRP" IDTRX="3012"/><TRX TRX="Gen Factura Electronica" IDTRX="3010"/><TRX TRX="Gen NotaCredito Electronica" IDTRX="3011"/></TRXPPAL>')
  WHERE g."IdLorrinix" = 'DEMO' AND g."Nombre" = 'DEFAULT' AND g."TrxsPPal" NOT LIKE '%APLFE%';
+
+-- ============================================================ procedures: a change's actions, pending actions
+CREATE OR REPLACE FUNCTION "getAccionesByProceso"("IDKATIOS" varchar, "IDPROCESO" varchar, "ESTOrigen" varchar, "SubEstOr" varchar, "EstDestino" varchar, "SubEstadoDes" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "TAccionesProceso", xmlattributes(a."IdAccion" AS "IdAccion", a."IDProceso" AS "IDProceso",
+               a."EstOrigen" AS "EstOrigen", a."SubEstadoOri" AS "SubEstadoOri", a."EstDestino" AS "EstDestino", a."SubEstadoDes" AS "SubEstadoDes", a."Accion" AS "Accion"),
+               (SELECT xmlagg(xmlelement(name "TAccProcAdicionales", xmlattributes(d."Atributo" AS "Atributo", d."Valor" AS "Valor", d."Estructura" AS "Estructura")) ORDER BY d."Atributo")
+                  FROM "TAccProcAdicionales" d WHERE d."IdKatios" = a."IdKatios" AND d."IdAccion" = a."IdAccion")) ORDER BY a."IdAccion"))::text
+      FROM "TAccionesProceso" a
+     WHERE a."IdKatios" = $1 AND a."IDProceso" = $2 AND a."EstOrigen" = coalesce($3, '') AND a."SubEstadoOri" = coalesce($4, '')
+       AND a."EstDestino" = $5 AND a."SubEstadoDes" = $6
+$$;
+
+-- The outcome of a process's interface action: OK, or PENDIENTE (counting the attempts).
+CREATE OR REPLACE FUNCTION "auM3AccionPendiente"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar, "ACCION" varchar, "ESTADO" varchar)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+BEGIN
+    IF coalesce("IDM3", '') = '' OR coalesce("ACCION", '') = '' THEN RAISE EXCEPTION 'La accion y el proceso son obligatorios'; END IF;
+    INSERT INTO "M3AccionPendiente" ("IDLorrinix", "IdM3", "TMIdProceso", "Accion", "Estado") VALUES ("IDKATIOS", "IDM3", "IDPROCESO", "ACCION", "ESTADO")
+    ON CONFLICT ("IDLorrinix", "IdM3", "TMIdProceso", "Accion") DO UPDATE
+       SET "Estado" = EXCLUDED."Estado", "Intentos" = "M3AccionPendiente"."Intentos" + 1, "Fecha" = localtimestamp;
+END $$;
+
+-- The demo sale ticket's payment is pushed to the ERP (IntegracionLantelio's PAYMENT webhook).
+INSERT INTO "TAccionesProceso" VALUES
+    ('DEMO', 1, 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'PAG'),
+    ('DEMO', 2, 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'I-SHY-PAYMENT')
+ON CONFLICT DO NOTHING;

@@ -213,5 +213,30 @@ namespace Host.Tests
 
             Assert.Contains("ERROR AL PROCESAR PAGO ONLINE", fEnLinea(5).Pago.Body);
         }
+        // Job 8: a sale's payment is pushed to the ERP as it is recorded (its incoming payment
+        // carries the sale); a payment the ERP refuses (no amount) stays pending, is listed and
+        // retried; its order is pushed on demand; an unknown sale answers the webhook's error.
+        [Fact]
+        public void AccionesPendientesYEnvioAlErp()
+        {
+            Func<string, (string IdM3, string IdDiario)> fPagada = sValor =>
+            {
+                var oVenta = Venta(Unico());
+                Evento(oVenta.IdM3, oVenta.IdDiario, "Activo/Venta", "Activo/Pagado", "1",
+                    "\"lM3PEncFP\":[{\"ID\":1,\"IdTipoPago\":1,\"Descripcion\":\"Efectivo\",\"Valor\":\"" + sValor + "\",\"Estado\":\"OK\",\"M3PDinamByActividad\":[]}]");
+                return oVenta;
+            };
+            var oPagada = fPagada("160");
+            Assert.Contains(oPagada.IdM3, goHost.Client.GetStringAsync("http://127.0.0.1:8153/erp/IncomingPayments").Result);
+            var oSinMonto = fPagada("0");
+            string sPendientes = "M3/M3/getAccionesM3Pendientes/DEMO?estado=PENDIENTE&idM3=" + oSinMonto.IdM3;
+            Assert.Contains("I-SHY-PAYMENT", goHost.Call(HttpMethod.Get, sPendientes).Body);
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Get, "M3/M3/procesarAccionM3Pendiente/DEMO?idM3=" + oSinMonto.IdM3).Status);
+            Assert.Contains("I-SHY-PAYMENT", goHost.Call(HttpMethod.Get, sPendientes).Body);
+
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/procesarAccionLantelio/DEMO", "{\"idM3\":\"" + oPagada.IdM3 + "\",\"idProceso\":\"TicketVenta\",\"accion\":\"ORDER\"}").Status);
+            Assert.Contains(oPagada.IdM3, goHost.Client.GetStringAsync("http://127.0.0.1:8153/erp/Orders").Result);
+            Assert.Contains("No hay informaci", goHost.Call(HttpMethod.Post, "M3/M3/procesarAccionLantelio/DEMO", "{\"idM3\":\"NO" + Unico() + "\",\"idProceso\":\"TicketVenta\",\"accion\":\"PAYMENT\"}").Body);
+        }
     }
 }
