@@ -2461,3 +2461,41 @@ INSERT INTO "TAccionesProceso" VALUES
     ('DEMO', 1, 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'PAG'),
     ('DEMO', 2, 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'I-SHY-PAYMENT')
 ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: customers' billing data
+-- A customer's billing data by RFC (one DATOSFACTURACION element).
+CREATE OR REPLACE FUNCTION "getDatosFacturacionFromRFC"("IDKATIOS" varchar, "RFC" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "DATOSFACTURACION", xmlattributes(f."RFC" AS "RFC", f."RazonSocial" AS "RazonSocial", f."RegFiscal" AS "RegFiscal",
+               f."CodPostal" AS "CodPostal", f."Fecha" AS "Fecha"))::text
+      FROM "M3DatosFacturacion" f WHERE f."IdKatios" = $1 AND f."RFC" = upper(trim($2))
+$$;
+
+-- Adds or updates a customer's billing data: an RFC has 12 (company) or 13 (person) characters.
+CREATE OR REPLACE FUNCTION "actualizarRFC"("IDKATIOS" varchar, "RFC" varchar, "CODPOSTAL" varchar, "REGFISCAL" varchar, "RAZONSOCIAL" varchar)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+BEGIN
+    IF upper(trim(coalesce("RFC", ''))) !~ '^[A-Z&Ñ]{3,4}[0-9]{6}[A-Z0-9]{3}$' THEN RAISE EXCEPTION 'El RFC % no es valido', "RFC"; END IF;
+    IF coalesce(trim("RAZONSOCIAL"), '') = '' OR coalesce(trim("CODPOSTAL"), '') !~ '^[0-9]{5}$' THEN
+        RAISE EXCEPTION 'La razon social y el codigo postal (5 digitos) del RFC % son obligatorios', "RFC";
+    END IF;
+    INSERT INTO "M3DatosFacturacion" ("IdKatios", "RFC", "RazonSocial", "RegFiscal", "CodPostal") VALUES ("IDKATIOS", upper(trim("RFC")), trim("RAZONSOCIAL"), "REGFISCAL", "CODPOSTAL")
+    ON CONFLICT ON CONSTRAINT "M3DatosFacturacion_pkey" DO UPDATE SET "RazonSocial" = EXCLUDED."RazonSocial", "RegFiscal" = EXCLUDED."RegFiscal", "CodPostal" = EXCLUDED."CodPostal", "Fecha" = now();
+END $$;
+
+-- The CFDI uses a process type's invoice may carry (the issuer's catalogue, CONFIGURACION/CFDI):
+-- every use for a process invoiced (APLFE in the company's TrxsPPal), the credit notes' use for one
+-- credited (APLNC).
+CREATE OR REPLACE FUNCTION "getCFDIsXProceso"("IDKATIOS" varchar, "IDPROCESO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    WITH proc AS (SELECT (xpath('string(/TRXPPAL/TRX[@TRX="' || replace($2, '"', '') || '"]/@APLFE)', g."TrxsPPal"::xml))[1]::text AS fe,
+                    (xpath('string(/TRXPPAL/TRX[@TRX="' || replace($2, '"', '') || '"]/@APLNC)', g."TrxsPPal"::xml))[1]::text AS nc
+               FROM "M3GENERALES" g WHERE g."IdLorrinix" = $1 AND g."Nombre" = 'DEFAULT'),
+    usos AS (SELECT (xpath('string(/CFDI/CODIGO)', c))[1]::text AS codigo, (xpath('string(/CFDI/DESCRIPCION)', c))[1]::text AS descripcion,
+                    (xpath('string(/CONFIGURACION/FACTURAMX/UsoCFDINC)', e."XMLConfig"::xml))[1]::text AS usonc
+               FROM "FEIdXEmpresa" e, unnest(xpath('/CONFIGURACION/CFDI/CFDI', e."XMLConfig"::xml)) c WHERE e."IdKatios" = $1)
+    SELECT xmlelement(name "CFDIS", xmlagg(xmlelement(name "CFDI", xmlattributes(u.codigo AS "CODIGO", u.descripcion AS "DESCRIPCION")) ORDER BY u.codigo))::text
+      FROM usos u, proc p
+     WHERE p.fe = '1' OR (p.nc = '1' AND u.codigo = u.usonc)
+    HAVING count(*) > 0
+$$;

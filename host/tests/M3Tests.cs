@@ -238,5 +238,24 @@ namespace Host.Tests
             Assert.Contains(oPagada.IdM3, goHost.Client.GetStringAsync("http://127.0.0.1:8153/erp/Orders").Result);
             Assert.Contains("No hay informaci", goHost.Call(HttpMethod.Post, "M3/M3/procesarAccionLantelio/DEMO", "{\"idM3\":\"NO" + Unico() + "\",\"idProceso\":\"TicketVenta\",\"accion\":\"PAYMENT\"}").Body);
         }
+        // Job 15: a customer's billing data saved by RFC is read back, a malformed RFC answers the
+        // procedure's error, an invoiced process offers the issuer's CFDI uses; a customer's new
+        // neighbourhood is mailed to the store (maildev).
+        [Fact]
+        public void DatosDeFacturacionYRegistroDeColonia()
+        {
+            string s = Unico(), sRfc = "PRUE" + new Random().Next(100000, 999999) + "AB1";
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3Maestro/actualizarRFC/DEMO", "{\"RFC\":\"" + sRfc + "\",\"RegFiscal\":\"605\",\"CodArea\":\"44100\",\"RazonSocial\":\"Cliente " + s + "\"}").Status);
+            Assert.Contains("Cliente " + s, goHost.Call(HttpMethod.Get, "M3/M3Maestro/getDatosFacturacionFromRFC/DEMO?RFC=" + sRfc).Body);
+            Assert.Contains("no es valido", goHost.Call(HttpMethod.Post, "M3/M3Maestro/actualizarRFC/DEMO", "{\"RFC\":\"X1\",\"RegFiscal\":\"605\",\"CodArea\":\"44100\",\"RazonSocial\":\"X\"}").Body);
+            Assert.Contains("Gastos en general", goHost.Call(HttpMethod.Get, "M3/M3Maestro/getCFDIsXProceso/DEMO?IdProceso=TicketVenta").Body);
+
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3Maestro/registrarColonia/DEMO", "{\"sColonia\":\"Colonia " + s + "\",\"sCodPostal\":\"53120\",\"sTelefono\":\"5551234567\",\"ndoc\":\"52000111\",\"sLinea1\":\"Av. Lomas 10\",\"sCodestado\":\"MEX\"}").Status);
+            string sId = "";
+            for (int i = 0; i < 40 && sId == ""; i++, System.Threading.Thread.Sleep(250))
+                foreach (Match m in Regex.Matches(goHost.Client.GetStringAsync("http://127.0.0.1:1080/api/email").Result, @"""id"":""([^""]+)"",""time""[^{]*?""subject"":""Registro de Colonia"""))
+                    if (goHost.Client.GetAsync("http://127.0.0.1:1080/api/email/" + m.Groups[1].Value + "/html").Result.Content.ReadAsStringAsync().Result.Contains("Colonia " + s)) sId = m.Groups[1].Value;
+            Assert.NotEqual("", sId);
+        }
     }
 }
