@@ -4,7 +4,7 @@
 -- Callers: RenveRex (Caja, Movimiento, RNProceso, PRSTSM, FRNKatios), WE8Generales (RNDiario,
 -- RNGeneral), Prestamos, and Motor2, CausacionMX, Contable and WE7Fachada over the same tables.
 -- A table's company key is IdKatios; where the code also reads it as IdLorrinix, that column is
--- the same value (generated).
+-- the same value (kept equal by the trigger of db/005_WE8Persistencia.sql).
 -- ===================================================================================================
 
 -- Transaction codes (TRX): their counters (SPObtenerCtivo), CodCtivo (the kind of counter, 4 and
@@ -17,7 +17,22 @@ CREATE TABLE IF NOT EXISTS "TRX" (
     "Ctivo"           bigint      NOT NULL DEFAULT 0,
     "CtivoFondeador"  bigint      NOT NULL DEFAULT 0,
     "XMLNovedad"      text,
-    "IdLorrinix"      varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "Tipo"            varchar(30),    -- FRNKatios.trx_Lista, TiposTRX, trxbyId (ServGenerales' journal): the transaction's kind
+    "PIN1"            varchar(50),    -- trx_Lista: the transaction's definition read by the journal screens
+    "PIN2"            varchar(50),
+    "PIN3"            varchar(50),
+    "PIN4"            varchar(50),
+    "PIN5"            varchar(50),
+    "CtivoDefault"    varchar(20),
+    "Xsl"             varchar(200),
+    "Sigla"           varchar(20),
+    "TRXForma"        varchar(50),
+    "TRXCuentas"      text,
+    "TRXDefinicion"   text,
+    "DocIMP"          text,           -- trxbyId: the documents the transaction prints (General/getDocumentosbyIdTrx)
+    "KAsociada"       varchar(30),
+    "Accion"          varchar(50),
+    "IdLorrinix"      varchar(20),
     PRIMARY KEY ("IdKatios", "IdTrx")
 );
 
@@ -54,7 +69,7 @@ CREATE TABLE IF NOT EXISTS "Diario" (
     "XMLNovedad"      text,
     "TipoTRX"         varchar(10),  -- M3's ReversoM3.UpdateDiarioARV: RV once the entry is reversed
     "IdReverso"       varchar(30),  -- M3's ReversoM3.UpdateDiarioARV: the entry that reversed it
-    "IdLorrinix"      varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"      varchar(20),
     PRIMARY KEY ("IdKatios", "IdDiario")
 );
 
@@ -76,7 +91,7 @@ CREATE TABLE IF NOT EXISTS "TProcesos" (
     "TDoc"              varchar(30),
     "NDoc"              varchar(30),
     "EnUso"             varchar(5) DEFAULT '0',
-    "IdLorrinix"        varchar(20) GENERATED ALWAYS AS ("IDKatios") STORED,
+    "IdLorrinix"        varchar(20),
     PRIMARY KEY ("IDKatios", "IDProceso", "Ctivo", "CodCtivo")
 );
 CREATE TABLE IF NOT EXISTS "TDetalleProcesos" (
@@ -120,7 +135,9 @@ CREATE TABLE IF NOT EXISTS "TMatrizProceso" (
     "TRX"           varchar(20),
     "RETUsuario"    varchar(10),
     "Notifica"      integer DEFAULT 0,
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IDKatios") STORED,
+    "TMPMensaje"    text,           -- ServGenerales RNBPM.auMatrizProcesos (BPM design): the change's message template
+    "TMPValidaciones" text,         -- the same: the change's validations
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes")
 );
 
@@ -130,7 +147,7 @@ CREATE TABLE IF NOT EXISTS "Usura" (
     "FechaI"     date        NOT NULL,
     "FechaF"     date        NOT NULL,
     "Valor"      numeric(10,4) NOT NULL,
-    "IdLorrinix" varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix" varchar(20),
     PRIMARY KEY ("IdKatios", "FechaI")
 );
 
@@ -176,7 +193,7 @@ CREATE TABLE IF NOT EXISTS "ProductosxFondo" (
     "PagoTotal"         text,
     "MetodologiaCompra" varchar(50),
     "IdSiglaPrd"        varchar(20),
-    "IdLorrinix"        varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"        varchar(20) ,
     PRIMARY KEY ("IdKatios", "Nombre")
 );
 
@@ -199,7 +216,7 @@ CREATE TABLE IF NOT EXISTS "PrestamosCargos" (
     "ValorCargo"     numeric(18,2),
     "AplicaAmortVar" varchar(10),
     "XMLConfig"      text,
-    "IdLorrinix"     varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"     varchar(20),
     PRIMARY KEY ("IdKatios", "IdPrestamo", "TipoCargo", "Nombre")
 );
 
@@ -252,17 +269,165 @@ CREATE TABLE IF NOT EXISTS "Prestamos" (
     "MetodoIncorporacion" text,
     "IdProyectoVenta"     varchar(30),
     "SaldoCapital"        numeric(18,2),
+    "SCActual"            numeric(18,2) DEFAULT 0,
+    "InteresesCapital"    numeric(18,2) DEFAULT 0,
+    "SCAK"                numeric(18,2) DEFAULT 0,
+    "SCAI"                numeric(18,2) DEFAULT 0,
+    "IMTOTAL"             numeric(18,2) DEFAULT 0,
+    "KPAGADO"             numeric(18,2) DEFAULT 0,
+    "IPAGADO"             numeric(18,2) DEFAULT 0,
+    "PIncorporacion"      numeric(18,6) DEFAULT 0,
+    "SaldoDesembolsado"   numeric(18,2) DEFAULT 0,
+    "FDMetodologiaPagoFond" varchar(30),
+    "FDCuentaRecaudoFond" varchar(30),
+    "SaldoEfectivo"       numeric(18,2) DEFAULT 0,
+    "SaldoTitulos"        numeric(18,2) DEFAULT 0,
+    "CPagadasF"           integer DEFAULT 0,
+    "SKFondeador"         numeric(18,2) DEFAULT 0,
+    "BUSURA"              varchar(30),
+    "CodCtivoCompra"      numeric(18,0),
+    "CtivoCompra"         varchar(30),
+    "IdCuentaOrden"       numeric(18,0),
+    "TDocEmpresa"         varchar(30),
+    "NDocEmpresa"         varchar(30),
     "Impuestos"           text,
     "XSolicitud"          xml,
-    "IdLorrinix"          varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"          varchar(20),
     PRIMARY KEY ("IdKatios", "IdPrestamo")
 );
 CREATE OR REPLACE VIEW "Prstms" AS SELECT * FROM "Prestamos";
+
+-- What each transaction did to a loan (ADetalle): its headers (PRSTMSENC: the transaction, value,
+-- instalment and journal entry, on the loan IdProducto) and their detail lines (PrstmsDetalle: each
+-- field or concept changed, with its new and former value).
+CREATE TABLE IF NOT EXISTS "PRSTMSENC" (
+    "Id"           bigserial PRIMARY KEY,
+    "IdKatios"     varchar(20) NOT NULL,
+    "IdEncabezado" bigint,
+    "IdTrx"        varchar(20),
+    "VALOR"        numeric(18,2) DEFAULT 0,
+    "SALDO"        numeric(18,2) DEFAULT 0,
+    "CUOTA"        integer DEFAULT 0,
+    "REFERENCIA"   varchar(200),
+    "IdDiario"     bigint,
+    "IdProducto"   bigint,
+    "CodCtivo"     varchar(30),
+    "Ctivo"        varchar(30),
+    "IdLorrinix"   varchar(20)
+);
+CREATE TABLE IF NOT EXISTS "PrstmsDetalle" (
+    "Id"           bigserial PRIMARY KEY,
+    "IdKatios"     varchar(20) NOT NULL,
+    "IdPrestamo"   bigint,
+    "IdTRX"        varchar(20),
+    "IdDiario"     bigint,
+    "IdEncabezado" bigint,
+    "NOMBRE"       varchar(100),
+    "ACCION"       varchar(30),
+    "VALOR"        text,
+    "VALORA"       text,
+    "VALORG"       numeric(18,2) DEFAULT 0,
+    "IDCUENTA"     varchar(30),
+    "NDOCT"        varchar(30),
+    "TDOCT"        varchar(30),
+    "ORDEN"        integer DEFAULT 0,
+    "IMPUESTO"     numeric(18,2) DEFAULT 0,
+    "MEMO"         varchar(256),
+    "IdLorrinix"   varchar(20)
+);
 
 -- The company's configuration that the loan engine reads from its Katios row (SP_GETConfiguracionV2):
 -- its legal representative and its payment settings (CONFIG CODIGO/VALOR: MCVENC, ARMORA, CMORAT).
 ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "IURepresentante" varchar(30);
 ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "XMLConfigPagos" text;
+
+-- Loan applications (SP_ADDSolicitudPropia), numbered by the journal's counter; their state is the
+-- SOLICITUDES process (TProcesos). Their dynamic captures are ValoresCapturasDinamicas rows (NoProducto is
+-- the application), defined per product by CaptDinamicasXFondo and its structures (EstructuraXCapturas).
+CREATE TABLE IF NOT EXISTS "SolicitudesxFondo" (
+    "IdKatios"           varchar(20) NOT NULL,
+    "IdSolicitud"        varchar(30) NOT NULL,
+    "Fecha"              date,
+    "Dias"               numeric(18,2),
+    "Valor"              numeric(18,2),
+    "PlazoInicial"       integer,
+    "ValorInicial"       numeric(18,2),
+    "Plazo"              integer,
+    "ValorCuota"         numeric(18,2),
+    "ValorAdmin"         numeric(18,2),
+    "Interes"            numeric(18,6),
+    "InteresInicial"     numeric(18,6),
+    "Producto"           varchar(50),
+    "ValorSeguro"        numeric(18,2),
+    "SEGFactor"          numeric(18,6),
+    "NDoc"               varchar(30),
+    "TDoc"               varchar(30),
+    "Solidarios"         text,
+    "Descripcion"        varchar(200),
+    "KAsociada"          varchar(30),
+    "Comercial"          varchar(60),
+    "PValorAdmin"        numeric(18,6),
+    "TipoDesembolso"     varchar(30),
+    "CuentaDesembolso"   varchar(30),
+    "Cargos"             text,
+    "PGCodigo"           bigint,
+    "OFCodigo"           bigint,
+    "ParteSolicitud"     text,
+    "IDTipoAmortizacion" text,
+    "ValorCuotaTotal"    numeric(18,2),
+    "Segmento"           integer,
+    "VerificacionT"      text DEFAULT '<VERIFICACIONT/>',
+    "Prioridad"          varchar(20),
+    "IdLorrinix"         varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    PRIMARY KEY ("IdKatios", "IdSolicitud")
+);
+CREATE TABLE IF NOT EXISTS "ValoresCapturasDinamicas" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "NoProducto"  varchar(30) NOT NULL,
+    "IdCaptura"   varchar(100) NOT NULL,
+    "Valor"       text,
+    "Descripcion" varchar(200),
+    "IdPrestamo"  numeric(18,0),
+    PRIMARY KEY ("IdKatios", "NoProducto", "IdCaptura")
+);
+CREATE TABLE IF NOT EXISTS "CaptDinamicasXFondo" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "Tipo"        varchar(50) NOT NULL,
+    "CDCodigo"    varchar(30) NOT NULL,
+    "CDGrupos"    varchar(50),
+    "ESCodigo"    varchar(30),
+    "CDNombre"    varchar(100),
+    "TABNombre"   varchar(100),
+    "Orden"       integer DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "Tipo", "CDCodigo")
+);
+CREATE TABLE IF NOT EXISTS "EstructuraXCapturas" (
+    "ESCodigo"    varchar(30) PRIMARY KEY,
+    "ESNombre"    varchar(100),
+    "ESDefinicion" text
+);
+
+-- Disbursement instructions (InstruccionGiroBD): one per entity (an application or a loan) and process,
+-- with its details (InstruccionGiroDetalle: how much goes by which channel, to which account).
+CREATE TABLE IF NOT EXISTS "InstruccionGiro" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "IdGiro"      varchar(30) NOT NULL,
+    "TipoEntidad" varchar(30),
+    "IdEntidad"   varchar(30),
+    "Valor"       numeric(18,2) DEFAULT 0,
+    "Fecha"       timestamp,
+    "Proceso"     varchar(30),
+    PRIMARY KEY ("IdKatios", "IdGiro")
+);
+CREATE TABLE IF NOT EXISTS "InstruccionGiroDetalle" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "IdGiro"        varchar(30) NOT NULL,
+    "IdGiroDetalle" varchar(30) NOT NULL,
+    "Valor"         numeric(18,2) DEFAULT 0,
+    "Canal"         varchar(30),
+    "DetalleCanal"  xml,
+    PRIMARY KEY ("IdKatios", "IdGiro", "IdGiroDetalle")
+);
 
 -- ----- procedures -----
 
@@ -316,7 +481,13 @@ CREATE OR REPLACE PROCEDURE "SP_ADDPRESTAMO"("IdKatios" varchar, "NDoc" varchar,
     "MetodoIncorporacion" text, "IdProyectoVenta" varchar, "SaldoCapital" numeric, "Impuestos" text, "XSolicitud" xml)
 LANGUAGE plpgsql AS $$
 BEGIN
-    INSERT INTO "Prestamos" VALUES ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion", "IdTipoPrestamo", "FechaCreacion", "FechaInicial",
+    INSERT INTO "Prestamos" ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion", "IdTipoPrestamo", "FechaCreacion", "FechaInicial",
+        "FechaDesembolso", "CapitalSolicitado", "CapitalInicial", "Interes", "Plazo", "IdEstado", "Solidarios", "Producto", "Ctivo", "Linea",
+        "CExtras", "Empresa", "Asociado1", "Asociado2", "Asociado3", "TDocPagaduria", "NDocPagaduria", "TDocFondeador", "NDocFondeador",
+        "Solicitud", "SubEstado", "PGCodigo", "OFCodigo", "KAsociada", "Comercial", "Parametros", "Ccausadas", "Cpagadas", "Cvencidas",
+        "SaldoAFavor", "ValorCuotaCorriente", "ValorCuotaTotal", "FechaUltimoPago", "CapitalVencido", "DiasIncorporacion",
+        "MetodoIncorporacion", "IdProyectoVenta", "SaldoCapital", "Impuestos", "XSolicitud")
+    VALUES ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion", "IdTipoPrestamo", "FechaCreacion", "FechaInicial",
         "FechaDesembolso", "CapitalSolicitado", "CapitalInicial", "Interes", "Plazo", "IdEstado", "Solidarios", "Producto", "Ctivo", "Linea",
         "CExtras", "Empresa", "Asociado1", "Asociado2", "Asociado3", "TDocPagaduria", "NDocPagaduria", "TDocFondeador", "NDocForndedador",
         "Solicitud", "SubEstado", "PGCodigo", "OFCodigo", "KAsociada", "Comercial", "Parametros", coalesce("Ccausadas", 0), coalesce("Cpagadas", 0),
@@ -350,6 +521,133 @@ FROM (SELECT xmlelement(name "lorrinix", xmlattributes(k."IdKatios" AS "IdLorrin
        k."IURepresentante" AS "IURepresentante", k."XMLConfigPagos" AS "XMLConfigPagos"))::text AS x
       FROM "Katios" k WHERE k."IdKatios" = $1) c $$;
 
+-- SP_ADDEncabezadoPRSTMS (EncabezadoPrstms_add): the headers of <ENCABEZADOS><ENCABEZADO .../></ENCABEZADOS>.
+CREATE OR REPLACE PROCEDURE "SP_ADDEncabezadoPRSTMS"("IdKatios" varchar, "XEncabezado" text) LANGUAGE plpgsql AS $$
+BEGIN
+    INSERT INTO "PRSTMSENC" ("IdKatios", "IdEncabezado", "IdTrx", "VALOR", "SALDO", "CUOTA", "REFERENCIA", "IdDiario", "IdProducto", "CodCtivo", "Ctivo")
+    SELECT $1, nullif((xpath('/*/@IdEncabezado', e))[1]::text, '')::bigint, (xpath('/*/@IdTrx', e))[1]::text,
+           coalesce(nullif((xpath('/*/@VALOR', e))[1]::text, ''), '0')::numeric, coalesce(nullif((xpath('/*/@SALDO', e))[1]::text, ''), '0')::numeric,
+           coalesce(nullif((xpath('/*/@CUOTA', e))[1]::text, ''), '0')::integer, (xpath('/*/@REFERENCIA', e))[1]::text,
+           nullif((xpath('/*/@IdDiario', e))[1]::text, '')::bigint, nullif((xpath('/*/@IdPrestamo', e))[1]::text, '')::bigint,
+           (xpath('/*/@CodCtivo', e))[1]::text, (xpath('/*/@Ctivo', e))[1]::text
+    FROM unnest(xpath('/ENCABEZADOS/ENCABEZADO', $2::xml)) e;
+END $$;
+
+-- SP_ADDPRSTMDetalle (prestamosDetalle_add): the lines of <DETALLES><DETALLE .../></DETALLES> of one transaction.
+CREATE OR REPLACE PROCEDURE "SP_ADDPRSTMDetalle"("IdKatios" varchar, "IdPrestamo" numeric, "IdTRX" numeric, "IdDiario" numeric, "XDetalle" text, "IdEncabezado" numeric)
+LANGUAGE plpgsql AS $$
+BEGIN
+    INSERT INTO "PrstmsDetalle" ("IdKatios", "IdPrestamo", "IdTRX", "IdDiario", "IdEncabezado", "NOMBRE", "ACCION", "VALOR", "VALORA", "VALORG", "IDCUENTA", "NDOCT", "TDOCT", "ORDEN", "IMPUESTO", "MEMO")
+    SELECT $1, $2, $3::text, $4, $6, (xpath('/*/@NOMBRE', d))[1]::text, (xpath('/*/@ACCION', d))[1]::text, (xpath('/*/@VALOR', d))[1]::text,
+           (xpath('/*/@VALORA', d))[1]::text, coalesce(nullif((xpath('/*/@VALORG', d))[1]::text, ''), '0')::numeric, (xpath('/*/@IDCUENTA', d))[1]::text,
+           (xpath('/*/@NDOCT', d))[1]::text, (xpath('/*/@TDOCT', d))[1]::text, coalesce(nullif((xpath('/*/@ORDEN', d))[1]::text, ''), '0')::integer,
+           coalesce(nullif((xpath('/*/@IMPUESTO', d))[1]::text, ''), '0')::numeric, (xpath('/*/@MEMO', d))[1]::text
+    FROM unnest(xpath('/DETALLES/DETALLE', $5::xml)) d;
+END $$;
+
+-- SP_UPDPRESTAMO (FRNKatios.prestamos_upd): the loan's conditions and state as the engine holds them.
+CREATE OR REPLACE PROCEDURE "SP_UPDPRESTAMO"("IdKatios" varchar, "NDoc" varchar, "TDoc" varchar, "IdPrestamo" bigint, "Descripcion" varchar,
+    "IdTipoPrestamo" varchar, "PIncoporacion" numeric, "FechaCreacion" date, "FechaInicial" date, "FechaDesembolso" date,
+    "CapitalSolicitado" numeric, "CapitalInicial" numeric, "Interes" numeric, "Plazo" integer, "ValorCuotaCorriente" numeric,
+    "ValorCuotaTotal" numeric, "IdEstado" varchar, "Solidarios" text, "Producto" text, "Ctivo" numeric, "Linea" varchar, "CExtras" text,
+    "Empresa" varchar, "Asociado1" varchar, "Asociado2" varchar, "Asociado3" varchar, "TDocPagaduria" varchar, "NDocPagaduria" varchar,
+    "TDocFondeador" varchar, "NDocForndedador" varchar, "Solicitud" varchar, "SubEstado" varchar, "PGCodigo" varchar, "OFCodigo" numeric,
+    "KAsociada" varchar, "Comercial" varchar, "Parametros" text, "DiasIncorporacion" integer, "MetodoIncorporacion" text,
+    "IdProyectoVenta" varchar, "CodCtivoCompra" numeric DEFAULT NULL, "CtivoCompra" varchar DEFAULT NULL, "IdCuentaOrden" numeric DEFAULT NULL,
+    "TDocEmpresa" varchar DEFAULT NULL, "NDocEmpresa" varchar DEFAULT NULL, "SaldoDesembolsado" numeric DEFAULT NULL,
+    "FDMetodologiaPagoFond" varchar DEFAULT NULL, "FDCuentaRecaudoFond" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "Prestamos" p SET "NDoc" = $2, "TDoc" = $3, "Descripcion" = $5, "IdTipoPrestamo" = $6, "PIncorporacion" = $7, "FechaCreacion" = $8,
+        "FechaInicial" = $9, "FechaDesembolso" = $10, "CapitalSolicitado" = $11, "CapitalInicial" = $12, "Interes" = $13, "Plazo" = $14,
+        "ValorCuotaCorriente" = $15, "ValorCuotaTotal" = $16, "IdEstado" = $17, "Solidarios" = $18, "Producto" = $19, "Ctivo" = $20,
+        "Linea" = $21, "CExtras" = $22, "Empresa" = $23, "Asociado1" = $24, "Asociado2" = $25, "Asociado3" = $26, "TDocPagaduria" = $27,
+        "NDocPagaduria" = $28, "TDocFondeador" = $29, "NDocFondeador" = $30, "Solicitud" = $31, "SubEstado" = $32, "PGCodigo" = $33,
+        "OFCodigo" = $34, "KAsociada" = $35, "Comercial" = $36, "Parametros" = $37, "DiasIncorporacion" = $38, "MetodoIncorporacion" = $39,
+        "IdProyectoVenta" = $40, "CodCtivoCompra" = $41, "CtivoCompra" = $42, "IdCuentaOrden" = $43, "TDocEmpresa" = $44, "NDocEmpresa" = $45,
+        "SaldoDesembolsado" = coalesce($46, p."SaldoDesembolsado"), "FDMetodologiaPagoFond" = $47, "FDCuentaRecaudoFond" = $48
+    WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $4;
+    IF NOT FOUND THEN RAISE EXCEPTION 'El prestamo % no existe', $4; END IF;
+END $$;
+
+-- SP_UPDPRESTAMOSSALDOS (FRNKatios.prestamos_updSaldosP): the loan's balances after a transaction.
+CREATE OR REPLACE PROCEDURE "SP_UPDPRESTAMOSSALDOS"("IdKatios" varchar, "IdPrestamo" bigint, "Ctivo" numeric, "Ccausadas" integer, "Cpagadas" integer,
+    "Cvencidas" integer, "FechaUltimoPago" date, "CapitalVencido" numeric, "SaldoAFavor" numeric, "SCActual" numeric, "InteresesCapital" numeric,
+    "SaldoCapital" numeric, "SCAK" numeric, "SCAI" numeric, "IMTOTAL" numeric, "KPAGADO" numeric, "IPAGADO" numeric,
+    "SaldoEfectivo" numeric DEFAULT NULL, "SaldoTitulos" numeric DEFAULT NULL, "CPAGADASF" integer DEFAULT NULL,
+    "SKFONDEADOR" numeric DEFAULT NULL, "BUSURA" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "Prestamos" p SET "Ccausadas" = $4, "Cpagadas" = $5, "Cvencidas" = $6, "FechaUltimoPago" = $7, "CapitalVencido" = $8,
+        "SaldoAFavor" = $9, "SCActual" = $10, "InteresesCapital" = $11, "SaldoCapital" = $12, "SCAK" = $13, "SCAI" = $14,
+        "IMTOTAL" = $15, "KPAGADO" = $16, "IPAGADO" = $17, "SaldoEfectivo" = $18, "SaldoTitulos" = $19, "CPagadasF" = $20,
+        "SKFondeador" = $21, "BUSURA" = $22
+    WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $2;
+    IF NOT FOUND THEN RAISE EXCEPTION 'El prestamo % no existe', $2; END IF;
+END $$;
+
+-- SP_ADDSolicitudPropia (Movimiento.addSolicitudPropia): writes the application.
+CREATE OR REPLACE PROCEDURE "SP_ADDSolicitudPropia"("IdKatios" varchar, "IdSolicitud" varchar, "Fecha" date, "Dias" double precision,
+    "Valor" double precision, "PlazoInicial" integer, "ValorInicial" double precision, "Plazo" integer, "ValorCuota" double precision,
+    "ValorAdmin" double precision, "Interes" double precision, "InteresInicial" double precision, "Producto" varchar, "ValorSeguro" double precision,
+    "SEGFactor" double precision, "NDoc" varchar, "TDoc" varchar, "Solidarios" varchar, "Descripcion" varchar, "KAsociada" varchar,
+    "Comercial" varchar, "PValorAdmin" double precision, "TipoDesembolso" varchar, "CuentaDesembolso" varchar, "XCARGOS" text,
+    "PGCodigo" bigint DEFAULT NULL, "OFCodigo" bigint DEFAULT NULL, "parteSolicitud" text DEFAULT NULL, "IDTipoAmortizacion" text DEFAULT NULL,
+    "ValorCuotaTotal" double precision DEFAULT NULL, "Segmento" integer DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF coalesce(trim("NDoc"), '') = '' THEN RAISE EXCEPTION 'La solicitud no tiene solicitante'; END IF;
+    INSERT INTO "SolicitudesxFondo" ("IdKatios", "IdSolicitud", "Fecha", "Dias", "Valor", "PlazoInicial", "ValorInicial", "Plazo", "ValorCuota",
+        "ValorAdmin", "Interes", "InteresInicial", "Producto", "ValorSeguro", "SEGFactor", "NDoc", "TDoc", "Solidarios", "Descripcion", "KAsociada",
+        "Comercial", "PValorAdmin", "TipoDesembolso", "CuentaDesembolso", "Cargos", "PGCodigo", "OFCodigo", "ParteSolicitud",
+        "IDTipoAmortizacion", "ValorCuotaTotal", "Segmento")
+    VALUES ($1, $2, coalesce($3, current_date), $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, $16, $17, $18, $19, $20, $21, $22, $23,
+        $24, $25, $26, $27, $28, $29, $30, $31);
+END $$;
+
+-- SP_DELCapturasDProducto / SP_ADDCapturasDProducto: the dynamic captures of an application, replaced.
+CREATE OR REPLACE PROCEDURE "SP_DELCapturasDProducto"("IdKatios" varchar, "NoProducto" varchar, "IdPrestamo" numeric DEFAULT NULL) LANGUAGE sql AS $$
+DELETE FROM "ValoresCapturasDinamicas" WHERE "IdKatios" = $1 AND "NoProducto" = $2 $$;
+CREATE OR REPLACE PROCEDURE "SP_ADDCapturasDProducto"("IdKatios" varchar, "NoProducto" varchar, "IdCaptura" varchar, "Valor" varchar, "Descripcion" varchar) LANGUAGE sql AS $$
+INSERT INTO "ValoresCapturasDinamicas" ("IdKatios", "NoProducto", "IdCaptura", "Valor", "Descripcion") VALUES ($1, $2, $3, $4, $5)
+ON CONFLICT ("IdKatios", "NoProducto", "IdCaptura") DO UPDATE SET "Valor" = EXCLUDED."Valor", "Descripcion" = EXCLUDED."Descripcion" $$;
+
+-- SP_GETSolicitud (RNSolicitud.empresa_SolicitudID): the application with its state (Estado is the
+-- SOLICITUDES process's substate, EstadoP its state) and its captures as <VCD .../>.
+CREATE OR REPLACE FUNCTION "SP_GETSolicitud"("IdSolicitud" varchar, "IDKatios" varchar, "TipoEntidad" varchar DEFAULT NULL) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "SolicitudesxFondo", xmlattributes(s."IdKatios" AS "IdLorrinix", s."IdSolicitud" AS "IdSolicitud",
+           to_char(s."Fecha", 'YYYY/MM/DD') AS "Fecha", s."Valor" AS "Valor", s."Plazo" AS "Plazo", s."ValorCuota" AS "ValorCuota", s."Interes" AS "Interes",
+           s."Producto" AS "Producto", s."TDoc" AS "TDoc", s."NDoc" AS "NDoc", coalesce(s."Solidarios", '') AS "Solidarios", s."Descripcion" AS "Descripcion",
+           s."KAsociada" AS "KAsociada", s."Comercial" AS "Comercial", s."Cargos" AS "Cargos", s."PGCodigo" AS "PGCodigo", s."OFCodigo" AS "OFCodigo",
+           coalesce(s."VerificacionT", '<VERIFICACIONT/>') AS "VerificacionT", t."SubEstado" AS "Estado", t."Estado" AS "EstadoP",
+           t."EstadoGeneral" AS "EstadoGeneral"),
+       (SELECT xmlagg(xmlelement(name "VCD", xmlattributes(v."IdCaptura" AS "IdCaptura", v."Valor" AS "ValorVCD", v."Descripcion" AS "DescripcionVCD")))
+          FROM "ValoresCapturasDinamicas" v WHERE v."IdKatios" = s."IdKatios" AND v."NoProducto" = s."IdSolicitud"))::text
+FROM "SolicitudesxFondo" s LEFT JOIN "TProcesos" t ON t."IDKatios" = s."IdKatios" AND t."IDProceso" = 'SOLICITUDES' AND t."Ctivo" = s."IdSolicitud"
+WHERE s."IdKatios" = $2 AND s."IdSolicitud" = $1 $$;
+
+-- SP_AddInstruccionGiro / SP_AddInstruccionGiroDetalle / SP_DelInstruccionGiroDetalle (RNSolicitud.addModDelInstruccionGiro).
+CREATE OR REPLACE PROCEDURE "SP_AddInstruccionGiro"("IdKatios" varchar, "IdGiro" varchar, "TipoEntidad" varchar, "IdEntidad" varchar,
+    "Valor" numeric, "Fecha" timestamp, "Proceso" varchar) LANGUAGE sql AS $$
+INSERT INTO "InstruccionGiro" VALUES ($1, $2, $3, $4, coalesce($5, 0), $6, $7)
+ON CONFLICT ("IdKatios", "IdGiro") DO UPDATE SET "TipoEntidad" = $3, "IdEntidad" = $4, "Valor" = coalesce($5, 0), "Fecha" = $6, "Proceso" = $7 $$;
+CREATE OR REPLACE PROCEDURE "SP_AddInstruccionGiroDetalle"("IdKatios" varchar, "IdGiro" varchar, "IdGiroDetalle" varchar, "Valor" numeric,
+    "Canal" varchar, "DetalleCanal" xml) LANGUAGE sql AS $$
+INSERT INTO "InstruccionGiroDetalle" VALUES ($1, $2, coalesce(nullif($3, ''), (SELECT (count(*) + 1)::text FROM "InstruccionGiroDetalle" d WHERE d."IdKatios" = $1 AND d."IdGiro" = $2)),
+    coalesce($4, 0), $5, $6)
+ON CONFLICT ("IdKatios", "IdGiro", "IdGiroDetalle") DO UPDATE SET "Valor" = coalesce($4, 0), "Canal" = $5, "DetalleCanal" = $6 $$;
+CREATE OR REPLACE PROCEDURE "SP_DelInstruccionGiroDetalle"("IdKatios" varchar, "IdGiro" varchar, "IdGiroDetalle" varchar) LANGUAGE sql AS $$
+DELETE FROM "InstruccionGiroDetalle" WHERE "IdKatios" = $1 AND "IdGiro" = $2 AND "IdGiroDetalle" = $3 $$;
+
+-- SP_GetInstruccionIdGiro (RNPrestamo.getInstruccionGirobySolicitud): an entity's instruction with its details.
+CREATE OR REPLACE FUNCTION "SP_GetInstruccionIdGiro"("IdLorrinix" varchar, "TipoEntidad" varchar, "IdEntidad" varchar, "Proceso" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "InstruccionGiro", xmlattributes(g."IdGiro" AS "IdGiro", g."TipoEntidad" AS "TipoEntidad", g."IdEntidad" AS "IdEntidad",
+           g."Valor" AS "Valor", to_char(g."Fecha", 'YYYY-MM-DD"T"HH24:MI:SS') AS "Fecha", g."Proceso" AS "Proceso"),
+       (SELECT xmlagg(xmlelement(name "Detalle", xmlattributes(d."IdGiroDetalle" AS "IdGiroDetalle", d."Valor" AS "Valor", d."Canal" AS "Canal",
+               d."DetalleCanal"::text AS "DetalleCanal", d."IdGiro" AS "IdGiro")) ORDER BY d."IdGiroDetalle")
+          FROM "InstruccionGiroDetalle" d WHERE d."IdKatios" = g."IdKatios" AND d."IdGiro" = g."IdGiro"))::text
+FROM "InstruccionGiro" g WHERE g."IdKatios" = $1 AND g."TipoEntidad" = $2 AND g."IdEntidad" = $3 AND g."Proceso" = $4 $$;
+
 -- ----- demo rows of DEMO -----
 UPDATE "Katios" SET "IURepresentante" = '80000001',
     "XMLConfigPagos" = '<CONFIGS><CONFIG CODIGO="MCVENC" VALOR="true"/><CONFIG CODIGO="ARMORA" VALOR="true"/><CONFIG CODIGO="CMORAT" VALOR="false"/></CONFIGS>'
@@ -377,7 +675,7 @@ INSERT INTO "Usura" ("IdKatios", "FechaI", "FechaF", "Valor") VALUES
     ('DEMO', '2020-01-01', '2099-12-31', 3.2275)
 ON CONFLICT DO NOTHING;
 
-INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago", "PagoCuota", "PagoTotal") VALUES
+INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago", "PagoCuota", "PagoTotal", "ADICIONALES") VALUES
     ('DEMO', 'LIBRANZA', 'FIJA', 0, 2.5, 'CONSUMO', 'LIBRANZA',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/><DOC FORMA="WEB" NOMBRE="DESPRENDIBLE" DESCRIPCION="Desprendible de nomina"/><DOC FORMA="OFICINA" NOMBRE="PAGARE" DESCRIPCION="Pagare firmado"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO VENDER="true"><CUENTAS FILTRO="TIPO=''AHORROS''" VENDER="true"/></DESEMBOLSO></DEFINICION>',
@@ -385,13 +683,14 @@ INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "C
      '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/><TRX TRX="PAGOCLIENTE" IDTRX="0810"/><TRX TRX="DESEMBOLSO" IDTRX="0805"/></TRXS>',
      '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"><VALORES><VALOR NOMBRE="REFERENCIAS"><REFERENCIA NOMBRE="Convenio Banco Demo" CODIGO="7701234" TIPO="BANCO"/><REFERENCIA NOMBRE="Pago en linea" CODIGO="PSE-DEMO" TIPO="PSE"/></VALOR></VALORES></PAGOS>',
      '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" SIGLA="I" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
-     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>'),
+     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>',
+     '<ADICIONALES><TEXTOS><TEXTO ID="AUTORIZACION">Autorizo el descuento de la cuota por nomina</TEXTO></TEXTOS></ADICIONALES>'),
     ('DEMO', 'MICROCREDITO', 'FIJA', 0, 2.0, 'MICROCREDITO', 'MICRO',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO><CUENTAS FILTRO="TIPO=''CORRIENTE''"/></DESEMBOLSO></DEFINICION>',
      '<TRXS/>', '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/></TRXS>', '<PAGOS USURA="0"/>',
      '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" SIGLA="I" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
-     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>')
+     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>', '<ADICIONALES/>')
 ON CONFLICT DO NOTHING;
 
 -- ===================================================================================================
@@ -428,7 +727,7 @@ CREATE TABLE IF NOT EXISTS "Personas" (
     "CambioClave"          varchar(5),
     "CodigoRecuperacion"   varchar(200),
     "Identidad"            text,          -- the identity check's last answer (Upd_ValIdentidad)
-    "IdLorrinix"           varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"           varchar(20) ,
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 
@@ -506,7 +805,7 @@ CREATE TABLE IF NOT EXISTS "PContacto" (
     "Usuario"       varchar(60),
     "Verificacion"  varchar(5) DEFAULT '0',
     "IdKey"         varchar(60),
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "IdContacto")
 );
 
@@ -835,7 +1134,7 @@ CREATE TABLE IF NOT EXISTS "Cuentas" (
     "CtaContable"      varchar(30),
     "KAsociada"        varchar(30),
     "IdUsuario"        varchar(50),
-    "IdLorrinix"       varchar(20)   GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"       varchar(20)  ,
     PRIMARY KEY ("IdKatios", "IdCuenta")
 );
 
@@ -859,7 +1158,7 @@ CREATE TABLE IF NOT EXISTS "CuentasLinea" (
     "Conexion"      varchar(100),
     "NomCuenta"     varchar(100),
     "IdPlantilla"   varchar(50),
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "Numero")
 );
 
@@ -875,7 +1174,7 @@ CREATE TABLE IF NOT EXISTS "Detalle" (
     "Credito"     numeric(18,2) DEFAULT 0,
     "CtoPromedio" numeric(18,6) DEFAULT 0,
     "Retoma"      varchar(30),
-    "IdLorrinix"  varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"  varchar(20)
 );
 
 -- The accounting header of a journal entry (Movimiento.Ejecutar, ejecutarTransaccionContabilidad)
@@ -891,7 +1190,7 @@ CREATE TABLE IF NOT EXISTS "ContaENC" (
     "CodCtivo"     integer,
     "Ctivo"        bigint,
     "IdProducto"   varchar(50),
-    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"   varchar(20),
     PRIMARY KEY ("IdKatios", "IdDiario", "IdEncabezado")
 );
 CREATE TABLE IF NOT EXISTS "ContaDetalle" (
@@ -911,7 +1210,7 @@ CREATE TABLE IF NOT EXISTS "ContaDetalle" (
     "Retoma"         varchar(30),
     "IdDiario"       varchar(30),
     "IDPrestamo"     varchar(30),
-    "IdLorrinix"     varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"     varchar(20)
 );
 
 -- The chart of accounts by plan (Nombre: PERSONAL, SFD, CORP): Nivel is the level of the row
@@ -964,7 +1263,7 @@ CREATE TABLE IF NOT EXISTS "Asociados" (
     "DN3"          numeric(18,2) DEFAULT 0,
     "DN4"          numeric(18,2) DEFAULT 0,
     "DN5"          numeric(18,2) DEFAULT 0,
-    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"   varchar(20),
     PRIMARY KEY ("IdKatios", "TipoAsociado", "TDoc", "NDoc")
 );
 CREATE TABLE IF NOT EXISTS "PlantillasxAsociado" (
@@ -972,7 +1271,7 @@ CREATE TABLE IF NOT EXISTS "PlantillasxAsociado" (
     "TipoAsociado" varchar(20) NOT NULL,
     "Campo"        varchar(10) NOT NULL,
     "Descripcion"  varchar(100),
-    "IdLorrinix"   varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"   varchar(20),
     PRIMARY KEY ("IdKatios", "TipoAsociado", "Campo")
 );
 
@@ -998,7 +1297,7 @@ CREATE TABLE IF NOT EXISTS "DetalleRegistroTRX" (
     "DIRef1"     varchar(200),
     "DIRef2"     varchar(200),
     "DITipoReg"  varchar(30),
-    "IdLorrinix" varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix" varchar(20)
 );
 
 -- ----- procedures (holidays, associates, journal detail) -----
@@ -1095,7 +1394,7 @@ CREATE TABLE IF NOT EXISTS "Novedades" (
     "TipoTercero"    integer,
     "Nombre"         varchar(500),
     "Fecha"          timestamp   DEFAULT now(),
-    "IdLorrinix"     varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"     varchar(20)
 );
 CREATE TABLE IF NOT EXISTS "PRSTMSMovimientos" (
     "Id"          bigserial PRIMARY KEY,
@@ -1112,7 +1411,7 @@ CREATE TABLE IF NOT EXISTS "PRSTMSMovimientos" (
     "HONORARIOS"  numeric(18,2),
     "FECHAAPL"    varchar(30),
     "CUENTA"      varchar(30),
-    "IdLorrinix"  varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED
+    "IdLorrinix"  varchar(20)
 );
 
 -- ----- procedures (audits, service status, novelties, processes, migration) -----
@@ -1330,7 +1629,7 @@ CREATE TABLE IF NOT EXISTS "Fondeador" (
     "CondicionesOperacion"  text,
     "AplicaReCompraParcial" boolean DEFAULT false,
     "XMLATRIBUTOS"          text,
-    "IdLorrinix"            varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"            varchar(20),
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 
@@ -1480,6 +1779,7 @@ CREATE TABLE IF NOT EXISTS "UsuariosSistema" (
     "PerCausales"   varchar(200),
     "PERProcesosExp" varchar(50),   -- RNReporteBI.getReportesByFiltroKatios: the profile of the reports the user runs
     "PERDocumentos" varchar(50),    -- the same, where PERProcesosExp is empty
+    "StatusIO"      varchar(10),    -- IO_ACUTALIZARSTATUSUSU: IN or OUT, the user's last entry or exit
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 
@@ -1490,7 +1790,7 @@ CREATE TABLE IF NOT EXISTS "Perfiles" (
     "Nivel"         integer     DEFAULT 1,
     "PaginaHome"    varchar(200),
     "TipoPerfil"    varchar(20),
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "NomPerfil")
 );
 
@@ -1502,7 +1802,7 @@ CREATE TABLE IF NOT EXISTS "TBLParametros" (
     "Nivel"         varchar(20)  NOT NULL,
     "Descripcion"   varchar(200),
     "Valor"         varchar(500),
-    "IdLorrinix"    varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20) ,
     PRIMARY KEY ("IdKatios", "Grupo", "Nivel")
 );
 
@@ -1637,7 +1937,7 @@ CREATE TABLE IF NOT EXISTS "SECOpcionesXPerfil" (
     "Tipo"          varchar(20),
     "Seleccion"     varchar(10),
     "JAutorizacion" text,
-    "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "NomPerfil", "IdSec")
 );
 
@@ -1658,8 +1958,11 @@ CREATE TABLE IF NOT EXISTS "KatiosAsociados" (
     "Origen"        varchar(20)  NOT NULL,
     "Destino"       varchar(20)  NOT NULL,
     "CodCtivo"      varchar(20)  DEFAULT '0',
+    "TrxsPPal"      text,           -- RNSGeneral.GetTrxsPPalFromLorrinixAsociados: the transactions of the company's flows by name
     PRIMARY KEY ("Origen", "Destino")
 );
+-- LorrinixAsociados: the same table under its other name, as ServGenerales reads it.
+CREATE OR REPLACE VIEW "LorrinixAsociados" AS SELECT * FROM "KatiosAsociados";
 
 -- ProcesosXPerfil: the state changes of a process that a profile may make (RNGral.CRUD_ProcesosxPerfil),
 -- with their rules and action; the process boards of a profile show those (SP_GETProcesosEmpresaV2Tbl).
@@ -1713,3 +2016,46 @@ SELECT x FROM (
     WHERE $3 <> 1 AND (coalesce($4, '') = '' OR p."Estado" = $4)) s
 ORDER BY "IDProceso", "Estado", "SubEstado", "Ctivo"
 $$;
+
+-- SP_GETDiarioContableV4 (FRNLorrinix.empresa_ListaTrxsV3, ServGenerales' journal search): the
+-- company's journal entries of the effective dates, by account, loan (its account or consecutive),
+-- transaction kind (TRX.Tipo), state, client, user, sales agent and office, each filter when given;
+-- Descripcion is the entry's memo, else its transaction's description.
+CREATE OR REPLACE FUNCTION "SP_GETDiarioContableV4"("IdLorrinix" varchar, "Cuenta" varchar, "FechaI" date, "FechaF" date,
+    "CtivoPrestamo" varchar DEFAULT NULL, "TP" varchar DEFAULT '', "Estado" varchar DEFAULT '', "NdocCliente" varchar DEFAULT '',
+    "TdocCliente" varchar DEFAULT '', "NdocUsuarioActivo" varchar DEFAULT '', "TdocUsuarioActivo" varchar DEFAULT '',
+    "NdocComercial" varchar DEFAULT '', "TdocComercial" varchar DEFAULT '', "Oficina" varchar DEFAULT '0',
+    "CuentaGen" varchar DEFAULT '', "EsPadre" varchar DEFAULT '-1')
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "Diario", xmlattributes(d."IdDiario" AS "IdDiario", d."IdTrx" AS "IdTrx", t."Tipo" AS "TipoTrx",
+                      to_char(d."FechaEfectiva", 'YYYY-MM-DD"T"HH24:MI:SS') AS "FechaEfectiva",
+                      to_char(coalesce(d."FechaDia", d."FechaEfectiva"), 'YYYY-MM-DD"T"HH24:MI:SS') AS "FechaTransaccion",
+                      d."Ctivo" AS "Ctivo", d."Valor" AS "Valor", d."Nombre" AS "Nombre", coalesce(d."Memo", '') AS "Memo", d."Cuenta" AS "Cuenta",
+                      d."TDoc" AS "TDoc", d."NDoc" AS "NDoc", coalesce(d."Ref2", '') AS "Estado", coalesce(d."IdSeguimiento", '') AS "IdSeguimiento",
+                      CASE WHEN coalesce(d."IdSeguimiento", '') = '' THEN 1 ELSE 0 END AS "EsPadre",
+                      coalesce(nullif(d."Memo", ''), t."Descripcion", '') AS "Descripcion"))
+    FROM "Diario" d LEFT JOIN "TRX" t ON t."IdKatios" = d."IdKatios" AND t."IdTrx" = d."IdTrx"
+    WHERE d."IdKatios" = $1 AND d."FechaEfectiva"::date BETWEEN $3 AND $4
+      AND (coalesce($2, '') = '' OR d."Cuenta" = $2)
+      AND (coalesce($5, '') = '' OR d."Cuenta" = $5 OR d."Ctivo"::text = $5)
+      AND (coalesce($6, '') = '' OR t."Tipo" = $6)
+      AND (coalesce($7, '') = '' OR d."Ref2" = $7)
+      AND (coalesce($8, '') = '' OR (d."NDoc" = $8 AND (coalesce($9, '') = '' OR d."TDoc" = $9)))
+    ORDER BY d."IdDiario"
+$$;
+
+-- TActividadesProcesos: the activities (states) of each process with their times, in minutes, to be
+-- done on time (TiempoOK) and before a warning (TiempoAdvertencia) (RNBPM, FRNKatios' boards).
+CREATE TABLE IF NOT EXISTS "TActividadesProcesos" (
+    "IDKatios"          varchar(20)  NOT NULL,
+    "IDProceso"         varchar(50)  NOT NULL,
+    "Actividad"         varchar(50)  NOT NULL,
+    "TiempoOK"          integer      DEFAULT 0,
+    "TiempoAdvertencia" integer      DEFAULT 0,
+    "Orden"             integer      DEFAULT 0,
+    "Visible"           integer      DEFAULT 1,
+    "Causales"          varchar(200) DEFAULT '',
+    "MODIFICA"          integer      DEFAULT 1,
+    "Link"              varchar(200),
+    PRIMARY KEY ("IDKatios", "IDProceso", "Actividad")
+);
