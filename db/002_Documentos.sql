@@ -115,6 +115,18 @@ CREATE TABLE IF NOT EXISTS "DocumentosxNoDocXTercero" (
 );
 
 
+-- The changes of the document-control (FS_AUProceso): per journal entry, the document's FileSystem
+-- row and its new location (Valor) with the one it had (ValorAnt).
+CREATE TABLE IF NOT EXISTS "FileSDetalle" (
+    "IdKatios"     varchar(20) NOT NULL,
+    "IdDiario"     numeric(18,0) NOT NULL,
+    "IdFileSystem" bigint      NOT NULL,
+    "IdDetalle"    integer     NOT NULL,
+    "Valor"        varchar(200),
+    "ValorAnt"     varchar(200),
+    PRIMARY KEY ("IdKatios", "IdDiario", "IdFileSystem", "IdDetalle")
+);
+
 -- nbx_ADDFileSystem (caller: RNDocumentos.addImgToFileSystem, newImgPrd): records a product's
 -- image (SKP1, variant SKP2) under Productos/SKP1 as SKP1_SKP2_Cons.ext, Cons its order, and
 -- answers in @respuesta RESPUESTA/IMG with the row (IdKatios, Path, Nombre, Codigo).
@@ -253,6 +265,36 @@ BEGIN
                 || CASE WHEN t."CelularValidacion" = '1' THEN ' (SMS)' WHEN t."EmailValidacion" = '1' THEN ' (correo)' ELSE '' END, '' ORDER BY t."Orden")
                FROM "DocumentosxNoDocXTercero" t WHERE t."IdKatios" = d."IdKatios" AND t."IdDoc" = d."IdDoc" AND t."NoDoc" = d."NoDoc"), ''))
         FROM "DocumentosxNoDoc" d WHERE d."IdKatios" = "IdKatios" AND d."IdKey" = "Token" LIMIT 1);
+END $$;
+
+-- FS_AUProceso (caller: RNFiles.FS_AddFileSystem, the document-control of UpdateFileSystem and
+-- update_file_system): files a physical document (its barcode NOMBRE, of the loan IDPRODUCTO) at a
+-- location (UBICFISICA) under the journal entry IDDIARIO: the document's FileSystem row (kind TIPO)
+-- is made or moved, and each change kept in FileSDetalle with the location it had before.
+CREATE OR REPLACE PROCEDURE "FS_AUProceso"("IDKATIOS" varchar, "TIPO" varchar, "NOMBRE" varchar, "IDPRODUCTO" varchar,
+    "IDDIARIO" numeric, "UBICFISICA" varchar, "FILEIDDETALLE" varchar DEFAULT '1')
+LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+DECLARE f "FileSystem"; sAnterior varchar;
+BEGIN
+    IF coalesce(trim("NOMBRE"), '') = '' OR coalesce(trim("UBICFISICA"), '') = '' THEN
+        RAISE EXCEPTION 'El codigo de barras y la ubicacion del documento son obligatorios';
+    END IF;
+    SELECT * INTO f FROM "FileSystem" x WHERE x."IdKatios" = "IDKATIOS" AND x."Tipo" = "TIPO" AND x."Nombre" = trim("NOMBRE");
+    sAnterior := f."UbicFisica";
+    IF f."Codigo" IS NULL THEN
+        INSERT INTO "FileSystem" ("Codigo", "IdKatios", "Tipo", "Memo", "Nombre", "IdProducto", "Ctivo", "UbicFisica", "EstadoFisico",
+            "Fecha", "FechaSubida", "FechaMod", "TipoEjecucion", "Estado")
+        VALUES ((SELECT c."Ctivo" FROM "SPObtenerCtivoFondeador"("IDKATIOS", '21') c), "IDKATIOS", "TIPO", 'Documento fisico ' || trim("NOMBRE"),
+            trim("NOMBRE"), trim("IDPRODUCTO"), "IDDIARIO"::text, "UBICFISICA", 'RECIBIDO', to_char(now(), 'YYYY/MM/DD HH24:MI:SS'),
+            to_char(now(), 'YYYY/MM/DD HH24:MI:SS'), to_char(now(), 'YYYY/MM/DD HH24:MI:SS'), '1', 'ACTIVO')
+        RETURNING * INTO f;
+    ELSE
+        UPDATE "FileSystem" x SET "UbicFisica" = "UBICFISICA", "Ctivo" = "IDDIARIO"::text, "FechaMod" = to_char(now(), 'YYYY/MM/DD HH24:MI:SS')
+        WHERE x."IdKatios" = f."IdKatios" AND x."Codigo" = f."Codigo";
+    END IF;
+    INSERT INTO "FileSDetalle" ("IdKatios", "IdDiario", "IdFileSystem", "IdDetalle", "Valor", "ValorAnt")
+    VALUES ("IDKATIOS", "IDDIARIO", f."Codigo", coalesce(nullif("FILEIDDETALLE", '')::integer, 1), "UBICFISICA", sAnterior);
 END $$;
 
 -- Demo rows of the company DEMO: the folders of a client's documents and of a loan application's.

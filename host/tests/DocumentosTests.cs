@@ -129,5 +129,18 @@ namespace Host.Tests
             oAnswer = goHost.Call(HttpMethod.Post, "Documentos/Documentos/generate_xlsx/DEMO", "{fila:[{Cliente:'Ana',Saldo:'1000'},{Cliente:'Luis',Saldo:'2500'}]}");
             Assert.StartsWith("PK", File.ReadAllText(oAnswer.Body.Trim('"')));
         }
+            [Fact]
+        public void LosDocumentosFisicosSeRegistranEnSuUbicacion()
+        {
+            // The barcode's characters 2-7 name the account it belongs to (the demo account 1001).
+            string sCodigo = "02001001" + PersonasTests.NuevoDoc().Substring(5);
+            string Registrar(string sCodebar, string sUbicacion) => "{sTDocActivo:'1',sNDocActivo:'80000001',jsonDocs:[{docFecha:'2024-03-04',docUbiDesc:'" + sUbicacion + "',docCodebar:'" + sCodebar + "'}]}";
+
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/UpdateFileSystem/DEMO", Registrar(sCodigo, "BOVEDA1")).Status);
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/UpdateFileSystem/DEMO", Registrar(sCodigo, "ARCHIVO2")).Status);
+            // A barcode without its loan's digits, or without a location, is refused.
+            Assert.Equal(HttpStatusCode.BadRequest, goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/UpdateFileSystem/DEMO", Registrar("0212", "BOVEDA1")).Status);
+            Assert.Contains(sCodigo, goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/UpdateFileSystem/DEMO", Registrar(sCodigo, "")).Body);
+        }
     }
 }
