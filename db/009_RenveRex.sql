@@ -2111,6 +2111,23 @@ RETURNS SETOF xml LANGUAGE sql STABLE AS $$
     ORDER BY d."IdDiario"
 $$;
 
+-- TActividadesProcesos: the activities (states) of each process with their times, in minutes, to be
+-- done on time (TiempoOK) and before a warning (TiempoAdvertencia) (RNBPM, FRNKatios' boards).
+CREATE TABLE IF NOT EXISTS "TActividadesProcesos" (
+    "IDKatios"          varchar(20)  NOT NULL,
+    "IDProceso"         varchar(50)  NOT NULL,
+    "Actividad"         varchar(50)  NOT NULL,
+    "TiempoOK"          integer      DEFAULT 0,
+    "TiempoAdvertencia" integer      DEFAULT 0,
+    "Orden"             integer      DEFAULT 0,
+    "Visible"           integer      DEFAULT 1,
+    "Causales"          varchar(200) DEFAULT '',
+    "MODIFICA"          integer      DEFAULT 1,
+    "Link"              varchar(200),
+    PRIMARY KEY ("IDKatios", "IDProceso", "Actividad")
+);
+
+-- ===================================================================================================
 -- Origination (Motor2 over RenveRex), its procedures: a process's definition, the application's
 -- updates by the engine's batch runner, the persons of an application.
 -- ===================================================================================================
@@ -2189,21 +2206,3 @@ SELECT xmlelement(name "PER", xmlattributes(x."TDoc" AS "TDoc", x."NDoc" AS "NDo
 FROM per1 x LEFT JOIN "Personas" p ON p."IdKatios" = $2 AND p."TDoc" = x."TDoc" AND p."NDoc" = x."NDoc"
 ORDER BY x."Orden" $$;
 
-=======
--- TActividadesProcesos: the activities (states) of each process with their times, in minutes, to be
--- done on time (TiempoOK) and before a warning (TiempoAdvertencia) (RNBPM, FRNKatios' boards).
-CREATE TABLE IF NOT EXISTS "TActividadesProcesos" (
-    "IDKatios"          varchar(20)  NOT NULL,
-    "IDProceso"         varchar(50)  NOT NULL,
-    "Actividad"         varchar(50)  NOT NULL,
-    "TiempoOK"          integer      DEFAULT 0,
-    "TiempoAdvertencia" integer      DEFAULT 0,
-    "Orden"             integer      DEFAULT 0,
-    "Visible"           integer      DEFAULT 1,
-    "Causales"          varchar(200) DEFAULT '',
-    "MODIFICA"          integer      DEFAULT 1,
-    "Link"              varchar(200),
-    PRIMARY KEY ("IDKatios", "IDProceso", "Actividad")
-);
-
--- ============================================================================================
