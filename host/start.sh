@@ -9,6 +9,8 @@ work=$run/host
 mkdir -p "$work/tmp" "$run/files/SYNC" "$run/ftp" "$run/diario" "$run/fe" "$run/identidad" "$run/reconocer" "$run/trace"
 # The demo company's configuration document (SMS and mail settings), in the apps' storage folder.
 cp "$repo/009_RenveRex/src/Configuracion.xml" "$run/files/"
+# The template of Websites' accounting export to Helisa (the setting PathTemplateHelisa).
+cp "$repo/019_Websites/src/templateHelisa.xls" "$run/files/"
 "$repo/host/stop.sh" >/dev/null 2>&1 || true
 cd "$repo"
 nohup fastcgi-mono-server4 --root="$repo" --appconfigfile="$repo/host/apps.webapp" \

@@ -53,5 +53,23 @@ namespace Host.Tests
             Assert.Equal(new[] { "CAM-001" }, jProductos.Properties().Select(p => (string)p.Value["SKU"]));
             Assert.NotNull(Llamar(HttpMethod.Post, "funcionaMySQL", "{query: 'SELECT * FROM noexiste'}")["error"]);
         }
+            // The transactions API's replacement (stubs/TransaccionesApi) holds the sale; its lines go to
+        // the Helisa sheet under pathBase, net of tax, the shipping line as TRANSPORTE.
+        [Fact]
+        public void LaVentaSeExportaAHelisa()
+        {
+            JObject jVenta = JObject.Parse("{number: 'FV-" + gsId + "', date_calendar: '2026-12-10', id: 'H" + gsId + "', idLocation: '1', persons: [{id: '900100200', name: 'Ana Gomez'}],"
+                + "data: [{name: 'Comentarios', value: 'Urgente'}, {name: 'UbicDestino', value: 'CC01'}], items: [{id: 'CAF250', total: 238, punit: 119, tax: '19', name: 'CAF250-Cafe de altura',"
+                + "helCod: '4101', quantity: 2}, {id: '90050', total: 50, punit: 50, tax: '0', name: 'Envio', helCod: '4105', quantity: 1}]}");
+            goHost.Client.PostAsync("http://127.0.0.1:8155/Transactions/Helisa/H" + gsId + "?IDKATIOS=DEMO", new StringContent(jVenta.ToString())).Wait();
+            Assert.Equal("Ok", goHost.Call(HttpMethod.Post, "WebSites/Websites/GenerarHelisa/DEMO?trx=H" + gsId).Body.Trim('"'));
+
+            string sHoja = System.Text.Encoding.GetEncoding("ISO-8859-1").GetString(File.ReadAllBytes("/tmp/sistema/files/helisa/H" + gsId + "-Ana Gomez.xls"));
+            foreach (string sCelda in new[] { "FV-" + gsId, "10/12/2026", "CAF250-Cafe de altura", "TRANSPORTE", "CC01 - Urgente", "200" })
+                Assert.Contains(sCelda, sHoja);
+            // A transaction the API doesn't hold writes no file.
+            goHost.Call(HttpMethod.Post, "WebSites/Websites/GenerarHelisa/DEMO?trx=X" + gsId);
+            Assert.Empty(Directory.GetFiles("/tmp/sistema/files/helisa", "X" + gsId + "-*"));
+        }
     }
 }

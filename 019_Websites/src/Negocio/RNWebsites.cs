@@ -1272,7 +1272,7 @@ namespace Websites.Negocio
                 // The file name includes the customer name. The check below stops a name
                 // containing path segments from placing the file outside the helisa folder; in
                 // that case no file is written.
-                string sDirHelisa = ConfigurationManager.AppSettings["pathBase"].ToString() + "\\helisa\\";
+                string sDirHelisa = Path.Combine(ConfigurationManager.AppSettings["pathBase"].ToString(), "helisa") + Path.DirectorySeparatorChar;
                 string filepath = sDirHelisa + String.Format("{0}-{1}.xls",trx, Snomcli);
                 if (!Path.GetFullPath(filepath).StartsWith(Path.GetFullPath(sDirHelisa), StringComparison.OrdinalIgnoreCase))
                 {
@@ -1311,7 +1311,7 @@ namespace Websites.Negocio
                 // File.Delete does not fail when the file is missing, so the first export of a
                 // transaction works. The copy then fails if the template path is not reachable.
                 File.Delete(sPath);
-                File.Copy(@"G:\Desarrollo\BD\templateHelisa.xls", sPath);
+                File.Copy(ConfigurationManager.AppSettings["PathTemplateHelisa"], sPath);
                 
             }
             
