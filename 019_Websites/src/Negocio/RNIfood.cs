@@ -433,8 +433,7 @@ namespace Websites.Negocio
 
         /// <summary>
         /// Publishes availability for each SKU in jParams["PRDS"], using the DISPONIBILIDAD value
-        /// stored for ubicacion '1'. Configuration is read from the row with Conexion = 'RAPPI',
-        /// unlike the other methods here, which use 'IFOOD'.
+        /// stored for ubicacion '1'.
         /// </summary>
         public JObject actualizarOferta(string sIdConexion, JObject jParams, WE8Persistencia.GSQL loSQL)
         {
@@ -458,7 +457,7 @@ namespace Websites.Negocio
 
             lsSQL = "SELECT TramaEntrada,RPTEMPLATEIN FROM Integraciones I WITH(NOLOCK) " +
                                 " INNER JOIN TrxIntegraciones TI WITH(NOLOCK) ON I.IDKATIOS = TI.IDKATIOS AND I.IDCONEXION = TI.IDCONEXION " +
-                                " WHERE I.IdKatios = '" + EscaparSQL(gsIdkatios) + "' AND I.Conexion = 'RAPPI' AND I.CANAL = 'WS' AND TI.TRX = 'ACTOFER' AND I.IDCONEXION='" + EscaparSQL(sIdConexion) + "'" +
+                                " WHERE I.IdKatios = '" + EscaparSQL(gsIdkatios) + "' AND I.Conexion = 'IFOOD' AND I.CANAL = 'WS' AND TI.TRX = 'ACTOFER' AND I.IDCONEXION='" + EscaparSQL(sIdConexion) + "'" +
                                 " for xml RAW('Integraciones'), ROOT('RESPUESTA'), TYPE";
 
             Trace.we7Trace.GetInstance.escribir(1, "actualizarOferta", lsSQL.ToString());
@@ -524,7 +523,7 @@ namespace Websites.Negocio
 
                 var request = new RestRequest(Method.PATCH);
 
-                request.AddHeader("x-authorization", "Bearer " + token);
+                request.AddHeader("Authorization", "Bearer " + token);
                 request.AddHeader("Content-Type", "application/json");
                 request.AddParameter("application/json", jProdsIfood, ParameterType.RequestBody);
 
