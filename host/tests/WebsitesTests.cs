@@ -1,4 +1,5 @@
 using System;
+using System.Data.SqlClient;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -22,6 +23,123 @@ namespace Host.Tests
             var oRespuesta = goHost.Call(oMetodo, "WebSites/Websites/" + sRuta, sJson);
             Assert.Equal(HttpStatusCode.OK, oRespuesta.Status);
             return JObject.Parse(oRespuesta.Body);
+        }
+
+        private static object Sql(string sSql, params object[] aValores)
+        {
+            using (SqlConnection oConexion = new SqlConnection("Data Source=127.0.0.1,1433;Initial Catalog=sistema;User ID=sa;Password=Sistema.2024;"))
+            using (SqlCommand oCmd = new SqlCommand(sSql, oConexion))
+            {
+                for (int i = 0; i < aValores.Length; i++) oCmd.Parameters.AddWithValue("@p" + i, aValores[i]);
+                oConexion.Open();
+                return oCmd.ExecuteScalar();
+            }
+        }
+
+        // What the marketplaces' replacement (stubs/Marketplaces) holds, read with the token the app keeps.
+        private JToken Marketplace(string sRuta, string sCabecera = null, string sConexion = null)
+        {
+            var oPedido = new HttpRequestMessage(HttpMethod.Get, "http://127.0.0.1:8151/" + sRuta);
+            if (sCabecera != null) oPedido.Headers.Add(sCabecera, "Bearer " + (sConexion == null ? "demo" : Sql("SELECT RPTEMPLATEOUT FROM TRXINTEGRACIONES WHERE IdKatios = 'DEMO' AND IdConexion = @p0 AND TRX = 'TOKEN'", sConexion)));
+            return JToken.Parse(goHost.Client.SendAsync(oPedido).Result.Content.ReadAsStringAsync().Result);
+        }
+
+        // A product family of the test's own (SKU = SKP1+SKP2+SKP3, as the offers join it): price 150 in
+        // list 1, 7 at location 1, available there.
+        private string Producto()
+        {
+            string sSkp1 = "T" + gsId, sSku = sSkp1 + "UN";
+            Sql("INSERT INTO M3PRDGRP (IdKatios, SKP1, Tipo, Nombre, MARCA, FICHATECNICA) VALUES ('DEMO', @p0, 'PRD', @p1, 'Demo Casa', 'Prueba')", sSkp1, "Prueba " + gsId);
+            Sql("INSERT INTO M3PRDGENERAL (IdKatios, SKU, Lote, NOMBRE1, SKP1, SKP2, SKP3, Tipo) VALUES ('DEMO', @p0, '1', @p1, @p2, 'U', 'N', 'PRD')", sSku, "Prueba " + gsId + " unica", sSkp1);
+            Sql("INSERT INTO M3PRDLISTA (IdKatios, IDLISTA, SKU, Lote, PRECIO) VALUES ('DEMO', '1', @p0, '1', 150)", sSku);
+            Sql("INSERT INTO M3SaldosItemUb (IdKatios, Ubicacion, Item, Lote, Concepto, Valor) VALUES ('DEMO', '1', @p0, '1', 'CANTIDAD', '7'), ('DEMO', '1', @p0, '1', 'DISPONIBILIDAD', '1')", sSku);
+            return sSkp1;
+        }
+
+        // Job 1 on the stores: the family is created on each with its price and stock, WooCommerce lists
+        // it, an offer sends the new price, and a cleaned product leaves the store.
+        [Fact]
+        public void ElCatalogoSePublicaEnCadaTienda()
+        {
+            string sSkp1 = Producto(), sSku = sSkp1 + "UN", sPrds = "{PRDS: [{SKP1: '" + sSkp1 + "'}], METODO: '', RESPUESTA: [{SKP1: '" + sSkp1 + "', TIPO: 'PRD'}]}";
+            foreach (string sTienda in new[] { "FFWOO/WOO", "FFVTEX/VTEX", "FFML/ML" })
+                Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "enviarProductos/DEMO/" + sTienda, sPrds)["RESPUESTA"]);
+            Assert.Equal(0, (int)Llamar(HttpMethod.Post, "enviarProductos/DEMO/FFSHOPIFY/SHOPIFY", sPrds.Replace("METODO: ''", "METODO: 'SKP1'"))["error"]);
+            Assert.Equal("NO SE ENCONTRO IDCONEXION", (string)Llamar(HttpMethod.Post, "enviarProductos/DEMO/FFML/XX", sPrds)["RESPUESTA"]);
+
+            Func<JToken> fWoo = () => Llamar(HttpMethod.Get, "traerProductos/DEMO/FFWOO/WOO")["RESPUESTA"].SingleOrDefault(p => (string)p["sku"] == sSku);
+            Assert.Equal(new object[] { "150.00", 7 }, new object[] { (string)fWoo()["price"], (int)fWoo()["stock_quantity"] });
+            Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "relacionarProductos/DEMO/FFVTEX/VTEX", "{PRDS: [{SKU: '" + sSku + "'}]}")["RESPUESTA"]);
+            Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "multistore/DEMO/FFVTEX/VTEX", sPrds)["RESPUESTA"]);
+            Assert.Contains(Marketplace("shopify/admin/api/2023-10/products.json", "X-Shopify-Access-Token")["products"], p => (string)p["variants"][0]["sku"] == sSku && (string)p["variants"][0]["price"] == "150.00");
+
+            Sql("UPDATE M3PRDLISTA SET PRECIO = 135 WHERE IdKatios = 'DEMO' AND SKU = @p0", sSku);
+            foreach (string sTienda in new[] { "FFWOO/WOO", "FFML/SPML", "FFSHOPIFY/SHOPIFY" })
+                Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "actualizarOferta/DEMO/" + sTienda, "{PRDS: [{SKU: '" + sSkp1 + ";U;N'}]}")["RESPUESTA"]);
+            Assert.Equal("135.00", (string)fWoo()["price"]);
+            Assert.Equal(135, (int)Marketplace("ml/items/" + Sql("SELECT Valor FROM M3PRDADICIONALES WHERE IdKatios = 'DEMO' AND SKP1 = @p0 AND Atributo = 'FFML_ID'", sSkp1), "Authorization")["price"]);
+
+            Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "limpiarProducto/DEMO/FFWOO/WOO", sPrds)["RESPUESTA"]);
+            Assert.Null(fWoo());
+        }
+
+        // Job 1 on the delivery apps: Rappi's menu of a brand from its products and prices (an unknown
+        // brand has no store: Rappi's refusal), and each SKU's availability at location 1.
+        [Fact]
+        public void ElMenuYLaDisponibilidadLleganALasApps()
+        {
+            string sSku = Producto() + "UN";
+            Llamar(HttpMethod.Get, "token/DEMO/FFRAPPI/RAPPI");
+            Llamar(HttpMethod.Get, "token/DEMO/FFIFOOD/IFOOD");
+            Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "Menu/DEMO/FFRAPPI/RAPPI", "{marca: 'Finca Demo', skp2: ''}")["RESPUESTA"]);
+            JToken jMenu = Marketplace("rappi/api/v2/restaurants-integrations-public-api/menu/900100", "x-authorization", "FFRAPPI");
+            Assert.Equal(new[] { "CAF250:120.00", "PAQ001:180.00" }, jMenu["items"].Select(i => i["sku"] + ":" + ((decimal)i["price"]).ToString("0.00")));
+            Assert.Contains("storeId", (string)Llamar(HttpMethod.Post, "Menu/DEMO/FFRAPPI/RAPPI", "{marca: 'Sin tienda', skp2: ''}")["RESPUESTA"]);
+
+            string sPrds = "{PRDS: [{SKU: '" + sSku + "'}, {SKU: 'TAZ350'}]}";
+            Llamar(HttpMethod.Post, "actualizarOferta/DEMO/FFRAPPI/RAPPI", sPrds);
+            Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "actualizarOferta/DEMO/FFIFOOD/IFOOD", sPrds)["RESPUESTA"]);
+            JToken jRappi = Marketplace("rappi/api/v2/restaurants-integrations-public-api/availability/stores/items", "x-authorization", "FFRAPPI")["900100"];
+            JToken jIfood = Marketplace("ifood/catalog/v1.0/merchants/ifood-demo-001/products/status", "Authorization", "FFIFOOD");
+            Assert.Equal(new[] { "ON", "OFF", "AVAILABLE", "UNAVAILABLE" }, new[] { jRappi[sSku], jRappi["TAZ350"], jIfood[sSku], jIfood["TAZ350"] }.Select(j => (string)j));
+        }
+
+        // Job 2: each app's order moves on as the store answers it; iFood's orders, placed and cancelled,
+        // are polled and pushed to ServGenerales' importarData; a step an app doesn't offer is the code's refusal.
+        [Fact]
+        public void LosPedidosDeLasAppsAvanzan()
+        {
+            foreach (string sCanal in new[] { "FFRAPPI/RAPPI", "FFIFOOD/IFOOD", "FFUBER/UBER" })
+                Llamar(HttpMethod.Get, "token/DEMO/" + sCanal);
+            string[] aPasos = { "rappi:FFRAPPI/RAPPI:TAKEN:READY_FOR_PICKUP", "ifood:FFIFOOD/IFOOD:CONFIRMED:DISPATCHED", "didi:FFDIDI/DIDI:CONFIRMED:READY", "justo:FFJUSTO/JUSTO:ACCEPTED:DELIVERED", "uber:FFUBER/UBER:ACCEPTED:" };
+            foreach (string[] a in aPasos.Select(s => s.Split(':')))
+            {
+                string sPedido = "{id: '" + a[0] + gsId + "', shop_id: 'didi-100', merchant: 'ifood-demo-001', total: 250}";
+                goHost.Client.PostAsync("http://127.0.0.1:8151/" + a[0] + "/_pedidos", new StringContent(JObject.Parse(sPedido).ToString())).Wait();
+                Llamar(HttpMethod.Post, "confirmarPedido/DEMO/" + a[1], sPedido);
+                Assert.Equal(a[2], (string)Marketplace(a[0] + "/_pedidos/" + a[0] + gsId)["estado"]);
+                JObject jEntrega = Llamar(HttpMethod.Post, "entregarPedido/DEMO/" + a[1], sPedido);
+                Assert.Equal(a[3] == "" ? "ACCEPTED" : a[3], (string)Marketplace(a[0] + "/_pedidos/" + a[0] + gsId)["estado"]);
+                if (a[3] == "") Assert.Equal("NO SE ENCONTRO IDCONEXION", (string)jEntrega["RESPUESTA"]);
+            }
+
+            goHost.Client.PostAsync("http://127.0.0.1:8151/ifood/_pedidos", new StringContent("{\"id\": \"can" + gsId + "\", \"merchant\": \"ifood-demo-001\"}")).Wait();
+            Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "cancelarOrden/DEMO/FFIFOOD/IFOOD", "{id: 'can" + gsId + "'}")["RESPUESTA"]);
+            Assert.Equal("CANCELLED", (string)Marketplace("ifood/_pedidos/can" + gsId)["estado"]);
+            Llamar(HttpMethod.Get, "traerProductos/DEMO/FFIFOOD/IFOOD");
+            string[] aSpool = Directory.GetFiles("/tmp/sistema/ftp").Select(File.ReadAllText).ToArray();
+            Assert.Contains(aSpool, s => s.Contains("\"ifood" + gsId + "\"") && s.Contains("250"));
+            Assert.Contains(aSpool, s => JObject.Parse(s)["idOrden"]?.ToString() == "can" + gsId);
+        }
+
+        // Job 5: the payment link is NIETO's only (BANORTE), so the demo company gets none and the route
+        // fails parsing the empty answer; a payment nobody approved stays pending, a malformed id is an error.
+        [Fact]
+        public void ElPagoDeUnPedidoQuedaPendiente()
+        {
+            Assert.Equal(HttpStatusCode.InternalServerError, goHost.Call(HttpMethod.Get, "WebSites/Websites/getLinkPago/DEMO/BANORTE/" + gsId + "/250.00/3005551234").Status);
+            Assert.Equal("Pendiente", (string)Llamar(HttpMethod.Get, "ValPago/DEMO/BANORTE/M3E-999-" + gsId)["ESTADO"]);
+            Assert.Equal("ERROR", (string)Llamar(HttpMethod.Get, "ValPago/DEMO/BANORTE/" + gsId)["RESPUESTA"]);
         }
 
         [Fact]
