@@ -55,6 +55,9 @@ Module Ejemplo
         For Each oAsociado In New NAsociado(sConexion, "DEMO").AsociadosxGrupo("1")
             Console.WriteLine("NAsociado: " & oAsociado.Nombre & " aporte " & oAsociado.DN1)
         Next
+        Dim oFondeadores As New NFondeador(sConexion, "DEMO")
+        Console.WriteLine("NFondeador: " & oFondeadores.Fondeadores.Count & " fondeadores; " & oFondeadores.FondeadoreXDocumento("NIT-900100200").Nombre &
+                          ", plantillas " & oFondeadores.getPlantillasFondeador("NIT-900100200").OuterXml)
         Console.WriteLine("NPersona: " & New NPersona(sConexion, "DEMO").get_PersonaxIDGeneralN("CC", "79000001").Nombre1)
         Dim oGSQL As New GSQL(sConexion)
         Dim lError As Long
@@ -64,6 +67,52 @@ Module Ejemplo
         oDiario.registrarDetalleTRX(oGSQL.crearComando(lError, sError), oDetalle, lError, sError)
         oGSQL.closeConnection()
         Console.WriteLine("NDiario.registrarDetalleTRX: error " & lError)
+
+        ' 4 and 5. A migration file run as a process: its movements are stored and the process ends at 100.
+        Dim oExportar As New NExportarA(sConexion, "DEMO")
+        Dim oProceso As New PrisaDex.ProcesosEA With {.IdKatios = "DEMO", .TDoc = "CC", .NDoc = "1000", .Estado = "PENDIENTE",
+            .TipoProceso = "IMPORTACION", .TipoServicio = "MIGRACION", .Data1 = "<RESPUESTA/>", .IdPlantilla = "1", .NombreArchivoE = "datos.xml"}
+        oProceso.IdProceso = oExportar.InsertProceso(oProceso)
+        IO.Directory.CreateDirectory("MIGRACION")
+        IO.File.WriteAllText("MIGRACION/datos&param.xml", "<PRESTAMOS TIMPORTACION='ACTUALIZACION'><PRESTAMO><ENCABEZADO><CTIVO>1501</CTIVO></ENCABEZADO>" &
+            "<TRXS><TRX TIPO='PAGO' REFERENCIA='VENTANILLA' FECHA='2026/03/10' VALOR='150000'/></TRXS></PRESTAMO></PRESTAMOS>")
+        IO.File.WriteAllText("MIGRACION/param.xml", "<PARAMETROS><DESDE>20260301</DESDE><HASTA>20260331</HASTA><CORTE>False</CORTE><PROCESO>False</PROCESO></PARAMETROS>")
+        Console.WriteLine("FRNMigracion.migrarTRX: " & New FRNMigracion("DEMO").migrarTRX("MIGRACION/datos&param.xml", oProceso).OuterXml &
+                          ", avance " & oExportar.getOProcesoEA(oProceso.IdProceso).Avance & ", " &
+                          New FRNKatios("DEMO").getPrstmsMovimientos(#3/31/2026#, #3/1/2026#, oProceso.IdProceso).SelectSingleNode("//PRSTMSMovimientos").OuterXml)
+
+        ' 7. Application checks: a change to DESEMBOLSO with an active reason is refused.
+        Console.WriteLine("ValidaSolicitud.validaCuasales: " & New ValidaSolicitud().validaCuasales(New PrisaDex.Solicitud With {.EstadoA = "RADICACION",
+            .Estado = "DESEMBOLSO", .Causales = New List(Of PrisaDex.Causales) From {New PrisaDex.Causales With {.Estado = "ACTIVO"}}}))
+
+        ' 9. Servidor.asmx: audits, service status, novelties, the dynamic menu.
+        Dim oKatios As New FRNKatios("DEMO")
+        oKatios.insUpdDelValoresDiferentes("1501", "PRESTAMO", "TASA", "2.10", "2.00", "TASA", "1", "Tasa distinta a la pactada")
+        Console.WriteLine("FRNKatios.getAuditoriaGeneral: " & oKatios.getAuditoriaGeneral("TASA", 1).OuterXml)
+        Console.WriteLine("FRNKatios.getStatusServicio: " & oKatios.getStatusServicio().SelectSingleNode("//StatusServicios").OuterXml)
+        Dim oMov As New Movimiento(sConexion, oCuentas, "DEMO", Now, "CC", "1000", "0004", "1001", 0, "", "", New XmlDocument, 1)
+        oMov.registrarNovedad("1501", "<NOVEDAD Tipo=""2"" Estado=""1"" TipoTercero=""1""/>", "Cambio de pagaduria")
+        Console.WriteLine("FRNKatios.buscarNovedades: " & oKatios.buscarNovedades("<B><Descripcion>pagaduria</Descripcion><Tipo>2</Tipo><Estado>1</Estado><FechaI>" &
+            Today.ToString("yyyy-MM-dd") & "</FechaI><FechaF>" & Today.ToString("yyyy-MM-dd") & "</FechaF><TipoTercero>1</TipoTercero></B>").DocumentElement.ChildNodes.Count & " novedades hoy")
+        Console.WriteLine("FRNKatios.cargarGraficasNiv1: " & oKatios.cargarGraficasNiv1("CC", "1000").OuterXml)
+        Console.WriteLine("FRNKatios.cargarGraficasNiv2: " & oKatios.cargarGraficasNiv2("R1", "CC", "1000").OuterXml)
+        Console.WriteLine("FRNKatios.traerMenuDinamicoSECOpciones: " & oKatios.traerMenuDinamicoSECOpciones("WEB", "ADMINISTRADOR").OuterXml)
+
+        ' 10. frmEnviarMensajes: a notice's PDF and body from the company's stylesheets, under its journal entry.
+        Dim xSolicitud As New XmlDocument
+        xSolicitud.LoadXml("<SOLICITUD IdSolicitud=""77"" Nombres=""Ana Ruiz"" TDoc=""CC"" NDoc=""52000009"" Valor=""3500000"" Estado=""APROBADA""/>")
+        Call New frmEnviarMensajes().generarCorreo("DEMO", "Notificacion.xsl", "NotificacionCuerpo.xsl", xSolicitud, sIdDiario, "77", sError)
+        For Each sArchivo In IO.Directory.GetFiles("/tmp/sistema/diario/DEMO/" & sIdDiario, "77_*", IO.SearchOption.AllDirectories)
+            Console.WriteLine("frmEnviarMensajes.generarCorreo: " & sArchivo & " (" & New IO.FileInfo(sArchivo).Length & " bytes)")
+        Next
+
+        ' 11. PrisaDex's account statement from an amortization and the payment of its first installment.
+        Dim xAmortizacion = Xml("<EXTRACTO><PRESTAMO><ENCABEZADO><Valor>1000000</Valor></ENCABEZADO><PRESTAMOSCARGOS/><AmortizacionAlDia>" &
+            "<Cuota NoCuota='1' Estado='2' FechaVencimiento='2026/02/15' Capital='80000' Interes='20000' CuotaTotal='100000'>" &
+            "<Diario FechaEfectiva='2026/02/14' Dato2='VENTANILLA'><PrstmsEnc REFERENCIA='NORMAL' IdTrx='5003' SALDO='0' IdDiario='10' VALOR='100000'>" &
+            "<Detalle NombreCuenta='KPAGADO' Debito='80000' Credito='0'/><Detalle NombreCuenta='IPAGADO' Debito='20000' Credito='0'/></PrstmsEnc></Diario></Cuota>" &
+            "</AmortizacionAlDia></PRESTAMO></EXTRACTO>")
+        Console.WriteLine("Extracto.crearXMLExtracto: " & New PrisaDex.Extracto().crearXMLExtracto(xAmortizacion).SelectSingleNode("//Cuota").OuterXml)
 
         ' 10. CsvFile: a CSV of the balances.
         Using oCsv As New CsvFile.CsvFileWriter("saldos.csv")
