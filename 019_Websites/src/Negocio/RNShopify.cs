@@ -496,9 +496,9 @@ namespace Websites.Negocio
             // The stored date is pushed 20 minutes ahead, e.g. a failure at 10:00:00 writes
             // 10:20:00.000. Whatever selects products by FECHAACT sees it as changed again. The
             // string format keeps milliseconds so it sorts and compares as a datetime.
-            command.Parameters.Add("@FECHAACT", System.Data.SqlDbType.VarChar, 4000).Value = DateTime.Now.AddMinutes(20).ToString("yyyy-MM-dd HH:mm:ss.fff");
-            command.Parameters.Add("@IDKATIOS", System.Data.SqlDbType.VarChar, 4000).Value = gsIdkatios;
-            command.Parameters.Add("@SKU", System.Data.SqlDbType.VarChar, 4000).Value = sku;
+            command.Parameters.AddWithValue("@FECHAACT", DateTime.Now.AddMinutes(20).ToString("yyyy-MM-dd HH:mm:ss.fff"));
+            command.Parameters.AddWithValue("@IDKATIOS", gsIdkatios);
+            command.Parameters.AddWithValue("@SKU", sku);
            
             loSql.SQL_EjecutaSentencia(command, ref iRet, ref SRet);
             we7Trace.GetInstance.escribir(4, "Actualizar Fecha PRD " + iRet, SRet);
@@ -526,15 +526,15 @@ namespace Websites.Negocio
                 {
                     var qrrPM = "INSERT INTO M3PRDADICIONALES VALUES(@IDKATIOS,@SKP1,@ATRIBUTO,@VALOR,'0','0',@TIPO,NULL)";
                     command.Parameters.Clear();
-                    command.Parameters.Add("@IDKATIOS", System.Data.SqlDbType.VarChar, 4000).Value = gsIdkatios;
-                    command.Parameters.Add("@SKP1", System.Data.SqlDbType.VarChar, 4000).Value = variacion["SKP1"].ToString();
+                    command.Parameters.AddWithValue("@IDKATIOS", gsIdkatios);
+                    command.Parameters.AddWithValue("@SKP1", variacion["SKP1"].ToString());
                     // Each SKP2 colour or variant gets its own attribute, e.g. SKP2 "01" is stored
                     // as SHPF_ID_01.
-                    command.Parameters.Add("@ATRIBUTO", System.Data.SqlDbType.VarChar, 4000).Value = "SHPF_ID_" + variacion["SKP2"].ToString();
+                    command.Parameters.AddWithValue("@ATRIBUTO", "SHPF_ID_" + variacion["SKP2"].ToString());
                     // A missing product id stores an empty VALOR here. The SKP1 mode below throws
                     // instead.
-                    command.Parameters.Add("@VALOR", System.Data.SqlDbType.VarChar, 4000).Value = jResp["product"]["id"]?.ToString() ?? "";
-                    command.Parameters.Add("@TIPO", System.Data.SqlDbType.VarChar, 4000).Value = variacion["SKP1"].ToString().Substring(0, 1);
+                    command.Parameters.AddWithValue("@VALOR", jResp["product"]["id"]?.ToString() ?? "");
+                    command.Parameters.AddWithValue("@TIPO", variacion["SKP1"].ToString().Substring(0, 1));
                     command.CommandText = qrrPM.ToString();
                     loSql.SQL_EjecutaSentencia(command, ref iRet, ref SRet);
                 }
@@ -544,10 +544,10 @@ namespace Websites.Negocio
                     // SKP1.
                     var qrrPM = "INSERT INTO M3PRDADICIONALES VALUES(@IDKATIOS,@SKP1,'SHPF_ID',@VALOR,'0','0',@TIPO,NULL)";
                     command.Parameters.Clear();
-                    command.Parameters.Add("@IDKATIOS", System.Data.SqlDbType.VarChar, 4000).Value = gsIdkatios;
-                    command.Parameters.Add("@SKP1", System.Data.SqlDbType.VarChar, 4000).Value = variacion["SKP1"].ToString();
-                    command.Parameters.Add("@VALOR", System.Data.SqlDbType.VarChar, 4000).Value = jResp["product"]["id"].ToString();
-                    command.Parameters.Add("@TIPO", System.Data.SqlDbType.VarChar, 4000).Value = variacion["TIPO"].ToString();
+                    command.Parameters.AddWithValue("@IDKATIOS", gsIdkatios);
+                    command.Parameters.AddWithValue("@SKP1", variacion["SKP1"].ToString());
+                    command.Parameters.AddWithValue("@VALOR", jResp["product"]["id"].ToString());
+                    command.Parameters.AddWithValue("@TIPO", variacion["TIPO"].ToString());
                     command.CommandText = qrrPM.ToString();
                     loSql.SQL_EjecutaSentencia(command, ref iRet, ref SRet);
                 }
@@ -558,16 +558,16 @@ namespace Websites.Negocio
                 {
                     command.Parameters.Clear();
                     var qry = "INSERT INTO M3PGenAdicionales VALUES(@IDKATIOS,@SKU,'1','SHPF_INV',@VALOR)";
-                    command.Parameters.Add("@IDKATIOS", System.Data.SqlDbType.VarChar, 4000).Value = gsIdkatios;
-                    command.Parameters.Add("@SKU", System.Data.SqlDbType.VarChar, 4000).Value = variation["sku"].ToString();
-                    command.Parameters.Add("@VALOR", System.Data.SqlDbType.VarChar, 4000).Value = variation["inventory_item_id"].ToString();
+                    command.Parameters.AddWithValue("@IDKATIOS", gsIdkatios);
+                    command.Parameters.AddWithValue("@SKU", variation["sku"].ToString());
+                    command.Parameters.AddWithValue("@VALOR", variation["inventory_item_id"].ToString());
                     command.CommandText = qry.ToString();
                     loSql.SQL_EjecutaSentencia(command, ref iRet, ref SRet);
                     command.Parameters.Clear();
                     var qrr = "INSERT INTO M3PGenAdicionales VALUES(@IDKATIOS,@SKU,'1','SHPF_IDV',@VALOR)";
-                    command.Parameters.Add("@IDKATIOS", System.Data.SqlDbType.VarChar, 4000).Value = gsIdkatios;
-                    command.Parameters.Add("@SKU", System.Data.SqlDbType.VarChar, 4000).Value = variation["sku"].ToString();
-                    command.Parameters.Add("@VALOR", System.Data.SqlDbType.VarChar, 4000).Value = variation["id"].ToString();
+                    command.Parameters.AddWithValue("@IDKATIOS", gsIdkatios);
+                    command.Parameters.AddWithValue("@SKU", variation["sku"].ToString());
+                    command.Parameters.AddWithValue("@VALOR", variation["id"].ToString());
                     command.CommandText = qrr.ToString();
                     loSql.SQL_EjecutaSentencia(command, ref iRet, ref SRet);
                 }
