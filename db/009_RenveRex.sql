@@ -119,7 +119,7 @@ CREATE TABLE IF NOT EXISTS "TMatrizProceso" (
     "Accion"        varchar(50),
     "TRX"           varchar(20),
     "RETUsuario"    varchar(10),
-    "Notificacion"  varchar(10),
+    "Notifica"      integer DEFAULT 0,
     "IdLorrinix"    varchar(20) GENERATED ALWAYS AS ("IDKatios") STORED,
     PRIMARY KEY ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes")
 );
@@ -141,7 +141,7 @@ CREATE TABLE IF NOT EXISTS "ProductosxFondo" (
     "Nombre"            varchar(50)  NOT NULL,
     "Tipo"              varchar(20),
     "Ctivo"             bigint       DEFAULT 0,
-    "mora"              numeric(10,4),
+    "Mora"              numeric(10,4),
     "Observ1"           varchar(200),
     "Observ2"           varchar(200),
     "ctaIntCorrientes"  varchar(30),
@@ -173,6 +173,7 @@ CREATE TABLE IF NOT EXISTS "ProductosxFondo" (
     "Administrativos"   text,
     "ADICIONALES"       text,
     "PagoCuota"         text,
+    "PagoTotal"         text,
     "MetodologiaCompra" varchar(50),
     "IdSiglaPrd"        varchar(20),
     "IdLorrinix"        varchar(20)  GENERATED ALWAYS AS ("IdKatios") STORED,
@@ -258,6 +259,11 @@ CREATE TABLE IF NOT EXISTS "Prestamos" (
 );
 CREATE OR REPLACE VIEW "Prstms" AS SELECT * FROM "Prestamos";
 
+-- The company's configuration that the loan engine reads from its Katios row (SP_GETConfiguracionV2):
+-- its legal representative and its payment settings (CONFIG CODIGO/VALOR: MCVENC, ARMORA, CMORAT).
+ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "IURepresentante" varchar(30);
+ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "XMLConfigPagos" text;
+
 -- ----- procedures -----
 
 -- SPObtenerCtivo (RNGeneral.get_CtivoFondo, Movimiento.crearTransaccionDiario): takes the next
@@ -318,14 +324,46 @@ BEGIN
         coalesce("DiasIncorporacion", 0), "MetodoIncorporacion", "IdProyectoVenta", coalesce("SaldoCapital", "CapitalInicial"), "Impuestos", "XSolicitud");
 END $$;
 
+-- SP_GETPRESTAMO (FRNKatios.get_OPrestamo): the loan as the XmlSerializer of PRSTSM reads it,
+-- <PRESTAMOS .../> with its balances in <PRSTMSSALDOS .../>; no row for an unknown loan.
+CREATE OR REPLACE FUNCTION "SP_GETPRESTAMO"("IDKatios" varchar, "IdPrestamo" integer, "Tipo" integer DEFAULT 1) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "PRESTAMOS", xmlattributes(p."IdKatios" AS "IdLorrinix", p."IdPrestamo" AS "IdPrestamo", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
+           p."Descripcion" AS "Descripcion", p."IdTipoPrestamo" AS "IdTipoPrestamo", to_char(p."FechaCreacion", 'YYYY-MM-DD"T"00:00:00') AS "FechaCreacion",
+           to_char(p."FechaInicial", 'YYYY-MM-DD"T"00:00:00') AS "FechaInicial", to_char(p."FechaDesembolso", 'YYYY-MM-DD"T"00:00:00') AS "FechaDesembolso",
+           p."CapitalSolicitado" AS "CapitalSolicitado", p."CapitalInicial" AS "CapitalInicial", p."Interes" AS "Interes", p."Plazo" AS "Plazo",
+           p."IdEstado" AS "IdEstado", p."Solidarios" AS "Solidarios", p."Producto" AS "Producto", p."Ctivo" AS "Ctivo", p."Empresa" AS "Empresa",
+           p."Asociado1" AS "Asociado1", p."Asociado2" AS "Asociado2", p."Asociado3" AS "Asociado3", p."TDocPagaduria" AS "TDocPagaduria",
+           p."NDocPagaduria" AS "NDocPagaduria", p."TDocFondeador" AS "TDocFondeador", p."NDocFondeador" AS "NDocForndedador", p."Solicitud" AS "Solicitud",
+           p."SubEstado" AS "SubEstado", p."PGCodigo" AS "PGCodigo", p."OFCodigo" AS "OFCodigo", p."KAsociada" AS "KAsociada", p."Comercial" AS "Comercial",
+           p."Parametros" AS "Parametros", p."DiasIncorporacion" AS "DiasIncorporacion", p."MetodoIncorporacion" AS "MetodoIncorporacion",
+           p."ValorCuotaCorriente" AS "ValorCuotaCorriente", p."ValorCuotaTotal" AS "ValorCuotaTotal", p."IdProyectoVenta" AS "IdProyectoVenta"),
+       xmlelement(name "PRSTMSSALDOS", xmlattributes(p."Ccausadas" AS "Ccausadas", p."Cpagadas" AS "Cpagadas", p."Cvencidas" AS "Cvencidas",
+           to_char(p."FechaUltimoPago", 'YYYY-MM-DD"T"00:00:00') AS "FechaUltimoPago", p."CapitalVencido" AS "CapitalVencido",
+           p."SaldoAFavor" AS "SaldoAFavor", p."SaldoCapital" AS "SaldoCapital")))::text
+FROM "Prestamos" p WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $2 $$;
+
+-- SP_GETConfiguracionV2 (empresa_Configuracionv2): the company's configuration as <lorrinix .../>, and
+-- again as <katios .../>, the other name of the same thing that the payment and refinancing code reads.
+CREATE OR REPLACE FUNCTION "SP_GETConfiguracionV2"("IDLorrinix" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT x || replace(x, '<lorrinix ', '<katios ')
+FROM (SELECT xmlelement(name "lorrinix", xmlattributes(k."IdKatios" AS "IdLorrinix", k."Empresa" AS "Empresa", k."IUEmpresa" AS "IUEmpresa",
+       k."IURepresentante" AS "IURepresentante", k."XMLConfigPagos" AS "XMLConfigPagos"))::text AS x
+      FROM "Katios" k WHERE k."IdKatios" = $1) c $$;
+
 -- ----- demo rows of DEMO -----
+UPDATE "Katios" SET "IURepresentante" = '80000001',
+    "XMLConfigPagos" = '<CONFIGS><CONFIG CODIGO="MCVENC" VALOR="true"/><CONFIG CODIGO="ARMORA" VALOR="true"/><CONFIG CODIGO="CMORAT" VALOR="false"/></CONFIGS>'
+WHERE "IdKatios" = 'DEMO' AND "XMLConfigPagos" IS NULL;
+
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
     ('DEMO', '0803', 'Consecutivo del diario', 0),
     ('DEMO', '0804', 'Consecutivo de cuentas de prestamo', 0),
     ('DEMO', '0055', 'Creacion de solicitud', 4),
     ('DEMO', '0801', 'Creacion de prestamo', 4),
     ('DEMO', '0802', 'Cambio de estado de prestamo', 4),
-    ('DEMO', '5006', 'Creacion del plan', 6)
+    ('DEMO', '5006', 'Creacion del plan', 6),
+    ('DEMO', '0805', 'Desembolso de prestamo', 0),
+    ('DEMO', '0810', 'Pago de cuota', 0)
 ON CONFLICT DO NOTHING;
 
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
@@ -339,19 +377,21 @@ INSERT INTO "Usura" ("IdKatios", "FechaI", "FechaF", "Valor") VALUES
     ('DEMO', '2020-01-01', '2099-12-31', 3.2275)
 ON CONFLICT DO NOTHING;
 
-INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago", "PagoCuota") VALUES
+INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago", "PagoCuota", "PagoTotal") VALUES
     ('DEMO', 'LIBRANZA', 'FIJA', 0, 2.5, 'CONSUMO', 'LIBRANZA',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/><DOC FORMA="WEB" NOMBRE="DESPRENDIBLE" DESCRIPCION="Desprendible de nomina"/><DOC FORMA="OFICINA" NOMBRE="PAGARE" DESCRIPCION="Pagare firmado"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO VENDER="true"><CUENTAS FILTRO="TIPO=''AHORROS''" VENDER="true"/></DESEMBOLSO></DEFINICION>',
-     '<TRXS><TRX TRX="CATEGORIAPRESTAMO" VALOR="CONSUMO"/></TRXS>',
-     '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/></TRXS>',
-     '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"/>',
-     '<PGCUOTA><PCUOTA NOMBRE="Capital" ACTIVO="true"/><PCUOTA NOMBRE="Intereses" ACTIVO="true"/></PGCUOTA>'),
+     '<TRXS><TRX TRX="CATEGORIAPRESTAMO" VALOR="1411"/></TRXS>',
+     '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/><TRX TRX="PAGOCLIENTE" IDTRX="0810"/><TRX TRX="DESEMBOLSO" IDTRX="0805"/></TRXS>',
+     '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"><VALORES><VALOR NOMBRE="REFERENCIAS"><REFERENCIA NOMBRE="Convenio Banco Demo" CODIGO="7701234" TIPO="BANCO"/><REFERENCIA NOMBRE="Pago en linea" CODIGO="PSE-DEMO" TIPO="PSE"/></VALOR></VALORES></PAGOS>',
+     '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" SIGLA="I" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
+     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>'),
     ('DEMO', 'MICROCREDITO', 'FIJA', 0, 2.0, 'MICROCREDITO', 'MICRO',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO><CUENTAS FILTRO="TIPO=''CORRIENTE''"/></DESEMBOLSO></DEFINICION>',
      '<TRXS/>', '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/></TRXS>', '<PAGOS USURA="0"/>',
-     '<PGCUOTA><PCUOTA NOMBRE="Capital" ACTIVO="true"/><PCUOTA NOMBRE="Intereses" ACTIVO="true"/></PGCUOTA>')
+     '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" SIGLA="I" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
+     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>')
 ON CONFLICT DO NOTHING;
 
 -- ===================================================================================================
@@ -1475,6 +1515,8 @@ CREATE TABLE IF NOT EXISTS "UsuariosSistema" (
     "Cargo"         varchar(100),
     "Estado"        integer     DEFAULT 1,
     "PerCausales"   varchar(200),
+    "PERProcesosExp" varchar(50),   -- RNReporteBI.getReportesByFiltroKatios: the profile of the reports the user runs
+    "PERDocumentos" varchar(50),    -- the same, where PERProcesosExp is empty
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 
@@ -1636,3 +1678,75 @@ CREATE TABLE IF NOT EXISTS "SECOpcionesXPerfil" (
     PRIMARY KEY ("IdKatios", "NomPerfil", "IdSec")
 );
 
+-- ClaEmpresas: the company's classification tree of offices (regions, zones, areas: Nivel1, Nivel2,
+-- Nivel3, "0" for a level not used); FRNKatios.get_ListaOficinas names each office's levels.
+CREATE TABLE IF NOT EXISTS "ClaEmpresas" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "Nivel1"        varchar(30)  NOT NULL,
+    "Nivel2"        varchar(30)  NOT NULL DEFAULT '0',
+    "Nivel3"        varchar(30)  NOT NULL DEFAULT '0',
+    "Descripcion"   varchar(200),
+    PRIMARY KEY ("IdKatios", "Nivel1", "Nivel2", "Nivel3")
+);
+
+-- KatiosAsociados: the companies linked to a company (Origen) for moving work to them (Destino),
+-- with the counter kind they use (FRNKatios.empresasClaEmpresa, RNGral.getLorrinixAsociada).
+CREATE TABLE IF NOT EXISTS "KatiosAsociados" (
+    "Origen"        varchar(20)  NOT NULL,
+    "Destino"       varchar(20)  NOT NULL,
+    "CodCtivo"      varchar(20)  DEFAULT '0',
+    PRIMARY KEY ("Origen", "Destino")
+);
+
+-- ProcesosXPerfil: the state changes of a process that a profile may make (RNGral.CRUD_ProcesosxPerfil),
+-- with their rules and action; the process boards of a profile show those (SP_GETProcesosEmpresaV2Tbl).
+CREATE TABLE IF NOT EXISTS "ProcesosXPerfil" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "NomPerfil"     varchar(50)  NOT NULL,
+    "IdProceso"     varchar(50)  NOT NULL,
+    "EstOrigen"     varchar(50)  NOT NULL DEFAULT '',
+    "SubEstOrigen"  varchar(50)  NOT NULL DEFAULT '',
+    "EstDestino"    varchar(50)  NOT NULL,
+    "SubEstDestino" varchar(50)  NOT NULL,
+    "XMLReglas"     text,
+    "Accion"        varchar(50),
+    PRIMARY KEY ("IdKatios", "NomPerfil", "IdProceso", "EstOrigen", "SubEstOrigen", "EstDestino", "SubEstDestino")
+);
+
+-- TEstadosXActividad: the states of each process's activities (FRNKatios.empresa_EstadosPosibles),
+-- with the documents of the people allowed to move them (CedulasPermisos, empty for anyone).
+CREATE TABLE IF NOT EXISTS "TEstadosXActividad" (
+    "IdKatios"         varchar(20)  NOT NULL,
+    "IDProceso"        varchar(50)  NOT NULL,
+    "Actividad"        varchar(50)  NOT NULL,
+    "Estado"           varchar(50)  NOT NULL,
+    "EstadoGeneral"    varchar(50),
+    "CedulasPermisos"  varchar(500),
+    PRIMARY KEY ("IdKatios", "IDProceso", "Actividad", "Estado")
+);
+
+-- SP_GETTABLEROCONTROL (FRNKatios.get_tableroControlProcesos): the board of the company's process
+-- instances (TProcesos) of the processes listed (Procesos, by commas; all when empty), of the person,
+-- of a consecutive beginning with Busqueda and marked with the reason code NCausal, each filter when
+-- given. Tipo 1 counts them by state (TABLERO); any other Tipo lists those of the state Tablero (PROCESO).
+CREATE OR REPLACE FUNCTION "SP_GETTABLEROCONTROL"("IDKatios" varchar, "Procesos" varchar, "Tipo" integer, "Tablero" varchar,
+    "TDoc" varchar DEFAULT '', "NDoc" varchar DEFAULT '', "Busqueda" varchar DEFAULT '', "NCausal" varchar DEFAULT '')
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+WITH p AS (SELECT t.* FROM "TProcesos" t WHERE t."IDKatios" = $1
+    AND (coalesce($2, '') = '' OR t."IDProceso" = ANY (string_to_array(replace($2, ' ', ''), ',')))
+    AND (coalesce($6, '') = '' OR (t."NDoc" = $6 AND (coalesce($5, '') = '' OR t."TDoc" = $5)))
+    AND (coalesce($7, '') = '' OR t."Ctivo" LIKE $7 || '%')
+    AND (coalesce($8, '') = '' OR EXISTS (SELECT 1 FROM "CausalesXProceso" c WHERE c."IdKatios" = t."IDKatios" AND c."Ctivo" = t."Ctivo" AND c."CNo"::text = $8)))
+SELECT x FROM (
+    SELECT 1 AS o, p."IDProceso", p."Estado", p."SubEstado", NULL AS "Ctivo",
+           xmlelement(name "TABLERO", xmlattributes(p."IDProceso" AS "IDProceso", p."Estado" AS "Estado", p."SubEstado" AS "SubEstado", count(*) AS "Cantidad")) AS x
+    FROM p WHERE $3 = 1 GROUP BY p."IDProceso", p."Estado", p."SubEstado"
+    UNION ALL
+    SELECT 2, p."IDProceso", p."Estado", p."SubEstado", p."Ctivo",
+           xmlelement(name "PROCESO", xmlattributes(p."IDProceso" AS "IDProceso", p."Ctivo" AS "Ctivo", p."Estado" AS "Estado", p."SubEstado" AS "SubEstado",
+                      p."EstadoGeneral" AS "EstadoGeneral", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc", n."Nombres" AS "Nombres",
+                      to_char(p."FechaHoraEstado", 'YYYY-MM-DD"T"HH24:MI:SS') AS "FechaHoraEstado"))
+    FROM p LEFT JOIN "Personas" n ON n."IdKatios" = p."IDKatios" AND n."TDoc" = p."TDoc" AND n."NDoc" = p."NDoc"
+    WHERE $3 <> 1 AND (coalesce($4, '') = '' OR p."Estado" = $4)) s
+ORDER BY "IDProceso", "Estado", "SubEstado", "Ctivo"
+$$;

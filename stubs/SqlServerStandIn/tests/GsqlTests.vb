@@ -61,6 +61,16 @@ Public Class GsqlTests
         Assert.Contains("PREGUNTA", oCmd.Parameters("@respuesta").Value.ToString())
     End Sub
 
+    ' Katios and Lorrinix are one name: a procedure's @IDKATIOS may be passed as @IDLorrinix (as RNGeneral does).
+    <Fact>
+    Public Sub StoredProcedure_LorrinixNamesTheKatiosParameter()
+        Dim oCmd As New SqlCommand("W9_GETXMLPREGUNTAS", New SqlConnection(Conexion())) With {.CommandType = CommandType.StoredProcedure}
+        oCmd.Parameters.Add("@IDLorrinix", SqlDbType.VarChar).Value = "DEMO"
+        oCmd.Parameters.Add("@respuesta", SqlDbType.Xml).Direction = ParameterDirection.Output
+        oCmd.Connection.Open() : oCmd.ExecuteNonQuery() : oCmd.Connection.Close()
+        Assert.Contains("PREGUNTA", oCmd.Parameters("@respuesta").Value.ToString())
+    End Sub
+
     <Fact>
     Public Sub UnknownTable_GivesSqlServerErrorNumber()
         Dim lError As Long, sError As String = ""
@@ -104,6 +114,14 @@ Public Class GsqlTests
         Dim lError As Long, sError As String = ""
         Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("SELECT Empresa FROM Katios WHERE IDKATIOS = 'DEMO'", lError, sError))
         Assert.Equal("0", New GSQL(Conexion()).sql_SeleccionValor("SELECT COUNT(*) FROM Diario WITH(NOLOCK) WHERE idkatios = 'NO-EXISTE'", lError, sError))
+        Assert.Equal(0L, lError)
+    End Sub
+
+    ' ISNULL(number, '') gives the number as text (FRNKatios.get_ListaOficinas reads office codes so).
+    <Fact>
+    Public Sub IsNullOfANumberWithEmptyText_GivesTheNumber()
+        Dim lError As Long, sError As String = ""
+        Assert.Equal("7", New GSQL(Conexion()).sql_SeleccionValor("SELECT ISNULL(3 + 4, '') AS N FROM Katios WHERE IdKatios = 'DEMO'", lError, sError))
         Assert.Equal(0L, lError)
     End Sub
 
