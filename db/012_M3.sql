@@ -260,6 +260,16 @@ CREATE TABLE IF NOT EXISTS "M3FPagoXProceso" (
     PRIMARY KEY ("IdKatios", "IdProceso", "SubEstado", "IDUbicacion", "IdFormaPago")
 );
 
+-- The gateway of each online payment form: its Integraciones row (Conexion, Trx), whose
+-- TramaEntrada (JSON) names the INTEGRACION (MIT, MP, BBVA ...) and holds its credentials.
+CREATE TABLE IF NOT EXISTS "M3FPInte" (
+    "IdLorrinix" varchar(20) NOT NULL,
+    "ID"         integer     NOT NULL,
+    "Conexion"   varchar(30) NOT NULL,
+    "TRX"        varchar(30) NOT NULL,  -- spelled as Integraciones spells it: the join names both "Trx"
+    PRIMARY KEY ("IdLorrinix", "ID")
+);
+
 -- Shipping forms; a cost that is waived from MontoMinimo on, for the postal codes that match.
 CREATE TABLE IF NOT EXISTS "M3FormasEnvio" (
     "IdKatios"      varchar(20)   NOT NULL,
@@ -561,6 +571,9 @@ CREATE TABLE IF NOT EXISTS "M3TActividadesProcesos" (
     "Nombre"         varchar(100),
     "Orden"          integer      NOT NULL DEFAULT 0,
     "JConfiguracion" text,
+    "CreaUsuario"    boolean      DEFAULT false,  -- ServGenerales RNBPM.crearActividadProceso (BPM design): the process creates its user
+    "XMLBpmn"        text,                        -- the same: the process's BPMN drawing
+    "IdDiario"       varchar(30),                 -- update_OldProceso: the journal entry of the definition's last change
     "IdKatios"       varchar(20) ,
     PRIMARY KEY ("IdLorrinix", "IdActividad", "IdProceso")
 );
@@ -576,6 +589,40 @@ CREATE TABLE IF NOT EXISTS "M3DinByActividad" (
     "VDefault"      varchar(200),
     "IdProceso"     varchar(50)  NOT NULL DEFAULT '*',
     PRIMARY KEY ("IdKatios", "Actividad", "IDActividad", "IDDinamica", "IdProceso")
+);
+
+-- The actions each change of state of a process runs, in order (when a change has none, the
+-- process matrix's own action runs), with their settings (TAccProcAdicionales); ServGenerales'
+-- RNBPM reads them for the engine. An interface action (I-SHY-<webhook>) pushes the process to
+-- the ERP and leaves its outcome in M3AccionPendiente (PENDIENTE until a retry succeeds).
+CREATE TABLE IF NOT EXISTS "TAccionesProceso" (
+    "IdKatios"     varchar(20) NOT NULL,
+    "IdAccion"     integer     NOT NULL,
+    "IDProceso"    varchar(50) NOT NULL,
+    "EstOrigen"    varchar(50) NOT NULL DEFAULT '',
+    "SubEstadoOri" varchar(50) NOT NULL DEFAULT '',
+    "EstDestino"   varchar(50) NOT NULL,
+    "SubEstadoDes" varchar(50) NOT NULL,
+    "Accion"       varchar(50) NOT NULL,
+    PRIMARY KEY ("IdKatios", "IdAccion")
+);
+CREATE TABLE IF NOT EXISTS "TAccProcAdicionales" (
+    "IdKatios"   varchar(20)  NOT NULL,
+    "IdAccion"   integer      NOT NULL,
+    "Atributo"   varchar(50)  NOT NULL,
+    "Valor"      varchar(500),
+    "Estructura" varchar(50),
+    PRIMARY KEY ("IdKatios", "IdAccion", "Atributo")
+);
+CREATE TABLE IF NOT EXISTS "M3AccionPendiente" (
+    "IDLorrinix"  varchar(20) NOT NULL,
+    "IdM3"        varchar(40) NOT NULL,
+    "TMIdProceso" varchar(50) NOT NULL,
+    "Accion"      varchar(50) NOT NULL,
+    "Estado"      varchar(20) NOT NULL,
+    "Intentos"    integer     NOT NULL DEFAULT 1,
+    "Fecha"       timestamp   NOT NULL DEFAULT localtimestamp,
+    PRIMARY KEY ("IDLorrinix", "IdM3", "TMIdProceso", "Accion")
 );
 
 -- One-use authorisation codes of an account (their hash), from when they were issued.
@@ -1236,10 +1283,24 @@ ON CONFLICT DO NOTHING;
 INSERT INTO "M3FormasPago" VALUES
     ('DEMO', 1, 'Efectivo', '{"CAMBIO":"1"}', '{"TIPO":"EFECTIVO"}', '01'),
     ('DEMO', 2, 'Tarjeta', '{"CAMBIO":"0"}', '{"TIPO":"TARJETA","PINPAD":"BBVA"}', '04'),
-    ('DEMO', 3, 'Pago en linea', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MP"}', '03')
+    ('DEMO', 3, 'Pago en linea', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MP"}', '03'),
+    ('DEMO', 5, 'Liga de pago MIT', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MIT"}', '04'),
+    ('DEMO', 13, 'Tarjeta en linea BBVA', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"BBVA"}', '04')
+ON CONFLICT DO NOTHING;
+-- The online forms' gateways (their payment stand-ins answer unpaid: stubs/IMIT, stubs/IMP,
+-- stubs/BbvaSdk; Mercado Pago's payment notices are read from stubs/MercadoPago).
+INSERT INTO "M3FPInte" VALUES ('DEMO', 3, 'MERCADOPAGO', 'PAGOLINEA'), ('DEMO', 5, 'MIT', 'PAGOLINEA'), ('DEMO', 13, 'BBVA', 'PAGOLINEA')
+ON CONFLICT DO NOTHING;
+INSERT INTO "Integraciones" ("IdKatios", "IdConexion", "Conexion", "TRX", "TramaEntrada") VALUES
+    ('DEMO', 'M3_MP', 'MERCADOPAGO', 'PAGOLINEA', '{"INTEGRACION":"MP","PublicKey":"TEST-pk-demo","AccessToken":"TEST-4829100000-DEMO","AppId":"482910","Moneda":"MXN",'
+        '"Success":"http://127.0.0.1:8080/WebSites/pago/ok","Failure":"http://127.0.0.1:8080/WebSites/pago/error","Pending":"http://127.0.0.1:8080/WebSites/pago/pendiente"}'),
+    ('DEMO', 'M3_MIT', 'MIT', 'PAGOLINEA', '{"INTEGRACION":"MIT","id_company":"DEMO","id_branch":"0001","user":"demo","pwd":"demo","moneda":"MXN","canal":"W",'
+        '"omitir_notif_default":"1","promociones":"C","st_correo":"1","st_cr":"A"}'),
+    ('DEMO', 'M3_BBVA', 'BBVA', 'PAGOLINEA', '{"INTEGRACION":"BBVA","ApiKey":"sk_demo_bbva","MerchantId":"mdemobbva","Produccion":"0","affiliation_bbva":"720931",'
+        '"currency":"MXN","use_3d_secure":"true","RedirectUrl":"http://127.0.0.1:8080/WebSites/pago/bbva"}')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3FPagoXProceso" VALUES
-    ('DEMO', 'TicketVenta', '*', '*', 1, 1), ('DEMO', 'TicketVenta', '*', '*', 2, 2), ('DEMO', 'TicketVenta', '*', '2', 3, 3),
+    ('DEMO', 'TicketVenta', '*', '*', 1, 1), ('DEMO', 'TicketVenta', '*', '*', 2, 2), ('DEMO', 'TicketVenta', '*', '2', 3, 3), ('DEMO', 'TicketVenta', '*', '*', 5, 4), ('DEMO', 'TicketVenta', '*', '*', 13, 5),
     ('DEMO', 'PedidoWeb', '*', '*', 3, 1)
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3FormasEnvio" VALUES
@@ -1540,15 +1601,20 @@ END $$;
 -- delivered; each change posts its journal transaction.
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
     ('DEMO', '3001', 'Venta de mostrador M3', 4), ('DEMO', '3002', 'Pago de venta M3', 4), ('DEMO', '3003', 'Entrega de venta M3', 4),
-    ('DEMO', '3004', 'Movimiento de monedero M3', 4), ('DEMO', '3005', 'Bono de devolucion M3', 4), ('DEMO', '3006', 'Saldo aleatorio M3', 4), ('DEMO', '3007', 'Generacion de cupones M3', 4)
+    ('DEMO', '3020', 'Movimiento de monedero M3', 4), ('DEMO', '3021', 'Bono de devolucion M3', 4), ('DEMO', '3022', 'Saldo aleatorio M3', 4), ('DEMO', '3023', 'Generacion de cupones M3', 4)
 ON CONFLICT DO NOTHING;
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
     ('DEMO', 'TicketVenta', '', '', 'Activo', 'Venta', 'PROCESO', 'VEN_REG', '3001'),
     ('DEMO', 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'PROCESO', 'PAG', '3002'),
-    ('DEMO', 'TicketVenta', 'Activo', 'Pagado', 'Cerrado', 'Entregado', 'PROCESO', 'ENV', '3003')
+    ('DEMO', 'TicketVenta', 'Activo', 'Pagado', 'Cerrado', 'Entregado', 'PROCESO', 'ENV', '3003'),
+    -- Paid online: the gateway's link (PAGONLINE) leaves the payment pending (PD) in Espera; the
+    -- gateway's notice moves it to Entrega (approved) or Pago (refused, to pay again).
+    ('DEMO', 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Espera', 'PROCESO', 'PAGONLINE', '3002'),
+    ('DEMO', 'TicketVenta', 'Activo', 'Espera', 'Activo', 'Entrega', 'PROCESO', 'PAG', '3002'),
+    ('DEMO', 'TicketVenta', 'Activo', 'Espera', 'Activo', 'Pago', 'PROCESO', 'PAG', '3002')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3GENERALES" ("IdLorrinix", "Nombre", "Trxs", "TrxsPPal") VALUES
-    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/><TRX TRX="MONEDERO" IDTRX="3004"/><TRX TRX="GEN_BONO_DEVOLUCION" IDTRX="3005"/><TRX TRX="GEN_SXC_ALEATORIO" IDTRX="3006"/><TRX TRX="GEN_CUPON" IDTRX="3007"/></TRXPPAL>')
+    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/><TRX TRX="MONEDERO" IDTRX="3020"/><TRX TRX="GEN_BONO_DEVOLUCION" IDTRX="3021"/><TRX TRX="GEN_SXC_ALEATORIO" IDTRX="3022"/><TRX TRX="GEN_CUPON" IDTRX="3023"/></TRXPPAL>')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3TrxProcesamiento" VALUES
     ('DEMO', 1, 'VEN_REG', 'CANTIDAD', 'M3SALDOSITEMUB', '-', '@CANTIDAD')
@@ -2370,3 +2436,69 @@ INSERT INTO "M3TrxProcesamiento" VALUES ('DEMO', 101, 'DEV_REG', 'CANTIDAD', 'M3
 UPDATE "M3GENERALES" g SET "TrxsPPal" = replace(replace(g."TrxsPPal", '<TRX TRX="TicketVenta" IDTRX="3001"/>', '<TRX TRX="TicketVenta" IDTRX="3001" APLFE="1"/>'), '</TRXPPAL>',
     '<TRX TRX="DevolucionTicket" IDTRX="3004" APLNC="1"/><TRX TRX="M3AGRP" IDTRX="3012"/><TRX TRX="Gen Factura Electronica" IDTRX="3010"/><TRX TRX="Gen NotaCredito Electronica" IDTRX="3011"/></TRXPPAL>')
  WHERE g."IdLorrinix" = 'DEMO' AND g."Nombre" = 'DEFAULT' AND g."TrxsPPal" NOT LIKE '%APLFE%';
+
+-- ============================================================ procedures: a change's actions, pending actions
+CREATE OR REPLACE FUNCTION "getAccionesByProceso"("IDKATIOS" varchar, "IDPROCESO" varchar, "ESTOrigen" varchar, "SubEstOr" varchar, "EstDestino" varchar, "SubEstadoDes" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "TAccionesProceso", xmlattributes(a."IdAccion" AS "IdAccion", a."IDProceso" AS "IDProceso",
+               a."EstOrigen" AS "EstOrigen", a."SubEstadoOri" AS "SubEstadoOri", a."EstDestino" AS "EstDestino", a."SubEstadoDes" AS "SubEstadoDes", a."Accion" AS "Accion"),
+               (SELECT xmlagg(xmlelement(name "TAccProcAdicionales", xmlattributes(d."Atributo" AS "Atributo", d."Valor" AS "Valor", d."Estructura" AS "Estructura")) ORDER BY d."Atributo")
+                  FROM "TAccProcAdicionales" d WHERE d."IdKatios" = a."IdKatios" AND d."IdAccion" = a."IdAccion")) ORDER BY a."IdAccion"))::text
+      FROM "TAccionesProceso" a
+     WHERE a."IdKatios" = $1 AND a."IDProceso" = $2 AND a."EstOrigen" = coalesce($3, '') AND a."SubEstadoOri" = coalesce($4, '')
+       AND a."EstDestino" = $5 AND a."SubEstadoDes" = $6
+$$;
+
+-- The outcome of a process's interface action: OK, or PENDIENTE (counting the attempts).
+CREATE OR REPLACE FUNCTION "auM3AccionPendiente"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar, "ACCION" varchar, "ESTADO" varchar)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+BEGIN
+    IF coalesce("IDM3", '') = '' OR coalesce("ACCION", '') = '' THEN RAISE EXCEPTION 'La accion y el proceso son obligatorios'; END IF;
+    INSERT INTO "M3AccionPendiente" ("IDLorrinix", "IdM3", "TMIdProceso", "Accion", "Estado") VALUES ("IDKATIOS", "IDM3", "IDPROCESO", "ACCION", "ESTADO")
+    ON CONFLICT ("IDLorrinix", "IdM3", "TMIdProceso", "Accion") DO UPDATE
+       SET "Estado" = EXCLUDED."Estado", "Intentos" = "M3AccionPendiente"."Intentos" + 1, "Fecha" = localtimestamp;
+END $$;
+
+-- The demo sale ticket's payment is pushed to the ERP (IntegracionLantelio's PAYMENT webhook).
+INSERT INTO "TAccionesProceso" VALUES
+    ('DEMO', 1, 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'PAG'),
+    ('DEMO', 2, 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'I-SHY-PAYMENT')
+ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: customers' billing data
+-- A customer's billing data by RFC (one DATOSFACTURACION element).
+CREATE OR REPLACE FUNCTION "getDatosFacturacionFromRFC"("IDKATIOS" varchar, "RFC" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "DATOSFACTURACION", xmlattributes(f."RFC" AS "RFC", f."RazonSocial" AS "RazonSocial", f."RegFiscal" AS "RegFiscal",
+               f."CodPostal" AS "CodPostal", f."Fecha" AS "Fecha"))::text
+      FROM "M3DatosFacturacion" f WHERE f."IdKatios" = $1 AND f."RFC" = upper(trim($2))
+$$;
+
+-- Adds or updates a customer's billing data: an RFC has 12 (company) or 13 (person) characters.
+CREATE OR REPLACE FUNCTION "actualizarRFC"("IDKATIOS" varchar, "RFC" varchar, "CODPOSTAL" varchar, "REGFISCAL" varchar, "RAZONSOCIAL" varchar)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+BEGIN
+    IF upper(trim(coalesce("RFC", ''))) !~ '^[A-Z&Ñ]{3,4}[0-9]{6}[A-Z0-9]{3}$' THEN RAISE EXCEPTION 'El RFC % no es valido', "RFC"; END IF;
+    IF coalesce(trim("RAZONSOCIAL"), '') = '' OR coalesce(trim("CODPOSTAL"), '') !~ '^[0-9]{5}$' THEN
+        RAISE EXCEPTION 'La razon social y el codigo postal (5 digitos) del RFC % son obligatorios', "RFC";
+    END IF;
+    INSERT INTO "M3DatosFacturacion" ("IdKatios", "RFC", "RazonSocial", "RegFiscal", "CodPostal") VALUES ("IDKATIOS", upper(trim("RFC")), trim("RAZONSOCIAL"), "REGFISCAL", "CODPOSTAL")
+    ON CONFLICT ON CONSTRAINT "M3DatosFacturacion_pkey" DO UPDATE SET "RazonSocial" = EXCLUDED."RazonSocial", "RegFiscal" = EXCLUDED."RegFiscal", "CodPostal" = EXCLUDED."CodPostal", "Fecha" = now();
+END $$;
+
+-- The CFDI uses a process type's invoice may carry (the issuer's catalogue, CONFIGURACION/CFDI):
+-- every use for a process invoiced (APLFE in the company's TrxsPPal), the credit notes' use for one
+-- credited (APLNC).
+CREATE OR REPLACE FUNCTION "getCFDIsXProceso"("IDKATIOS" varchar, "IDPROCESO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    WITH proc AS (SELECT (xpath('string(/TRXPPAL/TRX[@TRX="' || replace($2, '"', '') || '"]/@APLFE)', g."TrxsPPal"::xml))[1]::text AS fe,
+                    (xpath('string(/TRXPPAL/TRX[@TRX="' || replace($2, '"', '') || '"]/@APLNC)', g."TrxsPPal"::xml))[1]::text AS nc
+               FROM "M3GENERALES" g WHERE g."IdLorrinix" = $1 AND g."Nombre" = 'DEFAULT'),
+    usos AS (SELECT (xpath('string(/CFDI/CODIGO)', c))[1]::text AS codigo, (xpath('string(/CFDI/DESCRIPCION)', c))[1]::text AS descripcion,
+                    (xpath('string(/CONFIGURACION/FACTURAMX/UsoCFDINC)', e."XMLConfig"::xml))[1]::text AS usonc
+               FROM "FEIdXEmpresa" e, unnest(xpath('/CONFIGURACION/CFDI/CFDI', e."XMLConfig"::xml)) c WHERE e."IdKatios" = $1)
+    SELECT xmlelement(name "CFDIS", xmlagg(xmlelement(name "CFDI", xmlattributes(u.codigo AS "CODIGO", u.descripcion AS "DESCRIPCION")) ORDER BY u.codigo))::text
+      FROM usos u, proc p
+     WHERE p.fe = '1' OR (p.nc = '1' AND u.codigo = u.usonc)
+    HAVING count(*) > 0
+$$;
