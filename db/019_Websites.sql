@@ -103,7 +103,7 @@ INSERT INTO "Integraciones" ("IdKatios", "IdConexion", "Conexion", "Canal", "TRX
 ('DEMO', 'FFSHOPIFY', 'SHOPIFY', 'WS', '', '{"url_admin_api": "http://127.0.0.1:8151/shopify/admin/api", "access_token": "shpat_demo"}'),
 ('DEMO', 'FFVTEX', 'VTEX', 'WS', '', '{"URL": "http://127.0.0.1:8151/vtex", "AppKey": "vtexappkey-demo", "AppToken": "vtex-token-demo", "WAREHOUSE": "1_1", "SALESCHANNELS": ["1", "2"]}'),
 ('DEMO', 'FFML', 'ML', 'WS', '', '{"URL": "http://127.0.0.1:8151/ml", "access_token": "APP_USR-demo"}')
-ON CONFLICT DO NOTHING;
+ON CONFLICT ("IdKatios", "IdConexion", "TRX") DO UPDATE SET "TramaEntrada" = EXCLUDED."TramaEntrada";
 
 -- RPTEMPLATEIN: the procedures that build a store's bodies (CP creates, AO updates); RPTEMPLATEOUT of
 -- TOKEN: the channel's token (DiDi's shop and Justo's client hold theirs from the app's sign-up).
@@ -115,7 +115,8 @@ INSERT INTO "TRXINTEGRACIONES" ("IdKatios", "IdConexion", "TRX", "RPTEMPLATEIN",
 ('DEMO', 'FFSHOPIFY', 'CREARPRD', '{"CP": "WS_ProductoShopify"}', NULL), ('DEMO', 'FFSHOPIFY', 'ACTOFER', '{"AO": "WS_OfertaShopify"}', NULL),
 ('DEMO', 'FFVTEX', 'CREARPRD', '{"CP": "WS_ProductoVtex"}', NULL), ('DEMO', 'FFVTEX', 'ACTOFER', '{}', NULL),
 ('DEMO', 'FFML', 'CREARPRD', '{"CP": "WS_ProductoML"}', NULL), ('DEMO', 'FFML', 'ACTOFER', '{}', NULL)
-ON CONFLICT DO NOTHING;
+ON CONFLICT ("IdKatios", "IdConexion", "TRX") DO UPDATE SET "RPTEMPLATEIN" = EXCLUDED."RPTEMPLATEIN",
+    "RPTEMPLATEOUT" = coalesce(EXCLUDED."RPTEMPLATEOUT", "TRXINTEGRACIONES"."RPTEMPLATEOUT");
 
 -- The demo store's products on the apps: which families each store publishes (IDCONEXION_PB, for
 -- the "**" selection) and whether each SKU is available at location 1 (DISPONIBILIDAD, Rappi and iFood).
