@@ -1223,8 +1223,9 @@ INSERT INTO "M3UbiAdicionales" ("IdKatios", "IDUbicacion", "Atributo", "Valor") 
     ('DEMO', '2', 'COD_POSTALES', '64000,64010')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3UbiInventario" VALUES ('DEMO', '1', '1'), ('DEMO', '2', '2') ON CONFLICT DO NOTHING;
-INSERT INTO "M3ListaPrecios" VALUES ('DEMO', '1', 'Lista general', 1) ON CONFLICT DO NOTHING;
-INSERT INTO "M3ConfigLP" VALUES ('DEMO', '*', '1', NULL) ON CONFLICT DO NOTHING;
+-- The general list at every location; Tienda Norte (2) also has its weekend outlet list.
+INSERT INTO "M3ListaPrecios" VALUES ('DEMO', '1', 'Lista general', 1), ('DEMO', '2', 'Lista outlet Norte', 2) ON CONFLICT DO NOTHING;
+INSERT INTO "M3ConfigLP" VALUES ('DEMO', '*', '1', NULL), ('DEMO', '2', '2', '{"DIAS":"SAB,DOM"}') ON CONFLICT DO NOTHING;
 INSERT INTO "TVersionApl" VALUES ('DEMO', 'CUNAIMGS', 'http', '127.0.0.1:8080/Storage', '1') ON CONFLICT DO NOTHING;
 INSERT INTO "M3SKPlantilla" VALUES
     ('DEMO', 'PRD', '1', 'Producto de la tienda', 6, 'CUNA_PRD', '{"CARACTERES":"6","SKP2":{"Data":[{"Cod":"250G","Desc":"250 gramos"},{"Cod":"350ML","Desc":"350 mililitros"}]},"SKP3":{"Data":{"Atri":"PRESENTACIONES"}}}'),
@@ -1244,7 +1245,8 @@ ON CONFLICT DO NOTHING;
 INSERT INTO "M3PRDLISTA" VALUES
     ('DEMO', '1', 'CAF250', '1', 120.00, 110.00, NULL, NULL),
     ('DEMO', '1', 'TAZ350', '1', 80.00, NULL, NULL, NULL),
-    ('DEMO', '1', 'PAQ001', '1', 180.00, NULL, NULL, NULL)
+    ('DEMO', '1', 'PAQ001', '1', 180.00, NULL, NULL, NULL),
+    ('DEMO', '2', 'TAZ350', '1', 65.00, NULL, NULL, NULL)
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3PrcPresent" VALUES ('DEMO', '1', 'CAF250', '1', '6', 105.00, 24) ON CONFLICT DO NOTHING;
 INSERT INTO "M3PRDPACKDET" VALUES

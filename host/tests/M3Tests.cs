@@ -257,5 +257,34 @@ namespace Host.Tests
                     if (goHost.Client.GetAsync("http://127.0.0.1:1080/api/email/" + m.Groups[1].Value + "/html").Result.Content.ReadAsStringAsync().Result.Contains("Colonia " + s)) sId = m.Groups[1].Value;
             Assert.NotEqual("", sId);
         }
+        // Job 3: a sale moves the location's consecutive on, so a till still at the old one is
+        // behind (the code's error) and one at the new is not; a stock concept set on an item is
+        // read back.
+        [Fact]
+        public void ConsecutivosEInventario()
+        {
+            Func<string> fCtivo = () => goHost.Call(HttpMethod.Get, "M3/M3/GetCtivoBYProceso/DEMO?idproceso=TicketVenta&ubicacion=2&hub=1").Body.Trim('"');
+            string sAntes = fCtivo();
+            Venta(Unico());
+            string sDespues = fCtivo();
+            Assert.NotEqual(sAntes, sDespues);
+            Func<string, string> fValidar = sCtivo => goHost.Call(HttpMethod.Post, "M3/M3/ValidarCtivosVSLocal/DEMO/2/1", "{\"Ctivos\":{\"IdProceso\":\"TicketVenta\",\"Ctivo\":\"" + sCtivo + "\"}}").Body;
+            Assert.Contains("CTIVO LOCAL ES MENOS", fValidar(sAntes));
+            Assert.Contains("\"ERROR\":\"0\"", fValidar(sDespues));
+
+            string sMinimo = new Random().Next(2, 99).ToString();
+            goHost.Call(HttpMethod.Post, "M3/M3/M3_actualizarConceptoSIU/DEMO", "{\"SKU\":\"TAZ350\",\"Ubicacion\":\"2\",\"Concepto\":\"MINIMO\",\"Valor\":\"" + sMinimo + "\"}");
+            Assert.Equal("\"" + sMinimo + "\"", goHost.Call(HttpMethod.Get, "M3/M3/GetConceptoM3SaldosItemUb/DEMO?ubicacion=2&sku=TAZ350&lote=1&concepto=MINIMO").Body);
+        }
+
+        // Job 9: the price lists each location sells at and the company's holidays.
+        [Fact]
+        public void ConfiguracionDeListasYFestivos()
+        {
+            string sListas = goHost.Call(HttpMethod.Get, "M3/M3/GetConfigLP/DEMO").Body;
+            Assert.Contains("Lista general", sListas);
+            Assert.Contains("Lista outlet Norte", sListas);
+            Assert.Matches("\"Descripcion\":\"Navidad\",\"Fecha\":\"[0-9]{4}-12-25\"", goHost.Call(HttpMethod.Get, "M3/M3/DiasFestivos/DEMO").Body);
+        }
     }
 }
