@@ -625,6 +625,22 @@ CREATE TABLE IF NOT EXISTS "M3AccionPendiente" (
     PRIMARY KEY ("IDLorrinix", "IdM3", "TMIdProceso", "Accion")
 );
 
+-- What each hub prints or mails (a report IdRep): Correr L prints at the till, F runs at the
+-- server on the changes of state in Condiciones' EstadosServer; ConfImp is the printing setup.
+CREATE TABLE IF NOT EXISTS "M3NotificacionesXHub" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "IdRep"       varchar(20)  NOT NULL,
+    "IDUbicacion" varchar(20)  NOT NULL,
+    "IdHub"       varchar(20)  NOT NULL,
+    "Descripcion" varchar(200),
+    "Correr"      varchar(5)   NOT NULL DEFAULT 'L',
+    "Tipo"        integer      NOT NULL DEFAULT 1,
+    "Condiciones" text         NOT NULL DEFAULT '{}',
+    "Data"        text,
+    "ConfImp"     text,
+    PRIMARY KEY ("IdKatios", "IdRep", "IDUbicacion", "IdHub")
+);
+
 -- One-use authorisation codes of an account (their hash), from when they were issued.
 CREATE TABLE IF NOT EXISTS "M3CuentasAutorizacion" (
     "IdKatios"    varchar(20)  NOT NULL,
@@ -1209,9 +1225,9 @@ RETURNS text LANGUAGE sql STABLE AS $$ SELECT xmlelement(name "RESPUESTA", "M3Xm
 -- both); their stock; three payment forms and two shipping forms; the product classification.
 INSERT INTO "M3Ubicaciones" ("IdKatios", "IDUbicacion", "Nombre", "TipoUbicacion", "TDocAdmin", "NDocAdmin", "JConfiguracion", "Estado", "DocumentoID",
     "APLUbicExternas", "CodPostal", "Direccion", "APLWeb", "XMLConfig") VALUES
-    ('DEMO', '1', 'Tienda Centro', 1, 'CC', '1000000001', '{"BANNERPROMO":[],"CAROUSEL":[]}', 1, 'DEMO-CENTRO', false, '06000', 'Av. Juarez 10, Centro', true,
+    ('DEMO', '1', 'Tienda Centro', 1, 'CC', '1000000001', '{"BannerPromo":[{"id":"1","Imagen":"promo-cafe.jpg","Texto":"Cafe de altura al 2x1"}],"Carousel":[{"id":"1","Imagen":"tazas.jpg"},{"id":"2","Imagen":"cafe.jpg"}]}', 1, 'DEMO-CENTRO', false, '06000', 'Av. Juarez 10, Centro', true,
      '<CONFIG><IMPRESORA>TICKET</IMPRESORA><LISTA>1</LISTA></CONFIG>'),
-    ('DEMO', '2', 'Tienda Norte', 1, 'CC', '1000000002', '{"BANNERPROMO":[],"CAROUSEL":[]}', 1, 'DEMO-NORTE', false, '64000', 'Av. Constitucion 200, Monterrey', true,
+    ('DEMO', '2', 'Tienda Norte', 1, 'CC', '1000000002', '{"BannerPromo":[{"id":"1","Imagen":"promo-taza.jpg","Texto":"Tazas a 65 el fin de semana"}],"Carousel":[{"id":"1","Imagen":"norte.jpg"}]}', 1, 'DEMO-NORTE', false, '64000', 'Av. Constitucion 200, Monterrey', true,
      '<CONFIG><IMPRESORA>TICKET</IMPRESORA><LISTA>1</LISTA></CONFIG>')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3Hubs" ("IdKatios", "IDUbicacion", "IdHub", "APLPropios", "Configuracion", "Tipo", "Estado", "Base") VALUES
@@ -1603,7 +1619,8 @@ END $$;
 -- delivered; each change posts its journal transaction.
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
     ('DEMO', '3001', 'Venta de mostrador M3', 4), ('DEMO', '3002', 'Pago de venta M3', 4), ('DEMO', '3003', 'Entrega de venta M3', 4),
-    ('DEMO', '3020', 'Movimiento de monedero M3', 4), ('DEMO', '3021', 'Bono de devolucion M3', 4), ('DEMO', '3022', 'Saldo aleatorio M3', 4), ('DEMO', '3023', 'Generacion de cupones M3', 4)
+    ('DEMO', '3020', 'Movimiento de monedero M3', 4), ('DEMO', '3021', 'Bono de devolucion M3', 4), ('DEMO', '3022', 'Saldo aleatorio M3', 4), ('DEMO', '3023', 'Generacion de cupones M3', 4),
+    ('DEMO', '3030', 'Apertura de ubicacion M3', 4), ('DEMO', '3031', 'Cierre de ubicacion M3', 4), ('DEMO', '3032', 'Apertura de caja M3', 4), ('DEMO', '3033', 'Cierre de caja M3', 4)
 ON CONFLICT DO NOTHING;
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
     ('DEMO', 'TicketVenta', '', '', 'Activo', 'Venta', 'PROCESO', 'VEN_REG', '3001'),
@@ -1616,7 +1633,7 @@ INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOr
     ('DEMO', 'TicketVenta', 'Activo', 'Espera', 'Activo', 'Pago', 'PROCESO', 'PAG', '3002')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3GENERALES" ("IdLorrinix", "Nombre", "Trxs", "TrxsPPal") VALUES
-    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/><TRX TRX="MONEDERO" IDTRX="3020"/><TRX TRX="GEN_BONO_DEVOLUCION" IDTRX="3021"/><TRX TRX="GEN_SXC_ALEATORIO" IDTRX="3022"/><TRX TRX="GEN_CUPON" IDTRX="3023"/></TRXPPAL>')
+    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/><TRX TRX="MONEDERO" IDTRX="3020"/><TRX TRX="GEN_BONO_DEVOLUCION" IDTRX="3021"/><TRX TRX="GEN_SXC_ALEATORIO" IDTRX="3022"/><TRX TRX="GEN_CUPON" IDTRX="3023"/><TRX TRX="AUBIC" IDTRX="3030"/><TRX TRX="CUBIC" IDTRX="3031"/><TRX TRX="AHUB" IDTRX="3032"/><TRX TRX="CHUB" IDTRX="3033"/></TRXPPAL>')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3TrxProcesamiento" VALUES
     ('DEMO', 1, 'VEN_REG', 'CANTIDAD', 'M3SALDOSITEMUB', '-', '@CANTIDAD')
@@ -2504,3 +2521,62 @@ RETURNS SETOF text LANGUAGE sql STABLE AS $$
      WHERE p.fe = '1' OR (p.nc = '1' AND u.codigo = u.usonc)
     HAVING count(*) > 0
 $$;
+
+-- ============================================================ procedures: the hubs' printing and notifications
+CREATE OR REPLACE FUNCTION "M3XmlNotificacionXHub"(n "M3NotificacionesXHub") RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "M3NotificacionesXHub", xmlattributes(n."Descripcion" AS "Descripcion", n."IdRep" AS "IdRep", n."IDUbicacion" AS "IDUbicacion",
+        n."IdHub" AS "IdHub", n."Correr" AS "Correr", n."Tipo" AS "Tipo", n."Condiciones" AS "Condiciones", n."Data" AS "Data", n."ConfImp" AS "ConfImp"))
+$$;
+
+-- A hub's notifications (one RESPUESTA).
+CREATE OR REPLACE FUNCTION "M3GetM3NotificacionesXHub"("IDKATIOS" varchar, "IdHub" varchar, "IdUbicacion" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg("M3XmlNotificacionXHub"(n) ORDER BY n."IdRep"))::text
+      FROM "M3NotificacionesXHub" n WHERE n."IdKatios" = $1 AND n."IdHub" = $2 AND n."IDUbicacion" = $3
+    HAVING count(*) > 0
+$$;
+
+-- One report's notification at a hub.
+CREATE OR REPLACE FUNCTION "m3_get_notificacion_x_hub"("idLorrinix" varchar, "idRep" varchar, "idUbicacion" varchar, "idHub" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlNotificacionXHub"(n)::text FROM "M3NotificacionesXHub" n
+     WHERE n."IdKatios" = $1 AND n."IdRep" = $2 AND n."IDUbicacion" = $3 AND n."IdHub" = $4
+$$;
+
+-- A report's printing setup at a hub (a JSON object).
+CREATE OR REPLACE FUNCTION "guardarCambiosConfiguracionImpresion"("IDKATIOS" varchar, "IDREP" varchar, "IDUBICACION" varchar, "IDHUB" varchar, "CONFIMP" varchar)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+BEGIN
+    IF json_typeof("CONFIMP"::json) <> 'object' THEN RAISE EXCEPTION 'La configuracion de impresion debe ser un objeto JSON'; END IF;
+    UPDATE "M3NotificacionesXHub" n SET "ConfImp" = "CONFIMP"
+     WHERE n."IdKatios" = "IDKATIOS" AND n."IdRep" = "IDREP" AND n."IDUbicacion" = "IDUBICACION" AND n."IdHub" = "IDHUB";
+    IF NOT FOUND THEN RAISE EXCEPTION 'El reporte % no esta configurado en la caja % de la ubicacion %', "IDREP", "IDHUB", "IDUBICACION"; END IF;
+END $$;
+
+-- Tienda Norte's till prints the ticket and the cash closing; its delivered sales are mailed.
+INSERT INTO "M3NotificacionesXHub" VALUES
+    ('DEMO', '1', '2', '1', 'Ticket de venta', 'L', 1, '{}', NULL, '{"IMPRESORA":"TICKET","COPIAS":1,"ANCHO":80}'),
+    ('DEMO', '2', '2', '1', 'Corte de caja', 'L', 1, '{}', NULL, '{"IMPRESORA":"TICKET","COPIAS":2,"ANCHO":80}'),
+    ('DEMO', '3', '2', '1', 'Correo de venta entregada', 'F', 2,
+     '{"EstadosServer":[{"Estado":"Activo","SubEstado":"Pagado","EstadoDest":"Cerrado","SubEstadoDest":"Entregado"}]}', NULL, '{}')
+ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: generic table maintenance (CRUD)
+-- A table's columns for the generic maintenance: NOTNULL its key (the update's WHERE), NULL the
+-- others (what it sets); computed columns are left out. An unknown table answers the error.
+CREATE OR REPLACE FUNCTION "CRUD_GetColumnsByTable"("Table" varchar)
+RETURNS SETOF text LANGUAGE plpgsql STABLE AS $$
+DECLARE t text;
+BEGIN
+    SELECT c.relname INTO t FROM pg_class c JOIN pg_namespace n ON n.oid = c.relnamespace
+     WHERE n.nspname = 'public' AND c.relkind = 'r' AND lower(c.relname) = lower("Table") ORDER BY c.relname = "Table" DESC LIMIT 1;
+    IF t IS NULL THEN RAISE EXCEPTION 'La tabla % no existe', "Table"; END IF;
+    RETURN QUERY
+    SELECT xmlelement(name "RESPUESTA", xmlelement(name "COLUMNS", xmlagg(
+               CASE WHEN c.clave THEN xmlelement(name "NOTNULL", xmlelement(name "field", c.column_name), xmlelement(name "type", c.data_type))
+                    ELSE xmlelement(name "NULL", xmlelement(name "field", c.column_name), xmlelement(name "type", c.data_type)) END ORDER BY c.ordinal_position)))::text
+      FROM (SELECT c.*, EXISTS (SELECT 1 FROM information_schema.table_constraints tc JOIN information_schema.key_column_usage k
+                                   ON k.constraint_name = tc.constraint_name AND k.table_name = tc.table_name
+                                 WHERE tc.table_name = t AND tc.constraint_type = 'PRIMARY KEY' AND k.column_name = c.column_name) AS clave
+              FROM information_schema.columns c WHERE c.table_schema = 'public' AND c.table_name = t AND c.is_generated = 'NEVER') c;
+END $$;

@@ -286,5 +286,29 @@ namespace Host.Tests
             Assert.Contains("Lista outlet Norte", sListas);
             Assert.Matches("\"Descripcion\":\"Navidad\",\"Fecha\":\"[0-9]{4}-12-25\"", goHost.Call(HttpMethod.Get, "M3/M3/DiasFestivos/DEMO").Body);
         }
+        // Job 17: opening Tienda Norte's till with its float is kept and pushed to CouchDB, an unknown
+        // location answers the code's error; a report's printing setup is saved and read back; a
+        // shipping form added through the generic table maintenance is found, and again is refused.
+        [Fact]
+        public void OperarCajaImpresionYTablas()
+        {
+            int iBase = new Random().Next(100, 99999);
+            string sUsuario = ",\"UserLogued\":{\"UsuarioSistema\":{\"TDOC\":\"1\",\"NDOC\":\"1000000001\"}}}";
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3Trx/CambioEstadoHub/DEMO", "{\"Ubicacion\":{\"IDUbicacion\":\"2\",\"M3HUBS\":[{\"IdHub\":\"1\",\"Estado\":1,\"Base\":" + iBase + "}]}" + sUsuario).Status);
+            string sCouch = "";
+            for (int i = 0; i < 20 && !sCouch.Contains("\"Base\":" + iBase); i++, System.Threading.Thread.Sleep(250))
+                sCouch = goHost.Client.GetAsync("http://127.0.0.1:5984/ubicaciones_demo/2").Result.Content.ReadAsStringAsync().Result;
+            Assert.Contains("\"Base\":" + iBase, sCouch);
+            Assert.Contains("filas afectadas 0", goHost.Call(HttpMethod.Post, "M3/M3Trx/CambioEstadoHub/DEMO", "{\"Ubicacion\":{\"IDUbicacion\":\"99\",\"M3HUBS\":[{\"IdHub\":\"1\",\"Estado\":1,\"Base\":1}]}" + sUsuario).Body);
+
+            goHost.Call(HttpMethod.Post, "M3/M3NotifController/guardarCambiosConfiguracionImpresion/DEMO", "{\"hub\":\"1\",\"ubicacion\":\"2\",\"notificacionesXHub\":[{\"IdRep\":\"2\",\"ConfImp\":\"{\\\"COPIAS\\\":" + iBase + "}\"}]}");
+            Assert.Contains("COPIAS\\\":" + iBase, goHost.Call(HttpMethod.Get, "M3/M3NotifController/m3_get_notificacion_x_hub_object/DEMO?id_rep=2&id_ubicacion=2&id_hub=1").Body);
+
+            string sAlta = "{\"Table\":\"M3FormasEnvio\",\"COLS\":{\"Columnas\":{\"NOTNULL\":[{\"field\":\"IdKatios\"},{\"field\":\"IdFormaEnvio\"}],\"NULL\":[{\"field\":\"Nombre\"},{\"field\":\"Costo\"}]}}," +
+                "\"Data\":{\"Registros\":{\"Insert\":[{\"IdKatios\":\"DEMO\",\"IdFormaEnvio\":\"" + iBase + "\",\"Nombre\":\"Envio " + iBase + "\",\"Costo\":\"45\"}]}}}";
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/CRUD/UpdateTableGeneric/DEMO", sAlta).Status);
+            Assert.Contains("\"Costo\": \"45.00\"", goHost.Call(HttpMethod.Get, "M3/CRUD/GetDataByTable/DEMO/M3FormasEnvio?Filtros=" + Uri.EscapeDataString("{\"Filtros\":[{\"Parametro\":\"Nombre\",\"Valor\":\"Envio " + iBase + "\"}]}")).Body.Replace("\\", ""));
+            Assert.Contains("duplicate key", goHost.Call(HttpMethod.Post, "M3/CRUD/UpdateTableGeneric/DEMO", sAlta).Body);
+        }
     }
 }

@@ -380,9 +380,26 @@ namespace SqlServerStandIn
                 TargetFromClause(node, "FROM ");
             }
 
-            /// <summary>UPDATE D SET ... FROM Tabla D WHERE ...  ->  UPDATE Tabla D SET ... WHERE ...</summary>
+            /// <summary>UPDATE D SET ... FROM Tabla D WHERE ...  ->  UPDATE Tabla D SET ... WHERE ...; with an
+            /// inner join (FROM Tabla D JOIN Otra O ON c WHERE w) the other table stays in FROM and c
+            /// joins the WHERE: UPDATE Tabla D SET ... FROM Otra O WHERE (c) AND (w).</summary>
             void TargetFromClause(UpdateDeleteSpecificationBase node, string prefix)
             {
+                if (prefix == "" && node.FromClause?.TableReferences.Count == 1 && node.FromClause.TableReferences[0] is QualifiedJoin j
+                    && j.QualifiedJoinType == QualifiedJoinType.Inner && j.FirstTableReference is NamedTableReference jt && node.Target is NamedTableReference jtarget
+                    && jtarget.SchemaObject.BaseIdentifier.Value.Equals(jt.Alias?.Value ?? jt.SchemaObject.BaseIdentifier.Value, StringComparison.OrdinalIgnoreCase))
+                {
+                    Replace(jtarget.FirstTokenIndex, jtarget.LastTokenIndex, () => Emit(jt.FirstTokenIndex, jt.LastTokenIndex));
+                    Replace(node.FromClause.FirstTokenIndex, node.FromClause.LastTokenIndex, () => "FROM " + Emit(j.SecondTableReference.FirstTokenIndex, j.SecondTableReference.LastTokenIndex)
+                        + (node.WhereClause == null ? " WHERE " + Emit(j.SearchCondition.FirstTokenIndex, j.SearchCondition.LastTokenIndex) : ""));
+                    if (node.WhereClause?.SearchCondition is BooleanExpression w)
+                    {
+                        Replace(node.WhereClause.FirstTokenIndex, w.FirstTokenIndex - 1, () => "WHERE (" + Emit(j.SearchCondition.FirstTokenIndex, j.SearchCondition.LastTokenIndex) + ") AND (");
+                        if (!after.TryGetValue(w.LastTokenIndex, out var l)) after[w.LastTokenIndex] = l = new();
+                        l.Add(() => ")");
+                    }
+                    return;
+                }
                 if (node.FromClause?.TableReferences.Count != 1 || node.FromClause.TableReferences[0] is not NamedTableReference t
                     || node.Target is not NamedTableReference target) return;
                 var name = target.SchemaObject.BaseIdentifier.Value;

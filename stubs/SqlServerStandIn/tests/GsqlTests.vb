@@ -176,6 +176,18 @@ Public Class GsqlTests
         Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO'][@IU='900000001']/DATOS/Nombre").InnerText)
     End Sub
 
+    ' UPDATE alias ... FROM a table and its inner join (M3's hub opening): the joined table stays in
+    ' FROM and its condition joins the WHERE.
+    <Fact>
+    Public Sub UpdateOfAnAliasFromAnInnerJoin()
+        Dim lError As Long, sError As String = ""
+        Dim oGSQL As New GSQL(Conexion())
+        Dim oCmd As SqlCommand = oGSQL.crearComando(lError, sError)
+        Assert.True(oGSQL.SQL_EjecutaSentencia("update K set K.Empresa = A.Empresa FROM Katios K INNER JOIN Katios A ON A.IdKatios = K.IdKatios where K.IdKatios = 'DEMO' OR 1 = 0", oCmd, lError, sError), sError)
+        oGSQL.closeConnection()
+        Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'", lError, sError))
+    End Sub
+
     <Fact>
     Public Sub Transaction_RollbackUndoesAndCommitKeeps_AfterAFailedStatement()
         Dim sQuery As String = "SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'"
