@@ -2580,3 +2580,143 @@ BEGIN
                                  WHERE tc.table_name = t AND tc.constraint_type = 'PRIMARY KEY' AND k.column_name = c.column_name) AS clave
               FROM information_schema.columns c WHERE c.table_schema = 'public' AND c.table_name = t AND c.is_generated = 'NEVER') c;
 END $$;
+
+-- ============================================================ procedures: the journal as searched (M3Trx)
+-- The journal searches take a T-SQL WHERE fragment that RNM3Trx builds from the filters, over the
+-- aliases DP (the entry), PRO (its M3 process), FT (where it was worked) and PER (the person), with
+-- [bracketed] and unquoted names in any case and table hints. "M3SqlFragmento" gives it to
+-- PostgreSQL: hints dropped, brackets off, so that every name folds to lower case; the aliases are
+-- subqueries with lower-case columns, and the tables a fragment names itself are temporary views
+-- with lower-case columns ("M3VistasMinusculas").
+CREATE OR REPLACE FUNCTION "M3SqlFragmento"(w text) RETURNS text LANGUAGE sql IMMUTABLE AS $$
+    SELECT regexp_replace(regexp_replace(regexp_replace(coalesce(w, ''), '\s*WITH\s*\(\s*NOLOCK\s*\)', '', 'gi'), '\[([^\]]+)\]', '\1', 'g'),
+                          '\mselect\s+top\s+1\s+(.*?)\s+from\s', 'select \1 from ', 'gi')
+$$;
+
+CREATE OR REPLACE FUNCTION "M3VistasMinusculas"(VARIADIC tablas text[]) RETURNS void LANGUAGE plpgsql AS $$
+DECLARE t text; cols text;
+BEGIN
+    FOREACH t IN ARRAY tablas LOOP
+        SELECT string_agg(format('%I AS %I', c.column_name, lower(c.column_name)), ', ' ORDER BY c.ordinal_position) INTO cols
+          FROM information_schema.columns c WHERE c.table_schema = 'public' AND c.table_name = t;
+        EXECUTE format('DROP VIEW IF EXISTS pg_temp.%I', lower(t));
+        EXECUTE format('CREATE TEMP VIEW %I AS SELECT %s FROM public.%I', lower(t), cols, t);
+    END LOOP;
+END $$;
+
+-- The entries (data elements) that match the filters: with the hierarchy, the parents only, each
+-- with its children (HIJO); asked for the children (TRAERHIJOS), every matching entry.
+CREATE OR REPLACE FUNCTION "M3_GetDiarioV2"("IDKATIOS" varchar, "WHERE" text, "TRAERHIJOS" boolean DEFAULT false, "MOSTRARJERARQUIA" boolean DEFAULT true)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+DECLARE r text;
+BEGIN
+    PERFORM "M3VistasMinusculas"('Diario', 'DiarioAdicionales', 'TRX');
+    EXECUTE format($q$
+        SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "data", xmlattributes(dp.iddiario AS "IdDiario", dp.ctivo AS "Ctivo", dp.fechadia AS "FechaDia",
+                   dp.fechaefectiva AS "FechaEfectiva", dp.idtrx AS "IdTrx", t."Descripcion" AS "Trx", dp.valor AS "Valor", dp.tdoc AS "TDoc", dp.ndoc AS "NDoc",
+                   dp.observacion AS "Observacion", dp.idseguimiento AS "IdSeguimiento", dp.therencia AS "THerencia", dp.tipotrx AS "TipoTRX",
+                   pro.idm3 AS "IdM3", pro.tmidproceso AS "IdProceso", coalesce(ft.idubicacion::text, pro.ubic1::text) AS "Ubicacion", coalesce(ft.idhub::text, pro.idhub::text) AS "Hub"),
+                   CASE WHEN %3$L AND NOT %2$L THEN (SELECT xmlagg(xmlelement(name "HIJO", xmlattributes(h."IdDiario" AS "IdDiario", h."IdTrx" AS "IdTrx", h."Valor" AS "Valor",
+                            h."FechaDia" AS "FechaDia", h."Observacion" AS "Observacion")) ORDER BY h."IdDiario")
+                       FROM "Diario" h WHERE h."IdKatios" = dp.idkatios AND h."IdSeguimiento" = dp.iddiario::text AND h."IdDiario" <> dp.iddiario) END)
+               ORDER BY dp.iddiario DESC))::text
+          FROM (SELECT d."IdKatios" idkatios, d."IdDiario" iddiario, d."Ctivo"::text ctivo, d."FechaDia" fechadia, d."FechaEfectiva" fechaefectiva, d."IdTrx" idtrx,
+                       d."Valor" valor, d."TDoc" tdoc, d."NDoc" ndoc, d."Observacion" observacion, d."IdSeguimiento" idseguimiento, d."THerencia" therencia,
+                       d."TipoTRX" tipotrx, d."Dato1" dato1, d."Dato2" dato2, d."Memo" memo FROM "Diario" d) dp
+          LEFT JOIN "TRX" t ON t."IdKatios" = dp.idkatios AND t."IdTrx" = dp.idtrx
+          LEFT JOIN LATERAL (SELECT p."IdM3" idm3, p."TMIdProceso" tmidproceso, p."Ubic1" ubic1, p."IDHub" idhub, p."NDoc" ndoc, p."TDoc" tdoc FROM "M3Procesos" p
+                              WHERE p."IdKatios" = dp.idkatios AND (p."IDDiario" = dp.iddiario::text OR p."IDDiario" = dp.idseguimiento) LIMIT 1) pro ON true
+          LEFT JOIN LATERAL (SELECT f."IdUbic" idubicacion, f."IdHub" idhub FROM "M3FTrabajo" f WHERE f."IdKatios" = dp.idkatios AND f."IdM3" = pro.idm3 AND f."TMIdProceso" = pro.tmidproceso) ft ON true
+          LEFT JOIN LATERAL (SELECT n."Nombres" nombres FROM "Personas" n WHERE n."IdKatios" = dp.idkatios AND n."NDoc"::text = dp.ndoc LIMIT 1) per ON true
+         WHERE dp.idkatios = %1$L %4$s %5$s
+        HAVING count(*) > 0 $q$, "IDKATIOS", "TRAERHIJOS", "MOSTRARJERARQUIA",
+        CASE WHEN "MOSTRARJERARQUIA" AND NOT "TRAERHIJOS" THEN $w$AND coalesce(dp.idseguimiento, '0') IN ('0', '')$w$ ELSE '' END, "M3SqlFragmento"("WHERE")) INTO r;
+    IF r IS NOT NULL THEN RETURN NEXT r; END IF;
+END $$;
+
+CREATE OR REPLACE FUNCTION "M3_GetDiario"("IDKATIOS" varchar, "WHERE" text, "TRAERHIJOS" boolean DEFAULT false, "MOSTRARJERARQUIA" boolean DEFAULT true)
+RETURNS SETOF text LANGUAGE sql AS $$ SELECT "M3_GetDiarioV2"($1, $2, $3, $4) $$;
+
+-- The last TOP entries (Diario elements) that match the filters, newest first.
+CREATE OR REPLACE FUNCTION "m3_getDiarioTrx"("IDKATIOS" varchar, "TOP" varchar, "WHERE" text)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+DECLARE r text;
+BEGIN
+    PERFORM "M3VistasMinusculas"('Diario', 'DiarioAdicionales', 'TRX');
+    EXECUTE format($q$
+        SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "Diario", xmlattributes(x.iddiario AS "IdDiario", x.ctivo AS "Ctivo", x.fechadia AS "FechaDia",
+                   x.idtrx AS "IdTrx", x.trx AS "Trx", x.valor AS "Valor", x.ndoc AS "NDoc", x.observacion AS "Observacion", x.idseguimiento AS "IdSeguimiento")) ORDER BY x.iddiario DESC))::text
+          FROM (SELECT dp.*, t."Descripcion" trx
+                  FROM (SELECT d."IdKatios" idkatios, d."IdDiario" iddiario, d."Ctivo"::text ctivo, d."FechaDia" fechadia, d."FechaEfectiva" fechaefectiva, d."IdTrx" idtrx,
+                               d."Valor" valor, d."TDoc" tdoc, d."NDoc" ndoc, d."Observacion" observacion, d."IdSeguimiento" idseguimiento FROM "Diario" d) dp
+                  LEFT JOIN "TRX" t ON t."IdKatios" = dp.idkatios AND t."IdTrx" = dp.idtrx
+                 WHERE dp.idkatios = %1$L %3$s ORDER BY dp.iddiario DESC LIMIT %2$s) x
+        HAVING count(*) > 0 $q$, "IDKATIOS", CASE WHEN "TOP" ~ '^[0-9]+$' THEN "TOP" ELSE '50' END, "M3SqlFragmento"("WHERE")) INTO r;
+    IF r IS NOT NULL THEN RETURN NEXT r; END IF;
+END $$;
+
+-- The company's transaction types, for the journal's search (TIPOS elements).
+CREATE OR REPLACE FUNCTION "M3_GETINFOTRX"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "TIPOS", xmlattributes(t."IdTrx" AS "IdTrx", t."Descripcion" AS "Descripcion"))::text, '' ORDER BY t."IdTrx")
+      FROM "TRX" t WHERE t."IdKatios" = $1
+    HAVING count(*) > 0
+$$;
+
+-- DEMO searches its journal with the second version (the process and where it was worked).
+INSERT INTO "KatiosM3" VALUES ('DEMO', 'VDIARIO', '2') ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: the processes' board (ProcesosM3)
+-- The activities of a location, each with its process types and how many of them are open there
+-- (ACTIVIDADES/PROCESO); QUERYDYN narrows the processes (RNProcesoM3 writes "AND M3P.NDOC IN (...)",
+-- M3P the process with lower-case columns); a profile (NOMPERFIL) sees the process types its
+-- ProcesosXPerfil rows give it.
+CREATE OR REPLACE FUNCTION "M3Get_ActividadesYProcesos"("IDKATIOS" varchar, "IDUBICACION" varchar, "QUERYDYN" text DEFAULT '', "NOMPERFIL" varchar DEFAULT '')
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+DECLARE r text;
+BEGIN
+    EXECUTE format($q$
+        SELECT string_agg(xmlelement(name "ACTIVIDADES", xmlattributes(a.id AS "IdActividad", a.actividad AS "Actividad"), a.procesos)::text, '' ORDER BY a.id)
+          FROM (SELECT ap."IdActividad" id, ap."Actividad" actividad,
+                       xmlagg(xmlelement(name "PROCESO", xmlattributes(ap."IdProceso" AS "IdProceso", ap."Nombre" AS "Nombre",
+                           (SELECT count(*) FROM (SELECT p."IdKatios" idkatios, p."IdM3" idm3, p."TMIdProceso" tmidproceso, p."NDoc" ndoc, p."TDoc" tdoc, p."Ubic1" ubic1,
+                                                         p."IDHub" idhub, p."ValorNeto" valorneto FROM "M3Procesos" p) m3p
+                              JOIN "TProcesos" t ON t."IDKatios" = m3p.idkatios AND t."IDProceso" = m3p.tmidproceso AND t."Ctivo" = m3p.idm3
+                             WHERE m3p.idkatios = ap."IdLorrinix" AND m3p.tmidproceso = ap."IdProceso" AND m3p.ubic1::text = %2$L
+                               AND coalesce(t."EstadoGeneral", '') NOT IN ('TERMINADO', 'REVERSADO') AND t."Estado" <> 'Cerrado' %3$s) AS "Abiertos")) ORDER BY ap."Orden") procesos
+                  FROM "M3TActividadesProcesos" ap
+                 WHERE ap."IdLorrinix" = %1$L
+                   AND (coalesce(%4$L, '') = '' OR EXISTS (SELECT 1 FROM "ProcesosXPerfil" x WHERE x."IdKatios" = ap."IdLorrinix" AND x."NomPerfil" = %4$L AND x."IdProceso" = ap."IdProceso"))
+                 GROUP BY 1, 2) a
+        HAVING count(*) > 0 $q$, "IDKATIOS", "IDUBICACION", "M3SqlFragmento"("QUERYDYN"), "NOMPERFIL") INTO r;
+    IF r IS NOT NULL THEN RETURN NEXT r; END IF;
+END $$;
+
+-- A process type's sub-states at a location with the processes in each (SUBESTADOS/PROCESO);
+-- QUERYDYN narrows them by where they are worked (FT: "AND FT.IDHUB='1'").
+CREATE OR REPLACE FUNCTION "M3Get_M3ProcesosByIdProceso"("IDKATIOS" varchar, "IDPROCESO" varchar, "IDUBICACION" varchar, "QUERYDYN" text DEFAULT '', "NOMPERFIL" varchar DEFAULT '')
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+DECLARE r text;
+BEGIN
+    EXECUTE format($q$
+        SELECT string_agg(xmlelement(name "SUBESTADOS", xmlattributes(x.estado AS "Estado", x.subestado AS "SubEstado", x.n AS "Cantidad"), x.procesos)::text, '' ORDER BY x.estado, x.subestado)
+          FROM (SELECT t."Estado" estado, t."SubEstado" subestado, count(*) n,
+                       xmlagg(xmlelement(name "PROCESO", xmlattributes(m3p.idm3 AS "IdM3", m3p.fecha AS "Fecha", m3p.tdoc AS "TDoc", m3p.ndoc AS "NDoc", m3p.valorneto AS "ValorNeto",
+                           ft.idhub AS "Hub")) ORDER BY m3p.idm3) procesos
+                  FROM (SELECT p."IdKatios" idkatios, p."IdM3" idm3, p."TMIdProceso" tmidproceso, p."Fecha" fecha, p."NDoc" ndoc, p."TDoc" tdoc, p."Ubic1" ubic1, p."ValorNeto" valorneto
+                          FROM "M3Procesos" p) m3p
+                  JOIN "TProcesos" t ON t."IDKatios" = m3p.idkatios AND t."IDProceso" = m3p.tmidproceso AND t."Ctivo" = m3p.idm3
+                  LEFT JOIN (SELECT f."IdKatios" idkatios, f."IdM3" idm3, f."TMIdProceso" tmidproceso, f."IdUbic"::text idubicacion, f."IdHub"::text idhub FROM "M3FTrabajo" f) ft
+                    ON ft.idkatios = m3p.idkatios AND ft.idm3 = m3p.idm3 AND ft.tmidproceso = m3p.tmidproceso
+                 WHERE m3p.idkatios = %1$L AND m3p.tmidproceso = %2$L AND coalesce(ft.idubicacion, m3p.ubic1::text) = %3$L %4$s
+                   AND (coalesce(%5$L, '') = '' OR EXISTS (SELECT 1 FROM "ProcesosXPerfil" x WHERE x."IdKatios" = m3p.idkatios AND x."NomPerfil" = %5$L AND x."IdProceso" = m3p.tmidproceso))
+                 GROUP BY 1, 2) x
+        HAVING count(*) > 0 $q$, "IDKATIOS", "IDPROCESO", "IDUBICACION", "M3SqlFragmento"("QUERYDYN"), "NOMPERFIL") INTO r;
+    IF r IS NOT NULL THEN RETURN NEXT r; END IF;
+END $$;
+
+-- The store's cashier profile works the sale ticket.
+INSERT INTO "ProcesosXPerfil" ("IdKatios", "NomPerfil", "IdProceso", "EstOrigen", "SubEstOrigen", "EstDestino", "SubEstDestino", "Accion") VALUES
+    ('DEMO', 'CAJERO', 'TicketVenta', '', '', 'Activo', 'Venta', 'VEN_REG'),
+    ('DEMO', 'CAJERO', 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'PAG')
+ON CONFLICT DO NOTHING;

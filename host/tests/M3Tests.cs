@@ -132,7 +132,8 @@ namespace Host.Tests
             Assert.Contains("CONSULTA SIN REGISTROS", goHost.Call(HttpMethod.Get, "M3/M3/getCierresxUbicacion?idLorrinix=DEMO&ubicacion=2&idProceso=TicketVenta&Fecha=1990-01-01").Body);
         }
 
-        // Job 16: the customer's processes and the stock of an item at every location.
+        // Job 16: the customer's processes, the stock of an item at every location, the sale's journal
+        // entry found by its ticket and the sale on the board of its location's till.
         [Fact]
         public void ReportesDeProcesosEInventario()
         {
@@ -140,6 +141,8 @@ namespace Host.Tests
             var oVenta = Venta(sNDoc);
             Assert.Contains(oVenta.IdM3, goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3GetProcesoByPersona/DEMO?tdoc=CC&ndoc=" + sNDoc).Body);
             Assert.Contains("Tienda Norte", goHost.Call(HttpMethod.Get, "M3/M3Consultas/M3_GETINVENTARIOBYSKU/DEMO/TAZ350").Body);
+            Assert.Contains("\"@IdM3\":\"" + oVenta.IdM3 + "\"", goHost.Call(HttpMethod.Get, "M3/M3Trx/M3_GetDiario/DEMO?BusquedaRapida=" + oVenta.IdM3).Body);
+            Assert.Contains(oVenta.IdM3, goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3Get_M3ProcesosByIdProceso/DEMO/TicketVenta?Ubicacion=2&DataSearch=%7B%22Hub%22:%221%22%7D").Body);
             Assert.Contains("Consulta sin registro", goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3GetProcesoByPersona/DEMO?tdoc=CC&ndoc=NOEXISTE").Body);
         }
 
