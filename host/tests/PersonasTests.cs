@@ -229,6 +229,15 @@ namespace Host.Tests
             Assert.DoesNotContain("\"Verificacion\":\"0\"", goHost.Call(HttpMethod.Get, "Personas/Personas/getPContactoByTipo/DEMO?NDOC=" + sNDoc + "&TDOC=1&TIPO=").Body);
             // A key the person was not sent is refused.
             Assert.Equal(HttpStatusCode.BadRequest, goHost.Call(HttpMethod.Post, "Personas/Personas/verificarCelular/DEMO/X" + sNDoc + "/" + sNDoc + "/1").Status);
+
+            // A new code for the mobile goes by SMS (the SMS provider's stand-in) and verifies it again.
+            string sCelular = "300" + sNDoc.Substring(3);
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Personas/Personas/reenviarNotificacion/DEMO", "{sNombre:'Vera',oPContacto:{TDoc:'1',NDoc:'" + sNDoc +
+                "',Tipo:'MOVIL',Valor1:'" + sCelular + "',IdContacto:2}}").Status);
+            string sCodigo = "";
+            for (int i = 0; i < 30 && sCodigo == ""; i++, System.Threading.Thread.Sleep(500))
+                sCodigo = Regex.Match(goHost.Client.GetStringAsync("http://127.0.0.1:8131/messages?telefono=" + sCelular).Result, "verificaci\\S+ (\\d{4})").Groups[1].Value;
+            Assert.Contains("Validacion Exitosa", goHost.Call(HttpMethod.Post, "Personas/Personas/verificarCelular/DEMO/" + sCodigo + "/" + sNDoc + "/1").Body);
         }
     }
 }

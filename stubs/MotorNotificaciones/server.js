@@ -4,7 +4,8 @@
 // CMENSAJE and ADJUNTO) and the MAIL notifications of the Notificaciones queue (SP_ADDNotificacion:
 // DESTINATARIO/CORREO, MENSAJE/ASUNTO with CMENSAJE or the page in OUTPUT, ADJUNTOS). Every second it
 // reads the queue from the database (psql), sends each mail to the SMTP server (maildev) and marks it
-// ENVIADO, or ERROR with the reason. GET /enviadas lists what it sent.
+// ENVIADO, or ERROR with the reason; a journal notice to a mobile number goes as an SMS through the
+// SMS stand-in (elibom). GET /enviadas lists what it sent.
 const http = require('http'), net = require('net'), fs = require('fs'), path = require('path');
 const { execFileSync } = require('child_process');
 const DB = process.env.STANDIN_DB || 'sistema';
@@ -48,11 +49,27 @@ function smtp(para, asunto, html, adjuntos) {
     });
 }
 
+// A notice to a mobile number goes as an SMS through the SMS provider (the SMS stand-in's elibom), with
+// the company's user and password from its configuration document (pathBase/Configuracion.xml).
+function sms(to, mensaje) {
+    const conf = fs.existsSync('/tmp/sistema/files/Configuracion.xml') ? fs.readFileSync('/tmp/sistema/files/Configuracion.xml', 'utf8') : '';
+    const x = s => String(s).replace(/&/g, '&amp;').replace(/</g, '&lt;');
+    const body = '<soap:Envelope xmlns:soap="http://schemas.xmlsoap.org/soap/envelope/"><soap:Body><sendMessage><username>' + x(texto(conf, 'USER')[0] || '')
+        + '</username><password>' + x(texto(conf, 'PASS')[0] || '') + '</password><to>' + x(to) + '</to><message>' + x(mensaje) + '</message></sendMessage></soap:Body></soap:Envelope>';
+    return new Promise((ok, mal) => {
+        const r = http.request({ host: '127.0.0.1', port: 8131, path: '/elibom/SendMessageWSService', method: 'POST', headers: { 'Content-Type': 'text/xml' } },
+            res => { res.resume(); res.statusCode === 200 ? ok() : mal(new Error('SMS ' + res.statusCode)); });
+        r.on('error', mal);
+        r.end(body);
+    });
+}
+
 async function enviar(tabla, id, k, para, asunto, html, adjuntos) {
     const donde = tabla === 'Diario' ? `"IdKatios" = '${k.replace(/'/g, "''")}' AND "IdDiario" = ${+id}` : `"IdNotificacion" = ${+id}`;
     try {
         if (!para.length) throw new Error('No trae el CORREO');
-        await smtp(para, asunto, html, adjuntos);
+        if (tabla === 'Diario' && /^\+?\d{7,15}$/.test(para[0])) await sms(para[0], asunto);
+        else await smtp(para, asunto, html, adjuntos);
         sql(tabla === 'Diario' ? `UPDATE "Diario" SET "Ref2" = 'ENVIADO' WHERE ${donde}` : `UPDATE "Notificaciones" SET "Estado" = 'ENVIADO' WHERE ${donde}`);
         enviadas.push({ tabla, id, k, para, asunto, adjuntos: adjuntos.map(a => path.basename(a)) });
     } catch (e) {

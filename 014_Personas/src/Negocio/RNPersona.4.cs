@@ -462,14 +462,14 @@ namespace Personas.Negocio
             sSQL += "Verificacion=@Verificacion ";
             sSQL += "WHERE IdKatios=@IdKatios AND TDoc=@TDoc AND NDoc=@NDoc AND IdContacto=@IdContacto AND Tipo=@Tipo";
             oCmdEjecutar.Parameters.Clear();
-            oCmdEjecutar.Parameters.AddWithValue("@Valor", oPContacto.Valor1 ?? "");
-            oCmdEjecutar.Parameters.AddWithValue("@IdKey", oPContacto.IdKey ?? "");
-            oCmdEjecutar.Parameters.AddWithValue("@Verificacion", oPContacto.Verificacion);
-            oCmdEjecutar.Parameters.AddWithValue("@IdKatios", gsIdLorrinix ?? "");
-            oCmdEjecutar.Parameters.AddWithValue("@TDoc", oPContacto.TDoc ?? "");
-            oCmdEjecutar.Parameters.AddWithValue("@NDoc", oPContacto.NDoc ?? "");
-            oCmdEjecutar.Parameters.AddWithValue("@IdContacto", (object)oPContacto.IdContacto ?? "");
-            oCmdEjecutar.Parameters.AddWithValue("@Tipo", oPContacto.Tipo ?? "");
+            oCmdEjecutar.Parameters.Add("@Valor", SqlDbType.VarChar, 200).Value = oPContacto.Valor1 ?? "";
+            oCmdEjecutar.Parameters.Add("@IdKey", SqlDbType.VarChar, 200).Value = oPContacto.IdKey ?? "";
+            oCmdEjecutar.Parameters.Add("@Verificacion", SqlDbType.VarChar, 200).Value = oPContacto.Verificacion;
+            oCmdEjecutar.Parameters.Add("@IdKatios", SqlDbType.VarChar, 200).Value = gsIdLorrinix ?? "";
+            oCmdEjecutar.Parameters.Add("@TDoc", SqlDbType.VarChar, 200).Value = oPContacto.TDoc ?? "";
+            oCmdEjecutar.Parameters.Add("@NDoc", SqlDbType.VarChar, 200).Value = oPContacto.NDoc ?? "";
+            oCmdEjecutar.Parameters.Add("@IdContacto", SqlDbType.Int).Value = oPContacto.IdContacto;
+            oCmdEjecutar.Parameters.Add("@Tipo", SqlDbType.VarChar, 200).Value = oPContacto.Tipo ?? "";
             oCmdEjecutar.CommandText = sSQL;
             oSQL.sql_EjecutarProcedimientoXTransaccion(oCmdEjecutar, ref lError, ref sError);
 
