@@ -14,6 +14,8 @@ mkdir -p "$run/files/XSL" && cp "$repo"/009_RenveRex/src/XSL/*.xsl "$run/files/X
 mkdir -p "$run/files/Docs" && cp -r "$repo"/014_Personas/src/Docs/* "$repo"/012_M3/src/Docs/* "$run/files/Docs/"
 # M3's gateway messages (PathXmls) and the Mercado Pago sellers' tokens (PathLlavesMP).
 mkdir -p "$run/m3/xmls" && cp "$repo/012_M3/src/XMLS/llaves.XML" "$run/m3/"
+# The template of Websites' accounting export to Helisa (the setting PathTemplateHelisa).
+cp "$repo/019_Websites/src/templateHelisa.xls" "$run/files/"
 "$repo/host/stop.sh" >/dev/null 2>&1 || true
 cd "$repo"
 nohup fastcgi-mono-server4 --root="$repo" --appconfigfile="$repo/host/apps.webapp" \
