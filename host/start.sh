@@ -11,7 +11,7 @@ mkdir -p "$work/tmp" "$run/files/SYNC" "$run/ftp" "$run/diario" "$run/fe" "$run/
 # while an application has an active reason, the notices' stylesheets), in the apps' storage folder.
 cp "$repo/009_RenveRex/src/Configuracion.xml" "$repo/009_RenveRex/src/ConfigValidaCausales.xml" "$run/files/"
 mkdir -p "$run/files/XSL" && cp "$repo"/009_RenveRex/src/XSL/*.xsl "$run/files/XSL/"
-mkdir -p "$run/files/Docs" && cp -r "$repo"/014_Personas/src/Docs/* "$run/files/Docs/"
+mkdir -p "$run/files/Docs" && cp -r "$repo"/014_Personas/src/Docs/* "$repo"/016_ServGenerales/src/Docs/* "$run/files/Docs/"
 "$repo/host/stop.sh" >/dev/null 2>&1 || true
 cd "$repo"
 nohup fastcgi-mono-server4 --root="$repo" --appconfigfile="$repo/host/apps.webapp" \

@@ -280,24 +280,32 @@ namespace Host.Tests
             Assert.Contains("El reporte 99 no existe", oNoExiste.Body);
             Assert.Contains("Recibo de pago", oPlantillas.Body);
         }
-        // Messaging, mail: a file sent by mail is queued in the journal and the notification engine
-        // delivers it to the SMTP server with the file attached; a missing file is refused.
+        // Messaging, mail: a file sent by mail, and a notice drawn by the company's stylesheet from the
+        // caller's data, are queued in the journal and the notification engine delivers them to the SMTP
+        // server (the file attached, the notice as the body); a missing file or template is refused.
         [Fact]
-        public void MailQueuedFromAPathReachesTheMailServer()
+        public void MailNotificationsReachTheMailServer()
         {
             var oArchivo = goHost.Call(HttpMethod.Post, "ServGenerales/General/generateReportFromSources/DEMO", "{\"json\":\"{\\\"saldo\\\":1500}\",\"mrt\":\"x\"}");
             string sArchivo = Newtonsoft.Json.Linq.JObject.Parse(Newtonsoft.Json.Linq.JToken.Parse(oArchivo.Body).ToString())["RESPUESTA"]["DESCRIPCION"].ToString();
             string sAsunto = "Extracto " + Unico(), sCorreo = "{\"tDoc\":\"1\",\"nDoc\":\"80000001\",\"idPrestamo\":\"6901\",\"email\":\"luis@cliente.example\",\"texto\":\"" + sAsunto + "\",\"claveValidacion\":\"EXTRACTO\",\"path\":\"";
             var oRta = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/sendMailFromPath/DEMO", sCorreo + sArchivo + "\"}");
             var oMala = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/sendMailFromPath/DEMO", sCorreo + "/tmp/noexiste.pdf\"}");
+            string sAviso = "Su cuota vence " + Unico(), sNotificacion = "{\"Tdoc\":\"1\",\"Ndoc\":\"80000001\",\"Valor\":\"ana@cliente.example\",\"IDProducto\":\"6901\","
+                + "\"Mensaje\":\"Aviso de pago\",\"ClaveValidacion\":\"AVISO\",\"data\":\"{\\\"Nombre\\\":\\\"Ana\\\",\\\"Aviso\\\":\\\"" + sAviso + "\\\"}\",\"xsl\":\"";
+            var oAviso = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/enviarNotificacion/DEMO", sNotificacion + "AvisoCliente.xsl\"}");
+            var oSinPlantilla = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/enviarNotificacion/DEMO", sNotificacion + "../NoExiste.xsl\"}");
             string sCorreos = "";
-            for (int i = 0; i < 40 && !sCorreos.Contains(sAsunto); i++, System.Threading.Thread.Sleep(250))
+            for (int i = 0; i < 40 && !(sCorreos.Contains(sAsunto) && sCorreos.Contains(sAviso)); i++, System.Threading.Thread.Sleep(250))
                 sCorreos = goHost.Client.GetStringAsync("http://127.0.0.1:1080/api/email").Result;
 
             Assert.Equal(HttpStatusCode.OK, oRta.Status);
+            Assert.Equal(HttpStatusCode.OK, oAviso.Status);
             Assert.Contains(sAsunto, sCorreos);
             Assert.Contains("\"filename\":\"" + System.IO.Path.GetFileName(sArchivo) + "\"", sCorreos);
+            Assert.Contains("<p>" + sAviso + "</p>", sCorreos);
             Assert.Contains("No se encuentra el archivo: /tmp/noexiste.pdf", oMala.Body);
+            Assert.Contains("Plantilla no valida", oSinPlantilla.Body);
         }
         // The journal: a notification entry added is found by its description among the day's
         // entries and read back with its transaction; an entry that doesn't exist answers the code's error.
