@@ -922,6 +922,31 @@ RETURNS SETOF text LANGUAGE sql STABLE AS $$
     HAVING count(*) > 0
 $$;
 
+-- ----- Security admin (servgen) -----
+-- SF_GETOPCIONESXPERFIL: the options of the application (under the form FORMA when given) that the
+-- profile has, with their authorisation, as a JSON array.
+CREATE OR REPLACE FUNCTION "SF_GETOPCIONESXPERFIL"("IDKATIOS" varchar, "PERFIL" varchar, "APLICACION" varchar, "FORMA" varchar DEFAULT '')
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT json_agg(json_build_object('IdSec', o."IdSec", 'Descripcion', o."Descripcion", 'Tipo', o."Tipo", 'IdPadre', o."IdPadre",
+                    'Seleccion', x."Seleccion", 'Autorizacion', x."JAutorizacion") ORDER BY o."Orden", o."IdSec")::text
+    FROM "SECOpcionesXPerfil" x JOIN "SECOpciones" o ON o."IdKatios" = x."IdKatios" AND o."IdSec" = x."IdSec"
+    WHERE x."IdKatios" = $1 AND x."NomPerfil" = $2 AND (coalesce($3, '') = '' OR o."Aplicacion" = $3)
+      AND (coalesce($4, '') = '' OR o."IdSec" = $4 OR o."IdPadre" = $4)
+    HAVING count(*) > 0
+$$;
+
+-- SP_ProcesosXUsuario: the unfinished process instances assigned to the user (asignaciones), of the
+-- process when given.
+CREATE OR REPLACE FUNCTION "SP_ProcesosXUsuario"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "IDPROCESO" varchar DEFAULT '')
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "PROCESO", xmlattributes(t."IDProceso" AS "IDProceso", t."Ctivo" AS "Ctivo", t."Estado" AS "Estado", t."SubEstado" AS "SubEstado",
+                      to_char(a."Fecha", 'YYYY-MM-DD"T"HH24:MI:SS') AS "FechaAsignacion"))
+    FROM "asignaciones" a JOIN "TProcesos" t ON t."IDKatios" = a."IDKatios" AND t."IDProceso" = a."IDProceso" AND t."Ctivo" = a."CTivo"
+    WHERE a."IDKatios" = $1 AND a."TDoc" = $2 AND a."NDoc" = $3 AND (coalesce($4, '') = '' OR a."IDProceso" = $4)
+      AND t."FTerminado" IS NULL AND coalesce(t."EstadoGeneral", 'PROCESO') = 'PROCESO'
+    ORDER BY a."Fecha", t."Ctivo"
+$$;
+
 -- ===== Demo rows of ServGenerales (servgen) =====
 INSERT INTO "ConfigFinanciera" ("IdKatios", "TasaMaxima", "PlazoMaximo", "MARGENA", "ADCN", "CARGOS") VALUES
     ('DEMO', 2.1, 48, '{"Minimo": 0.5, "Maximo": 1.5}', '{"Seguro": 0.12, "Aval": 3}', '{"Estudio": 25000, "Cobranza": 0.05}')
@@ -1043,3 +1068,7 @@ INSERT INTO "TDetalleProcesos" ("IDKatios", "IDProceso", "CTivo", "Estado", "Sub
 SELECT 'DEMO', 'SOLICITUDES', '900003', e, s, i::timestamp, f::timestamp, 'CC', '79000001'
 FROM (VALUES ('RADICACION', 'RADICADA', '2026-01-12 11:00', '2026-01-12 15:30'), ('DESEMBOLSO', 'PORDESEMBOLSAR', '2026-01-13 08:30', '2026-01-13 09:00')) v(e, s, i, f)
 WHERE NOT EXISTS (SELECT 1 FROM "TDetalleProcesos" WHERE "IDKatios" = 'DEMO' AND "CTivo" = '900003');
+-- The applications assigned to the sales advisor of DEMO.
+INSERT INTO "asignaciones" ("IDKatios", "IDProceso", "CTivo", "Fecha", "Estado", "TDoc", "NDoc")
+SELECT 'DEMO', 'SOLICITUDES', c, f::timestamp, 'ASIGNADO', '1', '80000002' FROM (VALUES ('900001', '2026-01-10 09:05'), ('900003', '2026-01-12 11:10')) v(c, f)
+WHERE NOT EXISTS (SELECT 1 FROM "asignaciones" WHERE "IDKatios" = 'DEMO' AND "NDoc" = '80000002' AND "CTivo" = v.c);

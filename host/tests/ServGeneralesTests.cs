@@ -86,8 +86,9 @@ namespace Host.Tests
             Assert.DoesNotContain("Documentos incompletos", oRta.Body);
         }
 
-        // Security admin: the options given to a profile are seen in the profiles' permissions; an
-        // unknown option is refused with the database's reason, and the users list their profiles.
+        // Security admin: the options given to a profile are seen in the profiles' permissions and in the
+        // profile's options of a form; an unknown option is refused with the database's reason; the users
+        // list their profiles, and a user's assigned processes.
         [Fact]
         public void SecurityAdminGivesAProfileItsOptions()
         {
@@ -98,11 +99,15 @@ namespace Host.Tests
             var oMala = goHost.Call(HttpMethod.Post, "ServGenerales/General/CRUD_SecOpcionesMenu",
                 "{\"idLorrinix\":\"DEMO\",\"sOpciones\":\"{\\\"NOMPERFIL\\\":\\\"ASESOR\\\",\\\"ACCION\\\":\\\"MOD\\\",\\\"Menu\\\":{\\\"IdSec\\\":\\\"999\\\",\\\"Tipo\\\":\\\"MENU\\\",\\\"Seleccion\\\":\\\"1\\\",\\\"Autorizacion\\\":\\\"\\\"}}\"}");
             var oUsuarios = goHost.Call(HttpMethod.Get, "ServGenerales/General/getUsuariosSistema?idLorrinix=DEMO");
+            var oOpciones = goHost.Call(HttpMethod.Get, "ServGenerales/General/OpcionesXPerfil/DEMO?idAplicacion=WEB&idForma=100&Perfil=ASESOR");
+            var oProcesos = goHost.Call(HttpMethod.Get, "ServGenerales/General/getProcesosXUsuario?idLorrinix=DEMO&TDoc=1&NDoc=80000002&IdProceso=SOLICITUDES");
 
             Assert.Equal("\"OK\"", oMod.Body);
             Assert.Contains("Nuevo cliente", oMenu.Body);
             Assert.Contains("La opcion 999 no existe", oMala.Body);
             Assert.Contains("Luis Asesor", oUsuarios.Body);
+            Assert.Contains("\"Descripcion\":\"Nuevo cliente\"", oOpciones.Body);
+            Assert.Contains("900003", oProcesos.Body);
         }
 
         // Messaging: a push notification is queued and reaches the notification server; one without
