@@ -1018,14 +1018,19 @@ INSERT INTO "TProcesos" ("IDKatios", "IDProceso", "Ctivo", "Estado", "SubEstado"
 ON CONFLICT DO NOTHING;
 INSERT INTO "CausalesXProceso" ("IdKatios", "CNo", "Ctivo", "CPObservacion") VALUES ('DEMO', 1, '900002', 'Falta desprendible')
 ON CONFLICT DO NOTHING;
--- Reports of DEMO: the processes by state (a BI report mailed with its data), its template, and the
--- company's HTML templates (XMLDocLocal, JSON).
+-- Reports of DEMO: the processes by state (a BI report mailed with its data), its template, the
+-- processes as a PDF drawn by a stylesheet from posted XML (RPT-XML: the stylesheet in storage), and
+-- the company's HTML templates (XMLDocLocal, JSON).
 INSERT INTO "RepSPXReportes" ("IdKatios", "SP", "Descripcion") VALUES ('DEMO', 'REP_PROCESOSXESTADO', 'Procesos por estado')
 ON CONFLICT DO NOTHING;
 INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES
     ('DEMO', 702, '2', 'Procesos por estado (mrt)', '<StiSerializer type="Net" application="StiReport"><ReportName>ProcesosXEstado</ReportName></StiSerializer>')
 ON CONFLICT DO NOTHING;
-INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion", "ClaveValid") VALUES ('DEMO', 'RPT-1', 702, 'Procesos por estado', 'REPORTE')
+INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES
+    ('DEMO', 705, '3', 'Procesos (xsl)', '/tmp/sistema/files/Docs/DEMO/ReporteProcesos.xsl')
+ON CONFLICT DO NOTHING;
+INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion", "ClaveValid") VALUES ('DEMO', 'RPT-1', 702, 'Procesos por estado', 'REPORTE'),
+    ('DEMO', 'RPT-XML', 705, 'Procesos (pdf de xml)', '')
 ON CONFLICT DO NOTHING;
 INSERT INTO "NotificacionXKatios" VALUES ('DEMO', 1, 'RPT-1', 'BI', 'Procesos por estado', 'Los procesos de un estado', 'REP_PROCESOSXESTADO',
     '<VALIDACIONES><VALIDACION NOMBRE="Estado" ID="Estado" CAMPO="texto"/></VALIDACIONES>')

@@ -269,7 +269,8 @@ namespace Host.Tests
             Assert.Contains(sTarea, oTareas.Body);
         }
         // Reports: a BI report runs its procedure with the caller's parameter and queues its page in a
-        // journal notification; an unknown report is refused; the company's HTML templates.
+        // journal notification; an unknown report is refused; the company's HTML templates; posted XML
+        // drawn as a PDF by the stylesheet of the report's template.
         [Fact]
         public void BiReportIsFilledFromTheDatabaseAndQueued()
         {
@@ -277,6 +278,9 @@ namespace Host.Tests
             var oReporte = goHost.Call(HttpMethod.Post, "ServGenerales/ReporteBI/enviarReporteCorreo/DEMO/1", sJson);
             var oNoExiste = goHost.Call(HttpMethod.Post, "ServGenerales/ReporteBI/enviarReporteCorreo/DEMO/99", sJson);
             var oPlantillas = goHost.Call(HttpMethod.Get, "ServGenerales/General/getPlantillasHtml/DEMO");
+            DateTime dAntes = DateTime.Now.AddSeconds(-1);
+            var oPdf = goHost.Client.PostAsync("http://127.0.0.1:8080/ServGenerales/ReporteBI/genReporteFromXML/DEMO/RPT-XML",
+                new StringContent("<RESPUESTA><PROCESO Ctivo=\"900001\" Estado=\"RADICACION\"/></RESPUESTA>", System.Text.Encoding.UTF8, "application/xml")).Result;
             string sIdDiario = Newtonsoft.Json.Linq.JObject.Parse(oReporte.Body)["RESPUESTA"]["TRANSACCION"]["@IdDiario"].ToString();
             string sPagina = System.IO.File.ReadAllText("/tmp/sistema/diario/DEMO/" + sIdDiario + "/CMENSAJE/CMensaje.html");
 
@@ -284,6 +288,8 @@ namespace Host.Tests
             Assert.DoesNotContain("PORDESEMBOLSAR", sPagina);
             Assert.Contains("El reporte 99 no existe", oNoExiste.Body);
             Assert.Contains("Recibo de pago", oPlantillas.Body);
+            Assert.Contains("Generacion Exitosa", oPdf.Content.ReadAsStringAsync().Result);
+            Assert.True(System.IO.File.GetLastWriteTime("/tmp/sistema/files/PRUEBAXML.pdf") > dAntes);
         }
         // Messaging, mail: a file sent by mail, and a notice drawn by the company's stylesheet from the
         // caller's data, are queued in the journal and the notification engine delivers them to the SMTP

@@ -327,7 +327,7 @@ namespace ServGenerales.Controllers
         {
             var     ulrReport = new RNReporteBI(idLorrinix,"","");
             XmlDocument xmlResult = new XmlDocument();
-            string urldestino    = "G:\\PDFPrueba\\PRUEBAJSON.pdf";
+            string urldestino    = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\PRUEBAJSON.pdf";
             
             xmlResult = ulrReport.RepFromJson(idReporte, data, urldestino,null,null);
             return Ok();
@@ -340,7 +340,7 @@ namespace ServGenerales.Controllers
         {
             var ulrReport = new RNReporteBI(idLorrinix, "", "");
             XmlDocument xmlResult = new XmlDocument();
-            string urldestino = "G:\\PDFPrueba\\PRUEBAXML.pdf";
+            string urldestino = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\PRUEBAXML.pdf";
             
             xmlResult = ulrReport.RepFromXml(idReporte, data, urldestino, null, null);
             return Ok(xmlResult);
