@@ -183,5 +183,79 @@ namespace Host.Tests
             var oTercera = Venta(Unico());
             Assert.Contains("ya fue redimido", Evento(oTercera.IdM3, oTercera.IdDiario, "Activo/Venta", "Activo/Pagado", "1", sPago).Body);
         }
+        // Job 7: a sale paid online by BBVA gets its link and waits (Espera); BBVA's verification of
+        // the charge answers unpaid, and so does Mercado Pago's notice of the buyer's payment, which
+        // sends the sale back to Pago. MIT's link is refused (its stand-in pays nothing).
+        [Fact]
+        public void PagosEnLineaNoPagadosVuelvenAPago()
+        {
+            Func<int, (string IdM3, (HttpStatusCode Status, string Body) Pago)> fEnLinea = iForma =>
+            {
+                var oVenta = Venta(Unico());
+                return (oVenta.IdM3, Evento(oVenta.IdM3, oVenta.IdDiario, "Activo/Venta", "Activo/Espera", "1", "\"AplPagoEnLinea\":true,\"lM3PDinamicas\":[" +
+                    "{\"Nombre\":\"ENV_EMAIL\",\"Valor\":\"ana@demo.mx\"},{\"Nombre\":\"ENV_FIRSTNAME\",\"Valor\":\"Ana\"},{\"Nombre\":\"ENV_LASTNAME\",\"Valor\":\"Ruiz\"}," +
+                    "{\"Nombre\":\"ENV_DIRECCION\",\"Valor\":\"Reforma|1|Centro\"},{\"Nombre\":\"ENV_CIUDAD\",\"Valor\":\"CDMX\"},{\"Nombre\":\"ENV_PAIS\",\"Valor\":\"MX\"}]," +
+                    "\"lM3PEncFP\":[{\"ID\":1,\"IdTipoPago\":" + iForma + ",\"Descripcion\":\"En linea\",\"Valor\":\"160\",\"Estado\":\"PD\",\"M3PDinamByActividad\":[]}]"));
+            };
+            var oBbva = fEnLinea(13);
+            Assert.Equal(HttpStatusCode.OK, oBbva.Pago.Status);
+            string sCargo = Regex.Match(oBbva.Pago.Body, @"\?id=([0-9a-f]+)").Groups[1].Value;
+            Assert.Contains("\"status\":\"unpaid\"", goHost.Call(HttpMethod.Get, "M3/M3/VerificarPagoTarjetaBBVA?Idkatios=DEMO&idKey=" + sCargo).Body);
+
+            string sPago;
+            using (var oMP = new HttpClient())
+            {
+                oMP.DefaultRequestHeaders.Add("Authorization", "Bearer TEST-4829100000-DEMO");
+                sPago = oMP.PostAsync("http://127.0.0.1:8141/v1/payments", new StringContent("{\"transaction_amount\":160,\"external_reference\":\"DEMO-TicketVenta-" + oBbva.IdM3 + "\"}")).Result.Content.ReadAsStringAsync().Result;
+            }
+            goHost.Call(HttpMethod.Post, "M3/M3/ValidacionPagoMP", "{\"data\":{\"id\":\"" + Regex.Match(sPago, @"""id"":(\d+)").Groups[1].Value + "\"},\"user_id\":\"482910\"}");
+            Assert.Contains("\"SubEstadoDes\":\"Pago\"", goHost.Call(HttpMethod.Get, "M3/M3/getProceso/DEMO/TicketVenta/" + oBbva.IdM3).Body);
+
+            Assert.Contains("ERROR AL PROCESAR PAGO ONLINE", fEnLinea(5).Pago.Body);
+        }
+        // Job 8: a sale's payment is pushed to the ERP as it is recorded (its incoming payment
+        // carries the sale); a payment the ERP refuses (no amount) stays pending, is listed and
+        // retried; its order is pushed on demand; an unknown sale answers the webhook's error.
+        [Fact]
+        public void AccionesPendientesYEnvioAlErp()
+        {
+            Func<string, (string IdM3, string IdDiario)> fPagada = sValor =>
+            {
+                var oVenta = Venta(Unico());
+                Evento(oVenta.IdM3, oVenta.IdDiario, "Activo/Venta", "Activo/Pagado", "1",
+                    "\"lM3PEncFP\":[{\"ID\":1,\"IdTipoPago\":1,\"Descripcion\":\"Efectivo\",\"Valor\":\"" + sValor + "\",\"Estado\":\"OK\",\"M3PDinamByActividad\":[]}]");
+                return oVenta;
+            };
+            var oPagada = fPagada("160");
+            Assert.Contains(oPagada.IdM3, goHost.Client.GetStringAsync("http://127.0.0.1:8153/erp/IncomingPayments").Result);
+            var oSinMonto = fPagada("0");
+            string sPendientes = "M3/M3/getAccionesM3Pendientes/DEMO?estado=PENDIENTE&idM3=" + oSinMonto.IdM3;
+            Assert.Contains("I-SHY-PAYMENT", goHost.Call(HttpMethod.Get, sPendientes).Body);
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Get, "M3/M3/procesarAccionM3Pendiente/DEMO?idM3=" + oSinMonto.IdM3).Status);
+            Assert.Contains("I-SHY-PAYMENT", goHost.Call(HttpMethod.Get, sPendientes).Body);
+
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/procesarAccionLantelio/DEMO", "{\"idM3\":\"" + oPagada.IdM3 + "\",\"idProceso\":\"TicketVenta\",\"accion\":\"ORDER\"}").Status);
+            Assert.Contains(oPagada.IdM3, goHost.Client.GetStringAsync("http://127.0.0.1:8153/erp/Orders").Result);
+            Assert.Contains("No hay informaci", goHost.Call(HttpMethod.Post, "M3/M3/procesarAccionLantelio/DEMO", "{\"idM3\":\"NO" + Unico() + "\",\"idProceso\":\"TicketVenta\",\"accion\":\"PAYMENT\"}").Body);
+        }
+        // Job 15: a customer's billing data saved by RFC is read back, a malformed RFC answers the
+        // procedure's error, an invoiced process offers the issuer's CFDI uses; a customer's new
+        // neighbourhood is mailed to the store (maildev).
+        [Fact]
+        public void DatosDeFacturacionYRegistroDeColonia()
+        {
+            string s = Unico(), sRfc = "PRUE" + new Random().Next(100000, 999999) + "AB1";
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3Maestro/actualizarRFC/DEMO", "{\"RFC\":\"" + sRfc + "\",\"RegFiscal\":\"605\",\"CodArea\":\"44100\",\"RazonSocial\":\"Cliente " + s + "\"}").Status);
+            Assert.Contains("Cliente " + s, goHost.Call(HttpMethod.Get, "M3/M3Maestro/getDatosFacturacionFromRFC/DEMO?RFC=" + sRfc).Body);
+            Assert.Contains("no es valido", goHost.Call(HttpMethod.Post, "M3/M3Maestro/actualizarRFC/DEMO", "{\"RFC\":\"X1\",\"RegFiscal\":\"605\",\"CodArea\":\"44100\",\"RazonSocial\":\"X\"}").Body);
+            Assert.Contains("Gastos en general", goHost.Call(HttpMethod.Get, "M3/M3Maestro/getCFDIsXProceso/DEMO?IdProceso=TicketVenta").Body);
+
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3Maestro/registrarColonia/DEMO", "{\"sColonia\":\"Colonia " + s + "\",\"sCodPostal\":\"53120\",\"sTelefono\":\"5551234567\",\"ndoc\":\"52000111\",\"sLinea1\":\"Av. Lomas 10\",\"sCodestado\":\"MEX\"}").Status);
+            string sId = "";
+            for (int i = 0; i < 40 && sId == ""; i++, System.Threading.Thread.Sleep(250))
+                foreach (Match m in Regex.Matches(goHost.Client.GetStringAsync("http://127.0.0.1:1080/api/email").Result, @"""id"":""([^""]+)"",""time""[^{]*?""subject"":""Registro de Colonia"""))
+                    if (goHost.Client.GetAsync("http://127.0.0.1:1080/api/email/" + m.Groups[1].Value + "/html").Result.Content.ReadAsStringAsync().Result.Contains("Colonia " + s)) sId = m.Groups[1].Value;
+            Assert.NotEqual("", sId);
+        }
     }
 }
