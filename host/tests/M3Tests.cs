@@ -132,7 +132,8 @@ namespace Host.Tests
             Assert.Contains("CONSULTA SIN REGISTROS", goHost.Call(HttpMethod.Get, "M3/M3/getCierresxUbicacion?idLorrinix=DEMO&ubicacion=2&idProceso=TicketVenta&Fecha=1990-01-01").Body);
         }
 
-        // Job 16: the customer's processes and the stock of an item at every location.
+        // Job 16: the customer's processes, the stock of an item at every location, the sale's journal
+        // entry found by its ticket and the sale on the board of its location's till.
         [Fact]
         public void ReportesDeProcesosEInventario()
         {
@@ -140,6 +141,8 @@ namespace Host.Tests
             var oVenta = Venta(sNDoc);
             Assert.Contains(oVenta.IdM3, goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3GetProcesoByPersona/DEMO?tdoc=CC&ndoc=" + sNDoc).Body);
             Assert.Contains("Tienda Norte", goHost.Call(HttpMethod.Get, "M3/M3Consultas/M3_GETINVENTARIOBYSKU/DEMO/TAZ350").Body);
+            Assert.Contains("\"@IdM3\":\"" + oVenta.IdM3 + "\"", goHost.Call(HttpMethod.Get, "M3/M3Trx/M3_GetDiario/DEMO?BusquedaRapida=" + oVenta.IdM3).Body);
+            Assert.Contains(oVenta.IdM3, goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3Get_M3ProcesosByIdProceso/DEMO/TicketVenta?Ubicacion=2&DataSearch=%7B%22Hub%22:%221%22%7D").Body);
             Assert.Contains("Consulta sin registro", goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3GetProcesoByPersona/DEMO?tdoc=CC&ndoc=NOEXISTE").Body);
         }
 
@@ -256,6 +259,59 @@ namespace Host.Tests
                 foreach (Match m in Regex.Matches(goHost.Client.GetStringAsync("http://127.0.0.1:1080/api/email").Result, @"""id"":""([^""]+)"",""time""[^{]*?""subject"":""Registro de Colonia"""))
                     if (goHost.Client.GetAsync("http://127.0.0.1:1080/api/email/" + m.Groups[1].Value + "/html").Result.Content.ReadAsStringAsync().Result.Contains("Colonia " + s)) sId = m.Groups[1].Value;
             Assert.NotEqual("", sId);
+        }
+        // Job 3: a sale moves the location's consecutive on, so a till still at the old one is
+        // behind (the code's error) and one at the new is not; a stock concept set on an item is
+        // read back.
+        [Fact]
+        public void ConsecutivosEInventario()
+        {
+            Func<string> fCtivo = () => goHost.Call(HttpMethod.Get, "M3/M3/GetCtivoBYProceso/DEMO?idproceso=TicketVenta&ubicacion=2&hub=1").Body.Trim('"');
+            string sAntes = fCtivo();
+            Venta(Unico());
+            string sDespues = fCtivo();
+            Assert.NotEqual(sAntes, sDespues);
+            Func<string, string> fValidar = sCtivo => goHost.Call(HttpMethod.Post, "M3/M3/ValidarCtivosVSLocal/DEMO/2/1", "{\"Ctivos\":{\"IdProceso\":\"TicketVenta\",\"Ctivo\":\"" + sCtivo + "\"}}").Body;
+            Assert.Contains("CTIVO LOCAL ES MENOS", fValidar(sAntes));
+            Assert.Contains("\"ERROR\":\"0\"", fValidar(sDespues));
+
+            string sMinimo = new Random().Next(2, 99).ToString();
+            goHost.Call(HttpMethod.Post, "M3/M3/M3_actualizarConceptoSIU/DEMO", "{\"SKU\":\"TAZ350\",\"Ubicacion\":\"2\",\"Concepto\":\"MINIMO\",\"Valor\":\"" + sMinimo + "\"}");
+            Assert.Equal("\"" + sMinimo + "\"", goHost.Call(HttpMethod.Get, "M3/M3/GetConceptoM3SaldosItemUb/DEMO?ubicacion=2&sku=TAZ350&lote=1&concepto=MINIMO").Body);
+        }
+
+        // Job 9: the price lists each location sells at and the company's holidays.
+        [Fact]
+        public void ConfiguracionDeListasYFestivos()
+        {
+            string sListas = goHost.Call(HttpMethod.Get, "M3/M3/GetConfigLP/DEMO").Body;
+            Assert.Contains("Lista general", sListas);
+            Assert.Contains("Lista outlet Norte", sListas);
+            Assert.Matches("\"Descripcion\":\"Navidad\",\"Fecha\":\"[0-9]{4}-12-25\"", goHost.Call(HttpMethod.Get, "M3/M3/DiasFestivos/DEMO").Body);
+        }
+        // Job 17: opening Tienda Norte's till with its float is kept and pushed to CouchDB, an unknown
+        // location answers the code's error; a report's printing setup is saved and read back; a
+        // shipping form added through the generic table maintenance is found, and again is refused.
+        [Fact]
+        public void OperarCajaImpresionYTablas()
+        {
+            int iBase = new Random().Next(100, 99999);
+            string sUsuario = ",\"UserLogued\":{\"UsuarioSistema\":{\"TDOC\":\"1\",\"NDOC\":\"1000000001\"}}}";
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3Trx/CambioEstadoHub/DEMO", "{\"Ubicacion\":{\"IDUbicacion\":\"2\",\"M3HUBS\":[{\"IdHub\":\"1\",\"Estado\":1,\"Base\":" + iBase + "}]}" + sUsuario).Status);
+            string sCouch = "";
+            for (int i = 0; i < 20 && !sCouch.Contains("\"Base\":" + iBase); i++, System.Threading.Thread.Sleep(250))
+                sCouch = goHost.Client.GetAsync("http://127.0.0.1:5984/ubicaciones_demo/2").Result.Content.ReadAsStringAsync().Result;
+            Assert.Contains("\"Base\":" + iBase, sCouch);
+            Assert.Contains("filas afectadas 0", goHost.Call(HttpMethod.Post, "M3/M3Trx/CambioEstadoHub/DEMO", "{\"Ubicacion\":{\"IDUbicacion\":\"99\",\"M3HUBS\":[{\"IdHub\":\"1\",\"Estado\":1,\"Base\":1}]}" + sUsuario).Body);
+
+            goHost.Call(HttpMethod.Post, "M3/M3NotifController/guardarCambiosConfiguracionImpresion/DEMO", "{\"hub\":\"1\",\"ubicacion\":\"2\",\"notificacionesXHub\":[{\"IdRep\":\"2\",\"ConfImp\":\"{\\\"COPIAS\\\":" + iBase + "}\"}]}");
+            Assert.Contains("COPIAS\\\":" + iBase, goHost.Call(HttpMethod.Get, "M3/M3NotifController/m3_get_notificacion_x_hub_object/DEMO?id_rep=2&id_ubicacion=2&id_hub=1").Body);
+
+            string sAlta = "{\"Table\":\"M3FormasEnvio\",\"COLS\":{\"Columnas\":{\"NOTNULL\":[{\"field\":\"IdKatios\"},{\"field\":\"IdFormaEnvio\"}],\"NULL\":[{\"field\":\"Nombre\"},{\"field\":\"Costo\"}]}}," +
+                "\"Data\":{\"Registros\":{\"Insert\":[{\"IdKatios\":\"DEMO\",\"IdFormaEnvio\":\"" + iBase + "\",\"Nombre\":\"Envio " + iBase + "\",\"Costo\":\"45\"}]}}}";
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/CRUD/UpdateTableGeneric/DEMO", sAlta).Status);
+            Assert.Contains("\"Costo\": \"45.00\"", goHost.Call(HttpMethod.Get, "M3/CRUD/GetDataByTable/DEMO/M3FormasEnvio?Filtros=" + Uri.EscapeDataString("{\"Filtros\":[{\"Parametro\":\"Nombre\",\"Valor\":\"Envio " + iBase + "\"}]}")).Body.Replace("\\", ""));
+            Assert.Contains("duplicate key", goHost.Call(HttpMethod.Post, "M3/CRUD/UpdateTableGeneric/DEMO", sAlta).Body);
         }
     }
 }
