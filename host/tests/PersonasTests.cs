@@ -1,4 +1,5 @@
 using System;
+using System.IO;
 using System.Net;
 using System.Net.Http;
 using System.Text.RegularExpressions;
@@ -191,6 +192,13 @@ namespace Host.Tests
             Assert.Contains("\"aprobacion\":\"false\"", goHost.Call(HttpMethod.Post, "Personas/Identidad/ValidaStep2/DEMO", sRespuestas("2011")).Body);
             Assert.Contains("\"aprobacion\":\"true\"", goHost.Call(HttpMethod.Post, "Personas/Identidad/ValidaStep2/DEMO", sRespuestas("2010")).Body);
             Assert.Contains("aprobacion\\\": \\\"true", goHost.Call(HttpMethod.Post, "Personas/Identidad/GetStatusIdentidad/DEMO", "{oDataSend:[{Documento:'" + sNDoc + "'}]}").Body);
+
+            // A check that needs a person's eye: the form and the recognizer's answer, as the recognizer leaves them.
+            Directory.CreateDirectory("/tmp/sistema/identidad/DEMO/ERROR");
+            Directory.CreateDirectory("/tmp/sistema/reconocer/ERROR");
+            File.WriteAllText("/tmp/sistema/identidad/DEMO/ERROR/" + sNDoc + "_formulario.json", "{Documento:'" + sNDoc + "'}");
+            File.WriteAllText("/tmp/sistema/reconocer/ERROR/rec_" + sNDoc + "_1.xml", "<RECONOCER><SCORE>0.4</SCORE></RECONOCER>");
+            Assert.Contains("\"Documento\":\"" + sNDoc + "\"},\"Path\"", goHost.Call(HttpMethod.Get, "Personas/Identidad/GetIdentidadManual/DEMO").Body);
         }
             [Fact]
         public void LaInvitacionRegistraALaPersonaConSuUsuarioYNoSeRepite()

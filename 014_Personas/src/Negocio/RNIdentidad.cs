@@ -777,7 +777,7 @@ namespace Personas.Negocio
                         jInformacionAPI["Path"] = oFileJson.FullName;
                         
                         jInformacionAPI.Add("identidad", JToken.FromObject(new string[] { ConfigurationManager.AppSettings["idCorreo"], ConfigurationManager.AppSettings["idCelular"], ConfigurationManager.AppSettings["idCiudad"] }));
-                        string[] sValues = oFileJson.ToString().Split('_');
+                        string[] sValues = oFileJson.Name.Split('_');
                         if (ConfigurationManager.AppSettings["pathReconocer"] != null)
                         {
                             DirectoryInfo oDiretorioReconocerPath = new DirectoryInfo(ConfigurationManager.AppSettings["pathReconocer"] + "\\ERROR");
