@@ -625,6 +625,22 @@ CREATE TABLE IF NOT EXISTS "M3AccionPendiente" (
     PRIMARY KEY ("IDLorrinix", "IdM3", "TMIdProceso", "Accion")
 );
 
+-- What each hub prints or mails (a report IdRep): Correr L prints at the till, F runs at the
+-- server on the changes of state in Condiciones' EstadosServer; ConfImp is the printing setup.
+CREATE TABLE IF NOT EXISTS "M3NotificacionesXHub" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "IdRep"       varchar(20)  NOT NULL,
+    "IDUbicacion" varchar(20)  NOT NULL,
+    "IdHub"       varchar(20)  NOT NULL,
+    "Descripcion" varchar(200),
+    "Correr"      varchar(5)   NOT NULL DEFAULT 'L',
+    "Tipo"        integer      NOT NULL DEFAULT 1,
+    "Condiciones" text         NOT NULL DEFAULT '{}',
+    "Data"        text,
+    "ConfImp"     text,
+    PRIMARY KEY ("IdKatios", "IdRep", "IDUbicacion", "IdHub")
+);
+
 -- One-use authorisation codes of an account (their hash), from when they were issued.
 CREATE TABLE IF NOT EXISTS "M3CuentasAutorizacion" (
     "IdKatios"    varchar(20)  NOT NULL,
@@ -1209,9 +1225,9 @@ RETURNS text LANGUAGE sql STABLE AS $$ SELECT xmlelement(name "RESPUESTA", "M3Xm
 -- both); their stock; three payment forms and two shipping forms; the product classification.
 INSERT INTO "M3Ubicaciones" ("IdKatios", "IDUbicacion", "Nombre", "TipoUbicacion", "TDocAdmin", "NDocAdmin", "JConfiguracion", "Estado", "DocumentoID",
     "APLUbicExternas", "CodPostal", "Direccion", "APLWeb", "XMLConfig") VALUES
-    ('DEMO', '1', 'Tienda Centro', 1, 'CC', '1000000001', '{"BANNERPROMO":[],"CAROUSEL":[]}', 1, 'DEMO-CENTRO', false, '06000', 'Av. Juarez 10, Centro', true,
+    ('DEMO', '1', 'Tienda Centro', 1, 'CC', '1000000001', '{"BannerPromo":[{"id":"1","Imagen":"promo-cafe.jpg","Texto":"Cafe de altura al 2x1"}],"Carousel":[{"id":"1","Imagen":"tazas.jpg"},{"id":"2","Imagen":"cafe.jpg"}]}', 1, 'DEMO-CENTRO', false, '06000', 'Av. Juarez 10, Centro', true,
      '<CONFIG><IMPRESORA>TICKET</IMPRESORA><LISTA>1</LISTA></CONFIG>'),
-    ('DEMO', '2', 'Tienda Norte', 1, 'CC', '1000000002', '{"BANNERPROMO":[],"CAROUSEL":[]}', 1, 'DEMO-NORTE', false, '64000', 'Av. Constitucion 200, Monterrey', true,
+    ('DEMO', '2', 'Tienda Norte', 1, 'CC', '1000000002', '{"BannerPromo":[{"id":"1","Imagen":"promo-taza.jpg","Texto":"Tazas a 65 el fin de semana"}],"Carousel":[{"id":"1","Imagen":"norte.jpg"}]}', 1, 'DEMO-NORTE', false, '64000', 'Av. Constitucion 200, Monterrey', true,
      '<CONFIG><IMPRESORA>TICKET</IMPRESORA><LISTA>1</LISTA></CONFIG>')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3Hubs" ("IdKatios", "IDUbicacion", "IdHub", "APLPropios", "Configuracion", "Tipo", "Estado", "Base") VALUES
@@ -1223,8 +1239,9 @@ INSERT INTO "M3UbiAdicionales" ("IdKatios", "IDUbicacion", "Atributo", "Valor") 
     ('DEMO', '2', 'COD_POSTALES', '64000,64010')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3UbiInventario" VALUES ('DEMO', '1', '1'), ('DEMO', '2', '2') ON CONFLICT DO NOTHING;
-INSERT INTO "M3ListaPrecios" VALUES ('DEMO', '1', 'Lista general', 1) ON CONFLICT DO NOTHING;
-INSERT INTO "M3ConfigLP" VALUES ('DEMO', '*', '1', NULL) ON CONFLICT DO NOTHING;
+-- The general list at every location; Tienda Norte (2) also has its weekend outlet list.
+INSERT INTO "M3ListaPrecios" VALUES ('DEMO', '1', 'Lista general', 1), ('DEMO', '2', 'Lista outlet Norte', 2) ON CONFLICT DO NOTHING;
+INSERT INTO "M3ConfigLP" VALUES ('DEMO', '*', '1', NULL), ('DEMO', '2', '2', '{"DIAS":"SAB,DOM"}') ON CONFLICT DO NOTHING;
 INSERT INTO "TVersionApl" VALUES ('DEMO', 'CUNAIMGS', 'http', '127.0.0.1:8080/Storage', '1') ON CONFLICT DO NOTHING;
 INSERT INTO "M3SKPlantilla" VALUES
     ('DEMO', 'PRD', '1', 'Producto de la tienda', 6, 'CUNA_PRD', '{"CARACTERES":"6","SKP2":{"Data":[{"Cod":"250G","Desc":"250 gramos"},{"Cod":"350ML","Desc":"350 mililitros"}]},"SKP3":{"Data":{"Atri":"PRESENTACIONES"}}}'),
@@ -1244,7 +1261,8 @@ ON CONFLICT DO NOTHING;
 INSERT INTO "M3PRDLISTA" VALUES
     ('DEMO', '1', 'CAF250', '1', 120.00, 110.00, NULL, NULL),
     ('DEMO', '1', 'TAZ350', '1', 80.00, NULL, NULL, NULL),
-    ('DEMO', '1', 'PAQ001', '1', 180.00, NULL, NULL, NULL)
+    ('DEMO', '1', 'PAQ001', '1', 180.00, NULL, NULL, NULL),
+    ('DEMO', '2', 'TAZ350', '1', 65.00, NULL, NULL, NULL)
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3PrcPresent" VALUES ('DEMO', '1', 'CAF250', '1', '6', 105.00, 24) ON CONFLICT DO NOTHING;
 INSERT INTO "M3PRDPACKDET" VALUES
@@ -1601,7 +1619,8 @@ END $$;
 -- delivered; each change posts its journal transaction.
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
     ('DEMO', '3001', 'Venta de mostrador M3', 4), ('DEMO', '3002', 'Pago de venta M3', 4), ('DEMO', '3003', 'Entrega de venta M3', 4),
-    ('DEMO', '3020', 'Movimiento de monedero M3', 4), ('DEMO', '3021', 'Bono de devolucion M3', 4), ('DEMO', '3022', 'Saldo aleatorio M3', 4), ('DEMO', '3023', 'Generacion de cupones M3', 4)
+    ('DEMO', '3020', 'Movimiento de monedero M3', 4), ('DEMO', '3021', 'Bono de devolucion M3', 4), ('DEMO', '3022', 'Saldo aleatorio M3', 4), ('DEMO', '3023', 'Generacion de cupones M3', 4),
+    ('DEMO', '3030', 'Apertura de ubicacion M3', 4), ('DEMO', '3031', 'Cierre de ubicacion M3', 4), ('DEMO', '3032', 'Apertura de caja M3', 4), ('DEMO', '3033', 'Cierre de caja M3', 4)
 ON CONFLICT DO NOTHING;
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
     ('DEMO', 'TicketVenta', '', '', 'Activo', 'Venta', 'PROCESO', 'VEN_REG', '3001'),
@@ -1614,7 +1633,7 @@ INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOr
     ('DEMO', 'TicketVenta', 'Activo', 'Espera', 'Activo', 'Pago', 'PROCESO', 'PAG', '3002')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3GENERALES" ("IdLorrinix", "Nombre", "Trxs", "TrxsPPal") VALUES
-    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/><TRX TRX="MONEDERO" IDTRX="3020"/><TRX TRX="GEN_BONO_DEVOLUCION" IDTRX="3021"/><TRX TRX="GEN_SXC_ALEATORIO" IDTRX="3022"/><TRX TRX="GEN_CUPON" IDTRX="3023"/></TRXPPAL>')
+    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/><TRX TRX="MONEDERO" IDTRX="3020"/><TRX TRX="GEN_BONO_DEVOLUCION" IDTRX="3021"/><TRX TRX="GEN_SXC_ALEATORIO" IDTRX="3022"/><TRX TRX="GEN_CUPON" IDTRX="3023"/><TRX TRX="AUBIC" IDTRX="3030"/><TRX TRX="CUBIC" IDTRX="3031"/><TRX TRX="AHUB" IDTRX="3032"/><TRX TRX="CHUB" IDTRX="3033"/></TRXPPAL>')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3TrxProcesamiento" VALUES
     ('DEMO', 1, 'VEN_REG', 'CANTIDAD', 'M3SALDOSITEMUB', '-', '@CANTIDAD')
@@ -2502,3 +2521,202 @@ RETURNS SETOF text LANGUAGE sql STABLE AS $$
      WHERE p.fe = '1' OR (p.nc = '1' AND u.codigo = u.usonc)
     HAVING count(*) > 0
 $$;
+
+-- ============================================================ procedures: the hubs' printing and notifications
+CREATE OR REPLACE FUNCTION "M3XmlNotificacionXHub"(n "M3NotificacionesXHub") RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "M3NotificacionesXHub", xmlattributes(n."Descripcion" AS "Descripcion", n."IdRep" AS "IdRep", n."IDUbicacion" AS "IDUbicacion",
+        n."IdHub" AS "IdHub", n."Correr" AS "Correr", n."Tipo" AS "Tipo", n."Condiciones" AS "Condiciones", n."Data" AS "Data", n."ConfImp" AS "ConfImp"))
+$$;
+
+-- A hub's notifications (one RESPUESTA).
+CREATE OR REPLACE FUNCTION "M3GetM3NotificacionesXHub"("IDKATIOS" varchar, "IdHub" varchar, "IdUbicacion" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg("M3XmlNotificacionXHub"(n) ORDER BY n."IdRep"))::text
+      FROM "M3NotificacionesXHub" n WHERE n."IdKatios" = $1 AND n."IdHub" = $2 AND n."IDUbicacion" = $3
+    HAVING count(*) > 0
+$$;
+
+-- One report's notification at a hub.
+CREATE OR REPLACE FUNCTION "m3_get_notificacion_x_hub"("idLorrinix" varchar, "idRep" varchar, "idUbicacion" varchar, "idHub" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlNotificacionXHub"(n)::text FROM "M3NotificacionesXHub" n
+     WHERE n."IdKatios" = $1 AND n."IdRep" = $2 AND n."IDUbicacion" = $3 AND n."IdHub" = $4
+$$;
+
+-- A report's printing setup at a hub (a JSON object).
+CREATE OR REPLACE FUNCTION "guardarCambiosConfiguracionImpresion"("IDKATIOS" varchar, "IDREP" varchar, "IDUBICACION" varchar, "IDHUB" varchar, "CONFIMP" varchar)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+BEGIN
+    IF json_typeof("CONFIMP"::json) <> 'object' THEN RAISE EXCEPTION 'La configuracion de impresion debe ser un objeto JSON'; END IF;
+    UPDATE "M3NotificacionesXHub" n SET "ConfImp" = "CONFIMP"
+     WHERE n."IdKatios" = "IDKATIOS" AND n."IdRep" = "IDREP" AND n."IDUbicacion" = "IDUBICACION" AND n."IdHub" = "IDHUB";
+    IF NOT FOUND THEN RAISE EXCEPTION 'El reporte % no esta configurado en la caja % de la ubicacion %', "IDREP", "IDHUB", "IDUBICACION"; END IF;
+END $$;
+
+-- Tienda Norte's till prints the ticket and the cash closing; its delivered sales are mailed.
+INSERT INTO "M3NotificacionesXHub" VALUES
+    ('DEMO', '1', '2', '1', 'Ticket de venta', 'L', 1, '{}', NULL, '{"IMPRESORA":"TICKET","COPIAS":1,"ANCHO":80}'),
+    ('DEMO', '2', '2', '1', 'Corte de caja', 'L', 1, '{}', NULL, '{"IMPRESORA":"TICKET","COPIAS":2,"ANCHO":80}'),
+    ('DEMO', '3', '2', '1', 'Correo de venta entregada', 'F', 2,
+     '{"EstadosServer":[{"Estado":"Activo","SubEstado":"Pagado","EstadoDest":"Cerrado","SubEstadoDest":"Entregado"}]}', NULL, '{}')
+ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: generic table maintenance (CRUD)
+-- A table's columns for the generic maintenance: NOTNULL its key (the update's WHERE), NULL the
+-- others (what it sets); computed columns are left out. An unknown table answers the error.
+CREATE OR REPLACE FUNCTION "CRUD_GetColumnsByTable"("Table" varchar)
+RETURNS SETOF text LANGUAGE plpgsql STABLE AS $$
+DECLARE t text;
+BEGIN
+    SELECT c.relname INTO t FROM pg_class c JOIN pg_namespace n ON n.oid = c.relnamespace
+     WHERE n.nspname = 'public' AND c.relkind = 'r' AND lower(c.relname) = lower("Table") ORDER BY c.relname = "Table" DESC LIMIT 1;
+    IF t IS NULL THEN RAISE EXCEPTION 'La tabla % no existe', "Table"; END IF;
+    RETURN QUERY
+    SELECT xmlelement(name "RESPUESTA", xmlelement(name "COLUMNS", xmlagg(
+               CASE WHEN c.clave THEN xmlelement(name "NOTNULL", xmlelement(name "field", c.column_name), xmlelement(name "type", c.data_type))
+                    ELSE xmlelement(name "NULL", xmlelement(name "field", c.column_name), xmlelement(name "type", c.data_type)) END ORDER BY c.ordinal_position)))::text
+      FROM (SELECT c.*, EXISTS (SELECT 1 FROM information_schema.table_constraints tc JOIN information_schema.key_column_usage k
+                                   ON k.constraint_name = tc.constraint_name AND k.table_name = tc.table_name
+                                 WHERE tc.table_name = t AND tc.constraint_type = 'PRIMARY KEY' AND k.column_name = c.column_name) AS clave
+              FROM information_schema.columns c WHERE c.table_schema = 'public' AND c.table_name = t AND c.is_generated = 'NEVER') c;
+END $$;
+
+-- ============================================================ procedures: the journal as searched (M3Trx)
+-- The journal searches take a T-SQL WHERE fragment that RNM3Trx builds from the filters, over the
+-- aliases DP (the entry), PRO (its M3 process), FT (where it was worked) and PER (the person), with
+-- [bracketed] and unquoted names in any case and table hints. "M3SqlFragmento" gives it to
+-- PostgreSQL: hints dropped, brackets off, so that every name folds to lower case; the aliases are
+-- subqueries with lower-case columns, and the tables a fragment names itself are temporary views
+-- with lower-case columns ("M3VistasMinusculas").
+CREATE OR REPLACE FUNCTION "M3SqlFragmento"(w text) RETURNS text LANGUAGE sql IMMUTABLE AS $$
+    SELECT regexp_replace(regexp_replace(regexp_replace(coalesce(w, ''), '\s*WITH\s*\(\s*NOLOCK\s*\)', '', 'gi'), '\[([^\]]+)\]', '\1', 'g'),
+                          '\mselect\s+top\s+1\s+(.*?)\s+from\s', 'select \1 from ', 'gi')
+$$;
+
+CREATE OR REPLACE FUNCTION "M3VistasMinusculas"(VARIADIC tablas text[]) RETURNS void LANGUAGE plpgsql AS $$
+DECLARE t text; cols text;
+BEGIN
+    FOREACH t IN ARRAY tablas LOOP
+        SELECT string_agg(format('%I AS %I', c.column_name, lower(c.column_name)), ', ' ORDER BY c.ordinal_position) INTO cols
+          FROM information_schema.columns c WHERE c.table_schema = 'public' AND c.table_name = t;
+        EXECUTE format('DROP VIEW IF EXISTS pg_temp.%I', lower(t));
+        EXECUTE format('CREATE TEMP VIEW %I AS SELECT %s FROM public.%I', lower(t), cols, t);
+    END LOOP;
+END $$;
+
+-- The entries (data elements) that match the filters: with the hierarchy, the parents only, each
+-- with its children (HIJO); asked for the children (TRAERHIJOS), every matching entry.
+CREATE OR REPLACE FUNCTION "M3_GetDiarioV2"("IDKATIOS" varchar, "WHERE" text, "TRAERHIJOS" boolean DEFAULT false, "MOSTRARJERARQUIA" boolean DEFAULT true)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+DECLARE r text;
+BEGIN
+    PERFORM "M3VistasMinusculas"('Diario', 'DiarioAdicionales', 'TRX');
+    EXECUTE format($q$
+        SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "data", xmlattributes(dp.iddiario AS "IdDiario", dp.ctivo AS "Ctivo", dp.fechadia AS "FechaDia",
+                   dp.fechaefectiva AS "FechaEfectiva", dp.idtrx AS "IdTrx", t."Descripcion" AS "Trx", dp.valor AS "Valor", dp.tdoc AS "TDoc", dp.ndoc AS "NDoc",
+                   dp.observacion AS "Observacion", dp.idseguimiento AS "IdSeguimiento", dp.therencia AS "THerencia", dp.tipotrx AS "TipoTRX",
+                   pro.idm3 AS "IdM3", pro.tmidproceso AS "IdProceso", coalesce(ft.idubicacion::text, pro.ubic1::text) AS "Ubicacion", coalesce(ft.idhub::text, pro.idhub::text) AS "Hub"),
+                   CASE WHEN %3$L AND NOT %2$L THEN (SELECT xmlagg(xmlelement(name "HIJO", xmlattributes(h."IdDiario" AS "IdDiario", h."IdTrx" AS "IdTrx", h."Valor" AS "Valor",
+                            h."FechaDia" AS "FechaDia", h."Observacion" AS "Observacion")) ORDER BY h."IdDiario")
+                       FROM "Diario" h WHERE h."IdKatios" = dp.idkatios AND h."IdSeguimiento" = dp.iddiario::text AND h."IdDiario" <> dp.iddiario) END)
+               ORDER BY dp.iddiario DESC))::text
+          FROM (SELECT d."IdKatios" idkatios, d."IdDiario" iddiario, d."Ctivo"::text ctivo, d."FechaDia" fechadia, d."FechaEfectiva" fechaefectiva, d."IdTrx" idtrx,
+                       d."Valor" valor, d."TDoc" tdoc, d."NDoc" ndoc, d."Observacion" observacion, d."IdSeguimiento" idseguimiento, d."THerencia" therencia,
+                       d."TipoTRX" tipotrx, d."Dato1" dato1, d."Dato2" dato2, d."Memo" memo FROM "Diario" d) dp
+          LEFT JOIN "TRX" t ON t."IdKatios" = dp.idkatios AND t."IdTrx" = dp.idtrx
+          LEFT JOIN LATERAL (SELECT p."IdM3" idm3, p."TMIdProceso" tmidproceso, p."Ubic1" ubic1, p."IDHub" idhub, p."NDoc" ndoc, p."TDoc" tdoc FROM "M3Procesos" p
+                              WHERE p."IdKatios" = dp.idkatios AND (p."IDDiario" = dp.iddiario::text OR p."IDDiario" = dp.idseguimiento) LIMIT 1) pro ON true
+          LEFT JOIN LATERAL (SELECT f."IdUbic" idubicacion, f."IdHub" idhub FROM "M3FTrabajo" f WHERE f."IdKatios" = dp.idkatios AND f."IdM3" = pro.idm3 AND f."TMIdProceso" = pro.tmidproceso) ft ON true
+          LEFT JOIN LATERAL (SELECT n."Nombres" nombres FROM "Personas" n WHERE n."IdKatios" = dp.idkatios AND n."NDoc"::text = dp.ndoc LIMIT 1) per ON true
+         WHERE dp.idkatios = %1$L %4$s %5$s
+        HAVING count(*) > 0 $q$, "IDKATIOS", "TRAERHIJOS", "MOSTRARJERARQUIA",
+        CASE WHEN "MOSTRARJERARQUIA" AND NOT "TRAERHIJOS" THEN $w$AND coalesce(dp.idseguimiento, '0') IN ('0', '')$w$ ELSE '' END, "M3SqlFragmento"("WHERE")) INTO r;
+    IF r IS NOT NULL THEN RETURN NEXT r; END IF;
+END $$;
+
+CREATE OR REPLACE FUNCTION "M3_GetDiario"("IDKATIOS" varchar, "WHERE" text, "TRAERHIJOS" boolean DEFAULT false, "MOSTRARJERARQUIA" boolean DEFAULT true)
+RETURNS SETOF text LANGUAGE sql AS $$ SELECT "M3_GetDiarioV2"($1, $2, $3, $4) $$;
+
+-- The last TOP entries (Diario elements) that match the filters, newest first.
+CREATE OR REPLACE FUNCTION "m3_getDiarioTrx"("IDKATIOS" varchar, "TOP" varchar, "WHERE" text)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+DECLARE r text;
+BEGIN
+    PERFORM "M3VistasMinusculas"('Diario', 'DiarioAdicionales', 'TRX');
+    EXECUTE format($q$
+        SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "Diario", xmlattributes(x.iddiario AS "IdDiario", x.ctivo AS "Ctivo", x.fechadia AS "FechaDia",
+                   x.idtrx AS "IdTrx", x.trx AS "Trx", x.valor AS "Valor", x.ndoc AS "NDoc", x.observacion AS "Observacion", x.idseguimiento AS "IdSeguimiento")) ORDER BY x.iddiario DESC))::text
+          FROM (SELECT dp.*, t."Descripcion" trx
+                  FROM (SELECT d."IdKatios" idkatios, d."IdDiario" iddiario, d."Ctivo"::text ctivo, d."FechaDia" fechadia, d."FechaEfectiva" fechaefectiva, d."IdTrx" idtrx,
+                               d."Valor" valor, d."TDoc" tdoc, d."NDoc" ndoc, d."Observacion" observacion, d."IdSeguimiento" idseguimiento FROM "Diario" d) dp
+                  LEFT JOIN "TRX" t ON t."IdKatios" = dp.idkatios AND t."IdTrx" = dp.idtrx
+                 WHERE dp.idkatios = %1$L %3$s ORDER BY dp.iddiario DESC LIMIT %2$s) x
+        HAVING count(*) > 0 $q$, "IDKATIOS", CASE WHEN "TOP" ~ '^[0-9]+$' THEN "TOP" ELSE '50' END, "M3SqlFragmento"("WHERE")) INTO r;
+    IF r IS NOT NULL THEN RETURN NEXT r; END IF;
+END $$;
+
+-- The company's transaction types, for the journal's search (TIPOS elements).
+CREATE OR REPLACE FUNCTION "M3_GETINFOTRX"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "TIPOS", xmlattributes(t."IdTrx" AS "IdTrx", t."Descripcion" AS "Descripcion"))::text, '' ORDER BY t."IdTrx")
+      FROM "TRX" t WHERE t."IdKatios" = $1
+    HAVING count(*) > 0
+$$;
+
+-- DEMO searches its journal with the second version (the process and where it was worked).
+INSERT INTO "KatiosM3" VALUES ('DEMO', 'VDIARIO', '2') ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: the processes' board (ProcesosM3)
+-- The activities of a location, each with its process types and how many of them are open there
+-- (ACTIVIDADES/PROCESO); QUERYDYN narrows the processes (RNProcesoM3 writes "AND M3P.NDOC IN (...)",
+-- M3P the process with lower-case columns); a profile (NOMPERFIL) sees the process types its
+-- ProcesosXPerfil rows give it.
+CREATE OR REPLACE FUNCTION "M3Get_ActividadesYProcesos"("IDKATIOS" varchar, "IDUBICACION" varchar, "QUERYDYN" text DEFAULT '', "NOMPERFIL" varchar DEFAULT '')
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+DECLARE r text;
+BEGIN
+    EXECUTE format($q$
+        SELECT string_agg(xmlelement(name "ACTIVIDADES", xmlattributes(a.id AS "IdActividad", a.actividad AS "Actividad"), a.procesos)::text, '' ORDER BY a.id)
+          FROM (SELECT ap."IdActividad" id, ap."Actividad" actividad,
+                       xmlagg(xmlelement(name "PROCESO", xmlattributes(ap."IdProceso" AS "IdProceso", ap."Nombre" AS "Nombre",
+                           (SELECT count(*) FROM (SELECT p."IdKatios" idkatios, p."IdM3" idm3, p."TMIdProceso" tmidproceso, p."NDoc" ndoc, p."TDoc" tdoc, p."Ubic1" ubic1,
+                                                         p."IDHub" idhub, p."ValorNeto" valorneto FROM "M3Procesos" p) m3p
+                              JOIN "TProcesos" t ON t."IDKatios" = m3p.idkatios AND t."IDProceso" = m3p.tmidproceso AND t."Ctivo" = m3p.idm3
+                             WHERE m3p.idkatios = ap."IdLorrinix" AND m3p.tmidproceso = ap."IdProceso" AND m3p.ubic1::text = %2$L
+                               AND coalesce(t."EstadoGeneral", '') NOT IN ('TERMINADO', 'REVERSADO') AND t."Estado" <> 'Cerrado' %3$s) AS "Abiertos")) ORDER BY ap."Orden") procesos
+                  FROM "M3TActividadesProcesos" ap
+                 WHERE ap."IdLorrinix" = %1$L
+                   AND (coalesce(%4$L, '') = '' OR EXISTS (SELECT 1 FROM "ProcesosXPerfil" x WHERE x."IdKatios" = ap."IdLorrinix" AND x."NomPerfil" = %4$L AND x."IdProceso" = ap."IdProceso"))
+                 GROUP BY 1, 2) a
+        HAVING count(*) > 0 $q$, "IDKATIOS", "IDUBICACION", "M3SqlFragmento"("QUERYDYN"), "NOMPERFIL") INTO r;
+    IF r IS NOT NULL THEN RETURN NEXT r; END IF;
+END $$;
+
+-- A process type's sub-states at a location with the processes in each (SUBESTADOS/PROCESO);
+-- QUERYDYN narrows them by where they are worked (FT: "AND FT.IDHUB='1'").
+CREATE OR REPLACE FUNCTION "M3Get_M3ProcesosByIdProceso"("IDKATIOS" varchar, "IDPROCESO" varchar, "IDUBICACION" varchar, "QUERYDYN" text DEFAULT '', "NOMPERFIL" varchar DEFAULT '')
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+DECLARE r text;
+BEGIN
+    EXECUTE format($q$
+        SELECT string_agg(xmlelement(name "SUBESTADOS", xmlattributes(x.estado AS "Estado", x.subestado AS "SubEstado", x.n AS "Cantidad"), x.procesos)::text, '' ORDER BY x.estado, x.subestado)
+          FROM (SELECT t."Estado" estado, t."SubEstado" subestado, count(*) n,
+                       xmlagg(xmlelement(name "PROCESO", xmlattributes(m3p.idm3 AS "IdM3", m3p.fecha AS "Fecha", m3p.tdoc AS "TDoc", m3p.ndoc AS "NDoc", m3p.valorneto AS "ValorNeto",
+                           ft.idhub AS "Hub")) ORDER BY m3p.idm3) procesos
+                  FROM (SELECT p."IdKatios" idkatios, p."IdM3" idm3, p."TMIdProceso" tmidproceso, p."Fecha" fecha, p."NDoc" ndoc, p."TDoc" tdoc, p."Ubic1" ubic1, p."ValorNeto" valorneto
+                          FROM "M3Procesos" p) m3p
+                  JOIN "TProcesos" t ON t."IDKatios" = m3p.idkatios AND t."IDProceso" = m3p.tmidproceso AND t."Ctivo" = m3p.idm3
+                  LEFT JOIN (SELECT f."IdKatios" idkatios, f."IdM3" idm3, f."TMIdProceso" tmidproceso, f."IdUbic"::text idubicacion, f."IdHub"::text idhub FROM "M3FTrabajo" f) ft
+                    ON ft.idkatios = m3p.idkatios AND ft.idm3 = m3p.idm3 AND ft.tmidproceso = m3p.tmidproceso
+                 WHERE m3p.idkatios = %1$L AND m3p.tmidproceso = %2$L AND coalesce(ft.idubicacion, m3p.ubic1::text) = %3$L %4$s
+                   AND (coalesce(%5$L, '') = '' OR EXISTS (SELECT 1 FROM "ProcesosXPerfil" x WHERE x."IdKatios" = m3p.idkatios AND x."NomPerfil" = %5$L AND x."IdProceso" = m3p.tmidproceso))
+                 GROUP BY 1, 2) x
+        HAVING count(*) > 0 $q$, "IDKATIOS", "IDPROCESO", "IDUBICACION", "M3SqlFragmento"("QUERYDYN"), "NOMPERFIL") INTO r;
+    IF r IS NOT NULL THEN RETURN NEXT r; END IF;
+END $$;
+
+-- The store's cashier profile works the sale ticket.
+INSERT INTO "ProcesosXPerfil" ("IdKatios", "NomPerfil", "IdProceso", "EstOrigen", "SubEstOrigen", "EstDestino", "SubEstDestino", "Accion") VALUES
+    ('DEMO', 'CAJERO', 'TicketVenta', '', '', 'Activo', 'Venta', 'VEN_REG'),
+    ('DEMO', 'CAJERO', 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'PAG')
+ON CONFLICT DO NOTHING;
