@@ -644,7 +644,7 @@ BEGIN
     sRep := 'RPT-' || iNotificacion;
     INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES ("IDKATIOS", iCodigo, '2', "NOMBRE", "MRT");
     INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion", "ClaveValid") VALUES ("IDKATIOS", sRep, iCodigo, "DESCRIPCION", 'REPORTE');
-    INSERT INTO "NotificacionXKatios" VALUES ("IDKATIOS", iNotificacion, sRep, 'BI', "NOMBRE", "DESCRIPCION", "STORED", '<VALIDACIONES>' || coalesce("VALIDACIONES", '') || '</VALIDACIONES>');
+    INSERT INTO "NotificacionXKatios" VALUES ("IDKATIOS", iNotificacion, sRep, 'BI', "NOMBRE", "DESCRIPCION", "STORED", "VALIDACIONES");
     RETURN xmlelement(name "RESPUESTA", xmlattributes(iNotificacion AS "IdNotificacion", sRep AS "IdRep"));
 END $$;
 
@@ -1033,7 +1033,7 @@ INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion", "Clave
     ('DEMO', 'RPT-XML', 705, 'Procesos (pdf de xml)', '')
 ON CONFLICT DO NOTHING;
 INSERT INTO "NotificacionXKatios" VALUES ('DEMO', 1, 'RPT-1', 'BI', 'Procesos por estado', 'Los procesos de un estado', 'REP_PROCESOSXESTADO',
-    '<VALIDACIONES><VALIDACION NOMBRE="Estado" ID="Estado" CAMPO="texto"/></VALIDACIONES>')
+    '<VALIDACIONES ID="CARGA" ENCABEZADO="DATOS"><VALIDACION NOMBRE="Estado" ID="Estado" CAMPO="texto"/></VALIDACIONES>')
 ON CONFLICT DO NOTHING;
 INSERT INTO "SECProcesosExpXPerfil" VALUES ('DEMO', 'ADMINISTRADOR', 'BI', 1) ON CONFLICT DO NOTHING;
 UPDATE "Katios" SET "XMLDocLocal" = '{"plantillas": [{"nombre": "Recibo de pago", "archivo": "ReciboPago.html"}, {"nombre": "Extracto", "archivo": "Extracto.html"}]}'

@@ -403,5 +403,24 @@ namespace Host.Tests
             Assert.Contains("\"SubEstado\":\"RADICADA\",\"Inicio\":\"2026-01-12T11:00:00\",\"Fin\":\"2026-01-12T15:30:00\",\"Minutos\":270", oSeguimiento.Body);
             Assert.Contains("\"Semaforo\":\"ROJO\"", oSeguimiento.Body);
         }
+        // A report designed with its template file and its procedure's parameter is listed for the
+        // profiles to choose; a procedure the company's reports may not run is refused.
+        [Fact]
+        public void BiReportIsCreatedWithItsTemplate()
+        {
+            string sNombre = "Cartera " + Unico();
+            Func<string, HttpResponseMessage> fCrear = sProcedimiento => goHost.Client.PostAsync("http://127.0.0.1:8080/ServGenerales/ReporteBI/crearReporteNotificacionLorrinix/DEMO",
+                new MultipartFormDataContent {
+                    { new StringContent("{\"nombre\":\"" + sNombre + "\",\"descripcion\":\"Por estado\",\"storedProcedure\":\"" + sProcedimiento
+                        + "\",\"validaciones\":[{\"atributo\":\"Estado\",\"tipo\":\"texto\"}],\"adicionales\":[{\"atributo\":\"Area\",\"valor\":\"Cartera\"}]}"), "reporte" },
+                    { new ByteArrayContent(System.Text.Encoding.UTF8.GetBytes("<StiReport/>")), "archivo", "cartera.mrt" } }).Result;
+            var oCrear = fCrear("REP_PROCESOSXESTADO");
+            var oMala = fCrear("DROP_TODO");
+            var oLista = goHost.Call(HttpMethod.Get, "ServGenerales/ReporteBI/getReportesByFiltro/DEMO/BI?perfil=ASESOR&Filtros=%7B%7D");
+
+            Assert.Equal(HttpStatusCode.OK, oCrear.StatusCode);
+            Assert.Contains("\"@Nombre\":\"" + sNombre + "\"", oLista.Body);
+            Assert.Contains("El procedimiento DROP_TODO no esta habilitado para reportes", oMala.Content.ReadAsStringAsync().Result);
+        }
     }
 }
