@@ -2059,3 +2059,30 @@ CREATE TABLE IF NOT EXISTS "TActividadesProcesos" (
     "Link"              varchar(200),
     PRIMARY KEY ("IDKatios", "IDProceso", "Actividad")
 );
+
+-- CodigosDane: the country's departments and municipalities by their official (DANE) codes, the
+-- reference data of addresses (RNGeneral.getCodigosDane, FRNKatios.get_CodigosDane).
+CREATE TABLE IF NOT EXISTS "CodigosDane" (
+    "Pais"            varchar(5)   NOT NULL,
+    "CodDepartamento" varchar(5)   NOT NULL,
+    "Departamento"    varchar(100) NOT NULL,
+    "CodMunicipio"    varchar(10)  NOT NULL,
+    "Municipio"       varchar(100) NOT NULL,
+    PRIMARY KEY ("Pais", "CodMunicipio")
+);
+
+-- SP_GETCodigosDane: the municipalities of the country (CO when not given) and of the department when
+-- given: each row the DANE element (read as XML by WE8Generales) and its columns (read as a table by RenveRex).
+CREATE OR REPLACE FUNCTION "SP_GETCodigosDane"("Departamento" varchar DEFAULT '', "Pais" varchar DEFAULT '')
+RETURNS TABLE("DANE" text, "CodDepartamento" varchar, "Departamento" varchar, "CodMunicipio" varchar, "Municipio" varchar)
+LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "DANE", xmlattributes(c."CodDepartamento" AS "CodDepartamento", c."Departamento" AS "Departamento",
+               c."CodMunicipio" AS "CodMunicipio", c."Municipio" AS "Municipio"))::text, c."CodDepartamento", c."Departamento", c."CodMunicipio", c."Municipio"
+    FROM "CodigosDane" c
+    WHERE c."Pais" = coalesce(nullif($2, ''), 'CO') AND (coalesce($1, '') = '' OR c."CodDepartamento" = $1 OR c."Departamento" ILIKE $1)
+    ORDER BY c."Departamento", c."Municipio"
+$$;
+
+INSERT INTO "CodigosDane" VALUES ('CO', '11', 'Bogota D.C.', '11001', 'Bogota'), ('CO', '76', 'Valle del Cauca', '76001', 'Cali'),
+    ('CO', '76', 'Valle del Cauca', '76520', 'Palmira'), ('CO', '05', 'Antioquia', '05001', 'Medellin')
+ON CONFLICT DO NOTHING;

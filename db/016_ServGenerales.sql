@@ -192,6 +192,15 @@ CREATE TABLE IF NOT EXISTS "RefsConfXProceso" (
     PRIMARY KEY ("IdKatios", "IdProceso", "Actividad", "SubEstado", "IDActividad")
 );
 
+-- DiccionarioIdioma: the company's screen texts by language (RNGral.getDiccionarioIdioma).
+CREATE TABLE IF NOT EXISTS "DiccionarioIdioma" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "Idioma"        varchar(5)   NOT NULL,
+    "Clave"         varchar(100) NOT NULL,
+    "Texto"         varchar(500) NOT NULL,
+    PRIMARY KEY ("IdKatios", "Idioma", "Clave")
+);
+
 -- ===== Procedures of ServGenerales (servgen) =====
 -- W9_GETCONFIGFINANCIERA: the company's financial configuration as a JSON array of one object.
 CREATE OR REPLACE FUNCTION "W9_GETCONFIGFINANCIERA"("IDKATIOS" varchar)
@@ -947,6 +956,13 @@ RETURNS SETOF xml LANGUAGE sql STABLE AS $$
     ORDER BY a."Fecha", t."Ctivo"
 $$;
 
+-- getDiccionarioIdioma: the company's texts in the language, each key with its text.
+CREATE OR REPLACE FUNCTION "getDiccionarioIdioma"("IDKATIOS" varchar, "IDIOMA" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "TEXTO", xmlattributes(d."Clave" AS "Clave", d."Texto" AS "Texto"))
+    FROM "DiccionarioIdioma" d WHERE d."IdKatios" = $1 AND d."Idioma" = upper($2) ORDER BY d."Clave"
+$$;
+
 -- ===== Demo rows of ServGenerales (servgen) =====
 INSERT INTO "ConfigFinanciera" ("IdKatios", "TasaMaxima", "PlazoMaximo", "MARGENA", "ADCN", "CARGOS") VALUES
     ('DEMO', 2.1, 48, '{"Minimo": 0.5, "Maximo": 1.5}', '{"Seguro": 0.12, "Aval": 3}', '{"Estudio": 25000, "Cobranza": 0.05}')
@@ -1077,3 +1093,7 @@ WHERE NOT EXISTS (SELECT 1 FROM "TDetalleProcesos" WHERE "IDKatios" = 'DEMO' AND
 INSERT INTO "asignaciones" ("IDKatios", "IDProceso", "CTivo", "Fecha", "Estado", "TDoc", "NDoc")
 SELECT 'DEMO', 'SOLICITUDES', c, f::timestamp, 'ASIGNADO', '1', '80000002' FROM (VALUES ('900001', '2026-01-10 09:05'), ('900003', '2026-01-12 11:10')) v(c, f)
 WHERE NOT EXISTS (SELECT 1 FROM "asignaciones" WHERE "IDKatios" = 'DEMO' AND "NDoc" = '80000002' AND "CTivo" = v.c);
+-- The screen texts of DEMO in Spanish and English.
+INSERT INTO "DiccionarioIdioma" VALUES ('DEMO', 'ES', 'BTN_GUARDAR', 'Guardar'), ('DEMO', 'ES', 'LBL_CLIENTE', 'Cliente'),
+    ('DEMO', 'EN', 'BTN_GUARDAR', 'Save'), ('DEMO', 'EN', 'LBL_CLIENTE', 'Customer')
+ON CONFLICT DO NOTHING;

@@ -208,8 +208,9 @@ namespace Host.Tests
             Assert.Contains("\"registros\":[{\"Ciudad\":\"Bogota\"", oForm.Body);
             Assert.Equal(HttpStatusCode.BadRequest, oNada.Status);
         }
-        // Tenant configuration: the user's offices, the offices' list with their levels, an office's
-        // sales agents and the linked company; an unknown office is refused by the code.
+        // Tenant configuration and reference data: the user's offices, the offices' list with their levels,
+        // an office's sales agents, the linked company, the screen texts of a language and the
+        // municipalities; an unknown office or language is refused by the code.
         [Fact]
         public void TenantConfigurationGivesOfficesAgentsAndLinkedCompanies()
         {
@@ -218,6 +219,9 @@ namespace Host.Tests
             var oComerciales = goHost.Call(HttpMethod.Get, "ServGenerales/General/Comerciales_lista/DEMO/2");
             var oConfig = goHost.Call(HttpMethod.Get, "ServGenerales/General/getConfiguracionLorrinix/DEMO");
             var oNoExiste = goHost.Call(HttpMethod.Get, "ServGenerales/General/oficina/DEMO/99");
+            var oTextos = goHost.Call(HttpMethod.Get, "ServGenerales/General/getDiccionarioIdioma/DEMO?idioma=en");
+            var oSinIdioma = goHost.Call(HttpMethod.Get, "ServGenerales/General/getDiccionarioIdioma/DEMO?idioma=fr");
+            var oDane = goHost.Call(HttpMethod.Get, "ServGenerales/General/CodigosDane/DEMO");
 
             Assert.Contains("\"Principal\":\"1\"},{\"OFCodigo\":\"2\"", oDelUsuario.Body);
             Assert.Contains("Area Norte", oLista.Body);
@@ -226,6 +230,9 @@ namespace Host.Tests
             Assert.DoesNotContain("Carlos Perez", oComerciales.Body);
             Assert.Contains("Empresa Demo Asociada", oConfig.Body);
             Assert.Contains("No existe la oficina con codigo 99", oNoExiste.Body);
+            Assert.Contains("Customer", oTextos.Body);
+            Assert.Equal(HttpStatusCode.BadRequest, oSinIdioma.Status);
+            Assert.Contains("Palmira", oDane.Body);
         }
         // Product and financial configuration: a usury rate added for a new period is listed and one
         // overlapping it is refused by the code; the products, and the process changes of a profile.
