@@ -930,6 +930,7 @@ CREATE TABLE IF NOT EXISTS "PerTipoDefAdicional" (
     "Id"          varchar(20) NOT NULL,
     "IdDetalle"   varchar(20) NOT NULL,
     "Descripcion" varchar(100),
+    "IdDinamica"  varchar(50),    -- ServGenerales RNGral.CRUDGuardarPerxTipoDef: the dynamic field the detail asks for
     PRIMARY KEY ("IdKatios", "Id", "IdDetalle")
 );
 

@@ -963,6 +963,47 @@ RETURNS SETOF xml LANGUAGE sql STABLE AS $$
     FROM "DiccionarioIdioma" d WHERE d."IdKatios" = $1 AND d."Idioma" = upper($2) ORDER BY d."Clave"
 $$;
 
+-- ADMIN_CRUDPERTIPODEF: a person type of the company kept (ESTADO 1) or deleted (ESTADO 0), with its
+-- details; a type that persons hold is not deleted.
+CREATE OR REPLACE PROCEDURE "ADMIN_CRUDPERTIPODEF"("IDKATIOS" varchar, "ID" varchar, "TIPO" varchar, "ESTADO" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF "ESTADO" = '1' THEN
+        INSERT INTO "PerTipoDef" ("IdKatios", "Id", "Descripcion") VALUES ("IDKATIOS", "ID", "TIPO")
+        ON CONFLICT ("IdKatios", "Id") DO UPDATE SET "Descripcion" = EXCLUDED."Descripcion";
+    ELSE
+        IF EXISTS (SELECT 1 FROM "PerXTipo" x WHERE x."IdKatios" = "IDKATIOS" AND x."Id" = "ID") THEN
+            RAISE EXCEPTION 'El tipo % tiene personas', "ID";
+        END IF;
+        DELETE FROM "PerTipoDefAdicional" WHERE "IdKatios" = "IDKATIOS" AND "Id" = "ID";
+        DELETE FROM "PerTipoDef" WHERE "IdKatios" = "IDKATIOS" AND "Id" = "ID";
+    END IF;
+END $$;
+
+-- ADMIN_CRUDPERTIPODEFDETALLE: a detail of the person type kept (ESTADO 1) or taken away.
+CREATE OR REPLACE PROCEDURE "ADMIN_CRUDPERTIPODEFDETALLE"("IDKATIOS" varchar, "ID" varchar, "IDDETALLE" varchar, "IDDINAMICA" varchar,
+    "DESCRIPCION" varchar, "ESTADO" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF "ESTADO" = '1' THEN
+        INSERT INTO "PerTipoDefAdicional" ("IdKatios", "Id", "IdDetalle", "Descripcion", "IdDinamica") VALUES ("IDKATIOS", "ID", "IDDETALLE", "DESCRIPCION", "IDDINAMICA")
+        ON CONFLICT ("IdKatios", "Id", "IdDetalle") DO UPDATE SET "Descripcion" = EXCLUDED."Descripcion", "IdDinamica" = EXCLUDED."IdDinamica";
+    ELSE
+        DELETE FROM "PerTipoDefAdicional" WHERE "IdKatios" = "IDKATIOS" AND "Id" = "ID" AND "IdDetalle" = "IDDETALLE";
+    END IF;
+END $$;
+
+-- ADMIN_GETPERTIPODEF: the company's person types with their details and how many persons hold each.
+CREATE OR REPLACE FUNCTION "ADMIN_GETPERTIPODEF"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "PERTIPO", xmlattributes(t."Id" AS "Id", t."Descripcion" AS "Tipo",
+                      (SELECT count(*) FROM "PerXTipo" x WHERE x."IdKatios" = t."IdKatios" AND x."Id" = t."Id") AS "Personas"),
+           (SELECT xmlagg(xmlelement(name "DETALLE", xmlattributes(d."IdDetalle" AS "IdDetalle", d."IdDinamica" AS "IdDinamica", d."Descripcion" AS "Descripcion"))
+                   ORDER BY d."IdDetalle")
+            FROM "PerTipoDefAdicional" d WHERE d."IdKatios" = t."IdKatios" AND d."Id" = t."Id"))
+    FROM "PerTipoDef" t WHERE t."IdKatios" = $1 ORDER BY t."Id"
+$$;
+
 -- ===== Demo rows of ServGenerales (servgen) =====
 INSERT INTO "ConfigFinanciera" ("IdKatios", "TasaMaxima", "PlazoMaximo", "MARGENA", "ADCN", "CARGOS") VALUES
     ('DEMO', 2.1, 48, '{"Minimo": 0.5, "Maximo": 1.5}', '{"Seguro": 0.12, "Aval": 3}', '{"Estudio": 25000, "Cobranza": 0.05}')
@@ -1097,3 +1138,5 @@ WHERE NOT EXISTS (SELECT 1 FROM "asignaciones" WHERE "IDKatios" = 'DEMO' AND "ND
 INSERT INTO "DiccionarioIdioma" VALUES ('DEMO', 'ES', 'BTN_GUARDAR', 'Guardar'), ('DEMO', 'ES', 'LBL_CLIENTE', 'Cliente'),
     ('DEMO', 'EN', 'BTN_GUARDAR', 'Save'), ('DEMO', 'EN', 'LBL_CLIENTE', 'Customer')
 ON CONFLICT DO NOTHING;
+-- A customer of DEMO holds the person type CLIENTE.
+INSERT INTO "PerXTipo" ("IdKatios", "TDoc", "NDoc", "Id") VALUES ('DEMO', 'CC', '79000001', 'CLIENTE') ON CONFLICT DO NOTHING;

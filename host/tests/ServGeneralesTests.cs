@@ -235,7 +235,8 @@ namespace Host.Tests
             Assert.Contains("Palmira", oDane.Body);
         }
         // Product and financial configuration: a usury rate added for a new period is listed and one
-        // overlapping it is refused by the code; the products, and the process changes of a profile.
+        // overlapping it is refused by the code; the products, the process changes of a profile, and a
+        // person type saved with its detail, one that persons hold not being deleted.
         [Fact]
         public void UsuryProductsAndTheProfilesProcesses()
         {
@@ -246,6 +247,11 @@ namespace Host.Tests
             var oUsuras = goHost.Call(HttpMethod.Get, "ServGenerales/General/getUsuraCargada/DEMO");
             var oProductos = goHost.Call(HttpMethod.Get, "ServGenerales/General/configuracionProductos/DEMO");
             var oProcesos = goHost.Call(HttpMethod.Get, "ServGenerales/General/empresa_Procesos/DEMO?tipo=SOLICITUDES&Perfil=ASESOR");
+            string sTipo = "T" + Unico(), sTipoJson = "{\"idLorrinix\":\"DEMO\",\"uActivo\":\"1-80000001\",\"oPerDef\":{\"Id\":\"@\",\"Tipo\":\"Fiador\",\"Estado\":\"#\","
+                + "\"Detalle\":[{\"IdDetalle\":\"1\",\"IdDinamica\":\"INGRESOS\",\"descripcion\":\"Ingresos del fiador\",\"Estado\":\"1\"}]}}";
+            var oTipo = goHost.Call(HttpMethod.Post, "ServGenerales/General/guardarPerxTipoDef", sTipoJson.Replace("@", sTipo).Replace("#", "1"));
+            var oTipos = goHost.Call(HttpMethod.Get, "ServGenerales/General/getPerxTipoDef?idLorrinix=DEMO");
+            var oTipoConPersonas = goHost.Call(HttpMethod.Post, "ServGenerales/General/guardarPerxTipoDef", sTipoJson.Replace("@", "CLIENTE").Replace("#", "0"));
 
             Assert.Contains("\\\"ERROR\\\": \\\"0\\\"", oAdd.Body);
             Assert.Contains("Fecha Inicial ya existe en BD", oOtra.Body);
@@ -253,6 +259,9 @@ namespace Host.Tests
             Assert.Contains("\"Nombre\":\"MICROCREDITO\"", oProductos.Body);
             Assert.Contains("RADICADA", oProcesos.Body);
             Assert.DoesNotContain("PORDESEMBOLSAR", oProcesos.Body);
+            Assert.Equal("\"OK\"", oTipo.Body);
+            Assert.Contains(sTipo + "\\\",\\n        \\\"Tipo\\\": \\\"Fiador\\\"", oTipos.Body);
+            Assert.Contains("El tipo CLIENTE tiene personas", oTipoConPersonas.Body);
         }
         // Process monitoring: the board counts the instances by state and lists those of a state with
         // a reason code; a scheduled task saved is listed, and one at an impossible hour is refused.
