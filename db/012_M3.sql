@@ -302,6 +302,9 @@ CREATE TABLE IF NOT EXISTS "M3GENERALES" (
     "IdKatios"   varchar(20) ,
     PRIMARY KEY ("IdLorrinix", "Nombre")
 );
+-- ConfigOffline (JSON): the process types a till records offline and the changes of state an
+-- offline ticket goes through when it reaches the server (RegistroEventoM3OffLine).
+ALTER TABLE "M3GENERALES" ADD COLUMN IF NOT EXISTS "ConfigOffline" text;
 
 -- Configuration of the price lists a location applies (M3_GetConfigLP).
 CREATE TABLE IF NOT EXISTS "M3ConfigLP" (
@@ -639,6 +642,31 @@ CREATE TABLE IF NOT EXISTS "M3NotificacionesXHub" (
     "Data"        text,
     "ConfImp"     text,
     PRIMARY KEY ("IdKatios", "IdRep", "IDUbicacion", "IdHub")
+);
+
+-- The tickets a till sent while offline, as the server replayed them: Procesada 1 when every
+-- change went through, else the engine's error (M3ProcOffline); M3ProcOffline2 is the queue of
+-- the second version, read before a ticket is recorded.
+CREATE TABLE IF NOT EXISTS "M3ProcOffline" (
+    "IdKatios"   varchar(20)  NOT NULL,
+    "IdM3"       varchar(50)  NOT NULL,
+    "IDProceso"  varchar(50)  NOT NULL,
+    "FechaSYNC"  timestamp    NOT NULL,
+    "Procesada"  integer      NOT NULL DEFAULT 0,
+    "MSJError"   text,
+    PRIMARY KEY ("IdKatios", "IdM3", "IDProceso")
+);
+CREATE TABLE IF NOT EXISTS "M3ProcOffline2" (
+    "IdKatios"   varchar(20)  NOT NULL,
+    "IdM3"       varchar(50)  NOT NULL,
+    "IDProceso"  varchar(50)  NOT NULL,
+    "FechaIni"   timestamp,
+    "FechaSYNC"  timestamp,
+    "FechaFin"   timestamp,
+    "Procesada"  varchar(5)   NOT NULL DEFAULT '0',
+    "MSJError"   text,
+    "Archivo"    varchar(300),
+    PRIMARY KEY ("IdKatios", "IdM3", "IDProceso")
 );
 
 -- One-use authorisation codes of an account (their hash), from when they were issued.
@@ -1620,7 +1648,7 @@ END $$;
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
     ('DEMO', '3001', 'Venta de mostrador M3', 4), ('DEMO', '3002', 'Pago de venta M3', 4), ('DEMO', '3003', 'Entrega de venta M3', 4),
     ('DEMO', '3020', 'Movimiento de monedero M3', 4), ('DEMO', '3021', 'Bono de devolucion M3', 4), ('DEMO', '3022', 'Saldo aleatorio M3', 4), ('DEMO', '3023', 'Generacion de cupones M3', 4),
-    ('DEMO', '3030', 'Apertura de ubicacion M3', 4), ('DEMO', '3031', 'Cierre de ubicacion M3', 4), ('DEMO', '3032', 'Apertura de caja M3', 4), ('DEMO', '3033', 'Cierre de caja M3', 4)
+    ('DEMO', '3030', 'Apertura de ubicacion M3', 4), ('DEMO', '3031', 'Cierre de ubicacion M3', 4), ('DEMO', '3032', 'Apertura de caja M3', 4), ('DEMO', '3033', 'Cierre de caja M3', 4), ('DEMO', '3034', 'Ajuste de negativos al cierre M3', 4), ('DEMO', '3035', 'Pedido en linea M3', 4)
 ON CONFLICT DO NOTHING;
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
     ('DEMO', 'TicketVenta', '', '', 'Activo', 'Venta', 'PROCESO', 'VEN_REG', '3001'),
@@ -1633,7 +1661,7 @@ INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOr
     ('DEMO', 'TicketVenta', 'Activo', 'Espera', 'Activo', 'Pago', 'PROCESO', 'PAG', '3002')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3GENERALES" ("IdLorrinix", "Nombre", "Trxs", "TrxsPPal") VALUES
-    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/><TRX TRX="MONEDERO" IDTRX="3020"/><TRX TRX="GEN_BONO_DEVOLUCION" IDTRX="3021"/><TRX TRX="GEN_SXC_ALEATORIO" IDTRX="3022"/><TRX TRX="GEN_CUPON" IDTRX="3023"/><TRX TRX="AUBIC" IDTRX="3030"/><TRX TRX="CUBIC" IDTRX="3031"/><TRX TRX="AHUB" IDTRX="3032"/><TRX TRX="CHUB" IDTRX="3033"/></TRXPPAL>')
+    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/><TRX TRX="MONEDERO" IDTRX="3020"/><TRX TRX="GEN_BONO_DEVOLUCION" IDTRX="3021"/><TRX TRX="GEN_SXC_ALEATORIO" IDTRX="3022"/><TRX TRX="GEN_CUPON" IDTRX="3023"/><TRX TRX="AUBIC" IDTRX="3030"/><TRX TRX="CUBIC" IDTRX="3031"/><TRX TRX="AHUB" IDTRX="3032"/><TRX TRX="CHUB" IDTRX="3033"/><TRX TRX="AjusteCierre" IDTRX="3034"/><TRX TRX="PedidoWeb" IDTRX="3035"/></TRXPPAL>')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3TrxProcesamiento" VALUES
     ('DEMO', 1, 'VEN_REG', 'CANTIDAD', 'M3SALDOSITEMUB', '-', '@CANTIDAD')
@@ -2720,3 +2748,89 @@ INSERT INTO "ProcesosXPerfil" ("IdKatios", "NomPerfil", "IdProceso", "EstOrigen"
     ('DEMO', 'CAJERO', 'TicketVenta', '', '', 'Activo', 'Venta', 'VEN_REG'),
     ('DEMO', 'CAJERO', 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'PAG')
 ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: tickets recorded offline
+-- The outcome of an offline ticket's replay (the last one counts).
+CREATE OR REPLACE FUNCTION "M3_ADDPROCESO_OFFLINE"("iIdLorrinix" varchar, "iIdM3" varchar, "iIDProceso" varchar, "iFechaSYNC" varchar, "iProcesada" varchar, "iMSJError" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3ProcOffline" VALUES ($1, $2, $3, $4::timestamp, $5::integer, nullif($6, ''))
+    ON CONFLICT ("IdKatios", "IdM3", "IDProceso") DO UPDATE SET "FechaSYNC" = EXCLUDED."FechaSYNC", "Procesada" = EXCLUDED."Procesada", "MSJError" = EXCLUDED."MSJError"
+    RETURNING NULL::text
+$$;
+
+-- The tickets replayed from offline between two days, whole (M3P), with their current state.
+CREATE OR REPLACE FUNCTION "M3_GetProcesosOffLine"("IDKATIOS" varchar, "FECHAINI" date, "FECHAFIN" date)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg("M3XmlProceso"(o."IdKatios", o."IdM3", o."IDProceso")::text, '' ORDER BY o."FechaSYNC", o."IdM3")
+      FROM "M3ProcOffline" o
+     WHERE o."IdKatios" = $1 AND o."FechaSYNC" >= $2 AND o."FechaSYNC" < $3 AND o."Procesada" = 1
+       AND EXISTS (SELECT 1 FROM "M3Procesos" p WHERE p."IdKatios" = o."IdKatios" AND p."IdM3" = o."IdM3" AND p."TMIdProceso" = o."IDProceso")
+    HAVING count(*) > 0
+$$;
+
+-- DEMO's tills record the sale ticket offline: sold, paid and delivered when they reconnect.
+UPDATE "M3GENERALES" SET "ConfigOffline" = '{"M3Procesos":{"IDProceso":"TicketVenta","Estados":[' ||
+    '{"EstOrigen":"","SubEstOrigen":"","EstDestino":"Activo","SubEstDestino":"Venta"},' ||
+    '{"EstOrigen":"Activo","SubEstOrigen":"Venta","EstDestino":"Activo","SubEstDestino":"Pagado"},' ||
+    '{"EstOrigen":"Activo","SubEstOrigen":"Pagado","EstDestino":"Cerrado","SubEstDestino":"Entregado"}]}}'
+ WHERE "IdLorrinix" = 'DEMO' AND "Nombre" = 'DEFAULT' AND "ConfigOffline" IS NULL;
+
+-- A carrier's delivery notice (cambioDeEstadoExterno with the template M3EXT, JSON
+-- {"guias": [{"referencia": <IdM3>, ...}]}): each ticket named is loaded from the database and
+-- moved from paid to delivered.
+INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES
+    ('DEMO', 720, 'IMPORTAR', 'Aviso de entrega de paqueteria (json)',
+     '<PROCESAMIENTO><CONFIG><TipoEjecucion>COMPLETO</TipoEjecucion><Separador>;</Separador><LineaInicialInformacion>1</LineaInicialInformacion>'
+     '<TipoArchivo>json</TipoArchivo><TipoProcesoaRealizar>CAMBIOESTADO</TipoProcesoaRealizar><PrefijoGeneracion>EXT</PrefijoGeneracion><GetProcesoBD>TRUE</GetProcesoBD></CONFIG>'
+     '<PLANTILLA><NODOS><NODO NOMBREELEMENTO="M3P" ARRAYROOT="guias"><ATRIBUTOS>'
+     '<ATR NOMBREELEMENTO="IdM3" VALOR="referencia"/><ATR NOMBREELEMENTO="TMIdProceso" FIJO="TicketVenta"/>'
+     '<ATR NOMBREELEMENTO="EstadoAnt" FIJO="Activo"/><ATR NOMBREELEMENTO="SubEstadoAnt" FIJO="Pagado"/>'
+     '<ATR NOMBREELEMENTO="EstadoDes" FIJO="Cerrado"/><ATR NOMBREELEMENTO="SubEstadoDes" FIJO="Entregado"/>'
+     '</ATRIBUTOS></NODO></NODOS></PLANTILLA></PROCESAMIENTO>')
+ON CONFLICT DO NOTHING;
+INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion") VALUES ('DEMO', 'M3EXT', 720, 'Entregas avisadas por la paqueteria')
+ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: the location's closing adjustment
+-- The items a location closes with in negative stock, as the lines of an adjustment (M3ENC with
+-- its CANTIDAD, what brings each back to zero).
+CREATE OR REPLACE FUNCTION "getM3EncFromNegativosUbi"("IDKATIOS" varchar, "UBICACION" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "M3ENC", xmlattributes(s."Item" AS "IdProducto", s."Lote" AS "Lote", 0 AS "ID",
+               coalesce(g."NOMBRE1", s."Item") AS "Nombre"),
+               xmlelement(name "M3DET", xmlattributes('CANTIDAD' AS "NombreConcepto", (-s."Valor"::numeric)::text AS "Valor"))) ORDER BY s."Item", s."Lote"))::text
+      FROM "M3SaldosItemUb" s LEFT JOIN "M3PRDGENERAL" g ON g."IdKatios" = s."IdKatios" AND g."SKU" = s."Item" AND g."Lote" = s."Lote"
+     WHERE s."IdKatios" = $1 AND s."Ubicacion" = $2 AND s."Concepto" = 'CANTIDAD' AND s."Valor" ~ '^-[0-9.]+$' AND s."Valor"::numeric < 0
+    HAVING count(*) > 0
+$$;
+
+-- The closing adjustment (AjusteCierre): registered with its lines, which put the missing units
+-- back in stock, then finished.
+INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
+    ('DEMO', 'AjusteCierre', '', '', 'Activo', 'Registro', 'PROCESO', 'VEN_REG_AJU', '3034'),
+    ('DEMO', 'AjusteCierre', 'Activo', 'Registro', 'Terminado', 'Finalizar', 'TERMINADO', 'FIN', '3034')
+ON CONFLICT DO NOTHING;
+-- (VEN_REG_AJU: registered as REG, its lines posted as a sale's are, VEN, by its own rule.)
+INSERT INTO "M3TrxProcesamiento" VALUES ('DEMO', 2, 'VEN_REG_AJU', 'CANTIDAD', 'M3SALDOSITEMUB', '+', '@CANTIDAD') ON CONFLICT DO NOTHING;
+
+-- ============================================================ the web order: actions that call the other apps
+-- An order placed on the web store (PedidoWeb) takes its items from stock and tells the store's
+-- staff (ServGenerales' messaging: a push notification, WHNOTIFICACION); once the staff has seen
+-- it (Visto) the notification is marked read through ServGenerales' procedure gateway
+-- (marcarLeidoNotificacion, WHNOTIFNHUBEX). Both reach the apps at the URLHub setting.
+INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
+    ('DEMO', 'PedidoWeb', '', '', 'Activo', 'Pedido', 'PROCESO', 'VEN_REG', '3035'),
+    ('DEMO', 'PedidoWeb', 'Activo', 'Pedido', 'Activo', 'Visto', 'PROCESO', 'WHNOTIFNHUBEX', '3035')
+ON CONFLICT DO NOTHING;
+INSERT INTO "TAccionesProceso" VALUES
+    ('DEMO', 5, 'PedidoWeb', '', '', 'Activo', 'Pedido', 'VEN_REG'),
+    ('DEMO', 6, 'PedidoWeb', '', '', 'Activo', 'Pedido', 'WHNOTIFICACION')
+ON CONFLICT DO NOTHING;
+
+-- The staff notifications that mention a process (MSG, a LIKE pattern: %<IdM3>%) are marked read.
+CREATE OR REPLACE FUNCTION "marcarLeidoNotificacion"("IdKatios" varchar, "MSG" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    UPDATE "Notificaciones" n SET "Estado" = 'LEIDO'
+     WHERE n."IdKatios" = $1 AND n."Msg" LIKE $2 AND coalesce(n."Estado", '') <> 'LEIDO'
+    RETURNING xmlelement(name "NOTIFICACION", xmlattributes(n."IdNotificacion" AS "IdNotificacion", n."Estado" AS "Estado"))
+$$;

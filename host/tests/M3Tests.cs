@@ -313,5 +313,32 @@ namespace Host.Tests
             Assert.Contains("\"Costo\": \"45.00\"", goHost.Call(HttpMethod.Get, "M3/CRUD/GetDataByTable/DEMO/M3FormasEnvio?Filtros=" + Uri.EscapeDataString("{\"Filtros\":[{\"Parametro\":\"Nombre\",\"Valor\":\"Envio " + iBase + "\"}]}")).Body.Replace("\\", ""));
             Assert.Contains("duplicate key", goHost.Call(HttpMethod.Post, "M3/CRUD/UpdateTableGeneric/DEMO", sAlta).Body);
         }
+        // Job 1, the engine's other entries: a web order tells the staff through ServGenerales'
+        // messaging (the push server gets it) and, seen, marks it read through its procedure
+        // gateway; a till's offline ticket is replayed up to paid; a carrier's notice delivers it.
+        [Fact]
+        public void MotorPedidoWebOfflineYAvisoExterno()
+        {
+            string sPedido = "\"TMIdProceso\":\"PedidoWeb\",\"Ubic1\":1,\"IDHub\":1,\"M3FTrabajo\":{\"IdUbic\":1,\"IdHub\":1,\"IdUbicPre\":-1,\"IdHubPre\":-1},\"TDoc\":\"CC\",\"NDoc\":\"52000111\",\"ValorNeto\":120,\"lM3PDinamicas\":[],\"lM3PEncFP\":[]";
+            var oPedido = goHost.Call(HttpMethod.Post, "M3/M3/RegistroEventoM3/DEMO/1000000001/1", "{\"IdM3\":\"\",\"IDDiario\":\"\",\"EstadoDes\":\"Activo\",\"SubEstadoDes\":\"Pedido\"," + sPedido +
+                ",\"M3ENC\":[{\"IdProducto\":\"CAF250\",\"Lote\":\"1\",\"ID\":1,\"M3DET\":[{\"NombreConcepto\":\"CANTIDAD\",\"Valor\":\"1\"}]}]}");
+            string sIdM3 = Valor(oPedido.Body, "IDM3");
+            Assert.Contains("la orden " + sIdM3, goHost.Client.GetStringAsync("http://127.0.0.1:8101/notificaciones").Result);
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/RegistroEventoM3/DEMO/1000000001/1", "{\"IdM3\":\"" + sIdM3 + "\",\"IDDiario\":\"" + Valor(oPedido.Body, "IDDIARIO") +
+                "\",\"EstadoAnt\":\"Activo\",\"SubEstadoAnt\":\"Pedido\",\"EstadoDes\":\"Activo\",\"SubEstadoDes\":\"Visto\"," + sPedido + ",\"M3ENC\":[]}").Status);
+
+            string sCliente = Unico();
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/RegistroEventoM3OffLine/DEMO/1000000001/1", "[{\"IdM3\":\"\",\"IDDiario\":\"\",\"TipoTercero\":1,\"TDoc\":\"CC\",\"NDoc\":\"" + sCliente +
+                "\",\"Ubic1\":2,\"ValorNeto\":160,\"EstadoDes\":\"Activo\",\"SubEstadoDes\":\"Pagado\",\"TMIdProceso\":\"TicketVenta\",\"IDHub\":1,\"M3FTrabajo\":{\"IdUbic\":2,\"IdHub\":1,\"IdUbicPre\":-1,\"IdHubPre\":-1}," + Taza +
+                ",\"lM3PDinamicas\":[],\"lM3PEncFP\":[{\"ID\":1,\"IdTipoPago\":1,\"Descripcion\":\"Efectivo\",\"Valor\":\"160\",\"Estado\":\"OK\",\"M3PDinamByActividad\":[]}]}]").Status);
+            string sProcesos = "";
+            for (int i = 0; i < 40 && !sProcesos.Contains("\"SubEstadoDes\":\"Pagado\""); i++, System.Threading.Thread.Sleep(250))
+                sProcesos = goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3GetProcesoByPersona/DEMO?tdoc=CC&ndoc=" + sCliente).Body;
+            string sTicket = Valor(sProcesos, "IdM3");
+            Assert.Contains(sTicket, goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3GetProcesosOffLine/DEMO?FechaI=" + DateTime.Today.ToString("yyyy-MM-dd") + "&FechaF=" + DateTime.Today.ToString("yyyy-MM-dd")).Body);
+
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/cambioDeEstadoExterno/DEMO/M3EXT", "{\"guias\":[{\"referencia\":\"" + sTicket + "\"}]}").Status);
+            Assert.Contains("\"SubEstadoDes\":\"Entregado\"", goHost.Call(HttpMethod.Get, "M3/M3/getProceso/DEMO/TicketVenta/" + sTicket).Body);
+        }
     }
 }
