@@ -47,7 +47,7 @@ namespace M3.Negocio.Interfaz
                 
                 site = "";
 
-                // Only "NIETO" and "FM" build a URL. Any other value leaves site empty,
+                // Only "NIETO" and "FM" build a URL, on the URLComerssia host (their srv03 and srv09). Any other value leaves site empty,
                 // WebRequest.Create throws, and the catch below returns the bare RESPUESTA
                 // document.
                 switch (gsIdkatios)
@@ -55,7 +55,7 @@ namespace M3.Negocio.Interfaz
                     case "NIETO":
                         // idUbicacion goes into the URL without escaping. For "12" this gives
                         // pi_sAlmacen=A12 and pi_sCaja=A1201.
-                        site = "https://srv03.comerssia.com/pdpupload/webforms/wfConsultaInventarios.aspx" +
+                        site = System.Configuration.ConfigurationManager.AppSettings["URLComerssia"] + "/pdpupload/webforms/wfConsultaInventarios.aspx" +
                                 "?pi_sIdemp=NIETO" +
                                 "&pi_sAlmacen=A" + idUbicacion +
                                 "&pi_Tabla=Referencias" +
@@ -70,7 +70,7 @@ namespace M3.Negocio.Interfaz
                         break;
                     case "FM":
                         // This branch uses a fixed store and till, so idUbicacion is ignored.
-                        site = "https://srv09.comerssia.com/pdpupload/webforms/wfConsultaInventarios.aspx" +
+                        site = System.Configuration.ConfigurationManager.AppSettings["URLComerssia"] + "/pdpupload/webforms/wfConsultaInventarios.aspx" +
                                 "?pi_sIdemp=BRATAVEX" +
                                 "&pi_sAlmacen=001" +
                                 "&pi_Tabla=Referencias" +
