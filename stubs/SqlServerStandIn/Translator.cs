@@ -42,6 +42,9 @@ namespace SqlServerStandIn
 
     static class Translator
     {
+        /// <summary>The declared type of each DECLAREd variable of a batch, by the batch's variables.</summary>
+        static readonly System.Runtime.CompilerServices.ConditionalWeakTable<IDictionary<string, string>, Dictionary<string, string>> DeclaredTypes = new();
+
         public static List<Stmt> Translate(string tsql, Catalog cat, IDictionary<string, string> vars)
         {
             var parser = new TSql160Parser(true);
@@ -80,6 +83,9 @@ namespace SqlServerStandIn
                     d.Accept(r);
                     stmt.Sql = "SELECT " + string.Join(", ", d.Declarations.Select(e => Sql(e.Value) ?? "NULL"));
                     foreach (var e in d.Declarations) { stmt.Targets.Add(e.VariableName.Value); vars[e.VariableName.Value.ToLowerInvariant()] = "$" + (vars.Count + 1); }
+                    // Each use of a declared variable is cast to its declared type: PostgreSQL can't
+                    // tell the type of an untyped parameter in CONCAT and the like (and a NULL has none).
+                    foreach (var e in d.Declarations) DeclaredTypes.GetOrCreateValue(vars)[e.VariableName.Value.ToLowerInvariant()] = PgType(e.DataType);
                     stmt.Used = r.Used;
                     return stmt;
                 case SetVariableStatement sv:
@@ -462,6 +468,7 @@ namespace SqlServerStandIn
                             // Numbered per statement: PostgreSQL wants exactly the parameters a statement uses.
                             int g = int.Parse(p.Substring(1)), j = Used.IndexOf(g);
                             if (j < 0) { Used.Add(g); j = Used.Count - 1; }
+                            if (DeclaredTypes.TryGetValue(vars, out var ty) && ty.TryGetValue(t.Text.ToLowerInvariant(), out var pg)) return "CAST($" + (j + 1) + " AS " + pg + ")";
                             return "$" + (j + 1);
                         }
                         if (t.Text.StartsWith("@@")) return t.Text.ToUpperInvariant() switch { "@@IDENTITY" => "lastval()", "@@ROWCOUNT" => "0", "@@TRANCOUNT" => "0", _ => "NULL" };

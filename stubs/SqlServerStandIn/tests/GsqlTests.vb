@@ -176,6 +176,15 @@ Public Class GsqlTests
         Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO'][@IU='900000001']/DATOS/Nombre").InnerText)
     End Sub
 
+    ' A declared variable keeps its type where PostgreSQL can't infer one (CONCAT), also when NULL.
+    <Fact>
+    Public Sub DeclaredVariable_IsTypedInConcat()
+        Dim lError As Long, sError As String = ""
+        Assert.Equal("DEMO-x", New GSQL(Conexion()).sql_SeleccionValor("DECLARE @K VARCHAR(20) SET @K = 'DEMO' DECLARE @S VARCHAR(100) " &
+            "select @S = CONCAT(IdKatios, '-') from Katios where IdKatios = 'NO-EXISTE' SELECT CONCAT(@S, @K, '-x') AS V", lError, sError))
+        Assert.Equal(0L, lError)
+    End Sub
+
     ' UPDATE alias ... FROM a table and its inner join (M3's hub opening): the joined table stays in
     ' FROM and its condition joins the WHERE.
     <Fact>
