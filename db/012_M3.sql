@@ -2828,9 +2828,11 @@ INSERT INTO "TAccionesProceso" VALUES
 ON CONFLICT DO NOTHING;
 
 -- The staff notifications that mention a process (MSG, a LIKE pattern: %<IdM3>%) are marked read.
+-- (plpgsql: ServGenerales' Notificaciones comes later, in 016_ServGenerales.sql.)
 CREATE OR REPLACE FUNCTION "marcarLeidoNotificacion"("IdKatios" varchar, "MSG" varchar)
-RETURNS SETOF xml LANGUAGE sql AS $$
-    UPDATE "Notificaciones" n SET "Estado" = 'LEIDO'
+RETURNS SETOF xml LANGUAGE plpgsql AS $$
+BEGIN
+    RETURN QUERY UPDATE "Notificaciones" n SET "Estado" = 'LEIDO'
      WHERE n."IdKatios" = $1 AND n."Msg" LIKE $2 AND coalesce(n."Estado", '') <> 'LEIDO'
-    RETURNING xmlelement(name "NOTIFICACION", xmlattributes(n."IdNotificacion" AS "IdNotificacion", n."Estado" AS "Estado"))
-$$;
+    RETURNING xmlelement(name "NOTIFICACION", xmlattributes(n."IdNotificacion" AS "IdNotificacion", n."Estado" AS "Estado"));
+END $$;
