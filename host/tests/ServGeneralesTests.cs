@@ -208,8 +208,9 @@ namespace Host.Tests
             Assert.Contains("\"registros\":[{\"Ciudad\":\"Bogota\"", oForm.Body);
             Assert.Equal(HttpStatusCode.BadRequest, oNada.Status);
         }
-        // Tenant configuration: the user's offices, the offices' list with their levels, an office's
-        // sales agents and the linked company; an unknown office is refused by the code.
+        // Tenant configuration and reference data: the user's offices, the offices' list with their levels,
+        // an office's sales agents, the linked company, the screen texts of a language and the
+        // municipalities; an unknown office or language is refused by the code.
         [Fact]
         public void TenantConfigurationGivesOfficesAgentsAndLinkedCompanies()
         {
@@ -218,6 +219,9 @@ namespace Host.Tests
             var oComerciales = goHost.Call(HttpMethod.Get, "ServGenerales/General/Comerciales_lista/DEMO/2");
             var oConfig = goHost.Call(HttpMethod.Get, "ServGenerales/General/getConfiguracionLorrinix/DEMO");
             var oNoExiste = goHost.Call(HttpMethod.Get, "ServGenerales/General/oficina/DEMO/99");
+            var oTextos = goHost.Call(HttpMethod.Get, "ServGenerales/General/getDiccionarioIdioma/DEMO?idioma=en");
+            var oSinIdioma = goHost.Call(HttpMethod.Get, "ServGenerales/General/getDiccionarioIdioma/DEMO?idioma=fr");
+            var oDane = goHost.Call(HttpMethod.Get, "ServGenerales/General/CodigosDane/DEMO");
 
             Assert.Contains("\"Principal\":\"1\"},{\"OFCodigo\":\"2\"", oDelUsuario.Body);
             Assert.Contains("Area Norte", oLista.Body);
@@ -226,9 +230,13 @@ namespace Host.Tests
             Assert.DoesNotContain("Carlos Perez", oComerciales.Body);
             Assert.Contains("Empresa Demo Asociada", oConfig.Body);
             Assert.Contains("No existe la oficina con codigo 99", oNoExiste.Body);
+            Assert.Contains("Customer", oTextos.Body);
+            Assert.Equal(HttpStatusCode.BadRequest, oSinIdioma.Status);
+            Assert.Contains("Palmira", oDane.Body);
         }
         // Product and financial configuration: a usury rate added for a new period is listed and one
-        // overlapping it is refused by the code; the products, and the process changes of a profile.
+        // overlapping it is refused by the code; the products, the process changes of a profile, and a
+        // person type saved with its detail, one that persons hold not being deleted.
         [Fact]
         public void UsuryProductsAndTheProfilesProcesses()
         {
@@ -239,6 +247,11 @@ namespace Host.Tests
             var oUsuras = goHost.Call(HttpMethod.Get, "ServGenerales/General/getUsuraCargada/DEMO");
             var oProductos = goHost.Call(HttpMethod.Get, "ServGenerales/General/configuracionProductos/DEMO");
             var oProcesos = goHost.Call(HttpMethod.Get, "ServGenerales/General/empresa_Procesos/DEMO?tipo=SOLICITUDES&Perfil=ASESOR");
+            string sTipo = "T" + Unico(), sTipoJson = "{\"idLorrinix\":\"DEMO\",\"uActivo\":\"1-80000001\",\"oPerDef\":{\"Id\":\"@\",\"Tipo\":\"Fiador\",\"Estado\":\"#\","
+                + "\"Detalle\":[{\"IdDetalle\":\"1\",\"IdDinamica\":\"INGRESOS\",\"descripcion\":\"Ingresos del fiador\",\"Estado\":\"1\"}]}}";
+            var oTipo = goHost.Call(HttpMethod.Post, "ServGenerales/General/guardarPerxTipoDef", sTipoJson.Replace("@", sTipo).Replace("#", "1"));
+            var oTipos = goHost.Call(HttpMethod.Get, "ServGenerales/General/getPerxTipoDef?idLorrinix=DEMO");
+            var oTipoConPersonas = goHost.Call(HttpMethod.Post, "ServGenerales/General/guardarPerxTipoDef", sTipoJson.Replace("@", "CLIENTE").Replace("#", "0"));
 
             Assert.Contains("\\\"ERROR\\\": \\\"0\\\"", oAdd.Body);
             Assert.Contains("Fecha Inicial ya existe en BD", oOtra.Body);
@@ -246,6 +259,9 @@ namespace Host.Tests
             Assert.Contains("\"Nombre\":\"MICROCREDITO\"", oProductos.Body);
             Assert.Contains("RADICADA", oProcesos.Body);
             Assert.DoesNotContain("PORDESEMBOLSAR", oProcesos.Body);
+            Assert.Equal("\"OK\"", oTipo.Body);
+            Assert.Contains(sTipo + "\\\",\\n        \\\"Tipo\\\": \\\"Fiador\\\"", oTipos.Body);
+            Assert.Contains("El tipo CLIENTE tiene personas", oTipoConPersonas.Body);
         }
         // Process monitoring: the board counts the instances by state and lists those of a state with
         // a reason code; a scheduled task saved is listed, and one at an impossible hour is refused.
@@ -402,6 +418,25 @@ namespace Host.Tests
             Assert.Contains("La transaccion 0999 no existe", oMala.Body);
             Assert.Contains("\"SubEstado\":\"RADICADA\",\"Inicio\":\"2026-01-12T11:00:00\",\"Fin\":\"2026-01-12T15:30:00\",\"Minutos\":270", oSeguimiento.Body);
             Assert.Contains("\"Semaforo\":\"ROJO\"", oSeguimiento.Body);
+        }
+        // A report designed with its template file and its procedure's parameter is listed for the
+        // profiles to choose; a procedure the company's reports may not run is refused.
+        [Fact]
+        public void BiReportIsCreatedWithItsTemplate()
+        {
+            string sNombre = "Cartera " + Unico();
+            Func<string, HttpResponseMessage> fCrear = sProcedimiento => goHost.Client.PostAsync("http://127.0.0.1:8080/ServGenerales/ReporteBI/crearReporteNotificacionLorrinix/DEMO",
+                new MultipartFormDataContent {
+                    { new StringContent("{\"nombre\":\"" + sNombre + "\",\"descripcion\":\"Por estado\",\"storedProcedure\":\"" + sProcedimiento
+                        + "\",\"validaciones\":[{\"atributo\":\"Estado\",\"tipo\":\"texto\"}],\"adicionales\":[{\"atributo\":\"Area\",\"valor\":\"Cartera\"}]}"), "reporte" },
+                    { new ByteArrayContent(System.Text.Encoding.UTF8.GetBytes("<StiReport/>")), "archivo", "cartera.mrt" } }).Result;
+            var oCrear = fCrear("REP_PROCESOSXESTADO");
+            var oMala = fCrear("DROP_TODO");
+            var oLista = goHost.Call(HttpMethod.Get, "ServGenerales/ReporteBI/getReportesByFiltro/DEMO/BI?perfil=ASESOR&Filtros=%7B%7D");
+
+            Assert.Equal(HttpStatusCode.OK, oCrear.StatusCode);
+            Assert.Contains("\"@Nombre\":\"" + sNombre + "\"", oLista.Body);
+            Assert.Contains("El procedimiento DROP_TODO no esta habilitado para reportes", oMala.Content.ReadAsStringAsync().Result);
         }
     }
 }
