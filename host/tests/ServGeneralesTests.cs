@@ -209,8 +209,8 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.BadRequest, oNada.Status);
         }
         // Tenant configuration and reference data: the user's offices, the offices' list with their levels,
-        // an office's sales agents, the linked company, the screen texts of a language and the
-        // municipalities; an unknown office or language is refused by the code.
+        // an office's sales agents, the linked company, the screen texts of a language, the municipalities
+        // and the company's screen configuration; an unknown office or language is refused by the code.
         [Fact]
         public void TenantConfigurationGivesOfficesAgentsAndLinkedCompanies()
         {
@@ -222,6 +222,7 @@ namespace Host.Tests
             var oTextos = goHost.Call(HttpMethod.Get, "ServGenerales/General/getDiccionarioIdioma/DEMO?idioma=en");
             var oSinIdioma = goHost.Call(HttpMethod.Get, "ServGenerales/General/getDiccionarioIdioma/DEMO?idioma=fr");
             var oDane = goHost.Call(HttpMethod.Get, "ServGenerales/General/CodigosDane/DEMO");
+            var oConfigJson = goHost.Call(HttpMethod.Get, "ServGenerales/General/getConfigJson/DEMO");
 
             Assert.Contains("\"Principal\":\"1\"},{\"OFCodigo\":\"2\"", oDelUsuario.Body);
             Assert.Contains("Area Norte", oLista.Body);
@@ -233,6 +234,7 @@ namespace Host.Tests
             Assert.Contains("Customer", oTextos.Body);
             Assert.Equal(HttpStatusCode.BadRequest, oSinIdioma.Status);
             Assert.Contains("Palmira", oDane.Body);
+            Assert.Contains("\"moneda\":\"COP\"", oConfigJson.Body);
         }
         // Product and financial configuration: a usury rate added for a new period is listed and one
         // overlapping it is refused by the code; the products, the process changes of a profile, and a

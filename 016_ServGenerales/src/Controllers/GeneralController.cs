@@ -899,11 +899,12 @@ namespace ServGenerales.Controllers
             ConvertJson convertJson = new ConvertJson();
             negocio = new RNGeneral(idLorrinix);
             JObject result2 = new JObject();
-            Trace.we7Trace.GetInstance.escribir(1, "getConfigJson", @"g:\Desarrollo\BD\CFG" + idLorrinix.ToUpper().Trim() + ".xml");
-            if (File.Exists(@"g:\Desarrollo\BD\CFG" + idLorrinix.ToUpper().Trim() + ".xml"))
+            string sCarpeta = ConfigurationManager.AppSettings["pathBase"] + @"\Docs";
+            Trace.we7Trace.GetInstance.escribir(1, "getConfigJson", sCarpeta + @"\CFG" + idLorrinix.ToUpper().Trim() + ".xml");
+            if (File.Exists(sCarpeta + @"\CFG" + idLorrinix.ToUpper().Trim() + ".xml"))
             {
                 Trace.we7Trace.GetInstance.escribir(1, "getConfigJson", @"ENCONTRO " + idLorrinix.ToUpper().Trim());
-                result2 = JObject.Parse(File.ReadAllText(@"g:\Desarrollo\BD\CFG" + idLorrinix.ToUpper().Trim() + ".xml"));
+                result2 = JObject.Parse(File.ReadAllText(sCarpeta + @"\CFG" + idLorrinix.ToUpper().Trim() + ".xml"));
             }
             return Ok(result2);
         }
