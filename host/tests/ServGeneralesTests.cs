@@ -182,6 +182,15 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.OK, oRta.Status);
             Assert.StartsWith("CAT_", System.IO.Path.GetFileName(sArchivo.Replace('\\', '/')));
             Assert.Contains(sCodigo, System.IO.File.ReadAllText(sArchivo.Replace('\\', '/')));
+
+            // A DiDi order is spooled once: the same order again is not.
+            string sPedido = "{\"type\":\"orderNew\",\"data\":{\"order_id\":\"" + sCodigo + "\"}}";
+            string sPrimero = goHost.Call(HttpMethod.Post, "ServGenerales/General/importarData/DEMO/VENTADIDI", sPedido).Body;
+            string sSpool = Newtonsoft.Json.Linq.JObject.Parse(Newtonsoft.Json.Linq.JToken.Parse(sPrimero).ToString())["RESPUESTA"]["DESCRIPCION"].ToString().Replace('\\', '/');
+            Assert.True(System.IO.File.Exists(sSpool));
+            System.IO.File.Delete(sSpool);
+            goHost.Call(HttpMethod.Post, "ServGenerales/General/importarData/DEMO/VENTADIDI", sPedido);
+            Assert.False(System.IO.File.Exists(sSpool));
         }
 
         // Process records: a process added is listed on the day's board of its person.

@@ -2151,7 +2151,8 @@ namespace ServGenerales.Negocio
 
                     if (idPlantilla.Equals("VENTADIDI") || idPlantilla.Equals("VENTADIDIMX"))
                     {
-                        string historicoDidi = @"G:\Desarrollo\BD\DiDiOrders\" + idPlantilla + "_" + oJson["data"]["order_id"] + ".json";
+                        string historicoDidi = uploadPath.Replace("@", gsIdkatios) + @"\DiDiOrders\" + idPlantilla + "_" + oJson["data"]["order_id"] + ".json";
+                        Directory.CreateDirectory(Path.GetDirectoryName(historicoDidi));
                         if (oJson["type"] != null && oJson["type"].ToString() == "orderNew" && !File.Exists(historicoDidi))
                         {
                             Trace.we7Trace.GetInstance.escribir(1, "importarData", "ordenDidi " + historicoDidi);
