@@ -182,6 +182,15 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.OK, oRta.Status);
             Assert.StartsWith("CAT_", System.IO.Path.GetFileName(sArchivo.Replace('\\', '/')));
             Assert.Contains(sCodigo, System.IO.File.ReadAllText(sArchivo.Replace('\\', '/')));
+
+            // A DiDi order is spooled once: the same order again is not.
+            string sPedido = "{\"type\":\"orderNew\",\"data\":{\"order_id\":\"" + sCodigo + "\"}}";
+            string sPrimero = goHost.Call(HttpMethod.Post, "ServGenerales/General/importarData/DEMO/VENTADIDI", sPedido).Body;
+            string sSpool = Newtonsoft.Json.Linq.JObject.Parse(Newtonsoft.Json.Linq.JToken.Parse(sPrimero).ToString())["RESPUESTA"]["DESCRIPCION"].ToString().Replace('\\', '/');
+            Assert.True(System.IO.File.Exists(sSpool));
+            System.IO.File.Delete(sSpool);
+            goHost.Call(HttpMethod.Post, "ServGenerales/General/importarData/DEMO/VENTADIDI", sPedido);
+            Assert.False(System.IO.File.Exists(sSpool));
         }
 
         // Process records: a process added is listed on the day's board of its person.
@@ -209,8 +218,8 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.BadRequest, oNada.Status);
         }
         // Tenant configuration and reference data: the user's offices, the offices' list with their levels,
-        // an office's sales agents, the linked company, the screen texts of a language and the
-        // municipalities; an unknown office or language is refused by the code.
+        // an office's sales agents, the linked company, the screen texts of a language, the municipalities
+        // and the company's screen configuration; an unknown office or language is refused by the code.
         [Fact]
         public void TenantConfigurationGivesOfficesAgentsAndLinkedCompanies()
         {
@@ -222,6 +231,7 @@ namespace Host.Tests
             var oTextos = goHost.Call(HttpMethod.Get, "ServGenerales/General/getDiccionarioIdioma/DEMO?idioma=en");
             var oSinIdioma = goHost.Call(HttpMethod.Get, "ServGenerales/General/getDiccionarioIdioma/DEMO?idioma=fr");
             var oDane = goHost.Call(HttpMethod.Get, "ServGenerales/General/CodigosDane/DEMO");
+            var oConfigJson = goHost.Call(HttpMethod.Get, "ServGenerales/General/getConfigJson/DEMO");
 
             Assert.Contains("\"Principal\":\"1\"},{\"OFCodigo\":\"2\"", oDelUsuario.Body);
             Assert.Contains("Area Norte", oLista.Body);
@@ -233,6 +243,7 @@ namespace Host.Tests
             Assert.Contains("Customer", oTextos.Body);
             Assert.Equal(HttpStatusCode.BadRequest, oSinIdioma.Status);
             Assert.Contains("Palmira", oDane.Body);
+            Assert.Contains("\"moneda\":\"COP\"", oConfigJson.Body);
         }
         // Product and financial configuration: a usury rate added for a new period is listed and one
         // overlapping it is refused by the code; the products, the process changes of a profile, and a
