@@ -87,7 +87,7 @@ CREATE TABLE IF NOT EXISTS "TProcesos" (
     "FechaHoraEstado"   timestamp,
     "FechaHoraUsuario"  timestamp,
     "FTerminado"        timestamp,
-    "PRPrioridad"       varchar(20),
+    "PRPrioridad"       integer,     -- a number: RNProceso writes 3, FRNKatios orders by ISNULL(PRPrioridad, 3) (Motor2's runner)
     "TDoc"              varchar(30),
     "NDoc"              varchar(30),
     "EnUso"             varchar(5) DEFAULT '0',
@@ -432,6 +432,8 @@ CREATE TABLE IF NOT EXISTS "SolicitudesxFondo" (
     "VerificacionT"      text DEFAULT '<VERIFICACIONT/>',
     "Prioridad"          varchar(20),
     "Causales"           text DEFAULT '<CAUSALES/>', -- Motor2 (EjecutarProcesos, SP_UPDDatosXEstadoSP): the causes found, as CAUSALES
+    "PCIdCuenta"         varchar(30) GENERATED ALWAYS AS ("CuentaDesembolso") STORED, -- FRNKatios.empresa_SolicitudesSinAsignar (Motor2's runner)
+    "Desembolso"         varchar(30) GENERATED ALWAYS AS ("TipoDesembolso") STORED,   -- the same, under the names it reads
     "IdLorrinix"         varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
     PRIMARY KEY ("IdKatios", "IdSolicitud")
 );
@@ -1859,6 +1861,7 @@ CREATE OR REPLACE PROCEDURE "SP_UPDSolicitudPropia"("IdLorrinix" varchar, "IdSol
     "PGCodigo" bigint DEFAULT NULL, "OFCodigo" bigint DEFAULT NULL, "parteSolicitud" varchar DEFAULT NULL, "Cargos" text DEFAULT NULL,
     "ValorCuotaTotal" float8 DEFAULT NULL, "Segmento" integer DEFAULT NULL)
 LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
     UPDATE "SolicitudesxFondo" SET "Fecha" = coalesce($3, "Fecha"), "Dias" = coalesce($4, "Dias"), "Valor" = coalesce($5, "Valor"),
         "Plazo" = coalesce($6, "Plazo"), "ValorCuota" = coalesce($7, "ValorCuota"), "ValorAdmin" = coalesce($8, "ValorAdmin"),
@@ -1877,10 +1880,25 @@ END $$;
 -- telephone verification and causes, as the documents the engine sends; one not sent is kept.
 CREATE OR REPLACE PROCEDURE "SP_UPDDatosXEstadoSP"("IdKatios" varchar, "IdSolicitud" varchar, "VerificacionT" varchar DEFAULT NULL, "Causal" varchar DEFAULT NULL)
 LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
     UPDATE "SolicitudesxFondo" SET "VerificacionT" = coalesce($3, "VerificacionT"), "Causales" = coalesce($4, "Causales")
     WHERE "IdKatios" = $1 AND trim("IdSolicitud") = trim($2);
     IF NOT FOUND THEN RAISE EXCEPTION 'No existe la solicitud %', $2; END IF;
+END $$;
+
+-- SP_AUCausales (Movimiento.actualizarDatosXEstadoSP): one cause of a process instance (CausalesXProceso),
+-- written or rewritten with its observation, state and detail.
+CREATE OR REPLACE PROCEDURE "SP_AUCausales"("IdKatios" varchar, "IDProceso" varchar, "CNo" varchar, "Ctivo" varchar,
+    "CPObservacion" varchar DEFAULT '', "CPEstado" varchar DEFAULT NULL, "CPNivelEstado" varchar DEFAULT NULL,
+    "TDocCreo" varchar DEFAULT NULL, "NDocCreo" varchar DEFAULT NULL, "CPDetalle" varchar DEFAULT NULL, "Actividad" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    INSERT INTO "CausalesXProceso" ("IdKatios", "CNo", "Ctivo", "CPObservacion", "CPDetalle", "CPEstado", "CPNivelEstado", "TDoc", "NDoc", "IdProceso")
+    VALUES ($1, $3::integer, trim($4), $5, $10, $6, nullif($7, '')::integer, $8, $9, $2)
+    ON CONFLICT ("IdKatios", "CNo", "Ctivo") DO UPDATE SET "CPObservacion" = excluded."CPObservacion", "CPDetalle" = excluded."CPDetalle",
+        "CPEstado" = excluded."CPEstado", "CPNivelEstado" = excluded."CPNivelEstado", "FechaA" = now();
 END $$;
 
 -- SP_GetPersonasXSol (NPersona.empresa_get_PersonaxSol, read by getXmlSolicitud): the persons of

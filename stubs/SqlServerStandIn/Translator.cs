@@ -260,6 +260,12 @@ namespace SqlServerStandIn
             public readonly HashSet<int> Aliases = new();
             public readonly List<int> Used = new();
             readonly HashSet<string> tables = new(StringComparer.OrdinalIgnoreCase);
+            // A qualified column (T.Col) is spelled as the table of its qualifier declares it, an unqualified
+            // one as the tables of its own query (a subquery's first) do.
+            readonly Dictionary<string, string> aliasTables = new(StringComparer.OrdinalIgnoreCase);
+            readonly Dictionary<int, string> qualifiers = new();
+            readonly Stack<List<string>> scopes = new();
+            readonly Dictionary<int, List<string>> scopeOf = new();
 
             public Rewriter(IList<TSqlParserToken> tokens, Catalog c, IDictionary<string, string> v) { tk = tokens; cat = c; vars = v; }
 
@@ -282,6 +288,21 @@ namespace SqlServerStandIn
             }
 
             public override void Visit(Identifier node) => names[node.FirstTokenIndex] = node.Value;
+            public override void Visit(ColumnReferenceExpression node)
+            {
+                var ids = node.MultiPartIdentifier?.Identifiers;
+                if (ids != null && ids.Count > 1) qualifiers[ids.Last().FirstTokenIndex] = ids[ids.Count - 2].Value;
+                else if (ids != null && ids.Count == 1 && scopes.Count > 0) scopeOf[ids[0].FirstTokenIndex] = scopes.Peek();
+            }
+
+            public override void ExplicitVisit(QuerySpecification node)
+            {
+                var t = new List<(string, string)>();
+                foreach (var r in node.FromClause?.TableReferences ?? new List<TableReference>()) CollectTables(r, t);
+                scopes.Push(t.Select(x => x.Item1).Where(x => x != null).ToList());
+                base.ExplicitVisit(node);
+                scopes.Pop();
+            }
 
             public override void Visit(FunctionCall node)
             {
@@ -364,6 +385,7 @@ namespace SqlServerStandIn
             public override void Visit(NamedTableReference node)
             {
                 if (node.SchemaObject.BaseIdentifier != null) tables.Add(node.SchemaObject.BaseIdentifier.Value);
+                if (node.SchemaObject.BaseIdentifier != null) aliasTables[node.Alias?.Value ?? node.SchemaObject.BaseIdentifier.Value] = node.SchemaObject.BaseIdentifier.Value;
                 if (node.TableHints.Count == 0) return;
                 int open = Skip(node.TableHints[0].FirstTokenIndex - 1, -1);
                 int with = Skip(open - 1, -1);
@@ -461,7 +483,8 @@ namespace SqlServerStandIn
                         if (!names.TryGetValue(i, out var n)) return t.Text;
                         if (Aliases.Contains(i)) return "\"" + n + "\"";
                         if (funcs.Contains(i)) return cat.Function(n) is string f ? "\"" + f + "\"" : n;
-                        return "\"" + (cat.Declared(n, tables) ?? n.ToLowerInvariant()) + "\"";
+                        if (qualifiers.TryGetValue(i, out var q) && aliasTables.TryGetValue(q, out var qt)) return "\"" + (cat.Declared(n, new[] { qt }) ?? n.ToLowerInvariant()) + "\"";
+                        return "\"" + (cat.Declared(n, scopeOf.TryGetValue(i, out var sc) ? sc.Concat(tables) : tables) ?? n.ToLowerInvariant()) + "\"";
                     case TSqlTokenType.Variable:
                         if (vars != null && vars.TryGetValue(t.Text.ToLowerInvariant(), out var p))
                         {

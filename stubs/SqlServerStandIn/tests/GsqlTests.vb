@@ -123,6 +123,8 @@ Public Class GsqlTests
         Dim lError As Long, sError As String = ""
         Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("SELECT Empresa FROM Katios WHERE IDKATIOS = 'DEMO'", lError, sError))
         Assert.Equal("0", New GSQL(Conexion()).sql_SeleccionValor("SELECT COUNT(*) FROM Diario WITH(NOLOCK) WHERE idkatios = 'NO-EXISTE'", lError, sError))
+        ' A qualified column takes the spelling of its qualifier's table (FRNKatios.empresa_SolicitudesSinAsignar).
+        Assert.NotEqual("0", New GSQL(Conexion()).sql_SeleccionValor("SELECT COUNT(*) FROM Katios K INNER JOIN TProcesos T ON K.IdKatios = T.IDKatios WHERE T.IDKatios = 'DEMO'", lError, sError))
         Assert.Equal(0L, lError)
     End Sub
 
