@@ -40,7 +40,15 @@ CREATE TABLE IF NOT EXISTS "Katios" (
     "BaseDatos"    varchar(50)  NOT NULL,
     "XMLPreguntas" xml,
     "XMLMascaraDIR" text,           -- WE8Generales RNGeneral.getMascaraDirecciones, FRNKatios' update
-    "XMLDocLocal"  text             -- ServGenerales RNGral.getPlantillasHtml: the company's HTML templates
+    "XMLDocLocal"  text,            -- ServGenerales RNGral.getPlantillasHtml: the company's HTML templates
+    "IURepresentante" varchar(30),  -- RenveRex SP_GETConfiguracionV2: the legal representative
+    "XMLConfigPagos" text,          -- RenveRex SP_GETConfiguracionV2: the payment settings (CONFIG CODIGO/VALOR)
+    "AjusteValor"  varchar(30),     -- RenveRex FRNKatios.getConfiguracionAjusteValor: the instalment's rounding
+    "TipoCalculo"  varchar(30),     -- RenveRex FRNKatios.getConfiguracionCalculoFinanciero: the interest calculation
+    "Dias360"      varchar(10),     -- RenveRex FRNKatios.getConfiguracionDias360: days counted on a 360-day year
+    "VExcedente"   varchar(10),     -- RenveRex FRNKatios.getConfiguracionExcedente: whether a payment's excess is kept
+    "CargueTipoCuota" varchar(30),  -- RenveRex ABCuotas.pagarC (getConfiguracionCargueTipoCuota): the instalment type
+    "ConfExtracto" text             -- RenveRex FRNKatios.extracto_getConfig: the statement's layout
 );
 -- Lorrinix: the same table under its other name, as the code reads it (IdLorrinix is IdKatios).
 CREATE OR REPLACE VIEW "Lorrinix" AS SELECT "IdKatios" AS "IdLorrinix", * FROM "Katios";

@@ -181,6 +181,7 @@ CREATE TABLE IF NOT EXISTS "ProductosxFondo" (
     "TiposAmortizacion" text,
     "XMLCC"             text,
     "Trxs"              text,
+    "Pagos"             text,          -- ABCuotas.pagarC: the payment rules (Regla ID MTAMORA, NOCUOTASAFAVOR)
     "TrxsPPal"          xml,
     "TrxAux"            text,
     "TRXDefinicion"     text,
@@ -276,7 +277,7 @@ CREATE TABLE IF NOT EXISTS "Prestamos" (
     "IPAGADO"             numeric(18,2) DEFAULT 0,
     "PIncorporacion"      numeric(18,6) DEFAULT 0,
     "SaldoDesembolsado"   numeric(18,2) DEFAULT 0,
-    "FDMetodologiaPagoFond" varchar(30),
+    "FDMetodologiaPagoFond" numeric(18,0) DEFAULT -1,
     "FDCuentaRecaudoFond" varchar(30),
     "SaldoEfectivo"       numeric(18,2) DEFAULT 0,
     "SaldoTitulos"        numeric(18,2) DEFAULT 0,
@@ -290,10 +291,75 @@ CREATE TABLE IF NOT EXISTS "Prestamos" (
     "NDocEmpresa"         varchar(30),
     "Impuestos"           text,
     "XSolicitud"          xml,
+    "EstadoPago"          varchar(20),   -- SP_CALCULAEPAGO: ALDIA, MORA or CANCELADO
+    "NombrePagaduria"     varchar(200),  -- FRNKatios.get_NombrePagaduria: the payroll payer's name
     "IdLorrinix"          varchar(20),
     PRIMARY KEY ("IdKatios", "IdPrestamo")
 );
 CREATE OR REPLACE VIEW "Prstms" AS SELECT * FROM "Prestamos";
+-- PrstmsSaldos: the loans' balances, as the code reads them apart (they are columns of the loan).
+CREATE OR REPLACE VIEW "PrstmsSaldos" AS SELECT * FROM "Prestamos";
+
+-- Portfolio sales: a loan sold to a funder (VentaXFondo, by sale project) and its instalments sold
+-- (VentaDetalle, TipoF 'F'). The payment reads them to post a sold instalment as the funder's
+-- (FRNKatios.getMetodologiaCuota, prestamo_getVentas).
+CREATE TABLE IF NOT EXISTS "VentaXFondo" (
+    "IdKatios"          varchar(20) NOT NULL,
+    "Proyecto"          bigint      NOT NULL,
+    "IdPrestamo"        bigint      NOT NULL,
+    "TDocF"             varchar(30),
+    "NDocF"             varchar(30),
+    "Nombre"            varchar(200),
+    "Estado"            varchar(30),
+    "SubEstado"         varchar(30),
+    "MetodologiaCont"   varchar(10),
+    "IdCuenta"          varchar(30),
+    "IdDiario"          varchar(30),
+    "Tasa"              numeric(18,6),
+    "XMil"              numeric(18,6),
+    "FondoR"            numeric(18,6),
+    "ValorFondoR"       numeric(18,2),
+    "ValorCostos"       numeric(18,2),
+    "ValorIngreso"      numeric(18,2),
+    "SaldoNegociacion"  numeric(18,2),
+    "ValorCompra"       numeric(18,2),
+    "ValorNegociacion"  numeric(18,2),
+    "CVendidas"         integer,
+    "FCompra"           timestamp,
+    "FPPago"            timestamp,
+    "FUPago"            timestamp,
+    "FechaAjuste"       timestamp,
+    "APLICAAJUSTE"      varchar(10),
+    PRIMARY KEY ("IdKatios", "Proyecto", "IdPrestamo")
+);
+CREATE TABLE IF NOT EXISTS "VentaDetalle" (
+    "IdKatios"             varchar(20) NOT NULL,
+    "Proyecto"             bigint      NOT NULL,
+    "IdPrestamo"           bigint      NOT NULL,
+    "Cuota"                integer     NOT NULL,
+    "TipoF"                varchar(5),
+    "NDocF"                varchar(30),
+    "IdCuenta"             varchar(30),
+    "TipoDocumento"        numeric(18,0),
+    "NoDocumento"          varchar(50),
+    "Banco"                varchar(100),
+    "CuentaBancaria"       varchar(50),
+    "DiasVenta"            integer,
+    "FechaVencimiento"     timestamp,
+    "CapitalAlVencimiento" numeric(18,2),
+    "ValorNegociacion"     numeric(18,2),
+    "ValorFondoR"          numeric(18,2),
+    "VNegociadoV"          numeric(18,2),
+    PRIMARY KEY ("IdKatios", "Proyecto", "IdPrestamo", "Cuota")
+);
+-- The disbursements a loan had in an earlier system, by its Ctivo (FRNKatios.get_MovimientosHistoricos).
+CREATE TABLE IF NOT EXISTS "GirosInfoHistorico" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "Ctivo"       varchar(30) NOT NULL,
+    "Fecha"       timestamp,
+    "Valor"       numeric(18,2),
+    "Descripcion" varchar(200)
+);
 
 -- What each transaction did to a loan (ADetalle): its headers (PRSTMSENC: the transaction, value,
 -- instalment and journal entry, on the loan IdProducto) and their detail lines (PrstmsDetalle: each
@@ -308,36 +374,68 @@ CREATE TABLE IF NOT EXISTS "PRSTMSENC" (
     "CUOTA"        integer DEFAULT 0,
     "REFERENCIA"   varchar(200),
     "IdDiario"     bigint,
-    "IdProducto"   bigint,
+    "IdProducto"   varchar(30),   -- the loan, as the journal's Cuenta (joined with it)
     "CodCtivo"     varchar(30),
     "Ctivo"        varchar(30),
     "IdLorrinix"   varchar(20)
 );
 CREATE TABLE IF NOT EXISTS "PrstmsDetalle" (
-    "Id"           bigserial PRIMARY KEY,
-    "IdKatios"     varchar(20) NOT NULL,
-    "IdPrestamo"   bigint,
-    "IdTRX"        varchar(20),
-    "IdDiario"     bigint,
-    "IdEncabezado" bigint,
-    "NOMBRE"       varchar(100),
-    "ACCION"       varchar(30),
-    "VALOR"        text,
-    "VALORA"       text,
-    "VALORG"       numeric(18,2) DEFAULT 0,
-    "IDCUENTA"     varchar(30),
-    "NDOCT"        varchar(30),
-    "TDOCT"        varchar(30),
-    "ORDEN"        integer DEFAULT 0,
-    "IMPUESTO"     numeric(18,2) DEFAULT 0,
-    "MEMO"         varchar(256),
-    "IdLorrinix"   varchar(20)
+    "IdDetalle"      bigserial PRIMARY KEY,
+    "IdKatios"       varchar(20) NOT NULL,
+    "IdPrestamo"     varchar(30),
+    "IdTRX"          varchar(20),
+    "IdDiario"       bigint,
+    "IdEncabezado"   bigint,
+    "Nombre"         varchar(100),
+    "NombreCuenta"   varchar(100),
+    "Debito"         numeric(18,2) DEFAULT 0,
+    "Credito"        numeric(18,2) DEFAULT 0,
+    "Estado"         text DEFAULT '',
+    "EAnterior"      text DEFAULT '',
+    "Valor"          numeric(18,2) DEFAULT 0,
+    "IdCuenta"       varchar(30),
+    "CuentaContable" varchar(30),
+    "NDocT"          varchar(30),
+    "TDocT"          varchar(30),
+    "Memo"           varchar(256),
+    "NoCuota"        integer,
+    "FechaPago"      varchar(30),
+    "Fecha"          timestamp DEFAULT now(),
+    "IdLorrinix"     varchar(20)
 );
-
--- The company's configuration that the loan engine reads from its Katios row (SP_GETConfiguracionV2):
--- its legal representative and its payment settings (CONFIG CODIGO/VALOR: MCVENC, ARMORA, CMORAT).
-ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "IURepresentante" varchar(30);
-ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "XMLConfigPagos" text;
+-- A loan's concepts (charges, insurance, fees, balances in favour): what each owes (SC), has paid
+-- (PAGADO) and totals (TOTAL); SP_INSUPDPRSTMConcepto keeps them, SP_GETCONCEPTOS reads them.
+CREATE TABLE IF NOT EXISTS "ConceptosxFondo" (
+    "IdKatios"   varchar(20)  NOT NULL,
+    "IdPrestamo" bigint       NOT NULL,
+    "NOMBRE"     varchar(100) NOT NULL,
+    "SIGLA"      varchar(30),
+    "SC"         numeric(18,2) DEFAULT 0,
+    "PAGADO"     numeric(18,2) DEFAULT 0,
+    "TOTAL"      numeric(18,2) DEFAULT 0,
+    "VALOR"      numeric(18,2) DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "IdPrestamo", "NOMBRE")
+);
+-- The instalments of a disbursed loan with the documents and amounts of their negotiation
+-- (SP_ADDAMORTIZACIONDESEMBOLSO, one row an instalment, written by FRNKatios.insertAmortizacion).
+CREATE TABLE IF NOT EXISTS "AmortizacionDesembolso" (
+    "Id"                   bigserial PRIMARY KEY,
+    "IdKatios"             varchar(20) NOT NULL,
+    "IdPrestamo"           bigint,
+    "IdDiario"             varchar(30),
+    "TipoDocumento"        varchar(30), 
+    "NoDocumento"          varchar(50),
+    "Banco"                varchar(100),
+    "CuentaBancaria"       varchar(50),
+    "Dias"                 integer,
+    "ValorNegociacion"     numeric(18,2),
+    "ValorFondoR"          numeric(18,2),
+    "ValorCostos"          numeric(18,2),
+    "ValorIngreso"         numeric(18,2),
+    "Cuota"                integer,
+    "FechaVencimiento"     date,
+    "CapitalAlVencimiento" numeric(18,2)
+);
 
 -- Loan applications (SP_ADDSolicitudPropia), numbered by the journal's counter; their state is the
 -- SOLICITUDES process (TProcesos). Their dynamic captures are ValoresCapturasDinamicas rows (NoProducto is
@@ -505,10 +603,16 @@ SELECT xmlelement(name "PRESTAMOS", xmlattributes(p."IdKatios" AS "IdLorrinix", 
            p."NDocPagaduria" AS "NDocPagaduria", p."TDocFondeador" AS "TDocFondeador", p."NDocFondeador" AS "NDocForndedador", p."Solicitud" AS "Solicitud",
            p."SubEstado" AS "SubEstado", p."PGCodigo" AS "PGCodigo", p."OFCodigo" AS "OFCodigo", p."KAsociada" AS "KAsociada", p."Comercial" AS "Comercial",
            p."Parametros" AS "Parametros", p."DiasIncorporacion" AS "DiasIncorporacion", p."MetodoIncorporacion" AS "MetodoIncorporacion",
-           p."ValorCuotaCorriente" AS "ValorCuotaCorriente", p."ValorCuotaTotal" AS "ValorCuotaTotal", p."IdProyectoVenta" AS "IdProyectoVenta"),
+           p."ValorCuotaCorriente" AS "ValorCuotaCorriente", p."ValorCuotaTotal" AS "ValorCuotaTotal", p."IdProyectoVenta" AS "IdProyectoVenta", p."EstadoPago" AS "estadopago",
+           p."SaldoDesembolsado" AS "SaldoDesembolsado", p."PIncorporacion" AS "PIncorporacion", p."FDMetodologiaPagoFond" AS "FDMetodologiaPagoFond",
+           p."FDCuentaRecaudoFond" AS "FDCuentaRecaudoFond", p."IdCuentaOrden" AS "IdCuentaOrden", p."TDocEmpresa" AS "TDocEmpresa",
+           p."NDocEmpresa" AS "NDocEmpresa", p."Impuestos" AS "Impuestos"),
        xmlelement(name "PRSTMSSALDOS", xmlattributes(p."Ccausadas" AS "Ccausadas", p."Cpagadas" AS "Cpagadas", p."Cvencidas" AS "Cvencidas",
            to_char(p."FechaUltimoPago", 'YYYY-MM-DD"T"00:00:00') AS "FechaUltimoPago", p."CapitalVencido" AS "CapitalVencido",
-           p."SaldoAFavor" AS "SaldoAFavor", p."SaldoCapital" AS "SaldoCapital")))::text
+           p."SaldoAFavor" AS "SaldoAFavor", p."SaldoCapital" AS "SaldoCapital", p."SCActual" AS "SCActual", p."InteresesCapital" AS "InteresesCapital",
+           p."SCAK" AS "SCAK", p."SCAI" AS "SCAI", p."IMTOTAL" AS "IMTOTAL", p."KPAGADO" AS "KPAGADO", p."IPAGADO" AS "IPAGADO",
+           p."SaldoEfectivo" AS "SaldoEfectivo", p."SaldoTitulos" AS "SaldoTitulos", p."CPagadasF" AS "CPagadasF", p."SKFondeador" AS "SKFondeador",
+           p."BUSURA" AS "BUSURA")))::text
 FROM "Prestamos" p WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $2 $$;
 
 -- SP_GETConfiguracionV2 (empresa_Configuracionv2): the company's configuration as <lorrinix .../>, and
@@ -526,7 +630,7 @@ BEGIN
     SELECT $1, nullif((xpath('/*/@IdEncabezado', e))[1]::text, '')::bigint, (xpath('/*/@IdTrx', e))[1]::text,
            coalesce(nullif((xpath('/*/@VALOR', e))[1]::text, ''), '0')::numeric, coalesce(nullif((xpath('/*/@SALDO', e))[1]::text, ''), '0')::numeric,
            coalesce(nullif((xpath('/*/@CUOTA', e))[1]::text, ''), '0')::integer, (xpath('/*/@REFERENCIA', e))[1]::text,
-           nullif((xpath('/*/@IdDiario', e))[1]::text, '')::bigint, nullif((xpath('/*/@IdPrestamo', e))[1]::text, '')::bigint,
+           nullif((xpath('/*/@IdDiario', e))[1]::text, '')::bigint, nullif((xpath('/*/@IdPrestamo', e))[1]::text, ''),
            (xpath('/*/@CodCtivo', e))[1]::text, (xpath('/*/@Ctivo', e))[1]::text
     FROM unnest(xpath('/ENCABEZADOS/ENCABEZADO', $2::xml)) e;
 END $$;
@@ -535,13 +639,79 @@ END $$;
 CREATE OR REPLACE PROCEDURE "SP_ADDPRSTMDetalle"("IdKatios" varchar, "IdPrestamo" numeric, "IdTRX" numeric, "IdDiario" numeric, "XDetalle" text, "IdEncabezado" numeric)
 LANGUAGE plpgsql AS $$
 BEGIN
-    INSERT INTO "PrstmsDetalle" ("IdKatios", "IdPrestamo", "IdTRX", "IdDiario", "IdEncabezado", "NOMBRE", "ACCION", "VALOR", "VALORA", "VALORG", "IDCUENTA", "NDOCT", "TDOCT", "ORDEN", "IMPUESTO", "MEMO")
-    SELECT $1, $2, $3::text, $4, $6, (xpath('/*/@NOMBRE', d))[1]::text, (xpath('/*/@ACCION', d))[1]::text, (xpath('/*/@VALOR', d))[1]::text,
-           (xpath('/*/@VALORA', d))[1]::text, coalesce(nullif((xpath('/*/@VALORG', d))[1]::text, ''), '0')::numeric, (xpath('/*/@IDCUENTA', d))[1]::text,
-           (xpath('/*/@NDOCT', d))[1]::text, (xpath('/*/@TDOCT', d))[1]::text, coalesce(nullif((xpath('/*/@ORDEN', d))[1]::text, ''), '0')::integer,
-           coalesce(nullif((xpath('/*/@IMPUESTO', d))[1]::text, ''), '0')::numeric, (xpath('/*/@MEMO', d))[1]::text
-    FROM unnest(xpath('/DETALLES/DETALLE', $5::xml)) d;
+    -- As ADetalle's accounting form reads a line: DB and CR post the amount, an update keeps the
+    -- new and former value; NoCuota is the header's instalment.
+    INSERT INTO "PrstmsDetalle" ("IdKatios", "IdPrestamo", "IdTRX", "IdDiario", "IdEncabezado", "Nombre", "NombreCuenta", "Debito", "Credito",
+        "Estado", "EAnterior", "Valor", "IdCuenta", "CuentaContable", "NDocT", "TDocT", "Memo", "NoCuota")
+    SELECT $1, $2, $3::text, $4, $6, n, n, CASE WHEN a = 'DB' THEN v ELSE 0 END, CASE WHEN a = 'CR' THEN v ELSE 0 END,
+           CASE WHEN a IN ('DB', 'CR') THEN '' ELSE coalesce(x[1], '') END, CASE WHEN a IN ('DB', 'CR') THEN '' ELSE coalesce(x[2], '') END,
+           coalesce(nullif(x[3], ''), '0')::numeric, x[4], x[4], x[5], x[6], x[7],
+           (SELECT e."CUOTA" FROM "PRSTMSENC" e WHERE e."IdKatios" = $1 AND e."IdDiario" = $4 AND e."IdEncabezado" = $6 LIMIT 1)
+    FROM (SELECT (xpath('/*/@NOMBRE', d))[1]::text AS n, upper((xpath('/*/@ACCION', d))[1]::text) AS a,
+                 CASE WHEN (xpath('/*/@VALOR', d))[1]::text ~ '^-?[0-9.]+$' THEN (xpath('/*/@VALOR', d))[1]::text::numeric ELSE 0 END AS v,
+                 ARRAY[(xpath('/*/@VALOR', d))[1]::text, (xpath('/*/@VALORA', d))[1]::text, (xpath('/*/@VALORG', d))[1]::text,
+                       (xpath('/*/@IDCUENTA', d))[1]::text, (xpath('/*/@NDOCT', d))[1]::text, (xpath('/*/@TDOCT', d))[1]::text,
+                       (xpath('/*/@MEMO', d))[1]::text] AS x
+          FROM unnest(xpath('/DETALLES/DETALLE', $5::xml)) d) l;
 END $$;
+
+-- SP_INSUPDPRSTMConcepto (FRNKatios.prestamosConcepto_InsertUpdate): each CONCEPTO of
+-- <CONCEPTOS><CONCEPTO NOMBRE SIGLA SC PAGADO TOTAL VALOR/></CONCEPTOS> written on the loan, a
+-- concept it already has updated by its name (an attribute left out keeps its value).
+CREATE OR REPLACE PROCEDURE "SP_INSUPDPRSTMConcepto"("IdKatios" varchar, "IdPrestamo" numeric, "XConceptos" text) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+DECLARE
+    x xml;
+    a text[];
+BEGIN
+    FOREACH x IN ARRAY xpath('//CONCEPTO', $3::xml) LOOP
+        a := ARRAY[(xpath('/*/@NOMBRE', x))[1]::text, (xpath('/*/@SIGLA', x))[1]::text, nullif((xpath('/*/@SC', x))[1]::text, ''),
+                   nullif((xpath('/*/@PAGADO', x))[1]::text, ''), nullif((xpath('/*/@TOTAL', x))[1]::text, ''), nullif((xpath('/*/@VALOR', x))[1]::text, '')];
+        CONTINUE WHEN a[1] IS NULL;
+        INSERT INTO "ConceptosxFondo" AS c ("IdKatios", "IdPrestamo", "NOMBRE", "SIGLA", "SC", "PAGADO", "TOTAL", "VALOR")
+        VALUES ($1, $2, a[1], a[2], coalesce(a[3], '0')::numeric, coalesce(a[4], '0')::numeric, coalesce(a[5], '0')::numeric, coalesce(a[6], '0')::numeric)
+        ON CONFLICT ("IdKatios", "IdPrestamo", "NOMBRE") DO UPDATE SET "SIGLA" = coalesce(a[2], c."SIGLA"),
+            "SC" = coalesce(a[3]::numeric, c."SC"), "PAGADO" = coalesce(a[4]::numeric, c."PAGADO"),
+            "TOTAL" = coalesce(a[5]::numeric, c."TOTAL"), "VALOR" = coalesce(a[6]::numeric, c."VALOR");
+    END LOOP;
+END $$;
+
+-- SP_GETCONCEPTOS (FRNKatios.get_VConceptosPrestamo): the loan's concepts as CONCEPTOSXFONDO elements.
+CREATE OR REPLACE FUNCTION "SP_GETCONCEPTOS"("IDKatios" varchar, "IdPrestamo" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "CONCEPTOSXFONDO", xmlattributes(c."NOMBRE" AS "NOMBRE", c."SIGLA" AS "SIGLA", c."SC" AS "SC", c."PAGADO" AS "PAGADO",
+       c."TOTAL" AS "TOTAL", c."VALOR" AS "VALOR"))::text
+FROM "ConceptosxFondo" c WHERE c."IdKatios" = $1 AND c."IdPrestamo"::text = $2 ORDER BY c."NOMBRE" $$;
+
+-- SP_GETTRXPrestamosDetalleV4 (FRNKatios.prestamo_getTRXCuotaTrx): the loan's journal entries (TIPOTRX PR
+-- unless reversed), each with the headers it posted on the loan (PrstmsEnc, by instalment) and their
+-- lines (Detalle), oldest first.
+CREATE OR REPLACE FUNCTION "SP_GETTRXPrestamosDetalleV4"("IDKatios" varchar, "IdPrestamo" bigint, "Extracto" boolean DEFAULT false)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "Diario", xmlattributes(d."IdDiario" AS "IdDiario", d."IdTrx" AS "IdTrx", d."FechaEfectiva" AS "FechaEfectiva",
+           d."Valor" AS "Valor", d."Memo" AS "Memo", d."Dato1" AS "Dato1", coalesce(d."Dato2", '') AS "Dato2", coalesce(d."TipoTRX", 'PR') AS "TIPOTRX"),
+       (SELECT xmlagg(xmlelement(name "PrstmsEnc", xmlattributes(e."IdEncabezado" AS "IdEncabezado", e."IdTrx" AS "IdTrx", e."CUOTA" AS "CUOTA",
+                   e."VALOR" AS "VALOR", e."SALDO" AS "SALDO", e."REFERENCIA" AS "REFERENCIA"),
+               (SELECT xmlagg(xmlelement(name "Detalle", xmlattributes(t."NombreCuenta" AS "NombreCuenta", t."Debito" AS "Debito",
+                           t."Credito" AS "Credito", t."Valor" AS "Valor", t."Estado" AS "Estado", t."EAnterior" AS "EAnterior")) ORDER BY t."IdDetalle")
+                  FROM "PrstmsDetalle" t WHERE t."IdKatios" = e."IdKatios" AND t."IdDiario" = e."IdDiario" AND t."IdEncabezado" = e."IdEncabezado"))
+           ORDER BY e."IdEncabezado")
+          FROM "PRSTMSENC" e WHERE e."IdKatios" = d."IdKatios" AND e."IdDiario" = d."IdDiario" AND e."IdProducto" = d."Cuenta"))::text
+FROM "Diario" d WHERE d."IdKatios" = $1 AND d."Cuenta" = $2::text AND coalesce(d."TipoTRX", 'PR') <> 'RV' ORDER BY d."IdDiario" $$;
+
+-- SP_ADDAMORTIZACIONDESEMBOLSO (FRNKatios.insertAmortizacion): one instalment of a disbursed loan.
+CREATE OR REPLACE PROCEDURE "SP_ADDAMORTIZACIONDESEMBOLSO"("IdLorrinix" varchar, "IdPrestamo" numeric, "TipoDocumento" varchar, "NoDocumento" varchar,
+    "Banco" varchar, "CuentaBancaria" varchar, "Dias" integer, "ValorNegociacion" numeric, "ValorFondoR" numeric, "ValorCostos" numeric,
+    "ValorIngreso" numeric, "Cuota" integer, "FechaVencimiento" date, "CapitalAlVencimiento" numeric, "IdDiario" varchar DEFAULT NULL) LANGUAGE sql AS $$
+INSERT INTO "AmortizacionDesembolso" ("IdKatios", "IdPrestamo", "IdDiario", "TipoDocumento", "NoDocumento", "Banco", "CuentaBancaria", "Dias",
+    "ValorNegociacion", "ValorFondoR", "ValorCostos", "ValorIngreso", "Cuota", "FechaVencimiento", "CapitalAlVencimiento")
+VALUES (trim($1), $2, $15, $3, $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14) $$;
+
+-- SP_CALCULAEPAGO (FRNKatios.updEstadoTRX): the loan's payment state from its balances: CANCELADO once
+-- disbursed and its capital paid, MORA with instalments overdue, else ALDIA.
+CREATE OR REPLACE PROCEDURE "SP_CALCULAEPAGO"("IDKATIOS" varchar, "PRESTAMO" varchar) LANGUAGE sql AS $$
+UPDATE "Prestamos" SET "EstadoPago" = CASE WHEN "SaldoDesembolsado" > 0 AND coalesce("SaldoCapital", 0) <= 0 THEN 'CANCELADO'
+                                           WHEN coalesce("Cvencidas", 0) > 0 THEN 'MORA' ELSE 'ALDIA' END
+WHERE "IdKatios" = $1 AND "IdPrestamo"::text = $2 $$;
 
 -- SP_UPDPRESTAMO (FRNKatios.prestamos_upd): the loan's conditions and state as the engine holds them.
 CREATE OR REPLACE PROCEDURE "SP_UPDPRESTAMO"("IdKatios" varchar, "NDoc" varchar, "TDoc" varchar, "IdPrestamo" bigint, "Descripcion" varchar,
@@ -563,7 +733,7 @@ BEGIN
         "NDocPagaduria" = $28, "TDocFondeador" = $29, "NDocFondeador" = $30, "Solicitud" = $31, "SubEstado" = $32, "PGCodigo" = $33,
         "OFCodigo" = $34, "KAsociada" = $35, "Comercial" = $36, "Parametros" = $37, "DiasIncorporacion" = $38, "MetodoIncorporacion" = $39,
         "IdProyectoVenta" = $40, "CodCtivoCompra" = $41, "CtivoCompra" = $42, "IdCuentaOrden" = $43, "TDocEmpresa" = $44, "NDocEmpresa" = $45,
-        "SaldoDesembolsado" = coalesce($46, p."SaldoDesembolsado"), "FDMetodologiaPagoFond" = $47, "FDCuentaRecaudoFond" = $48
+        "SaldoDesembolsado" = coalesce($46, p."SaldoDesembolsado"), "FDMetodologiaPagoFond" = coalesce($47::numeric, -1), "FDCuentaRecaudoFond" = $48
     WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $4;
     IF NOT FOUND THEN RAISE EXCEPTION 'El prestamo % no existe', $4; END IF;
 END $$;
@@ -673,22 +843,30 @@ INSERT INTO "Usura" ("IdKatios", "FechaI", "FechaF", "Valor") VALUES
     ('DEMO', '2020-01-01', '2099-12-31', 3.2275)
 ON CONFLICT DO NOTHING;
 
-INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago", "PagoCuota", "PagoTotal", "ADICIONALES") VALUES
+INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "Clasificacion", "Linea", "Documentos", "XMLCC", "Trxs", "TrxsPPal", "xAPLPago", "PagoCuota", "PagoTotal", "ADICIONALES", "Pagos") VALUES
     ('DEMO', 'LIBRANZA', 'FIJA', 0, 2.5, 'CONSUMO', 'LIBRANZA',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/><DOC FORMA="WEB" NOMBRE="DESPRENDIBLE" DESCRIPCION="Desprendible de nomina"/><DOC FORMA="OFICINA" NOMBRE="PAGARE" DESCRIPCION="Pagare firmado"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO VENDER="true"><CUENTAS FILTRO="TIPO=''AHORROS''" VENDER="true"/></DESEMBOLSO></DEFINICION>',
-     '<TRXS><TRX TRX="CATEGORIAPRESTAMO" VALOR="1411"/></TRXS>',
+     '<TRXS><TRX TRX="CATEGORIAPRESTAMO" VALOR="1411"/><TRX TRX="DESEMBOLSO" TIPO="FINAL" IDTRX="0805">'
+     || '<CTA OP="DB" Categoria="/XMLVALORES/PRESTAMO/ENCABEZADO/IdPrestamo" Valor="/XMLVALORES/PARAMETROS/ATR[@ID=''Valor'']" TDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/TDOC" NDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/NDOC"/>'
+     || '<CTA OP="CR" Categoria="/XMLVALORES/PRESTAMO/DIARIO/@IDCUENTADDESEMBOLSO" Valor="/XMLVALORES/PARAMETROS/ATR[@ID=''Valor'']" TDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/TDOC" NDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/NDOC"/></TRX>'
+     || '<TRX TRX="PAGO" TIPO="PROPIO" METODO="0" IDTRX="0810">'
+     || '<CTA OP="DB" Categoria="/XMLVALORES/PRESTAMO/Pagos/Pago/@Cuenta" Valor="/XMLVALORES/PARAMETROS/ATR[@ID=''Valor'']" TDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/TDOC" NDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/NDOC"/>'
+     || '<CTA OP="CR" Categoria="/XMLVALORES/PRESTAMO/ENCABEZADO/IdPrestamo" Valor="/XMLVALORES/PRESTAMO/DIARIO/TOTALES/TOTAL[@NOMBRECUENTA=''KPAGADO'']/@VALOR" TDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/TDOC" NDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/NDOC"/>'
+     || '<CTA OP="CR" Categoria="1003" Valor="/XMLVALORES/PRESTAMO/DIARIO/TOTALES/TOTAL[@NOMBRECUENTA=''IPAGADO'']/@VALOR" TDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/TDOC" NDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/NDOC"/></TRX></TRXS>',
      '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/><TRX TRX="PAGOCLIENTE" IDTRX="0810"/><TRX TRX="DESEMBOLSO" IDTRX="0805"/></TRXS>',
-     '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"><VALORES><VALOR NOMBRE="REFERENCIAS"><REFERENCIA NOMBRE="Convenio Banco Demo" CODIGO="7701234" TIPO="BANCO"/><REFERENCIA NOMBRE="Pago en linea" CODIGO="PSE-DEMO" TIPO="PSE"/></VALOR></VALORES></PAGOS>',
-     '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" SIGLA="I" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
+     '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"><POLITICAS><TIPO NOMBRE="DURANTE"><POLITICA NOMBRE="APAGOVEN"/><POLITICA NOMBRE="APAGOACT"/><POLITICA NOMBRE="APAGOFUT"/><POLITICA NOMBRE="ASFAVOR"/></TIPO></POLITICAS><VALORES><VALOR NOMBRE="NOCUOTASFAVOR" VALOR="3"/><VALOR NOMBRE="REFERENCIAS"><REFERENCIA NOMBRE="Convenio Banco Demo" CODIGO="7701234" TIPO="BANCO"/><REFERENCIA NOMBRE="Pago en linea" CODIGO="PSE-DEMO" TIPO="PSE"/></VALOR></VALORES></PAGOS>',
+     '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA" CORRIENTE="1" ORDEN="2"/><PCUOTA NOMBRE="Interes" SIGLA="I" ACTIVO="true" REGLA="CUOTA" CORRIENTE="1" ORDEN="1"/></PGCUOTA>',
      '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>',
-     '<ADICIONALES><TEXTOS><TEXTO ID="AUTORIZACION">Autorizo el descuento de la cuota por nomina</TEXTO></TEXTOS></ADICIONALES>'),
+     '<ADICIONALES><TEXTOS><TEXTO ID="AUTORIZACION">Autorizo el descuento de la cuota por nomina</TEXTO></TEXTOS></ADICIONALES>',
+     '<REGLAS><Regla ID="MTAMORA" Valor="1"/><Regla ID="NOCUOTASAFAVOR" Valor="0"/></REGLAS>'),
     ('DEMO', 'MICROCREDITO', 'FIJA', 0, 2.0, 'MICROCREDITO', 'MICRO',
      '<RESPUESTA><DOC FORMA="WEB" NOMBRE="CEDULA" DESCRIPCION="Copia de la cedula"/></RESPUESTA>',
      '<DEFINICION><DESEMBOLSO><CUENTAS FILTRO="TIPO=''CORRIENTE''"/></DESEMBOLSO></DEFINICION>',
      '<TRXS/>', '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/></TRXS>', '<PAGOS USURA="0"/>',
-     '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA"/><PCUOTA NOMBRE="Intereses" SIGLA="I" ACTIVO="true" REGLA="CUOTA"/></PGCUOTA>',
-     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>', '<ADICIONALES/>')
+     '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA" CORRIENTE="1" ORDEN="2"/><PCUOTA NOMBRE="Interes" SIGLA="I" ACTIVO="true" REGLA="CUOTA" CORRIENTE="1" ORDEN="1"/></PGCUOTA>',
+     '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>', '<ADICIONALES/>',
+     '<REGLAS><Regla ID="MTAMORA" Valor="1"/><Regla ID="NOCUOTASAFAVOR" Valor="0"/></REGLAS>')
 ON CONFLICT DO NOTHING;
 
 -- ===================================================================================================
@@ -1627,6 +1805,7 @@ CREATE TABLE IF NOT EXISTS "Fondeador" (
     "CondicionesOperacion"  text,
     "AplicaReCompraParcial" boolean DEFAULT false,
     "XMLATRIBUTOS"          text,
+    "Nombre"                varchar(200),   -- FRNKatios.prestamo_getVentas: the funder's name
     "IdLorrinix"            varchar(20),
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );

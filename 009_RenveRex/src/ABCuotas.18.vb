@@ -61,7 +61,7 @@ Partial Public Class ABCuotas
         End If
         Dim nodoProducto As XmlNode = xOXMLproductosP.SelectSingleNode("/RESPUESTA/row")
         ' The PagoCuota attribute holds an XML document as text, which is parsed here.
-        oxmlDocCertificacion.LoadXml(nodoProducto.Attributes.Item("PagoCuota").InnerText)
+        oxmlDocCertificacion.LoadXml(nodoProducto.Attributes("PagoCuota").InnerText)
 
         Dim sListCampos As String = ""
         Dim oXPathNavigator As XPathNavigator = oxmlDocCertificacion.CreateNavigator()

@@ -268,12 +268,12 @@ Partial Public Class FRNKatios
         Dim oNodoR As XmlNode
         For Each oNodoR In OXMLProductos.SelectNodes("/RESPUESTA/Prstms[@Ctivo = '" & prst.Ctivo & "' and @Producto= '" & prst.Producto & "']")
 
-            CREDITO = oNodoR.Attributes.Item("Descripcion").InnerText
+            CREDITO = oNodoR.Attributes("Descripcion").InnerText
 
 
             Dim sRuta As String
             sRuta = ""
-            PLAZO = oNodoR.Attributes.Item("Plazo").InnerText
+            PLAZO = oNodoR.Attributes("Plazo").InnerText
             If Not aoStorage.existe("Notas\" & gsIdKatios & "\" & CREDITO & ".xml", sRuta) Then
 
             Else

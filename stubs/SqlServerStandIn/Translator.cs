@@ -107,6 +107,7 @@ namespace SqlServerStandIn
                 if (qe.ForClause is XmlForClause fx)
                 {
                     stmt.Xml = XmlOptions(fx);
+                    r.TopXml = fx;
                     r.DeleteClause(fx.FirstTokenIndex, fx.LastTokenIndex);
                 }
                 var qs = First(qe);
@@ -252,6 +253,7 @@ namespace SqlServerStandIn
             readonly Dictionary<int, (int last, Func<string> gen)> nodes = new();
             readonly Dictionary<int, List<Func<string>>> after = new();
             public readonly HashSet<int> Aliases = new();
+            public XmlForClause TopXml;
             public readonly List<int> Used = new();
             readonly HashSet<string> tables = new(StringComparer.OrdinalIgnoreCase);
 
@@ -338,6 +340,26 @@ namespace SqlServerStandIn
                 l.Add(() => ") \"j\"");
             }
 
+            // A FOR XML RAW or AUTO subquery: its rows as one xml value (text without TYPE), each row an element with
+            // its non-null columns as attributes (ForXmlFila in compat.sql), so that it nests in its outer query.
+            void ForXmlNested(QuerySpecification node)
+            {
+                if (node.ForClause is not XmlForClause fx || fx == TopXml) return;
+                var x = XmlOptions(fx);
+                var t = node.FromClause?.TableReferences.FirstOrDefault() as NamedTableReference;
+                string elem = x.Mode == "RAW" ? x.ElementName : t?.Alias?.Value ?? t?.SchemaObject.BaseIdentifier.Value ?? "row";
+                if (x.Mode is not ("RAW" or "AUTO")) return;
+                string agg = $"xmlagg(\"ForXmlFila\"('{elem.Replace("'", "''")}', row_to_json(\"x\")))";
+                if (x.Root != null) agg = $"xmlelement(name \"{x.Root}\", {agg})";
+                int forTok = fx.FirstTokenIndex;
+                while (tk[forTok].TokenType != TSqlTokenType.For) forTok--;
+                int last = Skip(forTok - 1, -1);
+                Delete(forTok, fx.LastTokenIndex);
+                replace[node.FirstTokenIndex] = $"SELECT {(x.Type ? agg : $"CAST({agg} AS text)")} FROM (SELECT";
+                if (!after.TryGetValue(last, out var l)) after[last] = l = new List<Func<string>>();
+                l.Add(() => ") \"x\"");
+            }
+
             public override void Visit(ConvertCall node) =>
                 nodes[node.FirstTokenIndex] = (node.LastTokenIndex, () => Convert(node));
 
@@ -411,6 +433,7 @@ namespace SqlServerStandIn
                     l.Add(() => " LIMIT " + Emit(top.Expression.FirstTokenIndex, top.Expression.LastTokenIndex));
                 }
                 ForJson(node);
+                ForXmlNested(node);
             }
 
             string Convert(ConvertCall c)

@@ -51,6 +51,16 @@ DO $$ BEGIN
     CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
 EXCEPTION WHEN duplicate_function THEN NULL; END $$;
 
+-- FORMAT(date, '.NET format'): the date written as the format's yyyy, MM, dd, HH, mm, ss say.
+CREATE OR REPLACE FUNCTION format(d timestamp, f text) RETURNS text LANGUAGE sql IMMUTABLE AS $$
+SELECT to_char(d, replace(replace(replace(replace(replace(f, 'yyyy', 'YYYY'), 'dd', 'DD'), 'HH', 'HH24'), 'mm', 'MI'), 'ss', 'SS')) $$;
+
+-- One row of a FOR XML RAW or AUTO subquery (Translator.cs): an element with the row's non-null
+-- columns as attributes, in their order.
+CREATE OR REPLACE FUNCTION "ForXmlFila"(n text, r json) RETURNS xml LANGUAGE sql IMMUTABLE AS $$
+SELECT ('<' || n || coalesce((SELECT string_agg(' ' || k || '="' || replace(replace(replace(replace(v, '&', '&amp;'), '<', '&lt;'), '>', '&gt;'), '"', '&quot;') || '"', '' ORDER BY o)
+    FROM json_each_text(r) WITH ORDINALITY e(k, v, o) WHERE v IS NOT NULL), '') || '/>')::xml $$;
+
 -- T-SQL compares and sets bit columns with 1 and 0 (WHERE Activo = 1, ISNULL(Activo, 0)):
 -- integer to boolean becomes an implicit cast, as int to bit is in SQL Server.
 UPDATE pg_cast SET castcontext = 'i' WHERE castsource = 'integer'::regtype AND casttarget = 'boolean'::regtype;

@@ -243,7 +243,7 @@ namespace Prestamos.Controllers
             objXMLDoc = oDesembolso.desembolsarPrestamo();
 
             
-            if (objXMLDoc.SelectSingleNode("RESPUESTA/ERROR").InnerText == "00000")
+            if (int.Parse(objXMLDoc.SelectSingleNode("RESPUESTA/ERROR").InnerText) == 0)
             {
                 return "0K";
             }
