@@ -823,13 +823,16 @@ WHERE "IdKatios" = 'DEMO' AND "XMLConfigPagos" IS NULL;
 
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
     ('DEMO', '0803', 'Consecutivo del diario', 0),
-    ('DEMO', '0804', 'Consecutivo de cuentas de prestamo', 0),
     ('DEMO', '0055', 'Creacion de solicitud', 4),
     ('DEMO', '0801', 'Creacion de prestamo', 4),
     ('DEMO', '0802', 'Cambio de estado de prestamo', 4),
     ('DEMO', '5006', 'Creacion del plan', 6),
     ('DEMO', '0805', 'Desembolso de prestamo', 0),
     ('DEMO', '0810', 'Pago de cuota', 0)
+ON CONFLICT DO NOTHING;
+-- The loans' accounts are numbered from 100001, above the company's own accounts.
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Ctivo") VALUES
+    ('DEMO', '0804', 'Consecutivo de cuentas de prestamo', 0, 100000)
 ON CONFLICT DO NOTHING;
 
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
@@ -852,8 +855,9 @@ INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "C
      || '<CTA OP="CR" Categoria="/XMLVALORES/PRESTAMO/DIARIO/@IDCUENTADDESEMBOLSO" Valor="/XMLVALORES/PARAMETROS/ATR[@ID=''Valor'']" TDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/TDOC" NDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/NDOC"/></TRX>'
      || '<TRX TRX="PAGO" TIPO="PROPIO" METODO="0" IDTRX="0810">'
      || '<CTA OP="DB" Categoria="/XMLVALORES/PRESTAMO/Pagos/Pago/@Cuenta" Valor="/XMLVALORES/PARAMETROS/ATR[@ID=''Valor'']" TDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/TDOC" NDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/NDOC"/>'
-     || '<CTA OP="CR" Categoria="/XMLVALORES/PRESTAMO/ENCABEZADO/IdPrestamo" Valor="/XMLVALORES/PRESTAMO/DIARIO/TOTALES/TOTAL[@NOMBRECUENTA=''KPAGADO'']/@VALOR" TDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/TDOC" NDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/NDOC"/>'
-     || '<CTA OP="CR" Categoria="1003" Valor="/XMLVALORES/PRESTAMO/DIARIO/TOTALES/TOTAL[@NOMBRECUENTA=''IPAGADO'']/@VALOR" TDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/TDOC" NDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/NDOC"/></TRX></TRXS>',
+     || '<CTA OP="CR" Categoria="/XMLVALORES/PRESTAMO/ENCABEZADO/IdPrestamo" Valor="sum*/XMLVALORES/PRESTAMO/DIARIO/TOTALES/TOTAL[@NOMBRECUENTA=''KPAGADO'']/@VALOR" TDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/TDOC" NDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/NDOC"/>'
+     || '<CTA OP="CR" Categoria="1101" Valor="sum*/XMLVALORES/PRESTAMO/DIARIO/TOTALES/TOTAL[@NOMBRECUENTA=''IPAGADO'']/@VALOR" TDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/TDOC" NDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/NDOC"/>'
+     || '<CTA OP="CR" Categoria="1102" Valor="sum*/XMLVALORES/PRESTAMO/DIARIO/TOTALES/TOTAL[@NOMBRECUENTA=''SaldoAFavor'']/@VALOR" TDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/TDOC" NDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/NDOC"/></TRX></TRXS>',
      '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/><TRX TRX="PAGOCLIENTE" IDTRX="0810"/><TRX TRX="DESEMBOLSO" IDTRX="0805"/></TRXS>',
      '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"><POLITICAS><TIPO NOMBRE="DURANTE"><POLITICA NOMBRE="APAGOVEN"/><POLITICA NOMBRE="APAGOACT"/><POLITICA NOMBRE="APAGOFUT"/><POLITICA NOMBRE="ASFAVOR"/></TIPO></POLITICAS><VALORES><VALOR NOMBRE="NOCUOTASFAVOR" VALOR="3"/><VALOR NOMBRE="REFERENCIAS"><REFERENCIA NOMBRE="Convenio Banco Demo" CODIGO="7701234" TIPO="BANCO"/><REFERENCIA NOMBRE="Pago en linea" CODIGO="PSE-DEMO" TIPO="PSE"/></VALOR></VALORES></PAGOS>',
      '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA" CORRIENTE="1" ORDEN="2"/><PCUOTA NOMBRE="Interes" SIGLA="I" ACTIVO="true" REGLA="CUOTA" CORRIENTE="1" ORDEN="1"/></PGCUOTA>',
@@ -1871,6 +1875,12 @@ INSERT INTO "Cuentas" ("IdKatios", "IdCuenta", "Categoria", "Nombre", "Saldo", "
     ('DEMO', 1004, '5195', 'Gastos Diversos',        0, '',           '2024-01-01', 0, 'COPESO', 'GASTO',    1, '519595', 'Abierta'),
     ('DEMO', 1005, '2205', 'Proveedores',            0, '',           '2024-01-01', 0, 'COPESO', 'PASIVO',   1, '220505', 'Abierta'),
     ('DEMO', 1006, '3105', 'Capital',                0, '',           '2024-01-01', 0, 'COPESO', 'PATRIMONIO', 1, '310505', 'Abierta')
+ON CONFLICT DO NOTHING;
+-- The accounts LIBRANZA's payments post on (ProductosxFondo.Trxs, PAGO): the interest earned and
+-- the customers' balances in favour.
+INSERT INTO "Cuentas" ("IdKatios", "IdCuenta", "Categoria", "Nombre", "Saldo", "Numero", "FechaInicial", "SaldoInicial", "Moneda", "Tipo", "UltTasa", "CtaContable", "Estado") VALUES
+    ('DEMO', 1101, '4150', 'Intereses de cartera',       0, '', '2024-01-01', 0, 'COPESO', 'INGRESO', 1, '415005', 'Abierta'),
+    ('DEMO', 1102, '2810', 'Saldos a favor de clientes', 0, '', '2024-01-01', 0, 'COPESO', 'PASIVO',  1, '281005', 'Abierta')
 ON CONFLICT DO NOTHING;
 
 INSERT INTO "CuentasLinea" ("IdKatios", "Numero", "Tipo", "Nombre", "Banco", "FechaActual", "FechaPago", "Disponible", "Canje", "Total", "Moneda") VALUES

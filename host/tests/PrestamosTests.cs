@@ -85,6 +85,79 @@ namespace Host.Tests
             Assert.Contains("\\\"CuotaCorriente\\\": \\\"113472\\\"", oPlan.Body);
         }
 
+        // Disburses the whole of a loan from the demo bank account 1002 (job 2); answers the route's reply.
+        private string Desembolsar(string sId, int iValor)
+        {
+            return goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/Desembolsar/DEMO", "{\"IdKatios\":\"DEMO\",\"IdPrestamo\":\"" + sId
+                + "\",\"IdCuentaOrigen\":\"1002\",\"UsuarioActivo\":\"1-80000001\",\"FechaDesembolso\":\"2026-12-15\",\"CtivoCredito\":\"1\","
+                + "\"IntruccionGiro\":{\"IdGiroDetalle\":\"1\",\"Valor\":" + iValor + ",\"Canal\":\"TRANSFERENCIA\",\"DescripcionInstruccion\":\"Desembolso\",\"TDoc\":\"1\"}}").Body;
+        }
+
+        // A web payment of a loan's instalment into the demo bank account 1002 (job 8).
+        private static string Pago(string sId, int iValor)
+        {
+            return "{\"IdPrestamo\":\"" + sId + "\",\"Referencia\":\"WEB-" + sId + "\",\"FechaPago\":\"2027-01-15T00:00:00\",\"ValorPago\":" + iValor
+                + ",\"oCuentas\":[{\"Idcuenta\":\"1002\",\"Valor\":" + iValor + "}],\"TDocUsuarioActivo\":\"1\",\"IdUsuarioActivo\":\"80000001\"}";
+        }
+
+        // The loan's JSON (a JSON string of the XML) without its escapes and spaces.
+        private string Leer(string sRuta)
+        {
+            return goHost.Call(HttpMethod.Get, sRuta).Body.Replace("\\n", "").Replace("\\\"", "\"").Replace(" ", "");
+        }
+
+        // Job 2: the loan created is disbursed whole, so its balance is the capital given and it is active;
+        // LIBRANZA disburses with a portfolio sale, MICROCREDITO does not; an unknown loan answers ERROR.
+        [Fact]
+        public void LoanIsDisbursedAndOwesTheCapitalGiven()
+        {
+            string sId = CrearPrestamo(1300000);
+
+            Assert.Equal("\"0K\"", Desembolsar(sId, 1300000));
+            string sLoan = Leer("Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sId);
+
+            Assert.Contains("\"SaldoDesembolsado\":\"1300000.00\"", sLoan);
+            Assert.Contains("\"IdEstado\":\"ACTIVO\"", sLoan);
+            Assert.Equal("\"true\"", goHost.Call(HttpMethod.Get, "Prestamos/PRSTMS/DesembolsoconVenta/DEMO/LIBRANZA").Body);
+            Assert.Equal("\"false\"", goHost.Call(HttpMethod.Get, "Prestamos/PRSTMS/DesembolsoconVenta/DEMO/MICROCREDITO").Body);
+            Assert.Equal("\"ERROR\"", Desembolsar("999999", 1000));
+        }
+
+        // Job 8: an instalment paid on the web is applied to the loan's first instalment (its interest,
+        // then its capital) and journal; a loan not yet disbursed answers the code's error.
+        [Fact]
+        public void WebPaymentPaysTheFirstInstalment()
+        {
+            string sId = CrearPrestamo(1200000);
+            Desembolsar(sId, 1200000);
+
+            var oPago = goHost.Call(HttpMethod.Post, "Prestamos/PAGOS/procesarPagoWeb/DEMO", Pago(sId, 113471));
+            string sPlan = Leer("Prestamos/PRSTMS/get_Amortizacion/DEMO/" + sId);
+            var oSinDesembolso = goHost.Call(HttpMethod.Post, "Prestamos/PAGOS/procesarPagoWeb/DEMO", Pago(CrearPrestamo(1200000), 113471));
+
+            Assert.Equal(HttpStatusCode.OK, oPago.Status);
+            Assert.Contains("{\"Estado\":\"2\",\"NoCuota\":\"1\"", sPlan);
+            Assert.Contains("\"NombreCuenta\":\"IPAGADO\",\"Debito\":\"24000.00\"", sPlan);
+            Assert.Contains("\"NombreCuenta\":\"KPAGADO\",\"Debito\":\"89471.00\"", sPlan);
+            Assert.Equal(HttpStatusCode.BadRequest, oSinDesembolso.Status);
+            Assert.Contains("Error actualizando la base de datos", oSinDesembolso.Body);
+        }
+
+        // Job 8's batch: the payments of several loans are applied in one transaction.
+        [Fact]
+        public void WebPaymentsOfSeveralLoansAreAppliedTogether()
+        {
+            string sUno = CrearPrestamo(1200000), sDos = CrearPrestamo(1200000);
+            Desembolsar(sUno, 1200000);
+            Desembolsar(sDos, 1200000);
+
+            var oPagos = goHost.Call(HttpMethod.Post, "Prestamos/PAGOS/procesarNPagosWeb/DEMO", "[" + Pago(sUno, 113471) + "," + Pago(sDos, 113471) + "]");
+
+            Assert.Equal(HttpStatusCode.OK, oPagos.Status);
+            Assert.Contains("\"Cpagadas\":\"1\"", Leer("Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sUno));
+            Assert.Contains("\"Cpagadas\":\"1\"", Leer("Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sDos));
+        }
+
         // Job 4: the loan's state and substate change as asked, read back with the loan.
         [Fact]
         public void LoanStateChangesAsAsked()
