@@ -260,6 +260,16 @@ CREATE TABLE IF NOT EXISTS "M3FPagoXProceso" (
     PRIMARY KEY ("IdKatios", "IdProceso", "SubEstado", "IDUbicacion", "IdFormaPago")
 );
 
+-- The gateway of each online payment form: its Integraciones row (Conexion, Trx), whose
+-- TramaEntrada (JSON) names the INTEGRACION (MIT, MP, BBVA ...) and holds its credentials.
+CREATE TABLE IF NOT EXISTS "M3FPInte" (
+    "IdLorrinix" varchar(20) NOT NULL,
+    "ID"         integer     NOT NULL,
+    "Conexion"   varchar(30) NOT NULL,
+    "TRX"        varchar(30) NOT NULL,  -- spelled as Integraciones spells it: the join names both "Trx"
+    PRIMARY KEY ("IdLorrinix", "ID")
+);
+
 -- Shipping forms; a cost that is waived from MontoMinimo on, for the postal codes that match.
 CREATE TABLE IF NOT EXISTS "M3FormasEnvio" (
     "IdKatios"      varchar(20)   NOT NULL,
@@ -292,6 +302,9 @@ CREATE TABLE IF NOT EXISTS "M3GENERALES" (
     "IdKatios"   varchar(20) ,
     PRIMARY KEY ("IdLorrinix", "Nombre")
 );
+-- ConfigOffline (JSON): the process types a till records offline and the changes of state an
+-- offline ticket goes through when it reaches the server (RegistroEventoM3OffLine).
+ALTER TABLE "M3GENERALES" ADD COLUMN IF NOT EXISTS "ConfigOffline" text;
 
 -- Configuration of the price lists a location applies (M3_GetConfigLP).
 CREATE TABLE IF NOT EXISTS "M3ConfigLP" (
@@ -561,6 +574,9 @@ CREATE TABLE IF NOT EXISTS "M3TActividadesProcesos" (
     "Nombre"         varchar(100),
     "Orden"          integer      NOT NULL DEFAULT 0,
     "JConfiguracion" text,
+    "CreaUsuario"    boolean      DEFAULT false,  -- ServGenerales RNBPM.crearActividadProceso (BPM design): the process creates its user
+    "XMLBpmn"        text,                        -- the same: the process's BPMN drawing
+    "IdDiario"       varchar(30),                 -- update_OldProceso: the journal entry of the definition's last change
     "IdKatios"       varchar(20) ,
     PRIMARY KEY ("IdLorrinix", "IdActividad", "IdProceso")
 );
@@ -576,6 +592,81 @@ CREATE TABLE IF NOT EXISTS "M3DinByActividad" (
     "VDefault"      varchar(200),
     "IdProceso"     varchar(50)  NOT NULL DEFAULT '*',
     PRIMARY KEY ("IdKatios", "Actividad", "IDActividad", "IDDinamica", "IdProceso")
+);
+
+-- The actions each change of state of a process runs, in order (when a change has none, the
+-- process matrix's own action runs), with their settings (TAccProcAdicionales); ServGenerales'
+-- RNBPM reads them for the engine. An interface action (I-SHY-<webhook>) pushes the process to
+-- the ERP and leaves its outcome in M3AccionPendiente (PENDIENTE until a retry succeeds).
+CREATE TABLE IF NOT EXISTS "TAccionesProceso" (
+    "IdKatios"     varchar(20) NOT NULL,
+    "IdAccion"     integer     NOT NULL,
+    "IDProceso"    varchar(50) NOT NULL,
+    "EstOrigen"    varchar(50) NOT NULL DEFAULT '',
+    "SubEstadoOri" varchar(50) NOT NULL DEFAULT '',
+    "EstDestino"   varchar(50) NOT NULL,
+    "SubEstadoDes" varchar(50) NOT NULL,
+    "Accion"       varchar(50) NOT NULL,
+    PRIMARY KEY ("IdKatios", "IdAccion")
+);
+CREATE TABLE IF NOT EXISTS "TAccProcAdicionales" (
+    "IdKatios"   varchar(20)  NOT NULL,
+    "IdAccion"   integer      NOT NULL,
+    "Atributo"   varchar(50)  NOT NULL,
+    "Valor"      varchar(500),
+    "Estructura" varchar(50),
+    PRIMARY KEY ("IdKatios", "IdAccion", "Atributo")
+);
+CREATE TABLE IF NOT EXISTS "M3AccionPendiente" (
+    "IDLorrinix"  varchar(20) NOT NULL,
+    "IdM3"        varchar(40) NOT NULL,
+    "TMIdProceso" varchar(50) NOT NULL,
+    "Accion"      varchar(50) NOT NULL,
+    "Estado"      varchar(20) NOT NULL,
+    "Intentos"    integer     NOT NULL DEFAULT 1,
+    "Fecha"       timestamp   NOT NULL DEFAULT localtimestamp,
+    PRIMARY KEY ("IDLorrinix", "IdM3", "TMIdProceso", "Accion")
+);
+
+-- What each hub prints or mails (a report IdRep): Correr L prints at the till, F runs at the
+-- server on the changes of state in Condiciones' EstadosServer; ConfImp is the printing setup.
+CREATE TABLE IF NOT EXISTS "M3NotificacionesXHub" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "IdRep"       varchar(20)  NOT NULL,
+    "IDUbicacion" varchar(20)  NOT NULL,
+    "IdHub"       varchar(20)  NOT NULL,
+    "Descripcion" varchar(200),
+    "Correr"      varchar(5)   NOT NULL DEFAULT 'L',
+    "Tipo"        integer      NOT NULL DEFAULT 1,
+    "Condiciones" text         NOT NULL DEFAULT '{}',
+    "Data"        text,
+    "ConfImp"     text,
+    PRIMARY KEY ("IdKatios", "IdRep", "IDUbicacion", "IdHub")
+);
+
+-- The tickets a till sent while offline, as the server replayed them: Procesada 1 when every
+-- change went through, else the engine's error (M3ProcOffline); M3ProcOffline2 is the queue of
+-- the second version, read before a ticket is recorded.
+CREATE TABLE IF NOT EXISTS "M3ProcOffline" (
+    "IdKatios"   varchar(20)  NOT NULL,
+    "IdM3"       varchar(50)  NOT NULL,
+    "IDProceso"  varchar(50)  NOT NULL,
+    "FechaSYNC"  timestamp    NOT NULL,
+    "Procesada"  integer      NOT NULL DEFAULT 0,
+    "MSJError"   text,
+    PRIMARY KEY ("IdKatios", "IdM3", "IDProceso")
+);
+CREATE TABLE IF NOT EXISTS "M3ProcOffline2" (
+    "IdKatios"   varchar(20)  NOT NULL,
+    "IdM3"       varchar(50)  NOT NULL,
+    "IDProceso"  varchar(50)  NOT NULL,
+    "FechaIni"   timestamp,
+    "FechaSYNC"  timestamp,
+    "FechaFin"   timestamp,
+    "Procesada"  varchar(5)   NOT NULL DEFAULT '0',
+    "MSJError"   text,
+    "Archivo"    varchar(300),
+    PRIMARY KEY ("IdKatios", "IdM3", "IDProceso")
 );
 
 -- One-use authorisation codes of an account (their hash), from when they were issued.
@@ -1162,9 +1253,9 @@ RETURNS text LANGUAGE sql STABLE AS $$ SELECT xmlelement(name "RESPUESTA", "M3Xm
 -- both); their stock; three payment forms and two shipping forms; the product classification.
 INSERT INTO "M3Ubicaciones" ("IdKatios", "IDUbicacion", "Nombre", "TipoUbicacion", "TDocAdmin", "NDocAdmin", "JConfiguracion", "Estado", "DocumentoID",
     "APLUbicExternas", "CodPostal", "Direccion", "APLWeb", "XMLConfig") VALUES
-    ('DEMO', '1', 'Tienda Centro', 1, 'CC', '1000000001', '{"BANNERPROMO":[],"CAROUSEL":[]}', 1, 'DEMO-CENTRO', false, '06000', 'Av. Juarez 10, Centro', true,
+    ('DEMO', '1', 'Tienda Centro', 1, 'CC', '1000000001', '{"BannerPromo":[{"id":"1","Imagen":"promo-cafe.jpg","Texto":"Cafe de altura al 2x1"}],"Carousel":[{"id":"1","Imagen":"tazas.jpg"},{"id":"2","Imagen":"cafe.jpg"}]}', 1, 'DEMO-CENTRO', false, '06000', 'Av. Juarez 10, Centro', true,
      '<CONFIG><IMPRESORA>TICKET</IMPRESORA><LISTA>1</LISTA></CONFIG>'),
-    ('DEMO', '2', 'Tienda Norte', 1, 'CC', '1000000002', '{"BANNERPROMO":[],"CAROUSEL":[]}', 1, 'DEMO-NORTE', false, '64000', 'Av. Constitucion 200, Monterrey', true,
+    ('DEMO', '2', 'Tienda Norte', 1, 'CC', '1000000002', '{"BannerPromo":[{"id":"1","Imagen":"promo-taza.jpg","Texto":"Tazas a 65 el fin de semana"}],"Carousel":[{"id":"1","Imagen":"norte.jpg"}]}', 1, 'DEMO-NORTE', false, '64000', 'Av. Constitucion 200, Monterrey', true,
      '<CONFIG><IMPRESORA>TICKET</IMPRESORA><LISTA>1</LISTA></CONFIG>')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3Hubs" ("IdKatios", "IDUbicacion", "IdHub", "APLPropios", "Configuracion", "Tipo", "Estado", "Base") VALUES
@@ -1176,8 +1267,9 @@ INSERT INTO "M3UbiAdicionales" ("IdKatios", "IDUbicacion", "Atributo", "Valor") 
     ('DEMO', '2', 'COD_POSTALES', '64000,64010')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3UbiInventario" VALUES ('DEMO', '1', '1'), ('DEMO', '2', '2') ON CONFLICT DO NOTHING;
-INSERT INTO "M3ListaPrecios" VALUES ('DEMO', '1', 'Lista general', 1) ON CONFLICT DO NOTHING;
-INSERT INTO "M3ConfigLP" VALUES ('DEMO', '*', '1', NULL) ON CONFLICT DO NOTHING;
+-- The general list at every location; Tienda Norte (2) also has its weekend outlet list.
+INSERT INTO "M3ListaPrecios" VALUES ('DEMO', '1', 'Lista general', 1), ('DEMO', '2', 'Lista outlet Norte', 2) ON CONFLICT DO NOTHING;
+INSERT INTO "M3ConfigLP" VALUES ('DEMO', '*', '1', NULL), ('DEMO', '2', '2', '{"DIAS":"SAB,DOM"}') ON CONFLICT DO NOTHING;
 INSERT INTO "TVersionApl" VALUES ('DEMO', 'CUNAIMGS', 'http', '127.0.0.1:8080/Storage', '1') ON CONFLICT DO NOTHING;
 INSERT INTO "M3SKPlantilla" VALUES
     ('DEMO', 'PRD', '1', 'Producto de la tienda', 6, 'CUNA_PRD', '{"CARACTERES":"6","SKP2":{"Data":[{"Cod":"250G","Desc":"250 gramos"},{"Cod":"350ML","Desc":"350 mililitros"}]},"SKP3":{"Data":{"Atri":"PRESENTACIONES"}}}'),
@@ -1197,7 +1289,8 @@ ON CONFLICT DO NOTHING;
 INSERT INTO "M3PRDLISTA" VALUES
     ('DEMO', '1', 'CAF250', '1', 120.00, 110.00, NULL, NULL),
     ('DEMO', '1', 'TAZ350', '1', 80.00, NULL, NULL, NULL),
-    ('DEMO', '1', 'PAQ001', '1', 180.00, NULL, NULL, NULL)
+    ('DEMO', '1', 'PAQ001', '1', 180.00, NULL, NULL, NULL),
+    ('DEMO', '2', 'TAZ350', '1', 65.00, NULL, NULL, NULL)
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3PrcPresent" VALUES ('DEMO', '1', 'CAF250', '1', '6', 105.00, 24) ON CONFLICT DO NOTHING;
 INSERT INTO "M3PRDPACKDET" VALUES
@@ -1236,10 +1329,24 @@ ON CONFLICT DO NOTHING;
 INSERT INTO "M3FormasPago" VALUES
     ('DEMO', 1, 'Efectivo', '{"CAMBIO":"1"}', '{"TIPO":"EFECTIVO"}', '01'),
     ('DEMO', 2, 'Tarjeta', '{"CAMBIO":"0"}', '{"TIPO":"TARJETA","PINPAD":"BBVA"}', '04'),
-    ('DEMO', 3, 'Pago en linea', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MP"}', '03')
+    ('DEMO', 3, 'Pago en linea', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MP"}', '03'),
+    ('DEMO', 5, 'Liga de pago MIT', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MIT"}', '04'),
+    ('DEMO', 13, 'Tarjeta en linea BBVA', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"BBVA"}', '04')
+ON CONFLICT DO NOTHING;
+-- The online forms' gateways (their payment stand-ins answer unpaid: stubs/IMIT, stubs/IMP,
+-- stubs/BbvaSdk; Mercado Pago's payment notices are read from stubs/MercadoPago).
+INSERT INTO "M3FPInte" VALUES ('DEMO', 3, 'MERCADOPAGO', 'PAGOLINEA'), ('DEMO', 5, 'MIT', 'PAGOLINEA'), ('DEMO', 13, 'BBVA', 'PAGOLINEA')
+ON CONFLICT DO NOTHING;
+INSERT INTO "Integraciones" ("IdKatios", "IdConexion", "Conexion", "TRX", "TramaEntrada") VALUES
+    ('DEMO', 'M3_MP', 'MERCADOPAGO', 'PAGOLINEA', '{"INTEGRACION":"MP","PublicKey":"TEST-pk-demo","AccessToken":"TEST-4829100000-DEMO","AppId":"482910","Moneda":"MXN",'
+        '"Success":"http://127.0.0.1:8080/WebSites/pago/ok","Failure":"http://127.0.0.1:8080/WebSites/pago/error","Pending":"http://127.0.0.1:8080/WebSites/pago/pendiente"}'),
+    ('DEMO', 'M3_MIT', 'MIT', 'PAGOLINEA', '{"INTEGRACION":"MIT","id_company":"DEMO","id_branch":"0001","user":"demo","pwd":"demo","moneda":"MXN","canal":"W",'
+        '"omitir_notif_default":"1","promociones":"C","st_correo":"1","st_cr":"A"}'),
+    ('DEMO', 'M3_BBVA', 'BBVA', 'PAGOLINEA', '{"INTEGRACION":"BBVA","ApiKey":"sk_demo_bbva","MerchantId":"mdemobbva","Produccion":"0","affiliation_bbva":"720931",'
+        '"currency":"MXN","use_3d_secure":"true","RedirectUrl":"http://127.0.0.1:8080/WebSites/pago/bbva"}')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3FPagoXProceso" VALUES
-    ('DEMO', 'TicketVenta', '*', '*', 1, 1), ('DEMO', 'TicketVenta', '*', '*', 2, 2), ('DEMO', 'TicketVenta', '*', '2', 3, 3),
+    ('DEMO', 'TicketVenta', '*', '*', 1, 1), ('DEMO', 'TicketVenta', '*', '*', 2, 2), ('DEMO', 'TicketVenta', '*', '2', 3, 3), ('DEMO', 'TicketVenta', '*', '*', 5, 4), ('DEMO', 'TicketVenta', '*', '*', 13, 5),
     ('DEMO', 'PedidoWeb', '*', '*', 3, 1)
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3FormasEnvio" VALUES
@@ -1540,15 +1647,21 @@ END $$;
 -- delivered; each change posts its journal transaction.
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
     ('DEMO', '3001', 'Venta de mostrador M3', 4), ('DEMO', '3002', 'Pago de venta M3', 4), ('DEMO', '3003', 'Entrega de venta M3', 4),
-    ('DEMO', '3004', 'Movimiento de monedero M3', 4), ('DEMO', '3005', 'Bono de devolucion M3', 4), ('DEMO', '3006', 'Saldo aleatorio M3', 4), ('DEMO', '3007', 'Generacion de cupones M3', 4)
+    ('DEMO', '3020', 'Movimiento de monedero M3', 4), ('DEMO', '3021', 'Bono de devolucion M3', 4), ('DEMO', '3022', 'Saldo aleatorio M3', 4), ('DEMO', '3023', 'Generacion de cupones M3', 4),
+    ('DEMO', '3030', 'Apertura de ubicacion M3', 4), ('DEMO', '3031', 'Cierre de ubicacion M3', 4), ('DEMO', '3032', 'Apertura de caja M3', 4), ('DEMO', '3033', 'Cierre de caja M3', 4), ('DEMO', '3034', 'Ajuste de negativos al cierre M3', 4), ('DEMO', '3035', 'Pedido en linea M3', 4)
 ON CONFLICT DO NOTHING;
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
     ('DEMO', 'TicketVenta', '', '', 'Activo', 'Venta', 'PROCESO', 'VEN_REG', '3001'),
     ('DEMO', 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'PROCESO', 'PAG', '3002'),
-    ('DEMO', 'TicketVenta', 'Activo', 'Pagado', 'Cerrado', 'Entregado', 'PROCESO', 'ENV', '3003')
+    ('DEMO', 'TicketVenta', 'Activo', 'Pagado', 'Cerrado', 'Entregado', 'PROCESO', 'ENV', '3003'),
+    -- Paid online: the gateway's link (PAGONLINE) leaves the payment pending (PD) in Espera; the
+    -- gateway's notice moves it to Entrega (approved) or Pago (refused, to pay again).
+    ('DEMO', 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Espera', 'PROCESO', 'PAGONLINE', '3002'),
+    ('DEMO', 'TicketVenta', 'Activo', 'Espera', 'Activo', 'Entrega', 'PROCESO', 'PAG', '3002'),
+    ('DEMO', 'TicketVenta', 'Activo', 'Espera', 'Activo', 'Pago', 'PROCESO', 'PAG', '3002')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3GENERALES" ("IdLorrinix", "Nombre", "Trxs", "TrxsPPal") VALUES
-    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/><TRX TRX="MONEDERO" IDTRX="3004"/><TRX TRX="GEN_BONO_DEVOLUCION" IDTRX="3005"/><TRX TRX="GEN_SXC_ALEATORIO" IDTRX="3006"/><TRX TRX="GEN_CUPON" IDTRX="3007"/></TRXPPAL>')
+    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/><TRX TRX="MONEDERO" IDTRX="3020"/><TRX TRX="GEN_BONO_DEVOLUCION" IDTRX="3021"/><TRX TRX="GEN_SXC_ALEATORIO" IDTRX="3022"/><TRX TRX="GEN_CUPON" IDTRX="3023"/><TRX TRX="AUBIC" IDTRX="3030"/><TRX TRX="CUBIC" IDTRX="3031"/><TRX TRX="AHUB" IDTRX="3032"/><TRX TRX="CHUB" IDTRX="3033"/><TRX TRX="AjusteCierre" IDTRX="3034"/><TRX TRX="PedidoWeb" IDTRX="3035"/></TRXPPAL>')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3TrxProcesamiento" VALUES
     ('DEMO', 1, 'VEN_REG', 'CANTIDAD', 'M3SALDOSITEMUB', '-', '@CANTIDAD')
@@ -2370,3 +2483,356 @@ INSERT INTO "M3TrxProcesamiento" VALUES ('DEMO', 101, 'DEV_REG', 'CANTIDAD', 'M3
 UPDATE "M3GENERALES" g SET "TrxsPPal" = replace(replace(g."TrxsPPal", '<TRX TRX="TicketVenta" IDTRX="3001"/>', '<TRX TRX="TicketVenta" IDTRX="3001" APLFE="1"/>'), '</TRXPPAL>',
     '<TRX TRX="DevolucionTicket" IDTRX="3004" APLNC="1"/><TRX TRX="M3AGRP" IDTRX="3012"/><TRX TRX="Gen Factura Electronica" IDTRX="3010"/><TRX TRX="Gen NotaCredito Electronica" IDTRX="3011"/></TRXPPAL>')
  WHERE g."IdLorrinix" = 'DEMO' AND g."Nombre" = 'DEFAULT' AND g."TrxsPPal" NOT LIKE '%APLFE%';
+
+-- ============================================================ procedures: a change's actions, pending actions
+CREATE OR REPLACE FUNCTION "getAccionesByProceso"("IDKATIOS" varchar, "IDPROCESO" varchar, "ESTOrigen" varchar, "SubEstOr" varchar, "EstDestino" varchar, "SubEstadoDes" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "TAccionesProceso", xmlattributes(a."IdAccion" AS "IdAccion", a."IDProceso" AS "IDProceso",
+               a."EstOrigen" AS "EstOrigen", a."SubEstadoOri" AS "SubEstadoOri", a."EstDestino" AS "EstDestino", a."SubEstadoDes" AS "SubEstadoDes", a."Accion" AS "Accion"),
+               (SELECT xmlagg(xmlelement(name "TAccProcAdicionales", xmlattributes(d."Atributo" AS "Atributo", d."Valor" AS "Valor", d."Estructura" AS "Estructura")) ORDER BY d."Atributo")
+                  FROM "TAccProcAdicionales" d WHERE d."IdKatios" = a."IdKatios" AND d."IdAccion" = a."IdAccion")) ORDER BY a."IdAccion"))::text
+      FROM "TAccionesProceso" a
+     WHERE a."IdKatios" = $1 AND a."IDProceso" = $2 AND a."EstOrigen" = coalesce($3, '') AND a."SubEstadoOri" = coalesce($4, '')
+       AND a."EstDestino" = $5 AND a."SubEstadoDes" = $6
+$$;
+
+-- The outcome of a process's interface action: OK, or PENDIENTE (counting the attempts).
+CREATE OR REPLACE FUNCTION "auM3AccionPendiente"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar, "ACCION" varchar, "ESTADO" varchar)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+BEGIN
+    IF coalesce("IDM3", '') = '' OR coalesce("ACCION", '') = '' THEN RAISE EXCEPTION 'La accion y el proceso son obligatorios'; END IF;
+    INSERT INTO "M3AccionPendiente" ("IDLorrinix", "IdM3", "TMIdProceso", "Accion", "Estado") VALUES ("IDKATIOS", "IDM3", "IDPROCESO", "ACCION", "ESTADO")
+    ON CONFLICT ("IDLorrinix", "IdM3", "TMIdProceso", "Accion") DO UPDATE
+       SET "Estado" = EXCLUDED."Estado", "Intentos" = "M3AccionPendiente"."Intentos" + 1, "Fecha" = localtimestamp;
+END $$;
+
+-- The demo sale ticket's payment is pushed to the ERP (IntegracionLantelio's PAYMENT webhook).
+INSERT INTO "TAccionesProceso" VALUES
+    ('DEMO', 1, 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'PAG'),
+    ('DEMO', 2, 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'I-SHY-PAYMENT')
+ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: customers' billing data
+-- A customer's billing data by RFC (one DATOSFACTURACION element).
+CREATE OR REPLACE FUNCTION "getDatosFacturacionFromRFC"("IDKATIOS" varchar, "RFC" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "DATOSFACTURACION", xmlattributes(f."RFC" AS "RFC", f."RazonSocial" AS "RazonSocial", f."RegFiscal" AS "RegFiscal",
+               f."CodPostal" AS "CodPostal", f."Fecha" AS "Fecha"))::text
+      FROM "M3DatosFacturacion" f WHERE f."IdKatios" = $1 AND f."RFC" = upper(trim($2))
+$$;
+
+-- Adds or updates a customer's billing data: an RFC has 12 (company) or 13 (person) characters.
+CREATE OR REPLACE FUNCTION "actualizarRFC"("IDKATIOS" varchar, "RFC" varchar, "CODPOSTAL" varchar, "REGFISCAL" varchar, "RAZONSOCIAL" varchar)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+BEGIN
+    IF upper(trim(coalesce("RFC", ''))) !~ '^[A-Z&Ñ]{3,4}[0-9]{6}[A-Z0-9]{3}$' THEN RAISE EXCEPTION 'El RFC % no es valido', "RFC"; END IF;
+    IF coalesce(trim("RAZONSOCIAL"), '') = '' OR coalesce(trim("CODPOSTAL"), '') !~ '^[0-9]{5}$' THEN
+        RAISE EXCEPTION 'La razon social y el codigo postal (5 digitos) del RFC % son obligatorios', "RFC";
+    END IF;
+    INSERT INTO "M3DatosFacturacion" ("IdKatios", "RFC", "RazonSocial", "RegFiscal", "CodPostal") VALUES ("IDKATIOS", upper(trim("RFC")), trim("RAZONSOCIAL"), "REGFISCAL", "CODPOSTAL")
+    ON CONFLICT ON CONSTRAINT "M3DatosFacturacion_pkey" DO UPDATE SET "RazonSocial" = EXCLUDED."RazonSocial", "RegFiscal" = EXCLUDED."RegFiscal", "CodPostal" = EXCLUDED."CodPostal", "Fecha" = now();
+END $$;
+
+-- The CFDI uses a process type's invoice may carry (the issuer's catalogue, CONFIGURACION/CFDI):
+-- every use for a process invoiced (APLFE in the company's TrxsPPal), the credit notes' use for one
+-- credited (APLNC).
+CREATE OR REPLACE FUNCTION "getCFDIsXProceso"("IDKATIOS" varchar, "IDPROCESO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    WITH proc AS (SELECT (xpath('string(/TRXPPAL/TRX[@TRX="' || replace($2, '"', '') || '"]/@APLFE)', g."TrxsPPal"::xml))[1]::text AS fe,
+                    (xpath('string(/TRXPPAL/TRX[@TRX="' || replace($2, '"', '') || '"]/@APLNC)', g."TrxsPPal"::xml))[1]::text AS nc
+               FROM "M3GENERALES" g WHERE g."IdLorrinix" = $1 AND g."Nombre" = 'DEFAULT'),
+    usos AS (SELECT (xpath('string(/CFDI/CODIGO)', c))[1]::text AS codigo, (xpath('string(/CFDI/DESCRIPCION)', c))[1]::text AS descripcion,
+                    (xpath('string(/CONFIGURACION/FACTURAMX/UsoCFDINC)', e."XMLConfig"::xml))[1]::text AS usonc
+               FROM "FEIdXEmpresa" e, unnest(xpath('/CONFIGURACION/CFDI/CFDI', e."XMLConfig"::xml)) c WHERE e."IdKatios" = $1)
+    SELECT xmlelement(name "CFDIS", xmlagg(xmlelement(name "CFDI", xmlattributes(u.codigo AS "CODIGO", u.descripcion AS "DESCRIPCION")) ORDER BY u.codigo))::text
+      FROM usos u, proc p
+     WHERE p.fe = '1' OR (p.nc = '1' AND u.codigo = u.usonc)
+    HAVING count(*) > 0
+$$;
+
+-- ============================================================ procedures: the hubs' printing and notifications
+CREATE OR REPLACE FUNCTION "M3XmlNotificacionXHub"(n "M3NotificacionesXHub") RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "M3NotificacionesXHub", xmlattributes(n."Descripcion" AS "Descripcion", n."IdRep" AS "IdRep", n."IDUbicacion" AS "IDUbicacion",
+        n."IdHub" AS "IdHub", n."Correr" AS "Correr", n."Tipo" AS "Tipo", n."Condiciones" AS "Condiciones", n."Data" AS "Data", n."ConfImp" AS "ConfImp"))
+$$;
+
+-- A hub's notifications (one RESPUESTA).
+CREATE OR REPLACE FUNCTION "M3GetM3NotificacionesXHub"("IDKATIOS" varchar, "IdHub" varchar, "IdUbicacion" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg("M3XmlNotificacionXHub"(n) ORDER BY n."IdRep"))::text
+      FROM "M3NotificacionesXHub" n WHERE n."IdKatios" = $1 AND n."IdHub" = $2 AND n."IDUbicacion" = $3
+    HAVING count(*) > 0
+$$;
+
+-- One report's notification at a hub.
+CREATE OR REPLACE FUNCTION "m3_get_notificacion_x_hub"("idLorrinix" varchar, "idRep" varchar, "idUbicacion" varchar, "idHub" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlNotificacionXHub"(n)::text FROM "M3NotificacionesXHub" n
+     WHERE n."IdKatios" = $1 AND n."IdRep" = $2 AND n."IDUbicacion" = $3 AND n."IdHub" = $4
+$$;
+
+-- A report's printing setup at a hub (a JSON object).
+CREATE OR REPLACE FUNCTION "guardarCambiosConfiguracionImpresion"("IDKATIOS" varchar, "IDREP" varchar, "IDUBICACION" varchar, "IDHUB" varchar, "CONFIMP" varchar)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+BEGIN
+    IF json_typeof("CONFIMP"::json) <> 'object' THEN RAISE EXCEPTION 'La configuracion de impresion debe ser un objeto JSON'; END IF;
+    UPDATE "M3NotificacionesXHub" n SET "ConfImp" = "CONFIMP"
+     WHERE n."IdKatios" = "IDKATIOS" AND n."IdRep" = "IDREP" AND n."IDUbicacion" = "IDUBICACION" AND n."IdHub" = "IDHUB";
+    IF NOT FOUND THEN RAISE EXCEPTION 'El reporte % no esta configurado en la caja % de la ubicacion %', "IDREP", "IDHUB", "IDUBICACION"; END IF;
+END $$;
+
+-- Tienda Norte's till prints the ticket and the cash closing; its delivered sales are mailed.
+INSERT INTO "M3NotificacionesXHub" VALUES
+    ('DEMO', '1', '2', '1', 'Ticket de venta', 'L', 1, '{}', NULL, '{"IMPRESORA":"TICKET","COPIAS":1,"ANCHO":80}'),
+    ('DEMO', '2', '2', '1', 'Corte de caja', 'L', 1, '{}', NULL, '{"IMPRESORA":"TICKET","COPIAS":2,"ANCHO":80}'),
+    ('DEMO', '3', '2', '1', 'Correo de venta entregada', 'F', 2,
+     '{"EstadosServer":[{"Estado":"Activo","SubEstado":"Pagado","EstadoDest":"Cerrado","SubEstadoDest":"Entregado"}]}', NULL, '{}')
+ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: generic table maintenance (CRUD)
+-- A table's columns for the generic maintenance: NOTNULL its key (the update's WHERE), NULL the
+-- others (what it sets); computed columns are left out. An unknown table answers the error.
+CREATE OR REPLACE FUNCTION "CRUD_GetColumnsByTable"("Table" varchar)
+RETURNS SETOF text LANGUAGE plpgsql STABLE AS $$
+DECLARE t text;
+BEGIN
+    SELECT c.relname INTO t FROM pg_class c JOIN pg_namespace n ON n.oid = c.relnamespace
+     WHERE n.nspname = 'public' AND c.relkind = 'r' AND lower(c.relname) = lower("Table") ORDER BY c.relname = "Table" DESC LIMIT 1;
+    IF t IS NULL THEN RAISE EXCEPTION 'La tabla % no existe', "Table"; END IF;
+    RETURN QUERY
+    SELECT xmlelement(name "RESPUESTA", xmlelement(name "COLUMNS", xmlagg(
+               CASE WHEN c.clave THEN xmlelement(name "NOTNULL", xmlelement(name "field", c.column_name), xmlelement(name "type", c.data_type))
+                    ELSE xmlelement(name "NULL", xmlelement(name "field", c.column_name), xmlelement(name "type", c.data_type)) END ORDER BY c.ordinal_position)))::text
+      FROM (SELECT c.*, EXISTS (SELECT 1 FROM information_schema.table_constraints tc JOIN information_schema.key_column_usage k
+                                   ON k.constraint_name = tc.constraint_name AND k.table_name = tc.table_name
+                                 WHERE tc.table_name = t AND tc.constraint_type = 'PRIMARY KEY' AND k.column_name = c.column_name) AS clave
+              FROM information_schema.columns c WHERE c.table_schema = 'public' AND c.table_name = t AND c.is_generated = 'NEVER') c;
+END $$;
+
+-- ============================================================ procedures: the journal as searched (M3Trx)
+-- The journal searches take a T-SQL WHERE fragment that RNM3Trx builds from the filters, over the
+-- aliases DP (the entry), PRO (its M3 process), FT (where it was worked) and PER (the person), with
+-- [bracketed] and unquoted names in any case and table hints. "M3SqlFragmento" gives it to
+-- PostgreSQL: hints dropped, brackets off, so that every name folds to lower case; the aliases are
+-- subqueries with lower-case columns, and the tables a fragment names itself are temporary views
+-- with lower-case columns ("M3VistasMinusculas").
+CREATE OR REPLACE FUNCTION "M3SqlFragmento"(w text) RETURNS text LANGUAGE sql IMMUTABLE AS $$
+    SELECT regexp_replace(regexp_replace(regexp_replace(coalesce(w, ''), '\s*WITH\s*\(\s*NOLOCK\s*\)', '', 'gi'), '\[([^\]]+)\]', '\1', 'g'),
+                          '\mselect\s+top\s+1\s+(.*?)\s+from\s', 'select \1 from ', 'gi')
+$$;
+
+CREATE OR REPLACE FUNCTION "M3VistasMinusculas"(VARIADIC tablas text[]) RETURNS void LANGUAGE plpgsql AS $$
+DECLARE t text; cols text;
+BEGIN
+    FOREACH t IN ARRAY tablas LOOP
+        SELECT string_agg(format('%I AS %I', c.column_name, lower(c.column_name)), ', ' ORDER BY c.ordinal_position) INTO cols
+          FROM information_schema.columns c WHERE c.table_schema = 'public' AND c.table_name = t;
+        EXECUTE format('DROP VIEW IF EXISTS pg_temp.%I', lower(t));
+        EXECUTE format('CREATE TEMP VIEW %I AS SELECT %s FROM public.%I', lower(t), cols, t);
+    END LOOP;
+END $$;
+
+-- The entries (data elements) that match the filters: with the hierarchy, the parents only, each
+-- with its children (HIJO); asked for the children (TRAERHIJOS), every matching entry.
+CREATE OR REPLACE FUNCTION "M3_GetDiarioV2"("IDKATIOS" varchar, "WHERE" text, "TRAERHIJOS" boolean DEFAULT false, "MOSTRARJERARQUIA" boolean DEFAULT true)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+DECLARE r text;
+BEGIN
+    PERFORM "M3VistasMinusculas"('Diario', 'DiarioAdicionales', 'TRX');
+    EXECUTE format($q$
+        SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "data", xmlattributes(dp.iddiario AS "IdDiario", dp.ctivo AS "Ctivo", dp.fechadia AS "FechaDia",
+                   dp.fechaefectiva AS "FechaEfectiva", dp.idtrx AS "IdTrx", t."Descripcion" AS "Trx", dp.valor AS "Valor", dp.tdoc AS "TDoc", dp.ndoc AS "NDoc",
+                   dp.observacion AS "Observacion", dp.idseguimiento AS "IdSeguimiento", dp.therencia AS "THerencia", dp.tipotrx AS "TipoTRX",
+                   pro.idm3 AS "IdM3", pro.tmidproceso AS "IdProceso", coalesce(ft.idubicacion::text, pro.ubic1::text) AS "Ubicacion", coalesce(ft.idhub::text, pro.idhub::text) AS "Hub"),
+                   CASE WHEN %3$L AND NOT %2$L THEN (SELECT xmlagg(xmlelement(name "HIJO", xmlattributes(h."IdDiario" AS "IdDiario", h."IdTrx" AS "IdTrx", h."Valor" AS "Valor",
+                            h."FechaDia" AS "FechaDia", h."Observacion" AS "Observacion")) ORDER BY h."IdDiario")
+                       FROM "Diario" h WHERE h."IdKatios" = dp.idkatios AND h."IdSeguimiento" = dp.iddiario::text AND h."IdDiario" <> dp.iddiario) END)
+               ORDER BY dp.iddiario DESC))::text
+          FROM (SELECT d."IdKatios" idkatios, d."IdDiario" iddiario, d."Ctivo"::text ctivo, d."FechaDia" fechadia, d."FechaEfectiva" fechaefectiva, d."IdTrx" idtrx,
+                       d."Valor" valor, d."TDoc" tdoc, d."NDoc" ndoc, d."Observacion" observacion, d."IdSeguimiento" idseguimiento, d."THerencia" therencia,
+                       d."TipoTRX" tipotrx, d."Dato1" dato1, d."Dato2" dato2, d."Memo" memo FROM "Diario" d) dp
+          LEFT JOIN "TRX" t ON t."IdKatios" = dp.idkatios AND t."IdTrx" = dp.idtrx
+          LEFT JOIN LATERAL (SELECT p."IdM3" idm3, p."TMIdProceso" tmidproceso, p."Ubic1" ubic1, p."IDHub" idhub, p."NDoc" ndoc, p."TDoc" tdoc FROM "M3Procesos" p
+                              WHERE p."IdKatios" = dp.idkatios AND (p."IDDiario" = dp.iddiario::text OR p."IDDiario" = dp.idseguimiento) LIMIT 1) pro ON true
+          LEFT JOIN LATERAL (SELECT f."IdUbic" idubicacion, f."IdHub" idhub FROM "M3FTrabajo" f WHERE f."IdKatios" = dp.idkatios AND f."IdM3" = pro.idm3 AND f."TMIdProceso" = pro.tmidproceso) ft ON true
+          LEFT JOIN LATERAL (SELECT n."Nombres" nombres FROM "Personas" n WHERE n."IdKatios" = dp.idkatios AND n."NDoc"::text = dp.ndoc LIMIT 1) per ON true
+         WHERE dp.idkatios = %1$L %4$s %5$s
+        HAVING count(*) > 0 $q$, "IDKATIOS", "TRAERHIJOS", "MOSTRARJERARQUIA",
+        CASE WHEN "MOSTRARJERARQUIA" AND NOT "TRAERHIJOS" THEN $w$AND coalesce(dp.idseguimiento, '0') IN ('0', '')$w$ ELSE '' END, "M3SqlFragmento"("WHERE")) INTO r;
+    IF r IS NOT NULL THEN RETURN NEXT r; END IF;
+END $$;
+
+CREATE OR REPLACE FUNCTION "M3_GetDiario"("IDKATIOS" varchar, "WHERE" text, "TRAERHIJOS" boolean DEFAULT false, "MOSTRARJERARQUIA" boolean DEFAULT true)
+RETURNS SETOF text LANGUAGE sql AS $$ SELECT "M3_GetDiarioV2"($1, $2, $3, $4) $$;
+
+-- The last TOP entries (Diario elements) that match the filters, newest first.
+CREATE OR REPLACE FUNCTION "m3_getDiarioTrx"("IDKATIOS" varchar, "TOP" varchar, "WHERE" text)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+DECLARE r text;
+BEGIN
+    PERFORM "M3VistasMinusculas"('Diario', 'DiarioAdicionales', 'TRX');
+    EXECUTE format($q$
+        SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "Diario", xmlattributes(x.iddiario AS "IdDiario", x.ctivo AS "Ctivo", x.fechadia AS "FechaDia",
+                   x.idtrx AS "IdTrx", x.trx AS "Trx", x.valor AS "Valor", x.ndoc AS "NDoc", x.observacion AS "Observacion", x.idseguimiento AS "IdSeguimiento")) ORDER BY x.iddiario DESC))::text
+          FROM (SELECT dp.*, t."Descripcion" trx
+                  FROM (SELECT d."IdKatios" idkatios, d."IdDiario" iddiario, d."Ctivo"::text ctivo, d."FechaDia" fechadia, d."FechaEfectiva" fechaefectiva, d."IdTrx" idtrx,
+                               d."Valor" valor, d."TDoc" tdoc, d."NDoc" ndoc, d."Observacion" observacion, d."IdSeguimiento" idseguimiento FROM "Diario" d) dp
+                  LEFT JOIN "TRX" t ON t."IdKatios" = dp.idkatios AND t."IdTrx" = dp.idtrx
+                 WHERE dp.idkatios = %1$L %3$s ORDER BY dp.iddiario DESC LIMIT %2$s) x
+        HAVING count(*) > 0 $q$, "IDKATIOS", CASE WHEN "TOP" ~ '^[0-9]+$' THEN "TOP" ELSE '50' END, "M3SqlFragmento"("WHERE")) INTO r;
+    IF r IS NOT NULL THEN RETURN NEXT r; END IF;
+END $$;
+
+-- The company's transaction types, for the journal's search (TIPOS elements).
+CREATE OR REPLACE FUNCTION "M3_GETINFOTRX"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "TIPOS", xmlattributes(t."IdTrx" AS "IdTrx", t."Descripcion" AS "Descripcion"))::text, '' ORDER BY t."IdTrx")
+      FROM "TRX" t WHERE t."IdKatios" = $1
+    HAVING count(*) > 0
+$$;
+
+-- DEMO searches its journal with the second version (the process and where it was worked).
+INSERT INTO "KatiosM3" VALUES ('DEMO', 'VDIARIO', '2') ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: the processes' board (ProcesosM3)
+-- The activities of a location, each with its process types and how many of them are open there
+-- (ACTIVIDADES/PROCESO); QUERYDYN narrows the processes (RNProcesoM3 writes "AND M3P.NDOC IN (...)",
+-- M3P the process with lower-case columns); a profile (NOMPERFIL) sees the process types its
+-- ProcesosXPerfil rows give it.
+CREATE OR REPLACE FUNCTION "M3Get_ActividadesYProcesos"("IDKATIOS" varchar, "IDUBICACION" varchar, "QUERYDYN" text DEFAULT '', "NOMPERFIL" varchar DEFAULT '')
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+DECLARE r text;
+BEGIN
+    EXECUTE format($q$
+        SELECT string_agg(xmlelement(name "ACTIVIDADES", xmlattributes(a.id AS "IdActividad", a.actividad AS "Actividad"), a.procesos)::text, '' ORDER BY a.id)
+          FROM (SELECT ap."IdActividad" id, ap."Actividad" actividad,
+                       xmlagg(xmlelement(name "PROCESO", xmlattributes(ap."IdProceso" AS "IdProceso", ap."Nombre" AS "Nombre",
+                           (SELECT count(*) FROM (SELECT p."IdKatios" idkatios, p."IdM3" idm3, p."TMIdProceso" tmidproceso, p."NDoc" ndoc, p."TDoc" tdoc, p."Ubic1" ubic1,
+                                                         p."IDHub" idhub, p."ValorNeto" valorneto FROM "M3Procesos" p) m3p
+                              JOIN "TProcesos" t ON t."IDKatios" = m3p.idkatios AND t."IDProceso" = m3p.tmidproceso AND t."Ctivo" = m3p.idm3
+                             WHERE m3p.idkatios = ap."IdLorrinix" AND m3p.tmidproceso = ap."IdProceso" AND m3p.ubic1::text = %2$L
+                               AND coalesce(t."EstadoGeneral", '') NOT IN ('TERMINADO', 'REVERSADO') AND t."Estado" <> 'Cerrado' %3$s) AS "Abiertos")) ORDER BY ap."Orden") procesos
+                  FROM "M3TActividadesProcesos" ap
+                 WHERE ap."IdLorrinix" = %1$L
+                   AND (coalesce(%4$L, '') = '' OR EXISTS (SELECT 1 FROM "ProcesosXPerfil" x WHERE x."IdKatios" = ap."IdLorrinix" AND x."NomPerfil" = %4$L AND x."IdProceso" = ap."IdProceso"))
+                 GROUP BY 1, 2) a
+        HAVING count(*) > 0 $q$, "IDKATIOS", "IDUBICACION", "M3SqlFragmento"("QUERYDYN"), "NOMPERFIL") INTO r;
+    IF r IS NOT NULL THEN RETURN NEXT r; END IF;
+END $$;
+
+-- A process type's sub-states at a location with the processes in each (SUBESTADOS/PROCESO);
+-- QUERYDYN narrows them by where they are worked (FT: "AND FT.IDHUB='1'").
+CREATE OR REPLACE FUNCTION "M3Get_M3ProcesosByIdProceso"("IDKATIOS" varchar, "IDPROCESO" varchar, "IDUBICACION" varchar, "QUERYDYN" text DEFAULT '', "NOMPERFIL" varchar DEFAULT '')
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+DECLARE r text;
+BEGIN
+    EXECUTE format($q$
+        SELECT string_agg(xmlelement(name "SUBESTADOS", xmlattributes(x.estado AS "Estado", x.subestado AS "SubEstado", x.n AS "Cantidad"), x.procesos)::text, '' ORDER BY x.estado, x.subestado)
+          FROM (SELECT t."Estado" estado, t."SubEstado" subestado, count(*) n,
+                       xmlagg(xmlelement(name "PROCESO", xmlattributes(m3p.idm3 AS "IdM3", m3p.fecha AS "Fecha", m3p.tdoc AS "TDoc", m3p.ndoc AS "NDoc", m3p.valorneto AS "ValorNeto",
+                           ft.idhub AS "Hub")) ORDER BY m3p.idm3) procesos
+                  FROM (SELECT p."IdKatios" idkatios, p."IdM3" idm3, p."TMIdProceso" tmidproceso, p."Fecha" fecha, p."NDoc" ndoc, p."TDoc" tdoc, p."Ubic1" ubic1, p."ValorNeto" valorneto
+                          FROM "M3Procesos" p) m3p
+                  JOIN "TProcesos" t ON t."IDKatios" = m3p.idkatios AND t."IDProceso" = m3p.tmidproceso AND t."Ctivo" = m3p.idm3
+                  LEFT JOIN (SELECT f."IdKatios" idkatios, f."IdM3" idm3, f."TMIdProceso" tmidproceso, f."IdUbic"::text idubicacion, f."IdHub"::text idhub FROM "M3FTrabajo" f) ft
+                    ON ft.idkatios = m3p.idkatios AND ft.idm3 = m3p.idm3 AND ft.tmidproceso = m3p.tmidproceso
+                 WHERE m3p.idkatios = %1$L AND m3p.tmidproceso = %2$L AND coalesce(ft.idubicacion, m3p.ubic1::text) = %3$L %4$s
+                   AND (coalesce(%5$L, '') = '' OR EXISTS (SELECT 1 FROM "ProcesosXPerfil" x WHERE x."IdKatios" = m3p.idkatios AND x."NomPerfil" = %5$L AND x."IdProceso" = m3p.tmidproceso))
+                 GROUP BY 1, 2) x
+        HAVING count(*) > 0 $q$, "IDKATIOS", "IDPROCESO", "IDUBICACION", "M3SqlFragmento"("QUERYDYN"), "NOMPERFIL") INTO r;
+    IF r IS NOT NULL THEN RETURN NEXT r; END IF;
+END $$;
+
+-- The store's cashier profile works the sale ticket.
+INSERT INTO "ProcesosXPerfil" ("IdKatios", "NomPerfil", "IdProceso", "EstOrigen", "SubEstOrigen", "EstDestino", "SubEstDestino", "Accion") VALUES
+    ('DEMO', 'CAJERO', 'TicketVenta', '', '', 'Activo', 'Venta', 'VEN_REG'),
+    ('DEMO', 'CAJERO', 'TicketVenta', 'Activo', 'Venta', 'Activo', 'Pagado', 'PAG')
+ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: tickets recorded offline
+-- The outcome of an offline ticket's replay (the last one counts).
+CREATE OR REPLACE FUNCTION "M3_ADDPROCESO_OFFLINE"("iIdLorrinix" varchar, "iIdM3" varchar, "iIDProceso" varchar, "iFechaSYNC" varchar, "iProcesada" varchar, "iMSJError" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3ProcOffline" VALUES ($1, $2, $3, $4::timestamp, $5::integer, nullif($6, ''))
+    ON CONFLICT ("IdKatios", "IdM3", "IDProceso") DO UPDATE SET "FechaSYNC" = EXCLUDED."FechaSYNC", "Procesada" = EXCLUDED."Procesada", "MSJError" = EXCLUDED."MSJError"
+    RETURNING NULL::text
+$$;
+
+-- The tickets replayed from offline between two days, whole (M3P), with their current state.
+CREATE OR REPLACE FUNCTION "M3_GetProcesosOffLine"("IDKATIOS" varchar, "FECHAINI" date, "FECHAFIN" date)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg("M3XmlProceso"(o."IdKatios", o."IdM3", o."IDProceso")::text, '' ORDER BY o."FechaSYNC", o."IdM3")
+      FROM "M3ProcOffline" o
+     WHERE o."IdKatios" = $1 AND o."FechaSYNC" >= $2 AND o."FechaSYNC" < $3 AND o."Procesada" = 1
+       AND EXISTS (SELECT 1 FROM "M3Procesos" p WHERE p."IdKatios" = o."IdKatios" AND p."IdM3" = o."IdM3" AND p."TMIdProceso" = o."IDProceso")
+    HAVING count(*) > 0
+$$;
+
+-- DEMO's tills record the sale ticket offline: sold, paid and delivered when they reconnect.
+UPDATE "M3GENERALES" SET "ConfigOffline" = '{"M3Procesos":{"IDProceso":"TicketVenta","Estados":[' ||
+    '{"EstOrigen":"","SubEstOrigen":"","EstDestino":"Activo","SubEstDestino":"Venta"},' ||
+    '{"EstOrigen":"Activo","SubEstOrigen":"Venta","EstDestino":"Activo","SubEstDestino":"Pagado"},' ||
+    '{"EstOrigen":"Activo","SubEstOrigen":"Pagado","EstDestino":"Cerrado","SubEstDestino":"Entregado"}]}}'
+ WHERE "IdLorrinix" = 'DEMO' AND "Nombre" = 'DEFAULT' AND "ConfigOffline" IS NULL;
+
+-- A carrier's delivery notice (cambioDeEstadoExterno with the template M3EXT, JSON
+-- {"guias": [{"referencia": <IdM3>, ...}]}): each ticket named is loaded from the database and
+-- moved from paid to delivered.
+INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES
+    ('DEMO', 720, 'IMPORTAR', 'Aviso de entrega de paqueteria (json)',
+     '<PROCESAMIENTO><CONFIG><TipoEjecucion>COMPLETO</TipoEjecucion><Separador>;</Separador><LineaInicialInformacion>1</LineaInicialInformacion>'
+     '<TipoArchivo>json</TipoArchivo><TipoProcesoaRealizar>CAMBIOESTADO</TipoProcesoaRealizar><PrefijoGeneracion>EXT</PrefijoGeneracion><GetProcesoBD>TRUE</GetProcesoBD></CONFIG>'
+     '<PLANTILLA><NODOS><NODO NOMBREELEMENTO="M3P" ARRAYROOT="guias"><ATRIBUTOS>'
+     '<ATR NOMBREELEMENTO="IdM3" VALOR="referencia"/><ATR NOMBREELEMENTO="TMIdProceso" FIJO="TicketVenta"/>'
+     '<ATR NOMBREELEMENTO="EstadoAnt" FIJO="Activo"/><ATR NOMBREELEMENTO="SubEstadoAnt" FIJO="Pagado"/>'
+     '<ATR NOMBREELEMENTO="EstadoDes" FIJO="Cerrado"/><ATR NOMBREELEMENTO="SubEstadoDes" FIJO="Entregado"/>'
+     '</ATRIBUTOS></NODO></NODOS></PLANTILLA></PROCESAMIENTO>')
+ON CONFLICT DO NOTHING;
+INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion") VALUES ('DEMO', 'M3EXT', 720, 'Entregas avisadas por la paqueteria')
+ON CONFLICT DO NOTHING;
+
+-- ============================================================ procedures: the location's closing adjustment
+-- The items a location closes with in negative stock, as the lines of an adjustment (M3ENC with
+-- its CANTIDAD, what brings each back to zero).
+CREATE OR REPLACE FUNCTION "getM3EncFromNegativosUbi"("IDKATIOS" varchar, "UBICACION" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "M3ENC", xmlattributes(s."Item" AS "IdProducto", s."Lote" AS "Lote", 0 AS "ID",
+               coalesce(g."NOMBRE1", s."Item") AS "Nombre"),
+               xmlelement(name "M3DET", xmlattributes('CANTIDAD' AS "NombreConcepto", (-s."Valor"::numeric)::text AS "Valor"))) ORDER BY s."Item", s."Lote"))::text
+      FROM "M3SaldosItemUb" s LEFT JOIN "M3PRDGENERAL" g ON g."IdKatios" = s."IdKatios" AND g."SKU" = s."Item" AND g."Lote" = s."Lote"
+     WHERE s."IdKatios" = $1 AND s."Ubicacion" = $2 AND s."Concepto" = 'CANTIDAD' AND s."Valor" ~ '^-[0-9.]+$' AND s."Valor"::numeric < 0
+    HAVING count(*) > 0
+$$;
+
+-- The closing adjustment (AjusteCierre): registered with its lines, which put the missing units
+-- back in stock, then finished.
+INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
+    ('DEMO', 'AjusteCierre', '', '', 'Activo', 'Registro', 'PROCESO', 'VEN_REG_AJU', '3034'),
+    ('DEMO', 'AjusteCierre', 'Activo', 'Registro', 'Terminado', 'Finalizar', 'TERMINADO', 'FIN', '3034')
+ON CONFLICT DO NOTHING;
+-- (VEN_REG_AJU: registered as REG, its lines posted as a sale's are, VEN, by its own rule.)
+INSERT INTO "M3TrxProcesamiento" VALUES ('DEMO', 2, 'VEN_REG_AJU', 'CANTIDAD', 'M3SALDOSITEMUB', '+', '@CANTIDAD') ON CONFLICT DO NOTHING;
+
+-- ============================================================ the web order: actions that call the other apps
+-- An order placed on the web store (PedidoWeb) takes its items from stock and tells the store's
+-- staff (ServGenerales' messaging: a push notification, WHNOTIFICACION); once the staff has seen
+-- it (Visto) the notification is marked read through ServGenerales' procedure gateway
+-- (marcarLeidoNotificacion, WHNOTIFNHUBEX). Both reach the apps at the URLHub setting.
+INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
+    ('DEMO', 'PedidoWeb', '', '', 'Activo', 'Pedido', 'PROCESO', 'VEN_REG', '3035'),
+    ('DEMO', 'PedidoWeb', 'Activo', 'Pedido', 'Activo', 'Visto', 'PROCESO', 'WHNOTIFNHUBEX', '3035')
+ON CONFLICT DO NOTHING;
+INSERT INTO "TAccionesProceso" VALUES
+    ('DEMO', 5, 'PedidoWeb', '', '', 'Activo', 'Pedido', 'VEN_REG'),
+    ('DEMO', 6, 'PedidoWeb', '', '', 'Activo', 'Pedido', 'WHNOTIFICACION')
+ON CONFLICT DO NOTHING;
+
+-- The staff notifications that mention a process (MSG, a LIKE pattern: %<IdM3>%) are marked read.
+-- (plpgsql: ServGenerales' Notificaciones comes later, in 016_ServGenerales.sql.)
+CREATE OR REPLACE FUNCTION "marcarLeidoNotificacion"("IdKatios" varchar, "MSG" varchar)
+RETURNS SETOF xml LANGUAGE plpgsql AS $$
+BEGIN
+    RETURN QUERY UPDATE "Notificaciones" n SET "Estado" = 'LEIDO'
+     WHERE n."IdKatios" = $1 AND n."Msg" LIKE $2 AND coalesce(n."Estado", '') <> 'LEIDO'
+    RETURNING xmlelement(name "NOTIFICACION", xmlattributes(n."IdNotificacion" AS "IdNotificacion", n."Estado" AS "Estado"));
+END $$;

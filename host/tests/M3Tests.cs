@@ -132,7 +132,8 @@ namespace Host.Tests
             Assert.Contains("CONSULTA SIN REGISTROS", goHost.Call(HttpMethod.Get, "M3/M3/getCierresxUbicacion?idLorrinix=DEMO&ubicacion=2&idProceso=TicketVenta&Fecha=1990-01-01").Body);
         }
 
-        // Job 16: the customer's processes and the stock of an item at every location.
+        // Job 16: the customer's processes, the stock of an item at every location, the sale's journal
+        // entry found by its ticket and the sale on the board of its location's till.
         [Fact]
         public void ReportesDeProcesosEInventario()
         {
@@ -140,6 +141,8 @@ namespace Host.Tests
             var oVenta = Venta(sNDoc);
             Assert.Contains(oVenta.IdM3, goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3GetProcesoByPersona/DEMO?tdoc=CC&ndoc=" + sNDoc).Body);
             Assert.Contains("Tienda Norte", goHost.Call(HttpMethod.Get, "M3/M3Consultas/M3_GETINVENTARIOBYSKU/DEMO/TAZ350").Body);
+            Assert.Contains("\"@IdM3\":\"" + oVenta.IdM3 + "\"", goHost.Call(HttpMethod.Get, "M3/M3Trx/M3_GetDiario/DEMO?BusquedaRapida=" + oVenta.IdM3).Body);
+            Assert.Contains(oVenta.IdM3, goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3Get_M3ProcesosByIdProceso/DEMO/TicketVenta?Ubicacion=2&DataSearch=%7B%22Hub%22:%221%22%7D").Body);
             Assert.Contains("Consulta sin registro", goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3GetProcesoByPersona/DEMO?tdoc=CC&ndoc=NOEXISTE").Body);
         }
 
@@ -182,6 +185,160 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.OK, Evento(oSegunda.IdM3, oSegunda.IdDiario, "Activo/Venta", "Activo/Pagado", "1", sPago).Status);
             var oTercera = Venta(Unico());
             Assert.Contains("ya fue redimido", Evento(oTercera.IdM3, oTercera.IdDiario, "Activo/Venta", "Activo/Pagado", "1", sPago).Body);
+        }
+        // Job 7: a sale paid online by BBVA gets its link and waits (Espera); BBVA's verification of
+        // the charge answers unpaid, and so does Mercado Pago's notice of the buyer's payment, which
+        // sends the sale back to Pago. MIT's link is refused (its stand-in pays nothing).
+        [Fact]
+        public void PagosEnLineaNoPagadosVuelvenAPago()
+        {
+            Func<int, (string IdM3, (HttpStatusCode Status, string Body) Pago)> fEnLinea = iForma =>
+            {
+                var oVenta = Venta(Unico());
+                return (oVenta.IdM3, Evento(oVenta.IdM3, oVenta.IdDiario, "Activo/Venta", "Activo/Espera", "1", "\"AplPagoEnLinea\":true,\"lM3PDinamicas\":[" +
+                    "{\"Nombre\":\"ENV_EMAIL\",\"Valor\":\"ana@demo.mx\"},{\"Nombre\":\"ENV_FIRSTNAME\",\"Valor\":\"Ana\"},{\"Nombre\":\"ENV_LASTNAME\",\"Valor\":\"Ruiz\"}," +
+                    "{\"Nombre\":\"ENV_DIRECCION\",\"Valor\":\"Reforma|1|Centro\"},{\"Nombre\":\"ENV_CIUDAD\",\"Valor\":\"CDMX\"},{\"Nombre\":\"ENV_PAIS\",\"Valor\":\"MX\"}]," +
+                    "\"lM3PEncFP\":[{\"ID\":1,\"IdTipoPago\":" + iForma + ",\"Descripcion\":\"En linea\",\"Valor\":\"160\",\"Estado\":\"PD\",\"M3PDinamByActividad\":[]}]"));
+            };
+            var oBbva = fEnLinea(13);
+            Assert.Equal(HttpStatusCode.OK, oBbva.Pago.Status);
+            string sCargo = Regex.Match(oBbva.Pago.Body, @"\?id=([0-9a-f]+)").Groups[1].Value;
+            Assert.Contains("\"status\":\"unpaid\"", goHost.Call(HttpMethod.Get, "M3/M3/VerificarPagoTarjetaBBVA?Idkatios=DEMO&idKey=" + sCargo).Body);
+
+            string sPago;
+            using (var oMP = new HttpClient())
+            {
+                oMP.DefaultRequestHeaders.Add("Authorization", "Bearer TEST-4829100000-DEMO");
+                sPago = oMP.PostAsync("http://127.0.0.1:8141/v1/payments", new StringContent("{\"transaction_amount\":160,\"external_reference\":\"DEMO-TicketVenta-" + oBbva.IdM3 + "\"}")).Result.Content.ReadAsStringAsync().Result;
+            }
+            goHost.Call(HttpMethod.Post, "M3/M3/ValidacionPagoMP", "{\"data\":{\"id\":\"" + Regex.Match(sPago, @"""id"":(\d+)").Groups[1].Value + "\"},\"user_id\":\"482910\"}");
+            Assert.Contains("\"SubEstadoDes\":\"Pago\"", goHost.Call(HttpMethod.Get, "M3/M3/getProceso/DEMO/TicketVenta/" + oBbva.IdM3).Body);
+
+            Assert.Contains("ERROR AL PROCESAR PAGO ONLINE", fEnLinea(5).Pago.Body);
+        }
+        // Job 8: a sale's payment is pushed to the ERP as it is recorded (its incoming payment
+        // carries the sale); a payment the ERP refuses (no amount) stays pending, is listed and
+        // retried; its order is pushed on demand; an unknown sale answers the webhook's error.
+        [Fact]
+        public void AccionesPendientesYEnvioAlErp()
+        {
+            Func<string, (string IdM3, string IdDiario)> fPagada = sValor =>
+            {
+                var oVenta = Venta(Unico());
+                Evento(oVenta.IdM3, oVenta.IdDiario, "Activo/Venta", "Activo/Pagado", "1",
+                    "\"lM3PEncFP\":[{\"ID\":1,\"IdTipoPago\":1,\"Descripcion\":\"Efectivo\",\"Valor\":\"" + sValor + "\",\"Estado\":\"OK\",\"M3PDinamByActividad\":[]}]");
+                return oVenta;
+            };
+            var oPagada = fPagada("160");
+            Assert.Contains(oPagada.IdM3, goHost.Client.GetStringAsync("http://127.0.0.1:8153/erp/IncomingPayments").Result);
+            var oSinMonto = fPagada("0");
+            string sPendientes = "M3/M3/getAccionesM3Pendientes/DEMO?estado=PENDIENTE&idM3=" + oSinMonto.IdM3;
+            Assert.Contains("I-SHY-PAYMENT", goHost.Call(HttpMethod.Get, sPendientes).Body);
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Get, "M3/M3/procesarAccionM3Pendiente/DEMO?idM3=" + oSinMonto.IdM3).Status);
+            Assert.Contains("I-SHY-PAYMENT", goHost.Call(HttpMethod.Get, sPendientes).Body);
+
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/procesarAccionLantelio/DEMO", "{\"idM3\":\"" + oPagada.IdM3 + "\",\"idProceso\":\"TicketVenta\",\"accion\":\"ORDER\"}").Status);
+            Assert.Contains(oPagada.IdM3, goHost.Client.GetStringAsync("http://127.0.0.1:8153/erp/Orders").Result);
+            Assert.Contains("No hay informaci", goHost.Call(HttpMethod.Post, "M3/M3/procesarAccionLantelio/DEMO", "{\"idM3\":\"NO" + Unico() + "\",\"idProceso\":\"TicketVenta\",\"accion\":\"PAYMENT\"}").Body);
+        }
+        // Job 15: a customer's billing data saved by RFC is read back, a malformed RFC answers the
+        // procedure's error, an invoiced process offers the issuer's CFDI uses; a customer's new
+        // neighbourhood is mailed to the store (maildev).
+        [Fact]
+        public void DatosDeFacturacionYRegistroDeColonia()
+        {
+            string s = Unico(), sRfc = "PRUE" + new Random().Next(100000, 999999) + "AB1";
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3Maestro/actualizarRFC/DEMO", "{\"RFC\":\"" + sRfc + "\",\"RegFiscal\":\"605\",\"CodArea\":\"44100\",\"RazonSocial\":\"Cliente " + s + "\"}").Status);
+            Assert.Contains("Cliente " + s, goHost.Call(HttpMethod.Get, "M3/M3Maestro/getDatosFacturacionFromRFC/DEMO?RFC=" + sRfc).Body);
+            Assert.Contains("no es valido", goHost.Call(HttpMethod.Post, "M3/M3Maestro/actualizarRFC/DEMO", "{\"RFC\":\"X1\",\"RegFiscal\":\"605\",\"CodArea\":\"44100\",\"RazonSocial\":\"X\"}").Body);
+            Assert.Contains("Gastos en general", goHost.Call(HttpMethod.Get, "M3/M3Maestro/getCFDIsXProceso/DEMO?IdProceso=TicketVenta").Body);
+
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3Maestro/registrarColonia/DEMO", "{\"sColonia\":\"Colonia " + s + "\",\"sCodPostal\":\"53120\",\"sTelefono\":\"5551234567\",\"ndoc\":\"52000111\",\"sLinea1\":\"Av. Lomas 10\",\"sCodestado\":\"MEX\"}").Status);
+            string sId = "";
+            for (int i = 0; i < 40 && sId == ""; i++, System.Threading.Thread.Sleep(250))
+                foreach (Match m in Regex.Matches(goHost.Client.GetStringAsync("http://127.0.0.1:1080/api/email").Result, @"""id"":""([^""]+)"",""time""[^{]*?""subject"":""Registro de Colonia"""))
+                    if (goHost.Client.GetAsync("http://127.0.0.1:1080/api/email/" + m.Groups[1].Value + "/html").Result.Content.ReadAsStringAsync().Result.Contains("Colonia " + s)) sId = m.Groups[1].Value;
+            Assert.NotEqual("", sId);
+        }
+        // Job 3: a sale moves the location's consecutive on, so a till still at the old one is
+        // behind (the code's error) and one at the new is not; a stock concept set on an item is
+        // read back.
+        [Fact]
+        public void ConsecutivosEInventario()
+        {
+            Func<string> fCtivo = () => goHost.Call(HttpMethod.Get, "M3/M3/GetCtivoBYProceso/DEMO?idproceso=TicketVenta&ubicacion=2&hub=1").Body.Trim('"');
+            string sAntes = fCtivo();
+            Venta(Unico());
+            string sDespues = fCtivo();
+            Assert.NotEqual(sAntes, sDespues);
+            Func<string, string> fValidar = sCtivo => goHost.Call(HttpMethod.Post, "M3/M3/ValidarCtivosVSLocal/DEMO/2/1", "{\"Ctivos\":{\"IdProceso\":\"TicketVenta\",\"Ctivo\":\"" + sCtivo + "\"}}").Body;
+            Assert.Contains("CTIVO LOCAL ES MENOS", fValidar(sAntes));
+            Assert.Contains("\"ERROR\":\"0\"", fValidar(sDespues));
+
+            string sMinimo = new Random().Next(2, 99).ToString();
+            goHost.Call(HttpMethod.Post, "M3/M3/M3_actualizarConceptoSIU/DEMO", "{\"SKU\":\"TAZ350\",\"Ubicacion\":\"2\",\"Concepto\":\"MINIMO\",\"Valor\":\"" + sMinimo + "\"}");
+            Assert.Equal("\"" + sMinimo + "\"", goHost.Call(HttpMethod.Get, "M3/M3/GetConceptoM3SaldosItemUb/DEMO?ubicacion=2&sku=TAZ350&lote=1&concepto=MINIMO").Body);
+        }
+
+        // Job 9: the price lists each location sells at and the company's holidays.
+        [Fact]
+        public void ConfiguracionDeListasYFestivos()
+        {
+            string sListas = goHost.Call(HttpMethod.Get, "M3/M3/GetConfigLP/DEMO").Body;
+            Assert.Contains("Lista general", sListas);
+            Assert.Contains("Lista outlet Norte", sListas);
+            Assert.Matches("\"Descripcion\":\"Navidad\",\"Fecha\":\"[0-9]{4}-12-25\"", goHost.Call(HttpMethod.Get, "M3/M3/DiasFestivos/DEMO").Body);
+        }
+        // Job 17: opening Tienda Norte's till with its float is kept and pushed to CouchDB, an unknown
+        // location answers the code's error; a report's printing setup is saved and read back; a
+        // shipping form added through the generic table maintenance is found, and again is refused.
+        [Fact]
+        public void OperarCajaImpresionYTablas()
+        {
+            int iBase = new Random().Next(100, 99999);
+            string sUsuario = ",\"UserLogued\":{\"UsuarioSistema\":{\"TDOC\":\"1\",\"NDOC\":\"1000000001\"}}}";
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3Trx/CambioEstadoHub/DEMO", "{\"Ubicacion\":{\"IDUbicacion\":\"2\",\"M3HUBS\":[{\"IdHub\":\"1\",\"Estado\":1,\"Base\":" + iBase + "}]}" + sUsuario).Status);
+            string sCouch = "";
+            for (int i = 0; i < 20 && !sCouch.Contains("\"Base\":" + iBase); i++, System.Threading.Thread.Sleep(250))
+                sCouch = goHost.Client.GetAsync("http://127.0.0.1:5984/ubicaciones_demo/2").Result.Content.ReadAsStringAsync().Result;
+            Assert.Contains("\"Base\":" + iBase, sCouch);
+            Assert.Contains("filas afectadas 0", goHost.Call(HttpMethod.Post, "M3/M3Trx/CambioEstadoHub/DEMO", "{\"Ubicacion\":{\"IDUbicacion\":\"99\",\"M3HUBS\":[{\"IdHub\":\"1\",\"Estado\":1,\"Base\":1}]}" + sUsuario).Body);
+
+            goHost.Call(HttpMethod.Post, "M3/M3NotifController/guardarCambiosConfiguracionImpresion/DEMO", "{\"hub\":\"1\",\"ubicacion\":\"2\",\"notificacionesXHub\":[{\"IdRep\":\"2\",\"ConfImp\":\"{\\\"COPIAS\\\":" + iBase + "}\"}]}");
+            Assert.Contains("COPIAS\\\":" + iBase, goHost.Call(HttpMethod.Get, "M3/M3NotifController/m3_get_notificacion_x_hub_object/DEMO?id_rep=2&id_ubicacion=2&id_hub=1").Body);
+
+            string sAlta = "{\"Table\":\"M3FormasEnvio\",\"COLS\":{\"Columnas\":{\"NOTNULL\":[{\"field\":\"IdKatios\"},{\"field\":\"IdFormaEnvio\"}],\"NULL\":[{\"field\":\"Nombre\"},{\"field\":\"Costo\"}]}}," +
+                "\"Data\":{\"Registros\":{\"Insert\":[{\"IdKatios\":\"DEMO\",\"IdFormaEnvio\":\"" + iBase + "\",\"Nombre\":\"Envio " + iBase + "\",\"Costo\":\"45\"}]}}}";
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/CRUD/UpdateTableGeneric/DEMO", sAlta).Status);
+            Assert.Contains("\"Costo\": \"45.00\"", goHost.Call(HttpMethod.Get, "M3/CRUD/GetDataByTable/DEMO/M3FormasEnvio?Filtros=" + Uri.EscapeDataString("{\"Filtros\":[{\"Parametro\":\"Nombre\",\"Valor\":\"Envio " + iBase + "\"}]}")).Body.Replace("\\", ""));
+            Assert.Contains("duplicate key", goHost.Call(HttpMethod.Post, "M3/CRUD/UpdateTableGeneric/DEMO", sAlta).Body);
+        }
+        // Job 1, the engine's other entries: a web order tells the staff through ServGenerales'
+        // messaging (the push server gets it) and, seen, marks it read through its procedure
+        // gateway; a till's offline ticket is replayed up to paid; a carrier's notice delivers it.
+        [Fact]
+        public void MotorPedidoWebOfflineYAvisoExterno()
+        {
+            string sPedido = "\"TMIdProceso\":\"PedidoWeb\",\"Ubic1\":1,\"IDHub\":1,\"M3FTrabajo\":{\"IdUbic\":1,\"IdHub\":1,\"IdUbicPre\":-1,\"IdHubPre\":-1},\"TDoc\":\"CC\",\"NDoc\":\"52000111\",\"ValorNeto\":120,\"lM3PDinamicas\":[],\"lM3PEncFP\":[]";
+            var oPedido = goHost.Call(HttpMethod.Post, "M3/M3/RegistroEventoM3/DEMO/1000000001/1", "{\"IdM3\":\"\",\"IDDiario\":\"\",\"EstadoDes\":\"Activo\",\"SubEstadoDes\":\"Pedido\"," + sPedido +
+                ",\"M3ENC\":[{\"IdProducto\":\"CAF250\",\"Lote\":\"1\",\"ID\":1,\"M3DET\":[{\"NombreConcepto\":\"CANTIDAD\",\"Valor\":\"1\"}]}]}");
+            string sIdM3 = Valor(oPedido.Body, "IDM3");
+            Assert.Contains("la orden " + sIdM3, goHost.Client.GetStringAsync("http://127.0.0.1:8101/notificaciones").Result);
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/RegistroEventoM3/DEMO/1000000001/1", "{\"IdM3\":\"" + sIdM3 + "\",\"IDDiario\":\"" + Valor(oPedido.Body, "IDDIARIO") +
+                "\",\"EstadoAnt\":\"Activo\",\"SubEstadoAnt\":\"Pedido\",\"EstadoDes\":\"Activo\",\"SubEstadoDes\":\"Visto\"," + sPedido + ",\"M3ENC\":[]}").Status);
+
+            string sCliente = Unico();
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/RegistroEventoM3OffLine/DEMO/1000000001/1", "[{\"IdM3\":\"\",\"IDDiario\":\"\",\"TipoTercero\":1,\"TDoc\":\"CC\",\"NDoc\":\"" + sCliente +
+                "\",\"Ubic1\":2,\"ValorNeto\":160,\"EstadoDes\":\"Activo\",\"SubEstadoDes\":\"Pagado\",\"TMIdProceso\":\"TicketVenta\",\"IDHub\":1,\"M3FTrabajo\":{\"IdUbic\":2,\"IdHub\":1,\"IdUbicPre\":-1,\"IdHubPre\":-1}," + Taza +
+                ",\"lM3PDinamicas\":[],\"lM3PEncFP\":[{\"ID\":1,\"IdTipoPago\":1,\"Descripcion\":\"Efectivo\",\"Valor\":\"160\",\"Estado\":\"OK\",\"M3PDinamByActividad\":[]}]}]").Status);
+            string sProcesos = "";
+            for (int i = 0; i < 40 && !sProcesos.Contains("\"SubEstadoDes\":\"Pagado\""); i++, System.Threading.Thread.Sleep(250))
+                sProcesos = goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3GetProcesoByPersona/DEMO?tdoc=CC&ndoc=" + sCliente).Body;
+            string sTicket = Valor(sProcesos, "IdM3");
+            Assert.Contains(sTicket, goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3GetProcesosOffLine/DEMO?FechaI=" + DateTime.Today.ToString("yyyy-MM-dd") + "&FechaF=" + DateTime.Today.ToString("yyyy-MM-dd")).Body);
+
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/cambioDeEstadoExterno/DEMO/M3EXT", "{\"guias\":[{\"referencia\":\"" + sTicket + "\"}]}").Status);
+            Assert.Contains("\"SubEstadoDes\":\"Entregado\"", goHost.Call(HttpMethod.Get, "M3/M3/getProceso/DEMO/TicketVenta/" + sTicket).Body);
         }
     }
 }

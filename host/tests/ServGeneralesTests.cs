@@ -86,8 +86,9 @@ namespace Host.Tests
             Assert.DoesNotContain("Documentos incompletos", oRta.Body);
         }
 
-        // Security admin: the options given to a profile are seen in the profiles' permissions; an
-        // unknown option is refused with the database's reason, and the users list their profiles.
+        // Security admin: the options given to a profile are seen in the profiles' permissions and in the
+        // profile's options of a form; an unknown option is refused with the database's reason; the users
+        // list their profiles, and a user's assigned processes.
         [Fact]
         public void SecurityAdminGivesAProfileItsOptions()
         {
@@ -98,11 +99,15 @@ namespace Host.Tests
             var oMala = goHost.Call(HttpMethod.Post, "ServGenerales/General/CRUD_SecOpcionesMenu",
                 "{\"idLorrinix\":\"DEMO\",\"sOpciones\":\"{\\\"NOMPERFIL\\\":\\\"ASESOR\\\",\\\"ACCION\\\":\\\"MOD\\\",\\\"Menu\\\":{\\\"IdSec\\\":\\\"999\\\",\\\"Tipo\\\":\\\"MENU\\\",\\\"Seleccion\\\":\\\"1\\\",\\\"Autorizacion\\\":\\\"\\\"}}\"}");
             var oUsuarios = goHost.Call(HttpMethod.Get, "ServGenerales/General/getUsuariosSistema?idLorrinix=DEMO");
+            var oOpciones = goHost.Call(HttpMethod.Get, "ServGenerales/General/OpcionesXPerfil/DEMO?idAplicacion=WEB&idForma=100&Perfil=ASESOR");
+            var oProcesos = goHost.Call(HttpMethod.Get, "ServGenerales/General/getProcesosXUsuario?idLorrinix=DEMO&TDoc=1&NDoc=80000002&IdProceso=SOLICITUDES");
 
             Assert.Equal("\"OK\"", oMod.Body);
             Assert.Contains("Nuevo cliente", oMenu.Body);
             Assert.Contains("La opcion 999 no existe", oMala.Body);
             Assert.Contains("Luis Asesor", oUsuarios.Body);
+            Assert.Contains("\"Descripcion\":\"Nuevo cliente\"", oOpciones.Body);
+            Assert.Contains("900003", oProcesos.Body);
         }
 
         // Messaging: a push notification is queued and reaches the notification server; one without
@@ -264,7 +269,8 @@ namespace Host.Tests
             Assert.Contains(sTarea, oTareas.Body);
         }
         // Reports: a BI report runs its procedure with the caller's parameter and queues its page in a
-        // journal notification; an unknown report is refused; the company's HTML templates.
+        // journal notification; an unknown report is refused; the company's HTML templates; posted XML
+        // drawn as a PDF by the stylesheet of the report's template.
         [Fact]
         public void BiReportIsFilledFromTheDatabaseAndQueued()
         {
@@ -272,6 +278,9 @@ namespace Host.Tests
             var oReporte = goHost.Call(HttpMethod.Post, "ServGenerales/ReporteBI/enviarReporteCorreo/DEMO/1", sJson);
             var oNoExiste = goHost.Call(HttpMethod.Post, "ServGenerales/ReporteBI/enviarReporteCorreo/DEMO/99", sJson);
             var oPlantillas = goHost.Call(HttpMethod.Get, "ServGenerales/General/getPlantillasHtml/DEMO");
+            DateTime dAntes = DateTime.Now.AddSeconds(-1);
+            var oPdf = goHost.Client.PostAsync("http://127.0.0.1:8080/ServGenerales/ReporteBI/genReporteFromXML/DEMO/RPT-XML",
+                new StringContent("<RESPUESTA><PROCESO Ctivo=\"900001\" Estado=\"RADICACION\"/></RESPUESTA>", System.Text.Encoding.UTF8, "application/xml")).Result;
             string sIdDiario = Newtonsoft.Json.Linq.JObject.Parse(oReporte.Body)["RESPUESTA"]["TRANSACCION"]["@IdDiario"].ToString();
             string sPagina = System.IO.File.ReadAllText("/tmp/sistema/diario/DEMO/" + sIdDiario + "/CMENSAJE/CMensaje.html");
 
@@ -279,25 +288,35 @@ namespace Host.Tests
             Assert.DoesNotContain("PORDESEMBOLSAR", sPagina);
             Assert.Contains("El reporte 99 no existe", oNoExiste.Body);
             Assert.Contains("Recibo de pago", oPlantillas.Body);
+            Assert.Contains("Generacion Exitosa", oPdf.Content.ReadAsStringAsync().Result);
+            Assert.True(System.IO.File.GetLastWriteTime("/tmp/sistema/files/PRUEBAXML.pdf") > dAntes);
         }
-        // Messaging, mail: a file sent by mail is queued in the journal and the notification engine
-        // delivers it to the SMTP server with the file attached; a missing file is refused.
+        // Messaging, mail: a file sent by mail, and a notice drawn by the company's stylesheet from the
+        // caller's data, are queued in the journal and the notification engine delivers them to the SMTP
+        // server (the file attached, the notice as the body); a missing file or template is refused.
         [Fact]
-        public void MailQueuedFromAPathReachesTheMailServer()
+        public void MailNotificationsReachTheMailServer()
         {
             var oArchivo = goHost.Call(HttpMethod.Post, "ServGenerales/General/generateReportFromSources/DEMO", "{\"json\":\"{\\\"saldo\\\":1500}\",\"mrt\":\"x\"}");
             string sArchivo = Newtonsoft.Json.Linq.JObject.Parse(Newtonsoft.Json.Linq.JToken.Parse(oArchivo.Body).ToString())["RESPUESTA"]["DESCRIPCION"].ToString();
             string sAsunto = "Extracto " + Unico(), sCorreo = "{\"tDoc\":\"1\",\"nDoc\":\"80000001\",\"idPrestamo\":\"6901\",\"email\":\"luis@cliente.example\",\"texto\":\"" + sAsunto + "\",\"claveValidacion\":\"EXTRACTO\",\"path\":\"";
             var oRta = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/sendMailFromPath/DEMO", sCorreo + sArchivo + "\"}");
             var oMala = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/sendMailFromPath/DEMO", sCorreo + "/tmp/noexiste.pdf\"}");
+            string sAviso = "Su cuota vence " + Unico(), sNotificacion = "{\"Tdoc\":\"1\",\"Ndoc\":\"80000001\",\"Valor\":\"ana@cliente.example\",\"IDProducto\":\"6901\","
+                + "\"Mensaje\":\"Aviso de pago\",\"ClaveValidacion\":\"AVISO\",\"data\":\"{\\\"Nombre\\\":\\\"Ana\\\",\\\"Aviso\\\":\\\"" + sAviso + "\\\"}\",\"xsl\":\"";
+            var oAviso = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/enviarNotificacion/DEMO", sNotificacion + "AvisoCliente.xsl\"}");
+            var oSinPlantilla = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/enviarNotificacion/DEMO", sNotificacion + "../NoExiste.xsl\"}");
             string sCorreos = "";
-            for (int i = 0; i < 40 && !sCorreos.Contains(sAsunto); i++, System.Threading.Thread.Sleep(250))
+            for (int i = 0; i < 40 && !(sCorreos.Contains(sAsunto) && sCorreos.Contains(sAviso)); i++, System.Threading.Thread.Sleep(250))
                 sCorreos = goHost.Client.GetStringAsync("http://127.0.0.1:1080/api/email").Result;
 
             Assert.Equal(HttpStatusCode.OK, oRta.Status);
+            Assert.Equal(HttpStatusCode.OK, oAviso.Status);
             Assert.Contains(sAsunto, sCorreos);
             Assert.Contains("\"filename\":\"" + System.IO.Path.GetFileName(sArchivo) + "\"", sCorreos);
+            Assert.Contains("<p>" + sAviso + "</p>", sCorreos);
             Assert.Contains("No se encuentra el archivo: /tmp/noexiste.pdf", oMala.Body);
+            Assert.Contains("Plantilla no valida", oSinPlantilla.Body);
         }
         // The journal: a notification entry added is found by its description among the day's
         // entries and read back with its transaction; an entry that doesn't exist answers the code's error.
@@ -357,6 +376,32 @@ namespace Host.Tests
             Assert.Contains("Carlos Perez", oCondominio.Body);
             Assert.Contains("Catalogo Hogar", oCatalogos.Body);
             Assert.Contains("Catalogo Moda", oCatalogos.Body);
+        }
+        // BPM design: a process saved with its activity (hours kept as minutes), a dynamic field and its
+        // first state change is read back and its change is allowed to the profile; a change that posts
+        // a transaction the company lacks is refused. The tracking marks a state done late.
+        [Fact]
+        public void ProcessDesignIsSavedAndReadBack()
+        {
+            string sProceso = "RECL" + Unico();
+            string sJson = "{\"IdProceso\":\"" + sProceso + "\",\"Actividad\":\"Servicio\",\"DescProceso\":\"Reclamos de clientes\",\"PantPrincipal\":\"app/procesos/\",\"XMLBpmn\":\"\",\"CreaUsuario\":false,\"IdTrx\":\"0921\","
+                + "\"listTActividadesProceso\":[{\"SubEstado\":\"RECIBIDO\",\"TiempoOK\":2,\"TiempoAdvertencia\":4,\"UnidadTiempo\":\"HO\",\"Link\":\"\",\"oFormasPago\":[],\"oFormasEnvio\":[],"
+                + "\"lM3DinXProcesos\":[{\"IdDinamica\":\"MOTIVO\",\"TipoDinam\":\"TEXTO\",\"Titulo\":\"Motivo\",\"EstructuraDestino\":\"\",\"VDefault\":\"\"}]}],"
+                + "\"listTMatrizProceso\":[{\"Estado\":\"\",\"SubEstado\":\"\",\"EstadoDes\":\"RECLAMO\",\"SubEstadoDes\":\"RECIBIDO\",\"Accion\":\"REG\",\"Trx\":\"@\","
+                + "\"M3TrxSaldos\":[],\"lM3NotificacionesXHub\":[],\"oSECProcesosXPerfil\":{\"NomPerfil\":\"ASESOR\",\"XMLReglas\":\"\",\"Accion\":\"1\"}}]}";
+            var oGuardar = goHost.Call(HttpMethod.Post, "ServGenerales/BPM/crearActividadProceso/DEMO", sJson.Replace("@", "0920"));
+            var oDiseno = goHost.Call(HttpMethod.Get, "ServGenerales/BPM/get_M3TActividadesProcesosByIdProceso/DEMO?idProceso=" + sProceso);
+            var oPerfil = goHost.Call(HttpMethod.Get, "ServGenerales/General/empresa_Procesos/DEMO?tipo=" + sProceso + "&Perfil=ASESOR");
+            var oMala = goHost.Call(HttpMethod.Post, "ServGenerales/BPM/crearActividadProceso/DEMO", sJson.Replace("@", "0999").Replace(sProceso, sProceso + "B"));
+            var oSeguimiento = goHost.Call(HttpMethod.Get, "ServGenerales/BPM/getTrackingProces/DEMO?idProceso=SOLICITUDES&ctivo=900003");
+
+            Assert.Equal(HttpStatusCode.OK, oGuardar.Status);
+            Assert.Contains("\"DescProceso\":\"Reclamos de clientes\"", oDiseno.Body);
+            Assert.Contains("\"SubEstado\":\"RECIBIDO\",\"TiempoOK\":120.0", oDiseno.Body);
+            Assert.Contains("RECLAMO", oPerfil.Body);
+            Assert.Contains("La transaccion 0999 no existe", oMala.Body);
+            Assert.Contains("\"SubEstado\":\"RADICADA\",\"Inicio\":\"2026-01-12T11:00:00\",\"Fin\":\"2026-01-12T15:30:00\",\"Minutos\":270", oSeguimiento.Body);
+            Assert.Contains("\"Semaforo\":\"ROJO\"", oSeguimiento.Body);
         }
     }
 }

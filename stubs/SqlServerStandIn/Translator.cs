@@ -42,6 +42,9 @@ namespace SqlServerStandIn
 
     static class Translator
     {
+        /// <summary>The declared type of each DECLAREd variable of a batch, by the batch's variables.</summary>
+        static readonly System.Runtime.CompilerServices.ConditionalWeakTable<IDictionary<string, string>, Dictionary<string, string>> DeclaredTypes = new();
+
         public static List<Stmt> Translate(string tsql, Catalog cat, IDictionary<string, string> vars)
         {
             var parser = new TSql160Parser(true);
@@ -80,6 +83,9 @@ namespace SqlServerStandIn
                     d.Accept(r);
                     stmt.Sql = "SELECT " + string.Join(", ", d.Declarations.Select(e => Sql(e.Value) ?? "NULL"));
                     foreach (var e in d.Declarations) { stmt.Targets.Add(e.VariableName.Value); vars[e.VariableName.Value.ToLowerInvariant()] = "$" + (vars.Count + 1); }
+                    // Each use of a declared variable is cast to its declared type: PostgreSQL can't
+                    // tell the type of an untyped parameter in CONCAT and the like (and a NULL has none).
+                    foreach (var e in d.Declarations) DeclaredTypes.GetOrCreateValue(vars)[e.VariableName.Value.ToLowerInvariant()] = PgType(e.DataType);
                     stmt.Used = r.Used;
                     return stmt;
                 case SetVariableStatement sv:
@@ -402,9 +408,26 @@ namespace SqlServerStandIn
                 TargetFromClause(node, "FROM ");
             }
 
-            /// <summary>UPDATE D SET ... FROM Tabla D WHERE ...  ->  UPDATE Tabla D SET ... WHERE ...</summary>
+            /// <summary>UPDATE D SET ... FROM Tabla D WHERE ...  ->  UPDATE Tabla D SET ... WHERE ...; with an
+            /// inner join (FROM Tabla D JOIN Otra O ON c WHERE w) the other table stays in FROM and c
+            /// joins the WHERE: UPDATE Tabla D SET ... FROM Otra O WHERE (c) AND (w).</summary>
             void TargetFromClause(UpdateDeleteSpecificationBase node, string prefix)
             {
+                if (prefix == "" && node.FromClause?.TableReferences.Count == 1 && node.FromClause.TableReferences[0] is QualifiedJoin j
+                    && j.QualifiedJoinType == QualifiedJoinType.Inner && j.FirstTableReference is NamedTableReference jt && node.Target is NamedTableReference jtarget
+                    && jtarget.SchemaObject.BaseIdentifier.Value.Equals(jt.Alias?.Value ?? jt.SchemaObject.BaseIdentifier.Value, StringComparison.OrdinalIgnoreCase))
+                {
+                    Replace(jtarget.FirstTokenIndex, jtarget.LastTokenIndex, () => Emit(jt.FirstTokenIndex, jt.LastTokenIndex));
+                    Replace(node.FromClause.FirstTokenIndex, node.FromClause.LastTokenIndex, () => "FROM " + Emit(j.SecondTableReference.FirstTokenIndex, j.SecondTableReference.LastTokenIndex)
+                        + (node.WhereClause == null ? " WHERE " + Emit(j.SearchCondition.FirstTokenIndex, j.SearchCondition.LastTokenIndex) : ""));
+                    if (node.WhereClause?.SearchCondition is BooleanExpression w)
+                    {
+                        Replace(node.WhereClause.FirstTokenIndex, w.FirstTokenIndex - 1, () => "WHERE (" + Emit(j.SearchCondition.FirstTokenIndex, j.SearchCondition.LastTokenIndex) + ") AND (");
+                        if (!after.TryGetValue(w.LastTokenIndex, out var l)) after[w.LastTokenIndex] = l = new();
+                        l.Add(() => ")");
+                    }
+                    return;
+                }
                 if (node.FromClause?.TableReferences.Count != 1 || node.FromClause.TableReferences[0] is not NamedTableReference t
                     || node.Target is not NamedTableReference target) return;
                 var name = target.SchemaObject.BaseIdentifier.Value;
@@ -468,6 +491,7 @@ namespace SqlServerStandIn
                             // Numbered per statement: PostgreSQL wants exactly the parameters a statement uses.
                             int g = int.Parse(p.Substring(1)), j = Used.IndexOf(g);
                             if (j < 0) { Used.Add(g); j = Used.Count - 1; }
+                            if (DeclaredTypes.TryGetValue(vars, out var ty) && ty.TryGetValue(t.Text.ToLowerInvariant(), out var pg)) return "CAST($" + (j + 1) + " AS " + pg + ")";
                             return "$" + (j + 1);
                         }
                         if (t.Text.StartsWith("@@")) return t.Text.ToUpperInvariant() switch { "@@IDENTITY" => "lastval()", "@@ROWCOUNT" => "0", "@@TRANCOUNT" => "0", _ => "NULL" };
