@@ -825,16 +825,13 @@ WHERE "IdKatios" = 'DEMO' AND "XMLConfigPagos" IS NULL;
 
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
     ('DEMO', '0803', 'Consecutivo del diario', 0),
+    ('DEMO', '0804', 'Consecutivo de cuentas de prestamo', 0),
     ('DEMO', '0055', 'Creacion de solicitud', 4),
     ('DEMO', '0801', 'Creacion de prestamo', 4),
     ('DEMO', '0802', 'Cambio de estado de prestamo', 4),
     ('DEMO', '5006', 'Creacion del plan', 6),
     ('DEMO', '0805', 'Desembolso de prestamo', 0),
     ('DEMO', '0810', 'Pago de cuota', 0)
-ON CONFLICT DO NOTHING;
--- The loans' accounts are numbered from 100001, above the company's own accounts.
-INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Ctivo") VALUES
-    ('DEMO', '0804', 'Consecutivo de cuentas de prestamo', 0, 100000)
 ON CONFLICT DO NOTHING;
 
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES

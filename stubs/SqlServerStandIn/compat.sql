@@ -51,10 +51,6 @@ DO $$ BEGIN
     CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
 EXCEPTION WHEN duplicate_function THEN NULL; END $$;
 
--- FORMAT(date, '.NET format'): the date written as the format's yyyy, MM, dd, HH, mm, ss say.
-CREATE OR REPLACE FUNCTION format(d timestamp, f text) RETURNS text LANGUAGE sql IMMUTABLE AS $$
-SELECT to_char(d, replace(replace(replace(replace(replace(f, 'yyyy', 'YYYY'), 'dd', 'DD'), 'HH', 'HH24'), 'mm', 'MI'), 'ss', 'SS')) $$;
-
 -- One row of a FOR XML RAW or AUTO subquery (Translator.cs): an element with the row's non-null
 -- columns as attributes, in their order.
 CREATE OR REPLACE FUNCTION "ForXmlFila"(n text, r json) RETURNS xml LANGUAGE sql IMMUTABLE AS $$

@@ -149,6 +149,17 @@ Public Class GsqlTests
             "SELECT K.IdKatios AS Id, (SELECT A.BaseDatos FROM Katios A WHERE A.IdKatios = K.IdKatios FOR JSON PATH) AS BD FROM Katios K WHERE K.IdKatios = 'DEMO' FOR JSON PATH, ROOT('Empresas')", lError, sError).Replace(" ", ""))
     End Sub
 
+    ' A FOR XML RAW or AUTO subquery nests as XML in its outer FOR XML, and is NULL without rows.
+    <Fact>
+    Public Sub ForXmlSubquery_NestsAsXml()
+        Dim lError As Long, sError As String = ""
+        Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistros(
+            "SELECT K.IdKatios, (SELECT A.BaseDatos FROM Katios A WHERE A.IdKatios = K.IdKatios FOR XML AUTO, TYPE), " &
+            "CASE WHEN (SELECT A.BaseDatos FROM Katios A WHERE A.IdKatios = 'NOEXISTE' FOR XML RAW('X'), TYPE) IS NULL THEN 'vacio' END AS Ninguno " &
+            "FROM Katios K WHERE K.IdKatios = 'DEMO' FOR XML AUTO", lError, sError)
+        Assert.Equal("sistema", xDoc.SelectSingleNode("/RESPUESTA/K[@Ninguno='vacio']/A/@BaseDatos").Value)
+    End Sub
+
     <Fact>
     Public Sub ForXmlRaw_LongResultSplitOverRowsIsJoinedAgain()
         Dim lError As Long, sError As String = ""
