@@ -192,6 +192,15 @@ CREATE TABLE IF NOT EXISTS "RefsConfXProceso" (
     PRIMARY KEY ("IdKatios", "IdProceso", "Actividad", "SubEstado", "IDActividad")
 );
 
+-- DiccionarioIdioma: the company's screen texts by language (RNGral.getDiccionarioIdioma).
+CREATE TABLE IF NOT EXISTS "DiccionarioIdioma" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "Idioma"        varchar(5)   NOT NULL,
+    "Clave"         varchar(100) NOT NULL,
+    "Texto"         varchar(500) NOT NULL,
+    PRIMARY KEY ("IdKatios", "Idioma", "Clave")
+);
+
 -- ===== Procedures of ServGenerales (servgen) =====
 -- W9_GETCONFIGFINANCIERA: the company's financial configuration as a JSON array of one object.
 CREATE OR REPLACE FUNCTION "W9_GETCONFIGFINANCIERA"("IDKATIOS" varchar)
@@ -644,7 +653,7 @@ BEGIN
     sRep := 'RPT-' || iNotificacion;
     INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES ("IDKATIOS", iCodigo, '2', "NOMBRE", "MRT");
     INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion", "ClaveValid") VALUES ("IDKATIOS", sRep, iCodigo, "DESCRIPCION", 'REPORTE');
-    INSERT INTO "NotificacionXKatios" VALUES ("IDKATIOS", iNotificacion, sRep, 'BI', "NOMBRE", "DESCRIPCION", "STORED", '<VALIDACIONES>' || coalesce("VALIDACIONES", '') || '</VALIDACIONES>');
+    INSERT INTO "NotificacionXKatios" VALUES ("IDKATIOS", iNotificacion, sRep, 'BI', "NOMBRE", "DESCRIPCION", "STORED", "VALIDACIONES");
     RETURN xmlelement(name "RESPUESTA", xmlattributes(iNotificacion AS "IdNotificacion", sRep AS "IdRep"));
 END $$;
 
@@ -947,6 +956,54 @@ RETURNS SETOF xml LANGUAGE sql STABLE AS $$
     ORDER BY a."Fecha", t."Ctivo"
 $$;
 
+-- getDiccionarioIdioma: the company's texts in the language, each key with its text.
+CREATE OR REPLACE FUNCTION "getDiccionarioIdioma"("IDKATIOS" varchar, "IDIOMA" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "TEXTO", xmlattributes(d."Clave" AS "Clave", d."Texto" AS "Texto"))
+    FROM "DiccionarioIdioma" d WHERE d."IdKatios" = $1 AND d."Idioma" = upper($2) ORDER BY d."Clave"
+$$;
+
+-- ADMIN_CRUDPERTIPODEF: a person type of the company kept (ESTADO 1) or deleted (ESTADO 0), with its
+-- details; a type that persons hold is not deleted.
+CREATE OR REPLACE PROCEDURE "ADMIN_CRUDPERTIPODEF"("IDKATIOS" varchar, "ID" varchar, "TIPO" varchar, "ESTADO" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF "ESTADO" = '1' THEN
+        INSERT INTO "PerTipoDef" ("IdKatios", "Id", "Descripcion") VALUES ("IDKATIOS", "ID", "TIPO")
+        ON CONFLICT ("IdKatios", "Id") DO UPDATE SET "Descripcion" = EXCLUDED."Descripcion";
+    ELSE
+        IF EXISTS (SELECT 1 FROM "PerXTipo" x WHERE x."IdKatios" = "IDKATIOS" AND x."Id" = "ID") THEN
+            RAISE EXCEPTION 'El tipo % tiene personas', "ID";
+        END IF;
+        DELETE FROM "PerTipoDefAdicional" WHERE "IdKatios" = "IDKATIOS" AND "Id" = "ID";
+        DELETE FROM "PerTipoDef" WHERE "IdKatios" = "IDKATIOS" AND "Id" = "ID";
+    END IF;
+END $$;
+
+-- ADMIN_CRUDPERTIPODEFDETALLE: a detail of the person type kept (ESTADO 1) or taken away.
+CREATE OR REPLACE PROCEDURE "ADMIN_CRUDPERTIPODEFDETALLE"("IDKATIOS" varchar, "ID" varchar, "IDDETALLE" varchar, "IDDINAMICA" varchar,
+    "DESCRIPCION" varchar, "ESTADO" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF "ESTADO" = '1' THEN
+        INSERT INTO "PerTipoDefAdicional" ("IdKatios", "Id", "IdDetalle", "Descripcion", "IdDinamica") VALUES ("IDKATIOS", "ID", "IDDETALLE", "DESCRIPCION", "IDDINAMICA")
+        ON CONFLICT ("IdKatios", "Id", "IdDetalle") DO UPDATE SET "Descripcion" = EXCLUDED."Descripcion", "IdDinamica" = EXCLUDED."IdDinamica";
+    ELSE
+        DELETE FROM "PerTipoDefAdicional" WHERE "IdKatios" = "IDKATIOS" AND "Id" = "ID" AND "IdDetalle" = "IDDETALLE";
+    END IF;
+END $$;
+
+-- ADMIN_GETPERTIPODEF: the company's person types with their details and how many persons hold each.
+CREATE OR REPLACE FUNCTION "ADMIN_GETPERTIPODEF"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "PERTIPO", xmlattributes(t."Id" AS "Id", t."Descripcion" AS "Tipo",
+                      (SELECT count(*) FROM "PerXTipo" x WHERE x."IdKatios" = t."IdKatios" AND x."Id" = t."Id") AS "Personas"),
+           (SELECT xmlagg(xmlelement(name "DETALLE", xmlattributes(d."IdDetalle" AS "IdDetalle", d."IdDinamica" AS "IdDinamica", d."Descripcion" AS "Descripcion"))
+                   ORDER BY d."IdDetalle")
+            FROM "PerTipoDefAdicional" d WHERE d."IdKatios" = t."IdKatios" AND d."Id" = t."Id"))
+    FROM "PerTipoDef" t WHERE t."IdKatios" = $1 ORDER BY t."Id"
+$$;
+
 -- ===== Demo rows of ServGenerales (servgen) =====
 INSERT INTO "ConfigFinanciera" ("IdKatios", "TasaMaxima", "PlazoMaximo", "MARGENA", "ADCN", "CARGOS") VALUES
     ('DEMO', 2.1, 48, '{"Minimo": 0.5, "Maximo": 1.5}', '{"Seguro": 0.12, "Aval": 3}', '{"Estudio": 25000, "Cobranza": 0.05}')
@@ -1033,7 +1090,7 @@ INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion", "Clave
     ('DEMO', 'RPT-XML', 705, 'Procesos (pdf de xml)', '')
 ON CONFLICT DO NOTHING;
 INSERT INTO "NotificacionXKatios" VALUES ('DEMO', 1, 'RPT-1', 'BI', 'Procesos por estado', 'Los procesos de un estado', 'REP_PROCESOSXESTADO',
-    '<VALIDACIONES><VALIDACION NOMBRE="Estado" ID="Estado" CAMPO="texto"/></VALIDACIONES>')
+    '<VALIDACIONES ID="CARGA" ENCABEZADO="DATOS"><VALIDACION NOMBRE="Estado" ID="Estado" CAMPO="texto"/></VALIDACIONES>')
 ON CONFLICT DO NOTHING;
 INSERT INTO "SECProcesosExpXPerfil" VALUES ('DEMO', 'ADMINISTRADOR', 'BI', 1) ON CONFLICT DO NOTHING;
 UPDATE "Katios" SET "XMLDocLocal" = '{"plantillas": [{"nombre": "Recibo de pago", "archivo": "ReciboPago.html"}, {"nombre": "Extracto", "archivo": "Extracto.html"}]}'
@@ -1077,3 +1134,9 @@ WHERE NOT EXISTS (SELECT 1 FROM "TDetalleProcesos" WHERE "IDKatios" = 'DEMO' AND
 INSERT INTO "asignaciones" ("IDKatios", "IDProceso", "CTivo", "Fecha", "Estado", "TDoc", "NDoc")
 SELECT 'DEMO', 'SOLICITUDES', c, f::timestamp, 'ASIGNADO', '1', '80000002' FROM (VALUES ('900001', '2026-01-10 09:05'), ('900003', '2026-01-12 11:10')) v(c, f)
 WHERE NOT EXISTS (SELECT 1 FROM "asignaciones" WHERE "IDKatios" = 'DEMO' AND "NDoc" = '80000002' AND "CTivo" = v.c);
+-- The screen texts of DEMO in Spanish and English.
+INSERT INTO "DiccionarioIdioma" VALUES ('DEMO', 'ES', 'BTN_GUARDAR', 'Guardar'), ('DEMO', 'ES', 'LBL_CLIENTE', 'Cliente'),
+    ('DEMO', 'EN', 'BTN_GUARDAR', 'Save'), ('DEMO', 'EN', 'LBL_CLIENTE', 'Customer')
+ON CONFLICT DO NOTHING;
+-- A customer of DEMO holds the person type CLIENTE.
+INSERT INTO "PerXTipo" ("IdKatios", "TDoc", "NDoc", "Id") VALUES ('DEMO', 'CC', '79000001', 'CLIENTE') ON CONFLICT DO NOTHING;
