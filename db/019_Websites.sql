@@ -102,7 +102,9 @@ INSERT INTO "Integraciones" ("IdKatios", "IdConexion", "Conexion", "Canal", "TRX
 ('DEMO', 'FFWOO', 'WOO', 'WS', '', '{"URL": "http://127.0.0.1:8151/woo", "ConsumerKey": "ck_demo", "ConsumerSecret": "cs_demo"}'),
 ('DEMO', 'FFSHOPIFY', 'SHOPIFY', 'WS', '', '{"url_admin_api": "http://127.0.0.1:8151/shopify/admin/api", "access_token": "shpat_demo"}'),
 ('DEMO', 'FFVTEX', 'VTEX', 'WS', '', '{"URL": "http://127.0.0.1:8151/vtex", "AppKey": "vtexappkey-demo", "AppToken": "vtex-token-demo", "WAREHOUSE": "1_1", "SALESCHANNELS": ["1", "2"]}'),
-('DEMO', 'FFML', 'ML', 'WS', '', '{"URL": "http://127.0.0.1:8151/ml", "access_token": "APP_USR-demo"}')
+('DEMO', 'FFML', 'ML', 'WS', '', '{"URL": "http://127.0.0.1:8151/ml", "access_token": "APP_USR-demo"}'),
+('DEMO', 'FFAMZ', 'AMAZON', 'WS', '', '{"URLBaseAmz": "http://127.0.0.1:8151/amazon", "sellerId": "A1DEMO", "marketPlace": "A1AM78C64UM0Y8", "ClientId": "amzn1.application-oa2-client.demo",
+  "ClientSecret": "amz-secreto", "refreshToken": "Atzr|demo", "RoleArn": "arn:aws:iam::100000000001:role/demo", "UserKey": "AKIADEMO0000000001", "UserSecret": "amz-clave-usuario"}')
 ON CONFLICT ("IdKatios", "IdConexion", "TRX") DO UPDATE SET "TramaEntrada" = EXCLUDED."TramaEntrada";
 
 -- RPTEMPLATEIN: the procedures that build a store's bodies (CP creates, AO updates); RPTEMPLATEOUT of
@@ -114,7 +116,7 @@ INSERT INTO "TRXINTEGRACIONES" ("IdKatios", "IdConexion", "TRX", "RPTEMPLATEIN",
 ('DEMO', 'FFWOO', 'CREARPRD', '{"CP": "WS_ProductoWoo"}', NULL), ('DEMO', 'FFWOO', 'ACTOFER', '{}', NULL),
 ('DEMO', 'FFSHOPIFY', 'CREARPRD', '{"CP": "WS_ProductoShopify"}', NULL), ('DEMO', 'FFSHOPIFY', 'ACTOFER', '{"AO": "WS_OfertaShopify"}', NULL),
 ('DEMO', 'FFVTEX', 'CREARPRD', '{"CP": "WS_ProductoVtex"}', NULL), ('DEMO', 'FFVTEX', 'ACTOFER', '{}', NULL),
-('DEMO', 'FFML', 'CREARPRD', '{"CP": "WS_ProductoML"}', NULL), ('DEMO', 'FFML', 'ACTOFER', '{}', NULL)
+('DEMO', 'FFML', 'CREARPRD', '{"CP": "WS_ProductoML"}', NULL), ('DEMO', 'FFML', 'ACTOFER', '{}', NULL), ('DEMO', 'FFAMZ', 'ACTOFER', '{}', NULL)
 ON CONFLICT ("IdKatios", "IdConexion", "TRX") DO UPDATE SET "RPTEMPLATEIN" = EXCLUDED."RPTEMPLATEIN",
     "RPTEMPLATEOUT" = coalesce(EXCLUDED."RPTEMPLATEOUT", "TRXINTEGRACIONES"."RPTEMPLATEOUT");
 

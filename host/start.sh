@@ -16,6 +16,8 @@ mkdir -p "$run/files/Docs" && cp -r "$repo"/014_Personas/src/Docs/* "$repo"/012_
 mkdir -p "$run/m3/xmls" && cp "$repo/012_M3/src/XMLS/llaves.XML" "$run/m3/"
 # The template of Websites' accounting export to Helisa (the setting PathTemplateHelisa).
 cp "$repo/019_Websites/src/templateHelisa.xls" "$run/files/"
+# Amazon's STS (the AWS SDK's AssumeRole in Websites' Amazon offers): the marketplaces' replacement.
+export AWS_ENDPOINT_URL_STS=http://127.0.0.1:8151/amazon/sts/
 "$repo/host/stop.sh" >/dev/null 2>&1 || true
 cd "$repo"
 nohup fastcgi-mono-server4 --root="$repo" --appconfigfile="$repo/host/apps.webapp" \

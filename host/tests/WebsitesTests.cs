@@ -57,7 +57,7 @@ namespace Host.Tests
         }
 
         // Job 1 on the stores: the family is created on each with its price and stock, WooCommerce lists
-        // it, an offer sends the new price, and a cleaned product leaves the store.
+        // it, an offer sends the new price (Amazon's too), and a cleaned product leaves the store.
         [Fact]
         public void ElCatalogoSePublicaEnCadaTienda()
         {
@@ -73,10 +73,17 @@ namespace Host.Tests
             Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "multistore/DEMO/FFVTEX/VTEX", sPrds)["RESPUESTA"]);
             Assert.Contains(Marketplace("shopify/admin/api/2023-10/products.json", "X-Shopify-Access-Token")["products"], p => (string)p["variants"][0]["sku"] == sSku && (string)p["variants"][0]["price"] == "150.00");
 
+            // The seller's Amazon listing of the SKU (its ASIN and product type kept on the SKU).
+            Sql("INSERT INTO M3CodsXPRD (IdKatios, IdCodigo, SKU, Lote, Valor) VALUES ('DEMO', 'SKU', @p0, '1', @p0)", sSku);
+            Sql("INSERT INTO M3PGenAdicionales (IdKatios, SKU, Lote, Atributo, Valor) VALUES ('DEMO', @p0, '1', 'AMZ_IDV', 'B0PRUEBA'), ('DEMO', @p0, '1', 'AMZ_PRDTYPE', 'DRINKING_CUP')", sSku);
+            goHost.Client.PostAsync("http://127.0.0.1:8151/amazon/_listings", new StringContent("{\"sku\": \"" + sSku + "\", \"productType\": \"DRINKING_CUP\", \"asin\": \"B0PRUEBA\", \"price\": 150, \"quantity\": 1}")).Wait();
+
             Sql("UPDATE M3PRDLISTA SET PRECIO = 135 WHERE IdKatios = 'DEMO' AND SKU = @p0", sSku);
-            foreach (string sTienda in new[] { "FFWOO/WOO", "FFML/SPML", "FFSHOPIFY/SHOPIFY" })
+            foreach (string sTienda in new[] { "FFWOO/WOO", "FFML/SPML", "FFSHOPIFY/SHOPIFY", "FFAMZ/AMAZON" })
                 Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "actualizarOferta/DEMO/" + sTienda, "{PRDS: [{SKU: '" + sSkp1 + ";U;N'}]}")["RESPUESTA"]);
             Assert.Equal("135.00", (string)fWoo()["price"]);
+            JToken jAmazon = Marketplace("amazon/_listings/" + sSku)["attributes"];
+            Assert.Equal("135:7", jAmazon["purchasable_offer"][0]["our_price"][0]["schedule"][0]["value_with_tax"] + ":" + jAmazon["fulfillment_availability"][0]["quantity"]);
             Assert.Equal(135, (int)Marketplace("ml/items/" + Sql("SELECT Valor FROM M3PRDADICIONALES WHERE IdKatios = 'DEMO' AND SKP1 = @p0 AND Atributo = 'FFML_ID'", sSkp1), "Authorization")["price"]);
 
             Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "limpiarProducto/DEMO/FFWOO/WOO", sPrds)["RESPUESTA"]);

@@ -1,5 +1,5 @@
 // Stands in for the marketplace and delivery apps' APIs that Websites' connectors call (RNRapppi,
-// RNIfood, RNUber, RNDidi, RNJusto, RNWoo, RNShopify, RNVTex, RNML): each channel's token endpoint
+// RNIfood, RNUber, RNDidi, RNJusto, RNWoo, RNShopify, RNVTex, RNML, RNAmz): each channel's token endpoint
 // issues a token to the client that sends its id and secret, and the calls that need one refuse a
 // token it did not issue (DiDi's shops and Justo's clients hold the tokens in credenciales.json;
 // WooCommerce, Shopify, VTEX and Mercado Libre take their keys from the connection). iFood's
@@ -240,11 +240,52 @@ function catalogos(req, url, json, canal, ruta) {
     return null;
 }
 
+// Amazon: Login With Amazon's token, STS's AssumeRole (the signing keys, AWS_ENDPOINT_URL_STS) and
+// the seller's listings (the seller's own listings are placed with POST /amazon/_listings {sku,
+// productType, asin, price, quantity}; GET /amazon/_listings/<sku> shows one). A listings call needs
+// the access token it issued, the session token and a SigV4 signature.
+function amazon(req, url, json, form, ruta) {
+    let m;
+    const c = cat('amazon');
+    if (ruta === '/auth/o2/token' && req.method === 'POST') {
+        const t = json.grant_type === 'refresh_token' && json.refresh_token && emitir('amazon', json.client_id, json.client_secret);
+        return t ? [200, { access_token: t, token_type: 'bearer', expires_in: 3600 }] : [400, { error: 'invalid_grant' }];
+    }
+    if (ruta === '/_listings' && req.method === 'POST') {
+        const l = c.productos[json.sku] = { sku: json.sku, summaries: [{ asin: json.asin, productType: json.productType, marketplaceId: json.marketplaceId }],
+            attributes: { purchasable_offer: [{ currency: 'MXN', our_price: [{ schedule: [{ value_with_tax: json.price }] }] }], fulfillment_availability: [{ fulfillment_channel_code: 'DEFAULT', quantity: json.quantity }] } };
+        guardar();
+        return [201, l];
+    }
+    if ((m = /^\/_listings\/(.+)$/.exec(ruta))) return c.productos[m[1]] ? [200, c.productos[m[1]]] : [404, { message: 'not found' }];
+    if ((m = /^\/listings\/2021-08-01\/items\/([^/]+)\/([^/]+)$/.exec(ruta))) {
+        if (!autorizado(req, 'amazon', 'x-amz-access-token') || !req.headers['x-amz-security-token'] || !/^AWS4-HMAC-SHA256 /.test(req.headers.authorization || ''))
+            return [403, { errors: [{ code: 'Unauthorized', message: 'Access to requested resource is denied.' }] }];
+        const l = c.productos[m[2]];
+        if (!l) return [404, { errors: [{ code: 'NOT_FOUND', message: 'SKU ' + m[2] + ' not found' }] }];
+        if (req.method === 'GET') return [200, l];
+        (json.patches || []).forEach(p => { if (p.op === 'replace') l.attributes[p.path.replace('/attributes/', '')] = p.value; });
+        guardar();
+        return [200, { sku: m[2], status: 'ACCEPTED', submissionId: 'sub-' + nuevoId(), issues: [] }];
+    }
+    return null;
+}
+
+// STS's answer: new temporary keys for the role (they sign the listings calls).
+function assumeRole(form) {
+    const id = crypto.randomBytes(8).toString('hex').toUpperCase();
+    return '<AssumeRoleResponse xmlns="https://sts.amazonaws.com/doc/2011-06-15/"><AssumeRoleResult><Credentials><AccessKeyId>ASIA' + id + '</AccessKeyId>'
+        + '<SecretAccessKey>' + crypto.randomBytes(20).toString('hex') + '</SecretAccessKey><SessionToken>' + crypto.randomBytes(24).toString('hex') + '</SessionToken>'
+        + '<Expiration>' + new Date(Date.now() + 950000).toISOString() + '</Expiration></Credentials><AssumedRoleUser><AssumedRoleId>AROA' + id + ':' + form.get('RoleSessionName')
+        + '</AssumedRoleId><Arn>' + form.get('RoleArn') + '</Arn></AssumedRoleUser></AssumeRoleResult><ResponseMetadata><RequestId>' + id + '</RequestId></ResponseMetadata></AssumeRoleResponse>';
+}
+
 function atender(req, res, url, cuerpo) {
     const form = new URLSearchParams(cuerpo);
     let json = {};
-    try { json = cuerpo && /^\s*[[{]/.test(cuerpo) ? JSON.parse(cuerpo) : {}; } catch (e) { /* not JSON */ }
+    try { json = cuerpo && /^\s*[[{]/.test(cuerpo) ? JSON.parse(cuerpo.replace(/,\s*([}\]])/g, '$1')) : {}; } catch (e) { /* not JSON */ }
     let m;
+    if (req.method === 'POST' && form.get('Action') === 'AssumeRole') return [200, assumeRole(form)];
     if (req.method === 'POST' && url.pathname === '/rappi/oauth/token') {
         const t = emitir('rappi', json.client_id, json.client_secret);
         return t ? [200, { access_token: t, token_type: 'Bearer', expires_in: 86400 }] : [401, { error: 'access_denied' }];
@@ -263,7 +304,7 @@ function atender(req, res, url, cuerpo) {
     }
     if (req.method === 'GET' && (m = /^\/ifood\/merchant\/v1\.0\/merchants\/([^/]+)(\/status)?$/.exec(url.pathname))) return ifoodMerchant(req, res, m[1], !m[2]);
     const c = /^\/(\w+)(\/.*)$/.exec(url.pathname);
-    const r = c && (pedidos(req, url, json, c[1], c[2]) || catalogos(req, url, json, c[1], c[2]));
+    const r = c && (pedidos(req, url, json, c[1], c[2]) || catalogos(req, url, json, c[1], c[2]) || (c[1] === 'amazon' && amazon(req, url, json, form, c[2])));
     if (r) return r;
     return [404, { error: 'Unknown resource ' + req.method + ' ' + url.pathname }];
 }
@@ -273,7 +314,8 @@ http.createServer((req, res) => {
     req.on('data', d => cuerpo += d);
     req.on('end', () => {
         const [status, respuesta] = atender(req, res, new URL(req.url, 'http://127.0.0.1'), cuerpo);
-        res.writeHead(status, { 'Content-Type': 'application/json; charset=utf-8' });
-        res.end(respuesta === '' ? '' : JSON.stringify(respuesta));
+        const xml = typeof respuesta === 'string' && respuesta.startsWith('<');
+        res.writeHead(status, { 'Content-Type': xml ? 'text/xml' : 'application/json; charset=utf-8' });
+        res.end(respuesta === '' || xml ? respuesta : JSON.stringify(respuesta));
     });
 }).listen(PORT, '127.0.0.1');

@@ -101,9 +101,14 @@ namespace SqlServerStandIn
                     }
                     break;
             }
+            // SELECT (SELECT ... FOR XML ...) with nothing else is the inner query's one XML column.
+            TSqlFragment whole = st;
+            if (st is SelectStatement s0 && First(s0.QueryExpression) is { FromClause: null, SelectElements.Count: 1 } q0
+                && q0.SelectElements[0] is SelectScalarExpression { Expression: ScalarSubquery { QueryExpression: { ForClause: XmlForClause } inner } })
+                whole = inner;
             if (st is SelectStatement sel)
             {
-                var qe = sel.QueryExpression;
+                var qe = whole as QueryExpression ?? sel.QueryExpression;
                 if (qe.ForClause is XmlForClause fx)
                 {
                     stmt.Xml = XmlOptions(fx);
@@ -120,7 +125,7 @@ namespace SqlServerStandIn
                 }
             }
             st.Accept(r);
-            stmt.Sql = r.Emit(st.FirstTokenIndex, st.LastTokenIndex);
+            stmt.Sql = r.Emit(whole.FirstTokenIndex, whole.LastTokenIndex);
             stmt.Used = r.Used;
             return stmt;
         }
@@ -271,6 +276,8 @@ namespace SqlServerStandIn
             public void DeleteClause(int first, int last)
             {
                 int f = Skip(first - 1, -1);
+                // Inside a subquery the clause starts after its XML keyword.
+                if (f >= 0 && string.Equals(tk[f].Text, "XML", StringComparison.OrdinalIgnoreCase)) { first = f; f = Skip(f - 1, -1); }
                 if (f >= 0 && tk[f].TokenType == TSqlTokenType.For) first = f;
                 Delete(first, last);
             }

@@ -176,6 +176,15 @@ Public Class GsqlTests
         Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO'][@IU='900000001']/DATOS/Nombre").InnerText)
     End Sub
 
+    ' A FOR XML query wrapped in SELECT ( ... ) (Websites' Amazon offers) answers the inner query's XML.
+    <Fact>
+    Public Sub ForXmlInsideSelectOfASubquery()
+        Dim lError As Long, sError As String = ""
+        Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLV2(
+            "SELECT(SELECT IdKatios AS 'Id', Empresa FROM Katios WHERE IdKatios = 'DEMO' FOR XML RAW('K'), ROOT('RESPUESTA'), TYPE)", lError, sError)
+        Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/K[@Id='DEMO']/@Empresa").Value)
+    End Sub
+
     ' UPDATE alias ... FROM a table and its inner join (M3's hub opening): the joined table stays in
     ' FROM and its condition joins the WHERE.
     <Fact>
