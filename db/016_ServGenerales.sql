@@ -1004,6 +1004,18 @@ RETURNS SETOF xml LANGUAGE sql STABLE AS $$
     FROM "PerTipoDef" t WHERE t."IdKatios" = $1 ORDER BY t."Id"
 $$;
 
+-- auTrx: a transaction type of the company created (IDTRX empty: the next four-digit number) or
+-- changed; answered with its id as the RESPUESTA's text.
+CREATE OR REPLACE FUNCTION "auTrx"("IDKATIOS" varchar, "IDTRX" varchar, "DESCRIPCION" varchar, "CTIVODEFAULT" varchar, "SIGLA" varchar, "TIPO" varchar)
+RETURNS xml LANGUAGE sql AS $$
+    INSERT INTO "TRX" AS t ("IdKatios", "IdTrx", "Descripcion", "CtivoDefault", "Sigla", "Tipo")
+    SELECT $1, coalesce(nullif($2, ''), (SELECT lpad((coalesce(max(x."IdTrx"::integer), 0) + 1)::text, 4, '0') FROM "TRX" x
+                                          WHERE x."IdKatios" = $1 AND x."IdTrx" ~ '^[0-9]{4}$')), $3, $4, $5, $6
+    ON CONFLICT ("IdKatios", "IdTrx") DO UPDATE SET "Descripcion" = EXCLUDED."Descripcion", "CtivoDefault" = EXCLUDED."CtivoDefault",
+        "Sigla" = EXCLUDED."Sigla", "Tipo" = EXCLUDED."Tipo"
+    RETURNING xmlelement(name "RESPUESTA", t."IdTrx")
+$$;
+
 -- ===== Demo rows of ServGenerales (servgen) =====
 INSERT INTO "ConfigFinanciera" ("IdKatios", "TasaMaxima", "PlazoMaximo", "MARGENA", "ADCN", "CARGOS") VALUES
     ('DEMO', 2.1, 48, '{"Minimo": 0.5, "Maximo": 1.5}', '{"Seguro": 0.12, "Aval": 3}', '{"Estudio": 25000, "Cobranza": 0.05}')

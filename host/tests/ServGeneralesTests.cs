@@ -404,8 +404,9 @@ namespace Host.Tests
             Assert.Contains("Catalogo Hogar", oCatalogos.Body);
             Assert.Contains("Catalogo Moda", oCatalogos.Body);
         }
-        // BPM design: a process saved with its activity (hours kept as minutes), a dynamic field and its
-        // first state change is read back and its change is allowed to the profile; a change that posts
+        // BPM design: a new transaction type, and a process saved with its activity (hours kept as minutes),
+        // a dynamic field and its first state change posting that type, are read back, the change allowed
+        // to the profile; a change that posts
         // a transaction the company lacks is refused. The tracking marks a state done late.
         [Fact]
         public void ProcessDesignIsSavedAndReadBack()
@@ -416,7 +417,9 @@ namespace Host.Tests
                 + "\"lM3DinXProcesos\":[{\"IdDinamica\":\"MOTIVO\",\"TipoDinam\":\"TEXTO\",\"Titulo\":\"Motivo\",\"EstructuraDestino\":\"\",\"VDefault\":\"\"}]}],"
                 + "\"listTMatrizProceso\":[{\"Estado\":\"\",\"SubEstado\":\"\",\"EstadoDes\":\"RECLAMO\",\"SubEstadoDes\":\"RECIBIDO\",\"Accion\":\"REG\",\"Trx\":\"@\","
                 + "\"M3TrxSaldos\":[],\"lM3NotificacionesXHub\":[],\"oSECProcesosXPerfil\":{\"NomPerfil\":\"ASESOR\",\"XMLReglas\":\"\",\"Accion\":\"1\"}}]}";
-            var oGuardar = goHost.Call(HttpMethod.Post, "ServGenerales/BPM/crearActividadProceso/DEMO", sJson.Replace("@", "0920"));
+            var oTrx = goHost.Call(HttpMethod.Post, "ServGenerales/BPM/auTrx/DEMO", "{\"IdTrx\":\"\",\"Descripcion\":\"Reclamo " + sProceso + "\",\"CtivoDefault\":\"\",\"Sigla\":\"RCL\",\"Tipo\":\"PROCESO\"}");
+            string sTrx = Newtonsoft.Json.Linq.JObject.Parse(Newtonsoft.Json.Linq.JToken.Parse(oTrx.Body).ToString())["RESPUESTA"].ToString();
+            var oGuardar = goHost.Call(HttpMethod.Post, "ServGenerales/BPM/crearActividadProceso/DEMO", sJson.Replace("@", sTrx));
             var oDiseno = goHost.Call(HttpMethod.Get, "ServGenerales/BPM/get_M3TActividadesProcesosByIdProceso/DEMO?idProceso=" + sProceso);
             var oPerfil = goHost.Call(HttpMethod.Get, "ServGenerales/General/empresa_Procesos/DEMO?tipo=" + sProceso + "&Perfil=ASESOR");
             var oMala = goHost.Call(HttpMethod.Post, "ServGenerales/BPM/crearActividadProceso/DEMO", sJson.Replace("@", "0999").Replace(sProceso, sProceso + "B"));
@@ -426,6 +429,7 @@ namespace Host.Tests
             Assert.Contains("\"DescProceso\":\"Reclamos de clientes\"", oDiseno.Body);
             Assert.Contains("\"SubEstado\":\"RECIBIDO\",\"TiempoOK\":120.0", oDiseno.Body);
             Assert.Contains("RECLAMO", oPerfil.Body);
+            Assert.Contains("\\\"TRX\\\": \\\"" + sTrx + "\\\"", oPerfil.Body);
             Assert.Contains("La transaccion 0999 no existe", oMala.Body);
             Assert.Contains("\"SubEstado\":\"RADICADA\",\"Inicio\":\"2026-01-12T11:00:00\",\"Fin\":\"2026-01-12T15:30:00\",\"Minutos\":270", oSeguimiento.Body);
             Assert.Contains("\"Semaforo\":\"ROJO\"", oSeguimiento.Body);
