@@ -21,7 +21,7 @@ CREATE TABLE IF NOT EXISTS "ProcesosEA" (
     "Archivo"       text,
     "Avance"        integer      DEFAULT 0,
     "ErrDesc"       text,
-    "IdLorrinix"    varchar(20) ,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "IdProceso")
 );
 

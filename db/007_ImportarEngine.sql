@@ -18,7 +18,7 @@ CREATE TABLE IF NOT EXISTS "RPTemplate" (
     "ClaveValid"    varchar(50),    -- get_template_reporte: the validation key of the mail a report goes in
     "Adicionales"   text,           -- M3's hub notifications: the report's extra definition
     "Accion"        varchar(50),    -- RNReporteBI.getReportesByFiltrHub
-    "IdLorrinix"    varchar(20) ,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "IdRep")
 );
 

@@ -194,7 +194,7 @@ CREATE TABLE IF NOT EXISTS "ProductosxFondo" (
     "PagoTotal"         text,
     "MetodologiaCompra" varchar(50),
     "IdSiglaPrd"        varchar(20),
-    "IdLorrinix"        varchar(20) ,
+    "IdLorrinix"        varchar(20),
     PRIMARY KEY ("IdKatios", "Nombre")
 );
 
@@ -973,7 +973,7 @@ CREATE TABLE IF NOT EXISTS "Personas" (
     "CambioClave"          varchar(5),
     "CodigoRecuperacion"   varchar(200),
     "Identidad"            text,          -- the identity check's last answer (Upd_ValIdentidad)
-    "IdLorrinix"           varchar(20) ,
+    "IdLorrinix"           varchar(20),
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 
@@ -2135,7 +2135,7 @@ CREATE TABLE IF NOT EXISTS "TBLParametros" (
     "Nivel"         varchar(20)  NOT NULL,
     "Descripcion"   varchar(200),
     "Valor"         varchar(500),
-    "IdLorrinix"    varchar(20) ,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "Grupo", "Nivel")
 );
 

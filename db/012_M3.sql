@@ -94,7 +94,7 @@ CREATE TABLE IF NOT EXISTS "M3CodsXPRD" (
     "Lote"       varchar(20)  NOT NULL DEFAULT '1',
     "Valor"      varchar(100) NOT NULL,
     "Cantidad"   varchar(20)  NOT NULL DEFAULT '1',
-    "IdLorrinix" varchar(20) ,
+    "IdLorrinix" varchar(20),
     PRIMARY KEY ("IdKatios", "IdCodigo", "SKU", "Lote")
 );
 
@@ -193,7 +193,7 @@ CREATE TABLE IF NOT EXISTS "M3Ubicaciones" (
     "APLWeb"          boolean      NOT NULL DEFAULT true,
     "XMLConfig"       text,
     "FechaUltTrxInte" timestamp,
-    "IdLorrinix"      varchar(20) ,
+    "IdLorrinix"      varchar(20),
     PRIMARY KEY ("IdKatios", "IDUbicacion")
 );
 
@@ -218,7 +218,7 @@ CREATE TABLE IF NOT EXISTS "M3UbiAdicionales" (
     "IDUbicacion" varchar(20)  NOT NULL,
     "Atributo"    varchar(100) NOT NULL,
     "Valor"       text,
-    "IdLorrinix"  varchar(20) ,
+    "IdLorrinix"  varchar(20),
     PRIMARY KEY ("IdKatios", "IDUbicacion", "Atributo")
 );
 
@@ -245,7 +245,7 @@ CREATE TABLE IF NOT EXISTS "M3FormasPago" (
     "Nombre"        varchar(100) NOT NULL,
     "Propiedades"   text,
     "Configuracion" text,
-    "ConfigFE"      varchar(20),
+    "ConfigFE"      text,           -- JSON {"IdPagFe", "Descripcion", "MetodoPago", "Restringido"} (FacturaEMX.getConfigFETipoPago)
     PRIMARY KEY ("IdKatios", "ID")
 );
 
@@ -299,12 +299,12 @@ CREATE TABLE IF NOT EXISTS "M3GENERALES" (
     "Nombre"     varchar(100) NOT NULL,
     "Trxs"       text,
     "TrxsPPal"   text,
-    "IdKatios"   varchar(20) ,
+    "IdKatios"   varchar(20),
+    -- ConfigOffline (JSON): the process types a till records offline and the changes of state an
+    -- offline ticket goes through when it reaches the server (RegistroEventoM3OffLine).
+    "ConfigOffline" text,
     PRIMARY KEY ("IdLorrinix", "Nombre")
 );
--- ConfigOffline (JSON): the process types a till records offline and the changes of state an
--- offline ticket goes through when it reaches the server (RegistroEventoM3OffLine).
-ALTER TABLE "M3GENERALES" ADD COLUMN IF NOT EXISTS "ConfigOffline" text;
 
 -- Configuration of the price lists a location applies (M3_GetConfigLP).
 CREATE TABLE IF NOT EXISTS "M3ConfigLP" (
@@ -494,7 +494,7 @@ CREATE TABLE IF NOT EXISTS "DiarioAdicionales" (
     "IdDiario"   varchar(30)  NOT NULL,
     "Atributo"   varchar(100) NOT NULL,
     "Valor"      text,
-    "IdLorrinix" varchar(20) ,
+    "IdLorrinix" varchar(20),
     PRIMARY KEY ("IdKatios", "IdDiario", "Atributo")
 );
 
@@ -577,7 +577,7 @@ CREATE TABLE IF NOT EXISTS "M3TActividadesProcesos" (
     "CreaUsuario"    boolean      DEFAULT false,  -- ServGenerales RNBPM.crearActividadProceso (BPM design): the process creates its user
     "XMLBpmn"        text,                        -- the same: the process's BPMN drawing
     "IdDiario"       varchar(30),                 -- update_OldProceso: the journal entry of the definition's last change
-    "IdKatios"       varchar(20) ,
+    "IdKatios"       varchar(20),
     PRIMARY KEY ("IdLorrinix", "IdActividad", "IdProceso")
 );
 CREATE TABLE IF NOT EXISTS "M3DinByActividad" (
@@ -2303,10 +2303,6 @@ CREATE TABLE IF NOT EXISTS "FESeriesXUbic" (
     "Serie"       varchar(25) NOT NULL,
     PRIMARY KEY ("IdKatios", "IDUbicacion", "IdTrx")
 );
-
--- A payment form's e-invoice settings are a JSON object ({"IdPagFe", "Descripcion", "MetodoPago",
--- "Restringido"}, FacturaEMX.getConfigFETipoPago).
-ALTER TABLE "M3FormasPago" ALTER COLUMN "ConfigFE" TYPE text;
 
 -- IU_InfoFacturaElectronica: the issuer (its XMLConfig must be XML), then each series with its package.
 CREATE OR REPLACE PROCEDURE "FE_CUFEIdXEmpresa"("IDKATIOS" varchar, "IDEMPRESA" varchar, "CERTIFICADO" varchar, "LLAVE" varchar, "XMLCONFIG" text)
