@@ -2813,7 +2813,10 @@ INSERT INTO "M3TrxProcesamiento" VALUES ('DEMO', 2, 'VEN_REG_AJU', 'CANTIDAD', '
 -- An order placed on the web store (PedidoWeb) takes its items from stock and tells the store's
 -- staff (ServGenerales' messaging: a push notification, WHNOTIFICACION); once the staff has seen
 -- it (Visto) the notification is marked read through ServGenerales' procedure gateway
--- (marcarLeidoNotificacion, WHNOTIFNHUBEX). Both reach the apps at the URLHub setting.
+-- (marcarLeidoNotificacion, WHNOTIFNHUBEX). Both reach the apps at the URLHub setting, for the
+-- company that the code names there: FF (QSM for the accounting export), a company of this database.
+INSERT INTO "Katios" ("IdKatios", "Empresa", "IUEmpresa", "BaseDatos") VALUES ('FF', 'FF', '900000003', 'sistema'), ('QSM', 'QSM', '900000004', 'sistema')
+ON CONFLICT DO NOTHING;
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
     ('DEMO', 'PedidoWeb', '', '', 'Activo', 'Pedido', 'PROCESO', 'VEN_REG', '3035'),
     ('DEMO', 'PedidoWeb', 'Activo', 'Pedido', 'Activo', 'Visto', 'PROCESO', 'WHNOTIFNHUBEX', '3035')

@@ -45,7 +45,7 @@ namespace M3.Negocio
                     // ServicePointManager is static, so this enables TLS 1.0 to 1.2 for every
                     // later connection in the process, not just this client.
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/cancelarOrden/" + gsIdkatios + "/FFIFOOD/IFOOD");
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/cancelarOrden/FF/FFIFOOD/IFOOD");
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "cancelarOrden", "URL https://hub.example/WebSites/Websites/entregarPedido/FF/FFIFOOD/IFOOD");
 
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "cancelarOrden", "IDORDENIFOOD: " + jBody);
@@ -95,7 +95,7 @@ namespace M3.Negocio
                     string jBody = "{ \"id\" : " + JsonConvert.ToString(sID.Trim()) + " , \"shop_id\" : " + JsonConvert.ToString(sShopID.Trim()) + "}";
 
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;                    
-                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/confirmarPedido/" + gsIdkatios + "/FFDIDI/DIDI");                   
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/confirmarPedido/FF/FFDIDI/DIDI");                   
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "confirmDidi", "IDORDENDIDI: " + jBody);
                     client.Timeout = -1;
                     var request = new RestRequest(Method.POST);
@@ -138,7 +138,7 @@ namespace M3.Negocio
                     string jBody = "{ \"id\" : " + JsonConvert.ToString(sID.Trim()) + " }";
 
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/denegarOrden/" + gsIdkatios + "/FFUBER/UBER");                                       
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/denegarOrden/FF/FFUBER/UBER");                                       
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "uberDeny", "IDORDENUBER: " + jBody);
                     client.Timeout = -1;
                     var request = new RestRequest(Method.POST);
@@ -181,7 +181,7 @@ namespace M3.Negocio
                     string jBody = "{ \"id\" : " + JsonConvert.ToString(sID.Trim()) + " }";
 
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/cancelarOrden/" + gsIdkatios + "/FFUBER/UBER");
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/cancelarOrden/FF/FFUBER/UBER");
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "uberCancel", "IDORDENUBER: " + jBody);
                     client.Timeout = -1;
                     var request = new RestRequest(Method.POST);
@@ -224,7 +224,7 @@ namespace M3.Negocio
                     string jBody = "{ \"id\" : " + JsonConvert.ToString(sID.Trim()) + " }";
 
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/confirmarPedido/" + gsIdkatios + "/FFUBER/UBER");
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/confirmarPedido/FF/FFUBER/UBER");
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "confirmUber", "IDORDENUBER: " + jBody);
                     client.Timeout = -1;
                     var request = new RestRequest(Method.POST);
@@ -267,7 +267,7 @@ namespace M3.Negocio
                     string jBody = "{ \"orderId\" : " + JsonConvert.ToString(sID.Trim()) + " }";
 
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/confirmarPedido/" + gsIdkatios + "/FFJUSTO/JUSTO");
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/confirmarPedido/FF/FFJUSTO/JUSTO");
                     client.Timeout = -1;
                     var request = new RestRequest(Method.POST);
                     request.AddHeader("Content-Type", "application/json");
@@ -309,7 +309,7 @@ namespace M3.Negocio
                     string jBody = "{ \"orderId\" : " + JsonConvert.ToString(sID.Trim()) + ", \"orderStatus\" : \"delivering\" }";
 
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/entregarPedido/" + gsIdkatios + "/FFJUSTO/JUSTO");
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/entregarPedido/FF/FFJUSTO/JUSTO");
                     client.Timeout = -1;
                     var request = new RestRequest(Method.POST);
                     request.AddHeader("Content-Type", "application/json");
@@ -346,7 +346,7 @@ namespace M3.Negocio
                 System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
                 // A null IdM3 is sent as an empty trx value. Uri.EscapeDataString percent-encodes
                 // the id so it cannot break the query string.
-                var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/GenerarHelisa/" + gsIdkatios + "?trx=" + Uri.EscapeDataString(oM3Procesos.IdM3 ?? ""));
+                var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/GenerarHelisa/QSM?trx=" + Uri.EscapeDataString(oM3Procesos.IdM3 ?? ""));
                 client.Timeout = -1;
                 var request = new RestRequest(Method.POST);
                 request.AddHeader("Content-Type", "application/json");
@@ -383,7 +383,7 @@ namespace M3.Negocio
                 try
                 {
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/ServGenerales/Mensajeria/addNotificationArmarMensaje/" + gsIdkatios);
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/ServGenerales/Mensajeria/addNotificationArmarMensaje/FF");
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "enviarNotificacion", "URL https://hub.example/ServGenerales/Mensajeria/addNotificationArmarMensaje/FF");
 
                     Trace.we7Trace.GetInstance.escribir(LogLevel.debug, "enviarNotificacion", "MSG " + jBody);
@@ -424,7 +424,7 @@ namespace M3.Negocio
                 // string, matching the single-quoted 'MSG' key. The whole attribute text is then
                 // URL-encoded for the query string.
                 string sAtributos = "{DATOS:{'MSG':" + JsonConvert.ToString(sMSG, '\'') + "}}";
-                var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/ServGenerales/General/ejecutar_stored_generico/" + gsIdkatios + "?stored_name=marcarLeidoNotificacion&attributes=" + Uri.EscapeDataString(sAtributos));
+                var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/ServGenerales/General/ejecutar_stored_generico/FF?stored_name=marcarLeidoNotificacion&attributes=" + Uri.EscapeDataString(sAtributos));
                 client.Timeout = -1;
                 var request = new RestRequest(Method.GET);
                 IRestResponse response = client.Execute(request);
@@ -680,7 +680,7 @@ namespace M3.Negocio
                         + (sDinamicaTienda == null ? "" : " , \"shop_id\" : " + JsonConvert.ToString(oM3Procesos.lM3PDinamicas.Find(x => x.Nombre == sDinamicaTienda).Valor.Trim())) + " }";
 
                     System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/" + sAccion + "/" + gsIdkatios + "/" + sConexion);
+                    var client = new RestClient(System.Configuration.ConfigurationManager.AppSettings["URLHub"] + "/WebSites/Websites/" + sAccion + "/FF/" + sConexion);
                     client.Timeout = -1;
                     var request = new RestRequest(Method.POST);
                     request.AddHeader("Content-Type", "application/json");
