@@ -12,8 +12,8 @@ mkdir -p "$work/tmp" "$run/files/SYNC" "$run/ftp" "$run/diario" "$run/fe" "$run/
 cp "$repo/009_RenveRex/src/Configuracion.xml" "$repo/009_RenveRex/src/ConfigValidaCausales.xml" "$run/files/"
 mkdir -p "$run/files/XSL" && cp "$repo"/009_RenveRex/src/XSL/*.xsl "$run/files/XSL/"
 mkdir -p "$run/files/Docs" && cp -r "$repo"/014_Personas/src/Docs/* "$repo"/012_M3/src/Docs/* "$repo"/016_ServGenerales/src/Docs/* "$run/files/Docs/"
-# M3's gateway messages (PathXmls) and the Mercado Pago sellers' tokens (PathLlavesMP).
-mkdir -p "$run/m3/xmls" && cp "$repo/012_M3/src/XMLS/llaves.XML" "$run/m3/"
+# M3's gateway messages (PathXmls), its queues' folders (PathColaM3) and the Mercado Pago sellers' tokens (PathLlavesMP).
+mkdir -p "$run/m3/xmls" "$run/m3/ColaM3On" "$run/m3/ColaM3Off" && cp "$repo/012_M3/src/XMLS/llaves.XML" "$run/m3/"
 # The template of Websites' accounting export to Helisa (the setting PathTemplateHelisa).
 cp "$repo/019_Websites/src/templateHelisa.xls" "$run/files/"
 # Amazon's STS (the AWS SDK's AssumeRole in Websites' Amazon offers): the marketplaces' replacement.

@@ -243,9 +243,7 @@ namespace M3.Negocio
                 // 03:04:05.678 gives "VE_TIC1_5_9_20240102030405678.json". Two saves of the same
                 // IdM3 in the same millisecond would overwrite each other.
                 sNombreArchivo = gsIdkatios + "_" + oM3Procesos.IdM3 + "_" + gsTdocActivo + "_" + gsNdocActivo + "_" + DateTime.Now.ToString("yyyyMMddHHmmssfff") + ".json";
-                // The queue's folder (the F: drive's) is the PathColaM3 setting.
-                string sCarpeta = Directory.CreateDirectory(Path.Combine(ConfigurationManager.AppSettings["PathColaM3"], unidad)).FullName;
-                File.WriteAllText(Path.Combine(sCarpeta, sNombreArchivo), jsonV1);
+                File.WriteAllText(Path.Combine(ConfigurationManager.AppSettings["PathColaM3"], unidad, sNombreArchivo), jsonV1);              
             }
             catch (Exception ex)
             {

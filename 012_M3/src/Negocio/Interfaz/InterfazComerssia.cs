@@ -47,7 +47,7 @@ namespace M3.Negocio.Interfaz
                 
                 site = "";
 
-                // Only "NIETO" and "FM" build a URL, on the URLComerssia host (their srv03 and srv09). Any other value leaves site empty,
+                // Only "NIETO" and "FM" build a URL. Any other value leaves site empty,
                 // WebRequest.Create throws, and the catch below returns the bare RESPUESTA
                 // document.
                 switch (gsIdkatios)
