@@ -1327,9 +1327,9 @@ INSERT INTO "M3Multimedia" VALUES
     ('DEMO', 'CAFE', 'Imagenes/DEMO/CAFE', 'cafe-frente.jpg', 1), ('DEMO', 'CAFE', 'Imagenes/DEMO/CAFE', 'cafe-lado.jpg', 2)
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3FormasPago" VALUES
-    ('DEMO', 1, 'Efectivo', '{"CAMBIO":"1"}', '{"TIPO":"EFECTIVO"}', '01'),
-    ('DEMO', 2, 'Tarjeta', '{"CAMBIO":"0"}', '{"TIPO":"TARJETA","PINPAD":"BBVA"}', '04'),
-    ('DEMO', 3, 'Pago en linea', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MP"}', '03'),
+    ('DEMO', 1, 'Efectivo', '{"CAMBIO":"1"}', '{"TIPO":"EFECTIVO"}', '{"IdPagFe":"01","Descripcion":"Efectivo"}'),
+    ('DEMO', 2, 'Tarjeta', '{"CAMBIO":"0"}', '{"TIPO":"TARJETA","PINPAD":"BBVA"}', '{"IdPagFe":"04","Descripcion":"Tarjeta de credito"}'),
+    ('DEMO', 3, 'Pago en linea', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MP"}', '{"IdPagFe":"03","Descripcion":"Transferencia electronica de fondos"}'),
     ('DEMO', 5, 'Liga de pago MIT', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MIT"}', '04'),
     ('DEMO', 13, 'Tarjeta en linea BBVA', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"BBVA"}', '04')
 ON CONFLICT DO NOTHING;
@@ -1660,8 +1660,14 @@ INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOr
     ('DEMO', 'TicketVenta', 'Activo', 'Espera', 'Activo', 'Entrega', 'PROCESO', 'PAG', '3002'),
     ('DEMO', 'TicketVenta', 'Activo', 'Espera', 'Activo', 'Pago', 'PROCESO', 'PAG', '3002')
 ON CONFLICT DO NOTHING;
-INSERT INTO "M3GENERALES" ("IdLorrinix", "Nombre", "Trxs", "TrxsPPal") VALUES
-    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001"/><TRX TRX="RETRANSM" IDTRX="3001"/><TRX TRX="MONEDERO" IDTRX="3020"/><TRX TRX="GEN_BONO_DEVOLUCION" IDTRX="3021"/><TRX TRX="GEN_SXC_ALEATORIO" IDTRX="3022"/><TRX TRX="GEN_CUPON" IDTRX="3023"/><TRX TRX="AUBIC" IDTRX="3030"/><TRX TRX="CUBIC" IDTRX="3031"/><TRX TRX="AHUB" IDTRX="3032"/><TRX TRX="CHUB" IDTRX="3033"/><TRX TRX="AjusteCierre" IDTRX="3034"/><TRX TRX="PedidoWeb" IDTRX="3035"/></TRXPPAL>')
+-- Its tills record the sale ticket offline (ConfigOffline): sold, paid and delivered when they reconnect.
+INSERT INTO "M3GENERALES" ("IdLorrinix", "Nombre", "Trxs", "TrxsPPal", "ConfigOffline") VALUES
+    ('DEMO', 'DEFAULT', '<TRXS/>', '<TRXPPAL><TRX TRX="TicketVenta" IDTRX="3001" APLFE="1"/><TRX TRX="RETRANSM" IDTRX="3001"/><TRX TRX="MONEDERO" IDTRX="3020"/><TRX TRX="GEN_BONO_DEVOLUCION" IDTRX="3021"/><TRX TRX="GEN_SXC_ALEATORIO" IDTRX="3022"/><TRX TRX="GEN_CUPON" IDTRX="3023"/><TRX TRX="AUBIC" IDTRX="3030"/><TRX TRX="CUBIC" IDTRX="3031"/><TRX TRX="AHUB" IDTRX="3032"/><TRX TRX="CHUB" IDTRX="3033"/><TRX TRX="AjusteCierre" IDTRX="3034"/><TRX TRX="PedidoWeb" IDTRX="3035"/>' ||
+     '<TRX TRX="DevolucionTicket" IDTRX="3004" APLNC="1"/><TRX TRX="M3AGRP" IDTRX="3012"/><TRX TRX="Gen Factura Electronica" IDTRX="3010"/><TRX TRX="Gen NotaCredito Electronica" IDTRX="3011"/></TRXPPAL>',
+     '{"M3Procesos":{"IDProceso":"TicketVenta","Estados":[' ||
+     '{"EstOrigen":"","SubEstOrigen":"","EstDestino":"Activo","SubEstDestino":"Venta"},' ||
+     '{"EstOrigen":"Activo","SubEstOrigen":"Venta","EstDestino":"Activo","SubEstDestino":"Pagado"},' ||
+     '{"EstOrigen":"Activo","SubEstOrigen":"Pagado","EstDestino":"Cerrado","SubEstDestino":"Entregado"}]}}')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3TrxProcesamiento" VALUES
     ('DEMO', 1, 'VEN_REG', 'CANTIDAD', 'M3SALDOSITEMUB', '-', '@CANTIDAD')
@@ -2461,8 +2467,6 @@ ON CONFLICT DO NOTHING;
 INSERT INTO "FEPaqFolio" VALUES ('DEMO', 1, 0, 1, 1000, '2026-01-01'), ('DEMO', 2, 0, 1, 1000, '2026-01-01') ON CONFLICT DO NOTHING;
 INSERT INTO "FESeries" VALUES ('DEMO', 'A', 'EDE200101AB1', 1, 1), ('DEMO', 'NC', 'EDE200101AB1', 2, 1) ON CONFLICT DO NOTHING;
 INSERT INTO "FESeriesXUbic" VALUES ('DEMO', '1', 'I', 'A'), ('DEMO', '1', 'E', 'NC'), ('DEMO', '2', 'I', 'A'), ('DEMO', '2', 'E', 'NC') ON CONFLICT DO NOTHING;
-UPDATE "M3FormasPago" f SET "ConfigFE" = v.c FROM (VALUES (1, '{"IdPagFe":"01","Descripcion":"Efectivo"}'), (2, '{"IdPagFe":"04","Descripcion":"Tarjeta de credito"}'),
-    (3, '{"IdPagFe":"03","Descripcion":"Transferencia electronica de fondos"}')) v(id, c) WHERE f."IdKatios" = 'DEMO' AND f."ID" = v.id AND f."ConfigFE" NOT LIKE '{%';
 INSERT INTO "KatiosM3" VALUES ('DEMO', 'FACTURAE', '*') ON CONFLICT DO NOTHING;
 -- Sales (TicketVenta) are invoiced and returns (DevolucionTicket: the items come back to stock)
 -- credited, each run grouped into one M3AGRP process per location; the stamped documents post
@@ -2476,9 +2480,6 @@ INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOr
     ('DEMO', 'M3AGRP', '', '', 'Activo', 'Registro', 'PROCESO', 'AGRP_REG', '3012')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3TrxProcesamiento" VALUES ('DEMO', 101, 'DEV_REG', 'CANTIDAD', 'M3SALDOSITEMUB', '+', '@CANTIDAD') ON CONFLICT DO NOTHING;
-UPDATE "M3GENERALES" g SET "TrxsPPal" = replace(replace(g."TrxsPPal", '<TRX TRX="TicketVenta" IDTRX="3001"/>', '<TRX TRX="TicketVenta" IDTRX="3001" APLFE="1"/>'), '</TRXPPAL>',
-    '<TRX TRX="DevolucionTicket" IDTRX="3004" APLNC="1"/><TRX TRX="M3AGRP" IDTRX="3012"/><TRX TRX="Gen Factura Electronica" IDTRX="3010"/><TRX TRX="Gen NotaCredito Electronica" IDTRX="3011"/></TRXPPAL>')
- WHERE g."IdLorrinix" = 'DEMO' AND g."Nombre" = 'DEFAULT' AND g."TrxsPPal" NOT LIKE '%APLFE%';
 
 -- ============================================================ procedures: a change's actions, pending actions
 CREATE OR REPLACE FUNCTION "getAccionesByProceso"("IDKATIOS" varchar, "IDPROCESO" varchar, "ESTOrigen" varchar, "SubEstOr" varchar, "EstDestino" varchar, "SubEstadoDes" varchar)
@@ -2640,7 +2641,7 @@ BEGIN
                    dp.fechaefectiva AS "FechaEfectiva", dp.idtrx AS "IdTrx", t."Descripcion" AS "Trx", dp.valor AS "Valor", dp.tdoc AS "TDoc", dp.ndoc AS "NDoc",
                    dp.observacion AS "Observacion", dp.idseguimiento AS "IdSeguimiento", dp.therencia AS "THerencia", dp.tipotrx AS "TipoTRX",
                    pro.idm3 AS "IdM3", pro.tmidproceso AS "IdProceso", coalesce(ft.idubicacion::text, pro.ubic1::text) AS "Ubicacion", coalesce(ft.idhub::text, pro.idhub::text) AS "Hub"),
-                   CASE WHEN %3$L AND NOT %2$L THEN (SELECT xmlagg(xmlelement(name "HIJO", xmlattributes(h."IdDiario" AS "IdDiario", h."IdTrx" AS "IdTrx", h."Valor" AS "Valor",
+                   CASE WHEN $3 AND NOT $2 THEN (SELECT xmlagg(xmlelement(name "HIJO", xmlattributes(h."IdDiario" AS "IdDiario", h."IdTrx" AS "IdTrx", h."Valor" AS "Valor",
                             h."FechaDia" AS "FechaDia", h."Observacion" AS "Observacion")) ORDER BY h."IdDiario")
                        FROM "Diario" h WHERE h."IdKatios" = dp.idkatios AND h."IdSeguimiento" = dp.iddiario::text AND h."IdDiario" <> dp.iddiario) END)
                ORDER BY dp.iddiario DESC))::text
@@ -2652,9 +2653,10 @@ BEGIN
                               WHERE p."IdKatios" = dp.idkatios AND (p."IDDiario" = dp.iddiario::text OR p."IDDiario" = dp.idseguimiento) LIMIT 1) pro ON true
           LEFT JOIN LATERAL (SELECT f."IdUbic" idubicacion, f."IdHub" idhub FROM "M3FTrabajo" f WHERE f."IdKatios" = dp.idkatios AND f."IdM3" = pro.idm3 AND f."TMIdProceso" = pro.tmidproceso) ft ON true
           LEFT JOIN LATERAL (SELECT n."Nombres" nombres FROM "Personas" n WHERE n."IdKatios" = dp.idkatios AND n."NDoc"::text = dp.ndoc LIMIT 1) per ON true
-         WHERE dp.idkatios = %1$L %4$s %5$s
-        HAVING count(*) > 0 $q$, "IDKATIOS", "TRAERHIJOS", "MOSTRARJERARQUIA",
-        CASE WHEN "MOSTRARJERARQUIA" AND NOT "TRAERHIJOS" THEN $w$AND coalesce(dp.idseguimiento, '0') IN ('0', '')$w$ ELSE '' END, "M3SqlFragmento"("WHERE")) INTO r;
+         WHERE dp.idkatios = $1 %1$s %2$s
+        HAVING count(*) > 0 $q$,
+        CASE WHEN "MOSTRARJERARQUIA" AND NOT "TRAERHIJOS" THEN $w$AND coalesce(dp.idseguimiento, '0') IN ('0', '')$w$ ELSE '' END, "M3SqlFragmento"("WHERE"))
+        INTO r USING "IDKATIOS", "TRAERHIJOS", "MOSTRARJERARQUIA";
     IF r IS NOT NULL THEN RETURN NEXT r; END IF;
 END $$;
 
@@ -2674,8 +2676,9 @@ BEGIN
                   FROM (SELECT d."IdKatios" idkatios, d."IdDiario" iddiario, d."Ctivo"::text ctivo, d."FechaDia" fechadia, d."FechaEfectiva" fechaefectiva, d."IdTrx" idtrx,
                                d."Valor" valor, d."TDoc" tdoc, d."NDoc" ndoc, d."Observacion" observacion, d."IdSeguimiento" idseguimiento FROM "Diario" d) dp
                   LEFT JOIN "TRX" t ON t."IdKatios" = dp.idkatios AND t."IdTrx" = dp.idtrx
-                 WHERE dp.idkatios = %1$L %3$s ORDER BY dp.iddiario DESC LIMIT %2$s) x
-        HAVING count(*) > 0 $q$, "IDKATIOS", CASE WHEN "TOP" ~ '^[0-9]+$' THEN "TOP" ELSE '50' END, "M3SqlFragmento"("WHERE")) INTO r;
+                 WHERE dp.idkatios = $1 %1$s ORDER BY dp.iddiario DESC LIMIT $2) x
+        HAVING count(*) > 0 $q$, "M3SqlFragmento"("WHERE"))
+        INTO r USING "IDKATIOS", CASE WHEN "TOP" ~ '^[0-9]+$' THEN "TOP"::integer ELSE 50 END;
     IF r IS NOT NULL THEN RETURN NEXT r; END IF;
 END $$;
 
@@ -2706,13 +2709,13 @@ BEGIN
                            (SELECT count(*) FROM (SELECT p."IdKatios" idkatios, p."IdM3" idm3, p."TMIdProceso" tmidproceso, p."NDoc" ndoc, p."TDoc" tdoc, p."Ubic1" ubic1,
                                                          p."IDHub" idhub, p."ValorNeto" valorneto FROM "M3Procesos" p) m3p
                               JOIN "TProcesos" t ON t."IDKatios" = m3p.idkatios AND t."IDProceso" = m3p.tmidproceso AND t."Ctivo" = m3p.idm3
-                             WHERE m3p.idkatios = ap."IdLorrinix" AND m3p.tmidproceso = ap."IdProceso" AND m3p.ubic1::text = %2$L
-                               AND coalesce(t."EstadoGeneral", '') NOT IN ('TERMINADO', 'REVERSADO') AND t."Estado" <> 'Cerrado' %3$s) AS "Abiertos")) ORDER BY ap."Orden") procesos
+                             WHERE m3p.idkatios = ap."IdLorrinix" AND m3p.tmidproceso = ap."IdProceso" AND m3p.ubic1::text = $2
+                               AND coalesce(t."EstadoGeneral", '') NOT IN ('TERMINADO', 'REVERSADO') AND t."Estado" <> 'Cerrado' %1$s) AS "Abiertos")) ORDER BY ap."Orden") procesos
                   FROM "M3TActividadesProcesos" ap
-                 WHERE ap."IdLorrinix" = %1$L
-                   AND (coalesce(%4$L, '') = '' OR EXISTS (SELECT 1 FROM "ProcesosXPerfil" x WHERE x."IdKatios" = ap."IdLorrinix" AND x."NomPerfil" = %4$L AND x."IdProceso" = ap."IdProceso"))
+                 WHERE ap."IdLorrinix" = $1
+                   AND (coalesce($3, '') = '' OR EXISTS (SELECT 1 FROM "ProcesosXPerfil" x WHERE x."IdKatios" = ap."IdLorrinix" AND x."NomPerfil" = $3 AND x."IdProceso" = ap."IdProceso"))
                  GROUP BY 1, 2) a
-        HAVING count(*) > 0 $q$, "IDKATIOS", "IDUBICACION", "M3SqlFragmento"("QUERYDYN"), "NOMPERFIL") INTO r;
+        HAVING count(*) > 0 $q$, "M3SqlFragmento"("QUERYDYN")) INTO r USING "IDKATIOS", "IDUBICACION", "NOMPERFIL";
     IF r IS NOT NULL THEN RETURN NEXT r; END IF;
 END $$;
 
@@ -2732,10 +2735,10 @@ BEGIN
                   JOIN "TProcesos" t ON t."IDKatios" = m3p.idkatios AND t."IDProceso" = m3p.tmidproceso AND t."Ctivo" = m3p.idm3
                   LEFT JOIN (SELECT f."IdKatios" idkatios, f."IdM3" idm3, f."TMIdProceso" tmidproceso, f."IdUbic"::text idubicacion, f."IdHub"::text idhub FROM "M3FTrabajo" f) ft
                     ON ft.idkatios = m3p.idkatios AND ft.idm3 = m3p.idm3 AND ft.tmidproceso = m3p.tmidproceso
-                 WHERE m3p.idkatios = %1$L AND m3p.tmidproceso = %2$L AND coalesce(ft.idubicacion, m3p.ubic1::text) = %3$L %4$s
-                   AND (coalesce(%5$L, '') = '' OR EXISTS (SELECT 1 FROM "ProcesosXPerfil" x WHERE x."IdKatios" = m3p.idkatios AND x."NomPerfil" = %5$L AND x."IdProceso" = m3p.tmidproceso))
+                 WHERE m3p.idkatios = $1 AND m3p.tmidproceso = $2 AND coalesce(ft.idubicacion, m3p.ubic1::text) = $3 %1$s
+                   AND (coalesce($4, '') = '' OR EXISTS (SELECT 1 FROM "ProcesosXPerfil" x WHERE x."IdKatios" = m3p.idkatios AND x."NomPerfil" = $4 AND x."IdProceso" = m3p.tmidproceso))
                  GROUP BY 1, 2) x
-        HAVING count(*) > 0 $q$, "IDKATIOS", "IDPROCESO", "IDUBICACION", "M3SqlFragmento"("QUERYDYN"), "NOMPERFIL") INTO r;
+        HAVING count(*) > 0 $q$, "M3SqlFragmento"("QUERYDYN")) INTO r USING "IDKATIOS", "IDPROCESO", "IDUBICACION", "NOMPERFIL";
     IF r IS NOT NULL THEN RETURN NEXT r; END IF;
 END $$;
 
@@ -2764,12 +2767,6 @@ RETURNS SETOF text LANGUAGE sql STABLE AS $$
     HAVING count(*) > 0
 $$;
 
--- DEMO's tills record the sale ticket offline: sold, paid and delivered when they reconnect.
-UPDATE "M3GENERALES" SET "ConfigOffline" = '{"M3Procesos":{"IDProceso":"TicketVenta","Estados":[' ||
-    '{"EstOrigen":"","SubEstOrigen":"","EstDestino":"Activo","SubEstDestino":"Venta"},' ||
-    '{"EstOrigen":"Activo","SubEstOrigen":"Venta","EstDestino":"Activo","SubEstDestino":"Pagado"},' ||
-    '{"EstOrigen":"Activo","SubEstOrigen":"Pagado","EstDestino":"Cerrado","SubEstDestino":"Entregado"}]}}'
- WHERE "IdLorrinix" = 'DEMO' AND "Nombre" = 'DEFAULT' AND "ConfigOffline" IS NULL;
 
 -- A carrier's delivery notice (cambioDeEstadoExterno with the template M3EXT, JSON
 -- {"guias": [{"referencia": <IdM3>, ...}]}): each ticket named is loaded from the database and
