@@ -1,5 +1,5 @@
 // Stand-in for the BBVA card-payment SDK, which no registry serves. It reaches no payment
-// service: charges are kept in this process and stay unpaid unless a test sets Status.
+// service: charges are kept in this process and stay unpaid.
 using System;
 using System.Collections.Generic;
 using Bbva.Entities.Request;
@@ -22,9 +22,6 @@ namespace Bbva
 
     public class ChargeService
     {
-        /// <summary>Status given to new charges; only a test sets anything but "unpaid".</summary>
-        public static string Status = "unpaid";
-
         private static readonly Dictionary<string, JObject> charges = new Dictionary<string, JObject>();
         private readonly string merchantId;
 
@@ -37,7 +34,7 @@ namespace Bbva
             foreach (var p in request) charge[p.Name] = p.ToJson();
             charge["id"] = Guid.NewGuid().ToString("N");
             charge["merchant_id"] = merchantId;
-            charge["status"] = Status;
+            charge["status"] = "unpaid";
             charge["creation_date"] = DateTime.Now.ToString("s");
             // A 3-D Secure charge sends the buyer to the bank's page, which returns to redirect_url.
             if (charge["redirect_url"] != null)

@@ -1,15 +1,11 @@
 // Stand-in for the in-house MIT card-payment wrapper (IMIT), which talks to the MIT payment
-// gateway. A payment service is not rebuilt here: every payment answers unpaid. Only a test's
-// own call may set PagoAprobado.
+// gateway. A payment service is not rebuilt here: every payment answers unpaid.
 using System.Xml;
 
 namespace IMIT
 {
     public class MITIntegracion
     {
-        /// <summary>Set only by a test's own call; the program never sets it.</summary>
-        public static bool PagoAprobado = false;
-
         public MITIntegracion() { }
 
         public MITIntegracion(string sIdLorrinix) { }
@@ -18,16 +14,14 @@ namespace IMIT
         public XmlDocument CrearPagoTarjeta(XmlDocument xReqParam)
         {
             XmlDocument xResp = new XmlDocument();
-            xResp.LoadXml(PagoAprobado
-                ? "<P_RESPONSE><cd_response>success</cd_response><nb_response></nb_response><nb_url>about:blank</nb_url></P_RESPONSE>"
-                : "<P_RESPONSE><cd_response>error</cd_response><nb_response>Pago en linea no disponible</nb_response></P_RESPONSE>");
+            xResp.LoadXml("<P_RESPONSE><cd_response>error</cd_response><nb_response>Pago en linea no disponible</nb_response></P_RESPONSE>");
             return xResp;
         }
 
         /// <summary>
         /// Reads the gateway's payment notice. The stand-in's cipher is Base64: the notice is a
         /// CENTEROFPAYMENTS document in Base64 (or plain XML), and the payment is reported as
-        /// denied unless a test set it paid.
+        /// denied.
         /// </summary>
         public XmlDocument descifrarMensaje(string sMensaje)
         {
@@ -39,7 +33,7 @@ namespace IMIT
             if (xResponse == null && xDoc.DocumentElement != null)
                 xResponse = xDoc.DocumentElement.AppendChild(xDoc.CreateElement("response"));
             if (xResponse != null)
-                xResponse.InnerText = PagoAprobado ? "approved" : "denied";
+                xResponse.InnerText = "denied";
             return xDoc;
         }
 
@@ -51,7 +45,7 @@ namespace IMIT
                 "<data id=\"1\"><label>IDKATIOS</label><value></value></data>" +
                 "<data id=\"1\"><label>IDPROCESO</label><value></value></data></datos_adicionales></CENTEROFPAYMENTS>");
             xDoc.SelectSingleNode("/CENTEROFPAYMENTS/reference").InnerText = sIdM3;
-            xDoc.SelectSingleNode("/CENTEROFPAYMENTS/response").InnerText = PagoAprobado ? "approved" : "denied";
+            xDoc.SelectSingleNode("/CENTEROFPAYMENTS/response").InnerText = "denied";
             xDoc.SelectSingleNode("//data[label='IDKATIOS']/value").InnerText = sIdkatios;
             xDoc.SelectSingleNode("//data[label='IDPROCESO']/value").InnerText = sIdProceso;
             return xDoc;

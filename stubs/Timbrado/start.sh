@@ -25,11 +25,4 @@ if [ ! -f "$sat/sat.cer" ] || [ ! -f "$csd/CSD_DEMO.pfx" ]; then
     openssl pkcs12 -export -legacy -in "$t/csd.crt" -inkey "$t/csd.pem" -out "$csd/CSD_DEMO.pfx" -passout pass:12345678a
     rm -rf "$t"
 fi
-nohup node "$here/server.js" >/tmp/sistema/stubs/Timbrado.log 2>&1 </dev/null &
-echo $! >/tmp/sistema/stubs/Timbrado.pid
-n=0
-until (exec 3<>/dev/tcp/127.0.0.1/$port) 2>/dev/null; do
-    n=$((n + 1)); [ $n -lt 50 ] || { echo "the stamping stand-in did not start; see /tmp/sistema/stubs/Timbrado.log" >&2; exit 1; }
-    sleep 0.2
-done
-echo "stamping services stand-in on 127.0.0.1:$port"
+exec bash "$here/../../tools/start-node-stub.sh" Timbrado $port
