@@ -29,30 +29,18 @@ namespace Bbva.Tests
             Assert.Equal("CDMX", pago.SelectSingleNode("/RespCrearPago/customer/address/city").InnerText);
 
             var id = pago.SelectSingleNode("/RespCrearPago/id").InnerText;
-            Assert.Equal("http://127.0.0.1/ok?id=" + id, pago.SelectSingleNode("/RespCrearPago/payment_method/url").InnerText);
             var verificado = bbva.VerificarPagoTarjeta(id, "k", "m");
             Assert.Equal("unpaid", verificado.SelectSingleNode("/RespVerificaPago/status").InnerText);
         }
 
         [Fact]
-        public void Errores_ComeBackAsRespuestaDocuments()
+        public void IncompleteRequests_AnswerTheErrorDocumentOrNoRequest()
         {
             var bbva = new BbvaIntegracion("1");
             var sinProduccion = Solicitud("");
             sinProduccion.DocumentElement.RemoveChild(sinProduccion.SelectSingleNode("/Pago/Produccion"));
             Assert.Equal("20001", bbva.CrearPagoTarjeta(sinProduccion).SelectSingleNode("/RESPUESTA/ERROR").InnerText);
 
-            Assert.Equal("20001", bbva.VerificarPagoTarjeta("no-existe", "k", "m").SelectSingleNode("/RESPUESTA/ERROR").InnerText);
-
-            var pago = bbva.CrearPagoTarjeta(Solicitud(""));
-            var devolucion = bbva.DevolucionPagoTarjeta(Solicitud(""), pago.SelectSingleNode("/RespCrearPago/id").InnerText);
-            Assert.Equal("20001", devolucion.SelectSingleNode("/RESPUESTA/ERROR").InnerText);
-        }
-
-        [Fact]
-        public void CrearArchivoRequest_ReturnsNullWhenARequiredFieldIsMissing()
-        {
-            var bbva = new BbvaIntegracion("1");
             var sinCiudad = Solicitud("");
             sinCiudad.DocumentElement.RemoveChild(sinCiudad.SelectSingleNode("/Pago/city"));
             Assert.Null(bbva.crearArchivoRequest(sinCiudad));

@@ -26,6 +26,8 @@ namespace M3.Tests
             return xEventos;
         }
 
+        // CHGUBIC takes the location from the dynamic it names (as does the action's
+        // DIN_CAMBIOUBIC); CHGFIRSTUBIC goes back to Ubic1, and a dynamic that is missing changes nothing.
         [Fact]
         public void CambioDeUbicacionTomaLaDinamicaQueNombraElEvento()
         {
@@ -33,24 +35,16 @@ namespace M3.Tests
             new EventosBefore().ProcesarEventsBefore(ref oM3Procesos,
                 Eventos("<Respuesta><ACCION><TIPO>CHGUBIC</TIPO><DINAMICA> ubic_destino </DINAMICA></ACCION></Respuesta>"));
             Assert.Equal(7, oM3Procesos.M3FTrabajo.IdUbic);
-        }
 
-        [Fact]
-        public void PrimeraUbicacionVuelveAUbic1YUnaDinamicaAusenteNoCambiaNada()
-        {
-            var oM3Procesos = Proceso();
-            new EventosBefore().ProcesarEventsBefore(ref oM3Procesos,
-                Eventos("<Respuesta><ACCION><TIPO>CHGFIRSTUBIC</TIPO></ACCION><ACCION><TIPO>CHGUBIC</TIPO><DINAMICA>NO_EXISTE</DINAMICA></ACCION></Respuesta>"));
-            Assert.Equal(3, oM3Procesos.M3FTrabajo.IdUbic);
-        }
-
-        [Fact]
-        public void AccionCambioUbicacionUsaElAdicionalDinCambioUbic()
-        {
-            var oM3Procesos = Proceso();
+            oM3Procesos = Proceso();
             new EventosBefore().CambioUbicacion(ref oM3Procesos,
                 new List<AdicAccionesProc> { new AdicAccionesProc { Atributo = "DIN_CAMBIOUBIC", Valor = "UBIC_DESTINO" } });
             Assert.Equal(7, oM3Procesos.M3FTrabajo.IdUbic);
+
+            oM3Procesos = Proceso();
+            new EventosBefore().ProcesarEventsBefore(ref oM3Procesos,
+                Eventos("<Respuesta><ACCION><TIPO>CHGFIRSTUBIC</TIPO></ACCION><ACCION><TIPO>CHGUBIC</TIPO><DINAMICA>NO_EXISTE</DINAMICA></ACCION></Respuesta>"));
+            Assert.Equal(3, oM3Procesos.M3FTrabajo.IdUbic);
         }
     }
 }
