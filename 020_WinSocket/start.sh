@@ -22,7 +22,7 @@ PORT=$(sed -n 's/.*key="PortSocket" value="\([0-9]*\)".*/\1/p' WinSocket.exe.con
 rm -f tarjetaamiga.pid
 TAPORT=$(sed -n 's/.*key="UrlTarjetaAmiga" value="http:\/\/localhost:\([0-9]*\).*/\1/p' WinSocket.exe.config)
 if [ -n "$TAPORT" ] && ! (exec 3<>/dev/tcp/127.0.0.1/$TAPORT) 2>/dev/null; then
-  nohup python3 tarjeta-amiga.py "$TAPORT" >/dev/null 2>&1 &
+  nohup node tarjeta-amiga.js "$TAPORT" >/dev/null 2>&1 &
   echo $! > tarjetaamiga.pid
 fi
 D=90
