@@ -14,10 +14,7 @@ const PORT = +(process.env.COMERSSIA_PORT || 8142);
 const DIR = '/tmp/sistema/stubs/Comerssia';
 const STATE = DIR + '/inventario.json';
 fs.mkdirSync(DIR, { recursive: true });
-const inventario = fs.existsSync(STATE) ? JSON.parse(fs.readFileSync(STATE, 'utf8')) : {
-    'NIETO|A2': { 'CAF250': { cantidad: 35, descripcion: 'Cafe de altura 250 g' }, 'TAZ350': { cantidad: 12, descripcion: 'Taza de ceramica 350 ml' } },
-    'BRATAVEX|001': { 'CAF250250G': { cantidad: 8, descripcion: 'Cafe de altura 250 g' } }
-};
+const inventario = fs.existsSync(STATE) ? JSON.parse(fs.readFileSync(STATE, 'utf8')) : {};
 
 const xml = s => String(s).replace(/&/g, '&amp;').replace(/</g, '&lt;').replace(/>/g, '&gt;').replace(/"/g, '&quot;');
 
