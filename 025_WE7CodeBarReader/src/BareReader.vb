@@ -16,7 +16,8 @@ Public Class BareReader
         Dim xRta As New XmlDocument()
         Try
             Dim oResultado As Result
-            Using oImagen As New Bitmap(sPath)
+            ' Read through a stream: Mono maps the Windows path for File, not for GDI+.
+            Using oArchivo As IO.Stream = IO.File.OpenRead(sPath), oImagen As New Bitmap(oArchivo)
                 Dim oLector As New BarcodeReader()
                 oLector.Options.TryHarder = True
                 oLector.AutoRotate = True

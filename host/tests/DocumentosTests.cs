@@ -21,9 +21,14 @@ namespace Host.Tests
         /// <summary>Posts a form with its fields, in order, and one file.</summary>
         private (HttpStatusCode Status, string Body) Subir(string sPath, string sArchivo, string sContenido, params KeyValuePair<string, string>[] aCampos)
         {
+            return Subir(sPath, sArchivo, Encoding.UTF8.GetBytes(sContenido), aCampos);
+        }
+
+        private (HttpStatusCode Status, string Body) Subir(string sPath, string sArchivo, byte[] aContenido, params KeyValuePair<string, string>[] aCampos)
+        {
             var oForm = new MultipartFormDataContent();
             foreach (var oCampo in aCampos) oForm.Add(new StringContent(oCampo.Value), oCampo.Key);
-            oForm.Add(new ByteArrayContent(Encoding.UTF8.GetBytes(sContenido)), "file_1", sArchivo);
+            oForm.Add(new ByteArrayContent(aContenido), "file_1", sArchivo);
             HttpResponseMessage oResponse = goHost.Client.PostAsync("http://127.0.0.1:8080/" + sPath, oForm).Result;
             return (oResponse.StatusCode, oResponse.Content.ReadAsStringAsync().Result);
         }
@@ -44,6 +49,24 @@ namespace Host.Tests
             Assert.Contains("CEDULA_" + sNDoc + "_1.pdf", oAnswer.Body);
             Assert.Contains("RUT", oAnswer.Body);
             Assert.DoesNotContain("EXTRACTOS", oAnswer.Body);
+        }
+
+        private static byte[] Png(System.Drawing.Bitmap oImagen)
+        {
+            using (oImagen) using (var oStream = new MemoryStream()) { oImagen.Save(oStream, System.Drawing.Imaging.ImageFormat.Png); return oStream.ToArray(); }
+        }
+
+        [Fact]
+        public void LaCedulaSeLeeDeSuCodigoDeBarrasYSeUneConSuFrente()
+        {
+            // The back's barcode holds the number; the front then joins it in one PDF, posted to the app's own upload.
+            string sNDoc = PersonasTests.NuevoDoc(), sRuta = "Documentos/Documentos/saveFileToSystemURLStorageAnalizandoImagen/DEMO/identidad%7B";
+            var oCodigo = new ZXing.BarcodeWriter { Format = ZXing.BarcodeFormat.CODE_128, Options = new ZXing.Common.EncodingOptions { Width = 400, Height = 120 } };
+            Assert.Contains(sNDoc, Subir(sRuta, "REVERSO", Png(oCodigo.Write(sNDoc))).Body);
+            Assert.Contains("Documento guardado CC_" + sNDoc + "_1", Subir(sRuta, "FRENTE.png", Png(new System.Drawing.Bitmap(300, 200)), Campo("ndoc", sNDoc)).Body);
+            Assert.StartsWith("%PDF", File.ReadAllText("/tmp/sistema/files/SYNC/Imagenes/DEMO/Persona/1/" + sNDoc + "/Cliente/CC/CC_" + sNDoc + "_1.pdf"));
+            // A front whose back was never read is refused.
+            Assert.Contains("No ExisteReverso de documento", Subir(sRuta, "FRENTE.png", Png(new System.Drawing.Bitmap(300, 200)), Campo("ndoc", "1" + sNDoc)).Body);
         }
 
         [Fact]

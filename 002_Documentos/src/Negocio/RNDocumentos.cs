@@ -333,7 +333,7 @@ namespace Documentos.Negocio
                                 {
                                     datos = xRta.SelectSingleNode("/RESPUESTA/CONTENIDO/CC").InnerText;
                                     Trace.GetInstance.escribir(0, "saveFileToSystemURLStorageAnalizandoImagen", "LEE OK:" + datos);
-                                    sPath = ((sPathBase + "\\" + sPathFile + "R" + datos).Replace('/', '\\')).Replace('{', '\\')+ ".PNG";
+                                    sPath = ((sPathBase + "\\" + sPathFile + "R" + datos).Replace('/', '\\')).Replace('{', '\\')+ ".png";
                                     Trace.GetInstance.escribir(0, "saveFileToSystemURLStorageAnalizandoImagen", "LEE OK: " + datos +"-->"+sPath);
                                     ComprobarRutaEnCarpeta(sPathBase + "\\", sPath);
                                     if (File.Exists(sPath)) { File.Delete(sPath); }
