@@ -74,6 +74,10 @@ CREATE TABLE IF NOT EXISTS "DocumentosDefinicion" (
     "JConfiguracion"      text DEFAULT '{}',
     PRIMARY KEY ("IdKatios", "IdDoc")
 );
+-- Its state (only ACTIVO ones are made for an application), the procedure run after its form is
+-- updated (StoredUp) and its fields' rules (Validaciones, JSON), read by SP_GetConfiguracionDoc.
+ALTER TABLE "DocumentosDefinicion" ADD COLUMN IF NOT EXISTS "Estado" varchar(20) DEFAULT 'ACTIVO',
+    ADD COLUMN IF NOT EXISTS "StoredUp" varchar(200) DEFAULT '', ADD COLUMN IF NOT EXISTS "Validaciones" text DEFAULT '';
 
 CREATE TABLE IF NOT EXISTS "DocumentosxNoDoc" (
     "IdKatios"      varchar(20)  NOT NULL,
@@ -297,6 +301,65 @@ BEGIN
     VALUES ("IDKATIOS", "IDDIARIO", f."Codigo", coalesce(nullif("FILEIDDETALLE", '')::integer, 1), "UBICFISICA", sAnterior);
 END $$;
 
+-- SP_QueryDoc (caller: RNFrmPdfSign.queryDoc): the signers of a document made for a document number,
+-- in their order; the first one's state says whether its form still takes fresh data (PENDIENTE).
+CREATE OR REPLACE FUNCTION "SP_QueryDoc"("IDKATIOS" varchar, "IDDOC" varchar, "SNODOC" varchar) RETURNS xml
+LANGUAGE sql STABLE AS $$
+SELECT xmlagg(xmlelement(name "DocumentosxNoDocXTercero", xmlattributes(t."IdDoc" AS "IdDoc", t."NoDoc" AS "NoDoc", t."Tdoc" AS "Tdoc",
+        t."NDoc" AS "NDoc", t."Estado" AS "Estado", t."Orden" AS "Orden")) ORDER BY t."Orden", t."NDoc")
+FROM "DocumentosxNoDocXTercero" t WHERE t."IdKatios" = $1 AND t."IdDoc" = $2 AND t."NoDoc" = $3 $$;
+
+-- SP_GetConfiguracionDoc (callers: RNFrmPdfSign.udpDoc, validacionDoc, ReiniciarFrm): where a
+-- document's file lies (Servidor, Path, Nombre), its product, the procedure run after an update and
+-- the rules of its fields; a document that was not made is an error.
+CREATE OR REPLACE FUNCTION "SP_GetConfiguracionDoc"("IDKATIOS" varchar, "IDDOC" varchar, "SNODOC" varchar) RETURNS xml
+LANGUAGE plpgsql STABLE AS $$
+DECLARE x xml;
+BEGIN
+    SELECT xmlelement(name "Documentos", xmlelement(name "Servidor", coalesce(d."Servidor", '')), xmlelement(name "Path", coalesce(d."Path", '')),
+            xmlelement(name "Nombre", coalesce(d."Nombre", '')), xmlelement(name "Producto", coalesce(d."Producto", '')),
+            xmlelement(name "StoredUp", coalesce(f."StoredUp", '')), xmlelement(name "Validaciones", coalesce(f."Validaciones", '')))
+    INTO x FROM "DocumentosxNoDoc" d JOIN "DocumentosDefinicion" f ON f."IdKatios" = d."IdKatios" AND f."IdDoc" = d."IdDoc"
+    WHERE d."IdKatios" = "IDKATIOS" AND d."IdDoc" = "IDDOC" AND d."NoDoc" = "SNODOC";
+    IF x IS NULL THEN RAISE EXCEPTION 'El documento % % no existe', "IDDOC", "SNODOC"; END IF;
+    RETURN x;
+END $$;
+
+-- DOC_GETDATOSSOLICITUD (the Query of the demo promissory note, run by RNFrmPdfSign.CargaDoc): the
+-- data its form is filled with, under the form's field names: of the application, else of the loan
+-- of that number, and of its debtor.
+CREATE OR REPLACE FUNCTION "DOC_GETDATOSSOLICITUD"("IDKATIOS" varchar, "SOLICITUD" varchar) RETURNS xml
+LANGUAGE plpgsql STABLE AS $$
+BEGIN
+RETURN (SELECT xmlelement(name "row", xmlattributes(x.n AS "SOLICITUD", trim(coalesce(p."Nombres", '') || ' ' || coalesce(p."Apellidos", '')) AS "NOMBRES",
+        x.t || '-' || x.d AS "DOCUMENTO", x.v AS "VALOR", x.pl AS "PLAZO", x.pr AS "PRODUCTO", to_char(x.f, 'YYYY/MM/DD') AS "FECHA"))
+FROM (SELECT s."IdSolicitud" n, s."TDoc" t, s."NDoc" d, s."Valor" v, s."Plazo" pl, s."Producto" pr, s."Fecha" f, 1 o
+      FROM "SolicitudesxFondo" s WHERE s."IdKatios" = $1 AND s."IdSolicitud" = $2
+      UNION ALL SELECT l."IdPrestamo"::text, l."TDoc", l."NDoc", l."CapitalInicial", l."Plazo", l."Producto", l."FechaCreacion", 2
+      FROM "Prestamos" l WHERE l."IdKatios" = $1 AND l."IdPrestamo"::text = $2 ORDER BY 8 LIMIT 1) x
+LEFT JOIN "Personas" p ON p."IdKatios" = $1 AND p."TDoc" = x.t AND p."NDoc" = x.d);
+END $$;
+
+-- get_jFrmxDoc (caller: RNFrmPdfSign.getJFrm, restarting a form): the form's data of a document, as
+-- [{"JFORMULARIO": {...}}]; no row when the document was not made.
+CREATE OR REPLACE FUNCTION "get_jFrmxDoc"("IDKATIOS" varchar, "IDDOC" varchar, "NODOC" integer) RETURNS SETOF text
+LANGUAGE sql STABLE AS $$
+SELECT json_agg(json_build_object('JFORMULARIO', coalesce(nullif(d."JFormulario", ''), '{}')::json))::text
+FROM "DocumentosxNoDoc" d WHERE d."IdKatios" = $1 AND d."IdDoc" = $2 AND d."NoDoc" = $3::text HAVING count(*) > 0 $$;
+
+-- reiniciar_frm (caller: RNFrmPdfSign.ReiniciarFrm): the form starts again for a signer: its data
+-- without the signature's fields, and the signer back to PENDIENTE without codes or validations.
+CREATE OR REPLACE PROCEDURE "reiniciar_frm"("IDKATIOS" varchar, "IDDOC" varchar, "NODOC" integer, "TDOC" varchar, "NDOC" varchar, "JFORMULARIO" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "DocumentosxNoDocXTercero" t SET "Estado" = 'PENDIENTE', "CelularOTP" = '', "EmailOTP" = '', "CelularValidacion" = '',
+        "EmailValidacion" = '', "CelularIP" = '', "ImailIP" = '', "FechaFirma" = '', "Comentario" = NULL
+    WHERE t."IdKatios" = "IDKATIOS" AND t."IdDoc" = "IDDOC" AND t."NoDoc" = "NODOC"::text AND t."Tdoc" = "TDOC" AND t."NDoc" = "NDOC";
+    IF NOT FOUND THEN RAISE EXCEPTION 'El documento % % no tiene al firmante %-%', "IDDOC", "NODOC", "TDOC", "NDOC"; END IF;
+    UPDATE "DocumentosxNoDoc" d SET "JFormulario" = "JFORMULARIO", "Estado" = 'ACTIVO', "FechaCierre" = ''
+    WHERE d."IdKatios" = "IDKATIOS" AND d."IdDoc" = "IDDOC" AND d."NoDoc" = "NODOC"::text;
+END $$;
+
 -- Demo rows of the company DEMO: the folders of a client's documents and of a loan application's.
 INSERT INTO "CarpetasXEntidad" ("IdKatios", "Entidad", "TipoEntidad", "Carpeta", "Descripcion", "Acciones", "Perfiles", "Obligatorio", "Orden") VALUES
     ('DEMO', 'PERSONA', 'CLIENTE', 'CEDULA', 'Documento de identidad', 'CARGAR,CONSULTAR', '', 1, 1),
@@ -306,9 +369,12 @@ INSERT INTO "CarpetasXEntidad" ("IdKatios", "Entidad", "TipoEntidad", "Carpeta",
     ('DEMO', 'SOLICITUD', 'LIBRANZA', 'SOPORTES', 'Soportes de ingresos', 'CARGAR,CONSULTAR', '', 0, 2)
 ON CONFLICT DO NOTHING;
 -- A promissory note made for the demo loan 990001, signed by its holder and waiting for its co-signer.
-INSERT INTO "DocumentosDefinicion" ("IdKatios", "IdDoc", "Nombre", "PathPdf", "Query", "JCondiciones", "JConfiguracion") VALUES
-    ('DEMO', 'PAGARE', 'Pagare', 'Docs/DEMO/Pagare.pdf', 'SP_GETSolicitud', '{}', '{}')
-ON CONFLICT DO NOTHING;
+-- Its form (host/start.sh puts it under SYNC) is filled by DOC_GETDATOSSOLICITUD, and its value may not pass 50000000.
+INSERT INTO "DocumentosDefinicion" ("IdKatios", "IdDoc", "Nombre", "PathPdf", "Query", "PathAdicionalGestor", "JCondiciones", "JConfiguracion", "Validaciones") VALUES
+    ('DEMO', 'PAGARE', 'Pagare', '/tmp/sistema/files/SYNC/IMAGENES/DEMO/xFirmar/PAGARE.pdf', 'DOC_GETDATOSSOLICITUD', '', '{}', '{}',
+     '{"Validaciones":[{"Campo":"VALOR","Condiciones":[{"Operador":"MAYOR","Valor1":"@Value","Valor2":"50000000","Descripcion":"El valor del pagare supera 50000000"}]}]}')
+ON CONFLICT ("IdKatios", "IdDoc") DO UPDATE SET "PathPdf" = EXCLUDED."PathPdf", "Query" = EXCLUDED."Query",
+    "PathAdicionalGestor" = EXCLUDED."PathAdicionalGestor", "Validaciones" = EXCLUDED."Validaciones";
 INSERT INTO "DocumentosxNoDoc" ("IdKatios", "IdDoc", "NoDoc", "FechaCreacion", "JFormulario", "Estado", "Servidor", "Path", "Nombre", "Producto", "IdKey") VALUES
     ('DEMO', 'PAGARE', '990001', '2024-03-01 10:00', '{}', 'ACTIVO', '/tmp/sistema/files/SYNC/IMAGENES/DEMO/', 'Producto/DEMO/LIBRANZA/990001/PAGARE/', 'Pagare990001', 'LIBRANZA', 'DEMO-PAGARE-990001')
 ON CONFLICT DO NOTHING;

@@ -69,6 +69,66 @@ namespace Host.Tests
             Assert.Contains("No ExisteReverso de documento", Subir(sRuta, "FRENTE.png", Png(new System.Drawing.Bitmap(300, 200)), Campo("ndoc", "1" + sNDoc)).Body);
         }
 
+        /// <summary>Registers a person and a loan application of theirs; answers the application's number.</summary>
+        private string NuevaSolicitud(string sNDoc)
+        {
+            var oAnswer = goHost.Call(HttpMethod.Post, "Prestamos/SOLICITUD/adicionarSolicitud/DEMO/1-80000001/ADD", "{oSol:{TDoc:'1',NDoc:'" + sNDoc +
+                "',Descripcion:'Pagare {ctivo}',Comercial:'1-80000001',OFCodigo:'0',Producto:'LIBRANZA',Valor:3500000,Plazo:18,Interes:2,PGCodigo:'',KAsociada:''}," +
+                "sAdicionales:'[]',sSolidarios:'[]',sGrupoADC:'',olCargos:[],oInstruccionGiro:[]}");
+            return Regex.Match(oAnswer.Body, "Dato2\\\\\": \\\\\"(\\d+)").Groups[1].Value;
+        }
+
+        [Fact]
+        public void ElPagareDeLaSolicitudSeCreaLlenaActualizaValidaYReinicia()
+        {
+            string sNDoc = PersonasTests.RegistrarPersona(goHost, "Paula", "Pagare"), sSol = NuevaSolicitud(sNDoc), sRuta = "Documentos/FrmPdfSign/";
+            Assert.Contains("Documento Creado", goHost.Call(HttpMethod.Get, sRuta + "addDoc/DEMO/PAGARE/" + sSol).Body);
+            // Its form is filled from the application and its debtor, then updated by the caller.
+            Assert.Contains("Documento Actualizado", goHost.Call(HttpMethod.Get, sRuta + "queryDoc/DEMO/PAGARE/" + sSol).Body);
+            Assert.Contains("\"NOMBRES\":\"Paula Pagare\",\"DOCUMENTO\":\"1-" + sNDoc + "\",\"VALOR\":\"3500000.00\",\"PLAZO\":\"18\"", goHost.Call(HttpMethod.Get, sRuta + "getDoc/DEMO/PAGARE/" + sSol).Body);
+            goHost.Call(HttpMethod.Post, sRuta + "udpDoc/DEMO/PAGARE/" + sSol, "{PLAZO:'36'}");
+            Assert.Contains("\"VALOR\":\"3500000.00\",\"PLAZO\":\"36\"", goHost.Call(HttpMethod.Get, sRuta + "getDoc/DEMO/PAGARE/" + sSol).Body);
+            Assert.Contains("supera 50000000", goHost.Call(HttpMethod.Post, sRuta + "validacionDoc/DEMO/PAGARE/" + sSol, "{VALOR:'60000000'}").Body);
+            // It starts again for its signer, keeping its data; a person who does not sign it is refused.
+            Assert.Contains("Exito", goHost.Call(HttpMethod.Post, sRuta + "reiniciarForm/DEMO/PAGARE/" + sSol + "/1/" + sNDoc, "{}").Body);
+            Assert.Contains("\"PLAZO\":\"36\"", goHost.Call(HttpMethod.Get, sRuta + "getDoc/DEMO/PAGARE/" + sSol).Body);
+            Assert.Contains("no tiene al firmante", goHost.Call(HttpMethod.Post, sRuta + "reiniciarForm/DEMO/PAGARE/" + sSol + "/1/1" + sNDoc, "{}").Body);
+        }
+
+        [Fact]
+        public void ElPagareSeFirmaConElCodigoQueLlegaPorSms()
+        {
+            string sNDoc = PersonasTests.RegistrarPersona(goHost, "Sara", "Firma"), sSol = NuevaSolicitud(sNDoc), sRuta = "Documentos/FrmPdfSign/";
+            goHost.Call(HttpMethod.Get, sRuta + "addDoc/DEMO/PAGARE/" + sSol);
+            goHost.Call(HttpMethod.Post, sRuta + "sendOTP/DEMO/PAGARE/" + sSol + "/1/" + sNDoc, "{tipoAutenticacion:'SMS',verficacion:''}");
+            // The code goes through the journal and the notification engine to the SMS provider.
+            string sCodigo = "";
+            for (int i = 0; i < 30 && sCodigo == ""; i++, System.Threading.Thread.Sleep(500))
+                sCodigo = Regex.Match(goHost.Client.GetStringAsync("http://127.0.0.1:8131/messages?telefono=300" + sNDoc.Substring(3)).Result, "Firma Documento: (\\d+)").Groups[1].Value;
+            Assert.Contains("Codigo invalido", goHost.Call(HttpMethod.Post, sRuta + "valOTP/DEMO/PAGARE/" + sSol + "/1/" + sNDoc, "{tipoAutenticacion:'SMS',codigoVerificacion:'1" + sCodigo + "'}").Body);
+            Assert.Contains("\"Codigo\":\"0\"", goHost.Call(HttpMethod.Post, sRuta + "valOTP/DEMO/PAGARE/" + sSol + "/1/" + sNDoc, "{tipoAutenticacion:'SMS',codigoVerificacion:'" + sCodigo + "'}").Body);
+            Assert.Contains("FIRMADO", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getDocsSign/DEMO/" + sSol).Body);
+            Assert.Contains("Documento Firmado", goHost.Call(HttpMethod.Post, sRuta + "rchzOTP/DEMO/PAGARE/" + sSol + "/1/" + sNDoc, "{Comentario:'no'}").Body);
+            // The link to sign it goes by mail, to this machine's signing page.
+            Assert.Contains("EMAILS:1", goHost.Call(HttpMethod.Post, sRuta + "linkSignDoc/DEMO/PAGARE/" + sSol, "{}").Body);
+        }
+
+        [Fact]
+        public void ElPdfSeFirmaConElCertificadoDado()
+        {
+            string sCarpeta = "/tmp/sistema/firmas/" + PersonasTests.NuevoDoc() + "/";
+            Directory.CreateDirectory(sCarpeta);
+            File.Copy("/tmp/sistema/files/SYNC/IMAGENES/DEMO/xFirmar/PAGARE.pdf", sCarpeta + "Pagare.pdf");
+            foreach (string sArgs in new[] { "req -x509 -newkey rsa:2048 -nodes -days 2 -subj /CN=Firma_Prueba -keyout k.pem -out c.pem",
+                "pkcs12 -export -inkey k.pem -in c.pem -passout pass:clave -out c.p12" })
+                using (var p = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("openssl", sArgs) { WorkingDirectory = sCarpeta, UseShellExecute = false })) p.WaitForExit();
+            goHost.Call(HttpMethod.Post, "Documentos/FrmPdfSign/SignCertificate/DEMO/", "{UrlOrigen:'" + sCarpeta + "',NombreArchivoOrigen:'Pagare',Certificado:'" +
+                sCarpeta + "c.p12','Contraseña':'clave',Fecha:'2026-01-15'}");
+            string sFirmado = File.ReadAllText(sCarpeta + "Pagare.pdf");
+            Assert.Contains("/ByteRange", sFirmado);
+            Assert.Contains("adbe.pkcs7.detached", sFirmado);
+        }
+
         [Fact]
         public void ElEstadoDeUnArchivoSeActualiza()
         {

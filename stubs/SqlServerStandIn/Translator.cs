@@ -254,6 +254,9 @@ namespace SqlServerStandIn
             public readonly HashSet<int> Aliases = new();
             public readonly List<int> Used = new();
             readonly HashSet<string> tables = new(StringComparer.OrdinalIgnoreCase);
+            // A qualified column (P.TDoc) is spelled as the table its qualifier names (alias or table) declares it.
+            readonly Dictionary<string, string> aliasTable = new(StringComparer.OrdinalIgnoreCase);
+            readonly Dictionary<int, string> qualifier = new();
 
             public Rewriter(IList<TSqlParserToken> tokens, Catalog c, IDictionary<string, string> v) { tk = tokens; cat = c; vars = v; }
 
@@ -276,6 +279,13 @@ namespace SqlServerStandIn
             }
 
             public override void Visit(Identifier node) => names[node.FirstTokenIndex] = node.Value;
+            public override void Visit(ColumnReferenceExpression node)
+            {
+                var ids = node.MultiPartIdentifier?.Identifiers;
+                if (ids != null && ids.Count > 1) qualifier[ids.Last().FirstTokenIndex] = ids[ids.Count - 2].Value;
+            }
+            IEnumerable<string> TablesOf(int i) =>
+                qualifier.TryGetValue(i, out var q) ? new[] { aliasTable.TryGetValue(q, out var t) ? t : q }.Concat(tables) : tables;
 
             public override void Visit(FunctionCall node)
             {
@@ -358,6 +368,7 @@ namespace SqlServerStandIn
             public override void Visit(NamedTableReference node)
             {
                 if (node.SchemaObject.BaseIdentifier != null) tables.Add(node.SchemaObject.BaseIdentifier.Value);
+                if (node.SchemaObject.BaseIdentifier != null && node.Alias != null) aliasTable[node.Alias.Value] = node.SchemaObject.BaseIdentifier.Value;
                 if (node.TableHints.Count == 0) return;
                 int open = Skip(node.TableHints[0].FirstTokenIndex - 1, -1);
                 int with = Skip(open - 1, -1);
@@ -455,7 +466,7 @@ namespace SqlServerStandIn
                         if (!names.TryGetValue(i, out var n)) return t.Text;
                         if (Aliases.Contains(i)) return "\"" + n + "\"";
                         if (funcs.Contains(i)) return cat.Function(n) is string f ? "\"" + f + "\"" : n;
-                        return "\"" + (cat.Declared(n, tables) ?? n.ToLowerInvariant()) + "\"";
+                        return "\"" + (cat.Declared(n, TablesOf(i)) ?? n.ToLowerInvariant()) + "\"";
                     case TSqlTokenType.Variable:
                         if (vars != null && vars.TryGetValue(t.Text.ToLowerInvariant(), out var p))
                         {

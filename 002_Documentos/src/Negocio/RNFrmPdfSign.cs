@@ -387,7 +387,7 @@ namespace Documentos.Negocio
                 if (sArchivoReal.Substring(0, 1) == "@")
                 {
                     sPathRep = sArchivoReal.Replace("@", "");
-                    sPathTemporal = "F:\\Temp\\AddDoc.pdf";
+                    sPathTemporal = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\Temp\\AddDoc.pdf";
                     if (!Directory.Exists(Path.GetDirectoryName(sPathTemporal)))
                     {
                         Directory.CreateDirectory(System.IO.Path.GetDirectoryName(sPathTemporal));
@@ -1516,7 +1516,7 @@ namespace Documentos.Negocio
                 jDocumento = JObject.Parse(sJformulario);
                 trace.GetInstance.escribir(1, "udpDoc", "Abre Documento desde Gestor");
 
-                string sPathTemporal = "F:\\Temp\\PDF\\";
+                string sPathTemporal = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\Temp\\PDF\\";
                 string sArchivoTemporal = sPathTemporal + gsIdKatios + sIdDoc.Trim() + sNoDoc.Trim() + ".pdf";
                 if (!Directory.Exists(sPathTemporal))
                 {
@@ -1530,7 +1530,8 @@ namespace Documentos.Negocio
                 {
                     PdfReader reader = new PdfReader(sServidor + "xFirmar\\" + sIdDoc + ".pdf");
                     PdfReader reader1 = new PdfReader(sArchivoReal);
-                    PdfStamper stamper = new PdfStamper(reader, new FileStream(sArchivoTemporal, FileMode.Create));
+                    FileStream oTemporal = new FileStream(sArchivoTemporal, FileMode.Create);
+                    PdfStamper stamper = new PdfStamper(reader, oTemporal);
 
                     trace.GetInstance.escribir(1, "udpDoc", "Actualiza Recorriendo JSON");
                     AcroFields oFormOrigen = stamper.AcroFields;
@@ -1572,6 +1573,7 @@ namespace Documentos.Negocio
                     }
                     sJNuevo = sbJson.ToString();
                     stamper.Close();
+                    oTemporal.Close(); // iTextSharp.LGPLv2.Core leaves the stream open on Close (iTextSharp 5 closed it)
                     reader.Close();
                     reader1.Close();
                 }
@@ -2378,9 +2380,10 @@ namespace Documentos.Negocio
                     string sArchivoFirmar = sArchivoReal.Replace(".pdf", "_copy.pdf");
                     File.Copy(sArchivoReal, sArchivoFirmar,true);
                     PdfReader reader = new PdfReader(sArchivoReal);
-                    string sRutaTemporal = "F:\\Temp\\PDF\\P" + this.gsIdKatios + sIdDoc.Trim() + sNoDoc.Trim() + ".pdf";
-                    string sImagecb = "F:\\Temp\\PDF\\I" + this.gsIdKatios + sIdDoc.Trim() + sNoDoc.Trim() + ".png";
-                    PdfStamper stamper = new PdfStamper(reader, new FileStream(sRutaTemporal, FileMode.Create));
+                    string sRutaTemporal = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\Temp\\PDF\\P" + this.gsIdKatios + sIdDoc.Trim() + sNoDoc.Trim() + ".pdf";
+                    string sImagecb = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\Temp\\PDF\\I" + this.gsIdKatios + sIdDoc.Trim() + sNoDoc.Trim() + ".png";
+                    FileStream oTemporal = new FileStream(sRutaTemporal, FileMode.Create);
+                    PdfStamper stamper = new PdfStamper(reader, oTemporal);
                     AcroFields fields1 = stamper.AcroFields;
                   
                     string sTrans = "";
@@ -2540,6 +2543,7 @@ namespace Documentos.Negocio
 
                     stamper.FormFlattening = true;
                     stamper.Close();
+                    oTemporal.Close(); // iTextSharp.LGPLv2.Core leaves the stream open on Close
                     reader.Close();
 
                     trace.GetInstance.escribir(1, "udpDoc", "INsert Update Documento");
@@ -2816,7 +2820,7 @@ namespace Documentos.Negocio
                     sNdoc = nRec.Attributes["NDoc"].InnerText.Trim();
                     sNombre = nRec.Attributes["Nombres"].InnerText.Trim();
                     sNombreDocumento= nRec.Attributes["NombreDocumento"].InnerText.Trim();
-                    sLink = "https://xfirmar.example/F/sign-pdf/" + gsIdKatios + "/" + sIdDoc + "/" + sNoDoc + "/"+sTdoc+"/"+sNdoc+"/0";
+                    sLink = System.Configuration.ConfigurationManager.AppSettings["URLxFirmar"] + "F/sign-pdf/" + gsIdKatios + "/" + sIdDoc + "/" + sNoDoc + "/"+sTdoc+"/"+sNdoc+"/0";
                     sCampo = armarHtmlLinkDoc("Sign", sLink, sNombre, sNombreDocumento);
                     trace.GetInstance.escribir(0, "linkSignDoc", "Datos: sCelular:" + sCelular + " sEmail: " + sEmail + " sTdoc: " + sTdoc + " sNdoc: " + sNdoc);
 
@@ -2923,7 +2927,7 @@ namespace Documentos.Negocio
                     sNdoc = nRec.Attributes["NDoc"].InnerText.Trim();
                     sNombre = nRec.Attributes["Nombres"].InnerText.Trim();
                     sNombreDocumento = nRec.Attributes["NombreDocumento"].InnerText.Trim();
-                    sLink = "https://xfirmar.example/F/edit-pdf/" + gsIdKatios + "/" + sIdDoc + "/" + sNoDoc + "/" + sTdoc + "/" + sNdoc + "/0";
+                    sLink = System.Configuration.ConfigurationManager.AppSettings["URLxFirmar"] + "F/edit-pdf/" + gsIdKatios + "/" + sIdDoc + "/" + sNoDoc + "/" + sTdoc + "/" + sNdoc + "/0";
 
                     sCampo = armarHtmlLinkDoc("Edit", sLink, sNombre, sNombreDocumento);
                     trace.GetInstance.escribir(0, "linkEditDoc", "Datos: sCelular:" + sCelular + " sEmail: " + sEmail + " sTdoc: " + sTdoc + " sNdoc: " + sNdoc);

@@ -126,6 +126,16 @@ Public Class GsqlTests
         Assert.Equal(0L, lError)
     End Sub
 
+    ' The signers' table spells Tdoc, the persons' TDoc: a column qualified by an alias is spelled as
+    ' that alias's table declares it, whichever table comes first.
+    <Fact>
+    Public Sub QualifiedColumn_TakesItsAliasTablesSpelling()
+        Dim lError As Long, sError As String = ""
+        Assert.Equal("Marta Gomez", New GSQL(Conexion()).sql_SeleccionValor("SELECT P.Nombres FROM DocumentosxNoDocXTercero T INNER JOIN personas P " &
+            "ON p.tdoc = T.tdoc AND p.ndoc = T.ndoc WHERE T.IdKatios = 'DEMO' AND T.NoDoc = '990001' AND T.Orden = 2", lError, sError))
+        Assert.Equal(0L, lError)
+    End Sub
+
     ' ISNULL(number, '') gives the number as text (FRNKatios.get_ListaOficinas reads office codes so).
     <Fact>
     Public Sub IsNullOfANumberWithEmptyText_GivesTheNumber()

@@ -1,0 +1,12 @@
+<?xml version="1.0" encoding="utf-8"?>
+<!-- The mail with the link to sign a fill-in document (RNFrmPdfSign.linkSignDoc), read from storage
+     (pathBase/Docs/xFirmar): the signer's name, the document and its link. -->
+<xsl:stylesheet version="1.0" xmlns:xsl="http://www.w3.org/1999/XSL/Transform">
+  <xsl:output method="html" encoding="utf-8"/>
+  <xsl:template match="/DATOS">
+    <html><body>
+      <p>Hola <xsl:value-of select="NOMBRES"/>: tiene el documento <xsl:value-of select="NDOCUMENTO"/> por firmar.</p>
+      <p>Firmelo en <a href="{LINK}"><xsl:value-of select="LINK"/></a></p>
+    </body></html>
+  </xsl:template>
+</xsl:stylesheet>
