@@ -30,7 +30,7 @@ CREATE TABLE IF NOT EXISTS "FileSystem" (
     "fileSize"      bigint,
     "Cons"          integer DEFAULT 0,
     "Orden"         integer DEFAULT 0,
-    "Estado"        varchar(20) DEFAULT 'ACTIVO',
+    "Estado"        varchar(20) DEFAULT 'ACT',  -- ACT active, DES disabled (FRNKatios, RNExportar), APROBADO ...
     "Acceso"        varchar(20),
     "Ctivo"         varchar(30),
     "Numero"        varchar(30),
@@ -41,6 +41,9 @@ CREATE TABLE IF NOT EXISTS "FileSystem" (
     "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "Codigo")
 );
+-- A file is one row by its place (FRNKatios.insertUpdateArchivo updates the row when its insert fails).
+CREATE UNIQUE INDEX IF NOT EXISTS "FileSystem_Lugar" ON "FileSystem" ("IdKatios", "Path", "Nombre", "TipoEjecucion");
+ALTER TABLE "FileSystem" ALTER COLUMN "Estado" SET DEFAULT 'ACT';
 
 -- Document folders (CarpetasXEntidad): the folders each kind of entity (PERSONA of TipoEntidad
 -- CLIENTE, SOLICITUD of a product ...) keeps its files in, the actions that show each folder
@@ -220,7 +223,7 @@ BEGIN
 END $$;
 
 -- DOC_updateEstadoFileSystemByCodigo (caller: updateEstadoFileSystemByCodigo): a file's state
--- (ACTIVO, APROBADO, RECHAZADO ...).
+-- (ACT, APROBADO, RECHAZADO ...).
 CREATE OR REPLACE PROCEDURE "DOC_updateEstadoFileSystemByCodigo"("IDKATIOS" varchar, "CODIGO" bigint, "ESTADO" varchar)
 LANGUAGE plpgsql AS $$
 BEGIN
@@ -291,7 +294,7 @@ BEGIN
             "Fecha", "FechaSubida", "FechaMod", "TipoEjecucion", "Estado")
         VALUES ((SELECT c."Ctivo" FROM "SPObtenerCtivoFondeador"("IDKATIOS", '21') c), "IDKATIOS", "TIPO", 'Documento fisico ' || trim("NOMBRE"),
             trim("NOMBRE"), trim("IDPRODUCTO"), "IDDIARIO"::text, "UBICFISICA", 'RECIBIDO', to_char(now(), 'YYYY/MM/DD HH24:MI:SS'),
-            to_char(now(), 'YYYY/MM/DD HH24:MI:SS'), to_char(now(), 'YYYY/MM/DD HH24:MI:SS'), '1', 'ACTIVO')
+            to_char(now(), 'YYYY/MM/DD HH24:MI:SS'), to_char(now(), 'YYYY/MM/DD HH24:MI:SS'), '1', 'ACT')
         RETURNING * INTO f;
     ELSE
         UPDATE "FileSystem" x SET "UbicFisica" = "UBICFISICA", "Ctivo" = "IDDIARIO"::text, "FechaMod" = to_char(now(), 'YYYY/MM/DD HH24:MI:SS')
@@ -358,6 +361,32 @@ BEGIN
     IF NOT FOUND THEN RAISE EXCEPTION 'El documento % % no tiene al firmante %-%', "IDDOC", "NODOC", "TDOC", "NDOC"; END IF;
     UPDATE "DocumentosxNoDoc" d SET "JFormulario" = "JFORMULARIO", "Estado" = 'ACTIVO', "FechaCierre" = ''
     WHERE d."IdKatios" = "IDKATIOS" AND d."IdDoc" = "IDDOC" AND d."NoDoc" = "NODOC"::text;
+END $$;
+
+-- SP_EXPORTARDIARIO (callers: RNExportar.getXMLDiario, the export of a loan's last billing, and
+-- WE8Generales' RNGeneral.getXmlDiario): a journal entry with the installments it billed and the lines it
+-- posted (and, given IDENCABEZADO, that accounting header), after ERROR 0; an entry that is not there is
+-- ERROR 1 with its DESCRIPCION.
+CREATE OR REPLACE FUNCTION "SP_EXPORTARDIARIO"("IDKATIOS" varchar, "IDDIARIO" varchar, "IDENCABEZADO" varchar DEFAULT NULL) RETURNS xml
+LANGUAGE plpgsql STABLE AS $$
+#variable_conflict use_variable
+DECLARE x xml;
+BEGIN
+    SELECT xmlelement(name "DIARIO", xmlattributes(d."IdDiario" AS "IdDiario", to_char(d."FechaEfectiva", 'YYYY/MM/DD') AS "FechaEfectiva",
+            d."IdTrx" AS "IdTrx", d."Valor" AS "Valor", d."TDoc" AS "TDoc", d."NDoc" AS "NDoc", d."Nombre" AS "Nombre", d."Memo" AS "Memo"),
+        (SELECT xmlagg(xmlelement(name "CAUSACION", xmlattributes(c."Proyecto" AS "Proyecto", c."IdPrestamo" AS "IdPrestamo", c."NoCuota" AS "NoCuota",
+                c."ValorCuota" AS "ValorCuota", c."ValorCapital" AS "ValorCapital", c."ValorInteres" AS "ValorInteres")) ORDER BY c."IdPrestamo", c."NoCuota")
+         FROM "ProyCausarDetalle" c WHERE c."IdKatios" = d."IdKatios" AND c."IdDiario" = d."IdDiario"),
+        (SELECT xmlagg(xmlelement(name "ENCABEZADO", xmlattributes(e."IdEncabezado" AS "IdEncabezado", e."IdTrx" AS "IdTrx", e."Valor" AS "Valor",
+                e."Referencia" AS "Referencia", e."IdProducto" AS "IdProducto")))
+         FROM "ContaENC" e WHERE e."IdKatios" = d."IdKatios" AND e."IdDiario" = d."IdDiario" AND e."IdEncabezado"::text = "IDENCABEZADO"),
+        (SELECT xmlagg(xmlelement(name "DETALLE", xmlattributes(l."IdCuenta" AS "IdCuenta", l."DBCR" AS "DBCR", l."Valor" AS "Valor")) ORDER BY l."IdDetalle")
+         FROM "Detalle" l WHERE l."IdKatios" = d."IdKatios" AND l."IdDiario" = d."IdDiario"))
+    INTO x FROM "Diario" d WHERE d."IdKatios" = "IDKATIOS" AND d."IdDiario"::text = trim(coalesce("IDDIARIO", ''));
+    IF x IS NULL THEN
+        RETURN xmlconcat(xmlelement(name "ERROR", 1), xmlelement(name "DESCRIPCION", 'No existe la transaccion ' || coalesce("IDDIARIO", '') || ' en el diario'));
+    END IF;
+    RETURN xmlconcat(xmlelement(name "ERROR", 0), x);
 END $$;
 
 -- Demo rows of the company DEMO: the folders of a client's documents and of a loan application's.

@@ -32,6 +32,17 @@ END $$;
 DROP EVENT TRIGGER IF EXISTS katios_lorrinix;
 CREATE EVENT TRIGGER katios_lorrinix ON ddl_command_end WHEN TAG IN ('CREATE TABLE')
     EXECUTE FUNCTION katios_lorrinix_tabla();
+-- The tables of the files loaded before this one (002, 003) get the row trigger here.
+DO $$
+DECLARE t regclass; k name; l name;
+BEGIN
+    FOR t, k, l IN SELECT a.attrelid::regclass, a.attname, b.attname FROM pg_attribute a
+            JOIN pg_attribute b ON b.attrelid = a.attrelid JOIN pg_class c ON c.oid = a.attrelid JOIN pg_namespace n ON n.oid = c.relnamespace
+            WHERE n.nspname = 'public' AND c.relkind = 'r' AND lower(a.attname) = 'idkatios' AND lower(b.attname) = 'idlorrinix'
+              AND NOT a.attisdropped AND NOT b.attisdropped LOOP
+        EXECUTE format('CREATE OR REPLACE TRIGGER katios_lorrinix BEFORE INSERT OR UPDATE ON %s FOR EACH ROW EXECUTE FUNCTION katios_lorrinix(%L, %L)', t, k, l);
+    END LOOP;
+END $$;
 
 CREATE TABLE IF NOT EXISTS "Katios" (
     "IdKatios"     varchar(20)  PRIMARY KEY,

@@ -2059,3 +2059,37 @@ CREATE TABLE IF NOT EXISTS "TActividadesProcesos" (
     "Link"              varchar(200),
     PRIMARY KEY ("IDKatios", "IDProceso", "Actividad")
 );
+
+-- ===== Documentos' export (personas): the accrual's details, by loan and installment =====
+-- One installment of a loan billed by an accrual project (ADD_ProyCausarDetalle, PrisaDex's
+-- ProyCausarDetalle) and the journal entry that booked it; Documentos' export of a loan's last
+-- billing (RNExportar.procesarUltimaFacturacion) reads its latest IdDiario.
+CREATE TABLE IF NOT EXISTS "ProyCausarDetalle" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "Proyecto"      varchar(30) NOT NULL,
+    "IdPrestamo"    numeric(18,0) NOT NULL,
+    "NoCuota"       integer     NOT NULL,
+    "ValorCuota"    numeric(18,2) DEFAULT 0,
+    "ValorCapital"  numeric(18,2) DEFAULT 0,
+    "ValorInteres"  numeric(18,2) DEFAULT 0,
+    "XmlCuota"      text,
+    "StatusDetalle" integer DEFAULT 0,
+    "IdDiario"      bigint,
+    "IdLorrinix"    varchar(20),
+    PRIMARY KEY ("IdKatios", "Proyecto", "IdPrestamo", "NoCuota")
+);
+
+-- Demo rows: the demo loan 990001's first two installments billed, each by its journal entry (numbered
+-- far past the journal's counter) with the lines it posted.
+INSERT INTO "Diario" ("IdKatios", "IdDiario", "FechaEfectiva", "FechaDia", "TDoc", "NDoc", "IdTrx", "Valor", "Cuenta", "Nombre", "Memo", "Ref2") VALUES
+    ('DEMO', 9000001, '2026-01-31', '2026-01-31', 'CC', '79000001', '0070', 475000, '6901', 'CC-79000001', 'Causacion cuota 1 prestamo 990001', 'CAUSADO'),
+    ('DEMO', 9000002, '2026-02-28', '2026-02-28', 'CC', '79000001', '0070', 468000, '6901', 'CC-79000001', 'Causacion cuota 2 prestamo 990001', 'CAUSADO')
+ON CONFLICT DO NOTHING;
+INSERT INTO "ProyCausarDetalle" ("IdKatios", "Proyecto", "IdPrestamo", "NoCuota", "ValorCuota", "ValorCapital", "ValorInteres", "StatusDetalle", "IdDiario") VALUES
+    ('DEMO', 'CAUSA-2026-01', 990001, 1, 475000, 375000, 100000, 1, 9000001),
+    ('DEMO', 'CAUSA-2026-02', 990001, 2, 468000, 375000, 93000, 1, 9000002)
+ON CONFLICT DO NOTHING;
+INSERT INTO "Detalle" ("IdKatios", "IdDiario", "IdCuenta", "DBCR", "Valor", "Debito", "Credito")
+SELECT 'DEMO', d, c, k, v, CASE k WHEN 2 THEN v ELSE 0 END, CASE k WHEN 1 THEN v ELSE 0 END
+FROM (VALUES (9000001, 1002, 2, 475000), (9000001, 1003, 1, 475000), (9000002, 1002, 2, 468000), (9000002, 1003, 1, 468000)) x(d, c, k, v)
+WHERE NOT EXISTS (SELECT 1 FROM "Detalle" e WHERE e."IdKatios" = 'DEMO' AND e."IdDiario" = x.d);

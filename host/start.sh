@@ -8,8 +8,8 @@ run=/tmp/sistema
 work=$run/host
 mkdir -p "$work/tmp" "$run/files/SYNC" "$run/ftp" "$run/diario" "$run/fe" "$run/identidad" "$run/reconocer" "$run/trace"
 # The demo company's configuration documents (SMS and mail settings, the state changes refused
-# while an application has an active reason, the notices' stylesheets), in the apps' storage folder.
-cp "$repo/009_RenveRex/src/Configuracion.xml" "$repo/009_RenveRex/src/ConfigValidaCausales.xml" "$run/files/"
+# while an application has an active reason, how an application's folder is exported, the notices' stylesheets), in the apps' storage folder.
+cp "$repo/009_RenveRex/src/Configuracion.xml" "$repo/009_RenveRex/src/ConfigValidaCausales.xml" "$repo/002_Documentos/src/configDocDEMO.json" "$run/files/"
 mkdir -p "$run/files/XSL" && cp "$repo"/009_RenveRex/src/XSL/*.xsl "$run/files/XSL/"
 mkdir -p "$run/files/Docs" && cp -r "$repo"/014_Personas/src/Docs/* "$repo"/012_M3/src/Docs/* "$repo"/016_ServGenerales/src/Docs/* "$repo"/002_Documentos/src/Docs/* "$run/files/Docs/"
 # The fill-in PDF forms (FrmPdfSign reads each from SYNC/IMAGENES/<company>/xFirmar) and the demo loan's promissory note made from its form.

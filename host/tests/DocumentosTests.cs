@@ -130,6 +130,26 @@ namespace Host.Tests
         }
 
         [Fact]
+        public void LaCarpetaDeLaSolicitudYLaUltimaFacturacionDelPrestamoSeExportan()
+        {
+            string sNDoc = PersonasTests.RegistrarPersona(goHost, "Eva", "Exporta"), sSol = NuevaSolicitud(sNDoc);
+            foreach (string sDoc in new[] { "CEDULA", "CEDULA", "RUT" })
+                Subir("Documentos/Documentos/UploadFileSolicitud/DEMO", "doc.pdf", sDoc + " de " + sNDoc, Campo("data", "{data:[{id:'1',ndoc:'" + sNDoc + "',tdoc:'1',documento:'" + sDoc + "'}]}"));
+            // The first identity document is rejected: the company's export leaves it out.
+            string sCarpetas = goHost.Call(HttpMethod.Get, "Documentos/AdminDocs/getCarptasByAccion?Accion=CARGAR&Entidad=PERSONA&IdKatios=DEMO&TDoc=1&NDoc=" + sNDoc + "&Solicitud=&perfilDocumentos=ASESOR").Body;
+            goHost.Call(HttpMethod.Get, "Documentos/AdminDocs/updateEstadoFileSystemByCodigo?codigo=" + Regex.Match(sCarpetas, @"Codigo\D+(\d+)").Groups[1].Value + "&estado=rechazado&idKatios=DEMO");
+            var oAnswer = goHost.Call(HttpMethod.Post, "Documentos/ExportarDocumentos/exportarCarpetaxSolicitud", "{idKatios:'DEMO',IdSolicitud:'" + sSol + "',IdProceso:'SOLICITUD'}");
+            string sZip = File.ReadAllText(Regex.Match(oAnswer.Body, "DESCRIPCION\":\"(.+?\\.zip)").Groups[1].Value.Replace("\\\\", "/"));
+            Assert.Contains("Identidad/CEDULA_" + sNDoc + "_2.pdf", sZip);
+            Assert.DoesNotContain("CEDULA_" + sNDoc + "_1.pdf", sZip);
+            Assert.Contains("Tributario/RUT " + sNDoc + ".pdf", sZip);
+
+            // The journal entry of the loan's last billing; a loan never billed answers the procedure's error.
+            Assert.Contains("Causacion cuota 2 prestamo 990001", goHost.Call(HttpMethod.Post, "Documentos/ExportarDocumentos/exportarArchivo", "{idKatios:'DEMO',TIPOXML:'UF',idPrestamo:'990001'}").Body);
+            Assert.Contains("No existe la transaccion", goHost.Call(HttpMethod.Post, "Documentos/ExportarDocumentos/exportarArchivo", "{idKatios:'DEMO',TIPOXML:'UF',idPrestamo:'990003'}").Body);
+        }
+
+        [Fact]
         public void ElEstadoDeUnArchivoSeActualiza()
         {
             string sNDoc = PersonasTests.RegistrarPersona(goHost, "Ema", "Estados");
@@ -197,11 +217,11 @@ namespace Host.Tests
             [Fact]
         public void LosDocumentosYReportesSeGeneran()
         {
-            // The product of the demo loan 1 (LIBRANZA) lists its documents of a form.
-            string sLista = goHost.Call(HttpMethod.Get, "Documentos/Documentos/getReportesProducto/DEMO/1/WEB").Body;
+            // The product of the demo loan 990001 (LIBRANZA) lists its documents of a form.
+            string sLista = goHost.Call(HttpMethod.Get, "Documentos/Documentos/getReportesProducto/DEMO/990001/WEB").Body;
             Assert.Contains("CEDULA", sLista);
             Assert.Contains("DESPRENDIBLE", sLista);
-            Assert.Contains("No se encontro informacion", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getReportesProducto/DEMO/1/NOEXISTE").Body);
+            Assert.Contains("No se encontro informacion", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getReportesProducto/DEMO/990001/NOEXISTE").Body);
 
             // A PDF from the company's template and the data given, and a book from a report's rows.
             string sArchivo = "reporte" + PersonasTests.NuevoDoc();

@@ -663,7 +663,7 @@ namespace Documentos.Controllers
 
             if (xmlResult.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0")
             {
-                return Ok();
+                return Ok(xmlResult);
             }
             else
             {

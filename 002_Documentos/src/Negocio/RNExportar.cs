@@ -74,7 +74,7 @@ namespace Documentos.Negocio
             string idDiario = loSQL.sql_SeleccionValor(sqlCommand, oCmdEjecutar, ref error, ref Observacion);
             XmlDocument docXMLData = this.getXMLDiario(idDiario, oCmdEjecutar, loSQL);
             loSQL.closeConnection();
-            return new XmlDocument();
+            return docXMLData;
         }
         /// <summary>
 		/// Obtiene el XML del diario indicado mediante el procedimiento SP_EXPORTARDIARIO
