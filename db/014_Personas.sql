@@ -47,6 +47,19 @@ CREATE TABLE IF NOT EXISTS "KatiosConfiguracion" (
     "PERSONAGLOBAL" integer DEFAULT 0
 );
 
+-- PFacturaE: a person's e-invoice data (SP_AUPFacturaE, from add_persona_valmebex): the RFC, the use of
+-- CFDI and the e-mail the invoices go to; GET_NombrePersonaRFC finds the person by its RFC.
+CREATE TABLE IF NOT EXISTS "PFacturaE" (
+    "IdKatios" varchar(20) NOT NULL,
+    "TDoc"     varchar(5)  NOT NULL,
+    "NDoc"     varchar(30) NOT NULL,
+    "RFC"      varchar(20) NOT NULL,
+    "UsoCFDI"  varchar(10),
+    "Email"    varchar(150),
+    "Fecha"    timestamp DEFAULT now(),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
+);
+
 -- SP_AUPersonas (caller: RNPersona.auPersonaTrx): the person's row, inserted or updated. An empty
 -- @CLAVE keeps the stored password.
 CREATE OR REPLACE PROCEDURE "SP_AUPersonas"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar,
@@ -374,7 +387,8 @@ BEGIN
     IF NOT EXISTS (SELECT 1 FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC") THEN
         RAISE EXCEPTION 'La persona %-% no existe', "TDOC", "NDOC";
     END IF;
-    IF NOT EXISTS (SELECT 1 FROM "Oficinas" o WHERE o."IdKatios" = "IDKATIOS" AND o."OFCodigo" = "CODOFICINA") THEN
+    -- Office 0 is none: the catalogue portal's agents (registrarPersonaTCI) are registered so.
+    IF coalesce("CODOFICINA", 0) <> 0 AND NOT EXISTS (SELECT 1 FROM "Oficinas" o WHERE o."IdKatios" = "IDKATIOS" AND o."OFCodigo" = "CODOFICINA") THEN
         RAISE EXCEPTION 'La oficina % no existe', "CODOFICINA";
     END IF;
     INSERT INTO "Comerciales" ("IdKatios", "TDoc", "NDoc", "codOficina", "Estado", "Cargo", "PComision")
@@ -594,6 +608,88 @@ RETURNS xml LANGUAGE sql STABLE AS $$
        OR (c."Tipo" = 'MOVIL' AND c."Valor" = nullif("CELULAR", '')))
     ORDER BY c."TDoc", c."NDoc" LIMIT 1
 $$;
+
+-- SP_AUPFacturaE / GET_NombrePersonaRFC (callers: RNPersona.au_PFacturaE, get_nombre_persona_RFC):
+-- the person's e-invoice data saved, and the name of the person with an RFC.
+CREATE OR REPLACE PROCEDURE "SP_AUPFacturaE"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "RFC" varchar,
+    "USOCFDI" varchar DEFAULT '', "EMAIL" varchar DEFAULT '') LANGUAGE plpgsql AS $$
+BEGIN
+    IF coalesce(trim("RFC"), '') = '' THEN RAISE EXCEPTION 'El RFC es obligatorio'; END IF;
+    INSERT INTO "PFacturaE" AS f ("IdKatios", "TDoc", "NDoc", "RFC", "UsoCFDI", "Email") VALUES ("IDKATIOS", "TDOC", "NDOC", upper(trim("RFC")), "USOCFDI", "EMAIL")
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc") DO UPDATE SET "RFC" = EXCLUDED."RFC", "UsoCFDI" = EXCLUDED."UsoCFDI", "Email" = EXCLUDED."Email", "Fecha" = now();
+END $$;
+CREATE OR REPLACE FUNCTION "GET_NombrePersonaRFC"("IDKATIOS" varchar, "RFC" varchar) RETURNS xml LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "PERSONA", xmlattributes(p."TDoc" AS "TDoc", p."NDoc" AS "NDoc", p."Nombres" AS "Nombres"))
+FROM "PFacturaE" f JOIN "Personas" p ON p."IdKatios" = f."IdKatios" AND p."TDoc" = f."TDoc" AND p."NDoc" = f."NDoc"
+WHERE f."IdKatios" = $1 AND f."RFC" = upper(trim($2)) ORDER BY f."Fecha" DESC LIMIT 1 $$;
+
+-- SP_AUCATALOGOS / SP_AUCATALOGOSADICIONALES / DELCATALOGOS (callers: addCatalogoXComercial and
+-- delCatalogoXComercial, for registrarPersonaTCI and upd_MiPerfil): the catalogues a sales agent
+-- sells (ServGenerales' CatalogosXComercial, read by GET_CATALOGOSXCOMERCIAL): one saved, answering
+-- its id (a new one, 0, takes the agent's catalogue of that name or the next number), its extra
+-- values, and all of them deleted.
+CREATE OR REPLACE FUNCTION "SP_AUCATALOGOS"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "IDCATALOGO" integer, "NOMBRE" varchar)
+RETURNS varchar LANGUAGE plpgsql AS $$
+#variable_conflict use_variable
+DECLARE sId varchar := nullif(coalesce("IDCATALOGO", 0), 0)::varchar;
+BEGIN
+    IF sId IS NULL THEN
+        SELECT c."IdCatalogo" INTO sId FROM "CatalogosXComercial" c
+        WHERE c."IdLorrinix" = "IDKATIOS" AND c."Tdoc" = "TDOC" AND c."Ndoc" = "NDOC" AND c."Nombre" = "NOMBRE";
+        sId := coalesce(sId, (SELECT (coalesce(max(c."IdCatalogo"::integer), 0) + 1)::varchar FROM "CatalogosXComercial" c
+            WHERE c."IdLorrinix" = "IDKATIOS" AND c."Tdoc" = "TDOC" AND c."Ndoc" = "NDOC" AND c."IdCatalogo" ~ '^[0-9]+$'));
+    END IF;
+    INSERT INTO "CatalogosXComercial" AS c ("IdLorrinix", "Tdoc", "Ndoc", "IdCatalogo", "Nombre") VALUES ("IDKATIOS", "TDOC", "NDOC", sId, "NOMBRE")
+    ON CONFLICT ("IdLorrinix", "Tdoc", "Ndoc", "IdCatalogo") DO UPDATE SET "Nombre" = EXCLUDED."Nombre";
+    RETURN sId;
+END $$;
+CREATE OR REPLACE PROCEDURE "SP_AUCATALOGOSADICIONALES"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "IDCATALOGO" integer,
+    "IDADICIONAL" integer, "VALOR" varchar) LANGUAGE plpgsql AS $$
+BEGIN
+    INSERT INTO "CatalogosXComercialAdicionales" AS a ("IdLorrinix", "Tdoc", "NDoc", "IdCatalogo", "IdAdicional", "Valor") VALUES ($1, $2, $3, $4::varchar, $5, $6)
+    ON CONFLICT ("IdLorrinix", "Tdoc", "NDoc", "IdCatalogo", "IdAdicional") DO UPDATE SET "Valor" = EXCLUDED."Valor";
+END $$;
+CREATE OR REPLACE PROCEDURE "DELCATALOGOS"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar) LANGUAGE plpgsql AS $$
+BEGIN
+    DELETE FROM "CatalogosXComercialAdicionales" a WHERE a."IdLorrinix" = $1 AND a."Tdoc" = $2 AND a."NDoc" = $3;
+    DELETE FROM "CatalogosXComercial" c WHERE c."IdLorrinix" = $1 AND c."Tdoc" = $2 AND c."Ndoc" = $3;
+END $$;
+
+-- A company's points of sale (callers: crearEmpresa, getUbicsByNdoc, getCompanyDetail; the
+-- locations are M3's M3Ubicaciones and M3UbiAdicionales): the next free location number, a
+-- location added (answering <row>its id</row>, or 0 when that number is taken) with its extra data,
+-- the locations of an administrator deleted, and read back as JSON: an administrator's locations, and
+-- one location with its company.
+CREATE OR REPLACE FUNCTION "getMaxIdUbicacion"("idLorrinix" varchar) RETURNS integer LANGUAGE sql STABLE AS $$
+SELECT coalesce(max(u."IDUbicacion"::integer), 0) + 1 FROM "M3Ubicaciones" u WHERE u."IdKatios" = $1 AND u."IDUbicacion" ~ '^[0-9]+$' $$;
+CREATE OR REPLACE FUNCTION "addM3Ubicacion"("idLorrinix" varchar, "idUbicacion" varchar, "nombre" varchar, "tipoUbicacion" varchar,
+    "tDocAdmin" varchar, "nDocAdmin" varchar, "jConfiguracion" text, "estado" varchar, "documentoId" varchar) RETURNS xml LANGUAGE plpgsql AS $$
+BEGIN
+    INSERT INTO "M3Ubicaciones" ("IdKatios", "IDUbicacion", "Nombre", "TipoUbicacion", "TDocAdmin", "NDocAdmin", "JConfiguracion", "Estado", "DocumentoID")
+    VALUES ($1, $2, $3, coalesce(nullif($4, '')::integer, 1), $5, $6, $7, coalesce(nullif($8, '')::integer, 1), $9)
+    ON CONFLICT DO NOTHING;
+    RETURN xmlelement(name "row", CASE WHEN FOUND THEN $2 ELSE '0' END);
+END $$;
+CREATE OR REPLACE PROCEDURE "addUbiAdicionales"("idLorrinix" varchar, "idUbicacion" varchar, "atributo" varchar, "valor" varchar) LANGUAGE sql AS $$
+INSERT INTO "M3UbiAdicionales" ("IdKatios", "IDUbicacion", "Atributo", "Valor") VALUES ($1, $2, $3, $4)
+ON CONFLICT ("IdKatios", "IDUbicacion", "Atributo") DO UPDATE SET "Valor" = EXCLUDED."Valor" $$;
+CREATE OR REPLACE PROCEDURE "deleteM3Ubic"("idLorrinix" varchar, "ndocAdmin" varchar) LANGUAGE sql AS $$
+DELETE FROM "M3UbiAdicionales" a USING "M3Ubicaciones" u
+WHERE a."IdKatios" = u."IdKatios" AND a."IDUbicacion" = u."IDUbicacion" AND u."IdKatios" = $1 AND u."NDocAdmin" = $2;
+DELETE FROM "M3Ubicaciones" u WHERE u."IdKatios" = $1 AND u."NDocAdmin" = $2 $$;
+CREATE OR REPLACE FUNCTION "PER_UbicacionJson"(u "M3Ubicaciones") RETURNS json LANGUAGE sql STABLE AS $$
+SELECT json_build_object('IdUbicacion', u."IDUbicacion", 'Nombre', u."Nombre", 'TDocAdmin', u."TDocAdmin", 'NDocAdmin', u."NDocAdmin",
+    'Estado', u."Estado", 'JConfiguracion', coalesce(nullif(u."JConfiguracion", ''), '{}')::json,
+    'Adicionales', (SELECT coalesce(json_object_agg(a."Atributo", a."Valor"), '{}') FROM "M3UbiAdicionales" a
+                    WHERE a."IdKatios" = u."IdKatios" AND a."IDUbicacion" = u."IDUbicacion")) $$;
+CREATE OR REPLACE FUNCTION "getUbicacionesByNDocAdmin"("IdKatios" varchar, "NDoc" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT json_agg("PER_UbicacionJson"(u) ORDER BY u."IDUbicacion")::text FROM "M3Ubicaciones" u
+WHERE u."IdKatios" = $1 AND u."NDocAdmin" = $2 HAVING count(*) > 0 $$;
+CREATE OR REPLACE FUNCTION "getCompanyDetail"("IdKatios" varchar, "IdUbicacion" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT ("PER_UbicacionJson"(u)::jsonb || jsonb_build_object('Empresa', json_build_object('TDoc', p."TDoc", 'NDoc', p."NDoc",
+    'RazonSocial', p."Nombres", 'Celular', p."Celular", 'Email', p."Email")))::text
+FROM "M3Ubicaciones" u LEFT JOIN "Personas" p ON p."IdKatios" = u."IdKatios" AND p."TDoc" = u."TDocAdmin" AND p."NDoc" = u."NDocAdmin"
+WHERE u."IdKatios" = $1 AND u."IDUbicacion" = $2 $$;
 
 -- Demo rows: the company's options, and the counter that numbers invited persons (company ESCUELAS,
 -- transaction 2, as invitarPersona asks for it) started where the numbers have six digits.

@@ -247,5 +247,50 @@ namespace Host.Tests
                 sCodigo = Regex.Match(goHost.Client.GetStringAsync("http://127.0.0.1:8131/messages?telefono=" + sCelular).Result, "verificaci\\S+ (\\d{4})").Groups[1].Value;
             Assert.Contains("Validacion Exitosa", goHost.Call(HttpMethod.Post, "Personas/Personas/verificarCelular/DEMO/" + sCodigo + "/" + sNDoc + "/1").Body);
         }
+    
+
+        [Fact]
+        public void LaPersonaConSusDatosDeFacturaSeEncuentraPorSuRfc()
+        {
+            string sRfc = "XAXX" + NuevoDoc();
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Personas/Personas/add_persona_valmebex/DEMO", "{oPersona:{TipoDoc:'1',NoDoc:'" + sRfc +
+                "',Nombre1:'Rita',Apellido1:'Factura',Celular:'3005550101',Email:'r" + sRfc + "@demo.test',Clave:'',FechaNac:'1990-01-01',PerXTipo:[],PContactoList:[]},uso_CFDI:'G03'}").Status);
+            Assert.Equal("\"Rita\"", goHost.Call(HttpMethod.Get, "Personas/Personas/get_nombre_persona_RFC/DEMO?RFC=" + sRfc).Body);
+            Assert.Equal(HttpStatusCode.BadRequest, goHost.Call(HttpMethod.Get, "Personas/Personas/get_nombre_persona_RFC/DEMO?RFC=1" + sRfc).Status);
+        }
+
+        [Fact]
+        public void ElComercialDelPortalQuedaConSusCatalogosYLosCambiaEnSuPerfil()
+        {
+            string sNDoc = NuevoDoc(), sPersona = "TipoDoc:'1',NoDoc:'" + sNDoc + "',Nombre1:'Tina',Apellido1:'Catalogo',Celular:'301" + sNDoc.Substring(3) +
+                "',Email:'t" + sNDoc + "@demo.test',FechaNac:'1990-01-01',PerXTipo:[],PContactoList:[]";
+            string Catalogo(string sNombre) => "{Tdoc:'1',Ndoc:'" + sNDoc + "',IdCatalogo:0,Nombre:'" + sNombre + "',Adicionales:[{Id:'1',Valor:'M'}]}";
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Personas/Personas/registrarPersonaTCI/DEMO", "{oPersona:{" + sPersona +
+                ",Clave:'Demo.1234',UsuarioSistema:{NOMBREPERFIL:'COMERCIAL'}},sUrl:'',olCatalogos:[" + Catalogo("Catalogo Moda") + "," + Catalogo("Catalogo Hogar") + "]}").Status);
+            string sCatalogos = goHost.Call(HttpMethod.Get, "ServGenerales/TCI/getCatalogosbyComercial/DEMO/1/" + sNDoc).Body;
+            Assert.Contains("Catalogo Moda", sCatalogos);
+            Assert.Contains("Catalogo Hogar", sCatalogos);
+            // The profile's catalogues take the place of the ones it had.
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Personas/Personas/upd_MiPerfil/DEMO", "{oPersona:{" + sPersona + ",Clave:''},sUrl:'',olCatalogos:[" + Catalogo("Catalogo Tecnologia") + "]}").Status);
+            sCatalogos = goHost.Call(HttpMethod.Get, "ServGenerales/TCI/getCatalogosbyComercial/DEMO/1/" + sNDoc).Body;
+            Assert.Contains("Catalogo Tecnologia", sCatalogos);
+            Assert.DoesNotContain("Catalogo Moda", sCatalogos);
+        }
+
+        [Fact]
+        public void LaEmpresaSeCreaConSusPuntosDeVenta()
+        {
+            string sNit = NuevoDoc();
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Personas/Personas/crearEmpresa/DEMO", "{IdEmpresa:'" + sNit + "',RazonSocial:'Tiendas " + sNit +
+                "',Contacto_Celular:'6015550101',Contacto_Mail:'e" + sNit + "@demo.test',Ciudad:'Bogota',Direccion:'Calle 1',Celular:'3001234567',Cupo_Total:'5000000'," +
+                "Datos_Punto_de_Venta:[{Nombre_Punto:'Punto Norte',Cupo_parcial:'2000000',Direccion:'Calle 100',Ciudad:'Bogota',Celular:'3001110000'}," +
+                "{Nombre_Punto:'Punto Sur',Cupo_parcial:'3000000',Direccion:'Calle 1 Sur',Ciudad:'Cali',Celular:'3002220000'}]}").Status);
+            string sUbicaciones = goHost.Call(HttpMethod.Get, "Personas/Personas/getUbicsByNdoc/DEMO?NDoc=" + sNit).Body;
+            Assert.Contains("\"Nombre\":\"Punto Sur\"", sUbicaciones);
+            Assert.Contains("\"CupoParcial\":\"3000000\"", sUbicaciones);
+            string sUbicacion = Regex.Match(sUbicaciones, "\"IdUbicacion\":\"(\\w+)\",\"Nombre\":\"Punto Norte\"").Groups[1].Value;
+            Assert.Contains("\"RazonSocial\":\"Tiendas " + sNit + "\"", goHost.Call(HttpMethod.Get, "Personas/Personas/getCompanyDetail/DEMO/" + sUbicacion).Body);
+            Assert.Contains("No data found", goHost.Call(HttpMethod.Get, "Personas/Personas/getCompanyDetail/DEMO/X" + sNit).Body);
+        }
     }
 }
