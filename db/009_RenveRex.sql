@@ -341,6 +341,59 @@ CREATE TABLE IF NOT EXISTS "PrstmsDetalle" (
 ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "IURepresentante" varchar(30);
 ALTER TABLE "Katios" ADD COLUMN IF NOT EXISTS "XMLConfigPagos" text;
 
+-- ===================================================================================================
+-- Origination (Motor2 over RenveRex): the payroll payers (pagadurias) that the engine's rules read
+-- through get_PagaduriaBusqueda (sector 1 public, 2 private; Escalafon, the kind of payroll, picks
+-- the public-sector rules), their income and deductions, and a process's definition.
+-- Callers: RenveRex (FRNKatios get_PagaduriaBusqueda, empresa_defProcesos), Motor2 (OriginarRN
+-- through WE7Fachada), Documentos.
+-- ===================================================================================================
+CREATE TABLE IF NOT EXISTS "PagaduriaVF" (
+    "IdKatios"        varchar(20)  NOT NULL,
+    "CodigoPag"       bigint       NOT NULL,
+    "CodigoAlterno"   varchar(30),
+    "CodigoPropio"    varchar(30),
+    "CodPagaduriaAux" bigint,
+    "TDoc"            varchar(5)   DEFAULT '3',
+    "NDoc"            varchar(30)  NOT NULL,
+    "Nombre"          varchar(200) NOT NULL,
+    "sector"          integer      NOT NULL DEFAULT 1,
+    "Escalafon"       integer      NOT NULL DEFAULT 0,
+    "KaAsociada"      varchar(200),
+    "productos"       varchar(500),
+    "Segmentos"       varchar(200),
+    "TVinculacion"    varchar(50),
+    "FechaRenovacion" date,
+    "IdLorrinix"      varchar(20),
+    PRIMARY KEY ("IdKatios", "CodigoPag")
+);
+CREATE TABLE IF NOT EXISTS "PAGADURIAINGRESOSDEDUCCIONES" (
+    "IdKatios"    varchar(20) NOT NULL,
+    "CodigoPag"   bigint      NOT NULL,
+    "PGContratos" text,
+    "IdLorrinix"  varchar(20),
+    PRIMARY KEY ("IdKatios", "CodigoPag")
+);
+
+-- A person's work contracts: the employer (PCTDocEmpresa/PCNDocEmpresa, a payroll payer's NDoc),
+-- the kind of contract (1 fixed term ... 5 pensioner, 6 free appointment), the levels of the
+-- payroll's scale, the dates of entry and exit and the income.
+CREATE TABLE IF NOT EXISTS "PContratos" (
+    "IdKatios"          varchar(20)  NOT NULL,
+    "TDoc"              varchar(5)   NOT NULL,
+    "NDoc"              varchar(30)  NOT NULL,
+    "PCTDocEmpresa"     varchar(5)   NOT NULL DEFAULT '3',
+    "PCNDocEmpresa"     varchar(30)  NOT NULL,
+    "PCTipoContrato"    varchar(5),
+    "PCEscalafonNivel1" varchar(100),
+    "PCEscalafonNivel2" varchar(100),
+    "PCFechaIngreso"    date,
+    "PCFechaSalida"     date,
+    "PCTotalIngresos"   numeric(18,2) DEFAULT 0,
+    "IdLorrinix"        varchar(20),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "PCTDocEmpresa", "PCNDocEmpresa")
+);
+
 -- Loan applications (SP_ADDSolicitudPropia), numbered by the journal's counter; their state is the
 -- SOLICITUDES process (TProcesos). Their dynamic captures are ValoresCapturasDinamicas rows (NoProducto is
 -- the application), defined per product by CaptDinamicasXFondo and its structures (EstructuraXCapturas).
@@ -378,6 +431,7 @@ CREATE TABLE IF NOT EXISTS "SolicitudesxFondo" (
     "Segmento"           integer,
     "VerificacionT"      text DEFAULT '<VERIFICACIONT/>',
     "Prioridad"          varchar(20),
+    "Causales"           text DEFAULT '<CAUSALES/>', -- Motor2 (EjecutarProcesos, SP_UPDDatosXEstadoSP): the causes found, as CAUSALES
     "IdLorrinix"         varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
     PRIMARY KEY ("IdKatios", "IdSolicitud")
 );
@@ -620,10 +674,22 @@ SELECT xmlelement(name "SolicitudesxFondo", xmlattributes(s."IdKatios" AS "IdLor
            s."Producto" AS "Producto", s."TDoc" AS "TDoc", s."NDoc" AS "NDoc", coalesce(s."Solidarios", '') AS "Solidarios", s."Descripcion" AS "Descripcion",
            s."KAsociada" AS "KAsociada", s."Comercial" AS "Comercial", s."Cargos" AS "Cargos", s."PGCodigo" AS "PGCodigo", s."OFCodigo" AS "OFCodigo",
            coalesce(s."VerificacionT", '<VERIFICACIONT/>') AS "VerificacionT", t."SubEstado" AS "Estado", t."Estado" AS "EstadoP",
-           t."EstadoGeneral" AS "EstadoGeneral"),
+           t."EstadoGeneral" AS "EstadoGeneral",
+           -- Motor2 (OriginarRN, EjecutarProcesos): the conditions, the users it is assigned to and was last moved by,
+           -- its payroll payer's NIT, code and kind of payroll, and its causes.
+           s."Dias" AS "Dias", s."ValorAdmin" AS "ValorAdmin", s."ValorSeguro" AS "ValorSeguro", s."SEGFactor" AS "SEGFactor",
+           coalesce(s."TipoDesembolso", '') AS "TipoDesembolso", coalesce(s."CuentaDesembolso", '') AS "CuentaDesembolso", coalesce(s."Cargos", '') AS "XCARGOS",
+           coalesce(t."TDoc", '') AS "TDocFuncionario", coalesce(t."NDoc", '') AS "NDocFuncionario",
+           coalesce(d."TDoc", t."TDoc", '') AS "TDocFuncionarioA", coalesce(d."NDoc", t."NDoc", '') AS "NDocFuncionarioA",
+           coalesce(g."NDoc", '') AS "NDocJuridico", coalesce(g."CodigoPropio", '') AS "PGCodigoPropio", coalesce(g."Escalafon", 0) AS "PGEscalafon",
+           coalesce(s."Causales", '<CAUSALES/>') AS "Causales"),
        (SELECT xmlagg(xmlelement(name "VCD", xmlattributes(v."IdCaptura" AS "IdCaptura", v."Valor" AS "ValorVCD", v."Descripcion" AS "DescripcionVCD")))
-          FROM "ValoresCapturasDinamicas" v WHERE v."IdKatios" = s."IdKatios" AND v."NoProducto" = s."IdSolicitud"))::text
+          FROM "ValoresCapturasDinamicas" v WHERE v."IdKatios" = s."IdKatios" AND v."NoProducto" = s."IdSolicitud"),
+       xmlparse(content coalesce(s."Causales", '<CAUSALES/>')))::text
 FROM "SolicitudesxFondo" s LEFT JOIN "TProcesos" t ON t."IDKatios" = s."IdKatios" AND t."IDProceso" = 'SOLICITUDES' AND t."Ctivo" = s."IdSolicitud"
+LEFT JOIN LATERAL (SELECT x."TDoc", x."NDoc" FROM "TDetalleProcesos" x WHERE x."IDKatios" = s."IdKatios" AND x."IDProceso" = 'SOLICITUDES'
+                     AND x."CTivo" = s."IdSolicitud" ORDER BY x."Id" DESC LIMIT 1) d ON true
+LEFT JOIN "PagaduriaVF" g ON g."IdKatios" = s."IdKatios" AND g."CodigoPag" = s."PGCodigo"
 WHERE s."IdKatios" = $2 AND s."IdSolicitud" = $1 $$;
 
 -- SP_AddInstruccionGiro / SP_AddInstruccionGiroDetalle / SP_DelInstruccionGiroDetalle (RNSolicitud.addModDelInstruccionGiro).
@@ -714,6 +780,7 @@ CREATE TABLE IF NOT EXISTS "Personas" (
     "Clave"                varchar(200),
     "IdTercero"            varchar(30),
     "PERCodigoLector"      varchar(200),
+    "Calificacion"         varchar(10),  -- Motor2 (OriginarRN): the person's bureau score, read as PER/@CALIFICACION
     "PERFechaExpedicion"   varchar(30),
     "Estado"               varchar(5)   DEFAULT '1',
     "PERIdUsuarioValidado" varchar(5),
@@ -930,6 +997,7 @@ CREATE TABLE IF NOT EXISTS "PerTipoDefAdicional" (
     "Id"          varchar(20) NOT NULL,
     "IdDetalle"   varchar(20) NOT NULL,
     "Descripcion" varchar(100),
+    "IdDinamica"  varchar(50),    -- ServGenerales RNGral.CRUDGuardarPerxTipoDef: the dynamic field the detail asks for
     PRIMARY KEY ("IdKatios", "Id", "IdDetalle")
 );
 
@@ -1764,6 +1832,85 @@ INSERT INTO "Prestamos" ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion"
     ('DEMO', 990004, 'CC', '52000002', 'Microcredito Marta Gomez', 2000000, 1800000, 'VIGENTE', 13, 'MICROCREDITO')
 ON CONFLICT DO NOTHING;
 
+-- ===================================================================================================
+-- Origination (Motor2 over RenveRex), its procedures: a process's definition, the application's
+-- updates by the engine's batch runner, the persons of an application.
+-- ===================================================================================================
+-- SP_GETDEFProceso (empresa_defProcesos): the process instance (TProcesos) of IdProceso and ctivo
+-- with its history, as <pro ...><dpr Estado SubEstado .../></pro>.
+CREATE OR REPLACE FUNCTION "SP_GETDEFProceso"("IdKatios" varchar, "ctivo" varchar, "IdProceso" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "pro", xmlattributes(p."IDProceso" AS "IDProceso", p."Ctivo" AS "Ctivo", p."Estado" AS "Estado",
+           p."SubEstado" AS "SubEstado", p."EstadoGeneral" AS "EstadoGeneral", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc"),
+       (SELECT xmlagg(xmlelement(name "dpr", xmlattributes(d."Estado" AS "Estado", d."SubEstado" AS "SubEstado",
+                   d."EstadoPre" AS "EstadoPre", d."SubEstadoPre" AS "SubEstadoPre", d."FechaHoraIni" AS "FechaHoraIni",
+                   d."TDoc" AS "TDoc", d."NDoc" AS "NDoc", d."IDDiario" AS "IDDiario")) ORDER BY d."Id")
+          FROM "TDetalleProcesos" d WHERE d."IDKatios" = p."IDKatios" AND d."IDProceso" = p."IDProceso" AND d."CTivo" = p."Ctivo"))::text
+FROM "TProcesos" p WHERE p."IDKatios" = $1 AND p."Ctivo" = trim($2) AND p."IDProceso" = $3 $$;
+
+-- SP_UPDSolicitudPropia (Movimiento.actualizarDatosSolicitudPropia, transaction ADSL): the
+-- application's conditions; a value not sent keeps the stored one.
+CREATE OR REPLACE PROCEDURE "SP_UPDSolicitudPropia"("IdLorrinix" varchar, "IdSolicitud" varchar, "Fecha" date DEFAULT NULL,
+    "Dias" float8 DEFAULT NULL, "Valor" float8 DEFAULT NULL, "Plazo" integer DEFAULT NULL, "ValorCuota" float8 DEFAULT NULL,
+    "ValorAdmin" float8 DEFAULT NULL, "Interes" float8 DEFAULT NULL, "Producto" varchar DEFAULT NULL, "ValorSeguro" float8 DEFAULT NULL,
+    "SEGFactor" float8 DEFAULT NULL, "Solidarios" varchar DEFAULT NULL, "Descripcion" varchar DEFAULT NULL, "KAsociada" varchar DEFAULT NULL,
+    "Comercial" varchar DEFAULT NULL, "PValorAdmin" float8 DEFAULT NULL, "TipoDesembolso" varchar DEFAULT NULL,
+    "CuentaDesembolso" varchar DEFAULT NULL, "NDocTitular" varchar DEFAULT NULL, "TDocTitular" varchar DEFAULT NULL,
+    "PGCodigo" bigint DEFAULT NULL, "OFCodigo" bigint DEFAULT NULL, "parteSolicitud" varchar DEFAULT NULL, "Cargos" text DEFAULT NULL,
+    "ValorCuotaTotal" float8 DEFAULT NULL, "Segmento" integer DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "SolicitudesxFondo" SET "Fecha" = coalesce($3, "Fecha"), "Dias" = coalesce($4, "Dias"), "Valor" = coalesce($5, "Valor"),
+        "Plazo" = coalesce($6, "Plazo"), "ValorCuota" = coalesce($7, "ValorCuota"), "ValorAdmin" = coalesce($8, "ValorAdmin"),
+        "Interes" = coalesce($9, "Interes"), "Producto" = coalesce($10, "Producto"), "ValorSeguro" = coalesce($11, "ValorSeguro"),
+        "SEGFactor" = coalesce($12, "SEGFactor"), "Solidarios" = coalesce($13, "Solidarios"), "Descripcion" = coalesce($14, "Descripcion"),
+        "KAsociada" = coalesce($15, "KAsociada"), "Comercial" = coalesce($16, "Comercial"), "PValorAdmin" = coalesce($17, "PValorAdmin"),
+        "TipoDesembolso" = coalesce($18, "TipoDesembolso"), "CuentaDesembolso" = coalesce($19, "CuentaDesembolso"), "NDoc" = coalesce(nullif($20, ''), "NDoc"),
+        "TDoc" = coalesce(nullif($21, ''), "TDoc"), "PGCodigo" = coalesce($22, "PGCodigo"), "OFCodigo" = coalesce($23, "OFCodigo"),
+        "ParteSolicitud" = coalesce($24, "ParteSolicitud"), "Cargos" = coalesce($25, "Cargos"),
+        "ValorCuotaTotal" = coalesce($26, "ValorCuotaTotal"), "Segmento" = coalesce($27, "Segmento")
+    WHERE "IdKatios" = $1 AND trim("IdSolicitud") = trim($2);
+    IF NOT FOUND THEN RAISE EXCEPTION 'No existe la solicitud %', $2; END IF;
+END $$;
+
+-- SP_UPDDatosXEstadoSP (Movimiento.actualizarDatosXEstadoSP, transaction AESL): the application's
+-- telephone verification and causes, as the documents the engine sends; one not sent is kept.
+CREATE OR REPLACE PROCEDURE "SP_UPDDatosXEstadoSP"("IdKatios" varchar, "IdSolicitud" varchar, "VerificacionT" varchar DEFAULT NULL, "Causal" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "SolicitudesxFondo" SET "VerificacionT" = coalesce($3, "VerificacionT"), "Causales" = coalesce($4, "Causales")
+    WHERE "IdKatios" = $1 AND trim("IdSolicitud") = trim($2);
+    IF NOT FOUND THEN RAISE EXCEPTION 'No existe la solicitud %', $2; END IF;
+END $$;
+
+-- SP_GetPersonasXSol (NPersona.empresa_get_PersonaxSol, read by getXmlSolicitud): the persons of
+-- an application, its holder and the co-signers of its Solidarios (Row TipoDoc/Documento), as
+-- PER (TDoc, NDoc, Tipo, CALIFICACION) with PERT: the natural person's PNGeneral and the work
+-- contracts (PContratos). Written by motor2 for the origination engine; the personas claim stands.
+CREATE OR REPLACE FUNCTION "SP_GetPersonasXSol"("SOL" varchar, "IDKatios" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+WITH s AS (SELECT * FROM "SolicitudesxFondo" WHERE "IdKatios" = $2 AND trim("IdSolicitud") = trim($1)),
+per AS (SELECT s."TDoc", s."NDoc", 'Titular' AS "Tipo", 0 AS "Orden" FROM s
+        UNION ALL
+        SELECT (xpath('/Row/TipoDoc/text()', r))[1]::text, (xpath('/Row/Documento/text()', r))[1]::text,
+               coalesce((xpath('/Row/Tipo/text()', r))[1]::text, 'Codeudor'), 1
+        FROM s, unnest(xpath('/SOLIDARIOS/Row', xmlparse(content coalesce(nullif(s."Solidarios", ''), '<SOLIDARIOS/>')))) r),
+per1 AS (SELECT DISTINCT ON ("TDoc", "NDoc") * FROM per ORDER BY "TDoc", "NDoc", "Orden")
+SELECT xmlelement(name "PER", xmlattributes(x."TDoc" AS "TDoc", x."NDoc" AS "NDoc", x."Tipo" AS "Tipo",
+           p."TipoPersona" AS "TipoPersona", coalesce(p."Calificacion", '') AS "CALIFICACION"),
+       xmlelement(name "PERT",
+           (SELECT xmlelement(name "PNGeneral", xmlattributes(g."PERNombres" AS "PERNombres", g."PERApellidos" AS "PERApellidos",
+                       to_char(g."PERFechaNacimiento", 'YYYY-MM-DD') AS "PERFechaNacimiento", g."PERSexo" AS "PERSexo",
+                       g."PEREstadoCivil" AS "PEREstadoCivil"))
+              FROM "PNGeneral" g WHERE g."IdKatios" = $2 AND g."TDoc" = x."TDoc" AND g."NDoc" = x."NDoc"),
+           (SELECT xmlagg(xmlelement(name "PContratos", xmlattributes(c."PCTDocEmpresa" AS "PCTDocEmpresa", c."PCNDocEmpresa" AS "PCNDocEmpresa",
+                       c."PCTipoContrato" AS "PCTipoContrato", c."PCEscalafonNivel1" AS "PCEscalafonNivel1",
+                       c."PCEscalafonNivel2" AS "PCEscalafonNivel2", to_char(c."PCFechaIngreso", 'YYYY-MM-DD') AS "PCFechaIngreso",
+                       to_char(c."PCFechaSalida", 'YYYY-MM-DD') AS "PCFechaSalida", c."PCTotalIngresos" AS "PCTotalIngresos")))
+              FROM "PContratos" c WHERE c."IdKatios" = $2 AND c."TDoc" = x."TDoc" AND c."NDoc" = x."NDoc")))::text
+FROM per1 x LEFT JOIN "Personas" p ON p."IdKatios" = $2 AND p."TDoc" = x."TDoc" AND p."NDoc" = x."NDoc"
+ORDER BY x."Orden" $$;
+
 -- ===== ServGenerales' domain (servgen): system users, profiles, company parameters, reason codes =====
 -- UsuariosSistema: the company's system users (a person of Personas with a profile); callers:
 -- RenveRex Personas.Lista and SP_GetUsuarioSistema, WE8Generales' login.
@@ -2059,6 +2206,33 @@ CREATE TABLE IF NOT EXISTS "TActividadesProcesos" (
     "Link"              varchar(200),
     PRIMARY KEY ("IDKatios", "IDProceso", "Actividad")
 );
+
+-- CodigosDane: the country's departments and municipalities by their official (DANE) codes, the
+-- reference data of addresses (RNGeneral.getCodigosDane, FRNKatios.get_CodigosDane).
+CREATE TABLE IF NOT EXISTS "CodigosDane" (
+    "Pais"            varchar(5)   NOT NULL,
+    "CodDepartamento" varchar(5)   NOT NULL,
+    "Departamento"    varchar(100) NOT NULL,
+    "CodMunicipio"    varchar(10)  NOT NULL,
+    "Municipio"       varchar(100) NOT NULL,
+    PRIMARY KEY ("Pais", "CodMunicipio")
+);
+
+-- SP_GETCodigosDane: the municipalities of the country (CO when not given) and of the department when
+-- given: each row the DANE element (read as XML by WE8Generales) and its columns (read as a table by RenveRex).
+CREATE OR REPLACE FUNCTION "SP_GETCodigosDane"("Departamento" varchar DEFAULT '', "Pais" varchar DEFAULT '')
+RETURNS TABLE("DANE" text, "CodDepartamento" varchar, "Departamento" varchar, "CodMunicipio" varchar, "Municipio" varchar)
+LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "DANE", xmlattributes(c."CodDepartamento" AS "CodDepartamento", c."Departamento" AS "Departamento",
+               c."CodMunicipio" AS "CodMunicipio", c."Municipio" AS "Municipio"))::text, c."CodDepartamento", c."Departamento", c."CodMunicipio", c."Municipio"
+    FROM "CodigosDane" c
+    WHERE c."Pais" = coalesce(nullif($2, ''), 'CO') AND (coalesce($1, '') = '' OR c."CodDepartamento" = $1 OR c."Departamento" ILIKE $1)
+    ORDER BY c."Departamento", c."Municipio"
+$$;
+
+INSERT INTO "CodigosDane" VALUES ('CO', '11', 'Bogota D.C.', '11001', 'Bogota'), ('CO', '76', 'Valle del Cauca', '76001', 'Cali'),
+    ('CO', '76', 'Valle del Cauca', '76520', 'Palmira'), ('CO', '05', 'Antioquia', '05001', 'Medellin')
+ON CONFLICT DO NOTHING;
 
 -- ===== Documentos' export (personas): the accrual's details, by loan and installment =====
 -- One installment of a loan billed by an accrual project (ADD_ProyCausarDetalle, PrisaDex's
