@@ -400,12 +400,12 @@ ON CONFLICT DO NOTHING;
 -- A promissory note made for the demo loan 990001, signed by its holder and waiting for its co-signer.
 -- Its form (host/start.sh puts it under SYNC) is filled by DOC_GETDATOSSOLICITUD, and its value may not pass 50000000.
 INSERT INTO "DocumentosDefinicion" ("IdKatios", "IdDoc", "Nombre", "PathPdf", "Query", "PathAdicionalGestor", "JCondiciones", "JConfiguracion", "Validaciones") VALUES
-    ('DEMO', 'PAGARE', 'Pagare', '/tmp/sistema/files/SYNC/IMAGENES/DEMO/xFirmar/PAGARE.pdf', 'DOC_GETDATOSSOLICITUD', '', '{}', '{}',
+    ('DEMO', 'PAGARE', 'Pagare', '/tmp/sistema/files/SYNC/Imagenes/DEMO/xFirmar/PAGARE.pdf', 'DOC_GETDATOSSOLICITUD', '', '{}', '{}',
      '{"Validaciones":[{"Campo":"VALOR","Condiciones":[{"Operador":"MAYOR","Valor1":"@Value","Valor2":"50000000","Descripcion":"El valor del pagare supera 50000000"}]}]}')
 ON CONFLICT ("IdKatios", "IdDoc") DO UPDATE SET "PathPdf" = EXCLUDED."PathPdf", "Query" = EXCLUDED."Query",
     "PathAdicionalGestor" = EXCLUDED."PathAdicionalGestor", "Validaciones" = EXCLUDED."Validaciones";
 INSERT INTO "DocumentosxNoDoc" ("IdKatios", "IdDoc", "NoDoc", "FechaCreacion", "JFormulario", "Estado", "Servidor", "Path", "Nombre", "Producto", "IdKey") VALUES
-    ('DEMO', 'PAGARE', '990001', '2024-03-01 10:00', '{}', 'ACTIVO', '/tmp/sistema/files/SYNC/IMAGENES/DEMO/', 'Producto/DEMO/LIBRANZA/990001/PAGARE/', 'Pagare990001', 'LIBRANZA', 'DEMO-PAGARE-990001')
+    ('DEMO', 'PAGARE', '990001', '2024-03-01 10:00', '{}', 'ACTIVO', '/tmp/sistema/files/SYNC/Imagenes/DEMO/', 'Producto/DEMO/LIBRANZA/990001/PAGARE/', 'Pagare990001', 'LIBRANZA', 'DEMO-PAGARE-990001')
 ON CONFLICT DO NOTHING;
 INSERT INTO "DocumentosxNoDocXTercero" ("IdKatios", "IdDoc", "NoDoc", "Tdoc", "NDoc", "IdDocNoDocNDoc", "FechaFirma", "Celular", "CelularValidacion", "Email", "Orden", "Estado") VALUES
     ('DEMO', 'PAGARE', '990001', 'CC', '79000001', '79000001990001', '2024-03-02 09:30:00', '3001110001', '1', 'carlos.perez@demo.example', 1, 'FIRMADO'),

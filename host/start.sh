@@ -12,8 +12,8 @@ mkdir -p "$work/tmp" "$run/files/SYNC" "$run/ftp" "$run/diario" "$run/fe" "$run/
 cp "$repo/009_RenveRex/src/Configuracion.xml" "$repo/009_RenveRex/src/ConfigValidaCausales.xml" "$repo/002_Documentos/src/configDocDEMO.json" "$run/files/"
 mkdir -p "$run/files/XSL" && cp "$repo"/009_RenveRex/src/XSL/*.xsl "$run/files/XSL/"
 mkdir -p "$run/files/Docs" && cp -r "$repo"/014_Personas/src/Docs/* "$repo"/012_M3/src/Docs/* "$repo"/016_ServGenerales/src/Docs/* "$repo"/002_Documentos/src/Docs/* "$run/files/Docs/"
-# The fill-in PDF forms (FrmPdfSign reads each from SYNC/IMAGENES/<company>/xFirmar) and the demo loan's promissory note made from its form.
-frm="$run/files/SYNC/IMAGENES/DEMO" && mkdir -p "$frm/xFirmar" "$frm/Producto/DEMO/LIBRANZA/990001/PAGARE" && cp "$repo"/002_Documentos/src/xFirmar/*.pdf "$frm/xFirmar/"
+# The fill-in PDF forms (FrmPdfSign reads each from SYNC/Imagenes/<company>/xFirmar) and the demo loan's promissory note made from its form.
+frm="$run/files/SYNC/Imagenes/DEMO" && mkdir -p "$frm/xFirmar" "$frm/Producto/DEMO/LIBRANZA/990001/PAGARE" && cp "$repo"/002_Documentos/src/xFirmar/*.pdf "$frm/xFirmar/"
 cp -n "$frm/xFirmar/PAGARE.pdf" "$frm/Producto/DEMO/LIBRANZA/990001/PAGARE/Pagare990001.pdf"
 # M3's gateway messages (PathXmls) and the Mercado Pago sellers' tokens (PathLlavesMP).
 mkdir -p "$run/m3/xmls" && cp "$repo/012_M3/src/XMLS/llaves.XML" "$run/m3/"

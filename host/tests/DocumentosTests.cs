@@ -118,7 +118,7 @@ namespace Host.Tests
         {
             string sCarpeta = "/tmp/sistema/firmas/" + PersonasTests.NuevoDoc() + "/";
             Directory.CreateDirectory(sCarpeta);
-            File.Copy("/tmp/sistema/files/SYNC/IMAGENES/DEMO/xFirmar/PAGARE.pdf", sCarpeta + "Pagare.pdf");
+            File.Copy("/tmp/sistema/files/SYNC/Imagenes/DEMO/xFirmar/PAGARE.pdf", sCarpeta + "Pagare.pdf");
             foreach (string sArgs in new[] { "req -x509 -newkey rsa:2048 -nodes -days 2 -subj /CN=Firma_Prueba -keyout k.pem -out c.pem",
                 "pkcs12 -export -inkey k.pem -in c.pem -passout pass:clave -out c.p12" })
                 using (var p = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("openssl", sArgs) { WorkingDirectory = sCarpeta, UseShellExecute = false })) p.WaitForExit();

@@ -75,7 +75,7 @@ namespace Documentos.Negocio
             {
                 try
                 {
-                    sNomCarpetaFinal = ConfigurationManager.AppSettings["SYNC"] + "\\IMAGENES\\" + gsIdKatios + "\\" + isPath + "\\";
+                    sNomCarpetaFinal = ConfigurationManager.AppSettings["SYNC"] + "\\" + carpetaRaiz + "\\" + gsIdKatios + "\\" + isPath + "\\";
                     if (Directory.Exists(sNomCarpetaFinal) == false) { Directory.CreateDirectory(sNomCarpetaFinal); }
                     sNomCarpetaFinal = sNomCarpetaFinal + isNombre + isExtension;
                     if (File.Exists(sNomCarpetaFinal)) { File.Delete(sNomCarpetaFinal); }

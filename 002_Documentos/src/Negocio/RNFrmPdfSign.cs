@@ -387,7 +387,7 @@ namespace Documentos.Negocio
                 if (sArchivoReal.Substring(0, 1) == "@")
                 {
                     sPathRep = sArchivoReal.Replace("@", "");
-                    sPathTemporal = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\Temp\\AddDoc.pdf";
+                    sPathTemporal = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\TEMP\\AddDoc.pdf";
                     if (!Directory.Exists(Path.GetDirectoryName(sPathTemporal)))
                     {
                         Directory.CreateDirectory(System.IO.Path.GetDirectoryName(sPathTemporal));
@@ -452,7 +452,7 @@ namespace Documentos.Negocio
 
                 string sRutaProducto = "\\" + this.gsIdKatios.Trim() + "\\" + sSolicitudProducto.Trim() + "\\";
 
-                string sServidor = sPath + "\\IMAGENES\\" + gsIdKatios + "\\";
+                string sServidor = sPath + "\\Imagenes\\" + gsIdKatios + "\\"; // the uploads' folder (Windows took IMAGENES for it)
                 string sPathReal = "Producto\\" + sRutaProducto + sNoDoc + "\\" + sIdDoc + "\\";
                 string sNombreArchivo = sProducto + sNoDoc;
                 string sArchivoDestino = "\\imagenes\\" + gsIdKatios + "\\" + "Producto\\" + sRutaProducto + sNoDoc + "\\" + sIdDoc + "\\" + sProducto.Trim() + " " + sNoDoc.Trim() + ".pdf";
@@ -1516,7 +1516,7 @@ namespace Documentos.Negocio
                 jDocumento = JObject.Parse(sJformulario);
                 trace.GetInstance.escribir(1, "udpDoc", "Abre Documento desde Gestor");
 
-                string sPathTemporal = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\Temp\\PDF\\";
+                string sPathTemporal = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\TEMP\\PDF\\";
                 string sArchivoTemporal = sPathTemporal + gsIdKatios + sIdDoc.Trim() + sNoDoc.Trim() + ".pdf";
                 if (!Directory.Exists(sPathTemporal))
                 {
@@ -2380,8 +2380,8 @@ namespace Documentos.Negocio
                     string sArchivoFirmar = sArchivoReal.Replace(".pdf", "_copy.pdf");
                     File.Copy(sArchivoReal, sArchivoFirmar,true);
                     PdfReader reader = new PdfReader(sArchivoReal);
-                    string sRutaTemporal = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\Temp\\PDF\\P" + this.gsIdKatios + sIdDoc.Trim() + sNoDoc.Trim() + ".pdf";
-                    string sImagecb = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\Temp\\PDF\\I" + this.gsIdKatios + sIdDoc.Trim() + sNoDoc.Trim() + ".png";
+                    string sRutaTemporal = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\TEMP\\PDF\\P" + this.gsIdKatios + sIdDoc.Trim() + sNoDoc.Trim() + ".pdf";
+                    string sImagecb = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\TEMP\\PDF\\I" + this.gsIdKatios + sIdDoc.Trim() + sNoDoc.Trim() + ".png";
                     FileStream oTemporal = new FileStream(sRutaTemporal, FileMode.Create);
                     PdfStamper stamper = new PdfStamper(reader, oTemporal);
                     AcroFields fields1 = stamper.AcroFields;
