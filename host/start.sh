@@ -21,7 +21,7 @@ mkdir -p "$run/m3/xmls" && cp "$repo/012_M3/src/XMLS/llaves.XML" "$run/m3/"
 cp "$repo/019_Websites/src/templateHelisa.xls" "$run/files/"
 # Amazon's STS (the AWS SDK's AssumeRole in Websites' Amazon offers): the marketplaces' replacement.
 export AWS_ENDPOINT_URL_STS=http://127.0.0.1:8151/amazon/sts/
-# The code's paths written with \ (and drive letters) map to the Linux folders, also when this script runs alone.
+# The code's paths written with \ map to the Linux folders, also when this script runs alone.
 export MONO_IOMAP=all
 "$repo/host/stop.sh" >/dev/null 2>&1 || true
 cd "$repo"
