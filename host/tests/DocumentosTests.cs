@@ -21,9 +21,14 @@ namespace Host.Tests
         /// <summary>Posts a form with its fields, in order, and one file.</summary>
         private (HttpStatusCode Status, string Body) Subir(string sPath, string sArchivo, string sContenido, params KeyValuePair<string, string>[] aCampos)
         {
+            return Subir(sPath, sArchivo, Encoding.UTF8.GetBytes(sContenido), aCampos);
+        }
+
+        private (HttpStatusCode Status, string Body) Subir(string sPath, string sArchivo, byte[] aContenido, params KeyValuePair<string, string>[] aCampos)
+        {
             var oForm = new MultipartFormDataContent();
             foreach (var oCampo in aCampos) oForm.Add(new StringContent(oCampo.Value), oCampo.Key);
-            oForm.Add(new ByteArrayContent(Encoding.UTF8.GetBytes(sContenido)), "file_1", sArchivo);
+            oForm.Add(new ByteArrayContent(aContenido), "file_1", sArchivo);
             HttpResponseMessage oResponse = goHost.Client.PostAsync("http://127.0.0.1:8080/" + sPath, oForm).Result;
             return (oResponse.StatusCode, oResponse.Content.ReadAsStringAsync().Result);
         }
@@ -44,6 +49,104 @@ namespace Host.Tests
             Assert.Contains("CEDULA_" + sNDoc + "_1.pdf", oAnswer.Body);
             Assert.Contains("RUT", oAnswer.Body);
             Assert.DoesNotContain("EXTRACTOS", oAnswer.Body);
+        }
+
+        private static byte[] Png(System.Drawing.Bitmap oImagen)
+        {
+            using (oImagen) using (var oStream = new MemoryStream()) { oImagen.Save(oStream, System.Drawing.Imaging.ImageFormat.Png); return oStream.ToArray(); }
+        }
+
+        [Fact]
+        public void LaCedulaSeLeeDeSuCodigoDeBarrasYSeUneConSuFrente()
+        {
+            // The back's barcode holds the number; the front then joins it in one PDF, posted to the app's own upload.
+            string sNDoc = PersonasTests.NuevoDoc(), sRuta = "Documentos/Documentos/saveFileToSystemURLStorageAnalizandoImagen/DEMO/identidad%7B";
+            var oCodigo = new ZXing.BarcodeWriter { Format = ZXing.BarcodeFormat.CODE_128, Options = new ZXing.Common.EncodingOptions { Width = 400, Height = 120 } };
+            Assert.Contains(sNDoc, Subir(sRuta, "REVERSO", Png(oCodigo.Write(sNDoc))).Body);
+            Assert.Contains("Documento guardado CC_" + sNDoc + "_1", Subir(sRuta, "FRENTE.png", Png(new System.Drawing.Bitmap(300, 200)), Campo("ndoc", sNDoc)).Body);
+            Assert.StartsWith("%PDF", File.ReadAllText("/tmp/sistema/files/SYNC/Imagenes/DEMO/Persona/1/" + sNDoc + "/Cliente/CC/CC_" + sNDoc + "_1.pdf"));
+            // A front whose back was never read is refused.
+            Assert.Contains("No ExisteReverso de documento", Subir(sRuta, "FRENTE.png", Png(new System.Drawing.Bitmap(300, 200)), Campo("ndoc", "1" + sNDoc)).Body);
+        }
+
+        /// <summary>Registers a person and a loan application of theirs; answers the application's number.</summary>
+        private string NuevaSolicitud(string sNDoc)
+        {
+            var oAnswer = goHost.Call(HttpMethod.Post, "Prestamos/SOLICITUD/adicionarSolicitud/DEMO/1-80000001/ADD", "{oSol:{TDoc:'1',NDoc:'" + sNDoc +
+                "',Descripcion:'Pagare {ctivo}',Comercial:'1-80000001',OFCodigo:'0',Producto:'LIBRANZA',Valor:3500000,Plazo:18,Interes:2,PGCodigo:'',KAsociada:''}," +
+                "sAdicionales:'[]',sSolidarios:'[]',sGrupoADC:'',olCargos:[],oInstruccionGiro:[]}");
+            return Regex.Match(oAnswer.Body, "Dato2\\\\\": \\\\\"(\\d+)").Groups[1].Value;
+        }
+
+        [Fact]
+        public void ElPagareDeLaSolicitudSeCreaLlenaActualizaValidaYReinicia()
+        {
+            string sNDoc = PersonasTests.RegistrarPersona(goHost, "Paula", "Pagare"), sSol = NuevaSolicitud(sNDoc), sRuta = "Documentos/FrmPdfSign/";
+            Assert.Contains("Documento Creado", goHost.Call(HttpMethod.Get, sRuta + "addDoc/DEMO/PAGARE/" + sSol).Body);
+            // Its form is filled from the application and its debtor, then updated by the caller.
+            Assert.Contains("Documento Actualizado", goHost.Call(HttpMethod.Get, sRuta + "queryDoc/DEMO/PAGARE/" + sSol).Body);
+            Assert.Contains("\"NOMBRES\":\"Paula Pagare\",\"DOCUMENTO\":\"1-" + sNDoc + "\",\"VALOR\":\"3500000.00\",\"PLAZO\":\"18\"", goHost.Call(HttpMethod.Get, sRuta + "getDoc/DEMO/PAGARE/" + sSol).Body);
+            goHost.Call(HttpMethod.Post, sRuta + "udpDoc/DEMO/PAGARE/" + sSol, "{PLAZO:'36'}");
+            Assert.Contains("\"VALOR\":\"3500000.00\",\"PLAZO\":\"36\"", goHost.Call(HttpMethod.Get, sRuta + "getDoc/DEMO/PAGARE/" + sSol).Body);
+            Assert.Contains("supera 50000000", goHost.Call(HttpMethod.Post, sRuta + "validacionDoc/DEMO/PAGARE/" + sSol, "{VALOR:'60000000'}").Body);
+            // It starts again for its signer, keeping its data; a person who does not sign it is refused.
+            Assert.Contains("Exito", goHost.Call(HttpMethod.Post, sRuta + "reiniciarForm/DEMO/PAGARE/" + sSol + "/1/" + sNDoc, "{}").Body);
+            Assert.Contains("\"PLAZO\":\"36\"", goHost.Call(HttpMethod.Get, sRuta + "getDoc/DEMO/PAGARE/" + sSol).Body);
+            Assert.Contains("no tiene al firmante", goHost.Call(HttpMethod.Post, sRuta + "reiniciarForm/DEMO/PAGARE/" + sSol + "/1/1" + sNDoc, "{}").Body);
+        }
+
+        [Fact]
+        public void ElPagareSeFirmaConElCodigoQueLlegaPorSms()
+        {
+            string sNDoc = PersonasTests.RegistrarPersona(goHost, "Sara", "Firma"), sSol = NuevaSolicitud(sNDoc), sRuta = "Documentos/FrmPdfSign/";
+            goHost.Call(HttpMethod.Get, sRuta + "addDoc/DEMO/PAGARE/" + sSol);
+            goHost.Call(HttpMethod.Post, sRuta + "sendOTP/DEMO/PAGARE/" + sSol + "/1/" + sNDoc, "{tipoAutenticacion:'SMS',verficacion:''}");
+            // The code goes through the journal and the notification engine to the SMS provider.
+            string sCodigo = "";
+            for (int i = 0; i < 30 && sCodigo == ""; i++, System.Threading.Thread.Sleep(500))
+                sCodigo = Regex.Match(goHost.Client.GetStringAsync("http://127.0.0.1:8131/messages?telefono=300" + sNDoc.Substring(3)).Result, "Firma Documento: (\\d+)").Groups[1].Value;
+            Assert.Contains("Codigo invalido", goHost.Call(HttpMethod.Post, sRuta + "valOTP/DEMO/PAGARE/" + sSol + "/1/" + sNDoc, "{tipoAutenticacion:'SMS',codigoVerificacion:'1" + sCodigo + "'}").Body);
+            Assert.Contains("\"Codigo\":\"0\"", goHost.Call(HttpMethod.Post, sRuta + "valOTP/DEMO/PAGARE/" + sSol + "/1/" + sNDoc, "{tipoAutenticacion:'SMS',codigoVerificacion:'" + sCodigo + "'}").Body);
+            Assert.Contains("FIRMADO", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getDocsSign/DEMO/" + sSol).Body);
+            Assert.Contains("Documento Firmado", goHost.Call(HttpMethod.Post, sRuta + "rchzOTP/DEMO/PAGARE/" + sSol + "/1/" + sNDoc, "{Comentario:'no'}").Body);
+            // The link to sign it goes by mail, to this machine's signing page.
+            Assert.Contains("EMAILS:1", goHost.Call(HttpMethod.Post, sRuta + "linkSignDoc/DEMO/PAGARE/" + sSol, "{}").Body);
+        }
+
+        [Fact]
+        public void ElPdfSeFirmaConElCertificadoDado()
+        {
+            string sCarpeta = "/tmp/sistema/firmas/" + PersonasTests.NuevoDoc() + "/";
+            Directory.CreateDirectory(sCarpeta);
+            File.Copy("/tmp/sistema/files/SYNC/Imagenes/DEMO/xFirmar/PAGARE.pdf", sCarpeta + "Pagare.pdf");
+            foreach (string sArgs in new[] { "req -x509 -newkey rsa:2048 -nodes -days 2 -subj /CN=Firma_Prueba -keyout k.pem -out c.pem",
+                "pkcs12 -export -inkey k.pem -in c.pem -passout pass:clave -out c.p12" })
+                using (var p = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("openssl", sArgs) { WorkingDirectory = sCarpeta, UseShellExecute = false })) p.WaitForExit();
+            goHost.Call(HttpMethod.Post, "Documentos/FrmPdfSign/SignCertificate/DEMO/", "{UrlOrigen:'" + sCarpeta + "',NombreArchivoOrigen:'Pagare',Certificado:'" +
+                sCarpeta + "c.p12','Contraseña':'clave',Fecha:'2026-01-15'}");
+            string sFirmado = File.ReadAllText(sCarpeta + "Pagare.pdf");
+            Assert.Contains("/ByteRange", sFirmado);
+            Assert.Contains("adbe.pkcs7.detached", sFirmado);
+        }
+
+        [Fact]
+        public void LaCarpetaDeLaSolicitudYLaUltimaFacturacionDelPrestamoSeExportan()
+        {
+            string sNDoc = PersonasTests.RegistrarPersona(goHost, "Eva", "Exporta"), sSol = NuevaSolicitud(sNDoc);
+            foreach (string sDoc in new[] { "CEDULA", "CEDULA", "RUT" })
+                Subir("Documentos/Documentos/UploadFileSolicitud/DEMO", "doc.pdf", sDoc + " de " + sNDoc, Campo("data", "{data:[{id:'1',ndoc:'" + sNDoc + "',tdoc:'1',documento:'" + sDoc + "'}]}"));
+            // The first identity document is rejected: the company's export leaves it out.
+            string sCarpetas = goHost.Call(HttpMethod.Get, "Documentos/AdminDocs/getCarptasByAccion?Accion=CARGAR&Entidad=PERSONA&IdKatios=DEMO&TDoc=1&NDoc=" + sNDoc + "&Solicitud=&perfilDocumentos=ASESOR").Body;
+            goHost.Call(HttpMethod.Get, "Documentos/AdminDocs/updateEstadoFileSystemByCodigo?codigo=" + Regex.Match(sCarpetas, @"Codigo\D+(\d+)").Groups[1].Value + "&estado=rechazado&idKatios=DEMO");
+            var oAnswer = goHost.Call(HttpMethod.Post, "Documentos/ExportarDocumentos/exportarCarpetaxSolicitud", "{idKatios:'DEMO',IdSolicitud:'" + sSol + "',IdProceso:'SOLICITUD'}");
+            string sZip = File.ReadAllText(Regex.Match(oAnswer.Body, "DESCRIPCION\":\"(.+?\\.zip)").Groups[1].Value.Replace("\\\\", "/"));
+            Assert.Contains("Identidad/CEDULA_" + sNDoc + "_2.pdf", sZip);
+            Assert.DoesNotContain("CEDULA_" + sNDoc + "_1.pdf", sZip);
+            Assert.Contains("Tributario/RUT " + sNDoc + ".pdf", sZip);
+
+            // The journal entry of the loan's last billing; a loan never billed answers the procedure's error.
+            Assert.Contains("Causacion cuota 2 prestamo 990001", goHost.Call(HttpMethod.Post, "Documentos/ExportarDocumentos/exportarArchivo", "{idKatios:'DEMO',TIPOXML:'UF',idPrestamo:'990001'}").Body);
+            Assert.Contains("No existe la transaccion", goHost.Call(HttpMethod.Post, "Documentos/ExportarDocumentos/exportarArchivo", "{idKatios:'DEMO',TIPOXML:'UF',idPrestamo:'990003'}").Body);
         }
 
         [Fact]
@@ -114,11 +217,11 @@ namespace Host.Tests
             [Fact]
         public void LosDocumentosYReportesSeGeneran()
         {
-            // The product of the demo loan 1 (LIBRANZA) lists its documents of a form.
-            string sLista = goHost.Call(HttpMethod.Get, "Documentos/Documentos/getReportesProducto/DEMO/1/WEB").Body;
+            // The product of the demo loan 990001 (LIBRANZA) lists its documents of a form.
+            string sLista = goHost.Call(HttpMethod.Get, "Documentos/Documentos/getReportesProducto/DEMO/990001/WEB").Body;
             Assert.Contains("CEDULA", sLista);
             Assert.Contains("DESPRENDIBLE", sLista);
-            Assert.Contains("No se encontro informacion", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getReportesProducto/DEMO/1/NOEXISTE").Body);
+            Assert.Contains("No se encontro informacion", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getReportesProducto/DEMO/990001/NOEXISTE").Body);
 
             // A PDF from the company's template and the data given, and a book from a report's rows.
             string sArchivo = "reporte" + PersonasTests.NuevoDoc();

@@ -75,7 +75,7 @@ namespace Documentos.Negocio
             {
                 try
                 {
-                    sNomCarpetaFinal = ConfigurationManager.AppSettings["SYNC"] + "\\imagenes\\" + gsIdKatios + "\\" + isPath + "\\";
+                    sNomCarpetaFinal = ConfigurationManager.AppSettings["SYNC"] + "\\" + carpetaRaiz + "\\" + gsIdKatios + "\\" + isPath + "\\";
                     if (Directory.Exists(sNomCarpetaFinal) == false) { Directory.CreateDirectory(sNomCarpetaFinal); }
                     sNomCarpetaFinal = sNomCarpetaFinal + isNombre + isExtension;
                     if (File.Exists(sNomCarpetaFinal)) { File.Delete(sNomCarpetaFinal); }
@@ -333,7 +333,7 @@ namespace Documentos.Negocio
                                 {
                                     datos = xRta.SelectSingleNode("/RESPUESTA/CONTENIDO/CC").InnerText;
                                     Trace.GetInstance.escribir(0, "saveFileToSystemURLStorageAnalizandoImagen", "LEE OK:" + datos);
-                                    sPath = ((sPathBase + "\\" + sPathFile + "R" + datos).Replace('/', '\\')).Replace('{', '\\')+ ".PNG";
+                                    sPath = ((sPathBase + "\\" + sPathFile + "R" + datos).Replace('/', '\\')).Replace('{', '\\')+ ".png";
                                     Trace.GetInstance.escribir(0, "saveFileToSystemURLStorageAnalizandoImagen", "LEE OK: " + datos +"-->"+sPath);
                                     ComprobarRutaEnCarpeta(sPathBase + "\\", sPath);
                                     if (File.Exists(sPath)) { File.Delete(sPath); }
