@@ -236,6 +236,7 @@ CREATE TABLE IF NOT EXISTS "M3ListaPrecios" (
     "IDLISTA"     varchar(20)  NOT NULL,
     "Nombre"      varchar(100),
     "PRECEDENCIA" integer      NOT NULL DEFAULT 1,
+    "IdPaquete"   varchar(20),  -- the package of locations that sells at the list, whose products CouchDB keeps in prds<package>_<company> (Websites' RNCouch: IDPAQUETE)
     PRIMARY KEY ("IdKatios", "IDLISTA")
 );
 
@@ -707,15 +708,16 @@ CREATE TABLE IF NOT EXISTS "M3DetCupon" (
 -- M3GRP (a family) holds M3PGL (its items), and each item its default list price (M3PrdLista),
 -- every list price (M3ListaPrecio), extra fields, codes, the balances at the location (Saldos)
 -- and its pack lines (M3PACK, which the code fills with the child product). A location of '-1'
--- means all of them; DISPONIBLE is the item's CANTIDAD there.
+-- means all of them; DISPONIBLE is the item's CANTIDAD there. A list price carries its list's
+-- package (IDPAQUETE, '' for none): Websites' RNCouch.actualizarProductos keeps the package's.
 CREATE OR REPLACE FUNCTION "M3XmlLista"(pk varchar, psku varchar, plote varchar, plista varchar, ptag text)
 RETURNS xml LANGUAGE sql STABLE AS $$
     SELECT xmlagg(CASE ptag WHEN 'M3PrdLista' THEN
-               xmlelement(name "M3PrdLista", xmlattributes(l."IDLISTA" AS "IDLISTA", l."SKU" AS "SKU", l."Lote" AS "LOTE", l."PRECIO" AS "PRECIO"),
+               xmlelement(name "M3PrdLista", xmlattributes(l."IDLISTA" AS "IDLISTA", coalesce(lp."IdPaquete", '') AS "IDPAQUETE", l."SKU" AS "SKU", l."Lote" AS "LOTE", l."PRECIO" AS "PRECIO"),
                    (SELECT xmlagg(xmlelement(name "M3Presentaciones", xmlattributes(p."NIVELPRS" AS "NIVELPRS", p."Valor" AS "VALOR", p."TOPE" AS "TOPE")) ORDER BY p."NIVELPRS")
                       FROM "M3PrcPresent" p WHERE p."IdKatios" = l."IdKatios" AND p."IDLISTA" = l."IDLISTA" AND p."SKU" = l."SKU" AND p."Lote" = l."Lote"))
            ELSE
-               xmlelement(name "M3ListaPrecio", xmlattributes(l."IDLISTA" AS "IDLISTA", l."SKU" AS "SKU", l."Lote" AS "LOTE", l."PRECIO" AS "PRECIO"),
+               xmlelement(name "M3ListaPrecio", xmlattributes(l."IDLISTA" AS "IDLISTA", coalesce(lp."IdPaquete", '') AS "IDPAQUETE", l."SKU" AS "SKU", l."Lote" AS "LOTE", l."PRECIO" AS "PRECIO"),
                    (SELECT xmlagg(xmlelement(name "M3Presentaciones", xmlattributes(p."NIVELPRS" AS "NIVELPRS", p."Valor" AS "VALOR", p."TOPE" AS "TOPE")) ORDER BY p."NIVELPRS")
                       FROM "M3PrcPresent" p WHERE p."IdKatios" = l."IdKatios" AND p."IDLISTA" = l."IDLISTA" AND p."SKU" = l."SKU" AND p."Lote" = l."Lote"))
            END ORDER BY lp."PRECEDENCIA", l."IDLISTA")
@@ -887,7 +889,9 @@ END $$;
 CREATE OR REPLACE FUNCTION "Get_M3ProductoEspecBySKU"("IDKATIOS" varchar, "SKU" varchar, "IDUBICACION" varchar DEFAULT '-1', "APLEXC" boolean DEFAULT true,
     "IDPAQUETE" varchar DEFAULT '-1', "FechaLPrecio" varchar DEFAULT '')
 RETURNS SETOF text LANGUAGE sql STABLE AS $$
-    SELECT "M3XmlGrp"("IDKATIOS", g."SKP1", g."SKU", "IDUBICACION", "IDPAQUETE", "APLEXC")
+    -- A package (Websites' RNCouch.getM3prdBySKU) gives its list as the item's default one.
+    SELECT "M3XmlGrp"("IDKATIOS", g."SKP1", g."SKU", "IDUBICACION",
+           coalesce((SELECT min(lp."IDLISTA") FROM "M3ListaPrecios" lp WHERE lp."IdKatios" = "IDKATIOS" AND lp."IdPaquete" = upper("IDPAQUETE")), "IDPAQUETE"), "APLEXC")
       FROM "M3PRDGENERAL" g WHERE g."IdKatios" = "IDKATIOS" AND g."SKU" = "Get_M3ProductoEspecBySKU"."SKU" LIMIT 1
 $$;
 
@@ -1268,7 +1272,7 @@ INSERT INTO "M3UbiAdicionales" ("IdKatios", "IDUbicacion", "Atributo", "Valor") 
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3UbiInventario" VALUES ('DEMO', '1', '1'), ('DEMO', '2', '2') ON CONFLICT DO NOTHING;
 -- The general list at every location; Tienda Norte (2) also has its weekend outlet list.
-INSERT INTO "M3ListaPrecios" VALUES ('DEMO', '1', 'Lista general', 1), ('DEMO', '2', 'Lista outlet Norte', 2) ON CONFLICT DO NOTHING;
+INSERT INTO "M3ListaPrecios" VALUES ('DEMO', '1', 'Lista general', 1, 'GENERAL'), ('DEMO', '2', 'Lista outlet Norte', 2, 'NORTE') ON CONFLICT DO NOTHING;
 INSERT INTO "M3ConfigLP" VALUES ('DEMO', '*', '1', NULL), ('DEMO', '2', '2', '{"DIAS":"SAB,DOM"}') ON CONFLICT DO NOTHING;
 INSERT INTO "TVersionApl" VALUES ('DEMO', 'CUNAIMGS', 'http', '127.0.0.1:8080/Storage', '1') ON CONFLICT DO NOTHING;
 INSERT INTO "M3SKPlantilla" VALUES

@@ -128,3 +128,23 @@ ON CONFLICT DO NOTHING;
 INSERT INTO "M3SaldosItemUb" ("IdKatios", "Ubicacion", "Item", "Lote", "Concepto", "Valor") VALUES
     ('DEMO', '1', 'CAF250', '1', 'DISPONIBILIDAD', '1'), ('DEMO', '1', 'TAZ350', '1', 'DISPONIBILIDAD', '0'), ('DEMO', '1', 'PAQ001', '1', 'DISPONIBILIDAD', '1')
 ON CONFLICT DO NOTHING;
+
+-- ===================================================================================================
+-- Websites' payment link (getLinkPago) serves only the company NIETO through its BANORTE connection:
+-- NIETO's Katios row (its data in this database), its payment form 26 (Liga de pago Banorte) and that
+-- form's gateway (M3FPInte, Integraciones): a TIPO2 frame whose @ markers M3's ProcesarPagoOnLineTipo2
+-- fills, its link the payment page's stand-in (stubs/PagoBanorte, 127.0.0.1:8156), its confirmation M3's
+-- ValidacionPagoT2.
+-- ===================================================================================================
+INSERT INTO "Katios" ("IdKatios", "Empresa", "IUEmpresa", "BaseDatos") VALUES ('NIETO', 'Nieto Hogar', '900000002', 'sistema')
+ON CONFLICT ("IdKatios") DO NOTHING;
+INSERT INTO "M3FormasPago" VALUES ('NIETO', 26, 'Liga de pago Banorte', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"TIPO2"}')
+ON CONFLICT DO NOTHING;
+INSERT INTO "M3FPInte" VALUES ('NIETO', 26, 'BANORTE', 'PAGOLINEA') ON CONFLICT DO NOTHING;
+INSERT INTO "Integraciones" ("IdKatios", "IdConexion", "Conexion", "TRX", "TramaEntrada") VALUES
+('NIETO', 'M3_BANORTE', 'BANORTE', 'PAGOLINEA', '{"INTEGRACION":"TIPO2","Referencia":"@IDM3","Importe":"@VALOR","Sucursal":"@UBIC1","Moneda":"MXN",'
+  '"T2Terminal":"NIETO-WEB","T2MerchantName":"Nieto Hogar","IDREF":[{"Ubicacion":"999","Terminal":"NIETO-999","MerchantName":"Nieto Hogar en linea"}],'
+  '"URLOk":"http://127.0.0.1:8080/WebSites/pago/ok/@IdLorrinix-@TMIdProceso-@IdM3","URLErr":"http://127.0.0.1:8080/WebSites/pago/error/@IdLorrinix-@TMIdProceso-@IdM3",'
+  '"URLPending":"http://127.0.0.1:8080/WebSites/pago/pendiente/@IdLorrinix-@TMIdProceso-@IdM3","URLConfirm":"http://127.0.0.1:8080/M3/M3/ValidacionPagoT2",'
+  '"URLGateway":"http://127.0.0.1:8156/pago/@IdTransaccion"}')
+ON CONFLICT ("IdKatios", "IdConexion", "TRX") DO UPDATE SET "TramaEntrada" = EXCLUDED."TramaEntrada";

@@ -90,6 +90,18 @@ namespace Host.Tests
             Assert.Null(fWoo());
         }
 
+        // Job 1 on CouchDB: the COUCH offer keeps the SKU in its package's database with that package's
+        // price list only (list 2 is NORTE's), and the audit lists it from there.
+        [Fact]
+        public void LaOfertaDeUnPaqueteLlegaACouchDB()
+        {
+            string sSku = Producto() + "UN";
+            Sql("INSERT INTO M3PRDLISTA (IdKatios, IDLISTA, SKU, Lote, PRECIO) VALUES ('DEMO', '2', @p0, '1', 120)", sSku);
+            Assert.Equal("ACTUALIZO", (string)Llamar(HttpMethod.Post, "actualizarOferta/DEMO/COUCH/COUCH", "{PRDS: [{SKU: '" + sSku + "', PAQUETE: 'norte', TIPO: 'PRD'}]}")["PRDS"][0]["RESP"]);
+            JToken jDoc = Llamar(HttpMethod.Post, "auditPrds/DEMO/COUCH/COUCH", "{PAQUETE: 'norte'}")["Respuesta"].Single(d => (string)d["_id"] == sSku);
+            Assert.Equal(new[] { "2:NORTE:120" }, jDoc.SelectTokens("$..LoM3ListaPrecio[*]").Select(l => l["IDLISTA"] + ":" + l["IDPAQUETE"] + ":" + l["PRECIO"]));
+        }
+
         // Job 1 on the delivery apps: Rappi's menu of a brand from its products and prices (an unknown
         // brand has no store: Rappi's refusal), and each SKU's availability at location 1.
         [Fact]
@@ -139,14 +151,18 @@ namespace Host.Tests
             Assert.Contains(aSpool, s => JObject.Parse(s)["idOrden"]?.ToString() == "can" + gsId);
         }
 
-        // Job 5: the payment link is NIETO's only (BANORTE), so the demo company gets none and the route
-        // fails parsing the empty answer; a payment nobody approved stays pending, a malformed id is an error.
+        // Job 5: the payment link is NIETO's (BANORTE): its gateway's page (stubs/PagoBanorte) shows the
+        // amount asked, unpaid, and ValPago answers it pending; a malformed id is an error.
         [Fact]
         public void ElPagoDeUnPedidoQuedaPendiente()
         {
-            Assert.Equal(HttpStatusCode.InternalServerError, goHost.Call(HttpMethod.Get, "WebSites/Websites/getLinkPago/DEMO/BANORTE/" + gsId + "/250.00/3005551234").Status);
-            Assert.Equal("Pendiente", (string)Llamar(HttpMethod.Get, "ValPago/DEMO/BANORTE/M3E-999-" + gsId)["ESTADO"]);
-            Assert.Equal("ERROR", (string)Llamar(HttpMethod.Get, "ValPago/DEMO/BANORTE/" + gsId)["RESPUESTA"]);
+            JObject jLink = Llamar(HttpMethod.Get, "getLinkPago/NIETO/BANORTE/" + gsId + "/250.00/3005551234");
+            string sId = (string)jLink["IDNHUBEX"];
+            Assert.EndsWith("_NIETO-M3ECC-M3E999001" + gsId, sId);
+            JObject jPagina = JObject.Parse(goHost.Client.GetStringAsync((string)jLink["LINK"]).Result);
+            Assert.Equal("PENDIENTE:250.00", jPagina["estado"] + ":" + jPagina["solicitud"]["Respuesta"]["Importe"]);
+            Assert.Equal("Pendiente", (string)Llamar(HttpMethod.Get, "ValPago/NIETO/BANORTE/" + sId)["ESTADO"]);
+            Assert.Equal("ERROR", (string)Llamar(HttpMethod.Get, "ValPago/NIETO/BANORTE/" + gsId)["RESPUESTA"]);
         }
 
         [Fact]

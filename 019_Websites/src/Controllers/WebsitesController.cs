@@ -222,7 +222,7 @@ namespace Websites.Controllers
             
             try { 
                 string myxml = sId.Split('-')[2];
-                if (File.Exists(@"F:\Xmls\V_" + myxml + ".xml")) {
+                if (File.Exists(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + "V_" + myxml + ".xml")) {
                     salida = "{ \"RESPUESTA\": \"OK\",\"IDNHUBEX\": \"" + sId + "\",\"ESTADO\": \"Aprobado\"   }";
                 }else
                 {
