@@ -48,7 +48,28 @@ CREATE TABLE IF NOT EXISTS "Katios" (
     "Dias360"      varchar(10),     -- RenveRex FRNKatios.getConfiguracionDias360: days counted on a 360-day year
     "VExcedente"   varchar(10),     -- RenveRex FRNKatios.getConfiguracionExcedente: whether a payment's excess is kept
     "CargueTipoCuota" varchar(30),  -- RenveRex ABCuotas.pagarC (getConfiguracionCargueTipoCuota): the instalment type
-    "ConfExtracto" text             -- RenveRex FRNKatios.extracto_getConfig: the statement's layout
+    "ConfExtracto" text,            -- RenveRex FRNKatios.extracto_getConfig: the statement's layout
+    "CtaPCurso"    varchar(30), -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "CtaCRCurso"   varchar(30), -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "CtaERecibidos" varchar(30), -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "IncluirCtasCerradas" varchar(10), -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "Aproximacion" integer,     -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "CtaEPagados"  varchar(30), -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "Recibir"      varchar(30), -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "Tipo"         varchar(30), -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "Ctivo"        numeric(18,0),-- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "IUAdministrativo" varchar(30), -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "IdTrxPCuota"  varchar(20), -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "FLiqParcial"  varchar(10), -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "SuperUsuario" varchar(30), -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "DiasAtras"    integer,     -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "XMLCarpetas"  text,        -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "XMLControlTiempo" text,        -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "ModeloVenta"  varchar(10), -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "TDocIUEmpresa" varchar(30), -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "ContratoXTercero" varchar(10), -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "Aportes"      varchar(10), -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
+    "Menu"         text         -- RenveRex NExportarA.migrarCrearKatiosBDOrigen: copied to a new company
 );
 -- Lorrinix: the same table under its other name, as the code reads it (IdLorrinix is IdKatios).
 CREATE OR REPLACE VIEW "Lorrinix" AS SELECT "IdKatios" AS "IdLorrinix", * FROM "Katios";

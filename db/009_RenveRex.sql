@@ -295,6 +295,17 @@ CREATE TABLE IF NOT EXISTS "Prestamos" (
     "XSolicitud"          xml,
     "EstadoPago"          varchar(20),   -- SP_CALCULAEPAGO: ALDIA, MORA or CANCELADO
     "NombrePagaduria"     varchar(200),  -- FRNKatios.get_NombrePagaduria: the payroll payer's name
+    "PrestarDinero"       boolean DEFAULT false, -- RenveRex Prestamo (Caja.CRIngresoPagoCuota): the loan's header as the cash desk reads it
+    "FechaInicio"         timestamp,     -- Prestamo: the effective date
+    "InteresMora"         numeric(18,6), -- Prestamo: the late-payment rate
+    "Cuotas"              integer,       -- Prestamo: the number of instalments
+    "ValorCuota"          numeric(18,2), -- Prestamo: the fixed instalment
+    "NumeroCuota"         integer,       -- Prestamo: the next instalment to pay
+    "CapitalActual"       numeric(18,2), -- Prestamo: the capital owed
+    "ValorInteresCuota"   numeric(18,2), -- Prestamo: the next instalment's interest
+    "ValorCapitalCuota"   numeric(18,2), -- Prestamo: the next instalment's capital
+    "ClaIntereses"        bigint,        -- Prestamo: the interest account
+    "Fondeador"           varchar(60),   -- Prestamo.Salvar(command): the funder
     "IdLorrinix"          varchar(20),
     PRIMARY KEY ("IdKatios", "IdPrestamo")
 );
@@ -2016,6 +2027,18 @@ INSERT INTO "Prestamos" ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion"
     ('DEMO', 990002, 'CC', '52000002', 'Libranza Marta Gomez', 3000000, 2500000, 'VIGENTE', 11, 'LIBRANZA'),
     ('DEMO', 990003, 'CC', '79000001', 'Microcredito Carlos Perez', 1000000, 0, 'TERMINADO', 12, 'MICROCREDITO'),
     ('DEMO', 990004, 'CC', '52000002', 'Microcredito Marta Gomez', 2000000, 1800000, 'VIGENTE', 13, 'MICROCREDITO')
+ON CONFLICT DO NOTHING;
+-- A fixed-instalment loan paid at the cash desk (Caja.CRIngresoPagoCuota): its header as the Prestamo
+-- class keeps it (1,200,000 at 2% in 12 instalments of 113,471.58) and its account, which the
+-- payments credit with their capital.
+INSERT INTO "Prestamos" ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion", "IdTipoPrestamo", "Producto", "FechaCreacion", "FechaInicial",
+    "FechaInicio", "CapitalInicial", "SaldoCapital", "Interes", "InteresMora", "Plazo", "Cuotas", "IdEstado", "ValorCuota", "NumeroCuota",
+    "CapitalActual", "ValorInteresCuota", "ValorCapitalCuota", "ClaIntereses") VALUES
+    ('DEMO', 990201, 'CC', '52000009', 'Cuota fija Ana Ruiz', 'PFIJA', 'LIBRANZA', '2026-12-15', '2026-12-15', '2026-12-15', 1200000, 1200000,
+     2, 2.5, 12, 12, 'ACTIVO', 113471.58, 1, 1200000, 24000, 89471.58, 1101)
+ON CONFLICT DO NOTHING;
+INSERT INTO "Cuentas" ("IdKatios", "IdCuenta", "Categoria", "Nombre", "Saldo", "Numero", "FechaInicial", "SaldoInicial", "Moneda", "Tipo", "UltTasa", "CtaContable", "Estado") VALUES
+    ('DEMO', 990201, '1405', 'Cuota fija Ana Ruiz', 1200000, '', '2026-12-15', 1200000, 'COPESO', 'PFIJA', 1, '140505', 'Abierta')
 ON CONFLICT DO NOTHING;
 
 -- ===================================================================================================

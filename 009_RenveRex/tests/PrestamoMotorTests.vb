@@ -3,6 +3,10 @@ Imports RenveRex
 ' The loan engine over the demo company's database (the SQL Server stand-in that test.sh starts).
 Public Class PrestamoMotorTests
 
+    Shared Sub New()
+        ConservarAppSettings()
+    End Sub
+
     ' README's example: the plan of a capture normalised with the company's product LIBRANZA.
     <Fact>
     Public Sub Plan_CalculaLaCuotaConLaReglaDelProductoDeLaEmpresa()
@@ -14,6 +18,71 @@ Public Class PrestamoMotorTests
         ' Pmt(2%, 12, 1000000) = 94559.60, floored without a company rounding rule.
         Assert.Equal("94559", xPlan.SelectSingleNode("/PRESTAMO/ENCABEZADO/VCuotaCorriente").InnerText)
         Assert.Equal("134708", xPlan.SelectSingleNode("/PRESTAMO/ENCABEZADO/InteresesT").InnerText)
+    End Sub
+
+    ' A LIBRANZA loan of 1,200,000 at 2% in 12 instalments made by the engine (prestamos_add) and
+    ' disbursed whole from the bank account 1002 when asked; answers its id.
+    Private Shared Function PrestamoDesembolsado(Optional ByVal bDesembolsar As Boolean = True) As String
+        Dim p As New PRSTSM() : p.CapitalInicial = 1200000 : p.Interes = 2 : p.Plazo = 12 : p.TDoc = "1" : p.NDoc = "1030405060" : p.Descripcion = "Prueba"
+        p.IdLorrinix = "DEMO" : p.Producto = "LIBRANZA" : p.IdTipoPrestamo = "FIJA" : p.CapitalSolicitado = 1200000 : p.FechaCreacion = #12/15/2026# : p.FechaInicial = #1/15/2027#
+        Dim oPrestamo As New PRSTSM("DEMO", "1", "80000001", "", p.TraerPlanXML(False).OuterXml, False)
+        oPrestamo.CrearCuenta = 1 : oPrestamo.IdPrestamo = "0"
+        Assert.Equal("00000", New FRNKatios("DEMO").prestamos_add(oPrestamo, 0).SelectSingleNode("//ERROR").InnerText)
+        Dim sGiro As String = "<RESPUESTA IDCUENTA=""1002"" TIPO_COMPROBANTE=""PRESTAMO""><CUENTA CANAL=""TRANSFERENCIA"" MEMO=""Desembolso"" VALOR=""1200000"" " &
+            "IDCUENTADDESEMBOLSODESTINO=""1002"" VALORPENDIENTE=""0"" TOTALRETANQUEOS=""0"" DII=""0""/></RESPUESTA>"
+        If bDesembolsar Then Call New FRNKatios("DEMO").prestamos_Desembolso("1", "80000001", "", oPrestamo.IdPrestamo, 1200000, #12/15/2026#, "Desembolso", sXMLGiro:=sGiro, dFechaInicial:=#12/15/2026#)
+        Return oPrestamo.IdPrestamo
+    End Function
+
+    ' The payment of an instalment of 113,471 on 2027/01/15 into the bank account 1002.
+    Private Shared Function Pagar(ByVal sId As String, ByVal oCmd As SqlClient.SqlCommand, ByRef lError As Long) As XmlDocument
+        Dim xPrestamo = New FRNKatios("DEMO").get_OPrestamoXML(sId, "", "1", False, "", True)
+        Return New FRNKatios("DEMO").procesarPagoTrx("1", "80000001", "", xPrestamo.OuterXml, "<PARAMETROS><ATRIBUTO ID='VLR'>113471</ATRIBUTO>" &
+            "<ATRIBUTO ID='FPG'>2027/01/15</ATRIBUTO><ATRIBUTO ID='REF'>CAJA</ATRIBUTO><ATRIBUTO ID='APLContabilidad'>1</ATRIBUTO></PARAMETROS>",
+            oCmd, lError, False, "", "", "", "1002", False)
+    End Function
+
+    ' TRNPrestamosSdos: the loan's balances (PRSTMSSALDOS) as the engine fills them, after the
+    ' disbursement and after an instalment paid (its interest first, then its capital).
+    <Fact>
+    Public Sub Saldos_LlevanElDesembolsoYLaCuotaPagada()
+        Dim sId As String = PrestamoDesembolsado()
+        Dim oSaldos As PrestamosSdos = New FRNKatios("DEMO").get_OPrestamoObj(sId, "").PRSTMSSALDOS
+        Assert.Equal(1200000.0, oSaldos.SaldoCapital)
+        Assert.Equal(0, oSaldos.Cpagadas)
+
+        Dim oGSQL As New GSQL(New FRNKatios("DEMO").getEmpresaBDat())
+        Dim oCmd = oGSQL.crearTransaccion()
+        Pagar(sId, oCmd, 0)
+        oCmd.Transaction.Commit() : oGSQL.closeConnection()
+        oSaldos = New FRNKatios("DEMO").get_OPrestamoObj(sId, "").PRSTMSSALDOS
+        Assert.Equal(1, oSaldos.Cpagadas)
+        Assert.Equal(24000.0, oSaldos.IPAGADO)
+        Assert.Equal(89471.0, oSaldos.KPAGADO)
+        Assert.Equal(1200000.0 - 89471.0, oSaldos.SaldoCapital)
+    End Sub
+
+    ' procesarPagoTrx posts the payment in the caller's transaction (its journal entry answered in
+    ' TECNICA) and goes with it; a loan not disbursed answers 10003.
+    <Fact>
+    Public Sub ProcesarPagoTrx_PagaEnLaTransaccionDelLlamador()
+        Dim sId As String = PrestamoDesembolsado()
+        Dim sConexion As String = New FRNKatios("DEMO").getEmpresaBDat()
+        For Each bConfirmar As Boolean In {False, True}
+            Dim oGSQL As New GSQL(sConexion)
+            Dim oCmd = oGSQL.crearTransaccion()
+            Dim lError As Long
+            Dim xRta = Pagar(sId, oCmd, lError)
+            Assert.Equal("00000", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+            Dim sIdDiario As String = xRta.SelectSingleNode("/RESPUESTA/TECNICA").InnerText
+            If bConfirmar Then oCmd.Transaction.Commit() Else oCmd.Transaction.Rollback()
+            oGSQL.closeConnection()
+            Assert.Equal(If(bConfirmar, sId, ""), New GSQL(sConexion).sql_SeleccionValor("SELECT Cuenta FROM Diario WHERE IdKatios = 'DEMO' AND IdDiario = " & sIdDiario))
+            Assert.Equal(If(bConfirmar, 1, 0), New FRNKatios("DEMO").get_OPrestamoObj(sId, "").PRSTMSSALDOS.Cpagadas)
+        Next
+        Dim oSinDesembolso As New GSQL(sConexion)
+        Assert.Equal("10003", Pagar(PrestamoDesembolsado(False), oSinDesembolso.crearTransaccion(), 0).SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        oSinDesembolso.closeConnection()
     End Sub
 
 End Class

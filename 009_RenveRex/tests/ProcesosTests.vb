@@ -54,6 +54,25 @@ Public Class ProcesosTests
         Assert.Equal("Directorio no existe", xRta.SelectSingleNode("//DESCRIPCION").InnerText)
     End Sub
 
+    ' Export: a new company cloned from the demo company's row onto a database that exists (existeBD
+    ' asks the server's catalogue); the same company again answers the code's error 10.
+    <Fact>
+    Public Sub MigrarCrearKatios_CreaLaEmpresaSobreUnaBaseQueExiste()
+        Dim oExportar As New NExportarA(gsConexion, "DEMO")
+        Dim sBaseDatos As String = New GSQL(gsConexion).sql_SeleccionValor("SELECT current_database()")
+        Dim sEmpresa As String = "E" & (DateTime.Now.Ticks Mod 100000000L)
+        Assert.Equal("1", oExportar.existeBD(sBaseDatos))
+        Assert.Equal("0", oExportar.existeBD(sEmpresa))
+        Dim sParametros As String = "<PARAMETROS><PARAMETRO ID='NOMEMP'>Empresa " & sEmpresa & "</PARAMETRO><PARAMETRO ID='BDTEMP'>" & sBaseDatos & "</PARAMETRO></PARAMETROS>"
+
+        Assert.Equal("0", oExportar.migrarCrearKatiosBDOrigen("DEMO", sEmpresa, sParametros).SelectSingleNode("//ERROR").InnerText)
+        Dim xEmpresa = oExportar.getEmpresasKatios().SelectSingleNode("//Katios[@IdKatios='" & sEmpresa & "']")
+        Assert.Equal("Empresa " & sEmpresa, xEmpresa.Attributes("Empresa").Value)
+        Assert.Equal("1", oExportar.existeBD(xEmpresa.Attributes("BaseDatos").Value))
+        Assert.Equal("10", oExportar.migrarCrearKatiosBDOrigen("DEMO", sEmpresa, sParametros).SelectSingleNode("//ERROR").InnerText)
+        Call New GSQL(gsConexion).SQL_EjecutaSentencia("DELETE FROM Katios WHERE IdKatios = '" & sEmpresa & "'")
+    End Sub
+
     <Fact>
     Public Sub ValidaCausales_NoDejaPasarAlDesembolsoConUnaCausalActiva()
         Dim oSolicitud As New PrisaDex.Solicitud With {.EstadoA = "RADICACION", .Estado = "DESEMBOLSO",

@@ -60,3 +60,6 @@ SELECT ('<' || n || coalesce((SELECT string_agg(' ' || k || '="' || replace(repl
 -- T-SQL compares and sets bit columns with 1 and 0 (WHERE Activo = 1, ISNULL(Activo, 0)):
 -- integer to boolean becomes an implicit cast, as int to bit is in SQL Server.
 UPDATE pg_cast SET castcontext = 'i' WHERE castsource = 'integer'::regtype AND casttarget = 'boolean'::regtype;
+
+-- master.dbo.sysdatabases (the schema prefix is dropped): the databases that PostgreSQL holds.
+CREATE OR REPLACE VIEW sysdatabases AS SELECT datname::varchar AS name FROM pg_database;
