@@ -39,6 +39,15 @@ Module Ejemplo
             Xml("<RESPUESTA/>"), 25000, "1001", 1, "0004", "", "", "", Nothing, Nothing, oCmd).SelectSingleNode("//TRANSACCION/@IdDiario").Value)
         oCmd.Transaction.Commit()
         oTrx.closeConnection()
+        ' CajaIC.CRIngresoPagoCuota: the next instalment of DEMO's fixed-instalment loan 990201 paid in cash.
+        Dim oPrestamo As New Prestamo(sConexion, "DEMO", "990201")
+        Dim xCuota = Xml("<RESPUESTA ModeloVenta="""" Tipo="""" CuentaFondo=""""><CATEGORIAS Categoria=""1001"" Valor=""" & oPrestamo.ValorCuota & """ Operacion=""DB"" NDocT=""52000009"" TDocT=""CC"" IDProducto=""990201"" Memo=""Cuota""/>" &
+            "<CATEGORIAS Categoria=""990201"" Valor=""" & oPrestamo.ValorCapitalCuota & """ Operacion=""CR"" NDocT=""52000009"" TDocT=""CC"" IDProducto=""990201"" Memo=""Capital""/>" &
+            "<CATEGORIAS Categoria=""1101"" Valor=""" & (oPrestamo.ValorCuota - oPrestamo.ValorCapitalCuota) & """ Operacion=""CR"" NDocT=""52000009"" TDocT=""CC"" IDProducto=""990201"" Memo=""Interes""/></RESPUESTA>")
+        Console.WriteLine("CajaIC.CRIngresoPagoCuota (cuota " & oPrestamo.NumeroCuota & " de " & oPrestamo.ValorCuota & "): " &
+            oCaja.CRIngresoPagoCuota(Now, "Ana Ruiz", "Pago Cuota " & oPrestamo.NumeroCuota, xCuota, oPrestamo.ValorCuota, "990201", "", "", "0810").SelectSingleNode("/RESPUESTA/ERROR").OuterXml)
+        oPrestamo = New Prestamo(sConexion, "DEMO", "990201")
+        Console.WriteLine("  prestamo 990201: siguiente cuota " & oPrestamo.NumeroCuota & ", saldo " & oPrestamo.ValorSaldoPrestamo & ", cuenta " & oCuentas.Item("990201").Saldo)
         Console.WriteLine("  SMS recibidos: " & New Net.WebClient().DownloadString("http://127.0.0.1:8131/messages?telefono=3005551234"))
 
         ' 2. Mail: the validation mail through the SMTP server, and the notification the mail engine sends.
@@ -90,6 +99,30 @@ Module Ejemplo
         Console.WriteLine("FRNMigracion.migrarTRX: " & New FRNMigracion("DEMO").migrarTRX("MIGRACION/datos&param.xml", oProceso).OuterXml &
                           ", avance " & oExportar.getOProcesoEA(oProceso.IdProceso).Avance & ", " &
                           New FRNKatios("DEMO").getPrstmsMovimientos(#3/31/2026#, #3/1/2026#, oProceso.IdProceso).SelectSingleNode("//PRSTMSMovimientos").OuterXml)
+
+        ' 5. Export: a new company cloned from DEMO onto a database that exists.
+        Dim sBaseDatos As String = New GSQL(sConexion).sql_SeleccionValor("SELECT current_database()")
+        Dim sEmpresa As String = "E" & (DateTime.Now.Ticks Mod 100000000L)
+        Console.WriteLine("NExportarA.existeBD(" & sBaseDatos & "): " & oExportar.existeBD(sBaseDatos) & ", existeBD(" & sEmpresa & "): " & oExportar.existeBD(sEmpresa))
+        Dim sClonar As String = "<PARAMETROS><PARAMETRO ID='NOMEMP'>Empresa " & sEmpresa & "</PARAMETRO><PARAMETRO ID='BDTEMP'>" & sBaseDatos & "</PARAMETRO></PARAMETROS>"
+        Console.WriteLine("NExportarA.migrarCrearKatiosBDOrigen: " & oExportar.migrarCrearKatiosBDOrigen("DEMO", sEmpresa, sClonar).OuterXml & " " &
+                          oExportar.getEmpresasKatios().SelectSingleNode("//Katios[@IdKatios='" & sEmpresa & "']").OuterXml & "; otra vez: " &
+                          oExportar.migrarCrearKatiosBDOrigen("DEMO", sEmpresa, sClonar).SelectSingleNode("//ERROR").OuterXml)
+        Call New GSQL(sConexion).SQL_EjecutaSentencia("DELETE FROM Katios WHERE IdKatios = '" & sEmpresa & "'")
+
+        ' 7 and 8. A loan made by the engine and disbursed, an instalment paid (procesarPagoTrx) and its balances.
+        Dim p As New PRSTSM() : p.CapitalInicial = 1200000 : p.Interes = 2 : p.Plazo = 12 : p.TDoc = "1" : p.NDoc = "1030405060" : p.Descripcion = "Ejemplo"
+        p.IdLorrinix = "DEMO" : p.Producto = "LIBRANZA" : p.IdTipoPrestamo = "FIJA" : p.CapitalSolicitado = 1200000 : p.FechaCreacion = #12/15/2026# : p.FechaInicial = #1/15/2027#
+        Dim oCredito As New PRSTSM("DEMO", "1", "80000001", "", p.TraerPlanXML(False).OuterXml, False)
+        oCredito.CrearCuenta = 1 : oCredito.IdPrestamo = "0"
+        Console.WriteLine("FRNKatios.prestamos_add: " & New FRNKatios("DEMO").prestamos_add(oCredito, 0).SelectSingleNode("//ERROR").OuterXml & " prestamo " & oCredito.IdPrestamo)
+        Console.WriteLine("FRNKatios.prestamos_Desembolso: " & New FRNKatios("DEMO").prestamos_Desembolso("1", "80000001", "", oCredito.IdPrestamo, 1200000, #12/15/2026#, "Desembolso",
+            sXMLGiro:="<RESPUESTA IDCUENTA=""1002""><CUENTA VALOR=""1200000"" IDCUENTADDESEMBOLSODESTINO=""1002""/></RESPUESTA>", dFechaInicial:=#12/15/2026#).OuterXml)
+        Console.WriteLine("FRNKatios.procesarPagoTrx: " & New FRNLorrinix("DEMO").procesarPagoTRXWeb("1", "80000001", "", New FRNKatios("DEMO").get_OPrestamoXML(oCredito.IdPrestamo, "", "1", False, "", True).OuterXml,
+            "<PARAMETROS><ATRIBUTO ID='VLR'>113471</ATRIBUTO><ATRIBUTO ID='FPG'>2027/01/15</ATRIBUTO><ATRIBUTO ID='REF'>CAJA</ATRIBUTO><ATRIBUTO ID='APLContabilidad'>1</ATRIBUTO></PARAMETROS>",
+            False, "", "", "", "1002").OuterXml)
+        Dim oSaldos As PrestamosSdos = New FRNKatios("DEMO").get_OPrestamoObj(oCredito.IdPrestamo, "").PRSTMSSALDOS
+        Console.WriteLine("PrestamosSdos: Cpagadas " & oSaldos.Cpagadas & ", KPAGADO " & oSaldos.KPAGADO & ", IPAGADO " & oSaldos.IPAGADO & ", SaldoCapital " & oSaldos.SaldoCapital)
 
         ' 7. Application checks: a change to DESEMBOLSO with an active reason is refused.
         Console.WriteLine("ValidaSolicitud.validaCuasales: " & New ValidaSolicitud().validaCuasales(New PrisaDex.Solicitud With {.EstadoA = "RADICACION",
