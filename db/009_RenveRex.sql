@@ -87,7 +87,7 @@ CREATE TABLE IF NOT EXISTS "TProcesos" (
     "FechaHoraEstado"   timestamp,
     "FechaHoraUsuario"  timestamp,
     "FTerminado"        timestamp,
-    "PRPrioridad"       varchar(20),
+    "PRPrioridad"       integer,     -- a number: RNProceso writes 3, FRNKatios orders by ISNULL(PRPrioridad, 3) (Motor2's runner)
     "TDoc"              varchar(30),
     "NDoc"              varchar(30),
     "EnUso"             varchar(5) DEFAULT '0',
@@ -194,7 +194,7 @@ CREATE TABLE IF NOT EXISTS "ProductosxFondo" (
     "PagoTotal"         text,
     "MetodologiaCompra" varchar(50),
     "IdSiglaPrd"        varchar(20),
-    "IdLorrinix"        varchar(20) ,
+    "IdLorrinix"        varchar(20),
     PRIMARY KEY ("IdKatios", "Nombre")
 );
 
@@ -541,6 +541,8 @@ CREATE TABLE IF NOT EXISTS "SolicitudesxFondo" (
     "VerificacionT"      text DEFAULT '<VERIFICACIONT/>',
     "Prioridad"          varchar(20),
     "Causales"           text DEFAULT '<CAUSALES/>', -- Motor2 (EjecutarProcesos, SP_UPDDatosXEstadoSP): the causes found, as CAUSALES
+    "PCIdCuenta"         varchar(30) GENERATED ALWAYS AS ("CuentaDesembolso") STORED, -- FRNKatios.empresa_SolicitudesSinAsignar (Motor2's runner)
+    "Desembolso"         varchar(30) GENERATED ALWAYS AS ("TipoDesembolso") STORED,   -- the same, under the names it reads
     "IdLorrinix"         varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
     PRIMARY KEY ("IdKatios", "IdSolicitud")
 );
@@ -984,7 +986,7 @@ CREATE TABLE IF NOT EXISTS "Personas" (
     "CambioClave"          varchar(5),
     "CodigoRecuperacion"   varchar(200),
     "Identidad"            text,          -- the identity check's last answer (Upd_ValIdentidad)
-    "IdLorrinix"           varchar(20) ,
+    "IdLorrinix"           varchar(20),
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 
@@ -2068,6 +2070,7 @@ CREATE OR REPLACE PROCEDURE "SP_UPDSolicitudPropia"("IdLorrinix" varchar, "IdSol
     "PGCodigo" bigint DEFAULT NULL, "OFCodigo" bigint DEFAULT NULL, "parteSolicitud" varchar DEFAULT NULL, "Cargos" text DEFAULT NULL,
     "ValorCuotaTotal" float8 DEFAULT NULL, "Segmento" integer DEFAULT NULL)
 LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
     UPDATE "SolicitudesxFondo" SET "Fecha" = coalesce($3, "Fecha"), "Dias" = coalesce($4, "Dias"), "Valor" = coalesce($5, "Valor"),
         "Plazo" = coalesce($6, "Plazo"), "ValorCuota" = coalesce($7, "ValorCuota"), "ValorAdmin" = coalesce($8, "ValorAdmin"),
@@ -2086,10 +2089,25 @@ END $$;
 -- telephone verification and causes, as the documents the engine sends; one not sent is kept.
 CREATE OR REPLACE PROCEDURE "SP_UPDDatosXEstadoSP"("IdKatios" varchar, "IdSolicitud" varchar, "VerificacionT" varchar DEFAULT NULL, "Causal" varchar DEFAULT NULL)
 LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
     UPDATE "SolicitudesxFondo" SET "VerificacionT" = coalesce($3, "VerificacionT"), "Causales" = coalesce($4, "Causales")
     WHERE "IdKatios" = $1 AND trim("IdSolicitud") = trim($2);
     IF NOT FOUND THEN RAISE EXCEPTION 'No existe la solicitud %', $2; END IF;
+END $$;
+
+-- SP_AUCausales (Movimiento.actualizarDatosXEstadoSP): one cause of a process instance (CausalesXProceso),
+-- written or rewritten with its observation, state and detail.
+CREATE OR REPLACE PROCEDURE "SP_AUCausales"("IdKatios" varchar, "IDProceso" varchar, "CNo" varchar, "Ctivo" varchar,
+    "CPObservacion" varchar DEFAULT '', "CPEstado" varchar DEFAULT NULL, "CPNivelEstado" varchar DEFAULT NULL,
+    "TDocCreo" varchar DEFAULT NULL, "NDocCreo" varchar DEFAULT NULL, "CPDetalle" varchar DEFAULT NULL, "Actividad" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    INSERT INTO "CausalesXProceso" ("IdKatios", "CNo", "Ctivo", "CPObservacion", "CPDetalle", "CPEstado", "CPNivelEstado", "TDoc", "NDoc", "IdProceso")
+    VALUES ($1, $3::integer, trim($4), $5, $10, $6, nullif($7, '')::integer, $8, $9, $2)
+    ON CONFLICT ("IdKatios", "CNo", "Ctivo") DO UPDATE SET "CPObservacion" = excluded."CPObservacion", "CPDetalle" = excluded."CPDetalle",
+        "CPEstado" = excluded."CPEstado", "CPNivelEstado" = excluded."CPNivelEstado", "FechaA" = now();
 END $$;
 
 -- SP_GetPersonasXSol (NPersona.empresa_get_PersonaxSol, read by getXmlSolicitud): the persons of
@@ -2158,7 +2176,7 @@ CREATE TABLE IF NOT EXISTS "TBLParametros" (
     "Nivel"         varchar(20)  NOT NULL,
     "Descripcion"   varchar(200),
     "Valor"         varchar(500),
-    "IdLorrinix"    varchar(20) ,
+    "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "Grupo", "Nivel")
 );
 
@@ -2442,3 +2460,37 @@ $$;
 INSERT INTO "CodigosDane" VALUES ('CO', '11', 'Bogota D.C.', '11001', 'Bogota'), ('CO', '76', 'Valle del Cauca', '76001', 'Cali'),
     ('CO', '76', 'Valle del Cauca', '76520', 'Palmira'), ('CO', '05', 'Antioquia', '05001', 'Medellin')
 ON CONFLICT DO NOTHING;
+
+-- ===== Documentos' export (personas): the accrual's details, by loan and installment =====
+-- One installment of a loan billed by an accrual project (ADD_ProyCausarDetalle, PrisaDex's
+-- ProyCausarDetalle) and the journal entry that booked it; Documentos' export of a loan's last
+-- billing (RNExportar.procesarUltimaFacturacion) reads its latest IdDiario.
+CREATE TABLE IF NOT EXISTS "ProyCausarDetalle" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "Proyecto"      varchar(30) NOT NULL,
+    "IdPrestamo"    numeric(18,0) NOT NULL,
+    "NoCuota"       integer     NOT NULL,
+    "ValorCuota"    numeric(18,2) DEFAULT 0,
+    "ValorCapital"  numeric(18,2) DEFAULT 0,
+    "ValorInteres"  numeric(18,2) DEFAULT 0,
+    "XmlCuota"      text,
+    "StatusDetalle" integer DEFAULT 0,
+    "IdDiario"      bigint,
+    "IdLorrinix"    varchar(20),
+    PRIMARY KEY ("IdKatios", "Proyecto", "IdPrestamo", "NoCuota")
+);
+
+-- Demo rows: the demo loan 990001's first two installments billed, each by its journal entry (numbered
+-- far past the journal's counter) with the lines it posted.
+INSERT INTO "Diario" ("IdKatios", "IdDiario", "FechaEfectiva", "FechaDia", "TDoc", "NDoc", "IdTrx", "Valor", "Cuenta", "Nombre", "Memo", "Ref2") VALUES
+    ('DEMO', 9000001, '2026-01-31', '2026-01-31', 'CC', '79000001', '0070', 475000, '6901', 'CC-79000001', 'Causacion cuota 1 prestamo 990001', 'CAUSADO'),
+    ('DEMO', 9000002, '2026-02-28', '2026-02-28', 'CC', '79000001', '0070', 468000, '6901', 'CC-79000001', 'Causacion cuota 2 prestamo 990001', 'CAUSADO')
+ON CONFLICT DO NOTHING;
+INSERT INTO "ProyCausarDetalle" ("IdKatios", "Proyecto", "IdPrestamo", "NoCuota", "ValorCuota", "ValorCapital", "ValorInteres", "StatusDetalle", "IdDiario") VALUES
+    ('DEMO', 'CAUSA-2026-01', 990001, 1, 475000, 375000, 100000, 1, 9000001),
+    ('DEMO', 'CAUSA-2026-02', 990001, 2, 468000, 375000, 93000, 1, 9000002)
+ON CONFLICT DO NOTHING;
+INSERT INTO "Detalle" ("IdKatios", "IdDiario", "IdCuenta", "DBCR", "Valor", "Debito", "Credito")
+SELECT 'DEMO', d, c, k, v, CASE k WHEN 2 THEN v ELSE 0 END, CASE k WHEN 1 THEN v ELSE 0 END
+FROM (VALUES (9000001, 1002, 2, 475000), (9000001, 1003, 1, 475000), (9000002, 1002, 2, 468000), (9000002, 1003, 1, 468000)) x(d, c, k, v)
+WHERE NOT EXISTS (SELECT 1 FROM "Detalle" e WHERE e."IdKatios" = 'DEMO' AND e."IdDiario" = x.d);
