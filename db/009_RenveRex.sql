@@ -295,6 +295,17 @@ CREATE TABLE IF NOT EXISTS "Prestamos" (
     "XSolicitud"          xml,
     "EstadoPago"          varchar(20),   -- SP_CALCULAEPAGO: ALDIA, MORA or CANCELADO
     "NombrePagaduria"     varchar(200),  -- FRNKatios.get_NombrePagaduria: the payroll payer's name
+    "PrestarDinero"       boolean DEFAULT false, -- RenveRex Prestamo (Caja.CRIngresoPagoCuota): the loan's header as the cash desk reads it
+    "FechaInicio"         timestamp,     -- Prestamo: the effective date
+    "InteresMora"         numeric(18,6), -- Prestamo: the late-payment rate
+    "Cuotas"              integer,       -- Prestamo: the number of instalments
+    "ValorCuota"          numeric(18,2), -- Prestamo: the fixed instalment
+    "NumeroCuota"         integer,       -- Prestamo: the next instalment to pay
+    "CapitalActual"       numeric(18,2), -- Prestamo: the capital owed
+    "ValorInteresCuota"   numeric(18,2), -- Prestamo: the next instalment's interest
+    "ValorCapitalCuota"   numeric(18,2), -- Prestamo: the next instalment's capital
+    "ClaIntereses"        bigint,        -- Prestamo: the interest account
+    "Fondeador"           varchar(60),   -- Prestamo.Salvar(command): the funder
     "IdLorrinix"          varchar(20),
     PRIMARY KEY ("IdKatios", "IdPrestamo")
 );
@@ -2019,6 +2030,18 @@ INSERT INTO "Prestamos" ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion"
     ('DEMO', 990003, 'CC', '79000001', 'Microcredito Carlos Perez', 1000000, 0, 'TERMINADO', 12, 'MICROCREDITO'),
     ('DEMO', 990004, 'CC', '52000002', 'Microcredito Marta Gomez', 2000000, 1800000, 'VIGENTE', 13, 'MICROCREDITO')
 ON CONFLICT DO NOTHING;
+-- A fixed-instalment loan paid at the cash desk (Caja.CRIngresoPagoCuota): its header as the Prestamo
+-- class keeps it (1,200,000 at 2% in 12 instalments of 113,471.58) and its account, which the
+-- payments credit with their capital.
+INSERT INTO "Prestamos" ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion", "IdTipoPrestamo", "Producto", "FechaCreacion", "FechaInicial",
+    "FechaInicio", "CapitalInicial", "SaldoCapital", "Interes", "InteresMora", "Plazo", "Cuotas", "IdEstado", "ValorCuota", "NumeroCuota",
+    "CapitalActual", "ValorInteresCuota", "ValorCapitalCuota", "ClaIntereses") VALUES
+    ('DEMO', 990201, 'CC', '52000009', 'Cuota fija Ana Ruiz', 'PFIJA', 'LIBRANZA', '2026-12-15', '2026-12-15', '2026-12-15', 1200000, 1200000,
+     2, 2.5, 12, 12, 'ACTIVO', 113471.58, 1, 1200000, 24000, 89471.58, 1101)
+ON CONFLICT DO NOTHING;
+INSERT INTO "Cuentas" ("IdKatios", "IdCuenta", "Categoria", "Nombre", "Saldo", "Numero", "FechaInicial", "SaldoInicial", "Moneda", "Tipo", "UltTasa", "CtaContable", "Estado") VALUES
+    ('DEMO', 990201, '1405', 'Cuota fija Ana Ruiz', 1200000, '', '2026-12-15', 1200000, 'COPESO', 'PFIJA', 1, '140505', 'Abierta')
+ON CONFLICT DO NOTHING;
 
 -- ===================================================================================================
 -- Origination (Motor2 over RenveRex), its procedures: a process's definition, the application's
@@ -2437,3 +2460,37 @@ $$;
 INSERT INTO "CodigosDane" VALUES ('CO', '11', 'Bogota D.C.', '11001', 'Bogota'), ('CO', '76', 'Valle del Cauca', '76001', 'Cali'),
     ('CO', '76', 'Valle del Cauca', '76520', 'Palmira'), ('CO', '05', 'Antioquia', '05001', 'Medellin')
 ON CONFLICT DO NOTHING;
+
+-- ===== Documentos' export (personas): the accrual's details, by loan and installment =====
+-- One installment of a loan billed by an accrual project (ADD_ProyCausarDetalle, PrisaDex's
+-- ProyCausarDetalle) and the journal entry that booked it; Documentos' export of a loan's last
+-- billing (RNExportar.procesarUltimaFacturacion) reads its latest IdDiario.
+CREATE TABLE IF NOT EXISTS "ProyCausarDetalle" (
+    "IdKatios"      varchar(20) NOT NULL,
+    "Proyecto"      varchar(30) NOT NULL,
+    "IdPrestamo"    numeric(18,0) NOT NULL,
+    "NoCuota"       integer     NOT NULL,
+    "ValorCuota"    numeric(18,2) DEFAULT 0,
+    "ValorCapital"  numeric(18,2) DEFAULT 0,
+    "ValorInteres"  numeric(18,2) DEFAULT 0,
+    "XmlCuota"      text,
+    "StatusDetalle" integer DEFAULT 0,
+    "IdDiario"      bigint,
+    "IdLorrinix"    varchar(20),
+    PRIMARY KEY ("IdKatios", "Proyecto", "IdPrestamo", "NoCuota")
+);
+
+-- Demo rows: the demo loan 990001's first two installments billed, each by its journal entry (numbered
+-- far past the journal's counter) with the lines it posted.
+INSERT INTO "Diario" ("IdKatios", "IdDiario", "FechaEfectiva", "FechaDia", "TDoc", "NDoc", "IdTrx", "Valor", "Cuenta", "Nombre", "Memo", "Ref2") VALUES
+    ('DEMO', 9000001, '2026-01-31', '2026-01-31', 'CC', '79000001', '0070', 475000, '6901', 'CC-79000001', 'Causacion cuota 1 prestamo 990001', 'CAUSADO'),
+    ('DEMO', 9000002, '2026-02-28', '2026-02-28', 'CC', '79000001', '0070', 468000, '6901', 'CC-79000001', 'Causacion cuota 2 prestamo 990001', 'CAUSADO')
+ON CONFLICT DO NOTHING;
+INSERT INTO "ProyCausarDetalle" ("IdKatios", "Proyecto", "IdPrestamo", "NoCuota", "ValorCuota", "ValorCapital", "ValorInteres", "StatusDetalle", "IdDiario") VALUES
+    ('DEMO', 'CAUSA-2026-01', 990001, 1, 475000, 375000, 100000, 1, 9000001),
+    ('DEMO', 'CAUSA-2026-02', 990001, 2, 468000, 375000, 93000, 1, 9000002)
+ON CONFLICT DO NOTHING;
+INSERT INTO "Detalle" ("IdKatios", "IdDiario", "IdCuenta", "DBCR", "Valor", "Debito", "Credito")
+SELECT 'DEMO', d, c, k, v, CASE k WHEN 2 THEN v ELSE 0 END, CASE k WHEN 1 THEN v ELSE 0 END
+FROM (VALUES (9000001, 1002, 2, 475000), (9000001, 1003, 1, 475000), (9000002, 1002, 2, 468000), (9000002, 1003, 1, 468000)) x(d, c, k, v)
+WHERE NOT EXISTS (SELECT 1 FROM "Detalle" e WHERE e."IdKatios" = 'DEMO' AND e."IdDiario" = x.d);
