@@ -534,13 +534,13 @@ CREATE TABLE IF NOT EXISTS "SolicitudesxFondo" (
     PRIMARY KEY ("IdKatios", "IdSolicitud")
 );
 CREATE TABLE IF NOT EXISTS "ValoresCapturasDinamicas" (
+    "Id"          bigserial PRIMARY KEY,
     "IdKatios"    varchar(20) NOT NULL,
     "NoProducto"  varchar(30) NOT NULL,
     "IdCaptura"   varchar(100) NOT NULL,
     "Valor"       text,
     "Descripcion" varchar(200),
-    "IdPrestamo"  numeric(18,0),
-    PRIMARY KEY ("IdKatios", "NoProducto", "IdCaptura")
+    "IdPrestamo"  numeric(18,0)
 );
 CREATE TABLE IF NOT EXISTS "CaptDinamicasXFondo" (
     "IdKatios"    varchar(20) NOT NULL,
@@ -832,9 +832,13 @@ END $$;
 -- SP_DELCapturasDProducto / SP_ADDCapturasDProducto: the dynamic captures of an application, replaced.
 CREATE OR REPLACE PROCEDURE "SP_DELCapturasDProducto"("IdKatios" varchar, "NoProducto" varchar, "IdPrestamo" numeric DEFAULT NULL) LANGUAGE sql AS $$
 DELETE FROM "ValoresCapturasDinamicas" WHERE "IdKatios" = $1 AND "NoProducto" = $2 $$;
-CREATE OR REPLACE PROCEDURE "SP_ADDCapturasDProducto"("IdKatios" varchar, "NoProducto" varchar, "IdCaptura" varchar, "Valor" varchar, "Descripcion" varchar) LANGUAGE sql AS $$
-INSERT INTO "ValoresCapturasDinamicas" ("IdKatios", "NoProducto", "IdCaptura", "Valor", "Descripcion") VALUES ($1, $2, $3, $4, $5)
-ON CONFLICT ("IdKatios", "NoProducto", "IdCaptura") DO UPDATE SET "Valor" = EXCLUDED."Valor", "Descripcion" = EXCLUDED."Descripcion" $$;
+CREATE OR REPLACE PROCEDURE "SP_ADDCapturasDProducto"("IdKatios" varchar, "NoProducto" varchar, "IdCaptura" varchar, "Valor" varchar, "Descripcion" varchar) LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "ValoresCapturasDinamicas" v SET "Valor" = $4, "Descripcion" = $5 WHERE v."IdKatios" = $1 AND v."NoProducto" = $2 AND v."IdCaptura" = $3;
+    IF NOT FOUND THEN
+        INSERT INTO "ValoresCapturasDinamicas" ("IdKatios", "NoProducto", "IdCaptura", "Valor", "Descripcion") VALUES ($1, $2, $3, $4, $5);
+    END IF;
+END $$;
 
 -- SP_GETSolicitud (RNSolicitud.empresa_SolicitudID): the application with its state (Estado is the
 -- SOLICITUDES process's substate, EstadoP its state) and its captures as <VCD .../>.

@@ -119,6 +119,30 @@ WHERE p."IdKatios" = $1 AND p."TDoc" = $2 AND p."NDoc" = $3
   AND (coalesce($4, '') = '' OR p."Descripcion" ILIKE '%' || $4 || '%' OR p."Producto" ILIKE '%' || $4 || '%' OR p."IdPrestamo"::text = $4)
 ORDER BY d."IdDiario" DESC $$;
 
+-- ===== The captures of an application edited from the GARRIREX form (RNPrestamo.au_cap_garrirex) =====
+-- upd_solidarios: the application's co-debtors (SOLIDARIOS/Row) and, when one is PROPIETARIO, its owner.
+CREATE OR REPLACE PROCEDURE "upd_solidarios"("IDKATIOS" varchar, "CTIVO" varchar, "SOLIDARIOS" text, "TDOC" varchar, "NDOC" varchar) LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "SolicitudesxFondo" s SET "Solidarios" = $3, "TDoc" = coalesce(nullif($4, ''), s."TDoc"), "NDoc" = coalesce(nullif($5, ''), s."NDoc")
+     WHERE s."IdKatios" = $1 AND s."IdSolicitud" = $2;
+    IF NOT FOUND THEN RAISE EXCEPTION 'La solicitud % no existe', $2; END IF;
+END $$;
+
+-- del_cap_garrirex: the application's captures, taken away before they are written again.
+CREATE OR REPLACE PROCEDURE "del_cap_garrirex"("IDKATIOS" varchar, "NOPRODUCTO" varchar) LANGUAGE sql AS $$
+DELETE FROM "ValoresCapturasDinamicas" WHERE "IdKatios" = $1 AND "NoProducto" = $2 $$;
+
+-- au_captura_dinamica: one capture of the application (a field of a structure's row shares its
+-- IdCaptura with the row's other fields), added or given its new value.
+CREATE OR REPLACE PROCEDURE "au_captura_dinamica"("IDKATIOS" varchar, "IDCAPTURA" varchar, "NOPRODUCTO" varchar, "DESCRIPCION" varchar, "VALOR" varchar) LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "ValoresCapturasDinamicas" v SET "Valor" = $5
+     WHERE v."IdKatios" = $1 AND v."NoProducto" = $3 AND v."IdCaptura" = $2 AND v."Descripcion" IS NOT DISTINCT FROM $4;
+    IF NOT FOUND THEN
+        INSERT INTO "ValoresCapturasDinamicas" ("IdKatios", "NoProducto", "IdCaptura", "Descripcion", "Valor") VALUES ($1, $3, $2, $4, $5);
+    END IF;
+END $$;
+
 -- ===== Demo debtors of DEMO's loans (natural persons, read by SP_GETPersona) =====
 INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "Email", "Celular", "TipoPersona") VALUES
     ('DEMO', '1', '1020304050', 'Ana', 'Perez', 'ana.perez@demo.local', '3001234567', 'NATURAL'),

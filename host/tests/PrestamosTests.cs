@@ -228,6 +228,33 @@ namespace Host.Tests
             Assert.Equal("\"\"", oLoan.Body);
         }
 
+        // Job 1 from GARRIREX: its loans are queued as an import process with the caller's data, and an
+        // application's capture form writes its owner, co-debtors and captures; an unknown one answers
+        // the procedure's error.
+        [Fact]
+        public void GarrirexLoansAreQueuedAndTheirCapturesEdited()
+        {
+            string sDoc = new Random().Next(10000000, 99999999).ToString();
+            string sProceso = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/add_PrestamosGARRIREX", "{\"idKatios\":\"DEMO\",\"tDocUActivo\":\"1\",\"nDocUActivo\":\"80000001\","
+                + "\"oCreditos\":\"{\\\"CREDITO\\\":{\\\"NDoc\\\":\\\"" + sDoc + "\\\",\\\"Valor\\\":\\\"500000\\\"}}\"}").Body.Trim('"');
+            string sSol = CrearSolicitud("Garrirex");
+            string Captura(string sId) => "{\"ENCABEZADO\":{\"Ctivo\":\"" + sId + "\",\"SOLIDARIOS\":{\"Row\":[{\"TDoc\":\"1\",\"NDoc\":\"1020304050\",\"Tipo\":\"PROPIETARIO\",\"Nombre\":\"Ana\"},"
+                + "{\"TDoc\":\"1\",\"NDoc\":\"" + sDoc + "\",\"Tipo\":\"CODEUDOR\",\"Nombre\":\"Luis\"}]}},\"ADICIONALESGRUPO\":[{\"ADICIONALES\":{"
+                + "\"ESTRUCTURA\":[{\"ID\":\"1\",\"EST1\":{\"DATA\":[{\"Item\":\"1\",\"Nombre\":\"Luis\",\"Parentesco\":\"Hermano\"}]}}],"
+                + "\"GRUPO\":{\"ADCN\":[{\"codigo\":\"EMPRESA\",\"TIPO\":\"TXT\",\"descripcion\":\"Empresa\",\"Valor\":\"Acme\"}]}}}]}";
+
+            var oCaptura = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/modificar_cap_garrirex/DEMO", Captura(sSol));
+            string sLeida = Leer("Prestamos/SOLICITUD/getSolicitud/DEMO/1-80000001/" + sSol);
+            var oDesconocida = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/modificar_cap_garrirex/DEMO", Captura("999999"));
+
+            Assert.Contains("<NDoc>" + sDoc + "</NDoc>", goHost.Call(HttpMethod.Get, "ServGenerales/ProcesosEA/getProcesosEAbyId/DEMO/" + sProceso + "/1").Body);
+            Assert.Equal(HttpStatusCode.OK, oCaptura.Status);
+            Assert.Contains("\"NDoc\":\"1020304050\"", sLeida);
+            Assert.Contains("<Documento>" + sDoc + "</Documento>", sLeida);
+            Assert.Contains("{\"IdCaptura\":\"EST_1_1\",\"ValorVCD\":\"Hermano\",\"DescripcionVCD\":\"Parentesco\"}", sLeida);
+            Assert.Contains("La solicitud 999999 no existe", oDesconocida.Body);
+        }
+
         // Job 2: the disbursement instruction registered with the application is read by the application.
         [Fact]
         public void DisbursementInstructionIsReadByItsApplication()
