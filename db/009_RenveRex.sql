@@ -418,6 +418,17 @@ CREATE TABLE IF NOT EXISTS "ConceptosxFondo" (
     "VALOR"      numeric(18,2) DEFAULT 0,
     PRIMARY KEY ("IdKatios", "IdPrestamo", "NOMBRE")
 );
+-- A loan's variable schedule: each concept (Capital, Interes, FECHA ...) of each instalment
+-- (PRSTSM.addAmortizacionVarFromDetalleVar, a change of conditions).
+CREATE TABLE IF NOT EXISTS "AmortizacionVarPrstms" (
+    "IdKatios"         varchar(20)  NOT NULL,
+    "IdPrestamo"       bigint       NOT NULL,
+    "Cuota"            integer      NOT NULL,
+    "FechaVencimiento" date,
+    "Concepto"         varchar(50)  NOT NULL,
+    "Valor"            numeric(18,2),
+    PRIMARY KEY ("IdKatios", "IdPrestamo", "Cuota", "Concepto")
+);
 -- The instalments of a disbursed loan with the documents and amounts of their negotiation
 -- (SP_ADDAMORTIZACIONDESEMBOLSO, one row an instalment, written by FRNKatios.insertAmortizacion).
 CREATE TABLE IF NOT EXISTS "AmortizacionDesembolso" (
@@ -754,6 +765,21 @@ SELECT xmlelement(name "Diario", xmlattributes(d."IdDiario" AS "IdDiario", d."Id
           FROM "PRSTMSENC" e WHERE e."IdKatios" = d."IdKatios" AND e."IdDiario" = d."IdDiario" AND e."IdProducto" = d."Cuenta"))::text
 FROM "Diario" d WHERE d."IdKatios" = $1 AND d."Cuenta" = $2::text AND coalesce(d."TipoTRX", 'PR') <> 'RV' ORDER BY d."IdDiario" $$;
 
+-- SP_ADDAMORTIZACIONVARPRSTMS (FRNKatios.addAmortizacionVar): one concept of an instalment of the
+-- loan's variable schedule, replacing what the instalment had for it.
+CREATE OR REPLACE PROCEDURE "SP_ADDAMORTIZACIONVARPRSTMS"("IdKatios" varchar, "IdPrestamo" bigint, "Cuota" integer, "FechaVencimiento" date,
+    "Concepto" varchar, "Valor" numeric) LANGUAGE sql AS $$
+INSERT INTO "AmortizacionVarPrstms" VALUES ($1, $2, $3, $4, $5, $6)
+ON CONFLICT ("IdKatios", "IdPrestamo", "Cuota", "Concepto") DO UPDATE SET "FechaVencimiento" = EXCLUDED."FechaVencimiento", "Valor" = EXCLUDED."Valor" $$;
+
+-- GetAmortizacionVarByNoCuota (RNPrestamo.getAmortizacionVarByNoCuota): an instalment of the variable
+-- schedule as the XmlSerializer of Contable.DetalleVar reads it.
+CREATE OR REPLACE FUNCTION "GetAmortizacionVarByNoCuota"("IDLorrinix" varchar, "IDPrestamo" varchar, "NoCuota" integer) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "DetalleVar", xmlelement(name "NoCuota", a."Cuota"), xmlelement(name "FechaVencimiento", to_char(max(a."FechaVencimiento"), 'YYYY/MM/DD')),
+       xmlelement(name "conceptos", xmlagg(xmlelement(name "ConceptoDetalle", xmlelement(name "concepto", a."Concepto"),
+           xmlelement(name "valor", trim(to_char(a."Valor", 'FM999999999990.##')))))))::text
+FROM "AmortizacionVarPrstms" a WHERE a."IdKatios" = $1 AND a."IdPrestamo"::text = $2 AND a."Cuota" = $3 GROUP BY a."Cuota" $$;
+
 -- SP_ADDAMORTIZACIONDESEMBOLSO (FRNKatios.insertAmortizacion): one instalment of a disbursed loan.
 CREATE OR REPLACE PROCEDURE "SP_ADDAMORTIZACIONDESEMBOLSO"("IdLorrinix" varchar, "IdPrestamo" numeric, "TipoDocumento" varchar, "NoDocumento" varchar,
     "Banco" varchar, "CuentaBancaria" varchar, "Dias" integer, "ValorNegociacion" numeric, "ValorFondoR" numeric, "ValorCostos" numeric,
@@ -901,6 +927,7 @@ INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
     ('DEMO', '0802', 'Cambio de estado de prestamo', 4),
     ('DEMO', '5006', 'Creacion del plan', 6),
     ('DEMO', '0805', 'Desembolso de prestamo', 0),
+    ('DEMO', '0806', 'Cambio de condiciones', 0),
     ('DEMO', '0810', 'Pago de cuota', 0)
 ON CONFLICT DO NOTHING;
 
@@ -927,7 +954,7 @@ INSERT INTO "ProductosxFondo" ("IdKatios", "Nombre", "Tipo", "Ctivo", "Mora", "C
      || '<CTA OP="CR" Categoria="/XMLVALORES/PRESTAMO/ENCABEZADO/IdPrestamo" Valor="sum*/XMLVALORES/PRESTAMO/DIARIO/TOTALES/TOTAL[@NOMBRECUENTA=''KPAGADO'']/@VALOR" TDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/TDOC" NDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/NDOC"/>'
      || '<CTA OP="CR" Categoria="1101" Valor="sum*/XMLVALORES/PRESTAMO/DIARIO/TOTALES/TOTAL[@NOMBRECUENTA=''IPAGADO'']/@VALOR" TDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/TDOC" NDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/NDOC"/>'
      || '<CTA OP="CR" Categoria="1102" Valor="sum*/XMLVALORES/PRESTAMO/DIARIO/TOTALES/TOTAL[@NOMBRECUENTA=''SaldoAFavor'']/@VALOR" TDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/TDOC" NDocT="/XMLVALORES/PRESTAMO/ENCABEZADO/NDOC"/></TRX></TRXS>',
-     '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/><TRX TRX="PAGOCLIENTE" IDTRX="0810"/><TRX TRX="DESEMBOLSO" IDTRX="0805"/></TRXS>',
+     '<TRXS><TRX TRX="CREARPRESTAMO" IDTRX="0801"/><TRX TRX="CAMBIOESTADO" IDTRX="0802"/><TRX TRX="PAGOCLIENTE" IDTRX="0810"/><TRX TRX="DESEMBOLSO" IDTRX="0805"/><TRX TRX="CAMBIODECONDICIONES" IDTRX="0806"/></TRXS>',
      '<PAGOS USURA="1" ORDEN="MORA,INTERES,CAPITAL"><POLITICAS><TIPO NOMBRE="DURANTE"><POLITICA NOMBRE="APAGOVEN"/><POLITICA NOMBRE="APAGOACT"/><POLITICA NOMBRE="APAGOFUT"/><POLITICA NOMBRE="ASFAVOR"/></TIPO></POLITICAS><VALORES><VALOR NOMBRE="NOCUOTASFAVOR" VALOR="3"/><VALOR NOMBRE="REFERENCIAS"><REFERENCIA NOMBRE="Convenio Banco Demo" CODIGO="7701234" TIPO="BANCO"/><REFERENCIA NOMBRE="Pago en linea" CODIGO="PSE-DEMO" TIPO="PSE"/></VALOR></VALORES></PAGOS>',
      '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA" CORRIENTE="1" ORDEN="2"/><PCUOTA NOMBRE="Interes" SIGLA="I" ACTIVO="true" REGLA="CUOTA" CORRIENTE="1" ORDEN="1"/></PGCUOTA>',
      '<PGTOTAL><PTOTAL NOMBRE="Capital"/><PTOTAL NOMBRE="Intereses"/></PGTOTAL>',

@@ -158,6 +158,35 @@ namespace Host.Tests
             Assert.Contains("\"Cpagadas\":\"1\"", Leer("Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sDos));
         }
 
+        // Job 3: the variable schedule of the caller's capital, rate and term from its first date.
+        [Fact]
+        public void VariableScheduleIsComputedFromTheConditions()
+        {
+            string sPlan = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/calcularAmortizacionVar", "{\"oPrstms\":{\"IdKatios\":\"DEMO\",\"Producto\":\"LIBRANZA\","
+                + "\"CapitalInicial\":600000,\"CapitalSolicitado\":600000,\"Interes\":2,\"Plazo\":3},\"sFechas\":\"{\\\"FECHAS\\\":{\\\"FechaInicial\\\":\\\"2027-01-15\\\"}}\"}").Body;
+
+            Assert.Contains("\"ValorCuotaCorriente\":208053.0", sPlan);
+            Assert.Contains("{\"NoCuota\":3,\"FechaVencimiento\":\"2027/04/15\",\"conceptos\":[{\"concepto\":\"Capital\",\"valor\":\"203974\"}", sPlan);
+        }
+
+        // Job 3: a loan with an instalment paid is given new conditions: its balance is planned again
+        // over the new term from the new date, after the paid instalment; an unknown loan is refused.
+        [Fact]
+        public void ChangedConditionsPlanTheBalanceAgain()
+        {
+            string sId = CrearPrestamo(1200000);
+            Desembolsar(sId, 1200000);
+            goHost.Call(HttpMethod.Post, "Prestamos/PAGOS/procesarPagoWeb/DEMO", Pago(sId, 113471));
+
+            var oCambio = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/cambioCondicionesAmortVarible/DEMO/" + sId, "{\"Plazo\":6,\"Fecha\":\"2027-02-15\"}");
+            var oDesconocido = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/cambioCondicionesAmortVarible/DEMO/999999", "{\"Plazo\":6}");
+
+            Assert.Contains("\"ValorCuotaCorriente\":198258.0", oCambio.Body);
+            Assert.Contains("{\"NoCuota\":2,\"FechaVencimiento\":\"2027/03/15\",\"conceptos\":[{\"concepto\":\"Capital\",\"valor\":\"176047\"}", oCambio.Body);
+            Assert.Contains("\"Plazo\":\"7\"", Leer("Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sId));
+            Assert.Equal(HttpStatusCode.BadRequest, oDesconocido.Status);
+        }
+
         // Job 4: the loan's state and substate change as asked, read back with the loan.
         [Fact]
         public void LoanStateChangesAsAsked()
