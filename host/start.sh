@@ -11,7 +11,7 @@ mkdir -p "$work/tmp" "$run/files/SYNC" "$run/ftp" "$run/diario" "$run/fe" "$run/
 # while an application has an active reason, the notices' stylesheets), in the apps' storage folder.
 cp "$repo/009_RenveRex/src/Configuracion.xml" "$repo/009_RenveRex/src/ConfigValidaCausales.xml" "$run/files/"
 mkdir -p "$run/files/XSL" && cp "$repo"/009_RenveRex/src/XSL/*.xsl "$run/files/XSL/"
-mkdir -p "$run/files/Docs" && cp -r "$repo"/014_Personas/src/Docs/* "$repo"/012_M3/src/Docs/* "$repo"/016_ServGenerales/src/Docs/* "$run/files/Docs/"
+mkdir -p "$run/files/Docs" && cp -r "$repo"/014_Personas/src/Docs/* "$repo"/012_M3/src/Docs/* "$repo"/016_ServGenerales/src/Docs/* "$repo"/015_Prestamos/src/Docs/* "$run/files/Docs/"
 # M3's gateway messages (PathXmls) and the Mercado Pago sellers' tokens (PathLlavesMP).
 mkdir -p "$run/m3/xmls" && cp "$repo/012_M3/src/XMLS/llaves.XML" "$run/m3/"
 # The template of Websites' accounting export to Helisa (the setting PathTemplateHelisa).

@@ -284,6 +284,29 @@ namespace Host.Tests
             Assert.Contains("La solicitud 999999 no existe", oDesconocida.Body);
         }
 
+        // Job 7's mails: the credit desk and the applicant get their mails (through the notification engine
+        // to the SMTP server, maildev) and the applicant's mobile the verification code by SMS.
+        [Fact]
+        public void ApplicationMailsReachTheDeskAndTheApplicant()
+        {
+            string sValor = new Random().Next(1000, 9999) + "000", sCelular = "31" + new Random().Next(10000000, 99999999);
+            var oEnvio = goHost.Call(HttpMethod.Post, "Prestamos/SOLICITUD/enviar_correos_solicitud_credito/DEMO", "{\"Solicitud\":\"{\\\"Producto\\\":\\\"LIBRANZA\\\",\\\"Valor\\\":\\\""
+                + sValor + "\\\",\\\"Plazo\\\":\\\"24\\\"}\",\"Persona\":\"{\\\"TipoDoc\\\":\\\"1\\\",\\\"NoDoc\\\":\\\"1030405060\\\",\\\"Nombres\\\":\\\"Carlos\\\","
+                + "\\\"Email\\\":\\\"c" + sValor + "@cliente.example\\\",\\\"Celular\\\":\\\"" + sCelular + "\\\"}\"}");
+
+            string sCorreos = "", sSms = "";
+            for (int i = 0; i < 30 && !(sCorreos.Contains("c" + sValor + "@cliente.example") && sSms.Contains(sCelular)); i++, System.Threading.Thread.Sleep(500))
+            {
+                sCorreos = goHost.Client.GetStringAsync("http://127.0.0.1:1080/api/email").Result;
+                sSms = goHost.Client.GetStringAsync("http://127.0.0.1:8131/messages?telefono=" + sCelular).Result;
+            }
+
+            Assert.Equal(HttpStatusCode.OK, oEnvio.Status);
+            Assert.Contains("Producto LIBRANZA, valor " + sValor, sCorreos);
+            Assert.Contains("recibimos tu solicitud de credito por", sCorreos);
+            Assert.Contains("Codigo de verificacion de solicitud de credito", sSms);
+        }
+
         // Job 2: the disbursement instruction registered with the application is read by the application.
         [Fact]
         public void DisbursementInstructionIsReadByItsApplication()
