@@ -124,21 +124,25 @@ namespace Host.Tests
         }
 
         // Job 8: an instalment paid on the web is applied to the loan's first instalment (its interest,
-        // then its capital) and journal; a loan not yet disbursed answers the code's error.
+        // then its capital) and journal, and what exceeds it is owed back to the debtor (a payable, CXPSF);
+        // a loan not yet disbursed answers the code's error.
         [Fact]
         public void WebPaymentPaysTheFirstInstalment()
         {
             string sId = CrearPrestamo(1200000);
             Desembolsar(sId, 1200000);
 
-            var oPago = goHost.Call(HttpMethod.Post, "Prestamos/PAGOS/procesarPagoWeb/DEMO", Pago(sId, 113471));
+            var oPago = goHost.Call(HttpMethod.Post, "Prestamos/PAGOS/procesarPagoWeb/DEMO", Pago(sId, 113480));
             string sPlan = Leer("Prestamos/PRSTMS/get_Amortizacion/DEMO/" + sId);
+            string sLoan = Leer("Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sId);
             var oSinDesembolso = goHost.Call(HttpMethod.Post, "Prestamos/PAGOS/procesarPagoWeb/DEMO", Pago(CrearPrestamo(1200000), 113471));
 
             Assert.Equal(HttpStatusCode.OK, oPago.Status);
             Assert.Contains("{\"Estado\":\"2\",\"NoCuota\":\"1\"", sPlan);
             Assert.Contains("\"NombreCuenta\":\"IPAGADO\",\"Debito\":\"24000.00\"", sPlan);
             Assert.Contains("\"NombreCuenta\":\"KPAGADO\",\"Debito\":\"89471.00\"", sPlan);
+            Assert.Contains("\"SaldoAFavor\":\"9\"", sLoan);
+            Assert.Contains("{\"NOMBRE\":\"CXPSF\",\"SIGLA\":\"CXPSF\",\"SC\":\"0.00\",\"PAGADO\":\"9.00\"", sLoan);
             Assert.Equal(HttpStatusCode.BadRequest, oSinDesembolso.Status);
             Assert.Contains("Error actualizando la base de datos", oSinDesembolso.Body);
         }
