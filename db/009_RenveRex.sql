@@ -67,7 +67,7 @@ CREATE TABLE IF NOT EXISTS "Diario" (
     "KAsociada"       varchar(30),
     "APLPagoAnterior" text,         -- RNPagos.procesarPagoWeb: the payment applied before
     "XMLNovedad"      text,
-    "TipoTRX"         varchar(10),  -- M3's ReversoM3.UpdateDiarioARV: RV once the entry is reversed
+    "TipoTrx"         varchar(10) DEFAULT 'PR',  -- PR a loan's entry, RV once reversed (M3's ReversoM3.UpdateDiarioARV, FRNKatios.procesarReversoXIDDiario)
     "IdReverso"       varchar(30),  -- M3's ReversoM3.UpdateDiarioARV: the entry that reversed it
     "IdLorrinix"      varchar(20),
     PRIMARY KEY ("IdKatios", "IdDiario")
@@ -755,7 +755,7 @@ FROM "ConceptosxFondo" c WHERE c."IdKatios" = $1 AND c."IdPrestamo"::text = $2 O
 CREATE OR REPLACE FUNCTION "SP_GETTRXPrestamosDetalleV4"("IDKatios" varchar, "IdPrestamo" bigint, "Extracto" boolean DEFAULT false)
 RETURNS SETOF text LANGUAGE sql STABLE AS $$
 SELECT xmlelement(name "Diario", xmlattributes(d."IdDiario" AS "IdDiario", d."IdTrx" AS "IdTrx", d."FechaEfectiva" AS "FechaEfectiva",
-           d."Valor" AS "Valor", d."Memo" AS "Memo", d."Dato1" AS "Dato1", coalesce(d."Dato2", '') AS "Dato2", coalesce(d."TipoTRX", 'PR') AS "TIPOTRX"),
+           d."Valor" AS "Valor", d."Memo" AS "Memo", d."Dato1" AS "Dato1", coalesce(d."Dato2", '') AS "Dato2", coalesce(d."TipoTrx", 'PR') AS "TIPOTRX"),
        (SELECT xmlagg(xmlelement(name "PrstmsEnc", xmlattributes(e."IdEncabezado" AS "IdEncabezado", e."IdTrx" AS "IdTrx", e."CUOTA" AS "CUOTA",
                    e."VALOR" AS "VALOR", e."SALDO" AS "SALDO", e."REFERENCIA" AS "REFERENCIA"),
                (SELECT xmlagg(xmlelement(name "Detalle", xmlattributes(t."NombreCuenta" AS "NombreCuenta", t."Debito" AS "Debito",
@@ -763,7 +763,7 @@ SELECT xmlelement(name "Diario", xmlattributes(d."IdDiario" AS "IdDiario", d."Id
                   FROM "PrstmsDetalle" t WHERE t."IdKatios" = e."IdKatios" AND t."IdDiario" = e."IdDiario" AND t."IdEncabezado" = e."IdEncabezado"))
            ORDER BY e."IdEncabezado")
           FROM "PRSTMSENC" e WHERE e."IdKatios" = d."IdKatios" AND e."IdDiario" = d."IdDiario" AND e."IdProducto" = d."Cuenta"))::text
-FROM "Diario" d WHERE d."IdKatios" = $1 AND d."Cuenta" = $2::text AND coalesce(d."TipoTRX", 'PR') <> 'RV' ORDER BY d."IdDiario" $$;
+FROM "Diario" d WHERE d."IdKatios" = $1 AND d."Cuenta" = $2::text AND coalesce(d."TipoTrx", 'PR') <> 'RV' ORDER BY d."IdDiario" $$;
 
 -- SP_ADDAMORTIZACIONVARPRSTMS (FRNKatios.addAmortizacionVar): one concept of an instalment of the
 -- loan's variable schedule, replacing what the instalment had for it.
@@ -1486,7 +1486,7 @@ CREATE TABLE IF NOT EXISTS "ContaDetalle" (
     "CuentaContable" varchar(30),
     "Estado"         varchar(20) DEFAULT '',
     "Retoma"         varchar(30),
-    "IdDiario"       varchar(30),
+    "IdDiario"       bigint,        -- as ContaENC's, joined with it (FRNKatios.get_DetalleContabilidad, a journal entry's reversal)
     "IDPrestamo"     varchar(30),
     "IdLorrinix"     varchar(20)
 );

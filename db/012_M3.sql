@@ -1861,16 +1861,16 @@ CREATE OR REPLACE FUNCTION "M3XmlDiario"(pk varchar, pid bigint)
 RETURNS xml LANGUAGE sql STABLE AS $$
     SELECT xmlelement(name "DIARIO", xmlattributes(d."IdDiario" AS "IdDiario", d."IdTrx" AS "IdTrx", coalesce(d."Dato1", '') AS "Dato1", coalesce(d."Ctivo", 0) AS "Ctivo",
                coalesce(d."KAsociada", '') AS "KAsociada", d."Valor" AS "Valor", d."FechaEfectiva" AS "FechaEfectiva", d."THerencia" AS "THerencia",
-               d."IdSeguimiento" AS "IdSeguimiento", d."Observacion" AS "IdM3", d."TipoTRX" AS "TipoTRX"),
+               d."IdSeguimiento" AS "IdSeguimiento", d."Observacion" AS "IdM3", d."TipoTrx" AS "TipoTRX"),
            (SELECT xmlagg("M3XmlDiario"(pk, h."IdDiario") ORDER BY h."IdDiario") FROM "Diario" h
-             WHERE h."IdKatios" = pk AND h."IdSeguimiento" = pid::text AND h."IdDiario" <> pid AND h."TipoTRX" IS DISTINCT FROM 'RV'))
+             WHERE h."IdKatios" = pk AND h."IdSeguimiento" = pid::text AND h."IdDiario" <> pid AND h."TipoTrx" IS DISTINCT FROM 'RV'))
       FROM "Diario" d WHERE d."IdKatios" = pk AND d."IdDiario" = pid
 $$;
 
 CREATE OR REPLACE FUNCTION "M3_GETDIARIOSBYIDDIARIO"("IDKATIOS" varchar, "IDDIARIO" varchar)
 RETURNS SETOF text LANGUAGE sql STABLE AS $$
     SELECT x::text FROM "M3XmlDiario"("IDKATIOS", "IDDIARIO"::bigint) x
-     WHERE x IS NOT NULL AND NOT EXISTS (SELECT 1 FROM "Diario" d WHERE d."IdKatios" = "IDKATIOS" AND d."IdDiario" = "IDDIARIO"::bigint AND d."TipoTRX" = 'RV')
+     WHERE x IS NOT NULL AND NOT EXISTS (SELECT 1 FROM "Diario" d WHERE d."IdKatios" = "IDKATIOS" AND d."IdDiario" = "IDDIARIO"::bigint AND d."TipoTrx" = 'RV')
 $$;
 
 -- The entry a child entry of a process follows (its parent), when it has one.
@@ -2650,7 +2650,7 @@ BEGIN
                ORDER BY dp.iddiario DESC))::text
           FROM (SELECT d."IdKatios" idkatios, d."IdDiario" iddiario, d."Ctivo"::text ctivo, d."FechaDia" fechadia, d."FechaEfectiva" fechaefectiva, d."IdTrx" idtrx,
                        d."Valor" valor, d."TDoc" tdoc, d."NDoc" ndoc, d."Observacion" observacion, d."IdSeguimiento" idseguimiento, d."THerencia" therencia,
-                       d."TipoTRX" tipotrx, d."Dato1" dato1, d."Dato2" dato2, d."Memo" memo FROM "Diario" d) dp
+                       d."TipoTrx" tipotrx, d."Dato1" dato1, d."Dato2" dato2, d."Memo" memo FROM "Diario" d) dp
           LEFT JOIN "TRX" t ON t."IdKatios" = dp.idkatios AND t."IdTrx" = dp.idtrx
           LEFT JOIN LATERAL (SELECT p."IdM3" idm3, p."TMIdProceso" tmidproceso, p."Ubic1" ubic1, p."IDHub" idhub, p."NDoc" ndoc, p."TDoc" tdoc FROM "M3Procesos" p
                               WHERE p."IdKatios" = dp.idkatios AND (p."IDDiario" = dp.iddiario::text OR p."IDDiario" = dp.idseguimiento) LIMIT 1) pro ON true

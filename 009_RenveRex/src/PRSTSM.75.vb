@@ -531,7 +531,7 @@ Partial Public Class PRSTSM
                                                 ' recognised suffix also lands on PAGADO.
                                                 If dNombreCuenta.ToUpper.Trim.ToUpper.Contains("PAGADO") Or bCta2 Then
 
-                                                    dNombreCuentaEncabezado &= "<CONCEPTO NOMBRE=""" & xConceptoA.Attributes.Item("NOMBRE").Value & """ SIGLA=""" & xConceptoA.Attributes.Item("SIGLA").Value & """ SC=""" & CDec(xConceptoA.Attributes.Item("SC").Value) & """ PAGADO=""" & CDec(xConceptoA.Attributes.Item("PAGADO").Value) + iValor & """ TOTAL=""" & CDec(xConceptoA.Attributes.Item("TOTAL").Value) & """  />"
+                                                    dNombreCuentaEncabezado &= "<CONCEPTO NOMBRE=""" & xConceptoA.Attributes("NOMBRE").Value & """ SIGLA=""" & xConceptoA.Attributes("SIGLA").Value & """ SC=""" & CDec(xConceptoA.Attributes("SC").Value) & """ PAGADO=""" & CDec(xConceptoA.Attributes("PAGADO").Value) + iValor & """ TOTAL=""" & CDec(xConceptoA.Attributes("TOTAL").Value) & """  />"
 
                                                     ' The node in xFConceptos is updated in place, so
                                                     ' later lines for the same concept build on the
@@ -539,25 +539,25 @@ Partial Public Class PRSTSM
                                                     ' then sees the reversed amounts. The string
                                                     ' attribute is added to numerically, so PAGADO "500"
                                                     ' with iValor -200 becomes 300.
-                                                    xConceptoA.Attributes.Item("PAGADO").Value += iValor
+                                                    xConceptoA.Attributes("PAGADO").Value += iValor
 
                                                 ElseIf dNombreCuenta.ToUpper.Trim.ToUpper.Contains("TOTAL") Then
 
-                                                    dNombreCuentaEncabezado &= "<CONCEPTO NOMBRE=""" & xConceptoA.Attributes.Item("NOMBRE").Value & """ SIGLA=""" & xConceptoA.Attributes.Item("SIGLA").Value & """ SC=""" & CDec(xConceptoA.Attributes.Item("SC").Value) & """ PAGADO=""" & CDec(xConceptoA.Attributes.Item("PAGADO").Value) & """ TOTAL=""" & CDec(xConceptoA.Attributes.Item("TOTAL").Value) + iValor & """  />"
+                                                    dNombreCuentaEncabezado &= "<CONCEPTO NOMBRE=""" & xConceptoA.Attributes("NOMBRE").Value & """ SIGLA=""" & xConceptoA.Attributes("SIGLA").Value & """ SC=""" & CDec(xConceptoA.Attributes("SC").Value) & """ PAGADO=""" & CDec(xConceptoA.Attributes("PAGADO").Value) & """ TOTAL=""" & CDec(xConceptoA.Attributes("TOTAL").Value) + iValor & """  />"
 
-                                                    xConceptoA.Attributes.Item("TOTAL").Value += iValor
+                                                    xConceptoA.Attributes("TOTAL").Value += iValor
 
                                                 ElseIf dNombreCuenta.ToUpper.Trim.ToUpper.Contains("SCA") Then
-                                                    dNombreCuentaEncabezado &= "<CONCEPTO NOMBRE=""" & xConceptoA.Attributes.Item("NOMBRE").Value & """ SIGLA=""" & xConceptoA.Attributes.Item("SIGLA").Value & """ SC=""" & CDec(xConceptoA.Attributes.Item("SC").Value) + iValor & """ PAGADO=""" & CDec(xConceptoA.Attributes.Item("PAGADO").Value) & """ TOTAL=""" & CDec(xConceptoA.Attributes.Item("TOTAL").Value) & """  />"
+                                                    dNombreCuentaEncabezado &= "<CONCEPTO NOMBRE=""" & xConceptoA.Attributes("NOMBRE").Value & """ SIGLA=""" & xConceptoA.Attributes("SIGLA").Value & """ SC=""" & CDec(xConceptoA.Attributes("SC").Value) + iValor & """ PAGADO=""" & CDec(xConceptoA.Attributes("PAGADO").Value) & """ TOTAL=""" & CDec(xConceptoA.Attributes("TOTAL").Value) & """  />"
 
-                                                    xConceptoA.Attributes.Item("SC").Value += iValor
+                                                    xConceptoA.Attributes("SC").Value += iValor
                                                 Else
 
                                                     'sin sufijo sumar al pagado
 
-                                                    dNombreCuentaEncabezado &= "<CONCEPTO NOMBRE=""" & xConceptoA.Attributes.Item("NOMBRE").Value & """ SIGLA=""" & xConceptoA.Attributes.Item("SIGLA").Value & """ SC=""" & CDec(xConceptoA.Attributes.Item("SC").Value) & """ PAGADO=""" & CDec(xConceptoA.Attributes.Item("PAGADO").Value) + iValor & """ TOTAL=""" & CDec(xConceptoA.Attributes.Item("TOTAL").Value) & """  />"
+                                                    dNombreCuentaEncabezado &= "<CONCEPTO NOMBRE=""" & xConceptoA.Attributes("NOMBRE").Value & """ SIGLA=""" & xConceptoA.Attributes("SIGLA").Value & """ SC=""" & CDec(xConceptoA.Attributes("SC").Value) & """ PAGADO=""" & CDec(xConceptoA.Attributes("PAGADO").Value) + iValor & """ TOTAL=""" & CDec(xConceptoA.Attributes("TOTAL").Value) & """  />"
 
-                                                    xConceptoA.Attributes.Item("PAGADO").Value += iValor
+                                                    xConceptoA.Attributes("PAGADO").Value += iValor
 
                                                 End If
                                             Else

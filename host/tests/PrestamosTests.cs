@@ -147,6 +147,24 @@ namespace Host.Tests
             Assert.Contains("Error actualizando la base de datos", oSinDesembolso.Body);
         }
 
+        // The engine's reversal of a journal entry (ServGenerales' journal, procesarReversoXIDDiario): the
+        // web payment reversed gives the loan back its capital and its first instalment unpaid.
+        [Fact]
+        public void ReversedPaymentGivesTheLoanItsBalanceBack()
+        {
+            string sId = CrearPrestamo(1200000);
+            Desembolsar(sId, 1200000);
+            goHost.Call(HttpMethod.Post, "Prestamos/PAGOS/procesarPagoWeb/DEMO", Pago(sId, 113471));
+            string sDiario = Regex.Match(Leer("Prestamos/PRSTMS/get_Amortizacion/DEMO/" + sId), "\"IdDiario\":\"(\\d+)\",\"IdTrx\":\"0810\"").Groups[1].Value;
+
+            var oReverso = goHost.Call(HttpMethod.Post, "ServGenerales/Diario/reversarDiariobyIdDiario/DEMO", "{\"idDiario\":\"" + sDiario + "\",\"uActivo\":\"1-80000001\"}");
+            string sLoan = Leer("Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sId);
+
+            Assert.Equal(HttpStatusCode.OK, oReverso.Status);
+            Assert.Contains("\"Cpagadas\":\"0\"", sLoan);
+            Assert.Contains("\"SaldoCapital\":\"1200000\"", sLoan);
+        }
+
         // Job 8's batch: the payments of several loans are applied in one transaction.
         [Fact]
         public void WebPaymentsOfSeveralLoansAreAppliedTogether()
