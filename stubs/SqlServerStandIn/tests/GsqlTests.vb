@@ -123,6 +123,8 @@ Public Class GsqlTests
         Dim lError As Long, sError As String = ""
         Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("SELECT Empresa FROM Katios WHERE IDKATIOS = 'DEMO'", lError, sError))
         Assert.Equal("0", New GSQL(Conexion()).sql_SeleccionValor("SELECT COUNT(*) FROM Diario WITH(NOLOCK) WHERE idkatios = 'NO-EXISTE'", lError, sError))
+        ' A qualified column takes the spelling of its qualifier's table (FRNKatios.empresa_SolicitudesSinAsignar).
+        Assert.NotEqual("0", New GSQL(Conexion()).sql_SeleccionValor("SELECT COUNT(*) FROM Katios K INNER JOIN TProcesos T ON K.IdKatios = T.IDKatios WHERE T.IDKatios = 'DEMO'", lError, sError))
         Assert.Equal(0L, lError)
     End Sub
 
@@ -185,6 +187,15 @@ Public Class GsqlTests
             "SELECT IdKatios AS [@Id], IUEmpresa '@IU', Empresa AS [DATOS/Nombre] FROM Katios WHERE IdKatios = 'DEMO' FOR XML PATH('EMPRESA'), ROOT('RESPUESTA'), TYPE", lError, sError)
         Assert.Equal(0L, lError)
         Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO'][@IU='900000001']/DATOS/Nombre").InnerText)
+    End Sub
+
+    ' A FOR XML query wrapped in SELECT ( ... ) (Websites' Amazon offers) answers the inner query's XML.
+    <Fact>
+    Public Sub ForXmlInsideSelectOfASubquery()
+        Dim lError As Long, sError As String = ""
+        Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLV2(
+            "SELECT(SELECT IdKatios AS 'Id', Empresa FROM Katios WHERE IdKatios = 'DEMO' FOR XML RAW('K'), ROOT('RESPUESTA'), TYPE)", lError, sError)
+        Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/K[@Id='DEMO']/@Empresa").Value)
     End Sub
 
     ' A declared variable keeps its type where PostgreSQL can't infer one (CONCAT), also when NULL.
