@@ -471,6 +471,14 @@ namespace SqlServerStandIn
                 if (node.ColumnName != null && (node.ColumnName.LastTokenIndex < node.Expression.FirstTokenIndex || node.ColumnName.ValueExpression != null))
                     nodes[node.FirstTokenIndex] = (node.LastTokenIndex,
                         () => Emit(node.Expression.FirstTokenIndex, node.Expression.LastTokenIndex) + " AS \"" + node.ColumnName.Value + "\"");
+                // A column named without an alias keeps the name as the query writes it (SQL Server's result
+                // column), not the case the table declares: SELECT TIPO FROM ...  ->  "Tipo" AS "TIPO"
+                else if (node.ColumnName == null && node.Expression is ColumnReferenceExpression c && c.ColumnType == ColumnType.Regular)
+                {
+                    var id = c.MultiPartIdentifier.Identifiers.Last();
+                    if (!after.TryGetValue(node.LastTokenIndex, out var l)) after[node.LastTokenIndex] = l = new();
+                    l.Add(() => Token(id.LastTokenIndex) == "\"" + id.Value + "\"" ? "" : " AS \"" + id.Value + "\"");
+                }
             }
 
             public override void Visit(QuerySpecification node)

@@ -151,6 +151,16 @@ Public Class GsqlTests
             "SELECT K.IdKatios AS Id, (SELECT A.BaseDatos FROM Katios A WHERE A.IdKatios = K.IdKatios FOR JSON PATH) AS BD FROM Katios K WHERE K.IdKatios = 'DEMO' FOR JSON PATH, ROOT('Empresas')", lError, sError).Replace(" ", ""))
     End Sub
 
+    ' A column named without an alias is named in the result as the query writes it, as SQL Server does,
+    ' not in the case the table declares.
+    <Fact>
+    Public Sub ColumnWithoutAlias_KeepsTheQuerysSpelling()
+        Dim lError As Long, sError As String = ""
+        Dim sJson = New GSQL(Conexion()).sql_SeleccionValor("SELECT K.EMPRESA, IdKatios FROM Katios K WHERE IdKatios = 'DEMO' FOR JSON PATH", lError, sError)
+        Assert.Contains("""EMPRESA""", sJson)
+        Assert.Contains("""IdKatios""", sJson)
+    End Sub
+
     ' A FOR XML RAW or AUTO subquery nests as XML in its outer FOR XML, and is NULL without rows.
     <Fact>
     Public Sub ForXmlSubquery_NestsAsXml()
