@@ -124,6 +124,22 @@ Module Ejemplo
         Dim oSaldos As PrestamosSdos = New FRNKatios("DEMO").get_OPrestamoObj(oCredito.IdPrestamo, "").PRSTMSSALDOS
         Console.WriteLine("PrestamosSdos: Cpagadas " & oSaldos.Cpagadas & ", KPAGADO " & oSaldos.KPAGADO & ", IPAGADO " & oSaldos.IPAGADO & ", SaldoCapital " & oSaldos.SaldoCapital)
 
+        ' 12. The loan engine's other purposes: a simulation, persons, a query run as a process's, an upload, a mail's journal entry.
+        Dim pSim As New PRSTSM() : pSim.CapitalInicial = 2000000 : pSim.Interes = 2 : pSim.Plazo = 12
+        pSim.IdLorrinix = "DEMO" : pSim.Producto = "LIBRANZA" : pSim.IdTipoPrestamo = "FIJA" : pSim.CapitalSolicitado = 2000000 : pSim.FechaInicial = #1/15/2027#
+        Console.WriteLine("FRNKatios.prestamos_Simulacion: " & New FRNKatios("DEMO").prestamos_Simulacion("1", "900", "", pSim.TraerPlanXML(False).OuterXml).SelectSingleNode("//VCuotaCorriente").OuterXml)
+        Console.WriteLine("FRNKatios.getPersonasCTA: " & New FRNKatios("DEMO").getPersonasCTA("Perez", "DEMO", False).OuterXml)
+        Dim oEmpresa = New NPersona(sConexion, "DEMO").get_PersonaxIDGeneralJ("3", "900000001")
+        Console.WriteLine("NPersona.get_PersonaxIDGeneralJ: " & oEmpresa.Nombre & ", representante " & oEmpresa.NumeroDocRepresentanteLegal)
+        Console.WriteLine("RNProceso.Ejecutar: " & New RNProceso("DEMO", "1", "80000001").Ejecutar("SELECT Ctivo, Estado FROM TProcesos WHERE IDKatios = 'DEMO' AND Ctivo LIKE '9000%'").Tables(0).Rows.Count & " procesos")
+        Dim sSubidas As String = Configuration.ConfigurationManager.AppSettings("pathBaseImg")
+        IO.Directory.CreateDirectory(sSubidas) : IO.File.WriteAllText(sSubidas & "/cedula.pdf", "%PDF-1.4 cedula")
+        Console.WriteLine("FRNGenerales.insertUpdateArchivoLocal: " & New FRNGenerales("DEMO").insertUpdateArchivoLocal("79000001", "DEMO", "CEDULA", "Cedula", Today.ToString("yyyy/MM/dd"),
+            "Persona\CC\79000001\Cliente\CEDULA", "cedula.pdf", "Imagenes", "", ".pdf", "CC", Today.ToString("yyyy/MM/dd"), "", "", "Cliente", "", "WEB", "1", "").OuterXml & " " &
+            New GSQL(sConexion).sql_SeleccionValor("SELECT TOP 1 Nombre FROM FileSystem WHERE IdKatios = 'DEMO' AND NDoc = '79000001' AND Tipo = 'CEDULA' ORDER BY FechaSubida DESC"))
+        IO.File.WriteAllText(sSubidas & "/pagare.pdf", "%PDF-1.4 pagare")
+        Console.WriteLine("FRNKatios.AddDiarioNotificacion: " & New FRNKatios("DEMO").AddDiarioNotificacion("MAIL", "1", "79000001", oCredito.IdPrestamo, "ana@cliente.example", True, "Pagare", sSubidas & "/pagare.pdf").SelectSingleNode("//TRANSACCION").OuterXml)
+
         ' 7. Application checks: a change to DESEMBOLSO with an active reason is refused.
         Console.WriteLine("ValidaSolicitud.validaCuasales: " & New ValidaSolicitud().validaCuasales(New PrisaDex.Solicitud With {.EstadoA = "RADICACION",
             .Estado = "DESEMBOLSO", .Causales = New List(Of PrisaDex.Causales) From {New PrisaDex.Causales With {.Estado = "ACTIVO"}}}))

@@ -85,4 +85,62 @@ Public Class PrestamoMotorTests
         oSinDesembolso.closeConnection()
     End Sub
 
+    ' prestamos_Simulacion: the plan of the caller's capture, normalised by the company's product, nothing written.
+    <Fact>
+    Public Sub Simulacion_DaElPlanDelCapitalPedido()
+        Dim p As New PRSTSM() : p.CapitalInicial = 2000000 : p.Interes = 2 : p.Plazo = 12
+        p.IdLorrinix = "DEMO" : p.Producto = "LIBRANZA" : p.IdTipoPrestamo = "FIJA" : p.CapitalSolicitado = 2000000 : p.FechaInicial = #1/15/2027#
+        Dim xPlan = New FRNKatios("DEMO").prestamos_Simulacion("1", "900", "", p.TraerPlanXML(False).OuterXml)
+        ' Pmt(2%, 12, 2000000) = 189119.19, floored.
+        Assert.Equal("189119", xPlan.SelectSingleNode("/PRESTAMO/ENCABEZADO/VCuotaCorriente").InnerText)
+    End Sub
+
+    ' getPersonasCTA finds the persons by document or name; get_PersonaxIDGeneralJ reads a legal person.
+    <Fact>
+    Public Sub Personas_SeEncuentranPorNombreYLaJuridicaConSuRepresentante()
+        Dim xPersonas = New FRNKatios("DEMO").getPersonasCTA("Perez", "DEMO", False)
+        Assert.NotNull(xPersonas.SelectSingleNode("//personas[@tndoc='CC-79000001' and @nombres='Carlos Perez']"))
+        Dim oEmpresa = New NPersona(New FRNKatios("DEMO").getEmpresaBDat(), "DEMO").get_PersonaxIDGeneralJ("3", "900000001")
+        Assert.Equal("Empresa Demo S.A.S.", oEmpresa.Nombre)
+        Assert.Equal("79000001", oEmpresa.NumeroDocRepresentanteLegal)
+    End Sub
+
+    ' RNProceso.Ejecutar runs the caller's query in its own transaction and answers its rows.
+    <Fact>
+    Public Sub Proceso_EjecutarDaLasFilasDeLaConsulta()
+        Dim oDatos = New RNProceso("DEMO", "1", "80000001").Ejecutar("SELECT Ctivo, TDoc, NDoc FROM TProcesos WHERE IDKatios = 'DEMO' AND Ctivo IN ('900001', '900002') ORDER BY Ctivo")
+        Assert.Equal(2, oDatos.Tables(0).Rows.Count)
+        Assert.Equal("52000002", oDatos.Tables(0).Rows(1)("NDoc"))
+    End Sub
+
+    ' insertUpdateArchivo through ElraZo (FRNGenerales.insertUpdateArchivoLocal): a person's upload gets the
+    ' next name of its folder, is kept under SYNC, moved into the storage's spool and registered in FileSystem.
+    <Fact>
+    Public Sub Archivo_SeGuardaConElSiguienteNombreYSeRegistra()
+        Dim sBase As String = Configuration.ConfigurationManager.AppSettings("pathBaseImg")
+        Dim sCons As String = New GSQL(New FRNKatios("DEMO").getEmpresaBDat()).sql_SeleccionValor("SELECT ISNULL(MAX(Cons), 0) + 1 FROM FileSystem WHERE IdKatios = 'DEMO' AND NDoc = '52000002' AND TipoProd = 'Cliente'")
+        IO.File.WriteAllText(sBase & "/subida.pdf", "%PDF-1.4 cedula")
+        Dim xRta = New FRNGenerales("DEMO").insertUpdateArchivoLocal("52000002", "DEMO", "CEDULA", "Cedula", "2026/12/15", "Persona\CC\52000002\Cliente\CEDULA", "subida.pdf", "Imagenes",
+                                                                   "", ".pdf", "CC", "2026/12/15", "", "", "Cliente", "", "WEB", "1", "")
+        Assert.Equal("0", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Dim sNombre As String = "CEDULA_52000002_" & sCons & ".pdf"
+        Assert.True(IO.File.Exists(sBase & "/Imagenes/DEMO/Persona/CC/52000002/Cliente/CEDULA/" & sNombre))
+        Assert.True(IO.File.Exists(sBase & "/SpoolImagenes/Imagenes-DEMO-Persona-CC-52000002-Cliente-CEDULA-" & sNombre))
+        Assert.Equal("15", New GSQL(New FRNKatios("DEMO").getEmpresaBDat()).sql_SeleccionValor("SELECT fileSize FROM FileSystem WHERE IdKatios = 'DEMO' AND Nombre = '" & sNombre & "'"))
+    End Sub
+
+    ' AddDiarioNotificacion: a mail's journal entry (0903) waiting for the mail engine, with its attachment
+    ' under the entry's folder; a required attachment that isn't there answers the code's error.
+    <Fact>
+    Public Sub Notificacion_DejaLaEntradaEnEsperaConSuAdjunto()
+        Dim sAdjunto As String = IO.Path.Combine(IO.Path.GetTempPath(), "Pagare" & DateTime.Now.Ticks & ".pdf")
+        IO.File.WriteAllText(sAdjunto, "%PDF-1.4 pagare")
+        Dim xRta = New FRNKatios("DEMO").AddDiarioNotificacion("MAIL", "1", "79000001", "990001", "ana@cliente.example", True, "Pagare", sAdjunto)
+        Dim sIdDiario As String = xRta.SelectSingleNode("//TRANSACCION/@IdDiario").Value
+        Assert.Equal("ESPERA", New GSQL(New FRNKatios("DEMO").getEmpresaBDat()).sql_SeleccionValor("SELECT Ref2 FROM Diario WHERE IdKatios = 'DEMO' AND IdTrx = '0903' AND IdDiario = " & sIdDiario))
+        Assert.True(IO.File.Exists("/tmp/sistema/diario/DEMO/" & sIdDiario & "/ADJUNTO/" & IO.Path.GetFileName(sAdjunto)))
+        Dim xSinAdjunto = New FRNKatios("DEMO").AddDiarioNotificacion("MAIL", "1", "79000001", "990001", "ana@cliente.example", True, "Pagare", "/tmp/no-existe.pdf")
+        Assert.Equal("No se encuentra el archivo: /tmp/no-existe.pdf", xSinAdjunto.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText)
+    End Sub
+
 End Class
