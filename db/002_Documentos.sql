@@ -134,6 +134,29 @@ CREATE TABLE IF NOT EXISTS "FileSDetalle" (
     PRIMARY KEY ("IdKatios", "IdDiario", "IdFileSystem", "IdDetalle")
 );
 
+-- The header of a batch of the document-control (update_file_system): its journal entry and, once
+-- every document passed, the memo of the batch (its date, the user, each loan with its documents
+-- and schedule).
+CREATE TABLE IF NOT EXISTS "FileSEnc" (
+    "IdKatios" varchar(20)   NOT NULL,
+    "IdDiario" numeric(18,0) NOT NULL,
+    "Fecha"    timestamp DEFAULT now(),
+    "Memo"     text,
+    PRIMARY KEY ("IdKatios", "IdDiario")
+);
+
+-- The projects of a company's processes (Proyectos_Listar; a sales project of VENTAS): the file that
+-- holds each project (its heading and the loans it takes, as RNExportar.generateCarpetaVentas reads it).
+CREATE TABLE IF NOT EXISTS "Proyectos" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "IdProceso"   varchar(30)  NOT NULL,
+    "Proyecto"    varchar(30)  NOT NULL,
+    "Descripcion" varchar(200),
+    "Estado"      varchar(20) DEFAULT 'ACTIVO',
+    "Path"        varchar(500),
+    PRIMARY KEY ("IdKatios", "IdProceso", "Proyecto")
+);
+
 -- nbx_ADDFileSystem (caller: RNDocumentos.addImgToFileSystem, newImgPrd): records a product's
 -- image (SKP1, variant SKP2) under Productos/SKP1 as SKP1_SKP2_Cons.ext, Cons its order, and
 -- answers in @respuesta RESPUESTA/IMG with the row (IdKatios, Path, Nombre, Codigo).
@@ -304,6 +327,58 @@ BEGIN
     VALUES ("IDKATIOS", "IDDIARIO", f."Codigo", coalesce(nullif("FILEIDDETALLE", '')::integer, 1), "UBICFISICA", sAnterior);
 END $$;
 
+-- insert_enc_update_file_system / update_FileSEnc (callers: RNFiles.update_file_system): the
+-- header of a batch of the document-control by its journal entry, then its memo.
+CREATE OR REPLACE PROCEDURE "insert_enc_update_file_system"("IDKATIOS" varchar, "IDDIARIO" numeric, "MEMO" text DEFAULT '')
+LANGUAGE sql AS $$
+    INSERT INTO "FileSEnc" ("IdKatios", "IdDiario", "Memo") VALUES ($1, $2, coalesce($3, ''))
+$$;
+
+CREATE OR REPLACE PROCEDURE "update_FileSEnc"("ID_KATIOS" varchar, "ID_DIARIO" numeric, "MEMO" text)
+LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "FileSEnc" e SET "Memo" = "MEMO" WHERE e."IdKatios" = "ID_KATIOS" AND e."IdDiario" = "ID_DIARIO";
+    IF NOT FOUND THEN RAISE EXCEPTION 'No existe el encabezado del diario %', "ID_DIARIO"; END IF;
+END $$;
+
+-- get_enc_update_fs (caller: RNFiles.armar_enc_update_fs): the loan's schedule as the release of a
+-- title checks it: the loan (PST) with its start, its paid instalments (PS) and each instalment's
+-- due date (Am, from the disbursement's instalments).
+CREATE OR REPLACE FUNCTION "get_enc_update_fs"("ID_KATIOS" varchar, "IDPRESTAMO" varchar) RETURNS xml
+LANGUAGE plpgsql STABLE AS $$
+BEGIN
+    RETURN (SELECT xmlelement(name "AMORTIZACION", xmlelement(name "PST", xmlattributes(p."IdPrestamo" AS "IdPrestamo",
+            to_char(p."FechaInicial", 'YYYY-MM-DD') AS "FechaInicial", p."Plazo" AS "Plazo", p."IdEstado" AS "IdEstado"),
+        xmlelement(name "PS", xmlattributes(p."Cpagadas" AS "Cpagadas", p."Cvencidas" AS "Cvencidas", p."SaldoCapital" AS "SaldoCapital"),
+            (SELECT xmlagg(xmlelement(name "Am", xmlattributes(a."Cuota" AS "Cuota", to_char(a."FechaVencimiento", 'YYYY-MM-DD') AS "FechaVencimiento",
+                    a."CapitalAlVencimiento" AS "CapitalAlVencimiento")) ORDER BY a."Cuota")
+             FROM "AmortizacionDesembolso" a WHERE a."IdKatios" = p."IdKatios" AND a."IdPrestamo" = p."IdPrestamo"))))
+        FROM "Prestamos" p WHERE p."IdKatios" = "ID_KATIOS" AND p."IdPrestamo"::text = "IDPRESTAMO");
+END $$;
+
+-- Proyectos_Listar (caller: RNExportar.listarProyectos): the projects of the process (and of the other
+-- processes listed in Procesos, separated by commas), or only the one named, each with the path of its file.
+CREATE OR REPLACE FUNCTION "Proyectos_Listar"("idLorrinix" varchar, "idProceso" varchar, "proyecto" varchar DEFAULT NULL, "Procesos" varchar DEFAULT '')
+RETURNS xml LANGUAGE plpgsql STABLE AS $$
+BEGIN
+    RETURN xmlelement(name "RESPUESTA", (SELECT xmlagg(xmlelement(name "PROYECTOS", xmlattributes(p."IdProceso" AS "IdProceso",
+            p."Proyecto" AS "Proyecto", p."Descripcion" AS "Descripcion", p."Estado" AS "Estado"), xmlelement(name "PATH", p."Path")) ORDER BY p."Proyecto")
+        FROM "Proyectos" p WHERE p."IdKatios" = "idLorrinix"
+          AND (p."IdProceso" = "idProceso" OR (',' || coalesce("Procesos", '') || ',') LIKE '%,' || p."IdProceso" || ',%')
+          AND (coalesce("proyecto", '') = '' OR p."Proyecto" = "proyecto")));
+END $$;
+
+-- DOC_GETSOLICITUDJSON (the Origen of DEMO's generated export document, run by RNExportar.CargaDocJson):
+-- the application and its debtor as JSON, the data of the report.
+CREATE OR REPLACE FUNCTION "DOC_GETSOLICITUDJSON"("IDKATIOS" varchar, "SOLICITUD" varchar) RETURNS SETOF text
+LANGUAGE plpgsql STABLE AS $$
+BEGIN
+    RETURN QUERY SELECT json_build_object('Solicitud', s."IdSolicitud", 'TDoc', s."TDoc", 'NDoc', s."NDoc", 'Descripcion', s."Descripcion",
+            'Producto', s."Producto", 'Valor', s."Valor", 'Plazo', s."Plazo", 'Nombres', trim(coalesce(p."Nombres", '') || ' ' || coalesce(p."Apellidos", '')))::text
+        FROM "SolicitudesxFondo" s LEFT JOIN "Personas" p ON p."IdKatios" = s."IdKatios" AND p."TDoc" = s."TDoc" AND p."NDoc" = s."NDoc"
+        WHERE s."IdKatios" = "IDKATIOS" AND s."IdSolicitud" = "SOLICITUD";
+END $$;
+
 -- SP_QueryDoc (caller: RNFrmPdfSign.queryDoc): the signers of a document made for a document number,
 -- in their order; the first one's state says whether its form still takes fresh data (PENDIENTE).
 CREATE OR REPLACE FUNCTION "SP_QueryDoc"("IDKATIOS" varchar, "IDDOC" varchar, "SNODOC" varchar) RETURNS xml
@@ -410,4 +485,9 @@ ON CONFLICT DO NOTHING;
 INSERT INTO "DocumentosxNoDocXTercero" ("IdKatios", "IdDoc", "NoDoc", "Tdoc", "NDoc", "IdDocNoDocNDoc", "FechaFirma", "Celular", "CelularValidacion", "Email", "Orden", "Estado") VALUES
     ('DEMO', 'PAGARE', '990001', 'CC', '79000001', '79000001990001', '2024-03-02 09:30:00', '3001110001', '1', 'carlos.perez@demo.example', 1, 'FIRMADO'),
     ('DEMO', 'PAGARE', '990001', 'CC', '52000002', '52000002990001', '', '3001110002', '', 'marta.gomez@demo.example', 2, 'PENDIENTE')
+ON CONFLICT DO NOTHING;
+-- A sales project of DEMO (process VENTAS): its file (host/start.sh puts it under Docs) sells the loans
+-- 990201 and 990202 (their applications 920101 and 920102, in 009_RenveRex.sql).
+INSERT INTO "Proyectos" ("IdKatios", "IdProceso", "Proyecto", "Descripcion", "Path") VALUES
+    ('DEMO', 'VENTAS', '7001', 'Venta de cartera libranza 2026', '/tmp/sistema/files/Docs/DEMO/ProyectoVentas7001.json')
 ON CONFLICT DO NOTHING;

@@ -6,7 +6,7 @@ set -e
 repo=$(cd "$(dirname "$0")/.." && pwd)
 run=/tmp/sistema
 work=$run/host
-mkdir -p "$work/tmp" "$run/files/SYNC" "$run/files/TEMP/PDF" "$run/ftp" "$run/diario" "$run/fe" "$run/identidad" "$run/reconocer" "$run/trace"
+mkdir -p "$work/tmp" "$run/files/SYNC" "$run/files/TEMP/PDF" "$run/files/Test" "$run/ftp" "$run/diario" "$run/fe" "$run/identidad" "$run/reconocer" "$run/trace"
 # The demo company's configuration documents (SMS and mail settings, the state changes refused
 # while an application has an active reason, how an application's folder is exported, the notices' stylesheets), in the apps' storage folder.
 cp "$repo/009_RenveRex/src/Configuracion.xml" "$repo/009_RenveRex/src/ConfigValidaCausales.xml" "$repo/002_Documentos/src/configDocDEMO.json" "$run/files/"

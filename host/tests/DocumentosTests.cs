@@ -133,8 +133,9 @@ namespace Host.Tests
         public void LaCarpetaDeLaSolicitudYLaUltimaFacturacionDelPrestamoSeExportan()
         {
             string sNDoc = PersonasTests.RegistrarPersona(goHost, "Eva", "Exporta"), sSol = NuevaSolicitud(sNDoc);
+            byte[] aPdf = File.ReadAllBytes("/tmp/sistema/files/SYNC/Imagenes/DEMO/xFirmar/PAGARE.pdf");
             foreach (string sDoc in new[] { "CEDULA", "CEDULA", "RUT" })
-                Subir("Documentos/Documentos/UploadFileSolicitud/DEMO", "doc.pdf", sDoc + " de " + sNDoc, Campo("data", "{data:[{id:'1',ndoc:'" + sNDoc + "',tdoc:'1',documento:'" + sDoc + "'}]}"));
+                Subir("Documentos/Documentos/UploadFileSolicitud/DEMO", "doc.pdf", aPdf, Campo("data", "{data:[{id:'1',ndoc:'" + sNDoc + "',tdoc:'1',documento:'" + sDoc + "'}]}"));
             // The first identity document is rejected: the company's export leaves it out.
             string sCarpetas = goHost.Call(HttpMethod.Get, "Documentos/AdminDocs/getCarptasByAccion?Accion=CARGAR&Entidad=PERSONA&IdKatios=DEMO&TDoc=1&NDoc=" + sNDoc + "&Solicitud=&perfilDocumentos=ASESOR").Body;
             goHost.Call(HttpMethod.Get, "Documentos/AdminDocs/updateEstadoFileSystemByCodigo?codigo=" + Regex.Match(sCarpetas, @"Codigo\D+(\d+)").Groups[1].Value + "&estado=rechazado&idKatios=DEMO");
@@ -143,6 +144,17 @@ namespace Host.Tests
             Assert.Contains("Identidad/CEDULA_" + sNDoc + "_2.pdf", sZip);
             Assert.DoesNotContain("CEDULA_" + sNDoc + "_1.pdf", sZip);
             Assert.Contains("Tributario/RUT " + sNDoc + ".pdf", sZip);
+            // The active identity documents merged in one, and the sheet made from the application's data.
+            Assert.Contains("Identidad/CEDULAS " + sNDoc + ".pdf", sZip);
+            Assert.Contains("Solicitud/Caratula " + sSol + ".pdf", sZip);
+
+            // A sales project (the demo 7001, its file naming two loans' applications): each application's folder in the project's zip.
+            string sSubido = Subir("Documentos/Documentos/UploadFileSolicitud/DEMO", "doc.pdf", aPdf, Campo("data", "{data:[{id:'1',ndoc:'10990202',tdoc:'CC',documento:'CEDULA'}]}")).Body;
+            oAnswer = goHost.Call(HttpMethod.Post, "Documentos/ExportarDocumentos/exportarCarpetaxSolicitud", "{idKatios:'DEMO',IdSolicitud:'7001',IdProceso:'VENTAS'}");
+            sZip = File.ReadAllText(Regex.Match(oAnswer.Body, "DESCRIPCION\":\"(.+?7001\\.zip)").Groups[1].Value.Replace("\\\\", "/"));
+            Assert.Contains("10990202 920102/Identidad/" + Regex.Match(sSubido, "CEDULA_10990202_\\d+").Value + ".pdf", sZip);
+            Assert.Contains("10990201 920101/Solicitud/Caratula 920101.pdf", sZip);
+            Assert.Contains("nombre de archivo: ..", goHost.Call(HttpMethod.Post, "Documentos/ExportarDocumentos/exportarCarpetaxSolicitud", "{idKatios:'DEMO',IdSolicitud:'..',IdProceso:'VENTAS'}").Body);
 
             // The journal entry of the loan's last billing; a loan never billed answers the procedure's error.
             Assert.Contains("Causacion cuota 2 prestamo 990001", goHost.Call(HttpMethod.Post, "Documentos/ExportarDocumentos/exportarArchivo", "{idKatios:'DEMO',TIPOXML:'UF',idPrestamo:'990001'}").Body);
@@ -198,6 +210,8 @@ namespace Host.Tests
             Assert.Equal("nota de prueba", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getFilexPath?path=/tmp/sistema/files/SYNC/" + sCarpeta + "/nota.txt").Body);
             Assert.Equal("en la base", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getFilexPath?path=/tmp/sistema/files/" + sCarpeta + "/base.txt").Body);
             Assert.Equal("file not found", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getFilexPath?path=/tmp/sistema/files/" + sCarpeta + "/otro.txt").Body);
+            oAnswer = Subir("Documentos/Documentos/upload_fileTest/DEMO", "foto.png", "foto de prueba");
+            Assert.Equal("foto de prueba", File.ReadAllText(Regex.Match(oAnswer.Body, @"PATH:(.+?\.jpg)").Groups[1].Value.Replace("\\\\", "/")));
             // upload_file takes images only.
             Assert.Contains("La extension no es permitida", Subir("Documentos/Documentos/upload_file/DEMO", "nota.txt", "x", Campo("ruta", sCarpeta)).Body);
         }
@@ -244,6 +258,14 @@ namespace Host.Tests
             // A barcode without its loan's digits, or without a location, is refused.
             Assert.Equal(HttpStatusCode.BadRequest, goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/UpdateFileSystem/DEMO", Registrar("0212", "BOVEDA1")).Status);
             Assert.Contains(sCodigo, goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/UpdateFileSystem/DEMO", Registrar(sCodigo, "")).Body);
+
+            // A batch with titles (type 01) for the client: a title goes only once its loan paid its instalment (the demo
+            // loan 990201 has paid 2 of its 6, 990202 none); any other document goes as it is.
+            string Lote(params string[] aCodebar) => "{sTDocActivo:'1',sNDocActivo:'80000001',fecha_doc:'2026-03-04',jsonDocs:[" +
+                string.Join(",", Array.ConvertAll(aCodebar, c => "{docUbiDesc:'CLIENTETIT',docCodebar:'" + c + "'}")) + "]}";
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/update_file_system/DEMO", Lote("01990201002", "02990202001")).Status);
+            Assert.Contains("titulo: 01990201004 porque no se ha pagado la cuota", goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/update_file_system/DEMO", Lote("01990201004")).Body);
+            Assert.Contains("no se han pagado cuotas a la fecha", goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/update_file_system/DEMO", Lote("01990202001")).Body);
         }
     }
 }

@@ -451,7 +451,7 @@ namespace Documentos.Controllers
                         }
                         else
                         {
-                            saveLocation = "F:\\Test\\" + System.DateTime.Now.ToString("yyyyMMddhhmmss") + ".jpg";
+                            saveLocation = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\Test\\" + System.DateTime.Now.ToString("yyyyMMddhhmmss") + ".jpg";
                             img.SaveAs(saveLocation);
                             Trace.we7Trace.GetInstance.escribir(1, "UploadDocumentoToFolderSYNC", "PATH:" + saveLocation);
                             xmlResult = adminXml.ArmarRtaErrorV2("0", "PATH:" + saveLocation);

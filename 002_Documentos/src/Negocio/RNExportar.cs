@@ -412,7 +412,7 @@ namespace Documentos.Negocio
                     string nombreArchivo = "";
                     string sFecha = DateTime.Today.ToString("dd-MM-yyyy");
 
-                    string carpetaTotal = @"G:\TEMP\";
+                    string carpetaTotal = BaseDirectory + "\\TEMP\\";
 
                     string tipo = jObjDoc["Tipo"].ToString().ToUpper();
                     Trace.we7Trace.GetInstance.escribir(1, "exportarCarpetaxSolicitud", "tipo: " + tipo);
@@ -444,7 +444,7 @@ namespace Documentos.Negocio
                         }
                         // A fixed temporary file is used for every generated report, and its
                         // contents are copied with overwrite into the destination.
-                        sdestino = "F:\\Temp\\Temporal.pdf";
+                        sdestino = BaseDirectory + "\\TEMP\\Temporal.pdf";
                         // For GENERADO, Origen is the name of a stored procedure rather than a
                         // folder. Its JSON result feeds the report whose code is given in Codigo.
                         jobjDocument = CargaDocJson(jObjDoc["Origen"].ToString(), sCtivoProceso);
@@ -683,10 +683,8 @@ namespace Documentos.Negocio
             // Iterate through Sub Directories
             foreach (DirectoryInfo di in dir.GetDirectories())
             {
-                // Create Path To Directory
-                string targetDirectoryPath = Path.Combine(destinationDir, di.Name);
-                // Recursively Call Copy Directory
-                CopyDirectory(di.FullName, targetDirectoryPath);
+                // Recursively Call Copy Directory (it adds the subdirectory's name itself)
+                CopyDirectory(di.FullName, destinationDir);
             }
 
         }
