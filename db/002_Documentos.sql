@@ -487,7 +487,7 @@ INSERT INTO "DocumentosxNoDocXTercero" ("IdKatios", "IdDoc", "NoDoc", "Tdoc", "N
     ('DEMO', 'PAGARE', '990001', 'CC', '52000002', '52000002990001', '', '3001110002', '', 'marta.gomez@demo.example', 2, 'PENDIENTE')
 ON CONFLICT DO NOTHING;
 -- A sales project of DEMO (process VENTAS): its file (host/start.sh puts it under Docs) sells the loans
--- 990201 and 990202 (their applications 920101 and 920102, in 009_RenveRex.sql).
+-- 990301 and 990302 (their applications 920101 and 920102, in 009_RenveRex.sql).
 INSERT INTO "Proyectos" ("IdKatios", "IdProceso", "Proyecto", "Descripcion", "Path") VALUES
     ('DEMO', 'VENTAS', '7001', 'Venta de cartera libranza 2026', '/tmp/sistema/files/Docs/DEMO/ProyectoVentas7001.json')
 ON CONFLICT DO NOTHING;

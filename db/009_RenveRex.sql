@@ -2495,23 +2495,23 @@ SELECT 'DEMO', d, c, k, v, CASE k WHEN 2 THEN v ELSE 0 END, CASE k WHEN 1 THEN v
 FROM (VALUES (9000001, 1002, 2, 475000), (9000001, 1003, 1, 475000), (9000002, 1002, 2, 468000), (9000002, 1003, 1, 468000)) x(d, c, k, v)
 WHERE NOT EXISTS (SELECT 1 FROM "Detalle" e WHERE e."IdKatios" = 'DEMO' AND e."IdDiario" = x.d);
 -- Documentos' document control and sales export (personas): two loans of a sales project (7001, in
--- 002_Documentos.sql) with their applications and their instalments' due dates; 990201 has paid two
--- instalments, 990202 none. The generated sheet of an exported application is the report CARATULA.
+-- 002_Documentos.sql) with their applications and their instalments' due dates; 990301 has paid two
+-- instalments, 990302 none. The generated sheet of an exported application is the report CARATULA.
 INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "TipoPersona") VALUES
-    ('DEMO', 'CC', '10990201', 'Rosa', 'Diaz', 'NATURAL'), ('DEMO', 'CC', '10990202', 'Jorge', 'Ruiz', 'NATURAL')
+    ('DEMO', 'CC', '10990301', 'Rosa', 'Diaz', 'NATURAL'), ('DEMO', 'CC', '10990302', 'Jorge', 'Ruiz', 'NATURAL')
 ON CONFLICT DO NOTHING;
 INSERT INTO "SolicitudesxFondo" ("IdKatios", "IdSolicitud", "Fecha", "Valor", "Plazo", "Producto", "TDoc", "NDoc", "Descripcion") VALUES
-    ('DEMO', '920101', '2026-01-10', 2400000, 6, 'LIBRANZA', 'CC', '10990201', 'Libranza Rosa Diaz'),
-    ('DEMO', '920102', '2026-02-05', 1800000, 6, 'LIBRANZA', 'CC', '10990202', 'Libranza Jorge Ruiz')
+    ('DEMO', '920101', '2026-01-10', 2400000, 6, 'LIBRANZA', 'CC', '10990301', 'Libranza Rosa Diaz'),
+    ('DEMO', '920102', '2026-02-05', 1800000, 6, 'LIBRANZA', 'CC', '10990302', 'Libranza Jorge Ruiz')
 ON CONFLICT DO NOTHING;
 INSERT INTO "Prestamos" ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion", "FechaInicial", "CapitalInicial", "SaldoCapital", "Plazo",
     "IdEstado", "Producto", "Ctivo", "Cpagadas", "Solicitud", "IdProyectoVenta") VALUES
-    ('DEMO', 990201, 'CC', '10990201', 'Libranza Rosa Diaz', '2026-01-15', 2400000, 1600000, 6, 'VIGENTE', 'LIBRANZA', 201, 2, '920101', '7001'),
-    ('DEMO', 990202, 'CC', '10990202', 'Libranza Jorge Ruiz', '2026-02-10', 1800000, 1800000, 6, 'VIGENTE', 'LIBRANZA', 202, 0, '920102', '7001')
+    ('DEMO', 990301, 'CC', '10990301', 'Libranza Rosa Diaz', '2026-01-15', 2400000, 1600000, 6, 'VIGENTE', 'LIBRANZA', 301, 2, '920101', '7001'),
+    ('DEMO', 990302, 'CC', '10990302', 'Libranza Jorge Ruiz', '2026-02-10', 1800000, 1800000, 6, 'VIGENTE', 'LIBRANZA', 302, 0, '920102', '7001')
 ON CONFLICT DO NOTHING;
 INSERT INTO "AmortizacionDesembolso" ("IdKatios", "IdPrestamo", "Cuota", "FechaVencimiento", "CapitalAlVencimiento")
 SELECT 'DEMO', p, c, f + make_interval(months => c), k - k * c / 6
-FROM (VALUES (990201, date '2026-01-15', 2400000), (990202, date '2026-02-10', 1800000)) x(p, f, k), generate_series(1, 6) c
+FROM (VALUES (990301, date '2026-01-15', 2400000), (990302, date '2026-02-10', 1800000)) x(p, f, k), generate_series(1, 6) c
 WHERE NOT EXISTS (SELECT 1 FROM "AmortizacionDesembolso" a WHERE a."IdKatios" = 'DEMO' AND a."IdPrestamo" = x.p);
 INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES ('DEMO', 730, '2', 'Caratula de la solicitud', 'Caratula.mrt')
 ON CONFLICT DO NOTHING;

@@ -149,11 +149,11 @@ namespace Host.Tests
             Assert.Contains("Solicitud/Caratula " + sSol + ".pdf", sZip);
 
             // A sales project (the demo 7001, its file naming two loans' applications): each application's folder in the project's zip.
-            string sSubido = Subir("Documentos/Documentos/UploadFileSolicitud/DEMO", "doc.pdf", aPdf, Campo("data", "{data:[{id:'1',ndoc:'10990202',tdoc:'CC',documento:'CEDULA'}]}")).Body;
+            string sSubido = Subir("Documentos/Documentos/UploadFileSolicitud/DEMO", "doc.pdf", aPdf, Campo("data", "{data:[{id:'1',ndoc:'10990302',tdoc:'CC',documento:'CEDULA'}]}")).Body;
             oAnswer = goHost.Call(HttpMethod.Post, "Documentos/ExportarDocumentos/exportarCarpetaxSolicitud", "{idKatios:'DEMO',IdSolicitud:'7001',IdProceso:'VENTAS'}");
             sZip = File.ReadAllText(Regex.Match(oAnswer.Body, "DESCRIPCION\":\"(.+?7001\\.zip)").Groups[1].Value.Replace("\\\\", "/"));
-            Assert.Contains("10990202 920102/Identidad/" + Regex.Match(sSubido, "CEDULA_10990202_\\d+").Value + ".pdf", sZip);
-            Assert.Contains("10990201 920101/Solicitud/Caratula 920101.pdf", sZip);
+            Assert.Contains("10990302 920102/Identidad/" + Regex.Match(sSubido, "CEDULA_10990302_\\d+").Value + ".pdf", sZip);
+            Assert.Contains("10990301 920101/Solicitud/Caratula 920101.pdf", sZip);
             Assert.Contains("nombre de archivo: ..", goHost.Call(HttpMethod.Post, "Documentos/ExportarDocumentos/exportarCarpetaxSolicitud", "{idKatios:'DEMO',IdSolicitud:'..',IdProceso:'VENTAS'}").Body);
 
             // The journal entry of the loan's last billing; a loan never billed answers the procedure's error.
@@ -260,12 +260,12 @@ namespace Host.Tests
             Assert.Contains(sCodigo, goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/UpdateFileSystem/DEMO", Registrar(sCodigo, "")).Body);
 
             // A batch with titles (type 01) for the client: a title goes only once its loan paid its instalment (the demo
-            // loan 990201 has paid 2 of its 6, 990202 none); any other document goes as it is.
+            // loan 990301 has paid 2 of its 6, 990302 none); any other document goes as it is.
             string Lote(params string[] aCodebar) => "{sTDocActivo:'1',sNDocActivo:'80000001',fecha_doc:'2026-03-04',jsonDocs:[" +
                 string.Join(",", Array.ConvertAll(aCodebar, c => "{docUbiDesc:'CLIENTETIT',docCodebar:'" + c + "'}")) + "]}";
-            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/update_file_system/DEMO", Lote("01990201002", "02990202001")).Status);
-            Assert.Contains("titulo: 01990201004 porque no se ha pagado la cuota", goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/update_file_system/DEMO", Lote("01990201004")).Body);
-            Assert.Contains("no se han pagado cuotas a la fecha", goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/update_file_system/DEMO", Lote("01990202001")).Body);
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/update_file_system/DEMO", Lote("01990301002", "02990302001")).Status);
+            Assert.Contains("titulo: 01990301004 porque no se ha pagado la cuota", goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/update_file_system/DEMO", Lote("01990301004")).Body);
+            Assert.Contains("no se han pagado cuotas a la fecha", goHost.Call(HttpMethod.Post, "Documentos/FSDocumentos/update_file_system/DEMO", Lote("01990302001")).Body);
         }
     }
 }
