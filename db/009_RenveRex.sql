@@ -2449,6 +2449,19 @@ RETURNS SETOF xml LANGUAGE sql STABLE AS $$
     ORDER BY d."IdDiario"
 $$;
 
+-- SP_getEncDetalle (FRNKatios.getEncDetalle, ServGenerales' Diario/getEncDetalle): one posting header of
+-- a journal entry (ROWKEY: its IdEncabezado, as SP_getDiarioEnc lists them) with the lines it posted
+-- on the accounts.
+CREATE OR REPLACE FUNCTION "SP_getEncDetalle"("IDKATIOS" varchar, "IDDIARIO" varchar, "ROWKEY" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "ENCABEZADO", xmlattributes(c."IdEncabezado" AS "IdEncabezado", c."IdTrx" AS "IdTrx", c."Valor" AS "Valor",
+                      c."Referencia" AS "Referencia"),
+           (SELECT xmlagg(xmlelement(name "DETALLE", xmlattributes(d."IdCuenta" AS "IdCuenta", d."NombreCuenta" AS "NombreCuenta",
+                          d."CuentaContable" AS "CuentaContable", d."Debito" AS "Debito", d."Credito" AS "Credito", d."Memo" AS "Memo")) ORDER BY d."IdDetalle")
+            FROM "ContaDetalle" d WHERE d."IdKatios" = c."IdKatios" AND d."IdDiario" = c."IdDiario" AND d."IdEncabezado" = c."IdEncabezado"))
+    FROM "ContaENC" c WHERE c."IdKatios" = $1 AND c."IdDiario"::text = $2 AND c."IdEncabezado"::text = $3
+$$;
+
 -- TActividadesProcesos: the activities (states) of each process with their times, in minutes, to be
 -- done on time (TiempoOK) and before a warning (TiempoAdvertencia) (RNBPM, FRNKatios' boards).
 CREATE TABLE IF NOT EXISTS "TActividadesProcesos" (

@@ -237,6 +237,7 @@ CREATE TABLE IF NOT EXISTS "M3ListaPrecios" (
     "Nombre"      varchar(100),
     "PRECEDENCIA" integer      NOT NULL DEFAULT 1,
     "IdPaquete"   varchar(20),  -- the package of locations that sells at the list, whose products CouchDB keeps in prds<package>_<company> (Websites' RNCouch: IDPAQUETE)
+    "FLETE"       boolean      NOT NULL DEFAULT false,  -- WE8Generales RNGeneral.fleteDet (ServGenerales conFlete): the list's sales pay freight
     PRIMARY KEY ("IdKatios", "IDLISTA")
 );
 

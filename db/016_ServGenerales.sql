@@ -201,6 +201,42 @@ CREATE TABLE IF NOT EXISTS "DiccionarioIdioma" (
     PRIMARY KEY ("IdKatios", "Idioma", "Clave")
 );
 
+-- The credit policies of the origination engine (RNGral.CRUDPoliticasMotorFabrica, getPoliticas): a
+-- policy's heading, its conditions (a concept compared by an operation with a value) and the values
+-- of a condition that lists them; MP_OpcionesPoliticas holds the concepts a condition may use, with
+-- the operations allowed on each (getOpcionesMotorFabrica).
+CREATE TABLE IF NOT EXISTS "MP_Politicas" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "IdPolitica"    varchar(20)  NOT NULL,
+    "Descripcion"   varchar(200),
+    "Valor"         varchar(200),
+    PRIMARY KEY ("IdKatios", "IdPolitica")
+);
+CREATE TABLE IF NOT EXISTS "MP_PoliticasDetalle" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "IdPolitica"    varchar(20)  NOT NULL,
+    "IdCondicion"   varchar(20)  NOT NULL,
+    "Concepto"      varchar(50)  NOT NULL,
+    "Descripcion"   varchar(200),
+    "Operacion"     varchar(20),
+    "Valor"         varchar(200),
+    PRIMARY KEY ("IdKatios", "IdPolitica", "IdCondicion")
+);
+CREATE TABLE IF NOT EXISTS "MP_PoliticasValores" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "IdPolitica"    varchar(20)  NOT NULL,
+    "IdCondicion"   varchar(20)  NOT NULL,
+    "Valor"         varchar(200) NOT NULL,
+    PRIMARY KEY ("IdKatios", "IdPolitica", "IdCondicion", "Valor")
+);
+CREATE TABLE IF NOT EXISTS "MP_OpcionesPoliticas" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "Concepto"      varchar(50)  NOT NULL,
+    "Descripcion"   varchar(200),
+    "Operaciones"   varchar(100),
+    PRIMARY KEY ("IdKatios", "Concepto")
+);
+
 -- ===== Procedures of ServGenerales (servgen) =====
 -- W9_GETCONFIGFINANCIERA: the company's financial configuration as a JSON array of one object.
 CREATE OR REPLACE FUNCTION "W9_GETCONFIGFINANCIERA"("IDKATIOS" varchar)
@@ -1016,6 +1052,63 @@ RETURNS xml LANGUAGE sql AS $$
     RETURNING xmlelement(name "RESPUESTA", t."IdTrx")
 $$;
 
+-- MP_CRUDPoliticaEnc: a policy's heading saved; its conditions are written again after it (numbered
+-- from 1 on each save), so the old ones go.
+CREATE OR REPLACE PROCEDURE "MP_CRUDPoliticaEnc"("IdLorrinix" varchar, "IdPolitica" varchar, "Descripcion" varchar, "Valor" varchar)
+LANGUAGE sql AS $$
+    DELETE FROM "MP_PoliticasValores" WHERE "IdKatios" = $1 AND "IdPolitica" = $2;
+    DELETE FROM "MP_PoliticasDetalle" WHERE "IdKatios" = $1 AND "IdPolitica" = $2;
+    INSERT INTO "MP_Politicas" VALUES ($1, $2, $3, $4)
+    ON CONFLICT ("IdKatios", "IdPolitica") DO UPDATE SET "Descripcion" = EXCLUDED."Descripcion", "Valor" = EXCLUDED."Valor";
+$$;
+
+-- MP_CRUDPoliticaDetalle: a condition of the policy, on a concept of the company's options with one of
+-- its operations; another concept or operation is refused.
+CREATE OR REPLACE PROCEDURE "MP_CRUDPoliticaDetalle"("IdLorrinix" varchar, "IdPolitica" varchar, "IdCondicion" varchar, "Concepto" varchar,
+    "Descripcion" varchar, "Operacion" varchar, "Valor" varchar)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "MP_OpcionesPoliticas" o WHERE o."IdKatios" = $1 AND o."Concepto" = $4) THEN
+        RAISE EXCEPTION 'El concepto % no existe', $4;
+    END IF;
+    IF NOT EXISTS (SELECT 1 FROM "MP_OpcionesPoliticas" o WHERE o."IdKatios" = $1 AND o."Concepto" = $4 AND $6 = ANY (string_to_array(o."Operaciones", ','))) THEN
+        RAISE EXCEPTION 'La operacion % no aplica al concepto %', $6, $4;
+    END IF;
+    INSERT INTO "MP_PoliticasDetalle" VALUES ($1, $2, $3, $4, $5, $6, $7)
+    ON CONFLICT ("IdKatios", "IdPolitica", "IdCondicion") DO UPDATE SET "Concepto" = EXCLUDED."Concepto",
+        "Descripcion" = EXCLUDED."Descripcion", "Operacion" = EXCLUDED."Operacion", "Valor" = EXCLUDED."Valor";
+END $$;
+
+-- MP_CRUDPoliticaDetalleValores: one value of a condition that lists them.
+CREATE OR REPLACE PROCEDURE "MP_CRUDPoliticaDetalleValores"("IdLorrinix" varchar, "IdPolitica" varchar, "IdCondicion" varchar, "Valor" varchar)
+LANGUAGE sql AS $$
+    INSERT INTO "MP_PoliticasValores" VALUES ($1, $2, $3, $4) ON CONFLICT DO NOTHING;
+$$;
+
+-- MP_DELPolitica: a policy deleted with its conditions; an unknown one is refused.
+CREATE OR REPLACE PROCEDURE "MP_DELPolitica"("IDKATIOS" varchar, "IDPOLITICA" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    DELETE FROM "MP_PoliticasValores" WHERE "IdKatios" = $1 AND "IdPolitica" = $2;
+    DELETE FROM "MP_PoliticasDetalle" WHERE "IdKatios" = $1 AND "IdPolitica" = $2;
+    DELETE FROM "MP_Politicas" WHERE "IdKatios" = $1 AND "IdPolitica" = $2;
+    IF NOT FOUND THEN RAISE EXCEPTION 'La politica % no existe', $2; END IF;
+END $$;
+
+-- MP_GETPOLITICAS: the company's policies with their conditions and values.
+CREATE OR REPLACE FUNCTION "MP_GETPOLITICAS"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "POLITICA", xmlattributes(p."IdPolitica" AS "IdPolitica", p."Descripcion" AS "Descripcion", p."Valor" AS "Valor"),
+           (SELECT xmlagg(xmlelement(name "DETALLE", xmlattributes(d."IdCondicion" AS "IdCondicion", d."Concepto" AS "Concepto",
+                          d."Descripcion" AS "Descripcion", d."Operacion" AS "Operacion", d."Valor" AS "Valor"),
+                          (SELECT xmlagg(xmlelement(name "VALOR", xmlattributes(v."Valor" AS "Valor")) ORDER BY v."Valor") FROM "MP_PoliticasValores" v
+                           WHERE v."IdKatios" = d."IdKatios" AND v."IdPolitica" = d."IdPolitica" AND v."IdCondicion" = d."IdCondicion"))
+                   ORDER BY d."IdCondicion"::integer)
+            FROM "MP_PoliticasDetalle" d WHERE d."IdKatios" = p."IdKatios" AND d."IdPolitica" = p."IdPolitica"))
+    FROM "MP_Politicas" p WHERE p."IdKatios" = $1 ORDER BY p."IdPolitica"
+$$;
+
 -- ===== Demo rows of ServGenerales (servgen) =====
 INSERT INTO "ConfigFinanciera" ("IdKatios", "TasaMaxima", "PlazoMaximo", "MARGENA", "ADCN", "CARGOS") VALUES
     ('DEMO', 2.1, 48, '{"Minimo": 0.5, "Maximo": 1.5}', '{"Seguro": 0.12, "Aval": 3}', '{"Estudio": 25000, "Cobranza": 0.05}')
@@ -1152,3 +1245,13 @@ INSERT INTO "DiccionarioIdioma" VALUES ('DEMO', 'ES', 'BTN_GUARDAR', 'Guardar'),
 ON CONFLICT DO NOTHING;
 -- A customer of DEMO holds the person type CLIENTE.
 INSERT INTO "PerXTipo" ("IdKatios", "TDoc", "NDoc", "Id") VALUES ('DEMO', 'CC', '79000001', 'CLIENTE') ON CONFLICT DO NOTHING;
+-- The concepts DEMO's credit policies may use, and the freight of its general price list.
+INSERT INTO "MP_OpcionesPoliticas" VALUES ('DEMO', 'EDAD', 'Edad del solicitante', '>=,<=,='), ('DEMO', 'SCORE', 'Puntaje de la central', '>=,<='),
+    ('DEMO', 'SECTOR', 'Sector de la pagaduria', 'IN')
+ON CONFLICT DO NOTHING;
+UPDATE "M3ListaPrecios" SET "FLETE" = true WHERE "IdKatios" = 'DEMO' AND "IDLISTA" = '1';
+-- SFD: the application's own company, through which the loan simulator mails its plans
+-- (RNMensajeria.enviarMailSimulador); its stylesheet is in storage (pathBase/Docs/SFD).
+INSERT INTO "Katios" ("IdKatios", "Empresa", "BaseDatos") VALUES ('SFD', 'Simulador de credito', 'sistema') ON CONFLICT DO NOTHING;
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Tipo") VALUES ('SFD', '0903', 'Notificacion', 0, 'NOTIFICACION')
+ON CONFLICT DO NOTHING;

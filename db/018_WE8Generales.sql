@@ -83,3 +83,28 @@ RETURNS SETOF xml LANGUAGE sql AS $$
     FROM "HuellasPersona" h JOIN "Personas" p ON p."IdKatios" = h."IdKatios" AND p."TDoc" = h."TDoc" AND p."NDoc" = h."NDoc"
     WHERE h."IdKatios" = $1 AND h."NDoc" = $2
 $$;
+
+-- SP_ConsultListEnc (RNGeneral.fleteDet, ServGenerales' conFlete): a price list's heading as one JSON
+-- object, with FLETE (whether its sales pay freight). The code names no company: the list is taken by
+-- its id among the companies that this database holds.
+CREATE OR REPLACE FUNCTION "SP_ConsultListEnc"("IDLista" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT json_build_object('IDLista', l."IDLISTA", 'Nombre', l."Nombre", 'FLETE', l."FLETE")::text
+    FROM "M3ListaPrecios" l WHERE l."IDLISTA" = $1 ORDER BY l."IdKatios" LIMIT 1
+$$;
+
+-- SP_ADDMODLP (RNGeneral.ADDMODLP, ServGenerales' updateLP): an item's price in a list, added or changed;
+-- a list or an item that the list's company lacks is refused.
+CREATE OR REPLACE PROCEDURE "SP_ADDMODLP"("IDLista" varchar, "SKU" varchar, "PRECIO" double precision)
+LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+DECLARE k varchar;
+BEGIN
+    SELECT l."IdKatios" INTO k FROM "M3ListaPrecios" l WHERE l."IDLISTA" = $1 ORDER BY l."IdKatios" LIMIT 1;
+    IF k IS NULL THEN RAISE EXCEPTION 'La lista de precios % no existe', $1; END IF;
+    IF NOT EXISTS (SELECT 1 FROM "M3PRDGENERAL" g WHERE g."IdKatios" = k AND g."SKU" = $2) THEN
+        RAISE EXCEPTION 'El producto % no existe', $2;
+    END IF;
+    INSERT INTO "M3PRDLISTA" ("IdKatios", "IDLISTA", "SKU", "Lote", "PRECIO") VALUES (k, $1, $2, '1', $3)
+    ON CONFLICT ("IdKatios", "IDLISTA", "SKU", "Lote") DO UPDATE SET "PRECIO" = EXCLUDED."PRECIO";
+END $$;

@@ -12,6 +12,8 @@ mkdir -p "$work/tmp" "$run/files/SYNC" "$run/files/TEMP/PDF" "$run/files/Test" "
 cp "$repo/009_RenveRex/src/Configuracion.xml" "$repo/009_RenveRex/src/ConfigValidaCausales.xml" "$repo/002_Documentos/src/configDocDEMO.json" "$run/files/"
 mkdir -p "$run/files/XSL" && cp "$repo"/009_RenveRex/src/XSL/*.xsl "$run/files/XSL/"
 mkdir -p "$run/files/Docs" && cp -r "$repo"/014_Personas/src/Docs/* "$repo"/012_M3/src/Docs/* "$repo"/016_ServGenerales/src/Docs/* "$repo"/002_Documentos/src/Docs/* "$repo"/015_Prestamos/src/Docs/* "$run/files/Docs/"
+# The company's mail templates that ServGenerales' mailFromTemplate reads from the journal's folder (PathArchivosXIdDiario/<company>).
+mkdir -p "$run/diario/DEMO" && cp "$repo"/016_ServGenerales/src/Docs/DEMO/*.xsl "$run/diario/DEMO/"
 # The fill-in PDF forms (FrmPdfSign reads each from SYNC/Imagenes/<company>/xFirmar) and the demo loan's promissory note made from its form.
 frm="$run/files/SYNC/Imagenes/DEMO" && mkdir -p "$frm/xFirmar" "$frm/Producto/DEMO/LIBRANZA/990001/PAGARE" && cp "$repo"/002_Documentos/src/xFirmar/*.pdf "$frm/xFirmar/"
 cp -n "$frm/xFirmar/PAGARE.pdf" "$frm/Producto/DEMO/LIBRANZA/990001/PAGARE/Pagare990001.pdf"

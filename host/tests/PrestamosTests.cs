@@ -148,7 +148,9 @@ namespace Host.Tests
         }
 
         // The engine's reversal of a journal entry (ServGenerales' journal, procesarReversoXIDDiario): the
-        // web payment reversed gives the loan back its capital and its first instalment unpaid.
+        // web payment reversed gives the loan back its capital and its first instalment unpaid, and the
+        // reversal's posting header, read through the journal, takes back from the bank account what the
+        // payment put in; a reversal is not reversed again (the code's "ya reversada").
         [Fact]
         public void ReversedPaymentGivesTheLoanItsBalanceBack()
         {
@@ -159,10 +161,17 @@ namespace Host.Tests
 
             var oReverso = goHost.Call(HttpMethod.Post, "ServGenerales/Diario/reversarDiariobyIdDiario/DEMO", "{\"idDiario\":\"" + sDiario + "\",\"uActivo\":\"1-80000001\"}");
             string sLoan = Leer("Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sId);
+            string sRV = Regex.Match(oReverso.Body, "IdDiario\\W+(\\d+)").Groups[1].Value;
+            string sEnc = Regex.Match(Leer("ServGenerales/Diario/getDiarioEnc/DEMO/" + sRV + "/1"), "\"CONTAENC\",\"IdEncabezado\":\"(\\d+)").Groups[1].Value;
+            string sLineas = Leer("ServGenerales/Diario/getEncDetalle/DEMO/" + sRV + "/" + sEnc + "/1");
+            var oOtraVez = goHost.Call(HttpMethod.Post, "ServGenerales/Diario/reversarDiariobyIdDiario/DEMO", "{\"idDiario\":\"" + sRV + "\",\"uActivo\":\"1-80000001\"}");
 
             Assert.Equal(HttpStatusCode.OK, oReverso.Status);
             Assert.Contains("\"Cpagadas\":\"0\"", sLoan);
             Assert.Contains("\"SaldoCapital\":\"1200000\"", sLoan);
+            Assert.Contains("\"Referencia\":\"RV", sLineas);
+            Assert.Contains("\"IdCuenta\":\"1002\",\"NombreCuenta\":\"BancoDemoAhorros\",\"CuentaContable\":\"111005\",\"Debito\":\"0.00\",\"Credito\":\"113471.00\"", sLineas);
+            Assert.Equal(HttpStatusCode.BadRequest, oOtraVez.Status);
         }
 
         // Job 8's batch: the payments of several loans are applied in one transaction.

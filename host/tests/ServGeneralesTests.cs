@@ -15,6 +15,15 @@ namespace Host.Tests
 
         private static string Unico() { return DateTime.Now.Ticks.ToString(); }
 
+        // The mail that the notification engine delivered to the SMTP server whose page holds the text, as maildev lists it.
+        private string Correo(string sTexto)
+        {
+            for (int i = 0; i < 40; i++, System.Threading.Thread.Sleep(250))
+                foreach (var oCorreo in Newtonsoft.Json.Linq.JArray.Parse(goHost.Client.GetStringAsync("http://127.0.0.1:1080/api/email").Result))
+                    if (((string)oCorreo["html"] ?? "").Contains(sTexto)) return oCorreo.ToString();
+            return "";
+        }
+
         // Log in: the demo user's password is compared with its stored digest (sent plain by the
         // WE8 login, encrypted by the TCI one); a wrong one answers the procedure's refusal, and the
         // user's token gives the user back.
@@ -218,8 +227,9 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.BadRequest, oNada.Status);
         }
         // Tenant configuration and reference data: the user's offices, the offices' list with their levels,
-        // an office's sales agents, the linked company, the screen texts of a language, the municipalities
-        // and the company's screen configuration; an unknown office or language is refused by the code.
+        // an office's sales agents, the linked company, the screen texts of a language, the municipalities,
+        // the company's screen configuration and its payroll payers, all or those found by name; an
+        // unknown office or language is refused by the code.
         [Fact]
         public void TenantConfigurationGivesOfficesAgentsAndLinkedCompanies()
         {
@@ -232,6 +242,8 @@ namespace Host.Tests
             var oSinIdioma = goHost.Call(HttpMethod.Get, "ServGenerales/General/getDiccionarioIdioma/DEMO?idioma=fr");
             var oDane = goHost.Call(HttpMethod.Get, "ServGenerales/General/CodigosDane/DEMO");
             var oConfigJson = goHost.Call(HttpMethod.Get, "ServGenerales/General/getConfigJson/DEMO");
+            var oPagadurias = goHost.Call(HttpMethod.Get, "ServGenerales/General/getAllPagadurias/DEMO");
+            var oPagaduria = goHost.Call(HttpMethod.Get, "ServGenerales/General/getPagaduria/DEMO/Policia");
 
             Assert.Contains("\"Principal\":\"1\"},{\"OFCodigo\":\"2\"", oDelUsuario.Body);
             Assert.Contains("Area Norte", oLista.Body);
@@ -244,6 +256,10 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.BadRequest, oSinIdioma.Status);
             Assert.Contains("Palmira", oDane.Body);
             Assert.Contains("\"moneda\":\"COP\"", oConfigJson.Body);
+            Assert.Contains("Comercializadora Andina", oPagadurias.Body);
+            Assert.Contains("Policia Nacional", oPagadurias.Body);
+            Assert.Contains("\\\"NDoc\\\": \\\"899999001\\\"", oPagaduria.Body);
+            Assert.DoesNotContain("Comercializadora", oPagaduria.Body);
         }
         // Product and financial configuration: a usury rate added for a new period is listed and one
         // overlapping it is refused by the code; the products, the process changes of a profile, and a
@@ -273,6 +289,37 @@ namespace Host.Tests
             Assert.Equal("\"OK\"", oTipo.Body);
             Assert.Contains(sTipo + "\\\",\\n        \\\"Tipo\\\": \\\"Fiador\\\"", oTipos.Body);
             Assert.Contains("El tipo CLIENTE tiene personas", oTipoConPersonas.Body);
+        }
+        // Product configuration, its other screens: a credit policy saved with its conditions and listed, one
+        // on a concept the company lacks refused; the freight of a price list that charges it and the
+        // quantity discounts of one that doesn't; a list price changed is the product's price in the store,
+        // an unknown item refused.
+        [Fact]
+        public void CreditPoliciesAndPriceListsAreSaved()
+        {
+            string sPolitica = "Libranza" + Unico(), sPrecio = (60 + DateTime.Now.Millisecond % 100 / 100.0).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture);
+            string sJson = "{\"idLorrinix\":\"DEMO\",\"uActivo\":\"1-80000001\",\"Accion\":\"ADD\",\"Politica\":{\"IdPolitica\":\"0\",\"Descripcion\":\"" + sPolitica
+                + "\",\"Valor\":\"RECHAZO\",\"Detalle\":[{\"Concepto\":\"@\",\"Descripcion\":\"Sectores\",\"Operacion\":\"IN\",\"Valor\":\"\",\"Valores\":[{\"Valor\":\"2\"}]}]}}";
+            var oGuardar = goHost.Call(HttpMethod.Post, "ServGenerales/General/guardarPolitica", sJson.Replace("@", "SECTOR"));
+            var oMala = goHost.Call(HttpMethod.Post, "ServGenerales/General/guardarPolitica", sJson.Replace("@", "ESTATURA"));
+            string sPoliticas = goHost.Call(HttpMethod.Get, "ServGenerales/General/getPoliticas?idLorrinix=DEMO").Body.Replace("\\n", "").Replace(" ", "");
+            var oConFlete = goHost.Call(HttpMethod.Get, "ServGenerales/General/conFlete/DEMO?ID=1");
+            var oSinFlete = goHost.Call(HttpMethod.Get, "ServGenerales/General/conFlete/DEMO?ID=2");
+            Func<string, string, (HttpStatusCode Status, string Body)> fPrecio = (sSKU, sValor) => goHost.Call(HttpMethod.Post, "ServGenerales/General/updateLP/DEMO",
+                "{\"data\":[{\"IDLista\":\"2\",\"SKU\":\"" + sSKU + "\",\"PRECIO\":" + sValor + "}]}");
+            var oPrecio = fPrecio("TAZ350", sPrecio);
+            string sProducto = goHost.Call(HttpMethod.Get, "M3/M3Maestro/M3GetProductoBySKU/DEMO?SKU=TAZ350").Body;
+            fPrecio("TAZ350", "65");
+            var oSinProducto = fPrecio("NOEXISTE", "1");
+
+            Assert.Contains("Politica almacenada exitosamente", oGuardar.Body);
+            Assert.Contains("El concepto ESTATURA no existe", oMala.Body);
+            Assert.Contains("\\\"Descripcion\\\":\\\"" + sPolitica + "\\\",\\\"Valor\\\":\\\"RECHAZO\\\",\\\"DETALLE\\\":{\\\"IdCondicion\\\":\\\"1\\\",\\\"Concepto\\\":\\\"SECTOR\\\"", sPoliticas);
+            Assert.Equal("{\"fValue\":12000,\"maxFlete\":200000}", oConFlete.Body);
+            Assert.Contains("{\"CANTIDAD\":\"10\",\"DTO\":4.5}", oSinFlete.Body);
+            Assert.Equal(HttpStatusCode.OK, oPrecio.Status);
+            Assert.Contains("{\"IDLISTA\":\"2\",\"IDPAQUETE\":\"NORTE\",\"SKU\":\"TAZ350\",\"LOTE\":\"1\",\"PRECIO\":" + sPrecio, sProducto);
+            Assert.Contains("El producto NOEXISTE no existe", oSinProducto.Body);
         }
         // Process monitoring: the board counts the instances by state and lists those of a state with
         // a reason code; a scheduled task saved is listed, and one at an impossible hour is refused.
@@ -318,9 +365,10 @@ namespace Host.Tests
             Assert.Contains("Generacion Exitosa", oPdf.Content.ReadAsStringAsync().Result);
             Assert.True(System.IO.File.GetLastWriteTime("/tmp/sistema/files/PRUEBAXML.pdf") > dAntes);
         }
-        // Messaging, mail: a file sent by mail, and a notice drawn by the company's stylesheet from the
-        // caller's data, are queued in the journal and the notification engine delivers them to the SMTP
-        // server (the file attached, the notice as the body); a missing file or template is refused.
+        // Messaging, mail: a file sent by mail, and notices drawn by the company's stylesheet from the
+        // caller's data (one also drawn as a PDF attached), are queued in the journal and the notification
+        // engine delivers them to the SMTP server (the file attached, the notice as the body); a missing
+        // file or template is refused.
         [Fact]
         public void MailNotificationsReachTheMailServer()
         {
@@ -333,6 +381,11 @@ namespace Host.Tests
                 + "\"Mensaje\":\"Aviso de pago\",\"ClaveValidacion\":\"AVISO\",\"data\":\"{\\\"Nombre\\\":\\\"Ana\\\",\\\"Aviso\\\":\\\"" + sAviso + "\\\"}\",\"xsl\":\"";
             var oAviso = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/enviarNotificacion/DEMO", sNotificacion + "AvisoCliente.xsl\"}");
             var oSinPlantilla = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/enviarNotificacion/DEMO", sNotificacion + "../NoExiste.xsl\"}");
+            string sExtracto = "Extracto del prestamo " + Unico(), sPlantilla = "{\"tdoc\":\"1\",\"ndoc\":\"80000001\",\"idPrestamo\":\"6901\",\"correo\":\"ana@cliente.example\",\"descripcion\":\"Extracto\","
+                + "\"claveValidacion\":\"EXTRACTO\",\"obligaAdjunto\":true,\"pathFinal\":\"/tmp/sistema/files/TEMP/EXT" + Unico() + "\",\"xBody\":\"<Respuesta><Aviso>" + sExtracto + "</Aviso></Respuesta>\",\"xslName\":\"";
+            var oPlantilla = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/mailFromTemplate/DEMO", sPlantilla + "AvisoCliente\"}");
+            var oSinXsl = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/mailFromTemplate/DEMO", sPlantilla + "NoExiste\"}");
+            string sConAdjunto = Correo("<p>" + sExtracto + "</p>");
             string sCorreos = "";
             for (int i = 0; i < 40 && !(sCorreos.Contains(sAsunto) && sCorreos.Contains(sAviso)); i++, System.Threading.Thread.Sleep(250))
                 sCorreos = goHost.Client.GetStringAsync("http://127.0.0.1:1080/api/email").Result;
@@ -344,6 +397,25 @@ namespace Host.Tests
             Assert.Contains("<p>" + sAviso + "</p>", sCorreos);
             Assert.Contains("No se encuentra el archivo: /tmp/noexiste.pdf", oMala.Body);
             Assert.Contains("Plantilla no valida", oSinPlantilla.Body);
+            Assert.Equal(HttpStatusCode.OK, oPlantilla.Status);
+            Assert.Contains("\"filename\": \"ADJUNTO-" + DateTime.Now.ToString("yyyyMMdd") + ".PDF\"", sConAdjunto);
+            Assert.Equal(HttpStatusCode.BadRequest, oSinXsl.Status);
+        }
+        // Messaging, the loan simulator: the plan the caller simulated is mailed, through the journal of the
+        // simulator's own company (SFD) and the notification engine, with its configuration, instalment and rows.
+        [Fact]
+        public void SimulationIsMailedWithItsPlan()
+        {
+            string sSimulacion = "Libre inversion " + Unico();
+            var oRta = goHost.Call(HttpMethod.Post, "ServGenerales/Mensajeria/enviarMailSimulador", "{\"Email\":\"luis@cliente.example\",\"CuotaCorriente\":\"189119\","
+                + "\"Concepto\":{\"idUsuario\":1,\"idConfiguracion\":7,\"descripcion\":\"" + sSimulacion + "\",\"SimDetConfiguraciones\":[{\"id\":1,\"nValor\":2,\"descripcion\":\"Tasa mensual\"}]},"
+                + "\"Amortizacion\":{\"Cuotas\":[{\"NoCuota\":1,\"Capital\":149119,\"Interes\":40000},{\"NoCuota\":2,\"Capital\":152101,\"Interes\":37018}]}}");
+            string sCorreo = Correo("<h3>" + sSimulacion + "</h3>").Replace("\\n", "").Replace(" ", "");
+
+            Assert.Equal(HttpStatusCode.OK, oRta.Status);
+            Assert.Contains("luis@cliente.example", sCorreo);
+            Assert.Contains("<p>Cuota:189119</p><ul><li>Tasamensual:2</li></ul>", sCorreo);
+            Assert.Contains("<tr><td>2</td><td>152101</td><td>37018</td></tr>", sCorreo);
         }
         // The journal: a notification entry added is found by its description among the day's
         // entries and read back with its transaction; an entry that doesn't exist answers the code's error.
