@@ -194,6 +194,7 @@ CREATE TABLE IF NOT EXISTS "ProductosxFondo" (
     "PagoTotal"         text,
     "MetodologiaCompra" varchar(50),
     "IdSiglaPrd"        varchar(20),
+    "PRODCONFGEN"       text,          -- CausacionMX (IUCreditoPromotora): the promoters' product's general configuration
     "IdLorrinix"        varchar(20),
     PRIMARY KEY ("IdKatios", "Nombre")
 );
@@ -514,6 +515,11 @@ CREATE TABLE IF NOT EXISTS "PContratos" (
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "PCTDocEmpresa", "PCNDocEmpresa")
 );
 
+-- Accrual (CausacionMX over RenveRex): the variable installments as the accrual reads them
+-- (Causacion.TraerPrestamosACausar joins them by IdLorrinix), one row a concept of an installment:
+-- the engine's variable schedule (AmortizacionVarPrstms) under the company's other name.
+CREATE OR REPLACE VIEW "AmortizacionVariable" AS SELECT a.*, a."IdKatios" AS "IdLorrinix" FROM "AmortizacionVarPrstms" a;
+
 -- Loan applications (SP_ADDSolicitudPropia), numbered by the journal's counter; their state is the
 -- SOLICITUDES process (TProcesos). Their dynamic captures are ValoresCapturasDinamicas rows (NoProducto is
 -- the application), defined per product by CaptDinamicasXFondo and its structures (EstructuraXCapturas).
@@ -671,6 +677,17 @@ BEGIN
         coalesce("DiasIncorporacion", 0), "MetodoIncorporacion", "IdProyectoVenta", coalesce("SaldoCapital", "CapitalInicial"), "Impuestos", "XSolicitud");
 END $$;
 
+-- SP_ADDPRESTAMOSCARGOS (FRNKatios.prestamosCargos_add, by addPrestamos): a loan's charge, written again
+-- when it exists. (Written by motor2 for CausacionMX's loans, whose charges addPrestamos writes.)
+CREATE OR REPLACE PROCEDURE "SP_ADDPRESTAMOSCARGOS"("IdKatios" varchar, "IdPrestamo" varchar, "TipoCargo" varchar, "Nombre" varchar,
+    "Valor" numeric, "FinIncluido" integer DEFAULT 0, "Metodo" varchar DEFAULT NULL, "Cuenta" varchar DEFAULT '', "ValorCargo" varchar DEFAULT NULL,
+    "XMLConfig" varchar DEFAULT NULL)
+LANGUAGE sql AS $$
+INSERT INTO "PrestamosCargos" ("IdKatios", "IdPrestamo", "TipoCargo", "Nombre", "Valor", "FinIncluido", "Metodo", "Cuenta", "ValorCargo", "XMLConfig")
+VALUES ($1, $2, $3, $4, coalesce($5, 0), coalesce($6, 0), $7, coalesce($8, ''), coalesce(nullif($9, ''), '0')::numeric, $10)
+ON CONFLICT ("IdKatios", "IdPrestamo", "TipoCargo", "Nombre") DO UPDATE SET "Valor" = excluded."Valor", "FinIncluido" = excluded."FinIncluido",
+    "Metodo" = excluded."Metodo", "Cuenta" = excluded."Cuenta", "ValorCargo" = excluded."ValorCargo", "XMLConfig" = excluded."XMLConfig" $$;
+
 -- SP_GETPRESTAMO (FRNKatios.get_OPrestamo): the loan as the XmlSerializer of PRSTSM reads it,
 -- <PRESTAMOS .../> with its balances in <PRSTMSSALDOS .../>; no row for an unknown loan.
 CREATE OR REPLACE FUNCTION "SP_GETPRESTAMO"("IDKatios" varchar, "IdPrestamo" integer, "Tipo" integer DEFAULT 1) RETURNS SETOF text LANGUAGE sql STABLE AS $$
@@ -692,7 +709,14 @@ SELECT xmlelement(name "PRESTAMOS", xmlattributes(p."IdKatios" AS "IdLorrinix", 
            p."SaldoAFavor" AS "SaldoAFavor", p."SaldoCapital" AS "SaldoCapital", p."SCActual" AS "SCActual", p."InteresesCapital" AS "InteresesCapital",
            p."SCAK" AS "SCAK", p."SCAI" AS "SCAI", p."IMTOTAL" AS "IMTOTAL", p."KPAGADO" AS "KPAGADO", p."IPAGADO" AS "IPAGADO",
            p."SaldoEfectivo" AS "SaldoEfectivo", p."SaldoTitulos" AS "SaldoTitulos", p."CPagadasF" AS "CPagadasF", p."SKFondeador" AS "SKFondeador",
-           p."BUSURA" AS "BUSURA")))::text
+           p."BUSURA" AS "BUSURA")),
+       -- CausacionMX (get_OPrestamo): the variable schedule as PRSTSM.DetalleVar, one DetalleVar an installment.
+       (SELECT xmlelement(name "DetalleVar", xmlagg(c.x ORDER BY c."Cuota")) FROM (SELECT a."Cuota", xmlelement(name "DetalleVar",
+               xmlelement(name "NoCuota", a."Cuota"), xmlelement(name "FechaVencimiento", to_char(max(a."FechaVencimiento"), 'YYYY/MM/DD')),
+               xmlelement(name "conceptos", xmlagg(xmlelement(name "ConceptoDetalle", xmlelement(name "concepto", a."Concepto"),
+                   xmlelement(name "valor", trim(to_char(a."Valor", 'FM999999999990.##'))))))) AS x
+            FROM "AmortizacionVarPrstms" a WHERE a."IdKatios" = p."IdKatios" AND a."IdPrestamo" = p."IdPrestamo" GROUP BY a."Cuota") c
+         HAVING count(*) > 0))::text
 FROM "Prestamos" p WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $2 $$;
 
 -- SP_GETConfiguracionV2 (empresa_Configuracionv2): the company's configuration as <lorrinix .../>, and

@@ -1,5 +1,6 @@
--- Motor2 (origination engine over RenveRex): the demo company's rows that its purposes read.
--- Tables and procedures are in db/009_RenveRex.sql (their lowest user is RenveRex).
+-- Motor2 (origination engine over RenveRex) and CausacionMX (the accrual by promoter): the demo company's
+-- rows that their purposes read. Tables and procedures are in db/009_RenveRex.sql (their lowest user is
+-- RenveRex); CausacionMX's rows are here too, as db/004_CausacionMX.sql would load before those tables.
 
 -- The company as a legal person (IUEmpresa), an adviser and two applicants.
 INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "Celular", "Email", "TipoPersona", "Calificacion") VALUES
@@ -66,4 +67,37 @@ INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOr
     ('DEMO', 'SOLICITUDES', 'Activo', 'PostRadicacion', 'Activo', 'Digitalizacion', 'PROCESO', 'ORIGINAR', '0056'),
     ('DEMO', 'SOLICITUDES', 'Activo', 'PostRadicacion', 'Rechazado', 'RechazoFabrica', 'TERMINADO', 'RECHAZAR', '0056'),
     ('DEMO', 'SOLICITUDES', 'Activo', 'PostRadicacion', 'Verificacion', 'Comite', 'PROCESO', 'COMITE', '0056')
+ON CONFLICT DO NOTHING;
+
+-- ----- CausacionMX: the accrual of the promoters' customers' loans -----
+-- Rosa, a promoter (the Comercial of her customers' loans); her credit is numbered by her document.
+INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "Celular", "Email", "TipoPersona") VALUES
+    ('DEMO', '1', '79000002', 'Rosa', 'Villa Duarte', '3005550104', 'rosa.villa@promotoras.example', 'NATURAL')
+ON CONFLICT DO NOTHING;
+INSERT INTO "PNGeneral" ("IdKatios", "TDoc", "NDoc", "PERNombres", "PERApellidos") VALUES ('DEMO', '1', '79000002', 'Rosa', 'Villa Duarte')
+ON CONFLICT DO NOTHING;
+-- The customers' product: LIBRANZA's, with the blindaje among the concepts of an installment. The
+-- promoters' credit product (the name the accrual reads): LIBRANZA's, with its general
+-- configuration, its accrual transaction and the insurance that each promoter's credit carries.
+INSERT INTO "ProductosxFondo"
+SELECT (jsonb_populate_record(NULL::"ProductosxFondo", to_jsonb(p) || jsonb_build_object('Nombre', 'CREDITO-PROMOTORA', 'Linea', 'PROMOTORAS',
+    'PagoCuota', '<PGCUOTA><PCUOTA NOMBRE="Capital" SIGLA="K" ACTIVO="true" REGLA="CUOTA" CORRIENTE="1" ORDEN="3"/>'
+        || '<PCUOTA NOMBRE="Interes" SIGLA="I" ACTIVO="true" REGLA="CUOTA" CORRIENTE="1" ORDEN="2"/>'
+        || '<PCUOTA NOMBRE="BLINDAJE" SIGLA="B" ACTIVO="true" REGLA="CUOTA" CORRIENTE="1" ORDEN="1"/></PGCUOTA>'))).*
+FROM "ProductosxFondo" p WHERE p."IdKatios" = 'DEMO' AND p."Nombre" = 'LIBRANZA'
+ON CONFLICT DO NOTHING;
+INSERT INTO "ProductosxFondo"
+SELECT (jsonb_populate_record(NULL::"ProductosxFondo", to_jsonb(p) || jsonb_build_object('Nombre', 'PROMOTORAS-IXRAVEX', 'Linea', 'PROMOTORAS',
+    'PRODCONFGEN', '<CONFIGURACION/>', 'Administrativos', '<Adms><Adm Metodo="FIJO" Nombre="SEGURO" Valor="5000"/></Adms>',
+    'TrxsPPal', replace(p."TrxsPPal"::text, '</TRXS>', '<TRX TRX="CAUSACION" IDTRX="0806"/></TRXS>')))).*
+FROM "ProductosxFondo" p WHERE p."IdKatios" = 'DEMO' AND p."Nombre" = 'LIBRANZA'
+ON CONFLICT DO NOTHING;
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES ('DEMO', '0806', 'Causacion de prestamo', 0)
+ON CONFLICT DO NOTHING;
+-- The promoter's statement (report 1) and receipt (report 8), rendered by the report engine.
+INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES
+    ('DEMO', 711, '2', 'Estado de cuenta de la promotora (mrt)', '<StiSerializer type="Net" application="StiReport"><ReportName>EstadoCuentaPromotora</ReportName></StiSerializer>'),
+    ('DEMO', 712, '2', 'Recibo de la promotora (mrt)', '<StiSerializer type="Net" application="StiReport"><ReportName>ReciboPromotora</ReportName></StiSerializer>')
+ON CONFLICT DO NOTHING;
+INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion") VALUES ('DEMO', '1', 711, 'Estado de cuenta'), ('DEMO', '8', 712, 'Recibo')
 ON CONFLICT DO NOTHING;

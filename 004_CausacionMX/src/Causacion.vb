@@ -168,19 +168,19 @@ Public Class Causacion
                 If Not xmlRes.SelectSingleNode("//TRANSACCION/@IdDiario") Is Nothing Then
                     sIdDiario = xmlRes.SelectSingleNode("//TRANSACCION/@IdDiario").Value.Trim()
 
-                    sDirArchivo = sPathServFtxPathConfig & "\" & oPrestamo.IdLorrinix.ToUpper.Trim() & "\" & sIdDiario & "\ADJUNTO\" & _
+                    sDirArchivo = sPathServFtxPathConfig & "/" & oPrestamo.IdLorrinix.ToUpper.Trim() & "/" & sIdDiario & "/ADJUNTO/" & _
                                   "Estado de cuenta " & fechaPago.Day.ToString & " " & getMes(fechaPago.Month) & " " & _
                                   fechaPago.Year.ToString & " " & oPrestamo.Ctivo & ".pdf"
-                    sDirArchivoR = sPathServFtxPathConfig & "\" & oPrestamo.IdLorrinix.ToUpper.Trim() & "\" & sIdDiario & "\ADJUNTO\" & _
+                    sDirArchivoR = sPathServFtxPathConfig & "/" & oPrestamo.IdLorrinix.ToUpper.Trim() & "/" & sIdDiario & "/ADJUNTO/" & _
                                   "Recbido " & fechaPago.Day.ToString & " " & getMes(fechaPago.Month) & " " & _
                                   fechaPago.Year.ToString & " " & oPrestamo.Ctivo & ".pdf"
-                    sDirFaltante = sPathServFtxPathConfig & "\" & oPrestamo.IdLorrinix.ToUpper.Trim() & "\" & sIdDiario & "\CMENSAJE/" & "infCorreo" & oPrestamo.IdPrestamo & ".html"
+                    sDirFaltante = sPathServFtxPathConfig & "/" & oPrestamo.IdLorrinix.ToUpper.Trim() & "/" & sIdDiario & "/CMENSAJE/" & "infCorreo" & oPrestamo.IdPrestamo & ".html"
 
-                    If Not System.IO.Directory.Exists(sPathServFtxPathConfig & "\" & oPrestamo.IdLorrinix.ToUpper.Trim() & "\" & sIdDiario & "\ADJUNTO") Then
-                        System.IO.Directory.CreateDirectory(sPathServFtxPathConfig & "\" & oPrestamo.IdLorrinix.ToUpper.Trim() & "\" & sIdDiario & "\ADJUNTO")
+                    If Not System.IO.Directory.Exists(sPathServFtxPathConfig & "/" & oPrestamo.IdLorrinix.ToUpper.Trim() & "/" & sIdDiario & "/ADJUNTO") Then
+                        System.IO.Directory.CreateDirectory(sPathServFtxPathConfig & "/" & oPrestamo.IdLorrinix.ToUpper.Trim() & "/" & sIdDiario & "/ADJUNTO")
                     End If
-                    If Not System.IO.Directory.Exists(sPathServFtxPathConfig & "\" & oPrestamo.IdLorrinix.ToUpper.Trim() & "\" & sIdDiario & "\CMENSAJE") Then
-                        System.IO.Directory.CreateDirectory(sPathServFtxPathConfig & "\" & oPrestamo.IdLorrinix.ToUpper.Trim() & "\" & sIdDiario & "\CMENSAJE")
+                    If Not System.IO.Directory.Exists(sPathServFtxPathConfig & "/" & oPrestamo.IdLorrinix.ToUpper.Trim() & "/" & sIdDiario & "/CMENSAJE") Then
+                        System.IO.Directory.CreateDirectory(sPathServFtxPathConfig & "/" & oPrestamo.IdLorrinix.ToUpper.Trim() & "/" & sIdDiario & "/CMENSAJE")
                     End If
 
                     ' An existing statement and message file with the same name are removed first,
@@ -214,17 +214,17 @@ Public Class Causacion
 
     Private Sub almacenarXML(xRespuesta As XmlDocument, sNombre As String, oPrestamo As PRSTSM)
         ' Reads pathFTP without a null check, so a missing setting throws here.
-        Dim sPath As String = ConfigurationManager.AppSettings("pathFTP").ToString() & "\SYNC\Imagenes\" & idkatios.Trim() & "\Producto\" & idkatios.Trim() & "\" & oPrestamo.Producto.ToUpper().Trim() & "\" & oPrestamo.Ctivo.ToString().Trim() & "\" & "XEC"
+        Dim sPath As String = ConfigurationManager.AppSettings("pathFTP").ToString() & "/SYNC/Imagenes/" & idkatios.Trim() & "/Producto/" & idkatios.Trim() & "/" & oPrestamo.Producto.ToUpper().Trim() & "/" & oPrestamo.Ctivo.ToString().Trim() & "/" & "XEC"
 
         If Not System.IO.Directory.Exists(sPath) Then
             System.IO.Directory.CreateDirectory(sPath)
         End If
 
-        If System.IO.File.Exists(sPath & "\" & sNombre) Then
-            System.IO.File.Delete(sPath & "\" & sNombre)
+        If System.IO.File.Exists(sPath & "/" & sNombre) Then
+            System.IO.File.Delete(sPath & "/" & sNombre)
         End If
 
-        xRespuesta.Save(sPath & "\" & sNombre)
+        xRespuesta.Save(sPath & "/" & sNombre)
 
     End Sub
 
@@ -241,12 +241,12 @@ Public Class Causacion
             If loFrnLorrinix.Idkatios <> "" Then
                 If ConfigurationManager.AppSettings("TipoEjecucion").ToString().Equals("1") Then
                     Try
-                        Dim sDirArchivos As String = (sSync & "\" & carpetaRaiz & "\" & isIdLorrinix & "\" & isPath & "\" & sNombre & isExtension).Replace("/", "\") 'Primero coloco la ruta de la imagen física
+                        Dim sDirArchivos As String = (sSync & "\" & carpetaRaiz & "\" & isIdLorrinix & "\" & isPath & "\" & sNombre & isExtension).Replace("\", "/") 'Primero coloco la ruta de la imagen física
                         Dim SDirCarpeta As String = ""
                         ' The loop stops at Length - 2 so that every folder level is created but
                         ' not the file name itself.
-                        For i = 0 To sDirArchivos.Split("\").Length - 2 'Luego creo toda la estructura de carpetas físicas
-                            SDirCarpeta = SDirCarpeta & sDirArchivos.Split("\").GetValue(i).ToString() & "\"
+                        For i = 0 To sDirArchivos.Split("/").Length - 2 'Luego creo toda la estructura de carpetas físicas
+                            SDirCarpeta = SDirCarpeta & sDirArchivos.Split("/").GetValue(i).ToString() & "/"
                             If Not System.IO.Directory.Exists(SDirCarpeta) Then
                                 System.IO.Directory.CreateDirectory(SDirCarpeta)
                             End If
@@ -574,6 +574,8 @@ Public Class Causacion
         ' response, so every field set afterwards overrides the simulated values.
         xRespuesta = rnPrestamos.prestamo_simulacionXML("1-1", oPrestamo)
         oPrestamo = New PRSTSM(xRespuesta)
+        ' The rebuilt credit keeps the Solicitud but not the Adicionales, which addPrestamos reads with it.
+        oPrestamo.Adicionales.LoadXml("<ADICIONALES/>")
         ' Ctivo comes from NDoc converted to Decimal, so a non-numeric document number throws and
         ' ends the run as error 1000.
         oPrestamo.Ctivo = CType(sNumIdentificacionSolicitante, Decimal)

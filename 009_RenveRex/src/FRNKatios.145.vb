@@ -583,7 +583,9 @@ Partial Public Class FRNKatios
         End If
 
         ' This replaces the text of a command passed in, so a caller reusing that command must set
-        ' its own text again.
+        ' its own text again. Its parameters are cleared too: the statement has none, and Prepare refuses
+        ' a caller's untyped ones (CausacionMX's accrual reuses its command).
+        oCmdEjecutar.Parameters.Clear()
         oCmdEjecutar.CommandText = "UPDATE D SET D.Ref2 = '" & Replace(sEstado, "'", "''") & "' FROM Diario D WITH(NOLOCK) WHERE IdDiario = '" & Replace(sIdDiario, "'", "''") & "' AND IdKatios = '" & gsIdKatios & "'"
         lbEjecucion = SQL.SQL_EjecutaSentencia(oCmdEjecutar, noerror, serror)
 

@@ -57,6 +57,11 @@ Module Ejemplo
         Console.WriteLine("  ahora: " & xSolicitud.SelectSingleNode("/SolicitudesxFondo/@EstadoP").Value & "/" & xSolicitud.SelectSingleNode("/SolicitudesxFondo/@Estado").Value &
             ", causas " & String.Join(",", xSolicitud.SelectNodes("/SolicitudesxFondo/CAUSALES/CAUSALES/@NoCausal").Cast(Of XmlNode).Select(Function(n) n.Value)))
 
+        ' The facade refuses a change from a state the application is no longer in, with its own answer.
+        oSolicitud.EstadoPA = "Activo" : oSolicitud.EstadoA = "Prevalidacion" : oSolicitud.EstadoP = "Activo" : oSolicitud.Estado = "Radicacion"
+        Console.WriteLine("FachadaWeb ADSL desde Activo/Prevalidacion: " & oFachada.caja_AdministrativoSolicitud(Now, "1", "80123456", oSolicitud.Descripcion,
+            Xml("<CATEGORIAS/>"), 0, "6901", "DEMO", "ADSL", 0, "0056", oSolicitud.IdSolicitud, oSolicitud, Nothing, True).OuterXml)
+
         ' 4. The loan document of a payroll loan for Ana Maria: her data and the company's.
         Dim oPrestamo As New CPRSTSM("DEMO", "79000001") With {.Producto = "LIBRANZA", .IdTipoPrestamo = "PFIJA", .TDoc = "1", .NDoc = "80123456",
             .CapitalInicial = 800000, .Plazo = 24, .Interes = 2.1}

@@ -2254,7 +2254,8 @@ namespace Prestamos.Negocio
                                 "",//string sUrlStorage,
                                 xPrestamo.OuterXml, //string xDoc,
                                 xCuotas.OuterXml, //in: string sCuotas = "", 
-                                xAdmin.OuterXml);//string sAdministrativos = "");
+                                // Without the caller's administrative charges, the product's apply (PRSTSM.calcularAdminitrativos).
+                                oPrestamo.PrestamosCargos.Exists(c => c.TipoCargo == "ADMIN") ? xAdmin.OuterXml : "");//string sAdministrativos = "");
             return xRetorno;
         }
         public XmlDocument prestamos_Simulacion(string sTDocUsuarioActivo,
