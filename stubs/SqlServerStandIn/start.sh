@@ -1,6 +1,7 @@
 #!/bin/bash
 # Starts PostgreSQL 15 (Debian's cluster 15/main), creates the database "sistema" and loads
-# compat.sql and db/*.sql into it (they can be loaded again), then starts the SQL Server stand-in
+# compat.sql and db/*.sql into it (they can be loaded again; a database they no longer load into
+# is made again), then starts the SQL Server stand-in
 # on 127.0.0.1:1433 in the background and waits until it answers. Log: /tmp/sqlserver-standin.log
 set -e
 here=$(cd "$(dirname "$0")" && pwd)
@@ -17,9 +18,13 @@ if [ "$me" != postgres ]; then
     su postgres -c "psql -tAc \"select 1 from pg_roles where rolname = '$me'\"" | grep -q 1 || su postgres -c "createuser -s '$me'"
 fi
 psql -d postgres -tAc "select 1 from pg_database where datname = '$db'" | grep -q 1 || createdb "$db"
-for f in "$here/compat.sql" "$root"/db/*.sql; do
-    PGOPTIONS="-c client_min_messages=warning" psql -q -v ON_ERROR_STOP=1 -d "$db" -f "$f" >/dev/null
-done
+load() {
+    for f in "$here/compat.sql" "$root"/db/*.sql; do
+        PGOPTIONS="-c client_min_messages=warning" psql -q -v ON_ERROR_STOP=1 -d "$db" -f "$f" >/dev/null || return 1
+    done
+}
+# A database left by an older checkout may lack a column that the files now create: it is made again.
+load 2>/dev/null || { echo "database $db made again from db/*.sql"; dropdb --force "$db"; createdb "$db"; load; }
 
 if (exec 3<>/dev/tcp/127.0.0.1/$port) 2>/dev/null; then
     echo "something already answers on 127.0.0.1:$port (stand-in left running)"; exit 0
