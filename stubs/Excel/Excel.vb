@@ -107,19 +107,15 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        ''' <summary>Adds an empty sheet after After (or before Before); at the end when neither is given.</summary>
-        Public Function Add(Optional ByVal Before As Object = Nothing, Optional ByVal After As Object = Nothing, Optional ByVal Count As Object = Nothing, Optional ByVal Type As Object = Nothing) As Worksheet
+        ''' <summary>Adds an empty sheet after After; at the end when it is not given.</summary>
+        Public Function Add(Optional ByVal After As Object = Nothing, Optional ByVal Count As Object = Nothing, Optional ByVal Type As Object = Nothing) As Worksheet
             Dim oHojas As ExcelWorksheets = oLibro.Paquete.Workbook.Worksheets
             Dim iNumero As Integer = oHojas.Count + 1
             While oHojas.Any(Function(h) h.Name = "Hoja" & iNumero)
                 iNumero += 1
             End While
             Dim oNueva As ExcelWorksheet = oHojas.Add("Hoja" & iNumero)
-            If After IsNot Nothing Then
-                oHojas.MoveAfter(oNueva.Name, DirectCast(After, Worksheet).Name)
-            ElseIf Before IsNot Nothing Then
-                oHojas.MoveBefore(oNueva.Name, DirectCast(Before, Worksheet).Name)
-            End If
+            If After IsNot Nothing Then oHojas.MoveAfter(oNueva.Name, DirectCast(After, Worksheet).Name)
             Return New Worksheet(oApp, oLibro, oNueva)
         End Function
     End Class

@@ -7,7 +7,6 @@ Imports System.Runtime.InteropServices
 Namespace Scripting
 
     Public Enum IOMode
-        ForWriting = 2
         ForAppending = 8
     End Enum
 
@@ -18,10 +17,10 @@ Namespace Scripting
 
     <ProgId("Scripting.FileSystemObject")>
     Public Class FileSystemObject
-        ''' <summary>Opens a text file for writing or appending; Create makes a missing file.</summary>
-        Public Function OpenTextFile(ByVal FileName As String, Optional ByVal IOMode As IOMode = IOMode.ForWriting, Optional ByVal Create As Boolean = False, Optional ByVal Format As Tristate = Tristate.TristateFalse) As TextStream
+        ''' <summary>Opens a text file for appending; Create makes a missing file.</summary>
+        Public Function OpenTextFile(ByVal FileName As String, ByVal IOMode As IOMode, Optional ByVal Create As Boolean = False, Optional ByVal Format As Tristate = Tristate.TristateFalse) As TextStream
             If Not Create AndAlso Not File.Exists(FileName) Then Throw New FileNotFoundException(FileName)
-            Return New TextStream(New StreamWriter(FileName, IOMode = IOMode.ForAppending))
+            Return New TextStream(New StreamWriter(FileName, True))
         End Function
     End Class
 
