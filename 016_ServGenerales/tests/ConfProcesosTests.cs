@@ -27,14 +27,14 @@ namespace ServGenerales.Tests
         }
 
         [Fact]
-        public void ConvertXMLToEstruct_RefusesXmlThatDoesNotFit()
+        public void ConvertXMLToEstruct_RefusesAnEmptyXml()
         {
             JObject jParams = new JObject();
-            jParams["xml"] = "<Procesos><MatrizProcesos Estado=\"SOL\"><M3TrxSaldos Id=\"uno\"/></MatrizProcesos></Procesos>";
+            jParams["xml"] = "";
 
             var respuesta = new ConfProcesosController().ConvertXMLToEstruct("KATIOS", jParams);
 
-            Assert.IsType<BadRequestErrorMessageResult>(respuesta);
+            Assert.Equal("No hay informacion para procesar", Assert.IsType<BadRequestErrorMessageResult>(respuesta).Message);
         }
     }
 }

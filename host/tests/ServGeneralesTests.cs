@@ -292,12 +292,12 @@ namespace Host.Tests
         }
         // Product configuration, its other screens: a credit policy saved with its conditions and listed, one
         // on a concept the company lacks refused; the freight of a price list that charges it and the
-        // quantity discounts of one that doesn't; a list price changed is the product's price in the store,
-        // an unknown item refused.
+        // quantity discounts of one that doesn't; the list price of a product made for the test, changed, is
+        // its price in the store; an unknown item refused.
         [Fact]
         public void CreditPoliciesAndPriceListsAreSaved()
         {
-            string sPolitica = "Libranza" + Unico(), sPrecio = (60 + DateTime.Now.Millisecond % 100 / 100.0).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture);
+            string sPolitica = "Libranza" + Unico(), sArticulo = "LP" + Unico();
             string sJson = "{\"idLorrinix\":\"DEMO\",\"uActivo\":\"1-80000001\",\"Accion\":\"ADD\",\"Politica\":{\"IdPolitica\":\"0\",\"Descripcion\":\"" + sPolitica
                 + "\",\"Valor\":\"RECHAZO\",\"Detalle\":[{\"Concepto\":\"@\",\"Descripcion\":\"Sectores\",\"Operacion\":\"IN\",\"Valor\":\"\",\"Valores\":[{\"Valor\":\"2\"}]}]}}";
             var oGuardar = goHost.Call(HttpMethod.Post, "ServGenerales/General/guardarPolitica", sJson.Replace("@", "SECTOR"));
@@ -307,9 +307,11 @@ namespace Host.Tests
             var oSinFlete = goHost.Call(HttpMethod.Get, "ServGenerales/General/conFlete/DEMO?ID=2");
             Func<string, string, (HttpStatusCode Status, string Body)> fPrecio = (sSKU, sValor) => goHost.Call(HttpMethod.Post, "ServGenerales/General/updateLP/DEMO",
                 "{\"data\":[{\"IDLista\":\"2\",\"SKU\":\"" + sSKU + "\",\"PRECIO\":" + sValor + "}]}");
-            var oPrecio = fPrecio("TAZ350", sPrecio);
-            string sProducto = goHost.Call(HttpMethod.Get, "M3/M3Maestro/M3GetProductoBySKU/DEMO?SKU=TAZ350").Body;
-            fPrecio("TAZ350", "65");
+            goHost.Call(HttpMethod.Post, "M3/M3Maestro/addProducto/DEMO", "{\"sTdocUsuario\":\"CC\",\"sNdocUsuario\":\"1\",\"oM3PrdGrp\":{\"SKP1\":\"" + sArticulo + "\",\"TIPO\":\"PRD\","
+                + "\"NOMBRE\":\"Lista\",\"ESTADO\":true,\"LoM3PrdGeneral\":[{\"SKU\":\"" + sArticulo + "\",\"LOTE\":\"1\",\"SKP1\":\"" + sArticulo + "\",\"LoM3PrdLista\":{\"IDLISTA\":\"2\",\"SKU\":\""
+                + sArticulo + "\",\"LOTE\":\"1\",\"PRECIO\":10,\"M3Presentaciones\":[]},\"M3Cods\":[]}]}}");
+            var oPrecio = fPrecio(sArticulo, "61.5");
+            string sProducto = goHost.Call(HttpMethod.Get, "M3/M3Maestro/M3GetProductoBySKU/DEMO?SKU=" + sArticulo).Body;
             var oSinProducto = fPrecio("NOEXISTE", "1");
 
             Assert.Contains("Politica almacenada exitosamente", oGuardar.Body);
@@ -318,7 +320,7 @@ namespace Host.Tests
             Assert.Equal("{\"fValue\":12000,\"maxFlete\":200000}", oConFlete.Body);
             Assert.Contains("{\"CANTIDAD\":\"10\",\"DTO\":4.5}", oSinFlete.Body);
             Assert.Equal(HttpStatusCode.OK, oPrecio.Status);
-            Assert.Contains("{\"IDLISTA\":\"2\",\"IDPAQUETE\":\"NORTE\",\"SKU\":\"TAZ350\",\"LOTE\":\"1\",\"PRECIO\":" + sPrecio, sProducto);
+            Assert.Contains("{\"IDLISTA\":\"2\",\"IDPAQUETE\":\"NORTE\",\"SKU\":\"" + sArticulo + "\",\"LOTE\":\"1\",\"PRECIO\":61.50", sProducto);
             Assert.Contains("El producto NOEXISTE no existe", oSinProducto.Body);
         }
         // Process monitoring: the board counts the instances by state and lists those of a state with
