@@ -151,8 +151,7 @@ Public Class RNProcesos
         Dim oRNProceso As RenveRex.RNProceso
         oRNProceso = New RenveRex.RNProceso(gsIDLorrinix, gsTdocActivo, gsNdocActivo)
 
-        ' Despite its name, this makes the same state change as cambiarEstado; the only
-        ' difference is that it never passes a GSQL instance.
+        ' Despite its name, this makes the same state change as cambiarEstado.
         Return oRNProceso.cambiarEstado(gsIDLorrinix, IdProceso, NumeroProceso, Estado, SubEstado, EstadoAnt, SubEstadoAnt, sEstadoGeneral, TDoc, NDoc, IdDiario, Reasignar, CEstado,
                                         bTrace, sAplicacion, sEstadoGenralAnt, oCmdEjecutar, sOutputMensajeAEnviar)
     End Function
