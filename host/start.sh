@@ -17,8 +17,8 @@ mkdir -p "$run/diario/DEMO" && cp "$repo"/016_ServGenerales/src/Docs/DEMO/*.xsl 
 # The fill-in PDF forms (FrmPdfSign reads each from SYNC/Imagenes/<company>/xFirmar) and the demo loan's promissory note made from its form.
 frm="$run/files/SYNC/Imagenes/DEMO" && mkdir -p "$frm/xFirmar" "$frm/Producto/DEMO/LIBRANZA/990001/PAGARE" && cp "$repo"/002_Documentos/src/xFirmar/*.pdf "$frm/xFirmar/"
 cp -n "$frm/xFirmar/PAGARE.pdf" "$frm/Producto/DEMO/LIBRANZA/990001/PAGARE/Pagare990001.pdf"
-# M3's gateway messages (PathXmls) and the Mercado Pago sellers' tokens (PathLlavesMP).
-mkdir -p "$run/m3/xmls" && cp "$repo/012_M3/src/XMLS/llaves.XML" "$run/m3/"
+# M3's gateway messages (PathXmls), its queues' folders (PathColaM3) and the Mercado Pago sellers' tokens (PathLlavesMP).
+mkdir -p "$run/m3/xmls" "$run/m3/ColaM3On" "$run/m3/ColaM3Off" && cp "$repo/012_M3/src/XMLS/llaves.XML" "$run/m3/"
 # The template of Websites' accounting export to Helisa (the setting PathTemplateHelisa).
 cp "$repo/019_Websites/src/templateHelisa.xls" "$run/files/"
 # Amazon's STS (the AWS SDK's AssumeRole in Websites' Amazon offers): the marketplaces' replacement.
