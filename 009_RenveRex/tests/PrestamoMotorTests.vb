@@ -119,6 +119,7 @@ Public Class PrestamoMotorTests
     Public Sub Archivo_SeGuardaConElSiguienteNombreYSeRegistra()
         Dim sBase As String = Configuration.ConfigurationManager.AppSettings("pathBaseImg")
         Dim sCons As String = New GSQL(New FRNKatios("DEMO").getEmpresaBDat()).sql_SeleccionValor("SELECT ISNULL(MAX(Cons), 0) + 1 FROM FileSystem WHERE IdKatios = 'DEMO' AND NDoc = '52000002' AND TipoProd = 'Cliente'")
+        IO.Directory.CreateDirectory(sBase)
         IO.File.WriteAllText(sBase & "/subida.pdf", "%PDF-1.4 cedula")
         Dim xRta = New FRNGenerales("DEMO").insertUpdateArchivoLocal("52000002", "DEMO", "CEDULA", "Cedula", "2026/12/15", "Persona\CC\52000002\Cliente\CEDULA", "subida.pdf", "Imagenes",
                                                                    "", ".pdf", "CC", "2026/12/15", "", "", "Cliente", "", "WEB", "1", "")
