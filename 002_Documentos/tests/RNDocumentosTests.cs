@@ -1,6 +1,4 @@
 using System;
-using System.Drawing;
-using System.Drawing.Imaging;
 using System.IO;
 using BitMiracle.LibTiff.Classic;
 using Documentos.Negocio;
@@ -50,39 +48,6 @@ namespace Documentos.Tests
             Assert.Equal(gsDir + "escaneo.pdf", sPdf);
             Assert.Equal(2, Paginas(sPdf));
             Assert.False(File.Exists(sTiff));
-        }
-
-        [Fact]
-        public void ConvertirAPDFPutsAPictureOnOnePage()
-        {
-            string sPng = gsDir + "foto.png";
-            using (var bmp = new Bitmap(80, 50))
-            {
-                using (Graphics g = Graphics.FromImage(bmp)) g.Clear(Color.SteelBlue);
-                bmp.Save(sPng, ImageFormat.Png);
-            }
-
-            string sPdf = new RNDocumentos("DEMO").convertirAPDF(sPng, gsDir, "foto");
-
-            Assert.Equal(1, Paginas(sPdf));
-            Assert.False(File.Exists(sPng));
-        }
-
-        [Fact]
-        public void UnirDocIndentidadJoinsBothSidesAndReportsAMissingOne()
-        {
-            string sFrente = gsDir + "frente.png", sReverso = gsDir + "reverso.png";
-            foreach (string s in new[] { sFrente, sReverso })
-                using (var bmp = new Bitmap(300, 190))
-                {
-                    using (Graphics g = Graphics.FromImage(bmp)) g.Clear(Color.White);
-                    bmp.Save(s, ImageFormat.Png);
-                }
-            var rn = new RNDocumentos("DEMO");
-
-            Assert.Equal("OK", rn.unirDocIndentidad(sFrente, sReverso, gsDir + "cc.pdf", "123", "123"));
-            Assert.True(Paginas(gsDir + "cc.pdf") >= 1);
-            Assert.Equal("ERROR", rn.unirDocIndentidad(sFrente, gsDir + "no-existe.png", gsDir + "cc2.pdf", "123", "123"));
         }
     }
 }

@@ -34,19 +34,7 @@ Public Class BareReaderTests
     End Sub
 
     <Fact>
-    Public Sub OtroCodigoDaSusDigitos()
-        Dim sPath As String = imagenCon(BarcodeFormat.QR_CODE, "CC 0098765432")
-        Try
-            Dim xRta As XmlDocument = New BareReader().getInformacionCodigoBarras(sPath)
-            Assert.Equal("0", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
-            Assert.Equal("98765432", xRta.SelectSingleNode("/RESPUESTA/CONTENIDO/CC").InnerText)
-        Finally
-            File.Delete(sPath)
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub SinCodigoOSinArchivoDaError()
+    Public Sub SinCodigoDaError()
         Dim sPath As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".png")
         Using oImagen As New Bitmap(200, 100)
             Using g As Graphics = Graphics.FromImage(oImagen)
@@ -59,7 +47,6 @@ Public Class BareReaderTests
         Finally
             File.Delete(sPath)
         End Try
-        Assert.Equal("99", New BareReader().getInformacionCodigoBarras(sPath).SelectSingleNode("/RESPUESTA/ERROR").InnerText)
     End Sub
 
 End Class

@@ -215,7 +215,8 @@ namespace Host.Tests
             // upload_file takes images only.
             Assert.Contains("La extension no es permitida", Subir("Documentos/Documentos/upload_file/DEMO", "nota.txt", "x", Campo("ruta", sCarpeta)).Body);
         }
-            [Fact]
+
+        [Fact]
         public void LasFirmasDeUnNumeroDeDocumentoSeListan()
         {
             // The demo loan 990001's promissory note: its holder signed, its co-signer has not.
@@ -228,7 +229,8 @@ namespace Host.Tests
             // A number with no documents answers the code's own error.
             Assert.Contains("No data found", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getDocsSignv2/DEMO/000000").Body);
         }
-            [Fact]
+
+        [Fact]
         public void LosDocumentosYReportesSeGeneran()
         {
             // The product of the demo loan 990001 (LIBRANZA) lists its documents of a form.
@@ -246,7 +248,8 @@ namespace Host.Tests
             oAnswer = goHost.Call(HttpMethod.Post, "Documentos/Documentos/generate_xlsx/DEMO", "{fila:[{Cliente:'Ana',Saldo:'1000'},{Cliente:'Luis',Saldo:'2500'}]}");
             Assert.StartsWith("PK", File.ReadAllText(oAnswer.Body.Trim('"')));
         }
-            [Fact]
+
+        [Fact]
         public void LosDocumentosFisicosSeRegistranEnSuUbicacion()
         {
             // The barcode's characters 2-7 name the account it belongs to (the demo account 1001).

@@ -26,6 +26,7 @@ namespace Host.Tests
             decimal nPesado = (decimal)Llamar("Cotizar", "ESTAFETA", "{CPOrigen: '01000', CPDestino: '64000', Peso: 7}")["VALOR"];
             Assert.True(nCerca > 0 && nLejos > nCerca && nPesado > nLejos);
             Assert.Equal("ERROR", (string)Llamar("Cotizar", "FEDEX", "{CPOrigen: '01000', CPDestino: '64000', Peso: 0}")["VALOR"]);
+            Assert.Equal("NO SE ENCONTRO OPERADOR", (string)Llamar("Cotizar", "DHL", "{}")["RESPUESTA"]);
         }
 
         [Fact]

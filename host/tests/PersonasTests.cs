@@ -62,7 +62,8 @@ namespace Host.Tests
             Assert.Contains(sNDoc, oExacto.Body);
             Assert.Contains("Zoila", oExacto.Body);
         }
-            [Fact]
+
+        [Fact]
         public void LaEmpresaSeRegistraSeActualizaYSeLee()
         {
             string sNDoc = NuevoDoc();
@@ -200,7 +201,8 @@ namespace Host.Tests
             File.WriteAllText("/tmp/sistema/reconocer/ERROR/rec_" + sNDoc + "_1.xml", "<RECONOCER><SCORE>0.4</SCORE></RECONOCER>");
             Assert.Contains("\"Documento\":\"" + sNDoc + "\"},\"Path\"", goHost.Call(HttpMethod.Get, "Personas/Identidad/GetIdentidadManual/DEMO").Body);
         }
-            [Fact]
+
+        [Fact]
         public void LaInvitacionRegistraALaPersonaConSuUsuarioYNoSeRepite()
         {
             string sMarca = NuevoDoc();
@@ -247,7 +249,6 @@ namespace Host.Tests
                 sCodigo = Regex.Match(goHost.Client.GetStringAsync("http://127.0.0.1:8131/messages?telefono=" + sCelular).Result, "verificaci\\S+ (\\d{4})").Groups[1].Value;
             Assert.Contains("Validacion Exitosa", goHost.Call(HttpMethod.Post, "Personas/Personas/verificarCelular/DEMO/" + sCodigo + "/" + sNDoc + "/1").Body);
         }
-    
 
         [Fact]
         public void LaPersonaConSusDatosDeFacturaSeEncuentraPorSuRfc()
