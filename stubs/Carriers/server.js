@@ -5,15 +5,11 @@
 // a label it issued; an unknown tracking number answers the carrier's error. The labels it issued
 // are kept in /tmp/sistema/stubs/Carriers/guias.json. Port 8154 (CARRIERS_PORT).
 'use strict';
-const http = require('http');
-const fs = require('fs');
 const zlib = require('zlib');
+const { servir, estado } = require('../servidor');
 
 const PORT = +(process.env.CARRIERS_PORT || 8154);
-const DIR = '/tmp/sistema/stubs/Carriers';
-const STATE = DIR + '/guias.json';
-fs.mkdirSync(DIR, { recursive: true });
-const guias = fs.existsSync(STATE) ? JSON.parse(fs.readFileSync(STATE, 'utf8')) : {};
+const { datos: guias, guardar } = estado('Carriers', 'guias.json');
 
 // The text of the first element with this local name (any prefix), or '' when there is none.
 function tag(xml, name) {
@@ -42,7 +38,7 @@ function nuevaGuia(operador, e, valor) {
     const num = operador === 'FEDEX' ? String(794000000000 + Date.now() % 100000000 * 10 + n % 10)
         : (e.cpOrigen + e.cpDestino + String(Date.now()).slice(-10) + String(n).padStart(2, '0')).slice(0, 22);
     guias[num] = { operador, cpOrigen: e.cpOrigen, cpDestino: e.cpDestino, peso: e.peso, valor, fecha: new Date().toISOString() };
-    fs.writeFileSync(STATE, JSON.stringify(guias, null, 1));
+    guardar();
     return num;
 }
 
@@ -144,12 +140,8 @@ function estafeta(xml) {
     return null;
 }
 
-http.createServer((req, res) => {
-    let body = '';
-    req.on('data', d => body += d);
-    req.on('end', () => {
-        const out = req.method === 'POST' ? (req.url.startsWith('/fedex/') ? fedex(body) : req.url.startsWith('/estafeta/') ? estafeta(body) : null) : null;
-        res.writeHead(out ? 200 : 404, { 'Content-Type': 'text/xml; charset=utf-8' });
-        res.end(out || '<error>Servicio no encontrado: ' + esc(req.method + ' ' + req.url) + '</error>');
-    });
-}).listen(PORT, '127.0.0.1');
+servir(PORT, (req, res, body) => {
+    const out = req.method === 'POST' ? (req.url.startsWith('/fedex/') ? fedex(body) : req.url.startsWith('/estafeta/') ? estafeta(body) : null) : null;
+    res.writeHead(out ? 200 : 404, { 'Content-Type': 'text/xml; charset=utf-8' });
+    res.end(out || '<error>Servicio no encontrado: ' + esc(req.method + ' ' + req.url) + '</error>');
+});

@@ -6,14 +6,10 @@
 // payment without an amount or a customer without code or name answers 400, no token 401.
 // GET /erp/<Collection> lists what it kept. State: /tmp/sistema/stubs/ErpWebhook/erp.json. Port 8153.
 'use strict';
-const http = require('http');
-const fs = require('fs');
+const { servir, json: responder, estado } = require('../servidor');
 
 const PORT = +(process.env.ERP_PORT || 8153);
-const DIR = '/tmp/sistema/stubs/ErpWebhook';
-const STATE = DIR + '/erp.json';
-fs.mkdirSync(DIR, { recursive: true });
-const erp = fs.existsSync(STATE) ? JSON.parse(fs.readFileSync(STATE, 'utf8')) : {};
+const { datos: erp, guardar } = estado('ErpWebhook', 'erp.json');
 
 // Why the ERP refuses what it got, or null.
 function rechazo(coleccion, doc) {
@@ -25,31 +21,22 @@ function rechazo(coleccion, doc) {
     return Array.isArray(doc.Lines) && doc.Lines.length > 0 ? null : 'The document has no lines';
 }
 
-function responder(res, status, cuerpo) {
-    res.writeHead(status, { 'Content-Type': 'application/json; charset=utf-8' });
-    res.end(JSON.stringify(cuerpo));
-}
-
-http.createServer((req, res) => {
-    let body = '';
-    req.on('data', d => body += d);
-    req.on('end', () => {
-        const m = /^\/erp\/([A-Za-z]+)\/?$/.exec(req.url);
-        if (!m) return responder(res, 404, { error: { message: 'Unknown resource ' + req.url } });
-        const coleccion = m[1];
-        if (req.method === 'GET') return responder(res, 200, { value: erp[coleccion] || [] });
-        if (req.method !== 'POST') return responder(res, 405, { error: { message: 'Method not allowed' } });
-        if (!/^Bearer \S+/.test(req.headers.authorization || '')) return responder(res, 401, { error: { message: 'Invalid session' } });
-        let doc;
-        try { doc = JSON.parse(body); } catch (e) { return responder(res, 400, { error: { message: 'Invalid JSON: ' + e.message } }); }
-        const motivo = rechazo(coleccion, doc);
-        if (motivo) return responder(res, 400, { error: { message: motivo } });
-        const lista = erp[coleccion] = erp[coleccion] || [];
-        const DocEntry = lista.length + 1;
-        const DocTotal = (doc.Lines || []).reduce((s, l) => s + (l.Quantity || 0) * (l.PriceAfterVAT || 0), 0)
-            + (doc.CashSum || 0) + (doc.CreditCards || []).reduce((s, c) => s + (c.Sum || 0), 0);
-        lista.push(Object.assign({ DocEntry, DocTotal, Received: new Date().toISOString() }, doc));
-        fs.writeFileSync(STATE, JSON.stringify(erp, null, 1));
-        responder(res, 201, { DocEntry, DocNum: DocEntry, DocTotal });
-    });
-}).listen(PORT, '127.0.0.1');
+servir(PORT, (req, res, body) => {
+    const m = /^\/erp\/([A-Za-z]+)\/?$/.exec(req.url);
+    if (!m) return responder(res, 404, { error: { message: 'Unknown resource ' + req.url } });
+    const coleccion = m[1];
+    if (req.method === 'GET') return responder(res, 200, { value: erp[coleccion] || [] });
+    if (req.method !== 'POST') return responder(res, 405, { error: { message: 'Method not allowed' } });
+    if (!/^Bearer \S+/.test(req.headers.authorization || '')) return responder(res, 401, { error: { message: 'Invalid session' } });
+    let doc;
+    try { doc = JSON.parse(body); } catch (e) { return responder(res, 400, { error: { message: 'Invalid JSON: ' + e.message } }); }
+    const motivo = rechazo(coleccion, doc);
+    if (motivo) return responder(res, 400, { error: { message: motivo } });
+    const lista = erp[coleccion] = erp[coleccion] || [];
+    const DocEntry = lista.length + 1;
+    const DocTotal = (doc.Lines || []).reduce((s, l) => s + (l.Quantity || 0) * (l.PriceAfterVAT || 0), 0)
+        + (doc.CashSum || 0) + (doc.CreditCards || []).reduce((s, c) => s + (c.Sum || 0), 0);
+    lista.push(Object.assign({ DocEntry, DocTotal, Received: new Date().toISOString() }, doc));
+    guardar();
+    responder(res, 201, { DocEntry, DocNum: DocEntry, DocTotal });
+});

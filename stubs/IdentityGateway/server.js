@@ -12,7 +12,7 @@
 //     21 IdOtp, NumeroOtp -> Entidad.resultadoOtp "OK" when it is that OTP's code, else "ERROR"
 //   GET /otps  the OTPs sent so far, as JSON (the code a person would read on the phone)
 'use strict';
-const http = require('http');
+const { servir, json } = require('../servidor');
 const crypto = require('crypto');
 
 const port = Number(process.env.GATEWAY_PORT || 8111);
@@ -80,16 +80,12 @@ function validarOtp(b) {
 
 const servicios = { '1': validar, '2': cuestionario, '3': evaluar, '22': enviarOtp, '21': validarOtp };
 
-http.createServer((req, res) => {
-    let body = '';
-    req.on('data', c => body += c);
-    req.on('end', () => {
-        const send = (code, obj) => { res.writeHead(code, { 'Content-Type': 'application/json' }); res.end(JSON.stringify(obj)); };
-        if (req.method === 'GET' && req.url.startsWith('/otps')) return send(200, otps);
-        const m = /^\/Gateway\/Gateway\/[^/]+\/(\d+)\/PRD/i.exec(req.url);
-        if (req.method !== 'POST' || !m || !servicios[m[1]]) return send(404, { Mensaje: 'Servicio no encontrado' });
-        let b;
-        try { b = JSON.parse(body || '{}'); } catch (e) { return send(400, { Mensaje: 'JSON no valido' }); }
-        send(200, servicios[m[1]](b));
-    });
-}).listen(port, '127.0.0.1', () => console.log('identity gateway stand-in on 127.0.0.1:' + port));
+servir(port, (req, res, body) => {
+    const send = (code, obj) => json(res, code, obj);
+    if (req.method === 'GET' && req.url.startsWith('/otps')) return send(200, otps);
+    const m = /^\/Gateway\/Gateway\/[^/]+\/(\d+)\/PRD/i.exec(req.url);
+    if (req.method !== 'POST' || !m || !servicios[m[1]]) return send(404, { Mensaje: 'Servicio no encontrado' });
+    let b;
+    try { b = JSON.parse(body || '{}'); } catch (e) { return send(400, { Mensaje: 'JSON no valido' }); }
+    send(200, servicios[m[1]](b));
+});

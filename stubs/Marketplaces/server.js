@@ -13,19 +13,14 @@
 // availability, iFood each merchant's product status. State: /tmp/sistema/stubs/Marketplaces/state.json.
 // Port 8151.
 'use strict';
-const http = require('http');
 const fs = require('fs');
 const crypto = require('crypto');
+const { servir, estado: cargar } = require('../servidor');
 
 const PORT = +(process.env.MARKETPLACES_PORT || 8151);
-const DIR = '/tmp/sistema/stubs/Marketplaces';
-const STATE = DIR + '/state.json';
-fs.mkdirSync(DIR, { recursive: true });
-const estado = Object.assign({ tokens: {}, pedidos: {}, eventos: {}, catalogos: {}, sec: 1000 },
-    fs.existsSync(STATE) ? JSON.parse(fs.readFileSync(STATE, 'utf8')) : {});
+const { datos: estado, guardar } = cargar('Marketplaces', 'state.json', { tokens: {}, pedidos: {}, eventos: {}, catalogos: {}, sec: 1000 });
 const merchants = JSON.parse(fs.readFileSync(__dirname + '/merchants.json', 'utf8'));
 const credenciales = JSON.parse(fs.readFileSync(__dirname + '/credenciales.json', 'utf8'));
-const guardar = () => fs.writeFileSync(STATE, JSON.stringify(estado, null, 1));
 
 // A new token for the channel's client, or null when the id or the secret is missing.
 function emitir(canal, cliente, secreto) {
@@ -230,7 +225,7 @@ function catalogos(req, url, json, canal, ruta) {
         return listo([200, c.estados]);
     }
     if (canal === 'ifood' && (m = /^\/catalog\/v1\.0\/merchants\/([^/]+)\/products\/status$/.exec(ruta))) {
-        if (!autorizado(req, 'ifood')) return [401, { code: 'Unauthorized' }];
+        if (!autorizado(req, 'ifood', 'x-authorization')) return [401, { code: 'Unauthorized' }];
         if (!merchants[m[1]]) return [404, { code: 'NotFound', message: 'Merchant not found: ' + m[1] }];
         if (req.method === 'GET') return [200, c.estados[m[1]] || {}];
         const e = c.estados[m[1]] = c.estados[m[1]] || {};
@@ -309,13 +304,9 @@ function atender(req, res, url, cuerpo) {
     return [404, { error: 'Unknown resource ' + req.method + ' ' + url.pathname }];
 }
 
-http.createServer((req, res) => {
-    let cuerpo = '';
-    req.on('data', d => cuerpo += d);
-    req.on('end', () => {
-        const [status, respuesta] = atender(req, res, new URL(req.url, 'http://127.0.0.1'), cuerpo);
-        const xml = typeof respuesta === 'string' && respuesta.startsWith('<');
-        res.writeHead(status, { 'Content-Type': xml ? 'text/xml' : 'application/json; charset=utf-8' });
-        res.end(respuesta === '' || xml ? respuesta : JSON.stringify(respuesta));
-    });
-}).listen(PORT, '127.0.0.1');
+servir(PORT, (req, res, cuerpo) => {
+    const [status, respuesta] = atender(req, res, new URL(req.url, 'http://127.0.0.1'), cuerpo);
+    const xml = typeof respuesta === 'string' && respuesta.startsWith('<');
+    res.writeHead(status, { 'Content-Type': xml ? 'text/xml' : 'application/json; charset=utf-8' });
+    res.end(respuesta === '' || xml ? respuesta : JSON.stringify(respuesta));
+});

@@ -6,16 +6,12 @@
 // An id that M3 doesn't hold answers 404. Port 8156.
 'use strict';
 const http = require('http');
+const { servir, json: responder } = require('../servidor');
 
 const PORT = +(process.env.BANORTE_PORT || 8156);
 const M3 = process.env.BANORTE_M3 || 'http://127.0.0.1:8080/M3/M3';
 
-function responder(res, status, cuerpo) {
-    res.writeHead(status, { 'Content-Type': 'application/json; charset=utf-8' });
-    res.end(JSON.stringify(cuerpo));
-}
-
-http.createServer((req, res) => {
+servir(PORT, (req, res) => {
     const m = req.method === 'GET' && req.url.match(/^\/pago\/([^/?]+)$/);
     if (!m) return responder(res, 404, { error: 'not found' });
     const id = decodeURIComponent(m[1]);
@@ -29,4 +25,4 @@ http.createServer((req, res) => {
             responder(res, 200, { transaccion: id, estado: 'PENDIENTE', solicitud });
         });
     }).on('error', e => responder(res, 502, { error: e.message }));
-}).listen(PORT, '127.0.0.1');
+});

@@ -9,7 +9,7 @@
 // A message is only kept when its request is complete (a token issued to the same user, a phone
 // number of digits, a text); otherwise the answer is a SOAP fault, as the services give one.
 'use strict';
-const http = require('http');
+const { servir } = require('../servidor');
 const crypto = require('crypto');
 
 const port = Number(process.env.SMS_PORT || 8131);
@@ -97,7 +97,7 @@ function soap(req, res, xml) {
     res.writeHead(404).end();
 }
 
-http.createServer((req, res) => {
+servir(port, (req, res, body) => {
     const url = new URL(req.url, 'http://127.0.0.1');
     if (req.method === 'GET' && url.pathname === '/messages') {
         const tel = url.searchParams.get('telefono');
@@ -105,7 +105,5 @@ http.createServer((req, res) => {
         return res.end(JSON.stringify(tel ? messages.filter(m => m.telefono === tel) : messages));
     }
     if (req.method !== 'POST') return res.writeHead(405).end();
-    const chunks = [];
-    req.on('data', c => chunks.push(c));
-    req.on('end', () => soap(req, res, Buffer.concat(chunks).toString('utf8')));
-}).listen(port, '127.0.0.1', () => console.log('SMS services stand-in on 127.0.0.1:' + port));
+    soap(req, res, body);
+});
