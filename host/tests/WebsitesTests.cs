@@ -119,7 +119,7 @@ namespace Host.Tests
             Llamar(HttpMethod.Post, "actualizarOferta/DEMO/FFRAPPI/RAPPI", sPrds);
             Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "actualizarOferta/DEMO/FFIFOOD/IFOOD", sPrds)["RESPUESTA"]);
             JToken jRappi = Marketplace("rappi/api/v2/restaurants-integrations-public-api/availability/stores/items", "x-authorization", "FFRAPPI")["900100"];
-            JToken jIfood = Marketplace("ifood/catalog/v1.0/merchants/ifood-demo-001/products/status", "Authorization", "FFIFOOD");
+            JToken jIfood = Marketplace("ifood/catalog/v1.0/merchants/ifood-demo-001/products/status", "x-authorization", "FFIFOOD");
             Assert.Equal(new[] { "ON", "OFF", "AVAILABLE", "UNAVAILABLE" }, new[] { jRappi[sSku], jRappi["TAZ350"], jIfood[sSku], jIfood["TAZ350"] }.Select(j => (string)j));
         }
 
@@ -194,7 +194,8 @@ namespace Host.Tests
             Assert.Equal(new[] { "CAM-001" }, jProductos.Properties().Select(p => (string)p.Value["SKU"]));
             Assert.NotNull(Llamar(HttpMethod.Post, "funcionaMySQL", "{query: 'SELECT * FROM noexiste'}")["error"]);
         }
-            // The transactions API's replacement (stubs/TransaccionesApi) holds the sale; its lines go to
+
+        // The transactions API's replacement (stubs/TransaccionesApi) holds the sale; its lines go to
         // the Helisa sheet under pathBase, net of tax, the shipping line as TRANSPORTE.
         [Fact]
         public void LaVentaSeExportaAHelisa()

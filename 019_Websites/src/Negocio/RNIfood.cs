@@ -523,7 +523,7 @@ namespace Websites.Negocio
 
                 var request = new RestRequest(Method.PATCH);
 
-                request.AddHeader("Authorization", "Bearer " + token);
+                request.AddHeader("x-authorization", "Bearer " + token);
                 request.AddHeader("Content-Type", "application/json");
                 request.AddParameter("application/json", jProdsIfood, ParameterType.RequestBody);
 
