@@ -33,43 +33,21 @@ namespace Websites.Negocio
         /// </summary>
         public JObject CrearProducto(string sIdConexion, JObject jParams, GSQL loSQL)
         {
-            we7Trace.GetInstance.escribir(1, "CrearProducto ML", "Entro");
-            List<string> lFallidos = new List<string>();
-            try
+            return crearProductos(sIdConexion, jParams, (jConfig, aPrd, jBody) =>
             {
-                List<JObject> list = traerConfig(sIdConexion, "CREARPRD");
-                foreach (string[] aPrd in leerProductos(jParams))
+                JToken jItem = enviarJson(jConfig, Method.POST, "items", jBody);
+                string sIdItem = jItem["id"].ToString();
+                guardarId(false, aPrd[0], sIdConexion + "_ID", sIdItem, aPrd[2]);
+                if (jItem["variations"] is JArray aVar && aVar.Count > 0)
                 {
-                    try
-                    {
-                        JObject jBody = traerJBody(list[1]["CP"].ToString(), aPrd[0], aPrd[1], aPrd[2]);
-                        if (jBody == null)
-                            throw new ApplicationException("sin plantilla");
-                        JToken jItem = enviarJson(list[0], Method.POST, "items", jBody);
-                        string sIdItem = jItem["id"].ToString();
-                        guardarId(false, aPrd[0], sIdConexion + "_ID", sIdItem, aPrd[2]);
-                        if (jItem["variations"] is JArray aVar && aVar.Count > 0)
-                        {
-                            foreach (JToken jVar in aVar)
-                                guardarId(true, jVar["seller_custom_field"].ToString(), sIdConexion + "_IDV", jVar["id"].ToString());
-                        }
-                        else if (jItem["seller_custom_field"] != null && jItem["seller_custom_field"].Type != JTokenType.Null)
-                        {
-                            guardarId(true, jItem["seller_custom_field"].ToString(), sIdConexion + "_IDV", sIdItem);
-                        }
-                    }
-                    catch (Exception e)
-                    {
-                        we7Trace.GetInstance.escribir(1, "CrearProducto ML " + aPrd[0], e.Message);
-                        lFallidos.Add(aPrd[0] + (aPrd[1] == "" ? "" : ";" + aPrd[1]));
-                    }
+                    foreach (JToken jVar in aVar)
+                        guardarId(true, jVar["seller_custom_field"].ToString(), sIdConexion + "_IDV", jVar["id"].ToString());
                 }
-                return resultado(lFallidos);
-            }
-            catch (Exception e)
-            {
-                return resultadoError(e);
-            }
+                else if (jItem["seller_custom_field"] != null && jItem["seller_custom_field"].Type != JTokenType.Null)
+                {
+                    guardarId(true, jItem["seller_custom_field"].ToString(), sIdConexion + "_IDV", sIdItem);
+                }
+            });
         }
 
         /// <summary>
@@ -78,41 +56,9 @@ namespace Websites.Negocio
         /// </summary>
         public JObject actualizarOferta(string sIdConexion, JObject jParams, GSQL loSQL)
         {
-            we7Trace.GetInstance.escribir(1, "actualizarOferta ML", "Entro");
-            List<string> lFallidos = new List<string>();
-            try
-            {
-                JObject jConfig = traerConfig(sIdConexion, "ACTOFER")[0];
-                foreach (JToken prd in jParams["PRDS"])
-                {
-                    string sSku = unirSku(prd["SKU"].ToString());
-                    XmlNode oPrd = traerOferta(sIdConexion, sSku);
-                    if (oPrd == null || oPrd.Attributes["IDV"] == null)
-                    {
-                        we7Trace.GetInstance.escribir(2, "actualizarOferta ML", "PRD " + sSku + " NO ESTA EN ML");
-                        continue;
-                    }
-                    string sIdItem = oPrd.Attributes["IDP"]?.Value ?? oPrd.Attributes["IDV"].Value;
-                    string sIdVar = oPrd.Attributes["IDV"].Value;
-                    JObject jOferta = new JObject(
-                        new JProperty("price", Double.Parse(oPrd.Attributes["PRECIO"]?.Value ?? "0", System.Globalization.CultureInfo.InvariantCulture)),
-                        new JProperty("available_quantity", (int)Double.Parse(oPrd.Attributes["CANTIDAD"]?.Value ?? "0", System.Globalization.CultureInfo.InvariantCulture)));
-                    try
-                    {
-                        enviarJson(jConfig, Method.PUT, sIdItem == sIdVar ? "items/" + sIdItem : "items/" + sIdItem + "/variations/" + sIdVar, jOferta);
-                    }
-                    catch (Exception e)
-                    {
-                        we7Trace.GetInstance.escribir(1, "actualizarOferta ML " + sSku, e.Message);
-                        lFallidos.Add(sSku);
-                    }
-                }
-                return resultado(lFallidos);
-            }
-            catch (Exception e)
-            {
-                return resultadoError(e);
-            }
+            return actualizarOfertas(sIdConexion, jParams, (jConfig, oPrd, sIdItem, sIdVar) =>
+                enviarJson(jConfig, Method.PUT, sIdItem == sIdVar ? "items/" + sIdItem : "items/" + sIdItem + "/variations/" + sIdVar,
+                    new JObject(new JProperty("price", numero(oPrd, "PRECIO")), new JProperty("available_quantity", (int)numero(oPrd, "CANTIDAD")))));
         }
     }
 }

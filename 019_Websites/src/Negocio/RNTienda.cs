@@ -222,6 +222,82 @@ namespace Websites.Negocio
         }
 
         /// <summary>
+        /// The SKUs of PRDS, joined by unirSku, as the items of porCada.
+        /// </summary>
+        protected static IEnumerable<string[]> leerSkus(JObject jParams)
+        {
+            foreach (JToken prd in jParams["PRDS"])
+                yield return new[] { unirSku(prd["SKU"].ToString()), "", "" };
+        }
+
+        /// <summary>
+        /// Runs paso on each item (leerProductos, leerSkus) with the connection's rows of the
+        /// transaction; an item that fails is traced and listed in the answer of resultado, rows
+        /// that can't be read answer resultadoError.
+        /// </summary>
+        protected JObject porCada(string sIdConexion, string sTrx, IEnumerable<string[]> lItems, Action<List<JObject>, string[]> paso)
+        {
+            we7Trace.GetInstance.escribir(1, GetType().Name + " " + sTrx, "Entro");
+            List<string> lFallidos = new List<string>();
+            try
+            {
+                List<JObject> lConfig = traerConfig(sIdConexion, sTrx);
+                foreach (string[] aItem in lItems)
+                {
+                    try
+                    {
+                        paso(lConfig, aItem);
+                    }
+                    catch (Exception e)
+                    {
+                        we7Trace.GetInstance.escribir(1, GetType().Name + " " + sTrx + " " + aItem[0], e.Message);
+                        lFallidos.Add(aItem[0] + (aItem[1] == "" ? "" : ";" + aItem[1]));
+                    }
+                }
+                return resultado(lFallidos);
+            }
+            catch (Exception e)
+            {
+                return resultadoError(e);
+            }
+        }
+
+        /// <summary>
+        /// Hands crear the connection, each product and its store body (the CP procedure of the
+        /// connection's CREARPRD row); a product without a body fails.
+        /// </summary>
+        protected JObject crearProductos(string sIdConexion, JObject jParams, Action<JObject, string[], JObject> crear)
+        {
+            return porCada(sIdConexion, "CREARPRD", leerProductos(jParams), (lConfig, aPrd) =>
+                crear(lConfig[0], aPrd, traerJBody(lConfig[1]["CP"].ToString(), aPrd[0], aPrd[1], aPrd[2]) ?? throw new ApplicationException("sin plantilla")));
+        }
+
+        /// <summary>
+        /// Hands enviarOferta the connection, the row of traerOferta of each SKU of PRDS that the
+        /// store holds and its store ids (product, variant: the same for a product without
+        /// variants); a SKU not in the store is skipped.
+        /// </summary>
+        protected JObject actualizarOfertas(string sIdConexion, JObject jParams, Action<JObject, XmlNode, string, string> enviarOferta)
+        {
+            return porCada(sIdConexion, "ACTOFER", leerSkus(jParams), (lConfig, aSku) =>
+            {
+                XmlNode oPrd = traerOferta(sIdConexion, aSku[0]);
+                if (oPrd == null || oPrd.Attributes["IDV"] == null)
+                    we7Trace.GetInstance.escribir(2, "actualizarOferta " + GetType().Name, "PRD " + aSku[0] + " NO ESTA EN LA TIENDA");
+                else
+                    enviarOferta(lConfig[0], oPrd, oPrd.Attributes["IDP"]?.Value ?? oPrd.Attributes["IDV"].Value, oPrd.Attributes["IDV"].Value);
+            });
+        }
+
+        /// <summary>
+        /// A number of the row of traerOferta (PRECIO, CANTIDAD); 0 when it has none.
+        /// </summary>
+        protected static double numero(XmlNode oPrd, string sAtributo)
+        {
+            return Double.Parse(oPrd.Attributes[sAtributo]?.Value ?? "0", System.Globalization.CultureInfo.InvariantCulture);
+        }
+
+        /// <summary>
         /// "A;B;C" gives the SKU "ABC"; a SKU without ';' is kept.
         /// </summary>
         protected static string unirSku(string sSku)

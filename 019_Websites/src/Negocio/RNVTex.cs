@@ -35,40 +35,17 @@ namespace Websites.Negocio
         /// </summary>
         public JObject CrearProducto(string sIdConexion, JObject jParams, GSQL loSQL)
         {
-            we7Trace.GetInstance.escribir(1, "CrearProducto VTEX", "Entro");
-            List<string> lFallidos = new List<string>();
-            try
+            return crearProductos(sIdConexion, jParams, (jConfig, aPrd, jBody) =>
             {
-                List<JObject> list = traerConfig(sIdConexion, "CREARPRD");
-                foreach (string[] aPrd in leerProductos(jParams))
+                string sIdPrd = enviarJson(jConfig, Method.POST, "api/catalog/pvt/product", jBody["product"] ?? throw new ApplicationException("sin plantilla"))["Id"].ToString();
+                guardarId(false, aPrd[0], sIdConexion + "_ID", sIdPrd, aPrd[2]);
+                foreach (JToken jSku in (JToken)jBody["skus"] ?? new JArray())
                 {
-                    try
-                    {
-                        JObject jBody = traerJBody(list[1]["CP"].ToString(), aPrd[0], aPrd[1], aPrd[2]);
-                        if (jBody == null || jBody["product"] == null)
-                            throw new ApplicationException("sin plantilla");
-                        JToken jPrd = enviarJson(list[0], Method.POST, "api/catalog/pvt/product", jBody["product"]);
-                        string sIdPrd = jPrd["Id"].ToString();
-                        guardarId(false, aPrd[0], sIdConexion + "_ID", sIdPrd, aPrd[2]);
-                        foreach (JToken jSku in (JToken)jBody["skus"] ?? new JArray())
-                        {
-                            jSku["ProductId"] = sIdPrd;
-                            JToken jCreado = enviarJson(list[0], Method.POST, "api/catalog/pvt/stockkeepingunit", jSku);
-                            guardarId(true, jSku["RefId"].ToString(), sIdConexion + "_IDV", jCreado["Id"].ToString());
-                        }
-                    }
-                    catch (Exception e)
-                    {
-                        we7Trace.GetInstance.escribir(1, "CrearProducto VTEX " + aPrd[0], e.Message);
-                        lFallidos.Add(aPrd[0] + (aPrd[1] == "" ? "" : ";" + aPrd[1]));
-                    }
+                    jSku["ProductId"] = sIdPrd;
+                    JToken jCreado = enviarJson(jConfig, Method.POST, "api/catalog/pvt/stockkeepingunit", jSku);
+                    guardarId(true, jSku["RefId"].ToString(), sIdConexion + "_IDV", jCreado["Id"].ToString());
                 }
-                return resultado(lFallidos);
-            }
-            catch (Exception e)
-            {
-                return resultadoError(e);
-            }
+            });
         }
 
         /// <summary>
@@ -77,42 +54,13 @@ namespace Websites.Negocio
         /// </summary>
         public JObject actualizarOferta(string sIdConexion, JObject jParams, GSQL loSQL)
         {
-            we7Trace.GetInstance.escribir(1, "actualizarOferta VTEX", "Entro");
-            List<string> lFallidos = new List<string>();
-            try
+            return actualizarOfertas(sIdConexion, jParams, (jConfig, oPrd, sIdPrd, sIdSku) =>
             {
-                JObject jConfig = traerConfig(sIdConexion, "ACTOFER")[0];
-                foreach (JToken prd in jParams["PRDS"])
-                {
-                    string sSku = unirSku(prd["SKU"].ToString());
-                    XmlNode oPrd = traerOferta(sIdConexion, sSku);
-                    if (oPrd == null || oPrd.Attributes["IDV"] == null)
-                    {
-                        we7Trace.GetInstance.escribir(2, "actualizarOferta VTEX", "PRD " + sSku + " NO ESTA EN VTEX");
-                        continue;
-                    }
-                    string sIdSku = oPrd.Attributes["IDV"].Value;
-                    double dPrecio = Double.Parse(oPrd.Attributes["PRECIO"]?.Value ?? "0", System.Globalization.CultureInfo.InvariantCulture);
-                    int iCantidad = (int)Double.Parse(oPrd.Attributes["CANTIDAD"]?.Value ?? "0", System.Globalization.CultureInfo.InvariantCulture);
-                    try
-                    {
-                        enviarJson(jConfig, Method.PUT, "api/pricing/prices/" + sIdSku,
-                            new JObject(new JProperty("basePrice", dPrecio), new JProperty("listPrice", dPrecio)));
-                        enviarJson(jConfig, Method.PUT, "api/logistics/pvt/inventory/skus/" + sIdSku + "/warehouses/" + jConfig["WAREHOUSE"],
-                            new JObject(new JProperty("quantity", iCantidad), new JProperty("unlimitedQuantity", false)));
-                    }
-                    catch (Exception e)
-                    {
-                        we7Trace.GetInstance.escribir(1, "actualizarOferta VTEX " + sSku, e.Message);
-                        lFallidos.Add(sSku);
-                    }
-                }
-                return resultado(lFallidos);
-            }
-            catch (Exception e)
-            {
-                return resultadoError(e);
-            }
+                enviarJson(jConfig, Method.PUT, "api/pricing/prices/" + sIdSku,
+                    new JObject(new JProperty("basePrice", numero(oPrd, "PRECIO")), new JProperty("listPrice", numero(oPrd, "PRECIO"))));
+                enviarJson(jConfig, Method.PUT, "api/logistics/pvt/inventory/skus/" + sIdSku + "/warehouses/" + jConfig["WAREHOUSE"],
+                    new JObject(new JProperty("quantity", (int)numero(oPrd, "CANTIDAD")), new JProperty("unlimitedQuantity", false)));
+            });
         }
 
         /// <summary>
@@ -121,34 +69,13 @@ namespace Websites.Negocio
         /// </summary>
         public JObject relacionarProductos(string sIdConexion, JObject jParams, GSQL loSQL)
         {
-            List<string> lFallidos = new List<string>();
-            try
+            return porCada(sIdConexion, "ACTOFER", leerSkus(jParams), (lConfig, aSku) =>
             {
-                JObject jConfig = traerConfig(sIdConexion, "ACTOFER")[0];
-                foreach (JToken prd in jParams["PRDS"])
-                {
-                    string sSku = unirSku(prd["SKU"].ToString());
-                    try
-                    {
-                        XmlNode oPrd = traerOferta(sIdConexion, sSku);
-                        if (oPrd == null)
-                            throw new ApplicationException("no esta en el maestro");
-                        JToken jSku = enviarJson(jConfig, Method.GET, "api/catalog/pvt/stockkeepingunit?refId=" + Uri.EscapeDataString(sSku));
-                        guardarId(false, oPrd.Attributes["SKP1"].Value, sIdConexion + "_ID", jSku["ProductId"].ToString(), oPrd.Attributes["TIPO"]?.Value);
-                        guardarId(true, sSku, sIdConexion + "_IDV", jSku["Id"].ToString());
-                    }
-                    catch (Exception e)
-                    {
-                        we7Trace.GetInstance.escribir(1, "relacionarProductos VTEX " + sSku, e.Message);
-                        lFallidos.Add(sSku);
-                    }
-                }
-                return resultado(lFallidos);
-            }
-            catch (Exception e)
-            {
-                return resultadoError(e);
-            }
+                XmlNode oPrd = traerOferta(sIdConexion, aSku[0]) ?? throw new ApplicationException("no esta en el maestro");
+                JToken jSku = enviarJson(lConfig[0], Method.GET, "api/catalog/pvt/stockkeepingunit?refId=" + Uri.EscapeDataString(aSku[0]));
+                guardarId(false, oPrd.Attributes["SKP1"].Value, sIdConexion + "_ID", jSku["ProductId"].ToString(), oPrd.Attributes["TIPO"]?.Value);
+                guardarId(true, aSku[0], sIdConexion + "_IDV", jSku["Id"].ToString());
+            });
         }
 
         /// <summary>
@@ -157,36 +84,17 @@ namespace Websites.Negocio
         /// </summary>
         public JObject Multistore(string sIdConexion, JObject jParams, GSQL loSQL)
         {
-            List<string> lFallidos = new List<string>();
-            try
+            return porCada(sIdConexion, "ACTOFER", leerProductos(jParams), (lConfig, aPrd) =>
             {
-                JObject jConfig = traerConfig(sIdConexion, "ACTOFER")[0];
-                JToken aPoliticas = jParams["POLITICAS"] ?? jConfig["SALESCHANNELS"];
-                foreach (string[] aPrd in leerProductos(jParams))
-                {
-                    try
-                    {
-                        XmlNode oPrd = null;
-                        foreach (string sSku in traerSkus(aPrd[0]))
-                            if ((oPrd = traerOferta(sIdConexion, sSku))?.Attributes["IDP"] != null)
-                                break;
-                        if (oPrd?.Attributes["IDP"] == null)
-                            throw new ApplicationException("no esta en VTEX");
-                        foreach (JToken jPolitica in aPoliticas)
-                            enviarJson(jConfig, Method.POST, "api/catalog/pvt/product/" + oPrd.Attributes["IDP"].Value + "/salespolicy/" + jPolitica);
-                    }
-                    catch (Exception e)
-                    {
-                        we7Trace.GetInstance.escribir(1, "Multistore VTEX " + aPrd[0], e.Message);
-                        lFallidos.Add(aPrd[0]);
-                    }
-                }
-                return resultado(lFallidos);
-            }
-            catch (Exception e)
-            {
-                return resultadoError(e);
-            }
+                XmlNode oPrd = null;
+                foreach (string sSku in traerSkus(aPrd[0]))
+                    if ((oPrd = traerOferta(sIdConexion, sSku))?.Attributes["IDP"] != null)
+                        break;
+                if (oPrd?.Attributes["IDP"] == null)
+                    throw new ApplicationException("no esta en VTEX");
+                foreach (JToken jPolitica in jParams["POLITICAS"] ?? lConfig[0]["SALESCHANNELS"])
+                    enviarJson(lConfig[0], Method.POST, "api/catalog/pvt/product/" + oPrd.Attributes["IDP"].Value + "/salespolicy/" + jPolitica);
+            });
         }
     }
 }

@@ -34,44 +34,22 @@ namespace Websites.Negocio
         /// </summary>
         public JObject CrearProducto(string sIdConexion, JObject jParams, GSQL loSQL)
         {
-            we7Trace.GetInstance.escribir(1, "CrearProducto Woo", "Entro");
-            List<string> lFallidos = new List<string>();
-            try
+            return crearProductos(sIdConexion, jParams, (jConfig, aPrd, jBody) =>
             {
-                List<JObject> list = traerConfig(sIdConexion, "CREARPRD");
-                foreach (string[] aPrd in leerProductos(jParams))
+                JToken jPrd = enviarJson(jConfig, Method.POST, "products", jBody["product"] ?? throw new ApplicationException("sin plantilla"));
+                string sIdPrd = jPrd["id"].ToString();
+                guardarId(false, aPrd[0], sIdConexion + "_ID", sIdPrd, aPrd[2]);
+                if (jBody["variations"] is JArray aVar && aVar.Count > 0)
                 {
-                    JObject jBody = traerJBody(list[1]["CP"].ToString(), aPrd[0], aPrd[1], aPrd[2]);
-                    try
-                    {
-                        if (jBody == null || jBody["product"] == null)
-                            throw new ApplicationException("sin plantilla");
-                        JToken jPrd = enviarJson(list[0], Method.POST, "products", jBody["product"]);
-                        string sIdPrd = jPrd["id"].ToString();
-                        guardarId(false, aPrd[0], sIdConexion + "_ID", sIdPrd, aPrd[2]);
-                        if (jBody["variations"] is JArray aVar && aVar.Count > 0)
-                        {
-                            JToken jVars = enviarJson(list[0], Method.POST, "products/" + sIdPrd + "/variations/batch", new JObject(new JProperty("create", aVar)));
-                            foreach (JToken jVar in jVars["create"])
-                                guardarId(true, jVar["sku"].ToString(), sIdConexion + "_IDV", jVar["id"].ToString());
-                        }
-                        else
-                        {
-                            guardarId(true, jPrd["sku"].ToString(), sIdConexion + "_IDV", sIdPrd);
-                        }
-                    }
-                    catch (Exception e)
-                    {
-                        we7Trace.GetInstance.escribir(1, "CrearProducto Woo " + aPrd[0], e.Message);
-                        lFallidos.Add(aPrd[0] + (aPrd[1] == "" ? "" : ";" + aPrd[1]));
-                    }
+                    JToken jVars = enviarJson(jConfig, Method.POST, "products/" + sIdPrd + "/variations/batch", new JObject(new JProperty("create", aVar)));
+                    foreach (JToken jVar in jVars["create"])
+                        guardarId(true, jVar["sku"].ToString(), sIdConexion + "_IDV", jVar["id"].ToString());
                 }
-                return resultado(lFallidos);
-            }
-            catch (Exception e)
-            {
-                return resultadoError(e);
-            }
+                else
+                {
+                    guardarId(true, jPrd["sku"].ToString(), sIdConexion + "_IDV", sIdPrd);
+                }
+            });
         }
 
         /// <summary>
@@ -80,42 +58,10 @@ namespace Websites.Negocio
         /// </summary>
         public JObject actualizarOferta(string sIdConexion, JObject jParams, GSQL loSQL)
         {
-            we7Trace.GetInstance.escribir(1, "actualizarOferta Woo", "Entro");
-            List<string> lFallidos = new List<string>();
-            try
-            {
-                JObject jConfig = traerConfig(sIdConexion, "ACTOFER")[0];
-                foreach (JToken prd in jParams["PRDS"])
-                {
-                    string sSku = unirSku(prd["SKU"].ToString());
-                    XmlNode oPrd = traerOferta(sIdConexion, sSku);
-                    if (oPrd == null || oPrd.Attributes["IDV"] == null)
-                    {
-                        we7Trace.GetInstance.escribir(2, "actualizarOferta Woo", "PRD " + sSku + " NO ESTA EN WOO");
-                        continue;
-                    }
-                    string sIdPrd = oPrd.Attributes["IDP"]?.Value ?? oPrd.Attributes["IDV"].Value;
-                    string sIdVar = oPrd.Attributes["IDV"].Value;
-                    JObject jOferta = new JObject(
-                        new JProperty("regular_price", oPrd.Attributes["PRECIO"]?.Value ?? "0"),
-                        new JProperty("manage_stock", true),
-                        new JProperty("stock_quantity", (int)Double.Parse(oPrd.Attributes["CANTIDAD"]?.Value ?? "0", System.Globalization.CultureInfo.InvariantCulture)));
-                    try
-                    {
-                        enviarJson(jConfig, Method.PUT, sIdPrd == sIdVar ? "products/" + sIdPrd : "products/" + sIdPrd + "/variations/" + sIdVar, jOferta);
-                    }
-                    catch (Exception e)
-                    {
-                        we7Trace.GetInstance.escribir(1, "actualizarOferta Woo " + sSku, e.Message);
-                        lFallidos.Add(sSku);
-                    }
-                }
-                return resultado(lFallidos);
-            }
-            catch (Exception e)
-            {
-                return resultadoError(e);
-            }
+            return actualizarOfertas(sIdConexion, jParams, (jConfig, oPrd, sIdPrd, sIdVar) =>
+                enviarJson(jConfig, Method.PUT, sIdPrd == sIdVar ? "products/" + sIdPrd : "products/" + sIdPrd + "/variations/" + sIdVar,
+                    new JObject(new JProperty("regular_price", oPrd.Attributes["PRECIO"]?.Value ?? "0"), new JProperty("manage_stock", true),
+                        new JProperty("stock_quantity", (int)numero(oPrd, "CANTIDAD")))));
         }
 
         /// <summary>
@@ -123,39 +69,21 @@ namespace Websites.Negocio
         /// </summary>
         public JObject limpiarProducto(string sIdConexion, JObject jParams)
         {
-            List<string> lFallidos = new List<string>();
-            try
+            return porCada(sIdConexion, "ACTOFER", leerProductos(jParams), (lConfig, aPrd) =>
             {
-                JObject jConfig = traerConfig(sIdConexion, "ACTOFER")[0];
-                foreach (string[] aPrd in leerProductos(jParams))
+                foreach (string sSku in traerSkus(aPrd[0]))
                 {
-                    try
+                    XmlNode oPrd = traerOferta(sIdConexion, sSku);
+                    if (oPrd != null && oPrd.Attributes["IDP"] != null)
                     {
-                        foreach (string sSku in traerSkus(aPrd[0]))
-                        {
-                            XmlNode oPrd = traerOferta(sIdConexion, sSku);
-                            if (oPrd != null && oPrd.Attributes["IDP"] != null)
-                            {
-                                enviarJson(jConfig, Method.DELETE, "products/" + oPrd.Attributes["IDP"].Value + "?force=true");
-                                guardarId(false, aPrd[0], sIdConexion + "_ID", null);
-                                break;
-                            }
-                        }
-                        foreach (string sSku in traerSkus(aPrd[0]))
-                            guardarId(true, sSku, sIdConexion + "_IDV", null);
-                    }
-                    catch (Exception e)
-                    {
-                        we7Trace.GetInstance.escribir(1, "limpiarProducto Woo " + aPrd[0], e.Message);
-                        lFallidos.Add(aPrd[0]);
+                        enviarJson(lConfig[0], Method.DELETE, "products/" + oPrd.Attributes["IDP"].Value + "?force=true");
+                        guardarId(false, aPrd[0], sIdConexion + "_ID", null);
+                        break;
                     }
                 }
-                return resultado(lFallidos);
-            }
-            catch (Exception e)
-            {
-                return resultadoError(e);
-            }
+                foreach (string sSku in traerSkus(aPrd[0]))
+                    guardarId(true, sSku, sIdConexion + "_IDV", null);
+            });
         }
 
         /// <summary>
