@@ -7,19 +7,15 @@ Namespace IDAutomation.Windows.Forms.LinearBarCode
 
     Public Enum Symbologies
         Code128a
-        Code128b
-        Code128c
-        Code39
     End Enum
 
     Public Enum Resolutions
         Screen
-        Printer
         Custom
     End Enum
 
     Public Class Barcode
-        Public Property SymbologyID As Symbologies = Symbologies.Code128b
+        Public Property SymbologyID As Symbologies = Symbologies.Code128a
         Public Property DataToEncode As String = ""
         Public Property Resolution As Resolutions = Resolutions.Screen
         Public Property ResolutionCustomDPI As Integer = 96
@@ -29,7 +25,7 @@ Namespace IDAutomation.Windows.Forms.LinearBarCode
         Public Sub RefreshImage()
             Dim iDPI As Integer = If(Resolution = Resolutions.Custom, ResolutionCustomDPI, 96)
             Dim oWriter As New ZXing.BarcodeWriter() With {
-                .Format = If(SymbologyID = Symbologies.Code39, ZXing.BarcodeFormat.CODE_39, ZXing.BarcodeFormat.CODE_128),
+                .Format = ZXing.BarcodeFormat.CODE_128,
                 .Options = New ZXing.Common.EncodingOptions() With {.Height = iDPI, .Margin = 10, .PureBarcode = False}}
             oImagen = oWriter.Write(DataToEncode)
             oImagen.SetResolution(iDPI, iDPI)

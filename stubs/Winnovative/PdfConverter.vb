@@ -11,9 +11,7 @@ Namespace Winnovative
     End Enum
 
     Public Enum PdfCompressionLevel
-        NoCompression
         Normal
-        Best
     End Enum
 
     Public Class PdfDocumentOptions

@@ -28,7 +28,7 @@ using X509Certificate = Org.BouncyCastle.X509.X509Certificate;
 
 namespace iTextSharp.text.pdf.security
 {
-    public enum CryptoStandard { CMS, CADES }
+    public enum CryptoStandard { CMS }
 
     public interface IExternalSignature
     {
@@ -158,8 +158,6 @@ namespace iTextSharp.text.pdf.security
     public sealed class RenderingModes
     {
         public PdfSignatureAppearance.SignatureRender DESCRIPTION { get { return PdfSignatureAppearance.SignatureRender.Description; } }
-        public PdfSignatureAppearance.SignatureRender NAME_AND_DESCRIPTION { get { return PdfSignatureAppearance.SignatureRender.NameAndDescription; } }
-        public PdfSignatureAppearance.SignatureRender GRAPHIC_AND_DESCRIPTION { get { return PdfSignatureAppearance.SignatureRender.GraphicAndDescription; } }
     }
 }
 
