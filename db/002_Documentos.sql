@@ -43,7 +43,6 @@ CREATE TABLE IF NOT EXISTS "FileSystem" (
 );
 -- A file is one row by its place (FRNKatios.insertUpdateArchivo updates the row when its insert fails).
 CREATE UNIQUE INDEX IF NOT EXISTS "FileSystem_Lugar" ON "FileSystem" ("IdKatios", "Path", "Nombre", "TipoEjecucion");
-ALTER TABLE "FileSystem" ALTER COLUMN "Estado" SET DEFAULT 'ACT';
 
 -- Document folders (CarpetasXEntidad): the folders each kind of entity (PERSONA of TipoEntidad
 -- CLIENTE, SOLICITUD of a product ...) keeps its files in, the actions that show each folder
@@ -75,12 +74,11 @@ CREATE TABLE IF NOT EXISTS "DocumentosDefinicion" (
     "PathAdicionalGestor" varchar(500),
     "JCondiciones"        text DEFAULT '{}',
     "JConfiguracion"      text DEFAULT '{}',
+    "Estado"              varchar(20) DEFAULT 'ACTIVO',  -- only ACTIVO ones are made for an application
+    "StoredUp"            varchar(200) DEFAULT '',       -- the procedure run after its form is updated
+    "Validaciones"        text DEFAULT '',               -- its fields' rules (JSON), read by SP_GetConfiguracionDoc
     PRIMARY KEY ("IdKatios", "IdDoc")
 );
--- Its state (only ACTIVO ones are made for an application), the procedure run after its form is
--- updated (StoredUp) and its fields' rules (Validaciones, JSON), read by SP_GetConfiguracionDoc.
-ALTER TABLE "DocumentosDefinicion" ADD COLUMN IF NOT EXISTS "Estado" varchar(20) DEFAULT 'ACTIVO',
-    ADD COLUMN IF NOT EXISTS "StoredUp" varchar(200) DEFAULT '', ADD COLUMN IF NOT EXISTS "Validaciones" text DEFAULT '';
 
 CREATE TABLE IF NOT EXISTS "DocumentosxNoDoc" (
     "IdKatios"      varchar(20)  NOT NULL,
