@@ -433,7 +433,8 @@ namespace Websites.Negocio
 
         /// <summary>
         /// Publishes availability for each SKU in jParams["PRDS"], using the DISPONIBILIDAD value
-        /// stored for ubicacion '1'.
+        /// stored for ubicacion '1'. Configuration is read from the row with Conexion = 'RAPPI',
+        /// unlike the other methods here, which use 'IFOOD'.
         /// </summary>
         public JObject actualizarOferta(string sIdConexion, JObject jParams, WE8Persistencia.GSQL loSQL)
         {
@@ -457,7 +458,7 @@ namespace Websites.Negocio
 
             lsSQL = "SELECT TramaEntrada,RPTEMPLATEIN FROM Integraciones I WITH(NOLOCK) " +
                                 " INNER JOIN TrxIntegraciones TI WITH(NOLOCK) ON I.IDKATIOS = TI.IDKATIOS AND I.IDCONEXION = TI.IDCONEXION " +
-                                " WHERE I.IdKatios = '" + EscaparSQL(gsIdkatios) + "' AND I.Conexion = 'IFOOD' AND I.CANAL = 'WS' AND TI.TRX = 'ACTOFER' AND I.IDCONEXION='" + EscaparSQL(sIdConexion) + "'" +
+                                " WHERE I.IdKatios = '" + EscaparSQL(gsIdkatios) + "' AND I.Conexion = 'RAPPI' AND I.CANAL = 'WS' AND TI.TRX = 'ACTOFER' AND I.IDCONEXION='" + EscaparSQL(sIdConexion) + "'" +
                                 " for xml RAW('Integraciones'), ROOT('RESPUESTA'), TYPE";
 
             Trace.we7Trace.GetInstance.escribir(1, "actualizarOferta", lsSQL.ToString());
