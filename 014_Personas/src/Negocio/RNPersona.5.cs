@@ -324,7 +324,7 @@ namespace Personas.Negocio
 
             if (oCmdEjecutar == null)
             {
-                oCmdEjecutar = loSQL.crearTransaccion(ref lCodigo, ref sMensaje); // committed below
+                oCmdEjecutar = loSQL.crearTransaccion(ref lCodigo, ref sMensaje);
                 blEjecuto = true;
             }
 
