@@ -1926,7 +1926,36 @@ CROSS JOIN LATERAL unnest(string_to_array(f."FDPlantillas", ',')) WITH ORDINALIT
 LEFT JOIN LATERAL unnest(string_to_array(f."FDPlantillasDesc", ',')) WITH ORDINALITY AS d(descripcion, orden) ON d.orden = n.orden
 WHERE f."IdKatios" = $1 AND f."NDoc" = $2 AND f."TDoc" = $3 ORDER BY n.orden $$;
 
+-- The templates that FRNKatios.CargarPlantilla runs a process by (ProcesosEA.IdPlantilla): how it
+-- runs (TipoEjecucion: 19 the loans' amortization statements), its output file's name (parts joined
+-- by "+", "@Fecha_yyyyMM" the month), its records a file, its process type and procedure.
+CREATE TABLE IF NOT EXISTS "Plantilla" (
+    "CodPlantilla"     varchar(30) PRIMARY KEY,
+    "Descripcion"      varchar(200),
+    "TipoEjecucion"    varchar(10) NOT NULL,
+    "NomArchivoSalida" varchar(200),
+    "MaxNoReg"         integer,
+    "TipoProceso"      varchar(30),
+    "StoredName"       varchar(100)
+);
+-- SP_GETPlantilla (CargarPlantilla): the template of a code as <PLANTILLA CODPLANTILLA ...>.
+CREATE OR REPLACE FUNCTION "SP_GETPlantilla"("Codigo" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "PLANTILLA", xmlattributes(p."CodPlantilla" AS "CODPLANTILLA", p."Descripcion" AS "Descripcion",
+       p."TipoEjecucion" AS "TipoEjecucion", p."NomArchivoSalida" AS "NomArchivoSalida", p."MaxNoReg" AS "MaxNoReg",
+       p."TipoProceso" AS "TipoProceso", p."StoredName" AS "StoredName"))::text
+FROM "Plantilla" p WHERE p."CodPlantilla" = trim($1) $$;
+
 -- ----- demo rows of DEMO (cash desk and accounts) -----
+INSERT INTO "Plantilla" ("CodPlantilla", "Descripcion", "TipoEjecucion", "NomArchivoSalida") VALUES
+    ('AMORTIZACIONES', 'Tablas de amortizacion de los prestamos', '19', 'Amortizaciones+@Fecha_yyyyMM'),
+    ('EXTRACTOS', 'Extractos de los prestamos', '10', 'Extractos+@Fecha_yyyyMM')
+ON CONFLICT DO NOTHING;
+-- LIBRANZA's amortization table and statement are exported with the company's stylesheets
+-- Docs/DEMO/00025.xsl and 00012.xsl (FRNKatios.generarPDFs reads the folder from the DOC
+-- FORMA="EXPORTAR" of each).
+UPDATE "ProductosxFondo" SET "Documentos" = replace("Documentos", '</RESPUESTA>', '<DOC FORMA="EXPORTAR" Nombre="Amortizacion" Tipo="DEMO" DESCRIPCION="Tabla de amortizacion"/>'
+    || '<DOC FORMA="EXPORTAR" Nombre="Extracto" Tipo="DEMO" DESCRIPCION="Extracto"/></RESPUESTA>')
+WHERE "IdKatios" = 'DEMO' AND "Nombre" = 'LIBRANZA' AND "Documentos" NOT LIKE '%Nombre="Amortizacion"%';
 INSERT INTO "Errores" ("CodError", "Descripcion") VALUES
     ('0', 'Transaccion exitosa'),
     ('00000', 'Transaccion exitosa'),

@@ -114,7 +114,7 @@ Module Ejemplo
         Dim p As New PRSTSM() : p.CapitalInicial = 1200000 : p.Interes = 2 : p.Plazo = 12 : p.TDoc = "1" : p.NDoc = "1030405060" : p.Descripcion = "Ejemplo"
         p.IdLorrinix = "DEMO" : p.Producto = "LIBRANZA" : p.IdTipoPrestamo = "FIJA" : p.CapitalSolicitado = 1200000 : p.FechaCreacion = #12/15/2026# : p.FechaInicial = #1/15/2027#
         Dim oCredito As New PRSTSM("DEMO", "1", "80000001", "", p.TraerPlanXML(False).OuterXml, False)
-        oCredito.CrearCuenta = 1 : oCredito.IdPrestamo = "0"
+        oCredito.CrearCuenta = 1 : oCredito.IdPrestamo = "0" : oCredito.Ctivo = DateTime.Now.Ticks Mod 100000L
         Console.WriteLine("FRNKatios.prestamos_add: " & New FRNKatios("DEMO").prestamos_add(oCredito, 0).SelectSingleNode("//ERROR").OuterXml & " prestamo " & oCredito.IdPrestamo)
         Console.WriteLine("FRNKatios.prestamos_Desembolso: " & New FRNKatios("DEMO").prestamos_Desembolso("1", "80000001", "", oCredito.IdPrestamo, 1200000, #12/15/2026#, "Desembolso",
             sXMLGiro:="<RESPUESTA IDCUENTA=""1002""><CUENTA VALOR=""1200000"" IDCUENTADDESEMBOLSODESTINO=""1002""/></RESPUESTA>", dFechaInicial:=#12/15/2026#).OuterXml)
@@ -123,6 +123,17 @@ Module Ejemplo
             False, "", "", "", "1002").OuterXml)
         Dim oSaldos As PrestamosSdos = New FRNKatios("DEMO").get_OPrestamoObj(oCredito.IdPrestamo, "").PRSTMSSALDOS
         Console.WriteLine("PrestamosSdos: Cpagadas " & oSaldos.Cpagadas & ", KPAGADO " & oSaldos.KPAGADO & ", IPAGADO " & oSaldos.IPAGADO & ", SaldoCapital " & oSaldos.SaldoCapital)
+        ' 8. FRNKatiosMC: the amortization table and the statement of that loan, run as processes of DEMO's templates.
+        IO.Directory.CreateDirectory("Docs/PlantillaDC")
+        IO.File.WriteAllText("Docs/PlantillaDC/lote.xml", "<XMLVALORES><PARAMETROS><ATR ID='FechaPago'>2027/01/15</ATR><ATR ID='FechaExpedicion'>2027/01/20</ATR>" &
+            "<ATR ID='Prestamos'><RESPUESTA><PRESTAMOS NDOC='1030405060'><Prstms IdPrestamo='" & oCredito.IdPrestamo & "'/></PRESTAMOS></RESPUESTA></ATR></PARAMETROS></XMLVALORES>")
+        For Each sPlantilla As String In {"AMORTIZACIONES", "EXTRACTOS"}
+            Dim oLote As New PrisaDex.ProcesosEA With {.IdKatios = "DEMO", .TDoc = "CC", .NDoc = "1000", .Estado = "PENDIENTE", .TipoProceso = "EXPORTACION",
+                .TipoServicio = "EXTRACTOS", .IdPlantilla = sPlantilla, .Data1 = "<RESPUESTA>LOTE_Docs/PlantillaDC/lote.xml</RESPUESTA>"}
+            oLote.IdProceso = oExportar.InsertProceso(oLote)
+            Dim sZip As String = New FRNKatios("DEMO").CargarPlantilla(oLote, ".").SelectSingleNode("//LISTA").InnerText.Trim()
+            Console.WriteLine("FRNKatios.CargarPlantilla " & sPlantilla & ": " & sZip & " " & String.Join(", ", IO.Compression.ZipFile.OpenRead(sZip).Entries.Select(Function(e) e.Name)))
+        Next
 
         ' 7. Application checks: a change to DESEMBOLSO with an active reason is refused.
         Console.WriteLine("ValidaSolicitud.validaCuasales: " & New ValidaSolicitud().validaCuasales(New PrisaDex.Solicitud With {.EstadoA = "RADICACION",

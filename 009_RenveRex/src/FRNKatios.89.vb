@@ -164,7 +164,7 @@ Partial Public Class FRNKatios
                             End If
 
 
-                            aTop &= "<FVENCIMIENTO>" & Format(sFechaExpedicion, "yyyy/MM/dd") & "</FVENCIMIENTO>"
+                            aTop &= "<FVENCIMIENTO>" & Format(CDate(sFechaExpedicion), "yyyy/MM/dd") & "</FVENCIMIENTO>"
                             Dim sFlagsDefecto As String
                             Dim sParams As String = "<PARAMETROS>" &
                              "<ATRIBUTO ID='FPG'>" & CType(sFechaPago, Date).ToString("yyyy/MM/dd") & "</ATRIBUTO>" &

@@ -161,7 +161,7 @@ Partial Public Class FRNKatios
                             ' missing IdPrestamo attribute, is logged and the loan is skipped.
                             OPrestamoXML = get_OPrestamoXML(nodoPrestamo.Attributes("IdPrestamo").InnerText, aoStorage.VirtualURL, "1", False, "", True)
                             Trace.we7Trace.GetInstance.escribir(0, "generarExtractos: generacion de estructura de prestamo : " & OPrestamoXML.SelectSingleNode("PRESTAMO/ENCABEZADO/Ctivo").InnerText, "Entro")
-                            cadenaExtractos = cadenaExtractos & "<FVENCIMIENTO>" & Format(FechaExpedicion, "yyyy/MM/dd") & "</FVENCIMIENTO>"
+                            cadenaExtractos = cadenaExtractos & "<FVENCIMIENTO>" & Format(CDate(FechaExpedicion), "yyyy/MM/dd") & "</FVENCIMIENTO>"
                             ' In yyyy/MM/dd the "/" is the current culture's date separator,
                             ' not a literal slash. The Format calls above behave the same way.
                             Parametros = "<PARAMETROS><ATRIBUTO ID='FPG'>" & CDate(FechaPago).ToString("yyyy/MM/dd") & "</ATRIBUTO><ATRIBUTO ID='EXTRACTO'>1</ATRIBUTO><ATRIBUTO ID='AMR'>1</ATRIBUTO><ATRIBUTO ID='AMRS'>1</ATRIBUTO><ATRIBUTO ID='REF'>TERCEROS</ATRIBUTO><ATRIBUTO ID='AMORTI'>1</ATRIBUTO>"

@@ -337,7 +337,7 @@ Partial Public Class FRNKatios
                         CadenaExtracto += "<FGENERACION>" + Format(CDate(sFechaExpedicion), "yyyy/MM/dd") + "</FGENERACION>"
                         CadenaExtracto += "<FPROYECCION>" + Format(CDate(dFechaPago), "yyyy/MM/dd") + "</FPROYECCION>"
                         xdTempo = get_OPrestamoXML(xnTemp.Attributes("IdPrestamo").InnerText, aoStorage.VirtualURL, "1", False, "", True)
-                        CadenaExtracto += "<FVENCIMIENTO>" + Format(sFechaExpedicion, "yyyy/MM/dd") + "</FVENCIMIENTO>"
+                        CadenaExtracto += "<FVENCIMIENTO>" + Format(CDate(sFechaExpedicion), "yyyy/MM/dd") + "</FVENCIMIENTO>"
                         'ahora genero las amortizaciones
                         sParametros = "<PARAMETROS><ATRIBUTO ID='FPG'>" & CDate(dFechaPago).ToString("yyyy/MM/dd") & "</ATRIBUTO><ATRIBUTO ID='EXTRACTO'>1</ATRIBUTO><ATRIBUTO ID='AMR'>1</ATRIBUTO><ATRIBUTO ID='AMRS'>1</ATRIBUTO><ATRIBUTO ID='REF'>TERCEROS</ATRIBUTO><ATRIBUTO ID='AMORTI'>1</ATRIBUTO>"
                         'modificacion 20180104

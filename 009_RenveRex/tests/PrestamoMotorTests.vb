@@ -1,3 +1,4 @@
+Imports System.IO
 Imports RenveRex
 
 ' The loan engine over the demo company's database (the SQL Server stand-in that test.sh starts).
@@ -22,11 +23,11 @@ Public Class PrestamoMotorTests
 
     ' A LIBRANZA loan of 1,200,000 at 2% in 12 instalments made by the engine (prestamos_add) and
     ' disbursed whole from the bank account 1002 when asked; answers its id.
-    Private Shared Function PrestamoDesembolsado(Optional ByVal bDesembolsar As Boolean = True) As String
+    Private Shared Function PrestamoDesembolsado(Optional ByVal bDesembolsar As Boolean = True, Optional ByVal sCtivo As String = "0") As String
         Dim p As New PRSTSM() : p.CapitalInicial = 1200000 : p.Interes = 2 : p.Plazo = 12 : p.TDoc = "1" : p.NDoc = "1030405060" : p.Descripcion = "Prueba"
         p.IdLorrinix = "DEMO" : p.Producto = "LIBRANZA" : p.IdTipoPrestamo = "FIJA" : p.CapitalSolicitado = 1200000 : p.FechaCreacion = #12/15/2026# : p.FechaInicial = #1/15/2027#
         Dim oPrestamo As New PRSTSM("DEMO", "1", "80000001", "", p.TraerPlanXML(False).OuterXml, False)
-        oPrestamo.CrearCuenta = 1 : oPrestamo.IdPrestamo = "0"
+        oPrestamo.CrearCuenta = 1 : oPrestamo.IdPrestamo = "0" : oPrestamo.Ctivo = CDec(sCtivo)
         Assert.Equal("00000", New FRNKatios("DEMO").prestamos_add(oPrestamo, 0).SelectSingleNode("//ERROR").InnerText)
         Dim sGiro As String = "<RESPUESTA IDCUENTA=""1002"" TIPO_COMPROBANTE=""PRESTAMO""><CUENTA CANAL=""TRANSFERENCIA"" MEMO=""Desembolso"" VALOR=""1200000"" " &
             "IDCUENTADDESEMBOLSODESTINO=""1002"" VALORPENDIENTE=""0"" TOTALRETANQUEOS=""0"" DII=""0""/></RESPUESTA>"
@@ -83,6 +84,39 @@ Public Class PrestamoMotorTests
         Dim oSinDesembolso As New GSQL(sConexion)
         Assert.Equal("10003", Pagar(PrestamoDesembolsado(False), oSinDesembolso.crearTransaccion(), 0).SelectSingleNode("/RESPUESTA/ERROR").InnerText)
         oSinDesembolso.closeConnection()
+    End Sub
+
+    ' FRNKatiosMC: the statements of a batch of loans, run as processes of the company's templates
+    ' (CargarPlantilla): the amortization tables (AMORTIZACIONES) and the account statements
+    ' (EXTRACTOS), a page a loan from the company's stylesheets, zipped; a batch without loans
+    ' gives no file.
+    <Fact>
+    Public Sub Extractos_DanLaTablaYElSaldoDelPrestamoPagado()
+        Dim sCtivo As String = (DateTime.Now.Ticks Mod 100000000L).ToString()
+        Dim sId As String = PrestamoDesembolsado(True, sCtivo)
+        Dim oGSQL As New GSQL(New FRNKatios("DEMO").getEmpresaBDat())
+        Dim oCmd = oGSQL.crearTransaccion()
+        Pagar(sId, oCmd, 0)
+        oCmd.Transaction.Commit() : oGSQL.closeConnection()
+        Directory.CreateDirectory("Docs/PlantillaDC")
+        Dim sLote As String = "Docs/PlantillaDC/lote" & sCtivo & ".xml"
+        File.WriteAllText(sLote, "<XMLVALORES><PARAMETROS><ATR ID='FechaPago'>2027/01/15</ATR><ATR ID='FechaExpedicion'>2027/01/20</ATR><ATR ID='Prestamos'>" &
+            "<RESPUESTA><PRESTAMOS NDOC='1030405060'><Prstms IdPrestamo='" & sId & "' Ctivo='" & sCtivo & "'/></PRESTAMOS></RESPUESTA></ATR></PARAMETROS></XMLVALORES>")
+        File.WriteAllText("Docs/PlantillaDC/vacio.xml", "<XMLVALORES><PARAMETROS/></XMLVALORES>")
+
+        Dim sArchivos As New List(Of String)
+        For Each sPlantilla As String In {"AMORTIZACIONES", "EXTRACTOS", "AMORTIZACIONES"}
+            Dim oProceso As New PrisaDex.ProcesosEA With {.IdKatios = "DEMO", .TDoc = "CC", .NDoc = "1000", .Estado = "PENDIENTE", .TipoProceso = "EXPORTACION",
+                .TipoServicio = "EXTRACTOS", .IdPlantilla = sPlantilla, .Data1 = "<RESPUESTA>LOTE_" & If(sArchivos.Count < 2, sLote, "Docs/PlantillaDC/vacio.xml") & "</RESPUESTA>"}
+            oProceso.IdProceso = New NExportarA(New FRNKatios("DEMO").getEmpresaBDat(), "DEMO").InsertProceso(oProceso)
+            sArchivos.Add(New FRNKatios("DEMO").CargarPlantilla(oProceso, ".").SelectSingleNode("//LISTA").InnerText.Trim())
+        Next
+        Assert.True(File.Exists(sArchivos(0)) And File.Exists(sArchivos(1)))
+        Assert.Equal("", sArchivos(2))
+        Dim sPaginas As String = String.Join("", Directory.GetFiles("LocalStorage", "*_" & sCtivo & ".html", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText))
+        Assert.Contains("<td>1019267</td>", sPaginas)
+        Assert.Contains("Saldo de capital 1110529", sPaginas)
+        Assert.Contains("Vence el 2027/01/20", sPaginas)
     End Sub
 
 End Class
