@@ -1945,6 +1945,29 @@ SELECT xmlelement(name "PLANTILLA", xmlattributes(p."CodPlantilla" AS "CODPLANTI
        p."TipoProceso" AS "TipoProceso", p."StoredName" AS "StoredName"))::text
 FROM "Plantilla" p WHERE p."CodPlantilla" = trim($1) $$;
 
+-- A loan's settlements (PrstmsLiquidaciones, written by FRNKatios.agregarPrstmsLiquidacion for the
+-- certificates, read by SP_GetLiquidacionXDocumento and tieneFechasPosteriores): the value to settle
+-- it by a due date, of a type (RETAN a refinancing), with the balances it was made of.
+CREATE TABLE IF NOT EXISTS "PRSTMSLiquidaciones" (
+    "Id"               bigserial PRIMARY KEY,
+    "IdKatios"         varchar(20) NOT NULL,
+    "IdPrestamo"       varchar(30),
+    "FechaVencimiento" date,
+    "Tipo"             varchar(30),
+    "Valor"            numeric(18,2),
+    "XMLValores"       text,
+    "NDoc"             varchar(30),
+    "TDoc"             varchar(30),
+    "Ctivo"            varchar(30),
+    "ValorCuota"       numeric(18,2),
+    "FechaGeneracion"  timestamp DEFAULT now()
+);
+-- SP_Add_PRSTMSLiquidaciones (addPrstmLiquidacion): stores one settlement.
+CREATE OR REPLACE PROCEDURE "SP_Add_PRSTMSLiquidaciones"("IDKATIOS" varchar, "IDPRESTAMO" varchar, "FECHAVENCIMIENTO" date, "TIPO" varchar,
+    "VALOR" numeric, "XMLVALORES" text, "NDOC" varchar, "TDOC" varchar, "CTIVO" varchar, "VALORCUOTA" numeric) LANGUAGE sql AS $$
+INSERT INTO "PRSTMSLiquidaciones" ("IdKatios", "IdPrestamo", "FechaVencimiento", "Tipo", "Valor", "XMLValores", "NDoc", "TDoc", "Ctivo", "ValorCuota")
+VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9, $10) $$;
+
 -- ----- demo rows of DEMO (cash desk and accounts) -----
 INSERT INTO "Plantilla" ("CodPlantilla", "Descripcion", "TipoEjecucion", "NomArchivoSalida") VALUES
     ('AMORTIZACIONES', 'Tablas de amortizacion de los prestamos', '19', 'Amortizaciones+@Fecha_yyyyMM'),

@@ -123,6 +123,9 @@ Module Ejemplo
             False, "", "", "", "1002").OuterXml)
         Dim oSaldos As PrestamosSdos = New FRNKatios("DEMO").get_OPrestamoObj(oCredito.IdPrestamo, "").PRSTMSSALDOS
         Console.WriteLine("PrestamosSdos: Cpagadas " & oSaldos.Cpagadas & ", KPAGADO " & oSaldos.KPAGADO & ", IPAGADO " & oSaldos.IPAGADO & ", SaldoCapital " & oSaldos.SaldoCapital)
+        Dim oKatiosSdos As New FRNKatios("DEMO")
+        oKatiosSdos.agregarPrstmsLiquidacion(oKatiosSdos.get_OPrestamoXML(oCredito.IdPrestamo, "", "1", False, "", True), oSaldos.SaldoCapital, #2/15/2027#, "RETAN", "<SALDOSCORTE/>")
+        Console.WriteLine("PrstmsLiquidaciones: " & oKatiosSdos.SP_GetLiquidacionXDocumento("1", "1030405060", "RETAN").SelectSingleNode("//LIQUIDACION[@Ctivo='" & oCredito.Ctivo & "']").OuterXml)
         ' 8. FRNKatiosMC: the amortization table and the statement of that loan, run as processes of DEMO's templates.
         IO.Directory.CreateDirectory("Docs/PlantillaDC")
         IO.File.WriteAllText("Docs/PlantillaDC/lote.xml", "<XMLVALORES><PARAMETROS><ATR ID='FechaPago'>2027/01/15</ATR><ATR ID='FechaExpedicion'>2027/01/20</ATR>" &

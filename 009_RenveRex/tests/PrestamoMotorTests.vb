@@ -44,10 +44,12 @@ Public Class PrestamoMotorTests
     End Function
 
     ' TRNPrestamosSdos: the loan's balances (PRSTMSSALDOS) as the engine fills them, after the
-    ' disbursement and after an instalment paid (its interest first, then its capital).
+    ' disbursement and after an instalment paid (its interest first, then its capital), and its
+    ' settlement (PrstmsLiquidaciones) made from them, read back by the debtor's document.
     <Fact>
     Public Sub Saldos_LlevanElDesembolsoYLaCuotaPagada()
-        Dim sId As String = PrestamoDesembolsado()
+        Dim sCtivo As String = (DateTime.Now.Ticks Mod 100000000L).ToString()
+        Dim sId As String = PrestamoDesembolsado(True, sCtivo)
         Dim oSaldos As PrestamosSdos = New FRNKatios("DEMO").get_OPrestamoObj(sId, "").PRSTMSSALDOS
         Assert.Equal(1200000.0, oSaldos.SaldoCapital)
         Assert.Equal(0, oSaldos.Cpagadas)
@@ -61,6 +63,13 @@ Public Class PrestamoMotorTests
         Assert.Equal(24000.0, oSaldos.IPAGADO)
         Assert.Equal(89471.0, oSaldos.KPAGADO)
         Assert.Equal(1200000.0 - 89471.0, oSaldos.SaldoCapital)
+
+        Dim oKatios As New FRNKatios("DEMO")
+        oKatios.agregarPrstmsLiquidacion(oKatios.get_OPrestamoXML(sId, "", "1", False, "", True), oSaldos.SaldoCapital, #2/15/2027#, "RETAN", "<SALDOSCORTE/>")
+        Dim xLiquidacion = oKatios.SP_GetLiquidacionXDocumento("1", "1030405060", "RETAN").SelectSingleNode("//LIQUIDACION[@Ctivo='" & sCtivo & "']")
+        Assert.Equal({sId, "1110529.00"}, {xLiquidacion.Attributes("IdPrestamo").Value, xLiquidacion.Attributes("VALOR").Value})
+        Assert.True(oKatios.tieneFechasPosteriores(sCtivo, #1/31/2027#))
+        Assert.False(oKatios.tieneFechasPosteriores(sCtivo, #2/15/2027#))
     End Sub
 
     ' procesarPagoTrx posts the payment in the caller's transaction (its journal entry answered in
@@ -104,15 +113,15 @@ Public Class PrestamoMotorTests
             "<RESPUESTA><PRESTAMOS NDOC='1030405060'><Prstms IdPrestamo='" & sId & "' Ctivo='" & sCtivo & "'/></PRESTAMOS></RESPUESTA></ATR></PARAMETROS></XMLVALORES>")
         File.WriteAllText("Docs/PlantillaDC/vacio.xml", "<XMLVALORES><PARAMETROS/></XMLVALORES>")
 
-        Dim sArchivos As New List(Of String)
-        For Each sPlantilla As String In {"AMORTIZACIONES", "EXTRACTOS", "AMORTIZACIONES"}
+        ' Each file is looked at as it comes: a batch run in the same second takes the same folder.
+        For Each sPlantilla As String In {"AMORTIZACIONES", "EXTRACTOS", "VACIO"}
             Dim oProceso As New PrisaDex.ProcesosEA With {.IdKatios = "DEMO", .TDoc = "CC", .NDoc = "1000", .Estado = "PENDIENTE", .TipoProceso = "EXPORTACION",
-                .TipoServicio = "EXTRACTOS", .IdPlantilla = sPlantilla, .Data1 = "<RESPUESTA>LOTE_" & If(sArchivos.Count < 2, sLote, "Docs/PlantillaDC/vacio.xml") & "</RESPUESTA>"}
+                .TipoServicio = "EXTRACTOS", .IdPlantilla = sPlantilla.Replace("VACIO", "AMORTIZACIONES"),
+                .Data1 = "<RESPUESTA>LOTE_" & If(sPlantilla = "VACIO", "Docs/PlantillaDC/vacio.xml", sLote) & "</RESPUESTA>"}
             oProceso.IdProceso = New NExportarA(New FRNKatios("DEMO").getEmpresaBDat(), "DEMO").InsertProceso(oProceso)
-            sArchivos.Add(New FRNKatios("DEMO").CargarPlantilla(oProceso, ".").SelectSingleNode("//LISTA").InnerText.Trim())
+            Dim sArchivo As String = New FRNKatios("DEMO").CargarPlantilla(oProceso, ".").SelectSingleNode("//LISTA").InnerText.Trim()
+            Assert.Equal(sPlantilla <> "VACIO", File.Exists(sArchivo))
         Next
-        Assert.True(File.Exists(sArchivos(0)) And File.Exists(sArchivos(1)))
-        Assert.Equal("", sArchivos(2))
         Dim sPaginas As String = String.Join("", Directory.GetFiles("LocalStorage", "*_" & sCtivo & ".html", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText))
         Assert.Contains("<td>1019267</td>", sPaginas)
         Assert.Contains("Saldo de capital 1110529", sPaginas)

@@ -273,6 +273,8 @@ namespace SqlServerStandIn
             readonly Dictionary<int, string> qualifiers = new();
             readonly Stack<List<string>> scopes = new();
             readonly Dictionary<int, List<string>> scopeOf = new();
+            // The columns of a derived table, named as its select writes them: its outer query spells them so.
+            readonly Dictionary<string, List<string>> derived = new(StringComparer.OrdinalIgnoreCase);
 
             public Rewriter(IList<TSqlParserToken> tokens, Catalog c, IDictionary<string, string> v) { tk = tokens; cat = c; vars = v; }
 
@@ -297,6 +299,10 @@ namespace SqlServerStandIn
             }
 
             public override void Visit(Identifier node) => names[node.FirstTokenIndex] = node.Value;
+            public override void Visit(QueryDerivedTable node)
+            {
+                if (node.Alias != null && First(node.QueryExpression) is QuerySpecification q) derived[node.Alias.Value] = q.SelectElements.Select(e => Describe(e).Name).ToList();
+            }
             public override void Visit(ColumnReferenceExpression node)
             {
                 var ids = node.MultiPartIdentifier?.Identifiers;
@@ -522,7 +528,9 @@ namespace SqlServerStandIn
                         if (Aliases.Contains(i)) return "\"" + n + "\"";
                         if (funcs.Contains(i)) return cat.Function(n) is string f ? "\"" + f + "\"" : n;
                         if (qualifiers.TryGetValue(i, out var q) && aliasTables.TryGetValue(q, out var qt)) return "\"" + (cat.Declared(n, new[] { qt }) ?? n.ToLowerInvariant()) + "\"";
-                        return "\"" + (cat.Declared(n, scopeOf.TryGetValue(i, out var sc) ? sc.Concat(tables) : tables) ?? n.ToLowerInvariant()) + "\"";
+                        if (scopeOf.TryGetValue(i, out var sc) && sc.SelectMany(a => derived.TryGetValue(a, out var cs) ? cs : new List<string>())
+                            .FirstOrDefault(c => c.Equals(n, StringComparison.OrdinalIgnoreCase)) is string dc) return "\"" + dc + "\"";
+                        return "\"" + (cat.Declared(n, sc != null ? sc.Concat(tables) : tables) ?? n.ToLowerInvariant()) + "\"";
                     case TSqlTokenType.Variable:
                         if (vars != null && vars.TryGetValue(t.Text.ToLowerInvariant(), out var p))
                         {

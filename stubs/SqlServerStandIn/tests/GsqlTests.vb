@@ -217,6 +217,16 @@ Public Class GsqlTests
         Assert.Equal(0L, lError)
     End Sub
 
+    ' The outer query of a derived table names its columns as the derived select writes them
+    ' (RenveRex's settlements by document: ORDER BY over LIQ.FECHAVENCIMIENTO).
+    <Fact>
+    Public Sub DerivedTable_ColumnsAsItsSelectWritesThem()
+        Dim lError As Long, sError As String = ""
+        Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXML("SELECT * FROM (SELECT K.IDKATIOS, K.Empresa Nombre FROM Katios K WHERE K.IdKatios = 'DEMO') AS EMP " &
+            "ORDER BY IDKATIOS, NOMBRE FOR XML AUTO, TYPE", lError, sError)
+        Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("//EMP[@IDKATIOS='DEMO']/@Nombre").Value)
+    End Sub
+
     ' UPDATE alias ... FROM a table and its inner join (M3's hub opening): the joined table stays in
     ' FROM and its condition joins the WHERE.
     <Fact>
