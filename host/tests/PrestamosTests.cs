@@ -124,23 +124,45 @@ namespace Host.Tests
         }
 
         // Job 8: an instalment paid on the web is applied to the loan's first instalment (its interest,
-        // then its capital) and journal; a loan not yet disbursed answers the code's error.
+        // then its capital) and journal, and what exceeds it is owed back to the debtor (a payable, CXPSF);
+        // a loan not yet disbursed answers the code's error.
         [Fact]
         public void WebPaymentPaysTheFirstInstalment()
         {
             string sId = CrearPrestamo(1200000);
             Desembolsar(sId, 1200000);
 
-            var oPago = goHost.Call(HttpMethod.Post, "Prestamos/PAGOS/procesarPagoWeb/DEMO", Pago(sId, 113471));
+            var oPago = goHost.Call(HttpMethod.Post, "Prestamos/PAGOS/procesarPagoWeb/DEMO", Pago(sId, 113480));
             string sPlan = Leer("Prestamos/PRSTMS/get_Amortizacion/DEMO/" + sId);
+            string sLoan = Leer("Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sId);
             var oSinDesembolso = goHost.Call(HttpMethod.Post, "Prestamos/PAGOS/procesarPagoWeb/DEMO", Pago(CrearPrestamo(1200000), 113471));
 
             Assert.Equal(HttpStatusCode.OK, oPago.Status);
             Assert.Contains("{\"Estado\":\"2\",\"NoCuota\":\"1\"", sPlan);
             Assert.Contains("\"NombreCuenta\":\"IPAGADO\",\"Debito\":\"24000.00\"", sPlan);
             Assert.Contains("\"NombreCuenta\":\"KPAGADO\",\"Debito\":\"89471.00\"", sPlan);
+            Assert.Contains("\"SaldoAFavor\":\"9\"", sLoan);
+            Assert.Contains("{\"NOMBRE\":\"CXPSF\",\"SIGLA\":\"CXPSF\",\"SC\":\"0.00\",\"PAGADO\":\"9.00\"", sLoan);
             Assert.Equal(HttpStatusCode.BadRequest, oSinDesembolso.Status);
             Assert.Contains("Error actualizando la base de datos", oSinDesembolso.Body);
+        }
+
+        // The engine's reversal of a journal entry (ServGenerales' journal, procesarReversoXIDDiario): the
+        // web payment reversed gives the loan back its capital and its first instalment unpaid.
+        [Fact]
+        public void ReversedPaymentGivesTheLoanItsBalanceBack()
+        {
+            string sId = CrearPrestamo(1200000);
+            Desembolsar(sId, 1200000);
+            goHost.Call(HttpMethod.Post, "Prestamos/PAGOS/procesarPagoWeb/DEMO", Pago(sId, 113471));
+            string sDiario = Regex.Match(Leer("Prestamos/PRSTMS/get_Amortizacion/DEMO/" + sId), "\"IdDiario\":\"(\\d+)\",\"IdTrx\":\"0810\"").Groups[1].Value;
+
+            var oReverso = goHost.Call(HttpMethod.Post, "ServGenerales/Diario/reversarDiariobyIdDiario/DEMO", "{\"idDiario\":\"" + sDiario + "\",\"uActivo\":\"1-80000001\"}");
+            string sLoan = Leer("Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sId);
+
+            Assert.Equal(HttpStatusCode.OK, oReverso.Status);
+            Assert.Contains("\"Cpagadas\":\"0\"", sLoan);
+            Assert.Contains("\"SaldoCapital\":\"1200000\"", sLoan);
         }
 
         // Job 8's batch: the payments of several loans are applied in one transaction.
@@ -156,6 +178,35 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.OK, oPagos.Status);
             Assert.Contains("\"Cpagadas\":\"1\"", Leer("Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sUno));
             Assert.Contains("\"Cpagadas\":\"1\"", Leer("Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sDos));
+        }
+
+        // Job 3: the variable schedule of the caller's capital, rate and term from its first date.
+        [Fact]
+        public void VariableScheduleIsComputedFromTheConditions()
+        {
+            string sPlan = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/calcularAmortizacionVar", "{\"oPrstms\":{\"IdKatios\":\"DEMO\",\"Producto\":\"LIBRANZA\","
+                + "\"CapitalInicial\":600000,\"CapitalSolicitado\":600000,\"Interes\":2,\"Plazo\":3},\"sFechas\":\"{\\\"FECHAS\\\":{\\\"FechaInicial\\\":\\\"2027-01-15\\\"}}\"}").Body;
+
+            Assert.Contains("\"ValorCuotaCorriente\":208053.0", sPlan);
+            Assert.Contains("{\"NoCuota\":3,\"FechaVencimiento\":\"2027/04/15\",\"conceptos\":[{\"concepto\":\"Capital\",\"valor\":\"203974\"}", sPlan);
+        }
+
+        // Job 3: a loan with an instalment paid is given new conditions: its balance is planned again
+        // over the new term from the new date, after the paid instalment; an unknown loan is refused.
+        [Fact]
+        public void ChangedConditionsPlanTheBalanceAgain()
+        {
+            string sId = CrearPrestamo(1200000);
+            Desembolsar(sId, 1200000);
+            goHost.Call(HttpMethod.Post, "Prestamos/PAGOS/procesarPagoWeb/DEMO", Pago(sId, 113471));
+
+            var oCambio = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/cambioCondicionesAmortVarible/DEMO/" + sId, "{\"Plazo\":6,\"Fecha\":\"2027-02-15\"}");
+            var oDesconocido = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/cambioCondicionesAmortVarible/DEMO/999999", "{\"Plazo\":6}");
+
+            Assert.Contains("\"ValorCuotaCorriente\":198258.0", oCambio.Body);
+            Assert.Contains("{\"NoCuota\":2,\"FechaVencimiento\":\"2027/03/15\",\"conceptos\":[{\"concepto\":\"Capital\",\"valor\":\"176047\"}", oCambio.Body);
+            Assert.Contains("\"Plazo\":\"7\"", Leer("Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sId));
+            Assert.Equal(HttpStatusCode.BadRequest, oDesconocido.Status);
         }
 
         // Job 4: the loan's state and substate change as asked, read back with the loan.
@@ -226,6 +277,56 @@ namespace Host.Tests
             Assert.Contains(sPalabra, oSol.Body);
             Assert.Contains("\\\"IdSolicitud\\\":\\\"" + sId + "\\\"", oFind.Body);
             Assert.Equal("\"\"", oLoan.Body);
+        }
+
+        // Job 1 from GARRIREX: its loans are queued as an import process with the caller's data, and an
+        // application's capture form writes its owner, co-debtors and captures; an unknown one answers
+        // the procedure's error.
+        [Fact]
+        public void GarrirexLoansAreQueuedAndTheirCapturesEdited()
+        {
+            string sDoc = new Random().Next(10000000, 99999999).ToString();
+            string sProceso = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/add_PrestamosGARRIREX", "{\"idKatios\":\"DEMO\",\"tDocUActivo\":\"1\",\"nDocUActivo\":\"80000001\","
+                + "\"oCreditos\":\"{\\\"CREDITO\\\":{\\\"NDoc\\\":\\\"" + sDoc + "\\\",\\\"Valor\\\":\\\"500000\\\"}}\"}").Body.Trim('"');
+            string sSol = CrearSolicitud("Garrirex");
+            string Captura(string sId) => "{\"ENCABEZADO\":{\"Ctivo\":\"" + sId + "\",\"SOLIDARIOS\":{\"Row\":[{\"TDoc\":\"1\",\"NDoc\":\"1020304050\",\"Tipo\":\"PROPIETARIO\",\"Nombre\":\"Ana\"},"
+                + "{\"TDoc\":\"1\",\"NDoc\":\"" + sDoc + "\",\"Tipo\":\"CODEUDOR\",\"Nombre\":\"Luis\"}]}},\"ADICIONALESGRUPO\":[{\"ADICIONALES\":{"
+                + "\"ESTRUCTURA\":[{\"ID\":\"1\",\"EST1\":{\"DATA\":[{\"Item\":\"1\",\"Nombre\":\"Luis\",\"Parentesco\":\"Hermano\"}]}}],"
+                + "\"GRUPO\":{\"ADCN\":[{\"codigo\":\"EMPRESA\",\"TIPO\":\"TXT\",\"descripcion\":\"Empresa\",\"Valor\":\"Acme\"}]}}}]}";
+
+            var oCaptura = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/modificar_cap_garrirex/DEMO", Captura(sSol));
+            string sLeida = Leer("Prestamos/SOLICITUD/getSolicitud/DEMO/1-80000001/" + sSol);
+            var oDesconocida = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/modificar_cap_garrirex/DEMO", Captura("999999"));
+
+            Assert.Contains("<NDoc>" + sDoc + "</NDoc>", goHost.Call(HttpMethod.Get, "ServGenerales/ProcesosEA/getProcesosEAbyId/DEMO/" + sProceso + "/1").Body);
+            Assert.Equal(HttpStatusCode.OK, oCaptura.Status);
+            Assert.Contains("\"NDoc\":\"1020304050\"", sLeida);
+            Assert.Contains("<Documento>" + sDoc + "</Documento>", sLeida);
+            Assert.Contains("{\"IdCaptura\":\"EST_1_1\",\"ValorVCD\":\"Hermano\",\"DescripcionVCD\":\"Parentesco\"}", sLeida);
+            Assert.Contains("La solicitud 999999 no existe", oDesconocida.Body);
+        }
+
+        // Job 7's mails: the credit desk and the applicant get their mails (through the notification engine
+        // to the SMTP server, maildev) and the applicant's mobile the verification code by SMS.
+        [Fact]
+        public void ApplicationMailsReachTheDeskAndTheApplicant()
+        {
+            string sValor = new Random().Next(1000, 9999) + "000", sCelular = "31" + new Random().Next(10000000, 99999999);
+            var oEnvio = goHost.Call(HttpMethod.Post, "Prestamos/SOLICITUD/enviar_correos_solicitud_credito/DEMO", "{\"Solicitud\":\"{\\\"Producto\\\":\\\"LIBRANZA\\\",\\\"Valor\\\":\\\""
+                + sValor + "\\\",\\\"Plazo\\\":\\\"24\\\"}\",\"Persona\":\"{\\\"TipoDoc\\\":\\\"1\\\",\\\"NoDoc\\\":\\\"1030405060\\\",\\\"Nombres\\\":\\\"Carlos\\\","
+                + "\\\"Email\\\":\\\"c" + sValor + "@cliente.example\\\",\\\"Celular\\\":\\\"" + sCelular + "\\\"}\"}");
+
+            string sCorreos = "", sSms = "";
+            for (int i = 0; i < 30 && !(sCorreos.Contains("c" + sValor + "@cliente.example") && sSms.Contains(sCelular)); i++, System.Threading.Thread.Sleep(500))
+            {
+                sCorreos = goHost.Client.GetStringAsync("http://127.0.0.1:1080/api/email").Result;
+                sSms = goHost.Client.GetStringAsync("http://127.0.0.1:8131/messages?telefono=" + sCelular).Result;
+            }
+
+            Assert.Equal(HttpStatusCode.OK, oEnvio.Status);
+            Assert.Contains("Producto LIBRANZA, valor " + sValor, sCorreos);
+            Assert.Contains("recibimos tu solicitud de credito por", sCorreos);
+            Assert.Contains("Codigo de verificacion de solicitud de credito", sSms);
         }
 
         // Job 2: the disbursement instruction registered with the application is read by the application.
