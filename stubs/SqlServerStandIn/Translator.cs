@@ -273,7 +273,8 @@ namespace SqlServerStandIn
             readonly Dictionary<int, string> qualifiers = new();
             readonly Stack<List<string>> scopes = new();
             readonly Dictionary<int, List<string>> scopeOf = new();
-            // The columns of a derived table, named as its select writes them: its outer query spells them so.
+            // The columns of a derived table, named as its select writes them: its outer query spells them so
+            // (an alias that is also a table's name is that table's).
             readonly Dictionary<string, List<string>> derived = new(StringComparer.OrdinalIgnoreCase);
 
             public Rewriter(IList<TSqlParserToken> tokens, Catalog c, IDictionary<string, string> v) { tk = tokens; cat = c; vars = v; }
@@ -528,7 +529,7 @@ namespace SqlServerStandIn
                         if (Aliases.Contains(i)) return "\"" + n + "\"";
                         if (funcs.Contains(i)) return cat.Function(n) is string f ? "\"" + f + "\"" : n;
                         if (qualifiers.TryGetValue(i, out var q) && aliasTables.TryGetValue(q, out var qt)) return "\"" + (cat.Declared(n, new[] { qt }) ?? n.ToLowerInvariant()) + "\"";
-                        if (scopeOf.TryGetValue(i, out var sc) && sc.SelectMany(a => derived.TryGetValue(a, out var cs) ? cs : new List<string>())
+                        if (scopeOf.TryGetValue(i, out var sc) && sc.SelectMany(a => cat.Declared(a) == null && derived.TryGetValue(a, out var cs) ? cs : new List<string>())
                             .FirstOrDefault(c => c.Equals(n, StringComparison.OrdinalIgnoreCase)) is string dc) return "\"" + dc + "\"";
                         return "\"" + (cat.Declared(n, sc != null ? sc.Concat(tables) : tables) ?? n.ToLowerInvariant()) + "\"";
                     case TSqlTokenType.Variable:
