@@ -1,3 +1,4 @@
+Imports System.IO
 Imports RenveRex
 
 ' The loan engine over the demo company's database (the SQL Server stand-in that test.sh starts).
@@ -22,11 +23,11 @@ Public Class PrestamoMotorTests
 
     ' A LIBRANZA loan of 1,200,000 at 2% in 12 instalments made by the engine (prestamos_add) and
     ' disbursed whole from the bank account 1002 when asked; answers its id.
-    Private Shared Function PrestamoDesembolsado(Optional ByVal bDesembolsar As Boolean = True) As String
+    Private Shared Function PrestamoDesembolsado(Optional ByVal bDesembolsar As Boolean = True, Optional ByVal sCtivo As String = "0") As String
         Dim p As New PRSTSM() : p.CapitalInicial = 1200000 : p.Interes = 2 : p.Plazo = 12 : p.TDoc = "1" : p.NDoc = "1030405060" : p.Descripcion = "Prueba"
         p.IdLorrinix = "DEMO" : p.Producto = "LIBRANZA" : p.IdTipoPrestamo = "FIJA" : p.CapitalSolicitado = 1200000 : p.FechaCreacion = #12/15/2026# : p.FechaInicial = #1/15/2027#
         Dim oPrestamo As New PRSTSM("DEMO", "1", "80000001", "", p.TraerPlanXML(False).OuterXml, False)
-        oPrestamo.CrearCuenta = 1 : oPrestamo.IdPrestamo = "0"
+        oPrestamo.CrearCuenta = 1 : oPrestamo.IdPrestamo = "0" : oPrestamo.Ctivo = CDec(sCtivo)
         Assert.Equal("00000", New FRNKatios("DEMO").prestamos_add(oPrestamo, 0).SelectSingleNode("//ERROR").InnerText)
         Dim sGiro As String = "<RESPUESTA IDCUENTA=""1002"" TIPO_COMPROBANTE=""PRESTAMO""><CUENTA CANAL=""TRANSFERENCIA"" MEMO=""Desembolso"" VALOR=""1200000"" " &
             "IDCUENTADDESEMBOLSODESTINO=""1002"" VALORPENDIENTE=""0"" TOTALRETANQUEOS=""0"" DII=""0""/></RESPUESTA>"
@@ -43,10 +44,12 @@ Public Class PrestamoMotorTests
     End Function
 
     ' TRNPrestamosSdos: the loan's balances (PRSTMSSALDOS) as the engine fills them, after the
-    ' disbursement and after an instalment paid (its interest first, then its capital).
+    ' disbursement and after an instalment paid (its interest first, then its capital), and its
+    ' settlement (PrstmsLiquidaciones) made from them, read back by the debtor's document.
     <Fact>
     Public Sub Saldos_LlevanElDesembolsoYLaCuotaPagada()
-        Dim sId As String = PrestamoDesembolsado()
+        Dim sCtivo As String = (DateTime.Now.Ticks Mod 100000000L).ToString()
+        Dim sId As String = PrestamoDesembolsado(True, sCtivo)
         Dim oSaldos As PrestamosSdos = New FRNKatios("DEMO").get_OPrestamoObj(sId, "").PRSTMSSALDOS
         Assert.Equal(1200000.0, oSaldos.SaldoCapital)
         Assert.Equal(0, oSaldos.Cpagadas)
@@ -60,6 +63,13 @@ Public Class PrestamoMotorTests
         Assert.Equal(24000.0, oSaldos.IPAGADO)
         Assert.Equal(89471.0, oSaldos.KPAGADO)
         Assert.Equal(1200000.0 - 89471.0, oSaldos.SaldoCapital)
+
+        Dim oKatios As New FRNKatios("DEMO")
+        oKatios.agregarPrstmsLiquidacion(oKatios.get_OPrestamoXML(sId, "", "1", False, "", True), oSaldos.SaldoCapital, #2/15/2027#, "RETAN", "<SALDOSCORTE/>")
+        Dim xLiquidacion = oKatios.SP_GetLiquidacionXDocumento("1", "1030405060", "RETAN").SelectSingleNode("//LIQUIDACION[@Ctivo='" & sCtivo & "']")
+        Assert.Equal({sId, "1110529.00"}, {xLiquidacion.Attributes("IdPrestamo").Value, xLiquidacion.Attributes("VALOR").Value})
+        Assert.True(oKatios.tieneFechasPosteriores(sCtivo, #1/31/2027#))
+        Assert.False(oKatios.tieneFechasPosteriores(sCtivo, #2/15/2027#))
     End Sub
 
     ' procesarPagoTrx posts the payment in the caller's transaction (its journal entry answered in
@@ -83,6 +93,39 @@ Public Class PrestamoMotorTests
         Dim oSinDesembolso As New GSQL(sConexion)
         Assert.Equal("10003", Pagar(PrestamoDesembolsado(False), oSinDesembolso.crearTransaccion(), 0).SelectSingleNode("/RESPUESTA/ERROR").InnerText)
         oSinDesembolso.closeConnection()
+    End Sub
+
+    ' FRNKatiosMC: the statements of a batch of loans, run as processes of the company's templates
+    ' (CargarPlantilla): the amortization tables (AMORTIZACIONES) and the account statements
+    ' (EXTRACTOS), a page a loan from the company's stylesheets, zipped; a batch without loans
+    ' gives no file.
+    <Fact>
+    Public Sub Extractos_DanLaTablaYElSaldoDelPrestamoPagado()
+        Dim sCtivo As String = (DateTime.Now.Ticks Mod 100000000L).ToString()
+        Dim sId As String = PrestamoDesembolsado(True, sCtivo)
+        Dim oGSQL As New GSQL(New FRNKatios("DEMO").getEmpresaBDat())
+        Dim oCmd = oGSQL.crearTransaccion()
+        Pagar(sId, oCmd, 0)
+        oCmd.Transaction.Commit() : oGSQL.closeConnection()
+        Directory.CreateDirectory("Docs/PlantillaDC")
+        Dim sLote As String = "Docs/PlantillaDC/lote" & sCtivo & ".xml"
+        File.WriteAllText(sLote, "<XMLVALORES><PARAMETROS><ATR ID='FechaPago'>2027/01/15</ATR><ATR ID='FechaExpedicion'>2027/01/20</ATR><ATR ID='Prestamos'>" &
+            "<RESPUESTA><PRESTAMOS NDOC='1030405060'><Prstms IdPrestamo='" & sId & "' Ctivo='" & sCtivo & "'/></PRESTAMOS></RESPUESTA></ATR></PARAMETROS></XMLVALORES>")
+        File.WriteAllText("Docs/PlantillaDC/vacio.xml", "<XMLVALORES><PARAMETROS/></XMLVALORES>")
+
+        ' Each file is looked at as it comes: a batch run in the same second takes the same folder.
+        For Each sPlantilla As String In {"AMORTIZACIONES", "EXTRACTOS", "VACIO"}
+            Dim oProceso As New PrisaDex.ProcesosEA With {.IdKatios = "DEMO", .TDoc = "CC", .NDoc = "1000", .Estado = "PENDIENTE", .TipoProceso = "EXPORTACION",
+                .TipoServicio = "EXTRACTOS", .IdPlantilla = sPlantilla.Replace("VACIO", "AMORTIZACIONES"),
+                .Data1 = "<RESPUESTA>LOTE_" & If(sPlantilla = "VACIO", "Docs/PlantillaDC/vacio.xml", sLote) & "</RESPUESTA>"}
+            oProceso.IdProceso = New NExportarA(New FRNKatios("DEMO").getEmpresaBDat(), "DEMO").InsertProceso(oProceso)
+            Dim sArchivo As String = New FRNKatios("DEMO").CargarPlantilla(oProceso, ".").SelectSingleNode("//LISTA").InnerText.Trim()
+            Assert.Equal(sPlantilla <> "VACIO", File.Exists(sArchivo))
+        Next
+        Dim sPaginas As String = String.Join("", Directory.GetFiles("LocalStorage", "*_" & sCtivo & ".html", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText))
+        Assert.Contains("<td>1019267</td>", sPaginas)
+        Assert.Contains("Saldo de capital 1110529", sPaginas)
+        Assert.Contains("Vence el 2027/01/20", sPaginas)
     End Sub
 
     ' prestamos_Simulacion: the plan of the caller's capture, normalised by the company's product, nothing written.
