@@ -219,17 +219,18 @@ Public Class RNDiario
             ' Layout is <PathArchivosXIdDiario>\<IDKATIOS in upper case>\<IdDiario>\CMENSAJE.
             ' For example, base D:\Files, IdKatios "abc" and IdDiario 1520 give
             ' D:\Files\ABC\1520\CMENSAJE.
-            If Not (Directory.Exists(sPathBaseFiles & "\" & gsIdKatios.ToUpper & "\" & IdDiario & "\CMENSAJE")) Then
-                Directory.CreateDirectory(sPathBaseFiles & "\" & gsIdKatios & "\" & IdDiario & "\CMENSAJE")
+            ' The separator is "/", which Windows and Linux both take.
+            If Not (Directory.Exists(sPathBaseFiles & "/" & gsIdKatios.ToUpper & "/" & IdDiario & "/CMENSAJE")) Then
+                Directory.CreateDirectory(sPathBaseFiles & "/" & gsIdKatios & "/" & IdDiario & "/CMENSAJE")
             End If
             If sHtml = "" Then
                 ' The Boolean result is not checked, so the entry proceeds to ESPERA even when
                 ' no template was copied.
-                GenerarCMensajeNotificacion(sPathBaseFiles & "\" & gsIdKatios.ToUpper & "\" & IdDiario & "\CMENSAJE")
+                GenerarCMensajeNotificacion(sPathBaseFiles & "/" & gsIdKatios.ToUpper & "/" & IdDiario & "/CMENSAJE")
             Else
                 ' Append is False, so an existing CMensaje.html is overwritten. StreamWriter
                 ' writes UTF-8, and WriteLine adds a trailing line break.
-                swFile = New StreamWriter(CType(sPathBaseFiles & "\" & gsIdKatios.ToUpper & "\" & IdDiario & "\CMENSAJE\" & "CMensaje.html", String), False)
+                swFile = New StreamWriter(CType(sPathBaseFiles & "/" & gsIdKatios.ToUpper & "/" & IdDiario & "/CMENSAJE/" & "CMensaje.html", String), False)
                 swFile.WriteLine(sHtml)
                 swFile.Close()
             End If
@@ -241,12 +242,12 @@ Public Class RNDiario
             'COPY FILE
             If sPathSaved <> String.Empty AndAlso File.Exists(sPathSaved) Then
 
-                If Not (Directory.Exists(sPathBaseFiles & "\" & gsIdKatios.ToUpper & "\" & IdDiario & "\ADJUNTO")) Then
-                    Directory.CreateDirectory(sPathBaseFiles & "\" & gsIdKatios & "\" & IdDiario & "\ADJUNTO")
+                If Not (Directory.Exists(sPathBaseFiles & "/" & gsIdKatios.ToUpper & "/" & IdDiario & "/ADJUNTO")) Then
+                    Directory.CreateDirectory(sPathBaseFiles & "/" & gsIdKatios & "/" & IdDiario & "/ADJUNTO")
                 End If
                 ' File.Copy without overwrite throws if a file of that name already exists in
                 ' ADJUNTO. That sends control to the Catch.
-                File.Copy(sPathSaved, sPathBaseFiles & "\" & gsIdKatios.ToUpper & "\" & IdDiario & "\ADJUNTO\" & Path.GetFileName(sPathSaved))
+                File.Copy(sPathSaved, sPathBaseFiles & "/" & gsIdKatios.ToUpper & "/" & IdDiario & "/ADJUNTO/" & Path.GetFileName(sPathSaved))
             End If
 
             'FINALMENTE ACTUALIZAR EL ESTADO DE LA TRANSACCION EN EL DIARIO LUEGO DE GENERAR EL CMENSAJE MANUALMENTE
