@@ -560,7 +560,7 @@ CREATE TABLE IF NOT EXISTS "SolicitudesxFondo" (
     "Causales"           text DEFAULT '<CAUSALES/>', -- Motor2 (EjecutarProcesos, SP_UPDDatosXEstadoSP): the causes found, as CAUSALES
     "PCIdCuenta"         varchar(30) GENERATED ALWAYS AS ("CuentaDesembolso") STORED, -- FRNKatios.empresa_SolicitudesSinAsignar (Motor2's runner)
     "Desembolso"         varchar(30) GENERATED ALWAYS AS ("TipoDesembolso") STORED,   -- the same, under the names it reads
-    "IdLorrinix"         varchar(20) GENERATED ALWAYS AS ("IdKatios") STORED,
+    "IdLorrinix"         varchar(20),
     PRIMARY KEY ("IdKatios", "IdSolicitud")
 );
 CREATE TABLE IF NOT EXISTS "ValoresCapturasDinamicas" (
