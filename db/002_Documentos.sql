@@ -155,6 +155,38 @@ CREATE TABLE IF NOT EXISTS "Proyectos" (
     PRIMARY KEY ("IdKatios", "IdProceso", "Proyecto")
 );
 
+-- M3's items and SKU templates, read first by AdminImagenesM3 (the images of an item type).
+CREATE TABLE IF NOT EXISTS "M3PRDGENERAL" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "SKU"         varchar(50)  NOT NULL,
+    "Lote"        varchar(20)  NOT NULL DEFAULT '1',
+    "NOMBRE1"     varchar(200),
+    "ACT1CTBL"    varchar(50),
+    "ACT2CTBL"    varchar(50),
+    "CTBLDPRD"    varchar(50),
+    "CTBLDIMPPRD" text,
+    "SKP1"        varchar(50),
+    "SKP2"        varchar(50),
+    "SKP3"        varchar(50),
+    "SKP4"        varchar(50),
+    "SKP5"        varchar(50),
+    "Tipo"        varchar(20),
+    "NOMBRELARGO" varchar(400),
+    PRIMARY KEY ("IdKatios", "SKU", "Lote")
+);
+
+-- How the SKU of a product type is built (DEFSKU is its JSON definition: CARACTERES, INTERFAZ ...).
+CREATE TABLE IF NOT EXISTS "M3SKPlantilla" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "SKUID"       varchar(20)  NOT NULL,
+    "Plantilla"   varchar(20)  NOT NULL DEFAULT '1',
+    "Descripcion" varchar(200),
+    "Caracteres"  integer,
+    "CLAImagenes" varchar(100),
+    "DEFSKU"      text,
+    PRIMARY KEY ("IdKatios", "SKUID", "Plantilla")
+);
+
 -- nbx_ADDFileSystem (caller: RNDocumentos.addImgToFileSystem, newImgPrd): records a product's
 -- image (SKP1, variant SKP2) under Productos/SKP1 as SKP1_SKP2_Cons.ext, Cons its order, and
 -- answers in @respuesta RESPUESTA/IMG with the row (IdKatios, Path, Nombre, Codigo).

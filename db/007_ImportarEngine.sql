@@ -22,6 +22,18 @@ CREATE TABLE IF NOT EXISTS "RPTemplate" (
     PRIMARY KEY ("IdKatios", "IdRep")
 );
 
+-- Codes of an item (barcodes, outside ids): IdCodigo names the kind of code.
+CREATE TABLE IF NOT EXISTS "M3CodsXPRD" (
+    "IdKatios"   varchar(20)  NOT NULL,
+    "IdCodigo"   varchar(50)  NOT NULL,
+    "SKU"        varchar(50)  NOT NULL,
+    "Lote"       varchar(20)  NOT NULL DEFAULT '1',
+    "Valor"      varchar(100) NOT NULL,
+    "Cantidad"   varchar(20)  NOT NULL DEFAULT '1',
+    "IdLorrinix" varchar(20),
+    PRIMARY KEY ("IdKatios", "IdCodigo", "SKU", "Lote")
+);
+
 -- ===================================================================================================
 -- TRXINTEGRACIONES: the transactions of an integration (Integraciones, db/011): per connection
 -- (IdConexion) and transaction (TRX: ACTOFER, CREARPRD, TOKEN, TOKEN<shop> ...) its request template

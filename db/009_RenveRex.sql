@@ -2275,6 +2275,17 @@ CREATE TABLE IF NOT EXISTS "Perfiles" (
     PRIMARY KEY ("IdKatios", "NomPerfil")
 );
 
+-- SECProcesosExpXPerfil: the reports (IdExportar) of a process that each profile runs (RenveRex
+-- Perfil, PrisaDex ProcesosEa.get_ExportarProceso, ServGenerales RNReporteBI).
+CREATE TABLE IF NOT EXISTS "SECProcesosExpXPerfil" (
+    "IdKatios"        varchar(20)  NOT NULL,
+    "NomPerfil"       varchar(50)  NOT NULL,
+    "IdProceso"       varchar(20)  NOT NULL DEFAULT 'BI',
+    "IdExportar"      bigint       NOT NULL,
+    "IdLorrinix"      varchar(20),  -- RenveRex Perfil and PrisaDex ProcesosEa name the company so
+    PRIMARY KEY ("IdKatios", "NomPerfil", "IdProceso", "IdExportar")
+);
+
 -- TBLParametros: the parameter lists of each company by group (WE8Generales TblParametros,
 -- RenveRex FRNKatios); the rows of the company TECFINANZAS are the application's own.
 CREATE TABLE IF NOT EXISTS "TBLParametros" (

@@ -19,24 +19,7 @@ CREATE TABLE IF NOT EXISTS "M3PRDGRP" (
     PRIMARY KEY ("IdKatios", "SKP1")
 );
 
-CREATE TABLE IF NOT EXISTS "M3PRDGENERAL" (
-    "IdKatios"    varchar(20)  NOT NULL,
-    "SKU"         varchar(50)  NOT NULL,
-    "Lote"        varchar(20)  NOT NULL DEFAULT '1',
-    "NOMBRE1"     varchar(200),
-    "ACT1CTBL"    varchar(50),
-    "ACT2CTBL"    varchar(50),
-    "CTBLDPRD"    varchar(50),
-    "CTBLDIMPPRD" text,
-    "SKP1"        varchar(50),
-    "SKP2"        varchar(50),
-    "SKP3"        varchar(50),
-    "SKP4"        varchar(50),
-    "SKP5"        varchar(50),
-    "Tipo"        varchar(20),
-    "NOMBRELARGO" varchar(400),
-    PRIMARY KEY ("IdKatios", "SKU", "Lote")
-);
+-- M3PRDGENERAL (the items) and M3SKPlantilla are in db/002_Documentos.sql (AdminImagenesM3 reads them first).
 
 -- A price of an item in a list; LB, LC and LD are its other price levels.
 CREATE TABLE IF NOT EXISTS "M3PRDLISTA" (
@@ -86,17 +69,7 @@ CREATE TABLE IF NOT EXISTS "M3PRDADICIONALES" (
     PRIMARY KEY ("IdKatios", "SKP1", "Atributo", "NIVEL1", "NIVEL2")
 );
 
--- Codes of an item (barcodes, outside ids): IdCodigo names the kind of code.
-CREATE TABLE IF NOT EXISTS "M3CodsXPRD" (
-    "IdKatios"   varchar(20)  NOT NULL,
-    "IdCodigo"   varchar(50)  NOT NULL,
-    "SKU"        varchar(50)  NOT NULL,
-    "Lote"       varchar(20)  NOT NULL DEFAULT '1',
-    "Valor"      varchar(100) NOT NULL,
-    "Cantidad"   varchar(20)  NOT NULL DEFAULT '1',
-    "IdLorrinix" varchar(20),
-    PRIMARY KEY ("IdKatios", "IdCodigo", "SKU", "Lote")
-);
+-- M3CodsXPRD (the codes of an item) is in db/007_ImportarEngine.sql (ProcesaPlantilla reads it first).
 
 -- Balances of an item at a location, one row a concept (CANTIDAD, COSTO, DISPONIBILIDAD ...).
 CREATE TABLE IF NOT EXISTS "M3SaldosItemUb" (
@@ -130,18 +103,6 @@ CREATE TABLE IF NOT EXISTS "M3PRDPACKREGLAS" (
     "IDGRP"          varchar(50) NOT NULL,
     "JConfiguracion" text,
     PRIMARY KEY ("IdKatios", "IDGRP")
-);
-
--- How the SKU of a product type is built (DEFSKU is its JSON definition: CARACTERES, INTERFAZ ...).
-CREATE TABLE IF NOT EXISTS "M3SKPlantilla" (
-    "IdKatios"    varchar(20)  NOT NULL,
-    "SKUID"       varchar(20)  NOT NULL,
-    "Plantilla"   varchar(20)  NOT NULL DEFAULT '1',
-    "Descripcion" varchar(200),
-    "Caracteres"  integer,
-    "CLAImagenes" varchar(100),
-    "DEFSKU"      text,
-    PRIMARY KEY ("IdKatios", "SKUID", "Plantilla")
 );
 
 -- Families (and SKP2 variants, or '*' for all) that a location does not sell.
@@ -644,6 +605,24 @@ CREATE TABLE IF NOT EXISTS "M3NotificacionesXHub" (
     "Data"        text,
     "ConfImp"     text,
     PRIMARY KEY ("IdKatios", "IdRep", "IDUbicacion", "IdHub")
+);
+
+-- Notificaciones: the messages queued by RNMensajeria (SP_ADDNotificacion) for a channel (PUSH,
+-- MAIL ...) and service, with their recipients, text and attachments, waiting (ESPERA) until sent.
+CREATE TABLE IF NOT EXISTS "Notificaciones" (
+    "IdNotificacion" serial PRIMARY KEY,
+    "IdKatios"      varchar(20) NOT NULL,
+    "Canal"         varchar(20) NOT NULL,
+    "IdSrv"         varchar(50),
+    "Env"           text,
+    "Msg"           text,
+    "Adj"           text,
+    "FecNot"        timestamp DEFAULT now(),
+    "Estado"        varchar(20),
+    "DescErro"      varchar(500),
+    "IdProceso"     integer,
+    "IdUbicacion"   varchar(20),
+    "IdHub"         varchar(20)
 );
 
 -- The tickets a till sent while offline, as the server replayed them: Procesada 1 when every
@@ -2829,7 +2808,6 @@ INSERT INTO "TAccionesProceso" VALUES
 ON CONFLICT DO NOTHING;
 
 -- The staff notifications that mention a process (MSG, a LIKE pattern: %<IdM3>%) are marked read.
--- (plpgsql: ServGenerales' Notificaciones comes later, in 016_ServGenerales.sql.)
 CREATE OR REPLACE FUNCTION "marcarLeidoNotificacion"("IdKatios" varchar, "MSG" varchar)
 RETURNS SETOF xml LANGUAGE plpgsql AS $$
 BEGIN

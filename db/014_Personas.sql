@@ -60,6 +60,28 @@ CREATE TABLE IF NOT EXISTS "PFacturaE" (
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 
+-- The catalogues each sales agent sells (CatalogosXComercial) and the agent's values of the extra
+-- data each asks (CatalogosXComercialAdicionales; the data is ServGenerales' InfoAdicionalxCatalogo),
+-- saved by SP_AUCATALOGOS and read by ServGenerales' catalogue portal (RNTCI).
+CREATE TABLE IF NOT EXISTS "CatalogosXComercial" (
+    "IdLorrinix"    varchar(20)  NOT NULL,
+    "Tdoc"          varchar(5)   NOT NULL,
+    "Ndoc"          varchar(30)  NOT NULL,
+    "IdCatalogo"    varchar(20)  NOT NULL,
+    "Nombre"        varchar(100) NOT NULL,
+    "Fecha"         timestamp    DEFAULT now(),
+    PRIMARY KEY ("IdLorrinix", "Tdoc", "Ndoc", "IdCatalogo")
+);
+CREATE TABLE IF NOT EXISTS "CatalogosXComercialAdicionales" (
+    "IdLorrinix"    varchar(20)  NOT NULL,
+    "Tdoc"          varchar(5)   NOT NULL,
+    "NDoc"          varchar(30)  NOT NULL,
+    "IdCatalogo"    varchar(20)  NOT NULL,
+    "IdAdicional"   integer      NOT NULL,
+    "Valor"         varchar(200),
+    PRIMARY KEY ("IdLorrinix", "Tdoc", "NDoc", "IdCatalogo", "IdAdicional")
+);
+
 -- SP_AUPersonas (caller: RNPersona.auPersonaTrx): the person's row, inserted or updated. An empty
 -- @CLAVE keeps the stored password.
 CREATE OR REPLACE PROCEDURE "SP_AUPersonas"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar,
@@ -625,7 +647,7 @@ WHERE f."IdKatios" = $1 AND f."RFC" = upper(trim($2)) ORDER BY f."Fecha" DESC LI
 
 -- SP_AUCATALOGOS / SP_AUCATALOGOSADICIONALES / DELCATALOGOS (callers: addCatalogoXComercial and
 -- delCatalogoXComercial, for registrarPersonaTCI and upd_MiPerfil): the catalogues a sales agent
--- sells (ServGenerales' CatalogosXComercial, read by GET_CATALOGOSXCOMERCIAL): one saved, answering
+-- sells (CatalogosXComercial, which ServGenerales' GET_CATALOGOSXCOMERCIAL reads): one saved, answering
 -- its id (a new one, 0, takes the agent's catalogue of that name or the next number), its extra
 -- values, and all of them deleted.
 CREATE OR REPLACE FUNCTION "SP_AUCATALOGOS"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "IDCATALOGO" integer, "NOMBRE" varchar)

@@ -61,24 +61,6 @@ CREATE TABLE IF NOT EXISTS "PeticionesGenericas" (
     "Fecha"      timestamp DEFAULT now()
 );
 
--- Notificaciones: the messages queued by RNMensajeria (SP_ADDNotificacion) for a channel (PUSH,
--- MAIL ...) and service, with their recipients, text and attachments, waiting (ESPERA) until sent.
-CREATE TABLE IF NOT EXISTS "Notificaciones" (
-    "IdNotificacion" serial PRIMARY KEY,
-    "IdKatios"      varchar(20) NOT NULL,
-    "Canal"         varchar(20) NOT NULL,
-    "IdSrv"         varchar(50),
-    "Env"           text,
-    "Msg"           text,
-    "Adj"           text,
-    "FecNot"        timestamp DEFAULT now(),
-    "Estado"        varchar(20),
-    "DescErro"      varchar(500),
-    "IdProceso"     integer,
-    "IdUbicacion"   varchar(20),
-    "IdHub"         varchar(20)
-);
-
 -- Tenant-defined tables (RNTablasXEmpresa, the dynamic boards): W9TF_Tablas holds each table of
 -- the company, W9TF_Columnas its columns and W9TF_Registros the value of each column of each record.
 CREATE TABLE IF NOT EXISTS "W9TF_Tablas" (
@@ -146,40 +128,15 @@ CREATE TABLE IF NOT EXISTS "ReportesAdic" (
     "Valor"           varchar(500),
     PRIMARY KEY ("IdKatios", "IdNotificacion", "Atributo")
 );
-CREATE TABLE IF NOT EXISTS "SECProcesosExpXPerfil" (
-    "IdKatios"        varchar(20)  NOT NULL,
-    "NomPerfil"       varchar(50)  NOT NULL,
-    "IdProceso"       varchar(20)  NOT NULL DEFAULT 'BI',
-    "IdExportar"      bigint       NOT NULL,
-    PRIMARY KEY ("IdKatios", "NomPerfil", "IdProceso", "IdExportar")
-);
 
--- The catalogue portal (RNTCI): the catalogues each sales agent sells (CatalogosXComercial), the
--- extra data each catalogue asks (InfoAdicionalxCatalogo) and the agent's values of it.
-CREATE TABLE IF NOT EXISTS "CatalogosXComercial" (
-    "IdLorrinix"    varchar(20)  NOT NULL,
-    "Tdoc"          varchar(5)   NOT NULL,
-    "Ndoc"          varchar(30)  NOT NULL,
-    "IdCatalogo"    varchar(20)  NOT NULL,
-    "Nombre"        varchar(100) NOT NULL,
-    "Fecha"         timestamp    DEFAULT now(),
-    PRIMARY KEY ("IdLorrinix", "Tdoc", "Ndoc", "IdCatalogo")
-);
+-- The catalogue portal (RNTCI): the extra data each catalogue asks (InfoAdicionalxCatalogo); the
+-- catalogues each sales agent sells and the agent's values of it are in db/014_Personas.sql.
 CREATE TABLE IF NOT EXISTS "InfoAdicionalxCatalogo" (
     "IDKATIOS"      varchar(20)  NOT NULL,
     "IDCATALOGO"    varchar(20)  NOT NULL,
     "IDADICIONAL"   integer      NOT NULL,
     "CONCEPTO"      varchar(100) NOT NULL,
     PRIMARY KEY ("IDKATIOS", "IDCATALOGO", "IDADICIONAL")
-);
-CREATE TABLE IF NOT EXISTS "CatalogosXComercialAdicionales" (
-    "IdLorrinix"    varchar(20)  NOT NULL,
-    "Tdoc"          varchar(5)   NOT NULL,
-    "NDoc"          varchar(30)  NOT NULL,
-    "IdCatalogo"    varchar(20)  NOT NULL,
-    "IdAdicional"   integer      NOT NULL,
-    "Valor"         varchar(200),
-    PRIMARY KEY ("IdLorrinix", "Tdoc", "NDoc", "IdCatalogo", "IdAdicional")
 );
 
 -- RefsConfXProceso: the payment (PAGO) and shipping (ENVIO) forms an activity of a process offers.

@@ -34,7 +34,6 @@ namespace SqlServerStandIn
         NpgsqlConnection pg;
         NpgsqlTransaction tx;
         long txId;
-        bool nocount;
         readonly Dictionary<int, (string Sql, List<string> Names)> prepared = new();
         int nextHandle = 1;
         TdsWriter w;
@@ -156,7 +155,6 @@ namespace SqlServerStandIn
         void Reset(bool rollback)
         {
             if (rollback && tx != null) { try { tx.Rollback(); } catch { } tx = null; }
-            nocount = false;
             prepared.Clear();
             w.EnvChange(18, new byte[0], new byte[0]);
         }
@@ -215,7 +213,7 @@ namespace SqlServerStandIn
             Done(0xFD, 0, 0, 0);
         }
 
-        void Begin(int isolation = 0)
+        void Begin(int isolation)
         {
             if (tx != null) return;
             tx = pg.BeginTransaction(isolation switch { 3 or 5 => IsolationLevel.RepeatableRead, 4 => IsolationLevel.Serializable, _ => IsolationLevel.ReadCommitted });
@@ -415,11 +413,6 @@ namespace SqlServerStandIn
                 {
                     switch (st.Kind)
                     {
-                        case "begin": Begin(); Done(doneToken, 0, 0xD4, 0); continue;
-                        case "commit": Commit(); Done(doneToken, 0, 0xD5, 0); continue;
-                        case "rollback": Rollback(); Done(doneToken, 0, 0xD2, 0); continue;
-                        case "nocount-on": nocount = true; continue;
-                        case "nocount-off": nocount = false; continue;
                         case "nop": continue;
                         case "declare": while (args.Count < vars.Count) args.Add(DBNull.Value); goto case "assign";
                         case "assign":
@@ -439,10 +432,9 @@ namespace SqlServerStandIn
                             }
                     }
                     var rows = Query(st.Sql, ArgsOf(st, args));
-                    if (st.Ddl) Program.ReloadCatalog();
                     if (st.Xml != null) SendXml(st, rows, doneToken);
                     else if (rows.HasColumns) SendRows(rows, ColumnNames(st, rows), doneToken);
-                    else if (rows.Affected >= 0 && !nocount) Done(doneToken, 0x10, 0xC5, rows.Affected);
+                    else if (rows.Affected >= 0) Done(doneToken, 0x10, 0xC5, rows.Affected);
                     else Done(doneToken, 0, 0xC5, 0);
                 }
                 catch (Exception e) when (e is PostgresException or SqlError or NpgsqlException or FormatException or InvalidCastException or System.Xml.XmlException)

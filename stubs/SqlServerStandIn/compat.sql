@@ -1,15 +1,10 @@
 -- SQL Server stand-in (not SQL Server): the T-SQL built-in functions and the string "+" that the
 -- code's inline SQL uses, written for PostgreSQL. Loaded by start.sh before db/*.sql.
--- DATEDIFF/DATEADD/DATEPART/DATENAME take the date part as text: the stand-in quotes it.
+-- DATEDIFF and DATEPART take the date part as text: the stand-in quotes it.
 CREATE OR REPLACE FUNCTION getdate() RETURNS timestamp LANGUAGE sql VOLATILE AS 'SELECT clock_timestamp()::timestamp';
-CREATE OR REPLACE FUNCTION sysdatetime() RETURNS timestamp LANGUAGE sql VOLATILE AS 'SELECT clock_timestamp()::timestamp';
-CREATE OR REPLACE FUNCTION newid() RETURNS uuid LANGUAGE sql VOLATILE AS 'SELECT gen_random_uuid()';
-CREATE OR REPLACE FUNCTION scope_identity() RETURNS numeric LANGUAGE sql VOLATILE AS 'SELECT lastval()::numeric';
 CREATE OR REPLACE FUNCTION len(text) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT length(rtrim($1))';
 CREATE OR REPLACE FUNCTION charindex(text, text, integer DEFAULT 1) RETURNS integer LANGUAGE sql IMMUTABLE
     AS 'SELECT CASE WHEN position($1 IN substr($2, $3)) = 0 THEN 0 ELSE position($1 IN substr($2, $3)) + greatest($3, 1) - 1 END';
-CREATE OR REPLACE FUNCTION space(integer) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT repeat('' '', $1)';
-CREATE OR REPLACE FUNCTION replicate(text, integer) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT repeat($1, $2)';
 CREATE OR REPLACE FUNCTION year(timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT extract(year FROM $1)::int';
 CREATE OR REPLACE FUNCTION month(timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT extract(month FROM $1)::int';
 CREATE OR REPLACE FUNCTION day(timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT extract(day FROM $1)::int';
@@ -26,25 +21,12 @@ SELECT CASE part
     WHEN 'millisecond' THEN floor(extract(epoch FROM date_trunc('milliseconds', b) - date_trunc('milliseconds', a)) * 1000)
     ELSE b::date - a::date END::int $$;
 
-CREATE OR REPLACE FUNCTION dateadd(part text, n integer, d timestamp) RETURNS timestamp LANGUAGE sql IMMUTABLE AS $$
-SELECT d + CASE part
-    WHEN 'quarter' THEN make_interval(months => 3 * n)
-    WHEN 'week' THEN make_interval(days => 7 * n)
-    WHEN 'dayofyear' THEN make_interval(days => n)
-    WHEN 'weekday' THEN make_interval(days => n)
-    WHEN 'millisecond' THEN make_interval(secs => n / 1000.0)
-    ELSE (n || ' ' || part)::interval END $$;
-
 CREATE OR REPLACE FUNCTION datepart(part text, d timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS $$
 SELECT CASE part
     WHEN 'weekday' THEN extract(dow FROM d) + 1
     WHEN 'dayofyear' THEN extract(doy FROM d)
     WHEN 'millisecond' THEN extract(milliseconds FROM d)::int % 1000
     ELSE date_part(part, d) END::int $$;
-
-CREATE OR REPLACE FUNCTION datename(part text, d timestamp) RETURNS text LANGUAGE sql IMMUTABLE AS $$
-SELECT CASE part WHEN 'month' THEN trim(to_char(d, 'Month')) WHEN 'weekday' THEN trim(to_char(d, 'Day'))
-    ELSE datepart(part, d)::text END $$;
 
 -- String concatenation with "+", as T-SQL writes it (NULL + text is NULL, as in SQL Server).
 DO $$ BEGIN

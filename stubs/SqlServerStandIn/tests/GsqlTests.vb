@@ -136,13 +136,6 @@ Public Class GsqlTests
         Assert.Equal(0L, lError)
     End Sub
 
-    <Fact>
-    Public Sub SetLanguageBeforeAStatementIsLeftOut()
-        Dim lError As Long, sError As String = ""
-        Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("set language us_english SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'", lError, sError))
-        Assert.Equal(0L, lError)
-    End Sub
-
     ' FOR JSON PATH gives the rows as one JSON text; a FOR JSON subquery nests as JSON, not as a string.
     <Fact>
     Public Sub ForJsonPath_RootAndNestedSubquery()
@@ -176,7 +169,7 @@ Public Class GsqlTests
     Public Sub ForXmlRaw_LongResultSplitOverRowsIsJoinedAgain()
         Dim lError As Long, sError As String = ""
         Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistros(
-            "SELECT TOP 1 IdKatios, REPLICATE(N'x', 5000) AS Largo FROM Katios FOR XML RAW('EMP'), ROOT('EMPRESAS')", lError, sError)
+            "SELECT TOP 1 IdKatios, N'" & New String("x"c, 5000) & "' AS Largo FROM Katios FOR XML RAW('EMP'), ROOT('EMPRESAS')", lError, sError)
         Assert.Equal(0L, lError)
         Assert.Equal(5000, xDoc.SelectSingleNode("/RESPUESTA/EMPRESAS/EMP/@Largo").Value.Length)
     End Sub
