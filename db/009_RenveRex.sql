@@ -1414,6 +1414,26 @@ LEFT JOIN "POcupacion" o ON o."IdKatios" = p."IdKatios" AND o."TDoc" = p."TDoc" 
 WHERE p."IdKatios" = "IDKatios" AND p."TDoc" = "ISTDOC" AND p."NDoc" = "ISNDOC"
 $$;
 
+-- SP_ComercialesLista (RenveRex FRNKatios.Comerciales_lista, ServGenerales RNGral): the company's
+-- sales agents as Comerciales elements (estado 1 active), by name or document (BUSQUEDA), office,
+-- state and a product their office sells, each filter when given.
+CREATE OR REPLACE FUNCTION "SP_ComercialesLista"("IDKATIOS" varchar, "BUSQUEDA" varchar DEFAULT '', "OFICINA" varchar DEFAULT '',
+    "Estado" varchar DEFAULT '', "Producto" varchar DEFAULT '')
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "Comerciales", xmlattributes(c."TDoc" AS "TDoc", c."NDoc" AS "NDoc", p."Nombres" AS "Nombre",
+                      c."codOficina" AS "codOficina", o."OFNombre" AS "Oficina", CASE WHEN c."Estado" THEN 1 ELSE 0 END AS "estado",
+                      c."Cargo" AS "Cargo", c."PComision" AS "PComision"))
+    FROM "Comerciales" c JOIN "Personas" p ON p."IdKatios" = c."IdKatios" AND p."TDoc" = c."TDoc" AND p."NDoc" = c."NDoc"
+    LEFT JOIN "Oficinas" o ON o."IdKatios" = c."IdKatios" AND o."OFCodigo" = c."codOficina"
+    WHERE c."IdKatios" = $1
+      AND (coalesce($2, '') = '' OR p."Nombres" ILIKE '%' || $2 || '%' OR c."NDoc" LIKE $2 || '%')
+      AND (coalesce($3, '') IN ('', '0') OR c."codOficina"::text = $3
+           OR EXISTS (SELECT 1 FROM "OficinasXComercial" x WHERE x."IdKatios" = c."IdKatios" AND x."TDoc" = c."TDoc" AND x."NDoc" = c."NDoc" AND x."OFCodigo"::text = $3))
+      AND (coalesce($4, '') = '' OR (CASE WHEN c."Estado" THEN '1' ELSE '0' END) = $4)
+      AND (coalesce($5, '') = '' OR o."Productos" LIKE '%' || $5 || '%')
+    ORDER BY p."Nombres"
+$$;
+
 -- ===================================================================================================
 -- Cash desk and accounts (renverex): the company's accounts and their balances (Cuentas, the line
 -- data of a bank or card account in CuentasLinea), the lines that each journal entry posts on them
@@ -2483,6 +2503,26 @@ CREATE TABLE IF NOT EXISTS "TEstadosXActividad" (
     PRIMARY KEY ("IdKatios", "IDProceso", "Actividad", "Estado")
 );
 
+-- SP_GETProcesosEmpresaV2Tbl (RNGral.empresa_Procesos, FRNLorrinix.empresa_ProcesosV3): the process's
+-- state matrix as SP_GETProcesosEmpresa gives it, with only the changes the profile may make when a
+-- profile is given.
+CREATE OR REPLACE FUNCTION "SP_GETProcesosEmpresaV2Tbl"("IdLorrinix" varchar, "NomPerfil" varchar, "Tipo" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+WITH m AS (SELECT m.* FROM "TMatrizProceso" m WHERE m."IDKatios" = $1 AND m."IDProceso" = $3
+           AND (coalesce($2, '') = '' OR EXISTS (SELECT 1 FROM "ProcesosXPerfil" x WHERE x."IdKatios" = m."IDKatios" AND x."NomPerfil" = $2
+                AND x."IdProceso" = m."IDProceso" AND x."EstOrigen" = m."EstOrigen" AND x."SubEstOrigen" = m."SubEstadoOri"
+                AND x."EstDestino" = m."EstDestino" AND x."SubEstDestino" = m."SubEstadoDes")))
+SELECT xmlelement(name "PRO", xmlattributes($3 AS "IDProceso"),
+       (SELECT xmlagg(xmlelement(name "ESTADO", xmlattributes(e."EstOrigen" AS "EstOrigen"),
+               (SELECT xmlagg(xmlelement(name "SUBESTADO", xmlattributes(s."SubEstadoOri" AS "SubEstadoOri"),
+                       (SELECT xmlagg(xmlelement(name "DESTINO", xmlattributes(d."SubEstadoOri" AS "SORIGEN", d."EstDestino" AS "EstDestino",
+                                   d."SubEstadoDes" AS "SubEstadoDes", d."EstadoGeneral" AS "EstadoGeneral", d."Accion" AS "Accion", d."TRX" AS "TRX")))
+                        FROM m d WHERE d."EstOrigen" = e."EstOrigen" AND d."SubEstadoOri" = s."SubEstadoOri")))
+                FROM (SELECT DISTINCT "SubEstadoOri" FROM m WHERE m."EstOrigen" = e."EstOrigen") s)))
+        FROM (SELECT DISTINCT "EstOrigen" FROM m) e))::text
+WHERE EXISTS (SELECT 1 FROM m)
+$$;
+
 -- SP_GETTABLEROCONTROL (FRNKatios.get_tableroControlProcesos): the board of the company's process
 -- instances (TProcesos) of the processes listed (Procesos, by commas; all when empty), of the person,
 -- of a consecutive beginning with Busqueda and marked with the reason code NCausal, each filter when
@@ -2591,6 +2631,38 @@ $$;
 INSERT INTO "CodigosDane" VALUES ('CO', '11', 'Bogota D.C.', '11001', 'Bogota'), ('CO', '76', 'Valle del Cauca', '76001', 'Cali'),
     ('CO', '76', 'Valle del Cauca', '76520', 'Palmira'), ('CO', '05', 'Antioquia', '05001', 'Medellin')
 ON CONFLICT DO NOTHING;
+
+-- Notificaciones: the messages queued by SP_ADDNotificacion (ServGenerales RNMensajeria, RenveRex
+-- FRNKatios.InsertNotificacion) for a channel (PUSH, MAIL ...) and service, with their recipients,
+-- text and attachments, waiting (ESPERA) until sent.
+CREATE TABLE IF NOT EXISTS "Notificaciones" (
+    "IdNotificacion" serial PRIMARY KEY,
+    "IdKatios"      varchar(20) NOT NULL,
+    "Canal"         varchar(20) NOT NULL,
+    "IdSrv"         varchar(50),
+    "Env"           text,
+    "Msg"           text,
+    "Adj"           text,
+    "FecNot"        timestamp DEFAULT now(),
+    "Estado"        varchar(20),
+    "DescErro"      varchar(500),
+    "IdProceso"     integer,
+    "IdUbicacion"   varchar(20),
+    "IdHub"         varchar(20)
+);
+
+-- SP_ADDNotificacion: queues one message; a channel is required.
+CREATE OR REPLACE PROCEDURE "SP_ADDNotificacion"("IDKATIOS" varchar, "CANAL" varchar, "IDSRV" varchar, "ENV" text, "MSG" text,
+    "ADJ" text DEFAULT NULL, "FECNOT" timestamp DEFAULT now(), "ESTADO" varchar DEFAULT 'ESPERA', "DESCERRO" varchar DEFAULT '',
+    "IDPROCESO" integer DEFAULT 0, "IDUBICACION" varchar DEFAULT '', "IDHUB" varchar DEFAULT '')
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF coalesce("CANAL", '') = '' THEN
+        RAISE EXCEPTION 'El canal de la notificacion es obligatorio';
+    END IF;
+    INSERT INTO "Notificaciones" ("IdKatios", "Canal", "IdSrv", "Env", "Msg", "Adj", "FecNot", "Estado", "DescErro", "IdProceso", "IdUbicacion", "IdHub")
+    VALUES ("IDKATIOS", "CANAL", "IDSRV", "ENV", "MSG", "ADJ", coalesce("FECNOT", now()), "ESTADO", "DESCERRO", "IDPROCESO", "IDUBICACION", "IDHUB");
+END $$;
 
 -- ===== Documentos' export (personas): the accrual's details, by loan and installment =====
 -- One installment of a loan billed by an accrual project (ADD_ProyCausarDetalle, PrisaDex's

@@ -607,24 +607,6 @@ CREATE TABLE IF NOT EXISTS "M3NotificacionesXHub" (
     PRIMARY KEY ("IdKatios", "IdRep", "IDUbicacion", "IdHub")
 );
 
--- Notificaciones: the messages queued by RNMensajeria (SP_ADDNotificacion) for a channel (PUSH,
--- MAIL ...) and service, with their recipients, text and attachments, waiting (ESPERA) until sent.
-CREATE TABLE IF NOT EXISTS "Notificaciones" (
-    "IdNotificacion" serial PRIMARY KEY,
-    "IdKatios"      varchar(20) NOT NULL,
-    "Canal"         varchar(20) NOT NULL,
-    "IdSrv"         varchar(50),
-    "Env"           text,
-    "Msg"           text,
-    "Adj"           text,
-    "FecNot"        timestamp DEFAULT now(),
-    "Estado"        varchar(20),
-    "DescErro"      varchar(500),
-    "IdProceso"     integer,
-    "IdUbicacion"   varchar(20),
-    "IdHub"         varchar(20)
-);
-
 -- The tickets a till sent while offline, as the server replayed them: Procesada 1 when every
 -- change went through, else the engine's error (M3ProcOffline); M3ProcOffline2 is the queue of
 -- the second version, read before a ticket is recorded.

@@ -108,7 +108,7 @@ CREATE TABLE IF NOT EXISTS "TasksSchedule" (
 
 -- The BI reports of the company (RNReporteBI): NotificacionXKatios holds each report (its template
 -- RPTemplate.IdRep, the procedure that gives its data and the parameters it asks, XMLAtributo),
--- ReportesAdic its extra attributes, SECProcesosExpXPerfil the profiles that may run it.
+-- ReportesAdic its extra attributes (SECProcesosExpXPerfil, db/009_RenveRex.sql, the profiles that may run it).
 CREATE TABLE IF NOT EXISTS "NotificacionXKatios" (
     "IdKatios"        varchar(20)  NOT NULL,
     "IdNotificacion"  bigint       NOT NULL,
@@ -334,19 +334,6 @@ BEGIN
         "JAutorizacion" = EXCLUDED."JAutorizacion";
 END $$;
 
--- SP_ADDNotificacion: queues one message; a channel is required.
-CREATE OR REPLACE PROCEDURE "SP_ADDNotificacion"("IDKATIOS" varchar, "CANAL" varchar, "IDSRV" varchar, "ENV" text, "MSG" text,
-    "ADJ" text DEFAULT NULL, "FECNOT" timestamp DEFAULT now(), "ESTADO" varchar DEFAULT 'ESPERA', "DESCERRO" varchar DEFAULT '',
-    "IDPROCESO" integer DEFAULT 0, "IDUBICACION" varchar DEFAULT '', "IDHUB" varchar DEFAULT '')
-LANGUAGE plpgsql AS $$
-BEGIN
-    IF coalesce("CANAL", '') = '' THEN
-        RAISE EXCEPTION 'El canal de la notificacion es obligatorio';
-    END IF;
-    INSERT INTO "Notificaciones" ("IdKatios", "Canal", "IdSrv", "Env", "Msg", "Adj", "FecNot", "Estado", "DescErro", "IdProceso", "IdUbicacion", "IdHub")
-    VALUES ("IDKATIOS", "CANAL", "IDSRV", "ENV", "MSG", "ADJ", coalesce("FECNOT", now()), "ESTADO", "DESCERRO", "IDPROCESO", "IDUBICACION", "IDHUB");
-END $$;
-
 -- W9TF_CRUDTabla: adds (ADD), renames or describes (MOD) or deletes (DEL) a tenant table.
 CREATE OR REPLACE PROCEDURE "W9TF_CRUDTabla"("IDKATIOS" varchar, "NOMBRETABLAANT" varchar, "NOMBRETABLANEW" varchar,
     "DESCRIPCIONTABLA" varchar, "CODGRUPO" integer, "Tipo" varchar)
@@ -430,6 +417,16 @@ RETURNS SETOF text LANGUAGE sql AS $$
 $$;
 
 -- ----- Tenant configuration and reference data (servgen) -----
+-- TFM_GETPARAMETROS (RNGral.getParametros, WE8Generales TblParametros.getParametrosV2): the parameter rows of the group, of the
+-- company APLICACION (the company itself, or TECFINANZAS for the application's own), as a JSON array.
+CREATE OR REPLACE FUNCTION "TFM_GETPARAMETROS"("IDKATIOS" varchar, "GRUPO" varchar, "APLICACION" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    SELECT json_agg(json_build_object('Grupo', p."Grupo", 'Nivel', p."Nivel", 'Descripcion', p."Descripcion", 'Valor', p."Valor")
+                    ORDER BY p."Descripcion")::text
+    FROM "TBLParametros" p WHERE p."IdKatios" = coalesce(nullif($3, ''), $1) AND p."Grupo" = $2
+    HAVING count(*) > 0
+$$;
+
 -- getConfiguracionLorrinix: the company's configuration, its row and the companies linked to it;
 -- an unknown company gives RESPUESTA without children.
 CREATE OR REPLACE FUNCTION "getConfiguracionLorrinix"("IDKATIOS" varchar)
@@ -472,25 +469,6 @@ RETURNS SETOF text LANGUAGE sql AS $$
     WHERE o."IdKatios" = $1 AND o."OFCodigo"::text = $2
 $$;
 
--- SP_ComercialesLista: the company's sales agents as Comerciales elements (estado 1 active), by
--- name or document (BUSQUEDA), office, state and a product their office sells, each filter when given.
-CREATE OR REPLACE FUNCTION "SP_ComercialesLista"("IDKATIOS" varchar, "BUSQUEDA" varchar DEFAULT '', "OFICINA" varchar DEFAULT '',
-    "Estado" varchar DEFAULT '', "Producto" varchar DEFAULT '')
-RETURNS SETOF xml LANGUAGE sql AS $$
-    SELECT xmlelement(name "Comerciales", xmlattributes(c."TDoc" AS "TDoc", c."NDoc" AS "NDoc", p."Nombres" AS "Nombre",
-                      c."codOficina" AS "codOficina", o."OFNombre" AS "Oficina", CASE WHEN c."Estado" THEN 1 ELSE 0 END AS "estado",
-                      c."Cargo" AS "Cargo", c."PComision" AS "PComision"))
-    FROM "Comerciales" c JOIN "Personas" p ON p."IdKatios" = c."IdKatios" AND p."TDoc" = c."TDoc" AND p."NDoc" = c."NDoc"
-    LEFT JOIN "Oficinas" o ON o."IdKatios" = c."IdKatios" AND o."OFCodigo" = c."codOficina"
-    WHERE c."IdKatios" = $1
-      AND (coalesce($2, '') = '' OR p."Nombres" ILIKE '%' || $2 || '%' OR c."NDoc" LIKE $2 || '%')
-      AND (coalesce($3, '') IN ('', '0') OR c."codOficina"::text = $3
-           OR EXISTS (SELECT 1 FROM "OficinasXComercial" x WHERE x."IdKatios" = c."IdKatios" AND x."TDoc" = c."TDoc" AND x."NDoc" = c."NDoc" AND x."OFCodigo"::text = $3))
-      AND (coalesce($4, '') = '' OR (CASE WHEN c."Estado" THEN '1' ELSE '0' END) = $4)
-      AND (coalesce($5, '') = '' OR o."Productos" LIKE '%' || $5 || '%')
-    ORDER BY p."Nombres"
-$$;
-
 -- ----- Product and financial configuration (servgen) -----
 -- GET_TODASUSURA: the company's usury rates by period, the latest first.
 CREATE OR REPLACE FUNCTION "GET_TODASUSURA"("IDKATIOS" varchar)
@@ -507,26 +485,6 @@ RETURNS SETOF xml LANGUAGE sql AS $$
                       p."Linea" AS "Linea", p."Mora" AS "Mora",
                       (SELECT count(*) FROM "Prestamos" x WHERE x."IdKatios" = p."IdKatios" AND x."Producto" = p."Nombre") AS "Prestamos"))
     FROM "ProductosxFondo" p WHERE p."IdKatios" = $1 ORDER BY p."Nombre"
-$$;
-
--- SP_GETProcesosEmpresaV2Tbl (RNGral.empresa_Procesos, FRNLorrinix.empresa_ProcesosV3): the process's
--- state matrix as SP_GETProcesosEmpresa gives it, with only the changes the profile may make when a
--- profile is given.
-CREATE OR REPLACE FUNCTION "SP_GETProcesosEmpresaV2Tbl"("IdLorrinix" varchar, "NomPerfil" varchar, "Tipo" varchar)
-RETURNS SETOF text LANGUAGE sql STABLE AS $$
-WITH m AS (SELECT m.* FROM "TMatrizProceso" m WHERE m."IDKatios" = $1 AND m."IDProceso" = $3
-           AND (coalesce($2, '') = '' OR EXISTS (SELECT 1 FROM "ProcesosXPerfil" x WHERE x."IdKatios" = m."IDKatios" AND x."NomPerfil" = $2
-                AND x."IdProceso" = m."IDProceso" AND x."EstOrigen" = m."EstOrigen" AND x."SubEstOrigen" = m."SubEstadoOri"
-                AND x."EstDestino" = m."EstDestino" AND x."SubEstDestino" = m."SubEstadoDes")))
-SELECT xmlelement(name "PRO", xmlattributes($3 AS "IDProceso"),
-       (SELECT xmlagg(xmlelement(name "ESTADO", xmlattributes(e."EstOrigen" AS "EstOrigen"),
-               (SELECT xmlagg(xmlelement(name "SUBESTADO", xmlattributes(s."SubEstadoOri" AS "SubEstadoOri"),
-                       (SELECT xmlagg(xmlelement(name "DESTINO", xmlattributes(d."SubEstadoOri" AS "SORIGEN", d."EstDestino" AS "EstDestino",
-                                   d."SubEstadoDes" AS "SubEstadoDes", d."EstadoGeneral" AS "EstadoGeneral", d."Accion" AS "Accion", d."TRX" AS "TRX")))
-                        FROM m d WHERE d."EstOrigen" = e."EstOrigen" AND d."SubEstadoOri" = s."SubEstadoOri")))
-                FROM (SELECT DISTINCT "SubEstadoOri" FROM m WHERE m."EstOrigen" = e."EstOrigen") s)))
-        FROM (SELECT DISTINCT "EstOrigen" FROM m) e))::text
-WHERE EXISTS (SELECT 1 FROM m)
 $$;
 
 -- ADMIN_DELETESECPROCESOSXPERFIL / ADMIN_ADDPROCESOSXPERFIL: the profile's state changes are taken

@@ -97,31 +97,14 @@ namespace SqlServerStandIn
         {
             foreach (var row in r.Data)
             {
-                var holder = new XElement("h");
-                var rowEl = x.ElementName == "" ? holder : new XElement(N(x.ElementName));
-                bool lastData = false;
+                var e = new XElement(N(x.ElementName));
                 for (int i = 0; i < row.Length; i++)
                 {
-                    if (IsNull(row[i])) { lastData = false; continue; }
-                    string n = names[i];
-                    bool xml = r.PgTypes[i] == "xml";
-                    if (n is "" or "*" or "text()" or "node()") { Put(rowEl, "", row[i], xml, false); lastData = false; continue; }
-                    if (n == "data()") { rowEl.Add(new XText((lastData ? " " : "") + Text(row[i]))); lastData = true; continue; }
-                    lastData = false;
-                    var parts = n.Split('/');
-                    var e = rowEl;
-                    for (int p = 0; p < parts.Length - 1; p++)
-                    {
-                        var child = e.LastNode as XElement;
-                        if (child == null || child.Name != N(parts[p])) e.Add(child = new XElement(N(parts[p])));
-                        e = child;
-                    }
-                    var last = parts.Last();
-                    if (last.StartsWith("@")) e.SetAttributeValue(N(last.Substring(1)), Text(row[i]));
-                    else if (last is "text()" or "data()") Put(e, "", row[i], xml, false);
-                    else Put(e, last, row[i], xml, true);
+                    if (IsNull(row[i])) continue;
+                    if (names[i].StartsWith("@")) e.SetAttributeValue(N(names[i].Substring(1)), Text(row[i]));
+                    else Put(e, names[i], row[i], r.PgTypes[i] == "xml", true);
                 }
-                if (rowEl == holder) top.AddRange(holder.Nodes().ToList()); else top.Add(rowEl);
+                top.Add(e);
             }
         }
 
@@ -140,15 +123,7 @@ namespace SqlServerStandIn
                     if (s.Length < 2 || int.Parse(s[1]) != tag) continue;
                     e ??= new XElement(N(s[0]));
                     if (IsNull(row[i])) continue;
-                    string attr = s.Length > 2 ? s[2] : "", dir = s.Length > 3 ? s[3].ToLowerInvariant() : "";
-                    switch (dir)
-                    {
-                        case "hide": break;
-                        case "element": case "elementxsinil": e.Add(new XElement(N(attr), Text(row[i]))); break;
-                        case "cdata": e.Add(new XCData(Text(row[i]))); break;
-                        case "xml": case "xmltext": Put(e, dir == "xml" ? attr : "", row[i], true, true); break;
-                        default: Put(e, attr, row[i], r.PgTypes[i] == "xml", false); break;
-                    }
+                    Put(e, s.Length > 2 ? s[2] : "", row[i], r.PgTypes[i] == "xml", false);
                 }
                 if (e == null) throw new SqlError(6812, $"XML tag ID {tag} that was provided in the TAG field is not in the column names.");
                 if (parent == 0) top.Add(e);

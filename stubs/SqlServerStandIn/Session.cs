@@ -473,19 +473,17 @@ namespace SqlServerStandIn
                 try
                 {
                     if (procId == 10 || key == "sp_executesql") ExecuteSql(ps);
-                    else if (procId == 13 || key == "sp_prepexec") PrepExec(ps, true);
-                    else if (procId == 11 || key == "sp_prepare") PrepExec(ps, false);
+                    else if (procId == 13 || key == "sp_prepexec") PrepExec(ps);
                     else if (procId == 12 || key == "sp_execute") Execute(ps);
-                    else if (procId == 15 || key == "sp_unprepare") { prepared.Remove(Convert.ToInt32(ps[0].Value)); EndProc(ps, 0, null); }
                     else CallProcedure(name, ps);
                 }
                 catch (Exception e) { Fail(e, 0xFE); }
             }
         }
 
-        void EndProc(List<Param> ps, int status, Dictionary<string, object> outputs)
+        void EndProc(List<Param> ps, Dictionary<string, object> outputs)
         {
-            w.Byte(0x79); w.Int(status);
+            w.Byte(0x79); w.Int(0);
             for (int i = 0; i < ps.Count; i++)
             {
                 var prm = ps[i];
@@ -521,16 +519,16 @@ namespace SqlServerStandIn
         void ExecuteSql(List<Param> ps)
         {
             RunWithParams((string)ps[0].Value, DeclaredNames(ps.Count > 1 ? ps[1].Value : null), ps.Skip(2).ToList());
-            EndProc(ps, 0, null);
+            EndProc(ps, null);
         }
 
-        void PrepExec(List<Param> ps, bool execute)
+        void PrepExec(List<Param> ps)
         {
             int handle = nextHandle++;
             var names = DeclaredNames(ps[1].Value);
             prepared[handle] = ((string)ps[2].Value, names);
-            if (execute) RunWithParams((string)ps[2].Value, names, ps.Skip(3).ToList());
-            EndProc(ps, 0, new Dictionary<string, object> { [""] = handle });
+            RunWithParams((string)ps[2].Value, names, ps.Skip(3).ToList());
+            EndProc(ps, new Dictionary<string, object> { [""] = handle });
         }
 
         void Execute(List<Param> ps)
@@ -538,13 +536,12 @@ namespace SqlServerStandIn
             int handle = Convert.ToInt32(ps[0].Value);
             if (!prepared.TryGetValue(handle, out var pr)) throw new SqlError(8179, $"Could not find prepared statement with handle {handle}.");
             RunWithParams(pr.Sql, pr.Names, ps.Skip(1).ToList());
-            EndProc(ps, 0, null);
+            EndProc(ps, null);
         }
 
         /// <summary>Calls the PostgreSQL function or procedure of the same name. Its OUT/INOUT values
-        /// come back as the output parameters; one named return_value is the return status; a
-        /// refcursor among them, or returned, is sent as a result set; a set-returning function's
-        /// rows are the procedure's result set.</summary>
+        /// come back as the output parameters; a set-returning function's rows are the procedure's
+        /// result set.</summary>
         void CallProcedure(string rawName, List<Param> ps)
         {
             var name = rawName.Split('.').Last().Trim('[', ']', '"');
@@ -579,25 +576,14 @@ namespace SqlServerStandIn
             try
             {
                 var rows = Query(sql, args);
-                int status = 0;
                 var outputs = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
                 bool outRow = pi.IsProc || (!pi.RetSet && pi.Args.Any(a => a.Mode is 'o' or 'b'));
                 if (outRow)
-                {
-                    for (int i = 0; i < rows.Names.Count && rows.Data.Count > 0; i++)
-                    {
-                        var v = rows.Data[0][i];
-                        if (rows.PgTypes[i] == "refcursor") { if (v is string c) Cursor(c); }
-                        else if (rows.Names[i].Equals("return_value", StringComparison.OrdinalIgnoreCase)) status = v is DBNull ? 0 : Convert.ToInt32(v);
-                        else outputs[rows.Names[i]] = v;
-                    }
-                }
-                else if (pi.RetType == "refcursor")
-                    foreach (var row in rows.Data) { if (row[0] is string c) Cursor(c); }
+                    for (int i = 0; i < rows.Names.Count && rows.Data.Count > 0; i++) outputs[rows.Names[i]] = rows.Data[0][i];
                 else if (pi.RetType != "void" && rows.HasColumns)
                     SendRows(rows, rows.Names.Select(n => n.Equals(pi.Name, StringComparison.OrdinalIgnoreCase) && !pi.RetSet ? "" : n).ToList(), 0xFF);
                 if (local) { tx.Commit(); tx = null; }
-                EndProc(ps, status, outputs);
+                EndProc(ps, outputs);
             }
             catch
             {
@@ -607,11 +593,5 @@ namespace SqlServerStandIn
         }
 
         static string KatiosName(string n) => Regex.Replace(n, "lorrinix", "katios", RegexOptions.IgnoreCase);
-
-        void Cursor(string name)
-        {
-            var rows = Query($"FETCH ALL FROM \"{name}\"", null);
-            SendRows(rows, rows.Names, 0xFF);
-        }
     }
 }

@@ -180,7 +180,7 @@ namespace SqlServerStandIn
                     case XmlForClauseOptions.Path: x.Mode = "PATH"; x.ElementName = val ?? "row"; break;
                     case XmlForClauseOptions.Type: x.Type = true; break;
                     case XmlForClauseOptions.Root: x.Root = val ?? "root"; break;
-                    case XmlForClauseOptions.Elements: case XmlForClauseOptions.ElementsXsiNil: case XmlForClauseOptions.ElementsAbsent: x.Elements = true; break;
+                    case XmlForClauseOptions.Elements: case XmlForClauseOptions.ElementsXsiNil: x.Elements = true; break;
                 }
             }
             return x;

@@ -23,12 +23,12 @@ Module Ejemplo
         Console.WriteLine("W9_GETXMLPREGUNTAS @respuesta: " & oCmd.Parameters("@respuesta").Value.ToString())
 
         Dim xAuto = New GSQL(sConexion).sql_SeleccionRegistrosXMLTrx(
-            "SELECT K.IdKatios, K.Empresa, A.BaseDatos FROM Katios K WITH(NOLOCK) INNER JOIN Katios A WITH(NOLOCK) ON A.IdKatios = K.IdKatios FOR XML AUTO, TYPE", lError, sError)
+            "SELECT K.IdKatios, K.Empresa, A.BaseDatos FROM Katios K WITH(NOLOCK) INNER JOIN Katios A WITH(NOLOCK) ON A.IdKatios = K.IdKatios WHERE K.IdKatios = 'DEMO' FOR XML AUTO, TYPE", lError, sError)
         Console.WriteLine("FOR XML AUTO, TYPE: " & xAuto.OuterXml)
 
         Dim xExplicit = New GSQL(sConexion).sql_SeleccionRegistrosXMLExplicit(
-            "SELECT 1 AS Tag, NULL AS Parent, IdKatios AS [EMPRESA!1!Id], NULL AS [BD!2!Nombre!element] FROM Katios " &
-            "UNION ALL SELECT 2, 1, IdKatios, BaseDatos FROM Katios ORDER BY 3, 1 FOR XML EXPLICIT", lError, sError)
+            "SELECT 1 AS Tag, NULL AS Parent, IdKatios AS [EMPRESA!1!Id], NULL AS [BD!2!Nombre] FROM Katios WHERE IdKatios = 'DEMO' " &
+            "UNION ALL SELECT 2, 1, IdKatios, BaseDatos FROM Katios WHERE IdKatios = 'DEMO' ORDER BY 3, 1 FOR XML EXPLICIT", lError, sError)
         Console.WriteLine("FOR XML EXPLICIT: " & xExplicit.OuterXml)
 
         Dim sEmpresa As String = "SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'"

@@ -94,13 +94,33 @@ Public Class GsqlTests
         Assert.Contains("FechaI=""2020-01-01""", sXml)
     End Sub
 
+    ' A row written under IDENTITY_INSERT, changed by UPDATE alias ... FROM its table and removed by
+    ' DELETE without FROM, in the forms RenveRex writes them.
     <Fact>
-    Public Sub IdentityInsert_TakesTheGivenValue()
+    Public Sub IdentityInsert_UpdateOfAnAlias_DeleteWithoutFrom()
         Dim lError As Long, sError As String = ""
         Assert.True(New GSQL(Conexion()).SQL_EjecutaSentencia("SET IDENTITY_INSERT FileSystem ON INSERT INTO FileSystem(IdKatios,Codigo,Nombre) VALUES('DEMO',-7,'identidad.txt') SET IDENTITY_INSERT FileSystem OFF", lError, sError), sError)
-        Assert.Equal("identidad.txt", New GSQL(Conexion()).sql_SeleccionValor("SELECT Nombre FROM FileSystem WHERE Codigo = -7", lError, sError))
-        Dim oFin As New GSQL(Conexion())
-        oFin.SQL_EjecutaSentencia("DELETE FROM FileSystem WHERE Codigo = -7", lError, sError)
+        Assert.True(New GSQL(Conexion()).SQL_EjecutaSentencia("UPDATE F SET F.Nombre = 'cambiado.txt' FROM FileSystem F WITH(NOLOCK) WHERE Codigo = -7", lError, sError), sError)
+        Assert.Equal("cambiado.txt", New GSQL(Conexion()).sql_SeleccionValor("SELECT Nombre FROM FileSystem WHERE Codigo = -7", lError, sError))
+        Assert.True(New GSQL(Conexion()).SQL_EjecutaSentencia("DELETE FileSystem WHERE Codigo = -7", lError, sError), sError)
+        Assert.Equal("0", New GSQL(Conexion()).sql_SeleccionValor("SELECT COUNT(*) FROM FileSystem WHERE Codigo = -7", lError, sError))
+    End Sub
+
+    ' CONVERT with a date style, DATEPART and DATEDIFF with a bare date part, a schema prefix, LIKE
+    ' without case and an xml column's value(), as RenveRex's and M3's inline SQL write them.
+    <Fact>
+    Public Sub TSqlFunctionsAndLike_AnswerAsSqlServer()
+        Dim lError As Long, sError As String = ""
+        Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistros(
+            "SELECT CONVERT(VARCHAR(10), U.FechaI, 111) AS F, DATEPART(year, U.FechaI) AS Y, DATEDIFF(HOUR, '2019-12-31', U.FechaI) AS H, " &
+            "K.XMLPreguntas.value('(/RESPUESTA/PREGUNTA/@Texto)[1]', 'VARCHAR(100)') AS P FROM dbo.Usura U WITH(NOLOCK) " &
+            "INNER JOIN Katios K ON K.IdKatios = U.IdKatios WHERE K.IdKatios LIKE 'demo' AND U.FechaI = '2020-01-01' FOR XML RAW('R')", lError, sError)
+        Assert.Equal(0L, lError)
+        Dim oFila = xDoc.SelectSingleNode("/RESPUESTA/R")
+        Assert.Equal("2020/01/01", oFila.Attributes("F").Value)
+        Assert.Equal("2020", oFila.Attributes("Y").Value)
+        Assert.Equal("24", oFila.Attributes("H").Value)
+        Assert.Equal("Nombre de su primera mascota", oFila.Attributes("P").Value)
     End Sub
 
     <Fact>
@@ -178,18 +198,18 @@ Public Class GsqlTests
     Public Sub ForXmlExplicit_BuildsElementsFromTagAndParent()
         Dim lError As Long, sError As String = ""
         Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLExplicit(
-            "SELECT 1 AS Tag, NULL AS Parent, IdKatios AS [EMPRESA!1!Id], NULL AS [BD!2!Nombre!element] FROM Katios WHERE IdKatios = 'DEMO' " &
+            "SELECT 1 AS Tag, NULL AS Parent, IdKatios AS [EMPRESA!1!Id], NULL AS [BD!2!Nombre] FROM Katios WHERE IdKatios = 'DEMO' " &
             "UNION ALL SELECT 2, 1, IdKatios, BaseDatos FROM Katios WHERE IdKatios = 'DEMO' ORDER BY 3, 1 FOR XML EXPLICIT", lError, sError)
-        Assert.Equal("sistema", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO']/BD/Nombre").InnerText)
+        Assert.Equal("sistema", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO']/BD/@Nombre").Value)
     End Sub
 
     <Fact>
     Public Sub ForXmlPathType_ReadThroughXmlReader()
         Dim lError As Long, sError As String = ""
         Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistrosXMLV2(
-            "SELECT IdKatios AS [@Id], IUEmpresa '@IU', Empresa AS [DATOS/Nombre] FROM Katios WHERE IdKatios = 'DEMO' FOR XML PATH('EMPRESA'), ROOT('RESPUESTA'), TYPE", lError, sError)
+            "SELECT IdKatios AS [@Id], IUEmpresa '@IU', Empresa AS Nombre FROM Katios WHERE IdKatios = 'DEMO' FOR XML PATH('EMPRESA'), ROOT('RESPUESTA'), TYPE", lError, sError)
         Assert.Equal(0L, lError)
-        Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO'][@IU='900000001']/DATOS/Nombre").InnerText)
+        Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/EMPRESA[@Id='DEMO'][@IU='900000001']/Nombre").InnerText)
     End Sub
 
     ' A FOR XML query wrapped in SELECT ( ... ) (Websites' Amazon offers) answers the inner query's XML.
