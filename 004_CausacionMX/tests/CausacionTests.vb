@@ -8,15 +8,24 @@ Public Class CausacionTests
         Return oCuota.conceptos.Find(Function(c) c.concepto = sConcepto).valor
     End Function
 
+    ' The first value of a statement on the demo company's database, with the document @NDoc.
+    Private Shared Function Consulta(sQuery As String, sNDoc As String) As String
+        Dim oGsql As New GSQL(New FRNLorrinix("DEMO").Conexion)
+        Dim oCmd As SqlClient.SqlCommand = oGsql.crearComando()
+        oCmd.CommandText = sQuery
+        oCmd.Parameters.Add("@NDoc", System.Data.SqlDbType.VarChar, 30).Value = sNDoc
+        Dim sValor As String = oGsql.sql_valorSPQuery(oCmd)
+        oGsql.closeConnection()
+        Return sValor
+    End Function
+
     ' A promoter of this run's own (a person with a new number): the customer's first installment
     ' becomes her credit's installment, with the loan's blindaje, its data file and the loan accrued.
     ' A promoter whose document is not a number cannot get a credit: the run is undone.
     <Fact>
     Public Sub LaCuotaDelClienteEsLaDelCreditoDeSuPromotora()
-        Dim oFrn As New FRNLorrinix("DEMO")
         Dim sNDoc As String = "7" & (DateTime.Now.Ticks Mod 100000000L).ToString("00000000")
-        Call New GSQL(oFrn.Conexion).SQL_EjecutaSentencia("INSERT INTO Personas (IdKatios, TDoc, NDoc, Nombres, Apellidos, TipoPersona) " &
-            "VALUES ('DEMO', '1', '" & sNDoc & "', 'Promotora', 'De Prueba', 'NATURAL')")
+        Consulta("INSERT INTO Personas (IdKatios, TDoc, NDoc, Nombres, Apellidos, TipoPersona) VALUES ('DEMO', '1', @NDoc, 'Promotora', 'De Prueba', 'NATURAL')", sNDoc)
         Dim oCliente As PRSTSM = Credito("1-" & sNDoc, Today.AddMonths(-1))
         Dim dCorte As Date = CDate(oCliente.DetalleVar(0).FechaVencimiento)
         Dim oMal As PRSTSM = Credito("1-P" & sNDoc, Today.AddMonths(-1).AddDays(-1))
@@ -24,8 +33,8 @@ Public Class CausacionTests
         Call New CausacionMX.Causacion("DEMO").causar(dCorte, dCorte)
         Call New CausacionMX.Causacion("DEMO").causar(CDate(oMal.DetalleVar(0).FechaVencimiento), CDate(oMal.DetalleVar(0).FechaVencimiento))
 
-        Dim sPromotora As String = oFrn.ejecutarQueryGenerico("SELECT IdPrestamo FROM Prstms WHERE IdKatios='DEMO' AND Producto='PROMOTORAS-IXRAVEX' AND NDoc='" & sNDoc & "'", "2", "0")
-        Dim oCuota As Contable.Negocio.DetalleVar = New FRNKatios("DEMO").get_OPrestamoObj(sPromotora.Trim(), "").DetalleVar(0)
+        Dim sPromotora As String = Consulta("SELECT IdPrestamo FROM Prstms WHERE IdKatios='DEMO' AND Producto='PROMOTORAS-IXRAVEX' AND NDoc=@NDoc", sNDoc)
+        Dim oCuota As Contable.Negocio.DetalleVar = New FRNKatios("DEMO").get_OPrestamoObj(sPromotora, "").DetalleVar(0)
         Assert.Equal(Valor(oCliente.DetalleVar(0), "Capital"), Valor(oCuota, "Capital"))
         Assert.Equal(Valor(oCliente.DetalleVar(0), "Interes"), Valor(oCuota, "Interes"))
         Assert.Equal(15000.0, Valor(oCuota, "Blindaje"))
@@ -34,7 +43,7 @@ Public Class CausacionTests
         Assert.Contains("<Cliente>52987654</Cliente>", sDatos)
 
         Assert.Equal(0, New FRNKatios("DEMO").get_OPrestamoObj(oMal.IdPrestamo, "").PRSTMSSALDOS.Ccausadas)
-        Assert.Equal("", oFrn.ejecutarQueryGenerico("SELECT IdPrestamo FROM Prstms WHERE IdKatios='DEMO' AND NDoc='P" & sNDoc & "'", "2", "0").Trim())
+        Assert.Null(Consulta("SELECT IdPrestamo FROM Prstms WHERE IdKatios='DEMO' AND NDoc=@NDoc", "P" & sNDoc))
     End Sub
 
 End Class

@@ -83,22 +83,11 @@ Public Class OriginarRNTests
         Assert.Equal("Monto fuera de rango", xSinCambio.SelectSingleNode("//CAUSAL/@DESCRIPCION").Value)
     End Sub
 
+    ' The report made into a PDF is procesar's (above); a stylesheet that is not there answers "Error".
     <Fact>
-    Public Sub TransformarXml_EscribeElInformeEnPdfOInformaError()
-        Dim sCarpeta As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(sCarpeta)
-        Try
-            Dim sXsl As String = Path.Combine(sCarpeta, "insp.xsl")
-            File.WriteAllText(sXsl, "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform"">" &
-                "<xsl:template match=""/""><html><body><p class=""doc""><xsl:value-of select=""ENVIO/DOCUMENTO""/></p></body></html></xsl:template></xsl:stylesheet>")
-            Dim sPdf As String = Path.Combine(sCarpeta, "INSPTemporal.pdf")
-            Dim oRN As New OriginarRN()
-            Assert.Equal("OK", oRN.transformarXml(Xml("<ENVIO><DOCUMENTO>79123456</DOCUMENTO></ENVIO>"), sXsl, sPdf))
-            Assert.Equal("%PDF", File.ReadAllText(sPdf).Substring(0, 4))
-            Assert.Equal("Error", oRN.transformarXml(Xml("<ENVIO/>"), Path.Combine(sCarpeta, "noesta.xsl"), sPdf))
-        Finally
-            Directory.Delete(sCarpeta, True)
-        End Try
+    Public Sub TransformarXml_SinHojaDeEstiloInformaError()
+        Dim sCarpeta As String = Path.GetTempPath()
+        Assert.Equal("Error", New OriginarRN().transformarXml(Xml("<ENVIO/>"), Path.Combine(sCarpeta, Guid.NewGuid().ToString("N") & ".xsl"), Path.Combine(sCarpeta, "INSPTemporal.pdf")))
     End Sub
 
 End Class

@@ -37,4 +37,15 @@ Friend Module Asiento
         Return xRespuesta
     End Function
 
+    ' The lines (ContaDetalle) posted under the journal entry sIdDiario, as RESPUESTA/row.
+    Friend Function Asientos(sIdDiario As String) As XmlDocument
+        Dim oGsql As New GSQL(New FRNKatios("DEMO").Conexion)
+        Dim oCmd As SqlClient.SqlCommand = oGsql.crearComando()
+        oCmd.CommandText = "SELECT IdCuenta, NombreCuenta, Debito, Credito FROM ContaDetalle WHERE IdKatios='DEMO' AND IdDiario=@IdDiario FOR XML RAW, TYPE"
+        oCmd.Parameters.Add("@IdDiario", System.Data.SqlDbType.BigInt).Value = CLng(sIdDiario)
+        Dim xAsientos As XmlDocument = oGsql.sql_SeleccionRegistrosXMLExplicit(oCmd, 0, "", True)
+        oGsql.closeConnection()
+        Return xAsientos
+    End Function
+
 End Module

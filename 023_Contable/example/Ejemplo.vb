@@ -12,8 +12,7 @@ Module Ejemplo
         Dim oCredito As PRSTSM = Prestamo(750000)
         Dim lError As Long, sIdDiario As String = ""
         Console.WriteLine("RNContable.AplicarContabilidadTotal (prestamo " & oCredito.IdPrestamo & "): " & Desembolso(oCredito, 750000, "1002", lError, sIdDiario).OuterXml)
-        Console.WriteLine("  asientos del diario " & sIdDiario & ": " & New FRNLorrinix("DEMO").ejecutarQueryGenerico("SELECT IdCuenta, NombreCuenta, Debito, Credito " &
-            "FROM ContaDetalle WHERE IdKatios='DEMO' AND IdDiario='" & sIdDiario & "' FOR XML RAW, TYPE", "1", "0").OuterXml)
+        Console.WriteLine("  asientos del diario " & sIdDiario & ": " & Asientos(sIdDiario).OuterXml)
         Console.WriteLine("  desde la cuenta 999999: " & Desembolso(oCredito, 750000, "999999", lError, sIdDiario).OuterXml)
     End Sub
 

@@ -19,7 +19,7 @@ Public Class RNContableTests
 
         Assert.Equal(0, lError)
         Assert.NotEqual("", xRespuesta.SelectSingleNode("RESPUESTA/CTIVO").InnerText)
-        Dim xAsientos As XmlDocument = New FRNLorrinix("DEMO").ejecutarQueryGenerico("SELECT IdCuenta, Debito, Credito FROM ContaDetalle WHERE IdKatios='DEMO' AND IdDiario='" & sIdDiario & "' FOR XML RAW, TYPE", "1", "0")
+        Dim xAsientos As XmlDocument = Asientos(sIdDiario)
         Assert.Equal(dValor, CDbl(xAsientos.SelectSingleNode("//row[@IdCuenta='" & oCredito.IdPrestamo & "']/@Debito").Value))
         Assert.Equal(dValor, CDbl(xAsientos.SelectSingleNode("//row[@IdCuenta='1002']/@Credito").Value))
         Assert.Equal(10008, lErrorMal)
