@@ -108,7 +108,6 @@ Module Ejemplo
         Console.WriteLine("NExportarA.migrarCrearKatiosBDOrigen: " & oExportar.migrarCrearKatiosBDOrigen("DEMO", sEmpresa, sClonar).OuterXml & " " &
                           oExportar.getEmpresasKatios().SelectSingleNode("//Katios[@IdKatios='" & sEmpresa & "']").OuterXml & "; otra vez: " &
                           oExportar.migrarCrearKatiosBDOrigen("DEMO", sEmpresa, sClonar).SelectSingleNode("//ERROR").OuterXml)
-        Call New GSQL(sConexion).SQL_EjecutaSentencia("DELETE FROM Katios WHERE IdKatios = '" & sEmpresa & "'")
 
         ' 7 and 8. A loan made by the engine and disbursed, an instalment paid (procesarPagoTrx) and its balances.
         Dim p As New PRSTSM() : p.CapitalInicial = 1200000 : p.Interes = 2 : p.Plazo = 12 : p.TDoc = "1" : p.NDoc = "1030405060" : p.Descripcion = "Ejemplo"
@@ -158,7 +157,7 @@ Module Ejemplo
         Console.WriteLine("ValidaSolicitud.validaCuasales: " & New ValidaSolicitud().validaCuasales(New PrisaDex.Solicitud With {.EstadoA = "RADICACION",
             .Estado = "DESEMBOLSO", .Causales = New List(Of PrisaDex.Causales) From {New PrisaDex.Causales With {.Estado = "ACTIVO"}}}))
 
-        ' 9. Servidor.asmx: audits, service status, novelties, the dynamic menu.
+        ' 9. Servidor.asmx: audits, service status, novelties, graphs by level, the dynamic menu; WFST.asmx's posting flows.
         Dim oKatios As New FRNKatios("DEMO")
         oKatios.insUpdDelValoresDiferentes("1501", "PRESTAMO", "TASA", "2.10", "2.00", "TASA", "1", "Tasa distinta a la pactada")
         Console.WriteLine("FRNKatios.getAuditoriaGeneral: " & oKatios.getAuditoriaGeneral("TASA", 1).OuterXml)
@@ -169,7 +168,13 @@ Module Ejemplo
             Today.ToString("yyyy-MM-dd") & "</FechaI><FechaF>" & Today.ToString("yyyy-MM-dd") & "</FechaF><TipoTercero>1</TipoTercero></B>").DocumentElement.ChildNodes.Count & " novedades hoy")
         Console.WriteLine("FRNKatios.cargarGraficasNiv1: " & oKatios.cargarGraficasNiv1("CC", "1000").OuterXml)
         Console.WriteLine("FRNKatios.cargarGraficasNiv2: " & oKatios.cargarGraficasNiv2("R1", "CC", "1000").OuterXml)
+        Console.WriteLine("FRNKatios.cargarGraficasNiv3: " & oKatios.cargarGraficasNiv3("11").OuterXml)
         Console.WriteLine("FRNKatios.traerMenuDinamicoSECOpciones: " & oKatios.traerMenuDinamicoSECOpciones("WEB", "ADMINISTRADOR").OuterXml)
+        ' WFST.asmx: a transaction's definition and the loan's balances made postings on the company's accounts.
+        Dim oFlujo As New PRSTSM() : oFlujo.IdPrestamo = 1501 : oFlujo.TDoc = "CC" : oFlujo.NDoc = "79000001"
+        Console.WriteLine("PRSTSM.getXMLFlujos: " & oFlujo.getXMLFlujos(Xml("<TRX IDTRX=""0805""><L IDREF=""FR"" TERCERO=""@IDEmpresa"" OP=""DB"" IDCTA=""1001"" MEMO=""@FIJO/Fondo de reserva""/>" &
+            "<L IDREF=""VCONSIGNAR"" TERCERO=""@Cliente"" OP=""DB"" IDCTA=""@IdDestino""/></TRX>").DocumentElement, Xml("<DEF><CUENTAS><CUENTA TIPO=""IdDestino"" VALOR=""1005""/></CUENTAS>" &
+            "<TERCEROS><TERCERO TIPO=""IUEmpresa"" VALOR=""900000001""/></TERCEROS><SALDOS><SALDO TIPO=""FReserva"" VALOR=""12000""/><SALDO TIPO=""VCONSIGNAR"" VALOR=""-12000""/></SALDOS></DEF>"), oCuentas).OuterXml)
 
         ' 10. frmEnviarMensajes: a notice's PDF and body from the company's stylesheets, under its journal entry.
         Dim xSolicitud As New XmlDocument

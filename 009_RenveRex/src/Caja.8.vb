@@ -353,7 +353,7 @@ Partial Public Class Caja
     ''' given, registers a novelty when the journal supplies one, and then dispatches first on
     ''' isTransaccion and then on isDato2. For 0031 it also sends an SMS.
     ''' </summary>
-    Function Administrativo(ByVal idfecha As Date, ByVal isTDocBen As String, ByVal isNDocBen As String, ByVal isDescripcion As String, ByVal ixCategorias As XmlDocument, ByVal idTotal As Double, ByVal isCuentaOrigen As String, ByVal idTasa As Decimal, ByVal isTransaccion As String, ByVal isRef2 As String, ByVal isDato1 As String, ByVal isDato2 As String, ByVal xParametros As XmlDocument, Optional ByVal ioSolicitud As PrisaDex.Solicitud = Nothing, Optional ByVal idPrestamo As String = "", Optional ByVal estado As String = "", Optional ByVal subestado As String = "", Optional ByVal idTRX As String = "", Optional ByVal codIdTRX As String = "", Optional ByVal iIdDiario As Integer = -1) As XmlDocument
+    Function Administrativo(ByVal idfecha As Date, ByVal isTDocBen As String, ByVal isNDocBen As String, ByVal isDescripcion As String, ByVal ixCategorias As XmlDocument, ByVal idTotal As Double, ByVal isCuentaOrigen As String, ByVal idTasa As Decimal, ByVal isTransaccion As String, ByVal isRef2 As String, ByVal isDato1 As String, ByVal isDato2 As String, ByVal xParametros As XmlDocument, Optional ByVal ioSolicitud As PrisaDex.Solicitud = Nothing, Optional ByVal idPrestamo As String = "", Optional ByVal estado As String = "", Optional ByVal subestado As String = "", Optional ByVal idTRX As String = "", Optional ByVal codIdTRX As String = "", Optional ByVal iIdDiario As Integer = -1, Optional ByVal oCmdEjecutar As SqlClient.SqlCommand = Nothing) As XmlDocument
         Dim ldCategorias As XmlNodeList
 
         Dim lnCategoriaNodo As XmlNode
@@ -550,7 +550,7 @@ Partial Public Class Caja
         ' TRANSACCION node. No novelty is then registered, and AESL, which reads
         ' TRANSACCION/IdDiario, needs the created journal.
         If iIdDiario = -1 Then
-            respDignostico = loingreso.crearTransaccionDiario(Nothing)
+            respDignostico = loingreso.crearTransaccionDiario(oCmdEjecutar)
         Else
             respDignostico = New XmlDocument
             respDignostico.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")

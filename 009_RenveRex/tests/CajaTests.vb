@@ -65,8 +65,8 @@ Public Class CajaTests
             Dim sIdDiario As String = xRta.SelectSingleNode("/RESPUESTA/TRANSACCION/@IdDiario").Value
             If bConfirmar Then oCmd.Transaction.Commit() Else oCmd.Transaction.Rollback()
             oGSQL.closeConnection()
-            Dim sLeido As String = New GSQL(gsConexion).sql_SeleccionValor("SELECT Memo FROM Diario WHERE IdKatios = 'DEMO' AND IdDiario = " & sIdDiario)
-            Assert.Equal(If(bConfirmar, sMemo, ""), sLeido)
+            Dim xLeido As XmlNode = New FRNKatios("DEMO").get_DetalleDiario(sIdDiario).SelectSingleNode("/RESPUESTA/DIARIO/@Memo")
+            Assert.Equal(If(bConfirmar, sMemo, ""), If(xLeido Is Nothing, "", xLeido.Value))
         Next
     End Sub
 

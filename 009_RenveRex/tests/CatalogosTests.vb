@@ -55,7 +55,11 @@ Public Class CatalogosTests
         Dim oDiario As New NDiario(gsConexion, "DEMO")
         oDiario.registrarDetalleTRX(oCmd, oDetalle, lError, sError)
         Assert.Equal(0L, lError)
-        Assert.Equal("Entrega de pagare", New GSQL(gsConexion).sql_SeleccionValor("SELECT DIDesc1 FROM DetalleRegistroTRX WHERE IdDiario = " & lIdDiario))
+        Dim oLeer As New GSQL(gsConexion)
+        Dim oCmdLeer = oLeer.crearComando()
+        oCmdLeer.Parameters.Add("@IdDiario", SqlDbType.BigInt).Value = lIdDiario
+        Assert.Equal("Entrega de pagare", oLeer.sql_SeleccionValor("SELECT DIDesc1 FROM DetalleRegistroTRX WHERE IdDiario = @IdDiario", oCmdLeer))
+        oLeer.closeConnection()
 
         oDetalle.IdDiario = -1
         oDiario.registrarDetalleTRX(oCmd, oDetalle, lError, sError)

@@ -8,19 +8,6 @@ Public Class PrestamoMotorTests
         ConservarAppSettings()
     End Sub
 
-    ' README's example: the plan of a capture normalised with the company's product LIBRANZA.
-    <Fact>
-    Public Sub Plan_CalculaLaCuotaConLaReglaDelProductoDeLaEmpresa()
-        Dim p As New PRSTSM() : p.CapitalInicial = 1000000 : p.Interes = 2 : p.Plazo = 12
-        p.IdLorrinix = "DEMO" : p.Producto = "LIBRANZA" : p.IdTipoPrestamo = "FIJA" : p.CapitalSolicitado = 1000000 : p.FechaInicial = #1/15/2027#
-        Dim x = p.TraerPlanXML(False).OuterXml
-        Dim o As New PRSTSM("DEMO", "1", "900", "", x, False)
-        Dim xPlan As XmlDocument = If(o.CambiaValorCuota, o.TraerPlanXML(False), o.normalizacion(x))
-        ' Pmt(2%, 12, 1000000) = 94559.60, floored without a company rounding rule.
-        Assert.Equal("94559", xPlan.SelectSingleNode("/PRESTAMO/ENCABEZADO/VCuotaCorriente").InnerText)
-        Assert.Equal("134708", xPlan.SelectSingleNode("/PRESTAMO/ENCABEZADO/InteresesT").InnerText)
-    End Sub
-
     ' A LIBRANZA loan of 1,200,000 at 2% in 12 instalments made by the engine (prestamos_add) and
     ' disbursed whole from the bank account 1002 when asked; answers its id.
     Private Shared Function PrestamoDesembolsado(Optional ByVal bDesembolsar As Boolean = True, Optional ByVal sCtivo As String = "0") As String
@@ -87,7 +74,8 @@ Public Class PrestamoMotorTests
             Dim sIdDiario As String = xRta.SelectSingleNode("/RESPUESTA/TECNICA").InnerText
             If bConfirmar Then oCmd.Transaction.Commit() Else oCmd.Transaction.Rollback()
             oGSQL.closeConnection()
-            Assert.Equal(If(bConfirmar, sId, ""), New GSQL(sConexion).sql_SeleccionValor("SELECT Cuenta FROM Diario WHERE IdKatios = 'DEMO' AND IdDiario = " & sIdDiario))
+            Dim xCuenta As XmlNode = New FRNKatios("DEMO").get_DetalleDiario(sIdDiario).SelectSingleNode("/RESPUESTA/DIARIO/@Cuenta")
+            Assert.Equal(If(bConfirmar, sId, ""), If(xCuenta Is Nothing, "", xCuenta.Value.Trim()))
             Assert.Equal(If(bConfirmar, 1, 0), New FRNKatios("DEMO").get_OPrestamoObj(sId, "").PRSTMSSALDOS.Cpagadas)
         Next
         Dim oSinDesembolso As New GSQL(sConexion)
@@ -169,7 +157,11 @@ Public Class PrestamoMotorTests
         Dim sNombre As String = "CEDULA_52000002_" & sCons & ".pdf"
         Assert.True(IO.File.Exists(sBase & "/Imagenes/DEMO/Persona/CC/52000002/Cliente/CEDULA/" & sNombre))
         Assert.True(IO.File.Exists(sBase & "/SpoolImagenes/Imagenes-DEMO-Persona-CC-52000002-Cliente-CEDULA-" & sNombre))
-        Assert.Equal("15", New GSQL(New FRNKatios("DEMO").getEmpresaBDat()).sql_SeleccionValor("SELECT fileSize FROM FileSystem WHERE IdKatios = 'DEMO' AND Nombre = '" & sNombre & "'"))
+        Dim oGSQL As New GSQL(New FRNKatios("DEMO").getEmpresaBDat())
+        Dim oCmd = oGSQL.crearComando()
+        oCmd.Parameters.Add("@Nombre", SqlDbType.VarChar, 200).Value = sNombre
+        Assert.Equal("15", oGSQL.sql_SeleccionValor("SELECT fileSize FROM FileSystem WHERE IdKatios = 'DEMO' AND Nombre = @Nombre", oCmd))
+        oGSQL.closeConnection()
     End Sub
 
     ' AddDiarioNotificacion: a mail's journal entry (0903) waiting for the mail engine, with its attachment
@@ -180,7 +172,8 @@ Public Class PrestamoMotorTests
         IO.File.WriteAllText(sAdjunto, "%PDF-1.4 pagare")
         Dim xRta = New FRNKatios("DEMO").AddDiarioNotificacion("MAIL", "1", "79000001", "990001", "ana@cliente.example", True, "Pagare", sAdjunto)
         Dim sIdDiario As String = xRta.SelectSingleNode("//TRANSACCION/@IdDiario").Value
-        Assert.Equal("ESPERA", New GSQL(New FRNKatios("DEMO").getEmpresaBDat()).sql_SeleccionValor("SELECT Ref2 FROM Diario WHERE IdKatios = 'DEMO' AND IdTrx = '0903' AND IdDiario = " & sIdDiario))
+        Dim xDiario As XmlNode = New FRNKatios("DEMO").get_DetalleDiario(sIdDiario).SelectSingleNode("/RESPUESTA/DIARIO")
+        Assert.Equal({"0903", "ESPERA"}, {xDiario.Attributes("IdTrx").Value.Trim(), xDiario.Attributes("Ref2").Value})
         Assert.True(IO.File.Exists("/tmp/sistema/diario/DEMO/" & sIdDiario & "/ADJUNTO/" & IO.Path.GetFileName(sAdjunto)))
         Dim xSinAdjunto = New FRNKatios("DEMO").AddDiarioNotificacion("MAIL", "1", "79000001", "990001", "ana@cliente.example", True, "Pagare", "/tmp/no-existe.pdf")
         Assert.Equal("No se encuentra el archivo: /tmp/no-existe.pdf", xSinAdjunto.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText)

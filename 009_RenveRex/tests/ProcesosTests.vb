@@ -70,7 +70,12 @@ Public Class ProcesosTests
         Assert.Equal("Empresa " & sEmpresa, xEmpresa.Attributes("Empresa").Value)
         Assert.Equal("1", oExportar.existeBD(xEmpresa.Attributes("BaseDatos").Value))
         Assert.Equal("10", oExportar.migrarCrearKatiosBDOrigen("DEMO", sEmpresa, sParametros).SelectSingleNode("//ERROR").InnerText)
-        Call New GSQL(gsConexion).SQL_EjecutaSentencia("DELETE FROM Katios WHERE IdKatios = '" & sEmpresa & "'")
+        Dim oGSQL As New GSQL(gsConexion)
+        Dim oCmd = oGSQL.crearComando()
+        oCmd.CommandText = "DELETE FROM Katios WHERE IdKatios = @IdKatios"
+        oCmd.Parameters.Add("@IdKatios", SqlDbType.VarChar, 20).Value = sEmpresa
+        oGSQL.SQL_EjecutaSentencia(oCmd)
+        oGSQL.closeConnection()
     End Sub
 
     <Fact>
