@@ -367,15 +367,18 @@ namespace SqlServerStandIn
                 l.Add(() => ") \"j\"");
             }
 
-            // A FOR XML RAW or AUTO subquery: its rows as one xml value (text without TYPE), each row an element with
+            // A FOR XML RAW, AUTO or PATH subquery: its rows as one xml value (text without TYPE), each row an element with
             // its non-null columns as attributes (ForXmlFila in compat.sql), so that it nests in its outer query.
             void ForXmlNested(QuerySpecification node)
             {
                 if (node.ForClause is not XmlForClause fx || fx == TopXml) return;
                 var x = XmlOptions(fx);
                 var t = node.FromClause?.TableReferences.FirstOrDefault() as NamedTableReference;
-                string elem = x.Mode == "RAW" ? x.ElementName : t?.Alias?.Value ?? t?.SchemaObject.BaseIdentifier.Value ?? "row";
-                if (x.Mode is not ("RAW" or "AUTO")) return;
+                string elem = x.Mode is "RAW" or "PATH" ? x.ElementName : t?.Alias?.Value ?? t?.SchemaObject.BaseIdentifier.Value ?? "row";
+                if (x.Mode == "EXPLICIT") return;
+                // The row's columns name its attributes in the case the query writes them.
+                foreach (var e in node.SelectElements.OfType<SelectScalarExpression>())
+                    if (e.ColumnName?.Identifier != null) Aliases.Add(e.ColumnName.Identifier.FirstTokenIndex);
                 string agg = $"xmlagg(\"ForXmlFila\"('{elem.Replace("'", "''")}', row_to_json(\"x\")))";
                 if (x.Root != null) agg = $"xmlelement(name \"{x.Root}\", {agg})";
                 int forTok = fx.FirstTokenIndex;

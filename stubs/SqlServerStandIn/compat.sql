@@ -33,10 +33,10 @@ DO $$ BEGIN
     CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
 EXCEPTION WHEN duplicate_function THEN NULL; END $$;
 
--- One row of a FOR XML RAW or AUTO subquery (Translator.cs): an element with the row's non-null
--- columns as attributes, in their order.
+-- One row of a FOR XML RAW, AUTO or PATH subquery (Translator.cs): an element with the row's non-null
+-- columns as attributes, in their order (a PATH column names its attribute @Name).
 CREATE OR REPLACE FUNCTION "ForXmlFila"(n text, r json) RETURNS xml LANGUAGE sql IMMUTABLE AS $$
-SELECT ('<' || n || coalesce((SELECT string_agg(' ' || k || '="' || replace(replace(replace(replace(v, '&', '&amp;'), '<', '&lt;'), '>', '&gt;'), '"', '&quot;') || '"', '' ORDER BY o)
+SELECT ('<' || n || coalesce((SELECT string_agg(' ' || ltrim(k, '@') || '="' || replace(replace(replace(replace(v, '&', '&amp;'), '<', '&lt;'), '>', '&gt;'), '"', '&quot;') || '"', '' ORDER BY o)
     FROM json_each_text(r) WITH ORDINALITY e(k, v, o) WHERE v IS NOT NULL), '') || '/>')::xml $$;
 
 -- T-SQL compares and sets bit columns with 1 and 0 (WHERE Activo = 1, ISNULL(Activo, 0)):

@@ -174,15 +174,18 @@ Public Class GsqlTests
         Assert.Contains("""IdKatios""", sJson)
     End Sub
 
-    ' A FOR XML RAW or AUTO subquery nests as XML in its outer FOR XML, and is NULL without rows.
+    ' A FOR XML RAW, AUTO or PATH subquery nests as XML in its outer FOR XML, its columns named as
+    ' written (ServGenerales' catalogues with their extra data), and is NULL without rows.
     <Fact>
     Public Sub ForXmlSubquery_NestsAsXml()
         Dim lError As Long, sError As String = ""
         Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistros(
             "SELECT K.IdKatios, (SELECT A.BaseDatos FROM Katios A WHERE A.IdKatios = K.IdKatios FOR XML AUTO, TYPE), " &
+            "(SELECT A.Empresa [@Nombre] FROM Katios A WHERE A.IdKatios = K.IdKatios FOR XML PATH('EMP'), TYPE), " &
             "CASE WHEN (SELECT A.BaseDatos FROM Katios A WHERE A.IdKatios = 'NOEXISTE' FOR XML RAW('X'), TYPE) IS NULL THEN 'vacio' END AS Ninguno " &
             "FROM Katios K WHERE K.IdKatios = 'DEMO' FOR XML AUTO", lError, sError)
         Assert.Equal("sistema", xDoc.SelectSingleNode("/RESPUESTA/K[@Ninguno='vacio']/A/@BaseDatos").Value)
+        Assert.Equal("Empresa Demo", xDoc.SelectSingleNode("/RESPUESTA/K/EMP/@Nombre").Value)
     End Sub
 
     <Fact>
