@@ -32,9 +32,8 @@ Public Class BareReader
                 xRta.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>El código no trae número de documento</DESCRIPCION></RESPUESTA>")
                 Return xRta
             End If
-            xRta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>OK</DESCRIPCION><CONTENIDO><CC/><FORMATO/></CONTENIDO></RESPUESTA>")
+            xRta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>OK</DESCRIPCION><CONTENIDO><CC/></CONTENIDO></RESPUESTA>")
             xRta.SelectSingleNode("/RESPUESTA/CONTENIDO/CC").InnerText = sCC
-            xRta.SelectSingleNode("/RESPUESTA/CONTENIDO/FORMATO").InnerText = oResultado.BarcodeFormat.ToString()
         Catch ex As Exception
             xRta.LoadXml("<RESPUESTA><ERROR>99</ERROR><DESCRIPCION/></RESPUESTA>")
             xRta.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText = ex.Message

@@ -1,4 +1,4 @@
-// Stand-in for Microsoft.WindowsAzure.CloudConfigurationManager (package not served):
+// Stand-in for Microsoft.WindowsAzure.CloudConfigurationManager (the served package looks Azure's role runtime up through fusion.dll, which Mono lacks):
 // GetSetting reads the setting from the application's configuration (appSettings).
 using System.Configuration;
 
