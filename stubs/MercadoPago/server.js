@@ -6,48 +6,35 @@
 // it was made with; another token answers 401, an unknown id 404, as the API does.
 // State: /tmp/sistema/stubs/MercadoPago/payments.json. Port 8141.
 'use strict';
-const http = require('http');
-const fs = require('fs');
+const { servir, json: responder, estado } = require('../servidor');
 
 const PORT = +(process.env.MP_PORT || 8141);
-const DIR = '/tmp/sistema/stubs/MercadoPago';
-const STATE = DIR + '/payments.json';
-fs.mkdirSync(DIR, { recursive: true });
-const pagos = fs.existsSync(STATE) ? JSON.parse(fs.readFileSync(STATE, 'utf8')) : {};
+const { datos: pagos, guardar } = estado('MercadoPago', 'payments.json');
 
-function responder(res, status, cuerpo) {
-    res.writeHead(status, { 'Content-Type': 'application/json; charset=utf-8' });
-    res.end(JSON.stringify(cuerpo));
-}
-
-http.createServer((req, res) => {
+servir(PORT, (req, res, cuerpo) => {
     const url = new URL(req.url, 'http://127.0.0.1');
-    let cuerpo = '';
-    req.on('data', c => cuerpo += c);
-    req.on('end', () => {
-        const m = url.pathname.match(/^\/v1\/payments(?:\/(\d+))?$/);
-        if (!m) return responder(res, 404, { message: 'resource not found', status: 404 });
-        const token = (req.headers.authorization || '').replace(/^Bearer\s+/i, '') || url.searchParams.get('access_token') || '';
-        if (!token) return responder(res, 401, { message: 'invalid access token', status: 401 });
-        if (req.method === 'POST' && !m[1]) {
-            let p;
-            try { p = JSON.parse(cuerpo || '{}'); } catch (e) { return responder(res, 400, { message: 'invalid json', status: 400 }); }
-            if (!(p.transaction_amount > 0) || !p.external_reference)
-                return responder(res, 400, { message: 'transaction_amount and external_reference are required', status: 400 });
-            const id = String(1000000000 + Object.keys(pagos).length + 1);
-            pagos[id] = { id: +id, status: 'rejected', status_detail: 'cc_rejected_other_reason', transaction_amount: p.transaction_amount,
-                external_reference: p.external_reference, description: p.description || '', date_created: new Date().toISOString(), token };
-            fs.writeFileSync(STATE, JSON.stringify(pagos));
-            const { token: _t, ...pago } = pagos[id];
-            return responder(res, 201, pago);
-        }
-        if (req.method === 'GET' && m[1]) {
-            const p = pagos[m[1]];
-            if (!p) return responder(res, 404, { message: 'Payment not found', status: 404 });
-            if (p.token !== token) return responder(res, 401, { message: 'invalid access token', status: 401 });
-            const { token: _t, ...pago } = p;
-            return responder(res, 200, pago);
-        }
-        responder(res, 405, { message: 'method not allowed', status: 405 });
-    });
-}).listen(PORT, '127.0.0.1');
+    const m = url.pathname.match(/^\/v1\/payments(?:\/(\d+))?$/);
+    if (!m) return responder(res, 404, { message: 'resource not found', status: 404 });
+    const token = (req.headers.authorization || '').replace(/^Bearer\s+/i, '') || url.searchParams.get('access_token') || '';
+    if (!token) return responder(res, 401, { message: 'invalid access token', status: 401 });
+    if (req.method === 'POST' && !m[1]) {
+        let p;
+        try { p = JSON.parse(cuerpo || '{}'); } catch (e) { return responder(res, 400, { message: 'invalid json', status: 400 }); }
+        if (!(p.transaction_amount > 0) || !p.external_reference)
+            return responder(res, 400, { message: 'transaction_amount and external_reference are required', status: 400 });
+        const id = String(1000000000 + Object.keys(pagos).length + 1);
+        pagos[id] = { id: +id, status: 'rejected', status_detail: 'cc_rejected_other_reason', transaction_amount: p.transaction_amount,
+            external_reference: p.external_reference, description: p.description || '', date_created: new Date().toISOString(), token };
+        guardar();
+        const { token: _t, ...pago } = pagos[id];
+        return responder(res, 201, pago);
+    }
+    if (req.method === 'GET' && m[1]) {
+        const p = pagos[m[1]];
+        if (!p) return responder(res, 404, { message: 'Payment not found', status: 404 });
+        if (p.token !== token) return responder(res, 401, { message: 'invalid access token', status: 401 });
+        const { token: _t, ...pago } = p;
+        return responder(res, 200, pago);
+    }
+    responder(res, 405, { message: 'method not allowed', status: 405 });
+});

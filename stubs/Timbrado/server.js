@@ -8,7 +8,7 @@
 // certificate cancels its UUIDs.
 // State: /tmp/sistema/stubs/Timbrado (the SAT's key, stamped CFDIs, timbres.json). Port 8091.
 'use strict';
-const http = require('http');
+const { servir } = require('../servidor');
 const fs = require('fs');
 const crypto = require('crypto');
 
@@ -190,22 +190,18 @@ const operaciones = {
     }
 };
 
-http.createServer((req, res) => {
-    let body = '';
-    req.on('data', d => body += d);
-    req.on('end', () => {
-        // The cancellation host: {"MOTIVO", "PETICION": UUIDs} for the issuer of the UUIDs; answers ERROR and DESCRIPCION.
-        if (req.method === 'POST' && /^\/FEMX\/FEMX\/CancelarFE\//.test(req.url)) {
-            let j = {};
-            try { j = JSON.parse(body); } catch (e) { }
-            const uuids = String(j.PETICION || '').split(',').filter(u => u.trim()).map(u => u.trim());
-            const t = uuids.length && timbres[uuids[0].toUpperCase()];
-            const r = t ? cancelar(t.rfc, uuids) : { mensaje: 'UUID ' + (uuids[0] || '-') + ' no existe' };
-            res.writeHead(200, { 'Content-Type': 'application/xml; charset=utf-8' });
-            return res.end('<ERROR>' + (r.mensaje.includes('exito') ? 0 : 1) + '</ERROR><DESCRIPCION>' + esc(r.mensaje) + '</DESCRIPCION>');
-        }
-        const accion = String(req.headers.soapaction || '').replace(/"/g, '').replace(/^.*\//, '');
-        if (req.method !== 'POST' || !operaciones[accion]) return falla(res, 'Operacion no soportada: ' + req.method + ' ' + req.url + ' ' + accion);
-        operaciones[accion](body, res);
-    });
-}).listen(PORT, '127.0.0.1');
+servir(PORT, (req, res, body) => {
+    // The cancellation host: {"MOTIVO", "PETICION": UUIDs} for the issuer of the UUIDs; answers ERROR and DESCRIPCION.
+    if (req.method === 'POST' && /^\/FEMX\/FEMX\/CancelarFE\//.test(req.url)) {
+        let j = {};
+        try { j = JSON.parse(body); } catch (e) { }
+        const uuids = String(j.PETICION || '').split(',').filter(u => u.trim()).map(u => u.trim());
+        const t = uuids.length && timbres[uuids[0].toUpperCase()];
+        const r = t ? cancelar(t.rfc, uuids) : { mensaje: 'UUID ' + (uuids[0] || '-') + ' no existe' };
+        res.writeHead(200, { 'Content-Type': 'application/xml; charset=utf-8' });
+        return res.end('<ERROR>' + (r.mensaje.includes('exito') ? 0 : 1) + '</ERROR><DESCRIPCION>' + esc(r.mensaje) + '</DESCRIPCION>');
+    }
+    const accion = String(req.headers.soapaction || '').replace(/"/g, '').replace(/^.*\//, '');
+    if (req.method !== 'POST' || !operaciones[accion]) return falla(res, 'Operacion no soportada: ' + req.method + ' ' + req.url + ' ' + accion);
+    operaciones[accion](body, res);
+});
