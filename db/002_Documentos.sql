@@ -182,7 +182,7 @@ CREATE TABLE IF NOT EXISTS "M3SKPlantilla" (
     "Plantilla"   varchar(20)  NOT NULL DEFAULT '1',
     "Descripcion" varchar(200),
     "Caracteres"  integer,
-    "CLAImagenes" varchar(100),
+    "CLAImagenes" integer,
     "DEFSKU"      text,
     PRIMARY KEY ("IdKatios", "SKUID", "Plantilla")
 );
@@ -520,4 +520,14 @@ ON CONFLICT DO NOTHING;
 -- 990301 and 990302 (their applications 920101 and 920102, in 009_RenveRex.sql).
 INSERT INTO "Proyectos" ("IdKatios", "IdProceso", "Proyecto", "Descripcion", "Path") VALUES
     ('DEMO', 'VENTAS', '7001', 'Venta de cartera libranza 2026', '/tmp/sistema/files/Docs/DEMO/ProyectoVentas7001.json')
+ON CONFLICT DO NOTHING;
+-- The company VCT signs its documents with the OTP of the identity gateway (RNFrmPdfSign.sendOTP and
+-- valOTP send and check it there, urlGatewayTCF; other companies send their own code by SMS or mail):
+-- its promissory note on the demo form, which FrmPdfSign's addDoc makes for its application (VCT's Katios
+-- row, its person and the application are in 014_Personas.sql, after the files that create their tables).
+-- The note has an IdDoc of its own: getDocSign and the signing links join DocumentosDefinicion by IdDoc
+-- alone (one company to a database, where they were written), so a second PAGARE would answer DEMO's
+-- documents twice.
+INSERT INTO "DocumentosDefinicion" ("IdKatios", "IdDoc", "Nombre", "PathPdf", "Query", "PathAdicionalGestor") VALUES
+    ('VCT', 'PAGAREVCT', 'Pagare', '/tmp/sistema/files/SYNC/Imagenes/DEMO/xFirmar/PAGARE.pdf', 'DOC_GETDATOSSOLICITUD', '')
 ON CONFLICT DO NOTHING;

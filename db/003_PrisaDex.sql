@@ -37,14 +37,21 @@ RETURNS bigint LANGUAGE sql AS $$
 $$;
 
 -- SP_GETProcesosEATblControl (servgen; ProcesosEa.tableroControl_ProcesosEA, ServGenerales'
--- process board): the company's processes started between the two dates (yyyy-MM-dd, both
--- included), of the person when ndoc is given, newest first.
-CREATE OR REPLACE FUNCTION "SP_GETProcesosEATblControl"("IdLorrinix" varchar, "fechaIni" varchar, "fechaFin" varchar, "ndoc" varchar DEFAULT '')
+-- process board and its filters): the company's processes started between the two dates (yyyy-MM-dd,
+-- both included), of the person when ndoc (or usuario) is given, of the state, kind and service
+-- given, holding the text searched in their id, template, file or error; empty filters take all.
+-- Newest first.
+DROP FUNCTION IF EXISTS "SP_GETProcesosEATblControl"(varchar, varchar, varchar, varchar);
+CREATE OR REPLACE FUNCTION "SP_GETProcesosEATblControl"("IdLorrinix" varchar, "fechaIni" varchar, "fechaFin" varchar, "estado" varchar DEFAULT '',
+    "tipoProceso" varchar DEFAULT '', "tipoServicio" varchar DEFAULT '', "usuario" varchar DEFAULT '', "busqueda" varchar DEFAULT '', "ndoc" varchar DEFAULT '')
 RETURNS SETOF xml LANGUAGE sql AS $$
     SELECT xmlelement(name "ProcesosEA", xmlattributes(p."IdProceso" AS "IdProceso", p."IdPlantilla" AS "IdPlantilla", p."Estado" AS "Estado",
                       p."TipoProceso" AS "TipoProceso", p."TipoServicio" AS "TipoServicio", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
                       p."NombreArchivo" AS "NombreArchivo", p."Avance" AS "Avance", p."FechaI" AS "FechaI", p."FechaF" AS "FechaF", p."ErrDesc" AS "ErrDesc"))
     FROM "ProcesosEA" p
-    WHERE p."IdKatios" = $1 AND p."FechaI"::date BETWEEN $2::date AND $3::date AND (coalesce($4, '') = '' OR p."NDoc" = $4)
+    WHERE p."IdKatios" = $1 AND p."FechaI"::date BETWEEN $2::date AND $3::date AND (coalesce($9, '') = '' OR p."NDoc" = $9)
+      AND (coalesce($4, '') = '' OR p."Estado" = $4) AND (coalesce($5, '') = '' OR p."TipoProceso" = $5)
+      AND (coalesce($6, '') = '' OR p."TipoServicio" = $6) AND (coalesce($7, '') = '' OR p."NDoc" = $7)
+      AND (coalesce($8, '') = '' OR concat_ws(' ', p."IdProceso", p."IdPlantilla", p."NombreArchivo", p."ErrDesc") ILIKE '%' || $8 || '%')
     ORDER BY p."IdProceso" DESC
 $$;

@@ -92,6 +92,7 @@ CREATE TABLE IF NOT EXISTS "M3PDinamicas" (
     "TMIdProceso" varchar(20) NOT NULL,
     "Nombre"      varchar(60) NOT NULL,
     "Valor"       varchar(500),
+    "IdLorrinix"  varchar(20),  -- M3 getM3ProcesoByIdPrestamo joins it with M3Procesos' under this name
     PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "Nombre")
 );
 

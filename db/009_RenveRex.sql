@@ -366,6 +366,25 @@ CREATE TABLE IF NOT EXISTS "VentaDetalle" (
     "VNegociadoV"          numeric(18,2),
     PRIMARY KEY ("IdKatios", "Proyecto", "IdPrestamo", "Cuota")
 );
+-- The obligations a loan buys or pays off (PrstmsCC: a purchase or clean-up, SN, and a pending
+-- instalment, CP), registered with its captures (registrarAdicionales: APRSMTSCC, then SP_DELPrstmscc).
+CREATE TABLE IF NOT EXISTS "PrstmsCC" (
+    "IdKatios"     varchar(20) NOT NULL,
+    "IdPrestamo"   bigint      NOT NULL,
+    "Tipo"         varchar(10),
+    "TDocEntidad"  varchar(30),
+    "NDocEntidad"  varchar(30),
+    "FVencimiento" date,
+    "Producto"     varchar(50),
+    "NoObligacion" varchar(50),
+    "ValorCuota"   numeric(18,2),
+    "ValorTotal"   numeric(18,2),
+    "FDesembolso"  date,
+    "VDesembolso"  numeric(18,2),
+    "CuentaPrin"   varchar(30),
+    "TipoAdd"      varchar(10),   -- '1' while registered in the current registration
+    "IdDiario"     bigint         -- PRSTSM.reversarPrstmsCC: the entry that paid it, undone with it
+);
 -- The disbursements a loan had in an earlier system, by its Ctivo (FRNKatios.get_MovimientosHistoricos).
 CREATE TABLE IF NOT EXISTS "GirosInfoHistorico" (
     "IdKatios"    varchar(20) NOT NULL,
@@ -493,7 +512,60 @@ CREATE TABLE IF NOT EXISTS "PAGADURIAINGRESOSDEDUCCIONES" (
     "CodigoPag"   bigint      NOT NULL,
     "PGContratos" text,
     "IdLorrinix"  varchar(20),
+    "ProteccionSalarial" numeric(18,2), -- FRNLorrinix.empresa_Pagadurias: the payroll's salary protection
     PRIMARY KEY ("IdKatios", "CodigoPag")
+);
+-- The rest of a payroll payer's settings that FRNLorrinix.empresa_Pagadurias joins (the loan engine
+-- reads them as it makes a loan): its payroll's period and date, its deadline for news, its days to
+-- approve an incorporation.
+CREATE TABLE IF NOT EXISTS "PagaduriaPagos" (
+    "IdKatios"     varchar(20) NOT NULL,
+    "CodigoPag"    bigint      NOT NULL,
+    "Periodicidad" varchar(30),
+    "FechaNomina"  varchar(30),
+    "IdLorrinix"   varchar(20),
+    PRIMARY KEY ("IdKatios", "CodigoPag")
+);
+CREATE TABLE IF NOT EXISTS "PagaduriaNovedades" (
+    "IdKatios"       varchar(20) NOT NULL,
+    "CodigoPag"      bigint      NOT NULL,
+    "FechaNovedades" varchar(30),
+    "IdLorrinix"     varchar(20),
+    PRIMARY KEY ("IdKatios", "CodigoPag")
+);
+CREATE TABLE IF NOT EXISTS "PagaduriaIncorporaciones" (
+    "IdKatios"            varchar(20) NOT NULL,
+    "CodigoPag"           bigint      NOT NULL,
+    "DiasEntregaVisacion" integer,
+    "IdLorrinix"          varchar(20),
+    PRIMARY KEY ("IdKatios", "CodigoPag")
+);
+-- What a loan brought from an earlier system (FRNKatios.get_ValoresAnticipados, by the payment): its
+-- grace days, initial interest, capitalization and retention (TValoresIAnticipados) and its refunds
+-- (TValoresReintegros), by its Ctivo; and a loan's guarantee fee (FNZXCredito, by its Ctivo in Credito).
+CREATE TABLE IF NOT EXISTS "TValoresIAnticipados" (
+    "IdKatios"       varchar(20) NOT NULL,
+    "Ctivo"          varchar(30) NOT NULL,
+    "DGracia"        integer,
+    "IIniciales"     numeric(18,2),
+    "Capitalizacion" numeric(18,2),
+    "RETENCION"      numeric(18,2),
+    "IdLorrinix"     varchar(20),
+    PRIMARY KEY ("IdKatios", "Ctivo")
+);
+CREATE TABLE IF NOT EXISTS "TValoresReintegros" (
+    "IdKatios"       varchar(20) NOT NULL,
+    "Ctivo"          varchar(30) NOT NULL,
+    "TIPOREINTEGRO"  varchar(30),
+    "Valor"          numeric(18,2),
+    "IdLorrinix"     varchar(20)
+);
+CREATE TABLE IF NOT EXISTS "FNZXCredito" (
+    "Credito"           varchar(30) PRIMARY KEY,
+    "ValFianza"         numeric(18,2),
+    "CodigoPagaduria"   varchar(30),
+    "DiasIncorporacion" integer,
+    "Periodos"          numeric(18,4)
 );
 
 -- A person's work contracts: the employer (PCTDocEmpresa/PCNDocEmpresa, a payroll payer's NDoc),
@@ -615,10 +687,11 @@ CREATE TABLE IF NOT EXISTS "InstruccionGiroDetalle" (
 
 -- SPObtenerCtivo (RNGeneral.get_CtivoFondo, Movimiento.crearTransaccionDiario): takes the next
 -- number of a transaction's counter and answers it as (CodCtivo, Ctivo), read as Col0 and Col1.
--- A code not yet used starts its counter at 1.
+-- A code not yet used starts its counter at 1, named after the code and of the SISTEMA kind (the
+-- journal's screens list each code with its name and kind).
 CREATE OR REPLACE FUNCTION "SPObtenerCtivo"("IdKatios" varchar, "IdTrx" varchar)
 RETURNS TABLE("CodCtivo" integer, "Ctivo" bigint) LANGUAGE sql AS $$
-INSERT INTO "TRX" AS t ("IdKatios", "IdTrx", "Ctivo") VALUES ($1, $2, 1)
+INSERT INTO "TRX" AS t ("IdKatios", "IdTrx", "Descripcion", "Ctivo", "Tipo") VALUES ($1, $2, 'Transaccion ' || $2, 1, 'SISTEMA')
 ON CONFLICT ("IdKatios", "IdTrx") DO UPDATE SET "Ctivo" = t."Ctivo" + 1
 RETURNING t."CodCtivo", t."Ctivo" $$;
 
@@ -631,9 +704,54 @@ SELECT * FROM "SPObtenerCtivo"($1, $2) $$;
 -- transaction, answered as (Codigo, Ctivo).
 CREATE OR REPLACE FUNCTION "SPObtenerCtivoFondeador"("IdKatios" varchar, "IdTrx" varchar)
 RETURNS TABLE("CodCtivo" integer, "Ctivo" bigint) LANGUAGE sql AS $$
-INSERT INTO "TRX" AS t ("IdKatios", "IdTrx", "CtivoFondeador") VALUES ($1, $2, 1)
+INSERT INTO "TRX" AS t ("IdKatios", "IdTrx", "Descripcion", "CtivoFondeador", "Tipo") VALUES ($1, $2, 'Transaccion ' || $2, 1, 'SISTEMA')
 ON CONFLICT ("IdKatios", "IdTrx") DO UPDATE SET "CtivoFondeador" = t."CtivoFondeador" + 1
 RETURNING t."CodCtivo", t."CtivoFondeador" $$;
+
+-- PQRs (petitions, complaints and claims) of a company (FRNKatios.addPQRS, modificarPQRS, PQR_getPqrByID,
+-- ServGenerales' PQR): one row a PQR under its consecutive number, with the users who filed it.
+CREATE TABLE IF NOT EXISTS "OBVANEX_PQRS" (
+    "IdLorrinix"     varchar(20)  NOT NULL,
+    "Consecutivo"    integer      NOT NULL,
+    "TDoc"           varchar(5),
+    "NDoc"           varchar(30),
+    "Tema"           varchar(20),
+    "Descripcion"    text,
+    "NumeroFactura"  varchar(50),
+    "Estado"         varchar(20),
+    "UsuarioActivo"  varchar(60),
+    "UsuarioProceso" varchar(60),
+    "Fecha"          timestamp    DEFAULT now(),
+    PRIMARY KEY ("IdLorrinix", "Consecutivo")
+);
+-- OBVANEX_GETPQRS: the PQR of the number, as RESPUESTA/PQRS (none when there is no such PQR).
+CREATE OR REPLACE FUNCTION "OBVANEX_GETPQRS"("IDLORRINIX" varchar, "CONSECUTIVO" varchar, "TDOC" varchar, "NDOC" varchar, "TEMA" varchar,
+    "DESCRIPCION" varchar, "NUMEROFACTURA" varchar, "ESTADO" varchar, "USUARIOACTIVO" varchar, "USUARIOPROCESO" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "PQRS", xmlattributes(q."IdLorrinix" AS "IdLorrinix", q."Consecutivo" AS "Consecutivo", q."TDoc" AS "TDoc", q."NDoc" AS "NDoc",
+                      q."Tema" AS "Tema", q."Descripcion" AS "Descripcion", q."NumeroFactura" AS "NumeroFactura", q."Estado" AS "Estado"))
+    FROM "OBVANEX_PQRS" q WHERE q."IdLorrinix" = $1 AND q."Consecutivo"::text = $2
+$$;
+-- OBVANEX_ADDPQRS: the PQR filed under the company's next number (ABIERTA when it names no state).
+CREATE OR REPLACE FUNCTION "OBVANEX_ADDPQRS"("IDLORRINIX" varchar, "CONSECUTIVO" varchar, "TDOC" varchar, "NDOC" varchar, "TEMA" varchar,
+    "DESCRIPCION" varchar, "NUMEROFACTURA" varchar, "ESTADO" varchar, "USUARIOACTIVO" varchar, "USUARIOPROCESO" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    INSERT INTO "OBVANEX_PQRS" AS q ("IdLorrinix", "Consecutivo", "TDoc", "NDoc", "Tema", "Descripcion", "NumeroFactura", "Estado", "UsuarioActivo", "UsuarioProceso")
+    SELECT $1, coalesce(max(x."Consecutivo"), 0) + 1, $3, $4, $5, $6, $7, coalesce(nullif($8, ''), 'ABIERTA'), $9, $10 FROM "OBVANEX_PQRS" x WHERE x."IdLorrinix" = $1
+    RETURNING xmlelement(name "PQRS", xmlattributes(q."IdLorrinix" AS "IdLorrinix", q."Consecutivo" AS "Consecutivo", q."TDoc" AS "TDoc", q."NDoc" AS "NDoc",
+              q."Tema" AS "Tema", q."Descripcion" AS "Descripcion", q."NumeroFactura" AS "NumeroFactura", q."Estado" AS "Estado"))
+$$;
+-- OBVANEX_UPDPQRS: the PQR's data changed (what comes empty is kept); an unknown number is refused.
+CREATE OR REPLACE FUNCTION "OBVANEX_UPDPQRS"("IDLORRINIX" varchar, "CONSECUTIVO" varchar, "TDOC" varchar, "NDOC" varchar, "TEMA" varchar,
+    "DESCRIPCION" varchar, "NUMEROFACTURA" varchar, "ESTADO" varchar, "USUARIOACTIVO" varchar, "USUARIOPROCESO" varchar)
+RETURNS SETOF xml LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "OBVANEX_PQRS" SET "Tema" = coalesce(nullif($5, ''), "Tema"), "Descripcion" = coalesce(nullif($6, ''), "Descripcion"),
+        "NumeroFactura" = coalesce(nullif($7, ''), "NumeroFactura"), "Estado" = coalesce(nullif($8, ''), "Estado"), "UsuarioActivo" = $9
+    WHERE "IdLorrinix" = $1 AND "Consecutivo"::text = $2;
+    IF NOT FOUND THEN RAISE EXCEPTION 'La PQR % no existe', $2; END IF;
+    RETURN QUERY SELECT * FROM "OBVANEX_GETPQRS"($1, $2, $3, $4, $5, $6, $7, $8, $9, $10);
+END $$;
 
 -- SP_GETProcesosEmpresa (empresa_ProcesosV2): a process's state matrix as
 -- <PRO IDProceso><ESTADO EstOrigen><SUBESTADO SubEstadoOri><DESTINO .../></SUBESTADO></ESTADO></PRO>;
@@ -650,6 +768,24 @@ SELECT xmlelement(name "PRO", xmlattributes(p."IDProceso" AS "IDProceso"),
                          AND m."IDProceso" = p."IDProceso" AND m."EstOrigen" = e."EstOrigen") s)))
           FROM (SELECT DISTINCT m."EstOrigen" FROM "TMatrizProceso" m WHERE m."IDKatios" = p."IDKatios" AND m."IDProceso" = p."IDProceso") e))::text
 FROM (SELECT DISTINCT "IDKatios", "IDProceso" FROM "TMatrizProceso" WHERE "IDKatios" = $1 AND "IDProceso" = $2) p $$;
+
+-- PrestamoEncabezadoCaja (by SP_ADDPRESTAMO(P), SP_UPDPRESTAMO, SP_UPDPRESTAMOSSALDOS): the loan's header
+-- as the cash desk's Prestamo reads it (Caja.CRIngresoPagoCuota), kept from the engine's columns as it
+-- writes, disburses and pays the loan: the start, instalments and instalment of the plan, the product's
+-- late rate and interest account, and, unless the cash desk has taken more instalments than the engine,
+-- the next instalment after those paid with its interest and capital on the capital owed.
+CREATE OR REPLACE PROCEDURE "PrestamoEncabezadoCaja"("IdKatios" varchar, "IdPrestamo" bigint) LANGUAGE sql AS $$
+UPDATE "Prestamos" p SET "FechaInicio" = p."FechaInicial", "Cuotas" = p."Plazo", "ValorCuota" = p."ValorCuotaCorriente",
+    "NumeroCuota" = CASE WHEN c.m THEN p."Cpagadas" + 1 ELSE p."NumeroCuota" END,
+    "CapitalActual" = CASE WHEN c.m THEN p."SaldoCapital" ELSE p."CapitalActual" END,
+    "ValorInteresCuota" = CASE WHEN c.m THEN c.i ELSE p."ValorInteresCuota" END,
+    "ValorCapitalCuota" = CASE WHEN c.m THEN p."ValorCuotaCorriente" - c.i ELSE p."ValorCapitalCuota" END,
+    "InteresMora" = coalesce(p."InteresMora", f."Mora", 0),
+    "ClaIntereses" = coalesce(p."ClaIntereses", CASE WHEN f."ctaIntCorrientes" ~ '^[0-9]+$' THEN f."ctaIntCorrientes"::bigint END, 0)
+FROM (SELECT q."NumeroCuota" IS NULL OR q."NumeroCuota" <= q."Cpagadas" + 1 AS m, round(q."SaldoCapital" * q."Interes" / 100, 2) AS i, q."Producto"
+      FROM "Prestamos" q WHERE q."IdKatios" = $1 AND q."IdPrestamo" = $2) c
+LEFT JOIN "ProductosxFondo" f ON f."IdKatios" = $1 AND f."Nombre" = c."Producto"
+WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $2 $$;
 
 -- SP_ADDPRESTAMO (FRNKatios.addPrestamos): writes the loan with its conditions and first balances.
 CREATE OR REPLACE PROCEDURE "SP_ADDPRESTAMO"("IdKatios" varchar, "NDoc" varchar, "TDoc" varchar, "IdPrestamo" bigint, "Descripcion" varchar,
@@ -675,7 +811,67 @@ BEGIN
         "Solicitud", "SubEstado", "PGCodigo", "OFCodigo", "KAsociada", "Comercial", "Parametros", coalesce("Ccausadas", 0), coalesce("Cpagadas", 0),
         coalesce("Cvencidas", 0), coalesce("SaldoAFavor", 0), "ValorCuotaCorriente", "ValorCuotaTotal", "FechaUltimoPago", coalesce("CapitalVencido", 0),
         coalesce("DiasIncorporacion", 0), "MetodoIncorporacion", "IdProyectoVenta", coalesce("SaldoCapital", "CapitalInicial"), "Impuestos", "XSolicitud");
+    CALL "PrestamoEncabezadoCaja"("IdKatios", "IdPrestamo");
 END $$;
+
+-- SP_ADDPRESTAMOP (FRNKatios.addPrestamos with a payroll payer's name, as prestamo_AddMGR imports a
+-- loan): the loan as SP_ADDPRESTAMO writes it, with the payer's name and its concepts
+-- (<CONCEPTOS><CONCEPTO NOMBRE VALOR/></CONCEPTOS>, kept as SP_INSUPDPRSTMConcepto keeps them).
+CREATE OR REPLACE PROCEDURE "SP_ADDPRESTAMOP"("IdKatios" varchar, "NDoc" varchar, "TDoc" varchar, "IdPrestamo" bigint, "Descripcion" varchar,
+    "IdTipoPrestamo" varchar, "FechaCreacion" date, "FechaInicial" date, "FechaDesembolso" date, "CapitalSolicitado" numeric,
+    "CapitalInicial" numeric, "Interes" numeric, "Plazo" integer, "IdEstado" varchar, "Solidarios" text, "Producto" text, "Ctivo" numeric,
+    "Linea" varchar, "CExtras" text, "Empresa" varchar, "Asociado1" varchar, "Asociado2" varchar, "Asociado3" varchar,
+    "TDocPagaduria" varchar, "NDocPagaduria" varchar, "TDocFondeador" varchar, "NDocForndedador" varchar, "Solicitud" varchar,
+    "SubEstado" varchar, "PGCodigo" varchar, "OFCodigo" numeric, "KAsociada" varchar, "Comercial" varchar, "Parametros" text,
+    "Ccausadas" integer, "Cpagadas" integer, "Cvencidas" integer, "SaldoAFavor" numeric, "ValorCuotaCorriente" numeric, "ValorCuotaTotal" numeric, "FechaUltimoPago" date DEFAULT NULL, "CapitalVencido" numeric DEFAULT NULL,
+    "DiasIncorporacion" integer DEFAULT NULL, "MetodoIncorporacion" text DEFAULT NULL, "IdProyectoVenta" varchar DEFAULT NULL,
+    "SaldoCapital" numeric DEFAULT NULL, "NombrePagaduria" varchar DEFAULT NULL, "Conceptos" text DEFAULT NULL, "XSolicitud" xml DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+BEGIN
+    CALL "SP_ADDPRESTAMO"("IdKatios", "NDoc", "TDoc", "IdPrestamo", "Descripcion", "IdTipoPrestamo", "FechaCreacion", "FechaInicial",
+        "FechaDesembolso", "CapitalSolicitado", "CapitalInicial", "Interes", "Plazo", "IdEstado", "Solidarios", "Producto", "Ctivo", "Linea",
+        "CExtras", "Empresa", "Asociado1", "Asociado2", "Asociado3", "TDocPagaduria", "NDocPagaduria", "TDocFondeador", "NDocForndedador",
+        "Solicitud", "SubEstado", "PGCodigo", "OFCodigo", "KAsociada", "Comercial", "Parametros", "Ccausadas", "Cpagadas", "Cvencidas", "SaldoAFavor",
+        "ValorCuotaCorriente", "ValorCuotaTotal", "FechaUltimoPago", "CapitalVencido", "DiasIncorporacion", "MetodoIncorporacion",
+        "IdProyectoVenta", "SaldoCapital", NULL, "XSolicitud");
+    UPDATE "Prestamos" p SET "NombrePagaduria" = $47 WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $4;
+    IF coalesce($48, '') LIKE '<CONCEPTOS%' THEN CALL "SP_INSUPDPRSTMConcepto"($1, $4, $48); END IF;
+END $$;
+
+-- SP_GetVentaPrestamo (FRNKatios.get_VentaPrestamo, RNPrestamo.get_VentaPrestamo): the loan's sale to a
+-- funder in the project asked (any project when none is), as <VXF .../> with its instalments sold in
+-- <VND .../>, the columns of get_VentaPrestamoTrx's query and the funder's document as NDoc, the
+-- sale's rate as TasaVenta; no row for a loan not sold.
+CREATE OR REPLACE FUNCTION "SP_GetVentaPrestamo"("IDKATIOS" varchar, "IDPRESTAMO" varchar, "Proyecto" varchar DEFAULT NULL)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "VXF", xmlattributes(v."IdPrestamo" AS "IDPRESTAMO", v."Proyecto" AS "Proyecto", v."IdCuenta" AS "CuentaOrden",
+           to_char(v."FCompra", 'YYYY-MM-DD"T"HH24:MI:SS') AS "FCompra", to_char(v."FPPago", 'YYYY-MM-DD"T"HH24:MI:SS') AS "FPPago",
+           v."Tasa" AS "Tasa", v."Tasa" AS "TasaVenta", v."XMil" AS "XMil", v."FondoR" AS "FondoR", v."TDocF" AS "TDocF", v."NDocF" AS "NDocF",
+           v."NDocF" AS "NDoc", v."Nombre" AS "nombre", v."Estado" AS "Estado", v."MetodologiaCont" AS "MetodologiaCont",
+           v."ValorNegociacion" AS "ValorNegociacion", v."ValorCompra" AS "ValorCompra", v."ValorFondoR" AS "ValorFondoR",
+           v."ValorCostos" AS "ValorCostos", v."ValorIngreso" AS "ValorIngreso", v."SaldoNegociacion" AS "SaldoNegociacion"),
+       (SELECT xmlagg(xmlelement(name "VND", xmlattributes(d."Cuota" AS "Cuota", d."TipoDocumento" AS "TipoDocumento",
+                   to_char(d."FechaVencimiento", 'YYYY-MM-DD"T"HH24:MI:SS') AS "FechaVencimiento", d."NoDocumento" AS "NoDocumento",
+                   d."Banco" AS "Banco", d."CuentaBancaria" AS "CuentaBancaria", d."DiasVenta" AS "Dias", d."ValorNegociacion" AS "ValorNegociacion",
+                   d."ValorFondoR" AS "ValorFondoR", d."CapitalAlVencimiento" AS "CapitalAlVencimiento", d."TipoF" AS "TipoF")) ORDER BY d."Cuota")
+          FROM "VentaDetalle" d WHERE d."IdKatios" = v."IdKatios" AND d."Proyecto" = v."Proyecto" AND d."IdPrestamo" = v."IdPrestamo"))::text
+FROM "VentaXFondo" v
+WHERE v."IdKatios" = $1 AND v."IdPrestamo"::text = trim($2) AND (coalesce(trim($3), '') = '' OR v."Proyecto"::text = trim($3))
+ORDER BY v."Proyecto" $$;
+
+-- APRSMTSCC (registrarPrstmsCC[Transaccional], by registrarAdicionales): one obligation of the loan, marked
+-- with TipoAdd ('1': of the registration under way); SP_DELPrstmscc, run after them, drops the loan's
+-- obligations of earlier registrations and settles these, so the loan keeps those last registered.
+CREATE OR REPLACE PROCEDURE "APRSMTSCC"("IdKatios" varchar, "Tipo" varchar, "TDocEntidad" varchar, "NDocEntidad" varchar, "IdPrestamo" bigint,
+    "FVencimiento" date, "Producto" varchar, "NoObligacion" varchar, "ValorCuota" numeric, "ValorTotal" numeric, "FDesembolso" date,
+    "VDesembolso" numeric, "CuentaPrin" varchar, "TipoAdd" varchar) LANGUAGE sql AS $$
+INSERT INTO "PrstmsCC" ("IdKatios", "IdPrestamo", "Tipo", "TDocEntidad", "NDocEntidad", "FVencimiento", "Producto", "NoObligacion", "ValorCuota",
+    "ValorTotal", "FDesembolso", "VDesembolso", "CuentaPrin", "TipoAdd")
+VALUES ($1, $5, $2, $3, $4, nullif($6, '0001-01-01'), $7, $8, coalesce($9, 0), coalesce($10, 0), nullif($11, '0001-01-01'), coalesce($12, 0), $13, $14) $$;
+
+CREATE OR REPLACE PROCEDURE "SP_DELPrstmscc"("IdKatios" varchar, "IdPrestamo" numeric) LANGUAGE sql AS $$
+DELETE FROM "PrstmsCC" WHERE "IdKatios" = $1 AND "IdPrestamo" = $2 AND "TipoAdd" IS DISTINCT FROM '1';
+UPDATE "PrstmsCC" SET "TipoAdd" = '0' WHERE "IdKatios" = $1 AND "IdPrestamo" = $2 $$;
 
 -- SP_ADDPRESTAMOSCARGOS (FRNKatios.prestamosCargos_add, by addPrestamos): a loan's charge, written again
 -- when it exists. (Written by motor2 for CausacionMX's loans, whose charges addPrestamos writes.)
@@ -689,7 +885,8 @@ ON CONFLICT ("IdKatios", "IdPrestamo", "TipoCargo", "Nombre") DO UPDATE SET "Val
     "Metodo" = excluded."Metodo", "Cuenta" = excluded."Cuenta", "ValorCargo" = excluded."ValorCargo", "XMLConfig" = excluded."XMLConfig" $$;
 
 -- SP_GETPRESTAMO (FRNKatios.get_OPrestamo): the loan as the XmlSerializer of PRSTSM reads it,
--- <PRESTAMOS .../> with its balances in <PRSTMSSALDOS .../>; no row for an unknown loan.
+-- <PRESTAMOS .../> with its balances in <PRSTMSSALDOS .../>; no row for an unknown loan. Tipo 2
+-- finds the loan by its Ctivo (the migration's and the refinancing's callers), else by IdPrestamo.
 CREATE OR REPLACE FUNCTION "SP_GETPRESTAMO"("IDKatios" varchar, "IdPrestamo" integer, "Tipo" integer DEFAULT 1) RETURNS SETOF text LANGUAGE sql STABLE AS $$
 SELECT xmlelement(name "PRESTAMOS", xmlattributes(p."IdKatios" AS "IdLorrinix", p."IdPrestamo" AS "IdPrestamo", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
            p."Descripcion" AS "Descripcion", p."IdTipoPrestamo" AS "IdTipoPrestamo", to_char(p."FechaCreacion", 'YYYY-MM-DD"T"00:00:00') AS "FechaCreacion",
@@ -717,7 +914,7 @@ SELECT xmlelement(name "PRESTAMOS", xmlattributes(p."IdKatios" AS "IdLorrinix", 
                    xmlelement(name "valor", trim(to_char(a."Valor", 'FM999999999990.##'))))))) AS x
             FROM "AmortizacionVarPrstms" a WHERE a."IdKatios" = p."IdKatios" AND a."IdPrestamo" = p."IdPrestamo" GROUP BY a."Cuota") c
          HAVING count(*) > 0))::text
-FROM "Prestamos" p WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $2 $$;
+FROM "Prestamos" p WHERE p."IdKatios" = $1 AND CASE WHEN $3 = 2 THEN p."Ctivo" = $2 ELSE p."IdPrestamo" = $2 END $$;
 
 -- SP_GETConfiguracionV2 (empresa_Configuracionv2): the company's configuration as <lorrinix .../>, and
 -- again as <katios .../>, the other name of the same thing that the payment and refinancing code reads.
@@ -855,6 +1052,7 @@ BEGIN
         "SaldoDesembolsado" = coalesce($46, p."SaldoDesembolsado"), "FDMetodologiaPagoFond" = coalesce($47::numeric, -1), "FDCuentaRecaudoFond" = $48
     WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $4;
     IF NOT FOUND THEN RAISE EXCEPTION 'El prestamo % no existe', $4; END IF;
+    CALL "PrestamoEncabezadoCaja"($1, $4);
 END $$;
 
 -- SP_UPDPRESTAMOSSALDOS (FRNKatios.prestamos_updSaldosP): the loan's balances after a transaction.
@@ -871,6 +1069,7 @@ BEGIN
         "SKFondeador" = $21, "BUSURA" = $22
     WHERE p."IdKatios" = $1 AND p."IdPrestamo" = $2;
     IF NOT FOUND THEN RAISE EXCEPTION 'El prestamo % no existe', $2; END IF;
+    CALL "PrestamoEncabezadoCaja"($1, $2);
 END $$;
 
 -- SP_ADDSolicitudPropia (Movimiento.addSolicitudPropia): writes the application.
@@ -1045,6 +1244,9 @@ CREATE TABLE IF NOT EXISTS "Personas" (
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc")
 );
 
+-- RenveRex's getPersonasCTA reads the persons under the name PERSONA.
+CREATE OR REPLACE VIEW "PERSONA" AS SELECT * FROM "Personas";
+
 CREATE TABLE IF NOT EXISTS "PNGeneral" (
     "IdKatios"           varchar(20) NOT NULL,
     "TDoc"               varchar(5)  NOT NULL,
@@ -1120,6 +1322,7 @@ CREATE TABLE IF NOT EXISTS "PContacto" (
     "Verificacion"  varchar(5) DEFAULT '0',
     "IdKey"         varchar(60),
     "IdLorrinix"    varchar(20),
+    "Celular"       varchar(30),
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "IdContacto")
 );
 
@@ -1496,6 +1699,16 @@ CREATE TABLE IF NOT EXISTS "CuentasLinea" (
     "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "Numero")
 );
+
+-- SP_GETDETCUENTAS (FRNKatios.getDetalleCuenta): the company's accounts of that number (Cuenta, -1 for
+-- none) or whose name holds the text searched, with their balances.
+CREATE OR REPLACE FUNCTION "SP_GETDETCUENTAS"("IDKatios" varchar, "Nombre" varchar, "Cuenta" integer)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "Cuentas", xmlattributes(c."IdCuenta" AS "IdCuenta", c."Nombre" AS "Nombre", c."Categoria" AS "Categoria",
+                      c."Tipo" AS "Tipo", c."Numero" AS "Numero", c."SaldoInicial" AS "SaldoInicial", c."Saldo" AS "Saldo", c."Estado" AS "Estado"))
+    FROM "Cuentas" c WHERE c."IdKatios" = $1 AND (c."IdCuenta" = $3 OR ($3 = -1 AND c."Nombre" ILIKE '%' || $2 || '%'))
+    ORDER BY c."IdCuenta"
+$$;
 
 -- One line of a journal entry on an account (DBCR 1 credit, 2 debit), written by Cuenta.Actualizar.
 CREATE TABLE IF NOT EXISTS "Detalle" (
@@ -2011,7 +2224,8 @@ CREATE TABLE IF NOT EXISTS "Plantilla" (
     "NomArchivoSalida" varchar(200),
     "MaxNoReg"         integer,
     "TipoProceso"      varchar(30),
-    "StoredName"       varchar(100)
+    "StoredName"       varchar(100),
+    "Destino"          varchar(100)   -- PrisaDex ProcesosEa.get_ExportarProceso: the report the export gives (IDREP)
 );
 -- SP_GETPlantilla (CargarPlantilla): the template of a code as <PLANTILLA CODPLANTILLA ...>.
 CREATE OR REPLACE FUNCTION "SP_GETPlantilla"("Codigo" varchar) RETURNS SETOF text LANGUAGE sql STABLE AS $$
@@ -2083,6 +2297,13 @@ INSERT INTO "Cuentas" ("IdKatios", "IdCuenta", "Categoria", "Nombre", "Saldo", "
     ('DEMO', 1005, '2205', 'Proveedores',            0, '',           '2024-01-01', 0, 'COPESO', 'PASIVO',   1, '220505', 'Abierta'),
     ('DEMO', 1006, '3105', 'Capital',                0, '',           '2024-01-01', 0, 'COPESO', 'PATRIMONIO', 1, '310505', 'Abierta')
 ON CONFLICT DO NOTHING;
+-- The cash desk sends its notices (0031) through contactosolutions only for the companies that
+-- Caja.AdministrativoProyVentasMGR names: ORG, a company of this database, with its cash account.
+INSERT INTO "Katios" ("IdKatios", "Empresa", "IUEmpresa", "BaseDatos") VALUES ('ORG', 'ORG', '900000006', 'sistema')
+ON CONFLICT DO NOTHING;
+INSERT INTO "Cuentas" ("IdKatios", "IdCuenta", "Categoria", "Nombre", "Saldo", "Numero", "FechaInicial", "SaldoInicial", "Moneda", "Tipo", "UltTasa", "CtaContable", "Estado") VALUES
+    ('ORG', 1001, '1105', 'Caja General', 0, '', '2024-01-01', 0, 'COPESO', 'CAJA', 1, '110505', 'Abierta')
+ON CONFLICT DO NOTHING;
 -- The accounts LIBRANZA's payments post on (ProductosxFondo.Trxs, PAGO): the interest earned and
 -- the customers' balances in favour.
 INSERT INTO "Cuentas" ("IdKatios", "IdCuenta", "Categoria", "Nombre", "Saldo", "Numero", "FechaInicial", "SaldoInicial", "Moneda", "Tipo", "UltTasa", "CtaContable", "Estado") VALUES
@@ -2090,8 +2311,8 @@ INSERT INTO "Cuentas" ("IdKatios", "IdCuenta", "Categoria", "Nombre", "Saldo", "
     ('DEMO', 1102, '2810', 'Saldos a favor de clientes', 0, '', '2024-01-01', 0, 'COPESO', 'PASIVO',  1, '281005', 'Abierta')
 ON CONFLICT DO NOTHING;
 
-INSERT INTO "CuentasLinea" ("IdKatios", "Numero", "Tipo", "Nombre", "Banco", "FechaActual", "FechaPago", "Disponible", "Canje", "Total", "Moneda") VALUES
-    ('DEMO', '0012345678', 'AHORROS', 'Banco Demo Ahorros', 'Banco Demo', '2024-01-01', '2024-01-01', 0, 0, 0, 'COPESO')
+INSERT INTO "CuentasLinea" ("IdKatios", "Numero", "Tipo", "Nombre", "Banco", "FechaActual", "FechaPago", "Disponible", "Canje", "Total", "Moneda", "IdPlantilla") VALUES
+    ('DEMO', '0012345678', 'AHORROS', 'Banco Demo Ahorros', 'Banco Demo', '2024-01-01', '2024-01-01', 0, 0, 0, 'COPESO', 'EXT,MOV')
 ON CONFLICT DO NOTHING;
 
 INSERT INTO "PUC1" ("Nombre", "Nivel", "Pre", "Clase", "Grupo", "Cuenta", "SubCuenta", "Descripcion") VALUES
@@ -2292,6 +2513,8 @@ CREATE TABLE IF NOT EXISTS "Perfiles" (
     "PaginaHome"    varchar(200),
     "TipoPerfil"    varchar(20),
     "IdLorrinix"    varchar(20),
+    "NivelAutorizacion1" varchar(20),  -- Perfil.UpdPerfil and Lista: the profile's two approval levels
+    "NivelAutorizacion2" varchar(20),
     PRIMARY KEY ("IdKatios", "NomPerfil")
 );
 
@@ -2304,6 +2527,20 @@ CREATE TABLE IF NOT EXISTS "SECProcesosExpXPerfil" (
     "IdExportar"      bigint       NOT NULL,
     "IdLorrinix"      varchar(20),  -- RenveRex Perfil and PrisaDex ProcesosEa name the company so
     PRIMARY KEY ("IdKatios", "NomPerfil", "IdProceso", "IdExportar")
+);
+
+-- ExportarProceso: the reports a process exports (PrisaDex ProcesosEa.get_ExportarProceso, FRNKatios
+-- get_ExportarProceso): each by its id, with its template (Plantilla) and its attributes; the
+-- profiles that run it are SECProcesosExpXPerfil (IdExportar).
+CREATE TABLE IF NOT EXISTS "ExportarProceso" (
+    "IdKatios"        varchar(20)  NOT NULL,
+    "ID"              bigserial,
+    "IdProceso"       varchar(50)  NOT NULL,
+    "NombreReporte"   varchar(200),
+    "CodPlantilla"    varchar(30),
+    "xmlAtributos"    text,
+    "IdLorrinix"      varchar(20),
+    PRIMARY KEY ("IdKatios", "ID")
 );
 
 -- TBLParametros: the parameter lists of each company by group (WE8Generales TblParametros,
@@ -2440,6 +2677,12 @@ CREATE TABLE IF NOT EXISTS "SECOpciones" (
     "Aplicacion"    varchar(20),
     "Url"           varchar(200),
     "Orden"         integer DEFAULT 0,
+    -- Perfil.ActSecxPerfil: an option of IdElemento WCTIPO whose categories, joined, are a menu
+    -- button's IdSec gives the profile that button's control too (SecKatios' item named by its Llave).
+    "IdElemento"    varchar(50),
+    "Llave"         varchar(50),
+    "Categoria1" varchar(20) DEFAULT '', "Categoria2" varchar(20) DEFAULT '', "Categoria3" varchar(20) DEFAULT '',
+    "Categoria4" varchar(20) DEFAULT '', "Categoria5" varchar(20) DEFAULT '',
     PRIMARY KEY ("IdKatios", "IdSec")
 );
 CREATE TABLE IF NOT EXISTS "SECOpcionesXPerfil" (
@@ -2452,6 +2695,29 @@ CREATE TABLE IF NOT EXISTS "SECOpcionesXPerfil" (
     "IdLorrinix"    varchar(20),
     PRIMARY KEY ("IdKatios", "NomPerfil", "IdSec")
 );
+
+-- FRNKatios.obtenerSECOpcionesPag (ServGenerales CapturasXPerfil): the options under a form (IdForma
+-- its parent) of the application that the profile has: its captures (Tipo CAPTURA, SP_SECCapturas),
+-- its financial data (FINANCIERO, SP_SECFinancierosPag) or the others (SP_SECOpcionesMenuPag).
+CREATE OR REPLACE FUNCTION "SP_SECOpcionesMenuPag"("IdKatios" varchar, "IdAplicacion" varchar, "IdForma" varchar, "NomPerfil" varchar,
+    "Tipo" varchar DEFAULT NULL) RETURNS SETOF xml
+LANGUAGE sql STABLE AS $$
+SELECT xmlelement(name "OPCION", xmlattributes(o."IdSec" AS "IdSec", o."Descripcion" AS "Descripcion", o."Tipo" AS "Tipo", o."Url" AS "Url",
+        x."Seleccion" AS "Seleccion", x."JAutorizacion" AS "Autorizacion"))
+FROM "SECOpciones" o JOIN "SECOpcionesXPerfil" x ON x."IdKatios" = o."IdKatios" AND x."IdSec" = o."IdSec" AND x."NomPerfil" = $4
+WHERE o."IdKatios" = $1 AND o."Aplicacion" = $2 AND o."IdPadre" = $3
+  AND CASE WHEN $5 IS NULL THEN o."Tipo" NOT IN ('CAPTURA', 'FINANCIERO') ELSE o."Tipo" = $5 END
+ORDER BY o."Orden", o."IdSec" $$;
+CREATE OR REPLACE FUNCTION "SP_SECCapturas"("IdKatios" varchar, "IdAplicacion" varchar, "IdForma" varchar, "NomPerfil" varchar) RETURNS SETOF xml
+LANGUAGE sql STABLE AS $$ SELECT * FROM "SP_SECOpcionesMenuPag"($1, $2, $3, $4, 'CAPTURA') $$;
+CREATE OR REPLACE FUNCTION "SP_SECFinancierosPag"("IdKatios" varchar, "IdAplicacion" varchar, "IdForma" varchar, "NomPerfil" varchar) RETURNS SETOF xml
+LANGUAGE sql STABLE AS $$ SELECT * FROM "SP_SECOpcionesMenuPag"($1, $2, $3, $4, 'FINANCIERO') $$;
+
+-- SP_SECOpcionesMenuGeneral (FRNKatios.traerMenuDinamicoSECOpcionesGeneral, ServGenerales getMenu): the
+-- application's general options, those of its own company TECFINANZAS that the profile's name has
+-- there, below the root OPCION IDElemento="WE7" as SP_SECOpcionesMenu gives the company's.
+CREATE OR REPLACE FUNCTION "SP_SECOpcionesMenuGeneral"("IdKatios" varchar, "IdAplicacion" varchar, "NomPerfil" varchar) RETURNS SETOF text
+LANGUAGE sql STABLE AS $$ SELECT * FROM "SP_SECOpcionesMenu"('TECFINANZAS', $2, $3) $$;
 
 -- ClaEmpresas: the company's classification tree of offices (regions, zones, areas: Nivel1, Nivel2,
 -- Nivel3, "0" for a level not used); FRNKatios.get_ListaOficinas names each office's levels.
@@ -2476,6 +2742,21 @@ CREATE TABLE IF NOT EXISTS "KatiosAsociados" (
 -- LorrinixAsociados: the same table under its other name, as ServGenerales reads it.
 CREATE OR REPLACE VIEW "LorrinixAsociados" AS SELECT * FROM "KatiosAsociados";
 
+-- DetalleAsociados: a person's role as an associate of the company (TipoAsociado 0001 concession,
+-- 0002 sales agent, ...) with its values, DN2 the commission (FRNKatios.adicionarAsociado,
+-- cargarComision*, which the loan engine reads; Personas' SP_AUDetalleAsociados).
+CREATE TABLE IF NOT EXISTS "DetalleAsociados" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "TDoc"          varchar(5)   NOT NULL,
+    "NDoc"          varchar(30)  NOT NULL,
+    "TipoAsociado"  varchar(10)  NOT NULL,
+    "DN1" numeric(18,4) DEFAULT 0, "DN2" numeric(18,4) DEFAULT 0, "DN3" numeric(18,4) DEFAULT 0, "DN4" numeric(18,4) DEFAULT 0, "DN5" numeric(18,4) DEFAULT 0,
+    "DS1" varchar(200), "DS2" varchar(200), "DS3" varchar(200), "DS4" varchar(200), "DS5" varchar(200),
+    "Estado"        integer      DEFAULT 1,
+    "Adicionales"   text,
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "TipoAsociado")
+);
+
 -- ProcesosXPerfil: the state changes of a process that a profile may make (RNGral.CRUD_ProcesosxPerfil),
 -- with their rules and action; the process boards of a profile show those (SP_GETProcesosEmpresaV2Tbl).
 CREATE TABLE IF NOT EXISTS "ProcesosXPerfil" (
@@ -2490,6 +2771,96 @@ CREATE TABLE IF NOT EXISTS "ProcesosXPerfil" (
     "Accion"        varchar(50),
     PRIMARY KEY ("IdKatios", "NomPerfil", "IdProceso", "EstOrigen", "SubEstOrigen", "EstDestino", "SubEstDestino")
 );
+-- SECProcesosXPerfil: the same rows under the name and column names that RenveRex and WE8Generales'
+-- Perfil (ActSecxPerfil, the profile's PROCS) and FRNKatios' user processes use.
+CREATE OR REPLACE VIEW "SECProcesosXPerfil" AS SELECT "IdKatios", "IdKatios" AS "IdLorrinix", "NomPerfil", "IdProceso", "EstOrigen",
+    "SubEstOrigen" AS "SubEstadoOri", "EstDestino", "SubEstDestino" AS "SubEstadoDes", "XMLReglas", "Accion" FROM "ProcesosXPerfil";
+
+-- SecLorrinix: the application's secured items, one IdSec for each control of a form, the same for
+-- every company (Perfil.getPerfil lists them all with a profile's settings). SecxPerfil: the settings
+-- of a profile's items, and the SEC*XPerfil tables after it its other permissions: all rebuilt from
+-- the profile's document by Perfil.ActSecxPerfil (RenveRex and WE8Generales).
+CREATE TABLE IF NOT EXISTS "SecLorrinix" (
+    "IdSec"       varchar(20)  PRIMARY KEY,
+    "Aplicacion"  varchar(50)  NOT NULL,
+    "Forma"       varchar(50)  NOT NULL,
+    "Control"     varchar(50)  NOT NULL,
+    "IdElemento"  varchar(50),
+    "Descripcion" varchar(200)
+);
+-- SecKatios: the same table under its other name, as ActSecxPerfil reads it.
+CREATE OR REPLACE VIEW "SecKatios" AS SELECT * FROM "SecLorrinix";
+CREATE TABLE IF NOT EXISTS "SecxPerfil" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "NomPerfil"   varchar(50)  NOT NULL,
+    "IdSec"       varchar(20)  NOT NULL,
+    "Seleccion"   integer      DEFAULT 0,
+    "Autoriza1"   integer      DEFAULT 0,
+    "Autoriza2"   integer      DEFAULT 0,
+    "Valor"       numeric(18,2) DEFAULT 0,
+    "IdLorrinix"  varchar(20),
+    PRIMARY KEY ("IdKatios", "NomPerfil", "IdSec")
+);
+CREATE TABLE IF NOT EXISTS "SECFinancierosXPerfil" (
+    "IdKatios" varchar(20) NOT NULL, "NomPerfil" varchar(50) NOT NULL, "IdSec" varchar(20) NOT NULL, "Tipo" varchar(20), "Seleccion" integer,
+    "IdLorrinix" varchar(20)
+);
+CREATE TABLE IF NOT EXISTS "SECCauPerfil" (
+    "IdKatios" varchar(20) NOT NULL, "NomPerfil" varchar(50) NOT NULL, "XPath" varchar(500) NOT NULL, "IdLorrinix" varchar(20)
+);
+CREATE TABLE IF NOT EXISTS "SECFiltrosXPerfil" (
+    "IdKatios" varchar(20) NOT NULL, "NomPerfil" varchar(50) NOT NULL, "XPath" varchar(500) NOT NULL, "IdLorrinix" varchar(20)
+);
+CREATE TABLE IF NOT EXISTS "SECDocPerfil" (
+    "IdKatios" varchar(20) NOT NULL, "NomPerfil" varchar(50) NOT NULL, "Entidad" varchar(50) NOT NULL, "TipoEntidad" varchar(50) NOT NULL,
+    "XPath" varchar(500) NOT NULL, "Estado" varchar(50) NOT NULL DEFAULT '', "SubEstado" varchar(50) NOT NULL DEFAULT '', "IdLorrinix" varchar(20)
+);
+CREATE TABLE IF NOT EXISTS "SECActividadesXPerfil" (
+    "IdKatios" varchar(20) NOT NULL, "NomPerfil" varchar(50) NOT NULL, "IdProceso" varchar(50) NOT NULL, "Actividad" varchar(50) NOT NULL,
+    "IdLorrinix" varchar(20)
+);
+CREATE TABLE IF NOT EXISTS "SECExportarXPerfil" (
+    "IdKatios" varchar(20) NOT NULL, "NomPerfil" varchar(50) NOT NULL, "IdProceso" varchar(50) NOT NULL, "IdPlatilla" varchar(20),
+    "Tipo" varchar(20), "Codigo" varchar(50), "IdLorrinix" varchar(20)
+);
+CREATE TABLE IF NOT EXISTS "SECImportarXPerfil" (
+    "IdKatios" varchar(20) NOT NULL, "NomPerfil" varchar(50) NOT NULL, "IdProceso" varchar(50) NOT NULL, "IdPlatilla" varchar(20),
+    "Tipo" varchar(20), "Codigo" varchar(50), "IdLorrinix" varchar(20)
+);
+-- Demo rows: three items of the loans form; ADMINISTRADOR has two of them (the approval of a
+-- loan up to its amount, and the disbursement), the third (reversing a payment) it lacks.
+INSERT INTO "SecLorrinix" ("IdSec", "Aplicacion", "Forma", "Control", "Descripcion") VALUES
+    ('1001', 'PRESTAMOS', 'FRMPRESTAMO', 'BTNAPROBAR', 'Aprobar el prestamo'),
+    ('1002', 'PRESTAMOS', 'FRMPRESTAMO', 'BTNDESEMBOLSAR', 'Desembolsar el prestamo'),
+    ('1003', 'PRESTAMOS', 'FRMPRESTAMO', 'BTNREVERSAR', 'Reversar un pago')
+ON CONFLICT DO NOTHING;
+INSERT INTO "SecxPerfil" ("IdKatios", "NomPerfil", "IdSec", "Seleccion", "Autoriza1", "Autoriza2", "Valor") VALUES
+    ('DEMO', 'ADMINISTRADOR', '1001', 1, 1, 0, 50000000),
+    ('DEMO', 'ADMINISTRADOR', '1002', 1, 0, 0, 0)
+ON CONFLICT DO NOTHING;
+
+-- TBLPlantillasI: the company's import templates of each process (IdProceso), with their load type
+-- (TCargue, 2 loads data) and format document (FRNKatios' imports and their template lists); a bank
+-- line's templates are CuentasLinea.IdPlantilla, ids split by commas (SPLIT), of process CUENTAS.
+CREATE TABLE IF NOT EXISTS "TBLPlantillasI" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "IdProceso"   varchar(50)  NOT NULL,
+    "IdPlantilla" varchar(20)  NOT NULL,
+    "Descripcion" varchar(200),
+    "TCargue"     varchar(10),
+    "Formato"     text,
+    "IdLorrinix"  varchar(20),
+    PRIMARY KEY ("IdKatios", "IdProceso", "IdPlantilla")
+);
+-- SPLIT: the values of a list by its separator (SELECT VALUE FROM SPLIT(',', @Lista)); lower case, as
+-- the stand-in sends a function in FROM under a name that no table declares.
+CREATE OR REPLACE FUNCTION split("Separador" varchar, "Lista" varchar) RETURNS TABLE(value varchar)
+LANGUAGE sql IMMUTABLE AS $$ SELECT trim(v) FROM unnest(string_to_array($2, $1)) v $$;
+INSERT INTO "TBLPlantillasI" ("IdKatios", "IdProceso", "IdPlantilla", "Descripcion", "TCargue", "Formato") VALUES
+    ('DEMO', 'CUENTAS', 'EXT', 'Extracto del banco', '2', '<FORMATO SEPARADOR=";"><CAMPO ID="1" NOMBRE="Fecha"/><CAMPO ID="2" NOMBRE="Valor"/></FORMATO>'),
+    ('DEMO', 'CUENTAS', 'MOV', 'Movimientos del dia', '2', '<FORMATO SEPARADOR=","><CAMPO ID="1" NOMBRE="Referencia"/><CAMPO ID="2" NOMBRE="Valor"/></FORMATO>'),
+    ('DEMO', 'CUENTAS', 'TAR', 'Extracto de tarjeta', '1', '<FORMATO SEPARADOR=";"><CAMPO ID="1" NOMBRE="Tarjeta"/></FORMATO>')
+ON CONFLICT DO NOTHING;
 
 -- TEstadosXActividad: the states of each process's activities (FRNKatios.empresa_EstadosPosibles),
 -- with the documents of the people allowed to move them (CedulasPermisos, empty for anyone).
@@ -2685,9 +3056,9 @@ CREATE TABLE IF NOT EXISTS "ProyCausarDetalle" (
 
 -- Demo rows: the demo loan 990001's first two installments billed, each by its journal entry (numbered
 -- far past the journal's counter) with the lines it posted.
-INSERT INTO "Diario" ("IdKatios", "IdDiario", "FechaEfectiva", "FechaDia", "TDoc", "NDoc", "IdTrx", "Valor", "Cuenta", "Nombre", "Memo", "Ref2") VALUES
-    ('DEMO', 9000001, '2026-01-31', '2026-01-31', 'CC', '79000001', '0070', 475000, '6901', 'CC-79000001', 'Causacion cuota 1 prestamo 990001', 'CAUSADO'),
-    ('DEMO', 9000002, '2026-02-28', '2026-02-28', 'CC', '79000001', '0070', 468000, '6901', 'CC-79000001', 'Causacion cuota 2 prestamo 990001', 'CAUSADO')
+INSERT INTO "Diario" ("IdKatios", "IdDiario", "FechaEfectiva", "FechaDia", "TDoc", "NDoc", "IdTrx", "Valor", "Cuenta", "Nombre", "Memo", "Ref2", "Ctivo") VALUES
+    ('DEMO', 9000001, '2026-01-31', '2026-01-31', 'CC', '79000001', '0070', 475000, '6901', 'CC-79000001', 'Causacion cuota 1 prestamo 990001', 'CAUSADO', 1),
+    ('DEMO', 9000002, '2026-02-28', '2026-02-28', 'CC', '79000001', '0070', 468000, '6901', 'CC-79000001', 'Causacion cuota 2 prestamo 990001', 'CAUSADO', 2)
 ON CONFLICT DO NOTHING;
 INSERT INTO "ProyCausarDetalle" ("IdKatios", "Proyecto", "IdPrestamo", "NoCuota", "ValorCuota", "ValorCapital", "ValorInteres", "StatusDetalle", "IdDiario") VALUES
     ('DEMO', 'CAUSA-2026-01', 990001, 1, 475000, 375000, 100000, 1, 9000001),

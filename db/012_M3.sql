@@ -266,6 +266,7 @@ CREATE TABLE IF NOT EXISTS "M3GENERALES" (
     -- ConfigOffline (JSON): the process types a till records offline and the changes of state an
     -- offline ticket goes through when it reaches the server (RegistroEventoM3OffLine).
     "ConfigOffline" text,
+    "Impuestos"     text,           -- the taxes an e-invoice shows at zero at worst (<IMPUESTOS>, FacturaEMX.GetImpuestosFromM3GENERALES)
     PRIMARY KEY ("IdLorrinix", "Nombre")
 );
 
@@ -527,6 +528,30 @@ CREATE TABLE IF NOT EXISTS "M3DETCONDIPROMO" (
     PRIMARY KEY ("IdKatios", "IdPromocion", "IdCondicion", "Concepto")
 );
 
+-- The other classifications of a process's items (RNOTClasificaciones, action CLA): one row a line.
+CREATE TABLE IF NOT EXISTS "M3OtClasificaciones" (
+    "IdKatios"    varchar(20)   NOT NULL,
+    "IdM3"        varchar(50)   NOT NULL,
+    "TMIdProceso" varchar(50)   NOT NULL,
+    "ID"          integer       NOT NULL,
+    "IdProducto"  varchar(50),
+    "Valor"       numeric(18,2) NOT NULL DEFAULT 0,
+    "Nombre"      varchar(200),
+    "Cantidad"    bigint        NOT NULL DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "IdM3", "TMIdProceso", "ID")
+);
+
+-- The picking rules (RNMotorSurtido, action SURT) that an activity's JConfiguration lists in
+-- ReglasSurtido: NombreRegla TIENDA_CP or TIENDA_MAY_CANTIDAD, Parametros <PARAMETROS> with COMPLETO
+-- and TIENDAS.
+CREATE TABLE IF NOT EXISTS "M3ReglasSurtido" (
+    "IdLorrinix"  varchar(20) NOT NULL,
+    "IdRegla"     varchar(20) NOT NULL,
+    "NombreRegla" varchar(50) NOT NULL,
+    "Parametros"  xml,
+    PRIMARY KEY ("IdLorrinix", "IdRegla")
+);
+
 -- The activities of the store and the process types under each, with the dynamic fields each
 -- activity asks for.
 CREATE TABLE IF NOT EXISTS "M3TActividadesProcesos" (
@@ -604,6 +629,7 @@ CREATE TABLE IF NOT EXISTS "M3NotificacionesXHub" (
     "Condiciones" text         NOT NULL DEFAULT '{}',
     "Data"        text,
     "ConfImp"     text,
+    "IdLorrinix"  varchar(20),  -- ServGenerales RNBPM.GetCondiciones reads the row by it
     PRIMARY KEY ("IdKatios", "IdRep", "IDUbicacion", "IdHub")
 );
 
@@ -630,6 +656,26 @@ CREATE TABLE IF NOT EXISTS "M3ProcOffline2" (
     "MSJError"   text,
     "Archivo"    varchar(300),
     PRIMARY KEY ("IdKatios", "IdM3", "IDProceso")
+);
+-- The balance runs of a process (AddProcesosSaldos), as the offline queue keeps its tickets.
+CREATE TABLE IF NOT EXISTS "M3ProcSaldos" (
+    "IdKatios"   varchar(20)  NOT NULL,
+    "IdM3"       varchar(50)  NOT NULL,
+    "IDProceso"  varchar(50)  NOT NULL,
+    "FechaIni"   timestamp,
+    "FechaFin"   timestamp,
+    "Procesada"  varchar(5)   NOT NULL DEFAULT '0',
+    "MSJError"   text,
+    PRIMARY KEY ("IdKatios", "IdM3", "IDProceso")
+);
+
+-- The notification setup of a validation key (ClaveValidacion): XmlConfig holds PROCESO with its
+-- CANAL elements (ID, FIJOS/PERFILES with NOTIFICA), read by RNNotificacionAPP.
+CREATE TABLE IF NOT EXISTS "M3NotificacionConfig" (
+    "IdKatios"        varchar(20)  NOT NULL,
+    "ClaveValidacion" varchar(50)  NOT NULL,
+    "XmlConfig"       text         NOT NULL,
+    PRIMARY KEY ("IdKatios", "ClaveValidacion")
 );
 
 -- One-use authorisation codes of an account (their hash), from when they were issued.
@@ -946,8 +992,8 @@ CREATE OR REPLACE FUNCTION "GET_M3PrdListaByClasificacion"("IDKATIOS" varchar, "
 RETURNS SETOF text LANGUAGE sql STABLE AS $$
     SELECT "M3XmlGrp"("IDKATIOS", p."SKP1", NULL, '-1', NULL, false)
       FROM "M3PRDGRP" p WHERE p."IdKatios" = "IDKATIOS" AND p."Estado"
-       AND ("CLASIFICACION" = ANY (string_to_array(replace(p."CLASIFICACION", ' ', ''), ','))
-            OR EXISTS (SELECT 1 FROM "M3PRDADICIONALES" a WHERE a."IdKatios" = p."IdKatios" AND a."SKP1" = p."SKP1" AND a."Valor" = "CLASIFICACION"))
+       AND ("GET_M3PrdListaByClasificacion"."CLASIFICACION" = ANY (string_to_array(replace(p."CLASIFICACION", ' ', ''), ','))
+            OR EXISTS (SELECT 1 FROM "M3PRDADICIONALES" a WHERE a."IdKatios" = p."IdKatios" AND a."SKP1" = p."SKP1" AND a."Valor" = "GET_M3PrdListaByClasificacion"."CLASIFICACION"))
      ORDER BY p."Nombre"
 $$;
 
@@ -1061,6 +1107,98 @@ RETURNS SETOF text LANGUAGE sql STABLE AS $$
       FROM "M3CLASIFICA" c WHERE c."IdKatios" = "IDKATIOS" AND c."Tipo" = "GET_M3CLASIFICACION"."TIPO"
     HAVING count(*) > 0
 $$;
+
+-- The whole catalogue: every code of every item (GetAllCodsPRD), every family (M3_GetAllProductos),
+-- and the items whose SKU or name holds the filter (getProductos; its caller names no company).
+CREATE OR REPLACE FUNCTION "M3_GetAllCodsPRS"("IDKATIOS" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlagg(xmlelement(name "M3CodsXPRD", xmlattributes(c."IdCodigo" AS "IdCodigo", c."SKU" AS "SKU", c."Lote" AS "LOTE",
+               c."Valor" AS "Valor", c."Cantidad" AS "Cantidad")) ORDER BY c."SKU", c."IdCodigo") FROM "M3CodsXPRD" c WHERE c."IdKatios" = $1))::text
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_GetAllProductos"("IdLorrinix" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT '<RESPUESTA>' || coalesce(string_agg("M3XmlGrp"($1, p."SKP1", NULL, '-1', NULL, false), '' ORDER BY p."SKP1"), '') || '</RESPUESTA>'
+      FROM "M3PRDGRP" p WHERE p."IdKatios" = $1
+$$;
+
+CREATE OR REPLACE FUNCTION "GET_PRODUCTOS"("FILTRO" varchar DEFAULT NULL)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlagg(xmlelement(name "M3PRDGENERAL", xmlattributes(g."IdKatios" AS "IDKATIOS", g."SKU" AS "SKU", g."Lote" AS "LOTE",
+               g."NOMBRE1" AS "NOMBRE1", g."SKP1" AS "SKP1", g."Tipo" AS "TIPO")) ORDER BY g."IdKatios", g."SKU")
+        FROM "M3PRDGENERAL" g WHERE coalesce($1, '') = '' OR g."SKU" ILIKE '%' || $1 || '%' OR g."NOMBRE1" ILIKE '%' || $1 || '%'))::text
+$$;
+
+-- An item by its SKU whose type starts with the letter the caller takes from it (post_M3PrdBySKU).
+CREATE OR REPLACE FUNCTION "post_M3PrdBySKU"("IDKATIOS" varchar, "SKU" varchar, "TIPO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "M3XmlGrp"($1, g."SKP1", g."SKU", '-1', NULL, false)
+      FROM "M3PRDGENERAL" g WHERE g."IdKatios" = $1 AND g."SKU" = $2 AND coalesce(g."Tipo", '') ILIKE coalesce($3, '') || '%'
+$$;
+
+-- The web catalogue's sync of a location: the items that its processes moved since its last sync
+-- (M3Ubicaciones.FechaUltTrxInte), as JSON with their stock there; updateFechaUltTrxIntexUbic marks
+-- the sync done.
+CREATE OR REPLACE FUNCTION "getSKUByUbicFecha"("idKatios" varchar, "idUbicacion" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT coalesce(json_agg(json_build_object('SKU', x."IdProducto", 'LOTE', x."Lote", 'CANTIDAD',
+               (SELECT coalesce(sum(s."Valor"::numeric), 0) FROM "M3SaldosItemUb" s WHERE s."IdKatios" = $1 AND s."Ubicacion" = $2 AND s."Item" = x."IdProducto"
+                   AND s."Lote" = x."Lote" AND s."Concepto" = 'CANTIDAD')) ORDER BY x."IdProducto"), '[]')::text
+      FROM (SELECT DISTINCT e."IdProducto", coalesce(e."Lote", '1') "Lote" FROM "M3PEncItems" e
+              JOIN "M3Procesos" p ON p."IdKatios" = e."IdKatios" AND p."IdM3" = e."IdM3" AND p."TMIdProceso" = e."TMIdProceso"
+             WHERE e."IdKatios" = $1 AND p."Ubic1" = $2
+               AND p."Fecha" > coalesce((SELECT u."FechaUltTrxInte" FROM "M3Ubicaciones" u WHERE u."IdKatios" = $1 AND u."IDUbicacion" = $2), '-infinity')) x
+$$;
+
+-- The location whose stock serves a location (action CUBICINV), itself when none is set.
+CREATE OR REPLACE FUNCTION "M3_CUbicXInventario"("IDKATIOS" varchar, "IDUBICACION" numeric)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlattributes(coalesce((SELECT i."IDUbiInventario" FROM "M3UbiInventario" i
+               WHERE i."IdKatios" = $1 AND i."IDUbicacion" = $2::text), $2::text) AS "UBICACION"))::text
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_AddM3OtClasificaciones"("iIdLorrinix" varchar, "iIdM3" varchar, "iTMIdProceso" varchar, "iID" integer, "iIdProducto" varchar,
+    "iValor" numeric, "iNombre" varchar, "iCantidad" bigint)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3OtClasificaciones" VALUES ($1, $2, $3, $4, $5, coalesce($6, 0), $7, coalesce($8, 0))
+    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "ID") DO UPDATE SET "IdProducto" = EXCLUDED."IdProducto", "Valor" = EXCLUDED."Valor",
+        "Nombre" = EXCLUDED."Nombre", "Cantidad" = EXCLUDED."Cantidad"
+    RETURNING NULL::text
+$$;
+
+-- The picking rules' stock of an order's lines: at the store of the order's postal code (its
+-- dynamic field CodPostal, the store's CodPostal or COD_POSTALES), or at every active store.
+CREATE OR REPLACE FUNCTION "M3XmlProductosUbic"(pk varchar, pidm3 varchar, pproceso varchar, pubic varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlagg(xmlelement(name "Producto", xmlattributes(e."ID" AS "IdEnc", e."IdProducto" AS "SKU", pubic AS "Ubicacion",
+               (SELECT coalesce(sum(s."Valor"::numeric), 0) FROM "M3SaldosItemUb" s WHERE s."IdKatios" = pk AND s."Ubicacion" = pubic AND s."Item" = e."IdProducto"
+                   AND s."Lote" = coalesce(e."Lote", '1') AND s."Concepto" = 'CANTIDAD') AS "Cantidad")) ORDER BY e."ID")
+      FROM "M3PEncItems" e WHERE e."IdKatios" = pk AND e."IdM3" = pidm3 AND e."TMIdProceso" = pproceso
+$$;
+
+CREATE OR REPLACE FUNCTION "reglaTIENDA_CP"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT "M3XmlProductosUbic"($1, $2, $3, u."IDUbicacion")
+        FROM "M3Ubicaciones" u, "M3PDinamicas" d
+       WHERE u."IdKatios" = $1 AND u."Estado" = 1 AND d."IdKatios" = $1 AND d."IdM3" = $2 AND d."TMIdProceso" = $3 AND upper(d."Nombre") = 'CODPOSTAL'
+         AND (u."CodPostal" = d."Valor" OR EXISTS (SELECT 1 FROM "M3UbiAdicionales" a WHERE a."IdKatios" = u."IdKatios" AND a."IDUbicacion" = u."IDUbicacion"
+              AND a."Atributo" = 'COD_POSTALES' AND d."Valor" = ANY (string_to_array(replace(a."Valor", ' ', ''), ','))))
+       ORDER BY u."IDUbicacion" LIMIT 1))::text
+$$;
+
+CREATE OR REPLACE FUNCTION "reglaTIENDA_MAY_CANTIDAD"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlagg(xmlelement(name "Ubicacion", xmlattributes(u."IDUbicacion" AS "IDUbicacion"),
+               "M3XmlProductosUbic"($1, $2, $3, u."IDUbicacion")) ORDER BY u."IDUbicacion")
+        FROM "M3Ubicaciones" u WHERE u."IdKatios" = $1 AND u."Estado" = 1))::text
+$$;
+
+CREATE OR REPLACE FUNCTION "updateFechaUltTrxIntexUbic"("idKatios" varchar, "idUbicacion" varchar)
+RETURNS void LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "M3Ubicaciones" SET "FechaUltTrxInte" = localtimestamp WHERE "IdKatios" = $1 AND "IDUbicacion" = $2;
+    IF NOT FOUND THEN RAISE EXCEPTION 'La ubicacion % no existe', $2; END IF;
+END $$;
 
 -- The image server of the company: the CUNAIMGS row of its application versions.
 CREATE TABLE IF NOT EXISTS "TVersionApl" (
@@ -1238,8 +1376,8 @@ INSERT INTO "M3ListaPrecios" VALUES ('DEMO', '1', 'Lista general', 1, 'GENERAL')
 INSERT INTO "M3ConfigLP" VALUES ('DEMO', '*', '1', NULL), ('DEMO', '2', '2', '{"DIAS":"SAB,DOM"}') ON CONFLICT DO NOTHING;
 INSERT INTO "TVersionApl" VALUES ('DEMO', 'CUNAIMGS', 'http', '127.0.0.1:8080/Storage', '1') ON CONFLICT DO NOTHING;
 INSERT INTO "M3SKPlantilla" VALUES
-    ('DEMO', 'PRD', '1', 'Producto de la tienda', 6, 'CUNA_PRD', '{"CARACTERES":"6","SKP2":{"Data":[{"Cod":"250G","Desc":"250 gramos"},{"Cod":"350ML","Desc":"350 mililitros"}]},"SKP3":{"Data":{"Atri":"PRESENTACIONES"}}}'),
-    ('DEMO', 'PAQ', '1', 'Paquete de productos', 6, 'CUNA_PRD', '{"CARACTERES":"6"}')
+    ('DEMO', 'PRD', '1', 'Producto de la tienda', 6, 1, '{"CARACTERES":"6","SKP2":{"Data":[{"Cod":"250G","Desc":"250 gramos"},{"Cod":"350ML","Desc":"350 mililitros"}]},"SKP3":{"Data":{"Atri":"PRESENTACIONES"}}}'),
+    ('DEMO', 'PAQ', '1', 'Paquete de productos', 6, 1, '{"CARACTERES":"6"}')
 ON CONFLICT DO NOTHING;
 
 INSERT INTO "M3PRDGRP" VALUES
@@ -1285,6 +1423,12 @@ INSERT INTO "M3SaldosItemUb" ("IdKatios", "Ubicacion", "Item", "Lote", "Concepto
     ('DEMO', '2', 'CAF250', '1', 'CANTIDAD', '15'), ('DEMO', '2', 'TAZ350', '1', 'CANTIDAD', '8'),
     ('DEMO', '1', 'CAF250', '1', 'COSTO', '70'), ('DEMO', '1', 'TAZ350', '1', 'COSTO', '35')
 ON CONFLICT DO NOTHING;
+-- FM reads its stock from Comerssia (M3GetCantidadBySKP1, stubs/Comerssia), by the reference of
+-- family, SKP2 and SKP3; NIETO's rows are in db/019_Websites.sql beside its Katios row.
+INSERT INTO "Katios" ("IdKatios", "Empresa", "IUEmpresa", "BaseDatos") VALUES ('FM', 'FM', '900000007', 'sistema') ON CONFLICT DO NOTHING;
+INSERT INTO "M3PRDGRP" VALUES ('FM', 'FMCAM', 'PRD', 'Camisa basica', 'FM', NULL, NULL, 0, true) ON CONFLICT DO NOTHING;
+INSERT INTO "M3PRDGENERAL" VALUES ('FM', 'FMCAMAZM', '1', 'Camisa basica azul M', '4101', '4102', '6101', NULL, 'FMCAM', 'AZUL', 'M', NULL, NULL, 'PRD', NULL) ON CONFLICT DO NOTHING;
+INSERT INTO "M3SaldosItemUb" ("IdKatios", "Ubicacion", "Item", "Lote", "Concepto", "Valor") VALUES ('FM', '1', 'FMCAMAZM', '1', 'CANTIDAD', '3') ON CONFLICT DO NOTHING;
 INSERT INTO "M3CLASIFICA" VALUES
     ('DEMO', 'TIENDA', 'BEBIDAS', 'Bebidas', 'CATEGORIA', 'ECOMMERCE'),
     ('DEMO', 'TIENDA', 'ACCESORIOS', 'Accesorios', 'CATEGORIA', 'ECOMMERCE')
@@ -1296,8 +1440,8 @@ INSERT INTO "M3FormasPago" VALUES
     ('DEMO', 1, 'Efectivo', '{"CAMBIO":"1"}', '{"TIPO":"EFECTIVO"}', '{"IdPagFe":"01","Descripcion":"Efectivo"}'),
     ('DEMO', 2, 'Tarjeta', '{"CAMBIO":"0"}', '{"TIPO":"TARJETA","PINPAD":"BBVA"}', '{"IdPagFe":"04","Descripcion":"Tarjeta de credito"}'),
     ('DEMO', 3, 'Pago en linea', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MP"}', '{"IdPagFe":"03","Descripcion":"Transferencia electronica de fondos"}'),
-    ('DEMO', 5, 'Liga de pago MIT', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MIT"}', '04'),
-    ('DEMO', 13, 'Tarjeta en linea BBVA', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"BBVA"}', '04')
+    ('DEMO', 5, 'Liga de pago MIT', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"MIT"}', '{"IdPagFe":"04","Descripcion":"Tarjeta de credito"}'),
+    ('DEMO', 13, 'Tarjeta en linea BBVA', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"BBVA"}', '{"IdPagFe":"04","Descripcion":"Tarjeta de credito"}')
 ON CONFLICT DO NOTHING;
 -- The online forms' gateways (their payment stand-ins answer unpaid: stubs/IMIT, stubs/IMP,
 -- stubs/BbvaSdk; Mercado Pago's payment notices are read from stubs/MercadoPago).
@@ -1353,7 +1497,9 @@ RETURNS xml LANGUAGE sql STABLE AS $$
            (SELECT xmlagg(xmlelement(name "M3PRecepcion", xmlattributes(r."IdRecepcion" AS "IdRecepcion", r."IdEnc" AS "IdEnc", r."Cantidad" AS "Cantidad", r."Fecha" AS "Fecha", r."Estado" AS "Estado")) ORDER BY r."IdRecepcion")
               FROM "M3PRECEPCION" r WHERE r."IdKatios" = pk AND r."IdM3" = p."IdM3" AND r."TMIdProceso" = p."TMIdProceso"),
            (SELECT xmlagg(xmlelement(name "M3PerXProceso", xmlattributes(x."TipoPersona" AS "TipoPersona", x."Tdoc" AS "Tdoc", x."Ndoc" AS "Ndoc", x."Nombre" AS "Nombre")) ORDER BY x."TipoPersona")
-              FROM "M3PerXProceso" x WHERE x."IdKatios" = pk AND x."IdM3" = p."IdM3" AND x."TMIdProceso" = p."TMIdProceso"))
+              FROM "M3PerXProceso" x WHERE x."IdKatios" = pk AND x."IdM3" = p."IdM3" AND x."TMIdProceso" = p."TMIdProceso"),
+           (SELECT xmlagg(xmlelement(name "M3OtClasificaciones", xmlattributes(o."ID" AS "ID", o."IdProducto" AS "IdProducto", o."Valor" AS "Valor", o."Nombre" AS "Nombre", o."Cantidad" AS "Cantidad")) ORDER BY o."ID")
+              FROM "M3OtClasificaciones" o WHERE o."IdKatios" = pk AND o."IdM3" = p."IdM3" AND o."TMIdProceso" = p."TMIdProceso"))
       FROM "M3Procesos" p
       LEFT JOIN "TProcesos" t ON t."IDKatios" = p."IdKatios" AND t."IDProceso" = p."TMIdProceso" AND t."Ctivo" = p."IdM3"
      WHERE p."IdKatios" = pk AND p."IdM3" = pidm3 AND p."TMIdProceso" = pproceso
@@ -1996,6 +2142,54 @@ RETURNS text LANGUAGE sql STABLE AS $$
         FROM "M3ENCPROMO" e WHERE e."IdKatios" = $1 AND e."Estado" AND localtimestamp BETWEEN coalesce(e."Inicio", '-infinity') AND coalesce(e."Vigencia", 'infinity')))::text
 $$;
 
+-- RNM3Maestro.addPromocion's steps, each inside the caller's transaction: insert or update the header,
+-- a group of conditions, a condition and its detail; m3_auDetCondiPromo (addDetCondiPromo) one detail.
+CREATE OR REPLACE FUNCTION "M3_ADDM3ENCPROMO"("IDKATIOS" varchar, "IDPROMOCION" integer, "NOMBRE" varchar, "TIPO" varchar, "TIPO2" varchar, "VIGENCIA" timestamp,
+    "ESTADO" boolean, "JADICIONALES" text, "INICIO" timestamp, "ESAPLCUPON" boolean)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3ENCPROMO" VALUES ($1, $2, $3, $4, $5, $9, $6, coalesce($7, true), $8, coalesce($10, false))
+    ON CONFLICT ("IdKatios", "IdPromocion") DO UPDATE SET "Nombre" = EXCLUDED."Nombre", "Tipo" = EXCLUDED."Tipo", "Tipo2" = EXCLUDED."Tipo2", "Inicio" = EXCLUDED."Inicio",
+        "Vigencia" = EXCLUDED."Vigencia", "Estado" = EXCLUDED."Estado", "JAdicionales" = EXCLUDED."JAdicionales", "EsAplCupon" = EXCLUDED."EsAplCupon"
+    RETURNING NULL::text
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_ADDM3CONDIAGRUPACION"("IDKATIOS" varchar, "IDPROMOCION" integer, "IDAGRUPACION" integer, "CONDIONES" text, "OPERADO" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3CONDIAGRUPACION" VALUES ($1, $2, $3, $4, $5)
+    ON CONFLICT ("IdKatios", "IdPromocion", "IdAgrupacion") DO UPDATE SET "IdCondiciones" = EXCLUDED."IdCondiciones", "Operador" = EXCLUDED."Operador"
+    RETURNING NULL::text
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_ADDM3CONDIPROMO"("IDKATIOS" varchar, "IDPROMOCION" integer, "IDCONDICION" integer, "CONCEPTO" text, "VALOR" varchar, "JADICIONALES" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3CONDIPROMO" VALUES ($1, $2, $3, $4, $5, $6)
+    ON CONFLICT ("IdKatios", "IdPromocion", "IdCondicion") DO UPDATE SET "Concepto" = EXCLUDED."Concepto", "Valor" = EXCLUDED."Valor", "JAdicionales" = EXCLUDED."JAdicionales"
+    RETURNING NULL::text
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_ADDM3DETCONDIPROMO"("IDKATIOS" varchar, "IDPROMOCION" integer, "IDCONDICION" integer, "CONCEPTO" text, "VALOR" varchar, "JADICIONALES" varchar)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "M3CONDIPROMO" c WHERE c."IdKatios" = $1 AND c."IdPromocion" = $2 AND c."IdCondicion" = $3) THEN
+        RAISE EXCEPTION 'La condicion % de la promocion % no existe', $3, $2;
+    END IF;
+    INSERT INTO "M3DETCONDIPROMO" VALUES ($1, $2, $3, $4, $5, $6)
+    ON CONFLICT ("IdKatios", "IdPromocion", "IdCondicion", "Concepto") DO UPDATE SET "Valor" = EXCLUDED."Valor", "JAdicionales" = EXCLUDED."JAdicionales";
+END $$;
+
+CREATE OR REPLACE FUNCTION "m3_auDetCondiPromo"("ID_LORRINIX" varchar, "ID_PROMOCION" integer, "ID_CONDICION" integer, "CONCEPTO" varchar, "VALOR" varchar, "JADICIONALES" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$ SELECT "M3_ADDM3DETCONDIPROMO"($1, $2, $3, $4, $5, $6) $$;
+
+-- RNM3Maestro.addParametros: a value of a parameter group; the caller names no company, so it is
+-- the application's own (TECFINANZAS, as TblParametros reads them), at the group's next level.
+CREATE OR REPLACE FUNCTION "M3_ADDTBLPARAMETROS"("GRUPO" varchar, "DESCRIPCION" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "TBLParametros" ("IdKatios", "Grupo", "Nivel", "Descripcion", "Valor")
+    SELECT 'TECFINANZAS', $1, (coalesce(max(CASE WHEN t."Nivel" ~ '^[0-9]+$' THEN t."Nivel"::int END), 0) + 1)::text, $2, $2
+      FROM "TBLParametros" t WHERE t."IdKatios" = 'TECFINANZAS' AND t."Grupo" = $1
+    RETURNING NULL::text
+$$;
+
 -- The process types of an activity, and the dynamic fields an activity (and process) asks for.
 CREATE OR REPLACE FUNCTION "get_TiposProceso"("IDKATIOS" varchar, "ACTIVIDAD" varchar DEFAULT 'Ventas')
 RETURNS SETOF text LANGUAGE sql STABLE AS $$
@@ -2083,6 +2277,19 @@ INSERT INTO "M3ENCPROMO" VALUES ('DEMO', 1, 'Taza al 10%', 'DESCUENTO', 'PORCENT
 INSERT INTO "M3CONDIAGRUPACION" VALUES ('DEMO', 1, 1, '1', 'Y') ON CONFLICT DO NOTHING;
 INSERT INTO "M3CONDIPROMO" VALUES ('DEMO', 1, 1, 'SKU', 'TAZ350', NULL) ON CONFLICT DO NOTHING;
 INSERT INTO "M3DETCONDIPROMO" VALUES ('DEMO', 1, 1, 'CANTIDADMINIMA', '1', NULL) ON CONFLICT DO NOTHING;
+-- A web order moves on to its picking (SURT: the store of its postal code, else the stores with
+-- most stock, as a PKG process in the spool), to the store whose stock serves it (CUBICINV), or has
+-- its other classifications registered (CLA).
+INSERT INTO "M3ReglasSurtido" VALUES
+    ('DEMO', '1', 'TIENDA_CP', '<PARAMETROS><COMPLETO>true</COMPLETO></PARAMETROS>'),
+    ('DEMO', '2', 'TIENDA_MAY_CANTIDAD', '<PARAMETROS><COMPLETO>false</COMPLETO><TIENDAS>1,2</TIENDAS></PARAMETROS>')
+ON CONFLICT DO NOTHING;
+UPDATE "M3TActividadesProcesos" SET "JConfiguracion" = '{"ReglasSurtido":"1,2"}' WHERE "IdLorrinix" = 'DEMO' AND "IdProceso" = 'PedidoWeb' AND "JConfiguracion" IS NULL;
+INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
+    ('DEMO', 'PedidoWeb', 'Activo', 'Pedido', 'Activo', 'Surtido', 'PROCESO', 'SURT', '3035'),
+    ('DEMO', 'PedidoWeb', 'Activo', 'Surtido', 'Activo', 'Inventario', 'PROCESO', 'CUBICINV', '3035'),
+    ('DEMO', 'PedidoWeb', 'Activo', 'Pedido', 'Activo', 'Clasificado', 'PROCESO', 'CLA', '3035')
+ON CONFLICT DO NOTHING;
 INSERT INTO "M3DatosFacturacion" ("IdKatios", "RFC", "RazonSocial", "RegFiscal", "CodPostal") VALUES ('DEMO', 'RUAA800101AB1', 'Ana Ruiz', '612', '06000') ON CONFLICT DO NOTHING;
 
 -- ============================================================ procedures: loyalty accounts
@@ -2357,13 +2564,79 @@ RETURNS SETOF text LANGUAGE sql STABLE AS $$
     SELECT "FEXmlUbicacion"("IDKATIOS", x."IDUbicacion")::text FROM (SELECT DISTINCT "IDUbicacion" FROM "FESeriesXUbic" WHERE "IdKatios" = "IDKATIOS") x ORDER BY x."IDUbicacion"
 $$;
 
--- CancelarFE: the journals stamped with these UUIDs (a comma-separated list) lose their mark; answers
--- the processes of those journals (IdM3, comma-separated).
+-- CancelarFE by FOLIO: the UUIDs of the documents with these folios (FOLIO or SERIE-FOLIO, comma-separated),
+-- as RESPUESTA/Folios/Folio (none found: an empty Folios).
+CREATE OR REPLACE FUNCTION "getUUIDfromFolio"("IDKATIOS" varchar, "FOLIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlelement(name "Folios", xmlagg(xmlelement(name "Folio", xmlattributes(x.uuid AS "UUID")))))::text FROM (SELECT DISTINCT u."Valor" AS uuid
+      FROM "DiarioAdicionales" f JOIN "DiarioAdicionales" u ON u."IdKatios" = f."IdKatios" AND u."IdDiario" = f."IdDiario" AND u."Atributo" = 'UUID'
+      LEFT JOIN "DiarioAdicionales" s ON s."IdKatios" = f."IdKatios" AND s."IdDiario" = f."IdDiario" AND s."Atributo" = 'SERIE'
+     WHERE f."IdKatios" = "IDKATIOS" AND f."Atributo" = 'FOLIO'
+       AND (f."Valor" = ANY (string_to_array(replace("FOLIOS", ' ', ''), ',')) OR s."Valor" || '-' || f."Valor" = ANY (string_to_array(replace("FOLIOS", ' ', ''), ',')))) x
+$$;
+
+-- CancelarFE: the journals stamped with these UUIDs (a comma-separated list; cancelled by FOLIO, the
+-- folios, as getUUIDfromFolio reads them) lose their mark; answers the processes of those journals (IdM3, comma-separated).
 CREATE OR REPLACE FUNCTION "desmarcarFEGeneradaV2"("IDKATIOS" varchar, "UUID" varchar)
 RETURNS SETOF text LANGUAGE sql AS $$
     WITH d AS (UPDATE "Diario" d SET "Dato2" = '', "Dato3" = '' WHERE d."IdKatios" = "IDKATIOS" AND d."Dato3" <> ''
-                  AND upper(d."Dato3") = ANY (string_to_array(upper(replace("UUID", ' ', '')), ',')) RETURNING d."IdDiario"::varchar AS id)
+                  AND (upper(d."Dato3") = ANY (string_to_array(upper(replace("UUID", ' ', '')), ','))
+                       OR upper(d."Dato3") IN (SELECT upper(f."UUID") FROM "getUUIDfromFolio"("IDKATIOS", "UUID") g, xmltable('/RESPUESTA/Folios/Folio' PASSING CAST(g AS xml) COLUMNS "UUID" text PATH '@UUID') f))
+                  RETURNING d."IdDiario"::varchar AS id)
     SELECT string_agg(DISTINCT p."IdM3", ',') FROM "M3Procesos" p JOIN d ON d.id IN (p."IDDiario", p."IDDiarioCierre") WHERE p."IdKatios" = "IDKATIOS"
+$$;
+
+-- cancelar_FE: the journals (a comma-separated list) lose their stamped mark and UUID.
+CREATE OR REPLACE FUNCTION "desmarcarFEGenerada"("IDKATIOS" varchar, "IDDIARIO" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    UPDATE "Diario" d SET "Dato2" = '', "Dato3" = ''
+     WHERE d."IdKatios" = "IDKATIOS" AND d."IdDiario"::text = ANY (string_to_array(replace("IDDIARIO", ' ', ''), ',')) RETURNING NULL::text
+$$;
+
+-- generar_FE_individual: the e-invoice setup of a journal's transaction, the TipoComprobante and
+-- AccionFE attributes of its definition (TRX.TRXDefinicion); without them the caller answers its own error.
+CREATE OR REPLACE FUNCTION "getConfigFEFromProcesos"("IDKATIOS" varchar, "IDDIARIO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlelement(name "TRX", xmlattributes(t."IdTrx" AS "IdTrx",
+               (xpath('/*/@TipoComprobante', x.def))[1]::text AS "TipoComprobante", (xpath('/*/@AccionFE', x.def))[1]::text AS "AccionFE")))::text
+      FROM "Diario" d JOIN "TRX" t ON t."IdKatios" = d."IdKatios" AND t."IdTrx" = d."IdTrx",
+           LATERAL (SELECT CASE WHEN xml_is_well_formed_document(t."TRXDefinicion") THEN t."TRXDefinicion"::xml END AS def) x
+     WHERE d."IdKatios" = "IDKATIOS" AND d."IdDiario"::text = "IDDIARIO"
+$$;
+
+-- The payment form (SAT code) a journal was invoiced with, as RESPUESTA/DA.
+CREATE OR REPLACE FUNCTION "getFormaPagoFromDiarioAdicionales"("IDKATIOS" varchar, "IDDIARIO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlelement(name "DA", xmlattributes(a."Valor" AS "FE_FORMAPAGO")))::text
+      FROM "DiarioAdicionales" a WHERE a."IdKatios" = "IDKATIOS" AND a."IdDiario" = "IDDIARIO" AND a."Atributo" = 'FE_FORMAPAGO'
+$$;
+
+-- A grouped invoice's bridge journals (PUENTE_DIARIO, comma-separated): the principal journal of
+-- each (the one it follows, IdSeguimiento, else itself), comma-separated.
+CREATE OR REPLACE FUNCTION "GET_DIARIOSPRINCIPALES"("IDKATIOS" varchar, "IDDIARIOS" varchar)
+RETURNS text LANGUAGE sql STABLE AS $$
+    SELECT coalesce(string_agg(DISTINCT CASE WHEN coalesce(d."IdSeguimiento", '') IN ('', '0') THEN d."IdDiario"::text ELSE d."IdSeguimiento" END, ','), '')
+      FROM "Diario" d WHERE d."IdKatios" = "IDKATIOS" AND d."IdDiario"::text = ANY (string_to_array(replace("IDDIARIOS", ' ', ''), ','))
+$$;
+
+-- getPathFEFromDiario: a journal and the journals that follow it, their transaction and marks, as
+-- RESPUESTA/C1 in one document (the caller reads it as one).
+CREATE OR REPLACE FUNCTION "getIdDiarioTrxByIdDiario"("IDKATIOS" varchar, "IDDIARIO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "C1", xmlattributes(d."IdDiario" AS "IDDIARIO", d."IdTrx" AS "IDTRX",
+               coalesce(d."Dato2", '') AS "DATO2", coalesce(d."Dato3", '') AS "DATO3")) ORDER BY d."IdDiario"))::text
+      FROM "Diario" d WHERE d."IdKatios" = "IDKATIOS" AND ("IDDIARIO" IN (d."IdDiario"::text, d."IdSeguimiento"))
+    HAVING count(*) > 0
+$$;
+
+-- getPathFEFromDiario: the grouped process (IdM3 M3A...) whose invoice also stamped this individual
+-- journal (the same UUID), as RESPUESTA/M3P; none: an empty RESPUESTA.
+CREATE OR REPLACE FUNCTION "getProcesoAgrupadoByDiarioIndividual"("IDKATIOS" varchar, "IDDIARIO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlelement(name "M3P", xmlattributes(p."IdM3" AS "IdM3", p."TMIdProceso" AS "TMIdProceso", p."IDDiario" AS "IDDiario"))
+      FROM "DiarioAdicionales" u JOIN "DiarioAdicionales" g ON g."IdKatios" = u."IdKatios" AND g."Atributo" = 'UUID' AND g."Valor" = u."Valor" AND g."IdDiario" <> u."IdDiario"
+      JOIN "M3Procesos" p ON p."IdKatios" = g."IdKatios" AND p."IDDiario" = g."IdDiario" AND p."IdM3" LIKE 'M3A%'
+     WHERE u."IdKatios" = "IDKATIOS" AND u."IdDiario" = "IDDIARIO" AND u."Atributo" = 'UUID' ORDER BY p."Fecha" DESC LIMIT 1))::text
 $$;
 
 -- The invoice's folio package: one stamp more used and the next folio of its series, while stamps last.
@@ -2405,17 +2678,6 @@ RETURNS SETOF text LANGUAGE sql STABLE AS $$
        AND (coalesce("CodigoConf", '*') IN ('', '*') OR EXISTS (SELECT 1 FROM "M3PEncItems" e JOIN "M3PGenAdicionales" a ON a."IdKatios" = e."IdKatios" AND a."SKU" = e."IdProducto"
             AND a."Atributo" = 'CODFE' AND a."Valor" = "CodigoConf" WHERE e."IdKatios" = p."IdKatios" AND e."IdM3" = p."IdM3" AND e."TMIdProceso" = p."TMIdProceso"))
      ORDER BY p."Fecha", p."IdM3"
-$$;
-
--- CancelarFE by FOLIO: the UUIDs of the documents with these folios (FOLIO or SERIE-FOLIO, comma-separated).
-CREATE OR REPLACE FUNCTION "getUUIDfromFolio"("IDKATIOS" varchar, "FOLIOS" varchar)
-RETURNS SETOF text LANGUAGE sql STABLE AS $$
-    SELECT xmlelement(name "Folios", xmlagg(xmlelement(name "Folio", xmlattributes(x.uuid AS "UUID"))))::text FROM (SELECT DISTINCT u."Valor" AS uuid
-      FROM "DiarioAdicionales" f JOIN "DiarioAdicionales" u ON u."IdKatios" = f."IdKatios" AND u."IdDiario" = f."IdDiario" AND u."Atributo" = 'UUID'
-      LEFT JOIN "DiarioAdicionales" s ON s."IdKatios" = f."IdKatios" AND s."IdDiario" = f."IdDiario" AND s."Atributo" = 'SERIE'
-     WHERE f."IdKatios" = "IDKATIOS" AND f."Atributo" = 'FOLIO'
-       AND (f."Valor" = ANY (string_to_array(replace("FOLIOS", ' ', ''), ',')) OR s."Valor" || '-' || f."Valor" = ANY (string_to_array(replace("FOLIOS", ' ', ''), ',')))) x
-    HAVING count(*) > 0
 $$;
 
 -- The demo company issues as EDE200101AB1 with the test certificate that stubs/Timbrado/start.sh
@@ -2732,6 +2994,178 @@ RETURNS SETOF text LANGUAGE sql STABLE AS $$
        AND EXISTS (SELECT 1 FROM "M3Procesos" p WHERE p."IdKatios" = o."IdKatios" AND p."IdM3" = o."IdM3" AND p."TMIdProceso" = o."IDProceso")
     HAVING count(*) > 0
 $$;
+
+-- The offline queue of the second version (company VE): a ticket's replay, its dates, state and file.
+CREATE OR REPLACE FUNCTION "M3_ADDPROCESO_OFFLINEV2"("iIdLorrinix" varchar, "iIdM3" varchar, "iIDProceso" varchar, "fechaIni" varchar, "iProcesada" varchar,
+    "iMSJError" varchar, "archivo" varchar, "iFechaSYNC" varchar DEFAULT NULL, "fechaFin" varchar DEFAULT NULL)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3ProcOffline2" VALUES ("iIdLorrinix", "iIdM3", "iIDProceso", "fechaIni"::timestamp, "iFechaSYNC"::timestamp, "fechaFin"::timestamp,
+        coalesce("iProcesada", '0'), nullif("iMSJError", ''), nullif("archivo", ''))
+    ON CONFLICT ("IdKatios", "IdM3", "IDProceso") DO UPDATE SET "FechaSYNC" = coalesce(EXCLUDED."FechaSYNC", "M3ProcOffline2"."FechaSYNC"),
+        "FechaFin" = coalesce(EXCLUDED."FechaFin", "M3ProcOffline2"."FechaFin"), "Procesada" = EXCLUDED."Procesada", "MSJError" = EXCLUDED."MSJError",
+        "Archivo" = coalesce(EXCLUDED."Archivo", "M3ProcOffline2"."Archivo")
+    RETURNING NULL::text
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_GETPROCESO_OFFLINEV2"("iIdLorrinix" varchar, "iIdM3" varchar, "iIDProceso" varchar)
+RETURNS SETOF "M3ProcOffline2" LANGUAGE sql STABLE AS $$
+    SELECT * FROM "M3ProcOffline2" o WHERE o."IdKatios" = "iIdLorrinix" AND o."IdM3" = "iIdM3" AND o."IDProceso" = "iIDProceso"
+$$;
+
+CREATE OR REPLACE FUNCTION "M3_ADDPROCESO_SALDOS"("iIdLorrinix" varchar, "iIdM3" varchar, "iIDProceso" varchar, "fechaIni" varchar, "iProcesada" varchar,
+    "iMSJError" varchar, "fechaFin" varchar DEFAULT NULL)
+RETURNS SETOF text LANGUAGE sql AS $$
+    INSERT INTO "M3ProcSaldos" VALUES ("iIdLorrinix", "iIdM3", "iIDProceso", "fechaIni"::timestamp, "fechaFin"::timestamp, coalesce("iProcesada", '0'), nullif("iMSJError", ''))
+    ON CONFLICT ("IdKatios", "IdM3", "IDProceso") DO UPDATE SET "FechaIni" = EXCLUDED."FechaIni", "FechaFin" = EXCLUDED."FechaFin",
+        "Procesada" = EXCLUDED."Procesada", "MSJError" = EXCLUDED."MSJError"
+    RETURNING NULL::text
+$$;
+
+-- ============================================================ procedures: the hubs' cash and notifications
+-- What a location's hub took today in one payment form (its TIPO in the form's configuration, or
+-- its name; net of change): m3d with VALOR and the journal of the last process paid so (IDDIARIO).
+CREATE OR REPLACE FUNCTION "M3_GETVALORPAGADOBYFPAGO"("IDKATIOS" varchar, "ubicacion" varchar, "hub" varchar, "TIPOPago" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "m3d", xmlattributes(sum(f."Valor"::numeric - coalesce(f."ValCambio", 0)) AS "VALOR",
+               (array_agg(p."IDDiario" ORDER BY p."Fecha" DESC))[1] AS "IDDIARIO"))::text
+      FROM "M3PEncFP" f JOIN "M3Procesos" p ON p."IdKatios" = f."IdKatios" AND p."IdM3" = f."IdM3" AND p."TMIdProceso" = f."TMIdProceso"
+      JOIN "M3FormasPago" fp ON fp."IdKatios" = f."IdKatios" AND fp."ID" = f."IdTipoPago"
+     WHERE f."IdKatios" = "IDKATIOS" AND p."Ubic1" = "ubicacion" AND p."IDHub" = "hub" AND p."Fecha"::date = current_date
+       AND coalesce(f."Estado", '') <> 'REVERSADO' AND f."Valor" ~ '^-?[0-9]+(\.[0-9]+)?$'
+       AND upper("TIPOPago") IN (upper(fp."Nombre"), upper(CASE WHEN fp."Configuracion" LIKE '{%' THEN fp."Configuracion"::json->>'TIPO' END))
+    HAVING count(*) > 0
+$$;
+
+-- After a payment: how much more cash the hub may hold (its EFECTIVOMAX less its base and today's
+-- cash); negative when the till holds too much. A hub without EFECTIVOMAX answers 0.
+CREATE OR REPLACE FUNCTION "validarEfectivoEnCaja"("IDKATIOS" varchar, "UBICACION" varchar, "HUB" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", coalesce((CASE WHEN h."Configuracion" LIKE '{%' THEN h."Configuracion"::json->>'EFECTIVOMAX' END)::numeric - h."Base"
+               - coalesce((SELECT (xpath('/m3d/@VALOR', v::xml))[1]::text::numeric FROM "M3_GETVALORPAGADOBYFPAGO"("IDKATIOS", "UBICACION", "HUB", 'EFECTIVO') v), 0), 0))::text
+      FROM (SELECT 1) one LEFT JOIN "M3Hubs" h ON h."IdKatios" = "IDKATIOS" AND h."IDUbicacion" = "UBICACION" AND h."IdHub" = "HUB"
+$$;
+
+-- The hubs' day: per location and hub, the processes of the day, their value and what was paid.
+CREATE OR REPLACE FUNCTION "m3_get_resumen_hub_dia"("IDKATIOS" varchar, "FECHADIARIO" date)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT string_agg(xmlelement(name "RESUMEN", xmlattributes(x."Ubic1" AS "IDUbicacion", x."IDHub" AS "IdHub", x.n AS "Procesos", x.v AS "Valor", x.pg AS "Pagado"))::text, ''
+               ORDER BY x."Ubic1", x."IDHub")
+      FROM (SELECT p."Ubic1", p."IDHub", count(*) n, sum(p."ValorNeto") v,
+                   sum((SELECT sum(f."Valor"::numeric - coalesce(f."ValCambio", 0)) FROM "M3PEncFP" f WHERE f."IdKatios" = p."IdKatios" AND f."IdM3" = p."IdM3"
+                           AND f."TMIdProceso" = p."TMIdProceso" AND coalesce(f."Estado", '') <> 'REVERSADO' AND f."Valor" ~ '^-?[0-9]+(\.[0-9]+)?$')) pg
+              FROM "M3Procesos" p WHERE p."IdKatios" = "IDKATIOS" AND p."Fecha"::date = "FECHADIARIO" GROUP BY 1, 2) x
+    HAVING count(*) > 0
+$$;
+
+-- A validation key's notification setup as RESPUESTA/XmlConfig (none: an empty RESPUESTA).
+CREATE OR REPLACE FUNCTION "m3GetNotificacionConfig"("IDKATIOS" varchar, "CLAVEVALIDACION" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlelement(name "XmlConfig", xmlparse(content c."XmlConfig")) FROM "M3NotificacionConfig" c
+      WHERE c."IdKatios" = "IDKATIOS" AND c."ClaveValidacion" = "CLAVEVALIDACION"))::text
+$$;
+
+-- The contacts of one type (PContacto.Tipo: MAIL ...) of the active users of some profiles (a comma
+-- list), as RESPUESTA/CONTACTO: at a location (their office) and a hub (the one they have open)
+-- unless '*'.
+CREATE OR REPLACE FUNCTION "getDatosFromPerfiles"("IDKATIOS" varchar, "TIPOCONTACTO" varchar, "PERFILES" varchar, "IDUBICACION" varchar, "IDHUB" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlagg(xmlelement(name "CONTACTO", xmlattributes(c."Valor" AS "VALOR", u."TDoc" AS "TDOC", u."NDoc" AS "NDOC"))
+               ORDER BY u."NDoc", c."IdContacto")
+      FROM "UsuariosSistema" u JOIN "PContacto" c ON c."IdKatios" = u."IdKatios" AND c."TDoc" = u."TDoc" AND c."NDoc" = u."NDoc" AND upper(c."Tipo") = upper("TIPOCONTACTO")
+     WHERE u."IdKatios" = "IDKATIOS" AND u."Estado" = 1 AND u."NomPerfil" = ANY (string_to_array(replace("PERFILES", ' ', ''), ','))
+       AND (coalesce("IDUBICACION", '*') IN ('*', '') OR u."Oficina"::text = "IDUBICACION")
+       AND (coalesce("IDHUB", '*') IN ('*', '') OR EXISTS (SELECT 1 FROM "M3Hubs" h WHERE h."IdKatios" = u."IdKatios" AND h."IdHub" = "IDHUB"
+            AND h."TdocActivo" = u."TDoc" AND h."NdocActivo" = u."NDoc" AND coalesce("IDUBICACION", '*') IN ('*', '', h."IDUbicacion")))))::text
+$$;
+
+-- ============================================================ procedures: retakes, role reversal, cleanup
+-- MARCARRETOMA: the process that retook another with the button (IDM3RETOMO) keeps which one it
+-- retook (IdM3Retomado, read by getIdM3ByIdM3Retomado); answers the retaken process.
+CREATE OR REPLACE FUNCTION "marcarRetomaBtn"("IDKATIOS" varchar, "IDM3" varchar, "IDM3RETOMO" varchar)
+RETURNS SETOF text LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "M3Procesos" p WHERE p."IdKatios" = "IDKATIOS" AND p."IdM3" = "IDM3") THEN
+        RAISE EXCEPTION 'El proceso retomado % no existe', "IDM3";
+    END IF;
+    INSERT INTO "M3PDinamicas" SELECT p."IdKatios", p."IdM3", p."TMIdProceso", 'IdM3Retomado', "IDM3" FROM "M3Procesos" p
+     WHERE p."IdKatios" = "IDKATIOS" AND p."IdM3" = "IDM3RETOMO"
+    ON CONFLICT ("IdKatios", "IdM3", "TMIdProceso", "Nombre") DO UPDATE SET "Valor" = EXCLUDED."Valor";
+    RETURN QUERY SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "M3P", xmlattributes(p."IdM3" AS "IdM3", p."TMIdProceso" AS "TMIdProceso"))))::text
+      FROM "M3Procesos" p WHERE p."IdKatios" = "IDKATIOS" AND p."IdM3" = "IDM3";
+END $$;
+
+-- Reversal of CAMBIARROL: the person loses the role the process gave (crearRolPersona gives one only
+-- to a person without any) and its attributes.
+CREATE OR REPLACE FUNCTION "reversarRol"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    DELETE FROM "PerXTipoAdicionales" a WHERE a."IdKatios" = "IDKATIOS" AND a."TDoc" = "TDOC" AND a."NDoc" = "NDOC";
+    DELETE FROM "PerXTipo" t WHERE t."IdKatios" = "IDKATIOS" AND t."TDoc" = "TDOC" AND t."NDoc" = "NDOC" RETURNING NULL::text
+$$;
+
+-- The items of a process (every process type of the IdM3), their details and taxes, are removed.
+CREATE OR REPLACE FUNCTION "M3DELPRDSTRX"("IDKATIOS" varchar, "IDM3" varchar)
+RETURNS SETOF text LANGUAGE sql AS $$
+    DELETE FROM "M3PImpuestos" i WHERE i."IdKatios" = "IDKATIOS" AND i."IdM3" = "IDM3";
+    DELETE FROM "M3PDetalleItems" d WHERE d."IdKatios" = "IDKATIOS" AND d."IdM3" = "IDM3";
+    DELETE FROM "M3PEncItems" e WHERE e."IdKatios" = "IDKATIOS" AND e."IdM3" = "IDM3" RETURNING NULL::text
+$$;
+
+-- The dynamic captures of every process, grouped by process: RESPUESTA/PROCESO/M3DinXP.
+CREATE OR REPLACE FUNCTION "M3_GetDinamByProcesosGroup"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", (SELECT xmlagg(xmlelement(name "PROCESO", xmlattributes(x."IdProceso" AS "IdProceso"), x.d::xml) ORDER BY x."IdProceso")
+      FROM (SELECT DISTINCT d."IdProceso", "m3_get_data_capt_dinam"("IDKATIOS", d."IdProceso") AS d FROM "M3DinXProcesos" d WHERE d."IdKatios" = "IDKATIOS") x))::text
+$$;
+
+-- ============================================================ procedures: the physical inventory sheet
+-- The sheet of a physical count (PATHFILE: its file, then the run's @-separated settings): lines
+-- SKU;Lote;Cantidad (or comma-separated); a line whose count is not a number (a heading) is skipped.
+CREATE OR REPLACE FUNCTION "M3LineasPlanilla"(ppath varchar)
+RETURNS TABLE (sku varchar, lote varchar, cantidad numeric) LANGUAGE sql STABLE AS $$
+    SELECT trim(f[1]), coalesce(nullif(trim(f[2]), ''), '1'), trim(f[3])::numeric
+      FROM regexp_split_to_table(pg_read_file(split_part(ppath, '@', 1)), '\r?\n') l, regexp_split_to_array(l, '[;,\t]') f
+     WHERE trim(coalesce(f[3], '')) ~ '^-?[0-9]+(\.[0-9]+)?$'
+$$;
+
+-- The adjustment of a count at a location, as M3ENC with its CANTIDAD: what each counted item lacks
+-- or has over its stock (the balance concept TIPOSALDO); with APLTOTAL 1 the count is the whole
+-- stock, so what is in stock and not counted goes to zero; only the products whose additional
+-- attribute FILTROADICATRIBUTO is FILTROADICVALOR, when one is given.
+CREATE OR REPLACE FUNCTION "getM3EncFromFile"("IDKATIOS" varchar, "PATHFILE" varchar, "UBICACION" varchar, "APLTOTAL" varchar, "FILTROADICATRIBUTO" varchar,
+    "FILTROADICVALOR" varchar, "TIPOSALDO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    WITH c AS (SELECT sku, lote, sum(cantidad) n FROM "M3LineasPlanilla"("PATHFILE") GROUP BY 1, 2),
+         s AS (SELECT s."Item" sku, s."Lote" lote, s."Valor"::numeric n FROM "M3SaldosItemUb" s WHERE s."IdKatios" = "IDKATIOS" AND s."Ubicacion" = "UBICACION"
+                  AND s."Concepto" = coalesce(nullif("TIPOSALDO", ''), 'CANTIDAD') AND s."Valor" ~ '^-?[0-9]+(\.[0-9]+)?$'),
+         a AS (SELECT coalesce(c.sku, s.sku) sku, coalesce(c.lote, s.lote) lote, coalesce(c.n, 0) - coalesce(s.n, 0) n
+                 FROM c FULL JOIN s ON s.sku = c.sku AND s.lote = c.lote WHERE c.sku IS NOT NULL OR "APLTOTAL" = '1')
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "M3ENC", xmlattributes(a.sku AS "IdProducto", a.lote AS "Lote", 0 AS "ID", coalesce(g."NOMBRE1", a.sku) AS "Nombre"),
+               xmlelement(name "M3DET", xmlattributes('CANTIDAD' AS "NombreConcepto", a.n::text AS "Valor"))) ORDER BY a.sku, a.lote))::text
+      FROM a LEFT JOIN "M3PRDGENERAL" g ON g."IdKatios" = "IDKATIOS" AND g."SKU" = a.sku AND g."Lote" = a.lote
+     WHERE a.n <> 0 AND (coalesce("FILTROADICATRIBUTO", '') IN ('', '0') OR EXISTS (SELECT 1 FROM "M3PGenAdicionales" x WHERE x."IdKatios" = "IDKATIOS"
+            AND x."SKU" = a.sku AND x."Atributo" = "FILTROADICATRIBUTO" AND x."Valor" = "FILTROADICVALOR"))
+    HAVING count(*) > 0
+$$;
+
+-- The same for a count dated FECHA (the run keeps the date as FAPLICADA); the stock compared is today's.
+CREATE OR REPLACE FUNCTION "getM3EncFromFileWithFecha"("IDKATIOS" varchar, "PATHFILE" varchar, "UBICACION" varchar, "FECHA" varchar, "APLTOTAL" varchar,
+    "FILTROADICATRIBUTO" varchar, "FILTROADICVALOR" varchar, "TIPOSALDO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT "getM3EncFromFile"("IDKATIOS", "PATHFILE", "UBICACION", "APLTOTAL", "FILTROADICATRIBUTO", "FILTROADICVALOR", "TIPOSALDO")
+$$;
+
+-- A retaken count: the sheet's counts as they are, as M3ENC with its CANTIDAD.
+CREATE OR REPLACE FUNCTION "getM3EncFromFileWithoutCP"("IDKATIOS" varchar, "PATHFILE" varchar, "UBICACION" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "M3ENC", xmlattributes(c.sku AS "IdProducto", c.lote AS "Lote", 0 AS "ID", coalesce(g."NOMBRE1", c.sku) AS "Nombre"),
+               xmlelement(name "M3DET", xmlattributes('CANTIDAD' AS "NombreConcepto", c.n::text AS "Valor"))) ORDER BY c.sku, c.lote))::text
+      FROM (SELECT sku, lote, sum(cantidad) n FROM "M3LineasPlanilla"("PATHFILE") GROUP BY 1, 2) c
+      LEFT JOIN "M3PRDGENERAL" g ON g."IdKatios" = "IDKATIOS" AND g."SKU" = c.sku AND g."Lote" = c.lote
+    HAVING count(*) > 0
+$$;
+
+-- Two of the demo sales were sold on credit: each names its loan (getM3ProcesosPorCredito, getM3ProcesoByIdPrestamo).
+INSERT INTO "M3PDinamicas" VALUES ('DEMO', 'DEMO-V1', 'VENTA', 'IdPrestamo', '990001'), ('DEMO', 'DEMO-V2', 'VENTA', 'IdPrestamo', '990002') ON CONFLICT DO NOTHING;
 
 
 -- A carrier's delivery notice (cambioDeEstadoExterno with the template M3EXT, JSON

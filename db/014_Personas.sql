@@ -82,6 +82,39 @@ CREATE TABLE IF NOT EXISTS "CatalogosXComercialAdicionales" (
     PRIMARY KEY ("IdLorrinix", "Tdoc", "NDoc", "IdCatalogo", "IdAdicional")
 );
 
+-- The values a person gave to the company's captures (RNPersona.RegistrarCapturasPersonas).
+CREATE TABLE IF NOT EXISTS "CapturasDPersonas" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "TDoc"          varchar(5)   NOT NULL,
+    "NDoc"          varchar(30)  NOT NULL,
+    "IdCaptura"     varchar(50)  NOT NULL,
+    "Valor"         text,
+    "Fecha"         timestamp    DEFAULT now(),
+    PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "IdCaptura")
+);
+
+-- SP_ADDCapturasDPersonas (caller: RegistrarCapturasPersonas): a person's value of one capture, kept or replaced.
+CREATE OR REPLACE FUNCTION "SP_ADDCapturasDPersonas"("IdLorrinix" varchar, "TDoc" varchar, "NDoc" varchar, "IdCaptura" varchar, "Valor" varchar)
+RETURNS xml LANGUAGE sql AS $$
+    INSERT INTO "CapturasDPersonas" AS c ("IdKatios", "TDoc", "NDoc", "IdCaptura", "Valor") VALUES ($1, $2, $3, $4, $5)
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "IdCaptura") DO UPDATE SET "Valor" = EXCLUDED."Valor", "Fecha" = now()
+    RETURNING xmlelement(name "RESPUESTA", xmlelement(name "ERROR", 0), xmlelement(name "IdCaptura", c."IdCaptura"))
+$$;
+
+-- SP_AUDetalleAsociados (caller: RNPersonas.addDetalleAsociado): the person's associate row of that type
+-- (RenveRex's DetalleAsociados), inserted or updated; answers its key.
+CREATE OR REPLACE FUNCTION "SP_AUDetalleAsociados"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "TIPOASOCIADO" varchar,
+    "DN1" numeric, "DN2" numeric, "DN3" numeric, "DN4" numeric, "DN5" numeric, "DS1" varchar, "DS2" varchar, "DS3" varchar, "DS4" varchar, "DS5" varchar,
+    "ESTADO" integer, "ADICIONALES" varchar)
+RETURNS xml LANGUAGE sql AS $$
+    INSERT INTO "DetalleAsociados" AS d VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, $16)
+    ON CONFLICT ("IdKatios", "TDoc", "NDoc", "TipoAsociado") DO UPDATE SET "DN1" = EXCLUDED."DN1", "DN2" = EXCLUDED."DN2", "DN3" = EXCLUDED."DN3",
+        "DN4" = EXCLUDED."DN4", "DN5" = EXCLUDED."DN5", "DS1" = EXCLUDED."DS1", "DS2" = EXCLUDED."DS2", "DS3" = EXCLUDED."DS3", "DS4" = EXCLUDED."DS4",
+        "DS5" = EXCLUDED."DS5", "Estado" = EXCLUDED."Estado", "Adicionales" = EXCLUDED."Adicionales"
+    RETURNING xmlelement(name "RESPUESTA", xmlelement(name "ERROR", 0), xmlelement(name "DESCRIPCION", ''),
+        xmlelement(name "ASOCIADO", xmlattributes(d."TDoc" AS "TDoc", d."NDoc" AS "NDoc", d."TipoAsociado" AS "TipoAsociado")))
+$$;
+
 -- SP_AUPersonas (caller: RNPersona.auPersonaTrx): the person's row, inserted or updated. An empty
 -- @CLAVE keeps the stored password.
 CREATE OR REPLACE PROCEDURE "SP_AUPersonas"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar,
@@ -281,6 +314,19 @@ RETURNS xml LANGUAGE sql STABLE AS $$
         p."Nombres" AS "Nombres", p."Email" AS "Email", p."Celular" AS "Celular")))
     FROM "Personas" p WHERE p."IdKatios" = "IDKATIOS" AND lower(p."Email") = lower("EMAIL")
 $$;
+
+-- UPD_CodigoRecuperacion (caller: actualizarCodigoRecuperacion, personas_RecuperarContrasenaGeneracion):
+-- keeps the encrypted recovery code on the persons of that e-mail, where personas_RecuperarContrasenaValidacion
+-- and personas_RCCambiarContraseña check it; answers how many took it, and an e-mail of no person is an error.
+CREATE OR REPLACE FUNCTION "UPD_CodigoRecuperacion"("IDKATIOS" varchar, "EMAIL" varchar, "CODIGOENC" varchar)
+RETURNS xml LANGUAGE plpgsql AS $$
+DECLARE iPersonas integer;
+BEGIN
+    UPDATE "Personas" p SET "CodigoRecuperacion" = "CODIGOENC" WHERE p."IdKatios" = "IDKATIOS" AND p."Email" = "EMAIL";
+    GET DIAGNOSTICS iPersonas = ROW_COUNT;
+    IF iPersonas = 0 THEN RAISE EXCEPTION 'El correo % no es de ninguna persona', "EMAIL"; END IF;
+    RETURN xmlelement(name "CODIGO", xmlattributes("EMAIL" AS "Email", iPersonas AS "Personas"));
+END $$;
 
 -- SP_GETCUENTASPERSONA / SP_DELCuentas (callers: getCuentasxTNDoc, delPCuenta): the person's bank
 -- accounts (of one account type, or all with an empty, 0 or T type), and one deleted.
@@ -733,4 +779,16 @@ ON CONFLICT DO NOTHING;
 INSERT INTO "Oficinas" ("IdKatios", "OFCodigo", "OFNombre", "OFDireccion", "OFTelefono", "OFEstado") VALUES
     ('DEMO', 1, 'Oficina principal', 'Calle 10 # 5-20', '6015550101', '1'),
     ('DEMO', 2, 'Oficina norte', 'Carrera 15 # 120-30', '6015550102', '1')
+ON CONFLICT DO NOTHING;
+
+-- The company VCT, whose documents Documentos signs with the identity gateway's OTP (its promissory note
+-- is in 002_Documentos.sql): its Katios row (its data in this database), a person of its own and the
+-- application for which FrmPdfSign's addDoc makes the note that person signs.
+INSERT INTO "Katios" ("IdKatios", "Empresa", "IUEmpresa", "BaseDatos") VALUES ('VCT', 'VCT', '900000005', 'sistema')
+ON CONFLICT ("IdKatios") DO NOTHING;
+INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "Celular", "Email", "TipoPersona") VALUES
+    ('VCT', '1', '79300001', 'Victor Tovar', 'Tovar', '3009300001', 'victor.tovar@vct.example', 'NATURAL')
+ON CONFLICT DO NOTHING;
+INSERT INTO "SolicitudesxFondo" ("IdKatios", "IdSolicitud", "Fecha", "Valor", "Plazo", "Producto", "TDoc", "NDoc", "Descripcion") VALUES
+    ('VCT', '930001', '2026-03-02', 1500000, 12, 'LIBRANZA', '1', '79300001', 'Libranza Victor Tovar')
 ON CONFLICT DO NOTHING;

@@ -138,6 +138,29 @@ CREATE TABLE IF NOT EXISTS "InfoAdicionalxCatalogo" (
     "CONCEPTO"      varchar(100) NOT NULL,
     PRIMARY KEY ("IDKATIOS", "IDCATALOGO", "IDADICIONAL")
 );
+-- LorrinixConfiguracion: KatiosConfiguracion (db/014_Personas.sql) under the name the schools' portal reads.
+CREATE OR REPLACE VIEW "LorrinixConfiguracion" AS SELECT "IdKatios" AS "IdLorrinix", * FROM "KatiosConfiguracion";
+-- CtivosXFondo: the kinds of counter of the company (BPM auCtivoXFondo): name, value, prefix and kind.
+CREATE TABLE IF NOT EXISTS "CtivosXFondo" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "CodCtivo"    integer      NOT NULL,
+    "Nombre"      varchar(100),
+    "Valor"       varchar(30),
+    "Sigla"       varchar(20),
+    "Tipo"        varchar(30),
+    PRIMARY KEY ("IdKatios", "CodCtivo")
+);
+-- OBVANEX_TEMASPQRS: the topics a PQR may be about (Tipo PQR) and the company's frequent questions
+-- with their answers (Tipo FAQ), as the new-PQR screen reads them (OBVANEX_GETCONFIGPQRS).
+CREATE TABLE IF NOT EXISTS "OBVANEX_TEMASPQRS" (
+    "IdKatios"    varchar(20)  NOT NULL,
+    "IdTema"      varchar(20)  NOT NULL,
+    "Tipo"        varchar(10)  NOT NULL DEFAULT 'PQR',
+    "Descripcion" varchar(200) NOT NULL,
+    "Respuesta"   text,
+    "Orden"       integer      DEFAULT 0,
+    PRIMARY KEY ("IdKatios", "IdTema")
+);
 
 -- RefsConfXProceso: the payment (PAGO) and shipping (ENVIO) forms an activity of a process offers.
 CREATE TABLE IF NOT EXISTS "RefsConfXProceso" (
@@ -192,6 +215,24 @@ CREATE TABLE IF NOT EXISTS "MP_OpcionesPoliticas" (
     "Descripcion"   varchar(200),
     "Operaciones"   varchar(100),
     PRIMARY KEY ("IdKatios", "Concepto")
+);
+
+-- W9TF_ReglasAsignacion: how the processes of a product are handed to users (RNGral.asignarUsuarioAProceso):
+-- a JSON rule, {"nombre": "SECUENCIA", "index": the next one, "orden": ["TDoc-NDoc", ...]}.
+CREATE TABLE IF NOT EXISTS "W9TF_ReglasAsignacion" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "IdProducto"    varchar(50)  NOT NULL,
+    "Regla"         text         NOT NULL,
+    PRIMARY KEY ("IdKatios", "IdProducto")
+);
+
+-- ControlesBusqueda: the values a search control of the company's screens offers (getControlBusqueda).
+CREATE TABLE IF NOT EXISTS "ControlesBusqueda" (
+    "IdKatios"      varchar(20)  NOT NULL,
+    "IdControl"     varchar(50)  NOT NULL,
+    "Valor"         varchar(100) NOT NULL,
+    "Descripcion"   varchar(200),
+    PRIMARY KEY ("IdKatios", "IdControl", "Valor")
 );
 
 -- ===== Procedures of ServGenerales (servgen) =====
@@ -418,13 +459,77 @@ $$;
 
 -- ----- Tenant configuration and reference data (servgen) -----
 -- TFM_GETPARAMETROS (RNGral.getParametros, WE8Generales TblParametros.getParametrosV2): the parameter rows of the group, of the
--- company APLICACION (the company itself, or TECFINANZAS for the application's own), as a JSON array.
-CREATE OR REPLACE FUNCTION "TFM_GETPARAMETROS"("IDKATIOS" varchar, "GRUPO" varchar, "APLICACION" varchar)
+-- company APLICACION (the company itself, or TECFINANZAS for the application's own), as a JSON array. RNGral sends no
+-- APLICACION (its company is OBRILIO for the application's own) and reads one XML document: RESPUESTA with TBLParametros rows.
+CREATE OR REPLACE FUNCTION "TFM_GETPARAMETROS"("IDKATIOS" varchar, "GRUPO" varchar, "APLICACION" varchar DEFAULT NULL)
 RETURNS SETOF text LANGUAGE sql AS $$
     SELECT json_agg(json_build_object('Grupo', p."Grupo", 'Nivel', p."Nivel", 'Descripcion', p."Descripcion", 'Valor', p."Valor")
                     ORDER BY p."Descripcion")::text
-    FROM "TBLParametros" p WHERE p."IdKatios" = coalesce(nullif($3, ''), $1) AND p."Grupo" = $2
+    FROM "TBLParametros" p WHERE $3 IS NOT NULL AND p."IdKatios" = coalesce(nullif($3, ''), $1) AND p."Grupo" = $2
     HAVING count(*) > 0
+    UNION ALL
+    SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "TBLParametros", xmlattributes(p."Grupo" AS "Grupo", p."Nivel" AS "Nivel",
+                      p."Descripcion" AS "Descripcion", p."Valor" AS "Valor")) ORDER BY p."Descripcion"))::text
+    FROM "TBLParametros" p WHERE $3 IS NULL AND p."IdKatios" = $1 AND p."Grupo" = $2
+    HAVING $3 IS NULL
+$$;
+
+-- TFM_getControlBusqueda: the values of a search control that hold the text searched (all without
+-- one), as a JSON array; an unknown control is refused.
+CREATE OR REPLACE FUNCTION "TFM_getControlBusqueda"("IDKATIOS" varchar, "IDCONTROL" varchar, "VALORBUSCADO" varchar DEFAULT NULL)
+RETURNS SETOF text LANGUAGE plpgsql STABLE AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "ControlesBusqueda" c WHERE c."IdKatios" = $1 AND c."IdControl" = $2) THEN
+        RAISE EXCEPTION 'El control de busqueda % no existe', $2;
+    END IF;
+    RETURN QUERY SELECT json_agg(json_build_object('Valor', c."Valor", 'Descripcion', c."Descripcion") ORDER BY c."Descripcion")::text
+    FROM "ControlesBusqueda" c WHERE c."IdKatios" = $1 AND c."IdControl" = $2
+      AND (coalesce($3, '') = '' OR c."Valor" ILIKE '%' || $3 || '%' OR c."Descripcion" ILIKE '%' || $3 || '%')
+    HAVING count(*) > 0;
+END $$;
+
+-- sf_GETVALIDACIONES (RNGral.getProcValidacion): the state changes of the company's processes that
+-- run validations (TMatrizProceso.TMPValidaciones), as a JSON array.
+CREATE OR REPLACE FUNCTION "sf_GETVALIDACIONES"("IDKATIOS" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT json_agg(json_build_object('IdProceso', m."IDProceso", 'EstOrigen', m."EstOrigen", 'SubEstadoOri', m."SubEstadoOri",
+                    'EstDestino', m."EstDestino", 'SubEstadoDes', m."SubEstadoDes", 'Accion', m."Accion", 'Validaciones', m."TMPValidaciones")
+                    ORDER BY m."IDProceso", m."EstOrigen", m."SubEstadoOri", m."EstDestino")::text
+    FROM "TMatrizProceso" m WHERE m."IDKatios" = $1 AND coalesce(m."TMPValidaciones", '') <> ''
+    HAVING count(*) > 0
+$$;
+
+-- ADMIN_GETDICCIONARIODINAMICO: the company's dynamic captures by kind, with their structure.
+CREATE OR REPLACE FUNCTION "ADMIN_GETDICCIONARIODINAMICO"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "DINAMICA", xmlattributes(c."CDCodigo" AS "IdDinamica", c."CDNombre" AS "Nombre", c."Tipo" AS "Tipo",
+                      c."CDGrupos" AS "Grupo", c."ESCodigo" AS "Estructura", e."ESNombre" AS "NombreEstructura"))
+    FROM "CaptDinamicasXFondo" c LEFT JOIN "EstructuraXCapturas" e ON e."ESCodigo" = c."ESCodigo"
+    WHERE c."IdKatios" = $1 ORDER BY c."Tipo", c."Orden", c."CDCodigo"
+$$;
+
+-- ADMIN_ADDSECOPCIONES (RNGral.CRUD_SecOpcionesMenu): an option of the menu tree kept (again) under
+-- its code, the five categories of two digits; its parent is the code with its last category in
+-- use set to 00, the application the element it is of, its URL the value.
+CREATE OR REPLACE PROCEDURE "ADMIN_ADDSECOPCIONES"("IDKATIOS" varchar, "IDELEMENTO" varchar, "DESCRIPCION" varchar, "VALOR" varchar,
+    "CATEGORIA1" varchar, "CATEGORIA2" varchar, "CATEGORIA3" varchar, "CATEGORIA4" varchar, "CATEGORIA5" varchar, "ICONO" varchar DEFAULT NULL)
+LANGUAGE plpgsql AS $$
+DECLARE c varchar[] := ARRAY[$5, $6, $7, $8, $9]; n integer := 0;
+BEGIN
+    FOR i IN 1..5 LOOP IF c[i] <> '00' THEN n := i; END IF; END LOOP;
+    INSERT INTO "SECOpciones" AS o ("IdKatios", "IdSec", "Descripcion", "Tipo", "IdPadre", "Aplicacion", "Url", "Orden")
+    VALUES ($1, array_to_string(c, ''), $3, 'MENU', CASE WHEN n > 1 THEN array_to_string(c[1:n-1], '') || repeat('00', 6 - n) END, $2, $4,
+            (SELECT count(*) + 1 FROM "SECOpciones" x WHERE x."IdKatios" = $1))
+    ON CONFLICT ("IdKatios", "IdSec") DO UPDATE SET "Descripcion" = EXCLUDED."Descripcion", "IdPadre" = EXCLUDED."IdPadre",
+        "Aplicacion" = EXCLUDED."Aplicacion", "Url" = EXCLUDED."Url";
+END $$;
+
+-- GRL_GETINFOLOCATION (RNGral.GRL_GETINFOLOCATION): the country's departments with their municipalities.
+CREATE OR REPLACE FUNCTION "GRL_GETINFOLOCATION"()
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "DEPARTAMENTO", xmlattributes(d."Pais" AS "Pais", d."CodDepartamento" AS "Codigo", d."Departamento" AS "Nombre"),
+                      xmlagg(xmlelement(name "MUNICIPIO", xmlattributes(d."CodMunicipio" AS "Codigo", d."Municipio" AS "Nombre")) ORDER BY d."Municipio"))
+    FROM "CodigosDane" d GROUP BY d."Pais", d."CodDepartamento", d."Departamento" ORDER BY d."Pais", d."Departamento"
 $$;
 
 -- getConfiguracionLorrinix: the company's configuration, its row and the companies linked to it;
@@ -608,6 +713,55 @@ BEGIN
     RETURN xmlelement(name "RESPUESTA", xmlattributes(iNotificacion AS "IdNotificacion", sRep AS "IdRep"));
 END $$;
 
+-- crearReporteNotificacionXHub: a report the hubs print: its template (CodReportes, RPTemplate with the
+-- actions it runs on) under the next number, and one M3NotificacionesXHub row for each hub of the company
+-- (as getReportesByFiltrHub lists them) with the procedure of its data and no state it runs on yet.
+CREATE OR REPLACE FUNCTION "crearReporteNotificacionXHub"("IDKATIOS" varchar, "DESCRIPCION" varchar, "DATA" varchar, "ACCIONES" varchar,
+    "ConfImp" text, "MRT" text)
+RETURNS xml LANGUAGE plpgsql AS $$
+DECLARE iCodigo integer; sRep varchar;
+BEGIN
+    SELECT coalesce(max("IdCodigo"), 0) + 1 INTO iCodigo FROM "CodReportes" WHERE "IdKatios" = "IDKATIOS";
+    SELECT (coalesce(max(r::integer), 0) + 1)::text INTO sRep FROM (SELECT "IdRep" FROM "RPTemplate" WHERE "IdKatios" = "IDKATIOS"
+        UNION SELECT "IdRep" FROM "M3NotificacionesXHub" WHERE "IdKatios" = "IDKATIOS") x(r) WHERE r ~ '^[0-9]+$';
+    INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES ("IDKATIOS", iCodigo, '2', "DESCRIPCION", "MRT");
+    INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion", "Accion") VALUES ("IDKATIOS", sRep, iCodigo, "DESCRIPCION", "ACCIONES");
+    INSERT INTO "M3NotificacionesXHub" ("IdKatios", "IdRep", "IDUbicacion", "IdHub", "Descripcion", "Condiciones", "Data", "ConfImp")
+    SELECT "IDKATIOS", sRep, h."IDUbicacion", h."IdHub", "DESCRIPCION", '{"Estados": []}', "DATA", "ConfImp" FROM "M3Hubs" h WHERE h."IdKatios" = "IDKATIOS";
+    RETURN xmlelement(name "RESPUESTA", xmlattributes(sRep AS "IdRep"));
+END $$;
+
+-- editarReporteNotificacionKatios / editarReporteNotificacionHub: a report's data changed, its
+-- template too when a new one comes; an unknown report, or a procedure the company's reports may not
+-- run, is refused.
+CREATE OR REPLACE FUNCTION "editarReporteNotificacionKatios"("IDKATIOS" varchar, "NOMBRE" varchar, "DESCRIPCION" varchar, "STORED" varchar,
+    "VALIDACIONES" text, "MRT" text, "IDNOTIFICACION" bigint, "IDREPORTE" varchar)
+RETURNS xml LANGUAGE plpgsql AS $$
+BEGIN
+    IF coalesce("STORED", '') <> '' AND NOT EXISTS (SELECT 1 FROM "RepSPXReportes" WHERE "IdKatios" = "IDKATIOS" AND "SP" = "STORED") THEN
+        RAISE EXCEPTION 'El procedimiento % no esta habilitado para reportes', "STORED";
+    END IF;
+    UPDATE "NotificacionXKatios" SET "Nombre" = "NOMBRE", "Descripcion" = "DESCRIPCION", "StoredName" = coalesce(nullif("STORED", ''), "StoredName"),
+        "XMLAtributo" = "VALIDACIONES"
+    WHERE "IdKatios" = "IDKATIOS" AND "IdNotificacion" = "IDNOTIFICACION" AND "IdRep" = "IDREPORTE";
+    IF NOT FOUND THEN RAISE EXCEPTION 'El reporte % no existe', "IDNOTIFICACION"; END IF;
+    UPDATE "CodReportes" c SET "Codigo" = "MRT", "Descripcion" = "NOMBRE" FROM "RPTemplate" r
+    WHERE coalesce("MRT", '') <> '' AND r."IdKatios" = "IDKATIOS" AND r."IdRep" = "IDREPORTE" AND c."IdKatios" = r."IdKatios" AND c."IdCodigo" = r."IdCodigo";
+    RETURN xmlelement(name "RESPUESTA", xmlattributes("IDNOTIFICACION" AS "IdNotificacion", "IDREPORTE" AS "IdRep"));
+END $$;
+
+CREATE OR REPLACE FUNCTION "editarReporteNotificacionHub"("IDKATIOS" varchar, "DESCRIPCION" varchar, "DATA" varchar, "ACCIONES" varchar,
+    "MRT" text, "IDREPORTE" bigint)
+RETURNS xml LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "M3NotificacionesXHub" SET "Descripcion" = "DESCRIPCION", "Data" = "DATA" WHERE "IdKatios" = "IDKATIOS" AND "IdRep" = "IDREPORTE"::text;
+    IF NOT FOUND THEN RAISE EXCEPTION 'El reporte % no existe', "IDREPORTE"; END IF;
+    UPDATE "RPTemplate" SET "Descripcion" = "DESCRIPCION", "Accion" = "ACCIONES" WHERE "IdKatios" = "IDKATIOS" AND "IdRep" = "IDREPORTE"::text;
+    UPDATE "CodReportes" c SET "Codigo" = "MRT", "Descripcion" = "DESCRIPCION" FROM "RPTemplate" r
+    WHERE coalesce("MRT", '') <> '' AND r."IdKatios" = "IDKATIOS" AND r."IdRep" = "IDREPORTE"::text AND c."IdKatios" = r."IdKatios" AND c."IdCodigo" = r."IdCodigo";
+    RETURN xmlelement(name "RESPUESTA", xmlattributes("IDREPORTE" AS "IdRep"));
+END $$;
+
 -- insertarReportesAdicionales / getReporteAdicionalesById: a report's extra attributes.
 CREATE OR REPLACE PROCEDURE "insertarReportesAdicionales"("IDKATIOS" varchar, "IDNOTIFICACION" bigint, "IDREP" varchar, "ATRIBUTO" varchar, "VALOR" varchar)
 LANGUAGE sql AS $$
@@ -618,6 +772,17 @@ CREATE OR REPLACE FUNCTION "getReporteAdicionalesById"("IDKATIOS" varchar, "IDNO
 RETURNS xml LANGUAGE sql AS $$
     SELECT xmlelement(name "RESPUESTA", xmlagg(xmlelement(name "ADICIONAL", xmlattributes(a."Atributo" AS "Atributo", a."Valor" AS "Valor")) ORDER BY a."Atributo"))
     FROM "ReportesAdic" a WHERE a."IdKatios" = $1 AND a."IdNotificacion" = $2 AND (coalesce($3, '') = '' OR a."IdRep" = $3)
+$$;
+-- GetClasificacionByPerfil: the classes (extra attribute and value) of the BI reports that the user's
+-- report profile runs (the profile as RNReporteBI.getReportesByFiltroKatios finds it), with how many each.
+CREATE OR REPLACE FUNCTION "GetClasificacionByPerfil"("IdKatios" varchar, "USER" varchar)
+RETURNS SETOF xml LANGUAGE sql AS $$
+    SELECT xmlelement(name "CLASIFICACION", xmlattributes(a."Atributo" AS "Atributo", a."Valor" AS "Valor", count(DISTINCT a."IdNotificacion") AS "Reportes"))
+    FROM "UsuariosSistema" u
+    JOIN "SECProcesosExpXPerfil" s ON s."IdKatios" = u."IdKatios" AND s."IdProceso" IN ('BI', 'FIN')
+         AND s."NomPerfil" = CASE WHEN u."PERProcesosExp" = '' THEN u."PERDocumentos" ELSE coalesce(u."PERProcesosExp", u."PERDocumentos") END
+    JOIN "ReportesAdic" a ON a."IdKatios" = s."IdKatios" AND a."IdNotificacion" = s."IdExportar"
+    WHERE u."IdKatios" = $1 AND u."NDoc" = $2 GROUP BY a."Atributo", a."Valor" ORDER BY a."Atributo", a."Valor"
 $$;
 
 -- eliminarReporte: deletes the report with its extras and profiles; an unknown one is refused.
@@ -673,6 +838,21 @@ RETURNS SETOF text LANGUAGE sql STABLE AS $$
                       p."IdEstado" AS "Estado", p."SaldoCapital" AS "SaldoCapital"))::text
     FROM "Diario" d JOIN "Prestamos" p ON p."IdKatios" = d."IdKatios" AND p."IdPrestamo"::text = d."Cuenta"
     WHERE d."IdKatios" = $1 AND d."IdDiario"::text = $2
+$$;
+
+-- get_diario_enc_m3 (RNDiario.getDiarioEnc for M3, Diario/get_diario_enc_m3): the entry as SP_getDiarioEnc
+-- gives it, with the M3 processes it recorded (M3ENC) and their item headers (M3_ENCITEMS).
+CREATE OR REPLACE FUNCTION "get_diario_enc_m3"("IDKATIOS" varchar, "IDDIARIO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT * FROM "SP_getDiarioEnc"($1, $2)
+    UNION ALL
+    SELECT xmlelement(name "row", xmlattributes('M3ENC' AS "Tabla", p."IdM3" AS "IdM3", p."TMIdProceso" AS "IdProceso", p."TDoc" AS "TDoc",
+                      p."NDoc" AS "NDoc", p."Valor" AS "Valor", p."EstadoDes" AS "Estado", p."SubEstadoDes" AS "SubEstado"))::text
+    FROM "M3Procesos" p WHERE p."IdKatios" = $1 AND p."IDDiario" = $2
+    UNION ALL
+    SELECT xmlelement(name "row", xmlattributes('M3_ENCITEMS' AS "Tabla", e."IdEncabezado" AS "IdEncabezado", e."IdM3" AS "IdM3",
+                      e."IdProceso" AS "IdProceso", e."Valor" AS "Valor", e."Referencia" AS "Referencia"))::text
+    FROM "M3_EncItems" e WHERE e."IdKatios" = $1 AND e."IdDiario" = $2
 $$;
 
 -- getDiarioAdicionalesxDiario: the extra attributes of a journal entry (DiarioAdicionales).
@@ -752,7 +932,295 @@ RETURNS SETOF xml LANGUAGE sql STABLE AS $$
     FROM "CatalogosXComercial" c WHERE c."IdLorrinix" = $1 AND c."Tdoc" = $2 AND c."Ndoc" = $3 ORDER BY c."Nombre"
 $$;
 
+-- ESK_GETEVENTOS (schools): the company's scheduled tasks that are active, the events its schedulers run.
+CREATE OR REPLACE FUNCTION "ESK_GETEVENTOS"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "EVENTO", xmlattributes(t."Id" AS "Id", t."NombreTarea" AS "NombreTarea", t."Servicio" AS "Servicio",
+                      t."TipoProceso" AS "TipoProceso", t."HoraEjecucion" AS "HoraEjecucion",
+                      to_char(t."UltimaEjecucion", 'YYYY-MM-DD"T"HH24:MI:SS') AS "UltimaEjecucion"))
+    FROM "TasksSchedule" t WHERE t."IdLorrinix" = $1 AND t."Estado" = 1 ORDER BY t."HoraEjecucion", t."Id"
+$$;
+
+-- ESK_GETDETALLECOBROS (schools): what an application charges: its capital, instalment, administration and insurance.
+CREATE OR REPLACE FUNCTION "ESK_GETDETALLECOBROS"("IDKATIOS" varchar, "SOLICITUD" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "COBRO", xmlattributes(s."IdSolicitud" AS "Solicitud", c.n AS "Concepto", c.v AS "Valor"))
+    FROM "SolicitudesxFondo" s, LATERAL (VALUES (1, 'CAPITAL', s."Valor"), (2, 'CUOTA', s."ValorCuota"), (3, 'ADMINISTRACION', s."ValorAdmin"),
+                                                (4, 'SEGURO', s."ValorSeguro")) c(o, n, v)
+    WHERE s."IdKatios" = $1 AND s."IdSolicitud" = $2 AND c.v > 0 ORDER BY c.o
+$$;
+
+-- ESK_BUSQUEDAINVITACION (schools): the persons invited with that e-mail or mobile, in any company;
+-- an invitation is pending while its person has set no password.
+CREATE OR REPLACE FUNCTION "ESK_BUSQUEDAINVITACION"("EMAIL" varchar, "CELULAR" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "INVITACION", xmlattributes(p."IdKatios" AS "IdKatios", k."Empresa" AS "Empresa", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
+                      trim(coalesce(p."Nombres", '') || ' ' || coalesce(p."Apellidos", '')) AS "Nombres", c."Tipo" AS "Tipo", c."Valor" AS "Valor",
+                      c."Usuario" AS "Invita", to_char(c."FechaCreacion", 'YYYY-MM-DD') AS "Fecha", CASE WHEN p."PERCLVENC" IS NULL THEN 1 ELSE 0 END AS "Pendiente"))
+    FROM "PContacto" c JOIN "Personas" p ON p."IdKatios" = c."IdKatios" AND p."TDoc" = c."TDoc" AND p."NDoc" = c."NDoc"
+    JOIN "Katios" k ON k."IdKatios" = p."IdKatios"
+    WHERE (c."Tipo" = 'CORREO' AND lower(c."Valor") = lower($1)) OR (c."Tipo" = 'MOVIL' AND c."Valor" = $2)
+    ORDER BY p."IdKatios", c."IdContacto"
+$$;
+
+-- ESC_GETINVITACIONESPENDIENTES (schools): the persons the user (TDoc-NDoc) invited to the company who
+-- have not registered yet (no password), with their e-mail and mobile.
+CREATE OR REPLACE FUNCTION "ESC_GETINVITACIONESPENDIENTES"("IDKATIOS" varchar, "USUARIO" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "INVITACION", xmlattributes(p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
+                      trim(coalesce(p."Nombres", '') || ' ' || coalesce(p."Apellidos", '')) AS "Nombres",
+                      max(c."Valor") FILTER (WHERE c."Tipo" = 'CORREO') AS "Email", max(c."Valor") FILTER (WHERE c."Tipo" = 'MOVIL') AS "Celular",
+                      to_char(min(c."FechaCreacion"), 'YYYY-MM-DD') AS "Fecha"))
+    FROM "PContacto" c JOIN "Personas" p ON p."IdKatios" = c."IdKatios" AND p."TDoc" = c."TDoc" AND p."NDoc" = c."NDoc"
+    WHERE c."IdKatios" = $1 AND c."Usuario" = $2 AND p."PERCLVENC" IS NULL
+    GROUP BY p."TDoc", p."NDoc", p."Nombres", p."Apellidos" ORDER BY min(c."FechaCreacion"), p."NDoc"
+$$;
+
+-- ESK_BUSQUEDAHOME (schools): the company's loans whose holder's name or document, number or
+-- description holds the text.
+CREATE OR REPLACE FUNCTION "ESK_BUSQUEDAHOME"("IDKATIOS" varchar, "BUSQUEDA" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESULTADO", xmlattributes(p."IdPrestamo" AS "IdPrestamo", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
+                      trim(coalesce(n."Nombres", '') || ' ' || coalesce(n."Apellidos", '')) AS "Nombres", p."Descripcion" AS "Descripcion",
+                      p."Producto" AS "Producto", p."IdEstado" AS "Estado", p."SaldoCapital" AS "Saldo"))
+    FROM "Prestamos" p LEFT JOIN "Personas" n ON n."IdKatios" = p."IdKatios" AND n."TDoc" = p."TDoc" AND n."NDoc" = p."NDoc"
+    WHERE p."IdKatios" = $1 AND coalesce($2, '') <> ''
+      AND (n."Nombres" || ' ' || coalesce(n."Apellidos", '') ILIKE '%' || $2 || '%' OR p."NDoc" = $2 OR p."IdPrestamo"::text = $2
+           OR p."Descripcion" ILIKE '%' || $2 || '%')
+    ORDER BY p."IdPrestamo"
+$$;
+
+-- The schools' home: ESK_GETHOME the company's loans (of the office, all when it is empty or 0) by state;
+-- ESK_GETDETALLEHOME those of a state (TIPO) by product; ESK_GETDISCRIMINADOHOME those of the state and product.
+CREATE OR REPLACE FUNCTION "ESK_GETHOME"("IDKATIOS" varchar, "OFICINA" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "HOME", xmlattributes(p."IdEstado" AS "Tipo", count(*) AS "Cantidad", sum(p."CapitalInicial") AS "Capital",
+                      sum(p."SaldoCapital") AS "Saldo"))
+    FROM "Prestamos" p WHERE p."IdKatios" = $1 AND (coalesce($2, '') IN ('', '0') OR p."OFCodigo"::text = $2)
+    GROUP BY p."IdEstado" ORDER BY p."IdEstado"
+$$;
+
+CREATE OR REPLACE FUNCTION "ESK_GETDETALLEHOME"("IDKATIOS" varchar, "TIPO" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "DETALLE", xmlattributes(p."Producto" AS "Producto", count(*) AS "Cantidad", sum(p."CapitalInicial") AS "Capital",
+                      sum(p."SaldoCapital") AS "Saldo"))
+    FROM "Prestamos" p WHERE p."IdKatios" = $1 AND p."IdEstado" = $2 GROUP BY p."Producto" ORDER BY p."Producto"
+$$;
+
+CREATE OR REPLACE FUNCTION "ESK_GETDISCRIMINADOHOME"("IDKATIOS" varchar, "TIPO" varchar, "producto" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "PRESTAMO", xmlattributes(p."IdPrestamo" AS "IdPrestamo", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
+                      trim(coalesce(n."Nombres", '') || ' ' || coalesce(n."Apellidos", '')) AS "Nombres", p."Linea" AS "Linea",
+                      p."CapitalInicial" AS "Capital", p."SaldoCapital" AS "Saldo"))
+    FROM "Prestamos" p LEFT JOIN "Personas" n ON n."IdKatios" = p."IdKatios" AND n."TDoc" = p."TDoc" AND n."NDoc" = p."NDoc"
+    WHERE p."IdKatios" = $1 AND p."IdEstado" = $2 AND p."Producto" = $3 ORDER BY p."IdPrestamo"
+$$;
+
+-- ESK_GETPRESTAMOS (schools): all the loans of a person.
+CREATE OR REPLACE FUNCTION "ESK_GETPRESTAMOS"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "PRESTAMO", xmlattributes(p."IdPrestamo" AS "IdPrestamo", p."Descripcion" AS "Descripcion", p."Producto" AS "Producto",
+                      p."Linea" AS "Linea", p."IdEstado" AS "Estado", p."CapitalInicial" AS "Capital", p."SaldoCapital" AS "Saldo",
+                      p."ValorCuotaTotal" AS "Cuota", to_char(p."FechaDesembolso", 'YYYY-MM-DD') AS "FechaDesembolso"))
+    FROM "Prestamos" p WHERE p."IdKatios" = $1 AND p."TDoc" = $2 AND p."NDoc" = $3 ORDER BY p."IdPrestamo"
+$$;
+
+-- ESK_SOLICITUDESXESTADO (schools): how many of the company's applications are in each state and sub-state.
+CREATE OR REPLACE FUNCTION "ESK_SOLICITUDESXESTADO"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "SOLICITUDES", xmlattributes(t."Estado" AS "Estado", t."SubEstado" AS "SubEstado", count(*) AS "Cantidad"))
+    FROM "TProcesos" t WHERE t."IDKatios" = $1 AND t."IDProceso" = 'SOLICITUDES' GROUP BY t."Estado", t."SubEstado" ORDER BY t."Estado", t."SubEstado"
+$$;
+
+-- The condos (GARRIREX): a unit is a loan of a project (IdProyectoVenta), its owner the holder, its
+-- monthly fees the instalments (AmortizacionDesembolso; Cpagadas of them paid), its extraordinary
+-- fees the loan's charges of type CEX (PrestamosCargos).
+-- GET_UNIDADESAKZ: the company's units with their owner and balance.
+CREATE OR REPLACE FUNCTION "GET_UNIDADESAKZ"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "UNIDAD", xmlattributes(p."IdPrestamo" AS "IdPrestamo", p."IdProyectoVenta" AS "Proyecto", p."Descripcion" AS "Descripcion",
+                      p."Solicitud" AS "Solicitud", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
+                      trim(coalesce(n."Nombres", '') || ' ' || coalesce(n."Apellidos", '')) AS "Propietario", p."IdEstado" AS "Estado", p."SaldoCapital" AS "Saldo"))
+    FROM "Prestamos" p LEFT JOIN "Personas" n ON n."IdKatios" = p."IdKatios" AND n."TDoc" = p."TDoc" AND n."NDoc" = p."NDoc"
+    WHERE p."IdKatios" = $1 AND coalesce(p."IdProyectoVenta", '') <> '' ORDER BY p."IdProyectoVenta", p."IdPrestamo"
+$$;
+
+-- GARRIREX_GETTODOSCREDITOSCONSALDOS: the units started by the date that still owe a balance.
+CREATE OR REPLACE FUNCTION "GARRIREX_GETTODOSCREDITOSCONSALDOS"("IDKATIOS" varchar, "FECHA" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT u FROM "Prestamos" p, "GET_UNIDADESAKZ"($1) u
+    WHERE p."IdKatios" = $1 AND p."IdPrestamo"::text = (xpath('/UNIDAD/@IdPrestamo', u))[1]::text AND p."SaldoCapital" > 0 AND p."FechaInicial" <= $2::date
+$$;
+
+-- GET_INFOGRAFICAAKZ: by project, its units, what they were lent and what they owe.
+CREATE OR REPLACE FUNCTION "GET_INFOGRAFICAAKZ"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "GRAFICA", xmlattributes(p."IdProyectoVenta" AS "Proyecto", min(y."Descripcion") AS "Descripcion", count(*) AS "Unidades",
+                      sum(p."CapitalInicial") AS "Capital", sum(p."SaldoCapital") AS "Saldo"))
+    FROM "Prestamos" p LEFT JOIN "Proyectos" y ON y."IdKatios" = p."IdKatios" AND y."Proyecto" = p."IdProyectoVenta"
+    WHERE p."IdKatios" = $1 AND coalesce(p."IdProyectoVenta", '') <> '' GROUP BY p."IdProyectoVenta" ORDER BY p."IdProyectoVenta"
+$$;
+
+-- GET_DETALLEHOMEAKZ: the units in a state (TIPO), of the owner when one is given, by project;
+-- GET_DETALLEDISCRIMINADOHOMEAKZ: those of the state in one project (Concepto).
+CREATE OR REPLACE FUNCTION "GET_DETALLEHOMEAKZ"("IDKATIOS" varchar, "TIPO" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "DETALLE", xmlattributes(p."IdProyectoVenta" AS "Proyecto", count(*) AS "Unidades", sum(p."SaldoCapital") AS "Saldo"))
+    FROM "Prestamos" p WHERE p."IdKatios" = $1 AND coalesce(p."IdProyectoVenta", '') <> '' AND p."IdEstado" = $2
+      AND (coalesce($4, '') = '' OR (p."TDoc" = $3 AND p."NDoc" = $4))
+    GROUP BY p."IdProyectoVenta" ORDER BY p."IdProyectoVenta"
+$$;
+
+CREATE OR REPLACE FUNCTION "GET_DETALLEDISCRIMINADOHOMEAKZ"("IDKATIOS" varchar, "TIPO" varchar, "Concepto" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT u FROM "Prestamos" p, "GET_UNIDADESAKZ"($1) u
+    WHERE p."IdKatios" = $1 AND p."IdPrestamo"::text = (xpath('/UNIDAD/@IdPrestamo', u))[1]::text AND p."IdEstado" = $2 AND p."IdProyectoVenta" = $3
+      AND (coalesce($5, '') = '' OR (p."TDoc" = $4 AND p."NDoc" = $5))
+$$;
+
+-- GET_BUSQUEDAHOMEAKZ: the units whose owner's name or document, number, project or description holds the text.
+CREATE OR REPLACE FUNCTION "GET_BUSQUEDAHOMEAKZ"("IDKATIOS" varchar, "BUSQUEDA" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT u FROM "GET_UNIDADESAKZ"($1) u
+    WHERE coalesce($2, '') <> '' AND (u::text ILIKE '%"' || $2 || '"%' OR (xpath('/UNIDAD/@Propietario', u))[1]::text ILIKE '%' || $2 || '%'
+                                      OR (xpath('/UNIDAD/@Descripcion', u))[1]::text ILIKE '%' || $2 || '%')
+$$;
+
+-- The monthly fees of a unit: each instalment with its due date and value.
+CREATE OR REPLACE FUNCTION "fnCuotasUnidad"("IDKATIOS" varchar)
+RETURNS TABLE("IdPrestamo" bigint, "Solicitud" varchar, "Proyecto" varchar, "Cuota" integer, "FechaVencimiento" date, "Valor" numeric, "Pagada" boolean)
+LANGUAGE sql STABLE AS $$
+    SELECT p."IdPrestamo", p."Solicitud", p."IdProyectoVenta", a."Cuota", a."FechaVencimiento",
+           coalesce(p."ValorCuotaTotal", round(p."CapitalInicial" / nullif(p."Plazo", 0), 2)), a."Cuota" <= coalesce(p."Cpagadas", 0)
+    FROM "Prestamos" p JOIN "AmortizacionDesembolso" a ON a."IdKatios" = p."IdKatios" AND a."IdPrestamo" = p."IdPrestamo"
+    WHERE p."IdKatios" = $1 AND coalesce(p."IdProyectoVenta", '') <> ''
+$$;
+
+-- GARRIREX_GETfACTURACION: the fees the project's units are billed in the month (YYYY-MM).
+CREATE OR REPLACE FUNCTION "GARRIREX_GETfACTURACION"("IDKATIOS" varchar, "PROYECTO" varchar, "MES" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "FACTURA", xmlattributes(c."IdPrestamo" AS "IdPrestamo", c."Cuota" AS "Cuota",
+                      to_char(c."FechaVencimiento", 'YYYY-MM-DD') AS "FechaVencimiento", c."Valor" AS "Valor", CASE WHEN c."Pagada" THEN 'PAGADA' ELSE 'PENDIENTE' END AS "Estado"))
+    FROM "fnCuotasUnidad"($1) c WHERE c."Proyecto" = $2 AND to_char(c."FechaVencimiento", 'YYYY-MM') = $3 ORDER BY c."FechaVencimiento", c."IdPrestamo"
+$$;
+
+-- GARRIREX_GetFacturasPendiente: the unit's fees due by today and not paid.
+CREATE OR REPLACE FUNCTION "GARRIREX_GetFacturasPendiente"("IDKATIOS" varchar, "IDPRESTAMO" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "FACTURA", xmlattributes(c."IdPrestamo" AS "IdPrestamo", c."Cuota" AS "Cuota",
+                      to_char(c."FechaVencimiento", 'YYYY-MM-DD') AS "FechaVencimiento", c."Valor" AS "Valor"))
+    FROM "fnCuotasUnidad"($1) c WHERE c."IdPrestamo"::text = $2 AND NOT c."Pagada" AND c."FechaVencimiento" <= current_date ORDER BY c."Cuota"
+$$;
+
+-- GARRIREX_GetCuotaExtraordinaria: the unit's extraordinary fees.
+CREATE OR REPLACE FUNCTION "GARRIREX_GetCuotaExtraordinaria"("IDKATIOS" varchar, "IDPRESTAMO" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "CUOTAEXTRA", xmlattributes(c."IdPrestamo" AS "IdPrestamo", c."Nombre" AS "Nombre", c."Descripcion" AS "Descripcion",
+                      c."Valor" AS "Valor", c."Activo" AS "Activo"))
+    FROM "PrestamosCargos" c WHERE c."IdKatios" = $1 AND c."IdPrestamo" = $2 AND c."TipoCargo" = 'CEX' ORDER BY c."Orden", c."Nombre"
+$$;
+
+-- GARRIREX_GETVALORPAGARBYCREDITO: what the unit of the application owes by the date: its unpaid fees
+-- due by then and its active extraordinary fees.
+CREATE OR REPLACE FUNCTION "GARRIREX_GETVALORPAGARBYCREDITO"("IDKATIOS" varchar, "SOLICITUD" varchar, "FECHA" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "VALORPAGAR", xmlattributes(p."IdPrestamo" AS "IdPrestamo", p."Solicitud" AS "Solicitud", f.n AS "Cuotas", f.v AS "ValorCuotas",
+                      x.v AS "CuotasExtra", f.v + x.v AS "Total"))
+    FROM "Prestamos" p,
+         LATERAL (SELECT count(*) AS n, coalesce(sum(c."Valor"), 0) AS v FROM "fnCuotasUnidad"($1) c
+                  WHERE c."IdPrestamo" = p."IdPrestamo" AND NOT c."Pagada" AND c."FechaVencimiento" <= $3::date) f,
+         LATERAL (SELECT coalesce(sum(c."Valor"), 0) AS v FROM "PrestamosCargos" c
+                  WHERE c."IdKatios" = p."IdKatios" AND c."IdPrestamo" = p."IdPrestamo"::text AND c."TipoCargo" = 'CEX' AND c."Activo" = 1) x
+    WHERE p."IdKatios" = $1 AND p."Solicitud" = $2
+$$;
+
+-- get_InformacionCreditosxReferencia (catalogues): the loans the sales agent referred (Comercial
+-- TDoc-NDoc), with the agent's commission on each.
+CREATE OR REPLACE FUNCTION "get_InformacionCreditosxReferencia"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "CREDITO", xmlattributes(p."IdPrestamo" AS "IdPrestamo", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
+                      trim(coalesce(n."Nombres", '') || ' ' || coalesce(n."Apellidos", '')) AS "Nombres", p."Producto" AS "Producto",
+                      p."IdEstado" AS "Estado", p."CapitalInicial" AS "Capital", p."SaldoCapital" AS "Saldo",
+                      round(p."CapitalInicial" * coalesce(m."PComision", 0) / 100, 2) AS "Comision"))
+    FROM "Prestamos" p LEFT JOIN "Personas" n ON n."IdKatios" = p."IdKatios" AND n."TDoc" = p."TDoc" AND n."NDoc" = p."NDoc"
+    LEFT JOIN "Comerciales" m ON m."IdKatios" = p."IdKatios" AND m."TDoc" = $2 AND m."NDoc" = $3
+    WHERE p."IdKatios" = $1 AND p."Comercial" = $2 || '-' || $3 ORDER BY p."IdPrestamo"
+$$;
+
+-- get_InformacionPagosxComercial (catalogues): the instalment payments (the company's IdTrxPCuota, 0810
+-- when it names none) posted on the loans the agent referred, the newest first.
+CREATE OR REPLACE FUNCTION "get_InformacionPagosxComercial"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "PAGO", xmlattributes(d."IdDiario" AS "IdDiario", to_char(d."FechaEfectiva", 'YYYY-MM-DD') AS "Fecha", d."Cuenta" AS "IdPrestamo",
+                      d."TDoc" AS "TDoc", d."NDoc" AS "NDoc", d."Valor" AS "Valor", d."Memo" AS "Memo"))
+    FROM "Diario" d JOIN "Prestamos" p ON p."IdKatios" = d."IdKatios" AND p."IdPrestamo"::text = d."Cuenta"
+    JOIN "Katios" k ON k."IdKatios" = d."IdKatios"
+    WHERE d."IdKatios" = $1 AND p."Comercial" = $2 || '-' || $3 AND d."IdTrx" = coalesce(nullif(k."IdTrxPCuota", ''), '0810')
+    ORDER BY d."FechaEfectiva" DESC, d."IdDiario" DESC
+$$;
+
+-- OBVANEX_GETCONFIGPQRS: the company's PQR topics and frequent questions.
+CREATE OR REPLACE FUNCTION "OBVANEX_GETCONFIGPQRS"("IDKATIOS" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "TEMA", xmlattributes(t."IdTema" AS "IdTema", t."Tipo" AS "Tipo", t."Descripcion" AS "Descripcion", t."Respuesta" AS "Respuesta"))
+    FROM "OBVANEX_TEMASPQRS" t WHERE t."IdKatios" = $1 ORDER BY t."Tipo" DESC, t."Orden", t."IdTema"
+$$;
+
 -- ----- BPM process design (servgen) -----
+-- Get_estado_destino_m3proceso: the states a process instance (IDM3, its TProcesos consecutive) may
+-- go to from the one it is in; an unknown instance is refused.
+CREATE OR REPLACE FUNCTION "Get_estado_destino_m3proceso"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar)
+RETURNS SETOF xml LANGUAGE plpgsql STABLE AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "TProcesos" t WHERE t."IDKatios" = $1 AND t."IDProceso" = $3 AND t."Ctivo" = $2) THEN
+        RAISE EXCEPTION 'El proceso % % no existe', $3, $2;
+    END IF;
+    RETURN QUERY SELECT xmlelement(name "DESTINO", xmlattributes(t."Estado" AS "Estado", t."SubEstado" AS "SubEstado", m."EstDestino" AS "EstDestino",
+                        m."SubEstadoDes" AS "SubEstadoDes", m."Accion" AS "Accion", m."TRX" AS "TRX"))
+        FROM "TProcesos" t JOIN "TMatrizProceso" m ON m."IDKatios" = t."IDKatios" AND m."IDProceso" = t."IDProceso"
+                                                  AND m."EstOrigen" = t."Estado" AND m."SubEstadoOri" = t."SubEstado"
+        WHERE t."IDKatios" = $1 AND t."IDProceso" = $3 AND t."Ctivo" = $2 ORDER BY m."EstDestino", m."SubEstadoDes";
+END $$;
+
+-- sf_getEstadoDestinoByIdM3: the same, those the profile may make (ProcesosXPerfil), in one RESPUESTA
+-- with the instance's state.
+CREATE OR REPLACE FUNCTION "sf_getEstadoDestinoByIdM3"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar, "PERFIL" varchar)
+RETURNS xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "RESPUESTA", xmlattributes(max(t."Estado") AS "Estado", max(t."SubEstado") AS "SubEstado"),
+           xmlagg(d ORDER BY d::text))
+    FROM "TProcesos" t, "Get_estado_destino_m3proceso"($1, $2, $3) d
+    WHERE t."IDKatios" = $1 AND t."IDProceso" = $3 AND t."Ctivo" = $2
+      AND EXISTS (SELECT 1 FROM "ProcesosXPerfil" p WHERE p."IdKatios" = $1 AND p."NomPerfil" = $4 AND p."IdProceso" = $3
+                  AND p."EstOrigen" = t."Estado" AND p."SubEstOrigen" = t."SubEstado"
+                  AND p."EstDestino" = (xpath('/DESTINO/@EstDestino', d))[1]::text AND p."SubEstDestino" = (xpath('/DESTINO/@SubEstadoDes', d))[1]::text)
+$$;
+
+-- auCtivoXFondo: a kind of counter of the company (CtivosXFondo) created (CODCTIVO -1: the next code)
+-- or changed; answered with its code as the RESPUESTA's text. An unknown code is refused.
+CREATE OR REPLACE FUNCTION "auCtivoXFondo"("IDKATIOS" varchar, "CODCTIVO" varchar, "NOMBRE" varchar, "VALOR" varchar, "SIGLA" varchar, "TIPO" varchar)
+RETURNS xml LANGUAGE plpgsql AS $$
+DECLARE iCod integer := $2::integer;
+BEGIN
+    IF iCod = -1 THEN
+        SELECT coalesce(max(c."CodCtivo"), 0) + 1 INTO iCod FROM "CtivosXFondo" c WHERE c."IdKatios" = $1;
+        INSERT INTO "CtivosXFondo" VALUES ($1, iCod, $3, $4, $5, $6);
+    ELSE
+        UPDATE "CtivosXFondo" SET "Nombre" = $3, "Valor" = $4, "Sigla" = $5, "Tipo" = $6 WHERE "IdKatios" = $1 AND "CodCtivo" = iCod;
+        IF NOT FOUND THEN RAISE EXCEPTION 'El consecutivo % no existe', iCod; END IF;
+    END IF;
+    RETURN xmlelement(name "RESPUESTA", iCod);
+END $$;
+
+-- auM3NotificacionesXHub: what a location's hub prints or mails (the report IdRep), added or changed.
+CREATE OR REPLACE PROCEDURE "auM3NotificacionesXHub"("IDKATIOS" varchar, "IDREP" varchar, "IDUBICACION" varchar, "IDHUB" varchar, "TIPO" varchar,
+    "CONDICIONES" varchar, "CORRER" varchar, "DATA" varchar, "CONFIMP" text)
+LANGUAGE sql AS $$
+    INSERT INTO "M3NotificacionesXHub" ("IdKatios", "IdRep", "IDUbicacion", "IdHub", "Tipo", "Condiciones", "Correr", "Data", "ConfImp")
+    VALUES ($1, $2, $3, $4, coalesce(nullif($5, ''), '1')::integer, coalesce(nullif($6, ''), '{}'), coalesce(nullif($7, ''), 'L'), $8, $9)
+    ON CONFLICT ("IdKatios", "IdRep", "IDUbicacion", "IdHub") DO UPDATE SET "Tipo" = EXCLUDED."Tipo", "Condiciones" = EXCLUDED."Condiciones",
+        "Correr" = EXCLUDED."Correr", "Data" = EXCLUDED."Data", "ConfImp" = EXCLUDED."ConfImp"
+$$;
+
 -- auM3TActividadProceso: a process of an activity, added with the activity's number (a new one for a
 -- new activity) or changed.
 CREATE OR REPLACE FUNCTION "auM3TActividadProceso"("IDKATIOS" varchar, "ACTIVIDAD" varchar, "IDPROCESO" varchar, "DESCPROCESO" varchar,
@@ -905,6 +1373,85 @@ RETURNS SETOF xml LANGUAGE sql STABLE AS $$
     WHERE a."IDKatios" = $1 AND a."TDoc" = $2 AND a."NDoc" = $3 AND (coalesce($4, '') = '' OR a."IDProceso" = $4)
       AND t."FTerminado" IS NULL AND coalesce(t."EstadoGeneral", 'PROCESO') = 'PROCESO'
     ORDER BY a."Fecha", t."Ctivo"
+$$;
+
+-- W9TF_getPerfilesByTipo (RNGral.getPerfiles): the company's profiles of a type, as a JSON array.
+CREATE OR REPLACE FUNCTION "W9TF_getPerfilesByTipo"("IdLorrinix" varchar, "TipoPerfil" integer)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT json_agg(json_build_object('NomPerfil', f."NomPerfil", 'Nivel', f."Nivel", 'TipoPerfil', f."TipoPerfil", 'PaginaHome', f."PaginaHome")
+                    ORDER BY f."NomPerfil")::text
+    FROM "Perfiles" f WHERE f."IdKatios" = $1 AND f."TipoPerfil" = $2::text
+    HAVING count(*) > 0
+$$;
+
+-- GetPerfilacionByComponente / GetControlesPerfilacion (RNSesion): the controls (options) under a
+-- component (an option of the company) with whether the profile has each, and its authorisation;
+-- the second one for every component. An unknown profile answers ERROR and DESCRIPCION.
+CREATE OR REPLACE FUNCTION "GetPerfilacionByComponente"("IDKATIOS" varchar, "NOMPERFIL" varchar, "COMPONENTE" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "CONTROL", xmlattributes(o."IdPadre" AS "Componente", o."IdSec" AS "IdSec", o."Descripcion" AS "Descripcion",
+                      o."Tipo" AS "Tipo", CASE WHEN x."IdSec" IS NULL THEN 'false' ELSE 'true' END AS "Habilitado",
+                      x."Seleccion" AS "Seleccion", x."JAutorizacion" AS "Autorizacion"))
+    FROM "SECOpciones" o
+    LEFT JOIN "SECOpcionesXPerfil" x ON x."IdKatios" = o."IdKatios" AND x."IdSec" = o."IdSec" AND x."NomPerfil" = $2
+    WHERE o."IdKatios" = $1 AND o."IdPadre" = $3
+      AND EXISTS (SELECT 1 FROM "Perfiles" f WHERE f."IdKatios" = $1 AND f."NomPerfil" = $2)
+    UNION ALL
+    SELECT xmlconcat(xmlelement(name "ERROR", 1), xmlelement(name "DESCRIPCION", 'El perfil ' || $2 || ' no existe'))
+    WHERE NOT EXISTS (SELECT 1 FROM "Perfiles" f WHERE f."IdKatios" = $1 AND f."NomPerfil" = $2)
+$$;
+CREATE OR REPLACE FUNCTION "GetControlesPerfilacion"("IDKATIOS" varchar, "NOMPERFIL" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "COMPONENTE", xmlattributes(c."IdSec" AS "IdSec", c."Descripcion" AS "Descripcion"),
+                      xmlagg(g ORDER BY g::text))
+    FROM "SECOpciones" c, "GetPerfilacionByComponente"($1, $2, c."IdSec") g
+    WHERE c."IdKatios" = $1 AND EXISTS (SELECT 1 FROM "Perfiles" f WHERE f."IdKatios" = $1 AND f."NomPerfil" = $2)
+    GROUP BY c."IdSec", c."Descripcion"
+    UNION ALL
+    SELECT * FROM "GetPerfilacionByComponente"($1, $2, NULL) WHERE NOT EXISTS (SELECT 1 FROM "Perfiles" f WHERE f."IdKatios" = $1 AND f."NomPerfil" = $2)
+$$;
+
+-- W9TF_getReglaAsignacion / W9TF_setReglaAsignacion: the rule a product's processes are handed out by,
+-- as [{"REGLA": ...}], and the rule kept again with its next turn.
+CREATE OR REPLACE FUNCTION "W9TF_getReglaAsignacion"("IDKATIOS" varchar, "IDPRODUCTO" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT json_build_array(json_build_object('REGLA', r."Regla"::json))::text
+    FROM "W9TF_ReglasAsignacion" r WHERE r."IdKatios" = $1 AND r."IdProducto" = $2
+$$;
+CREATE OR REPLACE PROCEDURE "W9TF_setReglaAsignacion"("IDKATIOS" varchar, "IDPRODUCTO" varchar, "REGLA" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE "W9TF_ReglasAsignacion" SET "Regla" = $3::json::text WHERE "IdKatios" = $1 AND "IdProducto" = $2;
+    IF NOT FOUND THEN RAISE EXCEPTION 'El producto % no tiene regla de asignacion', $2; END IF;
+END $$;
+
+-- W9TF_setPersonaTProcesos: the process instance is assigned to the user (asignaciones, what
+-- SP_ProcesosXUsuario lists); an unknown instance or a person who is no system user is refused.
+CREATE OR REPLACE PROCEDURE "W9TF_setPersonaTProcesos"("IDKATIOS" varchar, "CTIVO" varchar, "NDOC" varchar, "TDOC" varchar, "IDPROCESO" varchar)
+LANGUAGE plpgsql AS $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM "TProcesos" t WHERE t."IDKatios" = $1 AND t."IDProceso" = $5 AND t."Ctivo" = $2) THEN
+        RAISE EXCEPTION 'El proceso % % no existe', $5, $2;
+    END IF;
+    IF NOT EXISTS (SELECT 1 FROM "UsuariosSistema" u WHERE u."IdKatios" = $1 AND u."TDoc" = $4 AND u."NDoc" = $3) THEN
+        RAISE EXCEPTION 'El usuario %-% no existe', $4, $3;
+    END IF;
+    UPDATE "asignaciones" SET "Estado" = 'REASIGNADO' WHERE "IDKatios" = $1 AND "IDProceso" = $5 AND "CTivo" = $2 AND "Estado" = 'ASIGNADO';
+    INSERT INTO "asignaciones" ("IDKatios", "IDProceso", "CTivo", "Fecha", "Estado", "TDoc", "NDoc") VALUES ($1, $5, $2, localtimestamp, 'ASIGNADO', $4, $3);
+    UPDATE "TProcesos" SET "FechaHoraUsuario" = localtimestamp WHERE "IDKatios" = $1 AND "IDProceso" = $5 AND "Ctivo" = $2;
+END $$;
+
+-- TFM_GETCAPTURASXESTADO (RNGral.getCapturasXEstado): the captures (options of kind CAPTURA) of the
+-- application's form that the profile has, in the state given: a capture whose authorisation lists
+-- its states ({"Estados": [...]}) only in those. A JSON array.
+CREATE OR REPLACE FUNCTION "TFM_GETCAPTURASXESTADO"("IdLorrinix" varchar, "IdAplicacion" varchar, "IdForma" varchar, "NomPerfil" varchar, "Estado" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT json_agg(json_build_object('IdSec', o."IdSec", 'Descripcion', o."Descripcion", 'Seleccion', x."Seleccion", 'Estado', $5)
+                    ORDER BY o."Orden", o."IdSec")::text
+    FROM "SECOpciones" o JOIN "SECOpcionesXPerfil" x ON x."IdKatios" = o."IdKatios" AND x."IdSec" = o."IdSec" AND x."NomPerfil" = $4
+    WHERE o."IdKatios" = $1 AND o."Aplicacion" = $2 AND o."IdPadre" = $3 AND o."Tipo" = 'CAPTURA'
+      AND (coalesce(x."JAutorizacion", '') !~ '"Estados"' OR x."JAutorizacion"::jsonb->'Estados' ? $5)
+    HAVING count(*) > 0
 $$;
 
 -- getDiccionarioIdioma: the company's texts in the language, each key with its text.
@@ -1113,6 +1660,7 @@ INSERT INTO "NotificacionXKatios" VALUES ('DEMO', 1, 'RPT-1', 'BI', 'Procesos po
     '<VALIDACIONES ID="CARGA" ENCABEZADO="DATOS"><VALIDACION NOMBRE="Estado" ID="Estado" CAMPO="texto"/></VALIDACIONES>')
 ON CONFLICT DO NOTHING;
 INSERT INTO "SECProcesosExpXPerfil" VALUES ('DEMO', 'ADMINISTRADOR', 'BI', 1) ON CONFLICT DO NOTHING;
+INSERT INTO "ReportesAdic" VALUES ('DEMO', 1, 'RPT-1', 'Area', 'Procesos'), ('DEMO', 1, 'RPT-1', 'Periodicidad', 'Diaria') ON CONFLICT DO NOTHING;
 UPDATE "Katios" SET "XMLDocLocal" = '{"plantillas": [{"nombre": "Recibo de pago", "archivo": "ReciboPago.html"}, {"nombre": "Extracto", "archivo": "Extracto.html"}]}'
 WHERE "IdKatios" = 'DEMO' AND "XMLDocLocal" IS NULL;
 -- The kinds of DEMO's transaction types, as the journal screens list them.
@@ -1137,6 +1685,68 @@ INSERT INTO "CatalogosXComercial" ("IdLorrinix", "Tdoc", "Ndoc", "IdCatalogo", "
     ('DEMO', 'CC', '52000002', 'MODA', 'Catalogo Moda')
 ON CONFLICT DO NOTHING;
 INSERT INTO "InfoAdicionalxCatalogo" VALUES ('DEMO', 'MODA', 1, 'Talla'), ('DEMO', 'HOGAR', 1, 'Direccion de entrega') ON CONFLICT DO NOTHING;
+-- The PQR topics and a frequent question of DEMO, and the kinds of counter its processes number with.
+INSERT INTO "OBVANEX_TEMASPQRS" VALUES ('DEMO', 'FACT', 'PQR', 'Facturacion', NULL, 1), ('DEMO', 'SERV', 'PQR', 'Calidad del servicio', NULL, 2),
+    ('DEMO', 'FAQ1', 'FAQ', 'Como consulto mi saldo', 'En el portal, en Mis creditos', 1)
+ON CONFLICT DO NOTHING;
+INSERT INTO "CtivosXFondo" VALUES ('DEMO', 4, 'Procesos', '0', 'PRC', 'PROCESO'), ('DEMO', 6, 'Planes', '0', 'PLN', 'PROCESO') ON CONFLICT DO NOTHING;
+-- The changes of an application after its registration that the advisor may make.
+INSERT INTO "ProcesosXPerfil" ("IdKatios", "NomPerfil", "IdProceso", "EstOrigen", "SubEstOrigen", "EstDestino", "SubEstDestino", "Accion") VALUES
+    ('DEMO', 'ASESOR', 'SOLICITUDES', 'Activo', 'PostRadicacion', 'Activo', 'Digitalizacion', 'ORIGINAR'),
+    ('DEMO', 'ASESOR', 'SOLICITUDES', 'Activo', 'PostRadicacion', 'Verificacion', 'Comite', 'COMITE')
+ON CONFLICT DO NOTHING;
+-- The schools' events (DEMO's scheduled tasks) and two students the demo user invited who have not
+-- registered, their fees active (the applications the school charges); the condos' extraordinary fees of unit 990301; two loans referred by the sales agent
+-- CC 79000001, with the payments on one.
+INSERT INTO "TasksSchedule" ("IdLorrinix", "NombreTarea", "Servicio", "TipoProceso", "Estado", "HoraEjecucion")
+SELECT 'DEMO', n, s, 'NOTIFICACION', 1, h FROM (VALUES ('Recordatorio de pension', 'Mensajeria/enviarNotificacion', '07:00'),
+    ('Cobro de matriculas', 'Diario/addDiarioNotificacion', '06:00')) v(n, s, h)
+WHERE NOT EXISTS (SELECT 1 FROM "TasksSchedule" t WHERE t."IdLorrinix" = 'DEMO' AND t."NombreTarea" = v.n);
+INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "Email", "Celular") VALUES
+    ('DEMO', 'TI', '1090001', 'Sofia', 'Perez', 'sofia.perez@demo.example', '3001230001'),
+    ('DEMO', 'TI', '1090002', 'Mateo', 'Gomez', 'mateo.gomez@demo.example', '3001230002')
+ON CONFLICT DO NOTHING;
+INSERT INTO "PContacto" ("IdKatios", "TDoc", "NDoc", "IdContacto", "Tipo", "Nombre", "Valor", "Principal", "FechaCreacion", "Usuario", "Verificacion") VALUES
+    ('DEMO', 'TI', '1090001', 1, 'CORREO', 'CORREO PRINCIPAL', 'sofia.perez@demo.example', 1, '2026-03-02', '1-80000001', '1'),
+    ('DEMO', 'TI', '1090001', 2, 'MOVIL', 'NUMERO PERSONAL', '3001230001', 1, '2026-03-02', '1-80000001', '1'),
+    ('DEMO', 'TI', '1090002', 1, 'CORREO', 'CORREO PRINCIPAL', 'mateo.gomez@demo.example', 1, '2026-03-05', '1-80000001', '1')
+ON CONFLICT DO NOTHING;
+INSERT INTO "Prestamos" ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion", "Producto", "Linea", "Solicitud", "FechaDesembolso", "CapitalInicial",
+    "SaldoCapital", "ValorCuotaTotal", "IdEstado", "OFCodigo") VALUES
+    ('DEMO', 990103, 'TI', '1090001', 'Pension 2026-2', 'EDUCATIVO', 'PENSION', '930103', '2026-09-01', 900000, 900000, 150000, 'ACTIVO', 1),
+    ('DEMO', 990104, 'TI', '1090002', 'Pension 2026-2', 'EDUCATIVO', 'PENSION', '930104', '2026-09-01', 600000, 600000, 100000, 'ACTIVO', 1)
+ON CONFLICT DO NOTHING;
+INSERT INTO "PrestamosCargos" ("IdKatios", "IdPrestamo", "TipoCargo", "Nombre", "Descripcion", "Valor", "Orden") VALUES
+    ('DEMO', '990301', 'CEX', 'FACHADA', 'Pintura de fachada', 150000, 1), ('DEMO', '990301', 'CEX', 'ASCENSOR', 'Reparacion del ascensor', 90000, 2)
+ON CONFLICT DO NOTHING;
+-- A second condo project of DEMO with one unit, its monthly fees due from March.
+INSERT INTO "Proyectos" ("IdKatios", "IdProceso", "Proyecto", "Descripcion") VALUES ('DEMO', 'GARRIREX', '7002', 'Conjunto Los Pinos') ON CONFLICT DO NOTHING;
+INSERT INTO "Prestamos" ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion", "FechaInicial", "CapitalInicial", "SaldoCapital", "Plazo",
+    "IdEstado", "Producto", "Cpagadas", "Solicitud", "IdProyectoVenta") VALUES
+    ('DEMO', 990303, 'CC', '52000002', 'Apartamento 301 Los Pinos', '2026-02-01', 1200000, 1000000, 12, 'VIGENTE', 'ADMINISTRACION', 2, '930303', '7002')
+ON CONFLICT DO NOTHING;
+INSERT INTO "AmortizacionDesembolso" ("IdKatios", "IdPrestamo", "Cuota", "FechaVencimiento", "CapitalAlVencimiento")
+SELECT 'DEMO', 990303, c, date '2026-02-01' + make_interval(months => c), 1200000 - 100000 * c FROM generate_series(1, 12) c
+WHERE NOT EXISTS (SELECT 1 FROM "AmortizacionDesembolso" a WHERE a."IdKatios" = 'DEMO' AND a."IdPrestamo" = 990303);
+UPDATE "Prestamos" SET "Comercial" = 'CC-79000001' WHERE "IdKatios" = 'DEMO' AND "IdPrestamo" IN (990002, 990004) AND "Comercial" IS NULL;
+INSERT INTO "Diario" ("IdKatios", "IdDiario", "FechaEfectiva", "FechaDia", "TDoc", "NDoc", "IdTrx", "Valor", "Cuenta", "Nombre", "Memo", "Ctivo", "CodCtivo") VALUES
+    ('DEMO', 9016001, '2026-03-05', '2026-03-05', 'CC', '52000002', '0810', 180000, '990002', 'CC-52000002', 'Pago cuota 1 prestamo 990002', 101, 0),
+    ('DEMO', 9016002, '2026-04-05', '2026-04-05', 'CC', '52000002', '0810', 180000, '990002', 'CC-52000002', 'Pago cuota 2 prestamo 990002', 102, 0)
+ON CONFLICT DO NOTHING;
+-- Their accounting (what a journal entry's reversal undoes): the bank takes the payment, the loan's
+-- account its capital and the interest account the rest.
+INSERT INTO "Cuentas" ("IdKatios", "IdCuenta", "Categoria", "Nombre", "Saldo", "Numero", "FechaInicial", "SaldoInicial", "Moneda", "Tipo", "UltTasa", "CtaContable", "Estado") VALUES
+    ('DEMO', 990002, '1411', 'Libranza Marta Gomez', 2500000, '', '2026-02-01', 2500000, 'COPESO', 'FIJA', 1, '1411', 'Abierta')
+ON CONFLICT DO NOTHING;
+INSERT INTO "ContaENC" ("IdKatios", "IdEncabezado", "IdDiario", "IdTrx", "Valor", "Saldo", "Referencia", "IdProducto", "CodCtivo", "Ctivo") VALUES
+    ('DEMO', 9016001, 9016001, '0810', 180000, 180000, 'Pago cuota 1 prestamo 990002', '990002', 0, 101),
+    ('DEMO', 9016002, 9016002, '0810', 180000, 180000, 'Pago cuota 2 prestamo 990002', '990002', 0, 102)
+ON CONFLICT DO NOTHING;
+INSERT INTO "ContaDetalle" ("IdKatios", "IdEncabezado", "IdDiario", "IdCuenta", "Valor", "Debito", "Credito", "NDocT", "TDocT", "Memo", "NombreCuenta", "CuentaContable", "IDPrestamo")
+SELECT 'DEMO', d, d, c, v, greatest(v, 0), greatest(-v, 0), '52000002', 'CC', '', n, k, '0'
+FROM (VALUES (1002, 180000, 'Banco Demo Ahorros', '111005'), (990002, -150000, 'Libranza Marta Gomez', '1411'), (1101, -30000, 'Intereses de cartera', '415005')) x(c, v, n, k),
+     (VALUES (9016001), (9016002)) e(d)
+WHERE NOT EXISTS (SELECT 1 FROM "ContaDetalle" t WHERE t."IdKatios" = 'DEMO' AND t."IdDiario" = e.d);
 -- BPM design of DEMO: the transaction a change of a process definition posts, named in the store's
 -- flows; the times of the applications' activities and the history of one application.
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Tipo") VALUES ('DEMO', '0920', 'Actualizacion de proceso', 0, 'PROCESO')
@@ -1169,4 +1779,49 @@ UPDATE "M3ListaPrecios" SET "FLETE" = true WHERE "IdKatios" = 'DEMO' AND "IDLIST
 -- (RNMensajeria.enviarMailSimulador); its stylesheet is in storage (pathBase/Docs/SFD).
 INSERT INTO "Katios" ("IdKatios", "Empresa", "BaseDatos") VALUES ('SFD', 'Simulador de credito', 'sistema') ON CONFLICT DO NOTHING;
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Tipo") VALUES ('SFD', '0903', 'Notificacion', 0, 'NOTIFICACION')
+ON CONFLICT DO NOTHING;
+-- Security admin of DEMO: a second profile of type 1; the application form (300) with its captures, one
+-- only in the state RADICACION for the adviser, its financial data and a button; the application's
+-- general options (TECFINANZAS); the turns in which LIBRANZA's applications are handed out.
+INSERT INTO "Perfiles" ("IdKatios", "NomPerfil", "Nivel", "PaginaHome", "TipoPerfil") VALUES ('DEMO', 'GERENTE', 1, 'home/gerente', '1')
+ON CONFLICT DO NOTHING;
+INSERT INTO "SECOpciones" ("IdKatios", "IdSec", "Descripcion", "Tipo", "IdPadre", "Aplicacion", "Url", "Orden") VALUES
+    ('DEMO', '300', 'Solicitud', 'FORMA', NULL, 'WEB', '/solicitud', 4), ('DEMO', '310', 'Ingresos', 'CAPTURA', '300', 'WEB', NULL, 5),
+    ('DEMO', '320', 'Egresos', 'CAPTURA', '300', 'WEB', NULL, 6), ('DEMO', '330', 'Cupo disponible', 'FINANCIERO', '300', 'WEB', NULL, 7),
+    ('DEMO', '340', 'Tasa', 'FINANCIERO', '300', 'WEB', NULL, 8), ('DEMO', '350', 'Aprobar', 'BOTON', '300', 'WEB', NULL, 9),
+    ('TECFINANZAS', '900', 'Mi cuenta', 'MENU', NULL, 'WEB', '/cuenta', 1), ('TECFINANZAS', '910', 'Cambiar clave', 'MENU', '900', 'WEB', '/cuenta/clave', 2)
+ON CONFLICT DO NOTHING;
+INSERT INTO "SECOpcionesXPerfil" ("IdKatios", "NomPerfil", "IdSec", "Tipo", "Seleccion", "JAutorizacion") VALUES
+    ('DEMO', 'ADMINISTRADOR', '300', 'PROPIO', '1', NULL), ('DEMO', 'ADMINISTRADOR', '310', 'PROPIO', '1', NULL),
+    ('DEMO', 'ADMINISTRADOR', '320', 'PROPIO', '1', NULL), ('DEMO', 'ADMINISTRADOR', '330', 'PROPIO', '1', NULL),
+    ('DEMO', 'ADMINISTRADOR', '340', 'PROPIO', '1', NULL), ('DEMO', 'ADMINISTRADOR', '350', 'PROPIO', '1', NULL),
+    ('DEMO', 'ASESOR', '300', 'PROPIO', '1', NULL), ('DEMO', 'ASESOR', '310', 'PROPIO', '1', NULL),
+    ('DEMO', 'ASESOR', '320', 'PROPIO', '1', '{"Estados": ["RADICACION"]}'),
+    ('TECFINANZAS', 'ADMINISTRADOR', '900', 'PROPIO', '1', NULL), ('TECFINANZAS', 'ADMINISTRADOR', '910', 'PROPIO', '1', NULL),
+    ('TECFINANZAS', 'ASESOR', '900', 'PROPIO', '1', NULL)
+ON CONFLICT DO NOTHING;
+INSERT INTO "W9TF_ReglasAsignacion" VALUES ('DEMO', 'LIBRANZA', '{"nombre": "SECUENCIA", "index": 0, "orden": ["1-80000001", "1-80000002"]}')
+ON CONFLICT DO NOTHING;
+-- Tenant configuration of DEMO: the application's own parameters (OBRILIO), the cities' search control,
+-- the validations of two changes of the applications' process and the dynamic captures.
+INSERT INTO "TBLParametros" ("IdKatios", "Grupo", "Nivel", "Descripcion", "Valor") VALUES
+    ('OBRILIO', '1', '1', 'Cedula de ciudadania', 'CC'), ('OBRILIO', '1', '2', 'Cedula de extranjeria', 'CE')
+ON CONFLICT DO NOTHING;
+INSERT INTO "ControlesBusqueda" VALUES ('DEMO', 'CIUDADES', '11001', 'Bogota'), ('DEMO', 'CIUDADES', '05001', 'Medellin'),
+    ('DEMO', 'CIUDADES', '76001', 'Cali'), ('DEMO', 'CIUDADES', '05088', 'Bello')
+ON CONFLICT DO NOTHING;
+UPDATE "TMatrizProceso" SET "TMPValidaciones" = CASE "EstDestino" WHEN 'DESEMBOLSO' THEN '{"validaciones": [{"campo": "CuentaDesembolso", "regla": "requerido"}]}'
+    ELSE '{"validaciones": [{"campo": "Ingresos", "regla": ">0"}]}' END
+WHERE "IDKatios" = 'DEMO' AND "IDProceso" = 'SOLICITUDES' AND "EstOrigen" = 'RADICACION' AND "TMPValidaciones" IS NULL;
+INSERT INTO "CaptDinamicasXFondo" ("IdKatios", "Tipo", "CDCodigo", "CDNombre", "Orden") VALUES
+    ('DEMO', 'FinIng', 'SALARIO', 'Salario', 1), ('DEMO', 'FinIng', 'HONORARIOS', 'Honorarios', 2), ('DEMO', 'FinGas', 'ARRIENDO', 'Arriendo', 3)
+ON CONFLICT DO NOTHING;
+-- Process records of DEMO: the reports the applications' process exports, for the profiles that run them.
+UPDATE "Plantilla" SET "Destino" = 'RPT-1' WHERE "CodPlantilla" = 'EXTRACTOS' AND "Destino" IS NULL;
+INSERT INTO "ExportarProceso" ("IdKatios", "ID", "IdProceso", "NombreReporte", "CodPlantilla", "xmlAtributos") VALUES
+    ('DEMO', 1, 'SOLICITUDES', 'Extracto de la solicitud', 'EXTRACTOS', '<RESPUESTA><ATRIBUTO ID="Ctivo"/></RESPUESTA>'),
+    ('DEMO', 2, 'SOLICITUDES', 'Plan de pagos', 'AMORTIZACIONES', NULL)
+ON CONFLICT DO NOTHING;
+INSERT INTO "SECProcesosExpXPerfil" ("IdKatios", "NomPerfil", "IdProceso", "IdExportar") VALUES
+    ('DEMO', 'ADMINISTRADOR', 'SOLICITUDES', 1), ('DEMO', 'ADMINISTRADOR', 'SOLICITUDES', 2), ('DEMO', 'ASESOR', 'SOLICITUDES', 1)
 ON CONFLICT DO NOTHING;

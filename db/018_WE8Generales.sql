@@ -83,6 +83,36 @@ RETURNS SETOF text LANGUAGE sql STABLE AS $$
     FROM "M3ListaPrecios" l WHERE l."IDLISTA" = $1 ORDER BY l."IdKatios" LIMIT 1
 $$;
 
+-- CambioEmpresa: how the company's records move to another company (RNGeneral.cambiarEmpresa): a
+-- CAMBIOEMPRESA document whose TablasInsert/INSERT/TABLA rows name, by kind of record (TIPO), each
+-- table (ID) with the columns copied, those given the new values (REEMPLAZAR) and the checks that
+-- the record is not there yet (VALIDACION, column-XPath in the record); SP_GETCAMBIOEMPRESA gives it.
+CREATE TABLE IF NOT EXISTS "CambioEmpresa" (
+    "IdKatios"      varchar(20) PRIMARY KEY,
+    "XMLCambio"     text        NOT NULL
+);
+CREATE OR REPLACE FUNCTION "SP_GETCAMBIOEMPRESA"("IDLorrinix" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT c."XMLCambio"::xml FROM "CambioEmpresa" c WHERE c."IdKatios" = $1
+$$;
+
+-- SP_ViewRoleDet (RNGeneral.roleDetail, ServGenerales' detRol): the system user's role in the company ID
+-- (one of those GetAllUsuarioSistema lists), its profile with the options it holds, as one JSON object;
+-- none when the person is no user of that company.
+CREATE OR REPLACE FUNCTION "SP_ViewRoleDet"("TDoc" varchar, "NDoc" varchar, "ID" varchar)
+RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT json_build_object('IdKatios', u."IdKatios", 'TDoc', u."TDoc", 'NDoc', u."NDoc", 'Nombres', p."Nombres", 'NomPerfil', u."NomPerfil",
+               'TipoPerfil', f."TipoPerfil", 'Nivel', f."Nivel", 'PaginaHome', f."PaginaHome", 'Cargo', u."Cargo", 'Estado', u."Estado",
+               'Opciones', (SELECT json_agg(json_build_object('IdSec', o."IdSec", 'Descripcion', o."Descripcion", 'Tipo', o."Tipo",
+                                            'Seleccion', x."Seleccion") ORDER BY o."Orden", o."IdSec")
+                            FROM "SECOpcionesXPerfil" x JOIN "SECOpciones" o ON o."IdKatios" = x."IdKatios" AND o."IdSec" = x."IdSec"
+                            WHERE x."IdKatios" = u."IdKatios" AND x."NomPerfil" = u."NomPerfil"))::text
+    FROM "UsuariosSistema" u
+    JOIN "Personas" p ON p."IdKatios" = u."IdKatios" AND p."TDoc" = u."TDoc" AND p."NDoc" = u."NDoc"
+    LEFT JOIN "Perfiles" f ON f."IdKatios" = u."IdKatios" AND f."NomPerfil" = u."NomPerfil"
+    WHERE u."IdKatios" = $3 AND u."TDoc" = $1 AND u."NDoc" = $2
+$$;
+
 -- SP_ADDMODLP (RNGeneral.ADDMODLP, ServGenerales' updateLP): an item's price in a list, added or changed;
 -- a list or an item that the list's company lacks is refused.
 CREATE OR REPLACE PROCEDURE "SP_ADDMODLP"("IDLista" varchar, "SKU" varchar, "PRECIO" double precision)
@@ -98,3 +128,68 @@ BEGIN
     INSERT INTO "M3PRDLISTA" ("IdKatios", "IDLISTA", "SKU", "Lote", "PRECIO") VALUES (k, $1, $2, '1', $3)
     ON CONFLICT ("IdKatios", "IDLISTA", "SKU", "Lote") DO UPDATE SET "PRECIO" = EXCLUDED."PRECIO";
 END $$;
+
+-- ESK_GETDIARIO (RNDiario.getDiarioESK, ServGenerales' Diario/getDiarioESK): the journal's entries on a
+-- loan (its account), the newest first.
+CREATE OR REPLACE FUNCTION "ESK_GETDIARIO"("IDKATIOS" varchar, "IDPRESTAMO" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "DIARIO", xmlattributes(d."IdDiario" AS "IdDiario", to_char(d."FechaEfectiva", 'YYYY-MM-DD') AS "Fecha", d."IdTrx" AS "IdTrx",
+                      t."Descripcion" AS "Transaccion", d."TDoc" AS "TDoc", d."NDoc" AS "NDoc", d."Valor" AS "Valor", d."Memo" AS "Memo"))
+    FROM "Diario" d LEFT JOIN "TRX" t ON t."IdKatios" = d."IdKatios" AND t."IdTrx" = d."IdTrx"
+    WHERE d."IdKatios" = $1 AND d."Cuenta" = $2 ORDER BY d."IdDiario" DESC
+$$;
+
+-- GET_DIARIOTCI (RNDiario.getDiarioTCI, ServGenerales' Diario/getDiarioTCI): the person's entries whose
+-- account is the text searched or whose memo holds it, the newest first.
+CREATE OR REPLACE FUNCTION "GET_DIARIOTCI"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "IDPRESTAMO" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "DIARIO", xmlattributes(d."IdDiario" AS "IdDiario", to_char(d."FechaEfectiva", 'YYYY-MM-DD') AS "Fecha", d."IdTrx" AS "IdTrx",
+                      t."Descripcion" AS "Transaccion", d."Cuenta" AS "Cuenta", d."Valor" AS "Valor", d."Memo" AS "Memo"))
+    FROM "Diario" d LEFT JOIN "TRX" t ON t."IdKatios" = d."IdKatios" AND t."IdTrx" = d."IdTrx"
+    WHERE d."IdKatios" = $1 AND d."TDoc" = $2 AND d."NDoc" = $3 AND (d."Cuenta" = $4 OR d."Memo" ILIKE '%' || $4 || '%')
+    ORDER BY d."IdDiario" DESC
+$$;
+
+-- GET_FEADICIONALESDIARIO (RNDiario.GetFeAdicionalesDiario, M3's FacturaEMX: the UUID of a ticket's
+-- e-invoice): the additional data of the journal entry of the M3 process IDM3.
+CREATE OR REPLACE FUNCTION "GET_FEADICIONALESDIARIO"("IDKATIOS" varchar, "IDM3" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "DiarioAdicionales", xmlattributes(a."IdDiario" AS "IdDiario", a."Atributo" AS "Atributo", a."Valor" AS "Valor"))
+    FROM "DiarioAdicionales" a JOIN "M3Procesos" p ON p."IdKatios" = a."IdKatios" AND p."IDDiario" = a."IdDiario"
+    WHERE a."IdKatios" = $1 AND p."IdM3" = $2 ORDER BY a."Atributo"
+$$;
+
+-- M3_GETEMAILMOTOR3 (RNGeneral.GetEmailMotorM3, a notification of the M3 engine): the e-mail of the
+-- person of the M3 process, from its contacts or its own row.
+CREATE OR REPLACE FUNCTION "M3_GETEMAILMOTOR3"("IDKATIOS" varchar, "IDM3" varchar, "IDPROCESO" varchar)
+RETURNS SETOF varchar LANGUAGE sql STABLE AS $$
+    SELECT coalesce((SELECT c."Valor" FROM "PContacto" c WHERE c."IdKatios" = n."IdKatios" AND c."TDoc" = n."TDoc" AND c."NDoc" = n."NDoc"
+                     AND c."Tipo" = 'CORREO' ORDER BY c."Principal" DESC, c."IdContacto" LIMIT 1), n."Email")::varchar
+    FROM "M3Procesos" p JOIN "Personas" n ON n."IdKatios" = p."IdKatios" AND n."TDoc" = p."TDoc" AND n."NDoc" = p."NDoc"
+    WHERE p."IdKatios" = $1 AND p."IdM3" = $2 AND p."TMIdProceso" = $3
+$$;
+
+-- DEMO moves an application (its record and its process) to another company under a new number.
+INSERT INTO "CambioEmpresa" VALUES ('DEMO', '<CAMBIOEMPRESA><TablasInsert><INSERT>'
+    || '<TABLA TIPO="SOLICITUD" ID="SolicitudesxFondo" COLUMNAS="IDKATIOS,IDSOLICITUD,Fecha,Valor,Plazo,ValorCuota,Interes,Producto,TDoc,NDoc,Descripcion,Comercial" REEMPLAZAR="IDKATIOS,IDSOLICITUD" VALIDACION="IdSolicitud-SolicitudesxFondo/@IdSolicitud"/>'
+    || '<TABLA TIPO="SOLICITUD" ID="TProcesos" COLUMNAS="IDKATIOS,IDProceso,CTIVO,Estado,SubEstado,EstadoGeneral,FechaHoraCreacion,FechaHoraEstado,TDoc,NDoc" REEMPLAZAR="IDKATIOS,CTIVO" VALIDACION="Ctivo-SolicitudesxFondo/@IdSolicitud"/>'
+    || '</INSERT></TablasInsert></CAMBIOEMPRESA>')
+ON CONFLICT DO NOTHING;
+
+-- GET_DETALLECUENTA (Cuentas.getDetalleCuenta, exportarDetalleCuenta's CSV lines): the journal's postings
+-- on an account of the company, one C1 a line, oldest first.
+CREATE OR REPLACE FUNCTION "GET_DETALLECUENTA"("IDKATIOS" varchar, "IDCUENTA" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "C1", xmlattributes(d."IdDiario" AS "IdDiario", to_char(x."FechaEfectiva", 'YYYY-MM-DD') AS "Fecha", x."IdTrx" AS "IdTrx",
+                      coalesce(x."Memo", '') AS "Memo", d."Debito" AS "Debito", d."Credito" AS "Credito"))
+    FROM "Detalle" d JOIN "Diario" x ON x."IdKatios" = d."IdKatios" AND x."IdDiario" = d."IdDiario"
+    WHERE d."IdKatios" = $1 AND d."IdCuenta"::text = $2 ORDER BY x."FechaEfectiva", d."IdDiario"
+$$;
+
+-- GET_INFOCUENTA (Cuentas.getInfoCuenta): the account's heading and balance.
+CREATE OR REPLACE FUNCTION "GET_INFOCUENTA"("IDKATIOS" varchar, "IDCUENTA" varchar)
+RETURNS SETOF xml LANGUAGE sql STABLE AS $$
+    SELECT xmlelement(name "Cuentas", xmlattributes(c."IdCuenta" AS "IdCuenta", c."Nombre" AS "Nombre", c."CtaContable" AS "CtaContable",
+                      c."Categoria" AS "Categoria", c."Saldo" AS "Saldo", c."Estado" AS "Estado"))
+    FROM "Cuentas" c WHERE c."IdKatios" = $1 AND c."IdCuenta"::text = $2
+$$;

@@ -144,6 +144,10 @@ ON CONFLICT DO NOTHING;
 -- ===================================================================================================
 INSERT INTO "Katios" ("IdKatios", "Empresa", "IUEmpresa", "BaseDatos") VALUES ('NIETO', 'Nieto Hogar', '900000002', 'sistema')
 ON CONFLICT ("IdKatios") DO NOTHING;
+-- NIETO's stock is Comerssia's (M3GetCantidadBySKP1, stubs/Comerssia), by the family's reference.
+INSERT INTO "M3PRDGRP" VALUES ('NIETO', 'SALA01', 'PRD', 'Sala modular', 'Nieto Hogar', NULL, NULL, 0, true) ON CONFLICT DO NOTHING;
+INSERT INTO "M3PRDGENERAL" VALUES ('NIETO', 'SALA01GR', '1', 'Sala modular gris', '4101', '4102', '6101', NULL, 'SALA01', 'GRIS', NULL, NULL, NULL, 'PRD', NULL) ON CONFLICT DO NOTHING;
+INSERT INTO "M3SaldosItemUb" ("IdKatios", "Ubicacion", "Item", "Lote", "Concepto", "Valor") VALUES ('NIETO', '12', 'SALA01GR', '1', 'CANTIDAD', '2') ON CONFLICT DO NOTHING;
 INSERT INTO "M3FormasPago" VALUES ('NIETO', 26, 'Liga de pago Banorte', '{"CAMBIO":"0"}', '{"TIPO":"ENLINEA","PASARELA":"TIPO2"}')
 ON CONFLICT DO NOTHING;
 INSERT INTO "M3FPInte" VALUES ('NIETO', 26, 'BANORTE', 'PAGOLINEA') ON CONFLICT DO NOTHING;

@@ -33,6 +33,10 @@ Module Ejemplo
             Xml("<RESPUESTA/>"), 0, "1001", 1, "0031", "", "", "300-555 1234").SelectSingleNode("/RESPUESTA/ERROR").OuterXml)
         Console.WriteLine("GestorCaja.AdministrativoProyVentas 0031 (SMS): " & oCaja.AdministrativoProyVentas(Now, "CC", "1000", "Su cuota vence manana",
             Xml("<RESPUESTA/>"), 0, "1001", 1, "0031", "", "", "300 555-1234").SelectSingleNode("/RESPUESTA/ERROR").OuterXml)
+        ' ORG, one of the companies whose notices go through contactosolutions, sends it there.
+        Dim oCajaORG As New Caja(New ListaCuentas(New FRNKatios("ORG").getEmpresaBDat(), "ORG"), New FRNKatios("ORG").getEmpresaBDat(), "ORG", "CC", "1000", "127.0.0.1")
+        Console.WriteLine("Caja.AdministrativoProyVentasMGR 0031 de ORG (SMS por contactosolutions): " & oCajaORG.AdministrativoProyVentasMGR(Now, "CC", "1000", "Su credito fue aprobado",
+            Xml("<RESPUESTA/>"), 0, "1001", 1, "0031", "", "", "310 555-0001").SelectSingleNode("/RESPUESTA/ERROR").OuterXml)
         Dim oTrx As New GSQL(sConexion)
         Dim oCmd = oTrx.crearTransaccion()
         Console.WriteLine("Caja.AdministrativoTrx (en la transaccion del llamador): " & oCaja.AdministrativoTrx(Now, "CC", "79000001", "Gestion de cobro",
@@ -49,6 +53,7 @@ Module Ejemplo
         oPrestamo = New Prestamo(sConexion, "DEMO", "990201")
         Console.WriteLine("  prestamo 990201: siguiente cuota " & oPrestamo.NumeroCuota & ", saldo " & oPrestamo.ValorSaldoPrestamo & ", cuenta " & oCuentas.Item("990201").Saldo)
         Console.WriteLine("  SMS recibidos: " & New Net.WebClient().DownloadString("http://127.0.0.1:8131/messages?telefono=3005551234"))
+        Console.WriteLine("  SMS recibidos de ORG: " & New Net.WebClient().DownloadString("http://127.0.0.1:8131/messages?telefono=3105550001"))
 
         ' 2. Mail: the validation mail through the SMTP server, and the notification the mail engine sends.
         Dim oEnvio As New EnvioCorreos("DEMO")
@@ -87,20 +92,8 @@ Module Ejemplo
         oGSQL.closeConnection()
         Console.WriteLine("NDiario.registrarDetalleTRX: error " & lError)
 
-        ' 4 and 5. A migration file run as a process: its movements are stored and the process ends at 100.
-        Dim oExportar As New NExportarA(sConexion, "DEMO")
-        Dim oProceso As New PrisaDex.ProcesosEA With {.IdKatios = "DEMO", .TDoc = "CC", .NDoc = "1000", .Estado = "PENDIENTE",
-            .TipoProceso = "IMPORTACION", .TipoServicio = "MIGRACION", .Data1 = "<RESPUESTA/>", .IdPlantilla = "1", .NombreArchivoE = "datos.xml"}
-        oProceso.IdProceso = oExportar.InsertProceso(oProceso)
-        IO.Directory.CreateDirectory("MIGRACION")
-        IO.File.WriteAllText("MIGRACION/datos&param.xml", "<PRESTAMOS TIMPORTACION='ACTUALIZACION'><PRESTAMO><ENCABEZADO><CTIVO>1501</CTIVO></ENCABEZADO>" &
-            "<TRXS><TRX TIPO='PAGO' REFERENCIA='VENTANILLA' FECHA='2026/03/10' VALOR='150000'/></TRXS></PRESTAMO></PRESTAMOS>")
-        IO.File.WriteAllText("MIGRACION/param.xml", "<PARAMETROS><DESDE>20260301</DESDE><HASTA>20260331</HASTA><CORTE>False</CORTE><PROCESO>False</PROCESO></PARAMETROS>")
-        Console.WriteLine("FRNMigracion.migrarTRX: " & New FRNMigracion("DEMO").migrarTRX("MIGRACION/datos&param.xml", oProceso).OuterXml &
-                          ", avance " & oExportar.getOProcesoEA(oProceso.IdProceso).Avance & ", " &
-                          New FRNKatios("DEMO").getPrstmsMovimientos(#3/31/2026#, #3/1/2026#, oProceso.IdProceso).SelectSingleNode("//PRSTMSMovimientos").OuterXml)
-
         ' 5. Export: a new company cloned from DEMO onto a database that exists.
+        Dim oExportar As New NExportarA(sConexion, "DEMO")
         Dim sBaseDatos As String = New GSQL(sConexion).sql_SeleccionValor("SELECT current_database()")
         Dim sEmpresa As String = "E" & (DateTime.Now.Ticks Mod 100000000L)
         Console.WriteLine("NExportarA.existeBD(" & sBaseDatos & "): " & oExportar.existeBD(sBaseDatos) & ", existeBD(" & sEmpresa & "): " & oExportar.existeBD(sEmpresa))
@@ -125,6 +118,20 @@ Module Ejemplo
         Dim oKatiosSdos As New FRNKatios("DEMO")
         oKatiosSdos.agregarPrstmsLiquidacion(oKatiosSdos.get_OPrestamoXML(oCredito.IdPrestamo, "", "1", False, "", True), oSaldos.SaldoCapital, #2/15/2027#, "RETAN", "<SALDOSCORTE/>")
         Console.WriteLine("PrstmsLiquidaciones: " & oKatiosSdos.SP_GetLiquidacionXDocumento("1", "1030405060", "RETAN").SelectSingleNode("//LIQUIDACION[@Ctivo='" & oCredito.Ctivo & "']").OuterXml)
+        ' 4. A migration file run as a process: its movements are stored, the payment of the loan of its
+        ' Ctivo (the loan above) goes through the loan engine, and the process ends at 100.
+        Dim oProceso As New PrisaDex.ProcesosEA With {.IdKatios = "DEMO", .TDoc = "CC", .NDoc = "1000", .Estado = "PENDIENTE",
+            .TipoProceso = "IMPORTACION", .TipoServicio = "MIGRACION", .Data1 = "<RESPUESTA/>", .IdPlantilla = "1", .NombreArchivoE = "datos.xml"}
+        oProceso.IdProceso = oExportar.InsertProceso(oProceso)
+        IO.Directory.CreateDirectory("MIGRACION")
+        IO.File.WriteAllText("MIGRACION/datos&param.xml", "<PRESTAMOS TIMPORTACION='ACTUALIZACION'><PRESTAMO><ENCABEZADO><CTIVO>" & oCredito.Ctivo & "</CTIVO></ENCABEZADO>" &
+            "<TRXS><TRX TIPO='PAGO' REFERENCIA='VENTANILLA' FECHA='2027/02/15' VALOR='113471'/></TRXS></PRESTAMO></PRESTAMOS>")
+        IO.File.WriteAllText("MIGRACION/param.xml", "<PARAMETROS><DESDE>20270201</DESDE><HASTA>20270228</HASTA><CORTE>False</CORTE><PROCESO>False</PROCESO></PARAMETROS>")
+        Console.WriteLine("FRNMigracion.migrarTRX: " & New FRNMigracion("DEMO").migrarTRX("MIGRACION/datos&param.xml", oProceso).OuterXml &
+                          ", avance " & oExportar.getOProcesoEA(oProceso.IdProceso).Avance & ", " &
+                          New FRNKatios("DEMO").getPrstmsMovimientos(#2/28/2027#, #2/1/2027#, oProceso.IdProceso).SelectSingleNode("//PRSTMSMovimientos").OuterXml)
+        oSaldos = New FRNKatios("DEMO").get_OPrestamoObj(oCredito.IdPrestamo, "").PRSTMSSALDOS
+        Console.WriteLine("  PrestamosSdos tras la migracion: Cpagadas " & oSaldos.Cpagadas & ", KPAGADO " & oSaldos.KPAGADO & ", IPAGADO " & oSaldos.IPAGADO & ", SaldoCapital " & oSaldos.SaldoCapital)
         ' 8. FRNKatiosMC: the amortization table and the statement of that loan, run as processes of DEMO's templates.
         IO.Directory.CreateDirectory("Docs/PlantillaDC")
         IO.File.WriteAllText("Docs/PlantillaDC/lote.xml", "<XMLVALORES><PARAMETROS><ATR ID='FechaPago'>2027/01/15</ATR><ATR ID='FechaExpedicion'>2027/01/20</ATR>" &

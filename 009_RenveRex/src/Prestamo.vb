@@ -515,7 +515,7 @@ Public Class Prestamo
 
         ' VENCIDA X VALORES CONSTANTES DE CAPITAL EN INTERESES DESPUES DE PAGOS
 
-        If asTipoPrestamo = "01" Or asTipoPrestamo = "Cuota Fija" Or asTipoPrestamo = "PFIJA" Or asTipoPrestamo = "CFIJA" Or asTipoPrestamo = "PAVAL" Then
+        If asTipoPrestamo = "01" Or asTipoPrestamo = "Cuota Fija" Or asTipoPrestamo = "PFIJA" Or asTipoPrestamo = "CFIJA" Or asTipoPrestamo = "FIJA" Or asTipoPrestamo = "PAVAL" Then
             'R = Rata
             'i = Tasa de interés
             'n = Plazo 

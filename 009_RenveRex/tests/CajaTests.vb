@@ -70,31 +70,34 @@ Public Class CajaTests
         Next
     End Sub
 
-    ' A loan's instalment paid at the cash desk: the cash account takes the instalment, the loan's
-    ' account its capital and the interest account the rest; the loan's header moves to the next
-    ' instalment with its balance lowered. Lines that don't balance answer 10000 and change nothing.
+    ' An instalment of a loan that the engine made and disbursed, paid at the cash desk: the cash
+    ' account takes the instalment, the loan's account its capital and the interest account the rest;
+    ' the loan's header moves to the next instalment with its balance lowered. Lines that don't
+    ' balance answer 10000 and change nothing.
     <Fact>
     Public Sub CRIngresoPagoCuota_PagaLaCuotaYLlevaElPrestamoALaSiguiente()
+        Dim sId As String = PrestamoMotorTests.PrestamoDesembolsado()
         Dim oLista As New ListaCuentas(gsConexion, "DEMO")
         Dim oDesk As New Caja(oLista, gsConexion, "DEMO", "CC", "1000", "127.0.0.1")
-        Dim oAntes As New Prestamo(gsConexion, "DEMO", "990201")
-        Dim dSaldoCuenta As Decimal = oLista.Item("990201").Saldo
+        Dim oAntes As New Prestamo(gsConexion, "DEMO", sId)
+        Dim dSaldoCuenta As Decimal = oLista.Item(sId).Saldo
         Dim dInteres As Decimal = oAntes.ValorCuota - oAntes.ValorCapitalCuota
-        Dim xPago As XmlDocument = Categorias("<CATEGORIAS Categoria=""1001"" Valor=""" & oAntes.ValorCuota & """ Operacion=""DB"" NDocT=""52000009"" TDocT=""CC"" IDProducto=""990201"" Memo=""Cuota""/>" &
-            "<CATEGORIAS Categoria=""990201"" Valor=""" & oAntes.ValorCapitalCuota & """ Operacion=""CR"" NDocT=""52000009"" TDocT=""CC"" IDProducto=""990201"" Memo=""Capital""/>" &
-            "<CATEGORIAS Categoria=""1101"" Valor=""" & dInteres & """ Operacion=""CR"" NDocT=""52000009"" TDocT=""CC"" IDProducto=""990201"" Memo=""Interes""/>")
+        Dim xPago As XmlDocument = Categorias("<CATEGORIAS Categoria=""1001"" Valor=""" & oAntes.ValorCuota & """ Operacion=""DB"" NDocT=""1030405060"" TDocT=""1"" IDProducto=""" & sId & """ Memo=""Cuota""/>" &
+            "<CATEGORIAS Categoria=""" & sId & """ Valor=""" & oAntes.ValorCapitalCuota & """ Operacion=""CR"" NDocT=""1030405060"" TDocT=""1"" IDProducto=""" & sId & """ Memo=""Capital""/>" &
+            "<CATEGORIAS Categoria=""1101"" Valor=""" & dInteres & """ Operacion=""CR"" NDocT=""1030405060"" TDocT=""1"" IDProducto=""" & sId & """ Memo=""Interes""/>")
         xPago.DocumentElement.SetAttribute("ModeloVenta", "") : xPago.DocumentElement.SetAttribute("Tipo", "") : xPago.DocumentElement.SetAttribute("CuentaFondo", "")
 
-        Dim xRta = oDesk.CRIngresoPagoCuota(Now, "Ana Ruiz", "Pago Cuota " & oAntes.NumeroCuota, xPago, oAntes.ValorCuota, "990201", "", "", "0810")
-        Dim oDespues As New Prestamo(gsConexion, "DEMO", "990201")
+        Dim xRta = oDesk.CRIngresoPagoCuota(Now, "Ana Ruiz", "Pago Cuota " & oAntes.NumeroCuota, xPago, oAntes.ValorCuota, sId, "", "", "0810")
+        Dim oDespues As New Prestamo(gsConexion, "DEMO", sId)
         Assert.Equal("00000", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
-        Assert.Equal(oAntes.NumeroCuota + 1, oDespues.NumeroCuota)
-        Assert.Equal(dSaldoCuenta - oAntes.ValorCapitalCuota, oLista.Item("990201").Saldo)
-        Assert.True(oDespues.ValorSaldoPrestamo < oAntes.ValorSaldoPrestamo)
+        Assert.Equal({1, 113471D, 89471D}, {oAntes.NumeroCuota, oAntes.ValorCuota, oAntes.ValorCapitalCuota})
+        Assert.Equal(2, oDespues.NumeroCuota)
+        Assert.Equal(dSaldoCuenta - oAntes.ValorCapitalCuota, oLista.Item(sId).Saldo)
+        Assert.Equal(1200000D - 89471D, oDespues.ValorSaldoPrestamo)
 
         xPago.DocumentElement.FirstChild.Attributes("Valor").Value = "1"
-        Assert.Equal("10000", oDesk.CRIngresoPagoCuota(Now, "Ana Ruiz", "Pago", xPago, 1, "990201", "", "", "0810").SelectSingleNode("/RESPUESTA/ERROR").InnerText)
-        Assert.Equal(oDespues.NumeroCuota, New Prestamo(gsConexion, "DEMO", "990201").NumeroCuota)
+        Assert.Equal("10000", oDesk.CRIngresoPagoCuota(Now, "Ana Ruiz", "Pago", xPago, 1, sId, "", "", "0810").SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Assert.Equal(oDespues.NumeroCuota, New Prestamo(gsConexion, "DEMO", sId).NumeroCuota)
     End Sub
 
     <Fact>

@@ -33,22 +33,27 @@ Public Class ProcesosTests
         Assert.Empty(oExportar.get_ProcesosServicioProcecos(sServicio))
     End Sub
 
+    ' A migration file run as a process: its movement is stored and paid, through the loan engine, to
+    ' the loan of the file's Ctivo (SP_GETPRESTAMO's type 2), whose balances take the instalment.
     <Fact>
-    Public Sub Migracion_GuardaLosMovimientosDelArchivoYTerminaElProceso()
+    Public Sub Migracion_GuardaLosMovimientosDelArchivoYPagaElPrestamo()
         Dim sCtivo As String = (DateTime.Now.Ticks Mod 100000000L).ToString()
+        Dim sId As String = PrestamoMotorTests.PrestamoDesembolsado(True, sCtivo)
         Directory.CreateDirectory("MIGRACION")
         File.WriteAllText("MIGRACION/datos" & sCtivo & "&param.xml",
             "<PRESTAMOS TIMPORTACION='ACTUALIZACION'><PRESTAMO><ENCABEZADO><CTIVO>" & sCtivo & "</CTIVO></ENCABEZADO><TRXS>" &
-            "<TRX TIPO='PAGO' REFERENCIA='VENTANILLA' FECHA='2026/03/10' VALOR='150000'/></TRXS></PRESTAMO></PRESTAMOS>")
-        File.WriteAllText("MIGRACION/param.xml", "<PARAMETROS><DESDE>20260301</DESDE><HASTA>20260331</HASTA><CORTE>False</CORTE><PROCESO>False</PROCESO></PARAMETROS>")
+            "<TRX TIPO='PAGO' REFERENCIA='VENTANILLA' FECHA='2027/01/15' VALOR='113471'/></TRXS></PRESTAMO></PRESTAMOS>")
+        File.WriteAllText("MIGRACION/param.xml", "<PARAMETROS><DESDE>20270101</DESDE><HASTA>20270131</HASTA><CORTE>False</CORTE><PROCESO>False</PROCESO></PARAMETROS>")
         Dim oProceso = NuevoProceso("MIGRACION")
 
         Dim xRta = New FRNMigracion("DEMO").migrarTRX("MIGRACION/datos" & sCtivo & "&param.xml", oProceso)
         Assert.Equal("0", xRta.SelectSingleNode("//ERROR").InnerText)
         Assert.Equal(100, New NExportarA(gsConexion, "DEMO").getOProcesoEA(oProceso.IdProceso).Avance)
-        Dim xMov = New FRNKatios("DEMO").getPrstmsMovimientos(#3/31/2026#, #3/1/2026#, oProceso.IdProceso).SelectSingleNode("//PRSTMSMovimientos")
+        Dim xMov = New FRNKatios("DEMO").getPrstmsMovimientos(#1/31/2027#, #1/1/2027#, oProceso.IdProceso).SelectSingleNode("//PRSTMSMovimientos")
         Assert.Equal(sCtivo, xMov.Attributes("Ctivo").Value)
-        Assert.Equal("150000.00", xMov.Attributes("Valor").Value)
+        Assert.Equal("113471.00", xMov.Attributes("Valor").Value)
+        Dim oSaldos As PrestamosSdos = New FRNKatios("DEMO").get_OPrestamoObj(sId, "").PRSTMSSALDOS
+        Assert.Equal({1.0, 1200000.0 - 89471.0}, {CDbl(oSaldos.Cpagadas), oSaldos.SaldoCapital})
 
         xRta = New FRNMigracion("DEMO").migrarTRX("NOEXISTE/datos&param.xml", oProceso)
         Assert.Equal("Directorio no existe", xRta.SelectSingleNode("//DESCRIPCION").InnerText)

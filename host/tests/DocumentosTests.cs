@@ -114,6 +114,19 @@ namespace Host.Tests
         }
 
         [Fact]
+        public void ElPagareDeVctSeFirmaConElOtpDelGateway()
+        {
+            // VCT's OTP is sent and checked by the identity gateway, which alone knows the code (its stand-in lists what it sent).
+            string sRuta = "Documentos/FrmPdfSign/", sFirmante = "VCT/PAGAREVCT/930001/1/79300001";
+            Assert.Contains("Documento Creado", goHost.Call(HttpMethod.Get, sRuta + "addDoc/VCT/PAGAREVCT/930001").Body);
+            Assert.Contains("\"Codigo\":\"0\"", goHost.Call(HttpMethod.Post, sRuta + "sendOTP/" + sFirmante, "{tipoAutenticacion:'SMS',verficacion:''}").Body);
+            var oEnviados = Regex.Matches(goHost.Client.GetStringAsync("http://127.0.0.1:8111/otps").Result, "\"codigo\":\"(\\d+)\",\"destino\":\"3009300001\"");
+            string sCodigo = oEnviados[oEnviados.Count - 1].Groups[1].Value;
+            Assert.Contains("Codigo invalido", goHost.Call(HttpMethod.Post, sRuta + "valOTP/" + sFirmante, "{tipoAutenticacion:'SMS',codigoVerificacion:'1" + sCodigo + "'}").Body);
+            Assert.Contains("\"Codigo\":\"0\"", goHost.Call(HttpMethod.Post, sRuta + "valOTP/" + sFirmante, "{tipoAutenticacion:'SMS',codigoVerificacion:'" + sCodigo + "'}").Body);
+        }
+
+        [Fact]
         public void ElPdfSeFirmaConElCertificadoDado()
         {
             string sCarpeta = "/tmp/sistema/firmas/" + PersonasTests.NuevoDoc() + "/";

@@ -104,5 +104,17 @@ namespace Host.Tests
             Assert.Contains(sVenta, oCancelada.Body);
             Assert.Contains("ya estaba cancelado", goHost.Call(HttpMethod.Post, "M3/M3/CancelarFE/DEMO/1000000001/1/UUID", sPeticion).Body);
         }
+
+        // Job 10 by folio (SERIE-FOLIO): the database gives the folio's UUID to cancel.
+        [Fact]
+        public void CancelaLaFacturaPorSuFolio()
+        {
+            string sVenta = VentaPagada();
+            Match oFolio = Regex.Match(Generar("FE"), @"Serie&quot;: &quot;(\w+)&quot;.*?Folio&quot;: &quot;(\d+)");
+            var oCancelada = goHost.Call(HttpMethod.Post, "M3/M3/CancelarFE/DEMO/1000000001/1/FOLIO", "{\"MOTIVO\":\"02\",\"FOLIOSUSTITUCION\":\"\",\"PETICION\":\"" +
+                oFolio.Groups[1].Value + "-" + oFolio.Groups[2].Value + "\",\"UBICACION\":\"1\"}");
+            Assert.Equal(HttpStatusCode.OK, oCancelada.Status);
+            Assert.Contains(sVenta, oCancelada.Body);
+        }
     }
 }

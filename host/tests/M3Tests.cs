@@ -75,7 +75,17 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.OK, oArbol.Status);
             Assert.Contains("ACCESORIOS", oArbol.Body);
             Assert.Contains("Taza de ceramica", goHost.Call(HttpMethod.Get, "M3/M3Maestro/M3GetListaProdByClasificacion/DEMO/ACCESORIOS").Body);
+            Assert.Contains("No hay informacion", goHost.Call(HttpMethod.Get, "M3/M3Maestro/M3GetListaProdByClasificacion/DEMO/NOEXISTE").Body);
             Assert.Contains("No hay informacion", goHost.Call(HttpMethod.Get, "M3/M3Maestro/M3GetClasificacion/DEMO/NOEXISTE").Body);
+        }
+
+        // NIETO's stock is the one Comerssia holds for its store (stubs/Comerssia), not its database's.
+        [Fact]
+        public void ExistenciasDeNietoVienenDeComerssia()
+        {
+            int iCantidad = new Random().Next(100, 999);
+            goHost.Client.PostAsync("http://127.0.0.1:8142/_inventario", new StringContent("{\"empresa\":\"NIETO\",\"almacen\":\"A12\",\"referencia\":\"SALA01\",\"cantidad\":" + iCantidad + "}")).Result.EnsureSuccessStatusCode();
+            Assert.Equal(iCantidad.ToString(), Valor(goHost.Call(HttpMethod.Get, "M3/M3Maestro/M3GetCantidadBySKP1/NIETO?UBICACION=12&SKP1=SALA01&TIPO=PRD").Body, "CANTIDAD"));
         }
 
         // Job 14: a hub added to the second location is read back with it; a hub of an unknown

@@ -251,6 +251,16 @@ namespace Host.Tests
         }
 
         [Fact]
+        public void LaRecuperacionDeClaveGuardaSuCodigoParaElCorreoDeLaPersona()
+        {
+            string sNDoc = RegistrarPersona(goHost, "Rosa", "Recupera"), sRuta = "Personas/Personas/personas_RecuperarContrasenaGeneracion/DEMO";
+            var oAnswer = goHost.Call(HttpMethod.Post, sRuta, "{sEmail:'" + sNDoc + "@demo.test',apl_celular:'false'}");
+            Assert.Equal(HttpStatusCode.OK, oAnswer.Status);
+            Assert.Contains("\"OK\"", oAnswer.Body);
+            Assert.Contains("No se encontró correo.", goHost.Call(HttpMethod.Post, sRuta, "{sEmail:'x" + sNDoc + "@demo.test',apl_celular:'false'}").Body);
+        }
+
+        [Fact]
         public void LaPersonaConSusDatosDeFacturaSeEncuentraPorSuRfc()
         {
             string sRfc = "XAXX" + NuevoDoc();

@@ -527,5 +527,24 @@ namespace Host.Tests
             Assert.Contains("\"@Nombre\":\"" + sNombre + "\"", oLista.Body);
             Assert.Contains("El procedimiento DROP_TODO no esta habilitado para reportes", oMala.Content.ReadAsStringAsync().Result);
         }
+        // PQRs: the company's topics, a PQR filed under its next number, its invoice changed and read
+        // back; changing one that doesn't exist answers the database's refusal in the code's error.
+        [Fact]
+        public void PqrIsFiledChangedAndRead()
+        {
+            string sDescripcion = "Cobro doble " + Unico();
+            var oTemas = goHost.Call(HttpMethod.Get, "ServGenerales/PQR/getConfigPQRS/DEMO");
+            var oAdd = goHost.Call(HttpMethod.Post, "ServGenerales/PQR/addPQRS/DEMO", "{\"oPqr\":{\"TDoc\":\"CC\",\"NDoc\":\"79000001\",\"Tema\":\"FACT\",\"Descripcion\":\""
+                + sDescripcion + "\",\"NumeroFactura\":\"F-1\"},\"sUsuarioActivo\":\"1-80000001\",\"sUsuarioProceso\":\"\"}");
+            string sNumero = Newtonsoft.Json.Linq.JObject.Parse(oAdd.Body)["PQRS"]["Consecutivo"].ToString();
+            var oMod = goHost.Call(HttpMethod.Post, "ServGenerales/PQR/modPQRS/DEMO", "{\"oPqr\":{\"Consecutivo\":\"" + sNumero + "\",\"NumeroFactura\":\"F-2\"},\"sUsuarioActivo\":\"1-80000001\"}");
+            var oMala = goHost.Call(HttpMethod.Post, "ServGenerales/PQR/modPQRS/DEMO", "{\"oPqr\":{\"Consecutivo\":\"0\",\"NumeroFactura\":\"F-2\"},\"sUsuarioActivo\":\"1-80000001\"}");
+            var oPqr = goHost.Call(HttpMethod.Get, "ServGenerales/PQR/PQR_getPqrByID/DEMO/" + sNumero);
+
+            Assert.Contains("Calidad del servicio", oTemas.Body);
+            Assert.Contains("\"lError\":0", oMod.Body);
+            Assert.Contains("\"Descripcion\":\"" + sDescripcion + "\",\"NumeroFactura\":\"F-2\",\"Estado\":\"ABIERTA\"", oPqr.Body);
+            Assert.Contains("La PQR 0 no existe", oMala.Body);
+        }
     }
 }

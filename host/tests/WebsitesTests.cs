@@ -146,7 +146,7 @@ namespace Host.Tests
             Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "cancelarOrden/DEMO/FFIFOOD/IFOOD", "{id: 'can" + gsId + "'}")["RESPUESTA"]);
             Assert.Equal("CANCELLED", (string)Marketplace("ifood/_pedidos/can" + gsId)["estado"]);
             Llamar(HttpMethod.Get, "traerProductos/DEMO/FFIFOOD/IFOOD");
-            string[] aSpool = Directory.GetFiles("/tmp/sistema/ftp").Select(File.ReadAllText).ToArray();
+            string[] aSpool = Directory.GetFiles("/tmp/sistema/ftp", "*.json").Select(File.ReadAllText).ToArray();
             Assert.Contains(aSpool, s => s.Contains("\"ifood" + gsId + "\"") && s.Contains("250"));
             Assert.Contains(aSpool, s => JObject.Parse(s)["idOrden"]?.ToString() == "can" + gsId);
         }

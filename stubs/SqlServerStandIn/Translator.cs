@@ -331,6 +331,8 @@ namespace SqlServerStandIn
                     nodes[node.FirstTokenIndex] = (node.LastTokenIndex, () => $"CAST(CAST(({X()})[1] AS text) AS {XmlValueType((node.Parameters[1] as StringLiteral)?.Value)})");
                 }
                 if (name == "ISNULL") replace[nameTok] = "COALESCE";
+                // FORMAT(date, '.NET pattern') is compat.sql's tsql_format: PostgreSQL's own format() is printf-like.
+                if (name == "FORMAT") replace[nameTok] = "tsql_format";
                 // ISNULL(x, '') of a number or a date gives x as text, '' where it is NULL (PostgreSQL
                 // can't take '' as a number): the code writes it for columns it reads as text.
                 if (name == "ISNULL" && node.Parameters.Count == 2 && node.Parameters[1] is StringLiteral { Value: "" })

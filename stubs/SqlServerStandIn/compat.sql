@@ -8,6 +8,9 @@ CREATE OR REPLACE FUNCTION charindex(text, text, integer DEFAULT 1) RETURNS inte
 CREATE OR REPLACE FUNCTION year(timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT extract(year FROM $1)::int';
 CREATE OR REPLACE FUNCTION month(timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT extract(month FROM $1)::int';
 CREATE OR REPLACE FUNCTION day(timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT extract(day FROM $1)::int';
+-- FORMAT(date, '.NET pattern'), as the stand-in names it: the pattern letters the code's SQL uses (yyyy, MM, dd).
+CREATE OR REPLACE FUNCTION tsql_format(timestamp, text) RETURNS text LANGUAGE sql STABLE
+    AS 'SELECT to_char($1, replace(replace($2, ''yyyy'', ''YYYY''), ''dd'', ''DD''))';
 
 CREATE OR REPLACE FUNCTION datediff(part text, a timestamp, b timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS $$
 SELECT CASE part
@@ -28,9 +31,14 @@ SELECT CASE part
     WHEN 'millisecond' THEN extract(milliseconds FROM d)::int % 1000
     ELSE date_part(part, d) END::int $$;
 
--- String concatenation with "+", as T-SQL writes it (NULL + text is NULL, as in SQL Server).
+-- String concatenation with "+", as T-SQL writes it (NULL + text is NULL, as in SQL Server), and its
+-- unary "+" on text, which leaves the string as it is (RenveRex's Globales writes "+ + rtrim(subcuenta)").
+CREATE OR REPLACE FUNCTION textpos(text) RETURNS text LANGUAGE sql IMMUTABLE AS $$ SELECT $1 $$;
 DO $$ BEGIN
     CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
+EXCEPTION WHEN duplicate_function THEN NULL; END $$;
+DO $$ BEGIN
+    CREATE OPERATOR + (RIGHTARG = text, FUNCTION = textpos);
 EXCEPTION WHEN duplicate_function THEN NULL; END $$;
 
 -- One row of a FOR XML RAW, AUTO or PATH subquery (Translator.cs): an element with the row's non-null

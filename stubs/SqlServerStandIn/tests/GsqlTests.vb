@@ -112,12 +112,13 @@ Public Class GsqlTests
     Public Sub TSqlFunctionsAndLike_AnswerAsSqlServer()
         Dim lError As Long, sError As String = ""
         Dim xDoc = New GSQL(Conexion()).sql_SeleccionRegistros(
-            "SELECT CONVERT(VARCHAR(10), U.FechaI, 111) AS F, DATEPART(year, U.FechaI) AS Y, DATEDIFF(HOUR, '2019-12-31', U.FechaI) AS H, " &
+            "SELECT CONVERT(VARCHAR(10), U.FechaI, 111) AS F, FORMAT(U.FechaI, 'yyyy/MM/dd') AS D, DATEPART(year, U.FechaI) AS Y, DATEDIFF(HOUR, '2019-12-31', U.FechaI) AS H, " &
             "K.XMLPreguntas.value('(/RESPUESTA/PREGUNTA/@Texto)[1]', 'VARCHAR(100)') AS P FROM dbo.Usura U WITH(NOLOCK) " &
             "INNER JOIN Katios K ON K.IdKatios = U.IdKatios WHERE K.IdKatios LIKE 'demo' AND U.FechaI = '2020-01-01' FOR XML RAW('R')", lError, sError)
         Assert.Equal(0L, lError)
         Dim oFila = xDoc.SelectSingleNode("/RESPUESTA/R")
         Assert.Equal("2020/01/01", oFila.Attributes("F").Value)
+        Assert.Equal("2020/01/01", oFila.Attributes("D").Value)
         Assert.Equal("2020", oFila.Attributes("Y").Value)
         Assert.Equal("24", oFila.Attributes("H").Value)
         Assert.Equal("Nombre de su primera mascota", oFila.Attributes("P").Value)
