@@ -735,12 +735,14 @@ $$;
 -- OBVANEX_ADDPQRS: the PQR filed under the company's next number (ABIERTA when it names no state).
 CREATE OR REPLACE FUNCTION "OBVANEX_ADDPQRS"("IDLORRINIX" varchar, "CONSECUTIVO" varchar, "TDOC" varchar, "NDOC" varchar, "TEMA" varchar,
     "DESCRIPCION" varchar, "NUMEROFACTURA" varchar, "ESTADO" varchar, "USUARIOACTIVO" varchar, "USUARIOPROCESO" varchar)
-RETURNS SETOF xml LANGUAGE sql AS $$
-    INSERT INTO "OBVANEX_PQRS" AS q ("IdLorrinix", "Consecutivo", "TDoc", "NDoc", "Tema", "Descripcion", "NumeroFactura", "Estado", "UsuarioActivo", "UsuarioProceso")
+RETURNS SETOF xml LANGUAGE plpgsql AS $$
+DECLARE sConsecutivo varchar;
+BEGIN
+    INSERT INTO "OBVANEX_PQRS" ("IdLorrinix", "Consecutivo", "TDoc", "NDoc", "Tema", "Descripcion", "NumeroFactura", "Estado", "UsuarioActivo", "UsuarioProceso")
     SELECT $1, coalesce(max(x."Consecutivo"), 0) + 1, $3, $4, $5, $6, $7, coalesce(nullif($8, ''), 'ABIERTA'), $9, $10 FROM "OBVANEX_PQRS" x WHERE x."IdLorrinix" = $1
-    RETURNING xmlelement(name "PQRS", xmlattributes(q."IdLorrinix" AS "IdLorrinix", q."Consecutivo" AS "Consecutivo", q."TDoc" AS "TDoc", q."NDoc" AS "NDoc",
-              q."Tema" AS "Tema", q."Descripcion" AS "Descripcion", q."NumeroFactura" AS "NumeroFactura", q."Estado" AS "Estado"))
-$$;
+    RETURNING "Consecutivo" INTO sConsecutivo;
+    RETURN QUERY SELECT * FROM "OBVANEX_GETPQRS"($1, sConsecutivo, $3, $4, $5, $6, $7, $8, $9, $10);
+END $$;
 -- OBVANEX_UPDPQRS: the PQR's data changed (what comes empty is kept); an unknown number is refused.
 CREATE OR REPLACE FUNCTION "OBVANEX_UPDPQRS"("IDLORRINIX" varchar, "CONSECUTIVO" varchar, "TDOC" varchar, "NDOC" varchar, "TEMA" varchar,
     "DESCRIPCION" varchar, "NUMEROFACTURA" varchar, "ESTADO" varchar, "USUARIOACTIVO" varchar, "USUARIOPROCESO" varchar)
