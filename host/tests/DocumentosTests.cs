@@ -61,7 +61,7 @@ namespace Host.Tests
         {
             // The back's barcode holds the number; the front then joins it in one PDF, posted to the app's own upload.
             string sNDoc = PersonasTests.NuevoDoc(), sRuta = "Documentos/Documentos/saveFileToSystemURLStorageAnalizandoImagen/DEMO/identidad%7B";
-            var oCodigo = new ZXing.BarcodeWriter { Format = ZXing.BarcodeFormat.CODE_128, Options = new ZXing.Common.EncodingOptions { Width = 400, Height = 120 } };
+            var oCodigo = new ZXing.BarcodeWriter { Format = ZXing.BarcodeFormat.PDF_417, Options = new ZXing.Common.EncodingOptions { Width = 400, Height = 120 } };
             Assert.Contains(sNDoc, Subir(sRuta, "REVERSO", Png(oCodigo.Write(sNDoc))).Body);
             Assert.Contains("Documento guardado CC_" + sNDoc + "_1", Subir(sRuta, "FRENTE.png", Png(new System.Drawing.Bitmap(300, 200)), Campo("ndoc", sNDoc)).Body);
             Assert.StartsWith("%PDF", File.ReadAllText("/tmp/sistema/files/SYNC/Imagenes/DEMO/Persona/1/" + sNDoc + "/Cliente/CC/CC_" + sNDoc + "_1.pdf"));

@@ -17,14 +17,16 @@ me=$(id -un)
 if [ "$me" != postgres ]; then
     su postgres -c "psql -tAc \"select 1 from pg_roles where rolname = '$me'\"" | grep -q 1 || su postgres -c "createuser -s '$me'"
 fi
-psql -d postgres -tAc "select 1 from pg_database where datname = '$db'" | grep -q 1 || createdb "$db"
+# The apps' journal and e-invoice folders are named after the database's ids (IdDiario, IdM3), which a new database gives again.
+made() { createdb "$db"; rm -rf /tmp/sistema/diario /tmp/sistema/files/Docs/*/FacturaElectronica/Generacion; }
+psql -d postgres -tAc "select 1 from pg_database where datname = '$db'" | grep -q 1 || made
 load() {
     for f in "$here/compat.sql" "$root"/db/*.sql; do
         PGOPTIONS="-c client_min_messages=warning" psql -q -v ON_ERROR_STOP=1 -d "$db" -f "$f" >/dev/null || return 1
     done
 }
 # A database left by an older checkout may lack a column that the files now create: it is made again.
-load 2>/dev/null || { echo "database $db made again from db/*.sql"; dropdb --force "$db"; createdb "$db"; load; }
+load 2>/dev/null || { echo "database $db made again from db/*.sql"; dropdb --force "$db"; made; load; }
 
 if (exec 3<>/dev/tcp/127.0.0.1/$port) 2>/dev/null; then
     echo "something already answers on 127.0.0.1:$port (stand-in left running)"; exit 0
