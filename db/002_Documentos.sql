@@ -172,8 +172,16 @@ CREATE TABLE IF NOT EXISTS "M3PRDGENERAL" (
     "SKP5"        varchar(50),
     "Tipo"        varchar(20),
     "NOMBRELARGO" varchar(400),
+    "FechaAct"    timestamp    DEFAULT now(),   -- its last change: Websites' and M3's product pushes by date
     PRIMARY KEY ("IdKatios", "SKU", "Lote")
 );
+-- A product's change moves its FechaAct, unless the writer sets it (Websites' RNShopify.CambiarFechaPrd).
+CREATE OR REPLACE FUNCTION "M3PRDGENERAL_FechaAct"() RETURNS trigger LANGUAGE plpgsql AS $$
+BEGIN
+    IF NEW."FechaAct" IS NOT DISTINCT FROM OLD."FechaAct" THEN NEW."FechaAct" := now(); END IF;
+    RETURN NEW;
+END $$;
+CREATE OR REPLACE TRIGGER "M3PRDGENERAL_FechaAct" BEFORE UPDATE ON "M3PRDGENERAL" FOR EACH ROW EXECUTE FUNCTION "M3PRDGENERAL_FechaAct"();
 
 -- How the SKU of a product type is built (DEFSKU is its JSON definition: CARACTERES, INTERFAZ ...).
 CREATE TABLE IF NOT EXISTS "M3SKPlantilla" (

@@ -17,7 +17,7 @@ CREATE TABLE IF NOT EXISTS "TRX" (
     "Ctivo"           bigint      NOT NULL DEFAULT 0,
     "CtivoFondeador"  bigint      NOT NULL DEFAULT 0,
     "XMLNovedad"      text,
-    "Tipo"            varchar(30),    -- FRNKatios.trx_Lista, TiposTRX, trxbyId (ServGenerales' journal): the transaction's kind
+    "Tipo"            varchar(30) NOT NULL, -- FRNKatios.trx_Lista, TiposTRX, trxbyId (ServGenerales' journal): the transaction's kind
     "PIN1"            varchar(50),    -- trx_Lista: the transaction's definition read by the journal screens
     "PIN2"            varchar(50),
     "PIN3"            varchar(50),
@@ -1157,16 +1157,16 @@ UPDATE "Katios" SET "IURepresentante" = '80000001',
     "XMLConfigPagos" = '<CONFIGS><CONFIG CODIGO="MCVENC" VALOR="true"/><CONFIG CODIGO="ARMORA" VALOR="true"/><CONFIG CODIGO="CMORAT" VALOR="false"/></CONFIGS>'
 WHERE "IdKatios" = 'DEMO' AND "XMLConfigPagos" IS NULL;
 
-INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
-    ('DEMO', '0803', 'Consecutivo del diario', 0),
-    ('DEMO', '0804', 'Consecutivo de cuentas de prestamo', 0),
-    ('DEMO', '0055', 'Creacion de solicitud', 4),
-    ('DEMO', '0801', 'Creacion de prestamo', 4),
-    ('DEMO', '0802', 'Cambio de estado de prestamo', 4),
-    ('DEMO', '5006', 'Creacion del plan', 6),
-    ('DEMO', '0805', 'Desembolso de prestamo', 0),
-    ('DEMO', '0806', 'Cambio de condiciones', 0),
-    ('DEMO', '0810', 'Pago de cuota', 0)
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Tipo") VALUES
+    ('DEMO', '0803', 'Consecutivo del diario', 0, 'SISTEMA'),
+    ('DEMO', '0804', 'Consecutivo de cuentas de prestamo', 0, 'SISTEMA'),
+    ('DEMO', '0055', 'Creacion de solicitud', 4, 'PROCESO'),
+    ('DEMO', '0801', 'Creacion de prestamo', 4, 'PROCESO'),
+    ('DEMO', '0802', 'Cambio de estado de prestamo', 4, 'PROCESO'),
+    ('DEMO', '5006', 'Creacion del plan', 6, 'PROCESO'),
+    ('DEMO', '0805', 'Desembolso de prestamo', 0, 'SISTEMA'),
+    ('DEMO', '0806', 'Cambio de condiciones', 0, 'SISTEMA'),
+    ('DEMO', '0810', 'Pago de cuota', 0, 'SISTEMA')
 ON CONFLICT DO NOTHING;
 
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
@@ -1461,6 +1461,7 @@ CREATE TABLE IF NOT EXISTS "PerXTipo" (
     "NdocOwner"        varchar(30),
     "TdocOwner"        varchar(5),
     "IDUbicacionOwner" varchar(30),
+    "IdLorrinix"       varchar(20),    -- M3 crearRolPersona (CROL): the person's role looked up by it
     PRIMARY KEY ("IdKatios", "TDoc", "NDoc", "Id")
 );
 

@@ -395,13 +395,14 @@ CREATE TABLE IF NOT EXISTS "M3FTrabajoDet" (
 -- location; M3SXC_: an account's balance).
 CREATE TABLE IF NOT EXISTS "M3_EncItems" (
     "IdKatios"     varchar(20)   NOT NULL,
-    "IdDiario"     varchar(30)   NOT NULL,
+    "IdDiario"     bigint        NOT NULL,    -- Diario's, as Websites' offer update by date joins them
     "IdEncabezado" numeric(18,0) NOT NULL,
     "Valor"        numeric(18,2) NOT NULL DEFAULT 0,
     "Referencia"   varchar(200),
     "IdEntidad"    varchar(50),
     "IdProceso"    varchar(50),
     "IdM3"         varchar(50),
+    "IdLorrinix"   varchar(20),
     PRIMARY KEY ("IdKatios", "IdDiario", "IdEncabezado")
 );
 CREATE TABLE IF NOT EXISTS "M3_Detalle" (
@@ -616,14 +617,13 @@ CREATE TABLE IF NOT EXISTS "M3AccionPendiente" (
     PRIMARY KEY ("IDLorrinix", "IdM3", "TMIdProceso", "Accion")
 );
 
--- What each hub prints or mails (a report IdRep): Correr L prints at the till, F runs at the
--- server on the changes of state in Condiciones' EstadosServer; ConfImp is the printing setup.
+-- What each hub prints or mails (a report IdRep, named by its RPTemplate): Correr L prints at the
+-- till, F runs at the server on the changes of state in Condiciones' EstadosServer; ConfImp is the printing setup.
 CREATE TABLE IF NOT EXISTS "M3NotificacionesXHub" (
     "IdKatios"    varchar(20)  NOT NULL,
     "IdRep"       varchar(20)  NOT NULL,
     "IDUbicacion" varchar(20)  NOT NULL,
     "IdHub"       varchar(20)  NOT NULL,
-    "Descripcion" varchar(200),
     "Correr"      varchar(5)   NOT NULL DEFAULT 'L',
     "Tipo"        integer      NOT NULL DEFAULT 1,
     "Condiciones" text         NOT NULL DEFAULT '{}',
@@ -1505,9 +1505,11 @@ RETURNS xml LANGUAGE sql STABLE AS $$
      WHERE p."IdKatios" = pk AND p."IdM3" = pidm3 AND p."TMIdProceso" = pproceso
 $$;
 
+-- The process type '*' is any: the latest process of the IdM3.
 CREATE OR REPLACE FUNCTION "GET_PROCESOSM3BYID"("iIdLorrinix" varchar, "iIdM3" varchar, "iIDProceso" varchar, "APLPagosPD" boolean DEFAULT false)
 RETURNS SETOF text LANGUAGE sql STABLE AS $$
-    SELECT x::text FROM "M3XmlProceso"("iIdLorrinix", "iIdM3", "iIDProceso") x WHERE x IS NOT NULL
+    SELECT "M3XmlProceso"(p."IdKatios", p."IdM3", p."TMIdProceso")::text FROM "M3Procesos" p
+     WHERE p."IdKatios" = "iIdLorrinix" AND p."IdM3" = "iIdM3" AND "iIDProceso" IN ('*', p."TMIdProceso") ORDER BY p."Fecha" DESC LIMIT 1
 $$;
 
 -- Whether the process already exists: how many processes of that type hold the IdM3 ("0": none).
@@ -1662,7 +1664,7 @@ $$;
 CREATE OR REPLACE FUNCTION "SP_M3ADDENCITEMS"("iIdLorrinix" varchar, "iIdEncabezado" numeric, "iIdDiario" numeric, "iValor" numeric, "iReferencia" varchar,
     "iIdEntidad" varchar, "iIdProceso" varchar, "iIdM3" varchar)
 RETURNS SETOF text LANGUAGE sql AS $$
-    INSERT INTO "M3_EncItems" VALUES ($1, $3::text, $2, coalesce($4, 0), $5, $6, $7, $8)
+    INSERT INTO "M3_EncItems" VALUES ($1, $3, $2, coalesce($4, 0), $5, $6, $7, $8)
     ON CONFLICT ("IdKatios", "IdDiario", "IdEncabezado") DO UPDATE SET "Valor" = EXCLUDED."Valor", "Referencia" = EXCLUDED."Referencia", "IdEntidad" = EXCLUDED."IdEntidad"
     RETURNING NULL::text
 $$;
@@ -1709,7 +1711,7 @@ RETURNS SETOF text LANGUAGE sql AS $$
     SELECT $1, $2::text, $3, (d->>'IdDetalle')::numeric, d->>'NombreConcepto', d->>'Valor', d->>'Debito', d->>'Credito', d->>'Memo', d->>'Accion',
            f."IdUbic"::text, e."IdEntidad", NULL, e."IdProceso", e."IdM3", d->>'TMAccion', (d->>'IdTrxSaldos')::int
       FROM jsonb_array_elements($4::jsonb) d
-      JOIN "M3_EncItems" e ON e."IdKatios" = $1 AND e."IdDiario" = $2::text AND e."IdEncabezado" = $3
+      JOIN "M3_EncItems" e ON e."IdKatios" = $1 AND e."IdDiario" = $2 AND e."IdEncabezado" = $3
       LEFT JOIN "M3FTrabajo" f ON f."IdKatios" = $1 AND f."IdM3" = e."IdM3" AND f."TMIdProceso" = e."IdProceso"
     ON CONFLICT ("IdKatios", "IdDiario", "IdEncabezado", "IdDetalle") DO UPDATE SET "NombreConcepto" = EXCLUDED."NombreConcepto", "Valor" = EXCLUDED."Valor",
         "Debito" = EXCLUDED."Debito", "Credito" = EXCLUDED."Credito", "Memo" = EXCLUDED."Memo", "Accion" = EXCLUDED."Accion"
@@ -1757,10 +1759,10 @@ END $$;
 
 -- The demo store's sale ticket (TicketVenta): sold (items registered and taken from stock), paid,
 -- delivered; each change posts its journal transaction.
-INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
-    ('DEMO', '3001', 'Venta de mostrador M3', 4), ('DEMO', '3002', 'Pago de venta M3', 4), ('DEMO', '3003', 'Entrega de venta M3', 4),
-    ('DEMO', '3020', 'Movimiento de monedero M3', 4), ('DEMO', '3021', 'Bono de devolucion M3', 4), ('DEMO', '3022', 'Saldo aleatorio M3', 4), ('DEMO', '3023', 'Generacion de cupones M3', 4),
-    ('DEMO', '3030', 'Apertura de ubicacion M3', 4), ('DEMO', '3031', 'Cierre de ubicacion M3', 4), ('DEMO', '3032', 'Apertura de caja M3', 4), ('DEMO', '3033', 'Cierre de caja M3', 4), ('DEMO', '3034', 'Ajuste de negativos al cierre M3', 4), ('DEMO', '3035', 'Pedido en linea M3', 4)
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Tipo") VALUES
+    ('DEMO', '3001', 'Venta de mostrador M3', 4, 'PROCESO'), ('DEMO', '3002', 'Pago de venta M3', 4, 'PROCESO'), ('DEMO', '3003', 'Entrega de venta M3', 4, 'PROCESO'),
+    ('DEMO', '3020', 'Movimiento de monedero M3', 4, 'PROCESO'), ('DEMO', '3021', 'Bono de devolucion M3', 4, 'PROCESO'), ('DEMO', '3022', 'Saldo aleatorio M3', 4, 'PROCESO'), ('DEMO', '3023', 'Generacion de cupones M3', 4, 'PROCESO'),
+    ('DEMO', '3030', 'Apertura de ubicacion M3', 4, 'PROCESO'), ('DEMO', '3031', 'Cierre de ubicacion M3', 4, 'PROCESO'), ('DEMO', '3032', 'Apertura de caja M3', 4, 'PROCESO'), ('DEMO', '3033', 'Cierre de caja M3', 4, 'PROCESO'), ('DEMO', '3034', 'Ajuste de negativos al cierre M3', 4, 'PROCESO'), ('DEMO', '3035', 'Pedido en linea M3', 4, 'PROCESO')
 ON CONFLICT DO NOTHING;
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
     ('DEMO', 'TicketVenta', '', '', 'Activo', 'Venta', 'PROCESO', 'VEN_REG', '3001'),
@@ -1853,7 +1855,7 @@ RETURNS text LANGUAGE sql STABLE AS $$
                e."Valor" AS "Valor", e."Referencia" AS "Referencia", e."IdEntidad" AS "IdEntidad", e."IdM3" AS "IdM3", e."IdProceso" AS "IdProceso"),
                (SELECT xmlagg(xmlelement(name "M3_ProcDetalle", xmlattributes(d."IdDetalle" AS "IdDetalle", d."NombreConcepto" AS "NombreConcepto", d."Valor" AS "Valor",
                       d."Debito" AS "Debito", d."Credito" AS "Credito", d."Memo" AS "Memo", d."Accion" AS "Accion", d."TMAccion" AS "TMAccion", d."IdTrxSaldos" AS "IdTrxSaldos")) ORDER BY d."IdDetalle")
-                  FROM "M3_Detalle" d WHERE d."IdKatios" = e."IdKatios" AND d."IdDiario" = e."IdDiario" AND d."IdEncabezado" = e."IdEncabezado"))
+                  FROM "M3_Detalle" d WHERE d."IdKatios" = e."IdKatios" AND d."IdDiario" = e."IdDiario"::text AND d."IdEncabezado" = e."IdEncabezado"))
            ORDER BY e."IdEntidad", e."IdDiario"::numeric, e."IdEncabezado")
         FROM "M3_EncItems" e WHERE e."IdKatios" = "IDKATIOS" AND e."IdM3" = "IDM3" AND e."IdProceso" = "IDPROCESO"))::text
 $$;
@@ -2007,8 +2009,8 @@ RETURNS SETOF text LANGUAGE sql STABLE AS $$
                (SELECT xmlagg(xmlelement(name "M3_ProcDetalle", xmlattributes(d."IdDetalle" AS "IdDetalle", d."NombreConcepto" AS "NombreConcepto", d."Valor" AS "Valor",
                       d."Debito" AS "Debito", d."Credito" AS "Credito", coalesce(d."Memo", '') AS "Memo", d."Accion" AS "Accion", d."TMAccion" AS "TMAccion",
                       d."IdTrxSaldos" AS "IdTrxSaldos")) ORDER BY d."IdDetalle")
-                  FROM "M3_Detalle" d WHERE d."IdKatios" = e."IdKatios" AND d."IdDiario" = e."IdDiario" AND d."IdEncabezado" = e."IdEncabezado"))::text, '' ORDER BY e."IdEncabezado")
-      FROM "M3_EncItems" e WHERE e."IdKatios" = "iIdLorrinix" AND e."IdDiario" = "iIdDiario"
+                  FROM "M3_Detalle" d WHERE d."IdKatios" = e."IdKatios" AND d."IdDiario" = e."IdDiario"::text AND d."IdEncabezado" = e."IdEncabezado"))::text, '' ORDER BY e."IdEncabezado")
+      FROM "M3_EncItems" e WHERE e."IdKatios" = "iIdLorrinix" AND e."IdDiario"::text = "iIdDiario"
     HAVING count(*) > 0
 $$;
 
@@ -2364,8 +2366,8 @@ CREATE OR REPLACE FUNCTION "m3_get_movimientos_fidelizacion"("IDKATIOS" varchar,
 RETURNS SETOF text LANGUAGE sql STABLE AS $$
     SELECT string_agg(xmlelement(name "MOVIMIENTO", xmlattributes(e."IdDiario" AS "IdDiario", di."FechaDia" AS "Fecha", e."Referencia" AS "Referencia", e."IdM3" AS "IdM3",
                d."NombreConcepto" AS "Cuenta", d."Debito" AS "Debito", d."Credito" AS "Credito", d."Accion" AS "Accion"))::text, '' ORDER BY e."IdDiario"::numeric, d."IdDetalle")
-      FROM "M3_EncItems" e JOIN "M3_Detalle" d ON d."IdKatios" = e."IdKatios" AND d."IdDiario" = e."IdDiario" AND d."IdEncabezado" = e."IdEncabezado"
-      LEFT JOIN "Diario" di ON di."IdKatios" = e."IdKatios" AND di."IdDiario"::text = e."IdDiario"
+      FROM "M3_EncItems" e JOIN "M3_Detalle" d ON d."IdKatios" = e."IdKatios" AND d."IdDiario" = e."IdDiario"::text AND d."IdEncabezado" = e."IdEncabezado"
+      LEFT JOIN "Diario" di ON di."IdKatios" = e."IdKatios" AND di."IdDiario" = e."IdDiario"
      WHERE e."IdKatios" = $1 AND e."IdEntidad" = $2 AND coalesce($3, '*') IN ('*', d."Memo")
     HAVING count(*) > 0
 $$;
@@ -2699,9 +2701,9 @@ INSERT INTO "KatiosM3" VALUES ('DEMO', 'FACTURAE', '*') ON CONFLICT DO NOTHING;
 -- Sales (TicketVenta) are invoiced and returns (DevolucionTicket: the items come back to stock)
 -- credited, each run grouped into one M3AGRP process per location; the stamped documents post
 -- their journal transactions.
-INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
-    ('DEMO', '3004', 'Devolucion de mostrador M3', 4), ('DEMO', '3010', 'Factura electronica M3', 4), ('DEMO', '3011', 'Nota de credito electronica M3', 4),
-    ('DEMO', '3012', 'Comprobante global M3', 4)
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Tipo") VALUES
+    ('DEMO', '3004', 'Devolucion de mostrador M3', 4, 'PROCESO'), ('DEMO', '3010', 'Factura electronica M3', 4, 'PROCESO'), ('DEMO', '3011', 'Nota de credito electronica M3', 4, 'PROCESO'),
+    ('DEMO', '3012', 'Comprobante global M3', 4, 'PROCESO')
 ON CONFLICT DO NOTHING;
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
     ('DEMO', 'DevolucionTicket', '', '', 'Cerrado', 'Devuelto', 'PROCESO', 'DEV_REG', '3004'),
@@ -2777,7 +2779,8 @@ $$;
 
 -- ============================================================ procedures: the hubs' printing and notifications
 CREATE OR REPLACE FUNCTION "M3XmlNotificacionXHub"(n "M3NotificacionesXHub") RETURNS xml LANGUAGE sql STABLE AS $$
-    SELECT xmlelement(name "M3NotificacionesXHub", xmlattributes(n."Descripcion" AS "Descripcion", n."IdRep" AS "IdRep", n."IDUbicacion" AS "IDUbicacion",
+    SELECT xmlelement(name "M3NotificacionesXHub", xmlattributes((SELECT t."Descripcion" FROM "RPTemplate" t WHERE t."IdKatios" = n."IdKatios" AND t."IdRep" = n."IdRep") AS "Descripcion",
+        n."IdRep" AS "IdRep", n."IDUbicacion" AS "IDUbicacion",
         n."IdHub" AS "IdHub", n."Correr" AS "Correr", n."Tipo" AS "Tipo", n."Condiciones" AS "Condiciones", n."Data" AS "Data", n."ConfImp" AS "ConfImp"))
 $$;
 
@@ -2806,11 +2809,20 @@ BEGIN
     IF NOT FOUND THEN RAISE EXCEPTION 'El reporte % no esta configurado en la caja % de la ubicacion %', "IDREP", "IDHUB", "IDUBICACION"; END IF;
 END $$;
 
--- Tienda Norte's till prints the ticket and the cash closing; its delivered sales are mailed.
+-- Tienda Norte's till prints the ticket and the cash closing; its delivered sales are mailed. Each
+-- report is its template, which names it (report 1 is the promoter's statement, in 013_Motor2.sql).
+INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES
+    ('DEMO', 741, '2', 'Ticket de venta (mrt)', '<StiSerializer type="Net" application="StiReport"><ReportName>TicketVenta</ReportName></StiSerializer>'),
+    ('DEMO', 742, '2', 'Corte de caja (mrt)', '<StiSerializer type="Net" application="StiReport"><ReportName>CorteCaja</ReportName></StiSerializer>'),
+    ('DEMO', 743, '2', 'Venta entregada (mrt)', '<StiSerializer type="Net" application="StiReport"><ReportName>VentaEntregada</ReportName></StiSerializer>')
+ON CONFLICT DO NOTHING;
+INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion") VALUES
+    ('DEMO', '4', 741, 'Ticket de venta'), ('DEMO', '2', 742, 'Corte de caja'), ('DEMO', '3', 743, 'Correo de venta entregada')
+ON CONFLICT DO NOTHING;
 INSERT INTO "M3NotificacionesXHub" VALUES
-    ('DEMO', '1', '2', '1', 'Ticket de venta', 'L', 1, '{}', NULL, '{"IMPRESORA":"TICKET","COPIAS":1,"ANCHO":80}'),
-    ('DEMO', '2', '2', '1', 'Corte de caja', 'L', 1, '{}', NULL, '{"IMPRESORA":"TICKET","COPIAS":2,"ANCHO":80}'),
-    ('DEMO', '3', '2', '1', 'Correo de venta entregada', 'F', 2,
+    ('DEMO', '4', '2', '1', 'L', 1, '{}', NULL, '{"IMPRESORA":"TICKET","COPIAS":1,"ANCHO":80}'),
+    ('DEMO', '2', '2', '1', 'L', 1, '{}', NULL, '{"IMPRESORA":"TICKET","COPIAS":2,"ANCHO":80}'),
+    ('DEMO', '3', '2', '1', 'F', 2,
      '{"EstadosServer":[{"Estado":"Activo","SubEstado":"Pagado","EstadoDest":"Cerrado","SubEstadoDest":"Entregado"}]}', NULL, '{}')
 ON CONFLICT DO NOTHING;
 
@@ -3182,6 +3194,35 @@ INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codig
      '</ATRIBUTOS></NODO></NODOS></PLANTILLA></PROCESAMIENTO>')
 ON CONFLICT DO NOTHING;
 INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion") VALUES ('DEMO', 'M3EXT', 720, 'Entregas avisadas por la paqueteria')
+ON CONFLICT DO NOTHING;
+
+-- The steps an outside change takes when the process matrix has no row for it (getEstadosXPasos):
+-- by process and Id '<SubEstadoAnt>_<SubEstadoDes>', Estados is {"Estados": [{"EstOrigen",
+-- "SubEstOrigen", "EstDestino", "SubEstDestino"}, ...]}, each step a change the matrix holds.
+CREATE TABLE IF NOT EXISTS "M3EstadosXPasos" (
+    "IdKatios"  varchar(20)  NOT NULL,
+    "IdProceso" varchar(50)  NOT NULL,
+    "Id"        varchar(101) NOT NULL,
+    "Estados"   text         NOT NULL,
+    PRIMARY KEY ("IdKatios", "IdProceso", "Id")
+);
+-- A sold ticket that the carrier delivers and collects (template M3EXTCE, the JSON of M3EXT) is
+-- paid, then delivered.
+INSERT INTO "M3EstadosXPasos" VALUES
+    ('DEMO', 'TicketVenta', 'Venta_Entregado', '{"Estados":[{"EstOrigen":"Activo","SubEstOrigen":"Venta","EstDestino":"Activo","SubEstDestino":"Pagado"},' ||
+     '{"EstOrigen":"Activo","SubEstOrigen":"Pagado","EstDestino":"Cerrado","SubEstDestino":"Entregado"}]}')
+ON CONFLICT DO NOTHING;
+INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES
+    ('DEMO', 721, 'IMPORTAR', 'Aviso de entrega contra entrega de paqueteria (json)',
+     '<PROCESAMIENTO><CONFIG><TipoEjecucion>COMPLETO</TipoEjecucion><Separador>;</Separador><LineaInicialInformacion>1</LineaInicialInformacion>'
+     '<TipoArchivo>json</TipoArchivo><TipoProcesoaRealizar>CAMBIOESTADO</TipoProcesoaRealizar><PrefijoGeneracion>EXT</PrefijoGeneracion><GetProcesoBD>TRUE</GetProcesoBD></CONFIG>'
+     '<PLANTILLA><NODOS><NODO NOMBREELEMENTO="M3P" ARRAYROOT="guias"><ATRIBUTOS>'
+     '<ATR NOMBREELEMENTO="IdM3" VALOR="referencia"/><ATR NOMBREELEMENTO="TMIdProceso" FIJO="TicketVenta"/>'
+     '<ATR NOMBREELEMENTO="EstadoAnt" FIJO="Activo"/><ATR NOMBREELEMENTO="SubEstadoAnt" FIJO="Venta"/>'
+     '<ATR NOMBREELEMENTO="EstadoDes" FIJO="Cerrado"/><ATR NOMBREELEMENTO="SubEstadoDes" FIJO="Entregado"/>'
+     '</ATRIBUTOS></NODO></NODOS></PLANTILLA></PROCESAMIENTO>')
+ON CONFLICT DO NOTHING;
+INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion") VALUES ('DEMO', 'M3EXTCE', 721, 'Entregas contra entrega avisadas por la paqueteria')
 ON CONFLICT DO NOTHING;
 
 -- ============================================================ procedures: the location's closing adjustment

@@ -55,9 +55,9 @@ ON CONFLICT DO NOTHING;
 
 -- The origination flow of applications: a radicated application enters the engine at
 -- Prevalidacion; from each phase the engine moves it on, to the committee or to rejection.
-INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES
-    ('DEMO', '0056', 'Cambio de estado de solicitud', 4),
-    ('DEMO', '0500', 'Actualizacion de solicitud', 4)
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Tipo") VALUES
+    ('DEMO', '0056', 'Cambio de estado de solicitud', 4, 'PROCESO'),
+    ('DEMO', '0500', 'Actualizacion de solicitud', 4, 'PROCESO')
 ON CONFLICT DO NOTHING;
 INSERT INTO "TMatrizProceso" ("IDKatios", "IDProceso", "EstOrigen", "SubEstadoOri", "EstDestino", "SubEstadoDes", "EstadoGeneral", "Accion", "TRX") VALUES
     ('DEMO', 'SOLICITUDES', 'RADICACION', 'RADICADA', 'Activo', 'Prevalidacion', 'PROCESO', 'ORIGINAR', '0056'),
@@ -92,7 +92,7 @@ SELECT (jsonb_populate_record(NULL::"ProductosxFondo", to_jsonb(p) || jsonb_buil
     'TrxsPPal', replace(p."TrxsPPal"::text, '</TRXS>', '<TRX TRX="CAUSACION" IDTRX="0806"/></TRXS>')))).*
 FROM "ProductosxFondo" p WHERE p."IdKatios" = 'DEMO' AND p."Nombre" = 'LIBRANZA'
 ON CONFLICT DO NOTHING;
-INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo") VALUES ('DEMO', '0806', 'Causacion de prestamo', 0)
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Tipo") VALUES ('DEMO', '0806', 'Causacion de prestamo', 0, 'SISTEMA')
 ON CONFLICT DO NOTHING;
 -- The promoter's statement (report 1) and receipt (report 8), rendered by the report engine.
 INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES

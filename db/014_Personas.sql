@@ -177,7 +177,7 @@ $$;
 
 -- SP_AUPContactoV2 (caller: auPContactoTrx): saves a contact, or deletes it with @DELETE = 1. A new
 -- contact (@IDCONTACTO 0) of a type and value the person already has updates that one; else it
--- takes the person's next IdContacto.
+-- takes the person's next IdContacto. The contact keeps the person's mobile (Celular) as it is saved.
 CREATE OR REPLACE PROCEDURE "SP_AUPContactoV2"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar, "Tipo" varchar,
     "Nombre" varchar, "Pais" varchar, "CodArea" varchar, "Valor" varchar, "Valor2" varchar, "Principal" integer,
     "FechaCreacion" date, "FechaAct" date, "Usuario" varchar, "Verificacion" varchar, "IdKey" varchar,
@@ -203,13 +203,15 @@ BEGIN
         END IF;
     END IF;
     INSERT INTO "PContacto" AS c ("IdKatios", "TDoc", "NDoc", "IdContacto", "Tipo", "Nombre", "Pais", "CodArea", "Valor",
-        "Valor2", "Principal", "FechaCreacion", "FechaAct", "Usuario", "Verificacion", "IdKey")
+        "Valor2", "Principal", "FechaCreacion", "FechaAct", "Usuario", "Verificacion", "IdKey", "Celular")
     VALUES ("IDKATIOS", "TDOC", "NDOC", iId, "Tipo", "Nombre", "Pais", "CodArea", "Valor", "Valor2", "Principal",
-        "FechaCreacion", "FechaAct", "Usuario", "Verificacion", "IdKey")
+        "FechaCreacion", "FechaAct", "Usuario", "Verificacion", "IdKey", (SELECT p."Celular" FROM "Personas" p
+        WHERE p."IdKatios" = "IDKATIOS" AND p."TDoc" = "TDOC" AND p."NDoc" = "NDOC"))
     ON CONFLICT ("IdKatios", "TDoc", "NDoc", "IdContacto") DO UPDATE SET "Tipo" = EXCLUDED."Tipo",
         "Nombre" = EXCLUDED."Nombre", "Pais" = EXCLUDED."Pais", "CodArea" = EXCLUDED."CodArea", "Valor" = EXCLUDED."Valor",
         "Valor2" = EXCLUDED."Valor2", "Principal" = EXCLUDED."Principal", "FechaAct" = EXCLUDED."FechaAct",
-        "Usuario" = EXCLUDED."Usuario", "Verificacion" = EXCLUDED."Verificacion", "IdKey" = EXCLUDED."IdKey";
+        "Usuario" = EXCLUDED."Usuario", "Verificacion" = EXCLUDED."Verificacion", "IdKey" = EXCLUDED."IdKey",
+        "Celular" = EXCLUDED."Celular";
 END $$;
 
 -- ADDPCONTACTOEMAIL (caller: addPContactoEmail): one more e-mail of the person.
@@ -760,9 +762,11 @@ FROM "M3Ubicaciones" u LEFT JOIN "Personas" p ON p."IdKatios" = u."IdKatios" AND
 WHERE u."IdKatios" = $1 AND u."IDUbicacion" = $2 $$;
 
 -- Demo rows: the company's options, and the counter that numbers invited persons (company ESCUELAS,
--- transaction 2, as invitarPersona asks for it) started where the numbers have six digits.
+-- transaction 2, as invitarPersona asks for it) started where the numbers have six digits; ESCUELAS is a
+-- company of this database, whose journal lists its transaction types.
 INSERT INTO "KatiosConfiguracion" ("IdKatios", "PERSONAGLOBAL") VALUES ('DEMO', 0) ON CONFLICT DO NOTHING;
-INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CtivoFondeador") VALUES ('ESCUELAS', '2', 'Personas invitadas', 100000)
+INSERT INTO "Katios" ("IdKatios", "Empresa", "IUEmpresa", "BaseDatos") VALUES ('ESCUELAS', 'ESCUELAS', '900000008', 'sistema') ON CONFLICT DO NOTHING;
+INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CtivoFondeador", "Tipo") VALUES ('ESCUELAS', '2', 'Personas invitadas', 100000, 'SISTEMA')
 ON CONFLICT DO NOTHING;
 
 -- Demo rows of the company DEMO: the person types it defines, with the extra fields each allows.

@@ -726,8 +726,8 @@ BEGIN
         UNION SELECT "IdRep" FROM "M3NotificacionesXHub" WHERE "IdKatios" = "IDKATIOS") x(r) WHERE r ~ '^[0-9]+$';
     INSERT INTO "CodReportes" ("IdKatios", "IdCodigo", "Tipo", "Descripcion", "Codigo") VALUES ("IDKATIOS", iCodigo, '2', "DESCRIPCION", "MRT");
     INSERT INTO "RPTemplate" ("IdKatios", "IdRep", "IdCodigo", "Descripcion", "Accion") VALUES ("IDKATIOS", sRep, iCodigo, "DESCRIPCION", "ACCIONES");
-    INSERT INTO "M3NotificacionesXHub" ("IdKatios", "IdRep", "IDUbicacion", "IdHub", "Descripcion", "Condiciones", "Data", "ConfImp")
-    SELECT "IDKATIOS", sRep, h."IDUbicacion", h."IdHub", "DESCRIPCION", '{"Estados": []}', "DATA", "ConfImp" FROM "M3Hubs" h WHERE h."IdKatios" = "IDKATIOS";
+    INSERT INTO "M3NotificacionesXHub" ("IdKatios", "IdRep", "IDUbicacion", "IdHub", "Condiciones", "Data", "ConfImp")
+    SELECT "IDKATIOS", sRep, h."IDUbicacion", h."IdHub", '{"Estados": []}', "DATA", "ConfImp" FROM "M3Hubs" h WHERE h."IdKatios" = "IDKATIOS";
     RETURN xmlelement(name "RESPUESTA", xmlattributes(sRep AS "IdRep"));
 END $$;
 
@@ -754,7 +754,7 @@ CREATE OR REPLACE FUNCTION "editarReporteNotificacionHub"("IDKATIOS" varchar, "D
     "MRT" text, "IDREPORTE" bigint)
 RETURNS xml LANGUAGE plpgsql AS $$
 BEGIN
-    UPDATE "M3NotificacionesXHub" SET "Descripcion" = "DESCRIPCION", "Data" = "DATA" WHERE "IdKatios" = "IDKATIOS" AND "IdRep" = "IDREPORTE"::text;
+    UPDATE "M3NotificacionesXHub" SET "Data" = "DATA" WHERE "IdKatios" = "IDKATIOS" AND "IdRep" = "IDREPORTE"::text;
     IF NOT FOUND THEN RAISE EXCEPTION 'El reporte % no existe', "IDREPORTE"; END IF;
     UPDATE "RPTemplate" SET "Descripcion" = "DESCRIPCION", "Accion" = "ACCIONES" WHERE "IdKatios" = "IDKATIOS" AND "IdRep" = "IDREPORTE"::text;
     UPDATE "CodReportes" c SET "Codigo" = "MRT", "Descripcion" = "DESCRIPCION" FROM "RPTemplate" r
@@ -852,7 +852,7 @@ RETURNS SETOF text LANGUAGE sql STABLE AS $$
     UNION ALL
     SELECT xmlelement(name "row", xmlattributes('M3_ENCITEMS' AS "Tabla", e."IdEncabezado" AS "IdEncabezado", e."IdM3" AS "IdM3",
                       e."IdProceso" AS "IdProceso", e."Valor" AS "Valor", e."Referencia" AS "Referencia"))::text
-    FROM "M3_EncItems" e WHERE e."IdKatios" = $1 AND e."IdDiario" = $2
+    FROM "M3_EncItems" e WHERE e."IdKatios" = $1 AND e."IdDiario"::text = $2
 $$;
 
 -- getDiarioAdicionalesxDiario: the extra attributes of a journal entry (DiarioAdicionales).
@@ -1663,8 +1663,7 @@ INSERT INTO "SECProcesosExpXPerfil" VALUES ('DEMO', 'ADMINISTRADOR', 'BI', 1) ON
 INSERT INTO "ReportesAdic" VALUES ('DEMO', 1, 'RPT-1', 'Area', 'Procesos'), ('DEMO', 1, 'RPT-1', 'Periodicidad', 'Diaria') ON CONFLICT DO NOTHING;
 UPDATE "Katios" SET "XMLDocLocal" = '{"plantillas": [{"nombre": "Recibo de pago", "archivo": "ReciboPago.html"}, {"nombre": "Extracto", "archivo": "Extracto.html"}]}'
 WHERE "IdKatios" = 'DEMO' AND "XMLDocLocal" IS NULL;
--- The kinds of DEMO's transaction types, as the journal screens list them.
-UPDATE "TRX" SET "Tipo" = CASE WHEN "CodCtivo" IN (4, 6) THEN 'PROCESO' ELSE 'SISTEMA' END WHERE "IdKatios" = 'DEMO' AND "Tipo" IS NULL;
+-- DEMO's notices: their transaction, of its own kind.
 INSERT INTO "TRX" ("IdKatios", "IdTrx", "Descripcion", "CodCtivo", "Tipo") VALUES ('DEMO', '0903', 'Notificacion', 0, 'NOTIFICACION')
 ON CONFLICT DO NOTHING;
 -- Staff in/out and authorisations of DEMO: their transactions, named in the company's flows.
@@ -1706,10 +1705,10 @@ INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "Ema
     ('DEMO', 'TI', '1090001', 'Sofia', 'Perez', 'sofia.perez@demo.example', '3001230001'),
     ('DEMO', 'TI', '1090002', 'Mateo', 'Gomez', 'mateo.gomez@demo.example', '3001230002')
 ON CONFLICT DO NOTHING;
-INSERT INTO "PContacto" ("IdKatios", "TDoc", "NDoc", "IdContacto", "Tipo", "Nombre", "Valor", "Principal", "FechaCreacion", "Usuario", "Verificacion") VALUES
-    ('DEMO', 'TI', '1090001', 1, 'CORREO', 'CORREO PRINCIPAL', 'sofia.perez@demo.example', 1, '2026-03-02', '1-80000001', '1'),
-    ('DEMO', 'TI', '1090001', 2, 'MOVIL', 'NUMERO PERSONAL', '3001230001', 1, '2026-03-02', '1-80000001', '1'),
-    ('DEMO', 'TI', '1090002', 1, 'CORREO', 'CORREO PRINCIPAL', 'mateo.gomez@demo.example', 1, '2026-03-05', '1-80000001', '1')
+INSERT INTO "PContacto" ("IdKatios", "TDoc", "NDoc", "IdContacto", "Tipo", "Nombre", "Valor", "Principal", "FechaCreacion", "Usuario", "Verificacion", "Celular") VALUES
+    ('DEMO', 'TI', '1090001', 1, 'CORREO', 'CORREO PRINCIPAL', 'sofia.perez@demo.example', 1, '2026-03-02', '1-80000001', '1', '3001230001'),
+    ('DEMO', 'TI', '1090001', 2, 'MOVIL', 'NUMERO PERSONAL', '3001230001', 1, '2026-03-02', '1-80000001', '1', '3001230001'),
+    ('DEMO', 'TI', '1090002', 1, 'CORREO', 'CORREO PRINCIPAL', 'mateo.gomez@demo.example', 1, '2026-03-05', '1-80000001', '1', '3001230002')
 ON CONFLICT DO NOTHING;
 INSERT INTO "Prestamos" ("IdKatios", "IdPrestamo", "TDoc", "NDoc", "Descripcion", "Producto", "Linea", "Solicitud", "FechaDesembolso", "CapitalInicial",
     "SaldoCapital", "ValorCuotaTotal", "IdEstado", "OFCodigo") VALUES

@@ -14,9 +14,10 @@ mkdir -p "$run/files/XSL" && cp "$repo"/009_RenveRex/src/XSL/*.xsl "$run/files/X
 mkdir -p "$run/files/Docs" && cp -r "$repo"/014_Personas/src/Docs/* "$repo"/012_M3/src/Docs/* "$repo"/016_ServGenerales/src/Docs/* "$repo"/002_Documentos/src/Docs/* "$repo"/015_Prestamos/src/Docs/* "$run/files/Docs/"
 # The company's mail templates that ServGenerales' mailFromTemplate reads from the journal's folder (PathArchivosXIdDiario/<company>).
 mkdir -p "$run/diario/DEMO" && cp "$repo"/016_ServGenerales/src/Docs/DEMO/*.xsl "$run/diario/DEMO/"
-# The fill-in PDF forms (FrmPdfSign reads each from SYNC/Imagenes/<company>/xFirmar) and the demo loan's promissory note made from its form.
+# The fill-in PDF forms (FrmPdfSign reads each from SYNC/Imagenes/<company>/xFirmar/<IdDoc>.pdf; VCT's PAGAREVCT is DEMO's PAGARE) and the demo loan's promissory note made from its form.
 frm="$run/files/SYNC/Imagenes/DEMO" && mkdir -p "$frm/xFirmar" "$frm/Producto/DEMO/LIBRANZA/990001/PAGARE" && cp "$repo"/002_Documentos/src/xFirmar/*.pdf "$frm/xFirmar/"
 cp -n "$frm/xFirmar/PAGARE.pdf" "$frm/Producto/DEMO/LIBRANZA/990001/PAGARE/Pagare990001.pdf"
+mkdir -p "$run/files/SYNC/Imagenes/VCT/xFirmar" && cp "$frm/xFirmar/PAGARE.pdf" "$run/files/SYNC/Imagenes/VCT/xFirmar/PAGAREVCT.pdf"
 # M3's gateway messages (PathXmls), its queues' folders (PathColaM3) and the Mercado Pago sellers' tokens (PathLlavesMP).
 mkdir -p "$run/m3/xmls" "$run/m3/ColaM3On" "$run/m3/ColaM3Off" && cp "$repo/012_M3/src/XMLS/llaves.XML" "$run/m3/"
 # The template of Websites' accounting export to Helisa (the setting PathTemplateHelisa).

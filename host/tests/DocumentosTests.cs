@@ -119,11 +119,17 @@ namespace Host.Tests
             // VCT's OTP is sent and checked by the identity gateway, which alone knows the code (its stand-in lists what it sent).
             string sRuta = "Documentos/FrmPdfSign/", sFirmante = "VCT/PAGAREVCT/930001/1/79300001";
             Assert.Contains("Documento Creado", goHost.Call(HttpMethod.Get, sRuta + "addDoc/VCT/PAGAREVCT/930001").Body);
+            // Its form (VCT's own, under its company's folder) starts again for its signer (an earlier run signed it)
+            // and is filled from the application and its debtor.
+            Assert.Contains("Exito", goHost.Call(HttpMethod.Post, sRuta + "reiniciarForm/" + sFirmante, "{}").Body);
+            Assert.Contains("Documento Actualizado", goHost.Call(HttpMethod.Get, sRuta + "queryDoc/VCT/PAGAREVCT/930001").Body);
+            Assert.Contains("\"NOMBRES\":\"Victor Tovar Tovar\",\"DOCUMENTO\":\"1-79300001\"", goHost.Call(HttpMethod.Get, sRuta + "getDoc/VCT/PAGAREVCT/930001").Body);
             Assert.Contains("\"Codigo\":\"0\"", goHost.Call(HttpMethod.Post, sRuta + "sendOTP/" + sFirmante, "{tipoAutenticacion:'SMS',verficacion:''}").Body);
             var oEnviados = Regex.Matches(goHost.Client.GetStringAsync("http://127.0.0.1:8111/otps").Result, "\"codigo\":\"(\\d+)\",\"destino\":\"3009300001\"");
             string sCodigo = oEnviados[oEnviados.Count - 1].Groups[1].Value;
             Assert.Contains("Codigo invalido", goHost.Call(HttpMethod.Post, sRuta + "valOTP/" + sFirmante, "{tipoAutenticacion:'SMS',codigoVerificacion:'1" + sCodigo + "'}").Body);
             Assert.Contains("\"Codigo\":\"0\"", goHost.Call(HttpMethod.Post, sRuta + "valOTP/" + sFirmante, "{tipoAutenticacion:'SMS',codigoVerificacion:'" + sCodigo + "'}").Body);
+            Assert.Contains("FIRMADO", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getDocsSign/VCT/930001").Body);
         }
 
         [Fact]

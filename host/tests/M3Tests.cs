@@ -18,15 +18,15 @@ namespace Host.Tests
 
         private static string Valor(string sBody, string sNombre) { return Regex.Match(sBody, sNombre + @"\\?""\s*:\s*\\?""([^""\\]*)").Groups[1].Value; }
 
-        // A TicketVenta event of the demo store's location 2, hub 1, for the customer sNDoc; sFinal
+        // A TicketVenta event of the demo store's location 2, hub iHub, for the customer sNDoc; sFinal
         // is the rest of the process (its items, payments, deliveries).
-        private (HttpStatusCode Status, string Body) Evento(string sIdM3, string sIdDiario, string sDe, string sA, string sNDoc, string sFinal)
+        private (HttpStatusCode Status, string Body) Evento(string sIdM3, string sIdDiario, string sDe, string sA, string sNDoc, string sFinal, int iHub = 1)
         {
             string[] aDe = sDe.Split('/'), aA = sA.Split('/');
             return goHost.Call(HttpMethod.Post, "M3/M3/RegistroEventoM3/DEMO/1000000001/1", "{\"IdM3\":\"" + sIdM3 + "\",\"Fecha\":\"" + DateTime.Now.ToString("s") +
                 "\",\"TipoTercero\":1,\"TDoc\":\"CC\",\"NDoc\":\"" + sNDoc + "\",\"Ubic1\":2,\"ValorNeto\":160,\"Valor\":160,\"IDDiario\":\"" + sIdDiario +
                 "\",\"EstadoAnt\":\"" + aDe[0] + "\",\"SubEstadoAnt\":\"" + aDe[1] + "\",\"EstadoDes\":\"" + aA[0] + "\",\"SubEstadoDes\":\"" + aA[1] +
-                "\",\"TMIdProceso\":\"TicketVenta\",\"IDHub\":1,\"M3FTrabajo\":{\"IdUbic\":2,\"IdHub\":1,\"IdUbicPre\":-1,\"IdHubPre\":-1}," + sFinal + "}");
+                "\",\"TMIdProceso\":\"TicketVenta\",\"IDHub\":" + iHub + ",\"M3FTrabajo\":{\"IdUbic\":2,\"IdHub\":" + iHub + ",\"IdUbicPre\":-1,\"IdHubPre\":-1}," + sFinal + "}");
         }
 
         private const string Taza = "\"M3ENC\":[{\"IdProducto\":\"TAZ350\",\"Lote\":\"1\",\"ID\":1,\"Nombre\":\"Taza\",\"IdEnvio\":1,\"M3DET\":[{\"NombreConcepto\":\"CANTIDAD\",\"Valor\":\"2\"},{\"NombreConcepto\":\"PRECIO\",\"Valor\":\"80\"}]}]";
@@ -103,7 +103,8 @@ namespace Host.Tests
 
         // Job 1: a sale takes its items from the location's stock; its payment and its delivery
         // move it on through the configured actions. A change the process matrix doesn't hold
-        // answers the engine's own error.
+        // answers the engine's own error. A change set up through the generic table maintenance (a
+        // duplicate when run again) to give the customer a role (CROL) gives it once; the next, 7007.
         [Fact]
         public void MotorRegistraVentaPagoYEntrega()
         {
@@ -116,6 +117,18 @@ namespace Host.Tests
                 Taza + ",\"M3PEnvios\":[{\"IdEnvio\":1,\"IdFormaEnvio\":2,\"NombreFEnvio\":\"Envio a domicilio\",\"Direccion\":\"Av. Reforma 1\",\"M3PDinamByActividad\":[]}]").Status);
             Assert.Contains("\"EstadoDes\":\"Cerrado\"", goHost.Call(HttpMethod.Get, "M3/M3/getProceso/DEMO/TicketVenta/" + oVenta.IdM3).Body);
             Assert.Contains("MATRIZ DE PROCESO", Evento("", "", "/", "Activo/NoExiste", "1", Taza).Body);
+
+            Action<string, string, string> fAlta = (sTabla, sCampos, sFilas) => goHost.Call(HttpMethod.Post, "M3/CRUD/UpdateTableGeneric/DEMO", "{\"Table\":\"" + sTabla +
+                "\",\"COLS\":{\"Columnas\":{\"NOTNULL\":[" + Regex.Replace(sCampos, @"\w+", "{\"field\":\"$0\"}") + "]}},\"Data\":{\"Registros\":{\"Insert\":[" + sFilas + "]}}}");
+            string sCambio = "\"IDProceso\":\"TicketVenta\",\"EstOrigen\":\"Activo\",\"SubEstadoOri\":\"Venta\",\"EstDestino\":\"Activo\",\"SubEstadoDes\":\"Socio\",\"Accion\":\"CROL\"";
+            fAlta("TMatrizProceso", "IDKatios,IDProceso,EstOrigen,SubEstadoOri,EstDestino,SubEstadoDes,Accion,TRX", "{\"IDKatios\":\"DEMO\"," + sCambio + ",\"TRX\":\"3001\"}");
+            fAlta("TAccionesProceso", "IdKatios,IdAccion,IDProceso,EstOrigen,SubEstadoOri,EstDestino,SubEstadoDes,Accion", "{\"IdKatios\":\"DEMO\",\"IdAccion\":\"90\"," + sCambio + "}");
+            fAlta("TAccProcAdicionales", "IdKatios,IdAccion,Atributo,Valor", "{\"IdKatios\":\"DEMO\",\"IdAccion\":\"90\",\"Atributo\":\"NEW_ROLE\",\"Valor\":\"SOCIO\"}," +
+                "{\"IdKatios\":\"DEMO\",\"IdAccion\":\"90\",\"Atributo\":\"NEW_ROLE_ADIC\",\"Valor\":\"@FECHA\"}");
+            string sSocio = Unico();
+            Func<(HttpStatusCode Status, string Body)> fSocio = () => { var o = Venta(sSocio); return Evento(o.IdM3, o.IdDiario, "Activo/Venta", "Activo/Socio", sSocio, "\"lM3PEncFP\":[]"); };
+            Assert.Equal(HttpStatusCode.OK, fSocio().Status);
+            Assert.Contains("YA TIENE ROL", fSocio().Body);
         }
 
         // Job 2: the sale is among the registrations of its process and is read whole by its IdM3.
@@ -128,7 +141,8 @@ namespace Host.Tests
             Assert.Contains("Proceso no encontrado", goHost.Call(HttpMethod.Get, "M3/M3/getProceso/DEMO/TicketVenta/NOEXISTE").Body);
         }
 
-        // Job 4: a payment shows in the cash closing of its location and day.
+        // Job 4: a payment shows in the cash closing of its location and day. Cash over a hub's
+        // limit (EFECTIVOMAX) sends the push that the push server keeps.
         [Fact]
         public void CierreDeCajaSumaLosPagos()
         {
@@ -139,11 +153,19 @@ namespace Host.Tests
             Evento(oVenta.IdM3, oVenta.IdDiario, "Activo/Venta", "Activo/Pagado", "1",
                 "\"lM3PEncFP\":[{\"ID\":1,\"IdTipoPago\":2,\"Descripcion\":\"Tarjeta\",\"Valor\":\"160\",\"Estado\":\"OK\",\"M3PDinamByActividad\":[]}]");
             Assert.Equal(dAntes + 160, fTarjeta());
+            goHost.Call(HttpMethod.Post, "M3/M3Maestro/IU_Hub", "{\"idLorrinix\":\"DEMO\",\"uTActivo\":\"CC\",\"uNActivo\":\"1\",\"oHub\":{\"IDUbicacion\":\"2\",\"M3HUBS\":[{\"IdHub\":\"7\",\"Configuracion\":\"{\\\"EFECTIVOMAX\\\":100}\",\"Tipo\":\"HUB\",\"Estado\":1,\"Base\":0}]}}");
+            Func<int> fLlenas = () => Regex.Matches(goHost.Client.GetStringAsync("http://127.0.0.1:8101/notificaciones").Result, "Caja llena![^}]*\"hub\":\"7\"").Count;
+            int iLlenas = fLlenas();
+            var oEnHub = Evento("", "", "/", "Activo/Venta", Unico(), Taza, 7);
+            Evento(Valor(oEnHub.Body, "IDM3"), Valor(oEnHub.Body, "IDDIARIO"), "Activo/Venta", "Activo/Pagado", "1",
+                "\"lM3PEncFP\":[{\"ID\":1,\"IdTipoPago\":1,\"Descripcion\":\"Efectivo\",\"Valor\":\"160\",\"Estado\":\"OK\",\"M3PDinamByActividad\":[]}]", 7);
+            Assert.Equal(iLlenas + 1, fLlenas());
             Assert.Contains("CONSULTA SIN REGISTROS", goHost.Call(HttpMethod.Get, "M3/M3/getCierresxUbicacion?idLorrinix=DEMO&ubicacion=2&idProceso=TicketVenta&Fecha=1990-01-01").Body);
         }
 
         // Job 16: the customer's processes, the stock of an item at every location, the sale's journal
-        // entry found by its ticket and the sale on the board of its location's till.
+        // entry found by its ticket, the sale on the board of its location's till and the sale that
+        // retook it (IdM3Retomado).
         [Fact]
         public void ReportesDeProcesosEInventario()
         {
@@ -153,6 +175,8 @@ namespace Host.Tests
             Assert.Contains("Tienda Norte", goHost.Call(HttpMethod.Get, "M3/M3Consultas/M3_GETINVENTARIOBYSKU/DEMO/TAZ350").Body);
             Assert.Contains("\"@IdM3\":\"" + oVenta.IdM3 + "\"", goHost.Call(HttpMethod.Get, "M3/M3Trx/M3_GetDiario/DEMO?BusquedaRapida=" + oVenta.IdM3).Body);
             Assert.Contains(oVenta.IdM3, goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3Get_M3ProcesosByIdProceso/DEMO/TicketVenta?Ubicacion=2&DataSearch=%7B%22Hub%22:%221%22%7D").Body);
+            var oRetoma = Evento("", "", "/", "Activo/Venta", sNDoc, Taza + ",\"lM3PDinamicas\":[{\"Nombre\":\"IdM3Retomado\",\"Valor\":\"" + oVenta.IdM3 + "\"}]");
+            Assert.Contains("\"IdM3\":\"" + Valor(oRetoma.Body, "IDM3") + "\"", goHost.Call(HttpMethod.Get, "M3/ProcesosM3/getM3ProcesosByIdM3Retomado/DEMO?idM3Retomado=" + oVenta.IdM3).Body);
             Assert.Contains("Consulta sin registro", goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3GetProcesoByPersona/DEMO?tdoc=CC&ndoc=NOEXISTE").Body);
         }
 
@@ -264,11 +288,18 @@ namespace Host.Tests
             Assert.Contains("Gastos en general", goHost.Call(HttpMethod.Get, "M3/M3Maestro/getCFDIsXProceso/DEMO?IdProceso=TicketVenta").Body);
 
             Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3Maestro/registrarColonia/DEMO", "{\"sColonia\":\"Colonia " + s + "\",\"sCodPostal\":\"53120\",\"sTelefono\":\"5551234567\",\"ndoc\":\"52000111\",\"sLinea1\":\"Av. Lomas 10\",\"sCodestado\":\"MEX\"}").Status);
-            string sId = "";
-            for (int i = 0; i < 40 && sId == ""; i++, System.Threading.Thread.Sleep(250))
+            // Personas' registrarColonia mails the store as well.
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Personas/Personas/registrarColonia/DEMO", "{\"sColonia\":\"Colonia P" + s + "\",\"sCodPostal\":\"53120\"}").Status);
+            string sId = "", sIdP = "";
+            for (int i = 0; i < 40 && (sId == "" || sIdP == ""); i++, System.Threading.Thread.Sleep(250))
                 foreach (Match m in Regex.Matches(goHost.Client.GetStringAsync("http://127.0.0.1:1080/api/email").Result, @"""id"":""([^""]+)"",""time""[^{]*?""subject"":""Registro de Colonia"""))
-                    if (goHost.Client.GetAsync("http://127.0.0.1:1080/api/email/" + m.Groups[1].Value + "/html").Result.Content.ReadAsStringAsync().Result.Contains("Colonia " + s)) sId = m.Groups[1].Value;
+                {
+                    string sHtml = goHost.Client.GetAsync("http://127.0.0.1:1080/api/email/" + m.Groups[1].Value + "/html").Result.Content.ReadAsStringAsync().Result;
+                    if (sHtml.Contains("Colonia " + s)) sId = m.Groups[1].Value;
+                    if (sHtml.Contains("Colonia P" + s)) sIdP = m.Groups[1].Value;
+                }
             Assert.NotEqual("", sId);
+            Assert.NotEqual("", sIdP);
         }
         // Job 3: a sale moves the location's consecutive on, so a till still at the old one is
         // behind (the code's error) and one at the new is not; a stock concept set on an item is
@@ -301,7 +332,8 @@ namespace Host.Tests
         }
         // Job 17: opening Tienda Norte's till with its float is kept and pushed to CouchDB, an unknown
         // location answers the code's error; a report's printing setup is saved and read back; a
-        // shipping form added through the generic table maintenance is found, and again is refused.
+        // shipping form added through the generic table maintenance is found (by its name and its
+        // number), a bad column name is the code's refusal, and adding it again is refused.
         [Fact]
         public void OperarCajaImpresionYTablas()
         {
@@ -320,12 +352,14 @@ namespace Host.Tests
             string sAlta = "{\"Table\":\"M3FormasEnvio\",\"COLS\":{\"Columnas\":{\"NOTNULL\":[{\"field\":\"IdKatios\"},{\"field\":\"IdFormaEnvio\"}],\"NULL\":[{\"field\":\"Nombre\"},{\"field\":\"Costo\"}]}}," +
                 "\"Data\":{\"Registros\":{\"Insert\":[{\"IdKatios\":\"DEMO\",\"IdFormaEnvio\":\"" + iBase + "\",\"Nombre\":\"Envio " + iBase + "\",\"Costo\":\"45\"}]}}}";
             Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/CRUD/UpdateTableGeneric/DEMO", sAlta).Status);
-            Assert.Contains("\"Costo\": \"45.00\"", goHost.Call(HttpMethod.Get, "M3/CRUD/GetDataByTable/DEMO/M3FormasEnvio?Filtros=" + Uri.EscapeDataString("{\"Filtros\":[{\"Parametro\":\"Nombre\",\"Valor\":\"Envio " + iBase + "\"}]}")).Body.Replace("\\", ""));
+            Assert.Contains("\"Costo\": \"45.00\"", goHost.Call(HttpMethod.Get, "M3/CRUD/GetDataByTable/DEMO/M3FormasEnvio?Filtros=" + Uri.EscapeDataString("{\"Filtros\":[{\"Parametro\":\"Nombre\",\"Valor\":\"Envio " + iBase + "\"},{\"Parametro\":\"IdFormaEnvio\",\"Valor\":\"" + iBase + "\"}]}")).Body.Replace("\\", ""));
+            Assert.Equal((HttpStatusCode.BadRequest, "{\"Message\":\"Nombre de tabla o columna no valido\"}"), goHost.Call(HttpMethod.Get, "M3/CRUD/GetDataByTable/DEMO/M3FormasEnvio?Filtros=" + Uri.EscapeDataString("{\"Filtros\":[{\"Parametro\":\"Nombre;--\",\"Valor\":\"x\"}]}")));
             Assert.Contains("duplicate key", goHost.Call(HttpMethod.Post, "M3/CRUD/UpdateTableGeneric/DEMO", sAlta).Body);
         }
         // Job 1, the engine's other entries: a web order tells the staff through ServGenerales'
         // messaging (the push server gets it) and, seen, marks it read through its procedure
-        // gateway; a till's offline ticket is replayed up to paid; a carrier's notice delivers it.
+        // gateway; a till's offline ticket is replayed up to paid; a carrier's notice delivers it,
+        // and one of a ticket only sold (no matrix row to Entregado) takes the steps of M3EstadosXPasos.
         [Fact]
         public void MotorPedidoWebOfflineYAvisoExterno()
         {
@@ -349,6 +383,9 @@ namespace Host.Tests
 
             Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/cambioDeEstadoExterno/DEMO/M3EXT", "{\"guias\":[{\"referencia\":\"" + sTicket + "\"}]}").Status);
             Assert.Contains("\"SubEstadoDes\":\"Entregado\"", goHost.Call(HttpMethod.Get, "M3/M3/getProceso/DEMO/TicketVenta/" + sTicket).Body);
+            string sVendido = Venta(Unico()).IdM3;
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/cambioDeEstadoExterno/DEMO/M3EXTCE", "{\"guias\":[{\"referencia\":\"" + sVendido + "\"}]}").Status);
+            Assert.Contains("\"SubEstadoDes\":\"Entregado\"", goHost.Call(HttpMethod.Get, "M3/M3/getProceso/DEMO/TicketVenta/" + sVendido).Body);
         }
     }
 }

@@ -254,10 +254,22 @@ namespace Host.Tests
         public void LaRecuperacionDeClaveGuardaSuCodigoParaElCorreoDeLaPersona()
         {
             string sNDoc = RegistrarPersona(goHost, "Rosa", "Recupera"), sRuta = "Personas/Personas/personas_RecuperarContrasenaGeneracion/DEMO";
-            var oAnswer = goHost.Call(HttpMethod.Post, sRuta, "{sEmail:'" + sNDoc + "@demo.test',apl_celular:'false'}");
+            // apl_celular is on by default: the code goes by mail (maildev) and by SMS to the contact's mobile (the SMS stand-in).
+            var oAnswer = goHost.Call(HttpMethod.Post, sRuta, "{sEmail:'" + sNDoc + "@demo.test'}");
             Assert.Equal(HttpStatusCode.OK, oAnswer.Status);
             Assert.Contains("\"OK\"", oAnswer.Body);
-            Assert.Contains("No se encontró correo.", goHost.Call(HttpMethod.Post, sRuta, "{sEmail:'x" + sNDoc + "@demo.test',apl_celular:'false'}").Body);
+            string sCodigo = "", sSms = "";
+            for (int i = 0; i < 40 && (sCodigo == "" || sSms == ""); i++, System.Threading.Thread.Sleep(250))
+            {
+                sCodigo = Regex.Match(goHost.Client.GetStringAsync("http://127.0.0.1:1080/api/email").Result, "clave de " + sNDoc + "@demo\\.test\\.[^\"]*?es <b>(\\d{4})").Groups[1].Value;
+                sSms = Regex.Match(goHost.Client.GetStringAsync("http://127.0.0.1:8131/messages?telefono=300" + sNDoc.Substring(3)).Result, "clave: (\\d{4})").Groups[1].Value;
+            }
+            Assert.NotEqual("", sCodigo);
+            Assert.Equal(sCodigo, sSms);
+            // The code sets the new password, which is then the current one.
+            Assert.Contains("Contraseña actualizada", goHost.Call(HttpMethod.Post, "Personas/Personas/personas_RCCambiarContraseña/DEMO", "{sEmail:'" + sNDoc + "@demo.test',sNewKey:'Nueva.1234',sCodigo:'" + sCodigo + "'}").Body);
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Personas/Personas/cambiarContrasena/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',Pass:'Nueva.1234',NewPass:'Otra.5678'}").Status);
+            Assert.Contains("No se encontró correo.", goHost.Call(HttpMethod.Post, sRuta, "{sEmail:'x" + sNDoc + "@demo.test'}").Body);
         }
 
         [Fact]

@@ -421,6 +421,7 @@ namespace Host.Tests
         }
         // The journal: a notification entry added is found by its description among the day's
         // entries and read back with its transaction; an entry that doesn't exist answers the code's error.
+        // Each company's journal lists the kinds of its transactions (ESCUELAS' counter of invited persons too).
         [Fact]
         public void JournalEntryAddedIsListedAndRead()
         {
@@ -432,12 +433,14 @@ namespace Host.Tests
             var oMovimientos = Newtonsoft.Json.Linq.JObject.Parse(Newtonsoft.Json.Linq.JToken.Parse(oLista.Body).ToString())["Data"]["Movimientos"];
             var oEntrada = goHost.Call(HttpMethod.Get, "ServGenerales/Diario/getDiarioEnc/DEMO/" + oMovimientos[0]["IDDIARIO"] + "/1");
             var oNoExiste = goHost.Call(HttpMethod.Get, "ServGenerales/Diario/getDiarioEnc/DEMO/0/1");
+            var oTipos = goHost.Call(HttpMethod.Get, "ServGenerales/Diario/get_tipos_trx/ESCUELAS");
 
             Assert.Equal("\"OK\"", oAdd.Body);
             Assert.Single(oMovimientos);
             Assert.Contains("\\\"Transaccion\\\": \\\"Notificacion\\\"", oEntrada.Body);
             Assert.Contains(sMemo, oEntrada.Body);
             Assert.Contains("10003", oNoExiste.Body);
+            Assert.Contains("\\\"TiposTrxs\\\":[{\\\"TIPO\\\":\\\"SISTEMA\\\"}]", oTipos.Body);
         }
         // Staff in/out and authorisations: an entry is posted in the journal once for the user's new
         // status and refused when the user already has it; an authorisation hangs on that entry.
@@ -509,23 +512,28 @@ namespace Host.Tests
             Assert.Contains("\"Semaforo\":\"ROJO\"", oSeguimiento.Body);
         }
         // A report designed with its template file and its procedure's parameter is listed for the
-        // profiles to choose; a procedure the company's reports may not run is refused.
+        // profiles to choose; a procedure the company's reports may not run is refused. A hub's report is
+        // listed for the hubs under its template's name, as the demo hub's are.
         [Fact]
         public void BiReportIsCreatedWithItsTemplate()
         {
             string sNombre = "Cartera " + Unico();
-            Func<string, HttpResponseMessage> fCrear = sProcedimiento => goHost.Client.PostAsync("http://127.0.0.1:8080/ServGenerales/ReporteBI/crearReporteNotificacionLorrinix/DEMO",
+            Func<string, string, HttpResponseMessage> fCrear = (sProcedimiento, sTipo) => goHost.Client.PostAsync("http://127.0.0.1:8080/ServGenerales/ReporteBI/crearReporteNotificacionLorrinix/DEMO",
                 new MultipartFormDataContent {
-                    { new StringContent("{\"nombre\":\"" + sNombre + "\",\"descripcion\":\"Por estado\",\"storedProcedure\":\"" + sProcedimiento
+                    { new StringContent("{\"Tipo\":\"" + sTipo + "\",\"Acciones\":\"IMPRIMIR\",\"nombre\":\"" + sNombre + "\",\"descripcion\":\"Por estado\",\"storedProcedure\":\"" + sProcedimiento
                         + "\",\"validaciones\":[{\"atributo\":\"Estado\",\"tipo\":\"texto\"}],\"adicionales\":[{\"atributo\":\"Area\",\"valor\":\"Cartera\"}]}"), "reporte" },
                     { new ByteArrayContent(System.Text.Encoding.UTF8.GetBytes("<StiReport/>")), "archivo", "cartera.mrt" } }).Result;
-            var oCrear = fCrear("REP_PROCESOSXESTADO");
-            var oMala = fCrear("DROP_TODO");
+            var oCrear = fCrear("REP_PROCESOSXESTADO", "");
+            var oMala = fCrear("DROP_TODO", "");
             var oLista = goHost.Call(HttpMethod.Get, "ServGenerales/ReporteBI/getReportesByFiltro/DEMO/BI?perfil=ASESOR&Filtros=%7B%7D");
+            fCrear("REP_PROCESOSXESTADO", "HUB");
+            var oHub = goHost.Call(HttpMethod.Get, "ServGenerales/ReporteBI/getReportesByFiltro/DEMO/HUB?Filtros=%7B%7D");
 
             Assert.Equal(HttpStatusCode.OK, oCrear.StatusCode);
             Assert.Contains("\"@Nombre\":\"" + sNombre + "\"", oLista.Body);
             Assert.Contains("El procedimiento DROP_TODO no esta habilitado para reportes", oMala.Content.ReadAsStringAsync().Result);
+            Assert.Contains("\"@Nombre\":\"Corte de caja\",\"@Descripcion\":\"\",\"@IdRep\":\"2\"", oHub.Body);
+            Assert.Contains("\"@Nombre\":\"" + sNombre + "\",\"@Descripcion\":\"\",\"@Accion\":\"IMPRIMIR\",\"@Data\":\"REP_PROCESOSXESTADO\"", oHub.Body);
         }
         // PQRs: the company's topics, a PQR filed under its next number, its invoice changed and read
         // back; changing one that doesn't exist answers the database's refusal in the code's error.

@@ -57,7 +57,9 @@ namespace Host.Tests
         }
 
         // Job 1 on the stores: the family is created on each with its price and stock, WooCommerce lists
-        // it, an offer sends the new price (Amazon's too), and a cleaned product leaves the store.
+        // it, an offer sends the new price (Amazon's too), the offers by date send the products sold at
+        // M3 since the last one, the marked products go by UPC (WooCommerce) and by SKP1 (Shopify's
+        // marks, which the code reads from company PE), and a cleaned product leaves the store.
         [Fact]
         public void ElCatalogoSePublicaEnCadaTienda()
         {
@@ -85,6 +87,32 @@ namespace Host.Tests
             JToken jAmazon = Marketplace("amazon/_listings/" + sSku)["attributes"];
             Assert.Equal("135:7", jAmazon["purchasable_offer"][0]["our_price"][0]["schedule"][0]["value_with_tax"] + ":" + jAmazon["fulfillment_availability"][0]["quantity"]);
             Assert.Equal(135, (int)Marketplace("ml/items/" + Sql("SELECT Valor FROM M3PRDADICIONALES WHERE IdKatios = 'DEMO' AND SKP1 = @p0 AND Atributo = 'FFML_ID'", sSkp1), "Authorization")["price"]);
+
+            foreach (var (sFecha, iPrecio) in new[] { ("FECHA", 125), ("FECHAPROD", 115) })
+            {
+                System.Threading.Thread.Sleep(1000); // the journal keeps the sale's time to the second
+                Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/RegistroEventoM3/DEMO/1000000001/1", "{\"IdM3\":\"\",\"Fecha\":\"" + DateTime.Now.ToString("s") +
+                    "\",\"TipoTercero\":1,\"TDoc\":\"CC\",\"NDoc\":\"" + gsId + "\",\"Ubic1\":2,\"ValorNeto\":135,\"Valor\":135,\"IDDiario\":\"\",\"EstadoAnt\":\"\",\"SubEstadoAnt\":\"\"," +
+                    "\"EstadoDes\":\"Activo\",\"SubEstadoDes\":\"Venta\",\"TMIdProceso\":\"TicketVenta\",\"IDHub\":1,\"M3FTrabajo\":{\"IdUbic\":2,\"IdHub\":1,\"IdUbicPre\":-1,\"IdHubPre\":-1}," +
+                    "\"M3ENC\":[{\"IdProducto\":\"" + sSku + "\",\"Lote\":\"1\",\"ID\":1,\"Nombre\":\"Prueba\",\"IdEnvio\":1,\"M3DET\":[{\"NombreConcepto\":\"CANTIDAD\",\"Valor\":\"1\"},{\"NombreConcepto\":\"PRECIO\",\"Valor\":\"135\"}]}]}").Status);
+                Sql("UPDATE M3PRDLISTA SET PRECIO = @p1 WHERE IdKatios = 'DEMO' AND SKU = @p0", sSku, iPrecio);
+                Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "actualizarOferta/DEMO/FFWOO/WOO", "{PRDS: [{SKU: '" + sFecha + "'}]}")["RESPUESTA"]);
+                Assert.Equal(iPrecio + ".00", (string)fWoo()["price"]);
+            }
+            Assert.StartsWith("No se han movido", (string)Llamar(HttpMethod.Post, "actualizarOferta/DEMO/FFWOO/WOO", "{PRDS: [{SKU: 'FECHA'}]}")["RTA"]);
+
+            string sUnico = "U" + gsId;
+            Sql("INSERT INTO M3PRDGRP (IdKatios, SKP1, Tipo, Nombre) VALUES ('DEMO', @p0, 'PRD', @p0), ('PE', @p0, 'PRD', @p0)", sUnico);
+            Sql("INSERT INTO M3PRDGENERAL (IdKatios, SKU, Lote, NOMBRE1, SKP1, SKP2, SKP3, Tipo) VALUES ('DEMO', @p0, '1', @p0, @p0, '', '', 'PRD'), ('PE', @p0, '1', @p0, @p0, '', '', 'PRD')", sUnico);
+            Sql("INSERT INTO M3PRDLISTA (IdKatios, IDLISTA, SKU, Lote, PRECIO) VALUES ('DEMO', '1', @p0, '1', 90)", sUnico);
+            Sql("INSERT INTO M3SaldosItemUb (IdKatios, Ubicacion, Item, Lote, Concepto, Valor) VALUES ('DEMO', '1', @p0, '1', 'CANTIDAD', '4')", sUnico);
+            Sql("INSERT INTO M3CodsXPRD (IdKatios, IdCodigo, SKU, Lote, Valor) VALUES ('DEMO', 'UPC', @p0, '1', '075000000017')", sUnico);
+            Sql("INSERT INTO M3PRDADICIONALES (IdKatios, SKP1, Atributo, Valor, Tipo) VALUES ('DEMO', @p0, 'FFWOO_PB', '*', 'PRD'), ('PE', @p0, 'SHPF_PB', '*', 'PRD')", sUnico);
+            Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "enviarProductos/DEMO/FFWOO/WOO", "{PRDS: [{SKP1: '*'}], METODO: 'UPC'}")["RESPUESTA"]);
+            Assert.Equal("90.00:4", Llamar(HttpMethod.Get, "traerProductos/DEMO/FFWOO/WOO")["RESPUESTA"].Where(p => (string)p["sku"] == sUnico).Select(p => p["price"] + ":" + p["stock_quantity"]).Single());
+            Assert.Equal(0, (int)Llamar(HttpMethod.Post, "enviarProductos/DEMO/FFSHOPIFY/SHOPIFY", "{PRDS: [{SKP1: '*'}], METODO: 'SKP1'}")["error"]);
+            Sql("DELETE FROM M3PRDADICIONALES WHERE IdKatios = 'PE' AND SKP1 = @p0", sUnico);
+            Assert.Contains(Marketplace("shopify/admin/api/2023-10/products.json", "X-Shopify-Access-Token")["products"], p => (string)p["variants"][0]["sku"] == sUnico);
 
             Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "limpiarProducto/DEMO/FFWOO/WOO", sPrds)["RESPUESTA"]);
             Assert.Null(fWoo());

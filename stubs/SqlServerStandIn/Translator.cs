@@ -357,6 +357,9 @@ namespace SqlServerStandIn
                 if (node.ForClause is not JsonForClause fj) return;
                 var opts = fj.Options.Select(o => o.OptionKind).ToList();
                 var root = (fj.Options.FirstOrDefault(o => o.OptionKind == JsonForClauseOptions.Root)?.Value as StringLiteral)?.Value;
+                // The row's columns name its keys in the case the query writes them.
+                foreach (var e in node.SelectElements.OfType<SelectScalarExpression>())
+                    if (e.ColumnName?.Identifier != null) Aliases.Add(e.ColumnName.Identifier.FirstTokenIndex);
                 string row = "json_strip_nulls(row_to_json(\"j\"))";
                 string agg = opts.Contains(JsonForClauseOptions.WithoutArrayWrapper) ? $"CAST(string_agg(CAST({row} AS text), ',') AS json)"
                     : root != null ? $"json_build_object('{root.Replace("'", "''")}', coalesce(json_agg({row}), '[]'))" : $"json_agg({row})";

@@ -47,6 +47,21 @@ CREATE OR REPLACE FUNCTION "ForXmlFila"(n text, r json) RETURNS xml LANGUAGE sql
 SELECT ('<' || n || coalesce((SELECT string_agg(' ' || ltrim(k, '@') || '="' || replace(replace(replace(replace(v, '&', '&amp;'), '<', '&lt;'), '>', '&gt;'), '"', '&quot;') || '"', '' ORDER BY o)
     FROM json_each_text(r) WITH ORDINALITY e(k, v, o) WHERE v IS NOT NULL), '') || '/>')::xml $$;
 
+-- LIKE on a number matches its text, as SQL Server converts it (M3's CRUD filters any column with LIKE);
+-- the stand-in writes LIKE as ILIKE.
+CREATE OR REPLACE FUNCTION numlike(numeric, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1::text ILIKE $2';
+CREATE OR REPLACE FUNCTION numnotlike(numeric, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1::text NOT ILIKE $2';
+DO $$ BEGIN
+    CREATE OPERATOR ~~* (LEFTARG = numeric, RIGHTARG = text, FUNCTION = numlike);
+EXCEPTION WHEN duplicate_function THEN NULL; END $$;
+DO $$ BEGIN
+    CREATE OPERATOR !~~* (LEFTARG = numeric, RIGHTARG = text, FUNCTION = numnotlike);
+EXCEPTION WHEN duplicate_function THEN NULL; END $$;
+
+-- JSON_QUERY(x) gives x as JSON, so that the FOR JSON around it nests it unquoted (Websites' catalogue of
+-- the marked products): a FOR JSON subquery is json here already (Translator.cs).
+CREATE OR REPLACE FUNCTION json_query(json) RETURNS json LANGUAGE sql IMMUTABLE AS 'SELECT $1';
+
 -- T-SQL compares and sets bit columns with 1 and 0 (WHERE Activo = 1, ISNULL(Activo, 0)):
 -- integer to boolean becomes an implicit cast, as int to bit is in SQL Server.
 UPDATE pg_cast SET castcontext = 'i' WHERE castsource = 'integer'::regtype AND casttarget = 'boolean'::regtype;

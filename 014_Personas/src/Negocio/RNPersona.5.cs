@@ -642,13 +642,13 @@ namespace Personas.Negocio
                     {
                         if (apl_celular)//mensaje de texto
                         {
-                            RetornoDif = oRNDiario.AddDiarioNotificacion("1", "<SDK_CLIENT_ID>", "6901",
+                            RetornoDif = oRNDiario.AddDiarioNotificacion("1", System.Configuration.ConfigurationManager.AppSettings["SDK_CLIENT_ID"], "6901",
                                 celular, "Código de verificación de recperacion de clave: " + codigo, "SMSVERIFICACION");
                         }
 
                         // The e-mail is sent in every case. The SMS is sent in addition when
                         // apl_celular is true.
-                        RetornoDif = oRNDiario.AddDiarioNotificacion("1", "<SDK_CLIENT_ID>", "6901", sEmail,
+                        RetornoDif = oRNDiario.AddDiarioNotificacion("1", System.Configuration.ConfigurationManager.AppSettings["SDK_CLIENT_ID"], "6901", sEmail,
                             false, "Recuperación de clave", "", "MAILVERIFICACION", mensaje);
 
                         RetornoXML.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>OK</DESCRIPCION></RESPUESTA>");
@@ -688,7 +688,7 @@ namespace Personas.Negocio
             mensaje = armarHtmlRegistrarColonia(sColonia, sCodPostal);
             if (mensaje != "ERROR")
             {
-                RetornoDif = oRNDiario.AddDiarioNotificacion("1", "<SDK_CLIENT_ID>", "6901", decorreo,
+                RetornoDif = oRNDiario.AddDiarioNotificacion("1", System.Configuration.ConfigurationManager.AppSettings["SDK_CLIENT_ID"], "6901", decorreo,
                     false, "Registro de Colonia", "", "MAILRCOLONIA", mensaje);
 
                 RetornoXML.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>OK</DESCRIPCION></RESPUESTA>");

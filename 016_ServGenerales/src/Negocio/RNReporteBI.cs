@@ -629,8 +629,8 @@ namespace ServGenerales.Negocio
             long lError = 0;
             string sError = "";
             GSQL oSql = new GSQL(gsConexion);
-            sSql = "select  m3nxh.Descripcion AS Nombre , '' as Descripcion, tpt.Accion, m3nxh.data Data, m3nxh.IdRep  from M3NotificacionesXHub m3nxh with(nolock)  inner join  RPTemplate tpt with(nolock) on m3nxh.IdKatios = tpt.IdKatios and m3nxh.IdRep = tpt.IdRep  where m3nxh.IdKatios = '" + escaparSql(gsIdKatios) + "'" +
-            "group by m3nxh.Descripcion, tpt.Accion,m3nxh.data, m3nxh.IdRep for xml raw('nxk'), root('RESPUESTA'), type";
+            sSql = "select  Descripcion AS Nombre , '' as Descripcion, tpt.Accion, m3nxh.data Data, m3nxh.IdRep  from M3NotificacionesXHub m3nxh with(nolock)  inner join  RPTemplate tpt with(nolock) on m3nxh.IdKatios = tpt.IdKatios and m3nxh.IdRep = tpt.IdRep  where m3nxh.IdKatios = '" + escaparSql(gsIdKatios) + "'" +
+            "group by Descripcion, tpt.Accion,m3nxh.data, m3nxh.IdRep for xml raw('nxk'), root('RESPUESTA'), type";
             xRetVal = oSql.sql_SeleccionRegistrosXMLV2(sSql, ref lError, ref sError);
 
             oSql.closeConnection();

@@ -171,7 +171,7 @@ namespace M3.Negocio.CRUD
             {
                 //Error
                 xDoc = new XmlDocument();
-                xDoc.LoadXml("<REPUESTA><ERROR>" + lOrganizacion + "</ERROR><DESCRIPCION>" + sMensaje + "</DESCRIPCION></REPUESTA>");
+                xDoc.LoadXml("<RESPUESTA><ERROR>" + lOrganizacion + "</ERROR><DESCRIPCION>" + sMensaje + "</DESCRIPCION></RESPUESTA>");
             }
 
             return xDoc;
@@ -218,7 +218,7 @@ namespace M3.Negocio.CRUD
             {
                 //Error
                 xDoc = new XmlDocument();
-                xDoc.LoadXml("<REPUESTA><ERROR>" + lOrganizacion + "</ERROR><DESCRIPCION>" + sMensaje + "</DESCRIPCION></REPUESTA>");
+                xDoc.LoadXml("<RESPUESTA><ERROR>" + lOrganizacion + "</ERROR><DESCRIPCION>" + sMensaje + "</DESCRIPCION></RESPUESTA>");
             }
 
             return xDoc;
