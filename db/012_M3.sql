@@ -407,7 +407,7 @@ CREATE TABLE IF NOT EXISTS "M3_EncItems" (
 );
 CREATE TABLE IF NOT EXISTS "M3_Detalle" (
     "IdKatios"       varchar(20)   NOT NULL,
-    "IdDiario"       varchar(30)   NOT NULL,
+    "IdDiario"       bigint        NOT NULL,    -- its header's (M3_EncItems)
     "IdEncabezado"   numeric(18,0) NOT NULL,
     "IdDetalle"      numeric(18,0) NOT NULL,
     "NombreConcepto" varchar(100)  NOT NULL,
@@ -1699,7 +1699,7 @@ CREATE OR REPLACE FUNCTION "SP_M3ADDDETALLEITEMS"("iIdLorrinix" varchar, "iIdDia
     "iValor" varchar, "iDebito" varchar, "iCredito" varchar, "iMemo" varchar, "iAccion" varchar, "iUbicacion" varchar, "iItem" varchar, "iLote" varchar,
     "iIdProceso" varchar, "iIdM3" varchar, "iTMAccion" varchar, "iIdTrxSaldos" integer DEFAULT 0)
 RETURNS SETOF text LANGUAGE sql AS $$
-    INSERT INTO "M3_Detalle" VALUES ($1, $2::text, $3, $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, $16, $17)
+    INSERT INTO "M3_Detalle" VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, $16, $17)
     ON CONFLICT ("IdKatios", "IdDiario", "IdEncabezado", "IdDetalle") DO UPDATE SET "NombreConcepto" = EXCLUDED."NombreConcepto", "Valor" = EXCLUDED."Valor",
         "Debito" = EXCLUDED."Debito", "Credito" = EXCLUDED."Credito", "Memo" = EXCLUDED."Memo", "Accion" = EXCLUDED."Accion"
     RETURNING NULL::text
@@ -1708,7 +1708,7 @@ $$;
 CREATE OR REPLACE FUNCTION "SP_M3ADDDETALLEITEMSV2"("iIdLorrinix" varchar, "iIdDiario" numeric, "iIdEncabezado" numeric, "detItems" text)
 RETURNS SETOF text LANGUAGE sql AS $$
     INSERT INTO "M3_Detalle"
-    SELECT $1, $2::text, $3, (d->>'IdDetalle')::numeric, d->>'NombreConcepto', d->>'Valor', d->>'Debito', d->>'Credito', d->>'Memo', d->>'Accion',
+    SELECT $1, $2, $3, (d->>'IdDetalle')::numeric, d->>'NombreConcepto', d->>'Valor', d->>'Debito', d->>'Credito', d->>'Memo', d->>'Accion',
            f."IdUbic"::text, e."IdEntidad", NULL, e."IdProceso", e."IdM3", d->>'TMAccion', (d->>'IdTrxSaldos')::int
       FROM jsonb_array_elements($4::jsonb) d
       JOIN "M3_EncItems" e ON e."IdKatios" = $1 AND e."IdDiario" = $2 AND e."IdEncabezado" = $3
@@ -1855,8 +1855,8 @@ RETURNS text LANGUAGE sql STABLE AS $$
                e."Valor" AS "Valor", e."Referencia" AS "Referencia", e."IdEntidad" AS "IdEntidad", e."IdM3" AS "IdM3", e."IdProceso" AS "IdProceso"),
                (SELECT xmlagg(xmlelement(name "M3_ProcDetalle", xmlattributes(d."IdDetalle" AS "IdDetalle", d."NombreConcepto" AS "NombreConcepto", d."Valor" AS "Valor",
                       d."Debito" AS "Debito", d."Credito" AS "Credito", d."Memo" AS "Memo", d."Accion" AS "Accion", d."TMAccion" AS "TMAccion", d."IdTrxSaldos" AS "IdTrxSaldos")) ORDER BY d."IdDetalle")
-                  FROM "M3_Detalle" d WHERE d."IdKatios" = e."IdKatios" AND d."IdDiario" = e."IdDiario"::text AND d."IdEncabezado" = e."IdEncabezado"))
-           ORDER BY e."IdEntidad", e."IdDiario"::numeric, e."IdEncabezado")
+                  FROM "M3_Detalle" d WHERE d."IdKatios" = e."IdKatios" AND d."IdDiario" = e."IdDiario" AND d."IdEncabezado" = e."IdEncabezado"))
+           ORDER BY e."IdEntidad", e."IdDiario", e."IdEncabezado")
         FROM "M3_EncItems" e WHERE e."IdKatios" = "IDKATIOS" AND e."IdM3" = "IDM3" AND e."IdProceso" = "IDPROCESO"))::text
 $$;
 
@@ -2009,7 +2009,7 @@ RETURNS SETOF text LANGUAGE sql STABLE AS $$
                (SELECT xmlagg(xmlelement(name "M3_ProcDetalle", xmlattributes(d."IdDetalle" AS "IdDetalle", d."NombreConcepto" AS "NombreConcepto", d."Valor" AS "Valor",
                       d."Debito" AS "Debito", d."Credito" AS "Credito", coalesce(d."Memo", '') AS "Memo", d."Accion" AS "Accion", d."TMAccion" AS "TMAccion",
                       d."IdTrxSaldos" AS "IdTrxSaldos")) ORDER BY d."IdDetalle")
-                  FROM "M3_Detalle" d WHERE d."IdKatios" = e."IdKatios" AND d."IdDiario" = e."IdDiario"::text AND d."IdEncabezado" = e."IdEncabezado"))::text, '' ORDER BY e."IdEncabezado")
+                  FROM "M3_Detalle" d WHERE d."IdKatios" = e."IdKatios" AND d."IdDiario" = e."IdDiario" AND d."IdEncabezado" = e."IdEncabezado"))::text, '' ORDER BY e."IdEncabezado")
       FROM "M3_EncItems" e WHERE e."IdKatios" = "iIdLorrinix" AND e."IdDiario"::text = "iIdDiario"
     HAVING count(*) > 0
 $$;
@@ -2365,8 +2365,8 @@ $$;
 CREATE OR REPLACE FUNCTION "m3_get_movimientos_fidelizacion"("IDKATIOS" varchar, "DOCUMENTO" varchar, "NOMCUENTA" varchar DEFAULT '*')
 RETURNS SETOF text LANGUAGE sql STABLE AS $$
     SELECT string_agg(xmlelement(name "MOVIMIENTO", xmlattributes(e."IdDiario" AS "IdDiario", di."FechaDia" AS "Fecha", e."Referencia" AS "Referencia", e."IdM3" AS "IdM3",
-               d."NombreConcepto" AS "Cuenta", d."Debito" AS "Debito", d."Credito" AS "Credito", d."Accion" AS "Accion"))::text, '' ORDER BY e."IdDiario"::numeric, d."IdDetalle")
-      FROM "M3_EncItems" e JOIN "M3_Detalle" d ON d."IdKatios" = e."IdKatios" AND d."IdDiario" = e."IdDiario"::text AND d."IdEncabezado" = e."IdEncabezado"
+               d."NombreConcepto" AS "Cuenta", d."Debito" AS "Debito", d."Credito" AS "Credito", d."Accion" AS "Accion"))::text, '' ORDER BY e."IdDiario", d."IdDetalle")
+      FROM "M3_EncItems" e JOIN "M3_Detalle" d ON d."IdKatios" = e."IdKatios" AND d."IdDiario" = e."IdDiario" AND d."IdEncabezado" = e."IdEncabezado"
       LEFT JOIN "Diario" di ON di."IdKatios" = e."IdKatios" AND di."IdDiario" = e."IdDiario"
      WHERE e."IdKatios" = $1 AND e."IdEntidad" = $2 AND coalesce($3, '*') IN ('*', d."Memo")
     HAVING count(*) > 0
