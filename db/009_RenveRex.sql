@@ -986,14 +986,14 @@ SELECT xmlelement(name "CONCEPTOSXFONDO", xmlattributes(c."NOMBRE" AS "NOMBRE", 
 FROM "ConceptosxFondo" c WHERE c."IdKatios" = $1 AND c."IdPrestamo"::text = $2 ORDER BY c."NOMBRE" $$;
 
 -- SP_GETTRXPrestamosDetalleV4 (FRNKatios.prestamo_getTRXCuotaTrx): the loan's journal entries (TIPOTRX PR
--- unless reversed), each with the headers it posted on the loan (PrstmsEnc, by instalment) and their
--- lines (Detalle), oldest first.
+-- unless reversed), each with the headers it posted on the loan (PrstmsEnc, by instalment, with their journal
+-- entry, by which Extracto pairs a credit balance's 5001 and 5002) and their lines (Detalle), oldest first.
 CREATE OR REPLACE FUNCTION "SP_GETTRXPrestamosDetalleV4"("IDKatios" varchar, "IdPrestamo" bigint, "Extracto" boolean DEFAULT false)
 RETURNS SETOF text LANGUAGE sql STABLE AS $$
 SELECT xmlelement(name "Diario", xmlattributes(d."IdDiario" AS "IdDiario", d."IdTrx" AS "IdTrx", d."FechaEfectiva" AS "FechaEfectiva",
            d."Valor" AS "Valor", d."Memo" AS "Memo", d."Dato1" AS "Dato1", coalesce(d."Dato2", '') AS "Dato2", coalesce(d."TipoTrx", 'PR') AS "TIPOTRX"),
        (SELECT xmlagg(xmlelement(name "PrstmsEnc", xmlattributes(e."IdEncabezado" AS "IdEncabezado", e."IdTrx" AS "IdTrx", e."CUOTA" AS "CUOTA",
-                   e."VALOR" AS "VALOR", e."SALDO" AS "SALDO", e."REFERENCIA" AS "REFERENCIA"),
+                   e."VALOR" AS "VALOR", e."SALDO" AS "SALDO", e."REFERENCIA" AS "REFERENCIA", e."IdDiario" AS "IdDiario"),
                (SELECT xmlagg(xmlelement(name "Detalle", xmlattributes(t."NombreCuenta" AS "NombreCuenta", t."Debito" AS "Debito",
                            t."Credito" AS "Credito", t."Valor" AS "Valor", t."Estado" AS "Estado", t."EAnterior" AS "EAnterior")) ORDER BY t."IdDetalle")
                   FROM "PrstmsDetalle" t WHERE t."IdKatios" = e."IdKatios" AND t."IdDiario" = e."IdDiario" AND t."IdEncabezado" = e."IdEncabezado"))

@@ -115,8 +115,9 @@ RETURNS xml LANGUAGE sql AS $$
         xmlelement(name "ASOCIADO", xmlattributes(d."TDoc" AS "TDoc", d."NDoc" AS "NDoc", d."TipoAsociado" AS "TipoAsociado")))
 $$;
 
--- SP_AUPersonas (caller: RNPersona.auPersonaTrx): the person's row, inserted or updated. An empty
--- @CLAVE keeps the stored password.
+-- SP_AUPersonas (caller: RNPersona.auPersonaTrx): the person's row, inserted or updated. @CLAVE is
+-- the one-way password, kept in PERCLVENC where the logins compare it; an empty one sets none (NULL) or
+-- keeps the stored one.
 CREATE OR REPLACE PROCEDURE "SP_AUPersonas"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar,
     "NOMBRES" varchar DEFAULT NULL, "APELLIDOS" varchar DEFAULT NULL, "CELULAR" varchar DEFAULT NULL,
     "TIPOPERSONA" varchar DEFAULT NULL, "IDKEY" varchar DEFAULT NULL, "CIUDOC" varchar DEFAULT NULL,
@@ -129,14 +130,14 @@ BEGIN
         RAISE EXCEPTION 'El tipo y el numero de documento son obligatorios';
     END IF;
     INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "Celular", "TipoPersona", "IdKey",
-        "CiuDoc", "Email", "Clave", "NOMBRECORTO", "IdTercero", "PERCodigoLector", "PERFechaExpedicion", "Estado")
+        "CiuDoc", "Email", "PERCLVENC", "NOMBRECORTO", "IdTercero", "PERCodigoLector", "PERFechaExpedicion", "Estado")
     VALUES ("IDKATIOS", "TDOC", "NDOC", trim("NOMBRES"), trim("APELLIDOS"), "CELULAR", "TIPOPERSONA", "IDKEY", "CIUDOC",
-        "EMAIL", "CLAVE", "NOMBRECORTO", "IDTERCERO", "PERCodigoLector", "PERFechaExpedicion", coalesce("ESTADO", '1'))
+        "EMAIL", nullif("CLAVE", ''), "NOMBRECORTO", "IDTERCERO", "PERCodigoLector", "PERFechaExpedicion", coalesce("ESTADO", '1'))
     ON CONFLICT ("IdKatios", "TDoc", "NDoc") DO UPDATE SET
         "Nombres" = EXCLUDED."Nombres", "Apellidos" = EXCLUDED."Apellidos", "Celular" = EXCLUDED."Celular",
         "TipoPersona" = EXCLUDED."TipoPersona", "IdKey" = coalesce(nullif(EXCLUDED."IdKey", ''), "Personas"."IdKey"),
         "CiuDoc" = EXCLUDED."CiuDoc", "Email" = EXCLUDED."Email",
-        "Clave" = coalesce(nullif(EXCLUDED."Clave", ''), "Personas"."Clave"),
+        "PERCLVENC" = coalesce(nullif(EXCLUDED."PERCLVENC", ''), "Personas"."PERCLVENC"),
         "NOMBRECORTO" = EXCLUDED."NOMBRECORTO", "IdTercero" = EXCLUDED."IdTercero",
         "PERCodigoLector" = EXCLUDED."PERCodigoLector", "PERFechaExpedicion" = EXCLUDED."PERFechaExpedicion",
         "Estado" = EXCLUDED."Estado";

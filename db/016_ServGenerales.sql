@@ -951,12 +951,12 @@ RETURNS SETOF xml LANGUAGE sql STABLE AS $$
 $$;
 
 -- ESK_BUSQUEDAINVITACION (schools): the persons invited with that e-mail or mobile, in any company;
--- an invitation is pending while its person has set no password.
+-- an invitation is pending until its person registers (the registration dates the password).
 CREATE OR REPLACE FUNCTION "ESK_BUSQUEDAINVITACION"("EMAIL" varchar, "CELULAR" varchar)
 RETURNS SETOF xml LANGUAGE sql STABLE AS $$
     SELECT xmlelement(name "INVITACION", xmlattributes(p."IdKatios" AS "IdKatios", k."Empresa" AS "Empresa", p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
                       trim(coalesce(p."Nombres", '') || ' ' || coalesce(p."Apellidos", '')) AS "Nombres", c."Tipo" AS "Tipo", c."Valor" AS "Valor",
-                      c."Usuario" AS "Invita", to_char(c."FechaCreacion", 'YYYY-MM-DD') AS "Fecha", CASE WHEN p."PERCLVENC" IS NULL THEN 1 ELSE 0 END AS "Pendiente"))
+                      c."Usuario" AS "Invita", to_char(c."FechaCreacion", 'YYYY-MM-DD') AS "Fecha", CASE WHEN p."PERCLVFECHA" IS NULL THEN 1 ELSE 0 END AS "Pendiente"))
     FROM "PContacto" c JOIN "Personas" p ON p."IdKatios" = c."IdKatios" AND p."TDoc" = c."TDoc" AND p."NDoc" = c."NDoc"
     JOIN "Katios" k ON k."IdKatios" = p."IdKatios"
     WHERE (c."Tipo" = 'CORREO' AND lower(c."Valor") = lower($1)) OR (c."Tipo" = 'MOVIL' AND c."Valor" = $2)
@@ -964,7 +964,7 @@ RETURNS SETOF xml LANGUAGE sql STABLE AS $$
 $$;
 
 -- ESC_GETINVITACIONESPENDIENTES (schools): the persons the user (TDoc-NDoc) invited to the company who
--- have not registered yet (no password), with their e-mail and mobile.
+-- have not registered yet (no password date), with their e-mail and mobile.
 CREATE OR REPLACE FUNCTION "ESC_GETINVITACIONESPENDIENTES"("IDKATIOS" varchar, "USUARIO" varchar)
 RETURNS SETOF xml LANGUAGE sql STABLE AS $$
     SELECT xmlelement(name "INVITACION", xmlattributes(p."TDoc" AS "TDoc", p."NDoc" AS "NDoc",
@@ -972,7 +972,7 @@ RETURNS SETOF xml LANGUAGE sql STABLE AS $$
                       max(c."Valor") FILTER (WHERE c."Tipo" = 'CORREO') AS "Email", max(c."Valor") FILTER (WHERE c."Tipo" = 'MOVIL') AS "Celular",
                       to_char(min(c."FechaCreacion"), 'YYYY-MM-DD') AS "Fecha"))
     FROM "PContacto" c JOIN "Personas" p ON p."IdKatios" = c."IdKatios" AND p."TDoc" = c."TDoc" AND p."NDoc" = c."NDoc"
-    WHERE c."IdKatios" = $1 AND c."Usuario" = $2 AND p."PERCLVENC" IS NULL
+    WHERE c."IdKatios" = $1 AND c."Usuario" = $2 AND p."PERCLVFECHA" IS NULL
     GROUP BY p."TDoc", p."NDoc", p."Nombres", p."Apellidos" ORDER BY min(c."FechaCreacion"), p."NDoc"
 $$;
 

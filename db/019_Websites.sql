@@ -2,8 +2,8 @@
 -- The bodies that the store connectors send for a product family (the procedures named in the
 -- CREARPRD and ACTOFER rows of TRXINTEGRACIONES: CP creates, AO updates; RNTienda.traerJBody and
 -- RNShopify.traerJBody read @RESULT), and Rappi's menu of a brand (RNRapppi.armarMenu reads @result).
--- WS_SKUs gives each SKU of a family (of one SKP2 when given) with its name, price of list 1 and stock
--- at location 1.
+-- WS_SKUs gives each SKU of a family (of one SKP2 when given), or the SKU whose SKP1+SKP2+SKP3 it is
+-- given (the rows of RNWebsites' UPC catalogue), with its name, price of list 1 and stock at location 1.
 -- ===================================================================================================
 CREATE OR REPLACE FUNCTION "WS_SKUs"(pEmpresa varchar, pSkp1 varchar, pSkp2 varchar)
 RETURNS TABLE (sku varchar, nombre varchar, skp2 varchar, precio numeric, cantidad integer, grupo varchar, marca varchar, ficha text)
@@ -13,7 +13,7 @@ LANGUAGE sql STABLE AS $$
     JOIN "M3PRDGRP" p ON p."IdKatios" = g."IdKatios" AND p."SKP1" = g."SKP1"
     LEFT JOIN "M3PRDLISTA" l ON l."IdKatios" = g."IdKatios" AND l."IDLISTA" = '1' AND l."SKU" = g."SKU" AND l."Lote" = g."Lote"
     LEFT JOIN "M3SaldosItemUb" s ON s."IdKatios" = g."IdKatios" AND s."Ubicacion" = '1' AND s."Item" = g."SKU" AND s."Lote" = g."Lote" AND s."Concepto" = 'CANTIDAD'
-    WHERE g."IdKatios" = pEmpresa AND g."SKP1" = pSkp1 AND (coalesce(pSkp2, '') = '' OR g."SKP2" = pSkp2)
+    WHERE g."IdKatios" = pEmpresa AND (g."SKP1" = pSkp1 OR concat(g."SKP1", g."SKP2", g."SKP3") = pSkp1) AND (coalesce(pSkp2, '') = '' OR g."SKP2" = pSkp2)
     ORDER BY g."SKU"
 $$;
 

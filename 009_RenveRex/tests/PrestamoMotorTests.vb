@@ -23,10 +23,10 @@ Public Class PrestamoMotorTests
         Return oPrestamo.IdPrestamo
     End Function
 
-    ' The payment of an instalment of 113,471 on 2027/01/15 into the bank account 1002.
-    Private Shared Function Pagar(ByVal sId As String, ByVal oCmd As SqlClient.SqlCommand, ByRef lError As Long) As XmlDocument
+    ' The payment of an instalment of 113,471 (or of sValor) on 2027/01/15 into the bank account 1002.
+    Private Shared Function Pagar(ByVal sId As String, ByVal oCmd As SqlClient.SqlCommand, ByRef lError As Long, Optional ByVal sValor As String = "113471") As XmlDocument
         Dim xPrestamo = New FRNKatios("DEMO").get_OPrestamoXML(sId, "", "1", False, "", True)
-        Return New FRNKatios("DEMO").procesarPagoTrx("1", "80000001", "", xPrestamo.OuterXml, "<PARAMETROS><ATRIBUTO ID='VLR'>113471</ATRIBUTO>" &
+        Return New FRNKatios("DEMO").procesarPagoTrx("1", "80000001", "", xPrestamo.OuterXml, "<PARAMETROS><ATRIBUTO ID='VLR'>" & sValor & "</ATRIBUTO>" &
             "<ATRIBUTO ID='FPG'>2027/01/15</ATRIBUTO><ATRIBUTO ID='REF'>CAJA</ATRIBUTO><ATRIBUTO ID='APLContabilidad'>1</ATRIBUTO></PARAMETROS>",
             oCmd, lError, False, "", "", "", "1002", False)
     End Function
@@ -86,20 +86,24 @@ Public Class PrestamoMotorTests
 
     ' FRNKatiosMC: the statements of a batch of loans, run as processes of the company's templates
     ' (CargarPlantilla): the amortization tables (AMORTIZACIONES) and the account statements
-    ' (EXTRACTOS), a page a loan from the company's stylesheets, zipped; a batch without loans
-    ' gives no file.
+    ' (EXTRACTOS), a page a loan from the company's stylesheets, zipped, a loan paid one peso over its
+    ' instalment (the rest kept as a credit balance) among them; a batch without loans gives no file.
     <Fact>
     Public Sub Extractos_DanLaTablaYElSaldoDelPrestamoPagado()
         Dim sCtivo As String = (DateTime.Now.Ticks Mod 100000000L).ToString()
         Dim sId As String = PrestamoDesembolsado(True, sCtivo)
+        Dim sCtivoFavor As String = (CLng(sCtivo) + 1).ToString()
+        Dim sIdFavor As String = PrestamoDesembolsado(True, sCtivoFavor)
         Dim oGSQL As New GSQL(New FRNKatios("DEMO").getEmpresaBDat())
         Dim oCmd = oGSQL.crearTransaccion()
         Pagar(sId, oCmd, 0)
+        Pagar(sIdFavor, oCmd, 0, "113472")
         oCmd.Transaction.Commit() : oGSQL.closeConnection()
+        Assert.Equal(1.0, New FRNKatios("DEMO").get_OPrestamoObj(sIdFavor, "").PRSTMSSALDOS.SaldoAFavor)
         Directory.CreateDirectory("Docs/PlantillaDC")
         Dim sLote As String = "Docs/PlantillaDC/lote" & sCtivo & ".xml"
         File.WriteAllText(sLote, "<XMLVALORES><PARAMETROS><ATR ID='FechaPago'>2027/01/15</ATR><ATR ID='FechaExpedicion'>2027/01/20</ATR><ATR ID='Prestamos'>" &
-            "<RESPUESTA><PRESTAMOS NDOC='1030405060'><Prstms IdPrestamo='" & sId & "' Ctivo='" & sCtivo & "'/></PRESTAMOS></RESPUESTA></ATR></PARAMETROS></XMLVALORES>")
+            "<RESPUESTA><PRESTAMOS NDOC='1030405060'><Prstms IdPrestamo='" & sId & "' Ctivo='" & sCtivo & "'/><Prstms IdPrestamo='" & sIdFavor & "' Ctivo='" & sCtivoFavor & "'/></PRESTAMOS></RESPUESTA></ATR></PARAMETROS></XMLVALORES>")
         File.WriteAllText("Docs/PlantillaDC/vacio.xml", "<XMLVALORES><PARAMETROS/></XMLVALORES>")
 
         ' Each file is looked at as it comes: a batch run in the same second takes the same folder.
@@ -110,6 +114,15 @@ Public Class PrestamoMotorTests
             oProceso.IdProceso = New NExportarA(New FRNKatios("DEMO").getEmpresaBDat(), "DEMO").InsertProceso(oProceso)
             Dim sArchivo As String = New FRNKatios("DEMO").CargarPlantilla(oProceso, ".").SelectSingleNode("//LISTA").InnerText.Trim()
             Assert.Equal(sPlantilla <> "VACIO", File.Exists(sArchivo))
+            If sPlantilla = "VACIO" Then Continue For
+            ' A page a loan, the statements' PDFs in the zip of their batch within it.
+            Using oZip = IO.Compression.ZipFile.OpenRead(sArchivo)
+                Dim sNombres As String = String.Join("|", oZip.Entries.Select(Function(e) If(e.Name.EndsWith(".zip"),
+                    String.Join("|", New IO.Compression.ZipArchive(e.Open()).Entries.Select(Function(i) i.Name)), e.Name)))
+                For Each sPrestamo As String In {sCtivo, sCtivoFavor}
+                    Assert.Contains("- " & sPrestamo & ".pdf", sNombres)
+                Next
+            End Using
         Next
         Dim sPaginas As String = String.Join("", Directory.GetFiles("LocalStorage", "*_" & sCtivo & ".html", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText))
         Assert.Contains("<td>1019267</td>", sPaginas)

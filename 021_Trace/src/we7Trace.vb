@@ -34,7 +34,10 @@ Public Class we7Trace
         Dim sLinea As String = Date.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & vbTab & Convert.ToString(nivel) & vbTab & origen & vbTab & mensaje & Environment.NewLine
         SyncLock _bloqueo
             Directory.CreateDirectory(sCarpeta)
-            File.AppendAllText(sArchivo, sLinea)
+            ' Las otras apps del host (otros AppDomain) escriben el mismo archivo a la vez: se comparte la escritura.
+            Using oArchivo As New StreamWriter(New FileStream(sArchivo, FileMode.Append, FileAccess.Write, FileShare.ReadWrite))
+                oArchivo.Write(sLinea)
+            End Using
         End SyncLock
     End Sub
 

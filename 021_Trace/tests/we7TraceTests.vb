@@ -32,4 +32,31 @@ Public Class we7TraceTests
         Assert.Contains(File.ReadAllLines(archivo("Trace")), Function(l) l.EndsWith("causar" & vbTab & "fuera"))
     End Sub
 
+    ''' <summary>Another app (AppDomain) of the same host traces at the same time: both append, neither call throws.</summary>
+    <Fact>
+    Public Sub Escribir_TwoAppDomainsAtOnce_BothAppendWithoutSharingViolation()
+        Dim otraApp = AppDomain.CreateDomain("otraApp", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            Dim remoto = CType(otraApp.CreateInstanceAndUnwrap(GetType(Escritor).Assembly.FullName, GetType(Escritor).FullName), Escritor)
+            remoto.Escribir("otraApp", 1)
+            Threading.Tasks.Task.WaitAll(Threading.Tasks.Task.Run(Sub() remoto.Escribir("otraApp", 300)),
+                                         Threading.Tasks.Task.Run(Sub() Call New Escritor().Escribir("estaApp", 300)))
+        Finally
+            AppDomain.Unload(otraApp)
+        End Try
+
+        Dim lineas = File.ReadAllLines(archivo("Trace"))
+        Assert.Contains(lineas, Function(l) l.Contains(vbTab & "otraApp" & vbTab & "linea "))
+        Assert.Contains(lineas, Function(l) l.Contains(vbTab & "estaApp" & vbTab & "linea "))
+    End Sub
+
+    Public Class Escritor
+        Inherits MarshalByRefObject
+        Public Sub Escribir(origen As String, veces As Integer)
+            For i = 1 To veces
+                we7Trace.GetInstance.escribir(1, origen, "linea " & i)
+            Next
+        End Sub
+    End Class
+
 End Class

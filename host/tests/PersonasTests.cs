@@ -19,13 +19,14 @@ namespace Host.Tests
         /// <summary>A document number no earlier run has used.</summary>
         internal static string NuevoDoc() { return (DateTime.UtcNow.Ticks / 1000 % 10000000000).ToString(); }
 
-        /// <summary>Registers a natural person through CRU_PERSONAS and answers its document.</summary>
-        internal static string RegistrarPersona(HostFixture oHost, string sNombre1, string sApellido1)
+        /// <summary>Registers a natural person through CRU_PERSONAS and answers its document; with a
+        /// password, the person is a system user (ASESOR) who logs in with it.</summary>
+        internal static string RegistrarPersona(HostFixture oHost, string sNombre1, string sApellido1, string sClave = "")
         {
             string sNDoc = NuevoDoc();
             var oAnswer = oHost.Call(HttpMethod.Post, "Personas/Personas/CRU_PERSONAS",
                 "{IdLorrinix:'DEMO',TDOC:'1',oPersona:{TipoDoc:'1',NoDoc:'" + sNDoc + "',Nombre1:'" + sNombre1 + "',Nombre2:'',Apellido1:'" + sApellido1 +
-                "',Apellido2:'',Celular:'300" + sNDoc.Substring(3) + "',Email:'" + sNDoc + "@demo.test',Clave:'',FechaNac:'1990-05-01',Sexo:'F'," +
+                "',Apellido2:'',Celular:'300" + sNDoc.Substring(3) + "',Email:'" + sNDoc + "@demo.test',Clave:'" + sClave + "',FechaNac:'1990-05-01',Sexo:'F'," + (sClave == "" ? "" : "UsuarioSistema:{NOMBREPERFIL:'ASESOR',Estado:1},") +
                 "PContactoList:[{Tipo:'CORREO',Nombre:'CORREO',Valor1:'" + sNDoc + "@demo.test',Principal:'1'}],PerXTipo:[{Id:'CLIENTE',ADICIONALES:[]}]}}");
             Assert.Equal(HttpStatusCode.OK, oAnswer.Status);
             return sNDoc;
@@ -253,7 +254,7 @@ namespace Host.Tests
         [Fact]
         public void LaRecuperacionDeClaveGuardaSuCodigoParaElCorreoDeLaPersona()
         {
-            string sNDoc = RegistrarPersona(goHost, "Rosa", "Recupera"), sRuta = "Personas/Personas/personas_RecuperarContrasenaGeneracion/DEMO";
+            string sNDoc = RegistrarPersona(goHost, "Rosa", "Recupera", "Vieja.1234"), sRuta = "Personas/Personas/personas_RecuperarContrasenaGeneracion/DEMO";
             // apl_celular is on by default: the code goes by mail (maildev) and by SMS to the contact's mobile (the SMS stand-in).
             var oAnswer = goHost.Call(HttpMethod.Post, sRuta, "{sEmail:'" + sNDoc + "@demo.test'}");
             Assert.Equal(HttpStatusCode.OK, oAnswer.Status);
@@ -266,9 +267,18 @@ namespace Host.Tests
             }
             Assert.NotEqual("", sCodigo);
             Assert.Equal(sCodigo, sSms);
-            // The code sets the new password, which is then the current one.
+            // The code sets the new password: the person logs in with it, no longer with the old one.
             Assert.Contains("Contraseña actualizada", goHost.Call(HttpMethod.Post, "Personas/Personas/personas_RCCambiarContraseña/DEMO", "{sEmail:'" + sNDoc + "@demo.test',sNewKey:'Nueva.1234',sCodigo:'" + sCodigo + "'}").Body);
-            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Personas/Personas/cambiarContrasena/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',Pass:'Nueva.1234',NewPass:'Otra.5678'}").Status);
+            Assert.Contains("\"Nivel\":\"0\"", goHost.Call(HttpMethod.Get, "ServGenerales/Login/loginWE8/" + sNDoc + "/Nueva.1234/DEMO").Body);
+            Assert.Contains("Usuario o clave incorrectos", goHost.Call(HttpMethod.Get, "ServGenerales/Login/loginWE8/" + sNDoc + "/Vieja.1234/DEMO").Body);
+            // The demo user's password (the seed's PERCLVENC) is changed from the current one, which is then refused; it is put back before the checks.
+            string Cambiar(string sPass, string sNueva) => goHost.Call(HttpMethod.Post, "Personas/Personas/cambiarContrasena/DEMO", "{TDoc:'1',NDoc:'80000001',Pass:'" + sPass + "',NewPass:'" + sNueva + "'}").Body;
+            string sCambio = Cambiar("Demo.1234", "Ana.5678"), sIngreso = goHost.Call(HttpMethod.Get, "ServGenerales/Login/loginWE8/80000001/Ana.5678/DEMO").Body,
+                sMala = Cambiar("Demo.1234", "Otra.5678"), sVuelta = Cambiar("Ana.5678", "Demo.1234");
+            Assert.Contains("Contraseña actualizada", sCambio);
+            Assert.Contains("\"Nivel\":\"0\"", sIngreso);
+            Assert.Contains("La contraseña actual no es correcta", sMala);
+            Assert.Contains("Contraseña actualizada", sVuelta);
             Assert.Contains("No se encontró correo.", goHost.Call(HttpMethod.Post, sRuta, "{sEmail:'x" + sNDoc + "@demo.test'}").Body);
         }
 

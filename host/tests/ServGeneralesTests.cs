@@ -26,7 +26,7 @@ namespace Host.Tests
 
         // Log in: the demo user's password is compared with its stored digest (sent plain by the
         // WE8 login, encrypted by the TCI one); a wrong one answers the procedure's refusal, and the
-        // user's token gives the user back.
+        // user's token gives the user back. A user saved through Personas logs in with his password.
         [Fact]
         public void LoginChecksThePasswordAndTheToken()
         {
@@ -36,6 +36,9 @@ namespace Host.Tests
             var oTCIMala = goHost.Call(HttpMethod.Get, "ServGenerales/Login/loginTCI/DEMO?User=ana@demo.local&Pass=Demo.4321");
             var oToken = goHost.Call(HttpMethod.Get, "ServGenerales/Login/loginTokenWE8/DEMO?Token=TKN-DEMO-80000001");
             var oTokenMalo = goHost.Call(HttpMethod.Get, "ServGenerales/Login/ValidarToken/DEMO?TOKEN=NOEXISTE");
+            string sNDoc = PersonasTests.RegistrarPersona(goHost, "Lina", "Ingreso", "Lina.1234");
+            var oNuevoWE8 = goHost.Call(HttpMethod.Get, "ServGenerales/Login/loginWE8/" + sNDoc + "/Lina.1234/DEMO");
+            var oNuevoTCI = goHost.Call(HttpMethod.Get, "ServGenerales/Login/loginTCI/DEMO?User=" + sNDoc + "@demo.test&Pass=Lina.1234");
 
             Assert.Contains("\"Nivel\":\"0\"", oWE8.Body);
             Assert.Contains("\"NOMBREPERFIL\":\"ADMINISTRADOR\"", oWE8.Body);
@@ -44,6 +47,9 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.BadRequest, oTCIMala.Status);
             Assert.Contains("Ana Administradora", oToken.Body);
             Assert.Contains("Token no valido", oTokenMalo.Body);
+            Assert.Contains("\"Nivel\":\"0\"", oNuevoWE8.Body);
+            Assert.Equal(HttpStatusCode.OK, oNuevoTCI.Status);
+            Assert.Contains("\"NDOC\":\"" + sNDoc + "\"", oNuevoTCI.Body);
         }
 
         // Parameters: a group's rows of the company (v1, XML to JSON), of the application (v2), and

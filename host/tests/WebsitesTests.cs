@@ -58,8 +58,9 @@ namespace Host.Tests
 
         // Job 1 on the stores: the family is created on each with its price and stock, WooCommerce lists
         // it, an offer sends the new price (Amazon's too), the offers by date send the products sold at
-        // M3 since the last one, the marked products go by UPC (WooCommerce) and by SKP1 (Shopify's
-        // marks, which the code reads from company PE), and a cleaned product leaves the store.
+        // M3 since the last one, the marked products go by UPC (WooCommerce: a family with variants one
+        // product a SKU) and by SKP1 (Shopify's marks, which the code reads from company PE), and a
+        // cleaned product leaves the store.
         [Fact]
         public void ElCatalogoSePublicaEnCadaTienda()
         {
@@ -101,15 +102,18 @@ namespace Host.Tests
             }
             Assert.StartsWith("No se han movido", (string)Llamar(HttpMethod.Post, "actualizarOferta/DEMO/FFWOO/WOO", "{PRDS: [{SKU: 'FECHA'}]}")["RTA"]);
 
-            string sUnico = "U" + gsId;
-            Sql("INSERT INTO M3PRDGRP (IdKatios, SKP1, Tipo, Nombre) VALUES ('DEMO', @p0, 'PRD', @p0), ('PE', @p0, 'PRD', @p0)", sUnico);
-            Sql("INSERT INTO M3PRDGENERAL (IdKatios, SKU, Lote, NOMBRE1, SKP1, SKP2, SKP3, Tipo) VALUES ('DEMO', @p0, '1', @p0, @p0, '', '', 'PRD'), ('PE', @p0, '1', @p0, @p0, '', '', 'PRD')", sUnico);
-            Sql("INSERT INTO M3PRDLISTA (IdKatios, IDLISTA, SKU, Lote, PRECIO) VALUES ('DEMO', '1', @p0, '1', 90)", sUnico);
-            Sql("INSERT INTO M3SaldosItemUb (IdKatios, Ubicacion, Item, Lote, Concepto, Valor) VALUES ('DEMO', '1', @p0, '1', 'CANTIDAD', '4')", sUnico);
-            Sql("INSERT INTO M3CodsXPRD (IdKatios, IdCodigo, SKU, Lote, Valor) VALUES ('DEMO', 'UPC', @p0, '1', '075000000017')", sUnico);
-            Sql("INSERT INTO M3PRDADICIONALES (IdKatios, SKP1, Atributo, Valor, Tipo) VALUES ('DEMO', @p0, 'FFWOO_PB', '*', 'PRD'), ('PE', @p0, 'SHPF_PB', '*', 'PRD')", sUnico);
+            // By UPC, a family whose SKU is its SKP1 and one with variants (SKP2 R and A, SKP3 M): each SKU in the store.
+            string sUnico = "U" + gsId, sFamilia = "V" + gsId;
+            Sql("INSERT INTO M3PRDGRP (IdKatios, SKP1, Tipo, Nombre) VALUES ('DEMO', @p0, 'PRD', @p0), ('PE', @p0, 'PRD', @p0), ('DEMO', @p1, 'PRD', @p1)", sUnico, sFamilia);
+            Sql("INSERT INTO M3PRDGENERAL (IdKatios, SKU, Lote, NOMBRE1, SKP1, SKP2, SKP3, Tipo) VALUES ('DEMO', @p0, '1', @p0, @p0, '', '', 'PRD'), ('PE', @p0, '1', @p0, @p0, '', '', 'PRD'), " +
+                "('DEMO', @p2, '1', @p2, @p1, 'R', 'M', 'PRD'), ('DEMO', @p3, '1', @p3, @p1, 'A', 'M', 'PRD')", sUnico, sFamilia, sFamilia + "RM", sFamilia + "AM");
+            Sql("INSERT INTO M3PRDLISTA (IdKatios, IDLISTA, SKU, Lote, PRECIO) VALUES ('DEMO', '1', @p0, '1', 90), ('DEMO', '1', @p1, '1', 60), ('DEMO', '1', @p2, '1', 70)", sUnico, sFamilia + "RM", sFamilia + "AM");
+            Sql("INSERT INTO M3SaldosItemUb (IdKatios, Ubicacion, Item, Lote, Concepto, Valor) VALUES ('DEMO', '1', @p0, '1', 'CANTIDAD', '4'), ('DEMO', '1', @p1, '1', 'CANTIDAD', '2'), ('DEMO', '1', @p2, '1', 'CANTIDAD', '3')", sUnico, sFamilia + "RM", sFamilia + "AM");
+            Sql("INSERT INTO M3CodsXPRD (IdKatios, IdCodigo, SKU, Lote, Valor) VALUES ('DEMO', 'UPC', @p0, '1', '075000000017'), ('DEMO', 'UPC', @p1, '1', '075000000024'), ('DEMO', 'UPC', @p2, '1', '075000000031')", sUnico, sFamilia + "RM", sFamilia + "AM");
+            Sql("INSERT INTO M3PRDADICIONALES (IdKatios, SKP1, Atributo, Valor, Tipo) VALUES ('DEMO', @p0, 'FFWOO_PB', '*', 'PRD'), ('PE', @p0, 'SHPF_PB', '*', 'PRD'), ('DEMO', @p1, 'FFWOO_PB', '*', 'PRD')", sUnico, sFamilia);
             Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "enviarProductos/DEMO/FFWOO/WOO", "{PRDS: [{SKP1: '*'}], METODO: 'UPC'}")["RESPUESTA"]);
-            Assert.Equal("90.00:4", Llamar(HttpMethod.Get, "traerProductos/DEMO/FFWOO/WOO")["RESPUESTA"].Where(p => (string)p["sku"] == sUnico).Select(p => p["price"] + ":" + p["stock_quantity"]).Single());
+            JToken jTienda = Llamar(HttpMethod.Get, "traerProductos/DEMO/FFWOO/WOO")["RESPUESTA"];
+            Assert.Equal(new[] { "90.00:4", "60.00:2", "70.00:3" }, new[] { sUnico, sFamilia + "RM", sFamilia + "AM" }.Select(s => jTienda.Where(p => (string)p["sku"] == s).Select(p => p["price"] + ":" + p["stock_quantity"]).Single()));
             Assert.Equal(0, (int)Llamar(HttpMethod.Post, "enviarProductos/DEMO/FFSHOPIFY/SHOPIFY", "{PRDS: [{SKP1: '*'}], METODO: 'SKP1'}")["error"]);
             Sql("DELETE FROM M3PRDADICIONALES WHERE IdKatios = 'PE' AND SKP1 = @p0", sUnico);
             Assert.Contains(Marketplace("shopify/admin/api/2023-10/products.json", "X-Shopify-Access-Token")["products"], p => (string)p["variants"][0]["sku"] == sUnico);

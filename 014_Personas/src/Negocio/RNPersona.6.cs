@@ -367,7 +367,7 @@ namespace Personas.Negocio
 
         /// <summary>
         /// Changes the password of TDoc-NDoc when Pass is its current one; both are kept in the
-        /// one-way form of EncClv, as auPersonaTrx stores them.
+        /// one-way form of EncClv in PERCLVENC, where the logins compare it.
         /// </summary>
         public XmlDocument cambiarContrasena(string sTDoc, string sNDoc, string sPass, string sNewPass)
         {
@@ -378,7 +378,7 @@ namespace Personas.Negocio
             string sError = "";
             SqlCommand oCmd = oSQL.crearComando(ref lError, ref sError);
             oCmd.CommandType = CommandType.Text;
-            oCmd.CommandText = "UPDATE Personas SET Clave=@ClaveNueva WHERE IdKatios=@IdKatios AND TDoc=@TDoc AND NDoc=@NDoc AND Clave=@Clave";
+            oCmd.CommandText = "UPDATE Personas SET PERCLVENC=@ClaveNueva WHERE IdKatios=@IdKatios AND TDoc=@TDoc AND NDoc=@NDoc AND PERCLVENC=@Clave";
             oCmd.Parameters.AddWithValue("@ClaveNueva", oEncClave.EncripcionClave(sNewPass));
             oCmd.Parameters.AddWithValue("@IdKatios", gsIdLorrinix);
             oCmd.Parameters.AddWithValue("@TDoc", sTDoc);
@@ -425,7 +425,7 @@ namespace Personas.Negocio
             string sError = "";
             SqlCommand oCmd = oSQL.crearComando(ref lError, ref sError);
             oCmd.CommandType = CommandType.Text;
-            oCmd.CommandText = "UPDATE Personas SET Clave=@Clave, CodigoRecuperacion=NULL WHERE IdKatios=@IdKatios AND Email=@Email";
+            oCmd.CommandText = "UPDATE Personas SET PERCLVENC=@Clave, CodigoRecuperacion=NULL WHERE IdKatios=@IdKatios AND Email=@Email";
             oCmd.Parameters.AddWithValue("@Clave", oEncClave.EncripcionClave(sNewKey));
             oCmd.Parameters.AddWithValue("@IdKatios", gsIdLorrinix);
             oCmd.Parameters.AddWithValue("@Email", sEmail);
