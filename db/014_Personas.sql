@@ -137,7 +137,7 @@ BEGIN
         "Nombres" = EXCLUDED."Nombres", "Apellidos" = EXCLUDED."Apellidos", "Celular" = EXCLUDED."Celular",
         "TipoPersona" = EXCLUDED."TipoPersona", "IdKey" = coalesce(nullif(EXCLUDED."IdKey", ''), "Personas"."IdKey"),
         "CiuDoc" = EXCLUDED."CiuDoc", "Email" = EXCLUDED."Email",
-        "PERCLVENC" = coalesce(nullif(EXCLUDED."PERCLVENC", ''), "Personas"."PERCLVENC"),
+        "PERCLVENC" = coalesce(EXCLUDED."PERCLVENC", "Personas"."PERCLVENC"),
         "NOMBRECORTO" = EXCLUDED."NOMBRECORTO", "IdTercero" = EXCLUDED."IdTercero",
         "PERCodigoLector" = EXCLUDED."PERCodigoLector", "PERFechaExpedicion" = EXCLUDED."PERFechaExpedicion",
         "Estado" = EXCLUDED."Estado";
