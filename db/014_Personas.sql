@@ -117,7 +117,8 @@ $$;
 
 -- SP_AUPersonas (caller: RNPersona.auPersonaTrx): the person's row, inserted or updated. @CLAVE is
 -- the one-way password, kept in PERCLVENC where the logins compare it; an empty one sets none (NULL) or
--- keeps the stored one.
+-- keeps the stored one. A password of the person's own (not the document's last four that the callers
+-- give one who has none, as an invitation does) dates it in PERCLVFECHA: the person has registered.
 CREATE OR REPLACE PROCEDURE "SP_AUPersonas"("IDKATIOS" varchar, "TDOC" varchar, "NDOC" varchar,
     "NOMBRES" varchar DEFAULT NULL, "APELLIDOS" varchar DEFAULT NULL, "CELULAR" varchar DEFAULT NULL,
     "TIPOPERSONA" varchar DEFAULT NULL, "IDKEY" varchar DEFAULT NULL, "CIUDOC" varchar DEFAULT NULL,
@@ -130,14 +131,15 @@ BEGIN
         RAISE EXCEPTION 'El tipo y el numero de documento son obligatorios';
     END IF;
     INSERT INTO "Personas" ("IdKatios", "TDoc", "NDoc", "Nombres", "Apellidos", "Celular", "TipoPersona", "IdKey",
-        "CiuDoc", "Email", "PERCLVENC", "NOMBRECORTO", "IdTercero", "PERCodigoLector", "PERFechaExpedicion", "Estado")
+        "CiuDoc", "Email", "PERCLVENC", "PERCLVFECHA", "NOMBRECORTO", "IdTercero", "PERCodigoLector", "PERFechaExpedicion", "Estado")
     VALUES ("IDKATIOS", "TDOC", "NDOC", trim("NOMBRES"), trim("APELLIDOS"), "CELULAR", "TIPOPERSONA", "IDKEY", "CIUDOC",
-        "EMAIL", nullif("CLAVE", ''), "NOMBRECORTO", "IDTERCERO", "PERCodigoLector", "PERFechaExpedicion", coalesce("ESTADO", '1'))
+        "EMAIL", nullif("CLAVE", ''), CASE WHEN nullif("CLAVE", '') <> "fnDigestoClave"(right(trim("TDOC" || "NDOC"), 4)) THEN now() END,
+        "NOMBRECORTO", "IDTERCERO", "PERCodigoLector", "PERFechaExpedicion", coalesce("ESTADO", '1'))
     ON CONFLICT ("IdKatios", "TDoc", "NDoc") DO UPDATE SET
         "Nombres" = EXCLUDED."Nombres", "Apellidos" = EXCLUDED."Apellidos", "Celular" = EXCLUDED."Celular",
         "TipoPersona" = EXCLUDED."TipoPersona", "IdKey" = coalesce(nullif(EXCLUDED."IdKey", ''), "Personas"."IdKey"),
         "CiuDoc" = EXCLUDED."CiuDoc", "Email" = EXCLUDED."Email",
-        "PERCLVENC" = coalesce(EXCLUDED."PERCLVENC", "Personas"."PERCLVENC"),
+        "PERCLVENC" = coalesce(EXCLUDED."PERCLVENC", "Personas"."PERCLVENC"), "PERCLVFECHA" = coalesce(EXCLUDED."PERCLVFECHA", "Personas"."PERCLVFECHA"),
         "NOMBRECORTO" = EXCLUDED."NOMBRECORTO", "IdTercero" = EXCLUDED."IdTercero",
         "PERCodigoLector" = EXCLUDED."PERCodigoLector", "PERFechaExpedicion" = EXCLUDED."PERFechaExpedicion",
         "Estado" = EXCLUDED."Estado";

@@ -2,10 +2,15 @@
 -- The bodies that the store connectors send for a product family (the procedures named in the
 -- CREARPRD and ACTOFER rows of TRXINTEGRACIONES: CP creates, AO updates; RNTienda.traerJBody and
 -- RNShopify.traerJBody read @RESULT), and Rappi's menu of a brand (RNRapppi.armarMenu reads @result).
--- WS_SKUs gives each SKU of a family (of one SKP2 when given), or the SKU whose SKP1+SKP2+SKP3 it is
--- given (the rows of RNWebsites' UPC catalogue), with its name, price of list 1 and stock at location 1.
+-- WS_SKUs gives each SKU of a family (of one SKP2 when given), or, given pSku (a row of RNWebsites' UPC
+-- catalogue, which names the SKU as SKP1+SKP2+SKP3), that SKU, with its name, price of list 1 and stock at
+-- location 1. The three store procedures that RNTienda calls pass the row's SKU on as @SKU.
 -- ===================================================================================================
-CREATE OR REPLACE FUNCTION "WS_SKUs"(pEmpresa varchar, pSkp1 varchar, pSkp2 varchar)
+DROP FUNCTION IF EXISTS "WS_SKUs"(varchar, varchar, varchar);
+DROP PROCEDURE IF EXISTS "WS_ProductoWoo"(varchar, varchar, varchar, varchar, text);
+DROP PROCEDURE IF EXISTS "WS_ProductoVtex"(varchar, varchar, varchar, varchar, text);
+DROP PROCEDURE IF EXISTS "WS_ProductoML"(varchar, varchar, varchar, varchar, text);
+CREATE OR REPLACE FUNCTION "WS_SKUs"(pEmpresa varchar, pSkp1 varchar, pSkp2 varchar, pSku varchar DEFAULT '')
 RETURNS TABLE (sku varchar, nombre varchar, skp2 varchar, precio numeric, cantidad integer, grupo varchar, marca varchar, ficha text)
 LANGUAGE sql STABLE AS $$
     SELECT g."SKU", g."NOMBRE1", g."SKP2", l."PRECIO", coalesce(nullif(s."Valor", ''), '0')::numeric::int, p."Nombre", p."MARCA", p."FICHATECNICA"
@@ -13,19 +18,20 @@ LANGUAGE sql STABLE AS $$
     JOIN "M3PRDGRP" p ON p."IdKatios" = g."IdKatios" AND p."SKP1" = g."SKP1"
     LEFT JOIN "M3PRDLISTA" l ON l."IdKatios" = g."IdKatios" AND l."IDLISTA" = '1' AND l."SKU" = g."SKU" AND l."Lote" = g."Lote"
     LEFT JOIN "M3SaldosItemUb" s ON s."IdKatios" = g."IdKatios" AND s."Ubicacion" = '1' AND s."Item" = g."SKU" AND s."Lote" = g."Lote" AND s."Concepto" = 'CANTIDAD'
-    WHERE g."IdKatios" = pEmpresa AND (g."SKP1" = pSkp1 OR concat(g."SKP1", g."SKP2", g."SKP3") = pSkp1) AND (coalesce(pSkp2, '') = '' OR g."SKP2" = pSkp2)
+    WHERE g."IdKatios" = pEmpresa AND CASE WHEN coalesce(pSku, '') = '' THEN g."SKP1" = pSkp1 AND (coalesce(pSkp2, '') = '' OR g."SKP2" = pSkp2)
+        ELSE concat(g."SKP1", g."SKP2", g."SKP3") = pSku END
     ORDER BY g."SKU"
 $$;
 
 -- WooCommerce: {"product": ..., "variations": [...]}; a family of one SKU is a simple product.
-CREATE OR REPLACE PROCEDURE "WS_ProductoWoo"("IDKATIOS" varchar, "SKP1" varchar, "SKP2" varchar DEFAULT '', "TIPO" varchar DEFAULT '', INOUT "RESULT" text DEFAULT NULL)
+CREATE OR REPLACE PROCEDURE "WS_ProductoWoo"("IDKATIOS" varchar, "SKP1" varchar, "SKP2" varchar DEFAULT '', "TIPO" varchar DEFAULT '', "SKU" varchar DEFAULT '', INOUT "RESULT" text DEFAULT NULL)
 LANGUAGE plpgsql AS $$
 BEGIN
     SELECT CASE WHEN count(*) = 1 THEN json_build_object('product', json_build_object('name', max(s.grupo), 'type', 'simple', 'sku', max(s.sku),
                'regular_price', max(s.precio)::text, 'manage_stock', true, 'stock_quantity', max(s.cantidad), 'description', max(s.ficha)), 'variations', json_build_array())
            WHEN count(*) > 1 THEN json_build_object('product', json_build_object('name', max(s.grupo), 'type', 'variable', 'description', max(s.ficha)),
                'variations', json_agg(json_build_object('sku', s.sku, 'regular_price', s.precio::text, 'manage_stock', true, 'stock_quantity', s.cantidad))) END::text
-    INTO "RESULT" FROM "WS_SKUs"("IDKATIOS", "SKP1", "SKP2") s;
+    INTO "RESULT" FROM "WS_SKUs"("IDKATIOS", "SKP1", "SKP2", "SKU") s;
 END $$;
 
 -- Shopify (SKP1 mode): {"RESPUESTA": [{"product": {..., "variants": [...]}}]}.
@@ -54,16 +60,16 @@ BEGIN
 END $$;
 
 -- VTEX: {"product": ..., "skus": [{"RefId": SKU, ...}]}.
-CREATE OR REPLACE PROCEDURE "WS_ProductoVtex"("IDKATIOS" varchar, "SKP1" varchar, "SKP2" varchar DEFAULT '', "TIPO" varchar DEFAULT '', INOUT "RESULT" text DEFAULT NULL)
+CREATE OR REPLACE PROCEDURE "WS_ProductoVtex"("IDKATIOS" varchar, "SKP1" varchar, "SKP2" varchar DEFAULT '', "TIPO" varchar DEFAULT '', "SKU" varchar DEFAULT '', INOUT "RESULT" text DEFAULT NULL)
 LANGUAGE plpgsql AS $$
 BEGIN
     SELECT CASE WHEN count(*) > 0 THEN json_build_object('product', json_build_object('Name', max(s.grupo), 'RefId', "SKP1", 'BrandName', max(s.marca),
                'Description', max(s.ficha), 'IsActive', true), 'skus', json_agg(json_build_object('RefId', s.sku, 'Name', s.nombre, 'IsActive', true))) END::text
-    INTO "RESULT" FROM "WS_SKUs"("IDKATIOS", "SKP1", "SKP2") s;
+    INTO "RESULT" FROM "WS_SKUs"("IDKATIOS", "SKP1", "SKP2", "SKU") s;
 END $$;
 
 -- Mercado Libre: one item; a family of several SKUs has one variation a SKU (seller_custom_field).
-CREATE OR REPLACE PROCEDURE "WS_ProductoML"("IDKATIOS" varchar, "SKP1" varchar, "SKP2" varchar DEFAULT '', "TIPO" varchar DEFAULT '', INOUT "RESULT" text DEFAULT NULL)
+CREATE OR REPLACE PROCEDURE "WS_ProductoML"("IDKATIOS" varchar, "SKP1" varchar, "SKP2" varchar DEFAULT '', "TIPO" varchar DEFAULT '', "SKU" varchar DEFAULT '', INOUT "RESULT" text DEFAULT NULL)
 LANGUAGE plpgsql AS $$
 BEGIN
     SELECT CASE WHEN count(*) > 0 THEN json_build_object('title', max(s.grupo), 'currency_id', 'MXN', 'buying_mode', 'buy_it_now', 'condition', 'new',
@@ -71,7 +77,7 @@ BEGIN
                'seller_custom_field', CASE WHEN count(*) = 1 THEN max(s.sku) END,
                'variations', CASE WHEN count(*) > 1 THEN json_agg(json_build_object('seller_custom_field', s.sku, 'price', s.precio, 'available_quantity', s.cantidad,
                    'attribute_combinations', json_build_array(json_build_object('name', 'Presentacion', 'value_name', s.skp2)))) ELSE json_build_array() END) END::text
-    INTO "RESULT" FROM "WS_SKUs"("IDKATIOS", "SKP1", "SKP2") s;
+    INTO "RESULT" FROM "WS_SKUs"("IDKATIOS", "SKP1", "SKP2", "SKU") s;
 END $$;
 
 -- Rappi's menu of a brand (MARCA of the family; of one SKP2 when given): one item a SKU with its

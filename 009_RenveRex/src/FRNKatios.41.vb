@@ -276,7 +276,7 @@ Partial Public Class FRNKatios
 
             For Each sKey As String In lConceptos.Keys
                 ' Only keys flagged False feed the other-concepts total.
-                If Not sKey.Split("-")(1) Then dTotalOtrosConcep += lConceptos(sKey)
+                If Not CBool(sKey.Split("-")(1)) Then dTotalOtrosConcep += lConceptos(sKey)
             Next
 
 

@@ -88,6 +88,7 @@ Public Class PrestamoMotorTests
     ' (CargarPlantilla): the amortization tables (AMORTIZACIONES) and the account statements
     ' (EXTRACTOS), a page a loan from the company's stylesheets, zipped, a loan paid one peso over its
     ' instalment (the rest kept as a credit balance) among them; a batch without loans gives no file.
+    ' On the second instalment's due date the statement asks that instalment (capital + interest).
     <Fact>
     Public Sub Extractos_DanLaTablaYElSaldoDelPrestamoPagado()
         Dim sCtivo As String = (DateTime.Now.Ticks Mod 100000000L).ToString()
@@ -102,7 +103,7 @@ Public Class PrestamoMotorTests
         Assert.Equal(1.0, New FRNKatios("DEMO").get_OPrestamoObj(sIdFavor, "").PRSTMSSALDOS.SaldoAFavor)
         Directory.CreateDirectory("Docs/PlantillaDC")
         Dim sLote As String = "Docs/PlantillaDC/lote" & sCtivo & ".xml"
-        File.WriteAllText(sLote, "<XMLVALORES><PARAMETROS><ATR ID='FechaPago'>2027/01/15</ATR><ATR ID='FechaExpedicion'>2027/01/20</ATR><ATR ID='Prestamos'>" &
+        File.WriteAllText(sLote, "<XMLVALORES><PARAMETROS><ATR ID='FechaPago'>2027/02/15</ATR><ATR ID='FechaExpedicion'>2027/01/20</ATR><ATR ID='Prestamos'>" &
             "<RESPUESTA><PRESTAMOS NDOC='1030405060'><Prstms IdPrestamo='" & sId & "' Ctivo='" & sCtivo & "'/><Prstms IdPrestamo='" & sIdFavor & "' Ctivo='" & sCtivoFavor & "'/></PRESTAMOS></RESPUESTA></ATR></PARAMETROS></XMLVALORES>")
         File.WriteAllText("Docs/PlantillaDC/vacio.xml", "<XMLVALORES><PARAMETROS/></XMLVALORES>")
 
@@ -126,7 +127,7 @@ Public Class PrestamoMotorTests
         Next
         Dim sPaginas As String = String.Join("", Directory.GetFiles("LocalStorage", "*_" & sCtivo & ".html", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText))
         Assert.Contains("<td>1019267</td>", sPaginas)
-        Assert.Contains("Saldo de capital 1110529", sPaginas)
+        Assert.Contains("Saldo de capital 1019269, valor a pagar 113471", sPaginas)
         Assert.Contains("Vence el 2027/01/20", sPaginas)
     End Sub
 

@@ -9,7 +9,9 @@ Imports System.IO
 Public Class we7Trace
 
     Private Shared ReadOnly _instancia As New we7Trace
-    Private Shared ReadOnly _bloqueo As New Object
+    ' Las apps del host (otros AppDomain del proceso) escriben el mismo archivo del día y Mono no añade al final de forma
+    ' atómica: un Mutex con nombre, que es del proceso y no del AppDomain, hace que escriban una tras otra.
+    Private Shared ReadOnly _bloqueo As New Threading.Mutex(False, "we7Trace")
     <ThreadStatic> Private Shared _nombreTrace As String
 
     Public Shared ReadOnly Property GetInstance() As we7Trace
@@ -32,13 +34,15 @@ Public Class we7Trace
         Dim sNombre As String = If(String.IsNullOrEmpty(_nombreTrace), "Trace", _nombreTrace)
         Dim sArchivo As String = Path.Combine(sCarpeta, sNombre & "-" & Date.Now.ToString("yyyyMMdd") & ".txt")
         Dim sLinea As String = Date.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & vbTab & Convert.ToString(nivel) & vbTab & origen & vbTab & mensaje & Environment.NewLine
-        SyncLock _bloqueo
+        _bloqueo.WaitOne()
+        Try
             Directory.CreateDirectory(sCarpeta)
-            ' Las otras apps del host (otros AppDomain) escriben el mismo archivo a la vez: se comparte la escritura.
             Using oArchivo As New StreamWriter(New FileStream(sArchivo, FileMode.Append, FileAccess.Write, FileShare.ReadWrite))
                 oArchivo.Write(sLinea)
             End Using
-        End SyncLock
+        Finally
+            _bloqueo.ReleaseMutex()
+        End Try
     End Sub
 
     Public Enum EnuTrace As UShort

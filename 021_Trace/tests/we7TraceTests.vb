@@ -32,22 +32,23 @@ Public Class we7TraceTests
         Assert.Contains(File.ReadAllLines(archivo("Trace")), Function(l) l.EndsWith("causar" & vbTab & "fuera"))
     End Sub
 
-    ''' <summary>Another app (AppDomain) of the same host traces at the same time: both append, neither call throws.</summary>
+    ''' <summary>Another app (AppDomain) of the same host traces at the same time: neither call throws, and every line of both is in the file, whole.</summary>
     <Fact>
-    Public Sub Escribir_TwoAppDomainsAtOnce_BothAppendWithoutSharingViolation()
+    Public Sub Escribir_TwoAppDomainsAtOnce_BothAppendEveryLineWhole()
+        Dim sCorrida = Guid.NewGuid().ToString("N")
         Dim otraApp = AppDomain.CreateDomain("otraApp", Nothing, AppDomain.CurrentDomain.SetupInformation)
         Try
             Dim remoto = CType(otraApp.CreateInstanceAndUnwrap(GetType(Escritor).Assembly.FullName, GetType(Escritor).FullName), Escritor)
-            remoto.Escribir("otraApp", 1)
-            Threading.Tasks.Task.WaitAll(Threading.Tasks.Task.Run(Sub() remoto.Escribir("otraApp", 300)),
-                                         Threading.Tasks.Task.Run(Sub() Call New Escritor().Escribir("estaApp", 300)))
+            remoto.Escribir("otraApp" & sCorrida, 1)
+            Threading.Tasks.Task.WaitAll(Threading.Tasks.Task.Run(Sub() remoto.Escribir("otraApp" & sCorrida, 300)),
+                                         Threading.Tasks.Task.Run(Sub() Call New Escritor().Escribir("estaApp" & sCorrida, 300)))
         Finally
             AppDomain.Unload(otraApp)
         End Try
 
-        Dim lineas = File.ReadAllLines(archivo("Trace"))
-        Assert.Contains(lineas, Function(l) l.Contains(vbTab & "otraApp" & vbTab & "linea "))
-        Assert.Contains(lineas, Function(l) l.Contains(vbTab & "estaApp" & vbTab & "linea "))
+        Dim lineas = File.ReadAllLines(archivo("Trace")).Where(Function(l) l.Contains(sCorrida)).ToArray()
+        Assert.All(lineas, Sub(l) Assert.Matches("^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d\.\d{3}\t1\t(otra|esta)App" & sCorrida & "\tlinea \d+$", l))
+        Assert.Equal(601, lineas.Length)
     End Sub
 
     Public Class Escritor

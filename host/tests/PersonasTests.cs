@@ -223,6 +223,17 @@ namespace Host.Tests
             oAnswer = goHost.Call(HttpMethod.Post, "Personas/Personas/invitarPersona", sInvitacion);
             Assert.Equal(HttpStatusCode.BadRequest, oAnswer.Status);
             Assert.Contains("Ya se envio invitación", oAnswer.Body);
+            // The invitation is pending, for who invited and by the person's contacts, until she registers with a password of her own.
+            string sPendientes = "ServGenerales/Escuelas/getInvitacionesPendientes/DEMO?Usuario=1-admin", sPersona = "\\\"NDoc\\\":\\\"" + sNDoc + "\\\"",
+                sBusqueda = "ServGenerales/Escuelas/buscarInvitacion?idkatios=DEMO&email=i" + sMarca + "@demo.test&celular=31" + sMarca.Substring(2);
+            Assert.Contains(sPersona, goHost.Call(HttpMethod.Get, sPendientes).Body);
+            Assert.Contains("\\\"Pendiente\\\": \\\"1\\\"", goHost.Call(HttpMethod.Get, sBusqueda).Body);
+            Assert.Equal("\"0{OK\"", goHost.Call(HttpMethod.Post, "Personas/Personas/registrarPersona/DEMO/4", "{oPersona:{TipoDoc:'8',NoDoc:'" + sNDoc + "',Nombre1:'Invitada'," +
+                "Apellido1:'Portal',Celular:'31" + sMarca.Substring(2) + "',Email:'i" + sMarca + "@demo.test',Clave:'Registro.1234',PerXTipo:[],PContactoList:[]},sUrl:''}").Body);
+            Assert.DoesNotContain(sPersona, goHost.Call(HttpMethod.Get, sPendientes).Body);
+            string sInvitacionVista = goHost.Call(HttpMethod.Get, sBusqueda).Body;
+            Assert.Contains("\\\"Pendiente\\\": \\\"0\\\"", sInvitacionVista);
+            Assert.DoesNotContain("\\\"Pendiente\\\": \\\"1\\\"", sInvitacionVista);
         }
 
         [Fact]

@@ -44,11 +44,11 @@ namespace Host.Tests
             return JToken.Parse(goHost.Client.SendAsync(oPedido).Result.Content.ReadAsStringAsync().Result);
         }
 
-        // A product family of the test's own (SKU = SKP1+SKP2+SKP3, as the offers join it): price 150 in
-        // list 1, 7 at location 1, available there.
-        private string Producto()
+        // A product family of the test's own (T and the test's id unless named; SKU = SKP1+SKP2+SKP3, as the
+        // offers join it): price 150 in list 1, 7 at location 1, available there.
+        private string Producto(string sSkp1 = null)
         {
-            string sSkp1 = "T" + gsId, sSku = sSkp1 + "UN";
+            string sSku = (sSkp1 = sSkp1 ?? "T" + gsId) + "UN";
             Sql("INSERT INTO M3PRDGRP (IdKatios, SKP1, Tipo, Nombre, MARCA, FICHATECNICA) VALUES ('DEMO', @p0, 'PRD', @p1, 'Demo Casa', 'Prueba')", sSkp1, "Prueba " + gsId);
             Sql("INSERT INTO M3PRDGENERAL (IdKatios, SKU, Lote, NOMBRE1, SKP1, SKP2, SKP3, Tipo) VALUES ('DEMO', @p0, '1', @p1, @p2, 'U', 'N', 'PRD')", sSku, "Prueba " + gsId + " unica", sSkp1);
             Sql("INSERT INTO M3PRDLISTA (IdKatios, IDLISTA, SKU, Lote, PRECIO) VALUES ('DEMO', '1', @p0, '1', 150)", sSku);
@@ -56,7 +56,8 @@ namespace Host.Tests
             return sSkp1;
         }
 
-        // Job 1 on the stores: the family is created on each with its price and stock, WooCommerce lists
+        // Job 1 on the stores: the family is created on each with its price and stock (and a family whose
+        // code is the first's SKU with its own SKU only), WooCommerce lists
         // it, an offer sends the new price (Amazon's too), the offers by date send the products sold at
         // M3 since the last one, the marked products go by UPC (WooCommerce: a family with variants one
         // product a SKU) and by SKP1 (Shopify's marks, which the code reads from company PE), and a
@@ -64,7 +65,7 @@ namespace Host.Tests
         [Fact]
         public void ElCatalogoSePublicaEnCadaTienda()
         {
-            string sSkp1 = Producto(), sSku = sSkp1 + "UN", sPrds = "{PRDS: [{SKP1: '" + sSkp1 + "'}], METODO: '', RESPUESTA: [{SKP1: '" + sSkp1 + "', TIPO: 'PRD'}]}";
+            string sSkp1 = Producto(), sSku = sSkp1 + "UN", sOtra = Producto(sSku), sPrds = "{PRDS: [{SKP1: '" + sSkp1 + "'}], METODO: '', RESPUESTA: [{SKP1: '" + sSkp1 + "', TIPO: 'PRD'}, {SKP1: '" + sOtra + "', TIPO: 'PRD'}]}";
             foreach (string sTienda in new[] { "FFWOO/WOO", "FFVTEX/VTEX", "FFML/ML" })
                 Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "enviarProductos/DEMO/" + sTienda, sPrds)["RESPUESTA"]);
             Assert.Equal(0, (int)Llamar(HttpMethod.Post, "enviarProductos/DEMO/FFSHOPIFY/SHOPIFY", sPrds.Replace("METODO: ''", "METODO: 'SKP1'"))["error"]);
@@ -74,7 +75,9 @@ namespace Host.Tests
             Assert.Equal(new object[] { "150.00", 7 }, new object[] { (string)fWoo()["price"], (int)fWoo()["stock_quantity"] });
             Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "relacionarProductos/DEMO/FFVTEX/VTEX", "{PRDS: [{SKU: '" + sSku + "'}]}")["RESPUESTA"]);
             Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "multistore/DEMO/FFVTEX/VTEX", sPrds)["RESPUESTA"]);
-            Assert.Contains(Marketplace("shopify/admin/api/2023-10/products.json", "X-Shopify-Access-Token")["products"], p => (string)p["variants"][0]["sku"] == sSku && (string)p["variants"][0]["price"] == "150.00");
+            JToken jShopify = Marketplace("shopify/admin/api/2023-10/products.json", "X-Shopify-Access-Token")["products"];
+            Assert.Contains(jShopify, p => (string)p["variants"][0]["sku"] == sSku && (string)p["variants"][0]["price"] == "150.00");
+            Assert.Contains(jShopify, p => p["variants"].Select(v => (string)v["sku"]).SequenceEqual(new[] { sOtra + "UN" }));
 
             // The seller's Amazon listing of the SKU (its ASIN and product type kept on the SKU).
             Sql("INSERT INTO M3CodsXPRD (IdKatios, IdCodigo, SKU, Lote, Valor) VALUES ('DEMO', 'SKU', @p0, '1', @p0)", sSku);
@@ -102,11 +105,12 @@ namespace Host.Tests
             }
             Assert.StartsWith("No se han movido", (string)Llamar(HttpMethod.Post, "actualizarOferta/DEMO/FFWOO/WOO", "{PRDS: [{SKU: 'FECHA'}]}")["RTA"]);
 
-            // By UPC, a family whose SKU is its SKP1 and one with variants (SKP2 R and A, SKP3 M): each SKU in the store.
+            // By UPC, a family whose SKU is its SKP1 and one with variants (SKP2 R and A, SKP3 M): each SKU in the store,
+            // also the variant whose SKU is another family's code.
             string sUnico = "U" + gsId, sFamilia = "V" + gsId;
-            Sql("INSERT INTO M3PRDGRP (IdKatios, SKP1, Tipo, Nombre) VALUES ('DEMO', @p0, 'PRD', @p0), ('PE', @p0, 'PRD', @p0), ('DEMO', @p1, 'PRD', @p1)", sUnico, sFamilia);
+            Sql("INSERT INTO M3PRDGRP (IdKatios, SKP1, Tipo, Nombre) VALUES ('DEMO', @p0, 'PRD', @p0), ('PE', @p0, 'PRD', @p0), ('DEMO', @p1, 'PRD', @p1), ('DEMO', @p2, 'PRD', @p2)", sUnico, sFamilia, sFamilia + "RM");
             Sql("INSERT INTO M3PRDGENERAL (IdKatios, SKU, Lote, NOMBRE1, SKP1, SKP2, SKP3, Tipo) VALUES ('DEMO', @p0, '1', @p0, @p0, '', '', 'PRD'), ('PE', @p0, '1', @p0, @p0, '', '', 'PRD'), " +
-                "('DEMO', @p2, '1', @p2, @p1, 'R', 'M', 'PRD'), ('DEMO', @p3, '1', @p3, @p1, 'A', 'M', 'PRD')", sUnico, sFamilia, sFamilia + "RM", sFamilia + "AM");
+                "('DEMO', @p2, '1', @p2, @p1, 'R', 'M', 'PRD'), ('DEMO', @p3, '1', @p3, @p1, 'A', 'M', 'PRD'), ('DEMO', @p4, '1', @p4, @p2, 'X', '', 'PRD')", sUnico, sFamilia, sFamilia + "RM", sFamilia + "AM", sFamilia + "RMX");
             Sql("INSERT INTO M3PRDLISTA (IdKatios, IDLISTA, SKU, Lote, PRECIO) VALUES ('DEMO', '1', @p0, '1', 90), ('DEMO', '1', @p1, '1', 60), ('DEMO', '1', @p2, '1', 70)", sUnico, sFamilia + "RM", sFamilia + "AM");
             Sql("INSERT INTO M3SaldosItemUb (IdKatios, Ubicacion, Item, Lote, Concepto, Valor) VALUES ('DEMO', '1', @p0, '1', 'CANTIDAD', '4'), ('DEMO', '1', @p1, '1', 'CANTIDAD', '2'), ('DEMO', '1', @p2, '1', 'CANTIDAD', '3')", sUnico, sFamilia + "RM", sFamilia + "AM");
             Sql("INSERT INTO M3CodsXPRD (IdKatios, IdCodigo, SKU, Lote, Valor) VALUES ('DEMO', 'UPC', @p0, '1', '075000000017'), ('DEMO', 'UPC', @p1, '1', '075000000024'), ('DEMO', 'UPC', @p2, '1', '075000000031')", sUnico, sFamilia + "RM", sFamilia + "AM");

@@ -96,10 +96,10 @@ namespace Websites.Negocio
         }
 
         /// <summary>
-        /// The store body of one product: stored procedure sp gets @IDKATIOS, @SKP1, @SKP2 and @TIPO
-        /// and answers JSON in @RESULT. Null when it answers nothing that reads as JSON.
+        /// The store body of one product: stored procedure sp gets @IDKATIOS, @SKP1, @SKP2, @TIPO and
+        /// @SKU (a UPC row's SKU) and answers JSON in @RESULT. Null when it answers nothing that reads as JSON.
         /// </summary>
-        protected JObject traerJBody(string sp, string sSkp1, string sSkp2, string sTipo)
+        protected JObject traerJBody(string sp, string sSkp1, string sSkp2, string sTipo, string sSku)
         {
             GSQL loSql = new GSQL(goConectBD.getEmpresaBDat());
             long lFilas = 0;
@@ -113,6 +113,7 @@ namespace Websites.Negocio
                 cmd.Parameters.Add("@SKP1", SqlDbType.VarChar).Value = sSkp1;
                 cmd.Parameters.Add("@SKP2", SqlDbType.VarChar).Value = sSkp2 ?? "";
                 cmd.Parameters.Add("@TIPO", SqlDbType.VarChar).Value = sTipo ?? "";
+                cmd.Parameters.Add("@SKU", SqlDbType.VarChar).Value = sSku;
                 SqlParameter loResult = cmd.Parameters.Add("@RESULT", SqlDbType.NVarChar, 999999);
                 loResult.Direction = ParameterDirection.Output;
                 loSql.sql_EjecutaSPQuery(cmd, ref lFilas, ref sError);
@@ -210,14 +211,15 @@ namespace Websites.Negocio
 
         /// <summary>
         /// The products a creation works on: the rows of RESPUESTA when the query of RNWebsites
-        /// built them (SKP1 and UPC modes), else PRDS. "SKP1;SKP2" gives both parts.
+        /// built them (SKP1 and UPC modes), else PRDS. "SKP1;SKP2" gives both parts; a row of SKU
+        /// without SKP1 (UPC mode) names one product, its SKU fourth.
         /// </summary>
         protected static IEnumerable<string[]> leerProductos(JObject jParams)
         {
             foreach (JToken prd in jParams["RESPUESTA"] ?? jParams["PRDS"])
             {
                 string[] aSkp = (prd["SKP1"] ?? prd["SKU"]).ToString().Split(';');
-                yield return new[] { aSkp[0], aSkp.Length > 1 ? aSkp[1] : "", prd["TIPO"]?.ToString() ?? "" };
+                yield return new[] { aSkp[0], aSkp.Length > 1 ? aSkp[1] : "", prd["TIPO"]?.ToString() ?? "", prd["SKP1"] == null ? aSkp[0] : "" };
             }
         }
 
@@ -269,7 +271,7 @@ namespace Websites.Negocio
         protected JObject crearProductos(string sIdConexion, JObject jParams, Action<JObject, string[], JObject> crear)
         {
             return porCada(sIdConexion, "CREARPRD", leerProductos(jParams), (lConfig, aPrd) =>
-                crear(lConfig[0], aPrd, traerJBody(lConfig[1]["CP"].ToString(), aPrd[0], aPrd[1], aPrd[2]) ?? throw new ApplicationException("sin plantilla")));
+                crear(lConfig[0], aPrd, traerJBody(lConfig[1]["CP"].ToString(), aPrd[0], aPrd[1], aPrd[2], aPrd[3]) ?? throw new ApplicationException("sin plantilla")));
         }
 
         /// <summary>
