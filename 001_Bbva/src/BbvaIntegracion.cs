@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using System.Globalization;
 using System.Security;
 using System.Xml;
 using Newtonsoft.Json;
@@ -130,9 +131,9 @@ namespace Bbva
                     bProduccionON = true;
 
                 var BBVA = new BbvaAPI(xDocRequestParams.DocumentElement.SelectSingleNode("ApiKey").InnerText.Trim(), xDocRequestParams.DocumentElement.SelectSingleNode("MerchantId").InnerText.Trim(), bProduccionON); ;
-                // decimal.Parse follows the current culture's separators. Unlike the other fields,
+                // decimal.Parse uses the invariant culture's separators. Unlike the other fields,
                 // the amount text is not trimmed first.
-                var chargeDic = BBVA.ChargeService.Refund(id, xDocRequestParams.DocumentElement.SelectSingleNode("description").InnerText.Trim(), decimal.Parse(xDocRequestParams.DocumentElement.SelectSingleNode("amount").InnerText));
+                var chargeDic = BBVA.ChargeService.Refund(id, xDocRequestParams.DocumentElement.SelectSingleNode("description").InnerText.Trim(), decimal.Parse(xDocRequestParams.DocumentElement.SelectSingleNode("amount").InnerText, CultureInfo.InvariantCulture));
 
                 // Refund's result is serialized to JSON before conversion, while the xGet and
                 // xCreate results go straight to DeserializeXNode.
