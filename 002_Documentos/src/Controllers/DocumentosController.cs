@@ -298,7 +298,7 @@ namespace Documentos.Controllers
                         xmlDocumentResult = fRNGenerales.saveFileToSystem(postedFile, cFileSystem, sIDKatios, cFileSystem.TipoArchivo, bUnificar, sGuid);
                         if (xmlDocumentResult.SelectSingleNode("/RESPUESTA/ERROR") != null && xmlDocumentResult.SelectSingleNode("/RESPUESTA/ERROR").InnerText == "0")
                         {
-                            sRes = "Documento guardado";
+                            sRes = sRes.Contains("Error en archivo") ? sRes : "Documento guardado";
                         }
                         else
                         {
@@ -320,7 +320,7 @@ namespace Documentos.Controllers
 
                     if (xmlDocumentResult.SelectSingleNode("/RESPUESTA/ERROR") != null && xmlDocumentResult.SelectSingleNode("/RESPUESTA/ERROR").InnerText == "0")
                     {
-                        sRes = "Documento guardado " + cFileSystem.Nombre;
+                        sRes = sRes.Contains("Error en archivo") ? sRes : "Documento guardado " + cFileSystem.Nombre;
                     }
                     else
                     {
@@ -361,7 +361,7 @@ namespace Documentos.Controllers
                     xmlDocumentResult = fRNGenerales.saveFileToSystem(postedFile, cFileSystem, sIDKatios, "FALSE", false, "");
                     if (xmlDocumentResult.SelectSingleNode("/RESPUESTA/ERROR") != null && xmlDocumentResult.SelectSingleNode("/RESPUESTA/ERROR").InnerText == "0")
                     {
-                        sRes = "Documento guardado " + cFileSystem.Nombre;
+                        sRes = sRes.Contains("Error en archivo") ? sRes : "Documento guardado " + cFileSystem.Nombre;
                     }
                     else
                     {
