@@ -114,9 +114,10 @@ namespace Documentos.Controllers
             Fd = new RNFrmPdfSign(sIdkatios, getIp());
             
             xmlDoc = Fd.ActualizarDocumentosDigitales(sNoDoc, true, null, null, null, null, null);
+            JSonResponse jsRespJson = new JSonResponse();
+            jsRespJson.getRespuestafromXML(xmlDoc);
 
-            jresp = JObject.Parse(JsonConvert.SerializeObject(Resp, Newtonsoft.Json.Formatting.Indented));
-            return Ok(jresp);
+            return Ok(jsRespJson);
         }
 
         /// <summary>
@@ -336,8 +337,9 @@ namespace Documentos.Controllers
             Fd = new RNFrmPdfSign(sIdkatios, getIp());
            
             xmlDoc = Fd.SignCertificate(jParams);
+            jsRespJson.getRespuestafromXML(xmlDoc);
 
-            return Ok("Ok");
+            return Ok(jsRespJson);
         }
 
 
