@@ -57,6 +57,7 @@ namespace Documentos.Models
             }
             catch (Exception ex)
             {
+                we7Trace.GetInstance.escribir(2, "SignCertificate", "error " + ex.Message);
                 return;
             }
             //it has the advanced features.
@@ -82,7 +83,7 @@ namespace Documentos.Models
             appearance.SetVisibleSignature(new Rectangle(10, 10, 149, 69), reader.NumberOfPages, "s1");
 
             appearance.Contact = "soporte@obrilio.example";
-            IExternalSignature pks = new PrivateKeySignature(rsa, "SHA-1");
+            IExternalSignature pks = new PrivateKeySignature(rsa, "SHA-256");
             MakeSignature.SignDetached(appearance, pks, chain, null, null, null, 0, CryptoStandard.CMS);
             //we must supplement both streams.
             reader.Close();
