@@ -171,7 +171,7 @@ namespace Documentos.Negocio.AdminM3
 
         private void copiarImagenFTP(string pathInicio , string pathFinal)
         {
-             pathFinal = pathFinal = "/";
+             pathFinal = pathFinal.Replace("\\", "/");
 
             //subir imagen al servidor ftp
             FtpWebRequest reqFTP = (FtpWebRequest)FtpWebRequest.Create(pathFinal);
