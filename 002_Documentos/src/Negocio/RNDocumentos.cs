@@ -251,7 +251,7 @@ namespace Documentos.Negocio
                 {
                     try
                     {
-                        string sPath = ((sPathBase + "\\" + sPathFile + nombreArchivo).Replace('/', '\\')).Replace('{', '\\');
+                        string sPath = ComprobarRutaEnCarpeta(sPathBase + "\\", ((sPathBase + "\\" + sPathFile + nombreArchivo).Replace('/', '\\')).Replace('{', '\\'));
                         string sPathOrig;
                         Trace.GetInstance.escribir(0, "saveFileToSystemURLStorageAnalizandoImagen", "sPath:" + sPath);
                         sPathOrig = ((sPathBase + "\\" + sPathFile).Replace('/', '\\')).Replace('{', '\\');
@@ -270,7 +270,7 @@ namespace Documentos.Negocio
                             Directory.CreateDirectory(path);
                         }
                         Trace.GetInstance.escribir(0, "saveFileToSystemURLStorageAnalizandoImagen", "Archivo " + sPath);
-                        postedFile.SaveAs(ComprobarRutaEnCarpeta(path, path + nombreArchivo));
+                        postedFile.SaveAs(ComprobarRutaEnCarpeta(sPathBase + "\\", path + nombreArchivo));
                         switch (sNomFile) 
                         {
                             case "FRENTE":
@@ -323,10 +323,12 @@ namespace Documentos.Negocio
                                 catch(Exception exx)
                                 {
                                     Trace.GetInstance.escribir(0, "saveFileToSystemURLStorageAnalizandoImagen", "RestSharp" + exx.Message);
+                                    xRta.LoadXml("<RESPUESTA><ERROR>99</ERROR><DESCRIPCION>Error procesando el frente del documento</DESCRIPCION></RESPUESTA>");
                                 }
 
                                 break;
                             case "REVERSO":
+                            case "REVERSO.PNG":
                                 Trace.GetInstance.escribir(0, "saveFileToSystemURLStorageAnalizandoImagen", "Case Reverso:" + path+nombreArchivo);
                                 xRta = cargarImagenBarCode(path + nombreArchivo);
                                 if (xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText == "0") 
@@ -529,6 +531,7 @@ namespace Documentos.Negocio
                     File.Delete(direccionDejar + name + ".tiff");
                     GC.Collect();
                 }
+                image.Close();
                 doc1.Close();
                 doc1.Dispose();
                 doc1 = null;
@@ -619,14 +622,14 @@ namespace Documentos.Negocio
                     xSoli = oRNKatios.getXmlSolicitudCompleta(sidPrstms, this.gsIdKatios, "1-1", "");
                     //sacar fichas
                     string sQuery = @"select CAST(Documentos as xml) from ProductosxFondo with(nolock) "
-                        + "where IdKatios = '" + this.gsIdKatios + "' and Nombre = '" + xSoli.SelectSingleNode("SolicitudesxFondo/@Producto").InnerText + "'";
+                        + "where IdKatios = '" + this.gsIdKatios.Replace("'", "''") + "' and Nombre = '" + xSoli.SelectSingleNode("SolicitudesxFondo/@Producto").InnerText.Replace("'", "''") + "'";
                     xMD = oSQL.sql_SeleccionRegistrosXMLExplicit(sQuery, ref cod_Error, ref desc_Error);
                 }
                 else
                 {
                     oPrestamo = oRNKatios.get_OPrestamo(sidPrstms, "1", null, null);
                     string sQuery = @"select CAST(Documentos as xml) from ProductosxFondo with(nolock) "
-                        + "where IdKatios = '" + this.gsIdKatios + "' and Nombre = '" + oPrestamo.Producto + "'";
+                        + "where IdKatios = '" + this.gsIdKatios.Replace("'", "''") + "' and Nombre = '" + (oPrestamo.Producto ?? "").Replace("'", "''") + "'";
                     xMD = oSQL.sql_SeleccionRegistrosXMLExplicit(sQuery, ref cod_Error, ref desc_Error);
                 }
 
@@ -894,7 +897,7 @@ namespace Documentos.Negocio
             string finalPath;
             Random generator = new Random();
             int ValorAleatorio = generator.Next(0, 9999);
-            string pathBase = ConfigurationManager.AppSettings["pathBase"] + @"/TEMP/" + ValorAleatorio + "/";
+            string pathBase = ConfigurationManager.AppSettings["pathBase"] + @"/TEMP/" + ValorAleatorio + "_" + Guid.NewGuid().ToString("N") + "/";
             AdminImagenesM3 oAdminImagenM3 = new AdminImagenesM3(gsIdKatios, pathBase, '-', ConfigurationManager.AppSettings["SYNC"] + "/Imagenes/" + gsIdKatios, "", "", false);
             try
             {
@@ -1027,8 +1030,12 @@ namespace Documentos.Negocio
             {
                 cod_Error = cod_Error != 0 ? cod_Error : 9999;
                 RTA["Error"] = e.Message;
+                try { oCmdEjecutarSP.Transaction.Rollback(); } catch (Exception) { }
+                oSQL.closeConnection();
                 return RTA;
             }
+            oCmdEjecutarSP.Transaction.Commit();
+            oSQL.closeConnection();
             Trace.GetInstance.escribir(0, "GetInformacion", "Salio");
             return RTA;
         }
