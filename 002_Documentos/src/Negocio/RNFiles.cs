@@ -64,7 +64,7 @@ namespace Documentos.Negocio
                     xrespuesta = oDiario.crearTransaccionDiario("0301", 0, gsTDocActivo + "-" + gsNDocActivo, "ADMFILE", oFileSystem.IdProducto, "", sFechaDocumento, goCmdE, "P", "0", oFileSystem.Nombre + "-" + oFileSystem.UbicFisica, "", this.gsTDocActivo, this.gsNDocActivo, "", "", "", "<CATEGORIAS></CATEGORIAS>", "");//FECHA DEBE SER EN LA QUE SE ARMÓ EL XML
                     // A journal entry counts as created only when ERROR is "0" and both Ctivo and
                     // IdDiario are present. Otherwise the journal response is returned as it is,
-                    // and an internal transaction is left open.
+                    // and an internal transaction is rolled back and its connection closed.
                     if (xrespuesta.SelectSingleNode("/RESPUESTA/ERROR") != null && xrespuesta.SelectSingleNode("/RESPUESTA/ERROR").InnerText == "0" && xrespuesta.SelectSingleNode("/RESPUESTA/TRANSACCION/@Ctivo") != null && xrespuesta.SelectSingleNode("/RESPUESTA/TRANSACCION/@IdDiario") != null)
                     {
 
@@ -73,7 +73,14 @@ namespace Documentos.Negocio
                         xrespuesta = FS_AddFileSystem(oFileSystem, oFileSDetalle, sIdDiario, ref goCmdE, ref lError, ref sError, ref goSQL);//Inserta en la tabla FileSystem
                     }
                     else
+                    {
+                        if (!boEsTransaccionExterna)
+                        {
+                            goCmdE.Transaction.Rollback();
+                            goSQL.closeConnection();
+                        }
                         return xrespuesta;
+                    }
                 }
                 catch
                 {
@@ -379,6 +386,8 @@ namespace Documentos.Negocio
                     }
                     else
                     {
+                        oCmdEjecutar.Transaction.Rollback();
+                        loSQL.closeConnection();
                         return oRespuesta;
                     }
                 }
