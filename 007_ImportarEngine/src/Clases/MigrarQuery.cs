@@ -98,11 +98,11 @@ namespace ImportarEngine.Clases
                         {
                             if (iWhere == 0) 
                             {
-                                sWhere = sWhere + attr.Name.Split('_')[1] + " = '" + sValor + "'";
+                                sWhere = sWhere + attr.Name.Substring(attr.Name.IndexOf('_') + 1) + " = '" + sValor + "'";
                             } 
                             else 
                             {
-                                sWhere = sWhere + " AND " + attr.Name.Split('_')[1] + " = '" + sValor + "'";
+                                sWhere = sWhere + " AND " + attr.Name.Substring(attr.Name.IndexOf('_') + 1) + " = '" + sValor + "'";
                             }
                             iWhere += 1;
 
@@ -122,12 +122,13 @@ namespace ImportarEngine.Clases
 
                     }
 
+                    if (iWhere == 0 || iSet == 0) break;
                     sNombreCampo = sNombreCampo + "UPDATE " + nodo.Name + " " + sSet + sWhere + "\n";
                 }
                 if (iWhere != 0 && iSet != 0)
                 {
                     we7Trace.GetInstance.escribir(0, "ImpEngine - GeneraScripts", "Query: " + sNombreCampo);
-                    xDocRetorno.LoadXml("<RESPUESTA><QUERY>" + sNombreCampo + "</QUERY></RESPUESTA>");
+                    xDocRetorno.LoadXml("<RESPUESTA><QUERY>" + System.Security.SecurityElement.Escape(sNombreCampo) + "</QUERY></RESPUESTA>");
                 }
                 else
                 {
