@@ -302,7 +302,8 @@ namespace ImportarEngine.Clases
                 xResp = ejecutarScriptsFromFile(PathArchivoScript);
 
                 Trace.we7Trace.GetInstance.escribir(0, "ImpEngine - generarScriptInsUpd", "Sale OK");
-                xResp = oXmlError.GetXmlError("0", errores);
+                if (xResp.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0")
+                    xResp = oXmlError.GetXmlError("0", errores);
             }
             catch (Exception ex)
             {
@@ -411,6 +412,7 @@ namespace ImportarEngine.Clases
                 vScript += "); END ELSE BEGIN ";
 
                 vScript += generarUpdatexLinea(dataLinea, xDocArchivoPlantilla, ref xResp);
+                if (xResp.SelectSingleNode("RESPUESTA/ERROR").InnerText != "0") return "";
 
                 vScript += "END;";
 
@@ -456,6 +458,7 @@ namespace ImportarEngine.Clases
             {
                 Trace.we7Trace.GetInstance.escribir(0, "ImpEngine - generarUpdatexLinea", "RTE Error: " + ex.Message);
                 xResp = oXmlError.GetXmlError("999", ex.Message);
+                vScript = "";
             }
             return vScript;
         }
@@ -1341,7 +1344,7 @@ namespace ImportarEngine.Clases
                         lRetorno = sValorElemento.Split(char.Parse(sParametros[0]))[int.Parse(sParametros[1])].ToString();
                         break;
                     case "SUBSTRING":
-                        lRetorno = (sValorElemento.Length > short.Parse(sParametros[1])) ? sValorElemento.Substring(short.Parse(sParametros[0]), short.Parse(sParametros[1])) : sValorElemento;
+                        lRetorno = (sValorElemento.Length >= short.Parse(sParametros[0]) + short.Parse(sParametros[1])) ? sValorElemento.Substring(short.Parse(sParametros[0]), short.Parse(sParametros[1])) : sValorElemento;
                         break;
                     case "REPLACE":
                         lRetorno = sValorElemento.Replace(sParametros[0], sParametros[1]);
@@ -1486,7 +1489,9 @@ namespace ImportarEngine.Clases
                         int iRandomValue = random.Next(100000, 999999);
                         int iResultado = iCurrentMilliseconds * iRandomValue;
 
-                        lRetorno = iResultado.ToString().Substring(0, short.Parse(sParametros[0]));
+                        string sResultado = iResultado.ToString();
+                        while (sResultado.Length < short.Parse(sParametros[0])) sResultado += random.Next(0, 10).ToString();
+                        lRetorno = sResultado.Substring(0, short.Parse(sParametros[0]));
                         Trace.we7Trace.GetInstance.escribir(0, "ImpEngine - EjecutarFuncion", " Número aleatorio generado: " + lRetorno);
                         break;
                     default:
