@@ -84,6 +84,7 @@ namespace IntegracionLantelio.Models
             catch (Exception ex)
             {
                 we7Trace.GetInstance.escribir(1, "Payment.cargarDesdeXML", "Catch v3 " + ex.Message);
+                throw;
             }
 
             we7Trace.GetInstance.escribir(0, "Payment.cargarDesdeXML", "SALIO");
