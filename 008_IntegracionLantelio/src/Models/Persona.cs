@@ -59,6 +59,7 @@ namespace IntegracionLantelio.Models
             catch (Exception ex)
             {
                 we7Trace.GetInstance.escribir(1, "Persona.cargarDesdeXML", "Catch v3 " + ex.Message);
+                throw;
             }
 
             we7Trace.GetInstance.escribir(0, "Persona.cargarDesdeXML", "SALIO");
