@@ -98,7 +98,7 @@ namespace IntegracionLantelio.Negocio
 						processResult = this.procesarAccionPaymentAgrp(idM3, idProceso, accion, loSQL, oCmdEjecutar);
 						break;
 					default:
-                        processResult = this.oError.GetXmlError("0", "No existe accion " + accion);
+                        processResult = this.oError.GetXmlError("1", "No existe accion " + accion);
                         break;
                 }
 
@@ -1897,14 +1897,15 @@ namespace IntegracionLantelio.Negocio
                     {
                         var idM3 = item.Attributes["IdM3"].Value;
                         var idProc = item.Attributes["TMIdProceso"].Value;
+                        processResult = this.oError.GetXmlError("0", "");
 
                         if (item.Attributes["IdSAPEnvio"].Value.Equals("NULL")) 
                         {
                             processResult = this.procesarAccionLantelio(idM3, idProc, "TRANSTO200");
                         }
 
-                        // When the outgoing leg was skipped, this checks the previous result,
-                        // which has already been reset to "0".
+                        // When the outgoing leg was skipped, this checks the result that was
+                        // reset to "0" at the start of the row.
                         if (processResult.SelectSingleNode("RESPUESTA/ERROR").InnerText != "0")
                         {
                             Trace.we7Trace.GetInstance.escribir(0, "IntegracionLantelio.RNWebHooks.enviarProcesosFaltantes", idProceso + " Error ticket IdSAPEnvio: " + idM3);
