@@ -52,7 +52,7 @@ namespace Logistica.Negocio
                 {
                     if (oValores.Value.Type.ToString() != "Date")
                     {
-                        TramaEntrada = TramaEntrada.Replace("@" + oValores.Key, "" + oValores.Value);
+                        TramaEntrada = TramaEntrada.Replace("@" + oValores.Key, System.Security.SecurityElement.Escape("" + oValores.Value));
                     }
                     else
                     {
@@ -84,7 +84,7 @@ namespace Logistica.Negocio
             }
             catch (Exception ex)
             {
-                return JObject.Parse("{'OPERADOR': 'ESTAFETA', 'ACCION': 'COTIZAR', 'MENSAJE': '" + ex.Message + "', 'VALOR': 'ERROR', 'MONEDA': '0'}");
+                return new JObject { { "OPERADOR", "ESTAFETA" }, { "ACCION", "COTIZAR" }, { "MENSAJE", ex.Message }, { "VALOR", "ERROR" }, { "MONEDA", "0" } };
             }
 
 
@@ -115,7 +115,7 @@ namespace Logistica.Negocio
                 {
                     if (oValores.Value.Type.ToString() != "Date")
                     {
-                        TramaEntrada = TramaEntrada.Replace("@" + oValores.Key, "" + oValores.Value);
+                        TramaEntrada = TramaEntrada.Replace("@" + oValores.Key, System.Security.SecurityElement.Escape("" + oValores.Value));
                     }
                     else
                     {
@@ -160,7 +160,7 @@ namespace Logistica.Negocio
             }
             catch (Exception ex)
             {
-                return JObject.Parse("{'OPERADOR': 'ESTAFETA', 'ACCION': 'OBTGUIA', 'TRACKING': 'ERROR', 'MENSAJE': '" + ex.Message + "', 'VALOR': '0', 'MONEDA': '0'}");
+                return new JObject { { "OPERADOR", "ESTAFETA" }, { "ACCION", "OBTGUIA" }, { "TRACKING", "ERROR" }, { "MENSAJE", ex.Message }, { "VALOR", "0" }, { "MONEDA", "0" } };
             }
         }
 
