@@ -52,7 +52,7 @@ namespace Logistica.Negocio
                 {
                     if (oValores.Value.Type.ToString() != "Date")
                     {
-                        TramaEntrada = TramaEntrada.Replace("@" + oValores.Key, "" + oValores.Value);
+                        TramaEntrada = TramaEntrada.Replace("@" + oValores.Key, System.Security.SecurityElement.Escape("" + oValores.Value));
                     }
                     else
                     {
@@ -84,11 +84,11 @@ namespace Logistica.Negocio
                 String Amount = xmlRespuesta.SelectSingleNode("//SOAP-ENV:Envelope/SOAP-ENV:Body/si:RateReply/si:RateReplyDetails/si:RatedShipmentDetails/si:ShipmentRateDetail/si:TotalNetCharge/si:Amount", xnmManager).InnerText;
                 String Currency = xmlRespuesta.SelectSingleNode("//SOAP-ENV:Envelope/SOAP-ENV:Body/si:RateReply/si:RateReplyDetails/si:RatedShipmentDetails/si:ShipmentRateDetail/si:TotalNetCharge/si:Currency", xnmManager).InnerText;
 
-                return JObject.Parse("{'OPERADOR': 'FEDEX', 'ACCION': 'COTIZAR', 'MENSAJE': '" + Notifications + "', 'VALOR': '" + Amount + "', 'MONEDA': '" + Currency + "'}");
+                return new JObject { { "OPERADOR", "FEDEX" }, { "ACCION", "COTIZAR" }, { "MENSAJE", Notifications }, { "VALOR", Amount }, { "MONEDA", Currency } };
             }
             catch (Exception ex)
             {
-                return JObject.Parse("{'OPERADOR': 'FEDEX', 'ACCION': 'COTIZAR', 'MENSAJE': '" + ex.Message + "', 'VALOR': 'ERROR', 'MONEDA': '0'}");
+                return new JObject { { "OPERADOR", "FEDEX" }, { "ACCION", "COTIZAR" }, { "MENSAJE", ex.Message }, { "VALOR", "ERROR" }, { "MONEDA", "0" } };
             }
 
 
@@ -120,7 +120,7 @@ namespace Logistica.Negocio
                 {
                     if (oValores.Value.Type.ToString() != "Date")
                     {
-                        TramaEntrada = TramaEntrada.Replace("@" + oValores.Key, "" + oValores.Value);
+                        TramaEntrada = TramaEntrada.Replace("@" + oValores.Key, "" + System.Security.SecurityElement.Escape("" + oValores.Value));
                     }
                     else
                     {
@@ -171,11 +171,11 @@ namespace Logistica.Negocio
 
                 Trace.we7Trace.GetInstance.escribir(Trace.we7Trace.nivelTrace.INFO, "ObtenerGuia", "FILE PATH: " + FilePath);
 
-                return JObject.Parse("{'OPERADOR': 'FEDEX', 'ACCION': 'OBTGUIA', 'MENSAJE': '" + Notifications + "', 'TRACKING': '" + Tracking + "', 'VALOR': '" + Amount + "', 'MONEDA': '" + Currency + "'}");
+                return new JObject { { "OPERADOR", "FEDEX" }, { "ACCION", "OBTGUIA" }, { "MENSAJE", Notifications }, { "TRACKING", Tracking }, { "VALOR", Amount }, { "MONEDA", Currency } };
             }
             catch (Exception ex)
             {
-                return JObject.Parse("{'OPERADOR': 'FEDEX', 'ACCION': 'OBTGUIA', 'MENSAJE': '" + ex.Message + "', 'TRACKING': 'ERROR', 'VALOR': '0', 'MONEDA': '0'}");
+                return new JObject { { "OPERADOR", "FEDEX" }, { "ACCION", "OBTGUIA" }, { "MENSAJE", ex.Message }, { "TRACKING", "ERROR" }, { "VALOR", "0" }, { "MONEDA", "0" } };
             }
         }
 
