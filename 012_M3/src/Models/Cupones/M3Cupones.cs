@@ -61,7 +61,7 @@ namespace M3.Models.Cupones
         public string IdM3Generacion { get; set; }
 
         [XmlAttribute("IdProcesoGeneracion")]
-        [JsonProperty(PropertyName = "IdProcesoGeneracion   ")]
+        [JsonProperty(PropertyName = "IdProcesoGeneracion")]
         public string IdProcesoGeneracion { get; set; }
 
         [XmlAttribute("Estado")]
