@@ -61,7 +61,7 @@ namespace M3.Negocio.Acciones.Fidelizacion
                         {
                             RNDiario oDiario = new RNDiario(gsIdkatios);
 
-                            xmlResp = oDiario.crearTransaccionDiario(id_trans_admin, oM3Procesos.ValorNeto, oM3Procesos.TDoc + "-" + oM3Procesos.NDoc, "Debitar Fidelizacion", "6901", "", "", oCmdEjecutar, "H", id_diario_padre, "", "", gsTdocActivo, gsNdocActivo, "", "", "", "<CATEGORIAS></CATEGORIAS>", oM3Procesos.Ubic1.ToString(), oM3Procesos.IDHub.ToString(), "", null);
+                            xmlResp = oDiario.crearTransaccionDiario(id_trans_admin, dbl_valor, oM3Procesos.TDoc + "-" + oM3Procesos.NDoc, "Debitar Fidelizacion", "6901", "", "", oCmdEjecutar, "H", id_diario_padre, "", "", gsTdocActivo, gsNdocActivo, "", "", "", "<CATEGORIAS></CATEGORIAS>", oM3Procesos.Ubic1.ToString(), oM3Procesos.IDHub.ToString(), "", null);
 
                             Models.Procesamiento.M3_ProcEncItems oM3_ProcEncItems = LoadProcesamientoEncabezado(oM3Procesos, documento, xmlResp.SelectSingleNode("/RESPUESTA/TRANSACCION/@IdDiario").InnerText, idIDEncabezado, dbl_valor, "FIDELIZACION");
 
@@ -794,6 +794,7 @@ namespace M3.Negocio.Acciones.Fidelizacion
                 retorno["Error"] = ex.Message;
             }
 
+            loSQL.closeConnection();
             return retorno;
         }
         public JObject getSaldoConsolidadoByTercero(string nomCuenta)
@@ -843,6 +844,7 @@ namespace M3.Negocio.Acciones.Fidelizacion
                 retorno["Error"] = ex.Message;
             }
 
+            loSQL.closeConnection();
             return retorno;
         }
         public JObject actualizarSaldosFidelizacion(JObject jparams)
