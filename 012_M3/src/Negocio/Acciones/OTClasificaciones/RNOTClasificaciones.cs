@@ -53,7 +53,7 @@ namespace M3.Negocio.Acciones.OTClasificaciones
                     }
                 }
             }
-            else if (loRetorno.SelectSingleNode("/RESPUESTA/ERROR") != null || loRetorno.SelectSingleNode("/RESPUESTA/ERROR").InnerText == "0")
+            else if (loRetorno.SelectSingleNode("/RESPUESTA/ERROR") == null || loRetorno.SelectSingleNode("/RESPUESTA/ERROR").InnerText == "0")
             {
                 loRetorno = new XmlDocument();
                 loRetorno.LoadXml("<RESPUESTA><ERROR>" + lError + "</ERROR><DESCRIPCION>" + sError + "</DESCRIPCION></RESPUESTA>");
