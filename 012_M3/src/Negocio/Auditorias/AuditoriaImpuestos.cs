@@ -59,6 +59,7 @@ namespace M3.Negocio.Auditorias
             }
             catch (Exception)
             {
+                throw;
             }
         }
 
@@ -107,8 +108,8 @@ namespace M3.Negocio.Auditorias
         }
         private XmlDocument GetImpuestos(string sIdm3)
         {
-            // With id also in the GROUP BY, a product may return more than one row.
-            string lsSql = " select IdProducto,sum(valor) as Valor,avg(Base) as Base from m3pimpuestos where idm3='" + SqlTexto(sIdm3) + "' group by idproducto, id  for xml auto, type ";
+            // Grouped by product only, so each product returns a single row.
+            string lsSql = " select IdProducto,sum(valor) as Valor,avg(Base) as Base from m3pimpuestos where idm3='" + SqlTexto(sIdm3) + "' group by idproducto  for xml auto, type ";
             XmlDocument loXmlEncabezado = ejecutarsqlReturnXML(lsSql);
             return loXmlEncabezado;
         }
