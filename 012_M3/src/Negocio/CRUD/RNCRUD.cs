@@ -398,13 +398,13 @@ namespace M3.Negocio.CRUD
                     }
                 }
 
-                // Strips the trailing "AND". If no key column is present, the WHERE is left empty
-                // and the statement will not parse.
+                // Strips the trailing "AND". If no key column is present, the key condition is left
+                // empty and the statement will not parse.
                 sWhereCondition = sWhereCondition.TrimEnd('D');
                 sWhereCondition = sWhereCondition.TrimEnd('N');
                 sWhereCondition = sWhereCondition.TrimEnd('A');
 
-                sScript = sUpdate + " WHERE " + sWhereCondition;
+                sScript = sUpdate + " WHERE IDKATIOS='" + EscaparValor(gsIdkatios) + "' AND " + sWhereCondition;
             }
             catch
             {
