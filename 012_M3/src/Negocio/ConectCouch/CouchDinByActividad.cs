@@ -103,9 +103,9 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                // Any exception becomes code 9999 with the inner exception's message as its
-                // description.
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                // Any exception becomes code 9999 with the inner exception's message, or its own
+                // when it has none, as its description.
+                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
                 return loRespuesta;
             }
 
@@ -132,7 +132,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
                 return loRespuesta;
             }
         }
@@ -188,7 +188,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
                 return loRespuesta;
             }
         }
