@@ -103,9 +103,9 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                // Exceptions become code 9999 with the inner exception's message as their
-                // description.
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                // Exceptions become code 9999 with the inner exception's message, or their own
+                // when they have none, as their description.
+                JObject loRespuesta = new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", ex.InnerException != null ? ex.InnerException.Message : ex.Message));
                 return loRespuesta;
             }
 
@@ -132,7 +132,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                JObject loRespuesta = new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", ex.InnerException != null ? ex.InnerException.Message : ex.Message));
                 return loRespuesta;
             }
         }
@@ -182,7 +182,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                JObject loRespuesta = new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", ex.InnerException != null ? ex.InnerException.Message : ex.Message));
                 return loRespuesta;
             }
         }
@@ -215,7 +215,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                JObject loRespuesta = new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", ex.InnerException != null ? ex.InnerException.Message : ex.Message));
                 return loRespuesta;
             }
         } 
