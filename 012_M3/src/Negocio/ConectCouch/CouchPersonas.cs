@@ -100,7 +100,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
                 return loRespuesta;
             }
 
@@ -127,7 +127,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
                 return loRespuesta;
             }
         }
@@ -182,7 +182,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
                 return loRespuesta;
             }
         } 
