@@ -103,7 +103,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                JObject loRespuesta = new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", (ex.InnerException ?? ex).Message));
                 return loRespuesta;
             }
 
@@ -199,7 +199,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                JObject loRespuesta = new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", (ex.InnerException ?? ex).Message));
                 return loRespuesta;
             }
         }
@@ -231,7 +231,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                JObject loRespuesta = new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", (ex.InnerException ?? ex).Message));
                 return loRespuesta;
             }
         }
