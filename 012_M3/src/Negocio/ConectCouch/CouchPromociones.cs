@@ -74,7 +74,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                return JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                return JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
             }
         }
         
@@ -86,7 +86,8 @@ namespace M3.Negocio.ConectCouch
             try
             {
                 M3ListENCPROMO lM3ListENCPROMO = GetoM3ENCPROMO();
-                var req = goRNM3Couch.Client.PutAsJsonAsync<M3ListENCPROMO>("/" + this.sNameCouchDB + "/" + this.gsIDCouch.Replace("?", "%3F"), lM3ListENCPROMO);
+                JObject loDatos = new JObject(new JProperty("M3ListENCPROMO", JToken.FromObject(lM3ListENCPROMO)));
+                var req = goRNM3Couch.Client.PutAsJsonAsync<JObject>("/" + this.sNameCouchDB + "/" + this.gsIDCouch.Replace("?", "%3F"), loDatos);
                 if (req.Result.IsSuccessStatusCode)
                 {
                     return JObject.Parse("{NoError:'0', Descripcion:''}");
@@ -98,7 +99,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                return JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                return JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
             }
         }
 
@@ -129,7 +130,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                return JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                return JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
             }
         }
 
