@@ -73,7 +73,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                return JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                return new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", (ex.InnerException ?? ex).Message));
             }
         }
 
@@ -96,7 +96,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                return JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                return new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", (ex.InnerException ?? ex).Message));
             }
         }
 
@@ -142,7 +142,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                return JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                return new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", (ex.InnerException ?? ex).Message));
             }
         }
 
