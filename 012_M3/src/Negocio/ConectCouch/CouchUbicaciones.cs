@@ -54,7 +54,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                return JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                return new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", (ex.InnerException ?? ex).Message));
             }
         }
 
@@ -111,7 +111,8 @@ namespace M3.Negocio.ConectCouch
                     // nothing.
                     return JObject.Parse("{NoError:'9999', Descripcion:'No se pudo obtener informacion de lista de ubicaciones desde SQL'}");
                 }
-                var req = this.goRNM3Couch.Client.PutAsJsonAsync<ListUbicaciones>("/" + this.sNameCouchDB + "/" + this.gsIDCouch.Replace("?", "%3F"), loM3ListUbicacion);
+                JObject loDatos = new JObject(new JProperty("ListUbicaciones", JToken.FromObject(loM3ListUbicacion)));
+                var req = this.goRNM3Couch.Client.PutAsJsonAsync<JObject>("/" + this.sNameCouchDB + "/" + this.gsIDCouch.Replace("?", "%3F"), loDatos);
                 if (req.Result.IsSuccessStatusCode)
                 {
                     return JObject.Parse("{NoError:'0', Descripcion:''}");
@@ -123,7 +124,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                return JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                return new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", (ex.InnerException ?? ex).Message));
             }
         }
 
@@ -152,7 +153,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                return JObject.Parse("{NoError:'9999', Descripcion:'" + ex.InnerException.Message + "'}");
+                return new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", (ex.InnerException ?? ex).Message));
             }
         }
     }
