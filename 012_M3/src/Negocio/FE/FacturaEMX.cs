@@ -319,11 +319,9 @@ namespace M3.Negocio.FE
                     {
                         if (oM3PImpuesto.Base > 0)
                         {
-                            // The Impuestos and Traslados wrappers are created only while handling
-                            // the tax at index 0 of the list. A later tax with a positive Base
-                            // relies on the first tax having had a positive Base too; otherwise
-                            // oNodeTraslados is still null here.
-                            if (oReferencia.M3PImpuestos.IndexOf(oM3PImpuesto).Equals(0))
+                            // The Impuestos and Traslados wrappers are created for the first tax
+                            // with a positive Base.
+                            if (oNodeTraslados == null)
                             {
                                 var oNodeImpuestos = xNodeConcepto.AppendChild(xDoc.CreateElement(sPrefix, "Impuestos", sTestNamespace));
                                 oNodeTraslados = oNodeImpuestos.AppendChild(xDoc.CreateElement(sPrefix, "Traslados", sTestNamespace));
@@ -361,9 +359,8 @@ namespace M3.Negocio.FE
                 */
                 XmlNode oNodeTotalTraslados = null;
                 // The header totals are built from the concept Traslado attributes already
-                // written, so they add two-decimal rounded values. TotalImpuestosTrasladados comes
-                // instead from the unrounded dTotalImpuestos, so the two figures can differ by a
-                // cent.
+                // written, so they add two-decimal rounded values. TotalImpuestosTrasladados is
+                // summed from the same rounded values.
                 XmlNodeList xSelectNodes = xDoc.DocumentElement.SelectNodes("cfdi:Conceptos/cfdi:Concepto/cfdi:Impuestos/cfdi:Traslados/cfdi:Traslado", xNameSpaceManager);
                 foreach (XmlNode xSelectNode in xSelectNodes)
                 {
@@ -371,7 +368,7 @@ namespace M3.Negocio.FE
                     if (xSelectNodes.Item(0).Equals(xSelectNode))
                     {
                         var oNodeImpuestos = xNodeComprobante.AppendChild(xDoc.CreateElement(sPrefix, "Impuestos", sTestNamespace));
-                        xAttClass = xDoc.CreateAttribute("TotalImpuestosTrasladados"); xAttClass.InnerText = dTotalImpuestos.ToString("0.00", CultureInfo.InvariantCulture); oNodeImpuestos.Attributes.Append(xAttClass);
+                        xAttClass = xDoc.CreateAttribute("TotalImpuestosTrasladados"); xAttClass.InnerText = xSelectNodes.Cast<XmlNode>().Sum(n => double.Parse(n.Attributes["Importe"].InnerText, CultureInfo.InvariantCulture)).ToString("0.00", CultureInfo.InvariantCulture); oNodeImpuestos.Attributes.Append(xAttClass);
                         oNodeTotalTraslados = oNodeImpuestos.AppendChild(xDoc.CreateElement(sPrefix, "Traslados", sTestNamespace));
                     }
                     // Traslados are grouped by the exact Impuesto and TasaOCuota strings. For
@@ -901,9 +898,9 @@ namespace M3.Negocio.FE
             try
             {
                 double dDto = 0;
-                // This iterates every item in M3ENC, including those filtrarListaM3Enc drops. The
-                // comprobante Descuento can therefore include items that have no Concepto.
-                oM3Procesos.M3ENC.ForEach(enc =>
+                // This iterates only the items kept by filtrarListaM3Enc, the same ones that
+                // become a Concepto.
+                this.filtrarListaM3Enc(oM3Procesos.M3ENC).ForEach(enc =>
                 {
                     // Each product's discount is rounded to two decimals before being summed, so
                     // the sum matches the per-Concepto Descuento values written to the XML.
@@ -1196,7 +1193,7 @@ namespace M3.Negocio.FE
                     {
                         if (oM3PImpuesto.Base > 0)
                         {
-                            if (oReferencia.M3PImpuestos.IndexOf(oM3PImpuesto).Equals(0))
+                            if (oNodeTraslados == null)
                             {
                                 var oNodeImpuestos = xNodeConcepto.AppendChild(xDoc.CreateElement(sPrefix, "Impuestos", sTestNamespace));
                                 oNodeTraslados = oNodeImpuestos.AppendChild(xDoc.CreateElement(sPrefix, "Traslados", sTestNamespace));
@@ -1237,7 +1234,7 @@ namespace M3.Negocio.FE
                     if (xSelectNodes.Item(0).Equals(xSelectNode))
                     {
                         var oNodeImpuestos = oNodeComprobante.AppendChild(xDoc.CreateElement(sPrefix, "Impuestos", sTestNamespace));
-                        xAttClass = xDoc.CreateAttribute("TotalImpuestosTrasladados"); xAttClass.InnerText = dTotalImpuestos.ToString("0.00", CultureInfo.InvariantCulture); oNodeImpuestos.Attributes.Append(xAttClass);
+                        xAttClass = xDoc.CreateAttribute("TotalImpuestosTrasladados"); xAttClass.InnerText = xSelectNodes.Cast<XmlNode>().Sum(n => double.Parse(n.Attributes["Importe"].InnerText, CultureInfo.InvariantCulture)).ToString("0.00", CultureInfo.InvariantCulture); oNodeImpuestos.Attributes.Append(xAttClass);
                         oNodeTotalTraslados = oNodeImpuestos.AppendChild(xDoc.CreateElement(sPrefix, "Traslados", sTestNamespace));
                     }
                     var oNodeTraslado = oNodeTotalTraslados.SelectSingleNode("cfdi:Traslado[@Impuesto='" + xSelectNode.Attributes["Impuesto"].InnerText + "'  and @TasaOCuota='" + xSelectNode.Attributes["TasaOCuota"].InnerText + "']", xNameSpaceManager);
