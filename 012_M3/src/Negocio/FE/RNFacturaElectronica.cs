@@ -368,6 +368,7 @@ namespace M3.Negocio.FE
                                             we7Trace.GetInstance.escribir(0, "GenerarFEAgrupado", "error : M3_UPDATEFEGENERADA" + xResp.OuterXml);
                                             oCmdEjecutar.Transaction.Rollback();
                                             oSQL.closeConnection();
+                                            RegistrarErroresProceso(xResp, ref xDocRegistroErrores, oM3ProcesosAgrupado.IdM3, oEncontrado.IDUbicacion);
                                         }
                                         else
                                         {
@@ -379,6 +380,11 @@ namespace M3.Negocio.FE
                                 }
                             }
 
+                        }
+                        else
+                        {
+                            oCmdEjecutar.Transaction.Rollback();
+                            oSQL.closeConnection();
                         }
                     }
                 }
@@ -573,7 +579,7 @@ namespace M3.Negocio.FE
             {
 
                 // The journal transaction is created on oCmdEjecutar, but desmarcarFEGenerada uses
-                // its own command. Nothing here commits oCmdEjecutar.
+                // its own command. oCmdEjecutar is committed only when both steps succeed.
                 if (oRNM3.GenerarTrxDiarioCancelacionFE(idDiario, oCmdEjecutar, ref xResp))
                 {
                     //desmarcar FEGENERADA
@@ -585,13 +591,21 @@ namespace M3.Negocio.FE
                     xResp.LoadXml("<RESPUESTA><ERROR>1000</ERROR><DESCRIPCION>Error al crear transacción del diario</DESCRIPCION></RESPUESTA>");
                 }
 
+                if (xResp.SelectSingleNode("RESPUESTA/ERROR") != null && xResp.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0")
+                    oCmdEjecutar.Transaction.Commit();
+                else
+                    oCmdEjecutar.Transaction.Rollback();
+
             }
             catch (Exception ex)
             {
+                if (oCmdEjecutar != null && oCmdEjecutar.Transaction != null && oCmdEjecutar.Transaction.Connection != null)
+                    oCmdEjecutar.Transaction.Rollback();
 
                 xResp = new XmlDocument();
                 xResp.LoadXml("<RESPUESTA><ERROR>9999</ERROR><DESCRIPCION>" + ex.Message + "</DESCRIPCION></RESPUESTA>");
             }
+            oSQL.closeConnection();
             return xResp;
         }
 
@@ -648,9 +662,9 @@ namespace M3.Negocio.FE
                         xRespCantTest = cancelarFEsAlSAT(xDocFEIdXEmpresaConfig, xCancelacion, today, sSaveName);
                         if (xRespCantTest.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0")
                         {
-                            // The whole PETICION string, not only the current folio, is passed to
-                            // the unmarking procedure after each accepted request.
-                            xRespCantTest = desmarcarFEGeneradaV2(jParams["PETICION"].ToString());
+                            // Only the current folio is passed to the unmarking procedure after
+                            // each accepted request.
+                            xRespCantTest = desmarcarFEGeneradaV2(folio);
                             we7Trace.GetInstance.escribir(0, "CancelarFE", "desmarque");
                             if (xRespCantTest.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0")
                             {
@@ -979,7 +993,7 @@ namespace M3.Negocio.FE
                 return respuesta;
             }
 
-            respuesta.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" + errorSource + "</DESCRIPCION></RESPUESTA>");
+            respuesta.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" + System.Security.SecurityElement.Escape(errorSource) + "</DESCRIPCION></RESPUESTA>");
             return respuesta;
 
         }
@@ -2030,6 +2044,7 @@ namespace M3.Negocio.FE
             catch (Exception e)
             {
                 we7Trace.GetInstance.escribir(5, "AgruparM3Proceso", "Catch: " + e.Message);
+                throw;
             }
         }
 
