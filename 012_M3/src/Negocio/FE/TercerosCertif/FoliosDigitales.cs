@@ -84,10 +84,10 @@ namespace M3.Negocio.FE.TercerosCertif
             }
             else
             {
-                xDoc.LoadXml("<RESPUESTA><ERROR>20004</ERROR><DESCRIPCION>ERROR generando FE, oClientTimbrado.TimbrarCFDI falló | | .CodigoRespuesta: " +
+                xDoc.LoadXml("<RESPUESTA><ERROR>20004</ERROR><DESCRIPCION>" + System.Security.SecurityElement.Escape("ERROR generando FE, oClientTimbrado.TimbrarCFDI falló | | .CodigoRespuesta: " +
                     oRespuestaTimbrado.CodigoRespuesta + " | .MensajeError: " +
                     oRespuestaTimbrado.MensajeError + " | .MensajeErrorDetallado: " +
-                    oRespuestaTimbrado.MensajeErrorDetallado +
+                    oRespuestaTimbrado.MensajeErrorDetallado) +
                 "</DESCRIPCION></RESPUESTA>");
 
             }
