@@ -90,7 +90,7 @@ namespace M3.Negocio.FE.TercerosCertif
             else
             {
                 xDoc.LoadXml("<RESPUESTA><ERROR>20004</ERROR><DESCRIPCION>ERROR generando FE, Masterdi.TimbrarCFD falló | | .CodigoRespuesta: " +
-                    sMensajeError +
+                    System.Security.SecurityElement.Escape(sMensajeError) +
                 "</DESCRIPCION></RESPUESTA>");
             }
 
