@@ -62,7 +62,7 @@ namespace M3.Negocio.FE
 
 
             XmlDocument xValidacion;
-            GSQL oGSQL;
+            GSQL oGSQL = null;
             long lOrganizacion = 0;
             string sMensaje = "";
             string sNroRef = "";
@@ -75,7 +75,7 @@ namespace M3.Negocio.FE
 
             List<M3Ubicacion> listaMubicaciones = new List<M3Ubicacion>();
             M3Procesos oM3procesos = new M3Procesos();
-            SqlCommand oDBCommand;
+            SqlCommand oDBCommand = null;
             XmlDocument xDocM3Proceso = new XmlDocument();
 
             #region obj
@@ -183,8 +183,8 @@ namespace M3.Negocio.FE
                         else
                         {
                             #region journal
-                            // When oM3procesos is null or ERROR is not "0", the transaction is
-                            // neither committed nor rolled back, and the connection stays open.
+                            // When oM3procesos is null (no pending sales), the transaction is
+                            // rolled back and the connection closed.
                             if (oM3procesos != null)
                             {
 
@@ -225,6 +225,11 @@ namespace M3.Negocio.FE
                                     }
                                 }
                             }
+                            else
+                            {
+                                oDBCommand.Transaction.Rollback();
+                                oGSQL.closeConnection();
+                            }
                             #endregion
                         }
 
@@ -234,8 +239,19 @@ namespace M3.Negocio.FE
             }
             catch (Exception e)
             {
-                // An exception here abandons any open transaction and connection for the current
-                // location.
+                // An exception here rolls back any open transaction and closes the connection for
+                // the current location.
+                try
+                {
+                    if (oDBCommand != null && oDBCommand.Transaction != null && oDBCommand.Transaction.Connection != null)
+                    {
+                        oDBCommand.Transaction.Rollback();
+                        oGSQL.closeConnection();
+                    }
+                }
+                catch (Exception)
+                {
+                }
                 xResult = new XmlDocument();
                 xResult.LoadXml("<RESPUESTA><ERROR>20003</ERROR><DESCRIPCION>" + e.Message + "</DESCRIPCION></RESPUESTA>"); 
             }
