@@ -231,11 +231,10 @@ namespace M3.Negocio.MotorSurtido
                     existeTodoEnUbic = false;
                     xRta = xOperacion;
                 }
-                if (existeTodoEnUbic)
+                if (existeTodoEnUbic && listaProductosUbicArmarSalida.Count > 0)
                 {
-                    // If every line was skipped as short, ubicacion can still hold a value while
-                    // the output list is empty. If no row was ever parsed, ubicacion stays "" and
-                    // Parse throws, which the catch handles.
+                    // At least one line was picked here, so ubicacion holds the location of a
+                    // parsed row.
                     listaM3Procesos.Add(crearProcesoSurtido(listaProductosUbicArmarSalida, double.Parse(ubicacion), oM3Procesos));
                     foreach (M3PEncItems oM3PEncItems in listaProductosUbicArmarSalida)
                     {
