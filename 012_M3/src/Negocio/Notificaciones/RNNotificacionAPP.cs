@@ -235,10 +235,10 @@ namespace M3.Negocio.Notificaciones
                             if (xNode == null) xNode = xCanal.AppendChild(xDoc.CreateElement("FIJOS"));
 
                             if (xNode.Attributes["NOTIFICA"] == null) xNode.Attributes.Append(xDoc.CreateAttribute("NOTIFICA"));
-                            // The emails are concatenated directly onto existing fixed addresses
-                            // with no separator between them, so existing text must already end in
-                            // ";" to stay separable.
-                            xNode.Attributes["NOTIFICA"].InnerText += sConcatenarEmails;
+                            // The emails are appended to existing fixed addresses, with a ";"
+                            // inserted when the existing text does not already end in one.
+                            string sFijos = xNode.Attributes["NOTIFICA"].InnerText;
+                            xNode.Attributes["NOTIFICA"].InnerText += (sFijos != "" && !sFijos.EndsWith(";") ? ";" : "") + sConcatenarEmails;
                         }
                     }
                 }
