@@ -548,6 +548,7 @@ namespace M3.Negocio
                 if (xRtaContabilidad.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0")
                 {
                     xRtaContabilidad =  MarcarCuentasPuente(sIDDiario, oM3Procesos, ref lError, ref sError, oCmdEjecutar, loSQL);
+                    xRespuesta = xRtaContabilidad;
                     if (xRtaContabilidad.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0")
                     {
                         Trace.we7Trace.GetInstance.escribir((int)we7Trace.NIVEL.CICLO, "procesarVentaM3", "Entro if xRtaContabilidad - " + oM3Procesos.IdM3);
