@@ -228,6 +228,7 @@ namespace M3.Negocio
                 }
             }catch (Exception e){
                 respuestaInsert = new XmlDocument();
+                lError = 10002;
                 respuestaInsert.LoadXml("<RESPUESTA><ERROR>10002</ERROR><DESCRIPCION>ERROR NO CONTROLADO EN M3_AddM3Proceso</DESCRIPCION></RESPUESTA>");
 
                 we7Trace.GetInstance.escribir((int)we7Trace.enumNivel.ERROR, "M3_AddM3Proceso", "ERROR: " + e.Message);
@@ -450,6 +451,7 @@ namespace M3.Negocio
             catch
             {
                 respuestaInsert = new XmlDocument();
+                lError = 10002;
                 respuestaInsert.LoadXml("<RESPUESTA><ERROR>10002</ERROR><DESCRIPCION>ERROR NO CONTROLADO EN M3_AddProcesoDetalleItems</DESCRIPCION></RESPUESTA>");
             }
 
@@ -530,6 +532,7 @@ namespace M3.Negocio
             {
                 Trace.we7Trace.GetInstance.escribir((int)we7Trace.enumNivel.ERROR, "M3AU_PImpuestos", "Excepcion: " + oM3Procesos.IdM3 + "-" + oM3PEncItems.IdProducto + "   " + ex.Message);
                 respuestaInsert = new XmlDocument();
+                lError = 10002;
                 respuestaInsert.LoadXml("<RESPUESTA><ERROR>10002</ERROR><DESCRIPCION>ERROR NO CONTROLADO EN M3AU_PImpuestos</DESCRIPCION></RESPUESTA>");
             }
 
