@@ -104,8 +104,8 @@ namespace M3.Negocio
                     // location first.
                     if (oM3_ProcDetalleItems.NombreConcepto.Contains('_') && oM3_ProcDetalleItems.NombreConcepto.Contains("M3SIU"))
                     {
-                        // This routine logs its own exceptions and does not rethrow them, so only
-                        // a nonzero lError set by the SQL call stops the loop here.
+                        // This routine reports its own exceptions through lError, so a nonzero
+                        // lError stops the loop here.
                         M3_AddSaldosItemUb(oM3Procesos, oM3_ProcEncItems, oM3_ProcDetalleItems, oCmdEjecutar
                             , ref lError, ref sError, loSQL);
                         if (lError != 0)
@@ -453,9 +453,9 @@ namespace M3.Negocio
         }
 
         /// <summary>
-        /// Updates the per-location item balance for one detail line. Failures are only traced: an
-        /// exception, including a null command, never leaves this method and does not set lError.
-        /// Callers see a failure only through a nonzero lError from the SQL call.
+        /// Updates the per-location item balance for one detail line. An exception, including a
+        /// null command, never leaves this method; it is traced and reported through lError and
+        /// sError.
         /// </summary>
         private void M3_AddSaldosItemUb(M3Procesos oM3Procesos, M3_ProcEncItems oM3_ProcEncItems,
             M3_ProcDetalle oM3_ProcDetalleItems, SqlCommand oCmdEjecutar, ref long lError, ref string sError, GSQL loSQL)
@@ -528,13 +528,15 @@ namespace M3.Negocio
             catch (Exception exe)
             {
                 we7Trace.GetInstance.escribir(0, "M3_AddSaldosItemUb", "Error: " + exe.Message);
+                lError = 10002;
+                sError = "ERROR NO CONTROLADO M3_AddSaldosItemUb: " + exe.Message;
             }
         }
 
         /// <summary>
         /// Updates per-location balances for all lines of a header in one call. The first line
         /// supplies the memo used by the location rule, plus TMAccion and IdTrxSaldos for the whole
-        /// batch. Exceptions are only traced and never set lError.
+        /// batch. Exceptions are traced and reported through lError and sError.
         /// </summary>
         public void M3_AddSaldosItemUbV2(M3Procesos oM3Procesos, M3_ProcEncItems oM3_ProcEncItems,
             JArray oM3_ProcDetalleItems, SqlCommand oCmdEjecutar, ref long lError, ref string sError, GSQL loSQL)
@@ -609,6 +611,8 @@ namespace M3.Negocio
             catch (Exception exe)
             {
                 we7Trace.GetInstance.escribir(0, "M3_AddSaldosItemUbV2", "Error catch: " + exe.Message);
+                lError = 10002;
+                sError = "ERROR NO CONTROLADO M3_AddSaldosItemUbV2: " + exe.Message;
             }
         }
     }
