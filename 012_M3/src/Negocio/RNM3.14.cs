@@ -120,9 +120,12 @@ namespace M3.Negocio
             {
                 jSalida["Error"] = "999910";
                 we7Trace.GetInstance.escribir(0, "M3_AddSaldosItemUb", "Error: " + e.Message);
-                // With a null command this line throws again from inside the catch, so the caller
-                // sees an exception instead of the error JSON.
-                oCmdEjecutar.Transaction.Rollback();
+                // With a null command there is no transaction to roll back, so only the error JSON
+                // is returned.
+                if (oCmdEjecutar != null)
+                {
+                    oCmdEjecutar.Transaction.Rollback();
+                }
             }
             finally
             {
@@ -205,6 +208,8 @@ namespace M3.Negocio
             catch (Exception e)
             {
                 we7Trace.GetInstance.escribir(0, "M3_AddSaldosXCuenta", "Error: " + e.Message);
+                lError = 10002;
+                sError = e.Message;
             }
 
         }
@@ -259,6 +264,8 @@ namespace M3.Negocio
             catch (Exception e)
             {
                 we7Trace.GetInstance.escribir(0, "M3_AddSaldosXCuenta", "Error: " + e.Message);
+                lError = 10002;
+                sError = e.Message;
             }
 
         }
@@ -375,6 +382,13 @@ namespace M3.Negocio
                 loSQL = new GSQL(gsConexion);
                 oCmdEjecutar = loSQL.crearTransaccion(ref lError, ref sError);
                 isTransaction = false;
+                if (oCmdEjecutar == null)
+                {
+                    loSQL.closeConnection();
+                    oXMLDocumentResult = new XmlDocument();
+                    oXMLDocumentResult.LoadXml("<RESPUESTA><ERROR>10001</ERROR><DESCRIPCION>ERROR, COMANDO TRANSACCIONAL NULL M3_AUListDinamicas</DESCRIPCION></RESPUESTA>");
+                    return oXMLDocumentResult;
+                }
             }
 
             // An empty list still commits an owned transaction and returns success.
