@@ -1067,11 +1067,11 @@ namespace M3.Controllers
                     idM3 = mpOrder.Split('-').GetValue(1).ToString();
                     token = mpOrder.Split('-').GetValue(2).ToString();
                     strXML = "<CENTEROFPAYMENTS>";
-                    strXML += "<reference>" + token + "</reference>";
+                    strXML += "<reference>" + System.Security.SecurityElement.Escape(token) + "</reference>";
                     strXML += "<response>" + sWalletStatus + "</response>";
-                    strXML += "<auth>" + sWalletTransID + "</auth>";
+                    strXML += "<auth>" + System.Security.SecurityElement.Escape(sWalletTransID) + "</auth>";
                     strXML += "<datos_adicionales>";
-                    strXML += "<data><label>IDPROCESO</label><value>" + idM3 + "</value></data>";
+                    strXML += "<data><label>IDPROCESO</label><value>" + System.Security.SecurityElement.Escape(idM3) + "</value></data>";
                     strXML += "</datos_adicionales>";
                     strXML += "</CENTEROFPAYMENTS>";
                     xmlResponseWallet = new XmlDocument();

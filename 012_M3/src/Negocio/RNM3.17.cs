@@ -305,6 +305,7 @@ namespace M3.Negocio
             myCommand.CommandText = sqlQuery;
 
             XmlDocument xresultado = conSQL.sql_SeleccionRegistrosXMLExplicit(myCommand, ref codError, ref msgError, false, false);
+            conSQL.closeConnection();
 
 
             JObject estados;
@@ -547,11 +548,11 @@ namespace M3.Negocio
             sReference = sExternalReference.Split('-').GetValue(2).ToString();
 
             sStringXML = "<CENTEROFPAYMENTS>";
-            sStringXML += "<reference>" + sReference + "</reference>";
+            sStringXML += "<reference>" + System.Security.SecurityElement.Escape(sReference) + "</reference>";
             sStringXML += "<response>" + sResponse + "</response>";
-            sStringXML += "<auth>" + sAutorizacion + "</auth>";
+            sStringXML += "<auth>" + System.Security.SecurityElement.Escape(sAutorizacion) + "</auth>";
             sStringXML += "<datos_adicionales>";
-            sStringXML += "<data><label>IDPROCESO</label><value>" + sIdProceso + "</value></data>";
+            sStringXML += "<data><label>IDPROCESO</label><value>" + System.Security.SecurityElement.Escape(sIdProceso) + "</value></data>";
             sStringXML += "</datos_adicionales>";
             sStringXML += "</CENTEROFPAYMENTS>";
             
