@@ -400,10 +400,10 @@ namespace M3.Negocio
             {
                 foreach (M3PRecepcion recepcion in procesoComplemento.M3PRecepcion)
                 {
-                    // Each appended reception receives the current maximum IdRecepcion, not max+1.
+                    // Each appended reception receives the current maximum IdRecepcion plus one.
                     // Appending to the same list inside the loop means later items see the earlier
                     // ones.
-                    recepcion.IdRecepcion = procesoPrincipal.M3PRecepcion.Count == 0 ? 0 : procesoPrincipal.M3PRecepcion.Max(x => x.IdRecepcion);
+                    recepcion.IdRecepcion = procesoPrincipal.M3PRecepcion.Count == 0 ? 0 : procesoPrincipal.M3PRecepcion.Max(x => x.IdRecepcion) + 1;
                     procesoPrincipal.M3PRecepcion.Add(recepcion);
                 }
             }
