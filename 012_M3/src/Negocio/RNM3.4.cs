@@ -370,6 +370,7 @@ namespace M3.Negocio
                         double cant = 1;
                         foreach (AccionesProceso oAccion in oListAcc)
                         {
+                            if (lngCodErrorUpd != 0 || oXmlRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText != "0") { break; }
                             we7Trace.GetInstance.escribir(Trace.TipoTraza.AtencionMuestra, "RegistroEventoM3", gsIdkatios + "-" + oM3Procesos?.IdM3 + " ProcesamientoAccionM3: " + oAccion.Accion);
                             // Actions run in configured order and the loop stops at the first
                             // failure. The transaction is then rolled back below, undoing the
@@ -430,7 +431,14 @@ namespace M3.Negocio
                                 if (oXmlRRta.SelectSingleNode("/RESPUESTA/TMatrizProceso/@Notifica") != null && oXmlRRta.SelectSingleNode("/RESPUESTA/TMatrizProceso/@Notifica").Value == "1")
                                 {
                                     we7Trace.GetInstance.escribir(Trace.TipoTraza.AtencionMuestra, "RegistroEventoM3", gsIdkatios + "-" + oM3Procesos?.IdM3 + " enviar_correo_registro_eventoM3");
-                                    enviar_correo_registro_eventoM3(oM3Procesos, oXmlRRta);
+                                    try
+                                    {
+                                        enviar_correo_registro_eventoM3(oM3Procesos, oXmlRRta);
+                                    }
+                                    catch (Exception exCorreo)
+                                    {
+                                        we7Trace.GetInstance.escribir(Trace.TipoTraza.AtencionMuestra, "RegistroEventoM3", gsIdkatios + "-" + oM3Procesos?.IdM3 + " Fallo envio de correo: " + exCorreo.Message);
+                                    }
                                 }
                             }
                             catch (Exception ex)
