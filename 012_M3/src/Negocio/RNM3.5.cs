@@ -112,8 +112,7 @@ namespace M3.Negocio
                         // Any error, or any answer other than "0", is treated as an already
                         // existing process: the request is saved to disk as a retransmission and
                         // answered with error 0, so callers see success and no entries are
-                        // created. The transaction opened above is left without commit or rollback
-                        // on this path.
+                        // created. The transaction opened above is rolled back on this path.
                         if (xRespExist.SelectSingleNode("/RESPUESTA/ERROR") != null || xRespExist.SelectSingleNode("RESPUESTA").InnerText != "0")
                         {
                             if (System.Configuration.ConfigurationManager.AppSettings["PathArchivosXIdDiario"] != null)
@@ -133,6 +132,8 @@ namespace M3.Negocio
 
                             Trace.we7Trace.GetInstance.escribir(0, "RegistroEventoM3", gsIdkatios + "-" + oM3Procesos?.IdM3 + " RETRANSMISION");
                             xRespuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>RETRANSMISION</DESCRIPCION></RESPUESTA>");
+                            oCmdEjecutar.Transaction.Rollback();
+                            loSQL.closeConnection();
                             return xRespuesta;
                         }
 
