@@ -143,7 +143,7 @@ namespace M3.Negocio
                     loSQL.SQL_EjecutaSentencia(sSQL, oCmdEjecutar, ref lError, ref sError);
 
                     var adicionales = oAdicionales.Find(x => x.Atributo == "NEW_ROLE_ADIC");
-                    if (adicionales != null)
+                    if (lError == 0 && adicionales != null)
                     {
                         // Each comma-separated value becomes its own PerXTipoAdicionales row,
                         // numbered by contLinRol from 1 in list order. For example "a,@FECHA"
@@ -166,11 +166,15 @@ namespace M3.Negocio
                                 sSQL = "INSERT INTO PerXTipoAdicionales VALUES('" + EscaparValorSql(gsIdkatios) + "','" + EscaparValorSql(oM3Procesos.TDoc) + "','" + EscaparValorSql(oM3Procesos.NDoc) + "','" + EscaparValorSql(roleEntrada) + "','" + contLinRol + "','" + EscaparValorSql(lin) + "')";
                             }
                             loSQL.SQL_EjecutaSentencia(sSQL, oCmdEjecutar, ref lError, ref sError);
+                            if (lError != 0)
+                                break;
                             contLinRol++;
                         }
-                        // The OK response and the person reload are set only when NEW_ROLE_ADIC
-                        // exists. Without it the role row is still inserted, but the response
-                        // document stays empty and the caller's SelectSingleNode on it fails.
+                    }
+                    // The OK response and the person reload are set only when every insert
+                    // reports lError 0; otherwise the SQL error is returned.
+                    if (lError == 0)
+                    {
                         oXRespuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>OK</DESCRIPCION></RESPUESTA>");
 
                         // The cached people list is reloaded after the insert so it includes the
@@ -179,6 +183,10 @@ namespace M3.Negocio
                         string urlCouch = ConfigurationManager.AppSettings["STRCOUCH"].ToString();
                         ConectCouch.CouchPRDV2 oCouch = new ConectCouch.CouchPRDV2(gsIdkatios, urlCouch);
                         sError = oCouch.CargarPersonas(true, loSQL, oCmdEjecutar);
+                    }
+                    else
+                    {
+                        oXRespuesta.LoadXml("<RESPUESTA><ERROR>" + lError + "</ERROR><DESCRIPCION>" + System.Security.SecurityElement.Escape(sError) + "</DESCRIPCION></RESPUESTA>");
                     }
                 }
                 else
@@ -238,12 +246,9 @@ namespace M3.Negocio
 
                             M3PEncFP filtroE = oM3Procesos.lM3PEncFP.Find(x => x.Descripcion.Equals("ANTICIPOS"));
 
-                            // Both assignments search for ANTICIPOS again. The first one renames
-                            // the entry, so the second search only works when more than one
-                            // ANTICIPOS entry exists; otherwise Find returns null. The order of
-                            // these two lines matters.
-                            oM3Procesos.lM3PEncFP.Find(x => x.Descripcion.Equals("ANTICIPOS")).Descripcion = valPagoFiltrado[1];
-                            oM3Procesos.lM3PEncFP.Find(x => x.Descripcion.Equals("ANTICIPOS")).IdTipoPago = int.Parse(valPagoFiltrado[0]);
+                            // Both assignments act on the ANTICIPOS entry found above.
+                            filtroE.Descripcion = valPagoFiltrado[1];
+                            filtroE.IdTipoPago = int.Parse(valPagoFiltrado[0]);
 
                         }
 
