@@ -577,6 +577,11 @@ namespace M3.Negocio
                 Trace.we7Trace.GetInstance.escribir(LogLevel.error, "getDiasFestivos", "Error: " + ex.Message);
                 return jArchivo;
             }
+            finally
+            {
+                if (oCmd != null && oCmd.Transaction != null) oCmd.Transaction.Dispose();
+                if (oCmd != null && oCmd.Connection != null) oCmd.Connection.Close();
+            }
         }
         private XmlDocument ejecutarStored(M3Procesos oM3Procesos, List<AdicAccionesProc> oAdicionales, String accion, SqlCommand oCmdEjecutar, GSQL loSQL, ref long lError, ref string sError)
         {
