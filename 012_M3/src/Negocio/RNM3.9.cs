@@ -63,7 +63,7 @@ namespace M3.Negocio
 						// payments on this process together equal the net total, or when the
 						// balance alone equals it; any other mix is returned as OK without
 						// checking the share.
-						if (valCuenta + valorPagado == valorTotal || valCuenta == valorTotal)
+						if (Convert.ToDecimal(valCuenta) + Convert.ToDecimal(valorPagado) == Convert.ToDecimal(valorTotal) || Convert.ToDecimal(valCuenta) == Convert.ToDecimal(valorTotal))
 						{
 							// PORCENTAJE is a whole-number percentage, so 30 on a net total of
 							// 1000 gives a minimum of 300, and payments summing to 299.99 fail
