@@ -29,7 +29,7 @@ namespace M3.Negocio
         {
             JObject jSalida = new JObject();
             we7Trace.GetInstance.escribir(0, "M3_AddSaldosItemUb", "Entro - " + oM3_ProcEncItems.IdM3);
-            string conexCon = goConectBD.getEmpresaBDat();
+            string conexCon = gsConexion;
             string iResp = "";
             long lError = 0;
             SqlCommand oCmdEjecutar = new SqlCommand();

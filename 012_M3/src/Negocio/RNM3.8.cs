@@ -542,7 +542,7 @@ namespace M3.Negocio
 
             Trace.we7Trace.GetInstance.escribir(LogLevel.informativo,"Entro","Salio");
             JObject jArchivo = new JObject();
-            String lsEmpresa = goConectBD.getEmpresaBDat();
+            String lsEmpresa = gsConexion;
             string sError = "";
             SqlCommand oCmd = new SqlCommand();
             GSQL loSQL = new GSQL(lsEmpresa);

@@ -115,7 +115,7 @@ namespace M3.Negocio
             // Only loans whose process is still open (IDDiarioCierre is null) are matched. FOR XML
             // AUTO names each row element after the alias M3P, which the XPath below relies on. If
             // several rows match, only the first is used.
-            sSql = "select M3P.IdM3,M3P.TMIdProceso from M3Procesos M3P WITH(NOLOCK) ";
+            sSql = "select TOP 1 M3P.IdM3,M3P.TMIdProceso from M3Procesos M3P WITH(NOLOCK) ";
             sSql = sSql + "INNER JOIN M3PDinamicas M3D WITH(NOLOCK) ON M3P.IdLorrinix=M3D.IdLorrinix ";
             sSql = sSql + "AND M3P.TMIdProceso=M3D.TMIdProceso AND M3P.IdM3=M3D.IdM3 AND M3D.Nombre='IdPrestamo' ";
             sSql = sSql + "WHERE M3P.IdLorrinix='" + EscaparValorSql(gsIdkatios) + "' AND M3P.IDDiarioCierre IS NULL AND M3D.Valor='" +
@@ -340,6 +340,10 @@ namespace M3.Negocio
                             inicio = oListEstados.FindIndex(x => x.Estado == xEstadosActuales.SelectSingleNode("/RESPUESTA/row/@Estado").Value && x.SubEstado == xEstadosActuales.SelectSingleNode("/RESPUESTA/row/@SubEstado").Value);
                         }
                     }
+                    if (inicio < 0)
+                    {
+                        inicio = oListEstados.Count;
+                    }
                     
              
                 
@@ -471,7 +475,7 @@ namespace M3.Negocio
             string sDescripcion = "";
             long lError = 0;
             conectBD goConectBD = new conectBD(gsIdkatios);
-            GSQL goGSQL = new GSQL(goConectBD.getEmpresaBDat());
+            GSQL goGSQL = new GSQL(gsConexion);
             try
             {
                 rta =
