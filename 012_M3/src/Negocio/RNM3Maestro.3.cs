@@ -545,6 +545,7 @@ namespace M3.Negocio
 				}
 				else
 				{
+					loSQL.closeConnection();
 					return xmlRespuesta;
 				}
 				loSQL.closeConnection();
@@ -590,6 +591,7 @@ namespace M3.Negocio
 				}
 				else
 				{
+					loSQL.closeConnection();
 					return xmlRespuesta;
 				}
 				loSQL.closeConnection();
@@ -633,6 +635,7 @@ namespace M3.Negocio
 				}
 				else
 				{
+					loSQL.closeConnection();
 					return xmlRespuesta;
 				}
 				loSQL.closeConnection();
@@ -732,6 +735,7 @@ namespace M3.Negocio
 				}
 				else
 				{
+					loSQL.closeConnection();
 					return xmlRespuesta;
 				}
 				loSQL.closeConnection();
@@ -783,6 +787,7 @@ namespace M3.Negocio
 				}
 				else
 				{
+					loSQL.closeConnection();
 					return xmlRespuesta;
 				}
 				loSQL.closeConnection();
