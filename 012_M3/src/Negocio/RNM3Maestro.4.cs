@@ -377,10 +377,11 @@ namespace M3.Negocio
         public XmlDocument addBarCodes(M3CodsXPRD codsxPrd)
         {
             XmlDocument xmlDoc;
+            GSQL oGSQL = null;
 
             try
             {
-                GSQL oGSQL = new GSQL(gsConexion);
+                oGSQL = new GSQL(gsConexion);
                 Int64 lError = 0;
                 string sError = "";
 
@@ -411,9 +412,15 @@ namespace M3.Negocio
                                 "<DESCRIPCION>Operacion realizada exitosamente</DESCRIPCION>" +
                                 "</RESPUESTA>");
                 }
+
+                oGSQL.closeConnection();
             }
             catch (Exception)
             {
+                if (oGSQL != null)
+                {
+                    oGSQL.closeConnection();
+                }
                 xmlDoc = new XmlDocument();
                 xmlDoc.LoadXml("<RESPUESTA>" +
                                "<ERROR>" + 1001 + "</ERROR>" +
@@ -428,13 +435,15 @@ namespace M3.Negocio
         public XmlDocument addPromocion(Models.Promociones.M3ENCPROMO oM3Promo)
         {
             XmlDocument xmlDoc;
+            GSQL oGSQL = null;
+            SqlCommand oCmdEjecutar = null;
             try
             {
-                GSQL oGSQL = new GSQL(gsConexion);
+                oGSQL = new GSQL(gsConexion);
                 Int64 lError = 0;
                 string sError = "";
 
-                SqlCommand oCmdEjecutar = oGSQL.crearTransaccion(ref lError, ref sError);
+                oCmdEjecutar = oGSQL.crearTransaccion(ref lError, ref sError);
 
                 M3_AUM3Promocion(oM3Promo, oCmdEjecutar, oGSQL, ref lError, ref sError);
                 // The tree is written only when the header insert succeeded. Otherwise the code
@@ -503,8 +512,22 @@ namespace M3.Negocio
             }
             catch (Exception ex)
             {
-                // On an exception the transaction is neither committed nor rolled back here. The
-                // response is ERROR 9999 with the exception message.
+                // On an exception the open transaction is rolled back and the connection closed.
+                // The response is ERROR 9999 with the exception message.
+                try
+                {
+                    if (oCmdEjecutar != null && oCmdEjecutar.Transaction != null)
+                    {
+                        oCmdEjecutar.Transaction.Rollback();
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                if (oGSQL != null)
+                {
+                    oGSQL.closeConnection();
+                }
                 xmlDoc = new XmlDocument();
                 xmlDoc.LoadXml("<RESPUESTA>" +
                                "<ERROR>" + 9999 + "</ERROR>" +
