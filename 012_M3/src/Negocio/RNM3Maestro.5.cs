@@ -17,15 +17,17 @@ namespace M3.Negocio
         public  XmlDocument addProducto(Models.Maestro.M3PrdGrp oM3PrdGrp, bool disabledWeb = false)
         {
             XmlDocument loRespuesta;
+            WE8Persistencia.GSQL loSQL = null;
+            SqlCommand oCmdEjecutar = null;
             try
             {
-                WE8Persistencia.GSQL loSQL = new WE8Persistencia.GSQL(gsConexion);
+                loSQL = new WE8Persistencia.GSQL(gsConexion);
                 long lError = 0;
                 string sError = "";
                 // Every step below reuses this one command. The command carries the open
                 // transaction, so each step clears its parameters before setting its own procedure
                 // and values.
-                SqlCommand oCmdEjecutar = loSQL.crearTransaccion(ref lError, ref sError);
+                oCmdEjecutar = loSQL.crearTransaccion(ref lError, ref sError);
 
                 // The family row is written before any item. If SKP1 is empty, this call sets
                 // lError to 9998 and no item is processed.
@@ -233,9 +235,19 @@ namespace M3.Negocio
             }
             catch (Exception ex)
             {
+                try
+                {
+                    if (oCmdEjecutar != null && oCmdEjecutar.Transaction != null) oCmdEjecutar.Transaction.Rollback();
+                }
+                catch { }
+                try
+                {
+                    if (loSQL != null) loSQL.closeConnection();
+                }
+                catch { }
                 loRespuesta = new XmlDocument();
                 // Exceptions that escape the steps are reported as 9999 with the exception
-                // message. In that case neither commit nor rollback is called here.
+                // message. In that case the open transaction is rolled back and the connection closed.
                 loRespuesta.LoadXml("<RESPUESTA><ERROR>9999</ERROR><DESCRIPCION>ERROR NO CONTROLADO addProducto " + ex.Message + "</DESCRIPCION></RESPUESTA>");
                 Trace.we7Trace.GetInstance.escribir(1, "addProducto", "Error en SKP1=" + oM3PrdGrp.SKP1 + " -- " + ex.Message);
             }
