@@ -126,15 +126,17 @@ namespace M3.Negocio
         public XmlDocument M3_AUM3PRDLISTA(M3PrdLista oM3PrdLista)
         {
             XmlDocument docuResp;
+            GSQL loSQL = null;
+            SqlCommand oCmdEjecutar = null;
             try
             {
-                GSQL loSQL = new GSQL(gsConexion);
+                loSQL = new GSQL(gsConexion);
                 long lError = 0;
                 string sError = "";
 
                 // The transaction is opened before any procedure runs, so the list row and all of
                 // its presentations commit or roll back as one unit.
-                SqlCommand oCmdEjecutar = loSQL.crearTransaccion(ref lError, ref sError);
+                oCmdEjecutar = loSQL.crearTransaccion(ref lError, ref sError);
                 M3_AUM3PRDLISTA(oM3PrdLista, oCmdEjecutar, loSQL, ref lError, ref sError);
                 if (lError != 0)
                 {
@@ -148,14 +150,20 @@ namespace M3.Negocio
                     docuResp = new XmlDocument();
                     docuResp.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>Operacion realizada exitosamente</DESCRIPCION></RESPUESTA>");
                 }
-                // The connection is closed only on the normal path. An exception jumps straight to
-                // the catch block and skips this call.
+                // The connection is closed here on the normal path. An exception skips this call,
+                // and the catch block rolls back and closes the connection instead.
                 loSQL.closeConnection();
 
                 return docuResp;
             }
             catch
             {
+                try
+                {
+                    if (oCmdEjecutar != null && oCmdEjecutar.Transaction != null) { oCmdEjecutar.Transaction.Rollback(); }
+                }
+                catch { }
+                if (loSQL != null) { loSQL.closeConnection(); }
                 docuResp = new XmlDocument();
                 docuResp.LoadXml("<RESPUESTA><ERROR>9999</ERROR><DESCRIPCION>ERROR NO CONTROLADO M3_AUM3PRDLISTA</DESCRIPCION></RESPUESTA>");
                 return docuResp;
@@ -262,9 +270,9 @@ namespace M3.Negocio
         }
 
         /// <summary>
-        /// Writes one extra attribute for a SKU and lot inside the caller's transaction. Unlike the
-        /// sibling methods, its catch block does not set lError. A caller that checks only lError
-        /// will not see an exception raised here.
+        /// Writes one extra attribute for a SKU and lot inside the caller's transaction. Like the
+        /// sibling methods, its catch block sets lError to 9999, so a caller that checks only
+        /// lError sees an exception raised here.
         /// </summary>
         public XmlDocument M3_AUM3PGenAdicionales(M3PGenAdicionales oM3PGenAdicionales, System.Data.SqlClient.SqlCommand oCmdEjecutar, GSQL loSQL, ref long lError, ref string sError)
         {
@@ -306,6 +314,8 @@ namespace M3.Negocio
             }
             catch (Exception e)
             {
+                lError = 9999;
+                sError = "ERROR NO CONTROLADO M3_AUM3PGenAdicionales";
                 docuResp = new XmlDocument();
                 docuResp.LoadXml("<RESPUESTA><ERROR>9999</ERROR><DESCRIPCION>ERROR NO CONTROLADO M3_AUM3PGenAdicionales - " + e.Message + "</DESCRIPCION></RESPUESTA>");
                 Trace.we7Trace.GetInstance.escribir(1, "M3_AUM3PGenAdicionales", "CatchError en SKU=" + oM3PGenAdicionales.SKU + " -- " + e.Message);
