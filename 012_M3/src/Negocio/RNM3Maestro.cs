@@ -118,11 +118,6 @@ namespace M3.Negocio
                             "INNER JOIN M3PRDLISTA M3L WITH(NOLOCK) ON M3PRD.IDKATIOS = M3L.IDKATIOS AND M3PRD.SKU = M3L.SKU " +
                             " LEFT JOIN M3PrcPresent M3Pre WITH(NOLOCK) ON M3Pre.IDKATIOS = M3L.IDKATIOS AND M3Pre.SKU = M3L.SKU AND M3L.IDLISTA = M3Pre.IDLISTA ";
 
-                    if(sIDLista != "-1")
-                    {
-                        sQuery += string.Concat("AND M3L.IDLISTA = '", EscaparValorSql(sIDLista), "' ");
-                    }
-
                     if (filtrarInvUbic == "1")
                     {
                         sQuery = string.Concat(sQuery," LEFT JOIN M3SaldosItemUb M3S WITH(NOLOCK) ON M3PRD.IdKatios=M3S.IdKatios AND M3PRD.SKU=M3S.Item AND M3S.Ubicacion='", EscaparValorSql(id_ubicacion), "' AND M3S.CONCEPTO='CANTIDAD' AND CAST(M3S.Valor AS NUMERIC(18,2))>0 " +
@@ -152,6 +147,11 @@ namespace M3.Negocio
                     sQuery = string.Concat(sQuery, "LEFT JOIN M3ExcPrdXUbic M3Exc WITH(NOLOCK) ON M3Exc.IDKatios=M3PRD.IDKATIOS AND M3Exc.IDUbicacion='", EscaparValorSql(id_ubicacion), "' AND M3Exc.SKP1=M3PRD.SKP1 AND (M3Exc.SKP2=M3PRD.SKP2 OR M3Exc.SKP2='*')" +
                         "WHERE M3GRP.estado = 1 AND M3GRP.IDKATIOS=@IDKATIOS AND M3GRP.Tipo!='ECOMMERCE' AND M3Exc.IDKatios IS NULL ");
                     
+                    if(sIDLista != "-1")
+                    {
+                        sQuery += string.Concat("AND M3L.IDLISTA = '", EscaparValorSql(sIDLista), "' ");
+                    }
+
                     if (filtrarInvUbic == "1")
                     {
                         sQuery +=" AND (M3S.IdKatios IS NOT NULL OR ADI.IdKatios IS NOT NULL) ";
@@ -162,7 +162,7 @@ namespace M3.Negocio
 
                     sQuery += "GROUP BY M3GRP.IDKATIOS, M3GRP.SKP1, M3GRP.NOMBRE, M3GRP.TIPO, M3GRP.MARCA ";
 
-                    if (bHuboFiltros && !aplUtimoFiltro)
+                    if (!aplUtimoFiltro)
                     {
                         sQuery += string.Concat(", M3A", (ilFiltro.Count - 1), ".VALOR ");
                     }
