@@ -167,7 +167,7 @@ namespace M3.Negocio
                                 }
                                 else
                                 {
-                                    sWhere = sWhere + " AND  " + lsTablaAlias + "." + CitarColumna(child.Name) + "  BETWEEN '" + DateTime.Parse(fechaInicio.InnerText).ToString("yyyy-MM-dd") + "' AND '" + DateTime.Parse(fechaFin.InnerText).ToString("yyyy-MM-dd") + "' ";
+                                    sWhere = sWhere + " AND  " + lsTablaAlias + "." + CitarColumna(child.Name) + "  BETWEEN '" + DateTime.Parse(fechaInicio.InnerText).ToString("yyyy-MM-dd") + "' AND '" + DateTime.Parse(fechaFin.InnerText).AddDays(1).ToString("yyyy-MM-dd") + "' ";
 
                                 }
                             }
