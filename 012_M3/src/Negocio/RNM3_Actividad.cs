@@ -566,6 +566,7 @@ namespace M3.Negocio
                         documentoSXC = getDocumentoAccionSXC(itemFp, oAdicionales);
                         cuentaSXC = getNombreCuentaAccionSXC(itemFp, oAdicionales);
                         valorSXC = getValorAccionSXC(itemFp, oAdicionales);
+                        bValid = true;
                         // MinValue is optional. When present, a payment whose value is below it is
                         // not recorded.
                         if (oAdicionales.Find(x => x.Atributo == "MinValue") != null && Double.Parse(oAdicionales.Find(x => x.Atributo == "MinValue").Valor) > valorSXC)
