@@ -354,7 +354,7 @@ namespace M3.Negocio.Registro
             */
         public string getValorAdicionalesFuncionArit(string expresion, XmlDocument xProceso)
         {
-            // Expression format: the first token carries the operator as its second character,
+            // Expression format: the first token carries the operator as its last character,
             // then one or more XPaths separated by single spaces. For example, "@[+ //A //B" gives
             // the operator '+', and the result is sum(//A) + sum(//B). An XPath containing a space
             // would split into separate tokens.
@@ -362,7 +362,7 @@ namespace M3.Negocio.Registro
             // Only one operator is read, and it applies left to right to every later token. For
             // '-', "@[- //A //B //C" gives A - B - C. Any other character leaves the value as the
             // first XPath's sum alone.
-            char sOperadorArit = expSplit[0][1];
+            char sOperadorArit = expSplit[0][expSplit[0].Length - 1];
             double dValorOpAri = this.getValorAdicionalesNodeList(expSplit[1], xProceso);
 
             // With only one XPath token, the loop does not run and the result is that token's
