@@ -660,9 +660,16 @@ namespace M3.Negocio
 
                 encReversado.Detalles.Add(detalleReversado);
 
-                // The balance update runs for each detail line, and its result is not checked. A
-                // failure at this point does not set lError, so the reversal carries on.
-                oM3FidelizacionRN.actualizar_saldo_fidelizacion(oM3_ProcEncItems.IdEntidad, valorOrigen * -1, oCmdEjecutar, loSQL, "*");
+                // The balance update runs for each detail line, and its result is checked. A
+                // failure at this point sets lError and stops the loop.
+                XmlDocument xSaldo = oM3FidelizacionRN.actualizar_saldo_fidelizacion(oM3_ProcEncItems.IdEntidad, valorOrigen * -1, oCmdEjecutar, loSQL, "*");
+                XmlNode xErrorSaldo = (xSaldo != null) ? xSaldo.SelectSingleNode("/RESPUESTA/ERROR") : null;
+                if (xErrorSaldo != null && xErrorSaldo.InnerText != "0")
+                {
+                    lError = 9999;
+                    sError = "Error al actualizar el saldo de fidelizacion";
+                    break;
+                }
             }
         }
 
