@@ -360,7 +360,7 @@ namespace M3.Negocio.Ventas
                 if (oM3Det != null)
                     vrValorTrx = double.Parse(oM3Det.Valor);
                 // The split payment list is cloned from the origin once, with values zeroed. The
-                // next item's shares are then written over the old ones, not added.
+                // next item's shares are then added to the old ones.
                 if (oM3ProcesosSplit.lM3PEncFP.Count == 0)
                 {
                     foreach (M3PEncFP oM3EncFP in oM3Procesos.lM3PEncFP)
@@ -399,12 +399,13 @@ namespace M3.Negocio.Ventas
                     it.Valor = encFP.Valor;
                     it.Debito = encFP.Valor;
                     newFP = oM3ProcesosSplit.lM3PEncFP.Find(x => x.ID.ToString() == encFP.ID.ToString());
-                    newFP.Valor = vrValorTrxxVrFP.ToString();
+                    newFP.Valor = (double.Parse(newFP.Valor) + vrValorTrxxVrFP).ToString();
                 }
             }
             catch (Exception ex)
             {
                 we7Trace.GetInstance.escribir(0, "actualizarFormaPagoProcesoSplit", "Catch Error: " + ex.Message);
+                throw;
             }
         }
         public bool validarDiff0(M3PEncItems oM3EncItems)
