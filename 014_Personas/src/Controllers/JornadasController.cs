@@ -41,10 +41,10 @@ namespace Personas.Controllers
             JObject json = rnJorn.jornada(id);
 
 
-            // xRes is a new, empty document, so this check never finds an Error and the result is
-            // always returned with 200.
-            if (xRes["Error"] != null)
-                return BadRequest(xRes["Error"].ToString());
+            // An Error entry in the result is answered with BadRequest; otherwise the result is
+            // returned with 200.
+            if (json != null && json["Error"] != null)
+                return BadRequest(json["Error"].ToString());
 
             return Ok(json);
             
@@ -63,8 +63,8 @@ namespace Personas.Controllers
             ConvertJson conj = new ConvertJson();
             JObject json = rnJorn.jornadas(FI, FF);
 
-            if (xRes["Error"] != null)
-                return BadRequest(xRes["Error"].ToString());
+            if (json != null && json["Error"] != null)
+                return BadRequest(json["Error"].ToString());
 
             return Ok(json);
 
@@ -109,12 +109,12 @@ namespace Personas.Controllers
             RNJornadas rnJorn = new RNJornadas(idLorrinix);
             XmlDocument xRes = new XmlDocument();
             ConvertJson conj = new ConvertJson();
-            // Whatever udpjornadas returns is sent back with 200, because the following check runs
-            // against an empty document.
+            // An Error entry in what udpjornadas returns is answered with BadRequest; otherwise it
+            // is sent back with 200.
             JObject json = rnJorn.udpjornadas(data);
 
-            if (xRes["Error"] != null)
-                return BadRequest(xRes["Error"].ToString());
+            if (json != null && json["Error"] != null)
+                return BadRequest(json["Error"].ToString());
 
             return Ok(json);
         }
