@@ -78,8 +78,7 @@ namespace Personas.Controllers
                     p = jPersona["oPersona"].ToObject<PJuridica>();
                 }
 
-                if (p.Clave.Trim() != string.Empty)
-                    actualizarPassword = true;
+                actualizarPassword = p.Clave.Trim() != string.Empty;
                 xmlRes = mRN.empresa_AddPersonaFondo(p, null, null, actualizarPassword);
                 if (int.Parse(xmlRes.SelectSingleNode("RESPUESTA/ERROR").InnerText) != 0)
                 {
@@ -1113,7 +1112,7 @@ namespace Personas.Controllers
                         objUbic.GsJConfiguracion = "{ \"CupoParcial\" : \" 0 \" }";
                         objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, ((int)idUbic).ToString(), "Dirección", ((string)jParams["Direccion"]).ToString()));
                         objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, ((int)idUbic).ToString(), "Ciudad", ((string)jParams["Ciudad"]).ToString()));
-                        objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, ((int)idUbic).ToString(), "Celular", ((string)jParams["Celular"]).ToString()));
+                        objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, ((int)idUbic).ToString(), "Celular", ((string)jParams["Celular"] ?? (string)jParams["Contacto_Celular"]).ToString()));
 
                         xmlResponse = mRN.AddUbicacionCompleta(objUbic);                        
                         if (xmlResponse.SelectSingleNode("/RESPUESTA/ERROR").InnerText != "0")
