@@ -76,16 +76,16 @@ namespace Personas.Models
         public double PComision { get; set; }
 
         /// <summary>
-        /// A generic List cannot be an XML attribute, so XmlSerializer throws when it builds a
-        /// serializer for this type.
+        /// A generic List cannot be an XML attribute, so the office lists are written as XML
+        /// elements.
         /// </summary>
         [DataMember]
-        [XmlAttribute("OficinasXComercial")]
+        [XmlElement("OficinasXComercial")]
         [JsonProperty(PropertyName = "OficinasXComercial")]
         public List<OficinasXComercial> OficinasXComercial { get; set; }
 
         [DataMember]
-        [XmlAttribute("OficinasXUsuario")]
+        [XmlElement("OficinasXUsuario")]
         [JsonProperty(PropertyName = "OficinasXUsuario")]
         public List<OficinasXUsuario> OficinasXUsuario { get; set; }
     }
