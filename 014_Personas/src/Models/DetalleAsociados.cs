@@ -91,11 +91,10 @@ namespace Personas.Models
         public Boolean gbEstado;
 
         /// <summary>
-        /// An XmlDocument cannot be written as an attribute, so building an XmlSerializer for this
-        /// type fails.
+        /// An XmlDocument cannot be written as an attribute, so it is serialized as an element.
         /// </summary>
         [DataMember()]
-        [XmlAttribute("Adicional")]
+        [XmlElement("Adicional")]
         public XmlDocument Adicional {
             get { return gxAdicionales; }
             set { gxAdicionales = value; }
