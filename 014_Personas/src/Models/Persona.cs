@@ -84,6 +84,7 @@ namespace Personas.Models
             this.Email = sEmail;
             this.ValidMail = sValidMail;
             this.ValidSMS = sValidSMS;
+            this.PerFechaExp = sFechaExp;
             this.NivelEducacion = sNivelEducacion;
             this.PERDocCiudad = sPERDocCiudad;
 
