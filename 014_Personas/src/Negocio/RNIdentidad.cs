@@ -160,8 +160,8 @@ namespace Personas.Negocio
 
             System.Xml.XmlNode goRow = goXML.SelectSingleNode("row");
 
-            string snombres = goRow.Attributes["Nombres"].InnerText.Trim();
-            string Celular = goRow.Attributes["Celular"].InnerText.Trim();
+            string snombres = goRow?.Attributes["Nombres"]?.InnerText.Trim() ?? "";
+            string Celular = goRow?.Attributes["Celular"]?.InnerText.Trim() ?? "";
 
 
             jNombres jn = new jNombres
@@ -220,11 +220,16 @@ namespace Personas.Negocio
 
             System.Xml.XmlNode goRow = goXML.SelectSingleNode("row");
 
+            if (goRow == null || goRow.Attributes["PERFechaExpedicion"] == null)
+            {
+                return jValind.ToString();
+            }
+
             sFecha = goRow.Attributes["PERFechaExpedicion"].InnerText.Trim();
-            sNombres = goRow.Attributes["perNombres"].InnerText.Trim();
-            sApellido = goRow.Attributes["PERApellido1"].InnerText.Trim();
-            schnombres = goRow.Attributes["Nombres"].InnerText.Trim();
-            scCelular = goRow.Attributes["Celular"].InnerText.Trim();
+            sNombres = goRow.Attributes["perNombres"]?.InnerText.Trim() ?? "";
+            sApellido = goRow.Attributes["PERApellido1"]?.InnerText.Trim() ?? "";
+            schnombres = goRow.Attributes["Nombres"]?.InnerText.Trim() ?? "";
+            scCelular = goRow.Attributes["Celular"]?.InnerText.Trim() ?? "";
 
             we7Trace.GetInstance.escribir(0, "EvidenteStep1", "fExpedicion: " + sFecha);
             we7Trace.GetInstance.escribir(0, "EvidenteStep1", "nombres: " + sNombres);
@@ -623,13 +628,12 @@ namespace Personas.Negocio
 
             System.Xml.XmlNode goRow = goXML.SelectSingleNode("row");
 
-            sCelular = goRow.Attributes["Celular"].InnerText.Trim();
-            sEmail = goRow.Attributes["Email"].InnerText.Trim();
-
             ////fin ingresa
 
             try
             {
+                sCelular = goRow.Attributes["Celular"].InnerText.Trim();
+                sEmail = goRow.Attributes["Email"].InnerText.Trim();
                 we7Trace.GetInstance.escribir(0, "linkSignDoc", "Entro IdDoc:" + sTDoc + " sNoDoc: " + sNDoc);
 
                 sLink = ConfigurationManager.AppSettings["urlPortal"] + "G/vident/" + this.gsIdKatios + "/" + sTDoc + "/" + sNDoc + "/" + sProveedor;
