@@ -63,7 +63,7 @@ namespace Personas.Negocio
             }
             catch (Exception err)
             {
-                resPost = JObject.Parse(err.Message);
+                resPost = new JObject(new JProperty("Error", err.Message));
             }
 
             return resPost;
@@ -102,7 +102,7 @@ namespace Personas.Negocio
             }
             catch (Exception err)
             {
-                resPost = JObject.Parse(err.Message);
+                resPost = new JObject(new JProperty("Error", err.Message));
             }
 
             return resPost;
@@ -252,13 +252,18 @@ namespace Personas.Negocio
                     }
                 }
 
+                if (error != 0)
+                {
+                    resPost = new JObject(new JProperty("Error", descError));
+                }
+
             }
             catch (Exception err)
             {
-                resPost = JObject.Parse(err.Message);
+                resPost = new JObject(new JProperty("Error", err.Message));
             }
 
-            // When every statement has been issued, this returns an empty object.
+            // When every statement has succeeded, this returns an empty object.
             return resPost;
         }
 
