@@ -66,9 +66,8 @@ namespace Personas.Negocio
                         item.IdKey = oPersona.KeySMS;
 
                     // auPContactoTrx swallows its own exceptions and returns null, so failure is
-                    // detected only through lError.
-                    auPContactoTrx(item, oPersona, ref oCmdEjecutar, ref loSQL, ref lError, ref sError);
-                    if (lError != 0)
+                    // detected through the null result or lError.
+                    if (auPContactoTrx(item, oPersona, ref oCmdEjecutar, ref loSQL, ref lError, ref sError) == null || lError != 0)
                         throw new Exception("Error a insertar en PContacto");
                 }
 
@@ -112,8 +111,8 @@ namespace Personas.Negocio
 
         /// <summary>
         /// Runs SP_ADDCapturasDPersonas on a caller-owned command and transaction; it neither
-        /// commits nor closes. lError and sError are passed by value, so the caller never sees the
-        /// outcome and the built response is discarded.
+        /// commits nor closes. lError and sError are passed by value, so failures are raised to the
+        /// caller as exceptions and the built response is discarded.
         /// </summary>
         public void RegistrarCapturasPersonas(SqlCommand oCmdEjecutar, WE8Persistencia.GSQL loSQL, long lError, string sError, string sTDoc, string sNDoc, string sIdCaptura, string sValor)
         {
@@ -150,6 +149,7 @@ namespace Personas.Negocio
                                      "<DESCRIPCION>" + sError + "</DESCRIPCION>" +
                                       "</RESPUESTA>");
                     we7Trace.GetInstance.escribir(0, "RegistrarCapturasPersonas", "Error: " + sError);
+                    throw new Exception(sError);
                 }
             }
             catch (Exception EXC)
@@ -158,6 +158,7 @@ namespace Personas.Negocio
                                      "<ERROR>" + EXC.Message + "</ERROR>" +
                                       "</RESPUESTA>");
                 we7Trace.GetInstance.escribir(0, "RegistrarCapturasPersonas", "Error: " + EXC.Message);
+                throw;
             }
         }
 
