@@ -603,9 +603,14 @@ namespace Personas.Negocio
                     // to the procedure as "".
                     if (oReferencia.Telefono != "")
                     {
-                        // lError is not checked after each call, so a failed procedure does not
-                        // stop the loop or prevent the commit. Only a thrown exception rolls back.
+                        // lError is checked after each call, so a failed procedure stops the loop
+                        // and rolls back.
                         auReferenciaDesdeContactos(oReferencia, ref oCmdEjecutar, ref loSQL, ref lError, ref sError);
+
+                        if (lError != 0)
+                        {
+                            throw new Exception("Error a insertar en Referencia");
+                        }
                     }
                 }
 
