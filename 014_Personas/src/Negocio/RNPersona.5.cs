@@ -38,6 +38,7 @@ namespace Personas.Negocio
             pr = cmd.Parameters.Add("@TDOC", SqlDbType.VarChar); pr.Value = sTdoc;
 
             oXmlDocument = oSQL.sql_SeleccionRegistrosXMLExplicit(cmd, ref lCodigo, ref sMensaje, false, false);
+            oSQL.closeConnection();
 
             return oXmlDocument;
         }
@@ -62,7 +63,6 @@ namespace Personas.Negocio
 
                 if (loSQL == null)
                 {
-                    blEjecuto = false;
                     loSQL = new GSQL(gsConexion);
                 }
 
