@@ -122,7 +122,7 @@ namespace Personas.Negocio
                 oUsuarioSistema.NDOC = oPersona.NoDoc;
                 oUsuarioSistema.NOMBREPERFIL = perfil;
                 oUsuarioSistema.PERMENU = perfil + "MENU";
-                oUsuarioSistema.PERPROCESOS = perfil + "MENU";
+                oUsuarioSistema.PERPROCESOS = perfil + "PROCESOS";
                 oUsuarioSistema.Estado = 1;
 
                 RNRespuesta = empresa_AddPersonaFondo(oPersona, oCmdEjecutar, oSQL,true);
@@ -147,6 +147,8 @@ namespace Personas.Negocio
             {
                 RNRespuesta = new XmlDocument();
                 RNRespuesta.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>El correo/Celular esta asociado a otra persona</DESCRIPCION></RESPUESTA>");
+                oCmdEjecutar.Transaction.Rollback();
+                oSQL.closeConnection();
             }
 
             return RNRespuesta;
@@ -381,6 +383,7 @@ namespace Personas.Negocio
                     foreach (OficinasXComercial oOficinaXComercial in oComercial.OficinasXComercial)
                     {
                         jObject = addOficinaXComercial(oOficinaXComercial, oCmdEjecutar, loSQL);
+                        if (jObject["Error"] != null) break;
                     }
 
                     if (jObject["Error"] == null)
@@ -388,6 +391,7 @@ namespace Personas.Negocio
                         foreach (OficinasXUsuario oOficinaXUsuario in oComercial.OficinasXUsuario)
                         {
                             jObject = addOficinasXUsuario(oOficinaXUsuario, oCmdEjecutar, loSQL);
+                            if (jObject["Error"] != null) break;
                         }
 
                         if (jObject["Error"] == null)
