@@ -233,6 +233,8 @@ namespace Personas.Negocio
             }
             catch (Exception ex)
             {
+                loRet = new XmlDocument();
+                loRet.LoadXml("<RESPUESTA><ERROR></ERROR><DESCRIPCION></DESCRIPCION></RESPUESTA>");
                 loRet.SelectSingleNode("RESPUESTA/ERROR").InnerText = "1000";
                 loRet.SelectSingleNode("RESPUESTA/DESCRIPCION").InnerText = ex.Message;
             }
@@ -274,11 +276,14 @@ namespace Personas.Negocio
 
                 loRet = loSQL.sql_SeleccionRegistrosXMLExplicit(loCmd, ref Error, ref sError, false, false);
                 Trace.we7Trace.GetInstance.escribir(0, "verificarCorreo", "Salió, sError: " + sError);
+                loSQL.closeConnection();
                 return loRet;
             }
             catch (Exception ex)
             {
                 Trace.we7Trace.GetInstance.escribir(0, "verificarCorreo", "Salió Error: " + ex.Message);
+                loSQL.closeConnection();
+                loRet = new XmlDocument();
                 loRet.LoadXml("<RESPUESTA><ERROR>10005</ERROR><DESCRIPCION>ERROR EJECUTANDO SENTENCIA</DESCRIPCION></RESPUESTA>");
                 return loRet;
             }
@@ -318,11 +323,14 @@ namespace Personas.Negocio
 
                 loRet = loSQL.sql_SeleccionRegistrosXMLExplicit(loCmd, ref Error, ref sError, false, false);
                 Trace.we7Trace.GetInstance.escribir(0, "verificarCorreo", "Salió, sError: " + sError);
+                loSQL.closeConnection();
                 return loRet;
             }
             catch (Exception ex)
             {
                 Trace.we7Trace.GetInstance.escribir(0, "verificarCorreo", "Salió Error: " + ex.Message);
+                loSQL.closeConnection();
+                loRet = new XmlDocument();
                 loRet.LoadXml("<RESPUESTA><ERROR>10005</ERROR><DESCRIPCION>ERROR EJECUTANDO SENTENCIA</DESCRIPCION></RESPUESTA>");
                 return loRet;
             }
@@ -368,11 +376,13 @@ namespace Personas.Negocio
                 // place, so any value outside those codes means failure.
                 string sRet = loSQL.sql_valorSPQuery(loCmd, ref Error, ref sError);
                 Trace.we7Trace.GetInstance.escribir(0, "verificaCelularUsuariosSistema", "Salió, sError: " + sError);
+                loSQL.closeConnection();
                 return sRet;
             }
             catch (Exception ex)
             {
                 Trace.we7Trace.GetInstance.escribir(0, "verificaCelularUsuariosSistema", "Salió Error: " + ex.Message);
+                loSQL.closeConnection();
                 return ex.Message;
             }
         }
@@ -427,11 +437,13 @@ namespace Personas.Negocio
                 // in its place.
                 string sRet = loSQL.sql_valorSPQuery(loCmd, ref Error, ref sError);
                 Trace.we7Trace.GetInstance.escribir(0, "verificarPContacto", "Salió, sError: " + sError);
+                loSQL.closeConnection();
                 return sRet;
             }
             catch (Exception ex)
             {
                 Trace.we7Trace.GetInstance.escribir(0, "verificarPContacto", "Salió Error: " + ex.Message);
+                loSQL.closeConnection();
                 return ex.Message;
             }
         }
@@ -602,6 +614,7 @@ namespace Personas.Negocio
                     tipo.TDoc = oPersona.TipoDoc;
                     tipo.NDoc = oPersona.NoDoc;
                     addPerXTipo(tipo, ref oCmdEjecutar, ref loSQL, ref Error, ref sError);
+                    if (Error != 0) { throw new Exception("Error a insertar en PerXTipo: " + sError); }
                 }
                 foreach (PContacto item in oPersona.PContactoList)
                 {
@@ -615,8 +628,7 @@ namespace Personas.Negocio
                     {
                         item.IdKey = oPersona.KeySMS;
                     }
-                    auPContactoTrx(item, oPersona, ref oCmdEjecutar, ref loSQL, ref Error, ref sError, false);
-                    if (Error != 0) { throw new Exception("Error a insertar en PContacto: " + sError); }
+                    if (auPContactoTrx(item, oPersona, ref oCmdEjecutar, ref loSQL, ref Error, ref sError, false) == null || Error != 0) { throw new Exception("Error a insertar en PContacto: " + sError); }
                 }
                 // A system user is created only when one is present and has a profile name other
                 // than "".
@@ -626,6 +638,7 @@ namespace Personas.Negocio
                     oPersona.UsuarioSistema.TDOC = oPersona.TipoDoc;
                     oPersona.UsuarioSistema.NDOC = oPersona.NoDoc;
                     addUsuarioSistema(oPersona.UsuarioSistema, oCmdEjecutar, loSQL, ref Error, ref sError);
+                    if (Error != 0) { throw new Exception("Error a insertar en UsuarioSistema: " + sError); }
                 }
 
                 if (lbCloseConection2)
@@ -741,12 +754,13 @@ namespace Personas.Negocio
             XmlDocument loRet = new XmlDocument();
             XmlDocument docTemp = new XmlDocument();
             bool lbCloseConection1 = true;
+            bool lbCloseConection2 = true;
 
-            // The flag only starts false when this method creates the connection or transaction.
-            // Commit and rollback below run every time regardless of the flag, so a transaction
-            // passed in by a caller also ends here.
+            // Each flag is set false only when this method creates the connection or transaction.
+            // Commit and rollback below run only for a transaction created here, and the
+            // connection is closed only when it was created here.
             if (loSQL == null) { lbCloseConection1 = false; loSQL = new GSQL(gsConexion); }
-            if (oCmdEjecutar == null) { lbCloseConection1 = false; oCmdEjecutar = loSQL.crearTransaccion(ref Error, ref sError); }
+            if (oCmdEjecutar == null) { lbCloseConection2 = false; oCmdEjecutar = loSQL.crearTransaccion(ref Error, ref sError); }
             try
             {
                 //AddUbicacion
@@ -774,14 +788,15 @@ namespace Personas.Negocio
 
                 Trace.we7Trace.GetInstance.escribir(1, "AddUbicacionCompleta", "Salió");
                 loRet.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>OK</DESCRIPCION></RESPUESTA>");
-                oCmdEjecutar.Transaction.Commit();
+                if (!lbCloseConection2) oCmdEjecutar.Transaction.Commit();
+                if (!lbCloseConection1) loSQL.closeConnection();
                 return loRet;
             }
             catch (Exception ex)
             {
                 Trace.we7Trace.GetInstance.escribir(1, "AddUbicacionCompleta", "Error: " + ex.Message + " - " + sError);
-                oCmdEjecutar.Transaction.Rollback();
-                loSQL.closeConnection();
+                if (!lbCloseConection2) oCmdEjecutar.Transaction.Rollback();
+                if (!lbCloseConection1) loSQL.closeConnection();
                 loRet.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" + Error.ToString() + ex.Message + "</DESCRIPCION></RESPUESTA>");
                 return loRet;
             }
