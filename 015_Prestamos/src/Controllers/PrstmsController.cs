@@ -366,7 +366,7 @@ namespace Prestamos.Controllers
 
 
         [HttpPost]
-        [Route("prestamo_simulacion/sIdKatios/sUsuarioActivo")]
+        [Route("prestamo_simulacion/{sIdKatios}/{sUsuarioActivo}")]
         [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
         public string prestamo_simulacion([FromUri] string sIdKatios,
             [FromUri] string sUsuarioActivo,
