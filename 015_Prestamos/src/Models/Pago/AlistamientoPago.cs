@@ -38,7 +38,7 @@ namespace Prestamos.Models.Pago
         [XmlAttribute("ValorPago")]
         public double ValorPago { get; set; }
         [DataMember]
-        [XmlAttribute("oCuentas")]
+        [XmlArray("oCuentas")]
         public List<CuentasAlisPago> oCuentas { get; set; }
         [DataMember]
         [XmlAttribute("TDocUsuarioActivo")]
