@@ -25,9 +25,10 @@ namespace Prestamos.Models
         #region Propiedades
 
         /// <summary>
-        /// Unlike the other properties, Inicio has no DataMember, so the data contract serializer
-        /// leaves it out; only the XML serializer emits it.
+        /// Like the other properties, Inicio is emitted by both the data contract serializer
+        /// and the XML serializer.
         /// </summary>
+        [DataMember]
         [XmlAttribute("INICIO")]
         public Int32 Inicio
         {
