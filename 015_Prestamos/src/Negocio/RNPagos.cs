@@ -142,6 +142,10 @@ namespace Prestamos.Negocio
                     oResultado.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>");
                 }
             } catch (Exception ex) {
+                try {
+                    scTransacion.Transaction.Rollback();
+                } catch (Exception) { }
+                goSQL.closeConnection();
                 oResultado.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" + ex.Message + "</DESCRIPCION></RESPUESTA>");
             }
 
