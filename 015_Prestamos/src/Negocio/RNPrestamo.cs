@@ -207,9 +207,9 @@ namespace Prestamos.Negocio
 
                 if (xXMLCC.SelectSingleNode("DEFINICION/DESEMBOLSO/CUENTAS/@VENDER") != null)
                 {
-                    // Existence is checked on CUENTAS/@VENDER, but the value is read from
-                    // DESEMBOLSO/@VENDER, so both attributes must be present.
-                    consulta = xXMLCC.SelectSingleNode("DEFINICION/DESEMBOLSO/@VENDER").InnerText;
+                    // The value is read from CUENTAS/@VENDER, the same attribute whose existence
+                    // is checked.
+                    consulta = xXMLCC.SelectSingleNode("DEFINICION/DESEMBOLSO/CUENTAS/@VENDER").InnerText;
                 }
             }
             return consulta;
@@ -1772,7 +1772,7 @@ namespace Prestamos.Negocio
                         oDiario.actualizarDato1Diario(oCmdEjecutar, Ctivo, sIdDiario);
                         Trace.we7Trace.GetInstance.escribir(0, "procesarGenCXPCXC ", "procesarGenCXPCXC Termina aplicación contabilidad");
                     }
-                    catch (Exception e) { Trace.we7Trace.GetInstance.escribir(0, "procesarGenCXPCXC ", "procesarGenCXPCXC Error " + e.Message); }
+                    catch (Exception e) { Trace.we7Trace.GetInstance.escribir(0, "procesarGenCXPCXC ", "procesarGenCXPCXC Error " + e.Message); throw; }
                 }
                 else
                 { Trace.we7Trace.GetInstance.escribir(0, "procesarGenCXPCXC ", "procesarGenCXPCXC No hay configuración de contabilidad para GENERACIONCXPCXC tipo " + sTipoCxPCxC + " en TRXS de Productosxfondo"); }
@@ -1943,6 +1943,21 @@ namespace Prestamos.Negocio
                         }
                         //-Campos de estructura Fin
 
+                        try
+                        {
+                            // SP_DELPrstmscc runs before the inserts below, on the same
+                            // transaction.
+                            oCmdEjecutar.Parameters.Clear();
+                            oCmdEjecutar.CommandType = CommandType.StoredProcedure;
+                            oCmdEjecutar.CommandText = "SP_DELPrstmscc";
+                            oParam = oCmdEjecutar.Parameters.Add("@IdLorrinix", SqlDbType.VarChar);
+                            oParam.Value = gsIdLorrinix;
+                            oParam = oCmdEjecutar.Parameters.Add("@IdPrestamo", SqlDbType.Decimal);
+                            oParam.Value = sIdPrestamo;
+                            oSQL.sql_EjecutaSPQuery(oCmdEjecutar, ref lError, ref sError);
+                        }
+                        catch (Exception) { }
+
                         //-- Insertar en Prstms CC
                         try
                         {
@@ -2061,21 +2076,7 @@ namespace Prestamos.Negocio
                                 }
                             }
                         }
-                        catch (Exception) { }
-                        try
-                        {
-                            // SP_DELPrstmscc runs after the inserts above, on the same
-                            // transaction.
-                            oCmdEjecutar.Parameters.Clear();
-                            oCmdEjecutar.CommandType = CommandType.StoredProcedure;
-                            oCmdEjecutar.CommandText = "SP_DELPrstmscc";
-                            oParam = oCmdEjecutar.Parameters.Add("@IdLorrinix", SqlDbType.VarChar);
-                            oParam.Value = gsIdLorrinix;
-                            oParam = oCmdEjecutar.Parameters.Add("@IdPrestamo", SqlDbType.Decimal);
-                            oParam.Value = sIdPrestamo;
-                            oSQL.sql_EjecutaSPQuery(oCmdEjecutar, ref lError, ref sError);
-                        }
-                        catch (Exception) { }
+                        catch (Exception) { throw; }
                     }
                 }
                 catch (Exception e)
@@ -2728,11 +2729,11 @@ namespace Prestamos.Negocio
             {
                 sXMLSolidarios = sXMLSolidarios +
                     "<Row>" +
-                        "<TipoDoc>" + jRow["TDoc"].ToString() + "</TipoDoc>" +
-                        "<Documento>" + jRow["NDoc"].ToString() + "</Documento>" +
-                        "<IdUsuario>" + jRow["NDoc"].ToString() + "</IdUsuario>" +
-                        "<Tipo>" + jRow["Tipo"].ToString() + "</Tipo>" +
-                        "<Nombre>" + jRow["Nombre"].ToString() + "</Nombre>" +
+                        "<TipoDoc>" + System.Security.SecurityElement.Escape(jRow["TDoc"].ToString()) + "</TipoDoc>" +
+                        "<Documento>" + System.Security.SecurityElement.Escape(jRow["NDoc"].ToString()) + "</Documento>" +
+                        "<IdUsuario>" + System.Security.SecurityElement.Escape(jRow["NDoc"].ToString()) + "</IdUsuario>" +
+                        "<Tipo>" + System.Security.SecurityElement.Escape(jRow["Tipo"].ToString()) + "</Tipo>" +
+                        "<Nombre>" + System.Security.SecurityElement.Escape(jRow["Nombre"].ToString()) + "</Nombre>" +
                         "<CiuDocumento />" +
                         "<Edad>0</Edad>" +
                     "</Row>";
