@@ -345,6 +345,7 @@ namespace Prestamos.Negocio
                 if (lError == 0)
                 {
                     CRUDInstruccionGiroSolicitud(oSolicitud, oSQlCommand, ref lError, ref sError);
+                    if (lError != 0) xRptaTrx.LoadXml("<RESPUESTA><ERROR>" + lError + "</ERROR><DESCRIPCION>" + sError + "</DESCRIPCION></RESPUESTA>");
                 }
 
                 if (lError == 0)
@@ -673,6 +674,11 @@ namespace Prestamos.Negocio
                 if (xRpta.SelectSingleNode("/RESPUESTA/ERROR") != null && xRpta.SelectSingleNode("/RESPUESTA/ERROR").InnerText == "0")
                 {
                     CRUDInstruccionGiroSolicitud(oSolicitud, oSQlCommand, ref lError, ref sError);
+                    if (lError != 0) xRpta.LoadXml("<RESPUESTA><ERROR>" + lError + "</ERROR><DESCRIPCION>" + sError + "</DESCRIPCION></RESPUESTA>");
+                }
+                else
+                {
+                    lError = 1;
                 }
 
                 if (lError == 0)
@@ -810,7 +816,7 @@ namespace Prestamos.Negocio
                 msgOrigen = msgOrigen + "<ORIGEN>";
                 msgOrigen += "<Empresa>";
                 msgOrigen += "<IdUsuario>" + isIdkatios + "</IdUsuario>";
-                msgOrigen += "<Nombre>" + oPJuridcaEmpresa.Nombre.Trim() + "</Nombre>";
+                msgOrigen += "<Nombre>" + System.Security.SecurityElement.Escape(oPJuridcaEmpresa.Nombre.Trim()) + "</Nombre>";
                 msgOrigen += "<Documento>" + sIDEmpresa.Trim() + "</Documento>";
                 msgOrigen += "<DocTipo>" + oPJuridcaEmpresa.TipoDoc.Trim() + "</DocTipo>";
                 msgOrigen += "<DocCiudad>" + oPJuridcaEmpresa.DDocDane.Trim() + "</DocCiudad>";
@@ -822,7 +828,7 @@ namespace Prestamos.Negocio
                 oPNaturalRepresentante = empresa_getPersonaNGeneral("1-" + sIdRepresentante, isIdkatios);
                 msgOrigen += "<Representante>";
                 msgOrigen += "<IdUsuario>" + sIdRepresentante + "</IdUsuario>";
-                msgOrigen += "<Nombre>" + oPNaturalRepresentante.Nombre.Trim() + "</Nombre>";
+                msgOrigen += "<Nombre>" + System.Security.SecurityElement.Escape(oPNaturalRepresentante.Nombre.Trim()) + "</Nombre>";
                 msgOrigen += "<Documento>" + sIdRepresentante.Trim() + "</Documento>";
                 msgOrigen += "<DocTipo>" + oPNaturalRepresentante.TipoDoc.Trim() + "</DocTipo>";
                 msgOrigen += "<DocCiudad>" + oPNaturalRepresentante.DDocDane.Trim() + "</DocCiudad>";
@@ -840,7 +846,7 @@ namespace Prestamos.Negocio
                         oPNaturalComercial = empresa_getPersonaNGeneral(sComercial, isIdkatios);
                         msgOrigen += "<Comercial>";
                         msgOrigen += "<IdUsuario>" + sComercial.Split('-').GetValue(1) + "</IdUsuario>";
-                        msgOrigen += "<Nombre>" + oPNaturalComercial.Nombre.Trim() + "</Nombre>";
+                        msgOrigen += "<Nombre>" + System.Security.SecurityElement.Escape(oPNaturalComercial.Nombre.Trim()) + "</Nombre>";
                         msgOrigen += "<Documento>" + sComercial.Split('-').GetValue(1).ToString().Trim() + "</Documento>";
                         msgOrigen += "<DocTipo>" + oPNaturalComercial.TipoDoc.Trim() + "</DocTipo>";
                         msgOrigen += "<DocCiudad>" + oPNaturalComercial.DDocDane.Trim() + "</DocCiudad>";
@@ -853,7 +859,7 @@ namespace Prestamos.Negocio
                         oPJuridcaComercial = empresa_getPersonaJGeneral(sComercial, isIdkatios);
                         msgOrigen += "<Comercial>";
                         msgOrigen += "<IdUsuario>" + sComercial.Split('-').GetValue(1) + "</IdUsuario>";
-                        msgOrigen += "<Nombre>" + oPJuridcaComercial.Nombre.Trim() + "</Nombre>";
+                        msgOrigen += "<Nombre>" + System.Security.SecurityElement.Escape(oPJuridcaComercial.Nombre.Trim()) + "</Nombre>";
                         msgOrigen += "<Documento>" + sComercial.Split('-').GetValue(1).ToString().Trim() + "</Documento>";
                         msgOrigen += "<DocTipo>" + oPJuridcaComercial.TipoDoc.Trim() + "</DocTipo>";
                         msgOrigen += "<DocCiudad>" + oPJuridcaComercial.DDocDane.Trim() + "</DocCiudad>";
@@ -867,7 +873,7 @@ namespace Prestamos.Negocio
                 oPNaturalUActivo = empresa_getPersonaNGeneral("1-" + isUsuarioActivo, isIdkatios);
                 msgOrigen += "<UActivo>";
                 msgOrigen += "<IdUsuario>" + isUsuarioActivo + "</IdUsuario>";
-                msgOrigen += "<Nombre>" + oPNaturalUActivo.Nombre.Trim() + "</Nombre>";
+                msgOrigen += "<Nombre>" + System.Security.SecurityElement.Escape(oPNaturalUActivo.Nombre.Trim()) + "</Nombre>";
                 msgOrigen += "<Documento>" + isUsuarioActivo.Trim() + "</Documento>";
                 msgOrigen += "<DocTipo>" + oPNaturalUActivo.TipoDoc.Trim() + "</DocTipo>";
                 msgOrigen += "<DocCiudad>" + oPNaturalUActivo.DDocDane.Trim() + "</DocCiudad>";
