@@ -335,6 +335,8 @@ namespace Prestamos.Negocio.Simulador
             catch (Exception e)
             {
                 Console.WriteLine("Error: {0}", e.Message);
+                lError = 10002;
+                sError = e.Message;
                 bOk = false;
             }
 
