@@ -1,4 +1,5 @@
 using System;
+using System.Net;
 using System.Net.Http;
 using System.Web;
 using System.Web.Http;
@@ -89,6 +90,12 @@ namespace ServGenerales.Controllers
                                                     "1",
                                                     "",
                                                     "0");
+
+            XmlNode nodoError = xmlRespuesta == null ? null : xmlRespuesta.SelectSingleNode("/RESPUESTA/ERROR");
+            if (nodoError != null && nodoError.InnerText != "0")
+            {
+                throw new HttpResponseException(HttpStatusCode.BadRequest);
+            }
 
             return "OK";
         }
