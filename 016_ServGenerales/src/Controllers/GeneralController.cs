@@ -506,7 +506,7 @@ namespace ServGenerales.Controllers
 
             result = negocio.getCapturasXEstado(req);
             if (result == null)
-                return BadRequest(result["error"].ToString());
+                return BadRequest("Error sin especficar.");
             else
                 return Ok(result);
         }
@@ -1239,7 +1239,7 @@ namespace ServGenerales.Controllers
             {
                 if(format.ToUpper() == "XML")
                 {
-                    if (bool.TryParse(req.Params["isFront"].ToString(), out isFront) && isFront)
+                    if (bool.TryParse(req.Params["isFront"], out isFront) && isFront)
                     {
                         return Ok(result.OuterXml);
                     } else
@@ -1250,7 +1250,7 @@ namespace ServGenerales.Controllers
                 } else
                 {
 
-                    if (bool.TryParse(req.Params["isFront"].ToString(), out isFront) && isFront)
+                    if (bool.TryParse(req.Params["isFront"], out isFront) && isFront)
                     {
                         return Ok(convertJson.convertXMLToJson(result));
                     } else
@@ -1461,7 +1461,7 @@ namespace ServGenerales.Controllers
             int random = aleatorio.Next(0, 1000);
             string json = jParams["json"].ToString();
             string mrt = jParams["mrt"].ToString();
-            string nameFile = ConfigurationManager.AppSettings["pathBase"] + "/TEMP/reporte" + random + ".pdf";
+            string nameFile = ConfigurationManager.AppSettings["pathBase"] + "/TEMP/reporte" + random + "_" + Guid.NewGuid().ToString("N") + ".pdf";
             ConvertJson convertJson = new ConvertJson();
             rNStimulsoft = new RNStimulsoft(idLorrinix);
             result = rNStimulsoft.generateReportFromSources(json,mrt,nameFile, true);
