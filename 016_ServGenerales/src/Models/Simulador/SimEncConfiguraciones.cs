@@ -46,7 +46,7 @@ namespace ServGenerales.Models.Simulador
         public SimEncConfiguraciones cargarDesdeXML(XmlDocument xData)
         {
             SimEncConfiguraciones sEC = new SimEncConfiguraciones();
-            using (var stream = new System.IO.MemoryStream(Encoding.UTF8.GetBytes(xData.OuterXml)))
+            using (var stream = new System.IO.StringReader(xData.OuterXml))
             {
                 XmlSerializer xmlSerializer = new XmlSerializer(sEC.GetType());
                 sEC = (SimEncConfiguraciones)xmlSerializer.Deserialize(stream);
