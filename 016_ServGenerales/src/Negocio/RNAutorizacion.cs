@@ -77,11 +77,26 @@ namespace ServGenerales.Negocio
             {
                 goBD = new GSQL(gsConexion);
                 goComando = goBD.crearTransaccion(ref updateRegs, ref gsIdSQL);
+                try
+                {
                 // Reference text is TDOC and NDOC joined by a dash, for example "CC-123"; if both
                 // are missing it is just "-".
                 concResult = goRNTrx.crearTransaccionDiario(gsIdTrxAUTH,0,(sTDoc+'-'+sNdoc),trxName,"6901","", "", 
                     goComando,bsAccion, sIdDiario, trxName,"",sTDoc,sNdoc,"", sMsj, sNombreAsociado, "<CATEGORIAS></CATEGORIAS>",
                     sUbic,"","");
+                }
+                catch
+                {
+                    try
+                    {
+                        goComando.Transaction.Rollback();
+                    }
+                    finally
+                    {
+                        goBD.closeConnection();
+                    }
+                    throw;
+                }
                 
 
                 if (concResult.SelectSingleNode("/RESPUESTA/ERROR") != null)
