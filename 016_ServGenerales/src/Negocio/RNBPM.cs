@@ -933,6 +933,7 @@ namespace ServGenerales.Negocio
             }
             catch
             {
+                lError = lError == 0 ? 9999 : lError;
                 xmlTrxsPpal.LoadXml("<RESPUESTA><ERROR>9999</ERROR><DESCRIPCION>" + "ERROR NO CONTROLADO GetIdTrxPPalByName" + "</DESCRIPCION></RESPUESTA>");
             }
             return xmlTrxsPpal;
