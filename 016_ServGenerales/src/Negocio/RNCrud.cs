@@ -114,6 +114,8 @@ namespace ServGenerales.Negocio
                 throw new Exception(crudResult[("Error")].ToString());
 
             JToken crudData = crudResult[("data")];
+            if (crudData == null)
+                throw new Exception(string.Format("No se encontró información CRUD para idForm {0}", idForm));
 
             //Corrigiendo esquema
             if (crudData["esquema"].Type != JTokenType.Array)
