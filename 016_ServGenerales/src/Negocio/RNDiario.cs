@@ -211,6 +211,7 @@ namespace ServGenerales.Negocio
             SqlParameter parAux;
             SqlCommand cmd = new SqlCommand();
             string idPrestamo = "";
+            SqlDataReader lReader = null;
 
             try
             {
@@ -230,7 +231,6 @@ namespace ServGenerales.Negocio
 
 
                 goGSQL.sql_EjecutaSPQuery(cmd, ref lngCodigoRet, ref lsMensajeRta);
-                SqlDataReader lReader;
                 lReader = cmd.ExecuteReader();
 
                 if (lngCodigoRet != 0)
@@ -261,7 +261,10 @@ namespace ServGenerales.Negocio
                 Trace.we7Trace.GetInstance.escribir(Trace.Level.Debug, "TrassaccionesPrestamo", "Error: " + e.Message);
                 resp["Error"] = e.Message;
 
-                if (cmd != null)
+                if (lReader != null && !lReader.IsClosed)
+                    lReader.Close();
+
+                if (cmd != null && cmd.Transaction != null)
                 {
                     cmd.Transaction.Rollback();
                     cmd.Connection.Close();
