@@ -33,13 +33,13 @@ namespace ServGenerales.Negocio
                     NPOI.SS.UserModel.IRow row = sheet.GetRow(rowIndex);
                     if (row != null)
                     {
-                        // Cells lists only cells that exist, so empty cells in between are not
-                        // written and later values shift left. For example, A1="a" and C1="c"
-                        // produce "a,c".
-                        for (int i = 0; i < row.Cells.Count; i++)
+                        // Cells lists only cells that exist, so columns are walked by index and
+                        // missing cells are written as empty fields. For example, A1="a" and C1="c"
+                        // produce "a,,c".
+                        for (int i = 0; i < row.LastCellNum; i++)
                         {
-                            NPOI.SS.UserModel.ICell cell = row.Cells[i];
-                            string cellValue = cell.ToString();
+                            NPOI.SS.UserModel.ICell cell = row.GetCell(i);
+                            string cellValue = cell == null ? "" : cell.ToString();
 
                             if (i > 0)
                             {
