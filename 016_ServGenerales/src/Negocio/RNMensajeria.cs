@@ -186,13 +186,13 @@ namespace ServGenerales.Negocio
             GSQL loSQL = null, SqlCommand oCmdEjecutar = null)
         {
 
-            // Title, body, location and hub are joined into the JSON without escaping; a quote or
-            // backslash in them produces invalid JSON.
-            string msg = "{ \"notification\" : { \"title\": \"" + title + "\", \"body\": \"" + body + "\"," +
+            // Title, body, location and hub are escaped as JSON string values before being joined
+            // into the JSON.
+            string msg = "{ \"notification\" : { \"title\": \"" + HttpUtility.JavaScriptStringEncode(title) + "\", \"body\": \"" + HttpUtility.JavaScriptStringEncode(body) + "\"," +
                 "\"icon\": \"https://www.shareicon.net/data/256x256/2015/10/02/110808_blog_512x512.png\"," +
                 "\"vibrate\": [100, 50, 100],";
-            if (ubicacion != "") msg += "\"ubicacion\": \"" + ubicacion + "\",";
-            if (hub != "") msg += "\"hub\": \"" + hub + "\",";
+            if (ubicacion != "") msg += "\"ubicacion\": \"" + HttpUtility.JavaScriptStringEncode(ubicacion) + "\",";
+            if (hub != "") msg += "\"hub\": \"" + HttpUtility.JavaScriptStringEncode(hub) + "\",";
             // Any non-empty url adds the same fixed data url; the value passed in is not used.
             if (url != "") msg += "\"data\": { \"url\": \"hub/M3TCProcesos\" } ,";
             msg += "\"idkatios\": \"" + gsIdkatios + "\"} }";
