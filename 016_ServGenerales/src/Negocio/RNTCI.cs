@@ -104,6 +104,7 @@ namespace ServGenerales.Negocio
             SqlParameter oParam = new SqlParameter();
             #endregion
             #region procedimiento
+            if (oCmd == null) { oGSQL.closeConnection(); return null; }
             oCmd.CommandType = CommandType.StoredProcedure;
             oCmd.CommandText = "GET_CATALOGOSXCOMERCIAL";
             //Parametros 
@@ -132,6 +133,7 @@ namespace ServGenerales.Negocio
             SqlParameter oParam = new SqlParameter();
             #endregion
             #region procedimiento
+            if (oCmd == null) { oGSQL.closeConnection(); return null; }
             oCmd.CommandType = CommandType.StoredProcedure;
             oCmd.CommandText = "get_InformacionCreditosxReferencia";
             #region parametros ambiente & identificadores
@@ -160,6 +162,7 @@ namespace ServGenerales.Negocio
             SqlParameter oParam = new SqlParameter();
             #endregion
             #region procedimiento
+            if (oCmd == null) { oGSQL.closeConnection(); return null; }
             oCmd.CommandType = CommandType.StoredProcedure;
             oCmd.CommandText = "get_InformacionPagosxComercial";
             #region parametros ambiente & identificadores
