@@ -310,6 +310,7 @@ namespace ServGenerales.Negocio
             SqlCommand oCmd = oGSQL.crearTransaccion(ref lError, ref sError);
             foreach (JObject oRegistro in oTabla.registros)
             {
+                if (joErroes["Error"] != null) break;
                 // On ADD, numbers are given in order from totalRegistros: with a total of 10, two
                 // new records get 11 and 12, and the total becomes 12.
                 if (sOperacion == "ADD")
@@ -366,8 +367,8 @@ namespace ServGenerales.Negocio
                         StackFrame stackFrame = new StackTrace(e, true).GetFrame(0);
                         we7Trace.GetInstance.escribir(1, "CRUDRegistrosTabla. ", "Linea: " + stackFrame.GetFileLineNumber() + " Funcion: " + stackFrame.GetMethod() + e.Message);
                         joErroes.Add(new JProperty("Error", "Linea: " + stackFrame.GetFileLineNumber() + "Funcion: " + stackFrame.GetMethod() + ". " + oRegistro.ToString() + "\n" + e.Message));
-                        // This break ends only the field loop; the record loop goes on to the next
-                        // record on a transaction that was already rolled back.
+                        // This break ends only the field loop; the record loop stops at the start
+                        // of its next pass.
                         break;
                     }
 
