@@ -210,7 +210,7 @@ namespace TraductorEngine.Clases
                             char splitC = xPtlNodoCrearNodo.Attributes.GetNamedItem("SPLIT").InnerText.ToCharArray()[0];
                             elementos = xNodeOrigenEnProceso.SelectSingleNode(sPathBase).InnerText.Trim().Split(splitC);
 
-                            XmlAttribute xAtributo = xDocDatosOrigen.CreateAttribute("FIJO");
+                            XmlAttribute xAtributo = xPtlNodoCrearNodo.OwnerDocument.CreateAttribute("FIJO");
                             xAtributo.Value = "A";
                             xPtlNodoCrearNodo.SelectSingleNode("CREARNODO").Attributes.SetNamedItem(xAtributo);
                             foreach (var item in elementos)
@@ -260,7 +260,7 @@ namespace TraductorEngine.Clases
             xPltNodeList = xPtlNodoCrearNodo.SelectNodes("*");
             if (xPltNodeList.Count > 0)
             {
-                RecorrerPlantilla(xPltNodeList, xPrdNodoNuevo, xDocDatosOrigen, xNodeOrigenEnProceso,null);
+                RecorrerPlantilla(xPltNodeList, xPrdNodoNuevo, xDocDatosOrigen, xNodeOrigenEnProceso,json);
             }
 
 
@@ -488,7 +488,7 @@ namespace TraductorEngine.Clases
                             }
                             else if (qwerty.Name.Contains("QPARAM"))
                             {
-                                string[] querys = qwerty.Value.Split('/');
+                                string[] querys = new string[] { qwerty.Value };
                                 sParam[iCount] = EjecutarFuncion("QUERY", querys, sValorElemento, xPtlNodoCrearNodo, xPltNodeFuncion, xDocDatosOrigen,
                                                                     xNodeOrigenEnProceso, ref xNodePadreActual, iCount,jToken);
                             }
@@ -501,7 +501,7 @@ namespace TraductorEngine.Clases
                         }
                     }
 
-                    sValorElemento = EjecutarFuncion(sFuncion, sParam, sValorElemento, xPtlNodoCrearNodo, xPltNodeFuncion, xDocDatosOrigen, xNodeOrigenEnProceso, ref xNodePadreActual, iCount,null);
+                    sValorElemento = EjecutarFuncion(sFuncion, sParam, sValorElemento, xPtlNodoCrearNodo, xPltNodeFuncion, xDocDatosOrigen, xNodeOrigenEnProceso, ref xNodePadreActual, iCount,jToken);
                 }
 
                 if (xPtlNodoCrearNodo.Attributes["TIPODATO"] != null)
@@ -700,7 +700,14 @@ namespace TraductorEngine.Clases
                         responseXml = goSQL.sql_SeleccionRegistrosXMLV2(query, ref nError, ref messageOut);
                         goSQL.closeConnection();
 
-                        sValorElemento = (responseXml.SelectSingleNode("RESPUESTA/" + querys[0])).Attributes[querys[1].ToUpper()].InnerText;
+                        if (nError == 0 && responseXml.SelectSingleNode("RESPUESTA/" + querys[0]) != null
+                            && responseXml.SelectSingleNode("RESPUESTA/" + querys[0]).Attributes[querys[1].ToUpper()] != null)
+                            sValorElemento = (responseXml.SelectSingleNode("RESPUESTA/" + querys[0])).Attributes[querys[1].ToUpper()].InnerText;
+                        else
+                        {
+                            if (nError != 0) Trace.we7Trace.GetInstance.escribir(0, "TraEngine - EjecutarFuncion", " Error ejecutar Query: " + messageOut);
+                            sValorElemento = "";
+                        }
 
                         break;
                     case "QUERY2":
