@@ -279,12 +279,12 @@ namespace TraductorEngine
                     gsPathArchivosEngine = ConfigurationManager.AppSettings["pathBase"].ToString() + "\\" + "Docs";
                 }
             }
-            // OrigenTraduccion is not created here. Saving an incoming document there relies on
-            // that folder already existing, and a missing folder ends in the code 2 error.
+            // OrigenTraduccion is created here, together with the base folder, so an incoming
+            // document can be saved there.
             gsPathArchivosOrigen = gsPathArchivosEngine + "\\" + @"TraductorEngine\OrigenTraduccion";
-            if (!Directory.Exists(gsPathArchivosEngine))
+            if (!Directory.Exists(gsPathArchivosOrigen))
             {
-                Directory.CreateDirectory(gsPathArchivosEngine);
+                Directory.CreateDirectory(gsPathArchivosOrigen);
             }
             we7Trace.GetInstance.escribir(0, "TraEngine - GetPathArchivosEngine", "Sale OK");
         }
