@@ -39,8 +39,8 @@ namespace Websites.Negocio
         }
         /// <summary>
         /// Confirms the DiDi order idOrden["id"] through a GET carrying the shop token in the query
-        /// string. It always returns {"RESPUESTA": "OK"}, whatever the lookup or call produced; the
-        /// real reply is only traced.
+        /// string. It returns {"RESPUESTA": "OK"} when the lookup and call complete, or the exception
+        /// message otherwise; the real reply is only traced.
         /// </summary>
         public JObject ConfirmarPedido(string sIdConexion,JObject idOrden, GSQL loSQL)
         {
@@ -78,25 +78,25 @@ namespace Websites.Negocio
                 IRestResponse response = client.Execute(request);
                 Trace.we7Trace.GetInstance.escribir(1, "ConfirmarPedido", response.Content);
                 Trace.we7Trace.GetInstance.escribir(3, "ConfirmarPedido", response.ErrorMessage + "-" + response.StatusCode.ToString() + "-" + response.Content);
+                result = "{\"RESPUESTA\": \"OK\"}";
 
 
             }
             catch (Exception ex)
             {
                 Trace.we7Trace.GetInstance.escribir(1, "ConfirmarPedido","Error" + ex.Message);
-                // Overwritten right after the catch, so the error text is lost to the caller.
+                // Returned to the caller as the error text.
                 result = "{\"RESPUESTA\": \"" + ex.Message + "\"}";
             }
 
 
-            result = "{\"RESPUESTA\": \"OK\"}";
             Trace.we7Trace.GetInstance.escribir(1, "ConfirmarPedido", "Salio");
             return JObject.Parse(result);
         }
 
         /// <summary>
-        /// Marks the DiDi order ready. With prdsOmitidos always empty, success returns "NO HICE
-        /// NADA" and an exception returns its message. A double quote in that message makes the
+        /// Marks the DiDi order ready. With prdsOmitidos always empty, success returns "OK" and an
+        /// exception returns its message. A double quote in that message makes the
         /// final JObject.Parse throw.
         /// </summary>
         public JObject EntregarPedido(string sIdConexion, JObject idOrden, GSQL loSQL)
@@ -130,6 +130,7 @@ namespace Websites.Negocio
 
                 IRestResponse response = client.Execute(request);
                 Trace.we7Trace.GetInstance.escribir(1, "EntregarPedido", response.Content);
+                result = "{\"RESPUESTA\": \"OK\"}";
 
 
 
@@ -151,7 +152,8 @@ namespace Websites.Negocio
         /// <summary>
         /// Refreshes the token of each shop under each app listed in TramaEntrada["apps"]. A
         /// successful refresh only stamps FUltActualizacion on row TOKEN&lt;app_shop_id&gt;, and
-        /// the token value is not stored. The first exception stops the remaining shops.
+        /// the token value is not stored. An exception for one shop is traced and the remaining
+        /// shops continue.
         /// </summary>
         public JObject refreshToken(string sIdConexion, GSQL loSQL)
         {
@@ -190,24 +192,31 @@ namespace Websites.Negocio
 
                     foreach (JToken idTienda in app["IDUBIC"])
                     {
-                        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                        var client = new RestClient(url + "/v1/auth/authtoken/refresh?app_id=" + appId + "&app_secret="+ appSecret + "&app_shop_id="+ idTienda["app_shop_id"]);
-                        client.Timeout = -1;
-                        var request = new RestRequest(Method.GET);
-                        IRestResponse response = client.Execute(request);
-
-                        string body = response.Content;
-                        JObject jResponse = JObject.Parse(body);
-                        // Throws when the reply has no errmsg key, which ends the whole loop.
-                        if (jResponse["errmsg"].ToString().Equals("ok"))
+                        try
                         {
-                            // The TRX value is built as "TOKEN" plus the shop id; for example,
-                            // shop 123 gives TOKEN123, the same key llamarToken reads.
-                            Sqltrx = "UPDATE TRXINTEGRACIONES SET FUltActualizacion=GETDATE() WHERE IdKatios='" + sqlTexto(this.gsIdkatios) + "' AND IdConexion='" + sqlTexto(sIdConexion) + "' AND TRX='TOKEN" + sqlTexto(idTienda["app_shop_id"]) + "'";
-                            Trace.we7Trace.GetInstance.escribir(1, "refreshToken", Sqltrx.ToString());
-                            // Each shop overwrites updated, so the result reflects only the last
-                            // shop that reported ok, not all of them.
-                            updated = loSQL.SQL_EjecutaSentencia(Sqltrx.ToString(), ref sqlRegistrosAfectados, ref sqlMensajeError);
+                            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
+                            var client = new RestClient(url + "/v1/auth/authtoken/refresh?app_id=" + appId + "&app_secret="+ appSecret + "&app_shop_id="+ idTienda["app_shop_id"]);
+                            client.Timeout = -1;
+                            var request = new RestRequest(Method.GET);
+                            IRestResponse response = client.Execute(request);
+
+                            string body = response.Content;
+                            JObject jResponse = JObject.Parse(body);
+                            // Throws when the reply has no errmsg key, which skips only this shop.
+                            if (jResponse["errmsg"].ToString().Equals("ok"))
+                            {
+                                // The TRX value is built as "TOKEN" plus the shop id; for example,
+                                // shop 123 gives TOKEN123, the same key llamarToken reads.
+                                Sqltrx = "UPDATE TRXINTEGRACIONES SET FUltActualizacion=GETDATE() WHERE IdKatios='" + sqlTexto(this.gsIdkatios) + "' AND IdConexion='" + sqlTexto(sIdConexion) + "' AND TRX='TOKEN" + sqlTexto(idTienda["app_shop_id"]) + "'";
+                                Trace.we7Trace.GetInstance.escribir(1, "refreshToken", Sqltrx.ToString());
+                                // Each shop overwrites updated, so the result reflects only the last
+                                // shop that reported ok, not all of them.
+                                updated = loSQL.SQL_EjecutaSentencia(Sqltrx.ToString(), ref sqlRegistrosAfectados, ref sqlMensajeError);
+                            }
+                        }
+                        catch (Exception exTienda)
+                        {
+                            Trace.we7Trace.GetInstance.escribir(1, "refreshToken", "Error" + exTienda.Message);
                         }
                         
                     }
