@@ -41,8 +41,8 @@ namespace Websites.Negocio
         /// Polls each configured store for order events and handles each event by its code. PLC is
         /// acknowledged, its details are fetched and it is imported. CAN is acknowledged and its id
         /// is forwarded to the internal cancel. CFM is acknowledged, its details are fetched and it
-        /// is imported only if not already recorded. Returns OK unless prdsOmitidos holds text, in
-        /// which case OMITIDOS is added.
+        /// is imported only if not already recorded. Returns the error message if processing fails;
+        /// otherwise OK, with OMITIDOS added when prdsOmitidos holds text.
         /// </summary>
         public JObject TraerOrdenes(string sIdConexion, WE8Persistencia.GSQL loSQL)
         {
@@ -52,6 +52,7 @@ namespace Websites.Negocio
             string lsResultado = "";
             string sDetalleId = "";
             string lsRetorno = "{\"RESPUESTA\": \"NO HICE NADA\"}";
+            bool lbError = false;
 
             Trace.we7Trace.GetInstance.escribir(1, "TraerOrdenes", "Entro");
 
@@ -77,7 +78,7 @@ namespace Websites.Negocio
             try
             {
                 // With no matching row, SelectSingleNode returns null and this line throws. The
-                // catch below logs the error, but the method still ends up returning OK.
+                // catch below logs the error, and the method returns that error.
                 lsResultado = oXmlIntegraciones.SelectSingleNode("RESPUESTA/Integraciones").Attributes["TramaEntrada"].Value;
 
                 JObject jParams = JObject.Parse(lsResultado);
@@ -171,13 +172,14 @@ namespace Websites.Negocio
             {
                 Trace.we7Trace.GetInstance.escribir(1, "TraerOrdenes", "Error" + ex.Message);
                 lsRetorno = "{\"RESPUESTA\": \"" + ex.Message + "\"}";
+                lbError = true;
             }
 
-            if (prdsOmitidos != "")
+            if (!lbError && prdsOmitidos != "")
             {
                 lsRetorno = "{\"RESPUESTA\": \"OK\", \"OMITIDOS\":\" " + prdsOmitidos + "\"}";
             }
-            else
+            else if (!lbError)
             {
                 lsRetorno = "{\"RESPUESTA\": \"OK\"}";
             }
@@ -301,6 +303,7 @@ namespace Websites.Negocio
                 request.AddParameter("application/json", jVar, ParameterType.RequestBody);
                 var response = client.Execute(request);
                 Trace.we7Trace.GetInstance.escribir(1, "cancelOrder", response.StatusDescription);
+                lsRetorno = "{RESPUESTA: \"OK\"}";
             }
             catch (Exception ex)
             {
@@ -309,7 +312,6 @@ namespace Websites.Negocio
 
             }
 
-            lsRetorno = "{RESPUESTA: \"OK\"}";
 
             Trace.we7Trace.GetInstance.escribir(1, "cancelOrder", "Salio");
 
@@ -433,8 +435,8 @@ namespace Websites.Negocio
 
         /// <summary>
         /// Publishes availability for each SKU in jParams["PRDS"], using the DISPONIBILIDAD value
-        /// stored for ubicacion '1'. Configuration is read from the row with Conexion = 'RAPPI',
-        /// unlike the other methods here, which use 'IFOOD'.
+        /// stored for ubicacion '1'. Configuration is read from the row with Conexion = 'IFOOD',
+        /// like the other methods here.
         /// </summary>
         public JObject actualizarOferta(string sIdConexion, JObject jParams, WE8Persistencia.GSQL loSQL)
         {
@@ -458,7 +460,7 @@ namespace Websites.Negocio
 
             lsSQL = "SELECT TramaEntrada,RPTEMPLATEIN FROM Integraciones I WITH(NOLOCK) " +
                                 " INNER JOIN TrxIntegraciones TI WITH(NOLOCK) ON I.IDKATIOS = TI.IDKATIOS AND I.IDCONEXION = TI.IDCONEXION " +
-                                " WHERE I.IdKatios = '" + EscaparSQL(gsIdkatios) + "' AND I.Conexion = 'RAPPI' AND I.CANAL = 'WS' AND TI.TRX = 'ACTOFER' AND I.IDCONEXION='" + EscaparSQL(sIdConexion) + "'" +
+                                " WHERE I.IdKatios = '" + EscaparSQL(gsIdkatios) + "' AND I.Conexion = 'IFOOD' AND I.CANAL = 'WS' AND TI.TRX = 'ACTOFER' AND I.IDCONEXION='" + EscaparSQL(sIdConexion) + "'" +
                                 " for xml RAW('Integraciones'), ROOT('RESPUESTA'), TYPE";
 
             Trace.we7Trace.GetInstance.escribir(1, "actualizarOferta", lsSQL.ToString());
@@ -529,6 +531,7 @@ namespace Websites.Negocio
                 request.AddParameter("application/json", jProdsIfood, ParameterType.RequestBody);
 
                 var response = client.Execute(request);
+                lsRetorno = "{\"RESPUESTA\": \"OK\" }";
 
             }
             catch (Exception ex)
@@ -538,7 +541,6 @@ namespace Websites.Negocio
 
             }
 
-            lsRetorno = "{\"RESPUESTA\": \"OK\" }";
             Trace.we7Trace.GetInstance.escribir(1, "actualizarOferta", "Salio");
 
             return JObject.Parse(lsRetorno);
@@ -695,9 +697,10 @@ namespace Websites.Negocio
                     var response = client.Execute(request);
                     Trace.we7Trace.GetInstance.escribir(1, "storeStatus", response.StatusDescription);
                     Trace.we7Trace.GetInstance.escribir(1, "storeStatus", response.Content);
-                    // The body is inserted raw. An empty or non-JSON body makes the final parse
-                    // throw outside the try block.
+                    // The body is inserted raw. An empty or non-JSON body makes the parse below
+                    // throw, and the catch then returns the error.
                     lsRetorno = "{RESPUESTA: " + response.Content + "}";
+                    JObject.Parse(lsRetorno);
 
                 }
                 else
@@ -759,6 +762,7 @@ namespace Websites.Negocio
 
                 var response = client.Execute(request);
                 Trace.we7Trace.GetInstance.escribir(1, "EmpezarPreparacion", response.StatusDescription);
+                lsRetorno = "{RESPUESTA: \"OK\"}";
 
             }
             catch (Exception ex)
@@ -767,7 +771,6 @@ namespace Websites.Negocio
                 lsRetorno = "{\"RESPUESTA\": \"" + ex.Message + "\"}";
 
             }
-            lsRetorno = "{RESPUESTA: \"OK\"}";
             Trace.we7Trace.GetInstance.escribir(1, "EmpezarPreparacion", "Salio");
 
             return JObject.Parse(lsRetorno);
@@ -817,6 +820,7 @@ namespace Websites.Negocio
 
                 var response = client.Execute(request);
                 Trace.we7Trace.GetInstance.escribir(1, "EntregarPedido", response.StatusDescription);
+                lsRetorno = "{RESPUESTA: \"OK\"}";
 
             }
             catch (Exception ex)
@@ -825,7 +829,6 @@ namespace Websites.Negocio
                 lsRetorno = "{\"RESPUESTA\": \"" + ex.Message + "\"}";
 
             }
-            lsRetorno = "{RESPUESTA: \"OK\"}";
             Trace.we7Trace.GetInstance.escribir(1, "EntregarPedido", "Salio");
 
             return JObject.Parse(lsRetorno);
@@ -872,6 +875,8 @@ namespace Websites.Negocio
                 else
                     Trace.we7Trace.GetInstance.escribir(4, "AceptarPedidoPre", "La orden ya existía.");
 
+                lsRetorno = "{RESPUESTA: \"OK\"}";
+
             }
             catch (Exception ex)
             {
@@ -879,7 +884,6 @@ namespace Websites.Negocio
                 lsRetorno = "{\"RESPUESTA\": \"" + ex.Message + "\"}";
             }
  
-            lsRetorno = "{RESPUESTA: \"OK\"}";
             Trace.we7Trace.GetInstance.escribir(1, "AceptarPedidoPre", "Salio");
 
             return JObject.Parse(lsRetorno);
@@ -979,8 +983,9 @@ namespace Websites.Negocio
                     Trace.we7Trace.GetInstance.escribir(1, "TraerInforMerchant", response.StatusDescription);
                     Trace.we7Trace.GetInstance.escribir(1, "TraerInforMerchant", response.Content);
                     // The response content is embedded without quoting. Any non-JSON body makes
-                    // the final JObject.Parse throw to the caller.
+                    // the JObject.Parse below throw, and the catch then returns the error.
                     lsRetorno = "{RESPUESTA: " + response.Content + "}";
+                    JObject.Parse(lsRetorno);
 
                 }
                 else
