@@ -91,13 +91,13 @@ namespace Websites.Negocio
                 IRestResponse response = client.Execute(request);
                 
                 we7Trace.GetInstance.escribir(1, "ConfirmarPedido", response.ErrorMessage + "-" + response.StatusCode + "-" + response.Content);
+                // The result is OK only when the partner accepts the request; otherwise the
+                // HTTP status is returned.
+                sRespJson = response.IsSuccessful ? "{\"RESPUESTA\": \"OK\"}" : "{\"RESPUESTA\": \"ERROR " + (int)response.StatusCode + "\"}";
             } catch(Exception e) {
                 we7Trace.GetInstance.escribir(1, "ConfirmarPedido", "Error" + e.Message);
                 sRespJson = "{\"RESPUESTA\": \"" + e.Message+ "\"}";
             }
-            // The result is always OK, overwriting any error message set in the catch and
-            // regardless of the HTTP status, which is only written to the trace.
-            sRespJson = "{\"RESPUESTA\": \"OK\"}";
             we7Trace.GetInstance.escribir(1, "ConfirmarPedido", "Salio");
             return JObject.Parse(sRespJson);                
         }
@@ -142,13 +142,13 @@ namespace Websites.Negocio
                 request.AddHeader("Authorization", "Bearer " + token);
                 request.AddParameter("application/json", idOrden, ParameterType.RequestBody);
                 IRestResponse response = client.Execute(request);
+                // As in ConfirmarPedido, OK is returned only when the request succeeds; here the
+                // response is not traced.
+                sRespJson = response.IsSuccessful ? "{\"RESPUESTA\": \"OK\"}" : "{\"RESPUESTA\": \"ERROR " + (int)response.StatusCode + "\"}";
             } catch(Exception e) {
                 we7Trace.GetInstance.escribir(1, "EntregarPedido", "Error" + e.Message);
                 sRespJson = "{\"RESPUESTA\": \"" + e.Message+ "\"}";
             }
-            // As in ConfirmarPedido, OK is returned even after an error, and here the response is
-            // not even traced.
-            sRespJson = "{\"RESPUESTA\": \"OK\"}";
             we7Trace.GetInstance.escribir(1, "EntregarPedido", "Salio");
             return JObject.Parse(sRespJson);                
         }
