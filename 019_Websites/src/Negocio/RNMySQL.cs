@@ -104,9 +104,8 @@ namespace Websites.Negocio
 
             JObject products = new JObject();
 
-
-
-
+            try
+            {
             while (reader.Read())
             {
                 dynamic jsonObject = new JObject();
@@ -126,8 +125,12 @@ namespace Websites.Negocio
                 JProperty jProperty = new JProperty(reader.GetString(0), jsonObject);
                 products.Add(jProperty);
             };
-
-            Close();
+            }
+            finally
+            {
+                reader.Close();
+                Close();
+            }
             Trace.we7Trace.GetInstance.escribir(1, "executeSelect", "Salió");
             return products;
         }
