@@ -88,7 +88,7 @@ namespace Websites.Negocio
             catch (Exception excep)
             {
                 we7Trace.GetInstance.escribir(1, "execPeticionRappi", "Error :" + excep.Message+" "+response.ErrorMessage);
-                jRetorno = JObject.Parse("{ \"Error\": [" + response.ErrorMessage + "] }");
+                jRetorno = JObject.Parse("{ \"Error\": [" + JsonConvert.ToString(response.ErrorMessage) + "] }");
             }
             
             we7Trace.GetInstance.escribir(1, "execPeticionRappi", "Salio: " + jRetorno);
@@ -188,6 +188,8 @@ namespace Websites.Negocio
                 request.AddParameter("application/json", jsonData, ParameterType.RequestBody);
                 
                 IRestResponse response = client.Execute(request);
+                if (!response.IsSuccessful)
+                    respuesta = "{\"RESPUESTA\": " + JsonConvert.ToString(response.ErrorMessage ?? response.Content) + "}";
 
             }
             catch (Exception excep)
@@ -269,9 +271,9 @@ namespace Websites.Negocio
                 request.AddParameter("application/json", menu, ParameterType.RequestBody);
                 IRestResponse response = client.Execute(request);
                 we7Trace.GetInstance.escribir(1, "enviarMenu", response.ErrorMessage + "-" + response.StatusCode + "-" + response.Content);
-                // Only a 400 response is passed back as an error, with the platform's body escaped
-                // as a JSON string. Any other status is reported as OK.
-                if (response.StatusCode.ToString().Equals("BadRequest"))
+                // Any unsuccessful response is passed back as an error, with the platform's body
+                // escaped as a JSON string. A successful status is reported as OK.
+                if (!response.IsSuccessful)
                     respuesta = "{\"RESPUESTA\": " + JsonConvert.ToString(response.Content) + "}";
                 else
                     respuesta = "{\"RESPUESTA\": \"OK\"}";
@@ -390,6 +392,7 @@ namespace Websites.Negocio
                     request2.AddHeader("x-authorization", "Bearer " + token);
                     IRestResponse response2 = client2.Execute(request2);
                 }
+                respuesta = "{\"RESPUESTA\": \"OK\"}";
 
             }
             catch (Exception excep)
@@ -398,7 +401,6 @@ namespace Websites.Negocio
                 respuesta = "{\"RESPUESTA\": \"" + excep.Message + "\"}";
             }
             
-            respuesta = "{\"RESPUESTA\": \"OK\"}";
             we7Trace.GetInstance.escribir(1, "ConfirmarPedido", "Salio");
 
             return (JObject)JObject.Parse(respuesta);
@@ -443,6 +445,10 @@ namespace Websites.Negocio
                 RestRequest request = new RestRequest(Method.POST);
                 request.AddHeader("x-authorization", "Bearer " + token);
                 IRestResponse response = client.Execute(request);
+                if (response.IsSuccessful)
+                    respuesta = "{\"RESPUESTA\": \"OK\"}";
+                else
+                    respuesta = "{\"RESPUESTA\": " + JsonConvert.ToString(response.ErrorMessage ?? response.Content) + "}";
 
             }
             catch (Exception excep)
