@@ -49,7 +49,7 @@ namespace Websites.Negocio
                 sJson = loSql.sql_SeleccionValor(sSql, ref Regs, ref sError);
                 loSql.closeConnection();
                 
-                return JObject.Parse(sJson);
+                return string.IsNullOrWhiteSpace(sJson) ? null : JObject.Parse(sJson);
             }
             catch (Exception e) {
                 throw new ApplicationException("ERROR TRAER CODIGOS CREAR PRD SHOPIFY: " + e.Message);
@@ -214,10 +214,8 @@ namespace Websites.Negocio
                             foreach (JToken variacion in jRespPrd["RESPUESTA"])
                             {
                                 jResp = traerJBody(variacion, jConfigOfertas["CP"].ToString(), "CREARPRD" + jParams["METODO"]);
-                                // If traerJBody returned null, indexing it throws. The outer catch
-                                // then turns the whole call into error 999 and stops the remaining
-                                // products.
-                                if (jResp["RESPUESTA"] != null)
+                                // If traerJBody returned null, the item is listed as not created.
+                                if (jResp != null && jResp["RESPUESTA"] != null)
                                 {
                                     jBody = (JObject)jResp["RESPUESTA"][0];
                                     RestClient clientSend = new RestClient(jConfig["url_admin_api"].ToString());
@@ -234,7 +232,15 @@ namespace Websites.Negocio
                                     IRestResponse resCrearPrd = clientSend.Execute(sendPost);
                                     JObject jResPostPrd = JObject.Parse(resCrearPrd.Content.ToString());
                                     we7Trace.GetInstance.escribir(2, "Respuesta SKP1SKP2: " + variacion["SKP1"] + variacion["SKP2"], resCrearPrd.StatusCode.ToString());
-                                    insertsCrearPrd(jResPostPrd, variacion, jParams["METODO"].ToString());
+                                    if (jResPostPrd["product"] != null)
+                                    {
+                                        insertsCrearPrd(jResPostPrd, variacion, jParams["METODO"].ToString());
+                                    }
+                                    else
+                                    {
+                                        if(sResNoCrear=="") sResNoCrear = "No se pudieron crear los siguientes prds: ";
+                                        lresNoCrear.Add(variacion["SKP1"].ToString() + ";" + variacion["SKP2"].ToString());
+                                    }
                                 }
                                 else
                                 {
@@ -254,7 +260,7 @@ namespace Websites.Negocio
                     foreach (JToken variacion in jParams["RESPUESTA"])
                     {
                         jResp = traerJBody(variacion, jConfigOfertas["CP"].ToString(), "CREARPRD"+jParams["METODO"]);
-                        if (jResp["RESPUESTA"] != null)
+                        if (jResp != null && jResp["RESPUESTA"] != null)
                         {
 
                             jBody = (JObject)jResp["RESPUESTA"][0];
@@ -270,13 +276,21 @@ namespace Websites.Negocio
                             IRestResponse resCrearPrd = clientSend.Execute(sendPost);
                             JObject jResPostPrd = JObject.Parse(resCrearPrd.Content.ToString());
                             we7Trace.GetInstance.escribir(2, "Respuesta SKP1: " + variacion["SKP1"], resCrearPrd.StatusCode.ToString());
-                            insertsCrearPrd(jResPostPrd, variacion, jParams["METODO"].ToString());
+                            if (jResPostPrd["product"] != null)
+                            {
+                                insertsCrearPrd(jResPostPrd, variacion, jParams["METODO"].ToString());
+                            }
+                            else
+                            {
+                                if (sResNoCrear == "") sResNoCrear = "No se pudieron crear los siguientes prds: ";
+                                lresNoCrear.Add(variacion["SKP1"].ToString() + ";" + variacion["SKP2"]);
+                            }
 
                         }
                         else {
 
                             if (sResNoCrear == "") sResNoCrear = "No se pudieron crear los siguientes prds: ";
-                            lresNoCrear.Add(variacion["SKP1"].ToString() + ";" + variacion["SKP2"].ToString());
+                            lresNoCrear.Add(variacion["SKP1"].ToString() + ";" + variacion["SKP2"]);
                         }                        
                     }
                 }
@@ -340,10 +354,9 @@ namespace Websites.Negocio
                     }
                     catch
                     {
-                        // The raw response content is placed as a JSON value without quotes.
-                        // Parsing this string again only succeeds when that content is itself
-                        // valid JSON.
-                        string sRes = "{\"RESPUESTA\":\"Error al convertir JSON\", \"DESCRIPCION\":" + resInvUpdt.Content.ToString() + "}";
+                        // The raw response content is placed as a quoted JSON string value, so
+                        // parsing this string again succeeds for any content.
+                        string sRes = "{\"RESPUESTA\":\"Error al convertir JSON\", \"DESCRIPCION\":" + Newtonsoft.Json.JsonConvert.ToString(resInvUpdt.Content.ToString()) + "}";
                         jResp = JObject.Parse(sRes);
                     }
                 }
@@ -399,7 +412,7 @@ namespace Websites.Negocio
                     }
                     catch
                     {
-                        sRes = "{\"RESPUESTA\":\"Error al convertir JSON\", \"DESCRIPCION\":" + resInvUpdt.Content.ToString() + "}";
+                        sRes = "{\"RESPUESTA\":\"Error al convertir JSON\", \"DESCRIPCION\":" + Newtonsoft.Json.JsonConvert.ToString(resInvUpdt.Content.ToString()) + "}";
                         jResp = JObject.Parse(sRes);
                     }
                 }
