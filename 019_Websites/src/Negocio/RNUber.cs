@@ -28,9 +28,9 @@ namespace Websites.Negocio
 
         }
         /// <summary>
-        /// Accepts the order given by idOrden["id"] on Uber. The reply is always {"RESPUESTA":
-        /// "OK"}, even when the lookup, the call or the platform reply fails; the outcome shows
-        /// only in the trace.
+        /// Accepts the order given by idOrden["id"] on Uber. The reply is {"RESPUESTA": "OK"}
+        /// only when the platform accepts the call; a failed lookup or call returns the error,
+        /// and a rejected reply returns "NO HICE NADA".
         /// </summary>
         public JObject ConfirmarPedido(string sIdConexion,JObject idOrden, GSQL loSQL)
         {
@@ -39,6 +39,7 @@ namespace Websites.Negocio
             string sqlMensajeError = "";
             string sSql;
             string result = "{\"RESPUESTA\": \"NO HICE NADA\"}";
+            bool aceptado = false;
             Trace.we7Trace.GetInstance.escribir(1, "ConfirmarPedido", "Entro");
             object Sqltrx;
             System.Xml.XmlDocument xmlTrx = new System.Xml.XmlDocument();
@@ -81,17 +82,21 @@ namespace Websites.Negocio
                 request.AddParameter("application/json", body, ParameterType.RequestBody);
                 IRestResponse response = client.Execute(request);
                 Trace.we7Trace.GetInstance.escribir(3, "ConfirmarPedido", response.ErrorMessage + "-" + response.StatusCode.ToString() + "-" + response.Content);
+                aceptado = response.IsSuccessful;
             }
             catch (Exception ex)
             {
                 Trace.we7Trace.GetInstance.escribir(1, "ConfirmarPedido","Error" + ex.Message);
-                // Overwritten below, so the error text never reaches the caller.
+                // Returned to the caller as the reply.
                 result = "{\"RESPUESTA\": \"" + ex.Message + "\"}";
             }
 
 
-            // Runs after the try/catch on every path, so success is reported unconditionally.
-            result = "{\"RESPUESTA\": \"OK\"}";
+            // Success is reported only when the platform accepted the call.
+            if (aceptado)
+            {
+                result = "{\"RESPUESTA\": \"OK\"}";
+            }
             Trace.we7Trace.GetInstance.escribir(1, "ConfirmarPedido", "Salio");
             return JObject.Parse(result);
         }
@@ -130,6 +135,7 @@ namespace Websites.Negocio
 
                 IRestResponse response = client.Execute(request);
                 Trace.we7Trace.GetInstance.escribir(1, "EntregarPedido", response.Content);
+                result = "{\"RESPUESTA\": \"OK\"}";
 
 
 
@@ -141,8 +147,8 @@ namespace Websites.Negocio
             }
             
             Trace.we7Trace.GetInstance.escribir(1, "EntregarPedido", "Salio");
-            // result is never set on success, so a completed call returns "NO HICE NADA"; only an
-            // exception changes it, to the error message. An exception message containing a double
+            // result is OK when the call completes and the error message when an exception is
+            // thrown. An exception message containing a double
             // quote makes JObject.Parse throw here.
             return JObject.Parse(result);
         }
