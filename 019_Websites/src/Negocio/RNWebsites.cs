@@ -122,7 +122,7 @@ namespace Websites.Negocio
 		                                        AND SIU.ITEM = GEN.SKU 
 		                                        AND SIU.UBICACION IN ('1') 
 		                                        AND SIU.CONCEPTO = 'CANTIDAD' 
-	                                        WHERE GRP.IDKATIOS = 'PE' 
+	                                        WHERE GRP.IDKATIOS = '" + EscaparSql(gsIdkatios) + @"' 
 		                                        and HIJO.VALOR is null 
 		                                        and PAPA.VALOR = '*' 
 		                                        --and cast(SIU.VALOR as numeric) > 0 
@@ -269,6 +269,7 @@ namespace Websites.Negocio
                     if (RptaQuery.InnerXml == "")
                     {
                         o = new JObject(new JProperty("RTA", "No hay productos marcados"));
+                        en.closeConnection();
                         return o;
                     }
                     foreach (XmlNode Prd in RptaQuery.SelectNodes("RESPUESTA/SKP1"))
@@ -302,6 +303,7 @@ namespace Websites.Negocio
                 if (RptaQuery.InnerXml == "")
                 {
                     o = new JObject(new JProperty("RTA", "No hay productos marcados"));
+                    en.closeConnection();
                     return o;
                 }
                 string sPRDS = "";
@@ -761,6 +763,7 @@ namespace Websites.Negocio
                 if (RptaQuery.InnerXml == "")
                 {
                     o = new JObject(new JProperty("RTA", "No se han movido prductos desde la ultima fecha, por favor verifique la fecha en TRXINTEGRACIONES"));
+                    mtsql.closeConnection();
                     return o;
                 }
 
@@ -813,6 +816,7 @@ namespace Websites.Negocio
                 {
                     o = new JObject(new JProperty("RTA",
                         "No productos en la promocion 102"));
+                    mtsql.closeConnection();
                     return o;
                 }
 
@@ -847,6 +851,7 @@ namespace Websites.Negocio
                 {
                     o = new JObject(new JProperty("RTA",
                         "No se han movido prductos desde la ultima fecha, por favor verifique la fecha en TRXINTEGRACIONES"));
+                    mtsql.closeConnection();
                     return o;
                 }
 
