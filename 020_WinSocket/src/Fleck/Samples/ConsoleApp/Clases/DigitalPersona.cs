@@ -214,9 +214,12 @@ namespace Fleck.Samples.ConsoleApp.Clases
             capturo = false;
             resultado = "No hay huellas que coincidan";
 
-            // The return value of OpenReader is ignored. If no reader exists, StartCaptureAsync
-            // throws on a null reader.
-            OpenReader();
+            // When no reader exists or the open fails, the default text is returned without
+            // capturing.
+            if (!OpenReader())
+            {
+                return resultado;
+            }
 
             
             StartCaptureAsync();
@@ -245,8 +248,9 @@ namespace Fleck.Samples.ConsoleApp.Clases
             // The reader is cancelled and released on every exit from the loop, so the next call
             // has to open it again.
             reader.CancelCapture();
-            reader.Dispose();
             reader.Reset();
+            reader.Dispose();
+            reader = null;
 
             return resultado;
             
