@@ -84,9 +84,9 @@ namespace WinSocket.Clases
                         }
                     }
 
-                    // Only the first file in the output folder is deleted here. Any other old
-                    // files stay, and one of them could later be taken for the new reply.
-                    if (Directory.GetFiles(ConfigurationManager.AppSettings["CarpetaOutBbva"].ToString()).Count() > 0)
+                    // Every old file in the output folder is deleted here, one at a time, so
+                    // none of them can later be taken for the new reply.
+                    while (Directory.GetFiles(ConfigurationManager.AppSettings["CarpetaOutBbva"].ToString()).Count() > 0)
                     {
                         try
                         {
