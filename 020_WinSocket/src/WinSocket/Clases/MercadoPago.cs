@@ -53,11 +53,11 @@ namespace WinSocket.Clases
                         }
                     }
                     // borramos el output que pudiera contener
-                    if (Directory.GetFiles(ConfigurationManager.AppSettings["CarpetaOutMercadoPago"].ToString()).Count() > 0)
+                    foreach (string sArchivoOut in Directory.GetFiles(ConfigurationManager.AppSettings["CarpetaOutMercadoPago"].ToString()))
                     {
                         try
                         {
-                            File.Delete(Directory.GetFiles(ConfigurationManager.AppSettings["CarpetaOutMercadoPago"].ToString())[0]);
+                            File.Delete(sArchivoOut);
                         }
                         catch (Exception e)
                         {

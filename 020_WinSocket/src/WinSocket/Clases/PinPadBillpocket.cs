@@ -74,11 +74,11 @@ namespace WinSocket.Clases
                         }
                     }
 
-                    if (Directory.GetFiles(ConfigurationManager.AppSettings["CarpetaOutBillpocket"].ToString()).Count() > 0)
+                    foreach (string sArchivoOut in Directory.GetFiles(ConfigurationManager.AppSettings["CarpetaOutBillpocket"].ToString()))
                     {
                         try
                         {
-                            File.Delete(Directory.GetFiles(ConfigurationManager.AppSettings["CarpetaOutBillpocket"].ToString())[0]);
+                            File.Delete(sArchivoOut);
                         }
                         catch (Exception exDelInput)
                         {
