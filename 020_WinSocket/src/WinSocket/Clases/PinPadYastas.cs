@@ -72,7 +72,8 @@ namespace WinSocket.Clases
                     {
                         try
                         {
-                            File.Delete(Directory.GetFiles(ConfigurationManager.AppSettings["CarpetaOutYastas"].ToString())[0]);
+                            foreach (string sArchivoOut in Directory.GetFiles(ConfigurationManager.AppSettings["CarpetaOutYastas"].ToString()))
+                                File.Delete(sArchivoOut);
                         }
                         catch (Exception exDelInput)
                         {
