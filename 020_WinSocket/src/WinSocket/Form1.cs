@@ -77,10 +77,9 @@ namespace WinSocket
                 }
                 Fleck.FleckLog.Level = Fleck.LogLevel.Debug;
                 var allSockets = new List<Fleck.IWebSocketConnection>();
-                var server = new Fleck.WebSocketServer("ws://0.0.0.0:" + port);
+                var server = new Fleck.WebSocketServer("ws://127.0.0.1:" + port);
                 server.Start(socket =>
                 {
-                    allSockets = new List<Fleck.IWebSocketConnection>();
                     socket.OnOpen = () => { Console.WriteLine("Open!"); allSockets.Add(socket); };
                     socket.OnClose = () => { Console.WriteLine("Close!"); allSockets.Remove(socket); };
                     socket.OnMessage = message =>
@@ -98,9 +97,9 @@ namespace WinSocket
                             Trace.we7Trace.GetInstance.escribir(1, "Principal", "Excepción:" + e.Message);
                             messageReceived = "Error de parseo";
                             Console.WriteLine("Excepción: " + e.Message);
-                            allSockets.ToList().ForEach(s => s.Send(e.Message));
+                            socket.Send(e.Message);
                         }
-                        allSockets.ToList().ForEach(s => s.Send(messageReceived));
+                        socket.Send(messageReceived);
                     };
 
                 });
