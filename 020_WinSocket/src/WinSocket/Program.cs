@@ -26,8 +26,8 @@ namespace WinSocket
 
                 NotifyIcon notify = new NotifyIcon();
                 notify.ContextMenuStrip = GetContext();
-                // The relative path resolves against the current working directory.
-                notify.Icon = new System.Drawing.Icon(@"icoPro.ico");
+                // The path resolves against the folder that holds the executable.
+                notify.Icon = new System.Drawing.Icon(System.IO.Path.Combine(Application.StartupPath, @"icoPro.ico"));
                 notify.Visible = true;
 
                 Form1 winsocket = new Form1();
