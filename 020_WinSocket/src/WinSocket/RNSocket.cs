@@ -50,12 +50,10 @@ namespace WinSocket
             {
                 FleckLog.Level = Fleck.LogLevel.Debug;
                 var allSockets = new List<IWebSocketConnection>();
-                var server = new WebSocketServer("ws://0.0.0.0:" + port);
+                var server = new WebSocketServer("ws://127.0.0.1:" + port);
 
                 server.Start(socket =>
                 {
-                    allSockets = new List<IWebSocketConnection>();
-
                     socket.OnOpen = () =>
                     {
                         Console.WriteLine("Open!");
@@ -84,10 +82,10 @@ namespace WinSocket
                             messageReceived = "Error de parseo";
                             Console.WriteLine("Excepción: " + e.Message);
 
-                            allSockets.ToList().ForEach(s => s.Send(e.Message));
+                            socket.Send(e.Message);
                         }
 
-                        allSockets.ToList().ForEach(s => s.Send(messageReceived));
+                        socket.Send(messageReceived);
                     };
                 });
 
