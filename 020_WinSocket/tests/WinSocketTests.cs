@@ -9,6 +9,7 @@ using System.Security.Cryptography;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading;
+using System.Threading.Tasks;
 using Xunit;
 
 namespace WinSocket.Tests
@@ -125,6 +126,28 @@ namespace WinSocket.Tests
         public void EchoContestaOK()
         {
             Assert.Equal("OK", programa.Enviar(Mensaje("ECHO/x", "")));
+        }
+
+        /// <summary>Sends one message on an open connection and returns the first answer, or "" if none comes within 10 s.</summary>
+        private static string EnviarPor(ClientWebSocket ws, string mensaje)
+        {
+            ws.SendAsync(new ArraySegment<byte>(Encoding.UTF8.GetBytes(mensaje)), WebSocketMessageType.Text, true, CancellationToken.None).Wait();
+            byte[] bufer = new byte[1024];
+            Task<WebSocketReceiveResult> r = ws.ReceiveAsync(new ArraySegment<byte>(bufer), CancellationToken.None);
+            return r.Wait(10000) ? Encoding.UTF8.GetString(bufer, 0, r.Result.Count) : "";
+        }
+
+        [Fact]
+        public void CadaClienteConectadoRecibeSuPropiaRespuesta()
+        {
+            using (ClientWebSocket ana = new ClientWebSocket())
+            using (ClientWebSocket beto = new ClientWebSocket())
+            {
+                ana.ConnectAsync(new Uri("ws://localhost:" + programa.Puerto + "/"), CancellationToken.None).Wait();
+                beto.ConnectAsync(new Uri("ws://localhost:" + programa.Puerto + "/"), CancellationToken.None).Wait();
+                Assert.Equal("Hola Ana", EnviarPor(ana, Mensaje("Utilidades/Hola Mundo", Param("nombre", "Ana"))));
+                Assert.Equal("Hola Beto", EnviarPor(beto, Mensaje("Utilidades/Hola Mundo", Param("nombre", "Beto"))));
+            }
         }
 
         [Fact]
@@ -252,6 +275,18 @@ namespace WinSocket.Tests
         public void PinpadContestaNoPagado(string proveedor)
         {
             Assert.Equal("RECHAZADA,123,Pago no realizado: no hay pinpad conectado", programa.Enviar(Mensaje(proveedor + "/x", Param("trama", "VENTA,123,100.00"))));
+        }
+
+        [Theory]
+        [InlineData("PINPADYASTAS", "CarpetaOutYastas")]
+        [InlineData("PINPADBBVA", "CarpetaOutBbva")]
+        [InlineData("BILLPOCKET", "CarpetaOutBillpocket")]
+        [InlineData("MERCADOPAGO", "CarpetaOutMercadoPago")]
+        public void PinpadNoTomaRespuestasViejasPorLaNueva(string proveedor, string carpetaOut)
+        {
+            for (int i = 0; i < 10; i++)
+                File.WriteAllText(Path.Combine(programa.Carpeta, programa.Ajuste(carpetaOut), "viejo" + i + ".eft"), "APROBADA,viejo" + i + ",100.00");
+            Assert.Equal("RECHAZADA,456,Pago no realizado: no hay pinpad conectado", programa.Enviar(Mensaje(proveedor + "/x", Param("trama", "VENTA,456,100.00"))));
         }
 
         [Fact]
