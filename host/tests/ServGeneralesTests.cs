@@ -88,17 +88,21 @@ namespace Host.Tests
         }
 
         // The generic gateway runs the named procedure with the company and the DATOS given, and
-        // answers its rows with the DATOS sent.
+        // answers its rows with the DATOS sent; with a format and no isFront flag too.
         [Fact]
         public void GatewayRunsTheNamedProcedureWithTheGivenData()
         {
             var oRta = goHost.Call(HttpMethod.Get, "ServGenerales/General/ejecutar_stored_generico/DEMO?stored_name=SP_GetCausales&attributes="
+                + Uri.EscapeDataString("{\"DATOS\":{\"PerCausales\":\"2,3\"}}"));
+            var oFormato = goHost.Call(HttpMethod.Get, "ServGenerales/General/ejecutarStoredGenericoWithFormat/DEMO?format=XML&stored_name=SP_GetCausales&attributes="
                 + Uri.EscapeDataString("{\"DATOS\":{\"PerCausales\":\"2,3\"}}"));
 
             Assert.Equal(HttpStatusCode.OK, oRta.Status);
             Assert.Contains("Capacidad de pago insuficiente", oRta.Body);
             Assert.Contains("Cliente desiste", oRta.Body);
             Assert.DoesNotContain("Documentos incompletos", oRta.Body);
+            Assert.Equal(HttpStatusCode.OK, oFormato.Status);
+            Assert.Contains("Cliente desiste", oFormato.Body);
         }
 
         // Security admin: the options given to a profile are seen in the profiles' permissions and in the
@@ -426,7 +430,8 @@ namespace Host.Tests
             Assert.Contains("<tr><td>2</td><td>152101</td><td>37018</td></tr>", sCorreo);
         }
         // The journal: a notification entry added is found by its description among the day's
-        // entries and read back with its transaction; an entry that doesn't exist answers the code's error.
+        // entries and read back with its transaction; one on an account that doesn't exist is refused;
+        // an entry that doesn't exist answers the code's error.
         // Each company's journal lists the kinds of its transactions (ESCUELAS' counter of invited persons too).
         [Fact]
         public void JournalEntryAddedIsListedAndRead()
@@ -434,6 +439,8 @@ namespace Host.Tests
             string sMemo = "Aviso " + Unico(), sHoy = DateTime.Now.ToString("yyyy-MM-dd");
             var oAdd = goHost.Call(HttpMethod.Post, "ServGenerales/Diario/addDiarioNotificacion/DEMO",
                 "{\"TDoc\":\"1\",\"NDoc\":\"80000001\",\"Cuenta\":\"6901\",\"Dato3\":\"ana@cliente.example\",\"Descripcion\":\"" + sMemo + "\",\"Referencia\":\"AVISO\"}");
+            var oSinCuenta = goHost.Call(HttpMethod.Post, "ServGenerales/Diario/addDiarioNotificacion/DEMO",
+                "{\"TDoc\":\"1\",\"NDoc\":\"80000001\",\"Cuenta\":\"NOEXISTE\",\"Dato3\":\"ana@cliente.example\",\"Descripcion\":\"" + sMemo + "\",\"Referencia\":\"AVISO\"}");
             var oLista = goHost.Call(HttpMethod.Post, "ServGenerales/Diario/get_registros_diario/DEMO",
                 "{\"FechaInicio\":\"" + sHoy + "\",\"FechaFin\":\"" + sHoy + "\",\"Descripcion\":\"" + sMemo + "\"}");
             var oMovimientos = Newtonsoft.Json.Linq.JObject.Parse(Newtonsoft.Json.Linq.JToken.Parse(oLista.Body).ToString())["Data"]["Movimientos"];
@@ -442,6 +449,7 @@ namespace Host.Tests
             var oTipos = goHost.Call(HttpMethod.Get, "ServGenerales/Diario/get_tipos_trx/ESCUELAS");
 
             Assert.Equal("\"OK\"", oAdd.Body);
+            Assert.Equal(HttpStatusCode.BadRequest, oSinCuenta.Status);
             Assert.Single(oMovimientos);
             Assert.Contains("\\\"Transaccion\\\": \\\"Notificacion\\\"", oEntrada.Body);
             Assert.Contains(sMemo, oEntrada.Body);

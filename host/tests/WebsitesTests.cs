@@ -60,7 +60,7 @@ namespace Host.Tests
         // code is the first's SKU with its own SKU only), WooCommerce lists
         // it, an offer sends the new price (Amazon's too), the offers by date send the products sold at
         // M3 since the last one, the marked products go by UPC (WooCommerce: a family with variants one
-        // product a SKU) and by SKP1 (Shopify's marks, which the code reads from company PE), and a
+        // product a SKU) and by SKP1 (Shopify's marks of the company), and a
         // cleaned product leaves the store.
         [Fact]
         public void ElCatalogoSePublicaEnCadaTienda()
@@ -108,18 +108,18 @@ namespace Host.Tests
             // By UPC, a family whose SKU is its SKP1 and one with variants (SKP2 R and A, SKP3 M): each SKU in the store,
             // also the variant whose SKU is another family's code.
             string sUnico = "U" + gsId, sFamilia = "V" + gsId;
-            Sql("INSERT INTO M3PRDGRP (IdKatios, SKP1, Tipo, Nombre) VALUES ('DEMO', @p0, 'PRD', @p0), ('PE', @p0, 'PRD', @p0), ('DEMO', @p1, 'PRD', @p1), ('DEMO', @p2, 'PRD', @p2)", sUnico, sFamilia, sFamilia + "RM");
-            Sql("INSERT INTO M3PRDGENERAL (IdKatios, SKU, Lote, NOMBRE1, SKP1, SKP2, SKP3, Tipo) VALUES ('DEMO', @p0, '1', @p0, @p0, '', '', 'PRD'), ('PE', @p0, '1', @p0, @p0, '', '', 'PRD'), " +
+            Sql("INSERT INTO M3PRDGRP (IdKatios, SKP1, Tipo, Nombre) VALUES ('DEMO', @p0, 'PRD', @p0), ('DEMO', @p1, 'PRD', @p1), ('DEMO', @p2, 'PRD', @p2)", sUnico, sFamilia, sFamilia + "RM");
+            Sql("INSERT INTO M3PRDGENERAL (IdKatios, SKU, Lote, NOMBRE1, SKP1, SKP2, SKP3, Tipo) VALUES ('DEMO', @p0, '1', @p0, @p0, '', '', 'PRD'), " +
                 "('DEMO', @p2, '1', @p2, @p1, 'R', 'M', 'PRD'), ('DEMO', @p3, '1', @p3, @p1, 'A', 'M', 'PRD'), ('DEMO', @p4, '1', @p4, @p2, 'X', '', 'PRD')", sUnico, sFamilia, sFamilia + "RM", sFamilia + "AM", sFamilia + "RMX");
             Sql("INSERT INTO M3PRDLISTA (IdKatios, IDLISTA, SKU, Lote, PRECIO) VALUES ('DEMO', '1', @p0, '1', 90), ('DEMO', '1', @p1, '1', 60), ('DEMO', '1', @p2, '1', 70)", sUnico, sFamilia + "RM", sFamilia + "AM");
             Sql("INSERT INTO M3SaldosItemUb (IdKatios, Ubicacion, Item, Lote, Concepto, Valor) VALUES ('DEMO', '1', @p0, '1', 'CANTIDAD', '4'), ('DEMO', '1', @p1, '1', 'CANTIDAD', '2'), ('DEMO', '1', @p2, '1', 'CANTIDAD', '3')", sUnico, sFamilia + "RM", sFamilia + "AM");
             Sql("INSERT INTO M3CodsXPRD (IdKatios, IdCodigo, SKU, Lote, Valor) VALUES ('DEMO', 'UPC', @p0, '1', '075000000017'), ('DEMO', 'UPC', @p1, '1', '075000000024'), ('DEMO', 'UPC', @p2, '1', '075000000031')", sUnico, sFamilia + "RM", sFamilia + "AM");
-            Sql("INSERT INTO M3PRDADICIONALES (IdKatios, SKP1, Atributo, Valor, Tipo) VALUES ('DEMO', @p0, 'FFWOO_PB', '*', 'PRD'), ('PE', @p0, 'SHPF_PB', '*', 'PRD'), ('DEMO', @p1, 'FFWOO_PB', '*', 'PRD')", sUnico, sFamilia);
+            Sql("INSERT INTO M3PRDADICIONALES (IdKatios, SKP1, Atributo, Valor, Tipo) VALUES ('DEMO', @p0, 'FFWOO_PB', '*', 'PRD'), ('DEMO', @p0, 'SHPF_PB', '*', 'PRD'), ('DEMO', @p1, 'FFWOO_PB', '*', 'PRD')", sUnico, sFamilia);
             Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "enviarProductos/DEMO/FFWOO/WOO", "{PRDS: [{SKP1: '*'}], METODO: 'UPC'}")["RESPUESTA"]);
             JToken jTienda = Llamar(HttpMethod.Get, "traerProductos/DEMO/FFWOO/WOO")["RESPUESTA"];
             Assert.Equal(new[] { "90.00:4", "60.00:2", "70.00:3" }, new[] { sUnico, sFamilia + "RM", sFamilia + "AM" }.Select(s => jTienda.Where(p => (string)p["sku"] == s).Select(p => p["price"] + ":" + p["stock_quantity"]).Single()));
             Assert.Equal(0, (int)Llamar(HttpMethod.Post, "enviarProductos/DEMO/FFSHOPIFY/SHOPIFY", "{PRDS: [{SKP1: '*'}], METODO: 'SKP1'}")["error"]);
-            Sql("DELETE FROM M3PRDADICIONALES WHERE IdKatios = 'PE' AND SKP1 = @p0", sUnico);
+            Sql("DELETE FROM M3PRDADICIONALES WHERE IdKatios = 'DEMO' AND SKP1 = @p0 AND Atributo = 'SHPF_PB'", sUnico);
             Assert.Contains(Marketplace("shopify/admin/api/2023-10/products.json", "X-Shopify-Access-Token")["products"], p => (string)p["variants"][0]["sku"] == sUnico);
 
             Assert.Equal("OK", (string)Llamar(HttpMethod.Post, "limpiarProducto/DEMO/FFWOO/WOO", sPrds)["RESPUESTA"]);
@@ -175,7 +175,7 @@ namespace Host.Tests
                 Assert.Equal(a[2], (string)Marketplace(a[0] + "/_pedidos/" + a[0] + gsId)["estado"]);
                 JObject jEntrega = Llamar(HttpMethod.Post, "entregarPedido/DEMO/" + a[1], sPedido);
                 Assert.Equal(a[3] == "" ? "ACCEPTED" : a[3], (string)Marketplace(a[0] + "/_pedidos/" + a[0] + gsId)["estado"]);
-                if (a[3] == "") Assert.Equal("NO SE ENCONTRO IDCONEXION", (string)jEntrega["RESPUESTA"]);
+                Assert.Equal(a[3] == "" ? "NO SE ENCONTRO IDCONEXION" : "OK", (string)jEntrega["RESPUESTA"]);
             }
 
             goHost.Client.PostAsync("http://127.0.0.1:8151/ifood/_pedidos", new StringContent("{\"id\": \"can" + gsId + "\", \"merchant\": \"ifood-demo-001\"}")).Wait();
@@ -229,6 +229,9 @@ namespace Host.Tests
             JObject jProductos = Llamar(HttpMethod.Post, "funcionaMySQL", "{query: 'SELECT * FROM productos WHERE cantidad > 10'}");
             Assert.Equal(new[] { "CAM-001" }, jProductos.Properties().Select(p => (string)p.Value["SKU"]));
             Assert.NotNull(Llamar(HttpMethod.Post, "funcionaMySQL", "{query: 'SELECT * FROM noexiste'}")["error"]);
+            // A read that fails on a repeated key leaves the next query working.
+            Assert.NotNull(Llamar(HttpMethod.Post, "funcionaMySQL", "{query: 'SELECT * FROM productos UNION ALL SELECT * FROM productos'}")["error"]);
+            Assert.Equal(2, Llamar(HttpMethod.Post, "funcionaMySQL", "{query: 'SELECT * FROM productos'}").Count);
         }
 
         // The transactions API's replacement (stubs/TransaccionesApi) holds the sale; its lines go to
