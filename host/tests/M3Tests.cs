@@ -77,6 +77,14 @@ namespace Host.Tests
             Assert.Contains("Taza de ceramica", goHost.Call(HttpMethod.Get, "M3/M3Maestro/M3GetListaProdByClasificacion/DEMO/ACCESORIOS").Body);
             Assert.Contains("No hay informacion", goHost.Call(HttpMethod.Get, "M3/M3Maestro/M3GetListaProdByClasificacion/DEMO/NOEXISTE").Body);
             Assert.Contains("No hay informacion", goHost.Call(HttpMethod.Get, "M3/M3Maestro/M3GetClasificacion/DEMO/NOEXISTE").Body);
+
+            // The families of an attribute at one price list's prices (the mug costs 65 in list 2,
+            // 80 in list 1); with the last filter left open, ranked by its value.
+            string sFiltros = "M3/M3Maestro/Get_ListPRDFiltros/DEMO?Filtros=" + Uri.EscapeDataString("[{\"Atributo\":\"CATEGORIA\",\"Valor\":\"ACCESORIOS\"}]");
+            string sLista2 = goHost.Call(HttpMethod.Get, sFiltros + "&IdLista=2").Body;
+            Assert.Contains("65.00", sLista2);
+            Assert.DoesNotContain("80.00", sLista2);
+            Assert.Contains("REKT", goHost.Call(HttpMethod.Get, sFiltros.Replace("ACCESORIOS", "") + "&IdLista=-1&aplUltimoFiltro=false").Body);
         }
 
         // NIETO's stock is the one Comerssia holds for its store (stubs/Comerssia), not its database's.
@@ -104,7 +112,8 @@ namespace Host.Tests
         // Job 1: a sale takes its items from the location's stock; its payment and its delivery
         // move it on through the configured actions. A change the process matrix doesn't hold
         // answers the engine's own error. A change set up through the generic table maintenance (a
-        // duplicate when run again) to give the customer a role (CROL) gives it once; the next, 7007.
+        // duplicate when run again) to give the customer a role (CROL) gives it once; the next, 7007;
+        // one without the role's extra rows (NEW_ROLE_ADIC) gives it too.
         [Fact]
         public void MotorRegistraVentaPagoYEntrega()
         {
@@ -129,6 +138,14 @@ namespace Host.Tests
             Func<(HttpStatusCode Status, string Body)> fSocio = () => { var o = Venta(sSocio); return Evento(o.IdM3, o.IdDiario, "Activo/Venta", "Activo/Socio", sSocio, "\"lM3PEncFP\":[]"); };
             Assert.Equal(HttpStatusCode.OK, fSocio().Status);
             Assert.Contains("YA TIENE ROL", fSocio().Body);
+
+            // A role without NEW_ROLE_ADIC is given all the same.
+            string sCliente = sCambio.Replace("Socio", "Cliente"), sNuevo = Unico();
+            fAlta("TMatrizProceso", "IDKatios,IDProceso,EstOrigen,SubEstadoOri,EstDestino,SubEstadoDes,Accion,TRX", "{\"IDKatios\":\"DEMO\"," + sCliente + ",\"TRX\":\"3001\"}");
+            fAlta("TAccionesProceso", "IdKatios,IdAccion,IDProceso,EstOrigen,SubEstadoOri,EstDestino,SubEstadoDes,Accion", "{\"IdKatios\":\"DEMO\",\"IdAccion\":\"91\"," + sCliente + "}");
+            fAlta("TAccProcAdicionales", "IdKatios,IdAccion,Atributo,Valor", "{\"IdKatios\":\"DEMO\",\"IdAccion\":\"91\",\"Atributo\":\"NEW_ROLE\",\"Valor\":\"CLIENTE\"}");
+            var oNuevo = Venta(sNuevo);
+            Assert.Equal(HttpStatusCode.OK, Evento(oNuevo.IdM3, oNuevo.IdDiario, "Activo/Venta", "Activo/Cliente", sNuevo, "\"lM3PEncFP\":[]").Status);
         }
 
         // Job 2: the sale is among the registrations of its process and is read whole by its IdM3.
@@ -164,8 +181,8 @@ namespace Host.Tests
         }
 
         // Job 16: the customer's processes, the stock of an item at every location, the sale's journal
-        // entry found by its ticket, the sale on the board of its location's till and the sale that
-        // retook it (IdM3Retomado).
+        // entry found by its ticket (also within days up to today), the sale on the board of its
+        // location's till and the sale that retook it (IdM3Retomado).
         [Fact]
         public void ReportesDeProcesosEInventario()
         {
@@ -174,6 +191,8 @@ namespace Host.Tests
             Assert.Contains(oVenta.IdM3, goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3GetProcesoByPersona/DEMO?tdoc=CC&ndoc=" + sNDoc).Body);
             Assert.Contains("Tienda Norte", goHost.Call(HttpMethod.Get, "M3/M3Consultas/M3_GETINVENTARIOBYSKU/DEMO/TAZ350").Body);
             Assert.Contains("\"@IdM3\":\"" + oVenta.IdM3 + "\"", goHost.Call(HttpMethod.Get, "M3/M3Trx/M3_GetDiario/DEMO?BusquedaRapida=" + oVenta.IdM3).Body);
+            string sDeAyerAHoy = Uri.EscapeDataString("{\"FechaDia\":{\"Inicio\":\"" + DateTime.Today.AddDays(-1).ToString("yyyy-MM-dd") + "\",\"Fin\":\"" + DateTime.Today.ToString("yyyy-MM-dd") + "\"}}");
+            Assert.Contains("\"@IdM3\":\"" + oVenta.IdM3 + "\"", goHost.Call(HttpMethod.Get, "M3/M3Trx/M3_GetDiario/DEMO?BusquedaRapida=" + oVenta.IdM3 + "&Filtros=" + sDeAyerAHoy).Body);
             Assert.Contains(oVenta.IdM3, goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3Get_M3ProcesosByIdProceso/DEMO/TicketVenta?Ubicacion=2&DataSearch=%7B%22Hub%22:%221%22%7D").Body);
             var oRetoma = Evento("", "", "/", "Activo/Venta", sNDoc, Taza + ",\"lM3PDinamicas\":[{\"Nombre\":\"IdM3Retomado\",\"Valor\":\"" + oVenta.IdM3 + "\"}]");
             Assert.Contains("\"IdM3\":\"" + Valor(oRetoma.Body, "IDM3") + "\"", goHost.Call(HttpMethod.Get, "M3/ProcesosM3/getM3ProcesosByIdM3Retomado/DEMO?idM3Retomado=" + oVenta.IdM3).Body);
