@@ -65,6 +65,10 @@ namespace Host.Tests
             Assert.Contains(sNDoc, Subir(sRuta, "REVERSO", Png(oCodigo.Write(sNDoc))).Body);
             Assert.Contains("Documento guardado CC_" + sNDoc + "_1", Subir(sRuta, "FRENTE.png", Png(new System.Drawing.Bitmap(300, 200)), Campo("ndoc", sNDoc)).Body);
             Assert.StartsWith("%PDF", File.ReadAllText("/tmp/sistema/files/SYNC/Imagenes/DEMO/Persona/1/" + sNDoc + "/Cliente/CC/CC_" + sNDoc + "_1.pdf"));
+            // A back sent as a .png picture is read as a back too.
+            string sOtro = PersonasTests.NuevoDoc();
+            Subir(sRuta, "REVERSO.png", Png(oCodigo.Write(sOtro)));
+            Assert.Contains("Documento guardado CC_" + sOtro + "_1", Subir(sRuta, "FRENTE.png", Png(new System.Drawing.Bitmap(300, 200)), Campo("ndoc", sOtro)).Body);
             // A front whose back was never read is refused.
             Assert.Contains("No ExisteReverso de documento", Subir(sRuta, "FRENTE.png", Png(new System.Drawing.Bitmap(300, 200)), Campo("ndoc", "1" + sNDoc)).Body);
         }
@@ -146,6 +150,8 @@ namespace Host.Tests
             string sFirmado = File.ReadAllText(sCarpeta + "Pagare.pdf");
             Assert.Contains("/ByteRange", sFirmado);
             Assert.Contains("adbe.pkcs7.detached", sFirmado);
+            // Its digest is SHA-256 (OID 2.16.840.1.101.3.4.2.1), not SHA-1.
+            Assert.Contains("608648016503040201", sFirmado.ToUpperInvariant());
         }
 
         [Fact]

@@ -77,6 +77,9 @@ namespace Host.Tests
         {
             Proceso("E" + gsId, "CFT", DateTime.Today.AddHours(8), null, -1);
             Proceso("T" + gsId, "M3TRL", DateTime.Today.AddHours(8), null, 4);
+            // A transfer whose outgoing leg the ERP already has, first of the day: only its receiving leg goes.
+            Proceso("R" + gsId, "M3TRL", DateTime.Today, null, 1);
+            Guardar("INSERT INTO M3PDinamicas (IdKatios, IdM3, TMIdProceso, Nombre, Valor) VALUES ('DEMO', @p0, 'M3TRL', 'IdSAPEnvio', '1')", "R" + gsId);
 
             Assert.Equal(HttpStatusCode.OK, Llamar("enviarProcesosFaltantes/DEMO/CFT", DateTime.Today).Status);
             Assert.Equal(HttpStatusCode.OK, Llamar("enviarProcesosFaltantesTransfer/DEMO/M3TRL", DateTime.Today).Status);
@@ -84,10 +87,13 @@ namespace Host.Tests
             Assert.Equal(1, (int)Recibidos("DeliveryNotes", "E" + gsId).Single()["Lines"][0]["Quantity"]);
             JToken[] aTraspasos = Recibidos("StockTransfers", "T" + gsId);
             Assert.Equal(new[] { "100>200", "200>300" }, aTraspasos.Select(t => t["FromWarehouse"] + ">" + t["ToWarehouse"]));
+            Assert.Equal(new[] { "200>300" }, Recibidos("StockTransfers", "R" + gsId).Select(t => t["FromWarehouse"] + ">" + t["ToWarehouse"]));
 
             var oDesconocido = goHost.Call(HttpMethod.Post, "IntegracionLantelio/LANTELIO/procesarAccionLantelio/DEMO", "{idM3: 'NO" + gsId + "', idProceso: 'VENTA', accion: 'PAYMENT'}");
             Assert.Equal(HttpStatusCode.BadRequest, oDesconocido.Status);
             Assert.Contains("No hay informaci", oDesconocido.Body);
+            // An action the integration has no case for is an error, not a success.
+            Assert.Contains("No existe accion", goHost.Call(HttpMethod.Post, "IntegracionLantelio/LANTELIO/procesarAccionLantelio/DEMO", "{idM3: 'T" + gsId + "', idProceso: 'M3TRL', accion: 'NOTACREDITO'}").Body);
         }
 
         [Fact]
