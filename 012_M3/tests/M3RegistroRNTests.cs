@@ -18,6 +18,7 @@ namespace M3.Tests
             var oAdicionales = new List<AdicAccionesProc>
             {
                 new AdicAccionesProc { Atributo = "@DET_CANTIDAD", Estructura = "OP_XML_M3", Valor = "@[+ //Item/@V" },
+                new AdicAccionesProc { Atributo = "@DET_TOTAL", Estructura = "OP_XML_M3", Valor = "@[+ //Item/@V /M3/@Valor" },
                 new AdicAccionesProc { Atributo = "@DET_PRECIO", Estructura = "XML_M3", Valor = "/M3/@Valor" },
                 new AdicAccionesProc { Atributo = "@DET_NOTA", Estructura = "", Valor = "contado" },
                 new AdicAccionesProc { Atributo = "@DET_FALTA", Estructura = "XML_M3", Valor = "/M3/@NoExiste" },
@@ -27,8 +28,8 @@ namespace M3.Tests
             var oRegistro = new M3RegistroRN((M3.Negocio.RNM3)null);
             var lDetalle = oRegistro.CrearDetalleRegistro(oAdicionales, xProceso);
 
-            Assert.Equal(new[] { "CANTIDAD", "PRECIO", "NOTA", "FALTA" }, lDetalle.ConvertAll(x => x.NombreConcepto));
-            Assert.Equal(new[] { "5", "100", "contado", "0" }, lDetalle.ConvertAll(x => x.Valor));
+            Assert.Equal(new[] { "CANTIDAD", "TOTAL", "PRECIO", "NOTA", "FALTA" }, lDetalle.ConvertAll(x => x.NombreConcepto));
+            Assert.Equal(new[] { "5", "105", "100", "contado", "0" }, lDetalle.ConvertAll(x => x.Valor));
             Assert.Equal("0", oRegistro.GetValorAdicionales(oAdicionales, "@DET_NOEXISTE", xProceso));
         }
     }

@@ -374,6 +374,38 @@ namespace Host.Tests
             Assert.Contains("\"Costo\": \"45.00\"", goHost.Call(HttpMethod.Get, "M3/CRUD/GetDataByTable/DEMO/M3FormasEnvio?Filtros=" + Uri.EscapeDataString("{\"Filtros\":[{\"Parametro\":\"Nombre\",\"Valor\":\"Envio " + iBase + "\"},{\"Parametro\":\"IdFormaEnvio\",\"Valor\":\"" + iBase + "\"}]}")).Body.Replace("\\", ""));
             Assert.Equal((HttpStatusCode.BadRequest, "{\"Message\":\"Nombre de tabla o columna no valido\"}"), goHost.Call(HttpMethod.Get, "M3/CRUD/GetDataByTable/DEMO/M3FormasEnvio?Filtros=" + Uri.EscapeDataString("{\"Filtros\":[{\"Parametro\":\"Nombre;--\",\"Valor\":\"x\"}]}")));
             Assert.Contains("duplicate key", goHost.Call(HttpMethod.Post, "M3/CRUD/UpdateTableGeneric/DEMO", sAlta).Body);
+
+            // Another company's shipping form of the same number keeps its name when the form is
+            // renamed by its number alone.
+            Func<string, string> fFormas = sEmpresa => goHost.Call(HttpMethod.Get, "M3/CRUD/GetDataByTable/" + sEmpresa + "/M3FormasEnvio?Filtros=" + Uri.EscapeDataString("{\"Filtros\":[{\"Parametro\":\"IdFormaEnvio\",\"Valor\":\"" + iBase + "\"}]}")).Body;
+            goHost.Call(HttpMethod.Post, "M3/CRUD/UpdateTableGeneric/NIETO", sAlta.Replace("\"IdKatios\":\"DEMO\"", "\"IdKatios\":\"NIETO\""));
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/CRUD/UpdateTableGeneric/DEMO", sAlta.Replace("{\"field\":\"IdKatios\"},", "").Replace("Insert", "Update").Replace("Envio " + iBase, "Envio D" + iBase)).Status);
+            Assert.Contains("Envio D" + iBase, fFormas("DEMO"));
+            Assert.Contains("Envio " + iBase, fFormas("NIETO"));
+        }
+        // Job 1's picking (SURT): a web order whose two items are each stocked at one store only
+        // gets a picking process per store (TIENDA_MAY_CANTIDAD), each spooled under pathFTP.
+        [Fact]
+        public void PedidoWebSeSurteDeCadaTienda()
+        {
+            string s = Unico(), sItems = "", sGenerales = "";
+            string[] aSku = { "SA" + s, "SB" + s };
+            for (int i = 0; i < 2; i++)
+            {
+                sGenerales += (i > 0 ? "," : "") + "{\"SKU\":\"" + aSku[i] + "\",\"LOTE\":\"1\",\"SKP1\":\"SU" + s + "\",\"LoM3PrdLista\":{\"IDLISTA\":\"1\",\"SKU\":\"" + aSku[i] + "\",\"LOTE\":\"1\",\"PRECIO\":10,\"M3Presentaciones\":[]}}";
+                sItems += (i > 0 ? "," : "") + "{\"IdProducto\":\"" + aSku[i] + "\",\"Lote\":\"1\",\"ID\":" + (i + 1) + ",\"M3DET\":[{\"NombreConcepto\":\"CANTIDAD\",\"Valor\":\"1\"}]}";
+            }
+            goHost.Call(HttpMethod.Post, "M3/M3Maestro/addProducto/DEMO", "{\"sTdocUsuario\":\"CC\",\"sNdocUsuario\":\"1\",\"oM3PrdGrp\":{\"SKP1\":\"SU" + s + "\",\"TIPO\":\"PRD\",\"NOMBRE\":\"Surtido " + s + "\",\"ESTADO\":true,\"LoM3PrdGeneral\":[" + sGenerales + "]}}");
+            for (int i = 0; i < 2; i++)
+                goHost.Call(HttpMethod.Post, "M3/M3/M3_actualizarConceptoSIU/DEMO", "{\"SKU\":\"" + aSku[i] + "\",\"Ubicacion\":\"" + (i + 1) + "\",\"Concepto\":\"CANTIDAD\",\"Valor\":\"5\"}");
+            string sPedido = "\"TMIdProceso\":\"PedidoWeb\",\"Ubic1\":1,\"IDHub\":1,\"M3FTrabajo\":{\"IdUbic\":1,\"IdHub\":1,\"IdUbicPre\":-1,\"IdHubPre\":-1},\"TDoc\":\"CC\",\"NDoc\":\"52000111\",\"ValorNeto\":20,\"lM3PDinamicas\":[],\"lM3PEncFP\":[],\"M3ENC\":[" + sItems + "]";
+            var oPedido = goHost.Call(HttpMethod.Post, "M3/M3/RegistroEventoM3/DEMO/1000000001/1", "{\"IdM3\":\"\",\"IDDiario\":\"\",\"EstadoDes\":\"Activo\",\"SubEstadoDes\":\"Pedido\"," + sPedido + "}");
+            string sIdM3 = Valor(oPedido.Body, "IDM3");
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3/RegistroEventoM3/DEMO/1000000001/1", "{\"IdM3\":\"" + sIdM3 + "\",\"IDDiario\":\"" + Valor(oPedido.Body, "IDDIARIO") +
+                "\",\"EstadoAnt\":\"Activo\",\"SubEstadoAnt\":\"Pedido\",\"EstadoDes\":\"Activo\",\"SubEstadoDes\":\"Surtido\"," + sPedido + "}").Status);
+            string[] aSpool = System.IO.Directory.GetFiles("/tmp/sistema/ftp", "MIGPROCESOSM3_*_" + sIdM3 + "_*.xml");
+            Assert.Equal(2, aSpool.Length);
+            Assert.Contains(aSku[1], string.Concat(Array.ConvertAll(aSpool, System.IO.File.ReadAllText)));
         }
         // Job 1, the engine's other entries: a web order tells the staff through ServGenerales'
         // messaging (the push server gets it) and, seen, marks it read through its procedure
