@@ -48,6 +48,9 @@ namespace Host.Tests
                 "{IdLorrinix:'DEMO',TDOC:'1',oPersona:{TipoDoc:'',NoDoc:'12345',Nombre1:'X',Clave:'',PerXTipo:[]}}");
             Assert.Equal(HttpStatusCode.BadRequest, oAnswer.Status);
             Assert.Contains("obligatorios", oAnswer.Body);
+            // A contact whose principal flag is neither yes nor no fails the whole person.
+            Assert.Equal(HttpStatusCode.BadRequest, goHost.Call(HttpMethod.Post, "Personas/Personas/CRU_PERSONAS", "{IdLorrinix:'DEMO',TDOC:'1',oPersona:{TipoDoc:'1',NoDoc:'" + NuevoDoc() +
+                "',Nombre1:'Eva',Apellido1:'Rechazada',Clave:'',PContactoList:[{Tipo:'CORREO',Nombre:'CORREO',Valor1:'eva@demo.test',Principal:'si'}],PerXTipo:[]}}").Status);
         }
 
         [Fact]
@@ -123,8 +126,11 @@ namespace Host.Tests
             Assert.Contains("Comercial Creado", oAnswer.Body);
             // The agent now holds the COMERCIAL type.
             Assert.Contains("Asesor comercial", goHost.Call(HttpMethod.Get, "Personas/PerXTipos/getBusquedaPersonaXTipo/DEMO?NDOC=" + sNDoc + "&TDOC=1&TIPO=COMERCIAL").Body);
-            // An office the company does not have is refused.
+            // An office the company does not have is refused, also ahead of one it has.
             Assert.Equal(HttpStatusCode.BadRequest, goHost.Call(HttpMethod.Post, "Personas/Personas/addComercial/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',CodOficina:99,Estado:true,OficinasXComercial:[],OficinasXUsuario:[]}").Status);
+            string Oficinas(string sOficina) => "[{OfCodigo:'99',Principal:'false',TDoc:'1',NDoc:'" + sNDoc + "'},{OfCodigo:'" + sOficina + "',Principal:'true',TDoc:'1',NDoc:'" + sNDoc + "'}]";
+            Assert.Equal(HttpStatusCode.BadRequest, goHost.Call(HttpMethod.Post, "Personas/Personas/addComercial/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',CodOficina:1,Estado:true,OficinasXComercial:" + Oficinas("2") + ",OficinasXUsuario:[]}").Status);
+            Assert.Equal(HttpStatusCode.BadRequest, goHost.Call(HttpMethod.Post, "Personas/Personas/addComercial/DEMO", "{TDoc:'1',NDoc:'" + sNDoc + "',CodOficina:1,Estado:true,OficinasXComercial:[],OficinasXUsuario:" + Oficinas("1") + "}").Status);
         }
 
         [Fact]
@@ -156,6 +162,8 @@ namespace Host.Tests
             oAnswer = goHost.Call(HttpMethod.Get, "Personas/Jornadas/jornada/DEMO/" + sId);
             Assert.Contains("\"ndoc\":\"" + sNDoc + "\",\"nombres\":\"Julio\",\"HL\":8.5,\"HED\":1.5", oAnswer.Body);
             Assert.Contains("\"idjornada\"", goHost.Call(HttpMethod.Get, "Personas/Jornadas/getLastIdJornadas/DEMO").Body);
+            // A range from a day that does not exist is the lookup's error.
+            Assert.Equal(HttpStatusCode.BadRequest, goHost.Call(HttpMethod.Get, "Personas/Jornadas/jornadas/DEMO/2024-02-30/2024-03-31").Status);
         }
 
         [Fact]
@@ -335,6 +343,11 @@ namespace Host.Tests
             string sUbicacion = Regex.Match(sUbicaciones, "\"IdUbicacion\":\"(\\w+)\",\"Nombre\":\"Punto Norte\"").Groups[1].Value;
             Assert.Contains("\"RazonSocial\":\"Tiendas " + sNit + "\"", goHost.Call(HttpMethod.Get, "Personas/Personas/getCompanyDetail/DEMO/" + sUbicacion).Body);
             Assert.Contains("No data found", goHost.Call(HttpMethod.Get, "Personas/Personas/getCompanyDetail/DEMO/X" + sNit).Body);
+            // Without points of sale, the company gets its main location, with its contact mobile.
+            string sSola = NuevoDoc();
+            Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "Personas/Personas/crearEmpresa/DEMO", "{IdEmpresa:'" + sSola + "',RazonSocial:'Tienda " + sSola +
+                "',Contacto_Celular:'6015550102',Contacto_Mail:'e" + sSola + "@demo.test',Ciudad:'Cali',Direccion:'Calle 2',Cupo_Total:'1000000',Datos_Punto_de_Venta:[]}").Status);
+            Assert.Contains("\"Nombre\":\"Ubicacion Principal\"", goHost.Call(HttpMethod.Get, "Personas/Personas/getUbicsByNdoc/DEMO?NDoc=" + sSola).Body);
         }
     }
 }

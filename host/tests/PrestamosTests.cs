@@ -47,6 +47,9 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.OK, oAnswer.Status);
             Assert.Contains("\\\"VCuotaCorriente\\\": \\\"189119\\\"", oAnswer.Body);
             Assert.Contains("\\\"InteresesT\\\": \\\"269428\\\"", oAnswer.Body);
+            // The company and the user may also come as the route's segments.
+            Assert.Contains("\\\"VCuotaCorriente\\\": \\\"189119\\\"", goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/prestamo_simulacion/DEMO/1-900",
+                "{\"IdKatios\":\"DEMO\",\"Producto\":\"LIBRANZA\",\"IdTipoPrestamo\":\"FIJA\",\"CapitalSolicitado\":2000000,\"CapitalInicial\":2000000,\"Interes\":2,\"Plazo\":12,\"TDoc\":\"1\",\"NDoc\":\"77\",\"FechaCreacion\":\"2026-12-15T00:00:00\",\"FechaInicial\":\"2027-01-15T00:00:00\",\"PrestamosCargos\":[]}").Body);
         }
 
         // Creates a loan for a demo debtor through prestamo_add (job 1) and answers its id.
