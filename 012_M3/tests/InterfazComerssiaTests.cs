@@ -6,7 +6,7 @@ using Xunit;
 
 namespace M3.Tests
 {
-    // Job 12, the stock of the companies that sell through Comerssia (NIETO's stores): the
+    // The stock of the companies that sell through Comerssia (NIETO's stores): the
     // availability of a reference is the stock Comerssia's page holds for the store asked
     // (stubs/Comerssia on the URLComerssia host); a reference it doesn't hold keeps its own.
     public class InterfazComerssiaTests

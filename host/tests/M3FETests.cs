@@ -62,7 +62,7 @@ namespace Host.Tests
 
         private static string Uuid(string sHtml) { return Regex.Match(sHtml, @"UUID&quot;: &quot;([0-9A-F-]{36})").Groups[1].Value; }
 
-        // Job 11: the company's issuer is written back with one series more and read again; a
+        // The company's issuer is written back with one series more and read again; a
         // location given an unknown series answers the procedure's error. A sale is invoiced and a
         // return credited, each stamped, and the invoice is read as HTML with the sale in it.
         [Fact]
@@ -92,7 +92,7 @@ namespace Host.Tests
             Assert.NotEqual(Uuid(sFactura), Uuid(sNota));
         }
 
-        // Job 10: an invoice is cancelled by its UUID at the stamping service and the sale and its
+        // An invoice is cancelled by its UUID at the stamping service and the sale and its
         // grouped process lose the mark; cancelling it again answers the service's refusal.
         [Fact]
         public void CancelaLaFacturaPorSuUUID()
@@ -105,7 +105,7 @@ namespace Host.Tests
             Assert.Contains("ya estaba cancelado", goHost.Call(HttpMethod.Post, "M3/M3/CancelarFE/DEMO/1000000001/1/UUID", sPeticion).Body);
         }
 
-        // Job 10 by folio (SERIE-FOLIO): the database gives the folio's UUID to cancel.
+        // An invoice cancelled by its folio (SERIE-FOLIO): the database gives the folio's UUID to cancel.
         [Fact]
         public void CancelaLaFacturaPorSuFolio()
         {

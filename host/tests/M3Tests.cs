@@ -41,7 +41,7 @@ namespace Host.Tests
 
         private decimal Tazas() { return decimal.Parse(Valor(goHost.Call(HttpMethod.Get, "M3/M3Maestro/M3GetCantidadBySKP1/DEMO?UBICACION=2&SKP1=TAZA&TIPO=PRD").Body, "CANTIDAD"), System.Globalization.CultureInfo.InvariantCulture); }
 
-        // Job 12: a family with an item and a pack of it and a demo mug; the pack is read back
+        // A family with an item and a pack of it and a demo mug; the pack is read back
         // and the item found by its barcode. A family without SKP1 answers the code's own error.
         [Fact]
         public void CatalogoCreaProductoYPaqueteYLosBusca()
@@ -67,7 +67,7 @@ namespace Host.Tests
             Assert.Contains("SKP1 VACIO", oSinFamilia.Body);
         }
 
-        // Job 13: the ECOMMERCE tree and the families under one of its categories.
+        // The ECOMMERCE tree and the families under one of its categories.
         [Fact]
         public void ClasificacionesYSusAtributos()
         {
@@ -96,7 +96,7 @@ namespace Host.Tests
             Assert.Equal(iCantidad.ToString(), Valor(goHost.Call(HttpMethod.Get, "M3/M3Maestro/M3GetCantidadBySKP1/NIETO?UBICACION=12&SKP1=SALA01&TIPO=PRD").Body, "CANTIDAD"));
         }
 
-        // Job 14: a hub added to the second location is read back with it; a hub of an unknown
+        // A hub added to the second location is read back with it; a hub of an unknown
         // location answers the procedure's error. The location's payment forms for a sale.
         [Fact]
         public void UbicacionesHubsYFormasDePago()
@@ -109,7 +109,7 @@ namespace Host.Tests
             Assert.Contains("Pago en linea", goHost.Call(HttpMethod.Get, "M3/M3Maestro/get_formas_pago_x_proceso_y_ubic/DEMO?id_proceso=TicketVenta&idUbicacion=2").Body);
         }
 
-        // Job 1: a sale takes its items from the location's stock; its payment and its delivery
+        // A sale takes its items from the location's stock; its payment and its delivery
         // move it on through the configured actions. A change the process matrix doesn't hold
         // answers the engine's own error. A change set up through the generic table maintenance (a
         // duplicate when run again) to give the customer a role (CROL) gives it once; the next, 7007;
@@ -148,7 +148,7 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.OK, Evento(oNuevo.IdM3, oNuevo.IdDiario, "Activo/Venta", "Activo/Cliente", sNuevo, "\"lM3PEncFP\":[]").Status);
         }
 
-        // Job 2: the sale is among the registrations of its process and is read whole by its IdM3.
+        // The sale is among the registrations of its process and is read whole by its IdM3.
         [Fact]
         public void ConsultaProcesosYRegistros()
         {
@@ -158,7 +158,7 @@ namespace Host.Tests
             Assert.Contains("Proceso no encontrado", goHost.Call(HttpMethod.Get, "M3/M3/getProceso/DEMO/TicketVenta/NOEXISTE").Body);
         }
 
-        // Job 4: a payment shows in the cash closing of its location and day. Cash over a hub's
+        // A payment shows in the cash closing of its location and day. Cash over a hub's
         // limit (EFECTIVOMAX) sends the push that the push server keeps.
         [Fact]
         public void CierreDeCajaSumaLosPagos()
@@ -180,7 +180,7 @@ namespace Host.Tests
             Assert.Contains("CONSULTA SIN REGISTROS", goHost.Call(HttpMethod.Get, "M3/M3/getCierresxUbicacion?idLorrinix=DEMO&ubicacion=2&idProceso=TicketVenta&Fecha=1990-01-01").Body);
         }
 
-        // Job 16: the customer's processes, the stock of an item at every location, the sale's journal
+        // The customer's processes, the stock of an item at every location, the sale's journal
         // entry found by its ticket (also within days up to today), the sale on the board of its
         // location's till and the sale that retook it (IdM3Retomado).
         [Fact]
@@ -199,7 +199,7 @@ namespace Host.Tests
             Assert.Contains("Consulta sin registro", goHost.Call(HttpMethod.Get, "M3/ProcesosM3/M3GetProcesoByPersona/DEMO?tdoc=CC&ndoc=NOEXISTE").Body);
         }
 
-        // Job 17: a sale is reversed from its parent journal entry and its items go back to stock;
+        // A sale is reversed from its parent journal entry and its items go back to stock;
         // its child entry alone is refused.
         [Fact]
         public void ReversoDeUnaVenta()
@@ -211,7 +211,7 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.OK, goHost.Call(HttpMethod.Post, "M3/M3Reverso/Reversar/DEMO/1000000001/1", "{\"IdDiario\":\"" + oVenta.IdDiario + "\"}").Status);
             Assert.Equal(dAntes, Tazas());
         }
-        // Job 5: a wallet opened for a new document is credited by a movement of a sale's customer
+        // A wallet opened for a new document is credited by a movement of a sale's customer
         // and shows its balance and movement; a debit beyond the balance answers the procedure's error.
         [Fact]
         public void MonederoSaldosYMovimientos()
@@ -223,7 +223,7 @@ namespace Host.Tests
             Assert.Contains("-32.5", goHost.Call(HttpMethod.Get, "M3/M3/m3_get_movimientos_fidelizacion/DEMO?documento=M" + s + "&NomCuenta=MONEDERO").Body);
             Assert.Contains("Saldo insuficiente", goHost.Call(HttpMethod.Post, "M3/M3/actualizar_saldo_fidelizacion/DEMO", "{\"valor_movimiento\":50,\"documento\":\"M" + s + "\",\"nombre_cuenta\":\"MONEDERO\",\"proceso\":" + sProceso + "}").Body);
         }
-        // Job 6: a sale of mugs carrying the demo campaign gives two coupons, read by its process and
+        // A sale of mugs carrying the demo campaign gives two coupons, read by its process and
         // by their number; the payment of a second sale redeems one, and a third can't redeem it again.
         [Fact]
         public void CuponesGeneradosYRedimidos()
@@ -239,7 +239,7 @@ namespace Host.Tests
             var oTercera = Venta(Unico());
             Assert.Contains("ya fue redimido", Evento(oTercera.IdM3, oTercera.IdDiario, "Activo/Venta", "Activo/Pagado", "1", sPago).Body);
         }
-        // Job 7: a sale paid online by BBVA gets its link and waits (Espera); BBVA's verification of
+        // A sale paid online by BBVA gets its link and waits (Espera); BBVA's verification of
         // the charge answers unpaid, and so does Mercado Pago's notice of the buyer's payment, which
         // sends the sale back to Pago. MIT's link is refused (its stand-in pays nothing).
         [Fact]
@@ -269,7 +269,7 @@ namespace Host.Tests
 
             Assert.Contains("ERROR AL PROCESAR PAGO ONLINE", fEnLinea(5).Pago.Body);
         }
-        // Job 8: a sale's payment is pushed to the ERP as it is recorded (its incoming payment
+        // A sale's payment is pushed to the ERP as it is recorded (its incoming payment
         // carries the sale); a payment the ERP refuses (no amount) stays pending, is listed and
         // retried; its order is pushed on demand; an unknown sale answers the webhook's error.
         [Fact]
@@ -294,7 +294,7 @@ namespace Host.Tests
             Assert.Contains(oPagada.IdM3, goHost.Client.GetStringAsync("http://127.0.0.1:8153/erp/Orders").Result);
             Assert.Contains("No hay informaci", goHost.Call(HttpMethod.Post, "M3/M3/procesarAccionLantelio/DEMO", "{\"idM3\":\"NO" + Unico() + "\",\"idProceso\":\"TicketVenta\",\"accion\":\"PAYMENT\"}").Body);
         }
-        // Job 15: a customer's billing data saved by RFC is read back, a malformed RFC answers the
+        // A customer's billing data saved by RFC is read back, a malformed RFC answers the
         // procedure's error, an invoiced process offers the issuer's CFDI uses; a customer's new
         // neighbourhood is mailed to the store (maildev).
         [Fact]
@@ -320,7 +320,7 @@ namespace Host.Tests
             Assert.NotEqual("", sId);
             Assert.NotEqual("", sIdP);
         }
-        // Job 3: a sale moves the location's consecutive on, so a till still at the old one is
+        // A sale moves the location's consecutive on, so a till still at the old one is
         // behind (the code's error) and one at the new is not; a stock concept set on an item is
         // read back.
         [Fact]
@@ -340,7 +340,7 @@ namespace Host.Tests
             Assert.Equal("\"" + sMinimo + "\"", goHost.Call(HttpMethod.Get, "M3/M3/GetConceptoM3SaldosItemUb/DEMO?ubicacion=2&sku=TAZ350&lote=1&concepto=MINIMO").Body);
         }
 
-        // Job 9: the price lists each location sells at and the company's holidays.
+        // The price lists each location sells at and the company's holidays.
         [Fact]
         public void ConfiguracionDeListasYFestivos()
         {
@@ -349,7 +349,7 @@ namespace Host.Tests
             Assert.Contains("Lista outlet Norte", sListas);
             Assert.Matches("\"Descripcion\":\"Navidad\",\"Fecha\":\"[0-9]{4}-12-25\"", goHost.Call(HttpMethod.Get, "M3/M3/DiasFestivos/DEMO").Body);
         }
-        // Job 17: opening Tienda Norte's till with its float is kept and pushed to CouchDB, an unknown
+        // Opening Tienda Norte's till with its float is kept and pushed to CouchDB, an unknown
         // location answers the code's error; a report's printing setup is saved and read back; a
         // shipping form added through the generic table maintenance is found (by its name and its
         // number), a bad column name is the code's refusal, and adding it again is refused.
@@ -383,7 +383,7 @@ namespace Host.Tests
             Assert.Contains("Envio D" + iBase, fFormas("DEMO"));
             Assert.Contains("Envio " + iBase, fFormas("NIETO"));
         }
-        // Job 1's picking (SURT): a web order whose two items are each stocked at one store only
+        // The picking (SURT): a web order whose two items are each stocked at one store only
         // gets a picking process per store (TIENDA_MAY_CANTIDAD), each spooled under pathFTP.
         [Fact]
         public void PedidoWebSeSurteDeCadaTienda()
@@ -407,7 +407,7 @@ namespace Host.Tests
             Assert.Equal(2, aSpool.Length);
             Assert.Contains(aSku[1], string.Concat(Array.ConvertAll(aSpool, System.IO.File.ReadAllText)));
         }
-        // Job 1, the engine's other entries: a web order tells the staff through ServGenerales'
+        // The engine's other entries: a web order tells the staff through ServGenerales'
         // messaging (the push server gets it) and, seen, marks it read through its procedure
         // gateway; a till's offline ticket is replayed up to paid; a carrier's notice delivers it,
         // and one of a ticket only sold (no matrix row to Entregado) takes the steps of M3EstadosXPasos.
