@@ -14,7 +14,7 @@ namespace Host.Tests
 
         public PrestamosTests(HostFixture oHost) { goHost = oHost; }
 
-        // Job 6: the usury rate in force today comes from the Usura table.
+        // The usury rate in force today comes from the Usura table.
         [Fact]
         public void UsuraActualReadsTheRateInForce()
         {
@@ -24,7 +24,7 @@ namespace Host.Tests
             Assert.Equal("\"3.23\"", oAnswer.Body);
         }
 
-        // Job 5: a product's documents for one form, and its disbursement filter, from ProductosxFondo.
+        // A product's documents for one form, and its disbursement filter, from ProductosxFondo.
         [Fact]
         public void ProductConfigurationIsReadFromTheProduct()
         {
@@ -36,7 +36,7 @@ namespace Host.Tests
             Assert.Contains("AHORROS", oFiltro.Body);
         }
 
-        // Job 3: the simulation computes the instalment and the total interest from the caller's
+        // The simulation computes the instalment and the total interest from the caller's
         // capital, rate and term, with the product's instalment concepts.
         [Fact]
         public void SimulationComputesTheInstalmentFromTheInput()
@@ -52,7 +52,7 @@ namespace Host.Tests
                 "{\"IdKatios\":\"DEMO\",\"Producto\":\"LIBRANZA\",\"IdTipoPrestamo\":\"FIJA\",\"CapitalSolicitado\":2000000,\"CapitalInicial\":2000000,\"Interes\":2,\"Plazo\":12,\"TDoc\":\"1\",\"NDoc\":\"77\",\"FechaCreacion\":\"2026-12-15T00:00:00\",\"FechaInicial\":\"2027-01-15T00:00:00\",\"PrestamosCargos\":[]}").Body);
         }
 
-        // Creates a loan for a demo debtor through prestamo_add (job 1) and answers its id.
+        // Creates a loan for a demo debtor through prestamo_add and answers its id.
         private string CrearPrestamo(int iCapital)
         {
             var oAnswer = goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/prestamo_add/DEMO/1-80000001/ADD",
@@ -63,7 +63,7 @@ namespace Host.Tests
             return Regex.Match(oAnswer.Body, "IDPRESTAMO\\\\\": \\\\\"(\\d+)").Groups[1].Value;
         }
 
-        // Job 1: the loan is written with the caller's conditions and read back (get_OPrestamoXML, job 5).
+        // The loan is written with the caller's conditions and read back (get_OPrestamoXML).
         [Fact]
         public void LoanIsCreatedAndReadBack()
         {
@@ -76,7 +76,7 @@ namespace Host.Tests
             Assert.Contains("1030405060", oLoan.Body);
         }
 
-        // Job 3: the created loan's schedule, its 12 instalments computed from its conditions.
+        // The created loan's schedule, its 12 instalments computed from its conditions.
         [Fact]
         public void LoanScheduleHasTheInstalmentsOfItsTerm()
         {
@@ -88,7 +88,7 @@ namespace Host.Tests
             Assert.Contains("\\\"CuotaCorriente\\\": \\\"113472\\\"", oPlan.Body);
         }
 
-        // Disburses the whole of a loan from the demo bank account 1002 (job 2); answers the route's reply.
+        // Disburses the whole of a loan from the demo bank account 1002; answers the route's reply.
         private string Desembolsar(string sId, int iValor)
         {
             return goHost.Call(HttpMethod.Post, "Prestamos/PRSTMS/Desembolsar/DEMO", "{\"IdKatios\":\"DEMO\",\"IdPrestamo\":\"" + sId
@@ -96,7 +96,7 @@ namespace Host.Tests
                 + "\"IntruccionGiro\":{\"IdGiroDetalle\":\"1\",\"Valor\":" + iValor + ",\"Canal\":\"TRANSFERENCIA\",\"DescripcionInstruccion\":\"Desembolso\",\"TDoc\":\"1\"}}").Body;
         }
 
-        // A web payment of a loan's instalment into the demo bank account 1002 (job 8).
+        // A web payment of a loan's instalment into the demo bank account 1002.
         private static string Pago(string sId, int iValor)
         {
             return "{\"IdPrestamo\":\"" + sId + "\",\"Referencia\":\"WEB-" + sId + "\",\"FechaPago\":\"2027-01-15T00:00:00\",\"ValorPago\":" + iValor
@@ -109,7 +109,7 @@ namespace Host.Tests
             return goHost.Call(HttpMethod.Get, sRuta).Body.Replace("\\n", "").Replace("\\\"", "\"").Replace(" ", "");
         }
 
-        // Job 2: the loan created is disbursed whole, so its balance is the capital given and it is active;
+        // The loan created is disbursed whole, so its balance is the capital given and it is active;
         // LIBRANZA disburses with a portfolio sale, MICROCREDITO does not; an unknown loan answers ERROR.
         [Fact]
         public void LoanIsDisbursedAndOwesTheCapitalGiven()
@@ -126,7 +126,7 @@ namespace Host.Tests
             Assert.Equal("\"ERROR\"", Desembolsar("999999", 1000));
         }
 
-        // Job 8: an instalment paid on the web is applied to the loan's first instalment (its interest,
+        // An instalment paid on the web is applied to the loan's first instalment (its interest,
         // then its capital) and journal, and what exceeds it is owed back to the debtor (a payable, CXPSF);
         // a loan not yet disbursed answers the code's error.
         [Fact]
@@ -177,7 +177,7 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.BadRequest, oOtraVez.Status);
         }
 
-        // Job 8's batch: the payments of several loans are applied in one transaction.
+        // The payments of several loans are applied in one transaction.
         [Fact]
         public void WebPaymentsOfSeveralLoansAreAppliedTogether()
         {
@@ -192,7 +192,7 @@ namespace Host.Tests
             Assert.Contains("\"Cpagadas\":\"1\"", Leer("Prestamos/PRSTMS/get_OPrestamoXML/DEMO/" + sDos));
         }
 
-        // Job 3: the variable schedule of the caller's capital, rate and term from its first date.
+        // The variable schedule of the caller's capital, rate and term from its first date.
         [Fact]
         public void VariableScheduleIsComputedFromTheConditions()
         {
@@ -203,7 +203,7 @@ namespace Host.Tests
             Assert.Contains("{\"NoCuota\":3,\"FechaVencimiento\":\"2027/04/15\",\"conceptos\":[{\"concepto\":\"Capital\",\"valor\":\"203974\"}", sPlan);
         }
 
-        // Job 3: a loan with an instalment paid is given new conditions: its balance is planned again
+        // A loan with an instalment paid is given new conditions: its balance is planned again
         // over the new term from the new date, after the paid instalment; an unknown loan is refused.
         [Fact]
         public void ChangedConditionsPlanTheBalanceAgain()
@@ -221,7 +221,7 @@ namespace Host.Tests
             Assert.Equal(HttpStatusCode.BadRequest, oDesconocido.Status);
         }
 
-        // Job 4: the loan's state and substate change as asked, read back with the loan.
+        // The loan's state and substate change as asked, read back with the loan.
         [Fact]
         public void LoanStateChangesAsAsked()
         {
@@ -235,7 +235,7 @@ namespace Host.Tests
             Assert.Contains("\\\"SubEstadoPR\\\": \\\"APROBADO\\\"", oLoan.Body);
         }
 
-        // Job 5: the debtor's home lists the loan just created, with its totals and its journal entry.
+        // The debtor's home lists the loan just created, with its totals and its journal entry.
         [Fact]
         public void HomeDashboardsShowTheDebtorsLoans()
         {
@@ -251,7 +251,7 @@ namespace Host.Tests
             Assert.Contains("\\\"IdPrestamo\\\":\\\"" + sId + "\\\"", oEventos.Body);
         }
 
-        // Job 8: a loan's payment references come from its product; an unknown loan answers the code's error.
+        // A loan's payment references come from its product; an unknown loan answers the code's error.
         [Fact]
         public void PaymentReferencesComeFromTheLoansProduct()
         {
@@ -264,7 +264,7 @@ namespace Host.Tests
             Assert.Contains("10004", oNone.Body);
         }
 
-        // Registers an application for a demo debtor (job 7) with a disbursement instruction; answers its id.
+        // Registers an application for a demo debtor with a disbursement instruction; answers its id.
         private string CrearSolicitud(string sPalabra)
         {
             var oAnswer = goHost.Call(HttpMethod.Post, "Prestamos/SOLICITUD/adicionarSolicitud/DEMO/1-80000001/ADD",
@@ -274,7 +274,7 @@ namespace Host.Tests
             return Regex.Match(oAnswer.Body, "Dato2\\\\\": \\\\\"(\\d+)").Groups[1].Value;
         }
 
-        // Job 7: an application is registered in its first state, read whole and found by a word.
+        // An application is registered in its first state, read whole and found by a word.
         [Fact]
         public void ApplicationIsRegisteredReadAndFound()
         {
@@ -291,7 +291,7 @@ namespace Host.Tests
             Assert.Equal("\"\"", oLoan.Body);
         }
 
-        // Job 1 from GARRIREX: its loans are queued as an import process with the caller's data, and an
+        // GARRIREX's loans are queued as an import process with the caller's data, and an
         // application's capture form writes its owner, co-debtors and captures; an unknown one answers
         // the procedure's error.
         [Fact]
@@ -318,7 +318,7 @@ namespace Host.Tests
             Assert.Contains("La solicitud 999999 no existe", oDesconocida.Body);
         }
 
-        // Job 7's mails: the credit desk and the applicant get their mails (through the notification engine
+        // The credit desk and the applicant get their mails (through the notification engine
         // to the SMTP server, maildev) and the applicant's mobile the verification code by SMS.
         [Fact]
         public void ApplicationMailsReachTheDeskAndTheApplicant()
@@ -341,7 +341,7 @@ namespace Host.Tests
             Assert.Contains("Codigo de verificacion de solicitud de credito", sSms);
         }
 
-        // Job 2: the disbursement instruction registered with the application is read by the application.
+        // The disbursement instruction registered with the application is read by the application.
         [Fact]
         public void DisbursementInstructionIsReadByItsApplication()
         {
@@ -353,7 +353,7 @@ namespace Host.Tests
             Assert.Contains("TRANSFERENCIA", oGiro.Body);
         }
 
-        // Job 1's checked mistake: a loan for a debtor who is not registered answers the code's own error.
+        // A loan for a debtor who is not registered answers the code's own error.
         [Fact]
         public void LoanForAnUnknownDebtorAnswersTheCodesError()
         {
@@ -364,7 +364,7 @@ namespace Host.Tests
             Assert.Contains("El deudor registrado, est", oAnswer.Body);
         }
 
-        // Job 9: a user's simulator configuration is written with its details and read back by e-mail.
+        // A user's simulator configuration is written with its details and read back by e-mail.
         [Fact]
         public void SimulatorConfigurationIsSavedAndReadByMail()
         {
