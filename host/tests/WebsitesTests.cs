@@ -56,7 +56,7 @@ namespace Host.Tests
             return sSkp1;
         }
 
-        // Job 1 on the stores: the family is created on each with its price and stock (and a family whose
+        // On the stores: the family is created on each with its price and stock (and a family whose
         // code is the first's SKU with its own SKU only), WooCommerce lists
         // it, an offer sends the new price (Amazon's too), the offers by date send the products sold at
         // M3 since the last one, the marked products go by UPC (WooCommerce: a family with variants one
@@ -126,7 +126,7 @@ namespace Host.Tests
             Assert.Null(fWoo());
         }
 
-        // Job 1 on CouchDB: the COUCH offer keeps the SKU in its package's database with that package's
+        // On CouchDB: the COUCH offer keeps the SKU in its package's database with that package's
         // price list only (list 2 is NORTE's), and the audit lists it from there.
         [Fact]
         public void LaOfertaDeUnPaqueteLlegaACouchDB()
@@ -138,7 +138,7 @@ namespace Host.Tests
             Assert.Equal(new[] { "2:NORTE:120" }, jDoc.SelectTokens("$..LoM3ListaPrecio[*]").Select(l => l["IDLISTA"] + ":" + l["IDPAQUETE"] + ":" + l["PRECIO"]));
         }
 
-        // Job 1 on the delivery apps: Rappi's menu of a brand from its products and prices (an unknown
+        // On the delivery apps: Rappi's menu of a brand from its products and prices (an unknown
         // brand has no store: Rappi's refusal), and each SKU's availability at location 1.
         [Fact]
         public void ElMenuYLaDisponibilidadLleganALasApps()
@@ -159,7 +159,7 @@ namespace Host.Tests
             Assert.Equal(new[] { "ON", "OFF", "AVAILABLE", "UNAVAILABLE" }, new[] { jRappi[sSku], jRappi["TAZ350"], jIfood[sSku], jIfood["TAZ350"] }.Select(j => (string)j));
         }
 
-        // Job 2: each app's order moves on as the store answers it; iFood's orders, placed and cancelled,
+        // Each app's order moves on as the store answers it; iFood's orders, placed and cancelled,
         // are polled and pushed to ServGenerales' importarData; a step an app doesn't offer is the code's refusal.
         [Fact]
         public void LosPedidosDeLasAppsAvanzan()
@@ -187,7 +187,7 @@ namespace Host.Tests
             Assert.Contains(aSpool, s => JObject.Parse(s)["idOrden"]?.ToString() == "can" + gsId);
         }
 
-        // Job 5: the payment link is NIETO's (BANORTE): its gateway's page (stubs/PagoBanorte) shows the
+        // The payment link is NIETO's (BANORTE): its gateway's page (stubs/PagoBanorte) shows the
         // amount asked, unpaid, and ValPago answers it pending; a malformed id is an error.
         [Fact]
         public void ElPagoDeUnPedidoQuedaPendiente()
