@@ -113,12 +113,6 @@ INSERT INTO "Integraciones" ("IdKatios", "IdConexion", "Conexion", "Canal", "TRX
   "ClientSecret": "amz-secreto", "refreshToken": "Atzr|demo", "RoleArn": "arn:aws:iam::100000000001:role/demo", "UserKey": "AKIADEMO0000000001", "UserSecret": "amz-clave-usuario"}')
 ON CONFLICT ("IdKatios", "IdConexion", "TRX") DO UPDATE SET "TramaEntrada" = EXCLUDED."TramaEntrada";
 
--- iFood's availability (RNIfood.actualizarOferta) reads its connection under Conexion RAPPI: the iFood
--- connection's settings again in such a row, for the ACTOFER transaction.
-INSERT INTO "Integraciones" ("IdKatios", "IdConexion", "Conexion", "Canal", "TRX", "TramaEntrada")
-SELECT "IdKatios", "IdConexion", 'RAPPI', 'WS', 'ACTOFER', "TramaEntrada" FROM "Integraciones" WHERE "IdKatios" = 'DEMO' AND "IdConexion" = 'FFIFOOD' AND "TRX" = ''
-ON CONFLICT ("IdKatios", "IdConexion", "TRX") DO UPDATE SET "TramaEntrada" = EXCLUDED."TramaEntrada";
-
 -- RPTEMPLATEIN: the procedures that build a store's bodies (CP creates, AO updates); RPTEMPLATEOUT of
 -- TOKEN: the channel's token (DiDi's shop and Justo's client hold theirs from the app's sign-up).
 INSERT INTO "TRXINTEGRACIONES" ("IdKatios", "IdConexion", "TRX", "RPTEMPLATEIN", "RPTEMPLATEOUT") VALUES
