@@ -465,9 +465,9 @@ namespace TraductorEngine.Clases
 
                     // Se inicializa array limpio
                     int iCount = 0;
-                    foreach (XmlAttribute qwerty in xPltNodeFuncion.Attributes)
+                    foreach (XmlAttribute atrparam in xPltNodeFuncion.Attributes)
                     {
-                        if (qwerty.Name.Contains("PARAM"))
+                        if (atrparam.Name.Contains("PARAM"))
                             iCount++;
                     }
                     if (iCount > 0)
@@ -478,23 +478,23 @@ namespace TraductorEngine.Clases
                     //se reinicia variable para que se llene en el siguiente foreach
                     iCount = 0;
 
-                    foreach (XmlAttribute qwerty in xPltNodeFuncion.Attributes)
+                    foreach (XmlAttribute atrparam in xPltNodeFuncion.Attributes)
                     {
-                        if (qwerty.Name.Contains("PARAM"))
+                        if (atrparam.Name.Contains("PARAM"))
                         {
-                            if (qwerty.Name.Contains("JPARAM"))
+                            if (atrparam.Name.Contains("JPARAM"))
                             {
-                                sParam[iCount] = qwerty.Value.Substring(0,1) + ((JToken)jToken).SelectToken(qwerty.Value.Substring(1)).ToString();
+                                sParam[iCount] = atrparam.Value.Substring(0,1) + jToken.SelectToken(atrparam.Value.Substring(1)).ToString();
                             }
-                            else if (qwerty.Name.Contains("QPARAM"))
+                            else if (atrparam.Name.Contains("QPARAM"))
                             {
-                                string[] querys = new string[] { qwerty.Value };
+                                string[] querys = new string[] { atrparam.Value };
                                 sParam[iCount] = EjecutarFuncion("QUERY", querys, sValorElemento, xPtlNodoCrearNodo, xPltNodeFuncion, xDocDatosOrigen,
                                                                     xNodeOrigenEnProceso, ref xNodePadreActual, iCount,jToken);
                             }
                             else
                             {
-                                sParam[iCount] = qwerty.InnerText;
+                                sParam[iCount] = atrparam.InnerText;
                             }
 
                             iCount++;
@@ -654,7 +654,7 @@ namespace TraductorEngine.Clases
                         if (querys[2].Contains("@JPATH"))
                         {
                             query +=  querys[2].Split('@')[0] 
-                                    + ((JToken)jToken).SelectToken(querys[2].Split(':')[1].Substring(0, querys[2].Split(':')[1].Length - 1)).ToString().Replace("'", "''")
+                                    + jToken.SelectToken(querys[2].Split(':')[1].Substring(0, querys[2].Split(':')[1].Length - 1)).ToString().Replace("'", "''")
                                     + "'";
                         }
                         else if (querys[2].Contains("@XPATH"))
@@ -666,31 +666,31 @@ namespace TraductorEngine.Clases
                         }
                         
 
-                        foreach (var qwe in querys)
+                        foreach (var strparam in querys)
                         {
-                            if (qwe == null || qwe.Equals(string.Empty))
+                            if (strparam == null || strparam.Equals(string.Empty))
                                 continue;
 
-                            if (qwe != querys[0] && qwe != querys[1] && qwe != querys[2])
+                            if (strparam != querys[0] && strparam != querys[1] && strparam != querys[2])
                             {
-                                if (qwe.Contains("@JPATH"))
+                                if (strparam.Contains("@JPATH"))
                                 {
-                                    string[] values2 = qwe.Split(':');
+                                    string[] values2 = strparam.Split(':');
                                     string JPath = values2[1].Trim();
-                                    JPath = ((JToken)jToken).SelectToken(JPath).ToString();
+                                    JPath = jToken.SelectToken(JPath).ToString();
                                     query = query + " AND " + values2[0].Split('@')[0] + JPath.Replace("'", "''");
 
                                 }
-                                else if (qwe.Contains("@XPATH"))
+                                else if (strparam.Contains("@XPATH"))
                                 {
-                                    string[] values2 = qwe.Split(':');
+                                    string[] values2 = strparam.Split(':');
                                     string JPath = values2[1].Trim();
                                     JPath = xNodeOrigenEnProceso.SelectSingleNode(JPath).InnerText;
                                     query = query + " AND " + values2[0].Split('@')[0] + JPath.Replace("'", "''");
                                 }
                                 else
                                 {
-                                    query = query + " AND " + qwe;
+                                    query = query + " AND " + strparam;
                                 }
 
 
@@ -714,32 +714,32 @@ namespace TraductorEngine.Clases
                              WE8Persistencia.GSQL goSQL2 = new WE8Persistencia.GSQL(gsConexion);
 
                         query = sParametros[0].ToString().ToUpper();
-                         foreach (var qwe in sParametros)
+                         foreach (var strparam in sParametros)
                         {
-                            if (qwe == null || qwe.Equals(string.Empty))
+                            if (strparam == null || strparam.Equals(string.Empty))
                                 continue;
 
-                            if (qwe != sParametros[0])
+                            if (strparam != sParametros[0])
                             {
-                                if (qwe.Equals("@VALOR"))
+                                if (strparam.Equals("@VALOR"))
                                 {
-                                    query = query.Replace(qwe, (sValorElemento ?? string.Empty).Replace("'", "''"));
+                                    query = query.Replace(strparam, (sValorElemento ?? string.Empty).Replace("'", "''"));
                                 }
-                                else if (qwe.Contains("@JPATH"))
+                                else if (strparam.Contains("@JPATH"))
                                 {
-                                     string[] values2 = qwe.Split(':');
+                                     string[] values2 = strparam.Split(':');
                                     string JPath = values2[1].Trim();
-                                    JPath = ((JToken)jToken).SelectToken(JPath).ToString();
+                                    JPath = jToken.SelectToken(JPath).ToString();
                                     query = query.Replace(values2[0] , JPath.Replace("'", "''"));
                                 }
-                                else if (qwe.Contains( "DATOBUSCADO:"))
+                                else if (strparam.Contains( "DATOBUSCADO:"))
                                 {
-                                    string[] values2 = qwe.Split(':');
+                                    string[] values2 = strparam.Split(':');
                                     DatoBuscado = values2[1].Trim();
                                 }
-                                else if( qwe.Contains("TABLA:"))
+                                else if( strparam.Contains("TABLA:"))
                                 {
-                                    string[] values2 = qwe.Split(':');
+                                    string[] values2 = strparam.Split(':');
                                     tablaDatobuscado = values2[1].Trim();
                                 }
                             }

@@ -13,11 +13,11 @@ namespace TraductorEngine.Clases
             try
             {
                 we7Trace.GetInstance.escribir((0), "TraEngine - GetXmlError", "Entra");
-                XmlNode xmlResp = (XmlNode)xmlDoc.AppendChild(xmlDoc.CreateElement("RESPUESTA"));
-                XmlNode nodo = ((XmlNode)xmlDoc.DocumentElement).AppendChild(xmlDoc.CreateElement("ERROR"));
+                xmlDoc.AppendChild(xmlDoc.CreateElement("RESPUESTA"));
+                XmlNode nodo = xmlDoc.DocumentElement.AppendChild(xmlDoc.CreateElement("ERROR"));
 
                 nodo.InnerText = sErrorCodigo;
-                XmlNode nodo2 = ((XmlNode)xmlDoc.DocumentElement).AppendChild(xmlDoc.CreateElement("DESCRIPCION"));
+                XmlNode nodo2 = xmlDoc.DocumentElement.AppendChild(xmlDoc.CreateElement("DESCRIPCION"));
 
                 // Code "0" keeps the description as given; every other code gets the "TraEngine -
                 // " prefix.
