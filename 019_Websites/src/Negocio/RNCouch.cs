@@ -47,7 +47,7 @@ namespace Websites.Negocio
             long RowSeleccionados = 0;
             String sError = "";
             String sRespJson = "";
-            int pasaEsteMango = 0;
+            int cantidadPrds = 0;
             int actualizadoConExito = 0;
             bool bTienePaquete = false;
             JArray jListaPrds = new JArray();
@@ -57,8 +57,8 @@ namespace Websites.Negocio
             try
             {
                 we7Trace.GetInstance.escribir(4, "Actualizar PRDS Couch", "SKUS: " + jParams.ToString());
-                pasaEsteMango = pasaEsteMango + jParams["PRDS"].Count();
-                we7Trace.GetInstance.escribir(1, "Actualizar PRDS Couch", "count: " + pasaEsteMango.ToString());
+                cantidadPrds = cantidadPrds + jParams["PRDS"].Count();
+                we7Trace.GetInstance.escribir(1, "Actualizar PRDS Couch", "count: " + cantidadPrds.ToString());
 
                 foreach (JToken prd in jParams["PRDS"])
                 {

@@ -204,7 +204,7 @@ namespace Websites.Negocio
             }
             we7Trace.GetInstance.escribir(1, "actualizarOferta", "Salio");
 
-            return (JObject)JObject.Parse(respuesta);
+            return JObject.Parse(respuesta);
         }
 
         /// <summary>
@@ -287,7 +287,7 @@ namespace Websites.Negocio
 
             we7Trace.GetInstance.escribir(1, "ConfirmarPedido", "Salio");
 
-            return (JObject)JObject.Parse(respuesta);
+            return JObject.Parse(respuesta);
         }
 
         /// <summary>
@@ -403,7 +403,7 @@ namespace Websites.Negocio
             
             we7Trace.GetInstance.escribir(1, "ConfirmarPedido", "Salio");
 
-            return (JObject)JObject.Parse(respuesta);
+            return JObject.Parse(respuesta);
         }
 
         /// <summary>
@@ -464,7 +464,7 @@ namespace Websites.Negocio
             
             we7Trace.GetInstance.escribir(1, "ConfirmarPedido", "Salio");
 
-            return (JObject)JObject.Parse(respuesta);
+            return JObject.Parse(respuesta);
         }
 
 
@@ -544,7 +544,7 @@ namespace Websites.Negocio
            
             we7Trace.GetInstance.escribir(1, "getToken", "Salio");
 
-            return (JObject)JObject.Parse(respuesta);
+            return JObject.Parse(respuesta);
         }
 
         private string llamarToken(string idConexion){

@@ -1060,7 +1060,7 @@ namespace Websites.Negocio
                 XmlNode titleNodes = xmlRta.SelectSingleNode("RESPUESTA/URL");
                 // IDNHUBEX is the last path segment of the returned URL, e.g. ".../pay/abc123"
                 // gives "abc123". A trailing slash would make it empty.
-                String[] urltop = ((String)titleNodes.InnerText).Split('/');
+                String[] urltop = titleNodes.InnerText.Split('/');
                 strJson = "{\"RESPUESTA\":\"OK\", \"LINK\":\"" + titleNodes.InnerText +"\",\"IDNHUBEX\":\"" + urltop[urltop.Length-1] + "\"}";
                 Trace.we7Trace.GetInstance.escribir(1, "getLinkPago", "Salio OK");
                 #endregion
@@ -1158,14 +1158,14 @@ namespace Websites.Negocio
             {
                 #region Variables Desarrollo -G
                 string jStr = response.Content;
-                List<List<string>> json8= new List<List<string>>();
+                List<List<string>> lFilas= new List<List<string>>();
                 #endregion
 
                 #region variables Helisa
                 // The content is deserialized and serialized again before parsing. Only the root
                 // object's number, date, first person, id, location, items and data are used.
                 JObject j = JObject.Parse(JsonConvert.DeserializeObject(jStr).ToString());
-                JArray lima = (JArray)j["data"];
+                JArray jData = (JArray)j["data"];
                 List <string>itm= new List<string>();
 
                                 string CtipoRgto = "PN";
@@ -1233,11 +1233,11 @@ namespace Websites.Negocio
                                     itm.Add(idMetodoPago);
                                      
 
-                                    json8.Add(itm);
+                                    lFilas.Add(itm);
                     }
 
                 }
-                List<JObject> infoExtra = ((JToken)lima).ToObject<List<JObject>>();
+                List<JObject> infoExtra = jData.ToObject<List<JObject>>();
                 #region JSON excel
                 // A comments row (item type 3) is added only when the data list has "Comentarios".
                 // It then also needs "UbicDestino", or the lookup returns null and throws.
@@ -1268,7 +1268,7 @@ namespace Websites.Negocio
                     itm.Add(transaccion);
                     itm.Add("");
                     itm.Add(idMetodoPago);
-                    json8.Add(itm);
+                    lFilas.Add(itm);
 
 
                 }
@@ -1284,7 +1284,7 @@ namespace Websites.Negocio
                     Trace.we7Trace.GetInstance.escribir(1, "GenerarHelisa", "Ruta de archivo invalida");
                     return;
                 }
-                generarExcelFromJson(json8, filepath, true);
+                generarExcelFromJson(lFilas, filepath, true);
 
                 Trace.we7Trace.GetInstance.escribir(1, "GenerarHelisa", "Salio");
             }
