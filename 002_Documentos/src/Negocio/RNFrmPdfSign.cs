@@ -79,7 +79,7 @@ namespace Documentos.Negocio
             XmlDocument xDocumentos = new XmlDocument();
             long lError = 0;
             string sError = "";
-            string aa = "";
+            string sRespuesta = "";
             JObject jCondiciones = new JObject();
             List<Pagaduria> lPagaduria = new List<Pagaduria>(); ;
             List<Oficinas> oOficinas = new List<Oficinas>(); ;
@@ -143,7 +143,7 @@ namespace Documentos.Negocio
                                         trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "addDoc: " + nod.Attributes.GetNamedItem("IdDoc").Value);
                                         oRespuesta = addDoc(nod.Attributes.GetNamedItem("IdDoc").Value.Trim(), sIdSolicitud, oCmdEjecutar, oSQL);
                                         trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "addDoc: " + nod.Attributes.GetNamedItem("IdDoc").Value);
-                                        trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "sRespuesta: " + aa);
+                                        trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "sRespuesta: " + sRespuesta);
                                     }
                                     else
                                     {
@@ -186,7 +186,7 @@ namespace Documentos.Negocio
                                         trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "addDoc: " + nod.Attributes.GetNamedItem("IdDoc").Value);
                                         oRespuesta = addDoc(nod.Attributes.GetNamedItem("IdDoc").Value.Trim(), sIdSolicitud, oCmdEjecutar, oSQL);
                                         trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "addDoc: " + nod.Attributes.GetNamedItem("IdDoc").Value);
-                                        trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "sRespuesta: " + aa);
+                                        trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "sRespuesta: " + sRespuesta);
                                     }
                                 }
                             }
@@ -201,7 +201,7 @@ namespace Documentos.Negocio
                                         trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "addDoc: " + nod.Attributes.GetNamedItem("IdDoc").Value);
                                         oRespuesta = addDoc(nod.Attributes.GetNamedItem("IdDoc").Value.Trim(), sIdSolicitud, oCmdEjecutar, oSQL);
                                         trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "addDoc: " + nod.Attributes.GetNamedItem("IdDoc").Value);
-                                        trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "sRespuesta: " + aa);
+                                        trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "sRespuesta: " + sRespuesta);
 
                                     }
                                     else
@@ -236,7 +236,7 @@ namespace Documentos.Negocio
                                     trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "addDoc: " + nod.Attributes.GetNamedItem("IdDoc").Value);
                                     oRespuesta = addDoc(nod.Attributes.GetNamedItem("IdDoc").Value.Trim(), sIdSolicitud, oCmdEjecutar, oSQL);
                                     trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "addDoc: " + nod.Attributes.GetNamedItem("IdDoc").Value);
-                                    trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "sRespuesta: " + aa);
+                                    trace.GetInstance.escribir(0, "CrearDocumentosDigitales", "sRespuesta: " + sRespuesta);
                                 }
                                 else
                                 {
@@ -2973,7 +2973,7 @@ namespace Documentos.Negocio
         {
             string sRta = "";
             string sXml = "<DATOS>"; 
-            RNGeneral oRNGen = new RNGeneral((object)gsIdKatios);
+            RNGeneral oRNGen = new RNGeneral(gsIdKatios);
             XmlDocument xDatos = new XmlDocument();
 
             try
