@@ -159,11 +159,11 @@ namespace WinSocket
                         JObject json = new JObject();
                         try
                         {
-                            string fJson = ((JToken)parsedObject["Servicio"]["parametros"]["parametro"][0]["Data"]).ToString();
+                            string fJson = parsedObject["Servicio"]["parametros"]["parametro"][0]["Data"].ToString();
                             Trace.we7Trace.GetInstance.escribir(20, "Data", fJson);
-                            string fMrt = ((JToken)parsedObject["Servicio"]["parametros"]["parametro"][1]["MRT"]).ToString();
+                            string fMrt = parsedObject["Servicio"]["parametros"]["parametro"][1]["MRT"].ToString();
                             Trace.we7Trace.GetInstance.escribir(20, "MRT", fMrt);
-                            string fJsonConf = ((JToken)parsedObject["Servicio"]["parametros"]["parametro"][2]["Conf"]).ToString();
+                            string fJsonConf = parsedObject["Servicio"]["parametros"]["parametro"][2]["Conf"].ToString();
                             Trace.we7Trace.GetInstance.escribir(20, "Configuracion", fJsonConf);
                             json = JObject.Parse(fJsonConf);
                             JObject ordenJson = JObject.Parse(fJson);
@@ -177,13 +177,13 @@ namespace WinSocket
                             }
                             else
                             {
-                                mRRawKind = ((JToken)json["Impresion"]["RawKind"]).ToString();
-                                ImpresoraPicking = ((JToken)json["Impresion"]["Nombre"]).ToString();
-                                cantCopias = int.Parse(((JToken)json["Impresion"]["NoCopias"]).ToString());
+                                mRRawKind = json["Impresion"]["RawKind"].ToString();
+                                ImpresoraPicking = json["Impresion"]["Nombre"].ToString();
+                                cantCopias = int.Parse(json["Impresion"]["NoCopias"].ToString());
                             }
                             if (json["Impresion"]["Validacion"] != null)
                             {
-                                Validacion = ((JToken)json["Impresion"]["Validacion"]).ToString();
+                                Validacion = json["Impresion"]["Validacion"].ToString();
                             }
                             PaperSize paper = new PaperSize();
                             paper.RawKind = int.Parse(mRRawKind);
@@ -275,7 +275,7 @@ namespace WinSocket
                         logM3Procesos.AddToLog(m3Proceso2.valor);
                         break;
                     case "SAVEDATA":
-                        JObject data = JObject.Parse(((JToken)parsedObject["Servicio"]["parametros"]["parametro"][0]["Data"]).ToString());
+                        JObject data = JObject.Parse(parsedObject["Servicio"]["parametros"]["parametro"][0]["Data"].ToString());
                         guardarTransaccion(data);
                         break;
                     case "ECHO":
@@ -342,7 +342,7 @@ namespace WinSocket
                         DateTime InitDate = System.DateTime.Today;
                         DateTime EndDate = dt;
                         TimeSpan diff = InitDate - EndDate;
-                        int Days = (int)diff.Days;
+                        int Days = diff.Days;
                         if (Days >= days)
                         {
                             File.Delete(file);

@@ -162,12 +162,12 @@ namespace WinSocket
                         string fM = oTramaLecturaWinsocket["Servicio"]["parametros"]["parametro"][1]["MRT"].ToString();
                         Trace.we7Trace.GetInstance.escribir((int)TipoTrace.DATOS, "MRT", fM);
 
-                        string prueba2 = ConfigurationManager.AppSettings["RawKind"] != null ? ConfigurationManager.AppSettings["RawKind"].ToString() : "";
-                        PaperSize publicPaperSizes = new PaperSize();
-                        publicPaperSizes.RawKind = int.Parse(prueba2);
+                        string mRRawKind = ConfigurationManager.AppSettings["RawKind"] != null ? ConfigurationManager.AppSettings["RawKind"].ToString() : "";
+                        PaperSize paper = new PaperSize();
+                        paper.RawKind = int.Parse(mRRawKind);
                         if (fDate != null || fM != null)
                         {
-                            XmlDocument x = oRNTicket.generateReportToPrintRollPaper(fDate, fM, false, 1, publicPaperSizes, "");
+                            XmlDocument x = oRNTicket.generateReportToPrintRollPaper(fDate, fM, false, 1, paper, "");
                             saveFile(DateTime.Now, oTramaLecturaWinsocket["Servicio"]["parametros"]["parametro"][0]["Data"]["Data"]["Venta"]);
                             Trace.we7Trace.GetInstance.escribir((int)TipoTrace.INFORMACION, "Imprimir Salio", "");
                         }
