@@ -197,7 +197,7 @@ namespace Personas.Controllers
             jResultado = mRN.getPersonas(busqueda);
 
             if (jResultado["Error"] != null)
-                return BadRequest(((object)jResultado["Error"]).ToString());
+                return BadRequest(jResultado["Error"].ToString());
 
             return Ok(jResultado);
         }
@@ -455,7 +455,7 @@ namespace Personas.Controllers
 
             if (jret["Error"] != null)
             {
-                return BadRequest(((object)jret["Error"]).ToString());                
+                return BadRequest(jret["Error"].ToString());                
             }
             return Ok(jret);
         }
@@ -665,7 +665,7 @@ namespace Personas.Controllers
             JObject jPCuenta = mRN.delPCuenta((JArray)jCuentas["pCuentas"]);
             if (jPCuenta["Error"] == null)
                 return Ok(jPCuenta);
-            return BadRequest(((object)jPCuenta).ToString());
+            return BadRequest(jPCuenta.ToString());
         }
         #endregion
 
@@ -681,7 +681,7 @@ namespace Personas.Controllers
             mRN = new RNPersona(sIdLorrinix);            
             xRes = mRN.auPContacto(oPContacto, false);
 
-            string json = JsonConvert.SerializeXmlNode((XmlNode)xRes);
+            string json = JsonConvert.SerializeXmlNode(xRes);
             return json;
             
         }
@@ -698,7 +698,7 @@ namespace Personas.Controllers
             mRN = new RNPersona(sIdLorrinix);
             xRes = mRN.addPContactoEmail(data);
 
-            string json = JsonConvert.SerializeXmlNode((XmlNode)xRes);
+            string json = JsonConvert.SerializeXmlNode(xRes);
             return json;
 
         }
@@ -714,7 +714,7 @@ namespace Personas.Controllers
 
             mRN = new RNPersona(sIdLorrinix);            
             xRes = mRN.addPDirecciones(pDirecciones);            
-            string json = JsonConvert.SerializeXmlNode((XmlNode)xRes);
+            string json = JsonConvert.SerializeXmlNode(xRes);
             return json;
             
         }
@@ -732,7 +732,7 @@ namespace Personas.Controllers
             
             xRes = mRN.auPContacto(oPContacto, true);
 
-            string json = JsonConvert.SerializeXmlNode((XmlNode)xRes);
+            string json = JsonConvert.SerializeXmlNode(xRes);
             return json;
         }
         #endregion
@@ -748,7 +748,7 @@ namespace Personas.Controllers
 
             if (jret["Error"] != null)
             {
-                return BadRequest(((object)jret["Error"]).ToString());
+                return BadRequest(jret["Error"].ToString());
             }
             return Ok(jret);
         }
@@ -1006,7 +1006,7 @@ namespace Personas.Controllers
             }
             else
             {
-                return BadRequest(((object)jret["Error"]).ToString());
+                return BadRequest(jret["Error"].ToString());
             }
         }
 
@@ -1030,7 +1030,7 @@ namespace Personas.Controllers
             }
             else
             {
-                return BadRequest(((object)jret["Error"]).ToString());
+                return BadRequest(jret["Error"].ToString());
             }
         }
 
@@ -1091,11 +1091,11 @@ namespace Personas.Controllers
                         foreach (JToken location in jParams["Datos_Punto_de_Venta"])
                         {
                             idUbic = mRN.getMaxIdUbicacion();
-                            objUbic = new Ubicacion(sIdLorrinix, ((int)idUbic).ToString(), ((string)location["Nombre_Punto"]).ToString(), "1", "3", jParams["IdEmpresa"].ToString(), "1", jParams["IdEmpresa"].ToString());
+                            objUbic = new Ubicacion(sIdLorrinix, idUbic.ToString(), ((string)location["Nombre_Punto"]).ToString(), "1", "3", jParams["IdEmpresa"].ToString(), "1", jParams["IdEmpresa"].ToString());
                             objUbic.GsJConfiguracion = "{ \"CupoParcial\" : \"" + ((string)location["Cupo_parcial"]).ToString() + "\" }";
-                            objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, ((int)idUbic).ToString(), "Dirección", ((string)location["Direccion"]).ToString()));
-                            objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, ((int)idUbic).ToString(), "Ciudad", ((string)location["Ciudad"]).ToString()));
-                            objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, ((int)idUbic).ToString(), "Celular", ((string)location["Celular"]).ToString()));
+                            objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, idUbic.ToString(), "Dirección", ((string)location["Direccion"]).ToString()));
+                            objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, idUbic.ToString(), "Ciudad", ((string)location["Ciudad"]).ToString()));
+                            objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, idUbic.ToString(), "Celular", ((string)location["Celular"]).ToString()));
 
                             xmlResponse = mRN.AddUbicacionCompleta(objUbic);
 
@@ -1108,11 +1108,11 @@ namespace Personas.Controllers
                     else
                     {
                         idUbic = mRN.getMaxIdUbicacion();
-                        objUbic = new Ubicacion(sIdLorrinix, ((int)idUbic).ToString(), "Ubicacion Principal", "1", "3", jParams["IdEmpresa"].ToString(), "1", jParams["IdEmpresa"].ToString());
+                        objUbic = new Ubicacion(sIdLorrinix, idUbic.ToString(), "Ubicacion Principal", "1", "3", jParams["IdEmpresa"].ToString(), "1", jParams["IdEmpresa"].ToString());
                         objUbic.GsJConfiguracion = "{ \"CupoParcial\" : \" 0 \" }";
-                        objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, ((int)idUbic).ToString(), "Dirección", ((string)jParams["Direccion"]).ToString()));
-                        objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, ((int)idUbic).ToString(), "Ciudad", ((string)jParams["Ciudad"]).ToString()));
-                        objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, ((int)idUbic).ToString(), "Celular", ((string)jParams["Celular"] ?? (string)jParams["Contacto_Celular"]).ToString()));
+                        objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, idUbic.ToString(), "Dirección", ((string)jParams["Direccion"]).ToString()));
+                        objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, idUbic.ToString(), "Ciudad", ((string)jParams["Ciudad"]).ToString()));
+                        objUbic.UbiAdicionalesList.Add(new UbiAdicionales(sIdLorrinix, idUbic.ToString(), "Celular", ((string)jParams["Celular"] ?? (string)jParams["Contacto_Celular"]).ToString()));
 
                         xmlResponse = mRN.AddUbicacionCompleta(objUbic);                        
                         if (xmlResponse.SelectSingleNode("/RESPUESTA/ERROR").InnerText != "0")
@@ -1353,7 +1353,7 @@ namespace Personas.Controllers
 
             if (jret["Error"] == null)
                 return Ok(jret);
-            return BadRequest(((object)jret["Error"]).ToString());            
+            return BadRequest(jret["Error"].ToString());            
         }
         #endregion
     }

@@ -737,7 +737,7 @@ namespace Personas.Negocio
 
             foreach (JObject row in jParams["oDataSend"].Children<JObject>())
             {
-                sNdoc = ((JObject)row)["Documento"].ToString().Replace("'", "''");
+                sNdoc = row["Documento"].ToString().Replace("'", "''");
                 if (sNoDocs == "")
                 {
                     sNoDocs += "  ndoc='" + sNdoc + "'";
