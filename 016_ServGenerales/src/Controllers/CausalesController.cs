@@ -105,7 +105,7 @@ namespace ServGenerales.Controllers
             ConvertJson cj = new ConvertJson();
 
 
-            causales = ((JObject)jParams)["Causales"].ToObject <List<Causales>>();
+            causales = jParams["Causales"].ToObject <List<Causales>>();
             RNCausales objRNCausales = new RNCausales(sIdkatios);
             ConvertJson convertjson = new ConvertJson();
 

@@ -203,7 +203,7 @@ namespace ServGenerales.Controllers
             JObject jobj_data = new JObject();
             HttpRequest httpRequest = HttpContext.Current.Request;
             jobj_data = rnDiario.TrassaccionesPrestamo(httpRequest);
-            if (jobj_data["Error"] != null) return BadRequest(((JObject)jobj_data)["Error"].ToString());
+            if (jobj_data["Error"] != null) return BadRequest(jobj_data["Error"].ToString());
             else return Ok(jobj_data);
         }
 
@@ -220,7 +220,7 @@ namespace ServGenerales.Controllers
 
             jobj_respuesta = JObject.Parse(rnDiario.get_registros_diario(jobj_params));
 
-            if (jobj_respuesta["Codigo"].ToString() != "0") return BadRequest(((JObject)jobj_respuesta)["Mensaje"].ToString());
+            if (jobj_respuesta["Codigo"].ToString() != "0") return BadRequest(jobj_respuesta["Mensaje"].ToString());
             else return Ok(jobj_respuesta);
         }
 

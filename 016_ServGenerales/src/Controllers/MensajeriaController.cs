@@ -68,22 +68,22 @@ namespace ServGenerales.Controllers
             JObject rw = new JObject();
             try
             {
-                string ndoc = ((object)jData["ndoc"]).ToString();
-                string tdoc = ((object)jData["tdoc"]).ToString();
+                string ndoc = jData["ndoc"].ToString();
+                string tdoc = jData["tdoc"].ToString();
                 RNMensajeria oRNMensajeria = new RNMensajeria(sIdLorrinix, tdoc, ndoc);
                 XmlDocument xBody = new XmlDocument();
-                xBody.LoadXml(((object)jData["xBody"]).ToString());
+                xBody.LoadXml(jData["xBody"].ToString());
                 bool obligaAdjunto = (bool)jData["obligaAdjunto"];
-                string pathFinal = jData["pathFinal"] == null ? "" : ((object)jData["pathFinal"]).ToString();
+                string pathFinal = jData["pathFinal"] == null ? "" : jData["pathFinal"].ToString();
 
-                rw = oRNMensajeria.createMailFromXSLTemplate(((object)jData["idPrestamo"]).ToString(), ((object)jData["correo"]).ToString(), obligaAdjunto, ((object)jData["descripcion"]).ToString(), xBody, ((object)jData["xslName"]).ToString(), ((object)jData["claveValidacion"]).ToString(), pathFinal);
+                rw = oRNMensajeria.createMailFromXSLTemplate(jData["idPrestamo"].ToString(), jData["correo"].ToString(), obligaAdjunto, jData["descripcion"].ToString(), xBody, jData["xslName"].ToString(), jData["claveValidacion"].ToString(), pathFinal);
             }
             catch (Exception ex)
             {
                 rw["ERROR"] = "Error inesperado. " + ex.Message;
             }
 
-            if (((object)rw["ERROR"]).ToString() != "0") return BadRequest(((object)rw["ERROR"]).ToString());
+            if (rw["ERROR"].ToString() != "0") return BadRequest(rw["ERROR"].ToString());
             return Ok(rw);
         }
 
@@ -132,11 +132,11 @@ namespace ServGenerales.Controllers
             ServGenerales.Negocio.RNMensajeria RNMensajeria = new ServGenerales.Negocio.RNMensajeria(idLorrinix, "", "");
             XmlDocument resultado;
 
-            string sTitle = ((object)jObject["title"]).ToString();
-            string sBody = ((object)jObject["body"]).ToString();
-            string sUbicacion = jObject["ubicacion"] != null ? ((object)jObject["ubicacion"]).ToString() : "";
-            string sHub = jObject["hub"] != null ? ((object)jObject["hub"]).ToString() : "";
-            string sURLDestino = jObject["url"] != null ? ((object)jObject["url"]).ToString() : "";
+            string sTitle = jObject["title"].ToString();
+            string sBody = jObject["body"].ToString();
+            string sUbicacion = jObject["ubicacion"] != null ? jObject["ubicacion"].ToString() : "";
+            string sHub = jObject["hub"] != null ? jObject["hub"].ToString() : "";
+            string sURLDestino = jObject["url"] != null ? jObject["url"].ToString() : "";
             
             resultado = RNMensajeria.addNotificationArmarMensaje(sTitle, sBody, sUbicacion, sHub,sURLDestino);
 

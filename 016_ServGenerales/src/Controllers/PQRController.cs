@@ -77,8 +77,8 @@ namespace ServGenerales.Controllers
                 PQRS oPqr = new PQRS();
                 oPqr = jParams["oPqr"].ToObject<PQRS>();
 
-                sUsuarioActivo = ((object)jParams["sUsuarioActivo"]).ToString();
-                sUsuarioProceso = ((object)jParams["sUsuarioProceso"]).ToString();
+                sUsuarioActivo = jParams["sUsuarioActivo"].ToString();
+                sUsuarioProceso = jParams["sUsuarioProceso"].ToString();
 
                 resultado = oRNPQR.addPQRS(oPqr,sUsuarioActivo,sUsuarioProceso);
 
@@ -111,7 +111,7 @@ namespace ServGenerales.Controllers
                 PQRS oPqr = new PQRS();
                 oPqr = jParams["oPqr"].ToObject<PQRS>();
 
-                sUsuarioActivo = ((object)jParams["sUsuarioActivo"]).ToString();
+                sUsuarioActivo = jParams["sUsuarioActivo"].ToString();
 
                 resultado = oRNPQR.modPQRS(oPqr, sUsuarioActivo);
 

@@ -68,7 +68,7 @@ namespace ServGenerales.Controllers
                 oProd = new TblParametros(idLorrinix);
                 resultado = oProd.getParametrosV2(id, aplicacion, true);
 
-                if (((object)resultado["Error"]) != null) return BadRequest(((object)resultado["Error"]).ToString());
+                if (resultado["Error"] != null) return BadRequest(resultado["Error"].ToString());
                 return Ok(resultado);
             }
             catch (Exception ex)
@@ -83,7 +83,7 @@ namespace ServGenerales.Controllers
             RNGral oRNGral = new RNGral(sIdLorrinix);
             JObject resultado = oRNGral.getConfigFinanciera();
 
-            if (((object)resultado["Error"]) != null) return BadRequest(((object)resultado["Error"]).ToString());
+            if (resultado["Error"] != null) return BadRequest(resultado["Error"].ToString());
             
 
 

@@ -678,10 +678,10 @@ namespace ServGenerales.Negocio
                 loCmdEjecutar.Parameters.Clear();
                 loCmdEjecutar.CommandType = System.Data.CommandType.Text;
                 loCmdEjecutar.CommandText = lsSQL;
-                parametro = loCmdEjecutar.Parameters.Add("@IDKATIOS", System.Data.SqlDbType.VarChar); parametro.Value = (object)gsIdkatios ?? "";
-                parametro = loCmdEjecutar.Parameters.Add("@IDREP", System.Data.SqlDbType.VarChar); parametro.Value = (object)sIDRep ?? "";
-                parametro = loCmdEjecutar.Parameters.Add("@IDUBICACION", System.Data.SqlDbType.VarChar); parametro.Value = (object)sIdUbicacion ?? "";
-                parametro = loCmdEjecutar.Parameters.Add("@IDHUB", System.Data.SqlDbType.VarChar); parametro.Value = (object)sIdHub ?? "";
+                parametro = loCmdEjecutar.Parameters.Add("@IDKATIOS", System.Data.SqlDbType.VarChar); parametro.Value = gsIdkatios ?? "";
+                parametro = loCmdEjecutar.Parameters.Add("@IDREP", System.Data.SqlDbType.VarChar); parametro.Value = sIDRep ?? "";
+                parametro = loCmdEjecutar.Parameters.Add("@IDUBICACION", System.Data.SqlDbType.VarChar); parametro.Value = sIdUbicacion ?? "";
+                parametro = loCmdEjecutar.Parameters.Add("@IDHUB", System.Data.SqlDbType.VarChar); parametro.Value = sIdHub ?? "";
                 if (loCmdEjecutar.Connection.State != System.Data.ConnectionState.Open)
                 {
                     loCmdEjecutar.Connection.Open();
@@ -909,8 +909,8 @@ namespace ServGenerales.Negocio
                 loCmdEjecutar.Parameters.Clear();
                 loCmdEjecutar.CommandType = System.Data.CommandType.Text;
                 loCmdEjecutar.CommandText = lsSQL;
-                parametro = loCmdEjecutar.Parameters.Add("@IDKATIOS", System.Data.SqlDbType.VarChar); parametro.Value = (object)gsIdkatios ?? "";
-                parametro = loCmdEjecutar.Parameters.Add("@NOMBRE", System.Data.SqlDbType.VarChar); parametro.Value = (object)sName ?? "";
+                parametro = loCmdEjecutar.Parameters.Add("@IDKATIOS", System.Data.SqlDbType.VarChar); parametro.Value = gsIdkatios ?? "";
+                parametro = loCmdEjecutar.Parameters.Add("@NOMBRE", System.Data.SqlDbType.VarChar); parametro.Value = sName ?? "";
                 string idTrx;
                 try
                 {
@@ -958,8 +958,8 @@ namespace ServGenerales.Negocio
                 loCmdEjecutar.Parameters.Clear();
                 loCmdEjecutar.CommandType = System.Data.CommandType.Text;
                 loCmdEjecutar.CommandText = lsSQL;
-                parametro = loCmdEjecutar.Parameters.Add("@IDKATIOS", System.Data.SqlDbType.VarChar); parametro.Value = (object)gsIdkatios ?? "";
-                parametro = loCmdEjecutar.Parameters.Add("@IDTRX", System.Data.SqlDbType.VarChar); parametro.Value = (object)sIdTrx ?? "";
+                parametro = loCmdEjecutar.Parameters.Add("@IDKATIOS", System.Data.SqlDbType.VarChar); parametro.Value = gsIdkatios ?? "";
+                parametro = loCmdEjecutar.Parameters.Add("@IDTRX", System.Data.SqlDbType.VarChar); parametro.Value = sIdTrx ?? "";
                 if (loCmdEjecutar.Connection.State != System.Data.ConnectionState.Open)
                 {
                     loCmdEjecutar.Connection.Open();
@@ -989,8 +989,8 @@ namespace ServGenerales.Negocio
                 loCmdEjecutar.CommandType = System.Data.CommandType.Text;
                 loCmdEjecutar.CommandText = lsSQL;
                 parametro = loCmdEjecutar.Parameters.Add("@TRXSPPAL", System.Data.SqlDbType.VarChar); parametro.Value = xTrxsPpal.OuterXml;
-                parametro = loCmdEjecutar.Parameters.Add("@IDKATIOS", System.Data.SqlDbType.VarChar); parametro.Value = (object)gsIdkatios ?? "";
-                parametro = loCmdEjecutar.Parameters.Add("@NOMBRE", System.Data.SqlDbType.VarChar); parametro.Value = (object)sName ?? "";
+                parametro = loCmdEjecutar.Parameters.Add("@IDKATIOS", System.Data.SqlDbType.VarChar); parametro.Value = gsIdkatios ?? "";
+                parametro = loCmdEjecutar.Parameters.Add("@NOMBRE", System.Data.SqlDbType.VarChar); parametro.Value = sName ?? "";
                 bool lbResultado;
                 try
                 {

@@ -1478,9 +1478,9 @@ namespace ServGenerales.Negocio
             oparam = oCmdEjecutar.Parameters.Add("@IDKATIOS", SqlDbType.VarChar);
             oparam.Value = gsIdkatios.Trim();
             oparam = oCmdEjecutar.Parameters.Add("@BUSQUEDA", SqlDbType.VarChar);
-            oparam.Value = (object)Busqueda ?? "";
+            oparam.Value = Busqueda ?? "";
             oparam = oCmdEjecutar.Parameters.Add("@OFICINA", SqlDbType.VarChar);
-            oparam.Value = (object)isIdOficina ?? "";
+            oparam.Value = isIdOficina ?? "";
             xmlComerciales = goSQL.sql_SeleccionRegistrosXMLExplicit(oCmdEjecutar, ref lError, ref lsError, false, false);
             goSQL.closeConnection();
             if (lError == 0)
