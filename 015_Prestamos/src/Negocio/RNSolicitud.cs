@@ -1106,13 +1106,13 @@ namespace Prestamos.Negocio
             long lError = 0;
             string sError = "";
             string sNombreP = escaparTextoSQL(nombreP);
-            object l = " SELECT * FROM CaptDinamicasXFondo CDF " +
+            string sConsulta = " SELECT * FROM CaptDinamicasXFondo CDF " +
                 " LEFT JOIN EstructuraXCapturas EXC ON CDF.ESCodigo =EXC.ESCodigo " +
                 " WHERE CDF.idkatios='" + this.gsIdKatios + "' and (not CDF.CDGrupos is null or not CDF.ESCodigo is null) " +
                 "and CDF.tipo='" + sNombreP + "' ORDER BY CDF.Orden FOR XML AUTO,TYPE";
 
             XmlDocument xrptaCaptDin = new XmlDocument();
-            xrptaCaptDin = oGSQL.sql_SeleccionRegistrosXML(l.ToString(), ref lError, ref sError);
+            xrptaCaptDin = oGSQL.sql_SeleccionRegistrosXML(sConsulta, ref lError, ref sError);
             //Si hay datos organizar los tipos de captura, si no dejar el XML.
             //TABLA
             //ADCN
@@ -1243,9 +1243,9 @@ namespace Prestamos.Negocio
                 nodoTmpADCN.AppendChild(nodoX);
             }
 
-            l = " SELECT ADICIONALES FROM ProductosxFondo WHERE IdKatios = '" + this.gsIdKatios + "' AND Nombre ='" + sNombreP + "'";
+            sConsulta = " SELECT ADICIONALES FROM ProductosxFondo WHERE IdKatios = '" + this.gsIdKatios + "' AND Nombre ='" + sNombreP + "'";
             xrptaCaptDin = new XmlDocument();
-            xrptaCaptDin.LoadXml(oGSQL.sql_SeleccionValor(l.ToString(), ref lError, ref sError));
+            xrptaCaptDin.LoadXml(oGSQL.sql_SeleccionValor(sConsulta, ref lError, ref sError));
             if (xrptaCaptDin.DocumentElement.HasChildNodes)
             {
                 oXMLADCN.DocumentElement.AppendChild(oXMLADCN.ImportNode(xrptaCaptDin.DocumentElement.SelectSingleNode("TEXTOS"), true));
