@@ -361,13 +361,13 @@ namespace ServGenerales.Negocio
             // below.
             gsSQL += " for xml auto, type ";
 
-            string X = goBD.sql_SeleccionValor(gsSQL, goComando, ref glConexion, ref gsIdConexion);
+            string sFilasXML = goBD.sql_SeleccionValor(gsSQL, goComando, ref glConexion, ref gsIdConexion);
             goComando.Connection.Close();
             // When nothing matches, an empty document with no root element is returned, not one
             // with an empty RESPUESTA.
-            if (X.Trim() != String.Empty)
+            if (sFilasXML.Trim() != String.Empty)
             {
-                goXMLRetorno.LoadXml("<RESPUESTA>" + X + "</RESPUESTA>");
+                goXMLRetorno.LoadXml("<RESPUESTA>" + sFilasXML + "</RESPUESTA>");
             }
 
             return goXMLRetorno;

@@ -168,7 +168,7 @@ namespace ServGenerales.Negocio
 
         /// <summary>
         /// With no GSQL given, it opens and later closes its own connection. When one is given, the
-        /// caller owns it and it is left open (b stays true).
+        /// caller owns it and it is left open (bConexionDelLlamador stays true).
         /// </summary>
         public JArray getRegistrosTabla(String sTabla, WE8Persistencia.GSQL loSQL = null, SqlCommand oCmdEjecutar = null)
         {
@@ -179,13 +179,13 @@ namespace ServGenerales.Negocio
             String sError = "";
             String sScript = "";
             long lError = 0;
-            // b records whether the connection belongs to the caller; only a connection made here
-            // is closed at the end.
-            bool b = true;
+            // bConexionDelLlamador records whether the connection belongs to the caller; only a
+            // connection made here is closed at the end.
+            bool bConexionDelLlamador = true;
 
             if (loSQL == null)
             {
-                b = false;
+                bConexionDelLlamador = false;
                 loSQL = new WE8Persistencia.GSQL(gsConexion);
                 oCmdEjecutar = loSQL.crearComando(ref lError, ref sError);
             }
@@ -227,7 +227,7 @@ namespace ServGenerales.Negocio
                 if (joRegistros == null) joRegistros = new JArray();
                 joRegistros.Add(new JObject(new JProperty("Error", "Linea: " + stackFrame.GetFileLineNumber() + "Funcion: " + stackFrame.GetMethod() + ". \n" + e.Message)));
             }
-            if(!b) loSQL.closeConnection();
+            if(!bConexionDelLlamador) loSQL.closeConnection();
             return joRegistros;
         }
 
