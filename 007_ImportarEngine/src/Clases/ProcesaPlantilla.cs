@@ -108,7 +108,7 @@ namespace ImportarEngine.Clases
             XmlDeclaration xmldecl;
             XmlElement root;
 
-            string archivillo;
+            string sLinea;
             string[] sDataProducto;
 
             string sPathNodoFuncionalidad = string.Empty;
@@ -139,9 +139,9 @@ namespace ImportarEngine.Clases
                 { 
                     while (oFileData.Peek() >= 0)
                     {
-                        archivillo = oFileData.ReadLine();
+                        sLinea = oFileData.ReadLine();
 
-                        if (icontlineas % 1000 == 0) Trace.we7Trace.GetInstance.escribir(0, "ImpEngine - RecorrerFilas", icontlineas.ToString() + " /// " + archivillo);
+                        if (icontlineas % 1000 == 0) Trace.we7Trace.GetInstance.escribir(0, "ImpEngine - RecorrerFilas", icontlineas.ToString() + " /// " + sLinea);
 
                         if (icontlineas < giLineaEmpieza)
                         {
@@ -149,7 +149,7 @@ namespace ImportarEngine.Clases
                         }
                         else 
                         { 
-                            sDataProducto = archivillo.Split(gsSeparador);
+                            sDataProducto = sLinea.Split(gsSeparador);
 
                             xPrdNodePadre = gxDocPlantillaGenerada.DocumentElement;
 
@@ -244,7 +244,7 @@ namespace ImportarEngine.Clases
         {
             XmlDocument xResp;
 
-            string archivillo;
+            string sLinea;
             string[] sDataProducto;
             string timestamp = DateTime.Now.ToString("yyyyMMddHHmmss");
             string fileName = timestamp + "_"+ gsIdLorrinix;
@@ -266,9 +266,9 @@ namespace ImportarEngine.Clases
 
                 while (SrFileData.Peek() >= 0)
                 {
-                    archivillo = SrFileData.ReadLine();
+                    sLinea = SrFileData.ReadLine();
 
-                    if (icontlineas % 1000 == 0) Trace.we7Trace.GetInstance.escribir(0, "ImpEngine - generarScriptInsUpd", icontlineas.ToString() + " /// " + archivillo);
+                    if (icontlineas % 1000 == 0) Trace.we7Trace.GetInstance.escribir(0, "ImpEngine - generarScriptInsUpd", icontlineas.ToString() + " /// " + sLinea);
 
                     if (icontlineas < giLineaEmpieza)
                     {
@@ -276,7 +276,7 @@ namespace ImportarEngine.Clases
                     }
                     else
                     {
-                        sDataProducto = archivillo.Split(gsSeparador);
+                        sDataProducto = sLinea.Split(gsSeparador);
 
                         xResp = generarScriptInsUpdxLinea(sDataProducto, xDocArchivoPlantilla, ref script);
 
