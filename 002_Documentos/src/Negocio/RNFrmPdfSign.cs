@@ -3129,11 +3129,11 @@ namespace Documentos.Negocio
             GSQL GSQL1 = new GSQL(gsConexion);
             try
             {
-                object sRutaScript = "update DocumentosxNoDocxTercero set  CelularValidacion=0,EmailValidacion=0" +
+                string sSentencia = "update DocumentosxNoDocxTercero set  CelularValidacion=0,EmailValidacion=0" +
                 " , Estado='PENDIENTE', FechaFirma='" + DateTime.Now + "' , Comentario='' , EmailOTP='' , CelularIP='' , CelularOTP=''  " +
                 " WHERE IdKatios = '" + this.gsIdKatios + "' AND IdDoc ='" + SqlTexto(sIdDoc) + "' " +
                 "AND NoDoc ='" + SqlTexto(sNoDoc) + "' AND NDoc ='" + SqlTexto(sNDoc) + "'";
-                sRta = GSQL1.sql_SeleccionValor(sRutaScript.ToString(), ref lError, ref sError);
+                sRta = GSQL1.sql_SeleccionValor(sSentencia, ref lError, ref sError);
             }
             catch (Exception errz)
             {
