@@ -270,7 +270,7 @@ namespace M3.Negocio
                     PNatural oPer = new PNatural("2", usuario, nombre, "", apellidos, "", "", telefono, correo, "", "", "", "", "");
                     // Whether registration succeeded is not checked before the record is pointed
                     // at the new person.
-                    oRNPersona.registrarPersonaTCI(oPer, (List<Catalogos>)null, "");
+                    oRNPersona.registrarPersonaTCI(oPer, null, "");
                     oM3Procesos.TDoc = "2";
                     oM3Procesos.NDoc = correo;
                 }

@@ -542,7 +542,6 @@ namespace M3.Negocio
 
             string sResponse = "approved";
             string sReference, sIdProceso, sStringXML, sMensajeErr;
-            string gsIdkatios2 = this.gsIdkatios;
 
             sIdProceso = sExternalReference.Split('-').GetValue(1).ToString();
             sReference = sExternalReference.Split('-').GetValue(2).ToString();
@@ -562,7 +561,7 @@ namespace M3.Negocio
             //Valido el ReFerencia para que procese.
             if (!sReference.Contains("M3E999"))
             {
-                var oPago = new Integraciones.PagoIntegraciones(this, gsIdkatios2);
+                var oPago = new Integraciones.PagoIntegraciones(this, gsIdkatios);
                 sMensajeErr = oPago.ProcesarPagoConfirmadoMIT(xResultado, subEstado);
                 Trace.we7Trace.GetInstance.escribir(LogTrace.Level.INFO, "procesarPagoCompletado", sMensajeErr);
             }

@@ -133,7 +133,7 @@ namespace M3.Negocio
                                 // opens and closes its own connection. The result overwrites the
                                 // action response, so the caller sees the status-update result
                                 // rather than the interface result.
-                                xRespuesta = auM3AccionPendiente(oM3Proceso, accion, xRespuesta, (GSQL)null, (SqlCommand)null);
+                                xRespuesta = auM3AccionPendiente(oM3Proceso, accion, xRespuesta, null, null);
                            
                         } else
                             xRespuesta = oError.GetXmlError("2", "Accion " + accion + " incompatible para este proceso.");

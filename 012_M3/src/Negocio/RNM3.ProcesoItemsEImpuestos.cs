@@ -199,7 +199,7 @@ namespace M3.Negocio
                 parametro.Value = oM3Procesos.IDHub;
                 parametro = oCmdEjecutar.Parameters.Add("@iValOtraClasi", SqlDbType.Decimal);
                 // ValOtraClasi is boxed explicitly before it is assigned as the parameter value.
-                parametro.Value =(Object) oM3Procesos.ValOtraClasi;
+                parametro.Value = oM3Procesos.ValOtraClasi;
 
 
             respuestaInsert = loSQL.sql_SeleccionRegistrosXMLExplicitV2(oCmdEjecutar, ref lError, ref sError, false, false);

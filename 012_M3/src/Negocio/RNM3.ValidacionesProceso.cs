@@ -500,9 +500,9 @@ namespace M3.Negocio
 				{
 					Trace.we7Trace.GetInstance.escribir(1, "procesarTrxPapaSiHijosFinalizados", "Encontre dinamica PROCESO_ORIG");
 					var adicionalCambioEstados = oAdicionales.Find(x => x.Atributo == "CambiosEstado");
-					var contenidoCambioEstados = (adicionalCambioEstados == null ? "" : adicionalCambioEstados.Valor) as string;
+					var contenidoCambioEstados = adicionalCambioEstados == null ? "" : adicionalCambioEstados.Valor;
 					var adicionalHijosApl = oAdicionales.Find(x => x.Atributo == "ProcHijosApl");
-					var contenidoHijosApl = (adicionalHijosApl == null ? "" : adicionalHijosApl.Valor) as string;
+					var contenidoHijosApl = adicionalHijosApl == null ? "" : adicionalHijosApl.Valor;
 					respuesta = oError.GetXmlError("0", "OK");
 					// The null test never fails, because a missing setting becomes an empty
 					// string; JObject.Parse then throws on that empty string.

@@ -194,7 +194,7 @@ namespace M3.Negocio.Registro
             if (oM3ProcesoAnt != null)
                 dValor = this.Diferencia((double)oM3ProcesoAnt.GetType().GetProperty(sProperty).GetValue(oM3ProcesoAnt, null), (double)oM3Procesos.GetType().GetProperty(sProperty).GetValue(oM3Procesos, null));
             else
-                dValor = this.Diferencia((double)0, (double)oM3Procesos.GetType().GetProperty(sProperty).GetValue(oM3Procesos, null));
+                dValor = this.Diferencia(0, (double)oM3Procesos.GetType().GetProperty(sProperty).GetValue(oM3Procesos, null));
 
             oProcDet.Valor = dValor.ToString();
             // A positive change is a debit. A zero or negative change is a credit, and Credito

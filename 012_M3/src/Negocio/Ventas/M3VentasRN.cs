@@ -137,7 +137,7 @@ namespace M3.Negocio.Ventas
             createNodo(ref doc, "XMLVALORES/EncabezadoM3", "ValorNeto", oM3Proceso.ValorNeto.ToString());
             XmlElement detalle;
             detalle = doc.CreateElement(string.Empty, "Detalle", string.Empty);
-            root.AppendChild((XmlNode)detalle);
+            root.AppendChild(detalle);
         }
         /// <summary>
         /// Metodo para crear una Estructura de distintos Tipos de Nodo
