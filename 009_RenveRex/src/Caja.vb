@@ -370,8 +370,8 @@ Partial Public Class Caja
 
             ' The text after "Cuota" and one separator becomes Ref2. For example, "Pago Cuota 3"
             ' finds "Cuota" at 6, and Mid from 12 gives "3".
-            Dim icopnsultaci As Integer = InStr(isDescripcion, "Cuota")
-            If icopnsultaci > 0 Then oMovimiento.Ref2 = Mid(isDescripcion, icopnsultaci + 6)
+            Dim iPosCuota As Integer = InStr(isDescripcion, "Cuota")
+            If iPosCuota > 0 Then oMovimiento.Ref2 = Mid(isDescripcion, iPosCuota + 6)
 
             Dim valordebito As Decimal = 0
             Dim valorcredito As Decimal = 0

@@ -78,13 +78,13 @@ Partial Public Class PRSTSM
         End If
         ' Assumes the company configuration has a /RESPUESTA/katios node. Its XMLConfigPagos
         ' attribute holds the payment rules as XML text.
-        Dim xNodCatios As Xml.XmlNode = xConfigMoraYSeg.SelectSingleNode("/RESPUESTA/katios")
+        Dim xNodKatios As Xml.XmlNode = xConfigMoraYSeg.SelectSingleNode("/RESPUESTA/katios")
         Dim bMoraConSancion As Boolean = True
-        If Not xNodCatios.Attributes("XMLConfigPagos") Is Nothing Then
+        If Not xNodKatios.Attributes("XMLConfigPagos") Is Nothing Then
             ' The attribute text has no declaration of its own. The prefixed one makes the
             ' parser read it as ISO-8859-1.
             Dim xPagosEmpresa As String = "<?xml version=""1.0"" encoding=""iso-8859-1""?>" +
-                                          Trim(xNodCatios.Attributes("XMLConfigPagos").InnerText)
+                                          Trim(xNodKatios.Attributes("XMLConfigPagos").InnerText)
             xConfigMoraYSeg.LoadXml(xPagosEmpresa)
             ' Each CONFIG is looked up by CODIGO and read from VALOR. CBool throws if VALOR is
             ' not Boolean or numeric text, which stops the whole schedule. Codes that are
@@ -1487,13 +1487,13 @@ Partial Public Class PRSTSM
             ' makes the code fetch the charges and keep them for later calls.
             If gxAdicionales.OuterXml <> "" Then
                 Dim xAuxAdiConsP As New Xml.XmlDocument
-                Dim cadenaAdicnoals As New Xml.XmlDocument
+                Dim cadenaAdicionales As New Xml.XmlDocument
                 Dim xNodA1 As Xml.XmlNode
                 xAuxAdiConsP.LoadXml("<ADICIONALESGRUPO/>")
-                ' armarXMLAdicionales fills cadenaAdicnoals and xNodA1, and both are then
+                ' armarXMLAdicionales fills cadenaAdicionales and xNodA1, and both are then
                 ' appended as text.
-                oKatios.armarXMLAdicionales(gxAdicionales, "Prestamos", cadenaAdicnoals, xNodA1)
-                If cadenaAdicnoals.InnerXml <> "" Then xAuxAdiConsP.DocumentElement.AppendChild(xAuxAdiConsP.ImportNode(cadenaAdicnoals.DocumentElement, True))
+                oKatios.armarXMLAdicionales(gxAdicionales, "Prestamos", cadenaAdicionales, xNodA1)
+                If cadenaAdicionales.InnerXml <> "" Then xAuxAdiConsP.DocumentElement.AppendChild(xAuxAdiConsP.ImportNode(cadenaAdicionales.DocumentElement, True))
                 sAmortizacionTablaT += xAuxAdiConsP.OuterXml
                 sAmortizacionTablaT += xNodA1.OuterXml
                 sAmortizacionTablaT += Adicionales.OuterXml

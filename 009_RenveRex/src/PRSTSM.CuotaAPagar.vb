@@ -12,7 +12,7 @@ Partial Public Class PRSTSM
     ''' persists it through the facade.
     ''' </summary>
     Public Function cuotaAPagar(ByVal ddFecha As DateTime, ByVal dValor As Double) As XmlDocument
-        Dim pipa As String = " PAGO ADICIONAL"
+        Dim sTipoPago As String = " PAGO ADICIONAL"
         Dim xmlDocYO As New XmlDocument
         Dim iNumeroCuotaAPagar As Integer
         Dim iContCuotas As Integer = 0
@@ -20,7 +20,7 @@ Partial Public Class PRSTSM
         Dim dCapitalVencido As Double = 0
         Dim dSaldoCapital As Double = 0
         Dim sIntervaloCargos As String = String.Empty
-        Dim oFREDNET As New FRNLorrinix(gsIdLorrinix)
+        Dim oLorrinix As New FRNLorrinix(gsIdLorrinix)
 
         If PRSTMSSALDOS IsNot Nothing Then
             ' The next instalment stays 0 when there is no balance record.
@@ -30,7 +30,7 @@ Partial Public Class PRSTSM
         '**** Traer las cuotas pagar y quitarles la mora *****
         xmlDocYO = TraerCuotasPagar(ddFecha)
 
-        Select Case pipa.ToUpper
+        Select Case sTipoPago.ToUpper
             Case "PAGO ADICIONAL"
                 sIntervaloCargos = "<Cuotas>"
 
@@ -270,7 +270,7 @@ Partial Public Class PRSTSM
         ' The pending instalments are stored as an XML string in SCActual.
         PRSTMSSALDOS.SCActual = sIntervaloCargos
 
-        oFREDNET.prestamos_updSaldosP(Me)
+        oLorrinix.prestamos_updSaldosP(Me)
 
     End Function
 

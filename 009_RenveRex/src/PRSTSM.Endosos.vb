@@ -102,7 +102,7 @@ Partial Public Class PRSTSM
         Dim oKatios As FRNKatios = New FRNKatios(gsIdKatios)
         Dim oFResp As New XmlDocument
         Dim loDetalle As New List(Of DPTitulos)
-        Dim loProYsNedoso As ProyEndosoDetalle
+        Dim loProyEndosoDetalle As ProyEndosoDetalle
         Dim lcFecha As DateTime
         Dim osTemp As String
         Dim loSerial As System.Xml.Serialization.XmlSerializer
@@ -120,23 +120,23 @@ Partial Public Class PRSTSM
         Dim nPrecio As Decimal = 0D
 
         ''Inicializaciones..
-        loProYsNedoso = New ProyEndosoDetalle
+        loProyEndosoDetalle = New ProyEndosoDetalle
 
         ''creando el objeto ProyendosoDetalle, parametros de entrada.
-        loProYsNedoso.CtivoPrestamo = Me.Ctivo
-        loProYsNedoso.IdPrestamo = Me.IdPrestamo
-        loProYsNedoso.NombrePrestamo = Me.Descripcion
-        loProYsNedoso.Ctivo = ioProyecto.Ctivo
+        loProyEndosoDetalle.CtivoPrestamo = Me.Ctivo
+        loProyEndosoDetalle.IdPrestamo = Me.IdPrestamo
+        loProyEndosoDetalle.NombrePrestamo = Me.Descripcion
+        loProyEndosoDetalle.Ctivo = ioProyecto.Ctivo
 
         ' The detail is attached before addProyEndoso so it is registered and serialized with the
         ' project.
-        ioProyecto.Detalle.Add(loProYsNedoso)
+        ioProyecto.Detalle.Add(loProyEndosoDetalle)
         ''Registrando el proyecto
         xmlProyEndoso = New XmlDocument
         xmlProyEndoso = oKatios.addProyEndoso(ioProyecto)
         ''Annadir a historico si no hay error
         If CDbl(xmlProyEndoso.SelectSingleNode("RESPUESTA/ERROR").InnerText) = 0 Then
-            oKatios.registrar_CambioProYEndoso(loProYsNedoso, oKatios.UsuarioActual, oKatios.TDocUsuarioActual)
+            oKatios.registrar_CambioProYEndoso(loProyEndosoDetalle, oKatios.UsuarioActual, oKatios.TDocUsuarioActual)
         End If
 
         '' Proyecto Endoso Serializado 

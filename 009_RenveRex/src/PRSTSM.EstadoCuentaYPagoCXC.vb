@@ -28,10 +28,10 @@ Partial Public Class PRSTSM
         Dim xmlConfPago As XmlDocument
 
         If xmlConfPago Is Nothing Then
-            Dim oFactac2 As New RenveRex.FRNKatios(IdKatios)
+            Dim oKatios As New RenveRex.FRNKatios(IdKatios)
             Dim xCfg2 As New XmlDocument
 
-            xCfg2 = oFactac2.empresa_AsociadaConfiguracion(IdKatios)
+            xCfg2 = oKatios.empresa_AsociadaConfiguracion(IdKatios)
 
             If Not xCfg2 Is Nothing Then
                 ' If the company configuration has an XMLConfPago attribute, its text must be
@@ -85,10 +85,10 @@ Partial Public Class PRSTSM
         Dim xmlConfPago As XmlDocument
 
         If xmlConfPago Is Nothing Then
-            Dim oFactac2 As New RenveRex.FRNKatios(IdKatios)
+            Dim oKatios As New RenveRex.FRNKatios(IdKatios)
             Dim xCfg2 As New XmlDocument
 
-            xCfg2 = oFactac2.empresa_AsociadaConfiguracion(IdKatios)
+            xCfg2 = oKatios.empresa_AsociadaConfiguracion(IdKatios)
 
             If Not xCfg2 Is Nothing Then
                 If Not xCfg2.DocumentElement.SelectSingleNode("katios") Is Nothing Then
@@ -312,10 +312,10 @@ Partial Public Class PRSTSM
         ' The configuration is loaded the same way as in estadoCuenta. XMLConfPago must be
         ' well-formed XML with a PAGOS root, or the code throws.
         If xmlConfPago Is Nothing Then
-            Dim oFactac2 As New RenveRex.FRNKatios(IdKatios)
+            Dim oKatios As New RenveRex.FRNKatios(IdKatios)
             Dim xCfg2 As New XmlDocument
 
-            xCfg2 = oFactac2.empresa_AsociadaConfiguracion(IdKatios)
+            xCfg2 = oKatios.empresa_AsociadaConfiguracion(IdKatios)
 
             If Not xCfg2 Is Nothing Then
                 If Not xCfg2.DocumentElement.SelectSingleNode("katios") Is Nothing Then

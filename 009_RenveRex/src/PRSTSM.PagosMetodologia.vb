@@ -15,7 +15,7 @@ Partial Public Class PRSTSM
     ''' When a %XDIASMORA component is found in sAplSaldos, sAplSaldos is rewritten too.
     ''' </summary>
     Private Function aplPagosMetodologia(ByVal isVencido As Boolean, ByVal xXMLConfigPagos As XmlDocument, ByVal dFechaPago As Date, ByVal dFechaPagoReal As Date, ByVal iCuotas As Integer, ByVal dDiasMora As Integer, ByVal sFlags As String, ByVal dValorCapitalCuota As Decimal, ByVal dValorInteresCuota As Decimal, ByRef sAplSaldos As String, ByVal oCmdEjecutar As SqlClient.SqlCommand) As String
-        Dim oXKantios As New FRNKatios(gsIdKatios)
+        Dim oKatios As New FRNKatios(gsIdKatios)
         Dim XEmpresaDatos As XmlNode
         Dim XProducto As XmlDocument = New XmlDocument
         Dim cns As New Days360
@@ -25,7 +25,7 @@ Partial Public Class PRSTSM
         Dim sCadenaAplSaldosF As String = ""
         Dim XFlagsO As XmlDocument
         Dim XConceptosP As XmlDocument = New XmlDocument
-        Dim sConfigCalcFin As String = oXKantios.getConfiguracionCalculoFinanciero()
+        Dim sConfigCalcFin As String = oKatios.getConfiguracionCalculoFinanciero()
         Dim docEmp As XmlDocument
         Dim sVFlagConfigPagosXEmpresa As String
         Dim XFlagPago As XmlNode
@@ -46,7 +46,7 @@ Partial Public Class PRSTSM
         ' read runs on the caller's connection.
         If Me.XProductoO Is Nothing Then
 
-            XProducto = oXKantios.empresa_DProductosxFondoTrx(Me.Producto, oCmdEjecutar)
+            XProducto = oKatios.empresa_DProductosxFondoTrx(Me.Producto, oCmdEjecutar)
         Else
             XProducto = Me.XProductoO
         End If
@@ -64,7 +64,7 @@ Partial Public Class PRSTSM
         ' sConceptosC keeps the loan concepts between calls, so only the first call reads them
         ' from the database.
         If sConceptosC Is Nothing Then
-            XConceptosP = oXKantios.get_VConceptosPrestamo(Me.IdPrestamo, oCmdEjecutar)
+            XConceptosP = oKatios.get_VConceptosPrestamo(Me.IdPrestamo, oCmdEjecutar)
             sConceptosC = XConceptosP.OuterXml
         Else
             XConceptosP.LoadXml(sConceptosC)
@@ -78,7 +78,7 @@ Partial Public Class PRSTSM
 
 
         If xConfEmpresa Is Nothing Then
-            docEmp = oXKantios.empresa_Configuracionv2()
+            docEmp = oKatios.empresa_Configuracionv2()
         Else
             docEmp = xConfEmpresa
         End If
@@ -229,9 +229,9 @@ Partial Public Class PRSTSM
                             'INICIO Si es la moratorio
                             If Not XFlagPago.Attributes("COBRO") Is Nothing Then
 
-                                Dim sMopraP As String = XFlagPago.Attributes("COBRO").Value
+                                Dim sCobro As String = XFlagPago.Attributes("COBRO").Value
 
-                                Select Case sMopraP
+                                Select Case sCobro
                                     Case "K+I"
                                         ValorSc = Math.Round(dValorInteresCuota + dValorCapitalCuota, loParametros.Decimales)
                                         PorcentajeMora = calcularPorcentajeMora(dDiasMora, Math.Round(dValorInteresCuota + dValorCapitalCuota, loParametros.Decimales), XFlagPago.Attributes("NOMBRE").Value)

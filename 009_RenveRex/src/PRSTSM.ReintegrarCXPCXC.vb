@@ -42,7 +42,7 @@ Partial Public Class PRSTSM
         Dim sCuentaTpPpal As String = "CXP"
         Dim specxrproducto As XmlDocument = New XmlDocument
 
-        Dim spea, pshr_dioatc As String
+        Dim sCtivoFondo, sIdDiario As String
 
         Dim sNomCXP As String = "REINTEGRO"
         Dim sEnc As String = "1"
@@ -90,7 +90,7 @@ Partial Public Class PRSTSM
         End If
 
         If Not specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='IDDIARIO']") Is Nothing Then
-            pshr_dioatc = specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='IDDIARIO']").InnerText
+            sIdDiario = specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='IDDIARIO']").InnerText
         End If
         If Not specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='IDENCABEZADO']") Is Nothing Then
             sEnc = specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='IDENCABEZADO']").InnerText
@@ -250,15 +250,15 @@ Partial Public Class PRSTSM
 
                     ' The value has the form "header-operation". Both parts are converted
                     ' implicitly to Long, so a non-numeric part throws.
-                    spea = oLorrinix.get_CtivoFondo(sCta1, oCmdEjecutar, lError)
-                    ENCABEZADO = spea.Split("-")(0)
-                    OPERACION = spea.Split("-")(1)
+                    sCtivoFondo = oLorrinix.get_CtivoFondo(sCta1, oCmdEjecutar, lError)
+                    ENCABEZADO = sCtivoFondo.Split("-")(0)
+                    OPERACION = sCtivoFondo.Split("-")(1)
 
                 End If
 
                 If Not sVpropio Then
 
-                    oDetallex.addEValor(sEnc, sCta1, decVCxPExtraTotal, 0D, iNumCuota, sReferencia, pshr_dioatc, IdPrestamo, OPERACION, ENCABEZADO)
+                    oDetallex.addEValor(sEnc, sCta1, decVCxPExtraTotal, 0D, iNumCuota, sReferencia, sIdDiario, IdPrestamo, OPERACION, ENCABEZADO)
 
                 End If
 
@@ -389,7 +389,7 @@ Partial Public Class PRSTSM
                     oLorrinix.prestamosConcepto_InsertUpdate(IdPrestamo, sXDetalleCXP, oCmdEjecutar, lError)
                 End If
 
-                STRANSACIONSQL &= "<DIARIO IdDiario=""" & pshr_dioatc & """>"
+                STRANSACIONSQL &= "<DIARIO IdDiario=""" & sIdDiario & """>"
 
                 Dim NODOENC As XmlElement
 
@@ -411,7 +411,7 @@ Partial Public Class PRSTSM
                     Else
 
                         Me.oDetalle = oDetallex
-                        procesar(sCta1, pshr_dioatc, oCmdEjecutar, lError, True, True, "", "", Nothing, False)
+                        procesar(sCta1, sIdDiario, oCmdEjecutar, lError, True, True, "", "", Nothing, False)
 
                     End If
 

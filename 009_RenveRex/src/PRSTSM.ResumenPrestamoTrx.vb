@@ -39,14 +39,14 @@ Partial Public Class PRSTSM
 
         Dim sDocumento As String
 
-        Dim FRNSgo = New FRNLorrinix(gsIdLorrinix)
+        Dim oLorrinix = New FRNLorrinix(gsIdLorrinix)
 
         xProductos = New Xml.XmlDocument
 
         ' A product document already set on XProductoO is reused. Otherwise it is fetched by
         ' Producto, and that fetch does not use oCmdEjecutar.
         If Me.XProductoO Is Nothing Then
-            xProductos = FRNSgo.empresa_DProductosxFondo(Producto)
+            xProductos = oLorrinix.empresa_DProductosxFondo(Producto)
 
         Else
             xProductos = Me.XProductoO
@@ -104,11 +104,11 @@ Partial Public Class PRSTSM
                         If Comercial.Split("-"c)(0).Trim.Equals("1") Or Comercial.Split("-"c)(0).Trim.Equals("2") Then
 
 
-                            Resp &= InnerDatosBasicosXML(FRNSgo.empresa_get_PersonaxIDN(Comercial.Split("-"c)(0).Trim & "-" & Comercial.Split("-"c)(1).Trim, gsIdLorrinix))
+                            Resp &= InnerDatosBasicosXML(oLorrinix.empresa_get_PersonaxIDN(Comercial.Split("-"c)(0).Trim & "-" & Comercial.Split("-"c)(1).Trim, gsIdLorrinix))
 
                         Else
 
-                            Resp &= InnerDatosBasicosXML(FRNSgo.empresa_getPersonaJGeneral(Comercial.Split("-"c)(0).Trim & "-" & Comercial.Split("-"c)(1).Trim, gsIdLorrinix), True)
+                            Resp &= InnerDatosBasicosXML(oLorrinix.empresa_getPersonaJGeneral(Comercial.Split("-"c)(0).Trim & "-" & Comercial.Split("-"c)(1).Trim, gsIdLorrinix), True)
 
                         End If
                         Resp &= "</DATOSCOMERCIAL>"
@@ -133,8 +133,8 @@ Partial Public Class PRSTSM
             Else
                 ' Buscar Nombre Pagaduría 
 
-                If Not FRNSgo.get_NombrePagaduria(Ctivo, IdLorrinix) = "" Then
-                    Resp &= "<PGNombre>" & FRNSgo.get_NombrePagaduria(Ctivo, IdLorrinix) & "</PGNombre>"
+                If Not oLorrinix.get_NombrePagaduria(Ctivo, IdLorrinix) = "" Then
+                    Resp &= "<PGNombre>" & oLorrinix.get_NombrePagaduria(Ctivo, IdLorrinix) & "</PGNombre>"
                 Else
                     Resp &= "<PGNombre></PGNombre>"
                 End If
@@ -143,8 +143,8 @@ Partial Public Class PRSTSM
         Else
             ' Buscar Nombre Pagaduría 
 
-            If Not FRNSgo.get_NombrePagaduria(Ctivo, IdLorrinix) = "" Then
-                Resp &= "<PGNombre>" & FRNSgo.get_NombrePagaduria(Ctivo, IdLorrinix) & "</PGNombre>"
+            If Not oLorrinix.get_NombrePagaduria(Ctivo, IdLorrinix) = "" Then
+                Resp &= "<PGNombre>" & oLorrinix.get_NombrePagaduria(Ctivo, IdLorrinix) & "</PGNombre>"
             Else
                 Resp &= "<PGNombre></PGNombre>"
             End If
@@ -169,7 +169,7 @@ Partial Public Class PRSTSM
         ' Consultar el nombre de la oficina
 
         Dim xResp2 As New Xml.XmlDocument
-        xResp2 = FRNSgo.oficinasxIDOficina(gsIdLorrinix, CType(Me.OFCodigo, String))
+        xResp2 = oLorrinix.oficinasxIDOficina(gsIdLorrinix, CType(Me.OFCodigo, String))
 
         If Not xResp2.SelectSingleNode("RESPUESTA/oficinas") Is Nothing AndAlso Not xResp2.SelectSingleNode("RESPUESTA/oficinas").Attributes("OFNombre") Is Nothing Then
             Resp &= "<OFNombre>" & xResp2.SelectSingleNode("RESPUESTA/oficinas").Attributes("OFNombre").Value & "</OFNombre>"
@@ -186,9 +186,9 @@ Partial Public Class PRSTSM
                 ' TDoc 1 or 2 means a natural person and anything else a legal entity. A failed
                 ' lookup leaves DEUDOR empty but still closed.
                 If TDoc.Trim.Equals("1") Or TDoc.Trim.Equals("2") Then
-                    Resp &= InnerDatosBasicosXML(FRNSgo.empresa_get_PersonaxIDNTrx(TDoc.Trim & "-" & NDoc.Trim, gsIdLorrinix, oCmdEjecutar))
+                    Resp &= InnerDatosBasicosXML(oLorrinix.empresa_get_PersonaxIDNTrx(TDoc.Trim & "-" & NDoc.Trim, gsIdLorrinix, oCmdEjecutar))
                 Else
-                    Resp &= InnerDatosBasicosXML(FRNSgo.empresa_getPersonaJGeneralTrx(TDoc.Trim & "-" & NDoc.Trim, gsIdLorrinix, oCmdEjecutar), True)
+                    Resp &= InnerDatosBasicosXML(oLorrinix.empresa_getPersonaJGeneralTrx(TDoc.Trim & "-" & NDoc.Trim, gsIdLorrinix, oCmdEjecutar), True)
                 End If
             Catch ex As Exception
 
@@ -208,7 +208,7 @@ Partial Public Class PRSTSM
         If NDocFondeador <> String.Empty Then
 
             oFondeadorI = New PrisaDex.Fondeador
-            oFondeadorI = FRNSgo.get_FondeadoreXDocumentoTrx(TDocFondeador & "-" & NDocFondeador, oCmdEjecutar)
+            oFondeadorI = oLorrinix.get_FondeadoreXDocumentoTrx(TDocFondeador & "-" & NDocFondeador, oCmdEjecutar)
 
             Resp &= "<NDOC>" & NDocFondeador & "</NDOC>"
             Resp &= "<TDOC>" & TDocFondeador & "</TDOC>"
@@ -228,7 +228,7 @@ Partial Public Class PRSTSM
 
             ' Consultar Ventas 
             xFondeador = New Xml.XmlDocument
-            xFondeador = FRNSgo.prestamo_getVentasTrx(IdPrestamo, oCmdEjecutar)
+            xFondeador = oLorrinix.prestamo_getVentasTrx(IdPrestamo, oCmdEjecutar)
 
             ' The sales document is appended whole, including its own root element.
             Resp &= xFondeador.OuterXml
@@ -256,7 +256,7 @@ Partial Public Class PRSTSM
             ' Obtener los concpetoscapital
             If Not oCmdEjecutar Is Nothing Then
                 ' The raw concept XML is also kept in sConceptosC.
-                xCconceptos = FRNSgo.get_VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
+                xCconceptos = oLorrinix.get_VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
                 sConceptosC = xCconceptos.OuterXml
             End If
 
@@ -302,7 +302,7 @@ Partial Public Class PRSTSM
 
         ' Concepts are queried again here for CONCEPTOS, independently of the SALDOS branch. Each
         ' CONCEPTOSXFONDO node is copied as is.
-        xCconceptos = FRNSgo.get_VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
+        xCconceptos = oLorrinix.get_VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
 
         If Not xCconceptos Is Nothing AndAlso Not xCconceptos.DocumentElement Is Nothing Then
             Resp &= "<CONCEPTOS>"
@@ -351,7 +351,7 @@ Partial Public Class PRSTSM
 
             ' The company is looked up with document type 3 and the representative with type 1. A
             ' failed lookup leaves its element empty.
-            Resp &= InnerDatosBasicosXML(FRNSgo.empresa_getPersonaJGeneralTrx("3-" & IUEmpresa.Trim, gsIdLorrinix, oCmdEjecutar))
+            Resp &= InnerDatosBasicosXML(oLorrinix.empresa_getPersonaJGeneralTrx("3-" & IUEmpresa.Trim, gsIdLorrinix, oCmdEjecutar))
 
         Catch ex As Exception
 
@@ -360,7 +360,7 @@ Partial Public Class PRSTSM
         Resp &= "<Representante>"
         Try
 
-            Resp &= InnerDatosBasicosXML(FRNSgo.empresa_getPersonaNGeneralTrx("1-" & IURepresentante.Trim, gsIdLorrinix, oCmdEjecutar))
+            Resp &= InnerDatosBasicosXML(oLorrinix.empresa_getPersonaNGeneralTrx("1-" & IURepresentante.Trim, gsIdLorrinix, oCmdEjecutar))
 
         Catch ex As Exception
 
@@ -408,7 +408,7 @@ Partial Public Class PRSTSM
         Resp &= generarNodoPrstmscc()
 
         Dim oAdicionales As Xml.XmlDocument
-        oAdicionales = FRNSgo.get_AdicionalesPrestamoTrx(IdPrestamo, oCmdEjecutar)
+        oAdicionales = oLorrinix.get_AdicionalesPrestamoTrx(IdPrestamo, oCmdEjecutar)
 
 
         If oAdicionales.SelectNodes("RESPUESTA/Prestamos/VCD").Count > 0 Then
@@ -421,7 +421,7 @@ Partial Public Class PRSTSM
 
         End If
 
-        Dim ConsumoM As Xml.XmlDocument = FRNSgo.get_MovimientosHistoricos(Ctivo, oCmdEjecutar)
+        Dim ConsumoM As Xml.XmlDocument = oLorrinix.get_MovimientosHistoricos(Ctivo, oCmdEjecutar)
         ' MOVIMIENTOS is omitted entirely when the history lookup returns an ERROR node.
         If ConsumoM.SelectSingleNode("RESPUESTA/ERROR") Is Nothing Then
             Resp &= "<MOVIMIENTOS>"
@@ -430,7 +430,7 @@ Partial Public Class PRSTSM
             Next
             Resp &= "</MOVIMIENTOS>"
         End If
-        xconfigExtracto.LoadXml(FRNSgo.extracto_getConfig())
+        xconfigExtracto.LoadXml(oLorrinix.extracto_getConfig())
         ' CONFIGURACION is omitted when the statement configuration returns an ERROR node.
         If xconfigExtracto.SelectSingleNode("RESPUESTA/ERROR") Is Nothing Then
             Resp &= "<CONFIGURACION>"

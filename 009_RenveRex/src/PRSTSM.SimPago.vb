@@ -417,24 +417,22 @@ Partial Public Class PRSTSM
             ' amount also goes into TotalOtrosCargos. "dTotalINTERESES-True" is special-cased to
             ' TotalInteres. CORRIENTE must be Boolean text for CBool.
             For Each oKy As String In Diccionario.Keys
-                Dim ob1 As String = oKy
-                Dim ob11 As String = (ob1.Split("-"))(0)
-                Dim oSalor As String = ob11.Substring(1, ob1.Split("-")(0).Length - 1).ToLower().Trim().Replace("total", "")
-                oSalor = oSalor.First().ToString().ToUpper() + oSalor.Substring(1)
-                If oSalor.ToUpper().Trim() = "INTERESES" Then
-                    oSalor = "Interes"
+                Dim sClave As String = (oKy.Split("-"))(0)
+                Dim sConcepto As String = sClave.Substring(1, oKy.Split("-")(0).Length - 1).ToLower().Trim().Replace("total", "")
+                sConcepto = sConcepto.First().ToString().ToUpper() + sConcepto.Substring(1)
+                If sConcepto.ToUpper().Trim() = "INTERESES" Then
+                    sConcepto = "Interes"
                 End If
-                sCabeceraCuota = sCabeceraCuota & " Total" & CStr(oSalor) & "= """ & CStr(Diccionario.Item(oKy)) & """"
-                If Not CBool(ob1.Split("-")(1)) Then nTotalOtrosCargos += Diccionario.Item(oKy)
+                sCabeceraCuota = sCabeceraCuota & " Total" & sConcepto & "= """ & CStr(Diccionario.Item(oKy)) & """"
+                If Not CBool(oKy.Split("-")(1)) Then nTotalOtrosCargos += Diccionario.Item(oKy)
             Next
 
             ' Keys "I<SIGLA>TOTAL" lose "TOTAL" and the leading "I". For example, SIGLA "SG" gives
             ' the attribute TotalValorMoraSG.
             For Each oKy As String In DiccionarioM.Keys
-                Dim ob1 As String = oKy
-                Dim oSalor As String = ob1.ToUpper.Replace("TOTAL", "")
-                oSalor = oSalor.Substring(1, oSalor.Length - 1)
-                sCabeceraCuota = sCabeceraCuota & " TotalValorMora" & CStr(oSalor) & "= """ & CStr(DiccionarioM.Item(oKy)) & """"
+                Dim sSigla As String = oKy.ToUpper.Replace("TOTAL", "")
+                sSigla = sSigla.Substring(1, sSigla.Length - 1)
+                sCabeceraCuota = sCabeceraCuota & " TotalValorMora" & sSigla & "= """ & CStr(DiccionarioM.Item(oKy)) & """"
             Next
 
             ' The header's TotalValorMora comes from the usury total and TotalDiasMora from the
