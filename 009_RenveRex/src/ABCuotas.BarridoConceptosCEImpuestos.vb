@@ -88,7 +88,7 @@ Partial Public Class ABCuotas
 
         ' OtrosConceptos is reset on every call and then sums what is paid to concepts other than
         ' interest and capital.
-        xNodeP.Attributes.GetNamedItem("OtrosConceptos").Value = CInt(0)
+        xNodeP.Attributes.GetNamedItem("OtrosConceptos").Value = 0
         For Each xObjNew In xNodeNewIterator
             'change current node
             xPagoCNew = New XmlDocument
@@ -430,7 +430,7 @@ Partial Public Class ABCuotas
 
         xNodeNewIterator = xPNav.Select(xNodeNew)
 
-        xNodeP.Attributes.GetNamedItem("OtrosConceptos").Value = CInt(0)
+        xNodeP.Attributes.GetNamedItem("OtrosConceptos").Value = 0
         For Each xObjNew In xNodeNewIterator
             xPagoCNew = New XmlDocument
             xPagoCNew.LoadXml("<RESPUESTA>" & xObjNew.OuterXML & "</RESPUESTA>")
@@ -441,16 +441,16 @@ Partial Public Class ABCuotas
             Select Case sConcepto.ToUpper.Trim
                 Case "INTERESES", "INTERES"
 
-                    xNodeP.Attributes.GetNamedItem("Interes").Value = CInt(0)
+                    xNodeP.Attributes.GetNamedItem("Interes").Value = 0
                 Case "CAPITAL"
 
                     sKey = "Capital"
 
-                    xNodeP.Attributes.GetNamedItem("Capital").Value = CInt(0)
+                    xNodeP.Attributes.GetNamedItem("Capital").Value = 0
                 Case Else
 
                     If xNodeP.Attributes.GetNamedItem(sKey) IsNot Nothing Then
-                        xNodeP.Attributes.GetNamedItem(sKey).Value = CInt(0)
+                        xNodeP.Attributes.GetNamedItem(sKey).Value = 0
                     End If
 
 
@@ -459,7 +459,7 @@ Partial Public Class ABCuotas
         Next
         ' Same document ownership rule as in barrerConceptosC.
         xNew = xAmortizacionT.CreateAttribute("SAFavor")
-        xNew.Value = CInt(0)
+        xNew.Value = 0
         xNodeP.Attributes.Append(xNew)
 
     End Function

@@ -876,7 +876,7 @@ Public Class RNProceso
 
                     Else
                         If bTrace Then Trace.we7Trace.GetInstance.escribir(0, "cambiarEstado", "Salio Error No. 7 = No Existen Registros Asociados")
-                        liRetorno = 7
+                        liRetorno = Resul.NOHAYPROCESO
                     End If
                 ElseIf liTipoOperacion = 2 Then 'Si el estado y subestado anterior son diferentes, valida matriz o si aplica Forzar cambio CEstado
                     ' sEstadoGeneral and bRETUsuario are passed ByRef, so this call can change

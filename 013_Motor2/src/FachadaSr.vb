@@ -28,18 +28,18 @@ Public Class FachadaSr
     End Function
 
     Public Function activaEnUsoProc(ByVal piTipoProc As String, ByVal piNumProc As String) As Boolean
-        Dim pat As Long
+        Dim lError As Long
         Dim pcmd As SqlClient.SqlCommand
 
         Dim oGSQL As New RenveRex.GSQL(gRNProceso.Conexion)
         Dim Error1 As String = ""
-        pcmd = oGSQL.crearTransaccion(pat, Error1)
+        pcmd = oGSQL.crearTransaccion(lError, Error1)
         Try
 
             Trace.we7Trace.GetInstance.escribir(0, "activaProceso", "Entro OK")
-            ' Code 3 marks the process as in use and code 4 clears it; the empty strings fill
-            ' fields this change leaves alone.
-            gRNProceso.updProceso(pcmd, 3, gsIdLorrinix, piTipoProc, piNumProc, "", "", "", "", "PROCESO")
+            ' ActivaEnUso marks the process as in use and InactivaEnUso clears it; the empty
+            ' strings fill fields this change leaves alone.
+            gRNProceso.updProceso(pcmd, RenveRex.RNProceso.ActivaEnUso, gsIdLorrinix, piTipoProc, piNumProc, "", "", "", "", "PROCESO")
             Trace.we7Trace.GetInstance.escribir(0, "activaProceso", "Salio OK")
             ' Commit runs only after the update and both trace writes succeed, so a failure in
             ' tracing also rolls the change back.
@@ -55,16 +55,16 @@ Public Class FachadaSr
     End Function
 
     Public Function inactivaEnUsoProc(ByVal piTipoProc As String, ByVal piNumProc As String) As Boolean
-        Dim pat As Long
+        Dim lError As Long
         Dim pcmd As SqlClient.SqlCommand
 
         Dim oGSQL As New RenveRex.GSQL(gRNProceso.Conexion)
         Dim Error1 As String = ""
-        pcmd = oGSQL.crearTransaccion(pat, Error1)
+        pcmd = oGSQL.crearTransaccion(lError, Error1)
         Try
 
             Trace.we7Trace.GetInstance.escribir(0, "inactivaProceso", "Entro OK")
-            gRNProceso.updProceso(pcmd, 4, gsIdLorrinix, piTipoProc, piNumProc, "", "", "", "", "PROCESO")
+            gRNProceso.updProceso(pcmd, RenveRex.RNProceso.InactivaEnUso, gsIdLorrinix, piTipoProc, piNumProc, "", "", "", "", "PROCESO")
             Trace.we7Trace.GetInstance.escribir(0, "inactivaProceso", "Salio OK")
             pcmd.Transaction.Commit()
             Return True
