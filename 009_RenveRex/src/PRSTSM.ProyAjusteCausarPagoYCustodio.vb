@@ -5,8 +5,8 @@ Imports Entidades = PrisaDex
 
 Partial Public Class PRSTSM
 
-    ' The FRNKatios that loaded this loan (FRNKatios.76 sets it), so the project registrations
-    ' below run on that instance instead of a new one.
+    ' The FRNKatios that loaded this loan (FRNKatios.RegistrarDetalleProyecto.vb sets it), so the
+    ' project registrations below run on that instance instead of a new one.
     <NonSerialized()> Private goFrnKatios As FRNKatios
     Public Sub setFrnKatios(ByVal ioFrnKatios As FRNKatios)
         goFrnKatios = ioFrnKatios
