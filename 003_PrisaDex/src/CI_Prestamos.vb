@@ -196,13 +196,13 @@ Public Class ProyVentas
             Return gsFProceso
         End Get
         Set(ByVal Value As String)
-            ' Text that cannot be turned into a Date is dropped here without an error, and the
-            ' field keeps its previous value. On a freshly built object that value is
-            ' Date.MinValue. A caller can only tell a rejected value from an accepted one by
-            ' reading the property back.
+            ' Text that cannot be turned into a Date raises the conversion error to the caller,
+            ' and the field keeps its previous value. On a freshly built object that value is
+            ' Date.MinValue.
             Try
                 gsFProceso = Value
             Catch ex As Exception
+                Throw
             End Try
         End Set
     End Property
