@@ -461,10 +461,10 @@ Public Class Parametros
             myHostName = Dns.GetHostName()
             ips = Dns.GetHostAddresses(myHostName)
 
-            ' The loop stops one short of the last address, and each pass overwrites myIp, so only
-            ' the next-to-last address is kept. For example, addresses A, B and C give "IP: B".
-            ' With one address or none the loop never runs and an empty string is returned.
-            For i As Integer = 0 To ips.Length - 2
+            ' Each pass overwrites myIp, so only the last address is kept. For example, addresses
+            ' A, B and C give "IP: C".
+            ' With no address the loop never runs and an empty string is returned.
+            For i As Integer = 0 To ips.Length - 1
                 myIp = "Nombre PC: " & myHostName & " / " & "IP: " & ips(i).ToString()
             Next i
             Return myIp
