@@ -504,9 +504,9 @@ Public Class Extracto
 
             ' ------> ITERA SOBRE LAS CUOTAS PARA PONER LOS NOMBRES DE LAS CUOTAS
             For Each xNodeCargo As XmlNode In xAmortizacion.SelectNodes("/EXTRACTO/PRESTAMO/PRESTAMOSCARGOS/CARGO[@TIPOCARGO='CUOTA']")
-                sCadena &= "<CARGO NOMBRE='" & xNodeCargo.Attributes("NOMBRE").Value & "' ORDEN='" & xNodeCargo.Attributes("ORDEN").Value & "' DESCRIPCION='" & xNodeCargo.Attributes("DESCRIPCION").Value & "' "
+                sCadena &= "<CARGO NOMBRE='" & System.Security.SecurityElement.Escape(xNodeCargo.Attributes("NOMBRE").Value) & "' ORDEN='" & System.Security.SecurityElement.Escape(xNodeCargo.Attributes("ORDEN").Value) & "' DESCRIPCION='" & System.Security.SecurityElement.Escape(xNodeCargo.Attributes("DESCRIPCION").Value) & "' "
                 If xNodeCargo.Attributes("REGLA") IsNot Nothing Then
-                    sCadena &= " REGLA='" & xNodeCargo.Attributes("REGLA").Value & "'"
+                    sCadena &= " REGLA='" & System.Security.SecurityElement.Escape(xNodeCargo.Attributes("REGLA").Value) & "'"
                 Else
                     ' The default keeps REGLA present, so descripciones can read it without a null
                     ' check.
@@ -555,9 +555,8 @@ Public Class Extracto
         'CARGOS QUE CORRESPONDEN A DESCRIPCIONES DE CUOTA
         For nCol As Integer = nMaxCargos To 1 Step -1
             If xNodeDatosEncabezado.SelectSingleNode("/RESPUESTA/CARGO[@ORDEN ='" & nCol & "']/@DESCRIPCION") IsNot Nothing Then
-                ' DESCRIPCION is inserted unescaped and this method has no Try. A value containing
-                ' markup characters makes LoadXml throw out of crearXMLExtracto.
-                sCadena &= "<Titulo>" & xNodeDatosEncabezado.SelectSingleNode("/RESPUESTA/CARGO[@ORDEN ='" & nCol & "']/@DESCRIPCION").Value & "</Titulo>"
+                ' DESCRIPCION is escaped before insertion, since this method has no Try.
+                sCadena &= "<Titulo>" & System.Security.SecurityElement.Escape(xNodeDatosEncabezado.SelectSingleNode("/RESPUESTA/CARGO[@ORDEN ='" & nCol & "']/@DESCRIPCION").Value) & "</Titulo>"
             End If
         Next
 
@@ -571,7 +570,7 @@ Public Class Extracto
 
         For nCol As Integer = nMaxCargos To 1 Step -1
             If xNodeDatosEncabezado.SelectSingleNode("/RESPUESTA/CARGO[@ORDEN ='" & nCol & "']/@DESCRIPCION") IsNot Nothing Then
-                sCadena &= "<Titulo>Sdo " & xNodeDatosEncabezado.SelectSingleNode("/RESPUESTA/CARGO[@ORDEN ='" & nCol & "']/@DESCRIPCION").Value & "</Titulo>"
+                sCadena &= "<Titulo>Sdo " & System.Security.SecurityElement.Escape(xNodeDatosEncabezado.SelectSingleNode("/RESPUESTA/CARGO[@ORDEN ='" & nCol & "']/@DESCRIPCION").Value) & "</Titulo>"
             End If
         Next
 
@@ -585,7 +584,7 @@ Public Class Extracto
         For nCol As Integer = nMaxCargos To 1 Step -1
             If xNodeDatosEncabezado.SelectSingleNode("/RESPUESTA/CARGO[@ORDEN ='" & nCol & "']/@DESCRIPCION") IsNot Nothing Then
                 If xNodeDatosEncabezado.SelectSingleNode("/RESPUESTA/CARGO[@ORDEN ='" & nCol & "']/@REGLA").Value.ToUpper.Trim = "MORA" Then
-                    sCadena &= "<Titulo>Interes " & xNodeDatosEncabezado.SelectSingleNode("/RESPUESTA/CARGO[@ORDEN ='" & nCol & "']/@DESCRIPCION").Value & "</Titulo>"
+                    sCadena &= "<Titulo>Interes " & System.Security.SecurityElement.Escape(xNodeDatosEncabezado.SelectSingleNode("/RESPUESTA/CARGO[@ORDEN ='" & nCol & "']/@DESCRIPCION").Value) & "</Titulo>"
                 End If
             End If
         Next
