@@ -62,12 +62,12 @@ Public MustInherit Class Persona
             Return gsTipoDoc + "-" + gsNoDoc
         End Get
         Set(ByVal value As String)
-            ' The value must contain a hyphen. Without one, GetValue(1) throws
-            ' IndexOutOfRangeException, and Nothing throws NullReferenceException. Only the first
-            ' two parts are kept, so "A-12-3" stores NoDoc "12" and a number containing a hyphen
-            ' does not round-trip.
-            gsTipoDoc = CStr(value.Split("-"c).GetValue(0))
-            gsNoDoc = CStr(value.Split("-"c).GetValue(1))
+            ' The value is split at the first hyphen only, so "A-12-3" stores NoDoc "12-3". Without
+            ' a hyphen the whole value is the type and the number is empty. Nothing changes neither.
+            If value Is Nothing Then Exit Property
+            Dim partes As String() = value.Split(New Char() {"-"c}, 2)
+            gsTipoDoc = partes(0)
+            gsNoDoc = If(partes.Length > 1, partes(1), String.Empty)
         End Set
     End Property
     <XmlAttribute("PERIdUsuarioValidado")>
