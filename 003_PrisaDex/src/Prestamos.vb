@@ -1,5 +1,6 @@
 Imports System.Runtime.Serialization
 Imports System.Xml.Serialization
+Imports System.Globalization
 
 ''' <summary>
 ''' Data record for one loan. It is written by XmlSerializer under the PRESTAMOS root and also by
@@ -187,7 +188,9 @@ Public Class Prestamos
             Return gdDtf
         End Get
         Set(ByVal value As String)
-            gdDtf = value
+            If Not Decimal.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, gdDtf) Then
+                Decimal.TryParse(value, NumberStyles.Float, CultureInfo.CurrentCulture, gdDtf)
+            End If
         End Set
     End Property
 
