@@ -673,13 +673,16 @@ Public Class Solicitud
             Dim gxSolidarios As System.Xml.XmlDocument
 
             gxSolidarios = New XmlDocument
-            ' Nothing yields an empty SOLIDARIOS element, so callers always get an element back.
-            ' An empty string is not Nothing and goes to LoadXml, which throws XmlException, as
-            ' does any text that is not well-formed XML.
-            If gsSolidarios Is Nothing Then
+            ' Nothing or blank text yields an empty SOLIDARIOS element. Text that is not well-formed
+            ' XML yields Nothing, so the element is left out and the text goes only in Solidarios.
+            If String.IsNullOrWhiteSpace(gsSolidarios) Then
                 gxSolidarios.LoadXml("<SOLIDARIOS/>")
             Else
-                gxSolidarios.LoadXml(gsSolidarios)
+                Try
+                    gxSolidarios.LoadXml(gsSolidarios)
+                Catch ex As XmlException
+                    Return Nothing
+                End Try
             End If
 
             Return gxSolidarios.DocumentElement

@@ -49,4 +49,16 @@ Public Class ProyectosTests
         Assert.NotEqual("", sError)
     End Sub
 
+    ' A Solicitud whose Solidarios is empty or plain text still goes through XmlSerializer.
+    <Fact>
+    Public Sub Solicitud_SolidariosVacioOTextoSeSerializa()
+        Dim oSer As New XmlSerializer(GetType(PrisaDex.Solicitud))
+        Dim oEscrito As New StringWriter
+        oSer.Serialize(oEscrito, New PrisaDex.Solicitud With {.Solidarios = ""})
+        Assert.Contains("<XMLSolidarios>", oEscrito.ToString())
+        oEscrito = New StringWriter
+        oSer.Serialize(oEscrito, New PrisaDex.Solicitud With {.Solidarios = "Ana"})
+        Assert.Equal("Ana", CType(oSer.Deserialize(New StringReader(oEscrito.ToString())), PrisaDex.Solicitud).Solidarios)
+    End Sub
+
 End Class
