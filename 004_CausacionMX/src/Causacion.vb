@@ -24,12 +24,13 @@ Public Class Causacion
 #End Region
 
     Dim xDocumentos As New XmlDocument()
-    Dim rnStimulsoft As New RNStimulsoft(idkatios)
+    Dim rnStimulsoft As RNStimulsoft
     Dim xPrestamosACausar As XmlDocument
 
     Public Sub New(idLorriNix As String)
         idkatios = idLorriNix
         loFrnLorrinix = New FRNLorrinix(idLorriNix)
+        rnStimulsoft = New RNStimulsoft(idLorriNix)
     End Sub
 
     Public Sub causar(dFecha As Date, dFechaCorte As Date)
@@ -41,8 +42,12 @@ Public Class Causacion
         ' All database work of both steps runs on this one transaction. Files written to disk
         ' during the run are outside it and stay even after a rollback.
         oCmdEjecutar = gsql.crearTransaccion(Lerror, sError)
-        calcularValoresxComercial(dFecha, oCmdEjecutar, Lerror)
-        IUCreditoPromotora(dFechaCorte, dFecha, oCmdEjecutar, Lerror)
+        Try
+            calcularValoresxComercial(dFecha, oCmdEjecutar, Lerror)
+            IUCreditoPromotora(dFechaCorte, dFecha, oCmdEjecutar, Lerror)
+        Catch ex As Exception
+            Lerror = 1000
+        End Try
         ' Commit happens only when Lerror is still 0 after both steps, and any nonzero code rolls
         ' back every accrual and promoter update.
         If Lerror = 0 Then
@@ -79,7 +84,7 @@ Public Class Causacion
             sMRT1 = cargarMrt("1")
             sMRT2 = cargarMrt("8")
             ' Only promoters with a Capital total are processed. A key that has capital but no
-            ' interest or blindaje entry raises KeyNotFoundException, which ends the loop as error
+            ' interest entry raises KeyNotFoundException, which ends the loop as error
             ' 1000.
             For Each key As String In dTotalCapital.Keys
                 sPrestamoPromotora = ""
@@ -90,6 +95,7 @@ Public Class Causacion
 
                 ' The amount to pay on the promoter credit is interest plus blindaje only. Capital
                 ' is recorded separately as the credit's principal.
+                If Not dBlindaje.ContainsKey(key) Then dBlindaje.Add(key, 0)
                 totaPagar = dTotalInt(key) + dBlindaje(key)
                 saldoAnterior = 0
                 seguroVencido = 0
@@ -208,6 +214,8 @@ Public Class Causacion
                     ' registered.
                     loFrnLorrinix.updEstadoDiarioNotificacion("ESPERA", sIdDiario, oCmdEjecutar)
                 End If
+            Else
+                Throw New Exception(xmlRes.SelectSingleNode("RESPUESTA/ERROR").InnerText)
             End If
         End If
     End Sub
@@ -358,13 +366,7 @@ Public Class Causacion
                 oNodoHijo = oNodoTagPlano.AppendChild(xDocOrigen.CreateElement(oNodoTag1.Name & "PLANO"))
                 For Each Attr In oNodoTag1.Attributes
                     nodoAtributo = oNodoHijo.AppendChild(xDocOrigen.CreateElement(Attr.Name))
-                    ' Any FECHAVENCIMIENTO attribute is written with a fixed value instead of the
-                    ' source value.
-                    If UCase(Attr.Name).Trim() = "FECHAVENCIMIENTO" Then
-                        nodoAtributo.InnerText = "2020/07/05"
-                    Else
-                        nodoAtributo.InnerText = Attr.InnerText
-                    End If
+                    nodoAtributo.InnerText = Attr.InnerText
 
                 Next
             Next
@@ -505,9 +507,9 @@ Public Class Causacion
         Dim total As Double = 0
         Dim oAmortizacion As New DetalleVar
         ' The single installment is numbered with the already raised Plazo. Its due date is
-        ' written as a fixed value rather than taken from dFecha.
+        ' the cut date dFecha.
         oAmortizacion.NoCuota = oPrestamo.Plazo
-        oAmortizacion.FechaVencimiento = "2020/07/05"
+        oAmortizacion.FechaVencimiento = Format(dFecha, "yyyy/MM/dd")
         Dim oConcepto As ConceptoDetalle
         '***agregar capital
         oConcepto = New ConceptoDetalle

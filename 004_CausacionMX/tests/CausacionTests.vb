@@ -38,6 +38,7 @@ Public Class CausacionTests
         Assert.Equal(Valor(oCliente.DetalleVar(0), "Capital"), Valor(oCuota, "Capital"))
         Assert.Equal(Valor(oCliente.DetalleVar(0), "Interes"), Valor(oCuota, "Interes"))
         Assert.Equal(15000.0, Valor(oCuota, "Blindaje"))
+        Assert.Equal(dCorte, CDate(oCuota.FechaVencimiento))
         Assert.Equal(1, New FRNKatios("DEMO").get_OPrestamoObj(oCliente.IdPrestamo, "").PRSTMSSALDOS.Ccausadas)
         Dim sDatos As String = IO.File.ReadAllText(IO.Directory.GetFiles("FTP/SYNC/Imagenes/DEMO/Producto/DEMO/PROMOTORAS-IXRAVEX/" & sNDoc & "/XEC")(0))
         Assert.Contains("<Cliente>52987654</Cliente>", sDatos)
