@@ -192,6 +192,8 @@ Public Class GSQL
                 End If
             End If
 
+            oConexion.Close()
+
             If sXml <> "" Then
                 xmlDocActual.LoadXml(sXml)
                 Return xmlDocActual
@@ -206,6 +208,9 @@ Public Class GSQL
             lError = ex.Number
             dError = ex.Message
             xmlNombre.LoadXml("<RESPUESTA></RESPUESTA>")
+            If oConexion.State = ConnectionState.Open Then
+                oConexion.Close()
+            End If
             Return xmlNombre
         End Try
 
@@ -225,7 +230,6 @@ Public Class GSQL
         Try
 
             oCmdEjecutar.CommandTimeout = 0
-            Dim iEje As String = oCmdEjecutar.ExecuteNonQuery()
 
             Dim oComando As New SqlDataAdapter(oCmdEjecutar)
             ' Fill opens the connection only if it is closed and leaves it in the state it found
@@ -262,7 +266,7 @@ Public Class GSQL
                 ' This code is reported through lError when fewer than one row was affected.
                 lError = -707070707
                 dError = "Numero de filas afectadas 0"
-                SQL_EjecutaSentencia = False
+                Return False
             End If
 
         Catch ex As SqlException
@@ -305,6 +309,9 @@ Public Class GSQL
         Catch ex As SqlException
             lError = ex.Number
             dError = ex.Message
+            If oConexion.State = ConnectionState.Open Then
+                oConexion.Close()
+            End If
             Return False
         End Try
 
@@ -519,9 +526,14 @@ Public Class GSQL
         Try
 
             iCmdEjecutar.CommandTimeout = 0
-            ' Returns the first column of the first row, or Nothing when there are no rows. On
-            ' SqlException the function ends without a Return, so it also yields Nothing.
-            Return iCmdEjecutar.ExecuteScalar
+            ' Returns the first column of the first row, or Nothing when there are no rows or the
+            ' value is NULL. On SqlException the function ends without a Return, so it also yields
+            ' Nothing.
+            Dim oValor As Object = iCmdEjecutar.ExecuteScalar
+            If IsDBNull(oValor) Then
+                Return Nothing
+            End If
+            Return oValor
 
         Catch ex As SqlException
             lError = ex.Number
@@ -825,9 +837,8 @@ Public Class GSQL
             Return xmlDoc
 
         Finally
-            ' With bTrx the reader is left open. The caller's connection cannot run another
-            ' command until that reader is closed.
-            If oDr IsNot Nothing And Not bTrx Then
+            ' The reader is closed on every path. The caller's connection itself stays open.
+            If oDr IsNot Nothing Then
                 oDr.Close()
             End If
         End Try
@@ -1037,7 +1048,7 @@ Public Class GSQL
                         ' CStr formats numbers and dates with the current culture. The same row
                         ' can therefore produce different attribute text on servers with different
                         ' regional settings.
-                        sXmlExp += " Col" & iJ & "=" & Chr(34) & CStr(oDr(iJ)) & Chr(34) & " "
+                        sXmlExp += " Col" & iJ & "=" & Chr(34) & System.Security.SecurityElement.Escape(CStr(oDr(iJ))) & Chr(34) & " "
                     End If
                 Next
                 sXmlExp += "/>"
@@ -1312,7 +1323,7 @@ Public Class GSQL
                     If IsDBNull(oDr(iJ)) Then
                         sXmlExp += " Col" & iJ & "=" & Chr(34) & "0" & Chr(34) & " "
                     Else
-                        sXmlExp += " Col" & iJ & "=" & Chr(34) & CStr(oDr(iJ)) & Chr(34) & " "
+                        sXmlExp += " Col" & iJ & "=" & Chr(34) & System.Security.SecurityElement.Escape(CStr(oDr(iJ))) & Chr(34) & " "
                     End If
                 Next
                 sXmlExp += "/>"

@@ -256,6 +256,25 @@ Public Class GsqlTests
         Assert.Equal("Empresa Demo", New GSQL(Conexion()).sql_SeleccionValor("SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'", lError, sError))
     End Sub
 
+    ' A statement read into a DataSet runs once; an XML read by query closes its connection, so the
+    ' same GSQL reads again.
+    <Fact>
+    Public Sub DataSetRunsTheStatementOnce_XmlTrxReadsTwice()
+        Dim lError As Long, sError As String = ""
+        Assert.True(New GSQL(Conexion()).SQL_EjecutaSentencia("SET IDENTITY_INSERT FileSystem ON INSERT INTO FileSystem(IdKatios,Codigo,Nombre) VALUES('DEMO',-8,'a') SET IDENTITY_INSERT FileSystem OFF", lError, sError), sError)
+        Dim oGSQL As New GSQL(Conexion())
+        Dim oCmd As SqlCommand = oGSQL.crearComando(lError, sError)
+        oCmd.CommandText = "UPDATE FileSystem SET Nombre = Nombre + 'x' WHERE Codigo = -8 SELECT Nombre FROM FileSystem WHERE Codigo = -8"
+        Dim sNombre As String = CStr(oGSQL.sql_SeleccionRegistrosDataSet(oCmd, lError, sError).Tables(0).Rows(0)(0))
+        oGSQL.closeConnection()
+        Call New GSQL(Conexion()).SQL_EjecutaSentencia("DELETE FileSystem WHERE Codigo = -8", lError, sError)
+        Assert.Equal("ax", sNombre)
+        oGSQL = New GSQL(Conexion())
+        For i As Integer = 1 To 2
+            Assert.NotNull(oGSQL.sql_SeleccionRegistrosXMLTrx("SELECT IdKatios FROM Katios WHERE IdKatios = 'DEMO' FOR XML RAW, TYPE", lError, sError).SelectSingleNode("/RESPUESTA/row"))
+        Next
+    End Sub
+
     <Fact>
     Public Sub Transaction_RollbackUndoesAndCommitKeeps_AfterAFailedStatement()
         Dim sQuery As String = "SELECT Empresa FROM Katios WHERE IdKatios = 'DEMO'"
