@@ -257,7 +257,6 @@ Partial Public Class ABCuotas
                                                     xNodeBase = 0
                                                 End If
                                             End If
-                                            nTotalX = 0
                                             'Actualiza los saldos de los conceptos hasta el punto donde se detienen.
                                             cargarConceptos(xConceptosActualizados, xConNodeT, dPagoC, nTotalX, dSaldoSC, sTnodos)
                                             dPagoC = 0
@@ -348,12 +347,13 @@ Partial Public Class ABCuotas
             sConceptosMOD = xConceptosActualizados.OuterXml.Replace("</CONCEPTOS>", "")
 
         Catch ex As Exception
-            ' Errors are logged and swallowed. Entries already added to oDetAux, balance changes
+            ' Errors are logged and raised again. Entries already added to oDetAux, balance changes
             ' on oPrstm and the reduced dValorPago stay in place, and sConceptosMOD is left as
             ' received.
             we7Trace.GetInstance.escribir(1 _
                        , "Libranza " & oPrstm.Ctivo _
                        , "Barrido conceptos parcial falló. Error " & ex.Message)
+            Throw
         End Try
         ' xContabilidad is returned as passed in; this sweep records its entries through oDetAux.
         Return xContabilidad
