@@ -194,11 +194,9 @@ Partial Public Class ABCuotas
                                             oPrstm.oDetalle.addValor("KPAGADO", "DB", dValorPagoConcepto, "", dValorPagoConcepto, oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
                                             oPrstm.oDetalle.addValor("SaldoCapital", "CR", dValorPagoConcepto, "", dValorPagoConcepto, oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
                                             ' Capital pushed below zero is booked as a credit
-                                            ' balance and taken out of the remaining pool. The
-                                            ' capital is then set back to zero.
+                                            ' balance. The capital is then set back to zero.
                                             If oPrstm.PRSTMSSALDOS.SaldoCapital < 0 Then
                                                 oPrstm.GenCXPCXC(oPrstm.getFlagsCXPCXC("SF", CDec(-oPrstm.PRSTMSSALDOS.SaldoCapital), lIdiario, idEncabezado, ref, oPrstm.PRSTMSSALDOS.Cpagadas, True, False, True, False), oCmdEjecutar, lError, oPrstm.oDetalle, False, False)
-                                                dValorPago -= -oPrstm.PRSTMSSALDOS.SaldoCapital
                                                 oPrstm.PRSTMSSALDOS.SaldoCapital = 0
                                             End If
                                             ' The loan closes when SaldoCapital + SCAK lies within
@@ -367,8 +365,8 @@ Partial Public Class ABCuotas
                         oPrstm.PRSTMSSALDOS.SaldoCapital = 0
                     End If
                     oPrstm.PRSTMSSALDOS.SCAK = 0
-                    ' This header passes the pool left after the payment as both of its amounts.
-                    oPrstm.oDetalle.addEValor(idEncabezado, "5019", dValorPago, dValorPago, oPrstm.PRSTMSSALDOS.Cpagadas, "CONDONACION SALDOS MENORES", lIdiario, oPrstm.IdPrestamo, zcondonacion, ycondonacion)
+                    ' This header passes the forgiven amount as both of its amounts.
+                    oPrstm.oDetalle.addEValor(idEncabezado, "5019", CDec(dValor), CDec(dValor), oPrstm.PRSTMSSALDOS.Cpagadas, "CONDONACION SALDOS MENORES", lIdiario, oPrstm.IdPrestamo, zcondonacion, ycondonacion)
                     oPrstm.procesar("5019", lIdiario, oCmdEjecutar, lError, True, True, "", "", Nothing, False)
                     oPrstm.oDetalle = New ADetalle
                     oPrstm.oDetalle = oDetalleTemp
