@@ -253,7 +253,7 @@ Partial Public Class ABCuotas
                             ' VND node with TipoF 'F'.
                             If Not oPrstm.xAmortizacionRPago.DocumentElement.SelectSingleNode("VXF/VND[@Cuota='" & numCuotaAplicar & "' and @TipoF='F']") Is Nothing Then
                                 Dim nodoKAlVencimiento As Xml.XmlNode
-                                nodoKAlVencimiento = oPrstm.xAmortizacionRPago.DocumentElement.SelectSingleNode("VXF/VND[@Cuota='" & numCuotaAplicar & "']")
+                                nodoKAlVencimiento = oPrstm.xAmortizacionRPago.DocumentElement.SelectSingleNode("VXF/VND[@Cuota='" & numCuotaAplicar & "' and @TipoF='F']")
                                 capitalAlVencer += CDbl(nodoKAlVencimiento.Attributes.GetNamedItem("CapitalAlVencimiento").Value)
                             End If
                             CapitalCuota = CapitalCuota - CapitalAbono
@@ -275,7 +275,7 @@ Partial Public Class ABCuotas
             oPrstm.PRSTMSSALDOS.SaldoAFavor = CapitalCuota
             oPrstm.oDetalle.addValor("SaldoCapital", "CR", CStr(capitalEnElDiaAbono + CapitalCuota), "", CStr(capitalEnElDiaAbono + CapitalCuota), oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
             oPrstm.oDetalle.addValor("SaldoAFavor", "DB", CStr(CapitalCuota), "", CStr(CapitalCuota), oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
-            oPrstm.oDetalle.addValor("KPAGADO", "DB", CStr(capitalEnElDiaAbono + CapitalCuota), "", CStr(CapitalCuota), oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
+            oPrstm.oDetalle.addValor("KPAGADO", "DB", CStr(capitalEnElDiaAbono + CapitalCuota), "", CStr(capitalEnElDiaAbono + CapitalCuota), oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
 
             oPrstm.oDetalle = oPrstm.oDetalle
             oPrstm.procesar("0803", idDiarioCDPT, oCmdEjecutar, lError, True, True, "", "", Nothing, False)
