@@ -32,7 +32,7 @@ Partial Public Class ABCuotas
             End If
             ' References are matched in upper case after trimming, so the configuration ITEM names
             ' must be upper case.
-            If xPagos.SelectSingleNode("PAGOS/VALORES/VALOR[@NOMBRE='REFERENCIAS']/ITEM[@NOMBRE='" & sRef.Trim.ToUpper & "']") IsNot Nothing Then
+            If xPagos IsNot Nothing AndAlso xPagos.SelectSingleNode("PAGOS/VALORES/VALOR[@NOMBRE='REFERENCIAS']/ITEM[@NOMBRE='" & sRef.Trim.ToUpper & "']") IsNot Nothing Then
                 If xPagos.SelectSingleNode("PAGOS/VALORES/VALOR[@NOMBRE='REFERENCIAS']/ITEM[@NOMBRE='" & sRef.Trim.ToUpper & "']").Attributes("GENERAL") IsNot Nothing Then
                     ' When GENERAL is present, its text is converted to Boolean. When it is
                     ' absent, the credit is pooled under REFERENCIAS.
