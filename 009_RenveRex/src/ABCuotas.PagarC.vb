@@ -170,7 +170,7 @@ Partial Public Class ABCuotas : Implements MetodPago
                 If Not flag_aplicapagocapital.SelectSingleNode("/RESPUESTA/row").Attributes("Corte") Is Nothing Then
                     sDiaCorte = flag_aplicapagocapital.SelectSingleNode("/RESPUESTA/row").Attributes("Corte").Value
                 End If
-                If Not sDiaCorte.Trim = "" Then
+                If Not sDiaCorte Is Nothing AndAlso Not sDiaCorte.Trim = "" Then
                     ' Future-payment cutoff. The configured Corte day is joined to the payment
                     ' month, and the result is moved one month ahead if it falls before the
                     ' payment date. It keeps advancing while it is before disbursement or within
@@ -311,6 +311,7 @@ Partial Public Class ABCuotas : Implements MetodPago
                         ' apply the update, last-payment date and fees only when this header is
                         ' the first numbered one.
                         idEncabezado += 1
+                        nIdEncabezado = idEncabezado
 
                         If bInteresesMoraIncompletos Then
                             oPrstm.oDetalle.addEValor(idEncabezado, "5001", valorPagoTemporal, valorPagoTemporal + dValorImpuestoTotal + dValorImpuestoParcial, oCuota.Attributes.GetNamedItem("NoCuota").Value, sDiaCorteIP, lkeyidiario, oPrstm.IdPrestamo, lCAporteaux, lCUnaux)
@@ -329,6 +330,8 @@ Partial Public Class ABCuotas : Implements MetodPago
                         If gsMomento.Trim.ToUpper() = "PRE" And gsTipo.Trim.ToUpper() = "APAGOFUT" Then
                             If Not flag_aplicapagocapital.SelectSingleNode("/RESPUESTA/row").Attributes("Corte") Is Nothing Then
                                 sDiaCorte = flag_aplicapagocapital.SelectSingleNode("/RESPUESTA/row").Attributes("Corte").Value
+                            Else
+                                sDiaCorte = ""
                             End If
                             dFechaCuota = CDate(oCuota.Attributes.GetNamedItem("FechaVencimiento").Value)
                             If Not sDiaCorte.Trim = "" Then
@@ -371,9 +374,10 @@ Partial Public Class ABCuotas : Implements MetodPago
                                 sDiaCorte = sFechaCuotaTmp.Substring(sFechaCuotaTmp.Length - 2)
                                 Dim sFechaPagoTmp As String = CLng(Format(dFPG, "yyyyMM"))
                                 sFechaCuotaTmp = sFechaPagoTmp & sDiaCorte
-                                Dim dtCorteAuxc As Date = DateTime.ParseExact(sFechaCuotaTmp, "yyyyMMdd", CultureInfo.InvariantCulture)
-                                If DateDiff(DateInterval.Day, dFPG, dtCorteAuxc) < 0 Then dtCorteAuxc = dtCorteAuxc.AddMonths(1)
-                                dtCorteAuxc = dtCorteAuxc.AddMonths(-1)
+                                Dim iMesesCuota As Integer = CInt(DateDiff(DateInterval.Month, dFechaCuota, dFPG))
+                                Dim dtCorteAuxc As Date = dFechaCuota.Date.AddMonths(iMesesCuota)
+                                If DateDiff(DateInterval.Day, dFPG, dtCorteAuxc) < 0 Then iMesesCuota += 1
+                                dtCorteAuxc = dFechaCuota.Date.AddMonths(iMesesCuota - 1)
                                 oPrstm.FechaInicial = dtCorteAuxc
                                 sTipoCtivo = oFRNKatios.get_CtivoFondo("5008", oCmdEjecutar, lError)
                                 lCUnaux = sTipoCtivo.Split("-")(0)
@@ -391,7 +395,7 @@ Partial Public Class ABCuotas : Implements MetodPago
                         If dSCAP > 0 Then
                             oPrstm.oDetalle.addValor("SCActual", "ACTUALIZACION", dSCAP, oPrstm.PRSTMSSALDOS.SCActual, dSCAP, oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
                         Else
-                            If idEncabezado = 1 Then
+                            If nIdEncabezado = 1 Then
                                 oPrstm.oDetalle.addValor("SCActual", "ACTUALIZACION", dSCAP, oPrstm.PRSTMSSALDOS.SCActual, dSCAP, oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
                             End If
                         End If
@@ -400,7 +404,7 @@ Partial Public Class ABCuotas : Implements MetodPago
                         oPrstm.PRSTMSSALDOS.SCActual = dSCAP
                         oPrstm.PRSTMSSALDOS.Cpagadas = nCpagadas
 
-                        If idEncabezado = 1 Then
+                        If nIdEncabezado = 1 Then
                             oPrstm.oDetalle.addValor("FechaUltimoPago", "ACTUALIZACION", dFPG, oPrstm.PRSTMSSALDOS.FechaUltimoPago, "0", oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
                             oPrstm.PRSTMSSALDOS.FechaUltimoPago = dFPG
                         End If
@@ -408,7 +412,7 @@ Partial Public Class ABCuotas : Implements MetodPago
 
                         'INCLUSION DE HONORARIOS
                         If xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='APLICAPAGOTOTAL']").InnerText = "0" AndAlso Not xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='HONORARIOS']") Is Nothing _
-                            AndAlso xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='HONORARIOS']").InnerText.Trim <> "0" AndAlso idEncabezado = 1 Then
+                            AndAlso xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='HONORARIOS']").InnerText.Trim <> "0" AndAlso nIdEncabezado = 1 Then
                             oPrstm.oDetalle.addValor("HONORARIOS", "DB", xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='HONORARIOS']").InnerText.Trim, "", xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='HONORARIOS']").InnerText.Trim, oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
                         End If
 
@@ -445,6 +449,7 @@ Partial Public Class ABCuotas : Implements MetodPago
                             Dim sTipoCtivo1 As String = oFRNKatios.get_CtivoFondo("5015", oCmdEjecutar, lError)
                             Dim lCUPagoMinimoaux1 As Long = sTipoCtivo1.Split("-")(0)
                             Dim lCAporteaux1 As Long = sTipoCtivo1.Split("-")(1)
+                            sEncabezado &= oPrstm.oDetalle.getXMLEncabezadoContabilidad().DocumentElement.InnerXml
                             oPrstm.oDetalle = New ADetalle
                             oPrstm.oDetalle = oDetalleCPUNitAporte
                             idEncabezado += 1
@@ -484,7 +489,7 @@ Partial Public Class ABCuotas : Implements MetodPago
                             End If
                             oPrstm.PRSTMSSALDOS.SCAK = 0
 
-                            oPrstm.oDetalle.addEValor(idEncabezado, "5019", dValorPago, dValorPago, oCuota.Attributes.GetNamedItem("NoCuota").Value, "CONDONACION SALDOS MENORES", lIdiario, oPrstm.IdPrestamo, lCuFB, lCFB)
+                            oPrstm.oDetalle.addEValor(idEncabezado, "5019", dValor, dValor, oCuota.Attributes.GetNamedItem("NoCuota").Value, "CONDONACION SALDOS MENORES", lIdiario, oPrstm.IdPrestamo, lCuFB, lCFB)
                             oPrstm.procesar("5019", lIdiario, oCmdEjecutar, lError, True, True, "", "", Nothing, False)
 
                             oPrstm.oDetalle = New ADetalle
