@@ -114,7 +114,7 @@ Implements MetodPago
             End If
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -378,7 +378,7 @@ Implements MetodPago
                             oPrstm.PIncorporacion = dValorPago / oPrstm.ValorCuotaTotal * 100
                             Dim xConceptos As New XmlDocument
 
-                            oDetalle.addValor("Total", "ACTUALIZACION", dValorCuota, "", CInt(oCuota.Attributes.GetNamedItem("NoCuota").Value), oCuota.Attributes.GetNamedItem("FechaVencimiento").Value, "", "", "0", "")
+                            oPrstm.oDetalle.addValor("Total", "ACTUALIZACION", dValorCuota, "", CInt(oCuota.Attributes.GetNamedItem("NoCuota").Value), oCuota.Attributes.GetNamedItem("FechaVencimiento").Value, "", "", "0", "")
 
                             ' Installments in state 5 are applied without adding to the paid count
                             ' or reducing capital. For any other state, capital 1000 minus
