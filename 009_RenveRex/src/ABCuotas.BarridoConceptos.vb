@@ -184,12 +184,13 @@ Partial Public Class ABCuotas
                                 If bAplicaExcedente Then
                                     oPrstm.oDetalle.addValor("SaldoDesembolsado", "DB", CDec(dValorPago) - (dImpuestoParcial), "", CDec(dValorPago) - (dImpuestoParcial), _
                                oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
-                                    adicionarValorDetalleImpuestoPagoNoCompleto("INTERES", xNodeP, "SaldoAFavor", "CR", dValorPago, xParametros)
+                                    adicionarValorDetalleImpuestoPagoNoCompleto("INTERES", xNodeP, "SaldoDesembolsado", "DB", dValorPago, xParametros)
                                 End If
                                 oPrstm.oDetalle.addValor("IPAGADO", "DB", CDec(dValorPago), "", CDec(dValorPago), oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
                                 adicionarValorDetalleImpuestoPagoNoCompleto("INTERES", xNodeP, "IPAGADO", "DB", dValorPago, xParametros)
                                 ' A partial payment consumes the whole remainder, so every later
                                 ' concept sees zero.
+                                Dim dValorPagoInteres As Decimal = dValorPago
                                 dValorPago = 0
                                 If dImpuestoParcial > 0 Then
                                     ' The tax on a partial payment is kept in
@@ -200,9 +201,9 @@ Partial Public Class ABCuotas
                                     End If
                                 End If
                                 If bAplicaExcedente Then
-                                    Me.oPrstm.SaldoDesembolsado += CDec(dValorPago) - dImpuestoParcial
-                                    oPrstm.oDetalle.addValor("SaldoCapital", "DB", CDec(dValorPago) - dImpuestoParcial, "", CDec(dValorPago) - dImpuestoParcial, oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
-                                    Me.oPrstm.PRSTMSSALDOS.SaldoCapital += CDec(dValorPago) - dImpuestoParcial
+                                    Me.oPrstm.SaldoDesembolsado += CDec(dValorPagoInteres) - dImpuestoParcial
+                                    oPrstm.oDetalle.addValor("SaldoCapital", "DB", CDec(dValorPagoInteres) - dImpuestoParcial, "", CDec(dValorPagoInteres) - dImpuestoParcial, oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
+                                    Me.oPrstm.PRSTMSSALDOS.SaldoCapital += CDec(dValorPagoInteres) - dImpuestoParcial
                                 End If
                             End If
 
@@ -419,9 +420,9 @@ Partial Public Class ABCuotas
                                         Me.oPrstm.PRSTMSSALDOS.SaldoCapital += CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value)
                                     Else
                                         oPrstm.oDetalle.addValor("SaldoDesembolsado", "DB", CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value) - oPrstm.SaldoDesembolsado, "", CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value), oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
-                                        Me.oPrstm.SaldoDesembolsado += CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value) - oPrstm.SaldoDesembolsado
                                         oPrstm.oDetalle.addValor("SaldoCapital", "DB", CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value) - oPrstm.SaldoDesembolsado, "", CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value), oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
                                         Me.oPrstm.PRSTMSSALDOS.SaldoCapital += CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value) - oPrstm.SaldoDesembolsado
+                                        Me.oPrstm.SaldoDesembolsado += CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value) - oPrstm.SaldoDesembolsado
                                     End If
                                 End If
 
@@ -545,9 +546,9 @@ Partial Public Class ABCuotas
                                                     Me.oPrstm.PRSTMSSALDOS.SaldoCapital += CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value)
                                                 Else
                                                     oPrstm.oDetalle.addValor("SaldoDesembolsado", "DB", CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value) - oPrstm.SaldoDesembolsado, "", CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value), oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
-                                                    Me.oPrstm.SaldoDesembolsado += CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value) - oPrstm.SaldoDesembolsado
                                                     oPrstm.oDetalle.addValor("SaldoCapital", "DB", CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value) - oPrstm.SaldoDesembolsado, "", CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value), oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
                                                     Me.oPrstm.PRSTMSSALDOS.SaldoCapital += CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value) - oPrstm.SaldoDesembolsado
+                                                    Me.oPrstm.SaldoDesembolsado += CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value) - oPrstm.SaldoDesembolsado
                                                 End If
                                             End If
 
@@ -573,7 +574,7 @@ Partial Public Class ABCuotas
 
                                         Else
                                             dValorDeducibleMAD -= dValorPago
-                                            oPrstm.oDetalle.addValor("SCA" + oNodeConcepto.Attributes("SIGLA").Value + "M", "CR", CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value) - dValorPago, "", CDec(xNodeP.Attributes.GetNamedItem(sCamposAplica).Value) - dValorPago, oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
+                                            oPrstm.oDetalle.addValor("SCA" + oNodeConcepto.Attributes("SIGLA").Value + "M", "CR", CDec(dValorPago), "", CDec(dValorPago), oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
                                             dValorPagadoCapitalMad += CDec(dValorPago)
                                             ' When the payment is already zero the matured portion
                                             ' still falls into the partial path, but no
