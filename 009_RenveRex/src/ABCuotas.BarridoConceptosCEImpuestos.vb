@@ -290,7 +290,7 @@ Partial Public Class ABCuotas
                             dValor = Math.Round(dValor + (dInteres * (CDbl(iNodo.Attributes("Valor").Value) / 100)), 0)
                         End If
                     Else
-                        dValor = 0
+                        dValor = Math.Round(dValor, 0)
                     End If
                 End If
 
@@ -448,6 +448,10 @@ Partial Public Class ABCuotas
 
                     xNodeP.Attributes.GetNamedItem("Capital").Value = 0
                 Case Else
+
+                    Dim sSConcepto As String = sConcepto.ToLower.Trim
+                    Dim sCConcepto As Char = sSConcepto.First
+                    sKey = sCConcepto.ToString.ToUpper & sSConcepto.Substring(1)
 
                     If xNodeP.Attributes.GetNamedItem(sKey) IsNot Nothing Then
                         xNodeP.Attributes.GetNamedItem(sKey).Value = 0

@@ -76,6 +76,19 @@ Public Class CalculosTests
         Assert.Equal("N1", xNodo.Attributes("NDOCT").Value)
     End Sub
 
+    ' ABCuotas: the withheld taxes of a partly paid instalment add up; with ARET 0 (fund FSM) a tax
+    ' without a stored ValorAPagar adds nothing and keeps the ones before it.
+    <Fact>
+    Public Sub ImpuestoCuotaIncompleta_SumaLosImpuestosQueAplican()
+        Dim oPrestamo As New PRSTSM()
+        oPrestamo.IdLorrinix = "FSM"
+        Dim xCuota As New XmlDocument
+        xCuota.LoadXml("<Cuota><Impuesto Cargo=""INTERES"" Descontado=""1"" Valor=""10"" ValorAPagar=""50""/><Impuesto Cargo=""INTERES"" Descontado=""1"" Valor=""5"" ValorAPagar=""0""/></Cuota>")
+        Dim xParametros As New XmlDocument
+        xParametros.LoadXml("<ATRIBUTOS><ATRIBUTO ID=""ARET"">0</ATRIBUTO></ATRIBUTOS>")
+        Assert.Equal(100.0, New ABCuotas(oPrestamo).getValorImpuestoxConceptoCuotaIncompleta("INTERES", xCuota.DocumentElement, 1000, xParametros))
+    End Sub
+
     <Fact>
     Public Sub CsvFileWriter_CitaLosValoresEspeciales()
         Dim sArchivo As String = Path.GetTempFileName()
