@@ -294,7 +294,7 @@ Partial Public Class ABCuotas
                 If sValor > oPrstm.Plazo Then sValor = oPrstm.Plazo
                 Dim xRef As XmlDocument = ofngconcepto.prestamo_getTRXCuotaTrx(sValor, oPrstm.IdPrestamo, oCmdEjecutar, False, False)
                 sValor = ""
-                For Each xEnc As XmlNode In xRef.SelectNodes("Diario")
+                For Each xEnc As XmlNode In xRef.DocumentElement.SelectNodes("Diario")
                     If Not xEnc.Attributes("FechaEfectiva") Is Nothing Then
                         If sValor.Trim.Length = 0 Then
                             sValor &= CDate(xEnc.Attributes("FechaEfectiva").Value).ToString("yyyyMM")
