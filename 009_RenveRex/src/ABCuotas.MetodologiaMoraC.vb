@@ -76,6 +76,7 @@ Partial Public Class ABCuotas
                                                     dValorPago -= CDec(xNodeP.Attributes.GetNamedItem("ValorMora" & xNode.Attributes("SIGLA").Value).Value)
                                                     xNodeP.Attributes.GetNamedItem("ValorMora" & xNode.Attributes("SIGLA").Value).Value = 0
                                                 Else
+                                                    xNodeP.Attributes.GetNamedItem("ValorMora" & xNode.Attributes("SIGLA").Value).Value = CDec(xNodeP.Attributes.GetNamedItem("ValorMora" & xNode.Attributes("SIGLA").Value).Value) - dValorPago
                                                     dValorPago = 0
                                                     bPagaCuotaCompleta = False
                                                 End If

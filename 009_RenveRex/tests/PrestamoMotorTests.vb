@@ -60,6 +60,22 @@ Public Class PrestamoMotorTests
         Assert.False(oKatios.tieneFechasPosteriores(sCtivo, #2/15/2027#))
     End Sub
 
+    ' ABCuotas.aplicarMetodologiaMoraC, late-interest methodology 1: a payment short of a concept's
+    ' mora leaves that mora less the payment.
+    <Fact>
+    Public Sub MoraC_DejaLaMoraDelConceptoMenosElPago()
+        Dim xProducto As New XmlDocument
+        xProducto.LoadXml("<RESPUESTA><row/></RESPUESTA>")
+        CType(xProducto.DocumentElement.FirstChild, XmlElement).SetAttribute("PagoCuota", "<PGCUOTA><PCUOTA NOMBRE=""Seguro"" SIGLA=""S"" REGLA=""MORA"" ACTIVO=""true""/></PGCUOTA>")
+        Dim p As New PRSTSM() : p.IdKatios = "DEMO" : p.IdLorrinix = "DEMO" : p.XProductoO = xProducto
+        Dim xCuota As New XmlDocument
+        xCuota.LoadXml("<Cuota NoCuota=""1"" ValorMoraC=""0"" ValorMoraS=""100""/>")
+        Dim xNodo As XmlNode = xCuota.DocumentElement
+        Dim dPago As Decimal = 40, bCompleta As Boolean = True
+        Call New ABCuotas(p).aplicarMetodologiaMoraC("1", xNodo, dPago, False, bCompleta, Nothing, Nothing, True, "<FLAGS><FLAG NOMBRE=""Seguro"" MORA=""true""/></FLAGS>")
+        Assert.Equal({"60", "0", "False"}, {xCuota.DocumentElement.GetAttribute("ValorMoraS"), dPago.ToString(), bCompleta.ToString()})
+    End Sub
+
     ' procesarPagoTrx posts the payment in the caller's transaction (its journal entry answered in
     ' TECNICA) and goes with it; a loan not disbursed answers 10003.
     <Fact>
