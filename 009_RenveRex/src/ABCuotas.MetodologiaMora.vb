@@ -76,10 +76,10 @@ Partial Public Class ABCuotas
                         End If
                     End If
                 Next
-                ' A payment that does not exceed the total mora is consumed entirely. Without the
+                ' A payment below the total mora is consumed entirely. Without the
                 ' credit balance, a positive payment is recorded as an SF movement instead. With
-                ' 120 due, a payment of 120 leaves 0.
-                If dValorPago <= dMora Then
+                ' 120 due, a payment of 119 leaves 0.
+                If dValorPago < dMora Then
                     If Not bAplicaSF Then
                         If dValorPago > 0 Then
                             oPrstm.GenCXPCXC(oPrstm.getFlagsCXPCXC("SF", dValorPago, lIdDiario, idEncabezado, xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='REF']").InnerText.Trim.ToUpper, oPrstm.PRSTMSSALDOS.Cpagadas, True, True, True, False), oCmdEjecutar, lIdMovPRSTM, oPrstm.oDetalle, False, False)
@@ -126,9 +126,9 @@ Partial Public Class ABCuotas
 
                         Else
                             oPrstm.oDetalle.addValor("SaldoDesembolsado", "DB", CDec(xNodeP.Attributes.GetNamedItem("ValorMoraC").Value) - oPrstm.SaldoDesembolsado, oPrstm.PRSTMSSALDOS.SaldoAFavor, CDec(xNodeP.Attributes.GetNamedItem("ValorMoraC").Value), oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc)
-                            oPrstm.SaldoDesembolsado += CDec(xNodeP.Attributes.GetNamedItem("ValorMoraC").Value) - oPrstm.SaldoDesembolsado
                             oPrstm.oDetalle.addValor("SaldoCapital", "DB", CDec(xNodeP.Attributes.GetNamedItem("ValorMoraC").Value) - oPrstm.SaldoDesembolsado, oPrstm.PRSTMSSALDOS.SaldoAFavor, CDec(xNodeP.Attributes.GetNamedItem("ValorMoraC").Value), oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc)
                             oPrstm.PRSTMSSALDOS.SaldoCapital += CDec(xNodeP.Attributes.GetNamedItem("ValorMoraC").Value) - oPrstm.SaldoDesembolsado
+                            oPrstm.SaldoDesembolsado += CDec(xNodeP.Attributes.GetNamedItem("ValorMoraC").Value) - oPrstm.SaldoDesembolsado
                         End If
                     End If
                 Else
