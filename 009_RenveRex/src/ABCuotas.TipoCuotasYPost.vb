@@ -34,7 +34,7 @@ Partial Public Class ABCuotas
             ' Keeps the part of NOMBRE before the first hyphen, drops its first character, then
             ' lowercases and trims it. For example, "XCAPITAL" gives "capital", which the next
             ' lines turn into "Capital".
-            sTituloColumna = xTAmortizacion.Attributes("NOMBRE").Value.Split("-")(0).Substring(1, xTAmortizacion.Attributes("NOMBRE").Value.Length - 1).ToLower.Trim
+            sTituloColumna = xTAmortizacion.Attributes("NOMBRE").Value.Split("-")(0).Substring(1).ToLower.Trim
             ' An empty title makes First throw, so NOMBRE must have text after its first
             ' character.
             Dim FP As Char = sTituloColumna.First
@@ -142,7 +142,7 @@ Partial Public Class ABCuotas
                 End If
 
             Catch ex As Exception
-
+                Return False
             End Try
         Else
             ' Here each Cuota's TIPO decides the type; any value other than PROPIO counts as
