@@ -225,8 +225,11 @@ Partial Public Class ABCuotas
                         Return addInConceptos(sConcepto.ToUpper, oRNegocio.getSiglaByNombreConcepto(oPrestamo, sConcepto.ToUpper), valorAPagar, dPAGADO)
                     Case "MIGR"
                         valorAPagar = getValorGACMGR(xCuota)
-                        ' Unlike CTOTAL, the stored Gac value is subtracted as it is, with no
-                        ' greater-than-zero test and no cap at dValorPago.
+                        If valorAPagar > dValorPago Then
+                            valorAPagar = dValorPago
+                        End If
+                        ' Unlike CTOTAL, the stored Gac value is subtracted capped at dValorPago,
+                        ' with no greater-than-zero test.
                         dValorPago = dValorPago - valorAPagar
                         Return addInConceptos(sConcepto.ToUpper, oRNegocio.getSiglaByNombreConcepto(oPrestamo, sConcepto.ToUpper), valorAPagar, dPAGADO)
                 End Select
