@@ -270,7 +270,7 @@ Partial Public Class ABCuotas
 
         ' Exceptions are consulted only when the policy has passed and both prepayment values are
         ' present. An exception can only revoke a passing policy, never grant one.
-        If Not tipoAbono.Trim = String.Empty AndAlso Not valorInicial.Trim = String.Empty AndAlso bValido Then
+        If Not tipoAbono.Trim = String.Empty AndAlso Not valorInicial.Trim = String.Empty AndAlso bValido AndAlso Not busXProd Is Nothing Then
             For Each xexnode As Xml.XmlNode In busXProd.SelectNodes("PAGOS/EXCEPCIONES/EXCEPCION")
                 ' An exception counts only if it has TIPO, METODOINICIAL and METODODOFINAL
                 ' attributes, but only TIPO and METODOINICIAL are compared.
