@@ -137,7 +137,7 @@ Partial Public Class ABCuotas
                                 oPrstm.PRSTMSSALDOS.IMTOTAL = 0
                             Else
                                 'el ABONO NO CANCELA TODO EL SALDO
-                                oPrstm.oDetalle.addValor("IMTOTAL", "CR", dValorPago, oPrstm.PRSTMSSALDOS.IMTOTAL, dValorPago, oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
+                                oPrstm.oDetalle.addValor("IMTOTAL", "CR", iValorPago, oPrstm.PRSTMSSALDOS.IMTOTAL, iValorPago, oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
 
 
                                 oPrstm.PRSTMSSALDOS.IMTOTAL -= iValorPago
@@ -156,7 +156,6 @@ Partial Public Class ABCuotas
                                 iPagadoL = CDec(xConceptosFondo.Attributes("PAGADO").Value)
                                 iSCL = CDec(xConceptosFondo.Attributes("SC").Value)
                                 iTotalL = CDec(xConceptosFondo.Attributes("TOTAL").Value)
-                            End If
                             ' TOTAL records what stays owed on the concept: 0 when the payment
                             ' covers it, otherwise the difference. TOTAL 500 with PAGO 200 gives
                             ' 300.
@@ -164,6 +163,7 @@ Partial Public Class ABCuotas
                                 sConceptos = sConceptos & "<CONCEPTO NOMBRE=""" & xConceptosFondo.Attributes("NOMBRE").Value & """ SIGLA=""" & xConceptosFondo.Attributes("SIGLA").Value & """ SC=""" & iSCL & """ PAGADO=""" & iPagadoL & """ TOTAL=""" & 0 & """  />"
                             Else
                                 sConceptos = sConceptos & "<CONCEPTO NOMBRE=""" & xConceptosFondo.Attributes("NOMBRE").Value & """ SIGLA=""" & xConceptosFondo.Attributes("SIGLA").Value & """ SC=""" & iSCL & """ PAGADO=""" & iPagadoL & """ TOTAL=""" & (iTotalL - iValorPago) & """  />"
+                            End If
                             End If
                         Else
                             ' The CXC text is stripped from the account name before building the
@@ -206,10 +206,10 @@ Partial Public Class ABCuotas
             If Not xDiario.SelectSingleNode("RESPUESTA/DIARIO").Attributes Is Nothing Then
 
                 ' IDDIARIO is skipped because it is written explicitly on the DIARIO element. The
-                ' other attributes are copied with < and > escaped so they fit in the
+                ' other attributes are copied with &, <, > and ' escaped so they fit in the
                 ' single-quoted attribute text.
                 For Each atributo As System.Xml.XmlAttribute In xDiario.SelectSingleNode("RESPUESTA/DIARIO").Attributes
-                    If atributo.Name.ToUpper.Trim <> "IDDIARIO" Then sAtributosD += " " & atributo.Name & "='" & atributo.Value.Replace("<", "&lt;").Replace(">", "&gt;") & "'"
+                    If atributo.Name.ToUpper.Trim <> "IDDIARIO" Then sAtributosD += " " & atributo.Name & "='" & atributo.Value.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("'", "&apos;") & "'"
                 Next
             End If
         End If
@@ -350,7 +350,7 @@ Partial Public Class ABCuotas
         If Not xDetalleDiario Is Nothing Then
             If Not xDetalleDiario.SelectSingleNode("RESPUESTA/DIARIO").Attributes Is Nothing Then
                 For Each atributo As System.Xml.XmlAttribute In xDetalleDiario.SelectSingleNode("RESPUESTA/DIARIO").Attributes
-                    If atributo.Name.ToUpper.Trim <> "IDDIARIO" Then sAtributosD += " " & atributo.Name & "='" & atributo.Value.Replace("<", "&lt;").Replace(">", "&gt;") & "'"
+                    If atributo.Name.ToUpper.Trim <> "IDDIARIO" Then sAtributosD += " " & atributo.Name & "='" & atributo.Value.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("'", "&apos;") & "'"
                 Next
             End If
         End If
