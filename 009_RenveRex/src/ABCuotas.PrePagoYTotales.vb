@@ -137,7 +137,7 @@ Partial Public Class ABCuotas
             pagoT.LoadXml("<RESPUESTA>" & node.OuterXML & "</RESPUESTA>")
             Dim nodoPTotal As System.Xml.XmlNode = pagoT.SelectSingleNode("RESPUESTA/PTOTAL")
 
-            If Not (nodoPTotal.Attributes("AUMENTASF") Is Nothing OrElse nodoPTotal.Attributes("NOMBRE") Is Nothing OrElse nodoPTotal.Attributes("ORDEN").Value Is Nothing OrElse nodoPTotal.Attributes("SIGLA").Value Is Nothing) Then
+            If Not (nodoPTotal.Attributes("AUMENTASF") Is Nothing OrElse nodoPTotal.Attributes("NOMBRE") Is Nothing OrElse nodoPTotal.Attributes("ORDEN") Is Nothing OrElse nodoPTotal.Attributes("SIGLA") Is Nothing) Then
                 ' Only PTOTAL concepts flagged AUMENTASF="1" can produce a credit balance.
                 If nodoPTotal.Attributes("AUMENTASF").Value = "1" Then
                     Dim NAUMENTASF As String = nodoPTotal.Attributes("NOMBRE").Value
@@ -154,6 +154,10 @@ Partial Public Class ABCuotas
                                 ipagado = CDec(N4.Attributes("PAGADO").Value)
                                 scausado = CDec(N4.Attributes("SC").Value)
                                 TOTALXFONDO = CDec(N4.Attributes("TOTAL").Value)
+                            Else
+                                ipagado = 0
+                                scausado = 0
+                                TOTALXFONDO = 0
                             End If
                             ' The certified amount is taken as an absolute value, so its sign does
                             ' not matter. For example, a certification of -150000 against 120000
@@ -250,10 +254,10 @@ Partial Public Class ABCuotas
 
                     For Each ATRIBUTOLOOP As XmlAttribute In Trxh.SelectSingleNode("RESPUESTA/DIARIO").Attributes
                         ' IDDIARIO is skipped because it is written explicitly on the new DIARIO
-                        ' element. The name comparison ignores case and surrounding spaces. Angle
-                        ' brackets are escaped so the copied values stay legal inside the
-                        ' single-quoted attributes.
-                        If ATRIBUTOLOOP.Name.ToUpper().Trim <> "IDDIARIO" Then AtributosDiario = AtributosDiario & " " & ATRIBUTOLOOP.Name & "='" & ATRIBUTOLOOP.Value.Replace("<", "&lt;").Replace(">", "&gt;") & "'"
+                        ' element. The name comparison ignores case and surrounding spaces.
+                        ' Ampersands, angle brackets and apostrophes are escaped so the copied
+                        ' values stay legal inside the single-quoted attributes.
+                        If ATRIBUTOLOOP.Name.ToUpper().Trim <> "IDDIARIO" Then AtributosDiario = AtributosDiario & " " & ATRIBUTOLOOP.Name & "='" & ATRIBUTOLOOP.Value.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("'", "&apos;") & "'"
                     Next
                 End If
             End If
