@@ -116,7 +116,7 @@ Partial Public Class ABCuotas
             If oPrstm.NDocFondeador <> "" And oPrstm.TDocFondeador <> "" Then
                 oFdor = oRNegocio.get_FondeadoreXDocumento(oPrstm.TDocFondeador & "-" & oPrstm.NDocFondeador)
                 If Not oFdor Is Nothing Then
-                    sCadenaFdor = "<FONDEADOR NOMBRE='" & oFdor.Nombre & "' IDCUENTA='" & oFdor.FDCuentaRecaudo & "' />"
+                    sCadenaFdor = "<FONDEADOR NOMBRE='" & System.Security.SecurityElement.Escape(oFdor.Nombre) & "' IDCUENTA='" & oFdor.FDCuentaRecaudo & "' />"
                     Return sCadenaFdor
                 End If
             End If
@@ -343,13 +343,13 @@ Partial Public Class ABCuotas
 
         we7Trace.GetInstance.escribir(1, "Libranza " & oPrstm.Ctivo, "Pago Metodología Barrido de cuotas Estado Pre Entro")
 
-        ' Here both VLR and the ASFCUOTA flag must be present, because neither lookup is
-        ' null-checked, unlike in pre. This variant also has no full-payoff step.
+        ' Here VLR must be present, because its lookup is not null-checked. This variant
+        ' also has no full-payoff step.
         Dim dValorPagoParcial As Decimal = CDec(xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='VLR']").InnerText)
         Dim oResult As XmlDocument
 
         'Miro si utiliza saldo a favor
-        If CBool(xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='FLAGS']/FLAG[@NOMBRE='ASFCUOTA']").Attributes("APLICA").Value) Then
+        If (xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='FLAGS']/FLAG[@NOMBRE='ASFCUOTA']") IsNot Nothing) AndAlso CBool(xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='FLAGS']/FLAG[@NOMBRE='ASFCUOTA']").Attributes("APLICA").Value) Then
             'se reemplaza el valor del pago por el saldo a favor 
             we7Trace.GetInstance.escribir(1, "Libranza " & oPrstm.Ctivo, "Pago Metodología Barrido de cuotas utiliza valor de saldo a favor")
             dValorPagoParcial = CDec(oPrstm.PRSTMSSALDOS.SaldoAFavor)
