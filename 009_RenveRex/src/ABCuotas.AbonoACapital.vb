@@ -251,7 +251,7 @@ Partial Public Class ABCuotas
                             oPrstm.oDetalle = oDetallesEliminarPagos
                             ' Each posted transaction gets its own header number.
                             idEncabezado = idEncabezado + 1
-                            oPrstm.oDetalle.addEValor(idEncabezado, "5015", dValorPagoAct1, dValorPago, iEncTrx, "RELIQUIDACION", lIdiario, oPrstm.IdPrestamo, lIdTrxPrestamos, iEMPRS)
+                            oPrstm.oDetalle.addEValor(idEncabezado, "5015", dValorPagoAct1, dValorPago, oPrstm.PRSTMSSALDOS.Cpagadas, "RELIQUIDACION", lIdiario, oPrstm.IdPrestamo, lIdCTrxPrestamos, iEmpr)
                             oPrstm.procesar("5015", lIdiario, oCmdEjecutar, lError, True, True, sConceptosPagos, "", Nothing, False)
                         End If
                     End If
@@ -412,7 +412,7 @@ Partial Public Class ABCuotas
                             oPrstm.oDetalle = New ADetalle
                             oPrstm.oDetalle = oDetallesEliminarPagos
                             idEncabezado = idEncabezado + 1
-                            oPrstm.oDetalle.addEValor(idEncabezado, "5015", dValorPagoAct1, dValorPago, iEncTrx, "RELIQUIDACION", lIdiario, oPrstm.IdPrestamo, lIdTrxPrestamos, iEMPRS)
+                            oPrstm.oDetalle.addEValor(idEncabezado, "5015", dValorPagoAct1, dValorPago, iEncTrx, "RELIQUIDACION", lIdiario, oPrstm.IdPrestamo, lIdCTrxPrestamos, iEmpr)
                             oPrstm.procesar("5015", lIdiario, oCmdEjecutar, lError, True, True, sConceptosPagos, "", Nothing, False)
 
                         End If
@@ -456,7 +456,7 @@ Partial Public Class ABCuotas
                                     oPrstm.PRSTMSSALDOS.SaldoCapital = 0
                                 End If
                                 oPrstm.PRSTMSSALDOS.SCAK = 0
-                                oPrstm.oDetalle.addEValor(idEncabezado, "5019", dValorPago, dValorPago, oPrstm.PRSTMSSALDOS.Cpagadas, "CONDONACION SALDOS MENORES", lIdiario, oPrstm.IdPrestamo, lIdTrxPrestamos, iEMPRS)
+                                oPrstm.oDetalle.addEValor(idEncabezado, "5019", CDec(dValor1), CDec(dValor1), oPrstm.PRSTMSSALDOS.Cpagadas, "CONDONACION SALDOS MENORES", lIdiario, oPrstm.IdPrestamo, lIdTrxPrestamos, iEMPRS)
                                 oPrstm.procesar("5019", lIdiario, oCmdEjecutar, lError, True, True, sConceptosPagos, "", Nothing, False)
 
                                 oPrstm.oDetalle = New ADetalle
