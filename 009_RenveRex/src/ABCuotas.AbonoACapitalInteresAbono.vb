@@ -100,15 +100,16 @@ Partial Public Class ABCuotas
                             dInteresMes = oPrstm.Interes / 100 * oPrstm.PRSTMSSALDOS.SaldoCapital
                             dInteresDiaCuota = dInteresMes / DateDiff(DateInterval.Day, oPrstm.FechaInicial.AddMonths(oPrstm.PRSTMSSALDOS.Cpagadas), oPrstm.FechaInicial.AddMonths(oPrstm.PRSTMSSALDOS.Cpagadas + 1))
                             dValorCXC = dInteresDiaCuota * DateDiff(DateInterval.Day, oPrstm.FechaInicial.AddMonths(oPrstm.PRSTMSSALDOS.Cpagadas), dFechaPago)
+                            dValorCXC = Math.Min(dValorCXC, dValorPago)
                         End If
                 End Select
                 ' A formula other than NORMAL or DIASCAUSADOS leaves dValorCXC at 0, so the whole
                 ' payment goes to capital.
                 oPrstm.PRSTMSSALDOS.IPAGADO += dValorCXC
                 oPrstm.oDetalle.addValor("IPAGADO", "DB", dValorCXC, "", dValorCXC, oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
+                dValorPago = dValorPago - dValorCXC
             End If
 
-            dValorPago = dValorPago - dValorCXC
             sCtivoFondoCapital = oNegocio.get_CtivoFondo("5003", oCmdEjecutar, lError)
 
             ' The fund account must come as "number-subaccount". A missing dash or a non-numeric
@@ -127,6 +128,12 @@ Partial Public Class ABCuotas
             ' Zeroing the ByRef amount tells the caller the whole payment was used.
             dValorPago = 0
             oPrstm.procesar("5003", lIdiario, oCmdEjecutar, lError, True, True, "", "", Nothing, False)
+            If lError <> 0 Then
+                Trace.we7Trace.GetInstance.escribir(Trace.CategoriasEnumeration.Information, "abonoACapitalMetInteresAbono ", " Error al procesar abono a capital ")
+                oXRes = New XmlDocument
+                oXRes.LoadXml("<RESPUESTA> <ERROR>1009</ERROR> <DESCRIPCION> Error al procesar abono a capital </DESCRIPCION>  </RESPUESTA>")
+                Return oXRes
+            End If
             sEncabezado = sEncabezado & oPrstm.oDetalle.getXMLEncabezadoContabilidad().DocumentElement.InnerXml
             oXRes = New XmlDocument
             oXRes.LoadXml("<RESPUESTA> <ERROR>0</ERROR> <DESCRIPCION>OK</DESCRIPCION>  </RESPUESTA>")
