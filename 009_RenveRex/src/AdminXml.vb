@@ -42,9 +42,9 @@ Public Class AdminXml
         ' an empty DESCRIPCION.
         lsDescripcion = XmlTraerValorAtributo("/RESPUESTA/Errores[@CodError='" & isCodigo & "']", "Descripcion")
         lsDocumento.LoadXml("<RESPUESTA>" & _
-                            "<ERROR>" & isCodigo & "</ERROR>" & _
-                            "<DESCRIPCION>" & lsDescripcion & "</DESCRIPCION>" & _
-                            "<TECNICA>" & isDescTecnica & "</TECNICA>" & _
+                            "<ERROR>" & System.Security.SecurityElement.Escape(isCodigo) & "</ERROR>" & _
+                            "<DESCRIPCION>" & System.Security.SecurityElement.Escape(lsDescripcion) & "</DESCRIPCION>" & _
+                            "<TECNICA>" & System.Security.SecurityElement.Escape(isDescTecnica) & "</TECNICA>" & _
                         "</RESPUESTA>")
         Return lsDocumento
     End Function
@@ -113,19 +113,20 @@ Public Class AdminXml
         If sXPath <> "" Then
             padre = gxDocumento.DocumentElement.SelectSingleNode(sXPath)
         Else
-            padre = gxDocumento.DocumentElement.SelectSingleNode("/")
+            padre = gxDocumento.DocumentElement
         End If
 
         Try
             nodo = padre.AppendChild(hijo)
         Catch ex As Exception
-
+            gxNodo = Nothing
+            Return "0"
         End Try
         ' The new element becomes the current node, so a following AdicionarAtributo targets it.
         ' If the append failed, it is Nothing.
         gxNodo = nodo
 
-        ' The result is always "1", whether or not the append succeeded.
+        ' The result is "1" only when the append succeeded.
         Return "1"
     End Function
 
