@@ -70,7 +70,7 @@ Partial Public Class Caja
 
                 End If
 
-                If Not laxRespuestasCuotas.DocumentElement.SelectSingleNode("ERROR").InnerText.Equals("00000") Then
+                If Not laxRespuestasCuotas.DocumentElement Is Nothing AndAlso Not laxRespuestasCuotas.DocumentElement.SelectSingleNode("ERROR").InnerText.Equals("00000") Then
 
                     Throw New Exception("Error al insertar la cuenta")
 
@@ -235,7 +235,10 @@ Partial Public Class Caja
 
                         Return xAdmin.xGetDocuemt
 
-
+                    Else
+                        Cmd.Transaction.Rollback()
+                        loSql.closeConnection()
+                        Return lxReturn
                     End If
                 Else
                     ' Unbalanced lines: Ejecutar has not run yet, and this rollback also undoes
@@ -285,9 +288,8 @@ Partial Public Class Caja
 
         Dim laxCategorias As XmlNodeList
         laxCategorias = ixCategorias.DocumentElement.SelectNodes("/RESPUESTA/CATEGORIAS")
-        ' The bare Catch drops any line that fails (unknown account, unreadable Valor, missing
-        ' attribute). That line is left out of both the entries and ldValor, so it shows up only
-        ' in the total check below.
+        ' A line that fails (unknown account, unreadable Valor, missing attribute) ends the
+        ' deposit with an error response before anything is executed.
         For Each laxNodo As XmlNode In laxCategorias
             Try
                 lsCuenta = Trim(laxNodo.Attributes("Categoria").InnerText)
@@ -308,7 +310,8 @@ Partial Public Class Caja
                 End If
 
                 ldValor = ldValor + ldValorItem
-            Catch
+            Catch exL As Exception
+                Return goGlobales.ArmarRtaError("10008", exL.Message)
             End Try
         Next
 
@@ -362,7 +365,7 @@ Partial Public Class Caja
 
 
     ''' <summary>
-    ''' Records charges to a card account, type "0013". As in Deposito, lines that fail are skipped
+    ''' Records charges to a card account, type "0013". Lines that fail are skipped
     ''' silently.
     ''' </summary>
     Function EgrCargosTC(ByVal idfecha As Date, ByVal isEstablecimiento As String, ByVal isDescripcion As String, ByVal ixCategorias As XmlDocument, ByVal idTotal As Double, ByVal isCuentaOrigen As String) As XmlDocument
@@ -475,7 +478,8 @@ Partial Public Class Caja
                 End If
 
                 ldValor = ldValor + ldValorItem
-            Catch
+            Catch exL As Exception
+                Return goGlobales.ArmarRtaError("10008", exL.Message)
             End Try
         Next
 

@@ -39,6 +39,11 @@ Public Class CajaTests
         Assert.Equal("10000", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
         Assert.Equal("La suma de las categorias no coincide con el total", xRta.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText)
         Assert.Equal(125000D, oLista.Item(oCaja.IdCuenta).Saldo)
+
+        ' A line on an account that doesn't exist refuses the deposit, even when its amount fits the tolerance.
+        xRta = oDesk.Deposito(Now, "Cliente", "Venta de contado", Categorias("<CATEGORIAS Categoria=""1003"" Valor=""125000""/><CATEGORIAS Categoria=""999999999999"" Valor=""3""/>"), 125000, oCaja.IdCuenta, "Varios", 1)
+        Assert.Equal("10008", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Assert.Equal(125000D, oLista.Item(oCaja.IdCuenta).Saldo)
     End Sub
 
     <Fact>
