@@ -124,11 +124,10 @@ Partial Public Class Caja
                     Throw New Exception("Error ejecutando proceso en movmiento")
                 End If
             ElseIf idValorAdicional > 0 Then
-                ' The ledger lines use the extra amount, while the movement header still receives
-                ' the loan capital.
+                ' The movement header and the ledger lines all use the extra amount.
                 Dim lUpdate As String = "<RESPUESTA><CATEGORIAS Categoria=""" & isCuentaDestino & """ Memo="""" Valor=""" & idValorAdicional & """/></RESPUESTA>"
                 loResp.LoadXml(lUpdate)
-                loMov = New Movimiento(gsConexion, goListaCuentas, gsIdLorrinix, idfecha, gsTDocUsuarioActual, gsUsuarioActual, "0008", isCuentaCredito, loObligacion.Capital, loObligacion.Descripcion, loObligacion.NDoc & "-" & loObligacion.TDoc, loResp)
+                loMov = New Movimiento(gsConexion, goListaCuentas, gsIdLorrinix, idfecha, gsTDocUsuarioActual, gsUsuarioActual, "0008", isCuentaCredito, idValorAdicional, loObligacion.Descripcion, loObligacion.NDoc & "-" & loObligacion.TDoc, loResp)
                 loMov.IPOrigen = gsIPOrigen
                 lnValor = 0
                 loCta = goListaCuentas.Item(isCuentaDestino, "", loConexion)
@@ -143,12 +142,12 @@ Partial Public Class Caja
                 Else
                     Throw New Exception("Error al obtener cuenta")
                 End If
-                loRta = loMov.Ejecutar()
+                loRta = loMov.Ejecutar(loConexion)
                 loAdmin = New AdminXml(loRta)
                 If CLng(loAdmin.XmlTraerValor("/RESPUESTA/ERROR")) = 0 Then
                     ' The loan is saved only when one was found. Its state is left as loaded.
                     If loObligacion.IdPrestamo > 0 Then
-                        loRta = loObligacion.Salvar()
+                        loRta = loObligacion.Salvar(loConexion)
                         loAdminPrestamo = New AdminXml(loRta)
                         If loAdminPrestamo.xGetDocuemt.DocumentElement.SelectSingleNode("ERROR").InnerText.Equals("00000") Then
                             loConexion.Transaction.Commit()
@@ -158,6 +157,8 @@ Partial Public Class Caja
                         End If
                         Return loAdmin.xGetDocuemt
                     Else
+                        loConexion.Transaction.Commit()
+                        goStorage.closeConnection()
                         Return loAdmin.xGetDocuemt
                     End If
                 Else
@@ -170,7 +171,9 @@ Partial Public Class Caja
 
 
             End If
-
+            loConexion.Transaction.Rollback()
+            goStorage.closeConnection()
+            Return goGlobales.ArmarRtaError("10010")
         Catch ex As Exception
             ' This rolls back every step run on loConexion, including a movement already executed.
             loConexion.Transaction.Rollback()

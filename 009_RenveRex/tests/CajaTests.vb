@@ -46,6 +46,22 @@ Public Class CajaTests
         Assert.Equal(125000D, oLista.Item(oCaja.IdCuenta).Saldo)
     End Sub
 
+    ' A disbursement income on an account with no loan: an extra amount is posted for that amount,
+    ' and without one the answer is 10010.
+    <Fact>
+    Public Sub CRIngresoDesembolso_SinPrestamoAsientaElValorAdicionalOResponde10010()
+        Dim oCredito As Cuenta = NuevaCuenta("Credito sin prestamo", "1405")
+        Dim oDestino As Cuenta = NuevaCuenta("Destino desembolso", "1105")
+        Dim oDesk As New Caja(New ListaCuentas(gsConexion, "DEMO"), gsConexion, "DEMO", "CC", "1000", "127.0.0.1")
+        Dim xRta = oDesk.CRIngresoDesembolso(Now, oCredito.IdCuenta, oDestino.IdCuenta, 5000D)
+        Assert.Equal("0", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Dim sIdDiario As String = xRta.SelectSingleNode("/RESPUESTA/TRANSACCION/@IdDiario").Value
+        Assert.Equal(5000D, CDec(New FRNKatios("DEMO").get_DetalleDiario(sIdDiario).SelectSingleNode("/RESPUESTA/DIARIO/@Valor").Value))
+
+        xRta = oDesk.CRIngresoDesembolso(Now, oCredito.IdCuenta, oDestino.IdCuenta, 0D)
+        Assert.Equal("10010", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+    End Sub
+
     <Fact>
     Public Sub AvisoDePago_EnviaElSmsAlNumeroSinEspaciosNiGuiones()
         Dim sTelefono As String = "31" & (DateTime.Now.Ticks Mod 100000000L).ToString("00000000")
