@@ -179,8 +179,8 @@ Partial Public Class Caja
                 Next
 
 
-                ' An unbalanced header is skipped silently: no reversal and no error for that
-                ' header.
+                ' An unbalanced header posts no reversal and throws, ending in the 10008
+                ' response.
                 If lnSumDb = lnSumCr Then
 
                     lxResp = loMovimiento.EjecutarReverso(lcIdDiario, lcIdEnc, CType(sCodCtivo, Integer), CType(sCtivo, Long), CType(lcCodCtivo, Integer), _
@@ -207,6 +207,8 @@ Partial Public Class Caja
                     ' parent consecutive.
                     bConsultaConsecutivoPapa = False
 
+                Else
+                    Throw New Exception("El encabezado " & lcIdEnc & " no está balanceado")
                 End If
 
             Next
@@ -239,8 +241,7 @@ Partial Public Class Caja
 
             End If
 
-            ' lnError stays 0 when every header was skipped as unbalanced. lxResp is then an empty
-            ' document, DocumentElement is Nothing and this line throws into the 10008 response.
+            ' lnError is 0 here when every posted reversal reported no error.
             If lnError = 0 Then
 
                 Dim loDiario As Long = lxResp.DocumentElement.SelectSingleNode("TRANSACCION").Attributes.GetNamedItem("IdDiario").Value
@@ -523,10 +524,12 @@ Partial Public Class Caja
                 Case "0023"
                     lxResp1 = loMovimiento.UpdSolicitudxFondo("Propuesta")
                 Case "0024"
-                    ' Both the fund proposal and the request become Aceptada. Only the second
-                    ' response is checked below.
+                    ' Both the fund proposal and the request become Aceptada. The request is
+                    ' updated only after the fund proposal succeeds; the last response is checked below.
                     lxResp1 = loMovimiento.UpdSolicitudxFondo("Aceptada")
-                    lxResp1 = loMovimiento.UpdSolicitud("Aceptada")
+                    If lxResp1.SelectSingleNode("/RESPUESTA/ERROR").InnerText = "0" Then
+                        lxResp1 = loMovimiento.UpdSolicitud("Aceptada")
+                    End If
                 Case "0025"
                     lxResp1 = loMovimiento.UpdSolicitudxFondo("Rechazada")
                 Case Else
