@@ -1,4 +1,5 @@
 Imports System.Data.SqlClient
+Imports System.Linq
 Partial Public Class Caja
 
     ''' <summary>
@@ -91,7 +92,7 @@ Partial Public Class Caja
             End If
 
             ' Any ERROR other than "00000" aborts, and the outer Catch rolls back.
-            If Not rtaCuenta.DocumentElement.SelectSingleNode("ERROR").InnerText.Equals("00000") Then
+            If rtaCuenta.DocumentElement IsNot Nothing AndAlso Not rtaCuenta.DocumentElement.SelectSingleNode("ERROR").InnerText.Equals("00000") Then
                 Throw New Exception("Error al insertar la cuenta")
             End If
 
@@ -238,6 +239,8 @@ Partial Public Class Caja
                     End Select
 
                     Return oAdminxml.xGetDocuemt
+                Else
+                    Throw New Exception("Error Registrando Proceso")
                 End If
             Else
                 'Error, no se puede realizar el movimiento.
@@ -341,8 +344,8 @@ Partial Public Class Caja
             oParam = oCmdEjecutar.Parameters.Add("@DTF", SqlDbType.Decimal)
             oParam.Value = oPrestamo.DTF
             oParam = oCmdEjecutar.Parameters.Add("@FlujosVendidos", SqlDbType.Decimal)
-            ' This counts every entry in DPrestamo, including those not marked Vendido.
-            oParam.Value = oPrestamo.DPrestamo.Count
+            ' This counts the entries in DPrestamo that get a detail row below.
+            oParam.Value = oPrestamo.DPrestamo.Cast(Of PrisaDex.DPrestamo)().Count(Function(d) d.Vendido = True Or oPrestamo.ModeloVenta.ToUpper.Equals("C"))
             oParam = oCmdEjecutar.Parameters.Add("@AplicaAjuste", SqlDbType.VarChar)
             If oPrestamo.tasaFija Then
                 oParam.Value = "True"
