@@ -144,15 +144,15 @@ Partial Public Class Caja
                 End Try
             Next
 
-            ' Both sums are Doubles compared exactly, so amounts that do not add up exactly in
-            ' binary fail here. For example, debits of 0.1 and 0.2 against a credit of 0.3 end as
-            ' "Transaccion no balanceada". An empty CATEGORIAS list leaves both sums at 0 and
+            ' Both sums are compared as Decimal, which keeps 15 significant digits, so tiny binary
+            ' differences such as debits of 0.1 and 0.2 against a credit of 0.3 still balance.
+            ' An empty CATEGORIAS list leaves both sums at 0 and
             ' passes.
-            If idSumDB = idSumCR Then
+            If CDec(idSumDB) = CDec(idSumCR) Then
                 ' The journal header is created before the lines are posted, because
                 ' ejecutarTransaccionContabilidad needs its IdDiario, CodCtivo and Ctivo. It is
-                ' passed Nothing rather than lnTransaccion.
-                loDiario = loMovimiento.crearTransaccionDiario(Nothing)
+                ' passed lnTransaccion so it is written in the same transaction.
+                loDiario = loMovimiento.crearTransaccionDiario(lnTransaccion)
                 ' A result with no ERROR node raises a null reference, which is also caught and
                 ' rolled back.
                 If loDiario.SelectSingleNode("//ERROR").InnerText <> "0" Then
@@ -226,7 +226,8 @@ Partial Public Class Caja
             loCSQL.closeConnection()
             ' lnCodError is 0 unless a SQL call set it, and it is joined to the message with no
             ' separator. For example, "0Transaccion no balanceada".
-            loError.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lnCodError & ex.Message & "</DESCRIPCION></RESPUESTA>")
+            loError.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION></DESCRIPCION></RESPUESTA>")
+            loError.SelectSingleNode("//DESCRIPCION").InnerText = lnCodError & ex.Message
         End Try
 
         ' Reached only from the exception path.
@@ -378,7 +379,7 @@ Partial Public Class Caja
                     End Try
                 Next
 
-                If idSumDB = idSumCR Then
+                If CDec(idSumDB) = CDec(idSumCR) Then
                     lxTrsDocument = loMovimiento.ejecutarTransaccionContabilidad(isIdDiario, isCodCtivo, isCtivo, oCmdEjecutar)
 
                     Dim loXML As New AdminXml(lxTrsDocument)
@@ -532,7 +533,7 @@ Partial Public Class Caja
             ' ERROR is "0" here too, so a caller cannot tell failure from success by ERROR alone.
             ' It has to check for the TRANSACCION attributes or for DESCRIPCION.
             Dim loResp As New XmlDocument
-            loResp.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+            loResp.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
             Return loResp
         End Try
     End Function

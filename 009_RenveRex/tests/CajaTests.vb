@@ -62,6 +62,18 @@ Public Class CajaTests
         Assert.Equal("10010", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
     End Sub
 
+    ' Debits of 0.10 and 0.20 against a credit of 0.30 balance.
+    <Fact>
+    Public Sub Transferencia_CentavosQueCuadranSeAsientan()
+        Dim oCaja As Cuenta = NuevaCuenta("Caja centavos", "1105")
+        Dim oSocio As Cuenta = NuevaCuenta("Socio centavos", "3105")
+        Dim oDesk As New Caja(New ListaCuentas(gsConexion, "DEMO"), gsConexion, "DEMO", "CC", "1000", "127.0.0.1")
+        Dim xRta = oDesk.SaldoInicial(Now, "Socio", "Apertura", Categorias("<CATEGORIAS Categoria=""" & oCaja.IdCuenta & """ Valor=""0.1"" Operacion=""DB"" NDocT=""1000"" TDocT=""CC""/>" &
+            "<CATEGORIAS Categoria=""" & oCaja.IdCuenta & """ Valor=""0.2"" Operacion=""DB"" NDocT=""1000"" TDocT=""CC""/>" &
+            "<CATEGORIAS Categoria=""" & oSocio.IdCuenta & """ Valor=""0.3"" Operacion=""CR"" NDocT=""1000"" TDocT=""CC""/>"), 0.3, oCaja.IdCuenta, 1)
+        Assert.Equal("0", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+    End Sub
+
     <Fact>
     Public Sub AvisoDePago_EnviaElSmsAlNumeroSinEspaciosNiGuiones()
         Dim sTelefono As String = "31" & (DateTime.Now.Ticks Mod 100000000L).ToString("00000000")
