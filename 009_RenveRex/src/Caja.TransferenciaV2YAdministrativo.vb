@@ -247,7 +247,7 @@ Partial Public Class Caja
                         llIDiarioUltima = loOrigen.IdDiarioUltimaTransaccion
                         If llIDiarioUltima <> llIdDiarioActual Then
                             loSaldosCambios = loOrigen.Recalcula(goListaCuentas.CuentaDifCambio, loTransaccion)
-                            If CLng(loRespuesta.DocumentElement.SelectSingleNode("ERROR").InnerText) = 0 Then
+                            If loSaldosCambios Is Nothing Then
                                 loRespuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><TRANSACCION/></RESPUESTA>")
                                 loTransaccion.Transaction.Commit()
                                 loGSQL.closeConnection()
@@ -264,8 +264,8 @@ Partial Public Class Caja
                         Dim llIDiarioUltima As Long
                         llIDiarioUltima = loObtenerCuenta.IdDiarioUltimaTransaccion
                         If llIDiarioUltima <> llIdDiarioActual Then
-                            loSaldosCambios = loObtenerCuenta.Recalcula(goListaCuentas.CuentaDifCambio)
-                            If CLng(loRespuesta.DocumentElement.SelectSingleNode("ERROR").InnerText) = 0 Then
+                            loSaldosCambios = loObtenerCuenta.Recalcula(goListaCuentas.CuentaDifCambio, loTransaccion)
+                            If loSaldosCambios Is Nothing Then
                                 loRespuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><TRANSACCION/></RESPUESTA>")
                                 loTransaccion.Transaction.Commit()
                                 loGSQL.closeConnection()
