@@ -184,8 +184,8 @@ Partial Public Class Caja
                 Case "0024"
                     odocRtaXML = oMovimiento.UpdSolicitudxFondo("Aceptada")
                     ' Code "0024" marks both the per-fund request and the request as accepted;
-                    ' only the second result is checked below.
-                    odocRtaXML = oMovimiento.UpdSolicitud("Aceptada")
+                    ' the request is updated only when the per-fund update succeeds.
+                    If odocRtaXML.SelectSingleNode("/RESPUESTA/ERROR").InnerText = "0" Then odocRtaXML = oMovimiento.UpdSolicitud("Aceptada")
                 Case "0025"
                     odocRtaXML = oMovimiento.UpdSolicitudxFondo("Rechazada")
                 Case Else
@@ -360,7 +360,7 @@ Partial Public Class Caja
                 ixCategorias.DocumentElement.SelectSingleNode("CATEGORIAS[@Categoria='0']").Attributes.GetNamedItem("Categoria").Value = oDocTRx.DocumentElement.SelectSingleNode("DESCRIPCION").InnerText
 
             End If
-            If oDocTRx.DocumentElement.SelectSingleNode("ERROR").InnerText.Equals("00000") = False Then
+            If Not oDocTRx Is Nothing AndAlso oDocTRx.DocumentElement.SelectSingleNode("ERROR").InnerText.Equals("00000") = False Then
                 Throw New Exception("Error al insertar la cuenta")
             End If
 
