@@ -231,6 +231,8 @@ Partial Public Class Caja
                     ' result when actualizarEncabezadoVenta ran, and the Ejecutar result
                     ' otherwise.
                     Return lcAdminXml.xGetDocuemt
+                Else
+                    Throw New Exception("Error al ejecutar el proceso")
                 End If
             Else
                 lcComando.Transaction.Rollback()
@@ -530,7 +532,7 @@ Partial Public Class Caja
 
                                 If nIdDiarioDl <> nIdDiario Then
                                     oDocIntegridad = lcCuenta.Recalcula(goListaCuentas.CuentaDifCambio, lcComando)
-                                    If CLng(lcRtaTx1.DocumentElement.SelectSingleNode("ERROR").InnerText) = 0 Then
+                                    If oDocIntegridad Is Nothing Then
                                         lcRtaTx1.LoadXml("<RESPUESTA><ERROR>0</ERROR><TRANSACCION/></RESPUESTA>")
                                         lcComando.Transaction.Commit()
                                         lcGSQL.closeConnection()
@@ -551,7 +553,7 @@ Partial Public Class Caja
 
                                 If nIdDiarioDl <> nIdDiario Then
                                     oDocIntegridad = lcCuentaAbona.Recalcula(goListaCuentas.CuentaDifCambio, lcComando)
-                                    If CLng(lcRtaTx1.DocumentElement.SelectSingleNode("ERROR").InnerText) = 0 Then
+                                    If oDocIntegridad Is Nothing Then
                                         lcRtaTx1.LoadXml("<RESPUESTA><ERROR>0</ERROR><TRANSACCION/></RESPUESTA>")
                                         lcComando.Transaction.Commit()
                                         lcGSQL.closeConnection()
