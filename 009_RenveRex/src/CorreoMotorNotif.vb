@@ -180,7 +180,7 @@ Public Class CorreoMotorNotif
 
             Return sXMLNotificar
         Catch ex As Exception
-            sError = ""
+            sError = ex.Message
             Return ""
         End Try
 
