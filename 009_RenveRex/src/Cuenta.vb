@@ -576,9 +576,9 @@ Public Class Cuenta
                 lIdDetalle = Trim(xmlDetalle.Attributes("IdDetalle").InnerText)
                 bTienePuente = False
                 If iDBCR = 1 Then
-                    ' When the loaded balance plus this amount is zero, the average restarts at
+                    ' When the running quantity plus this amount is zero, the average restarts at
                     ' this row's rate.
-                    If gdSaldo + dValor = 0 Then
+                    If dSaldo + dValor = 0 Then
                         dCtoPromedio = dTasa
                     Else
                         ' Weighted average of the running quantity and the incoming amount at the
@@ -1057,7 +1057,7 @@ Public Class Cuenta
                     lIdDetalle = Trim(xmlDetalle.Attributes("IdDetalle").InnerText)
                     bTienePuente = False
                     If iDBCR = 1 Then
-                        If gdSaldo + dValor = 0 Then
+                        If dSaldo + dValor = 0 Then
                             dCtoPromedio = dTasa
                         Else
                             dCtoPromedio = Math.Round(((dSaldo * dCtoPromedio) + (dValor * dTasa)) / (dSaldo + dValor), 6)
