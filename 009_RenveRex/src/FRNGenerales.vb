@@ -117,7 +117,7 @@ Public Class FRNGenerales
             xDocResp.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>Generacion Exitosa</DESCRIPCION></RESPUESTA>")
 
         Catch EX As Exception
-            xDocResp.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & EX.Message & "</DESCRIPCION></RESPUESTA>")
+            xDocResp.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(EX.Message) & "</DESCRIPCION></RESPUESTA>")
         End Try
         Return xDocResp
     End Function
@@ -188,7 +188,7 @@ Public Class FRNGenerales
                     End If
                     File.Copy(aoStorage2.PathBase & "\" & isPathLocal, sTmp2)
                 Catch ex As Exception
-                    xDocResp.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+                    xDocResp.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
                     Return xDocResp
                 End Try
             End If
