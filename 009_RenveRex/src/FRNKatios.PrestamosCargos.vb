@@ -142,9 +142,9 @@ Partial Public Class FRNKatios
         Dim xDatosActu As XmlDocument
 
 
-        ' The match is on IDPRODUCTO alone. Every row carrying the old id gets the new id and the
-        ' same PATH, whatever its IDKATIOS.
-        strSQL = "UPDATE FILESYSTEM SET IDPRODUCTO='" & Replace(sNewIdProducto, "'", "''") & "' , PATH='" & Replace(sPath, "'", "''") & "' WHERE IDPRODUCTO='" & Replace(sOldIdProducto, "'", "''") & "'"
+        ' The match is on IDPRODUCTO within the current IDKATIOS. Every such row carrying the old
+        ' id gets the new id and the same PATH.
+        strSQL = "UPDATE FILESYSTEM SET IDPRODUCTO='" & Replace(sNewIdProducto, "'", "''") & "' , PATH='" & Replace(sPath, "'", "''") & "' WHERE IDPRODUCTO='" & Replace(sOldIdProducto, "'", "''") & "' AND IDKATIOS='" & Replace(gsIdKatios, "'", "''") & "'"
 
         Return oGSQL.SQL_EjecutaSentencia(strSQL, lTiempoEjecucion, sError)
 
@@ -301,8 +301,10 @@ Partial Public Class FRNKatios
 
         sSQL = "SELECT * FROM PrestamosCargos with (NOLOCK) WHERE IDKATIOS='" & Replace(gsIdKatios, "'", "''") & "' AND IDPRESTAMO='" & Replace(sIdPrestamo, "'", "''") & "' FOR XML AUTO,TYPE"
 
-        xDatosActu = oGSQL.sql_SeleccionRegistrosXMLTrx(sSQL, oCmdEjecutar, lError, sError)
         lError = 0
+        xDatosActu = oGSQL.sql_SeleccionRegistrosXMLTrx(sSQL, oCmdEjecutar, lError, sError)
+        ' A loan without charges answers "Consulta sin Registros" (1), which is no failure.
+        If lError = 1 Then lError = 0
         If lError = 0 Then
 
             For Each oNode As XmlNode In xDatosActu.DocumentElement.SelectNodes("PrestamosCargos")
@@ -420,9 +422,8 @@ Partial Public Class FRNKatios
         Else
             oGSQL.closeConnection()
             ' Error 10004 with the number and message run together: 547 and "conflict" give
-            ' "547conflict". The message is inserted as raw markup, so LoadXml throws if it
-            ' contains '<' or '&'.
-            oRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            ' "547conflict". The message is escaped before it is inserted into the markup.
+            oRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
 
         End If
         Return oRespuesta
@@ -474,7 +475,7 @@ Partial Public Class FRNKatios
         oParam.Value = oCargo.Cuenta
 
         oParam = oCmdEjecutar.Parameters.Add("@ValorCargo", SqlDbType.Decimal)
-        oParam.Value = oCargo.Valor
+        oParam.Value = oCargo.ValorCargo
         Dim sErrorAdicional As String
         strError = oGSQL.sql_EjecutarProcedimientoXTransaccion(oCmdEjecutar, lError, sErrorAdicional)
 
@@ -485,7 +486,7 @@ Partial Public Class FRNKatios
 
         Else
             oGSQL.closeConnection()
-            oRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sErrorAdicional & "</DESCRIPCION></RESPUESTA>")
+            oRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sErrorAdicional) & "</DESCRIPCION></RESPUESTA>")
 
         End If
         Return oRespuesta
@@ -549,7 +550,7 @@ Partial Public Class FRNKatios
         oParam.Value = oCargo.Cuenta
 
         oParam = oCmdEjecutar.Parameters.Add("@ValorCargo", SqlDbType.Decimal)
-        oParam.Value = oCargo.Valor
+        oParam.Value = oCargo.ValorCargo
 
         strError = oGSQL.sql_EjecutarProcedimientoXTransaccion(oCmdEjecutar, lError, sErrorAdicional)
 
@@ -564,7 +565,7 @@ Partial Public Class FRNKatios
             ' Rolls back before closing so a failed insert leaves nothing behind.
             oCmdEjecutar.Transaction.Rollback()
             oGSQL.closeConnection()
-            oRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sErrorAdicional & "</DESCRIPCION></RESPUESTA>")
+            oRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sErrorAdicional) & "</DESCRIPCION></RESPUESTA>")
 
         End If
         Return oRespuesta
@@ -637,7 +638,7 @@ Partial Public Class FRNKatios
         Else
             oCmdEjecutar.Transaction.Rollback()
             oGSQL.closeConnection()
-            oRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & strError & "</DESCRIPCION></RESPUESTA>")
+            oRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(strError) & "</DESCRIPCION></RESPUESTA>")
 
         End If
         Return oRespuesta
