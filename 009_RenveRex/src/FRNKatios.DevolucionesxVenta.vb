@@ -139,11 +139,11 @@ Partial Public Class FRNKatios
 
                 usado = Spread - saldo
 
+                ajust = usado
+
                 If oAju IsNot Nothing Then
                     ajust += (oAju.Attributes("VActual").Value - oAju.Attributes("VAnterior").Value)
                 End If
-
-                ajust = usado
                 Spread = saldo
                 Select Case sMes
                     Case "01"
@@ -236,6 +236,10 @@ Partial Public Class FRNKatios
                 sSQL = "select * from solicitudes  where IdSolicitud = '" & Replace(isRef2, "'", "''") & "' for xml auto"
                 irespuesta = oGSQL.sql_SeleccionRegistros(sSQL, RecordsAffected, ls_msgerr)
                 oXMParams = irespuesta.SelectSingleNode("/RESPUESTA/solicitudes")
+                If oXMParams Is Nothing Then
+                    pResultado.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>Solicitud No Existe</DESCRIPCION></RESPUESTA>")
+                    Return pResultado
+                End If
                 isTDocBen = Trim(oXMParams.Attributes("TDoc").InnerText)
                 isNDocBen = Trim(oXMParams.Attributes("NDoc").InnerText)
                 idTotal = CDec(oXMParams.Attributes("Valor").InnerText)
