@@ -275,7 +275,7 @@ Partial Public Class FRNKatios
 			lscriterio = lscriterio & " SELECT COUNT(PP.CTivo) AS VALOR FROM ProyPagoDetalle PPD WITH(NOLOCK)"
 			lscriterio = lscriterio & " INNER JOIN ProyPagos PP WITH(NOLOCK) ON PPD.IdKatios=PP.IdKatios AND PPD.Ctivo=PP.Ctivo  "
 			lscriterio = lscriterio & " INNER JOIN TProcesos TPR WITH(NOLOCK) ON PP.IdKatios=TPR.IDKatios AND PP.Ctivo=TPR.Ctivo AND TPR.IDProceso='PAGO' "
-			lscriterio = lscriterio & " INNER JOIN Prstms P WITH(NOLOCK) ON PP.IdKatios = PPD.IdKatios AND P.IdPrestamo = PPD.IdPrestamo "
+			lscriterio = lscriterio & " INNER JOIN Prstms P WITH(NOLOCK) ON P.IdKatios = PPD.IdKatios AND P.IdPrestamo = PPD.IdPrestamo "
 			lscriterio = lscriterio & " WHERE PPD.IDKatios='" & gsIdKatios & "' AND P.Ctivo='" & Replace(idPrestamo, "'", "''") & "' AND PPD.Ctivo<>'" & Replace(sCtivo, "'", "''") & "' AND TPR.SubEstado  "
 			lscriterio = lscriterio & " IN (SELECT value from SPLIT(',','" & Replace(sProcesos, "'", "''") & "')) "
 
