@@ -76,10 +76,11 @@ Partial Public Class FRNKatios
                 Trace.we7Trace.GetInstance.escribir(0, "getAjustesMasivos", "Error =" & sError)
                 dbnegocio.closeConnection()
                 dbnegocio = Nothing
-                xRespuesta.LoadXml("<RESPUESTA><ERROR>0003</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+                xRespuesta.LoadXml("<RESPUESTA><ERROR>0003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
             End If
         Catch ex As Exception
             Trace.we7Trace.GetInstance.escribir(0, "getAjustesMasivos", "Error :" & ex.Message)
+            If Not dbnegocio Is Nothing Then dbnegocio.closeConnection()
             xRespuesta.LoadXml("<RESPUESTA><ERROR>1000</ERROR><DESCRIPCION>" & ex.Message & " </DESCRIPCION></RESPUESTA>")
         End Try
         Trace.we7Trace.GetInstance.escribir(0, "getAjustesMasivos", "Salio")
@@ -166,6 +167,7 @@ Partial Public Class FRNKatios
                     oReintegrosDetalle = proYReintegro.Detalle(0)
                     oPrestamoObj = get_OPrestamo(oReintegrosDetalle.IdPrestamo.ToString(), "1")
                     If oPrestamoObj Is Nothing Then
+                        deshacerReintegro(bCerrarTrans, oCmdEjecutar, dbnegocio)
                         Throw New Exception("Error al traer prestamo")
                     End If
                     sIdTrx = oPrestamoObj.IdPrestamo
@@ -187,6 +189,7 @@ Partial Public Class FRNKatios
             If xmlTrxRepPrin.SelectSingleNode("//TRX[@TRX='" & sTrxComentarioDef.Trim().ToUpper() & "']") Is Nothing Then
                 xRespuesta = New XmlDocument
                 xRespuesta.LoadXml("<RESPUESTA> <ERROR>999</ERROR> <DESCRIPCION>Error: No existe transaccion principal configurada en TrxsPPal</DESCRIPCION> </RESPUESTA>")
+                deshacerReintegro(bCerrarTrans, oCmdEjecutar, dbnegocio)
 
                 procesarProyReintegro = xRespuesta
                 Exit Function
@@ -194,6 +197,7 @@ Partial Public Class FRNKatios
 
             If xmlTrxRepPrin.SelectSingleNode("//TRX[@TRX='" & sTrxComentarioDef.Trim().ToUpper() & "' and @IDTRX]") Is Nothing Then
                 xRespuesta.LoadXml("<RESPUESTA> <ERROR>999</ERROR> <DESCRIPCION>Error: No existe IDTRX configurado en TrxsPPal</DESCRIPCION> </RESPUESTA>")
+                deshacerReintegro(bCerrarTrans, oCmdEjecutar, dbnegocio)
 
                 procesarProyReintegro = xRespuesta
                 Exit Function
@@ -209,6 +213,7 @@ Partial Public Class FRNKatios
         'crear registro en el diario de transacciones
         xDocXML = crearTransaccionDiario(nIdTrxTemp, proYReintegro.VALOR, sIdCxc & "-" & sDocOriginal, "Procesar " & proYReintegro.DESCRIPCION, sIdTrx, String.Empty, String.Empty, oCmdEjecutar, "P", "0", "0", "", sUActivo.Split("-"c)(0), sUActivo.Split("-"c)(1), "", "", "")
         If xDocXML.SelectSingleNode("//TRANSACCION/@IdDiario") Is Nothing Then
+            deshacerReintegro(bCerrarTrans, oCmdEjecutar, dbnegocio)
             Throw New Exception("Error al crear la transaccion principal de la venta")
         End If
         ' From here on sIdCxc holds the new journal id (IdDiario), not the document type set
@@ -223,6 +228,7 @@ Partial Public Class FRNKatios
                 xRespuesta = oPrestamoObj.procesarReintegro(proYReintegro, oCmdEjecutar, sIdCxc, nIdTrxGeneral, sTipoPrincipal)
                 ' Any loan-side ERROR other than "0" is returned to the caller unchanged.
                 If Not xRespuesta.SelectSingleNode("RESPUESTA/ERROR") Is Nothing AndAlso xRespuesta.SelectSingleNode("RESPUESTA/ERROR").InnerText <> "0" Then
+                    deshacerReintegro(bCerrarTrans, oCmdEjecutar, dbnegocio)
                     procesarProyReintegro = xRespuesta
                     Exit Function
                 End If
@@ -243,6 +249,7 @@ Partial Public Class FRNKatios
                 Dim oTrxCxC As XmlNode = xDocDatosProductos.SelectSingleNode("/RESPUESTA/row")
                 xmlProDef.LoadXml(oTrxCxC.Attributes("Trxs").InnerText)
             Else
+                deshacerReintegro(bCerrarTrans, oCmdEjecutar, dbnegocio)
                 xRespuesta.LoadXml("<RESPUESTA><ERROR>0001</ERROR><DESCRIPCION>ERROR EN PROCESAR REINTEGRO PRESTAMO</DESCRIPCION></RESPUESTA>")
             End If
         End If
@@ -276,6 +283,10 @@ Partial Public Class FRNKatios
             If Not proYReintegro.Detalle Is Nothing AndAlso proYReintegro.Detalle.Count > 0 Then
                 oReintegrosDetalle = proYReintegro.Detalle(0)
                 oPrestamoObj = get_OPrestamo(oReintegrosDetalle.IdPrestamo.ToString(), "1")
+                If oPrestamoObj Is Nothing Then
+                    deshacerReintegro(bCerrarTrans, oCmdEjecutar, dbnegocio)
+                    Throw New Exception("Error al traer prestamo")
+                End If
                 sIdTrx = oPrestamoObj.IdPrestamo
                 stsTmpRes &= "<CREDITO>" & oPrestamoObj.Ctivo & "</CREDITO>"
                 stsTmpRes &= "<TIPO>" & oReintegrosDetalle.Tipo & "</TIPO>"
@@ -334,6 +345,7 @@ Partial Public Class FRNKatios
                         End If
                     Catch ex As Exception
                         xRespuesta.LoadXml("<RESPUESTA><ERROR>0005</ERROR><DESCRIPCION>No hay configuración en la matriz de proceso de Reintegro para el Estado : " & proYReintegro.Estado & " Subestado :" & proYReintegro.SubEstado & "</DESCRIPCION></RESPUESTA>")
+                        deshacerReintegro(bCerrarTrans, oCmdEjecutar, dbnegocio)
                         Return xRespuesta
                     End Try
 
@@ -416,13 +428,19 @@ Partial Public Class FRNKatios
             ssql.closeConnection()
             Return Nothing
         End If
-        proyEndoso = get_ProYEndoso(xMigracion, 0, -1.0)
+        Try
+            proyEndoso = get_ProYEndoso(xMigracion, 0, -1.0)
 
-        xDoc = crearTransaccionDiario("0151", 0.0, proyEndoso.TDoc & "-" & proyEndoso.NDoc, proyEndoso.Descripcion, "12", String.Empty, String.Empty, cmdEjecutar, "P", "0", "0", "", oProceso.TDoc, oProceso.NDoc, "", "", "")
-        cantcreditos = proyEndoso.Detalle.Count
-        If xDoc.SelectSingleNode("//TRANSACCION/@IdDiario") Is Nothing Then
-            Throw New Exception("Error al crear la transaccion principal de la venta")
-        End If
+            xDoc = crearTransaccionDiario("0151", 0.0, proyEndoso.TDoc & "-" & proyEndoso.NDoc, proyEndoso.Descripcion, "12", String.Empty, String.Empty, cmdEjecutar, "P", "0", "0", "", oProceso.TDoc, oProceso.NDoc, "", "", "")
+            cantcreditos = proyEndoso.Detalle.Count
+            If xDoc.SelectSingleNode("//TRANSACCION/@IdDiario") Is Nothing Then
+                Throw New Exception("Error al crear la transaccion principal de la venta")
+            End If
+        Catch
+            cmdEjecutar.Transaction.Rollback()
+            ssql.closeConnection()
+            Throw
+        End Try
 
         idDiario = xDoc.SelectSingleNode("//TRANSACCION/@IdDiario").Value
         ' The header entry is committed before the loop. Per-loan entries are created with no
@@ -531,11 +549,21 @@ Partial Public Class FRNKatios
             Dim categoriasc As New XmlDocument
             categoriasc.LoadXml("<CATEGORIAS/>")
             xmlFinalEndosos = caja_AdministrativoProyectos(Now.Date, TDocUsuarioActual, gsUsuarioActual, "", categoriasc, 0.0, "6901", gsIdKatios, "AEPE", 0D, "0504", CType(proyEndoso, PrisaDex.Proyecto).Ctivo, proyEndoso, "ENDOSO", "", "", "", "")
+            If Not xmlFinalEndosos Is Nothing AndAlso Not xmlFinalEndosos.SelectSingleNode("RESPUESTA/ERROR") Is Nothing AndAlso xmlFinalEndosos.SelectSingleNode("RESPUESTA/ERROR").InnerText <> "0" Then
+                Return xmlFinalEndosos
+            End If
 
             rta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         End If
 
         Return rta
     End Function
+
+    Private Sub deshacerReintegro(ByVal bCerrarTrans As Boolean, ByVal oCmdEjecutar As SqlClient.SqlCommand, ByVal dbnegocio As GSQL)
+        If bCerrarTrans AndAlso FRNCmd Is Nothing AndAlso Not oCmdEjecutar.Transaction Is Nothing Then
+            oCmdEjecutar.Transaction.Rollback()
+            dbnegocio.closeConnection()
+        End If
+    End Sub
 
 End Class
