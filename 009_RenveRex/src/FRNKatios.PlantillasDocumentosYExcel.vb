@@ -15,8 +15,8 @@ Partial Public Class FRNKatios
 
     ''' <summary>
     ''' Moves each record's scanned document folders into numbered batch folders under DOC and zips
-    ''' a batch once it holds MaxNoReg folders. The status XML reports ERROR 0 whenever no exception
-    ''' escapes.
+    ''' a batch once it holds MaxNoReg folders, and the last batch when the records end. The status
+    ''' XML reports ERROR 1 when a zip cannot be created, and ERROR 0 whenever no exception escapes.
     ''' </summary>
     Public Function CargarPlantillaV3(ByVal Codigo As String, ByVal ixTotales As XmlDocument, iTipoArchivo As Integer, xNodePlantilla As XmlNode) As XmlDocument
         Dim DocLista As XmlDocument = New XmlDocument
@@ -170,7 +170,10 @@ Partial Public Class FRNKatios
                 ' contador is reset to 0 here and then incremented below, so the next batch starts
                 ' again at 00001.
                 If contador = CDbl(MaxNoReg) Then
-                    Me.aoStorage.crearZip("DOC\" & carpetaNombre, "DOC\" & carpetaNombre & ".zip", msgerror)
+                    If Not Me.aoStorage.crearZip("DOC\" & carpetaNombre, "DOC\" & carpetaNombre & ".zip", msgerror) Then
+                        DocResultado.LoadXml("<RESPUESTA><ERROR>1</ERROR><LISTA></LISTA></RESPUESTA>")
+                        Return DocResultado
+                    End If
                     Me.aoStorage.delDirectory("DOC\" & carpetaNombre & "\", msgerror)
                     contadorarchivos = contadorarchivos + 1
                     ' With contadorarchivos now 2, "_001" is replaced by "_002". Replace acts on
@@ -187,6 +190,13 @@ Partial Public Class FRNKatios
                 contador = contador + 1
             Next
         Next
+        If contador > 1 Then
+            If Not Me.aoStorage.crearZip("DOC\" & carpetaNombre, "DOC\" & carpetaNombre & ".zip", msgerror) Then
+                DocResultado.LoadXml("<RESPUESTA><ERROR>1</ERROR><LISTA></LISTA></RESPUESTA>")
+                Return DocResultado
+            End If
+            Me.aoStorage.delDirectory("DOC\" & carpetaNombre & "\", msgerror)
+        End If
         DocResultado.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA></LISTA></RESPUESTA>")
         Return DocResultado
     End Function
@@ -207,12 +217,12 @@ Partial Public Class FRNKatios
         Dim ArchivoSalidaSOLO As String = ""
         Dim Carpeta As String
         Dim Archivo As String
+        Dim objApp As Microsoft.Office.Interop.Excel.Application = Nothing
 
 
         Try
 
 
-            Dim objApp As Microsoft.Office.Interop.Excel.Application
             Dim xwsDesembolsos As Microsoft.Office.Interop.Excel.Worksheet
             Dim opExcel As Microsoft.Office.Interop.Excel.Workbooks
 
@@ -267,12 +277,11 @@ Partial Public Class FRNKatios
             ixTotales = Me.empresa_getPrestamosVenta(ixTotales.DocumentElement.SelectSingleNode("DATA[@COD='D1']/@VALOR").Value)
             Nombreplanta = ixTotales.SelectSingleNode("RESPUESTA/PROY/PROYD/PRES").Attributes("Descripcion").InnerXml
             NombreEmpresa = ixTotales.SelectSingleNode("RESPUESTA/PROY").Attributes("Nombre").InnerXml.Replace("VENTA Fondeador", "")
-            ' The last space-separated word goes to its own cell and is removed from the name
-            ' wherever it occurs. A name ending in a space yields an empty word, and Replace
-            ' throws on an empty search string.
+            ' The last space-separated word goes to its own cell and is removed from the end of
+            ' the name. A name ending in a space yields an empty word, which removes nothing.
             Dim numeritos() As String = NombreEmpresa.Split(" ")
             Dim regexp As String = (numeritos(numeritos.Length - 1))
-            NombreEmpresa = NombreEmpresa.Replace(numeritos(numeritos.Length - 1), "")
+            NombreEmpresa = NombreEmpresa.Substring(0, NombreEmpresa.Length - regexp.Length)
             '-----Adicionando los datos generales en la hoja de Cartera 
             objApp.ActiveWorkbook.Sheets(2).Application.Cells(5, 9) = Now.ToString("dd/MM/yyyy")
             objApp.ActiveWorkbook.Sheets(2).Application.Cells(18, 3) = Nombreplanta
@@ -316,6 +325,14 @@ Partial Public Class FRNKatios
             Return Resultado
 
         Catch ex As Exception
+            If objApp IsNot Nothing Then
+                Try
+                    objApp.DisplayAlerts = False
+                    objApp.Quit()
+                Catch
+                End Try
+                If System.Runtime.InteropServices.Marshal.IsComObject(objApp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objApp)
+            End If
             ' If the failure happens before Archivo is set, the list holds only a space.
             Resultado.LoadXml("<RESPUESTA><ERROR>1</ERROR><LISTA> " + Archivo + "</LISTA></RESPUESTA>")
             Return Resultado

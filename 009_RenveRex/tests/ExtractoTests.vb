@@ -1,6 +1,6 @@
 ' PrisaDex's account statement (Extracto.crearXMLExtracto), as RenveRex calls it with a loan's
-' amortization and the journal entries paid against each installment, and the portfolio a batch of
-' statements belongs to (FRNKatiosMC.getKASociada).
+' amortization and the journal entries paid against each installment, the portfolio a batch of
+' statements belongs to (FRNKatiosMC.getKASociada) and an export template's zipped document batches.
 Public Class ExtractoTests
 
     <Fact>
@@ -42,6 +42,23 @@ Public Class ExtractoTests
         Assert.Equal("CEXP", New RenveRex.FRNKatios().getKASociada(xPrestamos.DocumentElement))
         xPrestamos.DocumentElement.LastChild.Attributes("KAsociada").Value = "ORG"
         Assert.Equal("ORG", New RenveRex.FRNKatios().getKASociada(xPrestamos.DocumentElement))
+    End Sub
+
+    ' CargarPlantillaV3: each record's document folder goes into a batch of MaxNoReg, every batch
+    ' zipped, the last one too.
+    <Fact>
+    Public Sub CargarPlantillaV3_ComprimeTambienElUltimoLote()
+        For Each sDoc As String In {"71", "72", "73"}
+            IO.Directory.CreateDirectory("IMAGENES/PERSONA/" & sDoc & "/CEDULA")
+            IO.File.WriteAllText("IMAGENES/PERSONA/" & sDoc & "/CEDULA/c.tif", sDoc)
+        Next
+        Dim sLote As String = "LOTE" & DateTime.Now.Ticks
+        Dim xPlantilla As New XmlDocument, xDatos As New XmlDocument
+        xPlantilla.LoadXml("<PLANTILLA NomArchivoSalida='" & sLote & "' MaxNoReg='2' TipoProceso='LOTE' RAIZ='/R/P' ConfiguracionDocs=""&lt;DOCS&gt;&lt;DOC IDPRODUCTO='' NDOC='@NDoc' IDPRESTAMO='' TDOC='' CARPETA='CEDULA'/&gt;&lt;/DOCS&gt;""/>")
+        xDatos.LoadXml("<R><P NDoc='71'/><P NDoc='72'/><P NDoc='73'/></R>")
+        Assert.Equal("0", New RenveRex.FRNKatios().CargarPlantillaV3("DOC1", xDatos, 1, xPlantilla.DocumentElement).SelectSingleNode("//ERROR").InnerText)
+        Assert.True(IO.File.Exists("DOC/" & sLote & "_002.zip"))
+        Assert.False(IO.Directory.Exists("DOC/" & sLote & "_002"))
     End Sub
 
 End Class

@@ -14,6 +14,7 @@ Namespace Microsoft.Office.Interop.Excel
     <ProgId("Excel.Application")>
     Public Class Application
         Public Property Visible As Boolean
+        Public Property DisplayAlerts As Boolean
         Public ReadOnly Property Workbooks As Workbooks
         Public Property ActiveWorkbook As Workbook
 
