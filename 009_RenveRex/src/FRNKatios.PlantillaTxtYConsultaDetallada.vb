@@ -30,10 +30,10 @@ Partial Public Class FRNKatios
         Dim ctivo As String = ""
         Dim tprod As String = ""
 
-        If Not xml.SelectSingleNode("/RESPUESTA/Ctivo").InnerText Is Nothing Then
+        If Not xml.SelectSingleNode("/RESPUESTA/Ctivo") Is Nothing Then
             ctivo = xml.SelectSingleNode("/RESPUESTA/Ctivo").InnerText
         End If
-        If Not xml.SelectSingleNode("/RESPUESTA/Producto").InnerText Is Nothing Then
+        If Not xml.SelectSingleNode("/RESPUESTA/Producto") Is Nothing Then
             tprod = xml.SelectSingleNode("/RESPUESTA/Producto").InnerText
         End If
 
@@ -185,8 +185,8 @@ Partial Public Class FRNKatios
                                 Dim dias As Integer
                                 Try
                                     ' The dates were formatted dd/MM/yyyy and are parsed again
-                                    ' under the current culture; an unparsable pair writes 0 days.
-                                    dias = DateAndTime.DateDiff(DateInterval.Day, CDate(fven), CDate(fVenc))
+                                    ' with that same format; an unparsable pair writes 0 days.
+                                    dias = DateAndTime.DateDiff(DateInterval.Day, DateTime.ParseExact(fven, "dd/MM/yyyy", System.Globalization.CultureInfo.CurrentCulture), DateTime.ParseExact(fVenc, "dd/MM/yyyy", System.Globalization.CultureInfo.CurrentCulture))
                                     valores.Add(CStr(dias))
                                 Catch ex As Exception
                                     valores.Add(CStr(0))
@@ -282,9 +282,8 @@ Partial Public Class FRNKatios
                     xNodeLinea = xNodePlantilla.SelectSingleNode("DPLANTILLA[@POSICION='" & i & "']")
                     If bGeneroCodigo Then
                         FValor.Add(xNodeLinea.Attributes.GetNamedItem("ENCABEZADO").Value)
-                        ' ENCABEZADO becomes an attribute name of ROW, and values go unescaped
-                        ' between single quotes, so LoadXml at the end needs valid XML names and
-                        ' values free of quotes, '<' and '&'.
+                        ' ENCABEZADO becomes an attribute name of ROW, and values go escaped
+                        ' between single quotes, so LoadXml at the end needs valid XML names.
                         sBuf = sBuf & " " & xNodeLinea.Attributes.GetNamedItem("ENCABEZADO").Value & "='"
                     End If
                     Dim sXpath As String = xNodeLinea.Attributes.GetNamedItem("XPATH").Value
@@ -292,7 +291,7 @@ Partial Public Class FRNKatios
                     ' "FIJO/X" writes "X"; anything after a second slash is dropped.
                     If sXpath.StartsWith("FIJO") Then
                         valores.Add((sXpath.Split("/").GetValue(1)))
-                        sBuf = sBuf & Trim((sXpath.Split("/").GetValue(1)))
+                        sBuf = sBuf & System.Security.SecurityElement.Escape(Trim((sXpath.Split("/").GetValue(1))))
 
                     Else
                         If Not ixNode.SelectSingleNode(sXpath) Is Nothing Then
@@ -304,7 +303,7 @@ Partial Public Class FRNKatios
                                     sBuf = sBuf & CLng(Math.Round(CDbl(ixNode.SelectSingleNode(sXpath).InnerText), 0))
                                 Else
                                     valores.Add(ixNode.SelectSingleNode(sXpath).InnerText)
-                                    sBuf = sBuf & Trim(ixNode.SelectSingleNode(sXpath).InnerText)
+                                    sBuf = sBuf & System.Security.SecurityElement.Escape(Trim(ixNode.SelectSingleNode(sXpath).InnerText))
 
                                 End If
 
@@ -313,7 +312,7 @@ Partial Public Class FRNKatios
                                 sBuf = sBuf & CDate(ixNode.SelectSingleNode(sXpath).InnerText).ToString("dd/MM/yyyy")
                             Else
                                 valores.Add(ixNode.SelectSingleNode(sXpath).InnerText)
-                                sBuf = sBuf & Trim(ixNode.SelectSingleNode(sXpath).InnerText)
+                                sBuf = sBuf & System.Security.SecurityElement.Escape(Trim(ixNode.SelectSingleNode(sXpath).InnerText))
                             End If
                         Else
                             ' A missing node still adds an empty value and an empty attribute,
@@ -351,6 +350,9 @@ Partial Public Class FRNKatios
                 fi.Delete()
                 fi = New FileInfo(sNombreArchivoExcel)
             End If
+            If Codigo = "50" Then
+                escribirExcel(fi, excel)
+            Else
             Dim xmlRead As XmlReader
             ' The schema gives typed columns; if loading fails, the data is read again with
             ' columns inferred.
@@ -369,11 +371,13 @@ Partial Public Class FRNKatios
             ixRetornoCod.Save(sPathBase & "\Trace\XMLPlantilla" & Codigo & ".xml")
             ' With no rows no file is written, yet the name is still returned.
             If ds.Tables.Count > 0 Then
-                Dim pck As ExcelPackage = New ExcelPackage(fi)
-                Dim ws As ExcelWorksheet = pck.Workbook.Worksheets.Add("Log")
-                ws.Cells("A1").LoadFromDataTable(ds.Tables(0), True)
-                pck.Save()
+                Using pck As ExcelPackage = New ExcelPackage(fi)
+                    Dim ws As ExcelWorksheet = pck.Workbook.Worksheets.Add("Log")
+                    ws.Cells("A1").LoadFromDataTable(ds.Tables(0), True)
+                    pck.Save()
+                End Using
 
+            End If
             End If
         End If
 
@@ -405,6 +409,10 @@ Partial Public Class FRNKatios
                 Dim sNombreTmp As String = sNombre & ".xlsx"
 
                 Dim ofi As New FileInfo(sNombreTmp)
+                If ofi.Exists Then
+                    ofi.Delete()
+                    ofi = New FileInfo(sNombreTmp)
+                End If
                 Dim ixBase As New XmlDocument
                 Dim lcomando As SqlClient.SqlCommand = oGsql.crearComando(registro, nombre)
                 ' No command means no query; the connection is closed and Nothing returned.
@@ -424,10 +432,11 @@ Partial Public Class FRNKatios
 
                 If adsAdo.Tables.Count > 0 Then
                     we7Trace.GetInstance.escribir(1, "generarConsultaDetallada", "Hay Registro en la consulta")
-                    Dim pck As ExcelPackage = New ExcelPackage(ofi)
-                    Dim ws As ExcelWorksheet = pck.Workbook.Worksheets.Add("Log")
-                    ws.Cells("A1").LoadFromDataTable(adsAdo.Tables(0), True)
-                    pck.Save()
+                    Using pck As ExcelPackage = New ExcelPackage(ofi)
+                        Dim ws As ExcelWorksheet = pck.Workbook.Worksheets.Add("Log")
+                        ws.Cells("A1").LoadFromDataTable(adsAdo.Tables(0), True)
+                        pck.Save()
+                    End Using
 
                 Else
                     we7Trace.GetInstance.escribir(1, "generarConsultaDetallada", "##### NO Hay Registro en la consulta")
@@ -444,6 +453,19 @@ Partial Public Class FRNKatios
         End Try
 
     End Function
+
+    Private Sub escribirExcel(fi As FileInfo, excel As List(Of Object))
+        Using pck As ExcelPackage = New ExcelPackage(fi)
+            Dim ws As ExcelWorksheet = pck.Workbook.Worksheets.Add("Log")
+            For r As Integer = 0 To excel.Count - 1
+                Dim fila As List(Of String) = CType(excel(r), List(Of String))
+                For c As Integer = 0 To fila.Count - 1
+                    ws.Cells(r + 1, c + 1).Value = fila(c)
+                Next
+            Next
+            pck.Save()
+        End Using
+    End Sub
 
     Public Sub cargarSchema(ByRef adsArchivo As DataSet, ByVal sPlantilla As String, sPathBase As String)
         Try
