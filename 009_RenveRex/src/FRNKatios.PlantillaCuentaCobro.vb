@@ -103,8 +103,8 @@ Partial Public Class FRNKatios
 
             ixTotales = empresa_getPrestamosVenta(ixTotales.DocumentElement.SelectSingleNode("DATA[@COD='D1']/@VALOR").Value)
         End If
-        ' Nothing here means the command could not be created. No file is written, yet the
-        ' response still reports ERROR 0.
+        ' Nothing here means the command could not be created. No file is written, and the
+        ' response reports an error.
         If Not ixTotales Is Nothing Then
 
             'creamos el documento navegador a partir del xml de los totales
@@ -124,10 +124,9 @@ Partial Public Class FRNKatios
             ' Every "{" in the output is removed, header included.
             Dim CadenaObtenida As String = oHtmlWr.ToString.Replace("{", "")
 
-            ' vbCrLf is converted to its first character here, so the split is on CR only and
-            ' every later entry keeps its leading LF. Written back out, each record still sits on
-            ' its own line.
-            oListaCampos = CadenaObtenida.Split(vbCrLf)
+            ' The split is on the full CRLF pair, so no entry keeps a leading LF and each record
+            ' sits on its own line when written back out.
+            oListaCampos = CadenaObtenida.Split(New String() {vbCrLf}, StringSplitOptions.None)
             ' The first line is the field header, repeated at the top of every chunk file.
             sListaCampos = oListaCampos(0)
             For i As Integer = 1 To oListaCampos.Length - 1
@@ -156,9 +155,8 @@ Partial Public Class FRNKatios
             Else
                 Dim oFS_crudo As New FileStream(sNombreArchivoCrudo + "1.txt", FileMode.Create)
                 Dim oSW_Crudo As New StreamWriter(oFS_crudo)
-                ' A single file gets the raw transform output, braces included. Only the chunked
-                ' files are built from the brace-stripped text.
-                oSW_Crudo.Write(oHtmlWr.ToString)
+                ' A single file gets the brace-stripped text, as the chunked files do.
+                oSW_Crudo.Write(CadenaObtenida)
                 oSW_Crudo.Close()
                 oHtmlWr.Close()
             End If
@@ -202,8 +200,12 @@ Partial Public Class FRNKatios
             Case Else
         End Select
         ' The returned path is the base name. The files on disk carry the chunk number (name1.txt,
-        ' name1.xlsx, and so on). Any other iTipoArchivo returns an empty document, and ERROR is
-        ' always 0 here.
+        ' name1.xlsx, and so on). Any other iTipoArchivo returns an empty document. ERROR is 0
+        ' unless the sale data could not be read.
+        If ixTotales Is Nothing Then
+            ixRespuesta.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>No se pudieron obtener los datos de la venta</DESCRIPCION></RESPUESTA>")
+            Return ixRespuesta
+        End If
         Select Case iTipoArchivo
             Case "1"
                 ixRespuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " + sNombreArchivoCrudo + "</LISTA></RESPUESTA>")
@@ -299,6 +301,7 @@ Partial Public Class FRNKatios
 
     Private Function ga_pt_escribirLineaExcel(ByVal iListaValores As List(Of Object), ByVal pi_sNombreArch As String) As Boolean
 
+        Dim xlApp As Microsoft.Office.Interop.Excel.Application = Nothing
         Try
             Dim columna As Integer = 0
             Dim fila As Integer = 0
@@ -306,7 +309,7 @@ Partial Public Class FRNKatios
             Dim nColActual As Integer = 0
             Dim nFilaActual As Integer = 0
 
-            Dim xlApp As New Microsoft.Office.Interop.Excel.Application
+            xlApp = New Microsoft.Office.Interop.Excel.Application
             Dim xlCultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
             ' Workbooks.Add is called under en-US because Excel interop can reject it under other
             ' thread cultures. The caller's culture is restored immediately after.
@@ -370,6 +373,13 @@ Partial Public Class FRNKatios
 
 
         Catch ex As Exception
+            If xlApp IsNot Nothing Then
+                Try
+                    xlApp.DisplayAlerts = False
+                    xlApp.Quit()
+                Catch
+                End Try
+            End If
             Return False
         End Try
 
@@ -444,6 +454,13 @@ Partial Public Class FRNKatios
 
 
         Catch ex As Exception
+            If xlApp IsNot Nothing Then
+                Try
+                    xlApp.DisplayAlerts = False
+                    xlApp.Quit()
+                Catch
+                End Try
+            End If
             Return False
         End Try
 
