@@ -25,7 +25,7 @@ Partial Public Class FRNKatios
       oRtaXML.LoadXml(sRta)
       Return oRtaXML
     Else
-      sRta = "<RESPUESTA><ERROR>" & iID & " </ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>"
+      sRta = "<RESPUESTA><ERROR>" & iID & " </ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>"
       oRtaXML.LoadXml(sRta)
       Return oRtaXML
     End If
@@ -182,7 +182,9 @@ Partial Public Class FRNKatios
         End If
 
       Else
-
+        Dim isErrorIns As String = CStr(ipError) + isError
+        oSQL.SQL_EjecutaSentencia("DELETE FROM PERSONAS WHERE idkatios='" & gsIdKatios & "' AND TDoc='" & Replace(isTDoc, "'", "''") & "' AND NDoc='" & Replace(isNDoc, "'", "''") & "'", ipError, isError)
+        Return vGlo.ArmarRtaError("10003", isErrorIns)
       End If
 
 
@@ -325,7 +327,7 @@ Partial Public Class FRNKatios
       x = x & "' ) "
 
       If oSQL.SQL_EjecutaSentencia(x, ioTrans, ipError, isError) Then
-        y = "SELECT IDENT_CURRENT('ENC_SOL_TEMP')"
+        y = "SELECT @@IDENTITY"
         isIdent = oSQL.sql_SeleccionValor(y, ioTrans, ipError, isError)
         For Each item As System.Xml.XmlNode In oXsol.SelectNodes("SOLICITUD/PERSONAS/PERSONA")
           If Not item.Attributes("TIPOPERSONA") Is Nothing Then
@@ -368,7 +370,7 @@ Partial Public Class FRNKatios
 
       End If
 
-      If CBool(ipError) Then
+      If CBool(ipError) OrElse Not iRet Then
         ioTrans.Transaction.Rollback()
         oSQL.closeConnection()
       Else

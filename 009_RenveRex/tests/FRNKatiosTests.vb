@@ -1,7 +1,8 @@
 Imports RenveRex
 
-' Jobs of FRNKatios (also reached as FRNLorrinix) that need no database: report fields built from
-' an expression of several values, and the payment flags that leave a concept out of the cuota.
+' Jobs of FRNKatios (also reached as FRNLorrinix): report fields built from an expression of several
+' values, the payment flags that leave a concept out of the cuota, and, on the demo company, a sale's
+' payment date and a person added from the mobile app.
 Public Class FRNKatiosTests
 
     <Fact>
@@ -29,6 +30,19 @@ Public Class FRNKatiosTests
         Assert.Equal("30", xCuota.Attributes("Interes").Value)
         Assert.Equal("50", xCuota.Attributes("CuotaCorriente").Value)
         Assert.Equal("70", xCuota.Attributes("CuotaTotal").Value)
+    End Sub
+
+    ' A person from the mobile app whose birth date the database refuses: an error answer, and no
+    ' person left behind without its general data.
+    <Fact>
+    Public Sub AddPersonaMovil_FechaDeNacimientoRechazadaDaErrorYNoDejaLaPersona()
+        Dim oKatios As New FRNKatios("DEMO")
+        Dim sNDoc As String = "77" & (DateTime.Now.Ticks Mod 100000000L).ToString("00000000")
+        Dim xRta As XmlDocument = oKatios.empresa_AddPersonaMovil("DEMO", "1", sNDoc, "Ana Ruiz", "Ana", "Ruiz", "Ana", "", "Ruiz", "", "3001234567", "ana@cliente.example", "1990-02-31", "2010-05-04")
+        Dim sQuedo As String = New GSQL(oKatios.getEmpresaBDat()).sql_SeleccionValor("SELECT NDoc FROM PERSONAS WHERE IdKatios='DEMO' AND TDoc='1' AND NDoc='" & sNDoc & "'")
+        Assert.NotNull(xRta)
+        Assert.Equal("10003", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Assert.Equal("", If(sQuedo, ""))
     End Sub
 
 End Class
