@@ -348,6 +348,7 @@ Partial Public Class FRNKatios
         xtrx = GSQL.crearTransaccion(lngErrNumber, strErrMsg)
         If IsNothing(xtrx) Then
             GSQL.closeConnection()
+            Return dsRespuesta
         End If
         If isCondicion <> "" Then
             xtrx.CommandText = "SELECT Descripcion,codPlantilla,  XSL,TipoEjecucion FROM Plantilla " & isCondicion
@@ -380,6 +381,8 @@ Partial Public Class FRNKatios
         xtrx = GSQL.crearTransaccion(lngErrNumber, strErrMsg)
         If IsNothing(xtrx) Then
             GSQL.closeConnection()
+            lxmlResultado.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lngErrNumber & strErrMsg & "</DESCRIPCION></RESPUESTA>")
+            Return lxmlResultado
         End If
 
         xtrx.CommandType = CommandType.StoredProcedure
@@ -420,6 +423,8 @@ Partial Public Class FRNKatios
         xtrx = GSQL.crearTransaccion(lngErrNumber, strErrMsg)
         If IsNothing(xtrx) Then
             GSQL.closeConnection()
+            lxmlResultado.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lngErrNumber & strErrMsg & "</DESCRIPCION></RESPUESTA>")
+            Return lxmlResultado
         End If
 
         xtrx.CommandType = CommandType.StoredProcedure
@@ -458,6 +463,7 @@ Partial Public Class FRNKatios
         xtrx = GSQL.crearTransaccion(lngErrNumber, strErrMsg)
         If IsNothing(xtrx) Then
             GSQL.closeConnection()
+            Return dsRespuesta
         End If
         xtrx.CommandText = " SELECT LTRIM(RTRIM(DESTINO)) as Empresa FROM KatiosAsociados KA WHERE ORIGEN = @Origen"
         sqlParameter = xtrx.Parameters.Add("@Origen", SqlDbType.VarChar)
@@ -485,6 +491,7 @@ Partial Public Class FRNKatios
         xtrx = GSQL.crearTransaccion(lngErrNumber, strErrMsg)
         If IsNothing(xtrx) Then
             GSQL.closeConnection()
+            Return dsRespuesta
         End If
         xtrx.CommandText = "SELECT LTRIM(RTRIM(Empresa)) as Empresa, KA.DESTINO as Destino FROM KatiosAsociados KA inner join Katios K on ka.DESTINO = k.IdKatios " &
             " WHERE ORIGEN = @Origen"
@@ -607,6 +614,10 @@ Partial Public Class FRNKatios
                              " FOR XML AUTO,TYPE"
             End If
 
+        Else
+            lxmlResultado = New XmlDocument
+            lxmlResultado.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION></DESCRIPCION></RESPUESTA>")
+            Return lxmlResultado
         End If
 
 
@@ -648,6 +659,10 @@ Partial Public Class FRNKatios
                              " FOR XML AUTO,TYPE"
             End If
 
+        Else
+            lxmlResultado = New XmlDocument
+            lxmlResultado.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION></DESCRIPCION></RESPUESTA>")
+            Return lxmlResultado
         End If
 
 
@@ -666,6 +681,10 @@ Partial Public Class FRNKatios
         Dim strErrMsg As String = ""
         If isSolicitud <> "" Then
             strConsulta = "SELECT TOP 1 LTrim(RTrim(IDKatios)) AS IDKatios, LTrim(RTrim(Ctivo)) AS Ctivo, Estado, SubEstado, EstadoPre, SubEstadoPre, FechaHoraIni FROM TDetalleProcesos WHERE IDKatios='" + Replace(isIdKatios, "'", "''") + "' AND SubEstado='RadicacionFab' AND Ctivo='" + Replace(isSolicitud, "'", "''") + "' ORDER BY FechaHoraIni ASC FOR XML AUTO,TYPE"
+        Else
+            lxmlResultado = New XmlDocument
+            lxmlResultado.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION></DESCRIPCION></RESPUESTA>")
+            Return lxmlResultado
         End If
 
 
