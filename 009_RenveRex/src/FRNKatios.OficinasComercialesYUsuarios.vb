@@ -182,6 +182,7 @@ Partial Public Class FRNKatios
             Return Nothing
         End If
 
+        Try
 
         sCommand.CommandType = CommandType.StoredProcedure
 
@@ -208,7 +209,7 @@ Partial Public Class FRNKatios
         ' xParametros must contain both /RESPUESTA/ESTADO and /RESPUESTA/PCOMISION.
         ' SelectSingleNode returns Nothing for a missing node, and reading InnerText from Nothing
         ' throws.
-        If Not xParametros.SelectSingleNode("/RESPUESTA/ESTADO").InnerText Is Nothing Then
+        If Not String.IsNullOrEmpty(xParametros.SelectSingleNode("/RESPUESTA/ESTADO").InnerText) Then
             Param.Value = CBool(xParametros.SelectSingleNode("/RESPUESTA/ESTADO").InnerText)
         Else
             Param.Value = 0
@@ -219,7 +220,7 @@ Partial Public Class FRNKatios
         Param.Value = iCargo
 
         Param = sCommand.Parameters.Add("@PCOMISION", SqlDbType.Decimal)
-        If Not xParametros.SelectSingleNode("/RESPUESTA/PCOMISION").InnerText Is Nothing Then
+        If Not String.IsNullOrEmpty(xParametros.SelectSingleNode("/RESPUESTA/PCOMISION").InnerText) Then
             ' CDec parses with the current culture, so the decimal separator in PCOMISION must
             ' match the machine's regional settings.
             Param.Value = CDec(xParametros.SelectSingleNode("/RESPUESTA/PCOMISION").InnerText)
@@ -306,6 +307,15 @@ Partial Public Class FRNKatios
             xRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & iRetorno & sDescripcionError & "</DESCRIPCION></RESPUESTA>")
             Return False
         End If
+
+        Catch ex As Exception
+            Try
+                sCommand.Transaction.Rollback()
+            Catch
+            End Try
+            objFachada.closeConnection()
+            Throw
+        End Try
 
         ' On success this is the text returned by the last procedure call.
         Return sSQL
