@@ -57,7 +57,7 @@ Partial Public Class FRNKatios
             sql = sql & "',CPDetalle='" & Replace(oCausal.Detalle, "'", "''")
             sql = sql & "',CPNivelEstado='" & Replace(oCausal.NivelEstado, "'", "''")
             sql = sql & "',CPEstado='" & Replace(oCausal.Estado, "'", "''")
-            sql = sql & "', IDPROCESO='" & Replace(oCausal.Detalle, "'", "''")
+            sql = sql & "', IDPROCESO='" & Replace(tipoProceso, "'", "''")
             sql = sql & "', CPFechaActualizacion='" & Format(Now(), "yyyy/MM/dd HH:mm:ss")
             sql = sql & "'WHERE CNO='" & Replace(oCausal.NoCausal, "'", "''") & "' AND IDKATIOS='" & Replace(IdKatios, "'", "''") & "' and CTIVO='" & Replace(oCausal.ctivo, "'", "''") & "' AND CPDetalle='" & Replace(oCausal.Detalle, "'", "''") & "' AND IDPROCESO='" & Replace(tipoProceso, "'", "''") & "' AND ACTIVIDAD='" & Replace(actividad, "'", "''") & "'"
         End If
@@ -223,11 +223,10 @@ Partial Public Class FRNKatios
             xmlRespuesta = New XmlDocument
             xmlRespuesta = objGSQL.sql_SeleccionRegistrosXMLExplicit(cmdTransaccionFNZ, nError, tMensajeError, True)
 
-            ' The message is concatenated into the XML without escaping, so a "<" or "&" in it
-            ' makes LoadXml throw. This method reports error 1, while getCausales and
-            ' getCausalesV3 report 1004.
+            ' The message is escaped into the XML. This method reports error 1, while getCausales
+            ' and getCausalesV3 report 1004.
             If (nError <> 0) Then
-                xmlRespuesta.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & tMensajeError & "</DESCRIPCION></RESPUESTA>")
+                xmlRespuesta.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(tMensajeError) & "</DESCRIPCION></RESPUESTA>")
             End If
 
             Return xmlRespuesta.OuterXml
@@ -266,7 +265,7 @@ Partial Public Class FRNKatios
             xmlRespuesta = objGSQL.sql_SeleccionRegistrosXMLExplicit(cmdTransaccionFNZ, nError, tMensajeError, True)
 
             If (nError <> 0) Then
-                xmlRespuesta.LoadXml("<RESPUESTA><ERROR>1004</ERROR><DESCRIPCION>" & tMensajeError & "</DESCRIPCION></RESPUESTA>")
+                xmlRespuesta.LoadXml("<RESPUESTA><ERROR>1004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(tMensajeError) & "</DESCRIPCION></RESPUESTA>")
             End If
 
             Return xmlRespuesta.OuterXml
@@ -303,7 +302,7 @@ Partial Public Class FRNKatios
             xmlRespuesta = objGSQL.sql_SeleccionRegistrosXMLExplicit(cmdTransaccionFNZ, nError, tMensajeError, True)
 
             If (nError <> 0) Then
-                xmlRespuesta.LoadXml("<RESPUESTA><ERROR>1004</ERROR><DESCRIPCION>" & tMensajeError & "</DESCRIPCION></RESPUESTA>")
+                xmlRespuesta.LoadXml("<RESPUESTA><ERROR>1004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(tMensajeError) & "</DESCRIPCION></RESPUESTA>")
             End If
 
             Return xmlRespuesta.OuterXml
@@ -382,6 +381,7 @@ Partial Public Class FRNKatios
         cmdTransaccionFNZ = objGSQL.crearTransaccion(nError, sError)
         If cmdTransaccionFNZ Is Nothing Then
             objGSQL.closeConnection()
+            Return Nothing
         End If
 
         cmdTransaccionFNZ.CommandType = CommandType.StoredProcedure
@@ -533,7 +533,7 @@ Partial Public Class FRNKatios
                 objGSQL.closeConnection()
                 ' nError and the message are joined with no separator, so error 547 with "x" gives
                 ' "547x".
-                xmlResultado.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & nError & tMensajeError & "</DESCRIPCION></RESPUESTA>")
+                xmlResultado.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(nError & tMensajeError) & "</DESCRIPCION></RESPUESTA>")
             End If
         End With
 
