@@ -7,6 +7,7 @@ Imports WE7EncCLV
 Imports System.Net.Mail
 Imports Trace
 Imports System.Data.SqlClient
+Imports System.Collections.Generic
 
 
 Partial Public Class FRNKatios
@@ -70,6 +71,8 @@ Partial Public Class FRNKatios
             goDSQL.closeConnection()
             Return Nothing
         End If
+        Dim lstPrestamosConfirmados As New List(Of String)
+        Try
         xdocRtaProc.LoadXml(sXMLConfirmacion)
 
         Dim dctividad As XmlNode
@@ -114,8 +117,9 @@ Partial Public Class FRNKatios
             ' Every entry is confirmed against the one IdDiario created above, not against its own
             ' IDDIARIO, which is passed as the document.
             oPrestamo.actualizarConfirmacion(sDocumento, sIdDiario, sFechaValorHasta, xCmdUpdPrstm, lRespuesta)
-            ' This call receives no command, so it does not run on xCmdUpdPrstm.
-            actualizarEstadoMotor4(sIdDiario, oPrestamo.IdPrestamo, sNDocUActivo, sTDocUActivo)
+            ' The state change receives no command, so it does not run on xCmdUpdPrstm and is
+            ' applied only after the commit.
+            lstPrestamosConfirmados.Add(CStr(oPrestamo.IdPrestamo))
             ' Per-loan result codes are summed so that a nonzero code from the loans leaves a
             ' nonzero total.
             lRegistros = lRegistros + lRespuesta
@@ -141,12 +145,25 @@ Partial Public Class FRNKatios
             Else
                 xCmdUpdPrstm.Transaction.Rollback()
                 goDSQL.closeConnection()
-                xDocRtaTmp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lRespuesta & sError & "</DESCRIPCION></RESPUESTA>")
+                xDocRtaTmp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lRespuesta & sError) & "</DESCRIPCION></RESPUESTA>")
             End If
         Else
             xCmdUpdPrstm.Transaction.Rollback()
             goDSQL.closeConnection()
-            xDocRtaTmp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lRespuesta & sError & "</DESCRIPCION></RESPUESTA>")
+            xDocRtaTmp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lRespuesta & sError) & "</DESCRIPCION></RESPUESTA>")
+        End If
+        Catch
+            If xCmdUpdPrstm.Transaction IsNot Nothing Then
+                xCmdUpdPrstm.Transaction.Rollback()
+            End If
+            goDSQL.closeConnection()
+            Throw
+        End Try
+
+        If xDocRtaTmp.SelectSingleNode("//ERROR").InnerText = "0" Then
+            For Each sIdPrestamoConf As String In lstPrestamosConfirmados
+                actualizarEstadoMotor4(sIdDiario, sIdPrestamoConf, sNDocUActivo, sTDocUActivo)
+            Next
         End If
 
         Return xDocRtaTmp
@@ -169,14 +186,14 @@ Partial Public Class FRNKatios
         sRespuesta = "SELECT TOP 1* FROM TDetalleProcesos TD WHERE IDKatios='" & Replace(Idkatios, "'", "''") & "' AND " & _
         " IDProceso='TRAMITE' AND Ctivo='" & Replace(IdPrestamo, "'", "''") & "' ORDER BY FechaHoraIni DESC FOR xml auto, type"
         xDocRtaProc = FRNKatios.ejecutarQueryGenerico(sRespuesta, "1", "0")
-        ' FOR XML AUTO omits NULL columns, so a row whose SubEstadoPre is NULL is treated the same
-        ' as no row at all.
-        If xDocRtaProc.SelectSingleNode("RESPUESTA/TD/@SubEstadoPre") IsNot Nothing Then
-            Dim sSubEstadoPre As String = xDocRtaProc.SelectSingleNode("RESPUESTA/TD/@SubEstadoPre").InnerText
-            Dim sEstadoPre As String = xDocRtaProc.SelectSingleNode("RESPUESTA/TD/@EstadoPre").InnerText
+        ' FOR XML AUTO omits NULL columns, so the row is detected by its TD element and a NULL
+        ' column is read as an empty string.
+        If xDocRtaProc.SelectSingleNode("RESPUESTA/TD") IsNot Nothing Then
+            Dim sSubEstadoPre As String = valorAtributoTD(xDocRtaProc, "RESPUESTA/TD/@SubEstadoPre")
+            Dim sEstadoPre As String = valorAtributoTD(xDocRtaProc, "RESPUESTA/TD/@EstadoPre")
 
-            Dim sSubEstado As String = xDocRtaProc.SelectSingleNode("RESPUESTA/TD/@SubEstado").InnerText
-            Dim sEstado As String = xDocRtaProc.SelectSingleNode("RESPUESTA/TD/@Estado").InnerText
+            Dim sSubEstado As String = valorAtributoTD(xDocRtaProc, "RESPUESTA/TD/@SubEstado")
+            Dim sEstado As String = valorAtributoTD(xDocRtaProc, "RESPUESTA/TD/@Estado")
 
             Dim TipoProceso As String
             TipoProceso = "PROCESO"
@@ -195,6 +212,14 @@ Partial Public Class FRNKatios
 
         End If
     End Sub
+
+    Private Function valorAtributoTD(ByVal xDoc As XmlDocument, ByVal sRuta As String) As String
+        Dim xNodo As XmlNode = xDoc.SelectSingleNode(sRuta)
+        If xNodo Is Nothing Then
+            Return String.Empty
+        End If
+        Return xNodo.InnerText
+    End Function
 
 
 
@@ -241,7 +266,7 @@ Partial Public Class FRNKatios
                 oXmlError.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
             Else
                 oXmlError.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & _
-                                  lError & gsError & "</DESCRIPCION></RESPUESTA>")
+                                  System.Security.SecurityElement.Escape(lError & gsError) & "</DESCRIPCION></RESPUESTA>")
             End If
 
 
@@ -307,7 +332,7 @@ Partial Public Class FRNKatios
             oXmlError.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
             oXmlError.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & _
-                              lError & gsError & "</DESCRIPCION></RESPUESTA>")
+                              System.Security.SecurityElement.Escape(lError & gsError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oXmlError
@@ -353,7 +378,7 @@ Partial Public Class FRNKatios
             oXmlError.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
             oXmlError.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & _
-                              lError & gsError & "</DESCRIPCION></RESPUESTA>")
+                              System.Security.SecurityElement.Escape(lError & gsError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oXmlError
@@ -398,7 +423,7 @@ Partial Public Class FRNKatios
             oXmlError.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
             oXmlError.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & _
-                              lError & gsError & "</DESCRIPCION></RESPUESTA>")
+                              System.Security.SecurityElement.Escape(lError & gsError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oXmlError
@@ -450,7 +475,7 @@ Partial Public Class FRNKatios
             oXmlError.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
             oXmlError.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & _
-                              lError & gsError & "</DESCRIPCION></RESPUESTA>")
+                              System.Security.SecurityElement.Escape(lError & gsError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oXmlError
@@ -495,7 +520,7 @@ Partial Public Class FRNKatios
             oXmlError.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
             oXmlError.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & _
-                              lError & gsError & "</DESCRIPCION></RESPUESTA>")
+                              System.Security.SecurityElement.Escape(lError & gsError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oXmlError
@@ -538,7 +563,7 @@ Partial Public Class FRNKatios
             oXmlError.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
             oXmlError.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & _
-                              lError & gsError & "</DESCRIPCION></RESPUESTA>")
+                              System.Security.SecurityElement.Escape(lError & gsError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oXmlError
@@ -581,7 +606,7 @@ Partial Public Class FRNKatios
             oXmlError.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
             oXmlError.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & _
-                              lError & gsError & "</DESCRIPCION></RESPUESTA>")
+                              System.Security.SecurityElement.Escape(lError & gsError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oXmlError
@@ -644,8 +669,8 @@ Partial Public Class FRNKatios
         sQuery = sQuery & "'" & Replace(gsIdKatios, "'", "''") & "',"
         sQuery = sQuery & "'" & Replace(sIdPrestamo, "'", "''") & "',"
         sQuery = sQuery & "'" & Replace(sNombre, "'", "''") & "',"
-        sQuery = sQuery & "" & dDebito & ","
-        sQuery = sQuery & "" & dCredito & ","
+        sQuery = sQuery & "" & dDebito.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+        sQuery = sQuery & "" & dCredito.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         sQuery = sQuery & "'" & Replace(sEstadoA, "'", "''") & "',"
         sQuery = sQuery & "'" & Replace(sEstadoD, "'", "''") & "',"
         sQuery = sQuery & "'" & Replace(IIdtrx, "'", "''") & "',"
@@ -725,7 +750,7 @@ Partial Public Class FRNKatios
         Else
             oCmdEjecutar.Transaction.Rollback()
             goGSQL.closeConnection()
-            xdocRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lCodigoError & sError & "</DESCRIPCION></RESPUESTA>")
+            xdocRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lCodigoError & sError) & "</DESCRIPCION></RESPUESTA>")
 
         End If
         Return xdocRta
@@ -792,7 +817,7 @@ Partial Public Class FRNKatios
         Else
             oCmdEjecutar.Transaction.Rollback()
             goGSQL.closeConnection()
-            xdocRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lCodigoError & sError & "</DESCRIPCION></RESPUESTA>")
+            xdocRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lCodigoError & sError) & "</DESCRIPCION></RESPUESTA>")
 
         End If
         Return xdocRta

@@ -68,4 +68,22 @@ Public Class CatalogosTests
         oGSQL.closeConnection()
     End Sub
 
+    ' A loan's detail line keeps its decimals under a culture whose decimal separator is a comma.
+    <Fact>
+    Public Sub DetalleDelPrestamo_GuardaLosDecimalesEnCulturaConComa()
+        Dim sIdPrestamo As String = "D" & (DateTime.Now.Ticks Mod 100000000L)
+        Dim oCultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-CO")
+        Try
+            Assert.Equal("0", New FRNKatios("DEMO").prestamosDetalle_add("SEGURO", "DB", "1500,5", "", "1", "2027/01/15", sIdPrestamo, "0810").SelectSingleNode("//ERROR").InnerText)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = oCultura
+        End Try
+        Dim oLeer As New GSQL(gsConexion)
+        Dim oCmdLeer = oLeer.crearComando()
+        oCmdLeer.Parameters.Add("@IdPrestamo", SqlDbType.VarChar, 30).Value = sIdPrestamo
+        Assert.Equal(1500.5D, CDec(oLeer.sql_SeleccionValor("SELECT Debito FROM PrstmsDetalle WHERE IdPrestamo = @IdPrestamo", oCmdLeer)))
+        oLeer.closeConnection()
+    End Sub
+
 End Class
