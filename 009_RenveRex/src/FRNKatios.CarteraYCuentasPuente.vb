@@ -287,7 +287,7 @@ Partial Public Class FRNKatios
 
         ' gfError and fsError are joined with no separator. For example, code 5 with text "x"
         ' gives the DESCRIPCION "5x".
-        xDocError.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & gfError & fsError & "</DESCRIPCION></RESPUESTA>")
+        xDocError.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(gfError & fsError) & "</DESCRIPCION></RESPUESTA>")
         Return xDocError
     End Function
 
