@@ -43,6 +43,26 @@ Partial Public Class FRNKatios
         End Try
 
     End Sub
+    Private Function renombrar(ByVal sNombre As String) As String
+        Return sNombre.Replace("Cuentas", "CCuenta").Replace("IdCuenta", "Codigo").Replace("FechaInicial", "FechaActual").Replace("CuentaConversion", "Conver")
+    End Function
+    Private Function copiarRenombrado(ByVal xNodo As XmlNode, ByVal xDestino As XmlDocument) As XmlNode
+        If xNodo.NodeType <> XmlNodeType.Element Then Return xDestino.ImportNode(xNodo, True)
+        Dim xNuevo As XmlElement = xDestino.CreateElement(renombrar(xNodo.Name))
+        For Each xAtr As XmlAttribute In xNodo.Attributes
+            xNuevo.SetAttribute(renombrar(xAtr.Name), xAtr.Value)
+        Next
+        For Each xHijo As XmlNode In xNodo.ChildNodes
+            xNuevo.AppendChild(copiarRenombrado(xHijo, xDestino))
+        Next
+        Return xNuevo
+    End Function
+    Private Function renombrarNodos(ByVal xOrigen As XmlDocument) As String
+        If xOrigen.DocumentElement Is Nothing Then Return xOrigen.InnerXml
+        Dim xDestino As New XmlDocument
+        xDestino.AppendChild(copiarRenombrado(xOrigen.DocumentElement, xDestino))
+        Return xDestino.OuterXml
+    End Function
     Public Sub generarAtributos(ByVal xCategorAgrupadas As XmlDocument, ByVal sCat As String, ByVal xCategorSumadas As XmlDocument, ByRef xNodeCuentasSum As XmlNode, ByVal tipo As String)
         If xCategorAgrupadas.SelectSingleNode("/CATEGORIAS/GRUPO[@Categoria = '" & sCat & "']/@" & tipo) IsNot Nothing Then
             Dim sDat As String = xCategorAgrupadas.SelectSingleNode("/CATEGORIAS/GRUPO[@Categoria = '" & sCat & "']/@" & tipo).InnerText
@@ -73,10 +93,10 @@ Partial Public Class FRNKatios
         xPucCuentas = get_Cuentas_PUC()
 
         '' traer cuentas maestra
-        xCategoriasNoIncluidas.LoadXml(get_Cuentas_Categorias(xCategorSumadas).InnerXml.Replace("Cuentas", "CCuenta").Replace("IdCuenta", "Codigo").Replace("FechaInicial", "FechaActual").Replace("CuentaConversion", "Conver"))
+        xCategoriasNoIncluidas.LoadXml(renombrarNodos(get_Cuentas_Categorias(xCategorSumadas)))
 
         '' traer cuentas sumadas
-        xCategorAgrupadas.LoadXml(get_Cuentas_Sum_Categorias(xCategorSumadas).InnerXml.Replace("Cuentas", "CCuenta").Replace("IdCuenta", "Codigo").Replace("FechaInicial", "FechaActual").Replace("CuentaConversion", "Conver"))
+        xCategorAgrupadas.LoadXml(renombrarNodos(get_Cuentas_Sum_Categorias(xCategorSumadas)))
 
         For Each xNodeCuentas In xCategoriasNoIncluidas.SelectNodes("/RESPUESTA/CCuenta")
             sCod = Trim(xNodeCuentas.Attributes("Categoria").InnerText)
@@ -126,7 +146,7 @@ Partial Public Class FRNKatios
             End If
 
         Next
-        Dim suQuery As String = "SELECT top 100 SUM(SALDO) AS Saldo, Categoria FROM Cuentas with(nolock) WHERE " & sSubCadena & " AND IdKatios= '" & gsIdKatios & "' GROUP BY Categoria  FOR XML AUTO, TYPE "
+        Dim suQuery As String = "SELECT top 100 SUM(SALDO) AS Saldo, Categoria FROM Cuentas with(nolock) WHERE (" & sSubCadena & ") AND IdKatios= '" & gsIdKatios & "' GROUP BY Categoria  FOR XML AUTO, TYPE "
 
 
         Dim lRows As Long, sError As String
@@ -218,7 +238,7 @@ Partial Public Class FRNKatios
             xmlResultado = gGerDatos.sql_SeleccionRegistrosXML(sRespuesta, lRows, sErr)
             If respuesta = 1 Then
                 xmlResultado = New XmlDocument
-                xmlResultado.LoadXml("<RESPUESTA><ERROR>" & lRows & "</ERROR><DESCRIPCION>" & sErr & "</DESCRIPCION></RESPUESTA>")
+                xmlResultado.LoadXml("<RESPUESTA><ERROR>" & lRows & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(sErr) & "</DESCRIPCION></RESPUESTA>")
             End If
             gGerDatos.closeConnection()
             Return xmlResultado
@@ -365,7 +385,7 @@ Partial Public Class FRNKatios
         Else
             cmComandoSql.Transaction.Rollback()
             gCDatos.closeConnection()
-            xRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdMotor & sMsgError & "</DESCRIPCION></RESPUESTA>")
+            xRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lIdMotor & sMsgError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return xRespuesta
