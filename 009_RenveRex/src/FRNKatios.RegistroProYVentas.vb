@@ -122,10 +122,10 @@ Partial Public Class FRNKatios
 
         'Insercion de la persona en la base de datos nativa
         If sExiste <> String.Empty Then
-            ' The update branch does not write PERFiltros, so its stored value is kept.
+            ' The update branch also writes PERFiltros from the parameters.
             sSQL = "update UsuariosSistema set NomPerfil='" + textoSqlSeguro(perfilaccion) + "', Nivel1 ='" + textoSqlSeguro(nivel1) + "' , Nivel2='" + textoSqlSeguro(nivel2) + "', nivel3='" + textoSqlSeguro(nivel3) + "', MismoUsuario=" & usu & _
             ", oficina='" & textoSqlSeguro(oficina) & "' , EmpresaA='" & textoSqlSeguro(empresa) & _
-            "', PerfilProcesos='" & textoSqlSeguro(xmlProcesos) & "', PERMenu='" & textoSqlSeguro(sPERMenu) & "', PERExportar='" & textoSqlSeguro(sPERExportar) & "', PERImportar='" & textoSqlSeguro(sPERImportar) & "', PERProcesos='" & textoSqlSeguro(sPERProcesos) & "', PERProcesosExp='" & textoSqlSeguro(sPERProcesosExp) & "', PERDocumentos='" & textoSqlSeguro(sPERDocumentos) & "', PERFinancieros='" & textoSqlSeguro(sPERFinancieros) & "', Cargo='" & textoSqlSeguro(isCargo) & "', Estado='" & textoSqlSeguro(isEstado) & "', PERCausales= '" & textoSqlSeguro(isRta) & "', METODOCARGA='" & textoSqlSeguro(isMetCarga) & "', CambiosEstadosProceso='" & textoSqlSeguro(isCambioEstado) & "', PERProductos='" & textoSqlSeguro(isPERProducto) & "', PERActividades='" & textoSqlSeguro(isPERActividades) & "' where idKatios='" & textoSqlSeguro(isIdKatios) & "'and TDoc='" & textoSqlSeguro(Tdoc) & "' and NDoc='" & textoSqlSeguro(Ndoc) & "'"
+            "', PerfilProcesos='" & textoSqlSeguro(xmlProcesos) & "', PERMenu='" & textoSqlSeguro(sPERMenu) & "', PERExportar='" & textoSqlSeguro(sPERExportar) & "', PERImportar='" & textoSqlSeguro(sPERImportar) & "', PERProcesos='" & textoSqlSeguro(sPERProcesos) & "', PERProcesosExp='" & textoSqlSeguro(sPERProcesosExp) & "', PERDocumentos='" & textoSqlSeguro(sPERDocumentos) & "', PERFinancieros='" & textoSqlSeguro(sPERFinancieros) & "', Cargo='" & textoSqlSeguro(isCargo) & "', Estado='" & textoSqlSeguro(isEstado) & "', PERCausales= '" & textoSqlSeguro(isRta) & "', METODOCARGA='" & textoSqlSeguro(isMetCarga) & "', CambiosEstadosProceso='" & textoSqlSeguro(isCambioEstado) & "', PERProductos='" & textoSqlSeguro(isPERProducto) & "', PERFiltros='" & textoSqlSeguro(isPERFiltros) & "', PERActividades='" & textoSqlSeguro(isPERActividades) & "' where idKatios='" & textoSqlSeguro(isIdKatios) & "'and TDoc='" & textoSqlSeguro(Tdoc) & "' and NDoc='" & textoSqlSeguro(Ndoc) & "'"
         Else
             ' On insert, oficina goes through CInt, so it must be numeric text. Empty was already
             ' turned into 0 above.
@@ -161,7 +161,7 @@ Partial Public Class FRNKatios
                     oficinaxusuario = String.Empty
                     principal = String.Empty
                     ' Each node gets its own Try so a node missing OFCodigo or Principal is
-                    ' skipped without stopping the rest. Failed inserts are also ignored.
+                    ' skipped without stopping the rest. A failed insert returns an error.
                     Try
                         oficinaxusuario = objeto.Attributes("OFCodigo").value
                         principal = objeto.Attributes("Principal").value
@@ -174,7 +174,8 @@ Partial Public Class FRNKatios
                             sSQL = sSQL + "'" + textoSqlSeguro(Tdoc) + "',"
                             sSQL = sSQL + "'" + textoSqlSeguro(Ndoc) + "',"
                             sSQL = sSQL + "'" + textoSqlSeguro(principal) + "')"
-                            If oGSQL.SQL_EjecutaSentencia(sSQL, nNoRegs, sError) = True Then
+                            If oGSQL.SQL_EjecutaSentencia(sSQL, nNoRegs, sError) = False Then
+                                Return oGlobales.ArmarRtaError("10003", nNoRegs & sError)
                             End If
                         End If
                     Catch ex As Exception
@@ -202,7 +203,8 @@ Partial Public Class FRNKatios
                             sSQL = sSQL + "'" + textoSqlSeguro(cargoxusuario) + "',"
                             sSQL = sSQL + "'" + textoSqlSeguro(Tdoc) + "',"
                             sSQL = sSQL + "'" + textoSqlSeguro(Ndoc) + "')"
-                            If oGSQL.SQL_EjecutaSentencia(sSQL, nNoRegs, sError) = True Then
+                            If oGSQL.SQL_EjecutaSentencia(sSQL, nNoRegs, sError) = False Then
+                                Return oGlobales.ArmarRtaError("10003", nNoRegs & sError)
                             End If
                         End If
                     Catch ex As Exception
@@ -211,8 +213,8 @@ Partial Public Class FRNKatios
             End If
         End If
 
-        ' Once the UsuariosSistema statement succeeds, the result is always ERROR 0, even if some
-        ' office or position rows were skipped.
+        ' Unless an office or position insert failed, the result is ERROR 0, even if some office
+        ' or position nodes were skipped for a missing attribute.
         oDatosUsuarioXml.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Return oDatosUsuarioXml
 
@@ -463,8 +465,8 @@ Partial Public Class FRNKatios
             nodoRta1 = oResp.SelectSingleNode("/RESPUESTA/row")
             If Not nodoRta1 Is Nothing Then
                 nCtivoRta = nodoRta1.Attributes("Col0").InnerText
-                ' CInt means Col1 must fit in an Integer even though nTRXRta is Long.
-                nTRXRta = CInt(nodoRta1.Attributes("Col1").InnerText)
+                ' CLng reads Col1 into the Long nTRXRta.
+                nTRXRta = CLng(nodoRta1.Attributes("Col1").InnerText)
             End If
 
         Else
