@@ -74,11 +74,14 @@ Partial Public Class FRNKatios
             sConsulta = " SELECT * "
             sConsulta = sConsulta & " FROM CuentasLinea "
             sConsulta = sConsulta & " where Numero = '" & Replace(sNumero, "'", "''") & "' and Idkatios='" & gsIdKatios & "' for xml Auto "
-            ' Each query resets the error holders, but only the last query's result is checked
-            ' further down.
+            ' Each query resets the error holders, and its result is checked right after it; 1 only
+            ' means no rows, which leaves that part of the summary empty.
             oError = 0
             sMsgError = ""
             lrDtsAux1 = lgSQL.sql_SeleccionRegistros(sConsulta, oError, sMsgError)
+            If oError <> 0 And oError <> 1 Then
+                Return Global_Renamed.ArmarRtaError("10003", oError & sMsgError)
+            End If
 
             'SELECCIONAR LA EXPLICACION DE LAS LETRAS CON RESPECTO A LA VENTA DEL PRESTAMO A ANALIZAR
             sConsulta = " SELECT VXF.IdCuenta as CuentaOrden,VXF.FCompra,VXF.FPPago,VXF.Tasa,VXF.XMil,VXF.FondoR,VXF.TDocF,VXF.NDocF,VXF.ValorNegociacion,VXF.ValorFondoR,VXF.ValorCostos,"
@@ -95,6 +98,9 @@ Partial Public Class FRNKatios
             oError = 0
             sMsgError = ""
             lrDtsAux2 = lgSQL.sql_SeleccionRegistrosXML(sConsulta, oError, sMsgError)
+            If oError <> 0 And oError <> 1 Then
+                Return Global_Renamed.ArmarRtaError("10003", oError & sMsgError)
+            End If
 
             oprestamo = get_OPrestamo(IdPrestamo, tipo:="1")
             If oprestamo Is Nothing = False Then
@@ -109,6 +115,9 @@ Partial Public Class FRNKatios
             oError = 0
             sMsgError = ""
             lrDtsAux3 = lgSQL.sql_SeleccionRegistrosXML(sConsulta, oError, sMsgError)
+            If oError <> 0 And oError <> 1 Then
+                Return Global_Renamed.ArmarRtaError("10003", oError & sMsgError)
+            End If
 
             sConsulta = " SELECT PrestamosSaldos.*  FROM PrstmsSaldos PrestamosSaldos "
             sConsulta = sConsulta & " WHERE PrestamosSaldos.IdPrestamo = '" & IdPrestamo & "' and  PrestamosSaldos.IdKatios='" & gsIdKatios & "'"
@@ -203,7 +212,7 @@ Partial Public Class FRNKatios
         ' Numbers are turned into text with the current culture, so the decimal separator follows
         ' the server's settings. For example, Valor 150.50 with "DB" gives Debito="150.5",
         ' Credito="0" and Valor="150.50".
-        Return "<CATEGORIAS Id=" & Chr(34) & I & Chr(34) & " Operacion=" & Chr(34) & Naturaleza & Chr(34) & " Categoria=" & Chr(34) & IdCuenta & Chr(34) & " Memo=" & Chr(34) & Memo & Chr(34) & " Debito=" & Chr(34) & debito & Chr(34) & " Credito=" & Chr(34) & credito & Chr(34) & " Valor=" & Chr(34) & Valor & Chr(34) & " TDocT=" & Chr(34) & TDocTercero & Chr(34) & " NDocT=" & Chr(34) & NDocTercero & Chr(34) & " IDProducto=" & Chr(34) & IDProducto & Chr(34) & " Clasificacion=" & Chr(34) & sClasificacion & Chr(34) & " CuentaContable=" & Chr(34) & sCuentaContable & Chr(34) & " NombreCuenta=" & Chr(34) & sNombreCuenta & Chr(34) & " ></CATEGORIAS>"
+        Return "<CATEGORIAS Id=" & Chr(34) & I & Chr(34) & " Operacion=" & Chr(34) & System.Security.SecurityElement.Escape(Naturaleza) & Chr(34) & " Categoria=" & Chr(34) & IdCuenta & Chr(34) & " Memo=" & Chr(34) & System.Security.SecurityElement.Escape(Memo) & Chr(34) & " Debito=" & Chr(34) & debito & Chr(34) & " Credito=" & Chr(34) & credito & Chr(34) & " Valor=" & Chr(34) & Valor & Chr(34) & " TDocT=" & Chr(34) & System.Security.SecurityElement.Escape(TDocTercero) & Chr(34) & " NDocT=" & Chr(34) & System.Security.SecurityElement.Escape(NDocTercero) & Chr(34) & " IDProducto=" & Chr(34) & System.Security.SecurityElement.Escape(IDProducto) & Chr(34) & " Clasificacion=" & Chr(34) & System.Security.SecurityElement.Escape(sClasificacion) & Chr(34) & " CuentaContable=" & Chr(34) & System.Security.SecurityElement.Escape(sCuentaContable) & Chr(34) & " NombreCuenta=" & Chr(34) & System.Security.SecurityElement.Escape(sNombreCuenta) & Chr(34) & " ></CATEGORIAS>"
     End Function
 
 End Class
