@@ -32,6 +32,7 @@ Partial Public Class FRNKatios
             sSQL += "WHERE idKatios = '" & idKatios & "'  AND IdEstado <> 'CREADO' "
             sSQL += "FOR XML AUTO, TYPE"
 
+        ElseIf nDoc Is Nothing Then
         ElseIf nDoc.ToUpper = "P" Then
             sSQL = "SELECT * FROM Prstms PR with(nolock)  "
             sSQL += "INNER JOIN TProcesos TP ON TP.Ctivo = PR.IdPrestamo AND TP.IDKatios = PR.IdKatios   "
