@@ -163,6 +163,9 @@ Partial Public Class FRNKatios
 
                                 Dim sql_2 As String = "select Interes, Plazo, ValorCuotaCorriente  from Prstms with(nolock) where IdPrestamo = '" & IdPrestamo & "' FOR XML AUTO, type "
                                 rta_2 = oGSQL.sql_SeleccionRegistrosXML(sql_2, numerror, descerror)
+                                If numerror <> 0 Then
+                                    Return rtaError
+                                End If
 
                                 valorNegociar = rta_2.SelectSingleNode("/RESPUESTA/Prstms/@Interes").InnerText
                                 plazo = rta_2.SelectSingleNode("/RESPUESTA/Prstms/@Plazo").InnerText
@@ -181,7 +184,7 @@ Partial Public Class FRNKatios
                                     Return rtaError
                                 End If
                             Catch ex As Exception
-
+                                Return rtaError
                             End Try
 
 
@@ -229,6 +232,7 @@ Partial Public Class FRNKatios
         '- - - - - - - - - - - -  -- - - -  - - - - - -- - -
         Dim oCuotas As XmlDocument = New XmlDocument
         Dim sCuotas As String = getInfoNotas(oPrestamo)
+        Try
         oCuotas.LoadXml(sCuotas)
 
         Dim nodoCuota As XmlNode
@@ -276,6 +280,10 @@ Partial Public Class FRNKatios
                 Exit For
             End If
         Next
+        Catch ex As Exception
+            numerror = -1
+            descerror = System.Security.SecurityElement.Escape(ex.Message)
+        End Try
 
 
         If numerror = 0 Then
