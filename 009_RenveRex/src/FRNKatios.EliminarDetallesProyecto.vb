@@ -271,6 +271,10 @@ Partial Public Class FRNKatios
 
         For Each Fila As XmlNode In oDatos.SelectNodes("/RESPUESTA/ROW")
             'Construcción del comando
+            If Fila.Attributes("IDPRESTAMO") Is Nothing OrElse Fila.Attributes("CONCEPTO") Is Nothing OrElse Fila.Attributes("OBSERVACIÓN") Is Nothing Then
+                liError = -1
+                Exit For
+            End If
 
             loComando.Parameters.Clear()
             loComando.CommandType = CommandType.StoredProcedure
@@ -281,8 +285,7 @@ Partial Public Class FRNKatios
             oParam.Value = gsIdKatios
             oParam = loComando.Parameters.Add("@IDPRESTAMO", SqlDbType.Decimal)
             ' Each ROW must carry the IDPRESTAMO, CONCEPTO and OBSERVACIÓN attributes. A missing
-            ' one yields Nothing here and the .Value access throws, which nothing in this method
-            ' catches.
+            ' one stops the loop with liError -1, and everything is rolled back.
             oParam.Value = Fila.Attributes("IDPRESTAMO").Value
             oParam = loComando.Parameters.Add("@Ctivo", SqlDbType.VarChar)
             oParam.Value = sCtivo
