@@ -70,7 +70,7 @@ Partial Public Class FRNKatios
             poGSQL.closeConnection()
             ' The description is lError followed directly by sCampo with no separator. For
             ' example, lError 5 with sCampo "abc" gives "5abc".
-            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sCampo & "</DESCRIPCION></RESPUESTA>")
+            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sCampo) & "</DESCRIPCION></RESPUESTA>")
             Return oRet
         End If
 
@@ -127,7 +127,7 @@ Partial Public Class FRNKatios
         Else
             oCmd.Transaction.Rollback()
             poGSQL.closeConnection()
-            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sCampo & "</DESCRIPCION></RESPUESTA>")
+            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sCampo) & "</DESCRIPCION></RESPUESTA>")
             Return oRet
         End If
 
@@ -184,7 +184,7 @@ Partial Public Class FRNKatios
         Else
             oCmd.Transaction.Rollback()
             poGSQL.closeConnection()
-            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sCampo & "</DESCRIPCION></RESPUESTA>")
+            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sCampo) & "</DESCRIPCION></RESPUESTA>")
             Return oRet
         End If
 
@@ -274,7 +274,7 @@ Partial Public Class FRNKatios
                 poGSQL.closeConnection()
             End If
 
-            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
             Return oRet
         End If
     End Function
@@ -387,7 +387,7 @@ Partial Public Class FRNKatios
                 poGSQL.closeConnection()
             End If
 
-            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
             Return oRet
         End If
     End Function
@@ -440,7 +440,7 @@ Partial Public Class FRNKatios
         Else
             oCmd.Transaction.Rollback()
             poGSQL.closeConnection()
-            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sCampo & "</DESCRIPCION></RESPUESTA>")
+            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sCampo) & "</DESCRIPCION></RESPUESTA>")
             Return oRet
         End If
 
@@ -512,7 +512,7 @@ Partial Public Class FRNKatios
         Else
             oCmd.Transaction.Rollback()
             poGSQL.closeConnection()
-            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sCampo & "</DESCRIPCION></RESPUESTA>")
+            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sCampo) & "</DESCRIPCION></RESPUESTA>")
             Return oRet
         End If
 
@@ -585,7 +585,7 @@ Partial Public Class FRNKatios
         Else
             oCmd.Transaction.Rollback()
             poGSQL.closeConnection()
-            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sCampo & "</DESCRIPCION></RESPUESTA>")
+            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sCampo) & "</DESCRIPCION></RESPUESTA>")
             Return oRet
         End If
 
@@ -662,7 +662,7 @@ Partial Public Class FRNKatios
         End If
 
         oParameter = oCmd.Parameters.Add("@SpreadRetenido", SqlDbType.VarChar)
-        If Not ioProyecto.SubEstado Is Nothing Then
+        If Not ioProyecto.SpreadRetenido Is Nothing Then
             oParameter.Value = ioProyecto.SpreadRetenido
         Else
             oParameter.Value = ""
@@ -685,7 +685,7 @@ Partial Public Class FRNKatios
         Else
             oCmd.Transaction.Rollback()
             poGSQL.closeConnection()
-            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sCampo & "</DESCRIPCION></RESPUESTA>")
+            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sCampo) & "</DESCRIPCION></RESPUESTA>")
             Return oRet
         End If
 
@@ -771,7 +771,7 @@ Partial Public Class FRNKatios
         Else
             oCmd.Transaction.Rollback()
             poGSQL.closeConnection()
-            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sCampo & "</DESCRIPCION></RESPUESTA>")
+            oRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sCampo) & "</DESCRIPCION></RESPUESTA>")
             Return oRet
         End If
 
