@@ -29,10 +29,13 @@ Partial Public Class FRNKatios
             Dim lPrstmsActual As New PRSTSM(gsIdKatios, sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, False, True, "", "", "", Nothing, bbValoresVenta, "")
             ' Only loan type PVAR takes the V3 initial schedule; every other type takes V2.
             If lPrstmsActual.IdTipoPrestamo = "PVAR" Then
-                Return lPrstmsActual.getAmortizacionInicialV3()
+                lxResp = lPrstmsActual.getAmortizacionInicialV3()
             Else
-                Return lPrstmsActual.getAmortizacionInicialV2()
+                lxResp = lPrstmsActual.getAmortizacionInicialV2()
             End If
+            lCmd.Transaction.Commit()
+            loGSQL.closeConnection()
+            Return lxResp
         End If
 
     End Function
@@ -57,7 +60,10 @@ Partial Public Class FRNKatios
             Return Nothing
         Else
             Dim lPrstmsActual As New PRSTSM(gsIdKatios, sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, False, True, "", "", "", Nothing, False, "")
-            Return lPrstmsActual.TraerPlanXML(False)
+            lxResp = lPrstmsActual.TraerPlanXML(False)
+            lCmd.Transaction.Commit()
+            loGSQL.closeConnection()
+            Return lxResp
         End If
 
     End Function
@@ -247,6 +253,10 @@ Partial Public Class FRNKatios
                         ' brings back the previous variable plan rather than leaving the loan with
                         ' none.
                         xRespuestaPrestamo = loPrestamo.addAmortizacionVar(xDoc, lCmd, Tablero)
+                        Dim loNodoError As System.Xml.XmlNode = xRespuestaPrestamo.SelectSingleNode("//ERROR")
+                        If Not loNodoError Is Nothing AndAlso Val(loNodoError.InnerText) <> 0 Then
+                            lError = 1
+                        End If
 
                         If lError = 0 Then
                             lCmd.Transaction.Commit()
@@ -409,7 +419,7 @@ Partial Public Class FRNKatios
             ' xParametros starts as Nothing, which string concatenation treats as empty, so the
             ' document holds exactly one NPAGADURIA parameter.
             xParametros &= "<PARAMETROS>"
-            xParametros &= "<PARAMETRO ID='" & "NPAGADURIA" & "'>" & sNPagaduria
+            xParametros &= "<PARAMETRO ID='" & "NPAGADURIA" & "'>" & System.Security.SecurityElement.Escape(sNPagaduria)
             xParametros &= "</PARAMETRO>"
             xParametros &= "</PARAMETROS>"
             xParametrosDatos.LoadXml(xParametros)
@@ -465,6 +475,7 @@ Partial Public Class FRNKatios
 
             ' The same answer is returned whether the transaction was committed or rolled back;
             ' callers read its ERROR node.
+            gSQLf.closeConnection()
             Return xRespuestaNewCtivo
 
         Catch ex As Exception
