@@ -56,13 +56,14 @@ Partial Public Class FRNKatios
 
                 oParameter = oCmdEjecutar.Parameters.Add("@IDPROYECTO", SqlDbType.Decimal)
                 oParameter.Value = sIdProyecto
-                ' Exceptions in this method are caught and not rethrown, so a failed update is not
-                ' reported to the caller.
+                ' The error text of the call, or the message of any exception caught here, is
+                ' returned to the caller.
                 odata.sql_EjecutaSPQuery(oCmdEjecutar, iFilasAfectadas, sError)
+                Return sError
 
             End With
         Catch ex As Exception
-
+            Return ex.Message
         End Try
 
     End Function
@@ -400,53 +401,65 @@ Partial Public Class FRNKatios
                 ' Convert.ToInt32. For example, 3 of 8 gives 37.5, which becomes 38, and 5 of 8
                 ' gives 62.5, which becomes 62. With an empty detail list the loop never runs, so
                 ' there is no division by zero.
-                oProceso.Avance = Convert.ToInt32((iContador / iTotalEventos) * 100)
+                If Not oProceso Is Nothing Then
+                    oProceso.Avance = Convert.ToInt32((iContador / iTotalEventos) * 100)
 
-                updateProceso(oProceso)
+                    updateProceso(oProceso)
+                End If
             Next
-            oProceso.Avance = 100
+            If Not oProceso Is Nothing Then oProceso.Avance = 100
 
             ' One failed loan is enough to end the whole process in ERROR. Each loan's own status
             ' was already written inside the loop.
             If bError = True Then
-                buscarEstadosDestino(oProyEADest, oProyAjustes.Estado, oProyAjustes.EstadoP, "PROC", sEstadoDestinoCod, sEstadoDestinoDes, bCambioEstado)
+                buscarEstadosDestino(oProyEADest, oProyAjustes.Estado, oProyAjustes.EstadoP, "ERPRO", sEstadoDestinoCod, sEstadoDestinoDes, bCambioEstado)
                 If bCambioEstado = False Then
                     Throw New Exception("El estado con acción (ERPRO), con estados Origen: [" & oProyAjustes.EstadoP & " - " & oProyAjustes.Estado & "] a estado Destino [" & sEstadoDestinoCod & " - " & sEstadoDestinoDes & "]")
                 Else
                     Me.cambiarEstadoAjustes(oProyAjustes, sEstadoDestinoCod, sEstadoDestinoDes, "0")
                 End If
-                oProceso.Estado = "ERROR"
-                ' sError begins with ", " because each message is prefixed. For example, two
-                ' failures give ", Error al procesar ajustes crédito X, Error al procesar ajustes
-                ' crédito Y".
-                oProceso.ErrDesc = sError
+                If Not oProceso Is Nothing Then
+                    oProceso.Estado = "ERROR"
+                    ' sError begins with ", " because each message is prefixed. For example, two
+                    ' failures give ", Error al procesar ajustes crédito X, Error al procesar ajustes
+                    ' crédito Y".
+                    oProceso.ErrDesc = sError
+                End If
             Else
-                buscarEstadosDestino(oProyEADest, oProyAjustes.Estado, oProyAjustes.EstadoP, "PROC", sEstadoDestinoCod, sEstadoDestinoDes, bCambioEstado)
+                buscarEstadosDestino(oProyEADest, oProyAjustes.Estado, oProyAjustes.EstadoP, "OKPRO", sEstadoDestinoCod, sEstadoDestinoDes, bCambioEstado)
                 If bCambioEstado = False Then
                     Throw New Exception("El estado con acción (OKPRO), con estados Origen: [" & oProyAjustes.EstadoP & " - " & oProyAjustes.Estado & "] a estado Destino [" & sEstadoDestinoCod & " - " & sEstadoDestinoDes & "]")
                 Else
                     Me.cambiarEstadoAjustes(oProyAjustes, sEstadoDestinoCod, sEstadoDestinoDes, "0")
                 End If
-                oProceso.Estado = "TERMINADO"
+                If Not oProceso Is Nothing Then oProceso.Estado = "TERMINADO"
 
             End If
-            updateProceso(oProceso)
+            If Not oProceso Is Nothing Then updateProceso(oProceso)
 
             we7Trace.GetInstance.escribir(TTrace.TraceInfo, "procesarProyectoAjustes", "Finaliza recorrido de " & oProyAjustes.Detalle.Count & " créditos")
 
         Catch ex As Exception
-            buscarEstadosDestino(oProyEADest, oProyAjustes.EstadoP, oProyAjustes.Estado, "ERPRO", sEstadoDestinoCod, sEstadoDestinoDes, bCambioEstado)
+            buscarEstadosDestino(oProyEADest, oProyAjustes.Estado, oProyAjustes.EstadoP, "ERPRO", sEstadoDestinoCod, sEstadoDestinoDes, bCambioEstado)
             If bCambioEstado = False Then
                 Throw New Exception("El estado con acción (ERPRO), con estados Origen: [" & oProyAjustes.EstadoP & " - " & oProyAjustes.Estado & "] a estado Destino [" & sEstadoDestinoCod & " - " & sEstadoDestinoDes & "]")
             Else
                 Me.cambiarEstadoAjustes(oProyAjustes, sEstadoDestinoCod, sEstadoDestinoDes, "0")
             End If
             we7Trace.GetInstance.escribir(TTrace.TraceInfo, "procesarProyectoAjustes", "Error =" & ex.Message)
-            oProceso.Estado = "ERROR"
-            oProceso.ErrDesc = ex.Message
-            updateProceso(oProceso)
+            bError = True
+            sError = ex.Message
+            If Not oProceso Is Nothing Then
+                oProceso.Estado = "ERROR"
+                oProceso.ErrDesc = ex.Message
+                updateProceso(oProceso)
+            End If
         End Try
         we7Trace.GetInstance.escribir(TTrace.TraceInfo, "procesarProyectoAjustes", "Salio")
+        Dim xRta As New XmlDocument
+        xRta.LoadXml("<RESPUESTA><ERROR>" & If(bError, "1", "0") & "</ERROR><DESCRIPCION/></RESPUESTA>")
+        xRta.SelectSingleNode("RESPUESTA/DESCRIPCION").InnerText = sError
+        Return xRta
     End Function
 
 #End Region
@@ -488,9 +501,9 @@ Partial Public Class FRNKatios
             For Each xEl As XmlNode In xRta.SelectNodes("DETALLES/DETALLE")
                 If Not xEl.Attributes("ACCION") Is Nothing AndAlso Not xEl.Attributes("NOMBRE") Is Nothing AndAlso Not xEl.Attributes("VALOR") Is Nothing Then
                     If xEl.Attributes("ACCION").Value.Trim = "DB" Then
-                        respuesta = respuesta & "<TRX NombreCuenta='" & xEl.Attributes("NOMBRE").Value & "' DB='" & xEl.Attributes("VALOR").Value & "' CR='0'  />"
+                        respuesta = respuesta & "<TRX NombreCuenta='" & System.Security.SecurityElement.Escape(xEl.Attributes("NOMBRE").Value) & "' DB='" & System.Security.SecurityElement.Escape(xEl.Attributes("VALOR").Value) & "' CR='0'  />"
                     Else
-                        respuesta = respuesta & "<TRX NombreCuenta='" & xEl.Attributes("NOMBRE").Value & "' CR='" & xEl.Attributes("VALOR").Value & "' DB='0'  />"
+                        respuesta = respuesta & "<TRX NombreCuenta='" & System.Security.SecurityElement.Escape(xEl.Attributes("NOMBRE").Value) & "' CR='" & System.Security.SecurityElement.Escape(xEl.Attributes("VALOR").Value) & "' DB='0'  />"
 
                     End If
                 End If
@@ -501,7 +514,7 @@ Partial Public Class FRNKatios
             xRespuesta.LoadXml(respuesta)
 
         Catch ex As Exception
-            xRespuesta.LoadXml("</TRXS>")
+            xRespuesta.LoadXml("<TRXS/>")
         End Try
         Return xRespuesta
     End Function
@@ -522,9 +535,9 @@ Partial Public Class FRNKatios
             For Each xEl As XmlNode In xRta.SelectNodes("DETALLES/DETALLE")
                 If Not xEl.Attributes("ACCION") Is Nothing AndAlso Not xEl.Attributes("NOMBRE") Is Nothing AndAlso Not xEl.Attributes("VALOR") Is Nothing Then
                     If xEl.Attributes("ACCION").Value.Trim = "DB" Then
-                        respuesta = respuesta & "<CUENTA NOMBRE='" & xEl.Attributes("NOMBRE").Value & "' VALOR='" & xEl.Attributes("VALOR").Value & "' DEBITO='" & xEl.Attributes("VALOR").Value & "' CREDITO='0'  />"
+                        respuesta = respuesta & "<CUENTA NOMBRE='" & System.Security.SecurityElement.Escape(xEl.Attributes("NOMBRE").Value) & "' VALOR='" & xEl.Attributes("VALOR").Value & "' DEBITO='" & xEl.Attributes("VALOR").Value & "' CREDITO='0'  />"
                     Else
-                        respuesta = respuesta & "<CUENTA NOMBRE='" & xEl.Attributes("NOMBRE").Value & "' VALOR='" & xEl.Attributes("VALOR").Value & "' CREDITO='" & xEl.Attributes("VALOR").Value & "' DEBITO='0'  />"
+                        respuesta = respuesta & "<CUENTA NOMBRE='" & System.Security.SecurityElement.Escape(xEl.Attributes("NOMBRE").Value) & "' VALOR='" & xEl.Attributes("VALOR").Value & "' CREDITO='" & xEl.Attributes("VALOR").Value & "' DEBITO='0'  />"
 
                     End If
                 End If
@@ -536,7 +549,7 @@ Partial Public Class FRNKatios
             xRespuesta.DocumentElement.AppendChild(xRespuesta.ImportNode(xXml.DocumentElement, True))
 
         Catch ex As Exception
-            xXml.LoadXml("</CONTABILIDAD>")
+            xXml.LoadXml("<CONTABILIDAD/>")
         End Try
     End Sub
 

@@ -83,6 +83,18 @@ Public Class ProcesosTests
         oGSQL.closeConnection()
     End Sub
 
+    ' An adjustment's simulated lines become its TRXS and its CONTABILIDAD whatever the account's name.
+    <Fact>
+    Public Sub Ajustes_HomologanLasCuentasConApostrofoOAmpersand()
+        Dim xSimulacion As New XmlDocument
+        xSimulacion.LoadXml("<DETALLES><DETALLE ACCION='DB' NOMBRE=""Seguro D'Angelo &amp; Cia"" VALOR='1500'/></DETALLES>")
+        Dim oKatios As New FRNKatios("DEMO")
+        Dim xTrxs As XmlDocument = oKatios.homologarEstructura(xSimulacion)
+        Assert.Equal("Seguro D'Angelo & Cia", xTrxs.SelectSingleNode("TRXS/TRX[@DB='1500']/@NombreCuenta").Value)
+        oKatios.appendXMLContabilidadCuenta(xSimulacion, xTrxs)
+        Assert.Equal("Seguro D'Angelo & Cia", xTrxs.SelectSingleNode("TRXS/CONTABILIDAD/CUENTA[@DEBITO='1500']/@NOMBRE").Value)
+    End Sub
+
     <Fact>
     Public Sub ValidaCausales_NoDejaPasarAlDesembolsoConUnaCausalActiva()
         Dim oSolicitud As New PrisaDex.Solicitud With {.EstadoA = "RADICACION", .Estado = "DESEMBOLSO",
