@@ -35,7 +35,7 @@ Partial Public Class FRNKatios
                 ' oPago must be supplied whenever bAplicaDoc is True. Its values are concatenated
                 ' into the XML as text, so each one must be something CDate or the numeric
                 ' conversion can read back.
-                sxml = "<RESPUESTA><FECHA>" & oPago._FechaPago & "</FECHA> <VALOR>" & oPago._ValorPago & "</VALOR> <APLICAMORA>" & oPago._AplicaMora & "</APLICAMORA><REFERENCIA>" & oPago._Referencia & "</REFERENCIA></RESPUESTA>"
+                sxml = "<RESPUESTA><FECHA>" & oPago._FechaPago & "</FECHA> <VALOR>" & oPago._ValorPago & "</VALOR> <APLICAMORA>" & oPago._AplicaMora & "</APLICAMORA><REFERENCIA>" & System.Security.SecurityElement.Escape(CStr(oPago._Referencia)) & "</REFERENCIA></RESPUESTA>"
             Else
                 ' The detail builder reads FECHA, VALOR, APLICAMORA and REFERENCIA from this XML.
                 ' All four elements must be present for a row to be added.
@@ -84,6 +84,7 @@ Partial Public Class FRNKatios
                         ' dt and Detalle. If a node lacks ValorCuotaTotal or Ctivo, the exception
                         ' goes to the outer Catch and the remaining nodes are skipped. Rows
                         ' already added stay in dt.
+                        Dim bPrimerCredito As Boolean = True
                         For Each NodoCredito In xmlDocumentoCredito.SelectNodes("//Prstms")
 
                             If NodoCredito.Attributes.GetNamedItem("IdPrestamo") Is Nothing Then
@@ -92,6 +93,13 @@ Partial Public Class FRNKatios
                                 sIdPrestamo = NodoCredito.Attributes.GetNamedItem("IdPrestamo").Value
                                 vlrTotal = NodoCredito.Attributes.GetNamedItem("ValorCuotaTotal").Value
                                 vlrActivo = NodoCredito.Attributes.GetNamedItem("Ctivo").Value
+                                If Not bPrimerCredito Then
+                                    Dim oDetalleAnterior As PrisaDex.ProYPagoDetalle = oProyPagoDetalle
+                                    oProyPagoDetalle = New PrisaDex.ProYPagoDetalle
+                                    oProyPagoDetalle.StatusDetalle = oDetalleAnterior.StatusDetalle
+                                    oProyPagoDetalle.DescripcionStatus = oDetalleAnterior.DescripcionStatus
+                                End If
+                                bPrimerCredito = False
                                 bExiste = cargarBulKCopyDetalleProyectoDR(sxml, oProyPagoDetalle, oProyPago, vlrActivo, vlrTotal, sIdPrestamo, dt)
                             End If
                         Next
@@ -534,7 +542,7 @@ Partial Public Class FRNKatios
         Catch ex As Exception
             ' Any failure while loading, rebuilding or processing returns error 10004 with the
             ' exception message instead of throwing.
-            xResult.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" + ex.Message + "</DESCRIPCION></RESPUESTA>")
+            xResult.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" + System.Security.SecurityElement.Escape(ex.Message) + "</DESCRIPCION></RESPUESTA>")
         End Try
         Return xResult
 

@@ -1,6 +1,7 @@
 ' PrisaDex's account statement (Extracto.crearXMLExtracto), as RenveRex calls it with a loan's
 ' amortization and the journal entries paid against each installment, the portfolio a batch of
-' statements belongs to (FRNKatiosMC.getKASociada) and an export template's zipped document batches.
+' statements belongs to (FRNKatiosMC.getKASociada), an export template's zipped document batches and
+' the rows of a payment project.
 Public Class ExtractoTests
 
     <Fact>
@@ -59,6 +60,21 @@ Public Class ExtractoTests
         Assert.Equal("0", New RenveRex.FRNKatios().CargarPlantillaV3("DOC1", xDatos, 1, xPlantilla.DocumentElement).SelectSingleNode("//ERROR").InnerText)
         Assert.True(IO.File.Exists("DOC/" & sLote & "_002.zip"))
         Assert.False(IO.Directory.Exists("DOC/" & sLote & "_002"))
+    End Sub
+
+    ' adicionarDetalleFor: a payment whose reference holds an ampersand is added like any other.
+    <Fact>
+    Public Sub AdicionarDetalleFor_AgregaElPagoDeReferenciaConAmpersand()
+        Dim dt As New DataTable
+        For Each sColumna As String In {"IdKatios", "Ctivo", "CodCtivo", "IdPrestamo", "Valor", "XMLTrx", "Proyecto", "CantidadTitulos", "FPago", "ValorPago", "Memo", "AplicaMora", "StatusDetalle", "DescripcionStatus", "IdDiario", "Referencia"}
+            dt.Columns.Add(sColumna)
+        Next
+        Dim oProyPago As New PrisaDex.ProyPagos With {.Detalle = New List(Of PrisaDex.ProYPagoDetalle)}
+        Dim oPago As New RenveRex.FRNKatios.ListaPago With {._FechaPago = #1/15/2027#, ._ValorPago = 100000, ._AplicaMora = "TRUE", ._Referencia = "NOMINA P&G"}
+        Dim iOperaciones As Integer
+        Call New RenveRex.FRNKatios().adicionarDetalleFor("1", False, "", " 1500 ", Nothing, Nothing, oProyPago, New PrisaDex.ProYPagoDetalle, iOperaciones, oPago, True, Nothing, dt, False)
+        Assert.Equal(1, iOperaciones)
+        Assert.Equal("NOMINA P&G", dt.Rows(0)("Referencia"))
     End Sub
 
 End Class
