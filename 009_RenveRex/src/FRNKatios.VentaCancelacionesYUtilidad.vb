@@ -90,12 +90,17 @@ Partial Public Class FRNKatios
                     sqlCmdi.Transaction.Commit()
                     rta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>Proceso Exitoso</DESCRIPCION></RESPUESTA>")
                 End If
+            Else
+                sqlCmdi.Transaction.Rollback()
+                rta = New XmlDocument
+                rta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>Proceso Exitoso</DESCRIPCION></RESPUESTA>")
             End If
         Catch e As Exception
             sqlCmdi.Transaction.Rollback()
             rta = New XmlDocument
             rta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & e.Message & "</DESCRIPCION></RESPUESTA>")
         End Try
+        oSQLi.closeConnection()
         Return rta
 
 
@@ -256,9 +261,9 @@ Partial Public Class FRNKatios
             strPlantillas = aoStorage.PathBase & "\Docs\PlantillaDC\"
             ' Both files go to Docs\PlantillaDC under the storage base path, with a timestamp in
             ' the name.
-            oProcesoea.Archivo = strPlantillas & "CANCELACIONES_" & Format(Now, "yyyyMMddhhmmss") + ".xml"
+            oProcesoea.Archivo = strPlantillas & "CANCELACIONES_" & Format(Now, "yyyyMMddHHmmss") + ".xml"
             docLibrazas.Save(oProcesoea.Archivo)
-            doc_Xml.Save(strPlantillas & "CANCELACIONESORIGEN_" & Format(Now, "yyyyMMddhhmmss") + ".xml")
+            doc_Xml.Save(strPlantillas & "CANCELACIONESORIGEN_" & Format(Now, "yyyyMMddHHmmss") + ".xml")
         Catch ex As Exception
             oProcesoea.Estado = "CANCELACIONES ERRADA"
             updateProceso(oProcesoea)
@@ -305,7 +310,7 @@ Partial Public Class FRNKatios
         Dim rta As String
         Dim docRta As XmlDocument = New XmlDocument
         If valor > 0 Then
-            strSQL = "UPDATE VENTADETALLE SET CapitalAlVencimiento='" & CStr(valor) & "' WHERE  IDKATIOS='" & gsIdKatios & "' AND IDPRESTAMO='" & Replace(sIDPrestamo, "'", "''") & "' and FechaVencimiento='" & Format(fechaNueva, "yyyy/MM/dd") & "'"
+            strSQL = "UPDATE VENTADETALLE SET CapitalAlVencimiento='" & valor.ToString(System.Globalization.CultureInfo.InvariantCulture) & "' WHERE  IDKATIOS='" & gsIdKatios & "' AND IDPRESTAMO='" & Replace(sIDPrestamo, "'", "''") & "' and FechaVencimiento='" & Format(fechaNueva, "yyyy/MM/dd") & "'"
         Else
             strSQL = "UPDATE VENTADETALLE SET FechaVencimiento='" & Format(fechaNueva, "yyyy/MM/dd") & "' WHERE IDKATIOS='" & gsIdKatios & "' AND IDPRESTAMO='" & Replace(sIDPrestamo, "'", "''") & "' and FechaVencimiento='" & Format(fechaAnterios, "yyyy/MM/dd") & "'"
         End If
@@ -323,7 +328,7 @@ Partial Public Class FRNKatios
         Dim rta As String
         Dim docRta As XmlDocument = New XmlDocument
         ' Only rows whose FUPago is already set are repriced.
-        strSQL = "UPDATE VENTAXFONDO SET ValorCompra='" & CStr(dValor) & "' WHERE FUPago IS NOT NULL AND IDKATIOS='" & gsIdKatios & "' AND IDPRESTAMO='" & Replace(sIDPrestamo, "'", "''") & "' "
+        strSQL = "UPDATE VENTAXFONDO SET ValorCompra='" & dValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & "' WHERE FUPago IS NOT NULL AND IDKATIOS='" & gsIdKatios & "' AND IDPRESTAMO='" & Replace(sIDPrestamo, "'", "''") & "' "
         oSqlempresa.SQL_EjecutaSentencia(strSQL, lTransccion, strMemMensajeError)
     End Sub
     ''' <summary>
@@ -442,6 +447,7 @@ Partial Public Class FRNKatios
             Return Nothing
         End If
 
+        Try
         odcAjustex = odcAjuste.SelectSingleNode("RESPUESTA/AJUSTE")
         scomando.CommandType = Data.CommandType.StoredProcedure
         scomando.CommandText = "SP_ADDAjusteVenta"
@@ -524,9 +530,15 @@ Partial Public Class FRNKatios
 
                 mensaje = oSqlempresa.sql_EjecutarProcedimientoXTransaccion(scomando, lTransccion, strMemMensajeError)
 
-                scomando.Transaction.Commit()
-                oSqlempresa.closeConnection()
-                docRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+                If lTransccion = 0 Then
+                    scomando.Transaction.Commit()
+                    oSqlempresa.closeConnection()
+                    docRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+                Else
+                    scomando.Transaction.Rollback()
+                    oSqlempresa.closeConnection()
+                    docRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lTransccion & strMemMensajeError & "</DESCRIPCION></RESPUESTA>")
+                End If
             Else
                 scomando.Transaction.Rollback()
                 oSqlempresa.closeConnection()
@@ -538,6 +550,11 @@ Partial Public Class FRNKatios
             docRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lTransccion & strMemMensajeError & "</DESCRIPCION></RESPUESTA>")
 
         End If
+        Catch ex As Exception
+            scomando.Transaction.Rollback()
+            oSqlempresa.closeConnection()
+            Throw
+        End Try
 
         Return docRta
 

@@ -92,4 +92,27 @@ Public Class ServidorTests
         Assert.Equal("Debe Seleccionar una Cuenta Destino y actualizar la transacción", oError.Message)
     End Sub
 
+    ' Sales to funders: an empty payment list answers, a purchase value with decimals is saved
+    ' under a comma culture, and an empty payroll search answers with an error.
+    <Fact>
+    Public Sub VentaDeCartera_PagosVaciosValorDeCompraConComaYBusquedaVacia()
+        Dim oKatios As New FRNKatios("DEMO")
+        Assert.Equal("0", oKatios.procesarPagosF(Nothing, Nothing).SelectSingleNode("//ERROR").InnerText)
+        Assert.Equal("10003", oKatios.get_PagaduriaBusquedaV2("", "DEMO").SelectSingleNode("//ERROR").InnerText)
+
+        Dim oGSQL As New GSQL(gsConexion)
+        Dim sId As String = (DateTime.Now.Ticks Mod 900000000L + 100000000L).ToString()
+        oGSQL.SQL_EjecutaSentencia("INSERT INTO VentaXFondo (IdKatios, Proyecto, IdPrestamo, FUPago) VALUES ('DEMO', 1, " & sId & ", '2024/01/15')")
+        Dim oCultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-CO")
+            oKatios.updateVentaXFondo(sId, 1234.5D)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = oCultura
+        End Try
+        Dim sValor As String = oGSQL.sql_SeleccionValor("SELECT ValorCompra FROM VentaXFondo WHERE IdKatios='DEMO' AND Proyecto=1 AND IdPrestamo=" & sId)
+        oGSQL.SQL_EjecutaSentencia("DELETE FROM VentaXFondo WHERE IdKatios='DEMO' AND Proyecto=1 AND IdPrestamo=" & sId)
+        Assert.Equal(1234.5D, CDec(Val(sValor)))
+    End Sub
+
 End Class
