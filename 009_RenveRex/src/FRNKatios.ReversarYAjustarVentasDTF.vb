@@ -62,6 +62,7 @@ Partial  Public Class FRNKatios
             Return Nothing
         End If
 
+        Try
         ' The delete uses the FechaeLI attribute, while the header update later uses Fecha. These
         ' are separate attributes of the same AJUSTE node.
         Resp = oXml.SelectSingleNode("RESPUESTA/AJUSTE")
@@ -157,9 +158,15 @@ Partial  Public Class FRNKatios
 
                 ' Commit happens only here, after the delete, every detail update and the header
                 ' update have all left idcuenta at 0.
-                oCmd.Transaction.Commit()
-                oGsql.closeConnection()
-                oError.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+                If idcuenta = 0 Then
+                    oCmd.Transaction.Commit()
+                    oGsql.closeConnection()
+                    oError.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+                Else
+                    oCmd.Transaction.Rollback()
+                    oGsql.closeConnection()
+                    oError.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & idcuenta & codProyecto & "</DESCRIPCION></RESPUESTA>")
+                End If
             Else
                 oCmd.Transaction.Rollback()
                 oGsql.closeConnection()
@@ -172,6 +179,11 @@ Partial  Public Class FRNKatios
             oGsql.closeConnection()
             oError.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & idcuenta & codProyecto & "</DESCRIPCION></RESPUESTA>")
         End If
+        Catch ex As Exception
+            oCmd.Transaction.Rollback()
+            oGsql.closeConnection()
+            Throw
+        End Try
 
         Return oError
     End Function
@@ -326,6 +338,8 @@ Partial  Public Class FRNKatios
 
                     If oCmd Is Nothing Then
                         oGsql.closeConnection()
+                        Trace.we7Trace.GetInstance.escribir(KTSConstantes.TraceLevel.Util, "Migracion fallo " & ctivo & "-" & codTrx, "Salio")
+                        Return oData.ArmarRtaError("10003", "Migracion fallo " & ctivo & "-" & codTrx)
                     End If
 
                     ' The number of installments still to register is the loan term minus the
@@ -351,7 +365,7 @@ Partial  Public Class FRNKatios
                 Catch ex As Exception
 
                     If Not oCmd.Transaction Is Nothing Then
-                        oCmd.Transaction.Commit()
+                        oCmd.Transaction.Rollback()
                     End If
 
                     If oCmd.Connection.State = ConnectionState.Open Then
@@ -367,12 +381,14 @@ Partial  Public Class FRNKatios
 
             Next
 
-            If Not oCmd.Transaction Is Nothing Then
-                oCmd.Transaction.Commit()
-            End If
+            If Not oCmd Is Nothing Then
+                If Not oCmd.Transaction Is Nothing Then
+                    oCmd.Transaction.Commit()
+                End If
 
-            If oCmd.Connection.State = ConnectionState.Open Then
-                oCmd.Connection.Close()
+                If oCmd.Connection.State = ConnectionState.Open Then
+                    oCmd.Connection.Close()
+                End If
             End If
 
         Catch ex As Exception
@@ -461,7 +477,7 @@ Partial  Public Class FRNKatios
                             fechaCompra = fecvig.AddMonths(plazo)
                             plazo = plazo + 6
                         End While
-                        plazo = 6
+                        plazo = plazo - 6
                     Else
                         ' Nothing is the minimum Date value, so the later "> fechaAjuste" test
                         ' always holds for a sale that was never adjusted.
@@ -511,6 +527,7 @@ Partial  Public Class FRNKatios
                                 If CDbl(xVtasRet.SelectSingleNode("RESPUESTA/ERROR").InnerText) <> 0 Then
                                     Trace.we7Trace.GetInstance.escribir(KTSConstantes.TraceLevel.Util, "Ajuste Fecha fallio " & ctivo, "Salio")
                                     fechaCompra = Now.AddMonths(6)
+                                    Exit Do
                                 End If
 
                             End If
