@@ -92,7 +92,7 @@ Partial Public Class FRNKatios
         Dim oParam As New SqlParameter
 
         ' Every matching row is set to TERMINADO; EstadoDestino only sets subestado.
-        sSQL = "UPDATE ventaxfondo set estado='TERMINADO',subestado='" & Replace(EstadoDestino, "'", "''") & "', FUPago='" & dFUPago & "' where IdPrestamo='" & Replace(idPrestamo, "'", "''") & "' and IDKatios='" & gsIdKatios & "' and proyecto='" & Replace(proyecto, "'", "''") & "'"
+        sSQL = "UPDATE ventaxfondo set estado='TERMINADO',subestado='" & Replace(EstadoDestino, "'", "''") & "', FUPago='" & dFUPago.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' where IdPrestamo='" & Replace(idPrestamo, "'", "''") & "' and IDKatios='" & gsIdKatios & "' and proyecto='" & Replace(proyecto, "'", "''") & "'"
 
         ejecuta = oSql.SQL_EjecutaSentencia(sSQL, nError, sError)
 
@@ -150,8 +150,8 @@ Partial Public Class FRNKatios
 
             If Not oProceso Is Nothing Then
                 ' Runs only after a successful record, so the count is never zero here. Example: 3
-                ' of 4 records gives 0.75, which Convert.ToInt32 rounds to 1.
-                avance = CType(iContador, Decimal) / CType(cantidadRegistros, Decimal)
+                ' of 4 records gives 75.
+                avance = CType(iContador, Decimal) * 100D / CType(cantidadRegistros, Decimal)
                 oProceso.Avance = Convert.ToInt32(avance)
                 Me.updateProceso(oProceso)
             End If
@@ -204,8 +204,8 @@ Partial Public Class FRNKatios
 
             If Not oProceso Is Nothing Then
                 ' The divisor cannot be zero because this line runs only inside the loop. Example:
-                ' 2 of 5 gives 0.4.
-                avance = CType(iContador, Decimal) / CType(cantidadRegistros, Decimal)
+                ' 2 of 5 gives 40.
+                avance = CType(iContador, Decimal) * 100D / CType(cantidadRegistros, Decimal)
                 oProceso.Avance = Convert.ToInt32(avance)
                 Me.updateProceso(oProceso)
             End If
@@ -233,6 +233,7 @@ Partial Public Class FRNKatios
         transaccion = oSQL.crearTransaccion(nErrorTRX, sErrorTRX)
         If transaccion Is Nothing Then
             oSQL.closeConnection()
+            Throw New Exception(sErrorTRX)
         End If
 
         '****PARAMETROS****
@@ -241,6 +242,7 @@ Partial Public Class FRNKatios
 
         Dim pNode As XmlNode
 
+        Try
         fileExists = aoStorage.existeFisico(xMigracion, xmlStorage)
 
         If fileExists Then
@@ -296,16 +298,35 @@ Partial Public Class FRNKatios
             noError = nErrorTRX
 
             If noError <> 0 Then
+                If Not transaccion.Transaction Is Nothing Then
+                    transaccion.Transaction.Rollback()
+                End If
+                If transaccion.Connection.State = ConnectionState.Open Then
+                    transaccion.Connection.Close()
+                End If
+                xmlRespuesta.LoadXml("<RESPUESTA><ERROR>" & noError & "</ERROR></RESPUESTA>")
+                Dim nodoMensaje As XmlElement = xmlRespuesta.CreateElement("DESCRIPCION")
+                nodoMensaje.InnerText = sErrorTRX
+                xmlRespuesta.DocumentElement.AppendChild(nodoMensaje)
                 Return xmlRespuesta
             End If
             iContador = iContador + 1
 
             If Not oProceso Is Nothing Then
-                avance = CType(iContador, Decimal) / CType(cantidadRegistros, Decimal)
+                avance = CType(iContador, Decimal) * 100D / CType(cantidadRegistros, Decimal)
                 oProceso.Avance = Convert.ToInt32(avance)
                 Me.updateProceso(oProceso)
             End If
         Next
+        Catch ex As Exception
+            If Not transaccion.Transaction Is Nothing Then
+                transaccion.Transaction.Rollback()
+            End If
+            If transaccion.Connection.State = ConnectionState.Open Then
+                transaccion.Connection.Close()
+            End If
+            Throw
+        End Try
 
         ' Commits only when a transaction was attached, so every row is made permanent together at
         ' the end.

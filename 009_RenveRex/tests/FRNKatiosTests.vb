@@ -32,6 +32,25 @@ Public Class FRNKatiosTests
         Assert.Equal("70", xCuota.Attributes("CuotaTotal").Value)
     End Sub
 
+    ' On the demo company: a sale's payment date written under a day-first culture is the same day.
+    <Fact>
+    Public Sub UpdateEstadoVenta_GuardaLaFechaDePagoAunConCulturaDiaMesAnio()
+        Dim oKatios As New FRNKatios("DEMO")
+        Dim oGSQL As New GSQL(oKatios.getEmpresaBDat())
+        Dim sId As String = (DateTime.Now.Ticks Mod 900000000L + 100000000L).ToString()
+        oGSQL.SQL_EjecutaSentencia("INSERT INTO VentaXFondo (IdKatios, Proyecto, IdPrestamo) VALUES ('DEMO', 1, " & sId & ")")
+        Dim oCultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-CO")
+            oKatios.updateEstadoVenta("PAGADA", sId, New Date(2024, 1, 15), "1")
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = oCultura
+        End Try
+        Dim sFUPago As String = oGSQL.sql_SeleccionValor("SELECT FUPago FROM VentaXFondo WHERE IdKatios='DEMO' AND Proyecto=1 AND IdPrestamo=" & sId)
+        oGSQL.SQL_EjecutaSentencia("DELETE FROM VentaXFondo WHERE IdKatios='DEMO' AND Proyecto=1 AND IdPrestamo=" & sId)
+        Assert.Equal(New Date(2024, 1, 15), CDate(sFUPago).Date)
+    End Sub
+
     ' A person from the mobile app whose birth date the database refuses: an error answer, and no
     ' person left behind without its general data.
     <Fact>
