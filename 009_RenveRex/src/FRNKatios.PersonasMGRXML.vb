@@ -24,7 +24,11 @@ Partial Public Class FRNKatios
                "Inicio Migración de: " & NodoDatosGeneral.SelectSingleNode("NDoc").InnerText,
                 "Personas")
         mSqlCmd = mGSQL.crearTransaccion(mRta, mMsg)
-        If mSqlCmd Is Nothing Then : mGSQL.closeConnection() : End If
+        If mSqlCmd Is Nothing Then
+            mGSQL.closeConnection()
+            mXMLProcesa.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>ERROR MIGRACIÓN DE PERSONAS Error al crear la transacción</DESCRIPCION></RESPUESTA>")
+            Return mXMLProcesa
+        End If
         Try
             If NodoDatosGeneral.HasChildNodes Then
                 mSqlCmd.Parameters.Clear()
@@ -698,7 +702,8 @@ Partial Public Class FRNKatios
                                   "Personas")
                             End If
                         Catch ex As Exception
-
+                            mRta = -1
+                            msError = "Error al Grabar los valores Dinámicos"
                         End Try
                         If mRta = 0 And Idkatios = "sfd" Then 'Zona Niveles Dinámicos
                             Try
@@ -708,73 +713,74 @@ Partial Public Class FRNKatios
                                 'ACTIVOS
                                 msCapturas = msCapturas & " <Row "
                                 msCapturas = msCapturas & " IdCaptura='Activo1' "
-                                msCapturas = msCapturas & " Valor='" & NodoDatosGeneral.SelectSingleNode("Valor[1]").InnerText & "' "
-                                msCapturas = msCapturas & " Descripcion='" & NodoDatosGeneral.SelectSingleNode("Descripcion[1]").InnerText & "' "
-                                msCapturas = msCapturas & " Valor2='" & NodoDatosGeneral.SelectSingleNode("Valor2[1]").InnerText & "' "
-                                msCapturas = msCapturas & " Observacion='" & NodoDatosGeneral.SelectSingleNode("Observacion[1]").InnerText & "' "
+                                msCapturas = msCapturas & " Valor='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor[1]").InnerText) & "' "
+                                msCapturas = msCapturas & " Descripcion='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Descripcion[1]").InnerText) & "' "
+                                msCapturas = msCapturas & " Valor2='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor2[1]").InnerText) & "' "
+                                msCapturas = msCapturas & " Observacion='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Observacion[1]").InnerText) & "' "
                                 msCapturas = msCapturas & " />"
 
                                 msCapturas = msCapturas & " <Row "
                                 msCapturas = msCapturas & " IdCaptura='Activo2' "
-                                msCapturas = msCapturas & " Valor='" & NodoDatosGeneral.SelectSingleNode("Valor[2]").InnerText & "' "
-                                msCapturas = msCapturas & " Descripcion='" & NodoDatosGeneral.SelectSingleNode("Descripcion[2]").InnerText & "' "
-                                msCapturas = msCapturas & " Valor2='" & NodoDatosGeneral.SelectSingleNode("Valor2[2]").InnerText & "' "
-                                msCapturas = msCapturas & " Observacion='" & NodoDatosGeneral.SelectSingleNode("Observacion[2]").InnerText & "' "
+                                msCapturas = msCapturas & " Valor='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor[2]").InnerText) & "' "
+                                msCapturas = msCapturas & " Descripcion='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Descripcion[2]").InnerText) & "' "
+                                msCapturas = msCapturas & " Valor2='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor2[2]").InnerText) & "' "
+                                msCapturas = msCapturas & " Observacion='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Observacion[2]").InnerText) & "' "
                                 msCapturas = msCapturas & " />"
 
                                 msCapturas = msCapturas & " <Row "
                                 msCapturas = msCapturas & " IdCaptura='Activo3' "
-                                msCapturas = msCapturas & " Valor='" & NodoDatosGeneral.SelectSingleNode("Valor[3]").InnerText & "' "
-                                msCapturas = msCapturas & " Descripcion='" & NodoDatosGeneral.SelectSingleNode("Descripcion[3]").InnerText & "' "
-                                msCapturas = msCapturas & " Valor2='" & NodoDatosGeneral.SelectSingleNode("Valor2[3]").InnerText & "' "
-                                msCapturas = msCapturas & " Observacion='" & NodoDatosGeneral.SelectSingleNode("Observacion[3]").InnerText & "' "
+                                msCapturas = msCapturas & " Valor='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor[3]").InnerText) & "' "
+                                msCapturas = msCapturas & " Descripcion='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Descripcion[3]").InnerText) & "' "
+                                msCapturas = msCapturas & " Valor2='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor2[3]").InnerText) & "' "
+                                msCapturas = msCapturas & " Observacion='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Observacion[3]").InnerText) & "' "
                                 msCapturas = msCapturas & " />"
 
                                 msCapturas = msCapturas & " <Row "
                                 msCapturas = msCapturas & " IdCaptura='Activo4' "
-                                msCapturas = msCapturas & " Valor='" & NodoDatosGeneral.SelectSingleNode("Valor[4]").InnerText & "' "
-                                msCapturas = msCapturas & " Descripcion='" & NodoDatosGeneral.SelectSingleNode("Descripcion[4]").InnerText & "' "
-                                msCapturas = msCapturas & " Valor2='" & NodoDatosGeneral.SelectSingleNode("Valor2[4]").InnerText & "' "
-                                msCapturas = msCapturas & " Observacion='" & NodoDatosGeneral.SelectSingleNode("Observacion[4]").InnerText & "' "
+                                msCapturas = msCapturas & " Valor='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor[4]").InnerText) & "' "
+                                msCapturas = msCapturas & " Descripcion='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Descripcion[4]").InnerText) & "' "
+                                msCapturas = msCapturas & " Valor2='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor2[4]").InnerText) & "' "
+                                msCapturas = msCapturas & " Observacion='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Observacion[4]").InnerText) & "' "
                                 msCapturas = msCapturas & " />"
 
 
                                 'PASIVOS
                                 msCapturas = msCapturas & " <Row "
                                 msCapturas = msCapturas & " IdCaptura='Pasivo1' "
-                                msCapturas = msCapturas & " Valor='" & NodoDatosGeneral.SelectSingleNode("Valor[5]").InnerText & "' "
-                                msCapturas = msCapturas & " Descripcion='" & NodoDatosGeneral.SelectSingleNode("Descripcion[5]").InnerText & "' "
-                                msCapturas = msCapturas & " Valor2='" & NodoDatosGeneral.SelectSingleNode("Valor2[5]").InnerText & "' "
+                                msCapturas = msCapturas & " Valor='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor[5]").InnerText) & "' "
+                                msCapturas = msCapturas & " Descripcion='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Descripcion[5]").InnerText) & "' "
+                                msCapturas = msCapturas & " Valor2='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor2[5]").InnerText) & "' "
                                 msCapturas = msCapturas & " Observacion='' "
                                 msCapturas = msCapturas & " />"
 
                                 msCapturas = msCapturas & " <Row "
                                 msCapturas = msCapturas & " IdCaptura='Pasivo2' "
-                                msCapturas = msCapturas & " Valor='" & NodoDatosGeneral.SelectSingleNode("Valor[6]").InnerText & "' "
-                                msCapturas = msCapturas & " Descripcion='" & NodoDatosGeneral.SelectSingleNode("Descripcion[6]").InnerText & "' "
-                                msCapturas = msCapturas & " Valor2='" & NodoDatosGeneral.SelectSingleNode("Valor2[6]").InnerText & "' "
+                                msCapturas = msCapturas & " Valor='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor[6]").InnerText) & "' "
+                                msCapturas = msCapturas & " Descripcion='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Descripcion[6]").InnerText) & "' "
+                                msCapturas = msCapturas & " Valor2='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor2[6]").InnerText) & "' "
                                 msCapturas = msCapturas & " Observacion='' "
                                 msCapturas = msCapturas & " />"
 
                                 msCapturas = msCapturas & " <Row "
                                 msCapturas = msCapturas & " IdCaptura='Pasivo3' "
-                                msCapturas = msCapturas & " Valor='" & NodoDatosGeneral.SelectSingleNode("Valor[7]").InnerText & "' "
-                                msCapturas = msCapturas & " Descripcion='" & NodoDatosGeneral.SelectSingleNode("Descripcion[7]").InnerText & "' "
-                                msCapturas = msCapturas & " Valor2='" & NodoDatosGeneral.SelectSingleNode("Valor2[7]").InnerText & "' "
+                                msCapturas = msCapturas & " Valor='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor[7]").InnerText) & "' "
+                                msCapturas = msCapturas & " Descripcion='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Descripcion[7]").InnerText) & "' "
+                                msCapturas = msCapturas & " Valor2='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor2[7]").InnerText) & "' "
                                 msCapturas = msCapturas & " Observacion='' "
                                 msCapturas = msCapturas & " />"
 
                                 msCapturas = msCapturas & " <Row "
                                 msCapturas = msCapturas & " IdCaptura='Pasivo4' "
-                                msCapturas = msCapturas & " Valor='" & NodoDatosGeneral.SelectSingleNode("Valor[8]").InnerText & "' "
-                                msCapturas = msCapturas & " Descripcion='" & NodoDatosGeneral.SelectSingleNode("Descripcion[8]").InnerText & "' "
-                                msCapturas = msCapturas & " Valor2='" & NodoDatosGeneral.SelectSingleNode("Valor2[8]").InnerText & "' "
+                                msCapturas = msCapturas & " Valor='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor[8]").InnerText) & "' "
+                                msCapturas = msCapturas & " Descripcion='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Descripcion[8]").InnerText) & "' "
+                                msCapturas = msCapturas & " Valor2='" & System.Security.SecurityElement.Escape(NodoDatosGeneral.SelectSingleNode("Valor2[8]").InnerText) & "' "
                                 msCapturas = msCapturas & " Observacion='' "
                                 msCapturas = msCapturas & " />"
 
 
                                 msCapturas = msCapturas & "</RESPUESTA>"
                                 pXMLCD.LoadXml(msCapturas)
+                                Dim bOcupacion As Boolean = mXMLPersona.SelectSingleNode("/PERSONA/CONTRATOS") Is Nothing OrElse Not mXMLPersona.SelectSingleNode("/PERSONA/CONTRATOS").HasChildNodes
 
                                 For Each NodoDinamicas As XmlNode In pXMLCD.SelectNodes("/RESPUESTA/Row")
                                     If mRta = 0 Then
@@ -811,7 +817,7 @@ Partial Public Class FRNKatios
                                            "Error al Grabar los valores Dinámicos",
                                            "Personas")
                                     End If
-                                    If mRta = 0 Then
+                                    If mRta = 0 AndAlso bOcupacion Then
                                         mSqlCmd.Parameters.Clear()
                                         mSqlCmd.CommandType = CommandType.StoredProcedure
                                         mSqlCmd.CommandText = "SP_AUOcupacion"
@@ -841,7 +847,8 @@ Partial Public Class FRNKatios
 
                                         Dim mXMLContrato2 As New XmlDocument
                                         mXMLContrato2 = mGSQLc.sql_SeleccionRegistrosXMLExplicitCO(mSqlCmd, mRta, mMsg)
-                                    Else
+                                        bOcupacion = False
+                                    ElseIf mRta <> 0 Then
                                         mRta = -1
                                         msError = "Error al Grabar los valores de PContratos"
                                         we7Trace.GetInstance.escribir(
