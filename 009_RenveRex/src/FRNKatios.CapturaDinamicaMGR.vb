@@ -44,6 +44,8 @@ Partial Public Class FRNKatios
 
         If wTrans Is Nothing Then
             wGsql.closeConnection()
+            resultado_xml.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>ERROR MIGRACIÓN DE ValoresCapturasDinamicas</DESCRIPCION></RESPUESTA>")
+            Return resultado_xml
         End If
         Try
             ' A CAPTURADINAMICA with no children sets wID_Error to -1, which sends it down the
