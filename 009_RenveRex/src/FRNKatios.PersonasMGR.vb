@@ -22,7 +22,12 @@ Partial Public Class FRNKatios
         wNode = wNDom.SelectSingleNode("/PERSONA/GENERALES")
         we7Trace.GetInstance.escribir(1, "Inicio Migración de: " & wNode.SelectSingleNode("NDoc").InnerText, "Personas")
         w_Comando = wSQL.crearTransaccion(wError, wDescrip)
-        If w_Comando Is Nothing Then wSQL.closeConnection()
+        If w_Comando Is Nothing Then
+            wSQL.closeConnection()
+            wResult.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>ERROR MIGRACIÓN DE PERSONAS</DESCRIPCION></RESPUESTA>")
+            we7Trace.GetInstance.escribir(1, "Termino con errores ERROR MIGRACIÓN DE PERSONAS " & wNode.SelectSingleNode("NDoc").InnerText, "Personas")
+            Return wResult
+        End If
         Try
             If wNode.HasChildNodes Then
                 wNDoc = wNode.SelectSingleNode("NDoc").InnerText
@@ -803,6 +808,9 @@ Partial Public Class FRNKatios
                                             we7Trace.GetInstance.escribir(1, "Error al Grabar los valores Dinámicos" & " NDoc:" & wNDoc & " TDOc:" & wTDoc, "Personas")
                                         End If
                                     Catch ex As Exception
+                                        wError = -1
+                                        wMError = "Error al Grabar los valores Dinámicos"
+                                        we7Trace.GetInstance.escribir(1, "Error al Grabar los valores Dinámicos NDoc:" & wNDoc & " TDOc:" & wTDoc & " Error:" & ex.Message, "Personas")
                                     End Try
 
                                     If wError = 0 And Me.Idkatios = "sfd" Then
@@ -812,65 +820,65 @@ Partial Public Class FRNKatios
                                             Dim wDom As New XmlDocument
                                             wXML = wXML & " <Row "
                                             wXML = wXML & " IdCaptura='Activo1' "
-                                            wXML = wXML & " Valor='" & wNode.SelectSingleNode("Valor[1]").InnerText & "' "
-                                            wXML = wXML & " Descripcion='" & wNode.SelectSingleNode("Descripcion[1]").InnerText & "' "
-                                            wXML = wXML & " Valor2='" & wNode.SelectSingleNode("Valor2[1]").InnerText & "' "
-                                            wXML = wXML & " Observacion='" & wNode.SelectSingleNode("Observacion[1]").InnerText & "' "
+                                            wXML = wXML & " Valor='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor[1]").InnerText) & "' "
+                                            wXML = wXML & " Descripcion='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Descripcion[1]").InnerText) & "' "
+                                            wXML = wXML & " Valor2='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor2[1]").InnerText) & "' "
+                                            wXML = wXML & " Observacion='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Observacion[1]").InnerText) & "' "
                                             wXML = wXML & " />"
 
                                             wXML = wXML & " <Row "
                                             wXML = wXML & " IdCaptura='Activo2' "
-                                            wXML = wXML & " Valor='" & wNode.SelectSingleNode("Valor[2]").InnerText & "' "
-                                            wXML = wXML & " Descripcion='" & wNode.SelectSingleNode("Descripcion[2]").InnerText & "' "
-                                            wXML = wXML & " Valor2='" & wNode.SelectSingleNode("Valor2[2]").InnerText & "' "
-                                            wXML = wXML & " Observacion='" & wNode.SelectSingleNode("Observacion[2]").InnerText & "' "
+                                            wXML = wXML & " Valor='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor[2]").InnerText) & "' "
+                                            wXML = wXML & " Descripcion='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Descripcion[2]").InnerText) & "' "
+                                            wXML = wXML & " Valor2='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor2[2]").InnerText) & "' "
+                                            wXML = wXML & " Observacion='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Observacion[2]").InnerText) & "' "
                                             wXML = wXML & " />"
 
                                             wXML = wXML & " <Row "
                                             wXML = wXML & " IdCaptura='Activo3' "
-                                            wXML = wXML & " Valor='" & wNode.SelectSingleNode("Valor[3]").InnerText & "' "
-                                            wXML = wXML & " Descripcion='" & wNode.SelectSingleNode("Descripcion[3]").InnerText & "' "
-                                            wXML = wXML & " Valor2='" & wNode.SelectSingleNode("Valor2[3]").InnerText & "' "
-                                            wXML = wXML & " Observacion='" & wNode.SelectSingleNode("Observacion[3]").InnerText & "' "
+                                            wXML = wXML & " Valor='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor[3]").InnerText) & "' "
+                                            wXML = wXML & " Descripcion='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Descripcion[3]").InnerText) & "' "
+                                            wXML = wXML & " Valor2='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor2[3]").InnerText) & "' "
+                                            wXML = wXML & " Observacion='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Observacion[3]").InnerText) & "' "
                                             wXML = wXML & " />"
 
                                             wXML = wXML & " <Row "
                                             wXML = wXML & " IdCaptura='Activo4' "
-                                            wXML = wXML & " Valor='" & wNode.SelectSingleNode("Valor[4]").InnerText & "' "
-                                            wXML = wXML & " Descripcion='" & wNode.SelectSingleNode("Descripcion[4]").InnerText & "' "
-                                            wXML = wXML & " Valor2='" & wNode.SelectSingleNode("Valor2[4]").InnerText & "' "
-                                            wXML = wXML & " Observacion='" & wNode.SelectSingleNode("Observacion[4]").InnerText & "' "
+                                            wXML = wXML & " Valor='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor[4]").InnerText) & "' "
+                                            wXML = wXML & " Descripcion='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Descripcion[4]").InnerText) & "' "
+                                            wXML = wXML & " Valor2='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor2[4]").InnerText) & "' "
+                                            wXML = wXML & " Observacion='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Observacion[4]").InnerText) & "' "
                                             wXML = wXML & " />"
 
                                             wXML = wXML & " <Row "
                                             wXML = wXML & " IdCaptura='Pasivo1' "
-                                            wXML = wXML & " Valor='" & wNode.SelectSingleNode("Valor[5]").InnerText & "' "
-                                            wXML = wXML & " Descripcion='" & wNode.SelectSingleNode("Descripcion[5]").InnerText & "' "
-                                            wXML = wXML & " Valor2='" & wNode.SelectSingleNode("Valor2[5]").InnerText & "' "
+                                            wXML = wXML & " Valor='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor[5]").InnerText) & "' "
+                                            wXML = wXML & " Descripcion='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Descripcion[5]").InnerText) & "' "
+                                            wXML = wXML & " Valor2='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor2[5]").InnerText) & "' "
                                             wXML = wXML & " Observacion='' "
                                             wXML = wXML & " />"
 
                                             wXML = wXML & " <Row "
                                             wXML = wXML & " IdCaptura='Pasivo2' "
-                                            wXML = wXML & " Valor='" & wNode.SelectSingleNode("Valor[6]").InnerText & "' "
-                                            wXML = wXML & " Descripcion='" & wNode.SelectSingleNode("Descripcion[6]").InnerText & "' "
-                                            wXML = wXML & " Valor2='" & wNode.SelectSingleNode("Valor2[6]").InnerText & "' "
+                                            wXML = wXML & " Valor='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor[6]").InnerText) & "' "
+                                            wXML = wXML & " Descripcion='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Descripcion[6]").InnerText) & "' "
+                                            wXML = wXML & " Valor2='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor2[6]").InnerText) & "' "
                                             wXML = wXML & " Observacion='' "
                                             wXML = wXML & " />"
 
                                             wXML = wXML & " <Row "
                                             wXML = wXML & " IdCaptura='Pasivo3' "
-                                            wXML = wXML & " Valor='" & wNode.SelectSingleNode("Valor[7]").InnerText & "' "
-                                            wXML = wXML & " Descripcion='" & wNode.SelectSingleNode("Descripcion[7]").InnerText & "' "
-                                            wXML = wXML & " Valor2='" & wNode.SelectSingleNode("Valor2[7]").InnerText & "' "
+                                            wXML = wXML & " Valor='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor[7]").InnerText) & "' "
+                                            wXML = wXML & " Descripcion='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Descripcion[7]").InnerText) & "' "
+                                            wXML = wXML & " Valor2='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor2[7]").InnerText) & "' "
                                             wXML = wXML & " Observacion='' "
                                             wXML = wXML & " />"
 
                                             wXML = wXML & " <Row "
                                             wXML = wXML & " IdCaptura='Pasivo4' "
-                                            wXML = wXML & " Valor='" & wNode.SelectSingleNode("Valor[8]").InnerText & "' "
-                                            wXML = wXML & " Descripcion='" & wNode.SelectSingleNode("Descripcion[8]").InnerText & "' "
-                                            wXML = wXML & " Valor2='" & wNode.SelectSingleNode("Valor2[8]").InnerText & "' "
+                                            wXML = wXML & " Valor='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor[8]").InnerText) & "' "
+                                            wXML = wXML & " Descripcion='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Descripcion[8]").InnerText) & "' "
+                                            wXML = wXML & " Valor2='" & System.Security.SecurityElement.Escape(wNode.SelectSingleNode("Valor2[8]").InnerText) & "' "
                                             wXML = wXML & " Observacion='' "
                                             wXML = wXML & " />"
 
@@ -907,7 +915,7 @@ Partial Public Class FRNKatios
                                                     wMError = "Error al Grabar los valores Dinámicos"
                                                     we7Trace.GetInstance.escribir(1, "Error al Grabar los valores Dinámicos" & " NDoc:" & wNDoc & " TDOc:" & wTDoc, "Personas")
                                                 End If
-                                                If wError = 0 Then
+                                                If wError = 0 AndAlso wNDom.SelectSingleNode("/PERSONA/OCUPACION") Is Nothing Then
                                                     w_Comando.Parameters.Clear()
                                                     w_Comando.CommandType = CommandType.StoredProcedure
                                                     w_Comando.CommandText = "SP_AUOcupacion"
@@ -935,7 +943,7 @@ Partial Public Class FRNKatios
                                                     wParam.Value = wNode.SelectSingleNode("NivelEducacion").InnerText
                                                     Dim wDOMO As New XmlDocument
                                                     wDOMO = wSQL1.sql_SeleccionRegistrosXMLExplicitCO(w_Comando, wError, wDescrip)
-                                                Else
+                                                ElseIf Not wError = 0 Then
                                                     wError = -1
                                                     wMError = "Error al Grabar los valores de PContratos"
                                                     we7Trace.GetInstance.escribir(1, "Error al Grabar los valores de PContratos" & " NDoc:" & wNDoc & " TDOc:" & wTDoc, "Personas")
