@@ -370,10 +370,6 @@ Partial Public Class ABCuotas : Implements MetodPago
                                 ' payment date. A due day of 10 gives the 10th of the payment
                                 ' month for a payment on the 20th, and the 10th of the previous
                                 ' month for a payment on the 5th.
-                                Dim sFechaCuotaTmp As String = CLng(Format(dFechaCuota, "yyyyMMdd"))
-                                sDiaCorte = sFechaCuotaTmp.Substring(sFechaCuotaTmp.Length - 2)
-                                Dim sFechaPagoTmp As String = CLng(Format(dFPG, "yyyyMM"))
-                                sFechaCuotaTmp = sFechaPagoTmp & sDiaCorte
                                 Dim iMesesCuota As Integer = CInt(DateDiff(DateInterval.Month, dFechaCuota, dFPG))
                                 Dim dtCorteAuxc As Date = dFechaCuota.Date.AddMonths(iMesesCuota)
                                 If DateDiff(DateInterval.Day, dFPG, dtCorteAuxc) < 0 Then iMesesCuota += 1

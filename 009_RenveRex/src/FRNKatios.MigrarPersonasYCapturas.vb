@@ -301,9 +301,7 @@ Partial Public Class FRNKatios
                 If Not transaccion.Transaction Is Nothing Then
                     transaccion.Transaction.Rollback()
                 End If
-                If transaccion.Connection.State = ConnectionState.Open Then
-                    transaccion.Connection.Close()
-                End If
+                oSQL.closeConnection()
                 xmlRespuesta.LoadXml("<RESPUESTA><ERROR>" & noError & "</ERROR></RESPUESTA>")
                 Dim nodoMensaje As XmlElement = xmlRespuesta.CreateElement("DESCRIPCION")
                 nodoMensaje.InnerText = sErrorTRX
@@ -322,9 +320,7 @@ Partial Public Class FRNKatios
             If Not transaccion.Transaction Is Nothing Then
                 transaccion.Transaction.Rollback()
             End If
-            If transaccion.Connection.State = ConnectionState.Open Then
-                transaccion.Connection.Close()
-            End If
+            oSQL.closeConnection()
             Throw
         End Try
 

@@ -373,13 +373,7 @@ Partial Public Class FRNKatios
 
 
         Catch ex As Exception
-            If xlApp IsNot Nothing Then
-                Try
-                    xlApp.DisplayAlerts = False
-                    xlApp.Quit()
-                Catch
-                End Try
-            End If
+            cerrarExcel(xlApp)
             Return False
         End Try
 
@@ -454,17 +448,24 @@ Partial Public Class FRNKatios
 
 
         Catch ex As Exception
-            If xlApp IsNot Nothing Then
-                Try
-                    xlApp.DisplayAlerts = False
-                    xlApp.Quit()
-                Catch
-                End Try
-            End If
+            cerrarExcel(xlApp)
             Return False
         End Try
 
     End Function
+
+    ''' <summary>
+    ''' Quits an Excel left running by a failure, without asking to save. A failure to quit is
+    ''' ignored.
+    ''' </summary>
+    Private Sub cerrarExcel(ByVal objApp As Microsoft.Office.Interop.Excel.Application)
+        If objApp Is Nothing Then Return
+        Try
+            objApp.DisplayAlerts = False
+            objApp.Quit()
+        Catch
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Clears Estado on every ContaDetalle row whose Estado equals the project id. Quotes are

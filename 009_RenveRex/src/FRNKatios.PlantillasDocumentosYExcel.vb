@@ -325,14 +325,8 @@ Partial Public Class FRNKatios
             Return Resultado
 
         Catch ex As Exception
-            If objApp IsNot Nothing Then
-                Try
-                    objApp.DisplayAlerts = False
-                    objApp.Quit()
-                Catch
-                End Try
-                If System.Runtime.InteropServices.Marshal.IsComObject(objApp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objApp)
-            End If
+            cerrarExcel(objApp)
+            If objApp IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(objApp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objApp)
             ' If the failure happens before Archivo is set, the list holds only a space.
             Resultado.LoadXml("<RESPUESTA><ERROR>1</ERROR><LISTA> " + Archivo + "</LISTA></RESPUESTA>")
             Return Resultado
