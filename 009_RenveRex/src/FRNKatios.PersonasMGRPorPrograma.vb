@@ -58,6 +58,8 @@ Partial Public Class FRNKatios
         cmd = gsql.crearTransaccion(lError, lDescError)
         If cmd Is Nothing Then
             gsql.closeConnection()
+            xRespuesta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>ERROR MIGRACIÓN DE PERSONAS</DESCRIPCION></RESPUESTA>")
+            Return xRespuesta
         End If
 
         'Grabacion Tabla Personas de La información General del Inicial - - - APDATE
@@ -825,17 +827,16 @@ Partial Public Class FRNKatios
                             Me.captDinamicas(elementos, xmlDoc)
 
                             Dim xReplace As New XmlDocument
-                            ' Any exception from here to the end of this Try is caught with no
-                            ' action. That includes a missing PERNombres in GENERALES or a missing
-                            ' ERROR node in the reply. lError was 0 on entry, so it stays 0 and
-                            ' the table block below still runs. This call receives gsIdKatios, not
+                            ' Any exception from here to the end of this Try is caught below and
+                            ' fails the migration. That includes a missing PERNombres in GENERALES
+                            ' or a missing ERROR node in the reply. This call receives gsIdKatios, not
                             ' Idkatios, and is not given cmd.
                             xReplace = Me.local_ActCDinamicas(gsIdKatios, xPersonaGeneral.SelectSingleNode("TDoc").InnerText, xPersonaGeneral.SelectSingleNode("NDoc").InnerText,
                                                               xmlDoc.OuterXml, Nothing, xPersonaGeneral.SelectSingleNode("PERNombres").InnerText, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                             ' The ERROR text is compared with the number 0, so VB converts it to a
                             ' number. "0" counts as success and any other number fails.
-                            ' Non-numeric text throws into the empty catch and leaves lError at 0.
+                            ' Non-numeric text throws into the catch, which fails the migration.
                             If xReplace.DocumentElement.SelectSingleNode("ERROR").InnerText = 0 Then
                                 lError = 0
                             Else
@@ -844,11 +845,12 @@ Partial Public Class FRNKatios
                                 Trace.we7Trace.GetInstance.escribir(1, "Error al Grabar los valores Dinámicos", "Personas")
                             End If
                         Catch ex As Exception
-
+                            lError = -1
+                            sErrDescr = "Error al Grabar los valores Dinámicos"
+                            Trace.we7Trace.GetInstance.escribir(1, "Error al Grabar los valores Dinámicos", "Personas")
                         End Try
 
-                        ' This block is also reached with lError 0 when the previous Try swallowed
-                        ' an exception.
+                        ' This block runs only while lError is still 0.
                         If lError = 0 And Idkatios = "sfd" Then
 
                             Try
@@ -858,84 +860,81 @@ Partial Public Class FRNKatios
 
                                 strXML += " <Row "
                                 strXML += " IdCaptura='Activo1' "
-                                strXML += " Valor='" & xPersonaGeneral.SelectSingleNode("Valor[1]").InnerText & "' "
-                                strXML += " Descripcion='" & xPersonaGeneral.SelectSingleNode("Descripcion[1]").InnerText & "' "
-                                strXML += " Valor2='" & xPersonaGeneral.SelectSingleNode("Valor2[1]").InnerText & "' "
-                                strXML += " Observacion='" & xPersonaGeneral.SelectSingleNode("Observacion[1]").InnerText & "' "
+                                strXML += " Valor='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor[1]").InnerText) & "' "
+                                strXML += " Descripcion='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Descripcion[1]").InnerText) & "' "
+                                strXML += " Valor2='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor2[1]").InnerText) & "' "
+                                strXML += " Observacion='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Observacion[1]").InnerText) & "' "
                                 strXML += " />"
 
 
 
                                 strXML += " <Row "
                                 strXML += " IdCaptura='Activo2' "
-                                strXML += " Valor='" & xPersonaGeneral.SelectSingleNode("Valor[2]").InnerText & "' "
-                                strXML += " Descripcion='" & xPersonaGeneral.SelectSingleNode("Descripcion[2]").InnerText & "' "
-                                strXML += " Valor2='" & xPersonaGeneral.SelectSingleNode("Valor2[2]").InnerText & "' "
-                                strXML += " Observacion='" & xPersonaGeneral.SelectSingleNode("Observacion[2]").InnerText & "' "
+                                strXML += " Valor='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor[2]").InnerText) & "' "
+                                strXML += " Descripcion='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Descripcion[2]").InnerText) & "' "
+                                strXML += " Valor2='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor2[2]").InnerText) & "' "
+                                strXML += " Observacion='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Observacion[2]").InnerText) & "' "
                                 strXML += " />"
 
 
                                 strXML += " <Row "
                                 strXML += " IdCaptura='Activo3' "
-                                strXML += " Valor='" & xPersonaGeneral.SelectSingleNode("Valor[3]").InnerText & "' "
-                                strXML += " Descripcion='" & xPersonaGeneral.SelectSingleNode("Descripcion[3]").InnerText & "' "
-                                strXML += " Valor2='" & xPersonaGeneral.SelectSingleNode("Valor2[3]").InnerText & "' "
-                                strXML += " Observacion='" & xPersonaGeneral.SelectSingleNode("Observacion[3]").InnerText & "' "
+                                strXML += " Valor='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor[3]").InnerText) & "' "
+                                strXML += " Descripcion='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Descripcion[3]").InnerText) & "' "
+                                strXML += " Valor2='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor2[3]").InnerText) & "' "
+                                strXML += " Observacion='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Observacion[3]").InnerText) & "' "
                                 strXML += " />"
 
 
                                 strXML += " <Row "
                                 strXML += " IdCaptura='Activo4' "
-                                strXML += " Valor='" & xPersonaGeneral.SelectSingleNode("Valor[4]").InnerText & "' "
-                                strXML += " Descripcion='" & xPersonaGeneral.SelectSingleNode("Descripcion[4]").InnerText & "' "
-                                strXML += " Valor2='" & xPersonaGeneral.SelectSingleNode("Valor2[4]").InnerText & "' "
-                                strXML += " Observacion='" & xPersonaGeneral.SelectSingleNode("Observacion[4]").InnerText & "' "
+                                strXML += " Valor='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor[4]").InnerText) & "' "
+                                strXML += " Descripcion='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Descripcion[4]").InnerText) & "' "
+                                strXML += " Valor2='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor2[4]").InnerText) & "' "
+                                strXML += " Observacion='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Observacion[4]").InnerText) & "' "
                                 strXML += " />"
 
 
                                 strXML += " <Row "
                                 strXML += " IdCaptura='Pasivo1' "
-                                strXML += " Valor='" & xPersonaGeneral.SelectSingleNode("Valor[5]").InnerText & "' "
-                                strXML += " Descripcion='" & xPersonaGeneral.SelectSingleNode("Descripcion[5]").InnerText & "' "
-                                strXML += " Valor2='" & xPersonaGeneral.SelectSingleNode("Valor2[5]").InnerText & "' "
+                                strXML += " Valor='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor[5]").InnerText) & "' "
+                                strXML += " Descripcion='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Descripcion[5]").InnerText) & "' "
+                                strXML += " Valor2='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor2[5]").InnerText) & "' "
                                 strXML += " Observacion='' "
                                 strXML += " />"
 
 
                                 strXML += " <Row "
                                 strXML += " IdCaptura='Pasivo2' "
-                                strXML += " Valor='" & xPersonaGeneral.SelectSingleNode("Valor[6]").InnerText & "' "
-                                strXML += " Descripcion='" & xPersonaGeneral.SelectSingleNode("Descripcion[6]").InnerText & "' "
-                                strXML += " Valor2='" & xPersonaGeneral.SelectSingleNode("Valor2[6]").InnerText & "' "
+                                strXML += " Valor='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor[6]").InnerText) & "' "
+                                strXML += " Descripcion='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Descripcion[6]").InnerText) & "' "
+                                strXML += " Valor2='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor2[6]").InnerText) & "' "
                                 strXML += " Observacion='' "
                                 strXML += " />"
 
 
                                 strXML += " <Row "
                                 strXML += " IdCaptura='Pasivo3' "
-                                strXML += " Valor='" & xPersonaGeneral.SelectSingleNode("Valor[7]").InnerText & "' "
-                                strXML += " Descripcion='" & xPersonaGeneral.SelectSingleNode("Descripcion[7]").InnerText & "' "
-                                strXML += " Valor2='" & xPersonaGeneral.SelectSingleNode("Valor2[7]").InnerText & "' "
+                                strXML += " Valor='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor[7]").InnerText) & "' "
+                                strXML += " Descripcion='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Descripcion[7]").InnerText) & "' "
+                                strXML += " Valor2='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor2[7]").InnerText) & "' "
                                 strXML += " Observacion='' "
                                 strXML += " />"
 
 
                                 strXML += " <Row "
                                 strXML += " IdCaptura='Pasivo4' "
-                                strXML += " Valor='" & xPersonaGeneral.SelectSingleNode("Valor[8]").InnerText & "' "
-                                strXML += " Descripcion='" & xPersonaGeneral.SelectSingleNode("Descripcion[8]").InnerText & "' "
-                                strXML += " Valor2='" & xPersonaGeneral.SelectSingleNode("Valor2[8]").InnerText & "' "
+                                strXML += " Valor='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor[8]").InnerText) & "' "
+                                strXML += " Descripcion='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Descripcion[8]").InnerText) & "' "
+                                strXML += " Valor2='" & System.Security.SecurityElement.Escape(xPersonaGeneral.SelectSingleNode("Valor2[8]").InnerText) & "' "
                                 strXML += " Observacion='' "
                                 strXML += " />"
 
                                 strXML += "</RESPUESTA>"
 
 
-                                ' The values are pasted between single quotes without escaping. A
-                                ' text containing an apostrophe, "<" or "&" (for example a
-                                ' Descripcion of "d'Ana") makes LoadXml throw, and the catch then
-                                ' fails the migration. With plain text this always yields exactly
-                                ' eight Row elements.
+                                ' The values are escaped before being placed between single
+                                ' quotes, so this always yields exactly eight Row elements.
                                 xRptaxmlCDinamicas.LoadXml(strXML)
                                 For Each elmNode As XmlNode In xRptaxmlCDinamicas.SelectNodes("/RESPUESTA/Row")
                                     ' Once a row sets lError, every remaining row goes to the else
