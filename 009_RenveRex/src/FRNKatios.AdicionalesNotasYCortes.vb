@@ -218,7 +218,7 @@ Partial Public Class FRNKatios
                             Next
                         End If
                     Catch ex As Exception
-
+                        Throw
                     End Try
 
                     Try
@@ -352,7 +352,7 @@ Partial Public Class FRNKatios
                             ' 1000 * (1 - 1.01^-12) / 0.01, which rounds to 11255. Pv returns a
                             ' negative amount for a positive payment, so it is negated. The
                             ' instalment is rounded to whole units first.
-                            Dim capitalVenc As Double = Math.Round(Pv(prst.Interes / 100, PLAZO - iCont + 1, 0, Math.Round(CType(vlrCuotaActual, Double), 0), DueDate.EndOfPeriod) * -1, 0)
+                            Dim capitalVenc As Double = Math.Round(Pv(prst.Interes / 100, PLAZO - iCont + 1, Math.Round(CType(vlrCuotaActual, Double), 0), 0, DueDate.EndOfPeriod) * -1, 0)
                             rta = rta & "<capitalVenc>" & capitalVenc & "</capitalVenc>"
                             rta = rta & "</Cuota>"
                         End If
