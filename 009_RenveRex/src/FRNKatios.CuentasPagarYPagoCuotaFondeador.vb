@@ -329,21 +329,24 @@ Partial Public Class FRNKatios
 
 
             oCmdEjecutar.CommandText = "UPDATE VentaXFondo SET CPagadas = ISNULL(CPagadas,0) - 1 WHERE Proyecto = @Proyecto AND IdPrestamo= @IdPrestamo AND IdKatios = @IdKatios"
-            oCmdEjecutar.Parameters.Add("@Proyecto", SqlDbType.VarChar).Value = If(isProyecto, String.Empty)
-            oCmdEjecutar.Parameters.Add("@IdPrestamo", SqlDbType.VarChar).Value = If(isIdPrestamo, String.Empty)
-            oCmdEjecutar.Parameters.Add("@IdKatios", SqlDbType.VarChar).Value = If(gsIdKatios, String.Empty)
-            If Not loGsql.SQL_EjecutaSentencia(oCmdEjecutar.CommandText, oCmdEjecutar, liSQLError, lsSQLErrorDesc) = True Then
+            oCmdEjecutar.Parameters.Add("@Proyecto", SqlDbType.VarChar, 50).Value = If(isProyecto, String.Empty)
+            oCmdEjecutar.Parameters.Add("@IdPrestamo", SqlDbType.VarChar, 50).Value = If(isIdPrestamo, String.Empty)
+            oCmdEjecutar.Parameters.Add("@IdKatios", SqlDbType.VarChar, 50).Value = If(gsIdKatios, String.Empty)
+            If Not loGsql.SQL_EjecutaSentencia(oCmdEjecutar, liSQLError, lsSQLErrorDesc) = True Then
                 Dim loXmlDocRes As New Xml.XmlDocument
                 loXmlDocRes.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>ERROR MODIFICANDO REGISTROS</DESCRIPCION></RESPUESTA>")
                 Return loXmlDocRes
             Else
                 Dim loXmlDocRes As New Xml.XmlDocument
                 loXmlDocRes.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+                Return loXmlDocRes
             End If
 
 
         Catch ex As Exception
-
+            Dim loXmlDocErr As New Xml.XmlDocument
+            loXmlDocErr.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>ERROR MODIFICANDO REGISTROS</DESCRIPCION></RESPUESTA>")
+            Return loXmlDocErr
         End Try
     End Function
 
@@ -370,21 +373,24 @@ Partial Public Class FRNKatios
 
 
             oCmdEjecutar.CommandText = "UPDATE VentaXFondo SET CPagadas = ISNULL(CPagadas,0) + 1 WHERE Proyecto = @Proyecto AND IdPrestamo= @IdPrestamo AND IdKatios = @IdKatios"
-            oCmdEjecutar.Parameters.Add("@Proyecto", SqlDbType.VarChar).Value = If(isProyecto, String.Empty)
-            oCmdEjecutar.Parameters.Add("@IdPrestamo", SqlDbType.VarChar).Value = If(isIdPrestamo, String.Empty)
-            oCmdEjecutar.Parameters.Add("@IdKatios", SqlDbType.VarChar).Value = If(gsIdKatios, String.Empty)
-            If Not loGsql.SQL_EjecutaSentencia(oCmdEjecutar.CommandText, oCmdEjecutar, liSQLError, lsSQLErrorDesc) = True Then
+            oCmdEjecutar.Parameters.Add("@Proyecto", SqlDbType.VarChar, 50).Value = If(isProyecto, String.Empty)
+            oCmdEjecutar.Parameters.Add("@IdPrestamo", SqlDbType.VarChar, 50).Value = If(isIdPrestamo, String.Empty)
+            oCmdEjecutar.Parameters.Add("@IdKatios", SqlDbType.VarChar, 50).Value = If(gsIdKatios, String.Empty)
+            If Not loGsql.SQL_EjecutaSentencia(oCmdEjecutar, liSQLError, lsSQLErrorDesc) = True Then
                 Dim loXmlDocRes As New Xml.XmlDocument
                 loXmlDocRes.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>ERROR MODIFICANDO REGISTROS</DESCRIPCION></RESPUESTA>")
                 Return loXmlDocRes
             Else
                 Dim loXmlDocRes As New Xml.XmlDocument
                 loXmlDocRes.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+                Return loXmlDocRes
             End If
 
 
         Catch ex As Exception
-
+            Dim loXmlDocErr As New Xml.XmlDocument
+            loXmlDocErr.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>ERROR MODIFICANDO REGISTROS</DESCRIPCION></RESPUESTA>")
+            Return loXmlDocErr
         End Try
     End Function
 
@@ -555,7 +561,7 @@ Partial Public Class FRNKatios
 
             ' TRX, TIPO and METODO must all match. No match throws, and the catch rolls back.
             If Not loOTrx.SelectSingleNode("/TRXS/TRX[@TRX='PAGOCUOTAFONDEADOR' and @TIPO='" & lcTipoContabilidad & "' and  @METODO='" & lsMetodoContabilidad & "']") Is Nothing Then
-                loOTrx.LoadXml(loOTrx.SelectSingleNode("/TRXS/TRX[@TRX='PAGOCUOTAFONDEADOR' and  @METODO='" & lsMetodoContabilidad & "']").OuterXml)
+                loOTrx.LoadXml(loOTrx.SelectSingleNode("/TRXS/TRX[@TRX='PAGOCUOTAFONDEADOR' and @TIPO='" & lcTipoContabilidad & "' and  @METODO='" & lsMetodoContabilidad & "']").OuterXml)
             Else
                 Throw New Exception("Error no existe transaccion configurada para CUENTA: " + lcCuenta + " TIPO: " + lcTipoContabilidad + " METODO: " + lsMetodoContabilidad + "")
             End If
@@ -625,6 +631,9 @@ Partial Public Class FRNKatios
                     If Not lsIdProyecto.Trim.Equals(String.Empty) Then
                         'Actualizar fondeador 
                         loResVentaFondeador = updateCuotaVentaXFondo(lsIdProyecto, lsIdPrestamo, loCmd)
+                        If loResVentaFondeador Is Nothing OrElse loResVentaFondeador.SelectSingleNode("RESPUESTA/ERROR") Is Nothing OrElse loResVentaFondeador.SelectSingleNode("RESPUESTA/ERROR").InnerText.Trim <> "0" Then
+                            Throw New Exception("Error actualizando cuotas pagadas del fondeador")
+                        End If
                         insertarCuentaOrden(lsIdProyecto, lsIdPrestamo, loCmd, loResDesembolso)
                     End If
                 End If
@@ -690,8 +699,12 @@ Partial Public Class FRNKatios
             ' falls back to an empty id.
             Trace.we7Trace.GetInstance.escribir(1, "Pago Fondeador factura Idprestamo:" & If(loPres Is Nothing, String.Empty, loPres.IdPrestamo), "Excepcion")
             loCmd.Transaction.Rollback()
-            loRes.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+            loRes.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
         End Try
+
+        If oCmdEjecutarIn Is Nothing Then
+            loGsql.closeConnection()
+        End If
 
         Return loRes
     End Function
