@@ -63,16 +63,23 @@ Partial Public Class FRNKatios
         oCmdEjecutar = oGSQL.crearTransaccion(n, sError)
         If oCmdEjecutar Is Nothing Then
             oGSQL.closeConnection()
+            Return Nothing
         End If
         Dim oListaCuentas As New ListaCuentas(Me.gsConexion, Me.gsIdKatios)
         ' The rate must be on the detail before reprocesar_getTrx runs, which receives this
         ' same object.
         oProyVentasDetalle.DTF = tasaDTF
-        oPrestamo = Me.get_OPrestamo(oProyVentasDetalle.IdPrestamo, oCmdEjecutar, n, "1")
-        oProyVentasDetalle = oPrestamo.reprocesar_getTrx(oProyVentasDetalle, idfechaCompra, CDec(cuotas), oCmdEjecutar, oListaCuentas)
-        ' The commit happens only after reprocessing returns. An exception before this line
-        ' leaves the transaction uncommitted.
-        oCmdEjecutar.Transaction.Commit()
+        Try
+            oPrestamo = Me.get_OPrestamo(oProyVentasDetalle.IdPrestamo, oCmdEjecutar, n, "1")
+            oProyVentasDetalle = oPrestamo.reprocesar_getTrx(oProyVentasDetalle, idfechaCompra, CDec(cuotas), oCmdEjecutar, oListaCuentas)
+            ' The commit happens only after reprocessing returns. An exception before this line
+            ' rolls the transaction back.
+            oCmdEjecutar.Transaction.Commit()
+        Catch
+            oCmdEjecutar.Transaction.Rollback()
+            oGSQL.closeConnection()
+            Throw
+        End Try
         oGSQL.closeConnection()
         Return oProyVentasDetalle
     End Function
@@ -87,17 +94,30 @@ Partial Public Class FRNKatios
         oCmdEjecutar = oGSQL.crearTransaccion(n, sError)
         If oCmdEjecutar Is Nothing Then
             oGSQL.closeConnection()
+            Exit Sub
         End If
-        oPrestamo = Me.get_OPrestamo(ioProyectoVentaDetalle.IdPrestamo, oCmdEjecutar, n, "1")
-        ' idCuenta is parsed rather than escaped, so it must not contain XML markup
-        ' characters.
-        xContabilidad.LoadXml("<DESCRIPCION>" + idCuenta + "</DESCRIPCION>")
-        ' CDate parses idfechaCompra using the current culture, so the date text must be in a
-        ' format that culture accepts.
-        oPrestamo.add_Venta(CDate(idfechaCompra), xContabilidad, oCmdEjecutar, Me.gsConexion, ioProyectoVentaDetalle, ioProyectoVenta, n, sError)
-        oCmdEjecutar.Transaction.Commit()
+        Try
+            oPrestamo = Me.get_OPrestamo(ioProyectoVentaDetalle.IdPrestamo, oCmdEjecutar, n, "1")
+            ' idCuenta is parsed rather than escaped, so it must not contain XML markup
+            ' characters.
+            xContabilidad.LoadXml("<DESCRIPCION>" + idCuenta + "</DESCRIPCION>")
+            ' CDate parses idfechaCompra using the current culture, so the date text must be in a
+            ' format that culture accepts.
+            oPrestamo.add_Venta(CDate(idfechaCompra), xContabilidad, oCmdEjecutar, Me.gsConexion, ioProyectoVentaDetalle, ioProyectoVenta, n, sError)
+            oCmdEjecutar.Transaction.Commit()
+        Catch
+            oCmdEjecutar.Transaction.Rollback()
+            oGSQL.closeConnection()
+            Throw
+        End Try
         oGSQL.closeConnection()
     End Sub
+
+    Private Function literalXPathProducto(ByVal s As String) As String
+        If Not s.Contains("'") Then Return "'" & s & "'"
+        If Not s.Contains("""") Then Return """" & s & """"
+        Return "concat('" & s.Replace("'", "',""'"",'") & "')"
+    End Function
 
 #End Region
 
@@ -160,7 +180,7 @@ Partial Public Class FRNKatios
             For Each nVenta In xParametros.SelectNodes("/RESPUESTA/VENTA")
                 ' This selects the IdPrestamo attribute of the loan whose Producto matches
                 ' this sale.
-                Dim a As String = String.Concat("/RESPUESTA/Prstms[@Producto='", nVenta.SelectSingleNode("Producto").InnerText, "']/@IdPrestamo")
+                Dim a As String = String.Concat("/RESPUESTA/Prstms[@Producto=", literalXPathProducto(nVenta.SelectSingleNode("Producto").InnerText), "]/@IdPrestamo")
                 ' The person key is the credit prefixed with "C-", e.g. credit 4521 gives
                 ' "C-4521". If no loan matches, the lookup yields Nothing and the error stops
                 ' all remaining VENTA entries.
@@ -175,7 +195,7 @@ Partial Public Class FRNKatios
                 Me.procesarVenta(oVentaRE)
             Next
         Catch ex As Exception
-
+            Throw
         End Try
         Return xRecordatorio
     End Function
