@@ -119,9 +119,11 @@ Partial Public Class FRNKatios
                     Existe = False
                 End Try
 
-                ' Seguro and Fianza are declared outside the sale loop and are only
-                ' overwritten when the attribute is numeric. A sale without them passes the
-                ' previous sale's values to getCargos.
+                ' Seguro and Fianza are declared outside the sale loop and are reset for
+                ' each sale, then overwritten only when the attribute is numeric. A sale
+                ' without them passes 0 to getCargos.
+                Seguro = 0.0
+                Fianza = 0.0
                 If xmlNodo.SelectSingleNode("PRESTAMO/@SEGUROVEHICULO") IsNot Nothing AndAlso IsNumeric(xmlNodo.SelectSingleNode("PRESTAMO/@SEGUROVEHICULO").InnerText) Then
                     Seguro = CDbl(xmlNodo.SelectSingleNode("PRESTAMO/@SEGUROVEHICULO").InnerText)
                 End If
@@ -250,39 +252,39 @@ Partial Public Class FRNKatios
                         Dim xmlRelacionCats, xmlRtasProcesos As New XmlDocument
                         xmlRelacionCats.LoadXml("<CATEGORIAS></CATEGORIAS>")
 
-                        If Not xmlNodo.SelectSingleNode("PRESTAMO/@DiasIncorporacion") Is Nothing Then
-                            NPrestamo.DiasIncorporacion = xmlNodo.SelectSingleNode("PRESTAMO/@DiasIncorporacion").InnerText
+                        If Not xmlNodoPrestamo.SelectSingleNode("@DiasIncorporacion") Is Nothing Then
+                            NPrestamo.DiasIncorporacion = xmlNodoPrestamo.SelectSingleNode("@DiasIncorporacion").InnerText
                         End If
-                        If Not xmlNodo.SelectSingleNode("PRESTAMO/@FechaInicio") Is Nothing Then
+                        If Not xmlNodoPrestamo.SelectSingleNode("@FechaInicio") Is Nothing Then
 
-                            NPrestamo.FechaInicial = CDate(xmlNodo.SelectSingleNode("PRESTAMO/@FechaInicio").InnerText)
-                        End If
-
-                        If Not xmlNodo.SelectSingleNode("PRESTAMO/@Comercial") Is Nothing Then
-                            NPrestamo.Comercial = xmlNodo.SelectSingleNode("PRESTAMO/@Comercial").InnerText
-                        End If
-                        If Not xmlNodo.SelectSingleNode("PRESTAMO/@Oficina") Is Nothing Then
-                            NPrestamo.OFCodigo = xmlNodo.SelectSingleNode("PRESTAMO/@Oficina").InnerText
-                        End If
-                        If Not xmlNodo.SelectSingleNode("PRESTAMO/@CPagadas") Is Nothing Then
-                            NPrestamo.PRSTMSSALDOS.Cpagadas = xmlNodo.SelectSingleNode("PRESTAMO/@CPagadas").InnerText
-                        End If
-                        If Not xmlNodo.SelectSingleNode("PRESTAMO/@CPagadasF") Is Nothing Then
-                            NPrestamo.PRSTMSSALDOS.CPagadasF = xmlNodo.SelectSingleNode("PRESTAMO/@CPagadasF").InnerText
-                        End If
-                        If Not xmlNodo.SelectSingleNode("PRESTAMO/@SaldoCapital") Is Nothing Then
-                            NPrestamo.PRSTMSSALDOS.SaldoCapital = xmlNodo.SelectSingleNode("PRESTAMO/@SaldoCapital").InnerText
-                        End If
-                        If Not xmlNodo.SelectSingleNode("PRESTAMO/@SaldoCapitalF") Is Nothing Then
-                            NPrestamo.PRSTMSSALDOS.SKFondeador = xmlNodo.SelectSingleNode("PRESTAMO/@SaldoCapitalF").InnerText
+                            NPrestamo.FechaInicial = CDate(xmlNodoPrestamo.SelectSingleNode("@FechaInicio").InnerText)
                         End If
 
-                        If Not xmlNodo.SelectSingleNode("PRESTAMO/@Solicitud") Is Nothing Then
-                            NPrestamo.Solicitud = xmlNodo.SelectSingleNode("PRESTAMO/@Solicitud").InnerText
+                        If Not xmlNodoPrestamo.SelectSingleNode("@Comercial") Is Nothing Then
+                            NPrestamo.Comercial = xmlNodoPrestamo.SelectSingleNode("@Comercial").InnerText
+                        End If
+                        If Not xmlNodoPrestamo.SelectSingleNode("@Oficina") Is Nothing Then
+                            NPrestamo.OFCodigo = xmlNodoPrestamo.SelectSingleNode("@Oficina").InnerText
+                        End If
+                        If Not xmlNodoPrestamo.SelectSingleNode("@CPagadas") Is Nothing Then
+                            NPrestamo.PRSTMSSALDOS.Cpagadas = xmlNodoPrestamo.SelectSingleNode("@CPagadas").InnerText
+                        End If
+                        If Not xmlNodoPrestamo.SelectSingleNode("@CPagadasF") Is Nothing Then
+                            NPrestamo.PRSTMSSALDOS.CPagadasF = xmlNodoPrestamo.SelectSingleNode("@CPagadasF").InnerText
+                        End If
+                        If Not xmlNodoPrestamo.SelectSingleNode("@SaldoCapital") Is Nothing Then
+                            NPrestamo.PRSTMSSALDOS.SaldoCapital = xmlNodoPrestamo.SelectSingleNode("@SaldoCapital").InnerText
+                        End If
+                        If Not xmlNodoPrestamo.SelectSingleNode("@SaldoCapitalF") Is Nothing Then
+                            NPrestamo.PRSTMSSALDOS.SKFondeador = xmlNodoPrestamo.SelectSingleNode("@SaldoCapitalF").InnerText
                         End If
 
-                        If Not xmlNodo.SelectSingleNode("PRESTAMO/@IdEstado") Is Nothing Then
-                            NPrestamo.IdEstado = xmlNodo.SelectSingleNode("PRESTAMO/@IdEstado").InnerText
+                        If Not xmlNodoPrestamo.SelectSingleNode("@Solicitud") Is Nothing Then
+                            NPrestamo.Solicitud = xmlNodoPrestamo.SelectSingleNode("@Solicitud").InnerText
+                        End If
+
+                        If Not xmlNodoPrestamo.SelectSingleNode("@IdEstado") Is Nothing Then
+                            NPrestamo.IdEstado = xmlNodoPrestamo.SelectSingleNode("@IdEstado").InnerText
                         End If
 
                         ' This must run after FechaInicio and DiasIncorporacion have been
@@ -314,6 +316,7 @@ Partial Public Class FRNKatios
                         Catch ex As Exception
                         End Try
                         xmlSalida = prestamos_add(NPrestamo, Transaccion, TransaccionErr, "", "P", "0")
+                        If TransaccionErr <> 0 Then Throw New Exception("Error al crear el prestamo")
 
                         xmlRtasProcesos.LoadXml("<RESPUESTA></RESPUESTA>")
                         xbPROP = empresa_ProcesosV2("TRAMITE")
@@ -330,9 +333,10 @@ Partial Public Class FRNKatios
                         ' numeric part. Otherwise the split or CLng throws and the outer catch
                         ' returns 10004.
                         usuariofondo = CLng(CtivoFondoConectado.Split("-"c)(1))
-                        ' For ALTA this method commits nothing and records no disbursement.
+                        ' For ALTA no commit happens here and no disbursement is recorded.
                         ' The transaction opened above stays open, and the check at the top of
-                        ' the PRESTAMO loop carries it on to the next loan.
+                        ' the PRESTAMO loop carries it on to the next loan. It is committed
+                        ' after the last sale.
                         If Idkatios.ToUpper() = "ALTA" Then
 
                         Else
@@ -357,8 +361,11 @@ Partial Public Class FRNKatios
                                     ' FYN requires an AVARIABLES node under PRESTAMO. Its
                                     ' variables are mapped to the new IdPrestamo before the
                                     ' amortization is added.
-                                    EquivDataPrestamo = getXMLVar(xmlNodo.SelectSingleNode("PRESTAMO/AVARIABLES").OuterXml, NPrestamo.IdPrestamo)
+                                    EquivDataPrestamo = getXMLVar(xmlNodoPrestamo.SelectSingleNode("AVARIABLES").OuterXml, NPrestamo.IdPrestamo)
                                     NPrestamo.addAmortizacionVar(EquivDataPrestamo.OuterXml, Transaccion, "PRESTAMO")
+                                    If Not Transaccion.Transaction Is Nothing Then
+                                        Transaccion.Transaction.Commit()
+                                    End If
                                     Dim DPrestamoDesembolso As New XmlDocument
                                     Dim DPrestamos2 As New XmlDocument
                                     DPrestamoDesembolso = prestamos_Desembolso(TDocUsuarioActual, gsUsuarioActual, URLBase, NPrestamo.IdPrestamo, NPrestamo.CapitalSolicitado, Date.Now, "Desembolso" & NPrestamo.Nombre, "", "P", "0", "", True, Date.MinValue, "")
@@ -431,8 +438,14 @@ Partial Public Class FRNKatios
                                             If Transaccion2 Is Nothing Then
                                                 db2.closeConnection()
                                             End If
-                                            NPrestamo.SalvarV2(Transaccion2)
-                                            Transaccion2.Transaction.Commit()
+                                            Try
+                                                NPrestamo.SalvarV2(Transaccion2)
+                                                Transaccion2.Transaction.Commit()
+                                            Catch
+                                                If Transaccion2 IsNot Nothing AndAlso Transaccion2.Transaction IsNot Nothing Then Transaccion2.Transaction.Rollback()
+                                                db2.closeConnection()
+                                                Throw
+                                            End Try
                                             db2.closeConnection()
 
                                             Dim xmlProcesarVenta As New XmlDocument
@@ -463,6 +476,10 @@ Partial Public Class FRNKatios
                     Next
                 End If
             Next
+            If Transaccion IsNot Nothing AndAlso Transaccion.Transaction IsNot Nothing Then
+                Transaccion.Transaction.Commit()
+            End If
+            If Transaccion IsNot Nothing AndAlso Transaccion.Connection.State = ConnectionState.Open Then Transaccion.Connection.Close()
 
         Catch ex As Exception
             ' Only the shared transaction is rolled back. Loans committed earlier in this

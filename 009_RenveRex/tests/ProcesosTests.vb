@@ -59,6 +59,28 @@ Public Class ProcesosTests
         Assert.Equal("Directorio no existe", xRta.SelectSingleNode("//DESCRIPCION").InnerText)
     End Sub
 
+    ' A sale's migration (prestamo_AddVentaMGRV2) with two loans: each loan takes its own start date
+    ' and office. The product needs its abbreviation (IdSiglaPrd) for the loan's description.
+    <Fact>
+    Public Sub MigracionVentas_CadaPrestamoTomaSusPropiosDatos()
+        ConservarAppSettings()
+        Dim sCtivo As String = (DateTime.Now.Ticks Mod 100000000L).ToString()
+        Dim oGSQL As New GSQL(gsConexion)
+        Dim oCmd = oGSQL.crearComando()
+        oCmd.CommandText = "UPDATE ProductosxFondo SET IdSiglaPrd = 'LB' WHERE IdKatios = 'DEMO' AND Nombre = 'LIBRANZA' AND IdSiglaPrd IS NULL"
+        oGSQL.SQL_EjecutaSentencia(oCmd)
+        oGSQL.closeConnection()
+        Directory.CreateDirectory("MIGRACION")
+        File.WriteAllText("MIGRACION/ventas" & sCtivo & ".xml", "<VENTAS><VENTA>" &
+            "<PRESTAMO Ctivo='" & sCtivo & "' Producto='LIBRANZA' Valor='1000000' TDoc='1' NDoc='1030405060' Plazo='12' Interes='2' FechaInicio='2027/01/15' Oficina='1'/>" &
+            "<PRESTAMO Ctivo='" & sCtivo & "1' Producto='LIBRANZA' Valor='2000000' TDoc='1' NDoc='1030405060' Plazo='12' Interes='2' FechaInicio='2027/03/15' Oficina='2'/></VENTA></VENTAS>")
+
+        Dim xRta = New FRNKatios("DEMO").prestamo_AddVentaMGRV2("MIGRACION/ventas" & sCtivo & ".xml", "1", "80000001", "")
+        Assert.Equal("0", xRta.SelectSingleNode("//ERROR").InnerText)
+        Dim xSegundo = New FRNKatios("DEMO").get_PrestamoxPersona("DEMO", "1030405060").SelectSingleNode("//Prstms[@Ctivo='" & sCtivo & "1']")
+        Assert.Equal({"2027-03-15", "2"}, {xSegundo.Attributes("FechaInicial").Value, xSegundo.Attributes("OFCodigo").Value})
+    End Sub
+
     ' Export: a new company cloned from the demo company's row onto a database that exists (existeBD
     ' asks the server's catalogue); the same company again answers the code's error 10.
     <Fact>
