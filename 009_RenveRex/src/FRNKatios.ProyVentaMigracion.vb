@@ -380,7 +380,10 @@ Partial Public Class FRNKatios
             End Try
 
             ' oproy2 is Nothing here only when oPV was passed as Nothing.
-            If oproy2 Is Nothing Then Exit Sub
+            If oproy2 Is Nothing Then
+                lerror = -1
+                Exit Sub
+            End If
 
             xmlProyVentas = New Xml.XmlDocument
             Dim serializerEnviar As New Xml.Serialization.XmlSerializer(GetType(PrisaDex.ProyVentas))
