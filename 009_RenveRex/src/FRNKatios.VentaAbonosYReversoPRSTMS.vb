@@ -60,6 +60,8 @@ Partial Public Class FRNKatios
                 vo.CuentaFR2 = oFDR.CuentaFR2
 
             Catch ex As Exception
+                lerror = -1
+                Exit Sub
             End Try
 
             If vo Is Nothing Then
@@ -73,7 +75,7 @@ Partial Public Class FRNKatios
                 ms.Seek(0, IO.SeekOrigin.Begin)
                 xDoc2.Load(ms)
             End Using
-            For Each ct As String In xDoc.SelectSingleNode("/VENTA/PRESTAMO/@Ctivo").InnerText.Split(vbCrLf)
+            For Each ct As String In xDoc.SelectSingleNode("/VENTA/PRESTAMO/@Ctivo").InnerText.Split(New String() {vbCrLf}, StringSplitOptions.None)
                 xdCtivos = New Xml.XmlDocument
                 Dim lIDPrestamo As String = ""
                 Try
@@ -192,6 +194,18 @@ Partial Public Class FRNKatios
                 Exit For
             End If
         Next
+        Dim xDocRta As New Xml.XmlDocument
+        If lError = 0 Then
+            sqlCmd.Transaction.Commit()
+            _driver.closeConnection()
+            xDocRta.LoadXml("<RESPUESTA><ERROR>0000</ERROR><DESCRIPCION></DESCRIPCION></RESPUESTA>")
+            Return xDocRta
+        Else
+            sqlCmd.Transaction.Rollback()
+            _driver.closeConnection()
+            xDocRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            Return xDocRta
+        End If
     End Function
 
     ''' <summary>
@@ -313,7 +327,13 @@ Partial Public Class FRNKatios
             Return Nothing
         Else
             'Ejecutar Consulta
-            procesarPagoAbono(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, sParametros, sqlCmd, lError, IUEmpresa, TDocIUEmpresa)
+            Try
+                procesarPagoAbono(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, sParametros, sqlCmd, lError, IUEmpresa, TDocIUEmpresa)
+            Catch ex As Exception
+                sqlCmd.Transaction.Rollback()
+                oGSQL.closeConnection()
+                Throw
+            End Try
             If lError <> 0 Then
                 'como no se pudo , no hace nada
                 sqlCmd.Transaction.Rollback()
