@@ -1,5 +1,6 @@
 Imports System.Web
 Imports System.Web.Security
+Imports System.Security
 Imports System.Security.Cryptography
 Imports System.Linq
 
@@ -88,6 +89,7 @@ Partial Public Class FRNKatios
                 oBD.closeConnection()
                 Return Nothing
             End If
+            Try
             If lError = 0 Then
                 ODocOUT = oCaja.TRXReversoV2(idfecha, isBeneficiario, isDescripcion, ixCategorias, idTotal, isDato1, isDato2, isReferencia, isIdTrx, isAccion, isIdDiario, isCuentaOrigen, oCmdEjecutar, sIDSeguimiento, sHerencia, iIdCtaEF, sIDC, iobservacion, iEsAUX)
                 lError = ODocOUT.DocumentElement.SelectSingleNode("ERROR").InnerText
@@ -135,6 +137,11 @@ Partial Public Class FRNKatios
                 oBD.closeConnection()
                 Return ODocOUT
             End If
+            Catch ex As Exception
+                oCmdEjecutar.Transaction.Rollback()
+                oBD.closeConnection()
+                Return oGlobales.ArmarRtaError("10003", lError & ex.Message)
+            End Try
         Else
             If iResValTrx <> -100 Then
                 Return oGlobales.ArmarRtaError("888888", "Error al reversar. Hay transacciones Posteriores, que se deben reversar primero.")
@@ -238,9 +245,9 @@ Partial Public Class FRNKatios
                         iDescripcion = xDocCta.SelectSingleNode("RESPUESTA/Cuentas").Attributes("Nombre").Value
                         sCat = xDocCta.SelectSingleNode("RESPUESTA/Cuentas").Attributes("Categoria").Value
                     Catch ex As Exception
-
+                        Throw
                     End Try
-                    sDetallesTrx += "<CATEGORIAS Debito=""" & Debito & """ Credito=""" & Credito & """ Clasificacion=""" & sCat & """ IdCuenta=""" & iIdCuenta & """ IdDetalle=""" & iIdDetalle & """ DBCR=""" & iDBCR & """ Valor=""" & iValorDt & """ Nombre=""" & iDescripcion & """ Memo=""" & iMemo & """ CuentaContable=""" & iCtaConta & """ NombreCuenta=""" & iNomCuenta & """ Tercero=""" & Tercero & """ TDocTercero=""" & TDocTercero & """ IDProducto=""" & iIDProducto & """ />"
+                    sDetallesTrx += "<CATEGORIAS Debito=""" & SecurityElement.Escape(Debito) & """ Credito=""" & SecurityElement.Escape(Credito) & """ Clasificacion=""" & SecurityElement.Escape(sCat) & """ IdCuenta=""" & SecurityElement.Escape(iIdCuenta) & """ IdDetalle=""" & SecurityElement.Escape(iIdDetalle) & """ DBCR=""" & SecurityElement.Escape(iDBCR) & """ Valor=""" & SecurityElement.Escape(iValorDt) & """ Nombre=""" & SecurityElement.Escape(iDescripcion) & """ Memo=""" & SecurityElement.Escape(iMemo) & """ CuentaContable=""" & SecurityElement.Escape(iCtaConta) & """ NombreCuenta=""" & SecurityElement.Escape(iNomCuenta) & """ Tercero=""" & SecurityElement.Escape(Tercero) & """ TDocTercero=""" & SecurityElement.Escape(TDocTercero) & """ IDProducto=""" & SecurityElement.Escape(iIDProducto) & """ />"
                 End If
             Next
             sDetallesTrx += "</DETALLE></ENCABEZADO></TRANSACCION>"
@@ -259,12 +266,12 @@ Partial Public Class FRNKatios
             iIdDiario = Oddoo.Attributes.GetNamedItem("IdDiario").Value
 
             If sTipo = "SEGUIMIENTO" Then
-                xDocDV = loCaja.TRXReversoV2(idfecha, iNum, iBenef, xDocD, iValor, iDato1, iDato2, iRef, iIdTrx, "", CLng(sIdDiario), iCuenta, oCmdEjecutar, isIdSeguimiento, "H", "0", "0", "", False)
+                xDocDV = loCaja.TRXReversoV2(idfecha, iNum, iBenef, xDocD, iValor, iDato1, iDato2, iRef, iIdTrx, "", CLng(iIdDiario), iCuenta, oCmdEjecutar, isIdSeguimiento, "H", "0", "0", "", False)
             Else
-                xDocDV = loCaja.TRXReversoV2(idfecha, iNum, iBenef, xDocD, iValor, iDato1, iDato2, iRef, iIdTrx, "", CLng(sIdDiario), iCuenta, oCmdEjecutar, isIdSeguimiento, "P", "0", "0", "", False)
+                xDocDV = loCaja.TRXReversoV2(idfecha, iNum, iBenef, xDocD, iValor, iDato1, iDato2, iRef, iIdTrx, "", CLng(iIdDiario), iCuenta, oCmdEjecutar, isIdSeguimiento, "P", "0", "0", "", False)
             End If
 
-            lError = xDocDV.DocumentElement.SelectSingleNode("ERROR").Value
+            lError = xDocDV.DocumentElement.SelectSingleNode("ERROR").InnerText
             If lError <> 0 Then
                 Exit For
             Else
