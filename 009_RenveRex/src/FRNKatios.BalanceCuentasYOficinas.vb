@@ -299,7 +299,7 @@ Partial Public Class FRNKatios
         ' zero and the merge only overwrites.
         sSQL = sSQL & " 0 AS [SubCuenta!4!Saldo], 0 AS [SubCuenta!4!SaldoM0], 0 AS [SubCuenta!4!SaldoM1], 0 AS [SubCuenta!4!SaldoM2], 0 AS [SubCuenta!4!SaldoM3], 0 AS [SubCuenta!4!SaldoM4], 0 AS [SubCuenta!4!SaldoM5], 0 AS [SubCuenta!4!SaldoM6], 0 AS [SubCuenta!4!SaldoM7], 0 AS [SubCuenta!4!SaldoM8], 0 AS [SubCuenta!4!SaldoM9], 0 AS [SubCuenta!4!SaldoM10], 0 AS [SubCuenta!4!SaldoM11] "
         ' Chart rows are picked by the Nombre column against the company id.
-        sSQL = sSQL & " from PUC1 where Nombre = '" & gsIdKatios.Replace("'", "''") & "' " & sWhere & " order by clase, grupo, cuenta for xml EXPLICIT"
+        sSQL = sSQL & " from PUC1 where Nombre = '" & gsIdKatios.Replace("'", "''") & "' " & sWhere & " order by clase, grupo, cuenta, Nivel for xml EXPLICIT"
 
 
         oXML = oSQL.sql_SeleccionRegistros(sSQL, lerror, sError)
@@ -393,7 +393,7 @@ Partial Public Class FRNKatios
             Return oXMLResp
         Else
             Dim xml As XmlDocument = New XmlDocument()
-            xml.LoadXml("<RESPUESTA><ERROR>" & lerror & "</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+            xml.LoadXml("<RESPUESTA><ERROR>" & lerror & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
             Return xml
         End If
     End Function
