@@ -16,7 +16,7 @@ Partial Public Class FRNKatios
         If XMLOficina.SelectSingleNode("/RESPUESTA/OFCodigo") IsNot Nothing AndAlso XMLOficina.SelectSingleNode("/RESPUESTA/OFEstado") IsNot Nothing AndAlso Not XMLOficina.SelectSingleNode("/RESPUESTA/OFEstado").InnerText = String.Empty AndAlso Not CBool(XMLOficina.SelectSingleNode("/RESPUESTA/OFEstado").InnerText) Then
             'Se valida la inactivacion de Oficinas con Usuarios o Comerciales asociados
             sSQL = " select count(*) from Oficinas ofi "
-            sSQL &= " inner join usuariossistema us with(nolock) on ofi.OFCODIGO=us.OFICINA and ofi.IdKatios=us.IdKatios "
+            sSQL &= " left join usuariossistema us with(nolock) on ofi.OFCODIGO=us.OFICINA and ofi.IdKatios=us.IdKatios "
             sSQL &= " left join oficinasxusuario oxu with(nolock) on ofi.OFCODIGO=oxu.OFCODIGO and ofi.IdKatios=oxu.IdKatios "
             sSQL &= " left join comerciales cmr with(nolock) on ofi.OFCODIGO=cmr.codOficina and ofi.IdKatios=cmr.IdKatios "
             sSQL &= " left join oficinaxcomercial oxc with(nolock) on ofi.OFCODIGO=oxc.OFCODIGO and ofi.IdKatios=oxc.IdKatios"
@@ -48,7 +48,7 @@ Partial Public Class FRNKatios
             Return MDResp
         Else
             Dim MDResp2 As New System.Xml.XmlDocument
-            MDResp2.LoadXml("<RESPUESTA><ERROR>" & lContinua & "</ERROR><DESCRIPCION>" & sMsgError & "</DESCRIPCION></RESPUESTA>")
+            MDResp2.LoadXml("<RESPUESTA><ERROR>" & lContinua & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(sMsgError) & "</DESCRIPCION></RESPUESTA>")
             Return MDResp2
         End If
 
@@ -66,7 +66,7 @@ Partial Public Class FRNKatios
         Dim sql As New GSQL(sData)
         Dim XMLDoc As New System.Xml.XmlDocument
         sSQL = " select TOP 4 ISNULL(FechaI, '') AS FechaI, ISNULL(FechaF,'') AS FechaF, ISNULL(valor, 0) as Valor "
-        sSQL &= " from DTFHistorico order by FechaF desc "
+        sSQL &= " from DTFHistorico where IdKatios = '" & Idkatios & "' order by FechaF desc "
         sSQL &= " FOR XML AUTO, TYPE "
         XMLDoc = sql.sql_SeleccionRegistrosXML(sSQL, lContinua, sMsgError)
         Return XMLDoc
@@ -88,9 +88,9 @@ Partial Public Class FRNKatios
 
         Dim sql As New GSQL(sData)
         Dim DDatos As New System.Xml.XmlDocument
-        sSQL = "SELECT COUNT(1) AS Cantidad FROM DTFHistorico WITH(NOLOCK) WHERE " _
+        sSQL = "SELECT COUNT(1) AS Cantidad FROM DTFHistorico WITH(NOLOCK) WHERE (" _
         & " '" & xmlTercero.SelectSingleNode("//FechaI").InnerText.Replace("'", "''") & "'" _
-        & " BETWEEN FechaI AND FechaF AND IdKatios='" & Idkatios & "'"
+        & " BETWEEN FechaI AND FechaF OR FechaI BETWEEN '" & xmlTercero.SelectSingleNode("//FechaI").InnerText.Replace("'", "''") & "' AND '" & xmlTercero.SelectSingleNode("//FechaF").InnerText.Replace("'", "''") & "') AND IdKatios='" & Idkatios & "'"
         sExistente = sql.sql_SeleccionValor(sSQL, lContinua, sMsgError)
 
         If lContinua = 0 Then
