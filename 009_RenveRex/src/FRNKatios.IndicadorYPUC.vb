@@ -11,8 +11,8 @@ Partial Public Class FRNKatios
 
     ''' <summary>
     ''' Reads the new period (FechaI, FechaF), the stored period it replaces (FechaIA, FechaFA) and
-    ''' Valor from sIndicador. Returns RESPUESTA with ERROR 0 on success and 1 when a new bound
-    ''' falls inside a stored period. Otherwise it returns the storage error code and text.
+    ''' Valor from sIndicador. Returns RESPUESTA with ERROR 0 on success and 1 when the new period
+    ''' overlaps another stored period. Otherwise it returns the storage error code and text.
     ''' </summary>
     Public Function UPDIndicador(ByVal tipoIndicador As String, ByVal sIndicador As String) As Xml.XmlDocument
         Dim sError As String
@@ -60,12 +60,14 @@ Partial Public Class FRNKatios
 
                 If Not (uVigenciaI >= uVigenciaIA AndAlso uVigenciaI <= uVigenciaFA) Then
 
-                    ' Counts stored periods whose inclusive bounds contain the new start. Any
-                    ' nonzero count rejects the change. The old row cannot match, because this
-                    ' date lies outside it.
+                    ' Counts stored periods whose inclusive bounds overlap the new period. Any
+                    ' nonzero count rejects the change. The old row is excluded by its
+                    ' original dates.
                     sSQL = "SELECT COUNT(1) AS Cantidad FROM " & sTabla & " WITH(NOLOCK) " & _
-                           "WHERE IdKatios = '" & gsIdKatios & "' AND '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaI").InnerText) & _
-                           "' BETWEEN FechaI AND FechaF "
+                           "WHERE IdKatios = '" & gsIdKatios & "' AND FechaI <= '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaF").InnerText) & _
+                           "' AND FechaF >= '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaI").InnerText) & _
+                           "' AND NOT (FechaI = '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaIA").InnerText) & _
+                           "' AND FechaF = '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaFA").InnerText) & "') "
 
 
                     sDetSQL = oGSQL.sql_SeleccionValor(sSQL, iError, sError)
@@ -79,13 +81,15 @@ Partial Public Class FRNKatios
                         End If
                     Else
                         Dim xmlError As New Xml.XmlDocument
-                        xmlError.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & "<DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+                        xmlError.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & "<DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
                         Return xmlError
                     End If
                     'sacar la consulta de a tabla de indivador 
                     sSQL = "SELECT COUNT(1) AS Cantidad FROM TBL_INDXVALOR WITH(NOLOCK) " & _
-                           "WHERE IdKatios = '" & gsIdKatios & "' AND INDICADOR = '" & TextoSQLSeguro(tipoIndicador) & "' AND '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaI").InnerText) & _
-                           "' BETWEEN VigenciaI AND VigenciaF "
+                           "WHERE IdKatios = '" & gsIdKatios & "' AND INDICADOR = '" & TextoSQLSeguro(tipoIndicador) & "' AND VigenciaI <= '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaF").InnerText) & _
+                           "' AND VigenciaF >= '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaI").InnerText) & _
+                           "' AND NOT (VigenciaI = '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaIA").InnerText) & _
+                           "' AND VigenciaF = '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaFA").InnerText) & "') "
 
                     sDetSQL = oGSQL.sql_SeleccionValor(sSQL, iError, sError)
                     If iError = 0 Then
@@ -96,7 +100,7 @@ Partial Public Class FRNKatios
                         End If
                     Else
                         Dim xmlError As New Xml.XmlDocument
-                        xmlError.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & "<DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+                        xmlError.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & "<DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
                         Return xmlError
                     End If
                 End If
@@ -106,8 +110,10 @@ Partial Public Class FRNKatios
                 ' within [FechaIA, FechaFA] needs no query.
                 If Not (uVigenciaF >= uVigenciaIA AndAlso uVigenciaF <= uVigenciaFA) Then
                     sSQL = "SELECT COUNT(1) AS Cantidad FROM " & sTabla & " WITH(NOLOCK) " & _
-                             "WHERE IdKatios = '" & gsIdKatios & "' AND '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaF").InnerText) & _
-                             "' BETWEEN FechaI AND FechaF "
+                             "WHERE IdKatios = '" & gsIdKatios & "' AND FechaI <= '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaF").InnerText) & _
+                             "' AND FechaF >= '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaI").InnerText) & _
+                             "' AND NOT (FechaI = '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaIA").InnerText) & _
+                             "' AND FechaF = '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaFA").InnerText) & "') "
 
                     sDetSQL = oGSQL.sql_SeleccionValor(sSQL, iError, sError)
                     If iError = 0 Then
@@ -118,13 +124,15 @@ Partial Public Class FRNKatios
                         End If
                     Else
                         Dim xmlError As New Xml.XmlDocument
-                        xmlError.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & "<DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+                        xmlError.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & "<DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
                         Return xmlError
                     End If
                     'sacar la consulta de a tabla de indivador 
                     sSQL = "SELECT COUNT(1) AS Cantidad FROM TBL_INDXVALOR WITH(NOLOCK) " & _
-                           "WHERE IdKatios = '" & gsIdKatios & "' AND INDICADOR = '" & TextoSQLSeguro(tipoIndicador) & "' AND '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaF").InnerText) & _
-                           "' BETWEEN VigenciaI AND VigenciaF "
+                           "WHERE IdKatios = '" & gsIdKatios & "' AND INDICADOR = '" & TextoSQLSeguro(tipoIndicador) & "' AND VigenciaI <= '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaF").InnerText) & _
+                           "' AND VigenciaF >= '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaI").InnerText) & _
+                           "' AND NOT (VigenciaI = '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaIA").InnerText) & _
+                           "' AND VigenciaF = '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaFA").InnerText) & "') "
 
                     sDetSQL = oGSQL.sql_SeleccionValor(sSQL, iError, sError)
                     If iError = 0 Then
@@ -135,7 +143,7 @@ Partial Public Class FRNKatios
                         End If
                     Else
                         Dim xmlError As New Xml.XmlDocument
-                        xmlError.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & "<DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+                        xmlError.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & "<DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
                         Return xmlError
                     End If
                 End If
@@ -164,13 +172,13 @@ Partial Public Class FRNKatios
                 Else
                     Dim xmlError As New Xml.XmlDocument
                     xmlError.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & _
-                                     "<DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+                                     "<DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
                     Return xmlError
                 End If
             Else
                 Dim xmlError As New Xml.XmlDocument
                 xmlError.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & _
-                                 "<DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+                                 "<DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
                 Return xmlError
             End If
         Else
@@ -181,8 +189,10 @@ Partial Public Class FRNKatios
                 If Not (uVigenciaI >= uVigenciaIA AndAlso uVigenciaI <= uVigenciaFA) Then
                     'sacar la consulta de a tabla de indivador 
                     sSQL = "SELECT COUNT(1) AS Cantidad FROM TBL_INDXVALOR WITH(NOLOCK) " & _
-                           "WHERE IdKatios = '" & gsIdKatios & "' AND INDICADOR = '" & TextoSQLSeguro(tipoIndicador) & "' AND '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaI").InnerText) & _
-                           "' BETWEEN VigenciaI AND VigenciaF "
+                           "WHERE IdKatios = '" & gsIdKatios & "' AND INDICADOR = '" & TextoSQLSeguro(tipoIndicador) & "' AND VigenciaI <= '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaF").InnerText) & _
+                           "' AND VigenciaF >= '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaI").InnerText) & _
+                           "' AND NOT (VigenciaI = '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaIA").InnerText) & _
+                           "' AND VigenciaF = '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaFA").InnerText) & "') "
 
                     sDetSQL = oGSQL.sql_SeleccionValor(sSQL, iError, sError)
                     If iError = 0 Then
@@ -193,7 +203,7 @@ Partial Public Class FRNKatios
                         End If
                     Else
                         Dim xmlError As New Xml.XmlDocument
-                        xmlError.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & "<DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+                        xmlError.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & "<DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
                         Return xmlError
                     End If
                 End If
@@ -202,8 +212,10 @@ Partial Public Class FRNKatios
                 If Not (uVigenciaF >= uVigenciaIA AndAlso uVigenciaF <= uVigenciaFA) Then
                     'sacar la consulta de a tabla de indivador 
                     sSQL = "SELECT COUNT(1) AS Cantidad FROM TBL_INDXVALOR WITH(NOLOCK) " & _
-                           "WHERE IdKatios = '" & gsIdKatios & "' AND INDICADOR = '" & TextoSQLSeguro(tipoIndicador) & "' AND '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaF").InnerText) & _
-                           "' BETWEEN VigenciaI AND VigenciaF "
+                           "WHERE IdKatios = '" & gsIdKatios & "' AND INDICADOR = '" & TextoSQLSeguro(tipoIndicador) & "' AND VigenciaI <= '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaF").InnerText) & _
+                           "' AND VigenciaF >= '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaI").InnerText) & _
+                           "' AND NOT (VigenciaI = '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaIA").InnerText) & _
+                           "' AND VigenciaF = '" & TextoSQLSeguro(xmlIndicador.SelectSingleNode("//FechaFA").InnerText) & "') "
 
                     sDetSQL = oGSQL.sql_SeleccionValor(sSQL, iError, sError)
                     If iError = 0 Then
@@ -214,7 +226,7 @@ Partial Public Class FRNKatios
                         End If
                     Else
                         Dim xmlError As New Xml.XmlDocument
-                        xmlError.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & "<DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+                        xmlError.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & "<DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
                         Return xmlError
                     End If
                 End If
@@ -234,7 +246,7 @@ Partial Public Class FRNKatios
             Else
                 Dim xmlError As New Xml.XmlDocument
                 xmlError.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & _
-                                 "<DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+                                 "<DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
                 Return xmlError
             End If
         End If
@@ -367,6 +379,11 @@ Partial Public Class FRNKatios
         sSQL = sSQL & " FOR XML AUTO, TYPE "
 
         xmlResp = oGSQL.sql_SeleccionRegistrosXML(sSQL, iError, sError)
+        If iError <> 0 AndAlso iError <> 1 Then
+            xmlResp = New Xml.XmlDocument
+            xmlResp.LoadXml("<RESPUESTA><ERROR>" & iError & "</ERROR>" & _
+                            "<DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
+        End If
         Return xmlResp
     End Function
 
