@@ -346,7 +346,7 @@ Partial Public Class FRNKatios
             Dim xmlResultado As New System.Xml.XmlDocument
 
             lsSQLSelect = "SELECT ISNULL(IDKATIOS, '') AS IDKATIOS, FECHA, ISNULL(DESCRIPCION, '') AS DESCRIPCION, ISNULL(DATOS,'0') AS DATOS FROM LogProcesosAuto " +
-                          "where Fecha ='" & Now.Date & "' and IdKatios ='" & Replace(gsIdKatios, "'", "''") & "' FOR xml auto, type"
+                          "where Fecha ='" & Now.Date.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' and IdKatios ='" & Replace(gsIdKatios, "'", "''") & "' FOR xml auto, type"
 
             xmlResultado = cDatos.sql_SeleccionRegistrosXML(lsSQLSelect, lngError, lsError)
 
@@ -431,7 +431,7 @@ Partial Public Class FRNKatios
 
                 Case "VENXCOM"
 
-                    lsSQLSelect = "SELECT SUM(ValorNegociacion) AS VALOR, DAY(FCompra) AS DIA, 'VENTA' AS DESCRIPCION FROM VentaXFondo WHERE MONTH(FCompra)=" & nMes & " GROUP BY DAY(FCompra) UNION ALL SELECT SUM(ValorCompra) AS VALOR, DAY(FCompra) AS DIA, 'COMPRA' AS DESCRIPCION FROM CompraXFondo  WHERE MONTH(FCompra)=" & nMes & " AND IdKatios ='" & Replace(gsIdKatios, "'", "''") & "' GROUP BY DAY(FCompra) ORDER BY DAY(FCompra) FOR XML AUTO, TYPE"
+                    lsSQLSelect = "SELECT SUM(ValorNegociacion) AS VALOR, DAY(FCompra) AS DIA, 'VENTA' AS DESCRIPCION FROM VentaXFondo WHERE MONTH(FCompra)=" & nMes & " AND YEAR(FCompra)=" & nAno & " AND IdKatios ='" & Replace(gsIdKatios, "'", "''") & "' GROUP BY DAY(FCompra) UNION ALL SELECT SUM(ValorCompra) AS VALOR, DAY(FCompra) AS DIA, 'COMPRA' AS DESCRIPCION FROM CompraXFondo  WHERE MONTH(FCompra)=" & nMes & " AND YEAR(FCompra)=" & nAno & " AND IdKatios ='" & Replace(gsIdKatios, "'", "''") & "' GROUP BY DAY(FCompra) ORDER BY DAY(FCompra) FOR XML AUTO, TYPE"
                     xmlResultado = cDatos.sql_SeleccionRegistrosXML(lsSQLSelect, lngError, lsError)
 
                 Case Else
@@ -470,7 +470,7 @@ Partial Public Class FRNKatios
                 lsSQLSelect += "v.SubEstado like '%" & Replace(sSubEstado, "'", "''") & "%' AND"
             End If
             If estado.ToUpper() = "TERMINADO" Then
-                lsSQLSelect += " V.FUPago between '" & fInicial & "' and '" & fFinal & "' AND"
+                lsSQLSelect += " V.FUPago between '" & fInicial.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' and '" & fFinal.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND"
             End If
             lsSQLSelect += "  V.IdKatios ='" & Replace(gsIdKatios, "'", "''") & "'   ORDER BY V.FUPago DESC for xml raw,type "
 
