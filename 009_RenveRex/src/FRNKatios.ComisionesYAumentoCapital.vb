@@ -338,9 +338,15 @@ Partial Public Class FRNKatios
                 End If
 
                 ' The plan is reloaded after AumentoCapital so the accounting sees the increased
-                ' capital. This load replaces the earlier document, and the DIARIO node of the
-                ' increase result is attached to it.
+                ' capital. This load replaces the earlier document, so the categories and the DIARIO
+                ' node of the increase result are attached to it again.
                 xPrstmXml.LoadXml(prstm.TraerPlanXML(False).OuterXml)
+
+                Try
+                    xPrstmXml.DocumentElement.AppendChild(xPrstmXml.ImportNode(sRtaCATS.SelectSingleNode("/RESPUESTA/Categorias"), True))
+                Catch ex As Exception
+
+                End Try
 
                 Try
                     xPrstmXml.DocumentElement.AppendChild(xPrstmXml.ImportNode(PRstmXml_1.SelectSingleNode("/RESPUESTA/DIARIO"), True))
@@ -402,10 +408,18 @@ Partial Public Class FRNKatios
                 Else
                     ' A product without an AUMENTOK entry in Trxs gets ERROR 00000, and no
                     ' accounting or amortization is applied.
+                    If FRNCmd Is Nothing Then
+                        If Not sCmd.Transaction Is Nothing Then
+                            sCmd.Transaction.Commit()
+                            FRNs.closeConnection()
+                        End If
+                    End If
                     xRespuesta.LoadXml("<RESPUESTA><ERROR>00000</ERROR><DESCRIPCION></DESCRIPCION></RESPUESTA>")
                 End If
 
 
+            Else
+                Throw New Exception("Error: No existen saldos del prestamo")
             End If
         Catch ex As Exception
             ' With a shared command, an exception only becomes error 10004, and the caller decides
@@ -414,7 +428,7 @@ Partial Public Class FRNKatios
                 sCmd.Transaction.Rollback()
                 FRNs.closeConnection()
             End If
-            xRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+            xRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
 
         End Try
 
