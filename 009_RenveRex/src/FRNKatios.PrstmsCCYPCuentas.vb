@@ -99,6 +99,12 @@ Partial Public Class FRNKatios
         oPrmter.Value = sTipo
         xD = oDB.sql_SeleccionRegistrosXMLExplicit(cmd, liError, lsMsg, False)
         If liError = 0 Then
+            cmd.Transaction.Commit()
+        Else
+            cmd.Transaction.Rollback()
+        End If
+        oDB.closeConnection()
+        If liError = 0 Then
             xPrstmsCC = xD
             ' Every child of the root is deserialized on its own, so its element name must match
             ' what XmlSerializer expects for PrstmsCC.
@@ -382,6 +388,20 @@ Partial Public Class FRNKatios
         ' rather than 10004.
         If liError = 0 Then
             ocmd = oDB.crearTransaccion(liError, lsMsg)
+            If ocmd Is Nothing Then
+                oDB.closeConnection()
+                lxdRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & CStr(liError) & lsMsg & "</DESCRIPCION></RESPUESTA>")
+                Return lxdRespuesta
+            End If
+            If bActualizar = False Then
+                oParameter = ocmd.Parameters.Add("@idKatios", SqlDbType.VarChar, 20)
+                oParameter.Value = Idkatios
+                sMaxID = oDB.sql_SeleccionValor("select max(pcidcuenta) from PCuentas WITH (UPDLOCK, HOLDLOCK) where IdKatios = @idKatios", ocmd, liError, lsMsg)
+                If Not IsNumeric(sMaxID) Then
+                    sMaxID = 0
+                End If
+                oPCuentas.PCIdCuenta = sMaxID + 1
+            End If
 
             ocmd.Parameters.Clear()
             ocmd.CommandType = CommandType.StoredProcedure
@@ -463,6 +483,11 @@ Partial Public Class FRNKatios
 
         If liError = 0 Then
             ocmd = oDB.crearTransaccion(liError, lsMsg)
+            If ocmd Is Nothing Then
+                oDB.closeConnection()
+                lxdRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & CStr(liError) & lsMsg & "</DESCRIPCION></RESPUESTA>")
+                Return lxdRespuesta
+            End If
 
             ocmd.Parameters.Clear()
             ocmd.CommandType = CommandType.StoredProcedure
