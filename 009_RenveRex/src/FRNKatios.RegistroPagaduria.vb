@@ -122,7 +122,7 @@ Partial Public Class FRNKatios
                             ' Only a to z are uppercased on the attribute side. The input side
                             ' is trimmed and fully uppercased, so K must match
                             ' DescripcionEmpresa after that folding.
-                            Dim nodoEmpresa As XmlNode = XML.SelectSingleNode("//EMPRESA [translate(@K,'abcdefghijklmnopqrstuvwxyz','ABCDEFGHIJKLMNOPQRSTUVWXYZ')='" & XMLEntrada.SelectSingleNode("//PL").Attributes.GetNamedItem("DescripcionEmpresa").Value.Trim().ToUpper & "']")
+                            Dim nodoEmpresa As XmlNode = XML.SelectSingleNode("//EMPRESA [translate(@K,'abcdefghijklmnopqrstuvwxyz','ABCDEFGHIJKLMNOPQRSTUVWXYZ')=" & LiteralXPathPagaduria(XMLEntrada.SelectSingleNode("//PL").Attributes.GetNamedItem("DescripcionEmpresa").Value.Trim().ToUpper) & "]")
                             If Not nodoEmpresa Is Nothing Then
                                 sCtivo = Me.get_CtivoFondondeador(nodoEmpresa.Attributes.GetNamedItem("CODCtivo").Value.Trim, cmd)
                                 ' The text after the first "-" becomes the office code. For
@@ -133,6 +133,8 @@ Partial Public Class FRNKatios
                             Else
                                 ' This error, like the one in the Catch, is returned as XML,
                                 ' while later failures return plain text.
+                                cmd.Transaction.Rollback()
+                                GSQL.closeConnection()
                                 retornoTemp = "<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>No exixte ctivo configurado para la pagaduria</DESCRIPCION></RESPUESTA>"
                                 Return retornoTemp
                             End If
@@ -142,6 +144,8 @@ Partial Public Class FRNKatios
                             CodigoPag = sCodCtivo
                     End Select
                 Catch ex As Exception
+                    cmd.Transaction.Rollback()
+                    GSQL.closeConnection()
                     retornoTemp = "<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>Error creando codigo automatido de pagaduria</DESCRIPCION></RESPUESTA>"
                     Return retornoTemp
                 End Try
@@ -412,9 +416,12 @@ Partial Public Class FRNKatios
                     parameter.Value = CBool(n.Attributes("EstadoFondeador").Value)
 
                     GSQL.sql_EjecutarProcedimientoXTransaccion(cmd, ret, dsentencia)
+                    If ret <> 0 Then Throw New Exception(ret & dsentencia)
                 Next
             Catch ex As Exception
-
+                cmd.Transaction.Rollback()
+                GSQL.closeConnection()
+                Return "Error Actualizando Fondeadores: " & ex.Message
             End Try
 
             ' A zero CodigoPag means the procedure generated the key. IDENT_CURRENT returns
@@ -477,9 +484,10 @@ Partial Public Class FRNKatios
                         q &= "'" & Replace(k.Attributes.GetNamedItem("Valor").Value, "'", "''") & "')"
                     End If
                     ' After the first failing statement, no more captures are written, and
-                    ' that ret decides the rollback.
+                    ' that failure forces the rollback.
                     If Not GSQL.SQL_EjecutaSentencia(q, cmd, ret, dsentencia) Then
                         Instance.ArmarRtaError("10003", ret & dsentencia)
+                        errSentencia += 1
                         Exit For
                     Else
                         ' A successful statement adds its ret, which is expected to be 0, to
@@ -513,6 +521,14 @@ Partial Public Class FRNKatios
             GSQL.closeConnection()
             Return "Error Creando transaccion en el diario"
         End If
+    End Function
+    ''' <summary>
+    ''' Builds an XPath string literal that holds the given text exactly.
+    ''' </summary>
+    Private Shared Function LiteralXPathPagaduria(ByVal s As String) As String
+        If Not s.Contains("'") Then Return "'" & s & "'"
+        If Not s.Contains("""") Then Return """" & s & """"
+        Return "concat('" & s.Replace("'", "',""'"",'") & "')"
     End Function
     ''' <summary>
     ''' Sets the link type and renewal date of one office and appends the change to its renewal
