@@ -27,6 +27,7 @@ Partial Public Class FRNKatios
         miSQL = oFunciones.crearTransaccion(Error_Number, sError)
         If miSQL Is Nothing Then
             oFunciones.closeConnection()
+            Return dts
         End If
 
         miSQL.CommandType = CommandType.StoredProcedure
@@ -67,6 +68,7 @@ Partial Public Class FRNKatios
         miSQL = oFunciones.crearTransaccion(Error_Number, sError)
         If miSQL Is Nothing Then
             oFunciones.closeConnection()
+            Return dts
         End If
 
         miSQL.CommandType = CommandType.StoredProcedure
@@ -110,6 +112,7 @@ Partial Public Class FRNKatios
         miSQL = oFunciones.crearTransaccion(Error_Number, sError)
         If miSQL Is Nothing Then
             oFunciones.closeConnection()
+            Return dts
         End If
 
         miSQL.CommandType = CommandType.StoredProcedure
@@ -232,7 +235,7 @@ Partial Public Class FRNKatios
         Else
             miSQL.Transaction.Rollback()
             oFunciones.closeConnection()
-            xmlDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & Error_Number & sError & "</DESCRIPCION></RESPUESTA>")
+            xmlDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & Error_Number & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
             Return sError
         End If
 
@@ -292,7 +295,7 @@ Partial Public Class FRNKatios
             oFunciones.closeConnection()
             ' The error number and message are joined with no separator. Code 50000 with
             ' "Fallo" reads "50000Fallo".
-            xmlDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & Error_Number & sError & "</DESCRIPCION></RESPUESTA>")
+            xmlDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & Error_Number & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
             Return xmlDoc
         End If
     End Function
@@ -348,7 +351,7 @@ Partial Public Class FRNKatios
         Else
             miSQL.Transaction.Rollback()
             oFunciones.closeConnection()
-            xmlDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & Error_Number & sError & "</DESCRIPCION></RESPUESTA>")
+            xmlDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & Error_Number & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
             Return xmlDoc
         End If
     End Function
@@ -422,6 +425,7 @@ Partial Public Class FRNKatios
         miSQL = oFunciones.crearTransaccion(Error_Number, sError)
         If miSQL Is Nothing Then
             oFunciones.closeConnection()
+            Return dts
         End If
 
         miSQL.CommandType = CommandType.StoredProcedure
@@ -466,6 +470,7 @@ Partial Public Class FRNKatios
         miSQL = oFunciones.crearComando(Error_Number, sError)
         If miSQL Is Nothing Then
             oFunciones.closeConnection()
+            Return New DataSet()
         End If
         miSQL.CommandType = CommandType.StoredProcedure
         miSQL.CommandText = "SP_GetDataXEstados"
@@ -528,6 +533,10 @@ Partial Public Class FRNKatios
         miParameter = New SqlClient.SqlParameter
 
         miSQL = oFunciones.crearTransaccion(Error_Number, sError)
+        If miSQL Is Nothing Then
+            oFunciones.closeConnection()
+            Return xmlDoc
+        End If
 
         miSQL.CommandType = CommandType.StoredProcedure
         miSQL.CommandText = "SP_IUSECCodigos"
@@ -582,6 +591,9 @@ Partial Public Class FRNKatios
             miSQL.Transaction.Commit()
             oFunciones.closeConnection()
             xmlDoc.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>OK</DESCRIPCION><NODESCRIPCION>OK:0</NODESCRIPCION></RESPUESTA>")
+        Else
+            miSQL.Transaction.Rollback()
+            oFunciones.closeConnection()
         End If
         Return xmlDoc
 
@@ -685,7 +697,7 @@ Partial Public Class FRNKatios
         ' value.
         sDatosEmpresa = sDatosEmpresa & "<IdUsuario>" & isIdkatios & "</IdUsuario>"
 
-        sDatosEmpresa = sDatosEmpresa & "<Nombre>" & Trim(oEmpresa.Nombre) & "</Nombre>"
+        sDatosEmpresa = sDatosEmpresa & "<Nombre>" & System.Security.SecurityElement.Escape(Trim(oEmpresa.Nombre)) & "</Nombre>"
         sDatosEmpresa = sDatosEmpresa & "<Documento>" & Trim(sEmpresa) & "</Documento>"
         sDatosEmpresa = sDatosEmpresa & "<DocTipo>" & Trim(oEmpresa.TipoDoc) & "</DocTipo>"
         sDatosEmpresa = sDatosEmpresa & "<DocCiudad>" & Trim(oEmpresa.DDocDane) & "</DocCiudad>"
@@ -700,7 +712,7 @@ Partial Public Class FRNKatios
 
         sDatosEmpresa = sDatosEmpresa & "<IdUsuario>" & sRepLegal & "</IdUsuario>"
 
-        sDatosEmpresa = sDatosEmpresa & "<Nombre>" & Trim(oRepresentanteLegal.Nombre) & "</Nombre>"
+        sDatosEmpresa = sDatosEmpresa & "<Nombre>" & System.Security.SecurityElement.Escape(Trim(oRepresentanteLegal.Nombre)) & "</Nombre>"
         sDatosEmpresa = sDatosEmpresa & "<Documento>" & Trim(sRepLegal) & "</Documento>"
         sDatosEmpresa = sDatosEmpresa & "<DocTipo>" & Trim(oRepresentanteLegal.TipoDoc) & "</DocTipo>"
         sDatosEmpresa = sDatosEmpresa & "<DocCiudad>" & Trim(oRepresentanteLegal.DDocDane) & "</DocCiudad>"
@@ -732,7 +744,7 @@ Partial Public Class FRNKatios
                 ' before the Comercial node is built.
                 sDatosEmpresa = sDatosEmpresa & "<IdUsuario>" & sComercial.Split("-").GetValue(1) & "</IdUsuario>"
 
-                sDatosEmpresa = sDatosEmpresa & "<Nombre>" & Trim(oComercial.Nombre) & "</Nombre>"
+                sDatosEmpresa = sDatosEmpresa & "<Nombre>" & System.Security.SecurityElement.Escape(Trim(oComercial.Nombre)) & "</Nombre>"
                 sDatosEmpresa = sDatosEmpresa & "<Documento>" & Trim(sComercial.Split("-").GetValue(1)) & "</Documento>"
                 sDatosEmpresa = sDatosEmpresa & "<DocTipo>" & Trim(oComercial.TipoDoc) & "</DocTipo>"
                 sDatosEmpresa = sDatosEmpresa & "<DocCiudad>" & Trim(oComercial.DDocDane) & "</DocCiudad>"
@@ -749,7 +761,7 @@ Partial Public Class FRNKatios
 
                 sDatosEmpresa = sDatosEmpresa & "<IdUsuario>" & sComercial.Split("-").GetValue(1) & "</IdUsuario>"
 
-                sDatosEmpresa = sDatosEmpresa & "<Nombre>" & Trim(oComercial.Nombre) & "</Nombre>"
+                sDatosEmpresa = sDatosEmpresa & "<Nombre>" & System.Security.SecurityElement.Escape(Trim(oComercial.Nombre)) & "</Nombre>"
                 sDatosEmpresa = sDatosEmpresa & "<Documento>" & Trim(sComercial.Split("-").GetValue(1)) & "</Documento>"
                 sDatosEmpresa = sDatosEmpresa & "<DocTipo>" & Trim(oComercial.TipoDoc) & "</DocTipo>"
                 sDatosEmpresa = sDatosEmpresa & "<DocCiudad>" & Trim(oComercial.DDocDane) & "</DocCiudad>"
@@ -769,7 +781,7 @@ Partial Public Class FRNKatios
 
         sDatosEmpresa = sDatosEmpresa & "<IdUsuario>" & isUsuarioActivo & "</IdUsuario>"
 
-        sDatosEmpresa = sDatosEmpresa & "<Nombre>" & Trim(ogeneralUsuarioActivo.Nombre) & "</Nombre>"
+        sDatosEmpresa = sDatosEmpresa & "<Nombre>" & System.Security.SecurityElement.Escape(Trim(ogeneralUsuarioActivo.Nombre)) & "</Nombre>"
         sDatosEmpresa = sDatosEmpresa & "<Documento>" & Trim(isUsuarioActivo) & "</Documento>"
         sDatosEmpresa = sDatosEmpresa & "<DocTipo>" & Trim(ogeneralUsuarioActivo.TipoDoc) & "</DocTipo>"
         sDatosEmpresa = sDatosEmpresa & "<DocCiudad>" & Trim(ogeneralUsuarioActivo.DDocDane) & "</DocCiudad>"
@@ -850,6 +862,10 @@ Partial Public Class FRNKatios
         oParameter = New SqlClient.SqlParameter
 
         miSQL = oFunciones.crearTransaccion(Error_Number, sError)
+        If miSQL Is Nothing Then
+            oFunciones.closeConnection()
+            Return Nothing
+        End If
         ' Clearing leaves only the four parameters below on the command that reaches the
         ' procedure.
         miSQL.Parameters.Clear()
@@ -874,7 +890,12 @@ Partial Public Class FRNKatios
         ' Error_Number is tested as a condition, so any nonzero code replaces the result with
         ' the 10004 envelope.
         If Error_Number Then
-            xmlDocEntrada.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & Error_Number & sError & "</DESCRIPCION></RESPUESTA>")
+            miSQL.Transaction.Rollback()
+            oFunciones.closeConnection()
+            xmlDocEntrada.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & Error_Number & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
+        Else
+            miSQL.Transaction.Commit()
+            oFunciones.closeConnection()
         End If
 
         Return xmlDocEntrada
