@@ -47,7 +47,7 @@ Partial Public Class FRNKatios
 
         oRS = oSQL.sql_SeleccionRegistrosXMLExplicit(miCommand, nError, sError)
         If nError <> 0 Then
-            oRS.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & nError & sError & "</DESCRIPCION></RESPUESTA>")
+            oRS.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & nError & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
 
         End If
 
@@ -215,11 +215,11 @@ Partial Public Class FRNKatios
             " WHERE IDKATIOS='" & Me.Idkatios & "' AND IDDIARIO='" & Replace(sIDDiario, "'", "''") & "'"
 
         If oSQL.SQL_EjecutaSentencia(sSQL, nError, sError) = True Then
-            crearTransaccionDiario("0098", 0, sUSRA, "Actualizacion Fecha Desembolso", sIdPrestamo, "", sFecha, Nothing, "P", sIDDiario, "0", "", sUSRA.Split("-"c)(0), sUSRA.Split("-"c)(1))
+            crearTransaccionDiario("0098", 0, sUSRA, "Actualizacion Fecha Desembolso", sIdPrestamo, "", sFecha, Nothing, "P", sIDDiario, "0", "", (sUSRA & "-").Split("-"c)(0), (sUSRA & "-").Split("-"c)(1))
 
             oRTA.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
-            oRTA.LoadXml("<RESPUESTA><ERROR>" & nError & "</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+            oRTA.LoadXml("<RESPUESTA><ERROR>" & nError & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oRTA
@@ -237,6 +237,7 @@ Partial Public Class FRNKatios
             Return oPrestamo.simular(Me, sCuota, _xmlTRX)
 
         Catch ex As Exception
+            Return Globales.GetInstance().ArmarRtaError("10003", ex.Message)
 
         End Try
 
@@ -271,7 +272,7 @@ Partial Public Class FRNKatios
 
         If nError <> 0 Then
             xmlDOCRTA = New XmlDocument
-            xmlDOCRTA.LoadXml("<RESPUESTA><ERROR>" & nError & "</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+            xmlDOCRTA.LoadXml("<RESPUESTA><ERROR>" & nError & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
             Return xmlDOCRTA
         Else
             Return xmlDOCRTA
@@ -289,7 +290,7 @@ Partial Public Class FRNKatios
         Dim gbl As Globales = Globales.GetInstance()
         Try
 
-            sSqlCmd = "SELECT DISTINCT Diario.Cuenta as IdPrestamo,Diario.IdDiario, CUOTA FROM Prstms PR WITH(NOLOCK) INNER JOIN PRSTMSENC PE WITH(NOLOCK) ON PR.IdKatios=PE.Idkatios AND PR.IdPrestamo=PE.IdProducto INNER JOIN Diario Diario WITH(NOLOCK) ON PR.IdKatios=Diario.IdKatios AND PE.IdDiario =Diario.IdDiario AND Diario.APLPagoAnterior=1 WHERE Diario.IdKatios='" & gsIdKatios.Trim & "' AND Diario.FechaDia BETWEEN '" & dFechaInicio & "' AND '" & dFechaFin & "' ORDER BY Diario.Cuenta DESC FOR XML AUTO, type"
+            sSqlCmd = "SELECT DISTINCT Diario.Cuenta as IdPrestamo,Diario.IdDiario, CUOTA FROM Prstms PR WITH(NOLOCK) INNER JOIN PRSTMSENC PE WITH(NOLOCK) ON PR.IdKatios=PE.Idkatios AND PR.IdPrestamo=PE.IdProducto INNER JOIN Diario Diario WITH(NOLOCK) ON PR.IdKatios=Diario.IdKatios AND PE.IdDiario =Diario.IdDiario AND Diario.APLPagoAnterior=1 WHERE Diario.IdKatios='" & gsIdKatios.Trim & "' AND Diario.FechaDia BETWEEN '" & dFechaInicio.ToString("s") & "' AND '" & dFechaFin.ToString("s") & "' ORDER BY Diario.Cuenta DESC FOR XML AUTO, type"
             oRTA = miSQL.sql_SeleccionRegistrosXML(sSqlCmd, nError, sError)
             miSQL.closeConnection()
             If nError <> 0 Then
@@ -433,7 +434,7 @@ Partial Public Class FRNKatios
                     " FROM DIARIO D " &
                     " INNER JOIN PRSTMSENC PE ON PE.IdDiario = D.IdDiario AND PE.Idkatios = D.IdKatios  " &
                     " INNER JOIN Prstms P ON P.IdPrestamo = PE.IdProducto AND PE.Idkatios = P.IdKatios  " &
-                    " WHERE D.Cuenta ='" & Replace(sIDPrestamo, "'", "''") & "' AND PE.IdTrx IN ('5004') FOR XML RAW('TRX'), TYPE "
+                    " WHERE D.Cuenta ='" & Replace(sIDPrestamo, "'", "''") & "' AND D.IdKatios = '" & gsIdKatios & "' AND PE.IdTrx IN ('5004') FOR XML RAW('TRX'), TYPE "
             oRs = miSQL.sql_SeleccionRegistrosXMLExplicit(sSqlCmd, nError, sError)
             miSQL.closeConnection()
             If nError <> 0 Then
