@@ -103,12 +103,15 @@ Partial Public Class FRNKatios
         Dim sqlGsql As New GSQL(Me.gsConexion)
         Dim LError As Long
         Dim sError As String = String.Empty
-        ' Clears the flag on every row of the current tenant that has it set, inside the caller's
+        ' Clears the flag on every row of the current tenant and loan that has it set, inside the caller's
         ' transaction on oCmdEjecutar. Quotes in the tenant id are doubled so it stays one
         ' literal.
-        Dim sSQL As String = " UPDATE Diario SET APLPagoAnterior=0 WHERE APLPagoAnterior =1 AND Idkatios='" & Replace(Idkatios, "'", "''") & "' "
+        Dim sSQL As String = " UPDATE Diario SET APLPagoAnterior=0 WHERE APLPagoAnterior =1 AND Idkatios='" & Replace(Idkatios, "'", "''") & "' AND Cuenta=@Cuenta "
+        oCmdEjecutar.Parameters.Clear()
+        oCmdEjecutar.CommandText = sSQL
+        oCmdEjecutar.Parameters.Add("@Cuenta", SqlDbType.VarChar, 30).Value = sIDPrestamo
 
-        Return sqlGsql.SQL_EjecutaSentencia(sSQL, oCmdEjecutar, LError, sError)
+        Return sqlGsql.SQL_EjecutaSentencia(oCmdEjecutar, LError, sError)
 
 
     End Function
@@ -172,6 +175,13 @@ Partial Public Class FRNKatios
         ' setDescripcionPrestamo runs later; the journal memo keeps the old text while the
         ' accounting call below uses the normalized one.
         xRtadiario = armarTXRDIario(oPrstsm, "AJUSTE", nTotCpto, oCmdEjecutar,, "0", "", "", dFecha)
+        If xRtadiario.SelectSingleNode("/RESPUESTA/ERROR").InnerText <> "0" Then
+            If Not oCmdEjecutar.Transaction Is Nothing Then
+                oCmdEjecutar.Transaction.Rollback()
+                sqlGsql.closeConnection()
+            End If
+            Return xRtadiario
+        End If
         nTRNDiario = CType(xRtadiario.SelectSingleNode("/RESPUESTA/DIARIO").InnerText, Long)
 
         sCodCtivo = xRtadiario.SelectSingleNode("/RESPUESTA/CODCTIVO").InnerText
@@ -230,9 +240,9 @@ Partial Public Class FRNKatios
         End If
         If LError <> 0 Then
             Trace.we7Trace.GetInstance.escribir(0, "procesarAjusteCreditoTRX ", "procesarAjusteCreditoTRX Error " & LError & sError)
-            ' Commit, rollback and closing happen only when FRNCmd is Nothing; otherwise this
-            ' method leaves the transaction open.
-            If FRNCmd Is Nothing AndAlso Not oCmdEjecutar.Transaction Is Nothing Then
+            ' Commit, rollback and closing always happen here, since this method opened the
+            ' transaction.
+            If Not oCmdEjecutar.Transaction Is Nothing Then
                 oCmdEjecutar.Transaction.Rollback()
                 sqlGsql.closeConnection()
             End If
@@ -242,7 +252,7 @@ Partial Public Class FRNKatios
             Return oGlobales.ArmarRtaError("10003", LError & sError)
         Else
             Trace.we7Trace.GetInstance.escribir(0, "procesarAjusteCreditoTRX ", "procesarAjusteCreditoTRX OK ")
-            If FRNCmd Is Nothing AndAlso Not oCmdEjecutar.Transaction Is Nothing Then
+            If Not oCmdEjecutar.Transaction Is Nothing Then
                 oCmdEjecutar.Transaction.Commit()
                 sqlGsql.closeConnection()
             End If
@@ -333,7 +343,7 @@ Partial Public Class FRNKatios
         xRetorno = New XmlDocument
         xRetorno = sqlGsql.sql_SeleccionRegistrosXMLExplicit(oCmdEjecutar, LError, sError, False)
         If LError <> 0 Then
-            xRetorno.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+            xRetorno.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & CStr(LError) & sError & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return xRetorno
@@ -488,7 +498,7 @@ Partial Public Class FRNKatios
         oCmdEjecutar = sqlGsql.crearComando(LError, sError)
         If oCmdEjecutar Is Nothing Then
             sqlGsql.closeConnection()
-
+            Return Nothing
         End If
 
         oCmdEjecutar.CommandType = CommandType.StoredProcedure
