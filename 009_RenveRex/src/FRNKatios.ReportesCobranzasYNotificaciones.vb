@@ -26,6 +26,8 @@ Partial Public Class FRNKatios
         acmd = SQL.crearComando(noError, sError)
         If acmd Is Nothing Then
             SQL.closeConnection()
+            docRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & noError & sError & "</DESCRIPCION></RESPUESTA>")
+            Return docRta
         End If
 
         acmd.CommandType = CommandType.StoredProcedure
@@ -221,9 +223,9 @@ Partial Public Class FRNKatios
             Dim noError As Int64
             Dim sError As String
 
-            ' The next note id is the loan's current note count plus one: with 3 notes the new one
-            ' gets 4, and with none it gets 1.
-            sFrom = "select count(idPrestamo) from PrstmsCobranzas where IdKatios='" & gsIdKatios & "' and idprestamo='" & Replace(idPrestamo, "'", "''") & "'"
+            ' The next note id is the loan's highest note id plus one: with notes 1, 2 and 4 the new
+            ' one gets 5, and with none it gets 1.
+            sFrom = "select isnull(max(cast(idCobranza as decimal(18,0))),0) from PrstmsCobranzas where IdKatios='" & gsIdKatios & "' and idprestamo='" & Replace(idPrestamo, "'", "''") & "'"
             Dim idUltCobranza As Decimal
 
             idUltCobranza = CDec(SQL.sql_SeleccionValor(sFrom, noError, sError))
@@ -278,14 +280,19 @@ Partial Public Class FRNKatios
     ''' xmlLiquidaciones must carry RESPUESTA/PRSTMSLIQUIDACIONES with CTIVO, VALOR,
     ''' FECHAVENCIMIENTO, XMLVALORES, TIPO and IDKATIOS attributes. If one is missing,
     ''' SelectSingleNode returns Nothing and InnerText throws. The company key comes from the XML,
-    ''' not from the instance. The journal entry for task 0041 is written before the update.
+    ''' not from the instance. The journal entry for task 0041 is written before the update, and
+    ''' when it is not created ERROR 10004 is returned without updating.
     ''' </summary>
     Public Function SP_updPrstmsLiquidaciones(Tdoc As String, ndoc As String, xmlLiquidaciones As String) As XmlDocument
         Dim SQL As String
         Dim docLiquidacion As New XmlDocument
         Dim docResp As New XmlDocument
         docLiquidacion.LoadXml(xmlLiquidaciones)
-        crearTransaccionDiario("0041", 0, "", "Actualización Valores prstmsliquidaciones", "6901", docLiquidacion.SelectSingleNode("RESPUESTA/PRSTMSLIQUIDACIONES/@CTIVO").InnerText, "", Nothing, "P", "0", "0", "", Tdoc, ndoc)
+        Dim docDiario As XmlDocument = crearTransaccionDiario("0041", 0, "", "Actualización Valores prstmsliquidaciones", "6901", docLiquidacion.SelectSingleNode("RESPUESTA/PRSTMSLIQUIDACIONES/@CTIVO").InnerText, "", Nothing, "P", "0", "0", "", Tdoc, ndoc)
+        If docDiario Is Nothing OrElse docDiario.SelectSingleNode("//TRANSACCION/@IdDiario") Is Nothing Then
+            docResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>Error creando transaccion en el diario</DESCRIPCION></RESPUESTA>")
+            Return docResp
+        End If
 
         SQL = "UPDATE PRSTMSLIQUIDACIONES SET "
         SQL += " VALOR='" & Replace(docLiquidacion.SelectSingleNode("RESPUESTA/PRSTMSLIQUIDACIONES/@VALOR").InnerText, "'", "''") & "'"
@@ -321,7 +328,7 @@ Partial Public Class FRNKatios
         Dim cant As Integer = 0
         Dim respuesta As String
         Dim sSQL As String
-        sSQL = "SELECT COUNT(CTIVO) FROM PRSTMSLiquidaciones WHERE IDKATIOS ='" & gsIdKatios & "' AND CTIVO='" & Replace(sCtivo, "'", "''") & "' AND FECHAVENCIMIENTO >'" & dFechaVenc & "' AND TIPO='RETAN' "
+        sSQL = "SELECT COUNT(CTIVO) FROM PRSTMSLiquidaciones WHERE IDKATIOS ='" & gsIdKatios & "' AND CTIVO='" & Replace(sCtivo, "'", "''") & "' AND FECHAVENCIMIENTO >'" & dFechaVenc.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND TIPO='RETAN' "
         respuesta = ejecutarQueryGenerico(sSQL, 2, "0")
         ' Any non-numeric answer counts as zero, so the method then returns False.
         If IsNumeric(respuesta) Then
@@ -416,7 +423,8 @@ Partial Public Class FRNKatios
         docDatosUsuarioCargo = SQL.sql_SeleccionRegistrosXMLTrx(sFrom, noError, sError)
 
         If noError > 0 Then
-            docDatosUsuarioCargo.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+            docResp = New XmlDocument
+            docResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
         Else
             docResp = docDatosUsuarioCargo
         End If
@@ -440,7 +448,8 @@ Partial Public Class FRNKatios
         docDiario = SQL.sql_SeleccionRegistrosXMLTrx(sFrom, noError, sError)
 
         If noError > 0 Then
-            docDiario.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+            docResp = New XmlDocument
+            docResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
         Else
             docResp = docDiario
         End If
@@ -464,7 +473,8 @@ Partial Public Class FRNKatios
         docCanal = SQL.sql_SeleccionRegistrosXMLTrx(sFrom, noError, sError)
 
         If noError > 0 Then
-            docCanal.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+            docResp = New XmlDocument
+            docResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
         Else
             docResp = docCanal
         End If
@@ -489,7 +499,8 @@ Partial Public Class FRNKatios
         docNotificaciones = SQL.sql_SeleccionRegistrosXMLTrx(sFrom, noError, sError)
 
         If noError > 0 Then
-            docNotificaciones.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+            docResp = New XmlDocument
+            docResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
         Else
             docResp = docNotificaciones
         End If

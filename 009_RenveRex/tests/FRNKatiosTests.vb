@@ -51,6 +51,25 @@ Public Class FRNKatiosTests
         Assert.Equal(New Date(2024, 1, 15), CDate(sFUPago).Date)
     End Sub
 
+    ' On the demo company: a RETAN settlement that falls due later is found under a day-first culture too.
+    <Fact>
+    Public Sub TieneFechasPosteriores_EncuentraLaLiquidacionAunConCulturaDiaMesAnio()
+        Dim oKatios As New FRNKatios("DEMO")
+        Dim oGSQL As New GSQL(oKatios.getEmpresaBDat())
+        Dim sCtivo As String = (DateTime.Now.Ticks Mod 900000000L + 100000000L).ToString()
+        oGSQL.SQL_EjecutaSentencia("INSERT INTO PRSTMSLiquidaciones (IdKatios, Ctivo, FechaVencimiento, Tipo) VALUES ('DEMO', '" & sCtivo & "', '2027-02-15', 'RETAN')")
+        Dim oCultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Dim bPosterior As Boolean
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-CO")
+            bPosterior = oKatios.tieneFechasPosteriores(sCtivo, New Date(2027, 1, 31))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = oCultura
+        End Try
+        oGSQL.SQL_EjecutaSentencia("DELETE FROM PRSTMSLiquidaciones WHERE IdKatios='DEMO' AND Ctivo='" & sCtivo & "'")
+        Assert.True(bPosterior)
+    End Sub
+
     ' A person from the mobile app whose birth date the database refuses: an error answer, and no
     ' person left behind without its general data.
     <Fact>
