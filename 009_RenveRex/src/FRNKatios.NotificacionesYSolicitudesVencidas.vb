@@ -30,7 +30,8 @@ Partial Public Class FRNKatios
             lComando = oGSQL.crearTransaccion(liNumError, lsError)
             If lComando Is Nothing Then
                 oGSQL.closeConnection()
-                Return Nothing
+                sErrorGeneral += "Error al crear transaccion: " & liNumError & "-" & lsError
+                Exit For
             End If
 
             lParam = New System.Data.SqlClient.SqlParameter
@@ -70,7 +71,7 @@ Partial Public Class FRNKatios
                     If Date.TryParse(xmlNode.Attributes("FECHAPROGRAMADA").Value, dtFechaProgramada) Then
                         lParam.Value = dtFechaProgramada
                     Else
-                        lParam.Value = Date.MinValue
+                        lParam.Value = System.Data.SqlTypes.SqlDateTime.MinValue.Value
                     End If
                 End If
 
@@ -110,8 +111,13 @@ Partial Public Class FRNKatios
                 lParam = lComando.Parameters.Add("@DESCERRO", SqlDbType.VarChar)
                 lParam.Value = lsError
 
+                Dim ldIdProceso As Decimal
                 lParam = lComando.Parameters.Add("@IDPROCESO", SqlDbType.Decimal)
-                lParam.Value = Decimal.Parse(xmlNode.Attributes("IDPROCESO").Value)
+                If xmlNode.Attributes("IDPROCESO") IsNot Nothing AndAlso Decimal.TryParse(xmlNode.Attributes("IDPROCESO").Value, ldIdProceso) Then
+                    lParam.Value = ldIdProceso
+                Else
+                    lParam.Value = 0
+                End If
 
             End If
             lnIndice += 1
@@ -129,7 +135,7 @@ Partial Public Class FRNKatios
         Next
 
         If sErrorGeneral <> "" Then
-            xmlReturn.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & sErrorGeneral & "</DESCRIPCION></RESPUESTA>")
+            xmlReturn.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(sErrorGeneral) & "</DESCRIPCION></RESPUESTA>")
         Else
             xmlReturn.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         End If
@@ -148,6 +154,7 @@ Partial Public Class FRNKatios
             Return False
         End If
 
+        Dim ldIdProceso As Decimal
         If lxNode.Attributes("IDPROCESO") Is Nothing Then
             sErrorGeneral &= "Notificacion " & iContador.ToString() & ": No trae el IDPROCESO. | "
             sError = "Notificacion " & iContador.ToString() & ": No trae el IDPROCESO."
@@ -155,6 +162,10 @@ Partial Public Class FRNKatios
         ElseIf lxNode.Attributes("IDPROCESO").Value = "" Then
             sErrorGeneral &= "Notificacion " & iContador.ToString() & ": No trae el IDPROCESO. | "
             sError = "Notificacion " & iContador.ToString() & ": No trae el IDPROCESO."
+            Return False
+        ElseIf Not Decimal.TryParse(lxNode.Attributes("IDPROCESO").Value, ldIdProceso) Then
+            sErrorGeneral &= "Notificacion " & iContador.ToString() & ": IDPROCESO no es numerico. | "
+            sError = "Notificacion " & iContador.ToString() & ": IDPROCESO no es numerico."
             Return False
         End If
 
@@ -286,13 +297,13 @@ Partial Public Class FRNKatios
         lParametro = lComando.Parameters.Add("@IDKATIOS", SqlDbType.VarChar)
         lParametro.Value = gsIdKatios
 
-        lParametro = lComando.Parameters.Add("@FECHA ", SqlDbType.VarChar)
+        lParametro = lComando.Parameters.Add("@FECHA", SqlDbType.VarChar)
         lParametro.Value = sFecha
 
 
         xmlDoc = loGSQL.sql_SeleccionRegistrosXMLExplicit(lComando, liRetorno, lsMensajeError, False)
         If liRetorno > 0 Then
-            xmlDoc.LoadXml("<RESPUESTA><ERROR>" & liRetorno.ToString & "</ERROR><DESCRIPCION>" & lsMensajeError & "</DESCRIPCION></RESPUESTA>")
+            xmlDoc.LoadXml("<RESPUESTA><ERROR>" & liRetorno.ToString & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lsMensajeError) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return xmlDoc
     End Function
@@ -355,7 +366,7 @@ Partial Public Class FRNKatios
                 If liRetorno = 0 Then
                     Return xmlRetornoD
                 Else
-                    xmlRetornoD.LoadXml("<RESPUESTA><ERROR>" & liRetorno & "</ERROR><DESCRIPCION>" & lsMensajeError & "</DESCRIPCION></RESPUESTA>")
+                    xmlRetornoD.LoadXml("<RESPUESTA><ERROR>" & liRetorno & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lsMensajeError) & "</DESCRIPCION></RESPUESTA>")
                     Return xmlRetornoD
                 End If
             Else
@@ -376,7 +387,7 @@ Partial Public Class FRNKatios
                 If liRetorno = 0 Then
                     Return xmlRetornoD
                 Else
-                    xmlRetornoD.LoadXml("<RESPUESTA><ERROR>" & liRetorno & "</ERROR><DESCRIPCION>" & lsMensajeError & "</DESCRIPCION></RESPUESTA>")
+                    xmlRetornoD.LoadXml("<RESPUESTA><ERROR>" & liRetorno & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lsMensajeError) & "</DESCRIPCION></RESPUESTA>")
                     Return xmlRetornoD
                 End If
             End If
@@ -425,7 +436,7 @@ Partial Public Class FRNKatios
             If liRetorno = 0 Then
                 Return xmlRetornoD
             Else
-                xmlRetornoD.LoadXml("<RESPUESTA> <ERROR>" & liRetorno & "</ERROR> <DESCRIPCION>" & lsMensajeError & "</DESCRIPCION> </RESPUESTA>")
+                xmlRetornoD.LoadXml("<RESPUESTA> <ERROR>" & liRetorno & "</ERROR> <DESCRIPCION>" & System.Security.SecurityElement.Escape(lsMensajeError) & "</DESCRIPCION> </RESPUESTA>")
                 Return xmlRetornoD
             End If
 
@@ -475,7 +486,7 @@ Partial Public Class FRNKatios
             If liRetorno = 0 Then
                 Return xmlRetornoD
             Else
-                xmlRetornoD.LoadXml("<RESPUESTA> <ERROR>" & liRetorno & "</ERROR> <DESCRIPCION>" & lsMensajeError & "</DESCRIPCION> </RESPUESTA>")
+                xmlRetornoD.LoadXml("<RESPUESTA> <ERROR>" & liRetorno & "</ERROR> <DESCRIPCION>" & System.Security.SecurityElement.Escape(lsMensajeError) & "</DESCRIPCION> </RESPUESTA>")
                 Return xmlRetornoD
             End If
 
@@ -524,7 +535,7 @@ Partial Public Class FRNKatios
             If liRetorno = 0 Then
                 Return xmlRetornoD
             Else
-                xmlRetornoD.LoadXml("<RESPUESTA> <ERROR>" & liRetorno & "</ERROR> <DESCRIPCION>" & lsMensajeError & "</DESCRIPCION> </RESPUESTA>")
+                xmlRetornoD.LoadXml("<RESPUESTA> <ERROR>" & liRetorno & "</ERROR> <DESCRIPCION>" & System.Security.SecurityElement.Escape(lsMensajeError) & "</DESCRIPCION> </RESPUESTA>")
                 Return xmlRetornoD
             End If
 
@@ -567,7 +578,7 @@ Partial Public Class FRNKatios
             If liRetorno = 0 Then
                 Return xmlRetornoD
             Else
-                xmlRetornoD.LoadXml("<RESPUESTA> <ERROR>" & liRetorno & "</ERROR> <DESCRIPCION>" & lsMensajeError & "</DESCRIPCION> </RESPUESTA>")
+                xmlRetornoD.LoadXml("<RESPUESTA> <ERROR>" & liRetorno & "</ERROR> <DESCRIPCION>" & System.Security.SecurityElement.Escape(lsMensajeError) & "</DESCRIPCION> </RESPUESTA>")
                 Return xmlRetornoD
             End If
 
