@@ -25,18 +25,18 @@ Partial Public Class FRNKatios
 
         Dim oGlobales As Globales = Globales.GetInstance()
 
-        If oXmlDoc.SelectSingleNode("/RESPUESTA/REPRESENTANTE/@TdocRep").Value Is Nothing = False Then
+        If oXmlDoc.SelectSingleNode("/RESPUESTA/REPRESENTANTE/@TdocRep") Is Nothing = False Then
             TdocR = oXmlDoc.SelectSingleNode("/RESPUESTA/REPRESENTANTE/@TdocRep").Value
         End If
 
-        If oXmlDoc.SelectSingleNode("/RESPUESTA/REPRESENTANTE/@NdocRep").Value Is Nothing = False Then
+        If oXmlDoc.SelectSingleNode("/RESPUESTA/REPRESENTANTE/@NdocRep") Is Nothing = False Then
             NdocR = oXmlDoc.SelectSingleNode("/RESPUESTA/REPRESENTANTE/@NdocRep").Value
         End If
 
-        If oXmlDoc.SelectSingleNode("/RESPUESTA/REPRESENTANTE/@Tdoc").Value Is Nothing = False Then
+        If oXmlDoc.SelectSingleNode("/RESPUESTA/REPRESENTANTE/@Tdoc") Is Nothing = False Then
             Tdoc = oXmlDoc.SelectSingleNode("/RESPUESTA/REPRESENTANTE/@Tdoc").Value
         End If
-        If oXmlDoc.SelectSingleNode("/RESPUESTA/REPRESENTANTE/@Ndoc").Value Is Nothing = False Then
+        If oXmlDoc.SelectSingleNode("/RESPUESTA/REPRESENTANTE/@Ndoc") Is Nothing = False Then
             Ndoc = oXmlDoc.SelectSingleNode("/RESPUESTA/REPRESENTANTE/@Ndoc").Value
         End If
 
@@ -85,9 +85,10 @@ Partial Public Class FRNKatios
         Else
             'Rollback
             oSQLCMD.Transaction.Rollback()
-            xmlDoc.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+            xmlDoc.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
+        oGSQL.closeConnection()
         Return xmlDoc
     End Function
 
@@ -103,6 +104,7 @@ Partial Public Class FRNKatios
         If oSQLCMD Is Nothing = True Then
             'NO pudo crear la transacción
             oGSQL.closeConnection()
+            Return Nothing
         End If
 
         sSQL = "SELECT SyncEmpresa FROM TBL_Indicador WHERE IdKatios = '" & gsIdKatios & "'"
@@ -134,6 +136,7 @@ Partial Public Class FRNKatios
         If oSQLCMD Is Nothing = True Then
             'NO pudo crear la transacción
             oGSQL.closeConnection()
+            Return Nothing
         End If
         If bSyncEmpresa = True Then
             sSQL = "SELECT Nombre FROM TBL_Indicador WHERE Indicador = '" & Replace(sIndicador, "'", "''") & "'"
@@ -212,9 +215,10 @@ Partial Public Class FRNKatios
         Else
             'Rollback
             oSQLCMD.Transaction.Rollback()
-            xmlDoc.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+            xmlDoc.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
+        oGSQL.closeConnection()
         Return xmlDoc
     End Function
 
@@ -230,6 +234,7 @@ Partial Public Class FRNKatios
         If oSQLCMD Is Nothing = True Then
             'NO pudo crear la transacción
             oGSQL.closeConnection()
+            Return Nothing
         End If
 
         sSQL = "SELECT CASE WHEN ISNULL(Estado,0) = 0 THEN 'FALSE' ELSE 'TRUE' END AS 'Estado' "
@@ -266,9 +271,11 @@ Partial Public Class FRNKatios
             Return oXmlDoc
         End If
 
+        Dim iIdCuenta As Integer = CInt(oSemaforo.IdCuenta.Trim)
         oSQLCMD = oGSQL.crearTransaccion(lFilasInsertadas, sError)
         If oSQLCMD Is Nothing = True Then
             oGSQL.closeConnection()
+            Return Nothing
         End If
 
         oSQLCMD.Parameters.Clear()
@@ -280,7 +287,7 @@ Partial Public Class FRNKatios
         oParam = oSQLCMD.Parameters.Add("@IdKatios", SqlDbType.VarChar)
         oParam.Value = Me.gsIdKatios
         oParam = oSQLCMD.Parameters.Add("@IdCuenta", SqlDbType.Int)
-        oParam.Value = CInt(oSemaforo.IdCuenta.Trim)
+        oParam.Value = iIdCuenta
         oParam = oSQLCMD.Parameters.Add("@ValorLimite", SqlDbType.Float)
         oParam.Value = oSemaforo.ValorLimite
         oParam = oSQLCMD.Parameters.Add("@SaldoActual", SqlDbType.Float)
@@ -300,7 +307,7 @@ Partial Public Class FRNKatios
         Else
             oSQLCMD.Transaction.Rollback()
             oSQLCMD.Connection.Close()
-            oXmlDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lFilasInsertadas & sError & "</DESCRIPCION></RESPUESTA>")
+            oXmlDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lFilasInsertadas & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return oXmlDoc
     End Function
@@ -339,8 +346,8 @@ Partial Public Class FRNKatios
                 If xmlnode.Attributes.GetNamedItem("TABNombre") Is Nothing = False Then
                     sNombreTabla = xmlnode.Attributes.GetNamedItem("TABNombre").Value
                 End If
-                If xmlDocResult.DocumentElement.SelectSingleNode("GRUPO[@ID='" + sNombreGrupo + "']") Is Nothing = False Then
-                    xmlGrupo = xmlDocResult.DocumentElement.SelectSingleNode("GRUPO[@ID='" + sNombreGrupo + "']")
+                If xmlDocResult.DocumentElement.SelectSingleNode("GRUPO[@ID=" + LiteralXPath(sNombreGrupo) + "]") Is Nothing = False Then
+                    xmlGrupo = xmlDocResult.DocumentElement.SelectSingleNode("GRUPO[@ID=" + LiteralXPath(sNombreGrupo) + "]")
                 Else
                     xmlGrupo = xmlDocResult.CreateElement("GRUPO")
                     'atributos
@@ -425,6 +432,11 @@ Partial Public Class FRNKatios
         Next
         Return xmlDocResult
     End Function
+    Private Function LiteralXPath(ByVal sValor As String) As String
+        If sValor.Contains("'") = False Then Return "'" & sValor & "'"
+        If sValor.Contains("""") = False Then Return """" & sValor & """"
+        Return "concat('" & sValor.Replace("'", "',""'"",'") & "')"
+    End Function
     Public Function asociarConceptosProYPago(ByVal sIdProyecto As String, ByVal sOtrosConceptos As String, ByVal sOtrosDescuentos As String) As System.Xml.XmlDocument
 
         Dim lFilasInsertadas As Long
@@ -463,7 +475,7 @@ Partial Public Class FRNKatios
             oSQLcmd.Transaction.Rollback()
             oSQLcmd.Connection.Close()
 
-            xmlDocResult.LoadXml("<RESPUESTA><ERROR>" & lFilasInsertadas & "</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+            xmlDocResult.LoadXml("<RESPUESTA><ERROR>" & lFilasInsertadas & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return xmlDocResult
