@@ -49,6 +49,8 @@ Partial Public Class FRNKatios
                 End If
 
             Else
+                oCmdEjecutar.Transaction.Rollback()
+                oCmdEjecutar.Connection.Close()
                 Return Nothing
             End If
 
@@ -171,17 +173,17 @@ Partial Public Class FRNKatios
                                         If Not xmlPais.DocumentElement.SelectSingleNode("DESCRIPCION") Is Nothing Then
                                             ' Code 1004 means the document is stored but not
                                             ' linked to the project sReferencia2.
-                                            oXmlGeneral.LoadXml("<RESPUESTA><ERROR>1004</ERROR><DESCRIPCION>" & "Se agrego el documento, pero no se pudo asociar al proyecto " & sReferencia2 & ", Error: " & _
-                                                                 xmlPais.DocumentElement.SelectSingleNode("DESCRIPCION").InnerText & "</DESCRIPCION></RESPUESTA>")
+                                            oXmlGeneral.LoadXml("<RESPUESTA><ERROR>1004</ERROR><DESCRIPCION>" & "Se agrego el documento, pero no se pudo asociar al proyecto " & System.Security.SecurityElement.Escape(sReferencia2) & ", Error: " & _
+                                                                 System.Security.SecurityElement.Escape(xmlPais.DocumentElement.SelectSingleNode("DESCRIPCION").InnerText) & "</DESCRIPCION></RESPUESTA>")
                                         Else
-                                            oXmlGeneral.LoadXml("<RESPUESTA><ERROR>1004</ERROR><DESCRIPCION>" & "Se agrego el documento, pero no se pudo asociar al proyecto " & sReferencia2 & "</DESCRIPCION></RESPUESTA>")
+                                            oXmlGeneral.LoadXml("<RESPUESTA><ERROR>1004</ERROR><DESCRIPCION>" & "Se agrego el documento, pero no se pudo asociar al proyecto " & System.Security.SecurityElement.Escape(sReferencia2) & "</DESCRIPCION></RESPUESTA>")
                                         End If
                                     Else
                                         oXmlGeneral.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
                                     End If
                                 End If
                             Catch ex As Exception
-                                oXmlGeneral.LoadXml("<RESPUESTA><ERROR>1004</ERROR><DESCRIPCION>" & "Se agrego el documento, pero no se pudo asociar al proyecto " & sReferencia2 & ", Error: " & ex.Message & "</DESCRIPCION></RESPUESTA>")
+                                oXmlGeneral.LoadXml("<RESPUESTA><ERROR>1004</ERROR><DESCRIPCION>" & "Se agrego el documento, pero no se pudo asociar al proyecto " & System.Security.SecurityElement.Escape(sReferencia2) & ", Error: " & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
                             End Try
                         Else
                             oCmdEjecutar.Transaction.Rollback()
@@ -268,8 +270,10 @@ Partial Public Class FRNKatios
 
             If lErr = 0 Then
                 oCmdEjecutar.Transaction.Commit()
+                oCmdEjecutar.Connection.Close()
             Else
                 oCmdEjecutar.Transaction.Rollback()
+                oCmdEjecutar.Connection.Close()
                 oXmlGeneral.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
             End If
 
@@ -436,8 +440,10 @@ Partial Public Class FRNKatios
 
             If lErr = 0 Then
                 oCmdEjecutar.Transaction.Commit()
+                oCmdEjecutar.Connection.Close()
             Else
                 oCmdEjecutar.Transaction.Rollback()
+                oCmdEjecutar.Connection.Close()
                 oXmlGeneral.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
             End If
 
@@ -548,8 +554,10 @@ Partial Public Class FRNKatios
 
             If lErr = 0 Then
                 oCmdEjecutar.Transaction.Commit()
+                oCmdEjecutar.Connection.Close()
             Else
                 oCmdEjecutar.Transaction.Rollback()
+                oCmdEjecutar.Connection.Close()
                 oXmlGeneral.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
             End If
 
