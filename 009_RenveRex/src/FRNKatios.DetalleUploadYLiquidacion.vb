@@ -60,6 +60,7 @@ Partial Public Class FRNKatios
                 oParameter.Value = sReferencia2
 
                 sRespuesta = oGsql.sql_EjecutarProcedimientoXTransaccion(CmdSQL, lError, msjError)
+                bError = (lError <> 0)
                 If bError = True Then
                     CmdSQL.Transaction.Rollback()
                     CmdSQL.Connection.Close()
@@ -246,12 +247,12 @@ Partial Public Class FRNKatios
                                         ByVal sXMLLiquidacion As String)
         Dim oRta As New XmlDocument
         Dim lError As Long
+        Dim ocmdEjecutar As SqlCommand = Nothing
 
         Try
             Dim RTADIARIO As New XmlDocument
             Dim sMsjError As String
             Dim ogsql As GSQL
-            Dim ocmdEjecutar As SqlCommand
             Dim oPrestamo As PRSTSM
             Dim osDominio As String
             ' The transaction opens on the connection from getEmpresaBDat, not on gsConexion. The
@@ -289,6 +290,8 @@ Partial Public Class FRNKatios
 
             oLiquidacion = serializarClase(sXMLLiquidacion, "PrstmsLiquidacion")
             If oLiquidacion Is Nothing Then
+                ocmdEjecutar.Transaction.Rollback()
+                ocmdEjecutar.Connection.Close()
                 oRta = New XmlDocument
                 oRta.LoadXml("<RESPUESTA><ERROR>999</ERROR><DESCRIPCION>ERROR AL RETOMAR LAS LIQUIDACIONES.</DESCRIPCION></RESPUESTA>")
                 Return oRta
@@ -309,6 +312,13 @@ Partial Public Class FRNKatios
             ' The journal id is passed as text from the DIARIO node, so the settlement is tied to
             ' the journal entry created above in the same transaction.
             oPrestamo.liquidacion(RTADIARIO.SelectSingleNode("/RESPUESTA/DIARIO").InnerText, sFechaEfectiva, ocmdEjecutar, lError, oLiquidacion)
+            If lError <> 0 Then
+                ocmdEjecutar.Transaction.Rollback()
+                ocmdEjecutar.Connection.Close()
+                oRta = New XmlDocument
+                oRta.LoadXml("<RESPUESTA><ERROR>" & lError & "</ERROR><DESCRIPCION>ERROR AL LIQUIDAR EL PRESTAMO.</DESCRIPCION></RESPUESTA>")
+                Return oRta
+            End If
 
             'guardar la liquidacion
             oRta = PrstmsLiquidaciones_add(oLiquidacion, ocmdEjecutar)
@@ -334,6 +344,12 @@ Partial Public Class FRNKatios
             ' At this point oRta is the detail result, whose ERROR is always 0.
             Return oRta
         Catch ex As Exception
+            If Not ocmdEjecutar Is Nothing Then
+                If Not ocmdEjecutar.Transaction Is Nothing Then
+                    ocmdEjecutar.Transaction.Rollback()
+                End If
+                ocmdEjecutar.Connection.Close()
+            End If
             oRta = New XmlDocument
             oRta.LoadXml("<RESPUESTA><ERROR>999</ERROR><DESCRIPCION>EXCEIPCION NO CONTROLADA EN NEGOCIO.</DESCRIPCION></RESPUESTA>")
             Return oRta
