@@ -324,8 +324,14 @@ Partial Public Class FRNKatios
                     End If
                     ORtaTxnAuditoriaReferencias.LoadXml(ORtaTxnAuditoria.OuterXml)
                 Else
+                    If FRNCmd Is Nothing AndAlso Not oCmdEjecutar.Transaction Is Nothing Then
+                        oCmdEjecutar.Transaction.Commit()
+                        gsql.closeConnection()
+                    End If
                     oXml.LoadXml("<RESPUESTA><ERROR>00000</ERROR><DESCRIPCION></DESCRIPCION></RESPUESTA>")
                 End If
+            Else
+                Throw New Exception("Error: El prestamo no tiene saldos registrados")
             End If
         Catch ex As Exception
             If FRNCmd Is Nothing Then
@@ -333,7 +339,7 @@ Partial Public Class FRNKatios
                 gsql.closeConnection()
             End If
 
-            oXml.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+            oXml.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
         End Try
 
         Return oXml
