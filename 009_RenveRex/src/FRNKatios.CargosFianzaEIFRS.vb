@@ -110,11 +110,13 @@ Partial Class FRNKatios
             ' value computed inside is dropped here.
             sCargos = getCargos(xCargos, xSimulacion, 0)
             updCargoSolicitud(sIDSolicitud, sCargos)
+            xResp.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
 
         Catch ex As Exception
             ' Any failure in the steps above ends here and is not rethrown.
             xResp.LoadXml("<RESPUESTA> <ERROR>-1</ERROR> </RESPUESTA>")
         End Try
+        Return xResp
 
     End Function
     ''' <summary>
@@ -214,15 +216,19 @@ Partial Class FRNKatios
                 If xCargo.Attributes("TIPOCARGO").Value.ToUpper = "ADMIN" Then
                     If Not xCargos.DocumentElement.SelectSingleNode("//RESPUESTA/ROW[@CARGO='ADMIN']/Adms/Adm[@Nombre='" & xCargo.Attributes("NOMBRE").Value & "']") Is Nothing _
                     OrElse Not xCargos.DocumentElement.SelectSingleNode("//RESPUESTA/ROW[@CARGO='ADMIN']/Adms/Adm[@Metodo='" & xCargo.Attributes("METODO").Value & "']") Is Nothing Then
-                        xCargos.DocumentElement.SelectSingleNode("//RESPUESTA/ROW[@CARGO='ADMIN']/Adms/Adm[@Nombre='" & xCargo.Attributes("NOMBRE").Value & "']").Attributes.GetNamedItem("ValorCalculado").Value = xCargo.Attributes("VALOR").Value
+                        Dim xAdm As XmlNode = xCargos.DocumentElement.SelectSingleNode("//RESPUESTA/ROW[@CARGO='ADMIN']/Adms/Adm[@Nombre='" & xCargo.Attributes("NOMBRE").Value & "']")
+                        If xAdm Is Nothing Then
+                            xAdm = xCargos.DocumentElement.SelectSingleNode("//RESPUESTA/ROW[@CARGO='ADMIN']/Adms/Adm[@Metodo='" & xCargo.Attributes("METODO").Value & "']")
+                        End If
+                        xAdm.Attributes.GetNamedItem("ValorCalculado").Value = xCargo.Attributes("VALOR").Value
                         If (xCargo.Attributes("METODO").Value = "FIJO") Then
-                            xCargos.DocumentElement.SelectSingleNode("//RESPUESTA/ROW[@CARGO='ADMIN']/Adms/Adm[@Nombre='" & xCargo.Attributes("NOMBRE").Value & "']").Attributes.GetNamedItem("Valor").Value = xCargo.Attributes("VALOR").Value
+                            xAdm.Attributes.GetNamedItem("Valor").Value = xCargo.Attributes("VALOR").Value
                         End If
                         ' This runs after the method-based copy, so a non-zero VALORCARGO always
                         ' wins for Valor. Example: VALOR=120, VALORCARGO=100 and METODO=FIJO give
                         ' ValorCalculado=120 and Valor=100.
                         If CDbl(xCargo.Attributes("VALORCARGO").Value) <> 0 Then
-                            xCargos.DocumentElement.SelectSingleNode("//RESPUESTA/ROW[@CARGO='ADMIN']/Adms/Adm[@Nombre='" & xCargo.Attributes("NOMBRE").Value & "']").Attributes.GetNamedItem("Valor").Value = xCargo.Attributes("VALORCARGO").Value
+                            xAdm.Attributes.GetNamedItem("Valor").Value = xCargo.Attributes("VALORCARGO").Value
                         End If
 
                         ' Only charges flagged FININCLUIDO=1 set dValorAdmin. If several are
@@ -336,6 +342,7 @@ Partial Class FRNKatios
 
 
             listPlanPag = oSSQL.sql_EjecutarProcedimientoXTransaccion(oSqlCmd, lError, sError)
+            iError = (lError <> 0)
 
             If iError Then
                 oSqlCmd.Transaction.Rollback()
@@ -465,12 +472,12 @@ Partial Class FRNKatios
 
     Public Function getTotalInfoIntAnticipados(dFechaGen As DateTime, sLibranzas As String) As DataSet
         Dim xResp As New XmlDocument
+        Dim oSQL As New GSQL(gsConexion)
         Try
             Dim xSolicitudes As New XmlDocument
             Dim sError As String
             Dim lError As Long
             Dim oCommand As SqlCommand
-            Dim oSQL As New GSQL(gsConexion)
             Dim ds As New DataSet
             Dim oGlobal As Globales = Globales.GetInstance
 
@@ -500,6 +507,7 @@ Partial Class FRNKatios
             oSQL.closeConnection()
             Return ds
         Catch ex As Exception
+            oSQL.closeConnection()
             Return Nothing
         End Try
     End Function
@@ -509,12 +517,12 @@ Partial Class FRNKatios
     ''' </summary>
     Public Function getTotalInfoIntCorrientes(dFechaGen As DateTime, sLibranzas As String) As DataSet
         Dim xResp As New XmlDocument
+        Dim oSQL As New GSQL(gsConexion)
         Try
             Dim xSolicitudes As New XmlDocument
             Dim sError As String
             Dim lError As Long
             Dim oCommand As SqlCommand
-            Dim oSQL As New GSQL(gsConexion)
             Dim ds As New DataSet
             Dim oGlobal As Globales = Globales.GetInstance
 
@@ -551,6 +559,7 @@ Partial Class FRNKatios
             oSQL.closeConnection()
             Return ds
         Catch ex As Exception
+            oSQL.closeConnection()
             Return Nothing
         End Try
     End Function
