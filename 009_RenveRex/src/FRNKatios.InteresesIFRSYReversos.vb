@@ -20,13 +20,13 @@ Partial Public Class FRNKatios
     Public Function getTotalInfoIntMora(ByVal dFechaGen As Date, ByVal sLibranzas As String) As DataSet
         Dim xmlResponse As New Xml.XmlDocument
 
+        Dim oGsql As New GSql(gsConexion)
         Try
 
             Dim xmlResult As New Xml.XmlDocument
             Dim IdError As Int64
             Dim DescripError As String
 
-            Dim oGsql As New GSql(gsConexion)
             Dim oDs As New DataSet
             Dim oGlobales As Globales = Globales.GetInstance()
             Dim sKatios As String = Nothing
@@ -63,12 +63,14 @@ Partial Public Class FRNKatios
 
             Return oDs
         Catch ex As Exception
+            oGsql.closeConnection()
             Return Nothing
         End Try
     End Function
     Public Function poblarIntAnticipados(ByVal dFechaGen As Date, ByVal sLibranzas As String, ByVal sIDProceso As Integer) As Xml.XmlDocument
         'Subir la info para poblar tablas
         Dim xmlResponse As New Xml.XmlDocument
+        Dim oGsql As GSql = Nothing
 
         Try
 
@@ -77,7 +79,7 @@ Partial Public Class FRNKatios
             Dim DescripError As String
             Dim sResultado As String
 
-            Dim oGsql As New GSql(gsConexion)
+            oGsql = New GSql(gsConexion)
             Dim oGlobales As Globales = Globales.GetInstance()
             Dim sKatios As String = Nothing
 
@@ -116,11 +118,12 @@ Partial Public Class FRNKatios
                 xmlResponse.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
             Else
                 oTrxCommand.Transaction.Rollback()
-                xmlResponse.LoadXml("<RESPUESTA><ERROR>" & IdError & "</ERROR><DESCRIPCION>" & DescripError & "</DESCRIPCION></RESPUESTA>")
+                xmlResponse.LoadXml("<RESPUESTA><ERROR>" & IdError & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(DescripError) & "</DESCRIPCION></RESPUESTA>")
             End If
             oGsql.closeConnection()
             Return xmlResponse
         Catch ex As Exception
+            If oGsql IsNot Nothing Then oGsql.closeConnection()
             xmlResponse = New Xml.XmlDocument
             xmlResponse.LoadXml("<RESPUESTA><ERROR>999</ERROR><DESCRIPCION>Error: Excepcion no controlada, al agregar la liquidacion</DESCRIPCION></RESPUESTA>")
             Return xmlResponse
@@ -134,6 +137,7 @@ Partial Public Class FRNKatios
         'Subir la info para poblar tablas
         Dim xmlResponse As New Xml.XmlDocument
 
+        Dim oGsql As New GSql(gsConexion)
         Try
 
             Dim xmlResult As New Xml.XmlDocument
@@ -141,7 +145,6 @@ Partial Public Class FRNKatios
             Dim DescripError As String
             Dim sResultado As String
 
-            Dim oGsql As New GSql(gsConexion)
             Dim oGlobales As Globales = Globales.GetInstance()
             Dim sKatios As String = Nothing
 
@@ -178,11 +181,12 @@ Partial Public Class FRNKatios
                 xmlResponse.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
             Else
                 oTrxCommand.Transaction.Rollback()
-                xmlResponse.LoadXml("<RESPUESTA><ERROR>" & IdError & "</ERROR><DESCRIPCION>" & DescripError & "</DESCRIPCION></RESPUESTA>")
+                xmlResponse.LoadXml("<RESPUESTA><ERROR>" & IdError & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(DescripError) & "</DESCRIPCION></RESPUESTA>")
             End If
             oGsql.closeConnection()
             Return xmlResponse
         Catch ex As Exception
+            oGsql.closeConnection()
             xmlResponse = New Xml.XmlDocument
             xmlResponse.LoadXml("<RESPUESTA><ERROR>999</ERROR><DESCRIPCION>Error: Excepcion no controlada, al agregar la liquidacion</DESCRIPCION></RESPUESTA>")
             Return xmlResponse
@@ -195,13 +199,13 @@ Partial Public Class FRNKatios
     Public Function getIntCorrientesDiario(ByVal dFechaGen As Date, ByVal sLibranzas As String) As DataSet
         Dim xmlResponse As New Xml.XmlDocument
 
+        Dim oGsql As New GSql(gsConexion)
         Try
 
             Dim xmlResult As New Xml.XmlDocument
             Dim IdError As Int64
             Dim DescripError As String
 
-            Dim oGsql As New GSql(gsConexion)
             Dim oDs As New DataSet
             Dim oGlobales As Globales = Globales.GetInstance()
             Dim sKatios As String = Nothing
@@ -238,6 +242,7 @@ Partial Public Class FRNKatios
             oGsql.closeConnection()
             Return oDs
         Catch ex As Exception
+            oGsql.closeConnection()
             xmlResponse = New Xml.XmlDocument
             xmlResponse.LoadXml("<RESPUESTA><ERROR>999</ERROR><DESCRIPCION>Error: Excepcion no controlada, al agregar la liquidacion</DESCRIPCION></RESPUESTA>")
             Return Nothing
@@ -250,13 +255,13 @@ Partial Public Class FRNKatios
     Public Function getIntCorrientesMensual(ByVal dFechaGen As Date, ByVal sLibranzas As String) As DataSet
         Dim xmlResponse As New Xml.XmlDocument
 
+        Dim oGsql As New GSql(gsConexion)
         Try
 
             Dim xmlResult As New Xml.XmlDocument
             Dim IdError As Int64
             Dim DescripError As String
 
-            Dim oGsql As New GSql(gsConexion)
             Dim oDs As New DataSet
             Dim oGlobales As Globales = Globales.GetInstance()
             Dim sKatios As String = Nothing
@@ -292,6 +297,7 @@ Partial Public Class FRNKatios
             oGsql.closeConnection()
             Return oDs
         Catch ex As Exception
+            oGsql.closeConnection()
             xmlResponse = New Xml.XmlDocument
             xmlResponse.LoadXml("<RESPUESTA><ERROR>999</ERROR><DESCRIPCION>Error: Excepcion no controlada, al agregar la liquidacion</DESCRIPCION></RESPUESTA>")
             Return Nothing
@@ -305,6 +311,7 @@ Partial Public Class FRNKatios
         'Subir la info para poblar tablas
         Dim xmlResponse As New Xml.XmlDocument
 
+        Dim oGsql As New GSql(gsConexion)
         Try
 
             Dim xmlResult As New Xml.XmlDocument
@@ -312,7 +319,6 @@ Partial Public Class FRNKatios
             Dim DescripError As String
             Dim sResultado As String
 
-            Dim oGsql As New GSql(gsConexion)
             Dim oGlobales As Globales = Globales.GetInstance()
             Dim sKatios As String = Nothing
 
@@ -349,11 +355,12 @@ Partial Public Class FRNKatios
                 xmlResponse.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
             Else
                 oTrxCommand.Transaction.Rollback()
-                xmlResponse.LoadXml("<RESPUESTA><ERROR>" & IdError & "</ERROR><DESCRIPCION>" & DescripError & "</DESCRIPCION></RESPUESTA>")
+                xmlResponse.LoadXml("<RESPUESTA><ERROR>" & IdError & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(DescripError) & "</DESCRIPCION></RESPUESTA>")
             End If
             oGsql.closeConnection()
             Return xmlResponse
         Catch ex As Exception
+            oGsql.closeConnection()
             xmlResponse = New Xml.XmlDocument
             xmlResponse.LoadXml("<RESPUESTA><ERROR>999</ERROR><DESCRIPCION>Error: Excepcion no controlada, al agregar la liquidacion</DESCRIPCION></RESPUESTA>")
             Return xmlResponse
@@ -403,7 +410,7 @@ Partial Public Class FRNKatios
     End Function
 
     ''' <summary>
-    ''' This filters by the sIdkatios argument, not gsIdKatios. It has no Try block, so exceptions
+    ''' This filters by the sIdkatios argument, not gsIdKatios. It has no Catch block, so exceptions
     ''' from the query reach the caller.
     ''' </summary>
     Public Function get_CreditosActivos(sIdkatios As String) As Xml.XmlDocument
@@ -428,14 +435,17 @@ Partial Public Class FRNKatios
         oParam.Value = "ACTIVO"
 
 
-        xmlResponse = oGsql.sql_SeleccionRegistrosXMLExplicit(sqlComando, IdError, DescripError, False)
-        If IdError = 0 Then
-            sqlComando.Transaction.Commit()
-        Else
-            sqlComando.Transaction.Rollback()
-            xmlResponse.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & DescripError & "</DESCRIPCION></RESPUESTA>")
-        End If
-        oGsql.closeConnection()
+        Try
+            xmlResponse = oGsql.sql_SeleccionRegistrosXMLExplicit(sqlComando, IdError, DescripError, False)
+            If IdError = 0 Then
+                sqlComando.Transaction.Commit()
+            Else
+                sqlComando.Transaction.Rollback()
+                xmlResponse.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & DescripError & "</DESCRIPCION></RESPUESTA>")
+            End If
+        Finally
+            oGsql.closeConnection()
+        End Try
 
         Return xmlResponse
     End Function
@@ -479,6 +489,7 @@ Partial Public Class FRNKatios
             sqlComando.Transaction.Rollback()
             xmlResponse.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & DescripError & "</DESCRIPCION></RESPUESTA>")
         End If
+        oGsql.closeConnection()
 
         Return xmlResponse
     End Function
