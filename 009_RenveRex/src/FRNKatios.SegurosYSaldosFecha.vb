@@ -188,6 +188,7 @@ Partial Public Class FRNKatios
          oCmdEje.Transaction.Rollback()
          xmlResp.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & txError & "</DESCRIPCION></RESPUESTA>")
       End If
+      gbd.closeConnection()
       Return xmlResp
 
    End Function
@@ -216,6 +217,11 @@ Partial Public Class FRNKatios
       'Creo la transacción solo si no viene con objeto aplica transacción
       If oCmdEjecutar Is Nothing Then
          oCmdEjecutar = gsqlAvances.crearTransaccion(xError, terror)
+         If oCmdEjecutar Is Nothing Then
+            gsqlAvances.closeConnection()
+            xmlRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & xError & terror & "</DESCRIPCION></RESPUESTA>")
+            Return xmlRespuesta
+         End If
          bInitTrans = True
       End If
 
@@ -305,8 +311,7 @@ Partial Public Class FRNKatios
             " LEFT JOIN Diario DRV WITH(NOLOCK) ON DRV.IdReverso = D.IdDiario" &
             " WHERE D.TIPOTRX <>'RV'  AND PENC.IdProducto ='" & If(idPrestamo, "").Replace("'", "''") & "'" &
             "  AND D.IdKatios ='" & If(Me.Idkatios, "").Replace("'", "''") & "'" &
-            " AND DRV.IdDiario IS NULL" &
-            " GROUP BY PD.Credito "
+            " AND DRV.IdDiario IS NULL"
 
 
          'EJECUTO EL SQL PARA CONSULTAR LAS CUOTAS PAGADAS
@@ -349,7 +354,7 @@ Partial Public Class FRNKatios
       Dim oCmdEje As SqlClient.SqlCommand = gbd.crearTransaccion(xError, txError)
       If oCmdEje Is Nothing Then
          gbd.closeConnection()
-
+         Return Nothing
       End If
       oCmdEje.Parameters.Clear()
       oCmdEje.CommandType = CommandType.StoredProcedure
@@ -428,7 +433,7 @@ Partial Public Class FRNKatios
                ' gets listed in the answer.
                oPrestamo.simular(Me, "", Nothing, dFechaAj)
                ' sCadena starts as Nothing, which & treats as an empty string.
-               sCadena += "  " & oPrestamo.Descripcion & "  " & vbCrLf
+               sCadena += "  " & System.Security.SecurityElement.Escape(oPrestamo.Descripcion) & "  " & vbCrLf
 
                oProceso.Avance = 100 * iCont / iTotal
                updateProceso(oProceso)
@@ -508,7 +513,7 @@ Partial Public Class FRNKatios
       ' backup file exists. A listed company, or a missing file, takes the recalculation branch
       ' instead.
       If Not (LkatiosSaldosFinales.Split(CChar(";")).Contains(sIdkatios) OrElse File.Exists(carpetasubRespaldo) = False) Then
-         ' This branch ends without a Return, so the function yields Nothing to the caller.
+         ' This branch answers ERROR 0, or ERROR -1 when any concept failed.
          xmlConceptos.Load(carpetasubRespaldo)
          ' Each SALDO node gets its own SALDOS wrapper and its own transaction, so one concept
          ' failing does not undo the ones already stored.
@@ -521,18 +526,19 @@ Partial Public Class FRNKatios
             oCmdEje = gbd.crearTransaccion(xError, sError)
             If oCmdEje Is Nothing Then
                gbd.closeConnection()
+               sError = sError & " Error creando transaccion"
+               xError = 0
+               Continue For
             End If
 
             xmlSaldos = New XmlDocument()
 
             xmlSaldos = AddSaldosConceptosXDia(sConst, oCmdEje, xError)
 
-            ' xError is reset after the failure is logged into sError, so the transaction below is
-            ' committed even when the insert reported an error.
+            ' A failed insert is logged into sError and its transaction is rolled back below.
             If xError <> 0 Then
                Trace.we7Trace.GetInstance.escribir(0, "generarSaldos()", "Error agregar saldo prestamo: " & xmlSaldos.DocumentElement.SelectSingleNode("DESCRIPCION").InnerText)
                sError = sError & "Error agregar saldo prestamo: " & xmlSaldos.DocumentElement.SelectSingleNode("DESCRIPCION").InnerText
-               xError = 0
             End If
 
             If xError = 0 Then
@@ -540,11 +546,20 @@ Partial Public Class FRNKatios
             Else
                oCmdEje.Transaction.Rollback()
             End If
+            xError = 0
 
             gbd.closeConnection()
             gbd = Nothing
 
          Next
+
+         xmlRepuesta = New XmlDocument
+         If sError.Trim = "" Then
+            xmlRepuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION></DESCRIPCION></RESPUESTA>")
+         Else
+            xmlRepuesta.LoadXml("<RESPUESTA><ERROR>-1</ERROR><DESCRIPCION>ERROR NO CONTROLADO EN NEGOCIO</DESCRIPCION></RESPUESTA>")
+         End If
+         Return xmlRepuesta
 
       Else
 
@@ -662,6 +677,7 @@ Partial Public Class FRNKatios
                oCmdEje = gbd.crearTransaccion(xError, sError)
                If oCmdEje Is Nothing Then
                   gbd.closeConnection()
+                  Throw New Exception("Error creando transaccion: " & sError)
                End If
 
                xmlSaldos = New XmlDocument()
@@ -672,7 +688,6 @@ Partial Public Class FRNKatios
                If xError <> 0 Then
                   Trace.we7Trace.GetInstance.escribir(0, "generarSaldos()", "Error agregar saldo prestamo: " & xmlSaldos.DocumentElement.SelectSingleNode("DESCRIPCION").InnerText)
                   sError = sError & "Error agregar saldo prestamo: " & xmlSaldos.DocumentElement.SelectSingleNode("DESCRIPCION").InnerText
-                  xError = 0
                End If
 
                If xError = 0 Then
