@@ -17,7 +17,7 @@ Partial Public Class FRNKatios
 
     Public Sub leerSaldosCortes(ByVal xRpta As XmlDocument, ByVal sXPathBuscarXML As String, ByVal sIdPrestamo As String, ByVal sCredito As String, ByVal dFecha As Date, ByRef sXMLConceptoXDia As String, ByVal sAdd As String, ByVal xAdd As XmlDocument, ByVal oSQL As GSQL, ByVal oCmdEjecutar As SqlClient.SqlCommand, ByRef lError As Long, ByRef sError As String, Optional bAplicaConceptosDia As Boolean = False)
         Dim FilePath As String
-        Dim ValuesGeneric As String = "CuotaMesCapital,CuotaMesInteres,CuotaMesAporte,CuotaMesSeguro,CuotaMesAval,ValorMoraCapital,ValorMoraIntereses,ValorMoraAval,ValorMoraSeguro,ValorMoraAporte"
+        Dim ValuesGeneric As String = "CuotaMes,SaldoCapitalCuotaMes,CuotaMesCapital,CuotaMesInteres,CuotaMesAporte,CuotaMesSeguro,CuotaMesAval,ValorMoraCapital,ValorMoraIntereses,ValorMoraAval,ValorMoraSeguro,ValorMoraAporte"
         Trace.we7Trace.GetInstance.escribir(0, "leerSaldosCortes()", "Entro")
         If ConfigurationManager.AppSettings("PathFileFTPSaldos") IsNot Nothing Then
             FilePath = ConfigurationManager.AppSettings("PathFileFTPSaldos").ToString() & "\ReporteSaldos_" & DateTime.Now.ToString("ddMMyyyy_HHmmss") & ".csv"
@@ -103,6 +103,7 @@ Partial Public Class FRNKatios
 
             If oCmdEjecutar Is Nothing Then
                 oSQL.closeConnection()
+                Exit Sub
             End If
 
             Call prestamosSaldosFecha_add(sAdd, oCmdEjecutar, lError)
@@ -110,7 +111,6 @@ Partial Public Class FRNKatios
             If lError <> 0 Then
                 Trace.we7Trace.GetInstance.escribir(0, "leerSaldosCortes()", "Erro agregar saldo prestamo " & sCredito & " Error:" & lError)
                 sError = sError & "Error agregar saldo prestamo " & sCredito & " Error:" & lError
-                lError = 0
             End If
 
             If lError = 0 Then
@@ -119,6 +119,7 @@ Partial Public Class FRNKatios
                 WriteFile(FilePath, xAdd)
             Else
                 oCmdEjecutar.Transaction.Rollback()
+                lError = 0
             End If
 
             oSQL.closeConnection()
@@ -176,6 +177,8 @@ Partial Public Class FRNKatios
         Dim oParameter As SqlClient.SqlParameter
         If oCmdEjecutar Is Nothing Then
             oSQL.closeConnection()
+            xRpta.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+            Return xRpta
         End If
         oCmdEjecutar.Parameters.Clear()
         oCmdEjecutar.CommandType = CommandType.StoredProcedure
@@ -205,6 +208,8 @@ Partial Public Class FRNKatios
         Dim oParameter As SqlClient.SqlParameter
         If oCmdEjecutar Is Nothing Then
             oSQL.closeConnection()
+            xRpta.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+            Return xRpta
         End If
         oCmdEjecutar.Parameters.Clear()
         oCmdEjecutar.CommandType = CommandType.StoredProcedure
@@ -261,6 +266,7 @@ Partial Public Class FRNKatios
         fechaCambio = xCambiosM.SelectSingleNode("cambiosGenerales/cambio").Attributes("fechaCambio").Value
 
         oCmdEjecutar = oSQL.crearTransaccion(lError, sError)
+        Try
         If OCPrestamo Is Nothing Then
             oPrestamo = New PRSTSM(IdKatios, sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xplan, False, oCmdEjecutar, lError, True, "", "", "", Nothing)
         Else
@@ -307,6 +313,18 @@ Partial Public Class FRNKatios
 
         respuesta = oPrestamo.cambiosGenerales(xCambiosM, IdDiario, oCmdEjecutar, lError, sError)
 
+        If lError = 0 Then
+            oCmdEjecutar.Transaction.Commit()
+        Else
+            oCmdEjecutar.Transaction.Rollback()
+        End If
+        Catch ex As Exception
+            If oCmdEjecutar IsNot Nothing AndAlso oCmdEjecutar.Transaction IsNot Nothing Then oCmdEjecutar.Transaction.Rollback()
+            Throw
+        Finally
+            oSQL.closeConnection()
+        End Try
+
         Return respuesta
 
     End Function
@@ -327,12 +345,14 @@ Partial Public Class FRNKatios
             x = Globales.GetInstance
             sSQL = "INSERT INTO prstmsendosos (IDKATIOS, IDPRESTAMO, TDOCCUSTODIO, NDOCCUSTODIO, FECHAINGRESO,FECHASALIDA,TIPO,Iddiario,CodigoEndosos) VALUES(" &
                     "'" & Replace(IdKatios, "'", "''") & "','" & Replace(IdPrestamo, "'", "''") & "','" & Replace(TdocCustodio, "'", "''") & "','" & Replace(NdocCuostodio, "'", "''") & "','" &
-                     fechaIngreso & "', '" & "NULL" & "', '" & Replace(tipo, "'", "''") & "','" & Replace(codEndosos, "'", "''") & "' ) "
+                     fechaIngreso & "', NULL, '" & Replace(tipo, "'", "''") & "', NULL, '" & Replace(codEndosos, "'", "''") & "' ) "
             If Not SQL.SQL_EjecutaSentencia(sSQL, lError, sError) Then
                 Return x.ArmarRtaError("10003", lError & sError)
             End If
             xRespuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Catch ex As Exception
+            lError = 1
+            sError = ex.Message
             xRespuesta.LoadXml("<RESPUESTA><ERROR>1</ERROR></RESPUESTA>")
         End Try
 
