@@ -41,7 +41,7 @@ Partial Public Class FRNKatios
         Else
             ' The error number and message are joined with no separator, e.g. 547 and "x" give
             ' "547x".
-            xResultado.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lErrorPA & sMsgErrorPA & "</DESCRIPCION></RESPUESTA>")
+            xResultado.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lErrorPA & sMsgErrorPA) & "</DESCRIPCION></RESPUESTA>")
             Return xResultado
         End If
 
@@ -90,7 +90,10 @@ Partial Public Class FRNKatios
                     'Comparamos la condicion
                     If Not (cValor2.Trim() <> "" OrElse cOperador.Trim() <> "" OrElse cValor1.Trim() = "") Then
 
-                        bResultado = bResultado & CBool(retomarValor(cValor1.Trim(), oPrestamo, xParametros, oCmdEjecutar, False, False, Nothing))
+                        bResultado = CBool(retomarValor(cValor1.Trim(), oPrestamo, xParametros, oCmdEjecutar, False, False, Nothing))
+                        If bResultado = False Then
+                            Return False
+                        End If
                     Else
 
                         Dim sValor1 As Decimal = -1
