@@ -80,7 +80,7 @@ Partial Public Class FRNKatios
         End If
 
         Dim XProductoO As XmlDocument
-        Dim xPagos As XmlDocument
+        Dim xPagos As New XmlDocument
         Dim pgtotal As XmlDocument
         ' The product XML cached on the loan is reused; only when it is absent is it loaded
         ' through the caller's command.
@@ -268,7 +268,9 @@ Partial Public Class FRNKatios
                 If xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='PCXC']") IsNot Nothing Then
                     sValorR = xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='PCXC']").InnerText
                     ' PCXC is copied into VLR as well, so the caller sees it as the payment value.
-                    xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='VLR']").InnerText = sValorR
+                    If xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='VLR']") IsNot Nothing Then
+                        xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='VLR']").InnerText = sValorR
+                    End If
                 End If
 
             Case "@IMP"
@@ -333,7 +335,7 @@ Partial Public Class FRNKatios
                 End If
                 Dim XTRX_CUODIA As XmlDocument = prestamo_getTRXCuotaTrx(sValorR, oPrestamo.IdPrestamo, oCmdEjecutar, False, False)
                 sValorR = ""
-                For Each n As XmlNode In XTRX_CUODIA.SelectNodes("Diario")
+                For Each n As XmlNode In XTRX_CUODIA.SelectNodes("//RESPUESTA/Diario")
                     If n.Attributes("FechaEfectiva") IsNot Nothing Then
                         If sValorR.Trim.Length = 0 Then
                             ' Effective dates are reduced to yyyyMM and joined with commas in the
