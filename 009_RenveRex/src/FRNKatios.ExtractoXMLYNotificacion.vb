@@ -78,7 +78,7 @@ Partial Public Class FRNKatios
             Next
 
             xRespuesta = New XmlDocument
-            xRespuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>CREDITOS AJUSTADOS: " + sDescripcion + "</DESCRIPCION></RESPUESTA>")
+            xRespuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>CREDITOS AJUSTADOS: " + System.Security.SecurityElement.Escape(sDescripcion) + "</DESCRIPCION></RESPUESTA>")
             Return xRespuesta
         Catch ex As Exception
             xRespuesta = New XmlDocument
@@ -400,7 +400,7 @@ Partial Public Class FRNKatios
         Catch ex As Exception
 
             If Not oSqlCmdEjecutar Is Nothing AndAlso Not oSqlCmdEjecutar.Transaction Is Nothing Then oSqlCmdEjecutar.Transaction.Rollback()
-            xResult.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+            xResult.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
 
         Finally
             ' The connection is closed only after commit or rollback has been decided.
