@@ -44,7 +44,7 @@ Partial Public Class FRNKatios
         Catch ex As Exception
             If bRetornarTransaccion Then
                 If Not oCmdEjecutar.Transaction Is Nothing Then
-                    oCmdEjecutar.Transaction.Commit()
+                    oCmdEjecutar.Transaction.Rollback()
                 End If
                 If oCmdEjecutar.Connection.State = ConnectionState.Open Then oCmdEjecutar.Connection.Close()
             End If
