@@ -77,7 +77,7 @@ Partial Public Class FRNKatios
                             ' first, and skips nodes that lack it.
                             For Each xNodo As XmlNode In xmlValores.SelectNodes(xPath)
                                 If Not xNodo.Attributes(att.InnerText.Split("/")(att.InnerText.Split("/").Count - 1).Replace("@", "")) Is Nothing Then
-                                    ValorAtributo = ValorAtributo & xNodo.Attributes(att.InnerText.Split("/")(att.InnerText.Split("/").Count - 1).Replace("@", "")).InnerText
+                                    ValorAtributo = CDec(If(String.IsNullOrEmpty(ValorAtributo), "0", ValorAtributo)) + CDec(xNodo.Attributes(att.InnerText.Split("/")(att.InnerText.Split("/").Count - 1).Replace("@", "")).InnerText)
                                 End If
 
                             Next
@@ -109,6 +109,7 @@ Partial Public Class FRNKatios
                 Else
                     Dim expresionMath As String
                     Dim expresion As String
+                    Dim posExpr As Integer = 0
 
                     expresion = att.InnerText
                     expresionMath = att.InnerText
@@ -147,7 +148,9 @@ Partial Public Class FRNKatios
                             End Try
                         End If
 
-                        expresionMath = expresionMath.Replace(simb, ValorAtributo)
+                        Dim posSimb As Integer = expresionMath.IndexOf(simb, posExpr, StringComparison.Ordinal)
+                        expresionMath = expresionMath.Remove(posSimb, simb.Length).Insert(posSimb, ValorAtributo)
+                        posExpr = posSimb + ValorAtributo.Length
 
                     Next
 

@@ -17,6 +17,16 @@ Public Class FRNKatiosTests
         Assert.Equal(10.0, CDbl(oKatios.traerValor(xCampo, xValores)))
     End Sub
 
+    ' A "sum*" field adds up the attribute of every node the path matches.
+    <Fact>
+    Public Sub TraerValor_SumaElAtributoDeTodosLosNodos()
+        Dim xValores As New XmlDocument
+        xValores.LoadXml("<D><P V=""10""/><P V=""5""/></D>")
+        Dim xCampo As XmlAttribute = xValores.CreateAttribute("VALOR")
+        xCampo.InnerText = "sum*/D/P/@V"
+        Assert.Equal(15.0, CDbl(New FRNKatios().traerValor(xCampo, xValores)))
+    End Sub
+
     <Fact>
     Public Sub AplicaConceptosSegunFLAGS_QuitaDeLaCuotaSoloLosConceptosDeTipoCuota()
         Dim oLorrinix As FRNKatios = New FRNLorrinix()
