@@ -242,14 +242,19 @@ Partial Public Class FRNKatios
                 ' empty fragment yields "<RESPUESTA></RESPUESTA>".
                 SS.LoadXml("<RESPUESTA>" & L.getXMLPrstmsIntervalo(cargos_v) & "</RESPUESTA>")
                 prestamosCargos_add(cargos_v.IdPrestamo, cargos_v.TipoCargo, cargos_v.Nombre, CDbl(cargos_v.Valor), cargos_v.FinIncluido, cargos_v.Metodo, cargos_v.Cuenta, cargos_v.ValorCargo, oCmdEjecutar, lError, SS)
+                If lError <> 0 Then Exit For
             Next
             oSQL.closeConnection()
-            xDocRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+            If lError = 0 Then
+                xDocRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+            Else
+                xDocRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & "</DESCRIPCION></RESPUESTA>")
+            End If
         Else
             oSQL.closeConnection()
             ' The code and message are joined with no separator. For example, lError 12 and sMsg
             ' "Timeout" give "12Timeout".
-            xDocRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sMsg & "</DESCRIPCION></RESPUESTA>")
+            xDocRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sMsg) & "</DESCRIPCION></RESPUESTA>")
 
         End If
 
