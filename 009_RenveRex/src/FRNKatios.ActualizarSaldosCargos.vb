@@ -83,7 +83,7 @@ Partial Public Class FRNKatios
         If u_prestamo.PRSTMSSALDOS IsNot Nothing AndAlso u_prestamo.PRSTMSSALDOS.SCActual IsNot Nothing Then
             sqlParameter.Value = u_prestamo.PRSTMSSALDOS.SCActual
         Else
-            sqlParameter.Value = ""
+            sqlParameter.Value = Nothing
         End If
         sqlParameter = oCmdEjecutar.Parameters.Add("@InteresesCapital", SqlDbType.Decimal)
         If u_prestamo.PRSTMSSALDOS IsNot Nothing Then
@@ -138,7 +138,7 @@ Partial Public Class FRNKatios
             sqlCon.closeConnection()
             ' The description is the error number directly followed by the message text. For
             ' example, lError 547 with sError "conflict" gives "547conflict".
-            xmlDocResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            xmlDocResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lError & sError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return xmlDocResp
