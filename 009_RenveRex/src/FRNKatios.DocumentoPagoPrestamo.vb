@@ -235,6 +235,7 @@ Partial Public Class FRNKatios
                   Dim sret As String = ""
                   Dim nodeamor As XmlNode
                   For Each nodeamor In xFlagsDOC.SelectNodes("ATRIBUTO/FLAG")
+                     bapFlags = True
                      sret &= nodeamor.OuterXml
                   Next
                   If Not bapFlags Then
