@@ -69,6 +69,7 @@ Partial Public Class FRNKatios
             Dim oPrestamo As PRSTSM = New PRSTSM
             Dim lnVPN As Double = 0
             Dim llActualizacion As Boolean = False
+            Dim llActualizacionArchivo As Boolean = False
             Dim xmlLoTodo As XmlDocument
             Dim xmlPolizas As XmlDocument
             Dim loPresVenta As XmlNode
@@ -90,6 +91,7 @@ Partial Public Class FRNKatios
 
             If oxmlVenta.SelectSingleNode("VENTAS") IsNot Nothing AndAlso oxmlVenta.SelectSingleNode("VENTAS").Attributes("TIMPORTACION") IsNot Nothing AndAlso oxmlVenta.SelectSingleNode("VENTAS").Attributes("TIMPORTACION").Value.Trim().ToUpper() = "ACTUALIZACION" Then
                 llActualizacion = True
+                llActualizacionArchivo = True
             End If
 
             we7Trace.GetInstance.escribir(1, "Empezo Migracion ", "ENTRO")
@@ -176,8 +178,10 @@ Partial Public Class FRNKatios
                 we7Trace.GetInstance.escribir(1, "prestamo_AddVentaMGR  caja_AdmininProyVentasMGR ", "Salio Tipo CRVT creación venta")
 
                 ' Names accumulate across sales, each followed by a space.
-                oProceso.NombreArchivoE &= oProyVenta.Nombre & " "
-                updateProceso(oProceso)
+                If Not oProceso Is Nothing Then
+                    oProceso.NombreArchivoE &= oProyVenta.Nombre & " "
+                    updateProceso(oProceso)
+                End If
                 we7Trace.GetInstance.escribir(1, "Creo Proyecto, empieza detalle", "ENTRO")
 
                 ' Loans are imported only when project creation reports ERROR 0. Otherwise this
@@ -185,9 +189,10 @@ Partial Public Class FRNKatios
                 If CDbl(xmlOPrestamo.SelectSingleNode("RESPUESTA/ERROR").InnerText) = 0 Then
                     sIdCaja = xmlOPrestamo.SelectSingleNode("RESPUESTA/TRANSACCION/@IdDiario").InnerText()
 
-                    ' iFin is the loan count of this sale only, while iProceso keeps counting
-                    ' across all sales.
+                    ' iFin is the loan count of this sale only, and iProceso restarts for each
+                    ' sale.
                     iFin = loPresVenta.SelectNodes("PRESTAMO").Count
+                    iProceso = 0
                     Dim lPresPrestamo As XmlNode
 
                     For Each lPresPrestamo In loPresVenta.SelectNodes("PRESTAMO")
@@ -208,6 +213,8 @@ Partial Public Class FRNKatios
 
                         llCrear = False
 
+                        llActualizacion = llActualizacionArchivo
+
                         ' Nothing means no loan exists yet for this Ctivo. llCrear is True when
                         ' the loan already exists, despite its name.
                         oPrestamo = get_OPrestamo(cCrcn, oCmd, lError, "2")
@@ -215,8 +222,8 @@ Partial Public Class FRNKatios
                         If oPrestamo Is Nothing Then
                             lcIdProceso = 0
                             llCrear = False
-                            ' Once cleared here, update mode stays off for every later loan and
-                            ' sale in this file, because it is only set before the loop.
+                            ' Cleared here for this loan only. It is restored from the file
+                            ' setting at the start of each loan.
                             llActualizacion = False
                         Else
                             llCrear = True
@@ -236,8 +243,8 @@ Partial Public Class FRNKatios
 
                             sXmlPres += "<Carpeta>" & gsIdKatios & "</Carpeta>"
                             sXmlPres += "<FREP>" & Format(Now, "yyyy/MM/dd HH:mmm:ss") & "</FREP>"
-                            sXmlPres += "<Producto>" & lPresPrestamo.Attributes("Producto").Value & "</Producto>"
-                            sXmlPres += "<Ctivo>" & lPresPrestamo.Attributes("Ctivo").Value & "</Ctivo>"
+                            sXmlPres += "<Producto>" & System.Security.SecurityElement.Escape(lPresPrestamo.Attributes("Producto").Value) & "</Producto>"
+                            sXmlPres += "<Ctivo>" & System.Security.SecurityElement.Escape(lPresPrestamo.Attributes("Ctivo").Value) & "</Ctivo>"
                             ' Math.Round on Decimal rounds half to even, for example 1500.5
                             ' becomes 1500 and 1501.5 becomes 1502. Valor below keeps the raw
                             ' text.
@@ -263,9 +270,9 @@ Partial Public Class FRNKatios
 
                             Dim nombre As String = empresa_getNombrePersona(sTDocDeudor & "-" & sNDocDeudor, gsIdKatios).ToUpper()
 
-                            nombre = nombre.Replace("'", "")
+                            nombre = System.Security.SecurityElement.Escape(nombre.Replace("'", ""))
 
-                            sXmlPres += "<Descripcion>" & lPresPrestamo.Attributes("Ctivo").Value & " LI " & nombre & "</Descripcion>"
+                            sXmlPres += "<Descripcion>" & System.Security.SecurityElement.Escape(lPresPrestamo.Attributes("Ctivo").Value) & " LI " & nombre & "</Descripcion>"
 
                             Try
 
@@ -278,27 +285,27 @@ Partial Public Class FRNKatios
                                         Try
                                             Try
 
-                                                sXmlPres += "<TDoc>" & sTDocDeudor & "</TDoc>"
-                                                sXmlPres += "<NDoc>" & sNDocDeudor & "</NDoc>"
+                                                sXmlPres += "<TDoc>" & System.Security.SecurityElement.Escape(sTDocDeudor) & "</TDoc>"
+                                                sXmlPres += "<NDoc>" & System.Security.SecurityElement.Escape(sNDocDeudor) & "</NDoc>"
                                                 sXmlPres += "<Nombre>" & nombre & "</Nombre>"
-                                                sXmlPres += "<Documento>" & sNDocDeudor & "</Documento>"
-                                                sXmlPres += "<DocTipo>" & sTDocDeudor & "</DocTipo>"
+                                                sXmlPres += "<Documento>" & System.Security.SecurityElement.Escape(sNDocDeudor) & "</Documento>"
+                                                sXmlPres += "<DocTipo>" & System.Security.SecurityElement.Escape(sTDocDeudor) & "</DocTipo>"
 
                                             Catch ex As Exception
 
                                             End Try
                                         Catch ex As Exception
-                                            sXmlPres += "<TDoc>" & sTDocDeudor & "</TDoc>"
-                                            sXmlPres += "<NDoc>" & sNDocDeudor & "</NDoc>"
+                                            sXmlPres += "<TDoc>" & System.Security.SecurityElement.Escape(sTDocDeudor) & "</TDoc>"
+                                            sXmlPres += "<NDoc>" & System.Security.SecurityElement.Escape(sNDocDeudor) & "</NDoc>"
                                         End Try
                                     Else
                                         Try
-                                            sXmlPres += "<TDoc>" & sTDocDeudor & "</TDoc>"
-                                            sXmlPres += "<NDoc>" & sNDocDeudor & "</NDoc>"
+                                            sXmlPres += "<TDoc>" & System.Security.SecurityElement.Escape(sTDocDeudor) & "</TDoc>"
+                                            sXmlPres += "<NDoc>" & System.Security.SecurityElement.Escape(sNDocDeudor) & "</NDoc>"
 
                                         Catch ex As Exception
-                                            sXmlPres += "<TDoc>" & sTDocDeudor & "</TDoc>"
-                                            sXmlPres += "<NDoc>" & sNDocDeudor & "</NDoc>"
+                                            sXmlPres += "<TDoc>" & System.Security.SecurityElement.Escape(sTDocDeudor) & "</TDoc>"
+                                            sXmlPres += "<NDoc>" & System.Security.SecurityElement.Escape(sNDocDeudor) & "</NDoc>"
                                         End Try
                                     End If
                                     sXmlPres += "</DEUDOR>"
@@ -308,9 +315,9 @@ Partial Public Class FRNKatios
                             End Try
 
 
-                            sXmlPres += "<Plazo>" & lPresPrestamo.Attributes("Plazo").Value & "</Plazo>"
+                            sXmlPres += "<Plazo>" & System.Security.SecurityElement.Escape(lPresPrestamo.Attributes("Plazo").Value) & "</Plazo>"
                             sXmlPres += "<Intereses>" & CDec(lPresPrestamo.Attributes("Interes").Value) & "</Intereses>"
-                            sXmlPres += "<Valor>" & lPresPrestamo.Attributes("Valor").Value & "</Valor>"
+                            sXmlPres += "<Valor>" & System.Security.SecurityElement.Escape(lPresPrestamo.Attributes("Valor").Value) & "</Valor>"
 
                             sXmlPres += "</ENCABEZADO> <ADICIONALESGRUPO><ADICIONALES/></ADICIONALESGRUPO></PRESTAMO>"
 
@@ -554,8 +561,7 @@ Partial Public Class FRNKatios
                         If Not oProceso Is Nothing Then
                             iProceso += 1
                             ' Percentage of loans done, for example 3 of 8 gives 37.5, stored as
-                            ' 38. Because iProceso is not reset, a second sale continues from the
-                            ' first sale's count.
+                            ' 38. iProceso restarts at each sale, so the percentage is per sale.
                             iAvance = (iProceso / iFin) * 100
                             oProceso.Avance = iAvance
                             updateProceso(oProceso)
@@ -573,8 +579,10 @@ Partial Public Class FRNKatios
                     ' Docs/PlantillaDC, and the CSV path is stored on the process record.
                     Me.ejecutarStoredGen("SP_GETVALIDACIONPROYECTO", loParametro, lcRuta, oProceso, 0)
 
-                    oProceso.Archivo = lcRuta & ".csv"
-                    updateProceso(oProceso)
+                    If Not oProceso Is Nothing Then
+                        oProceso.Archivo = lcRuta & ".csv"
+                        updateProceso(oProceso)
+                    End If
 
 
                     ' The attribute text is compared numerically with 1, so "1" and "01" match and
@@ -614,6 +622,9 @@ Partial Public Class FRNKatios
 
                         xmlProTras = empresa_ProcesosV2("VENTA")
 
+                        cEstadoGeneral = String.Empty
+                        cSubEstado = String.Empty
+
                         If Not xmlProceso.SelectSingleNode("/RESPUESTA/TProcesos/@Estado") Is Nothing Then
                             cEstadoGeneral = xmlProceso.SelectSingleNode("/RESPUESTA/TProcesos/@Estado").InnerText()
                         End If
@@ -649,16 +660,24 @@ Partial Public Class FRNKatios
 
 
             If lError = 0 Then
+                If oCmd IsNot Nothing AndAlso oCmd.Transaction IsNot Nothing Then
+                    oCmd.Transaction.Commit()
+                End If
+                If oCmd IsNot Nothing AndAlso oCmd.Connection.State = ConnectionState.Open Then
+                    oCmd.Connection.Close()
+                End If
                 oxmlout.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>Transaccion exitosa</DESCRIPCION></RESPUESTA>")
             End If
 
             ' A pending error rolls back only the transaction still open. Sales and loans already
             ' committed remain.
             If lError <> 0 Then
-                oProceso.Estado = "Error"
-                oProceso.TipoProceso = "MIGRACION ERROR"
-                oProceso.ErrDesc = lError & " " & sError
-                updateProceso(oProceso)
+                If Not oProceso Is Nothing Then
+                    oProceso.Estado = "Error"
+                    oProceso.TipoProceso = "MIGRACION ERROR"
+                    oProceso.ErrDesc = lError & " " & sError
+                    updateProceso(oProceso)
+                End If
                 If Not oCmd.Transaction Is Nothing Then
                     oCmd.Transaction.Rollback()
                 End If
