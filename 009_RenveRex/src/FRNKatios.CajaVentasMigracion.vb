@@ -228,7 +228,7 @@ Partial Public Class FRNKatios
             ' come after it because it needs the IdDiario from the TRANSACCION node.
             If soxml_respuesta.SelectSingleNode("/RESPUESTA/ERROR").InnerText = "0" Then   'si la contabilizacion fue exitosa
 
-                If Not (oProyVenta.EstadoGeneral Is Nothing AndAlso oProyVenta.EstadoGeneral <> String.Empty) Then
+                If Not (oProyVenta.EstadoGeneral IsNot Nothing AndAlso oProyVenta.EstadoGeneral <> String.Empty) Then
                     oProyVenta.EstadoGeneral = "PROCESO"
                 End If
 
