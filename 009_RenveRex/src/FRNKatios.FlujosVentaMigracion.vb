@@ -244,7 +244,7 @@ Partial Public Class FRNKatios
             Return False
 
         Catch ex As Exception
-            Return False
+            Return True
         End Try
 
     End Function
@@ -340,7 +340,13 @@ Partial Public Class FRNKatios
                                        VBOJBPreStamo.IdTRX, oNCuenta, VBOJBPreStamo, oComEjecutar)
         oxAdmin = New AdminXml(oxmlRepsuesta)
         ' The cash response must carry a numeric /RESPUESTA/ERROR, or CLng throws.
-        lError = CLng(oxAdmin.XmlTraerValor("/RESPUESTA/ERROR"))
+        Try
+            lError = CLng(oxAdmin.XmlTraerValor("/RESPUESTA/ERROR"))
+        Catch
+            oComEjecutar.Transaction.Rollback()
+            oComEjecutar.Connection.Close()
+            Throw
+        End Try
         If lError = 0 Then
             ' Only a zero ERROR from the cash response commits; otherwise the description goes
             ' back through sError.
@@ -352,6 +358,8 @@ Partial Public Class FRNKatios
 
         Else
             sError = oxAdmin.XmlTraerValor("/RESPUESTA/DESCRIPCION")
+            oComEjecutar.Transaction.Rollback()
+            oComEjecutar.Connection.Close()
         End If
     End Sub
     ''' <summary>
@@ -458,7 +466,7 @@ Partial Public Class FRNKatios
                     sIdTRX = oXMlDesembolso.DocumentElement.Attributes("IDTRX").Value
                     strXMLX = "<XMLVALORES>"
                     strXMLX = strXMLX & oPre.TraerPlanXML(False).OuterXml
-                    strXMLX = strXMLX & "<PARAMETROS><ATR ID=""Valor"" >" & dvalor & "</ATR><ATR ID=""IdTRX"">" & sIdTRX & "</ATR><ATR ID=""codIdTRX"">" & sCodIDTRX & "</ATR><ATR ID=""Memo"">" & oPre.Descripcion.TrimEnd & "</ATR></PARAMETROS>"
+                    strXMLX = strXMLX & "<PARAMETROS><ATR ID=""Valor"" >" & dvalor & "</ATR><ATR ID=""IdTRX"">" & sIdTRX & "</ATR><ATR ID=""codIdTRX"">" & sCodIDTRX & "</ATR><ATR ID=""Memo"">" & System.Security.SecurityElement.Escape(oPre.Descripcion.TrimEnd) & "</ATR></PARAMETROS>"
                     strXMLX = strXMLX & "</XMLVALORES>"
                     sxmlDato.LoadXml(strXMLX)
                     oRetornoResp = New XmlDocument
@@ -582,6 +590,7 @@ Partial Public Class FRNKatios
                         Dim oxmlRespuesta As XmlDocument = caja_Transferencia(dFecha, sIdTrx, sMemo, oxmlTitulos, dValor, sCuenta, sCanal, sIdTrxRef, 0, sxmlTrx, gsIdKatios)
                         oXmlCaja = New AdminXml(oxmlRespuesta)
                         If CLng(oXmlCaja.XmlTraerValor("/RESPUESTA/ERROR")) <> "0" Then
+                            sError = sError & "Error " & oXmlCaja.XmlTraerValor("/RESPUESTA/DESCRIPCION")
                         End If
                         If Not oProceso Is Nothing Then
                             lNumReg = lNumReg + 1
@@ -595,6 +604,7 @@ Partial Public Class FRNKatios
                             End If
                         End If
                     Catch ex As Exception
+                        sError = sError & "Error " & ex.Message
                         ' Failed nodes still advance progress, so a finished run reaches 100.
                         If Not oProceso Is Nothing Then
                             lNumReg = lNumReg + 1
@@ -619,7 +629,7 @@ Partial Public Class FRNKatios
             Trace.we7Trace.GetInstance.escribir(1, "Migracion Trx DC Realizada correctamente", "Migracion TRXDC")
         Else
             Trace.we7Trace.GetInstance.escribir(1, "Migracion Trx DC generada con errores : " & sError, "Migracion TRXDC")
-            oXmlret.LoadXml("<RESPUESTA><ERROR>" & sError & "</ERROR></RESPUESTA>")
+            oXmlret.LoadXml("<RESPUESTA><ERROR>" & System.Security.SecurityElement.Escape(sError) & "</ERROR></RESPUESTA>")
         End If
         Trace.we7Trace.GetInstance.escribir(1, "Migracion Personas", "")
         Return oXmlret

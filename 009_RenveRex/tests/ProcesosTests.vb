@@ -81,6 +81,18 @@ Public Class ProcesosTests
         Assert.Equal({"2027-03-15", "2"}, {xSegundo.Attributes("FechaInicial").Value, xSegundo.Attributes("OFCodigo").Value})
     End Sub
 
+    ' A DC transaction whose transfer the cash desk refuses (its account doesn't exist) makes the
+    ' file's answer carry the cash desk's error, not a success.
+    <Fact>
+    Public Sub TrxDC_UnaTransferenciaRechazadaDaSuError()
+        Directory.CreateDirectory("MIGRACION")
+        File.WriteAllText("MIGRACION/trxdc.xml", "<TRXS><TRX><ENCABEZADO><Fecha>2027/01/15</Fecha><Tdoc>CC</Tdoc><Ndoc>1000</Ndoc>" &
+            "<Memo>Traslado</Memo><Valor>5000</Valor><Cuenta>999999999999</Cuenta><Canal>Varios</Canal><Referencia>R1</Referencia>" &
+            "<IdTrx>0004</IdTrx></ENCABEZADO><RESPUESTA><CATEGORIAS Categoria='1003' Valor='5000'/></RESPUESTA></TRX></TRXS>")
+        Dim xRta = New FRNKatios("DEMO").trxDC_AddMGR("MIGRACION/trxdc.xml", Nothing)
+        Assert.Contains("Error al obtener cuenta", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+    End Sub
+
     ' Export: a new company cloned from the demo company's row onto a database that exists (existeBD
     ' asks the server's catalogue); the same company again answers the code's error 10.
     <Fact>
