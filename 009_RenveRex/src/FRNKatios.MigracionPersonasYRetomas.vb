@@ -90,6 +90,8 @@ Partial Public Class FRNKatios
                                                 sSQL = "update Personas set NOMBRES='" & sError.Replace("'", "''") & "' where NDoc ='" & sCampos(0).Replace("'", "''") & "' AND idKatios='" & gsIdKatios.Replace("'", "''") & "'"
                                                 If Not obSQL.SQL_EjecutaSentencia(sSQL, nFilasAfectadas, sRes) Then
                                                     sErrores += "No se pudo modificar la persona  " & sCampos(0) & " NOMBRE NN"
+                                                ElseIf nFilasAfectadas <> 0 Then
+                                                    sErrores += "No se pudo agregar la persona " & sCampos(0)
                                                 End If
                                             End If
                                         End If
@@ -102,6 +104,8 @@ Partial Public Class FRNKatios
                                         sSQL = "update Personas set NOMBRES='" & sError.Replace("'", "''") & "' where NDoc ='" & sCampos(0).Replace("'", "''") & "' AND idKatios='" & gsIdKatios.Replace("'", "''") & "'"
                                         If Not obSQL.SQL_EjecutaSentencia(sSQL, nFilasAfectadas, sRes) Then
                                             sErrores += "No se pudo modificar la persona  " & sCampos(0) & " NOMBRE NN"
+                                        ElseIf nFilasAfectadas <> 0 Then
+                                            sErrores += "No se pudo agregar la persona " & sCampos(0) & ": " & ex.Message
                                         End If
                                     End If
                                 End If
@@ -147,7 +151,7 @@ Partial Public Class FRNKatios
         Else
             we7Trace.GetInstance.escribir(1, "Migracion Personas generada con errores : " & sErrores, "Migracion Personas")
 
-            xResResponse.LoadXml("<RESPUESTA><ERROR>" & sErrores & "</ERROR></RESPUESTA>")
+            xResResponse.LoadXml("<RESPUESTA><ERROR>" & System.Security.SecurityElement.Escape(sErrores) & "</ERROR></RESPUESTA>")
         End If
         we7Trace.GetInstance.escribir(1, "Migracion Personas", "")
         Return xResResponse
@@ -398,7 +402,7 @@ Partial Public Class FRNKatios
             Dim sTipo As String = xNodeTrx.DocumentElement.Attributes("TIPO").Value.Trim
             Select Case sTipo
                 Case "AJUSTE"
-                    If Not xNodeTrx.DocumentElement.Attributes("DIARIO") Is Nothing AndAlso Not xNodeTrx.DocumentElement.Attributes("FECHA") Is Nothing AndAlso Not dDictionaryTRX.ContainsKey(xNodeTrx.DocumentElement.Attributes("DIARIO").Value) Then
+                    If Not xNodeTrx.DocumentElement.Attributes("DIARIO") Is Nothing AndAlso Not xNodeTrx.DocumentElement.Attributes("FECHA") Is Nothing AndAlso Not dDictionaryTRX.ContainsKey(xNodeTrx.DocumentElement.Attributes("DIARIO").Value.Trim) Then
                         Dim xResRetomarTRX As XmlDocument
                         ' The journal is marked as taken before retomarAjuste runs, so a later
                         ' call skips it even if this one fails. A missing Valor attribute throws
