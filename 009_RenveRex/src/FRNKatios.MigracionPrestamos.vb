@@ -100,7 +100,7 @@ Partial Public Class FRNKatios
                     'Se lee el archivo de migracion
                     xmlPrestamos = aoStorage.getXML(xMigracion, NArchivo)
                     ' Progress is measured against the number of TRX across every loan in the
-                    ' file, not per loan. This count is taken only on the storage path.
+                    ' file, not per loan. Both input paths take this count.
                     cantidadTRXS = xmlPrestamos.SelectNodes("/PRESTAMOS/PRESTAMO/TRXS/TRX").Count
 
                     If xmlPrestamos.SelectSingleNode("/PRESTAMOS") IsNot Nothing Then
@@ -114,6 +114,7 @@ Partial Public Class FRNKatios
                 End If
             Else
                 xmlPrestamos.LoadXml(xMigracion)
+                cantidadTRXS = xmlPrestamos.SelectNodes("/PRESTAMOS/PRESTAMO/TRXS/TRX").Count
                 If xmlPrestamos.SelectSingleNode("/PRESTAMOS") IsNot Nothing Then
                     If xmlPrestamos.SelectSingleNode("/PRESTAMOS").Attributes("TIMPORTACION") IsNot Nothing Then
                         tipoProceso = xmlPrestamos.SelectSingleNode("/PRESTAMOS").Attributes("TIMPORTACION").Value
@@ -341,15 +342,17 @@ Partial Public Class FRNKatios
                                     ' The owner name is looked up by the TDoc-NDoc key and
                                     ' upper-cased. If the lookup raises, the person is created
                                     ' with the name NN and that name is used. If the creation also
-                                    ' fails, the error is swallowed and sDescripcion2 keeps its
-                                    ' previous value.
+                                    ' fails, the error is recorded and sDescripcion2 stays
+                                    ' empty.
+                                    sDescripcion2 = ""
                                     Try
                                         sDescripcion2 = empresa_getNombrePersona(oPrstms.TDoc & "-" & oPrstms.NDoc, gsIdKatios).ToUpper
                                     Catch ex As Exception
                                         Try
                                             empresa_AddPersona(Idkatios, oPrstms.TDoc, oPrstms.NDoc, "NN", "", "", "", "", "", "", "", "")
                                             sDescripcion2 = "NN"
-                                        Catch
+                                        Catch exPersona As Exception
+                                            oIError.addError("Persona prestamo " & sCtivo, exPersona.Message, "")
                                         End Try
                                     End Try
                                     ' Descripcion is DESCRIPCION, a dash and the owner name; for
@@ -601,10 +604,10 @@ Partial Public Class FRNKatios
 
                                 'Registrar los cargos
                                 If CInt(oPrstms.IdPrestamo) <> 0 Then
+                                    ' The list is rebuilt for every loan, with or without a
+                                    ' CARGOS node.
+                                    ConceptosBorrar.Clear()
                                     If nodo.SelectSingleNode("CARGOS") IsNot Nothing Then
-                                        ' The list is rebuilt only when the loan has a CARGOS
-                                        ' node.
-                                        ConceptosBorrar.Clear()
                                         For Each nodoCargos As XmlNode In nodo.SelectNodes("CARGOS/CARGO")
                                             Dim oCargo As New PrestamosCargos
                                             If nodoCargos.Attributes("TipoCargo") IsNot Nothing Then oCargo.TipoCargo = nodoCargos.Attributes("TipoCargo").InnerText
@@ -704,6 +707,7 @@ Partial Public Class FRNKatios
                                             Return Nothing
                                         End If
 
+                                        Dim lFilaCargos As Long = 0
                                         For Each ocargos2 As PrestamosCargos In ConceptosBorrar
                                             xCopia = New XmlDocument
                                             ' Each charge gets its own interval XML under a
@@ -715,14 +719,16 @@ Partial Public Class FRNKatios
 
                                             If lFila <> 0 Then
                                                 oIError.addError("Agregar cargos prestamo " & oPrstms.Ctivo, "Error:" & lFila & " al agregar cargo " & ocargos2.Nombre & " prestamo", xRetorno.OuterXml)
+                                                lFilaCargos = lFila
                                             End If
                                             ' SincronizarFC accumulates every status code
                                             ' returned, so it is nonzero once any charge has
                                             ' failed.
                                             SincronizarFC = CInt(SincronizarFC + lFila)
                                         Next
-                                        ' Commit or rollback depends on lFila as left by the last
-                                        ' charge call.
+                                        ' Commit or rollback depends on whether any charge call
+                                        ' failed.
+                                        If lFilaCargos <> 0 Then lFila = lFilaCargos
                                         If lFila = 0 Then
                                             oSqlCmd1.Transaction.Commit()
                                         Else
@@ -877,14 +883,17 @@ Partial Public Class FRNKatios
                                             pGSQL.closeConnection()
                                             Return Nothing
                                         End If
-                                        xRetorno = CType(procesarGenCXCCXPTRX(oPrstms, sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, querys1, oSqlCmd2, lFila, IUEmpresa, TDocIUEmpresa, isCuentaOrigen, 0, "PAGOCLIENTE", True), XmlDocument)
-                                        If lFila = 0 Then
-                                            oSqlCmd2.Transaction.Commit()
-                                        Else
-                                            oIError.addError("Agregar saldo a favor anticipado " & oPrstms.Ctivo, "Error:" & lFila & " al agregar saldo a favor " & oPrstms.PRSTMSSALDOS.SaldoAFavor & " prestamo", xRetorno.OuterXml)
-                                            oSqlCmd2.Transaction.Rollback()
-                                        End If
-                                        pGSQL.closeConnection()
+                                        Try
+                                            xRetorno = CType(procesarGenCXCCXPTRX(oPrstms, sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, querys1, oSqlCmd2, lFila, IUEmpresa, TDocIUEmpresa, isCuentaOrigen, 0, "PAGOCLIENTE", True), XmlDocument)
+                                            If lFila = 0 Then
+                                                oSqlCmd2.Transaction.Commit()
+                                            Else
+                                                oIError.addError("Agregar saldo a favor anticipado " & oPrstms.Ctivo, "Error:" & lFila & " al agregar saldo a favor " & oPrstms.PRSTMSSALDOS.SaldoAFavor & " prestamo", xRetorno.OuterXml)
+                                                oSqlCmd2.Transaction.Rollback()
+                                            End If
+                                        Finally
+                                            pGSQL.closeConnection()
+                                        End Try
                                     End If
 
                                     ' This pass covers TRX dated on or before FechaInicial, and
@@ -1648,10 +1657,12 @@ Partial Public Class FRNKatios
                                             bExisteSaldoAFavor = False
                                             sIdPrestamoAplicarAnticipado = ""
                                             procesarPagoTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, "", querys1, oSqlCmd14, lFila, True, sModeloVenta, IUEmpresa, TDocIUEmpresa, isCuentaOrigen, bExisteSaldoAFavor, False, False, False, False, sIdPrestamoAplicarAnticipado, "")
+                                            Dim lFilaSaldo As Long = lFila
                                             ' Causation shares the transaction with the
-                                            ' favorable-balance posting, and the commit depends on
-                                            ' lFila as left by causation, the last call.
+                                            ' favorable-balance posting, and the commit requires
+                                            ' both calls to succeed.
                                             procesarCausarTrx(dFechaProceso, sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, "", oSqlCmd14, lFila, sModeloVenta, IUEmpresa, TDocIUEmpresa, isCuentaOrigen)
+                                            If lFilaSaldo <> 0 Then lFila = lFilaSaldo
                                             If lFila = 0 Then
                                                 oSqlCmd14.Transaction.Commit()
                                             Else
@@ -1680,6 +1691,7 @@ Partial Public Class FRNKatios
                                     ' TRX after it up to the 10th of the next month. No
                                     ' favorable-balance application or causation runs for this
                                     ' window.
+                                    XIterConc = XnavConc.Select(nodExpConc)
                                     sTxtCadena = "<TRXS>"
                                     xTrxs = New XmlDocument
                                     For Each oTrx As Object In XIterConc
@@ -1950,8 +1962,8 @@ FinPrestamo:
                         lFila = 0
                     End If
                 Catch ex As Exception
-                    ' A loan is reported here only when sCtivo was set. An exception raised before
-                    ' it is filled is swallowed, and the batch continues with the next loan.
+                    ' A loan is reported by its id when sCtivo was set, and by the raw CTIVO
+                    ' otherwise. The batch continues with the next loan.
                     If sCtivo <> "" Then
                         sHerror &= "Error prestamo" & sIdtrx_scoe & ", "
                         Dim sMensajePrestamo As String = "Cargado Prestamo " & sIdtrx_scoe & " " & ex.Message
@@ -1961,7 +1973,12 @@ FinPrestamo:
                         ' Resetting SincronizarFC drops the codes summed for the loans before this
                         ' one.
                         SincronizarFC = 0
+                    Else
+                        sHerror &= "Error prestamo" & ctivo & ", "
+                        oIError.addError("Cargue prestamo " & ctivo, "Cargado Prestamo " & ctivo & " " & ex.Message, "")
+                        Trace.we7Trace.GetInstance.escribir(1, "Cargado Prestamo " & ctivo & " " & ex.Message, "Entro")
                     End If
+                    lFila = 0
                 End Try
             Next
 

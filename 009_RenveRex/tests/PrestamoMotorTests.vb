@@ -147,6 +147,25 @@ Public Class PrestamoMotorTests
         Assert.Contains("Vence el 2027/01/20", sPaginas)
     End Sub
 
+    ' prestamo_AddMGR (raw XML) creates each loan of the file with its own charges: the first loan's
+    ' charge is not written again for the second loan, which has none.
+    <Fact>
+    Public Sub MigracionPrestamos_CadaPrestamoLlevaSoloSusCargos()
+        Dim sCtivo As String = (DateTime.Now.Ticks Mod 10000000L).ToString()
+        Dim sEncabezado As String = "<IDPRESTAMO>0</IDPRESTAMO><TDOC>1</TDOC><NDOC>1030405060</NDOC><DESCRIPCION>Migrado</DESCRIPCION><IDTIPOPRESTAMO>FIJA</IDTIPOPRESTAMO><PRODUCTO>LIBRANZA</PRODUCTO>" &
+            "<FECHACREACION>2026/12/15</FECHACREACION><FECHAINICIAL>2027/01/15</FECHAINICIAL><PLAZO>12</PLAZO><IDESTADO>ACTIVO</IDESTADO><CAPITALINICIAL>1200000</CAPITALINICIAL><CAPITALSOLICITADO>1200000</CAPITALSOLICITADO><INTERESES>2</INTERESES>"
+        Dim xRta = New FRNKatios("DEMO").prestamo_AddMGR("<PRESTAMOS TIMPORTACION='CREACION'><PRESTAMO><ENCABEZADO><CTIVO>" & sCtivo & "1</CTIVO>" & sEncabezado & "</ENCABEZADO>" &
+            "<CARGOS><CARGO TipoCargo='ADMIN' Nombre='ESTUDIO' Valor='50000' FinIncluido='0' Metodo='FIJO'/></CARGOS></PRESTAMO>" &
+            "<PRESTAMO><ENCABEZADO><CTIVO>" & sCtivo & "2</CTIVO>" & sEncabezado & "</ENCABEZADO></PRESTAMO></PRESTAMOS>", False, "1", "80000001", "", "", "", "", "", Nothing, Nothing, False)
+        Assert.Equal("0", xRta.SelectSingleNode("//ERROR").InnerText)
+        Dim oGSQL As New GSQL(New FRNKatios("DEMO").getEmpresaBDat())
+        Dim oCmd = oGSQL.crearComando()
+        oCmd.Parameters.Add("@Ctivo", SqlDbType.VarChar, 30).Value = sCtivo & "_"
+        Assert.Equal("1", oGSQL.sql_SeleccionValor("SELECT COUNT(*) FROM PrestamosCargos c JOIN Prestamos p ON p.IdKatios = c.IdKatios AND CAST(p.IdPrestamo AS VARCHAR) = c.IdPrestamo " &
+            "WHERE p.IdKatios = 'DEMO' AND CAST(p.Ctivo AS VARCHAR) LIKE @Ctivo", oCmd))
+        oGSQL.closeConnection()
+    End Sub
+
     ' prestamos_Simulacion: the plan of the caller's capture, normalised by the company's product, nothing written.
     <Fact>
     Public Sub Simulacion_DaElPlanDelCapitalPedido()
