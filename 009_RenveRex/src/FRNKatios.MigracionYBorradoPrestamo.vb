@@ -16,10 +16,12 @@ Partial Public Class FRNKatios
     ''' </summary>
     Public Sub migracionPrestamo(ByVal sCtivo As String, ByVal sTipo As String, ByVal sProducto As String, ByRef lError As Long, ByVal dFechaInicial As Date)
 
+        Dim oSQL As GSQL = Nothing
+        Dim oCmdEjecutar As SqlCommand = Nothing
+
         Try
 
-            Dim oSQL As New GSQL(gsConexion)
-            Dim oCmdEjecutar As SqlCommand
+            oSQL = New GSQL(gsConexion)
             Dim sError As String
 
             ' crearTransaccion returns Nothing when the connection or transaction cannot be
@@ -29,6 +31,7 @@ Partial Public Class FRNKatios
             If oCmdEjecutar Is Nothing Then
                 oSQL.closeConnection()
                 lError = 1
+                Exit Sub
             End If
 
             Select Case sTipo
@@ -60,6 +63,14 @@ Partial Public Class FRNKatios
 
         Catch ex As Exception
             lError = 999
+            Try
+                If oCmdEjecutar IsNot Nothing Then oCmdEjecutar.Transaction.Rollback()
+            Catch
+            End Try
+            Try
+                If oSQL IsNot Nothing Then oSQL.closeConnection()
+            Catch
+            End Try
         End Try
     End Sub
 
@@ -83,7 +94,7 @@ Partial Public Class FRNKatios
 
             ' Single quotes in text values are doubled so they stay inside the SQL literal, for
             ' example O'Neil becomes O''Neil.
-            sSQL = " UPDATE Prstms SET FechaInicial ='" & dFechaInicial & "' WHERE Ctivo ='" & Replace(sCtivo, "'", "''") & "' and IdKatios ='" & Replace(gsIdKatios, "'", "''") & "' "
+            sSQL = " UPDATE Prstms SET FechaInicial ='" & dFechaInicial.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' WHERE Ctivo ='" & Replace(sCtivo, "'", "''") & "' and IdKatios ='" & Replace(gsIdKatios, "'", "''") & "' "
 
             lsError = oSQL.SQL_EjecutaSentencia(sSQL, oCmdEjecutar, lError, sProxyRes)
 
@@ -92,7 +103,7 @@ Partial Public Class FRNKatios
             Else
                 ' DESCRIPCION joins lError and sProxyRes with no separator, for example 5 and
                 ' "timeout" give "5timeout".
-                oDocXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sProxyRes & "</DESCRIPCION></RESPUESTA>")
+                oDocXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sProxyRes) & "</DESCRIPCION></RESPUESTA>")
             End If
 
         Catch ex As Exception
@@ -130,7 +141,7 @@ Partial Public Class FRNKatios
         If lError = 0 Then
             oDocXML.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
-            oDocXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sProxyRes & "</DESCRIPCION></RESPUESTA>")
+            oDocXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sProxyRes) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oDocXML
@@ -161,7 +172,7 @@ Partial Public Class FRNKatios
         If lError = 0 Then
             oDocXML.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
-            oDocXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sProxyRes & "</DESCRIPCION></RESPUESTA>")
+            oDocXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sProxyRes) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oDocXML
@@ -192,7 +203,7 @@ Partial Public Class FRNKatios
         If lError = 0 Then
             oDocXML.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
-            oDocXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sProxyRes & "</DESCRIPCION></RESPUESTA>")
+            oDocXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sProxyRes) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oDocXML
@@ -249,6 +260,7 @@ Partial Public Class FRNKatios
             oSQL.closeConnection()
             Return Nothing
         Else
+            Try
             oDocProducto = empresa_DProductosxFondo(prestamo.Producto)
             oNodoProducto = oDocProducto.SelectSingleNode("/RESPUESTA/row")
             oDocTrxsPPal.LoadXml(oNodoProducto.SelectSingleNode("//TrxsPPal").InnerXml)
@@ -274,11 +286,11 @@ Partial Public Class FRNKatios
             oCategorias = New XmlDocument
             oCategorias.LoadXml("<CATEGORIAS></CATEGORIAS>")
 
-            ' sParametros starts as Nothing, and &= treats that as "". sNPagaduria is inserted
-            ' without escaping, so a "<" or "&" in it makes LoadXml throw. An empty value gives
+            ' sParametros starts as Nothing, and &= treats that as "". sNPagaduria is escaped as
+            ' XML text before it is inserted. An empty value gives
             ' <PARAMETROS><PARAMETRO ID='NPAGADURIA'></PARAMETRO></PARAMETROS>.
             sParametros &= "<PARAMETROS>"
-            sParametros = sParametros & "<PARAMETRO ID='NPAGADURIA'>" & sNPagaduria
+            sParametros = sParametros & "<PARAMETRO ID='NPAGADURIA'>" & System.Security.SecurityElement.Escape(sNPagaduria)
             sParametros &= "</PARAMETRO>"
             sParametros &= "</PARAMETROS>"
             oDocParametros.LoadXml(sParametros)
@@ -382,6 +394,17 @@ Partial Public Class FRNKatios
             Else
                 oCmdEjecutar.Transaction.Rollback()
             End If
+            Catch ex As Exception
+                Try
+                    oCmdEjecutar.Transaction.Rollback()
+                Catch
+                End Try
+                Try
+                    oSQL.closeConnection()
+                Catch
+                End Try
+                Throw
+            End Try
 
             Try
                 oSQL.closeConnection()
@@ -447,8 +470,9 @@ Partial Public Class FRNKatios
             oSQL.closeConnection()
             deletePrstms = Nothing
         Else
-            doc = delete_prstm(oCmdEjecutar, lError, idCtivo, descripcion)
-            If lError = 0 Then
+            doc = delete_prstm(oCmdEjecutar, lError, idCtivo, descripcion, True)
+            deletePrstms = doc
+            If lError = 0 OrElse lError = -707070707 Then
                 'aplica commit
                 oCmdEjecutar.Transaction.Commit()
 
@@ -506,7 +530,7 @@ Partial Public Class FRNKatios
                 oSQL.closeConnection()
             End If
 
-            oDocXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sProxyRes & "</DESCRIPCION></RESPUESTA>")
+            oDocXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sProxyRes) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oDocXML
@@ -563,7 +587,7 @@ Partial Public Class FRNKatios
 
             End If
 
-            oDocXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sProxyRes & "</DESCRIPCION></RESPUESTA>")
+            oDocXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sProxyRes) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oDocXML
@@ -697,7 +721,7 @@ Partial Public Class FRNKatios
             ' Only this method's own GSQL is closed here. The caller still owns the transaction on
             ' oCmdEjecutar and must roll it back.
             oSQL.closeConnection()
-            oDocXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sProxyRes & "</DESCRIPCION></RESPUESTA>")
+            oDocXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sProxyRes) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oDocXML
