@@ -35,7 +35,7 @@ Partial Public Class FRNKatios
             Prestamo = New PRSTSM(gsIdKatios, sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, sXMLPrestamo, True, False, "", "", "", Nothing, False, "")
             ' The loan's diary id comes back through the ByRef brsIddiario argument. It is the
             ' DIARIO value written to the response on success.
-            oXMLRespuesta = procesarCambioEstadoTRX(Prestamo, sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, sParametros, oCmdGrabar, lError, "", "", "", lIdDiario)
+            oXMLRespuesta = procesarCambioEstadoTRX(Prestamo, sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, sParametros, oCmdGrabar, lError, "", "", isCuentaOrigen, lIdDiario)
 
             ' lError is set by prestamo.cambioEstado. Anything other than 0 rolls back the diary
             ' entry and the status change together.
@@ -55,6 +55,18 @@ Partial Public Class FRNKatios
                 Return oXMLRespuesta
             End If
         Catch ex As Exception
+            Try
+                If Not oCmdGrabar Is Nothing AndAlso Not oCmdGrabar.Transaction Is Nothing Then
+                    oCmdGrabar.Transaction.Rollback()
+                End If
+            Catch exRollback As Exception
+            End Try
+            Try
+                If Not oGSQL Is Nothing Then
+                    oGSQL.closeConnection()
+                End If
+            Catch exCierre As Exception
+            End Try
             oXMLRespuesta = New XmlDocument
             oXMLRespuesta.LoadXml("<RESPUESTA> <ERROR>999</ERROR> <DESCRIPCION>ERROR NO CONTROLADO AL CAMBIAR ESTADO</DESCRIPCION> </RESPUESTA>")
             Return oXMLRespuesta
@@ -255,7 +267,7 @@ Partial Public Class FRNKatios
         oXMLTRXPPal.LoadXml(RSTRXPPal.SelectSingleNode("//TrxsPPal").InnerXml)
         ' PagoCuota holds an XML document whose PGCUOTA/CXCXCP/CUENTA entries map payment
         ' references to account names.
-        If Not RSTRXPPal.Attributes("PagoCuota").InnerText Is Nothing Then
+        If Not RSTRXPPal.Attributes("PagoCuota") Is Nothing AndAlso RSTRXPPal.Attributes("PagoCuota").InnerText.Trim <> "" Then
             oXMLPagos.LoadXml(RSTRXPPal.Attributes("PagoCuota").InnerText)
         End If
 
@@ -344,7 +356,9 @@ Partial Public Class FRNKatios
         ' SUBTIPO takes priority over REF. The REF parameter is overwritten with the upper-cased
         ' subtype, so later readers of docParametros see the subtype.
         If Not oXMLPagos Is Nothing AndAlso Not _refSubtipoPago.Trim = "" AndAlso _Flags = "" Then ' Por Subtipo - Nombre Cuenta
-            docParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='REF']").InnerText = _refSubtipoPago.Trim.ToUpper
+            If Not docParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='REF']") Is Nothing Then
+                docParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='REF']").InnerText = _refSubtipoPago.Trim.ToUpper
+            End If
             _refPago = _refSubtipoPago.Trim.ToUpper
 
             'Informacion inicial del flag de acuerdo a los datos de la cuenta por pagar / cobrar
@@ -399,7 +413,9 @@ Partial Public Class FRNKatios
 
                     _Flags = NodoFLP.ParentNode.Attributes("NOMBRE").Value
 
-                    docParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='REF']").InnerText = _cuentaAplicar.Trim.ToUpper
+                    If Not docParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='REF']") Is Nothing Then
+                        docParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='REF']").InnerText = _cuentaAplicar.Trim.ToUpper
+                    End If
                     _refPago = _cuentaAplicar.Trim.ToUpper
                 End If
             Next
@@ -491,7 +507,7 @@ Partial Public Class FRNKatios
         Dim RSTRXPPal As XmlNode
         RSTRXPPal = oXMLdProductos.SelectSingleNode("/RESPUESTA/row")
         oXMLTRXPPal.LoadXml(RSTRXPPal.SelectSingleNode("//TrxsPPal").InnerXml)
-        If Not RSTRXPPal.Attributes("PagoCuota").InnerText Is Nothing Then
+        If Not RSTRXPPal.Attributes("PagoCuota") Is Nothing AndAlso RSTRXPPal.Attributes("PagoCuota").InnerText.Trim <> "" Then
             oXMLDescuentos.LoadXml(RSTRXPPal.Attributes("PagoCuota").InnerText)
         End If
         'Verificar que la transacion principal exista segun configuracion (Tabla empresa_DProductosxFondo)
