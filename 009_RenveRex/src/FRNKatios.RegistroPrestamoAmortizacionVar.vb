@@ -113,8 +113,8 @@ Partial Public Class FRNKatios
         Dim xmlParamet As New XmlDocument
 
         parametros = "<PARAMETROS>"
-        ' sNPagaduria is inserted unescaped, so a value containing < or & makes LoadXml throw.
-        parametros += "<PARAMETRO ID='NPAGADURIA'>" & sNPagaduria
+        ' sNPagaduria is escaped as XML text before it is inserted.
+        parametros += "<PARAMETRO ID='NPAGADURIA'>" & System.Security.SecurityElement.Escape(sNPagaduria)
         parametros += "</PARAMETRO>"
 
         parametros += "</PARAMETROS>"
@@ -210,7 +210,7 @@ Partial Public Class FRNKatios
         Else
             ' Every failure is reported as code 10004, with lError and the description joined
             ' without a separator.
-            oRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sDescError & "</DESCRIPCION></RESPUESTA>")
+            oRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sDescError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oRta
@@ -248,7 +248,7 @@ Partial Public Class FRNKatios
             oRta = New XmlDocument
             oRta.LoadXml("<RESPUESTA><ERROR>0</ERROR><TECNICA>" & idCuenta & "</TECNICA></RESPUESTA>")
         Else
-            oRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sDescError & "</DESCRIPCION></RESPUESTA>")
+            oRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sDescError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oRta
