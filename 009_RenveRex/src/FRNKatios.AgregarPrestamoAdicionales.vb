@@ -277,9 +277,13 @@ Partial Public Class FRNKatios
             End If
 
             pParametro = oCmdEjecutar.Parameters.Add("@SaldoAFavor", SqlDbType.Decimal)
-            ' PRSTMSSALDOS is read here without a Nothing check. Unlike the saldo fields around
-            ' it, it must therefore be set on both branches.
-            pParametro.Value = prestamo.PRSTMSSALDOS.SaldoAFavor
+            ' Like the saldo fields around it, SaldoAFavor is left to the procedure's default when
+            ' there is no saldos object.
+            If Not prestamo.PRSTMSSALDOS Is Nothing Then
+                pParametro.Value = prestamo.PRSTMSSALDOS.SaldoAFavor
+            Else
+                pParametro.Value = Nothing
+            End If
 
             pParametro = oCmdEjecutar.Parameters.Add("@ValorCuotaCorriente", SqlDbType.Decimal)
             pParametro.Value = prestamo.ValorCuotaCorriente
@@ -543,7 +547,11 @@ Partial Public Class FRNKatios
             End If
 
             pParametro = oCmdEjecutar.Parameters.Add("@SaldoAFavor", SqlDbType.Decimal)
-            pParametro.Value = prestamo.PRSTMSSALDOS.SaldoAFavor
+            If Not prestamo.PRSTMSSALDOS Is Nothing Then
+                pParametro.Value = prestamo.PRSTMSSALDOS.SaldoAFavor
+            Else
+                pParametro.Value = Nothing
+            End If
 
             pParametro = oCmdEjecutar.Parameters.Add("@ValorCuotaCorriente", SqlDbType.Decimal)
             pParametro.Value = prestamo.ValorCuotaCorriente
@@ -616,10 +624,11 @@ Partial Public Class FRNKatios
                 xRespuesta = New XmlDocument
                 xRespuesta.LoadXml("<RESPUESTA>" & prestamo.getXMLPrstmsIntervalo(oCargo) & "</RESPUESTA>")
 
-                ' lError is not checked between charges. Each call overwrites it, so the test
-                ' below only sees the value left by the last charge. Charges use IdPrestamos,
-                ' which is the new account id when an account was created.
+                ' The loop stops at the first charge that leaves lError non-zero, so the test
+                ' below sees that value. Charges use IdPrestamos, which is the new account id
+                ' when an account was created.
                 prestamosCargos_add(IdPrestamos, oCargo.TipoCargo, oCargo.Nombre, CDbl(oCargo.Valor), oCargo.FinIncluido, oCargo.Metodo, oCargo.Cuenta, oCargo.ValorCargo, oCmdEjecutar, lError, xRespuesta)
+                If lError <> 0 Then Exit For
             Next
 
             'guardar adicionales del producto
@@ -703,9 +712,8 @@ Partial Public Class FRNKatios
                         Next
                     Next
 
-                    ' Any exception inside this block is caught and dropped. A failing obligation
-                    ' stops the ones after it, but rows already registered stay, and the method
-                    ' still answers ERROR 0.
+                    ' Any exception inside this block is passed on to the caller. A failing
+                    ' obligation stops the ones after it, and rows already registered stay.
                     Try
 
                         ' These paths start at the document root, unlike the // searches above.
@@ -749,7 +757,7 @@ Partial Public Class FRNKatios
                                 If Not xDta.Attributes("Fecha_Vencimiento") Is Nothing Then
                                     ' Attribute text is assigned to typed properties by implicit
                                     ' conversion. A value that does not convert throws, and the
-                                    ' outer Try swallows it, which ends the loop.
+                                    ' outer Try passes it on, which ends the loop.
                                     oCdta.FVencimiento = xDta.Attributes("Fecha_Vencimiento").Value
                                 End If
                                 If Not xDta.Attributes("Numero_Obligacion") Is Nothing Then
@@ -829,6 +837,7 @@ Partial Public Class FRNKatios
 
 
                     Catch x_Err As Exception
+                        Throw
                     End Try
 
                     xDoc = New XmlDocument
@@ -849,7 +858,7 @@ Partial Public Class FRNKatios
         Else
             ' xDoc is still the empty document created at declaration. DESCRIPCION is the lError
             ' digits followed directly by sError, so error 5 with text "x" gives "5x".
-            xDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            xDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
 
