@@ -37,6 +37,7 @@ Partial Public Class FRNKatios
             Call oGsql.closeConnection()
             Return Nothing
         End If
+        Try
         Dim sFondo As String = get_CtivoFondo("0804", True)
         ' Only the part before the first hyphen is kept. With no hyphen, Split returns the whole
         ' string unchanged.
@@ -231,7 +232,11 @@ Partial Public Class FRNKatios
             End If
 
             osqlParam = sCmd.Parameters.Add("@SaldoAFavor", SqlDbType.Decimal)
-            osqlParam.Value = prestamo.PRSTMSSALDOS.SaldoAFavor
+            If Not prestamo.PRSTMSSALDOS Is Nothing Then
+                osqlParam.Value = prestamo.PRSTMSSALDOS.SaldoAFavor
+            Else
+                osqlParam.Value = Nothing
+            End If
 
             osqlParam = sCmd.Parameters.Add("@ValorCuotaCorriente", SqlDbType.Decimal)
             osqlParam.Value = prestamo.ValorCuotaCorriente
@@ -275,7 +280,7 @@ Partial Public Class FRNKatios
                 osqlParam.Value = Nothing
             End If
 
-            osqlParam = sCmd.Parameters.Add("@Impuestos", SqlDbType.Decimal)
+            osqlParam = sCmd.Parameters.Add("@Impuestos", SqlDbType.Text)
             If Not prestamo.xImpuestos Is Nothing Then
                 osqlParam.Value = prestamo.xImpuestos.OuterXml
             Else
@@ -446,7 +451,11 @@ Partial Public Class FRNKatios
             End If
 
             osqlParam = sCmd.Parameters.Add("@SaldoAFavor", SqlDbType.Decimal)
-            osqlParam.Value = prestamo.PRSTMSSALDOS.SaldoAFavor
+            If Not prestamo.PRSTMSSALDOS Is Nothing Then
+                osqlParam.Value = prestamo.PRSTMSSALDOS.SaldoAFavor
+            Else
+                osqlParam.Value = Nothing
+            End If
 
             osqlParam = sCmd.Parameters.Add("@ValorCuotaCorriente", SqlDbType.Decimal)
             osqlParam.Value = prestamo.ValorCuotaCorriente
@@ -523,8 +532,13 @@ Partial Public Class FRNKatios
             Call oGsql.closeConnection()
             ' DESCRIPCION is the error number followed directly by the message. For example,
             ' lError 547 and sError "conflict" give "547conflict".
-            xDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            xDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
         End If
+        Catch
+            If sCmd.Transaction IsNot Nothing Then sCmd.Transaction.Rollback()
+            Call oGsql.closeConnection()
+            Throw
+        End Try
         Return xDoc
     End Function
 
@@ -640,7 +654,7 @@ Partial Public Class FRNKatios
         Else
             sCmd.Transaction.Rollback()
             Call oGsql.closeConnection()
-            xRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            xRet.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
 
         End If
         Return xRet

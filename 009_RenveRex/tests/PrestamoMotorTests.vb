@@ -76,6 +76,19 @@ Public Class PrestamoMotorTests
         Assert.Equal({"60", "0", "False"}, {xCuota.DocumentElement.GetAttribute("ValorMoraS"), dPago.ToString(), bCompleta.ToString()})
     End Sub
 
+    ' addPrestamos stores the loan with its account in its own transaction and answers its id.
+    <Fact>
+    Public Sub AddPrestamos_GuardaElPrestamoEnSuTransaccion()
+        Dim p As New PRSTSM() : p.CapitalInicial = 1200000 : p.Interes = 2 : p.Plazo = 12 : p.TDoc = "1" : p.NDoc = "1030405060" : p.Descripcion = "Prueba"
+        p.IdLorrinix = "DEMO" : p.Producto = "LIBRANZA" : p.IdTipoPrestamo = "FIJA" : p.CapitalSolicitado = 1200000 : p.FechaCreacion = #12/15/2026# : p.FechaInicial = #1/15/2027#
+        Dim oPrestamo As New PRSTSM("DEMO", "1", "80000001", "", p.TraerPlanXML(False).OuterXml, False)
+        oPrestamo.CrearCuenta = 1 : oPrestamo.IdPrestamo = "0" : oPrestamo.Ctivo = DateTime.Now.Ticks Mod 100000000L
+        Dim xSolicitud As New XmlDocument : xSolicitud.LoadXml("<SOLICITUD/>")
+        Dim xRta = New FRNKatios("DEMO").addPrestamos(oPrestamo, 0, xSolicitud)
+        Assert.Equal({"0", oPrestamo.IdPrestamo}, {xRta.SelectSingleNode("//ERROR").InnerText, xRta.SelectSingleNode("//TECNICA").InnerText})
+        Assert.Equal(1200000.0, New FRNKatios("DEMO").get_OPrestamoObj(oPrestamo.IdPrestamo, "").CapitalInicial)
+    End Sub
+
     ' procesarPagoTrx posts the payment in the caller's transaction (its journal entry answered in
     ' TECNICA) and goes with it; a loan not disbursed answers 10003.
     <Fact>
