@@ -99,7 +99,7 @@ Partial Public Class FRNKatios
         Dim xventas As New XmlDocument
         xventas = prestamo_getVentas(OCPrestamo.IdPrestamo)
         OCPrestamo.xXMLConfigPagos = New XmlDocument
-        OCPrestamo.xXMLConfigPagos.LoadXml(xConfig.OuterXml)
+        If xConfig.DocumentElement IsNot Nothing Then OCPrestamo.xXMLConfigPagos.LoadXml(xConfig.OuterXml)
         OCPrestamo.xCuotaVentaPago = New XmlDocument
         OCPrestamo.xCuotaVentaPago.LoadXml(xventas.OuterXml)
 
@@ -448,7 +448,7 @@ Partial Public Class FRNKatios
             End If
             ' On failure it returns code 10003, with lError and sError concatenated in
             ' DESCRIPCION.
-            xSalida.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            xSalida.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
             Return xSalida
         End If
     End Function

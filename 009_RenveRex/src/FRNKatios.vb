@@ -490,9 +490,8 @@ Partial Public Class FRNKatios
 
         oPrestamoAPL.xXMLConfigPagos = New Xml.XmlDocument
         ' Copying through OuterXml gives the loan its own document, so later edits do not reach
-        ' xConfigPagos. The company needs XMLConfigPagos here, because an empty document's
-        ' OuterXml is "" and LoadXml("") throws.
-        oPrestamoAPL.xXMLConfigPagos.LoadXml(xConfigPagos.OuterXml)
+        ' xConfigPagos. Without XMLConfigPagos in the company the copy stays empty.
+        If xConfigPagos.DocumentElement IsNot Nothing Then oPrestamoAPL.xXMLConfigPagos.LoadXml(xConfigPagos.OuterXml)
         oPrestamoAPL.xCuotaVentaPago = New Xml.XmlDocument
         ' Same copy-by-reparse for the sales XML; xVentaCuotas itself is also passed to the
         ' schedule.

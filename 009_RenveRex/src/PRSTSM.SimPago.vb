@@ -153,9 +153,8 @@ Partial Public Class PRSTSM
 
             xXMLConfigPagos = New XmlDocument
 
-            ' If the company config has no XMLConfigPagos, xConfigPago is empty. LoadXml of an
-            ' empty string then throws and ends the method here.
-            xXMLConfigPagos.LoadXml(xConfigPago.OuterXml)
+            ' If the company config has no XMLConfigPagos, xConfigPago is empty and so is the copy.
+            If xConfigPago.DocumentElement IsNot Nothing Then xXMLConfigPagos.LoadXml(xConfigPago.OuterXml)
 
             Dim oAmortizacionAlDia As New XmlDocument
             Dim xRespuestaMod2 As New XmlDocument
