@@ -432,11 +432,6 @@ Partial Public Class FRNKatios
         Next
         Return xmlDocResult
     End Function
-    Private Function LiteralXPath(ByVal sValor As String) As String
-        If sValor.Contains("'") = False Then Return "'" & sValor & "'"
-        If sValor.Contains("""") = False Then Return """" & sValor & """"
-        Return "concat('" & sValor.Replace("'", "',""'"",'") & "')"
-    End Function
     Public Function asociarConceptosProYPago(ByVal sIdProyecto As String, ByVal sOtrosConceptos As String, ByVal sOtrosDescuentos As String) As System.Xml.XmlDocument
 
         Dim lFilasInsertadas As Long

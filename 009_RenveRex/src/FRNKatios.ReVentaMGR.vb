@@ -113,12 +113,6 @@ Partial Public Class FRNKatios
         oGSQL.closeConnection()
     End Sub
 
-    Private Function literalXPathProducto(ByVal s As String) As String
-        If Not s.Contains("'") Then Return "'" & s & "'"
-        If Not s.Contains("""") Then Return """" & s & """"
-        Return "concat('" & s.Replace("'", "',""'"",'") & "')"
-    End Function
-
 #End Region
 
 
@@ -180,7 +174,7 @@ Partial Public Class FRNKatios
             For Each nVenta In xParametros.SelectNodes("/RESPUESTA/VENTA")
                 ' This selects the IdPrestamo attribute of the loan whose Producto matches
                 ' this sale.
-                Dim a As String = String.Concat("/RESPUESTA/Prstms[@Producto=", literalXPathProducto(nVenta.SelectSingleNode("Producto").InnerText), "]/@IdPrestamo")
+                Dim a As String = String.Concat("/RESPUESTA/Prstms[@Producto=", LiteralXPath(nVenta.SelectSingleNode("Producto").InnerText), "]/@IdPrestamo")
                 ' The person key is the credit prefixed with "C-", e.g. credit 4521 gives
                 ' "C-4521". If no loan matches, the lookup yields Nothing and the error stops
                 ' all remaining VENTA entries.

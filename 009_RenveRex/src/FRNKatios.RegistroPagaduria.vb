@@ -122,7 +122,7 @@ Partial Public Class FRNKatios
                             ' Only a to z are uppercased on the attribute side. The input side
                             ' is trimmed and fully uppercased, so K must match
                             ' DescripcionEmpresa after that folding.
-                            Dim nodoEmpresa As XmlNode = XML.SelectSingleNode("//EMPRESA [translate(@K,'abcdefghijklmnopqrstuvwxyz','ABCDEFGHIJKLMNOPQRSTUVWXYZ')=" & LiteralXPathPagaduria(XMLEntrada.SelectSingleNode("//PL").Attributes.GetNamedItem("DescripcionEmpresa").Value.Trim().ToUpper) & "]")
+                            Dim nodoEmpresa As XmlNode = XML.SelectSingleNode("//EMPRESA [translate(@K,'abcdefghijklmnopqrstuvwxyz','ABCDEFGHIJKLMNOPQRSTUVWXYZ')=" & LiteralXPath(XMLEntrada.SelectSingleNode("//PL").Attributes.GetNamedItem("DescripcionEmpresa").Value.Trim().ToUpper) & "]")
                             If Not nodoEmpresa Is Nothing Then
                                 sCtivo = Me.get_CtivoFondondeador(nodoEmpresa.Attributes.GetNamedItem("CODCtivo").Value.Trim, cmd)
                                 ' The text after the first "-" becomes the office code. For
@@ -525,7 +525,7 @@ Partial Public Class FRNKatios
     ''' <summary>
     ''' Builds an XPath string literal that holds the given text exactly.
     ''' </summary>
-    Private Shared Function LiteralXPathPagaduria(ByVal s As String) As String
+    Private Shared Function LiteralXPath(ByVal s As String) As String
         If Not s.Contains("'") Then Return "'" & s & "'"
         If Not s.Contains("""") Then Return """" & s & """"
         Return "concat('" & s.Replace("'", "',""'"",'") & "')"
