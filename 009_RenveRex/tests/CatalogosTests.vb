@@ -72,13 +72,7 @@ Public Class CatalogosTests
     <Fact>
     Public Sub DetalleDelPrestamo_GuardaLosDecimalesEnCulturaConComa()
         Dim sIdPrestamo As String = "D" & (DateTime.Now.Ticks Mod 100000000L)
-        Dim oCultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
-        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-CO")
-        Try
-            Assert.Equal("0", New FRNKatios("DEMO").prestamosDetalle_add("SEGURO", "DB", "1500,5", "", "1", "2027/01/15", sIdPrestamo, "0810").SelectSingleNode("//ERROR").InnerText)
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = oCultura
-        End Try
+        EnCulturaDiaMesAnio(Sub() Assert.Equal("0", New FRNKatios("DEMO").prestamosDetalle_add("SEGURO", "DB", "1500,5", "", "1", "2027/01/15", sIdPrestamo, "0810").SelectSingleNode("//ERROR").InnerText))
         Dim oLeer As New GSQL(gsConexion)
         Dim oCmdLeer = oLeer.crearComando()
         oCmdLeer.Parameters.Add("@IdPrestamo", SqlDbType.VarChar, 30).Value = sIdPrestamo

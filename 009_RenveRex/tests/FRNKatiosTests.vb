@@ -49,13 +49,7 @@ Public Class FRNKatiosTests
         Dim oGSQL As New GSQL(oKatios.getEmpresaBDat())
         Dim sId As String = (DateTime.Now.Ticks Mod 900000000L + 100000000L).ToString()
         oGSQL.SQL_EjecutaSentencia("INSERT INTO VentaXFondo (IdKatios, Proyecto, IdPrestamo) VALUES ('DEMO', 1, " & sId & ")")
-        Dim oCultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
-        Try
-            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-CO")
-            oKatios.updateEstadoVenta("PAGADA", sId, New Date(2024, 1, 15), "1")
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = oCultura
-        End Try
+        EnCulturaDiaMesAnio(Sub() oKatios.updateEstadoVenta("PAGADA", sId, New Date(2024, 1, 15), "1"))
         Dim sFUPago As String = oGSQL.sql_SeleccionValor("SELECT FUPago FROM VentaXFondo WHERE IdKatios='DEMO' AND Proyecto=1 AND IdPrestamo=" & sId)
         oGSQL.SQL_EjecutaSentencia("DELETE FROM VentaXFondo WHERE IdKatios='DEMO' AND Proyecto=1 AND IdPrestamo=" & sId)
         Assert.Equal(New Date(2024, 1, 15), CDate(sFUPago).Date)
@@ -68,14 +62,8 @@ Public Class FRNKatiosTests
         Dim oGSQL As New GSQL(oKatios.getEmpresaBDat())
         Dim sCtivo As String = (DateTime.Now.Ticks Mod 900000000L + 100000000L).ToString()
         oGSQL.SQL_EjecutaSentencia("INSERT INTO PRSTMSLiquidaciones (IdKatios, Ctivo, FechaVencimiento, Tipo) VALUES ('DEMO', '" & sCtivo & "', '2027-02-15', 'RETAN')")
-        Dim oCultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Dim bPosterior As Boolean
-        Try
-            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-CO")
-            bPosterior = oKatios.tieneFechasPosteriores(sCtivo, New Date(2027, 1, 31))
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = oCultura
-        End Try
+        EnCulturaDiaMesAnio(Sub() bPosterior = oKatios.tieneFechasPosteriores(sCtivo, New Date(2027, 1, 31)))
         oGSQL.SQL_EjecutaSentencia("DELETE FROM PRSTMSLiquidaciones WHERE IdKatios='DEMO' AND Ctivo='" & sCtivo & "'")
         Assert.True(bPosterior)
     End Sub

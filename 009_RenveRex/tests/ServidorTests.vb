@@ -103,13 +103,7 @@ Public Class ServidorTests
         Dim oGSQL As New GSQL(gsConexion)
         Dim sId As String = (DateTime.Now.Ticks Mod 900000000L + 100000000L).ToString()
         oGSQL.SQL_EjecutaSentencia("INSERT INTO VentaXFondo (IdKatios, Proyecto, IdPrestamo, FUPago) VALUES ('DEMO', 1, " & sId & ", '2024/01/15')")
-        Dim oCultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
-        Try
-            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-CO")
-            oKatios.updateVentaXFondo(sId, 1234.5D)
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = oCultura
-        End Try
+        EnCulturaDiaMesAnio(Sub() oKatios.updateVentaXFondo(sId, 1234.5D))
         Dim sValor As String = oGSQL.sql_SeleccionValor("SELECT ValorCompra FROM VentaXFondo WHERE IdKatios='DEMO' AND Proyecto=1 AND IdPrestamo=" & sId)
         oGSQL.SQL_EjecutaSentencia("DELETE FROM VentaXFondo WHERE IdKatios='DEMO' AND Proyecto=1 AND IdPrestamo=" & sId)
         Assert.Equal(1234.5D, CDec(Val(sValor)))
