@@ -194,18 +194,7 @@ Partial Public Class FRNKatios
                 Exit For
             End If
         Next
-        Dim xDocRta As New Xml.XmlDocument
-        If lError = 0 Then
-            sqlCmd.Transaction.Commit()
-            _driver.closeConnection()
-            xDocRta.LoadXml("<RESPUESTA><ERROR>0000</ERROR><DESCRIPCION></DESCRIPCION></RESPUESTA>")
-            Return xDocRta
-        Else
-            sqlCmd.Transaction.Rollback()
-            _driver.closeConnection()
-            xDocRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
-            Return xDocRta
-        End If
+        Return terminarActualizacion(sqlCmd, _driver, lError, sError)
     End Function
 
     ''' <summary>
@@ -216,7 +205,7 @@ Partial Public Class FRNKatios
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function updateAmort(ByVal lDpTitulos As List(Of DPTitulos), ByVal IdPrestamo As String) As Xml.XmlDocument
-        Dim xdoc, xDocRta As New Xml.XmlDocument
+        Dim xdoc As New Xml.XmlDocument
         Dim sError As String
         Dim lError As Long
         Dim sqlCmd As SqlClient.SqlCommand
@@ -267,6 +256,15 @@ Partial Public Class FRNKatios
                 Exit For
             End If
         Next
+        Return terminarActualizacion(sqlCmd, _driver, lError, sError)
+    End Function
+
+    ''' <summary>
+    ''' Commits and answers ERROR 0000 when lError is 0; otherwise rolls back and answers 10003.
+    ''' The connection is closed either way.
+    ''' </summary>
+    Private Function terminarActualizacion(ByVal sqlCmd As SqlClient.SqlCommand, ByVal _driver As GSQL, ByVal lError As Long, ByVal sError As String) As Xml.XmlDocument
+        Dim xDocRta As New Xml.XmlDocument
         If lError = 0 Then
             sqlCmd.Transaction.Commit()
             _driver.closeConnection()
