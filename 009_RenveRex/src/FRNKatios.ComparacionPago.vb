@@ -103,8 +103,14 @@ Partial Public Class FRNKatios
         For Each OXMLPrestamo In OListaPrestamos.SelectNodes("RESPUESTA/Prestamos")
             If sPrestamos.Split(",").Contains(OXMLPrestamo.Attributes("ctivo").InnerText.Trim()) Then
                 Dim sComparacion As String = "Comparacion "
+                Dim xPrstComp As XmlDocument = Me.get_OPrestamoXML(OXMLPrestamo.Attributes("idprestamo").InnerText, sUrlStorage, "1", False, "", True)
+                If xPrstComp Is Nothing Then
+                    SQLc.Transaction.Rollback()
+                    OSQL.closeConnection()
+                    Return OGl.ArmarRtaError("10003", OXMLPrestamo.Attributes("idprestamo").InnerText)
+                End If
                 sRespuesta &= Me.get_OPrestamoPagoTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage,
-                                            Me.get_OPrestamoXML(OXMLPrestamo.Attributes("idprestamo").InnerText, sUrlStorage, "1", False, "", True).OuterXml,
+                                            xPrstComp.OuterXml,
                                             sParametros, SQLc,
                                             iCostoVista, sComparacion, Nothing, False).OuterXml
                 sComparaciones &= sComparacion

@@ -93,7 +93,7 @@ Partial Public Class FRNKatios
         If Not prestamo.PRSTMSSALDOS Is Nothing AndAlso Not prestamo.PRSTMSSALDOS.SCActual Is Nothing Then
             oParam.Value = prestamo.PRSTMSSALDOS.SCActual
         Else
-            oParam.Value = ""
+            oParam.Value = DBNull.Value
         End If
 
         oParam = oCmd.Parameters.Add("@InteresesCapital", SqlDbType.Decimal)
@@ -230,7 +230,7 @@ Partial Public Class FRNKatios
         xRta = InstKatios.sql_SeleccionRegistrosXMLExplicit(oCmd, lgiReturn, sErrorMsg, False)
 
         If lgiReturn <> 0 Then
-            xRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+            xRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lgiReturn & sErrorMsg & "</DESCRIPCION></RESPUESTA>")
         End If
 
 
@@ -311,7 +311,7 @@ Partial Public Class FRNKatios
         xRta = InstKatios.sql_SeleccionRegistrosXMLExplicit(oCmd, lgiReturn, sErrorMsg, False)
 
         If lgiReturn <> 0 Then
-            xRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+            xRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lgiReturn & sErrorMsg & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return xRta
@@ -357,7 +357,7 @@ Partial Public Class FRNKatios
         xRta = InstKatios.sql_SeleccionRegistrosXMLExplicit(oCmd, lgiReturn, sErrorMsg, False)
 
         If lgiReturn <> 0 Then
-            xRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+            xRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lgiReturn & sErrorMsg & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return xRta
@@ -389,7 +389,7 @@ Partial Public Class FRNKatios
         xRta = InstKatios.sql_SeleccionRegistrosXMLExplicit(oCmd, lgiReturn, sErrorMsg, True)
 
         If lgiReturn <> 0 Then
-            xRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+            xRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lgiReturn & sErrorMsg & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return xRta
@@ -429,7 +429,7 @@ Partial Public Class FRNKatios
         xRta = InstKatios.sql_SeleccionRegistrosXMLExplicit(oCmd, lgiReturn, sErrorMsg, True)
 
         If lgiReturn <> 0 Then
-            xRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+            xRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lgiReturn & sErrorMsg & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return xRta
@@ -642,11 +642,17 @@ Partial Public Class FRNKatios
         Dim PRSTMSCOMP As XmlNode
         For Each PRSTMSCOMP In otmp.SelectNodes("RESPUESTA/Prestamos")
             oResultadoAOC = "Comparacion "
+            Dim xPrstComp As Xml.XmlDocument = get_OPrestamoXML(PRSTMSCOMP.Attributes("idprestamo").InnerText, sUrlStorage)
+            If xPrstComp Is Nothing Then
+                oCmd.Transaction.Rollback()
+                oGSQL.closeConnection()
+                Return g.ArmarRtaError("10003", PRSTMSCOMP.Attributes("idprestamo").InnerText)
+            End If
             ' Every loan is priced on the one shared transaction command, and each call's return
             ' code is added to lgiReturn, so a single non-zero code rolls back the work of all
             ' loans. oResultadoAOC is reset before each call and its text is appended to the
             ' comparison XML.
-            a = a & get_OPrestamoPagoTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, get_OPrestamoXML(PRSTMSCOMP.Attributes("idprestamo").InnerText, sUrlStorage).OuterXml, sParametros, oCmd, goReturn, oResultadoAOC, Nothing, False).OuterXml
+            a = a & get_OPrestamoPagoTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xPrstComp.OuterXml, sParametros, oCmd, goReturn, oResultadoAOC, Nothing, False).OuterXml
             comparacion = comparacion & oResultadoAOC
             lgiReturn = lgiReturn + goReturn
         Next
@@ -699,6 +705,8 @@ Partial Public Class FRNKatios
         oResultadoA = oResultadoA & "FechaVencimiento"
         oResultadoA = oResultadoA & ","
         oResultadoA = oResultadoA & "SaldoFavor"
+        oResultadoA = oResultadoA & ","
+        oResultadoA = oResultadoA & "IntAnticipados"
         oStreamWriter.WriteLine(oResultadoA)
         oStreamWriter.Close()
         For Each oRowComp In xComparaciones.SelectNodes("/COMAPARACIONES/SALDOSCORTE")
