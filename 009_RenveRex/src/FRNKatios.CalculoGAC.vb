@@ -109,6 +109,7 @@ Partial Public Class FRNKatios
             Trace.we7Trace.GetInstance.escribir(1, "calcularGAC ", "calcularGAC Salio")
         Catch ex As Exception
             Trace.we7Trace.GetInstance.escribir(1, "calcularGAC ", "Error Exception: " & ex.Message)
+            Throw
         End Try
     End Sub
 

@@ -318,7 +318,7 @@ Partial Public Class FRNKatios
 
     ''' <summary>
     ''' This applies the concepts marked AFTER='1' in the product's PagoCuota, and only GAC is
-    ''' handled here. Errors are traced and swallowed, so the caller is not told that the
+    ''' handled here. Errors are traced and then rethrown, so the caller is told that the
     ''' calculation failed.
     ''' </summary>
     Public Sub calcularConceptosDinamicos(ByRef xAmortizacion As XmlDocument, xParametros As XmlDocument, oPrestamo As PRSTSM)
@@ -345,6 +345,7 @@ Partial Public Class FRNKatios
             we7Trace.GetInstance.escribir(1, "calcularConceptosDinamicos ", "calcularConceptosDinamicos Salio")
         Catch ex As Exception
             we7Trace.GetInstance.escribir(1, "calcularConceptosDinamicos ", "calcularConceptosDinamicos Error Exception: " & ex.Message)
+            Throw
         End Try
 
     End Sub
