@@ -129,11 +129,10 @@ Partial Public Class FRNKatios
                 End If
                 Dim bFSegurosT As Boolean = False
                 If Not xConceptos Is Nothing Then
-                    ' SelectNodes never returns Nothing, so this is True whenever the fund has
-                    ' exactly one concept. That case also routes the bases to the PagoCuota branch
-                    ' at 153.
+                    ' True when the fund's only concept is SFTERCEROS. That case also routes the
+                    ' bases to the PagoCuota branch at 153.
                     If Not xConceptos.DocumentElement Is Nothing AndAlso xConceptos.DocumentElement.SelectNodes("CONCEPTOSXFONDO").Count = 1 Then
-                        bFSegurosT = Not xConceptos.DocumentElement.SelectNodes("CONCEPTOSXFONDO[@NOMBRE='SFTERCEROS']") Is Nothing
+                        bFSegurosT = Not xConceptos.DocumentElement.SelectSingleNode("CONCEPTOSXFONDO[@NOMBRE='SFTERCEROS']") Is Nothing
                     End If
                 End If
 
@@ -505,6 +504,9 @@ Partial Public Class FRNKatios
                                                 ' Each month segment is priced at the usury rate in
                                                 ' force on that segment's end date.
                                                 InteresMora = oPrestamo.calcularUsura(xAmortizacion, dFechaFinal, oCmdEjecutar)
+                                                If InteresMora = -1 Then
+                                                    InteresMora = Interes
+                                                End If
                                                 Select Case sMetodoCalculoMPE.Trim.ToUpper
                                                     Case "LINEAL"
                                                         dDiasCalculoAux = DateDiff(DateInterval.Day, dtFechaMax, dFechaFinal)
@@ -516,7 +518,7 @@ Partial Public Class FRNKatios
                                                 End Select
                                                 Select Case sMetodoCalculoMPE.Trim.ToUpper
                                                     Case "LINEAL"
-                                                        dValorAmortPagInt += Math.Round(DCapitalesAux.Item(sKey) * (InteresMora / 100 / 30) * DateDiff(DateInterval.Day, dFechaPagoIni, dFechaMaxPagoAplica), 0)
+                                                        dValorAmortPagInt += Math.Round(DCapitalesAux.Item(sKey) * (InteresMora / 100 / 30) * dDiasCalculoAux, 0)
                                                     Case "FINANCIERO"
                                                         Dim da As Double, db As Double
                                                         da = (InteresMora / 100 + 1) ^ 12 - 1
@@ -526,18 +528,18 @@ Partial Public Class FRNKatios
                                                         Dim da As Double, db As Double
                                                         ' MORAANUAL ignores the usury rate. It uses the
                                                         ' daily effective rate from the loan rate, times
-                                                        ' 1.5, over calendar days from start to the applied
-                                                        ' date. It rounds to oloParametros.Decimales when
+                                                        ' 1.5, over the calendar days of this month
+                                                        ' segment. It rounds to oloParametros.Decimales when
                                                         ' that object exists, else to whole units.
                                                         da = ((oPrestamo.Interes / 100) + 1) ^ 12 - 1
                                                         db = (((1 + da) ^ (1 / 365)) - 1) * 1.5
                                                         If Not oloParametros Is Nothing Then
-                                                            dValorAmortPagInt += Math.Round(db * DCapitalesAux.Item(sKey) * DateDiff(DateInterval.Day, dFechaPagoIni, dFechaMaxPagoAplica), oloParametros.Decimales)
+                                                            dValorAmortPagInt += Math.Round(db * DCapitalesAux.Item(sKey) * DateDiff(DateInterval.Day, dtFechaMax, dFechaFinal), oloParametros.Decimales)
                                                         Else
-                                                            dValorAmortPagInt += Math.Round(db * DCapitalesAux.Item(sKey) * DateDiff(DateInterval.Day, dFechaPagoIni, dFechaMaxPagoAplica), 0)
+                                                            dValorAmortPagInt += Math.Round(db * DCapitalesAux.Item(sKey) * DateDiff(DateInterval.Day, dtFechaMax, dFechaFinal), 0)
                                                         End If
                                                     Case Else
-                                                        dValorAmortPagInt += Math.Round(DCapitalesAux.Item(sKey) * (InteresMora / 100 / 30) * DateDiff(DateInterval.Day, dFechaPagoIni, dFechaMaxPagoAplica), 0)
+                                                        dValorAmortPagInt += Math.Round(DCapitalesAux.Item(sKey) * (InteresMora / 100 / 30) * DateDiff(DateInterval.Day, dtFechaMax, dFechaFinal), 0)
                                                 End Select
 
 
@@ -575,7 +577,7 @@ Partial Public Class FRNKatios
                                     If dDiasCalculoAux = 0 Then
                                         Select Case sMetodoCalculoMPE.Trim.ToUpper
                                             Case "LINEAL"
-                                                dValorAmortPagInt += System.Math.Round(DCapitalesAux.Item(sKey) * (InteresMora / 100 / 30) * DateDiff(DateInterval.Day, dFechaPagoIni, dFechaMaxPagoAplica), 0)
+                                                dValorAmortPagInt = System.Math.Round(DCapitalesAux.Item(sKey) * (InteresMora / 100 / 30) * DateDiff(DateInterval.Day, dFechaPagoIni, dFechaMaxPagoAplica), 0)
                                             Case "FINANCIERO"
                                                 Dim da As Double, db As Double
                                                 da = (InteresMora / 100 + 1) ^ 12 - 1
@@ -848,6 +850,9 @@ Partial Public Class FRNKatios
                                         End If
                                         Do While dtFechaMax <= dFechaMaxPagoAplica And dFechaFinal <= dFechaMaxPagoAplica AndAlso dFechaFinal >= dtFechaMax
                                             InteresMora = oPrestamo.calcularUsura(xAmortizacion, dFechaFinal, oCmdEjecutar)
+                                            If InteresMora = -1 Then
+                                                InteresMora = Interes
+                                            End If
                                             Select Case sMetodoCalculoMPE.Trim.ToUpper
                                                 Case "LINEAL"
                                                     dDiasCalculoAux = DateDiff(DateInterval.Day, dtFechaMax, dFechaFinal)
@@ -859,7 +864,7 @@ Partial Public Class FRNKatios
                                             End Select
                                             Select Case sMetodoCalculoMPE.Trim.ToUpper
                                                 Case "LINEAL"
-                                                    dValorAmortPagInt += Math.Round(DCapitales.Item(sKey) * (InteresMora / 100 / 30) * DateDiff(DateInterval.Day, dFechaPagoIni, dFechaMaxPagoAplica), 0)
+                                                    dValorAmortPagInt += Math.Round(DCapitales.Item(sKey) * (InteresMora / 100 / 30) * dDiasCalculoAux, 0)
                                                 Case "FINANCIERO"
                                                     Dim da As Double, db As Double
                                                     da = (InteresMora / 100 + 1) ^ 12 - 1
@@ -870,12 +875,12 @@ Partial Public Class FRNKatios
                                                     da = ((oPrestamo.Interes / 100) + 1) ^ 12 - 1
                                                     db = (((1 + da) ^ (1 / 365)) - 1) * 1.5
                                                     If Not oloParametros Is Nothing Then
-                                                        dValorAmortPagInt += Math.Round(db * DCapitales.Item(sKey) * DateDiff(DateInterval.Day, dFechaPagoIni, dFechaMaxPagoAplica), oloParametros.Decimales)
+                                                        dValorAmortPagInt += Math.Round(db * DCapitales.Item(sKey) * DateDiff(DateInterval.Day, dtFechaMax, dFechaFinal), oloParametros.Decimales)
                                                     Else
-                                                        dValorAmortPagInt += Math.Round(db * DCapitales.Item(sKey) * DateDiff(DateInterval.Day, dFechaPagoIni, dFechaMaxPagoAplica), 0)
+                                                        dValorAmortPagInt += Math.Round(db * DCapitales.Item(sKey) * DateDiff(DateInterval.Day, dtFechaMax, dFechaFinal), 0)
                                                     End If
                                                 Case Else
-                                                    dValorAmortPagInt += Math.Round(DCapitales.Item(sKey) * (InteresMora / 100 / 30) * DateDiff(DateInterval.Day, dFechaPagoIni, dFechaMaxPagoAplica), 0)
+                                                    dValorAmortPagInt += Math.Round(DCapitales.Item(sKey) * (InteresMora / 100 / 30) * DateDiff(DateInterval.Day, dtFechaMax, dFechaFinal), 0)
                                             End Select
                                             dtFechaMax = dFechaFinal
                                             dFechaFinal = New Date(dtFechaMax.AddDays(1).Year, dtFechaMax.AddDays(1).Month, DateTime.DaysInMonth(dtFechaMax.AddDays(1).Year, dtFechaMax.AddDays(1).Month))
@@ -894,7 +899,7 @@ Partial Public Class FRNKatios
                                 If dDiasCalculoAux = 0 Then
                                     Select Case sMetodoCalculoMPE.Trim.ToUpper
                                         Case "LINEAL"
-                                            dValorAmortPagInt += Math.Round(DCapitales.Item(sKey) * (InteresMora / 100 / 30) * DateDiff(DateInterval.Day, dFechaPagoIni, dFechaMaxPagoAplica), 0)
+                                            dValorAmortPagInt = Math.Round(DCapitales.Item(sKey) * (InteresMora / 100 / 30) * DateDiff(DateInterval.Day, dFechaPagoIni, dFechaMaxPagoAplica), 0)
                                         Case "FINANCIERO"
                                             Dim da As Double, db As Double
                                             da = (InteresMora / 100 + 1) ^ 12 - 1

@@ -23,6 +23,7 @@ Partial Public Class PRSTSM
         dSeguro = CDec(getCargo("SEGURO"))
         ' The rate is taken for the month of the previous installment, counted from FechaInicial.
         dTasaUsura = calcularUsura(Nothing, FechaInicial.AddMonths(iCuota - 1), oCmdEjecutar)
+        If dTasaUsura = -1 Then dTasaUsura = Interes
         dFecha = FechaInicial.AddMonths(iCuota).AddDays(1)
         dFechaFinCuota = FechaInicial.AddMonths(iCuota + 1)
         ' With days in arrears, exactly iDiasMora DIA nodes are produced; for example, 3 days
