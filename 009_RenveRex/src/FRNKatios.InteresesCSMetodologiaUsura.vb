@@ -78,7 +78,7 @@ Partial Public Class FRNKatios
 
 			If Not xConceptosP Is Nothing Then
 				If xConceptosP.DocumentElement IsNot Nothing AndAlso xConceptosP.DocumentElement.SelectNodes("CONCEPTOSXFONDO").Count = 1 Then
-					bSeguroTerceros = Not xConceptosP.DocumentElement.SelectNodes("CONCEPTOSXFONDO[@NOMBRE='SFTERCEROS']") Is Nothing
+					bSeguroTerceros = Not xConceptosP.DocumentElement.SelectSingleNode("CONCEPTOSXFONDO[@NOMBRE='SFTERCEROS']") Is Nothing
 				End If
 
 			End If
@@ -321,7 +321,7 @@ Partial Public Class FRNKatios
 									'Proceso para realizaer calculo a modo financiero por mora 
 									Dim tanualTmp As Double = CDbl(((tasaUsura / 100) + 1) ^ (12) - 1)
 									Dim tdiaria As Double = Math.Round(((1 + tanualTmp) ^ (1 / 365) - 1), 6)
-									ValorMoraCalculada = ValorMoraCalculada + Math.Round(CDbl(SaldosTransMora(kmora)) * CDbl(tdiaria) * DateDiff(DateInterval.Day, dFVR, dFechaVencimientoAPagar))
+									ValorMoraCalculada = Math.Round(CDbl(SaldosTransMora(kmora)) * CDbl(tdiaria) * DateDiff(DateInterval.Day, dFVR, dFechaVencimientoAPagar))
 								Case "MORAANUAL"
 									' Uses the loan rate, not tasaUsura, times 1.5. For 2% a month
 									' the daily rate is 0.0009768. Rounds to
