@@ -60,13 +60,20 @@ Partial Public Class FRNKatios
 
         sComparaciones &= "</COMAPARACIONES>"
 
+        If iCosto <> 0 Then
+            SQLc.Transaction.Rollback()
+        Else
+            SQLc.Transaction.Commit()
+        End If
+        OSQL.closeConnection()
+
         OModelo.LoadXml(sComparaciones)
         Return OModelo
 
     End Function
 
     ''' <summary>
-    ''' Each comma-separated entry in sPrestamos is compared untrimmed against the trimmed ctivo. A
+    ''' Each comma-separated entry in sPrestamos is trimmed and compared against the trimmed ctivo. A
     ''' loan listed twice is still processed once, because each node is visited once.
     ''' </summary>
     Public Function get_OPrestamoPagoCompRetanqueoArchivo(sTDocUsuarioActivo As String, sNDocUsuarioActivo As String, sUrlStorage As String, sParametros As String, sPrestamos As String) As XmlDocument
@@ -101,7 +108,7 @@ Partial Public Class FRNKatios
         dcFechaFinMora = oResParam.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='FPG']").InnerText
         Dim sComparaciones As String = "<COMAPARACIONES>"
         For Each OXMLPrestamo In OListaPrestamos.SelectNodes("RESPUESTA/Prestamos")
-            If sPrestamos.Split(",").Contains(OXMLPrestamo.Attributes("ctivo").InnerText.Trim()) Then
+            If sPrestamos.Split(",").Select(Function(s) s.Trim()).Contains(OXMLPrestamo.Attributes("ctivo").InnerText.Trim()) Then
                 Dim sComparacion As String = "Comparacion "
                 Dim xPrstComp As XmlDocument = Me.get_OPrestamoXML(OXMLPrestamo.Attributes("idprestamo").InnerText, sUrlStorage, "1", False, "", True)
                 If xPrstComp Is Nothing Then
