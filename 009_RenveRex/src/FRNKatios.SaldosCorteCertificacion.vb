@@ -410,9 +410,9 @@ Partial Public Class FRNKatios
 
         SaldosCorte += SaldosFavor
 
-        ' Subtracting the raw SaldoAFavor equals adding the credit before it was applied to
-        ' VTotal. Aval, complementary charges and collection costs are not included.
-        SaldoCorriente = CapitalDiferido - CapitalMoraMes + VTotal - CDbl(xDocPrestamo.DocumentElement.SelectSingleNode("ENCABEZADO/SALDOS/SaldoAFavor").InnerText)
+        ' SaldosFavor holds only the credit not already applied to VTotal. Aval,
+        ' complementary charges and collection costs are not included.
+        SaldoCorriente = CapitalDiferido - CapitalMoraMes + VTotal + SaldosFavor
         If incluircxc Then
             SaldoCorriente += CapitalCartera + cxc + cxcMora
         End If
