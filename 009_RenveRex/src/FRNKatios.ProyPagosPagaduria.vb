@@ -299,7 +299,7 @@ Partial Public Class FRNKatios
             Dim rnDatos As RenveRex.RNProceso
 
             If ixRtaProcesoEstado.SelectSingleNode("/RESPUESTA/ERROR").InnerText = "0" Then
-                If Not (loProyPagos.Estado Is Nothing AndAlso loProyPagos.Estado <> String.Empty) Then
+                If Not (Not loProyPagos.Estado Is Nothing AndAlso loProyPagos.Estado <> String.Empty) Then
                     loProyPagos.EstadoGeneral = "PROCESO"
                 End If
 
@@ -310,10 +310,12 @@ Partial Public Class FRNKatios
                 ' change to the journal entry returned by caja_AdminProyPagos.
                 liResultcp = rnDatos.cambiarEstado(Me.gsIdKatios, "PAGO", loProyPagos.Ctivo & "-" & loProyPagos.CodCtivo, loProyPagos.EstadoP, loProyPagos.Estado, loProyPagos.EstadoPA, loProyPagos.EstadoA, loProyPagos.EstadoGeneral, loProyPagos.TDocPagaduria, loProyPagos.NDocPagaduria, liIdDiario, False, False, False, "", "", Nothing, "")
                 If liResultcp <> 0 Then
-                    ixRtaProcesoEstado.LoadXml("<RESPUESTA><ERROR>" & 0 & "</ERROR>" & "<DESCRIPCION>Error no Esperado</DESCRIPCION></RESPUESTA>")
+                    ixRtaProcesoEstado.LoadXml("<RESPUESTA><ERROR>" & 1 & "</ERROR>" & "<DESCRIPCION>Error no Esperado</DESCRIPCION></RESPUESTA>")
+                    Throw New Exception("Error no Esperado")
                 End If
             Else
                 ixRtaProcesoEstado.LoadXml("<RESPUESTA><ERROR>1" & "</ERROR><DESCRIPCION>Idkatios No Existe</DESCRIPCION></RESPUESTA>")
+                Throw New Exception("Idkatios No Existe")
             End If
             ' Formatting and parsing back drops the time of day, so both dates fall at midnight of
             ' the current day.
@@ -335,7 +337,7 @@ Partial Public Class FRNKatios
                         lsCodCtivo = lsliner.ElementAt(index + 1)
                     End If
                     'For each pagador
-                    If Not lsPrestamo = "" AndAlso lsCodCtivo Then
+                    If Not lsPrestamo = "" AndAlso Not lsCodCtivo = "" Then
 
                         Me.cargarPrestamos(lsPrestamo, lsCodCtivo, ldValorPago, lsArchivoC, aoStorage.VirtualURL, "", "", "", "", loProyPagos, loComand, lnNumError, lsMsgError, False, "")
                         ' lnNumError from each cargarPrestamos call is summed here, so
@@ -351,7 +353,7 @@ Partial Public Class FRNKatios
             stread_A = Nothing
 
             ' The batch row is added and the transaction committed only when no loan reported an
-            ' error. Otherwise the function leaves the Try with no commit and returns Nothing.
+            ' error. Otherwise the Catch rolls the transaction back.
             If liCantPrestamos = 0 Then
 
                 ' proyPagos_add runs on the same transaction as the loan payments, so the Rollback
@@ -363,8 +365,13 @@ Partial Public Class FRNKatios
                 loComand.Transaction.Commit()
                 ixRta.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & lsIdPago & "</LISTA></RESPUESTA>")
                 Return ixRta
+            Else
+                Throw New Exception("No es posible agregar pagos de la pagaduria")
             End If
         Catch ex As Exception
+            If Not stread_A Is Nothing Then
+                stread_A.Close()
+            End If
             loComand.Transaction.Rollback()
             ixRta.LoadXml("<RESPUESTA><ERROR>1</ERROR><LISTA> " & lsIdPago & "</LISTA></RESPUESTA>")
             Return ixRta
@@ -414,7 +421,7 @@ Partial Public Class FRNKatios
                                           loProyPagos, "", oProceso, lsFechad)
             Dim lixmlDoc As AdminXml = New AdminXml(ixRtaest)
             ' Everything below runs only when procPagosProYPagos reports ERROR 0. Otherwise the
-            ' function leaves the Try with no commit and returns Nothing.
+            ' Catch rolls the transaction back.
             If CLng(lixmlDoc.XmlTraerValor("/RESPUESTA/ERROR")) = "0" Then
                 Dim lrConfFlujo As New XmlDocument
                 lrConfFlujo = Me.empresa_ProcesosV2("PAGO")
@@ -458,12 +465,14 @@ Partial Public Class FRNKatios
                                                                 "CRVT", 0, "0705", loProyPagos.Ctivo,
                                                                 loProyPagos, "", "", "")
 
-                If lnNumError <> 0 Then
+                If ixRtaProcess.SelectSingleNode("/RESPUESTA/ERROR").InnerText <> "0" Then
                     Throw New Exception("No es posible agregar pagos de la pagaduria")
                 End If
                 loComand.Transaction.Commit()
                 ixRta.LoadXml("<RESPUESTA><ERROR>0" & "</ERROR><DESCRIPCION> " & lsMensaje & "</DESCRIPCION></RESPUESTA>")
                 Return ixRta
+            Else
+                Throw New Exception("No es posible agregar pagos de la pagaduria")
             End If
         Catch ex As Exception
             loComand.Transaction.Rollback()
@@ -529,19 +538,23 @@ Partial Public Class FRNKatios
             Dim lxmlResult As New XmlDocument
             lxmlResult = loConex.sql_SeleccionRegistrosXMLExplicit(loComand, lnNumError, lsMsgError, False)
 
-            ' When the template query reports an error, the Try is left with no commit and the
-            ' function returns Nothing.
+            ' When the template query reports an error, the Catch rolls the transaction back.
             If lnNumError = 0 Then
                 ' Only templates with TCargue "2" import data. Any other value commits a
                 ' transaction with nothing loaded.
                 Dim lsTCargue As String = lxmlResult.DocumentElement.SelectSingleNode("TBLPLANTILLASI").Attributes.GetNamedItem("TCargue").Value
                 If lsTCargue = "2" Then
                     cargardataImport(loComand, lnNumError, lsMsgError, oProceso, lxmlResult)
+                    If lnNumError <> 0 Then
+                        Throw New Exception(lsMsgError)
+                    End If
                 End If
 
                 loComand.Transaction.Commit()
                 ixRta.LoadXml("<RESPUESTA><ERROR>0" & "</ERROR><DESCRIPCION></DESCRIPCION></RESPUESTA>")
                 Return ixRta
+            Else
+                Throw New Exception(lsMsgError)
             End If
 
         Catch ex As Exception

@@ -247,9 +247,7 @@ Partial Public Class FRNKatios
                 If arrText.Count > i + 1 Then
                     sValor = arrText.ElementAt(i + 1)
                 End If
-                ' sValor is converted to Boolean. A numeric amount of zero is false, so that pair
-                ' is skipped, and text that is not a number or True/False throws.
-                If sLib <> "" AndAlso sValor Then
+                If sLib <> "" AndAlso sValor <> "" Then
                     ' The amount is added before the lookup, so it counts even when no loan is
                     ' found.
                     dValorPR = dValorPR + sValor
@@ -372,8 +370,7 @@ Partial Public Class FRNKatios
                 If arrText.Count > i + 1 Then
                     sValor = arrText.ElementAt(i + 1)
                 End If
-                ' A numeric amount of zero converts to false and the pair is skipped.
-                If sLib <> "" AndAlso sValor Then
+                If sLib <> "" AndAlso sValor <> "" Then
                     cargarPrestamos(sLib, sValor, dValorPagaduria, sPagaduria, aoStorage.VirtualURL, "", "", "", "", oProyPagos, oCmdEjecutar, lError, sError, bPagar, "")
                     lAcum += lError
                     If oProceso IsNot Nothing Then
