@@ -86,6 +86,9 @@ Partial Public Class FRNKatios
 
                 ElseIf sTCargue = "2" Then
                     cargardataExport(oCmd, lError, sError, oProceso, xReporte, sAExportarP)
+                    If lError <> 0 Then
+                        Throw New Exception(sError)
+                    End If
 
                 End If
 
@@ -103,7 +106,7 @@ Partial Public Class FRNKatios
                         "<DETALLE>" & xExportarDatos.DocumentElement.InnerXml & "</DETALLE>" &
                     "<GENERALES>" &
                         "<USUARIO>" &
-                            "<NOMBRES>" & NombresAT & "</NOMBRES>" &
+                            "<NOMBRES>" & System.Security.SecurityElement.Escape(NombresAT) & "</NOMBRES>" &
                       "</USUARIO>" &
                     "</GENERALES>" &
                 "</RESPUESTA>")
@@ -117,11 +120,13 @@ Partial Public Class FRNKatios
                 xExportarArchivos.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION></DESCRIPCION><LISTA>" & sAExportarP & "</LISTA></RESPUESTA>")
                 Return xExportarArchivos
 
+            Else
+                Throw New Exception(sError)
             End If
 
         Catch ex As Exception
             oCmd.Transaction.Rollback()
-            xExportarArchivos.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION> " & sError & "</DESCRIPCION></RESPUESTA>")
+            xExportarArchivos.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION> " & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
             Return xExportarArchivos
 
         End Try
@@ -211,6 +216,7 @@ Partial Public Class FRNKatios
 
             '-- Se lee el archivo html para poder insertarlo en el PDF
             strHTML = sr.ReadToEnd()
+            sr.Close()
 
             '-- Se crea un nuevo objeto PdfConverter
 
@@ -237,7 +243,7 @@ Partial Public Class FRNKatios
             sNomArchivo = sFile_Name & ".pdf"
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -499,6 +505,7 @@ Partial Public Class FRNKatios
             ValorPR = 0
             iNumeroLinea = 0
 
+            Try
             While Hoja.Peek >= 0
                 texto = Hoja.ReadLine()
                 Dim Linea = texto.Split(",")
@@ -513,8 +520,9 @@ Partial Public Class FRNKatios
                     PosArCon = ""
                 Next
             End While
-
+            Finally
             Hoja.Close()
+            End Try
             Hoja = Nothing
 
             Indi = iNumeroLinea + 1
@@ -567,12 +575,14 @@ Partial Public Class FRNKatios
                     Throw New Exception("No es posible agregar pagos de la pagaduria")
                 End If
 
+            Else
+                Throw New Exception(sError)
             End If
 
 
         Catch ex As Exception
             oCmd.Transaction.Rollback()
-            xExportarArchivos.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION> " & sMensaje & "</DESCRIPCION></RESPUESTA>")
+            xExportarArchivos.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION> " & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
             Return xExportarArchivos
         End Try
         Return Nothing
@@ -582,6 +592,7 @@ Partial Public Class FRNKatios
         Dim campo As String
         Dim pos As String
         Dim sLinea As StreamReader = New StreamReader(sPath)
+        Try
         While sLinea.Peek >= 0
             Dim sTexto As String = sLinea.ReadLine()
             Dim tParts = sTexto.Split(",")
@@ -592,7 +603,7 @@ Partial Public Class FRNKatios
                 If tParts.Count > i + 1 Then
                     pos = tParts.ElementAt(i + 1)
                 End If
-                If campo <> "" AndAlso pos Then
+                If campo <> "" AndAlso pos <> "" Then
                     dValorPR = dValorPR + CDec(pos)
                     cargarPrestamosLib(campo, CDec(pos), dValorPagaduria, sPagaduria, aoStorage.VirtualURL, "", "", "", "", oProyPagos, oCmdEjecutar, lError, sError, bPagar, False)
                     lAcum = lAcum + lError
@@ -608,7 +619,9 @@ Partial Public Class FRNKatios
                 campo = "" : pos = ""
             Next
         End While
+        Finally
         sLinea.Close()
+        End Try
     End Function
 
 #End Region

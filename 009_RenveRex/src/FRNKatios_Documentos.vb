@@ -17,6 +17,7 @@ Partial Public Class FRNKatios
         ' Each line is split on commas with no quoting, so a comma inside a field shifts every
         ' later field of that line.
         Dim objReader As New StreamReader(sPath)
+        Try
 
         Do While objReader.Peek() >= 0
             Dim sLine As String
@@ -79,6 +80,9 @@ Partial Public Class FRNKatios
                 i += 2
             Next
         Loop
+        Finally
+        objReader.Close()
+        End Try
     End Function
     ''' <summary>
     ''' cargar cada uno de los préstamos para pago
@@ -230,6 +234,7 @@ Partial Public Class FRNKatios
                                    oCmdEjecutar As SqlCommand, ByRef oProceso As ProcesosEA, avance As Decimal, pAvance As Decimal, _
                                    total As Decimal, ByRef dValorPR As Decimal)
         Dim objReader As New StreamReader(sPath)
+        Try
 
         Do While objReader.Peek() >= 0
             Dim sLine As String
@@ -269,6 +274,9 @@ Partial Public Class FRNKatios
                 i += 1
             Next
         Loop
+        Finally
+        objReader.Close()
+        End Try
     End Function
     ''' <summary>
     ''' cargar cada uno de los préstamos para pago
