@@ -114,6 +114,7 @@ Partial Public Class FRNKatios
 
                                     'abre el archivo a leerlo
                                     SWCP = New StreamReader(aoStorage.PathBase & "/" & llaveRef)
+                                    Try
 
                                     'leer la plantilla 
                                     While SWCP.Peek() >= 0 ' Leer toda la plantilla hasta que termine
@@ -168,7 +169,9 @@ Partial Public Class FRNKatios
                                         aDatos = ""
 
                                     End While
-                                    SWCP.Close()
+                                    Finally
+                                        SWCP.Close()
+                                    End Try
 
                                 End If
 
@@ -312,7 +315,7 @@ Partial Public Class FRNKatios
                 cmd.Transaction.Rollback()
                 gsql.closeConnection()
                 ' idError and mensaje are joined with no separator between them.
-                xmlResult.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & CStr(idError) & mensaje & "</DESCRIPCION></RESPUESTA>")
+                xmlResult.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & CStr(idError) & System.Security.SecurityElement.Escape(mensaje) & "</DESCRIPCION></RESPUESTA>")
             End If
 
         End If
@@ -358,6 +361,7 @@ Partial Public Class FRNKatios
         cmd = gsql.crearTransaccion(idError, mensaje)
         If cmd Is Nothing Then
             gsql.closeConnection()
+            Trace.we7Trace.GetInstance.endTrace()
             Return Nothing
         Else
             Try
@@ -430,13 +434,15 @@ Partial Public Class FRNKatios
                     gsql.closeConnection()
                     Trace.we7Trace.GetInstance.escribir(1, "CrearProyCausar salio al crear ProyCausar: ", mensaje)
                     ' Unlike proyPagos_add, a space separates idError from the message here.
-                    xmlResult.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & CStr(idError) & " " & mensaje & "</DESCRIPCION></RESPUESTA>")
+                    xmlResult.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & CStr(idError) & " " & System.Security.SecurityElement.Escape(mensaje) & "</DESCRIPCION></RESPUESTA>")
                 End If
             Catch ex As Exception
                 Trace.we7Trace.GetInstance.escribir(1, "CrearProyCausar salio error excepcion: ", ex.Message)
-                cmd.Transaction.Rollback()
+                If cmd.Transaction IsNot Nothing AndAlso cmd.Transaction.Connection IsNot Nothing Then
+                    cmd.Transaction.Rollback()
+                End If
                 gsql.closeConnection()
-                xmlResult.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+                xmlResult.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
             End Try
         End If
 
