@@ -194,16 +194,16 @@ Partial Public Class FRNKatios
                         oGsql.closeConnection()
                         ' The description carries the database error number and message joined by
                         ' a hyphen.
-                        oXmlDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & "-" & sMensaje & "</DESCRIPCION></RESPUESTA>")
+                        oXmlDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & "-" & System.Security.SecurityElement.Escape(sMensaje) & "</DESCRIPCION></RESPUESTA>")
                         Return oXmlDoc
                     End If
 
                     If Not oproceso Is Nothing Then
                         iContador += 1
-                        updateProceso(oproceso)
                         ' CInt rounds to even on .5. For example, 1 of 3 rows gives 33 and 1 of 8
                         ' gives 12.
                         oproceso.Avance = CInt((iContador / dblTotales) * 100)
+                        updateProceso(oproceso)
                     End If
                 Next
 
@@ -239,6 +239,8 @@ Partial Public Class FRNKatios
                     oParametro = oComando.Parameters.Add("@Proyecto", SqlDbType.VarChar)
                     oParametro.Value = iProYPagoF.Proyecto
                     dtxResultado = oGsql.sql_SeleccionRegistrosXMLExplicit(oComando, lError, sMensaje, False)
+                    oComando.Transaction.Commit()
+                    oGsql.closeConnection()
                     oXmlDoc.LoadXml("<RESPUESTA><ERROR>0</ERROR>" & dtxResultado.OuterXml & "</RESPUESTA>")
                 Else
                     ' The process is only marked TERMINADO after the second transaction commits.
@@ -254,7 +256,7 @@ Partial Public Class FRNKatios
                 oComando.Transaction.Rollback()
                 oGsql.closeConnection()
                 Trace.we7Trace.GetInstance.escribir(1, "CrearProyPagosF salio al crear proypagof: ", sMensaje)
-                oXmlDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sMensaje & "</DESCRIPCION></RESPUESTA>")
+                oXmlDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sMensaje) & "</DESCRIPCION></RESPUESTA>")
             End If
 
 
@@ -264,7 +266,7 @@ Partial Public Class FRNKatios
             Trace.we7Trace.GetInstance.escribir(1, "CrearProyPagosF salio error excepcion: ", ex.Message)
             oComando.Transaction.Rollback()
             oGsql.closeConnection()
-            oXmlDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+            oXmlDoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
         End Try
         Trace.we7Trace.GetInstance.endTrace()
         Return oXmlDoc
@@ -439,6 +441,7 @@ Partial Public Class FRNKatios
         oPar.Value = isValor
 
         oXmlDoc = oGsql.sql_SeleccionRegistrosXMLExplicit(oComando, lError, sMensaje, False)
+        oGsql.closeConnection()
 
         If lError <> 0 Then
             oXmlDoc.LoadXml("<RESPUESTA><ERROR>10</ERROR><DESCRIPCION>Error ejecutando sentencia</DESCRIPCION></RESPUESTA>")
