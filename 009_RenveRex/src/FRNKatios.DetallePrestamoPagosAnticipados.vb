@@ -245,15 +245,18 @@ Partial Public Class FRNKatios
 			' A Ctivo of "0" deletes every loan's balances for that date. Otherwise the value is a
 			' comma list that SPLIT expands, so "12,15" deletes both loans.
 			If sCtivo = "0" Then
-				sSQL = "DELETE FROM PrstmsSaldosFecha WHERE FechaGeneracion='" & dFecha & "' AND IdKatios='" & gsIdKatios & "'"
+				sSQL = "DELETE FROM PrstmsSaldosFecha WHERE FechaGeneracion='" & dFecha.ToString("yyyy-MM-ddTHH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "' AND IdKatios='" & gsIdKatios & "'"
 			Else
-				sSQL = "DELETE FROM PrstmsSaldosFecha WHERE Ctivo in(select value from SPLIT(',', '" & If(sCtivo, "").Replace("'", "''") & "') ) AND FechaGeneracion='" & dFecha & "' AND IdKatios='" & gsIdKatios & "'"
+				sSQL = "DELETE FROM PrstmsSaldosFecha WHERE Ctivo in(select value from SPLIT(',', '" & If(sCtivo, "").Replace("'", "''") & "') ) AND FechaGeneracion='" & dFecha.ToString("yyyy-MM-ddTHH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "' AND IdKatios='" & gsIdKatios & "'"
 			End If
 
 			SQL.SQL_EjecutaSentencia(sSQL, oCommand, lError, sError)
 			If lError = 0 Then
+				oCommand.Transaction.Commit()
+				SQL.closeConnection()
 				Return xmlTmp
 			End If
+			SQL.closeConnection()
 			xmlRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR>" & "<DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
 			Return xmlRta
 
@@ -294,7 +297,10 @@ Partial Public Class FRNKatios
         oParam.Value = gsIdKatios
 
         SQL.sql_SeleccionRegistrosXMLExplicit(oCommand, lError, sError, False)
-
+        If lError = 0 Then
+            oCommand.Transaction.Commit()
+        End If
+        SQL.closeConnection()
 
     End Sub
 
@@ -522,7 +528,7 @@ Partial Public Class FRNKatios
 					   & "</ATRIBUTO><ATRIBUTO ID='VLR'>" & Math.Round(CDec(xmlDoc.DocumentElement.SelectSingleNode("//RESPUESTA/DIARIO").Attributes("Valor").Value)) & "</ATRIBUTO>" _
 					   & "<ATRIBUTO ID='AMR'>" & "1" & "</ATRIBUTO>" _
 					   & "<ATRIBUTO ID='AMRS'>" & "1" & "</ATRIBUTO>" _
-					   & "<ATRIBUTO ID='REF'>" & xmlDoc.DocumentElement.SelectSingleNode("//RESPUESTA/DIARIO").Attributes("REFERENCIA").Value & "</ATRIBUTO>" _
+					   & "<ATRIBUTO ID='REF'>" & System.Security.SecurityElement.Escape(xmlDoc.DocumentElement.SelectSingleNode("//RESPUESTA/DIARIO").Attributes("REFERENCIA").Value) & "</ATRIBUTO>" _
 					   & "<ATRIBUTO ID='MANUAL'>" & "1" & "</ATRIBUTO>"
 
 				' FOR XML AUTO omits NULL columns, so COMPROBANTE is added only when Dato1 has a
