@@ -236,7 +236,11 @@ Partial Public Class FRNKatios
             Return xPrestamo
         Catch ex As Exception
             Return g.ArmarRtaError("10003", ex.Message)
-
+        Finally
+            If Not sqlCom Is Nothing Then
+                If Not sqlCom.Transaction Is Nothing AndAlso Not sqlCom.Transaction.Connection Is Nothing Then sqlCom.Transaction.Rollback()
+                oGSQL.closeConnection()
+            End If
         End Try
 
     End Function
