@@ -37,8 +37,8 @@ Partial Public Class FRNKatios
                 For Each xhijo In xFlags.SelectNodes("ATRIBUTO/FLAG")
                     Try
                         ' APLICA text is converted to Boolean. A duplicate NOMBRE or a missing
-                        ' attribute is ignored here. The SIGLA Add below is outside the Try, so a
-                        ' duplicate there aborts the whole call.
+                        ' attribute is ignored here. The SIGLA entry below replaces any earlier
+                        ' value with the same key.
                         dicFlags.Add(xhijo.Attributes("NOMBRE").Value, xhijo.Attributes("APLICA").Value)
                     Catch ex As Exception
 
@@ -47,9 +47,9 @@ Partial Public Class FRNKatios
                         If xhijo.Attributes("SIGLA").Value.ToUpper = "K" Then
                             ' SIGLA "K" maps to the ValorMoraC key. Any other SIGLA maps to
                             ' ValorMora plus the uppercased SIGLA.
-                            dicFlags.Add("ValorMoraC", xhijo.Attributes("APLICA").Value)
+                            dicFlags("ValorMoraC") = xhijo.Attributes("APLICA").Value
                         Else
-                            dicFlags.Add("ValorMora" + xhijo.Attributes("SIGLA").Value.ToUpper, xhijo.Attributes("APLICA").Value)
+                            dicFlags("ValorMora" + xhijo.Attributes("SIGLA").Value.ToUpper) = xhijo.Attributes("APLICA").Value
                         End If
                     End If
                 Next
@@ -64,9 +64,9 @@ Partial Public Class FRNKatios
                         End Try
                         If xhijo.Attributes("SIGLA") IsNot Nothing Then
                             If xhijo.Attributes("SIGLA").Value.ToUpper = "K" Then
-                                dicFlags.Add("ValorMoraC", xhijo.Attributes("APLICA").Value)
+                                dicFlags("ValorMoraC") = xhijo.Attributes("APLICA").Value
                             Else
-                                dicFlags.Add("ValorMora" + xhijo.Attributes("SIGLA").Value.ToUpper, xhijo.Attributes("APLICA").Value)
+                                dicFlags("ValorMora" + xhijo.Attributes("SIGLA").Value.ToUpper) = xhijo.Attributes("APLICA").Value
                             End If
                         End If
                     Next
@@ -119,7 +119,7 @@ Partial Public Class FRNKatios
             ' and this read throws, so the call returns Nothing.
             sCuota = "<Cuota "
             sCuota &= " Fondeador= """ & xCuotaApagar.Attributes.GetNamedItem("TVenta").Value & """"
-            sCuota &= " Descripcion= """ & prestamo.Nombre & "Cuota " & iCuotaPagar & """"
+            sCuota &= " Descripcion= """ & System.Security.SecurityElement.Escape(prestamo.Nombre) & "Cuota " & iCuotaPagar & """"
             sCuota &= " Estado= """ & xCuotaApagar.Attributes.GetNamedItem("Estado").Value & """"
             sCuota &= " NoCuota= """ & iCuotaPagar & """"
 
@@ -234,6 +234,13 @@ Partial Public Class FRNKatios
             sCuota &= getImpuestosNodos(xCuotaApagar, xCuota, iCuotaPagar)
             sCuota &= "</Cuota>"
 
+            Dim dBrutoPrevio As Double = dTotalCapital + dTotalInteres + dTotalValorMora
+            For Each sKey As String In lConceptos.Keys
+                If Not sKey.Split("-")(1) Then dBrutoPrevio += lConceptos(sKey)
+            Next
+            For Each sKey As String In lMoraConceptos.Keys
+                dBrutoPrevio += lMoraConceptos(sKey)
+            Next
             iCuotaPagar += 1
             ' This counts one installment per successful build, whatever its days late.
             dTotalCuotasMora += 1
@@ -306,7 +313,7 @@ Partial Public Class FRNKatios
             dTotalDiasMora += CInt(xCuotaApagar.Attributes.GetNamedItem("DiasMoraC").Value)
 
             '###Total cuota
-            dTotalCuota = dTotalCapital + dTotalInteres + dTotalOtrosConcep + dTotalValorMora + dTotalMora - dTotalImp
+            dTotalCuota += dTotalCapital + dTotalInteres + dTotalOtrosConcep + dTotalValorMora + dTotalMora - dBrutoPrevio - dTotalImp
 
             Return sCuota
         Catch ex As Exception

@@ -89,6 +89,28 @@ Public Class CalculosTests
         Assert.Equal(100.0, New ABCuotas(oPrestamo).getValorImpuestoxConceptoCuotaIncompleta("INTERES", xCuota.DocumentElement, 1000, xParametros))
     End Sub
 
+    ' FRNKatios: a payment of two instalments, each with a tax of 5 taken off, totals both net
+    ' instalments.
+    <Fact>
+    Public Sub ArmarXMLPago_ElTotalDeVariasCuotasDescuentaLosImpuestosDeCadaUna()
+        Dim sCuota As String = " Estado=""3"" TVenta=""F"" Capital=""100"" Interes=""20"" DiasMoraC=""0"" ValorMoraC=""0"" Saldo=""900"" TotalOtrosCargos=""0"" TTitulo=""1""><Impuesto Cargo=""IVA"" Descontado=""1"" ValorAPagar=""5""/></Cuota>"
+        Dim xAmortizacion As New XmlDocument
+        xAmortizacion.LoadXml("<PRESTAMO><AmortizacionAlDia><Cuota NoCuota=""1""" & sCuota & "<Cuota NoCuota=""2""" & sCuota & "</AmortizacionAlDia></PRESTAMO>")
+        Dim oPrestamo As New PRSTSM()
+        oPrestamo.Nombre = "Ana Ruiz"
+        oPrestamo.FechaInicial = New Date(2024, 1, 15)
+        Dim xParametros As New XmlDocument
+        xParametros.LoadXml("<PARAMETROS/>")
+        Dim dTotalCuota, dTotalCapital, dTotalInteres, dTotalValorMora, dTotalDiasMora As Double
+        Dim iCuotasMora As Integer
+        Dim lConceptos As New Dictionary(Of String, Double), lMoraConceptos As New Dictionary(Of String, Double)
+        Dim oKatios As New FRNKatios()
+        For iCuota As Integer = 1 To 2
+            Assert.NotNull(oKatios.armarXMLPago(xAmortizacion, iCuota, oPrestamo, dTotalCuota, iCuotasMora, dTotalCapital, dTotalInteres, dTotalValorMora, dTotalDiasMora, lConceptos, lMoraConceptos, xParametros))
+        Next
+        Assert.Equal(2 * (100.0 + 20.0 - 5.0), dTotalCuota)
+    End Sub
+
     <Fact>
     Public Sub CsvFileWriter_CitaLosValoresEspeciales()
         Dim sArchivo As String = Path.GetTempFileName()
