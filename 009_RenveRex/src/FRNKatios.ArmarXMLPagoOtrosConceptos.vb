@@ -78,7 +78,7 @@ Partial Public Class FRNKatios
 
             strXMLcuotas = "<Cuota "
             strXMLcuotas = strXMLcuotas & " Fondeador= " & Chr(34) & xCuota.Attributes.GetNamedItem("TVenta").Value & Chr(34)
-            strXMLcuotas = strXMLcuotas & " Descripcion= " & Chr(34) & prestamo.Nombre & "Cuota " & iCuotaPagar & Chr(34)
+            strXMLcuotas = strXMLcuotas & " Descripcion= " & Chr(34) & System.Security.SecurityElement.Escape(prestamo.Nombre) & "Cuota " & iCuotaPagar & Chr(34)
             strXMLcuotas = strXMLcuotas & " Estado= " & Chr(34) & xCuota.Attributes.GetNamedItem("Estado").Value & Chr(34)
             strXMLcuotas = strXMLcuotas & " NoCuota= " & Chr(34) & iCuotaPagar & Chr(34)
             If bPendiente = True Then
@@ -118,18 +118,27 @@ Partial Public Class FRNKatios
             iCuotaPagar = iCuotaPagar + 1
 
             ' Totals carry over between calls and are never reset here, so they must start at zero
-            ' to total a batch. The entry has been built by this point; a failure from here on
-            ' leaves the earlier totals already incremented.
+            ' to total a batch. The entry has been built by this point; every value is read before
+            ' any total changes.
+            Dim dCapitalR As Double = Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("Capital").Value), 0))
+            Dim dInteresR As Double = Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("Interes").Value), 0))
+            Dim dAvalR As Double = Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("Aval").Value), 0))
+            Dim dMoraCR As Double = Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("ValorMoraC").Value), 0))
+            Dim dMoraSR As Double = Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("ValorMoraS").Value), 0))
+            Dim iDiasMoraC As Integer = CInt(xCuota.Attributes.GetNamedItem("DiasMoraC").Value)
+            Dim dAporteR As Double = Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("Aporte").Value), 0))
+            Dim dSeguroR As Double = Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("Seguro").Value), 0))
+            Dim dSancionesR As Double = Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("TotalSanciones").Value), 0))
             dTotalCuotasMora += 1
-            dTotalCapital += Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("Capital").Value), 0))
-            dTotalInteres += Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("Interes").Value), 0))
-            dTotalAval += Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("Aval").Value), 0))
-            dTotalValorMora += Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("ValorMoraC").Value), 0))
-            dTotalValorMoraS += Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("ValorMoraS").Value), 0))
-            dTotalDiasMora += CInt(xCuota.Attributes.GetNamedItem("DiasMoraC").Value)
-            dTotalAportes += Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("Aporte").Value), 0))
-            dTotalSeguro += Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("Seguro").Value), 0))
-            dTotalSanciones += Convert.ToDouble(Round(CDec(xCuota.Attributes.GetNamedItem("TotalSanciones").Value), 0))
+            dTotalCapital += dCapitalR
+            dTotalInteres += dInteresR
+            dTotalAval += dAvalR
+            dTotalValorMora += dMoraCR
+            dTotalValorMoraS += dMoraSR
+            dTotalDiasMora += iDiasMoraC
+            dTotalAportes += dAporteR
+            dTotalSeguro += dSeguroR
+            dTotalSanciones += dSancionesR
             ' This is recomputed from the running totals rather than added to, so after each call
             ' it equals their current sum. Seguro is kept apart and is not included.
             dTotalCuota = dTotalCapital + dTotalInteres + dTotalAportes + dTotalValorMora + dTotalValorMoraS + dTotalSanciones + dTotalAval
@@ -148,13 +157,13 @@ Partial Public Class FRNKatios
         Try
             Dim newAtributo As XmlAttribute
 
-            ' This throws, and the error is ignored, when xOtrosConceptos has no Cuota. Only the
-            ' first Cuota's Aplicado is checked. An existing Aplicado that is not numeric also
-            ' ends the call.
-            If xOtrosConceptos.SelectSingleNode("/Cuotas/Cuota").Attributes("Aplicado") Is Nothing Then
+            ' This throws, and the error is ignored, when xOtrosConceptos has no Cuota with
+            ' MGR='1'. Only that Cuota's Aplicado is checked. An existing Aplicado that is not
+            ' numeric also ends the call.
+            If xOtrosConceptos.SelectSingleNode("/Cuotas/Cuota[@MGR='1']").Attributes("Aplicado") Is Nothing Then
                 If Not xOtrosConceptos.SelectSingleNode("/Cuotas/Cuota[@MGR='1']") Is Nothing Then
-                    ' This renumbers the first Cuota, which need not be the one with MGR='1'.
-                    xOtrosConceptos.SelectSingleNode("/Cuotas/Cuota").Attributes("No").Value = iCuota
+                    ' This renumbers the Cuota with MGR='1'.
+                    xOtrosConceptos.SelectSingleNode("/Cuotas/Cuota[@MGR='1']").Attributes("No").Value = iCuota
                 End If
                 newAtributo = xmlParametros.CreateAttribute("Aplicado")
                 newAtributo.Value = "1"
@@ -163,9 +172,9 @@ Partial Public Class FRNKatios
                 ' again still leaves one attribute.
                 xmlParametros.DocumentElement.SelectSingleNode("Cuotas/Cuota[@MGR='1']").Attributes.Append(newAtributo)
 
-            ElseIf Not xOtrosConceptos.SelectSingleNode("/Cuotas/Cuota").Attributes("Aplicado") Is Nothing AndAlso xOtrosConceptos.SelectSingleNode("/Cuotas/Cuota").Attributes("Aplicado").Value = 0 Then
+            ElseIf Not xOtrosConceptos.SelectSingleNode("/Cuotas/Cuota[@MGR='1']").Attributes("Aplicado") Is Nothing AndAlso xOtrosConceptos.SelectSingleNode("/Cuotas/Cuota[@MGR='1']").Attributes("Aplicado").Value = 0 Then
                 If Not xOtrosConceptos.SelectSingleNode("/Cuotas/Cuota[@MGR='1']") Is Nothing Then
-                    xOtrosConceptos.SelectSingleNode("/Cuotas/Cuota").Attributes("No").Value = iCuota
+                    xOtrosConceptos.SelectSingleNode("/Cuotas/Cuota[@MGR='1']").Attributes("No").Value = iCuota
                 End If
                 newAtributo = xmlParametros.CreateAttribute("Aplicado")
                 newAtributo.Value = "1"
@@ -201,7 +210,7 @@ Partial Public Class FRNKatios
             xCuota = xAmortizacion.SelectSingleNode("PRESTAMO/AmortizacionAlDia/Cuota[@NoCuota='" & iCuotaPagada & "' and (@Estado='2')]")
             strXMLcuotas = "<Cuota "
             strXMLcuotas = strXMLcuotas & " Fondeador= " & Chr(34) & xCuota.Attributes.GetNamedItem("TVenta").Value & Chr(34)
-            strXMLcuotas = strXMLcuotas & " Descripcion= " & Chr(34) & prestamo.Nombre & "Cuota " & iCuotaPagada & Chr(34)
+            strXMLcuotas = strXMLcuotas & " Descripcion= " & Chr(34) & System.Security.SecurityElement.Escape(prestamo.Nombre) & "Cuota " & iCuotaPagada & Chr(34)
             strXMLcuotas = strXMLcuotas & " Estado= " & Chr(34) & xCuota.Attributes.GetNamedItem("Estado").Value & Chr(34)
             strXMLcuotas = strXMLcuotas & " NoCuota= " & Chr(34) & iCuotaPagada & Chr(34)
             ' The due date is always FechaInicial plus the instalment number in months, as for an

@@ -111,6 +111,23 @@ Public Class CalculosTests
         Assert.Equal(2 * (100.0 + 20.0 - 5.0), dTotalCuota)
     End Sub
 
+    ' FRNKatios: the instalment entry of a loan whose name holds an ampersand is well-formed.
+    <Fact>
+    Public Sub ArmarXMLPago_LaCuotaDeUnNombreConAmpersandEsXMLValido()
+        Dim xAmortizacion As New XmlDocument
+        xAmortizacion.LoadXml("<PRESTAMO><AmortizacionAlDia><Cuota NoCuota=""1"" Estado=""3"" TVenta=""F"" Capital=""100"" Interes=""20"" Aporte=""0"" Seguro=""0"" Aval=""0"" DiasMoraC=""0"" ValorMoraC=""0"" DiasMoraS=""0"" ValorMoraS=""0"" Saldo=""900"" TotalOtrosCargos=""0"" TotalSanciones=""0"" TTitulo=""1""/></AmortizacionAlDia></PRESTAMO>")
+        Dim oPrestamo As New PRSTSM()
+        oPrestamo.Nombre = "Ruiz & Cia "
+        oPrestamo.FechaInicial = New Date(2024, 1, 15)
+        Dim xParametros As New XmlDocument
+        xParametros.LoadXml("<PARAMETROS/>")
+        Dim dTotal, dCapital, dInteres, dAportes, dMora, dDiasMora, dMoraS, dSeguro, dSanciones, dAval As Double
+        Dim iCuotasMora As Integer
+        Dim xCuota As New XmlDocument
+        xCuota.LoadXml(New FRNKatios().armarXMLPago(xAmortizacion, 1, oPrestamo, dTotal, iCuotasMora, dCapital, dInteres, dAportes, dMora, dDiasMora, dMoraS, dSeguro, dSanciones, dAval, xParametros))
+        Assert.Equal("Ruiz & Cia Cuota 1", xCuota.DocumentElement.Attributes("Descripcion").Value)
+    End Sub
+
     <Fact>
     Public Sub CsvFileWriter_CitaLosValoresEspeciales()
         Dim sArchivo As String = Path.GetTempFileName()
