@@ -120,7 +120,7 @@ Partial Public Class FRNKatios
                             Dim oXmlDoc As New System.Xml.XmlDocument
                             ' The Double is concatenated using the current culture, so 1500.5 can
                             ' be written as "1500,5" where the comma is the decimal separator.
-                            oXmlDoc.LoadXml("<Pagos><Pago Cuenta='" & isCuentaOrigen & "' Valor='" & value & "' Memo='Pago " & Prestamo.Descripcion.TrimEnd & "' /></Pagos>")
+                            oXmlDoc.LoadXml("<Pagos><Pago Cuenta='" & System.Security.SecurityElement.Escape(isCuentaOrigen) & "' Valor='" & value & "' Memo='Pago " & System.Security.SecurityElement.Escape(Prestamo.Descripcion.TrimEnd) & "' /></Pagos>")
                             oTrxDiarioTotal.DocumentElement.AppendChild(oTrxDiarioTotal.ImportNode(oXmlDoc.DocumentElement, True))
 
                         End If

@@ -243,7 +243,7 @@ Partial Public Class FRNKatios
                             ' Without explicit Pagos, one payment from isCuentaOrigen is
                             ' assumed for the loan part only (dValor after the PCXC split).
                             Dim sPagos1 As New XmlDocument
-                            sPagos1.LoadXml("<Pagos><Pago Cuenta='" & isCuentaOrigen & "' Valor='" & dValor & "' Memo='Pago " & oPrestamo.Descripcion.TrimEnd() & "' /></Pagos>")
+                            sPagos1.LoadXml("<Pagos><Pago Cuenta='" & System.Security.SecurityElement.Escape(isCuentaOrigen) & "' Valor='" & dValor & "' Memo='Pago " & System.Security.SecurityElement.Escape(oPrestamo.Descripcion.TrimEnd()) & "' /></Pagos>")
                             sPasos1.DocumentElement.AppendChild(sPasos1.ImportNode(sPagos1.DocumentElement, True))
                         End If
                         If Not xParam.DocumentElement.SelectSingleNode("CuentasPuente") Is Nothing Then
@@ -401,7 +401,7 @@ Partial Public Class FRNKatios
                             sPasos1.DocumentElement.AppendChild(sPasos1.ImportNode(xParam.DocumentElement.SelectSingleNode("Pagos"), True))
                         Else
                             Dim sPagos1 As New XmlDocument
-                            sPagos1.LoadXml("<Pagos><Pago Cuenta='" & isCuentaOrigen & "' Valor='" & dValor & "' Memo='Pago " & oPrestamo.Descripcion.TrimEnd() & "' /></Pagos>")
+                            sPagos1.LoadXml("<Pagos><Pago Cuenta='" & System.Security.SecurityElement.Escape(isCuentaOrigen) & "' Valor='" & dValor & "' Memo='Pago " & System.Security.SecurityElement.Escape(oPrestamo.Descripcion.TrimEnd()) & "' /></Pagos>")
                             sPasos1.DocumentElement.AppendChild(sPasos1.ImportNode(sPagos1.DocumentElement, True))
                         End If
 
