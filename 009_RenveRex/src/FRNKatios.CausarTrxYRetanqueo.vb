@@ -1,5 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.IO
+Imports System.Security
 Imports System.Xml
 Imports Trace
 
@@ -101,11 +102,12 @@ Partial Public Class FRNKatios
             we7Trace.GetInstance.escribir(0, "generarCausacion()", "IdDiario = " & isIdDiario)
 
             ' causar runs only after a journal header with ERROR 0 exists. Any exception in this
-            ' block is written to the trace and not rethrown.
+            ' block is written to the trace and rethrown.
             oPrestamo.causar(isIdDiario, dFechaPago, oCmdEjecutar, lError)
 
         Catch ex As Exception
             we7Trace.GetInstance.escribir(0, "generarCausacion()", "Error = " & ex.Message)
+            Throw
 
         End Try
         we7Trace.GetInstance.escribir(0, "procesarCausarTrx()", "Fin")
@@ -154,11 +156,10 @@ Partial Public Class FRNKatios
 
         sParametros = "<XMLVALORES>"
         ' CStr uses the current culture, so a value of 1500.5 may come out as "1500,5". idTRX and
-        ' sMemoE are concatenated without escaping, so an & or < in the memo makes LoadXml below
-        ' throw.
+        ' sMemoE are escaped as XML text before they are concatenated.
         sParametros += "<PARAMETROS>" + "<ATR ID=""Valor"" >" + CStr(dValorT) + "</ATR>" +
-                 "<ATR ID=""IdTRX"">" + idTRX + "</ATR>" +
-                 "<ATR ID=""Memo"">" + sMemoE + "</ATR>" + "<ATR ID=""FECHAP"">" + dFechaPago.ToString("yyyy/MM/dd") + "</ATR>"
+                 "<ATR ID=""IdTRX"">" + SecurityElement.Escape(idTRX) + "</ATR>" +
+                 "<ATR ID=""Memo"">" + SecurityElement.Escape(sMemoE) + "</ATR>" + "<ATR ID=""FECHAP"">" + dFechaPago.ToString("yyyy/MM/dd") + "</ATR>"
         If Not xParametros Is Nothing Then
             If Not xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='REF']") Is Nothing Then
                 sParametros += "<ATR ID=""REF"" >" + xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='REF']").InnerText + "</ATR>"
@@ -200,6 +201,7 @@ Partial Public Class FRNKatios
         Dim oCmdEjecutar As SqlCommand
         Dim oSQL As GSQL
         Dim sRuta As String
+        Dim lErrorPrimero As Long
         Dim sComparaciones As String
         Dim sComparacion As String
         Dim sLinea As String
@@ -230,6 +232,7 @@ Partial Public Class FRNKatios
                 sResultado += get_OPrestamoPagoTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, get_OPrestamoXML(oPrestamoNodo.Attributes("idprestamo").InnerText, sUrlStorage, "1", False, "", True).OuterXml, sParametros, oCmdEjecutar, lError, sComparacion, Nothing, False).OuterXml
                 sComparaciones += sComparacion
                 lErrorTotal += lError
+                If lErrorPrimero = 0 AndAlso lError <> 0 Then lErrorPrimero = lError
             Next
             sComparaciones += "</COMAPARACIONES>"
             xRespuesta.LoadXml(sComparaciones)
@@ -342,9 +345,9 @@ Partial Public Class FRNKatios
             If lErrorTotal <> 0 Then
                 oCmdEjecutar.Transaction.Rollback()
                 oSQL.closeConnection()
-                ' The decision uses the sum over all loans, but the message carries only the
-                ' lError of the last loan processed.
-                Return oGlobales.ArmarRtaError("10003", lError & sError)
+                ' The decision uses the sum over all loans, and the message carries the
+                ' lError of the first loan that failed.
+                Return oGlobales.ArmarRtaError("10003", CStr(lErrorPrimero))
             Else
                 oCmdEjecutar.Transaction.Commit()
                 oSQL.closeConnection()
@@ -369,6 +372,7 @@ Partial Public Class FRNKatios
         Dim oCmdEjecutar As SqlCommand
         Dim oSQL As GSQL
         Dim sComparaciones As String
+        Dim lErrorPrimero As Long
         Dim sComparacion As String
         Dim sLinea As String
         Dim xParametros As New XmlDocument
@@ -394,6 +398,7 @@ Partial Public Class FRNKatios
                     sResultado += get_OPrestamoPagoTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, get_OPrestamoXML(oPrestamoNodo.Attributes("idprestamo").InnerText, sUrlStorage, "1", False, "", True).OuterXml, sParametros, oCmdEjecutar, lError, sComparacion, Nothing, False).OuterXml
                     sComparaciones += sComparacion
                     lErrorTotal += lError
+                    If lErrorPrimero = 0 AndAlso lError <> 0 Then lErrorPrimero = lError
                 End If
             Next
             sComparaciones += "</COMAPARACIONES>"
@@ -495,7 +500,7 @@ Partial Public Class FRNKatios
             If lErrorTotal <> 0 Then
                 oCmdEjecutar.Transaction.Rollback()
                 oSQL.closeConnection()
-                Return oGlobales.ArmarRtaError("10003", lError & sError)
+                Return oGlobales.ArmarRtaError("10003", CStr(lErrorPrimero))
             Else
                 oCmdEjecutar.Transaction.Commit()
                 oSQL.closeConnection()
@@ -684,10 +689,13 @@ Partial Public Class FRNKatios
             oParametro.Value = isIdPrestamo
             sResultado = oSQL.sql_EjecutarProcedimientoXTransaccion(oCmdEjecutar, lError, sError)
             If lError = 0 Then
+                oCmdEjecutar.Transaction.Commit()
                 xRespuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
             Else
+                oCmdEjecutar.Transaction.Rollback()
                 xRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
             End If
+            oSQL.closeConnection()
             Return xRespuesta
         End If
     End Function

@@ -81,4 +81,19 @@ Public Class FRNKatiosTests
         Assert.Equal("", If(sQuedo, ""))
     End Sub
 
+    ' On the demo company: the payment state worked out for a loan on its own is saved, and the
+    ' loan's row is free again for the next job.
+    <Fact>
+    Public Sub UpdEstadoTRXSinC_GuardaElEstadoDePagoDelPrestamo()
+        Dim oKatios As New FRNKatios("DEMO")
+        Dim oGSQL As New GSQL(oKatios.getEmpresaBDat())
+        Dim sId As String = (DateTime.Now.Ticks Mod 900000000L + 100000000L).ToString()
+        oGSQL.SQL_EjecutaSentencia("INSERT INTO Prestamos (IdKatios, IdPrestamo, Cvencidas, SaldoCapital, SaldoDesembolsado) VALUES ('DEMO', " & sId & ", 2, 500000, 500000)")
+        Dim xRta As XmlDocument = oKatios.updEstadoTRXSinC("DEMO", sId)
+        Dim sEstado As String = oGSQL.sql_SeleccionValor("SELECT EstadoPago FROM Prestamos WHERE IdKatios='DEMO' AND IdPrestamo=" & sId)
+        Assert.Equal("0", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Assert.Equal("MORA", sEstado)
+        oGSQL.SQL_EjecutaSentencia("DELETE FROM Prestamos WHERE IdKatios='DEMO' AND IdPrestamo=" & sId)
+    End Sub
+
 End Class
