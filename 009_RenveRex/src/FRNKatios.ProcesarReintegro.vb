@@ -30,6 +30,7 @@ Partial Public Class FRNKatios
         Dim xTablaAmService As Xml.XmlDocument = Me.get_OPrestamoPagoTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, sParametros, oCmdEjecutar, lError)
         ' Existing credit is spent together with the new payment.
         Dim dValorReintegrar As Decimal = CDec(xParams.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='VLR']").InnerText) + oPrestamo.PRSTMSSALDOS.SaldoAFavor
+        oPrestamo.PRSTMSSALDOS.SaldoAFavor = 0
         Dim xTrx As New Xml.XmlDocument
         Dim iCPagadas As Integer = oPrestamo.PRSTMSSALDOS.Cpagadas
         Dim bEntra As Boolean = True
@@ -108,8 +109,8 @@ Partial Public Class FRNKatios
                     ' Every later component of this and any further due instalment then lands in
                     ' its else branch in full.
                     oPrestamo.PRSTMSSALDOS.SCAA += CDec(CDec(oNodo.Attributes.GetNamedItem("Aporte").Value) - dValorReintegrar)
-                    oPrestamo.PRSTMSSALDOS.APAGADO += CDec(CDec(oNodo.Attributes.GetNamedItem("Aporte").Value) - dValorReintegrar)
-                    oDetalle.addValor("APAGADO", "CR", CDec(CDec(oNodo.Attributes.GetNamedItem("Aporte").Value) - dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
+                    oPrestamo.PRSTMSSALDOS.APAGADO += CDec(dValorReintegrar)
+                    oDetalle.addValor("APAGADO", "CR", CDec(dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
                                        oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
                     oDetalle.addValor("SCAA", "CR", CDec(CDec(oNodo.Attributes.GetNamedItem("Aporte").Value) - dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
                                                             oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
@@ -130,8 +131,8 @@ Partial Public Class FRNKatios
                     End If
                 Else
                     oPrestamo.PRSTMSSALDOS.SCAS += CDec(CDec(oNodo.Attributes.GetNamedItem("Seguro").Value) - dValorReintegrar)
-                    oPrestamo.PRSTMSSALDOS.SPAGADO += CDec(CDec(oNodo.Attributes.GetNamedItem("Seguro").Value) - dValorReintegrar)
-                    oDetalle.addValor("SPAGADO", "CR", CDec(CDec(oNodo.Attributes.GetNamedItem("Seguro").Value) - dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
+                    oPrestamo.PRSTMSSALDOS.SPAGADO += CDec(dValorReintegrar)
+                    oDetalle.addValor("SPAGADO", "CR", CDec(dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
                                        oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
                     oDetalle.addValor("SCAS", "CR", CDec(CDec(oNodo.Attributes.GetNamedItem("Seguro").Value) - dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
                                                             oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
@@ -152,8 +153,8 @@ Partial Public Class FRNKatios
                     End If
                 Else
                     oPrestamo.PRSTMSSALDOS.SCAI += CDec(CDec(oNodo.Attributes.GetNamedItem("Interes").Value) - dValorReintegrar)
-                    oPrestamo.PRSTMSSALDOS.IPAGADO += CDec(CDec(oNodo.Attributes.GetNamedItem("Interes").Value) - dValorReintegrar)
-                    oDetalle.addValor("IPAGADO", "CR", CDec(CDec(oNodo.Attributes.GetNamedItem("Interes").Value) - dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
+                    oPrestamo.PRSTMSSALDOS.IPAGADO += CDec(dValorReintegrar)
+                    oDetalle.addValor("IPAGADO", "CR", CDec(dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
                                        oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
                     oDetalle.addValor("SCAI", "CR", CDec(CDec(oNodo.Attributes.GetNamedItem("Interes").Value) - dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
                                                             oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
@@ -278,7 +279,12 @@ Partial Public Class FRNKatios
             Return Nothing
         End If
         Dim oPrestamo As New PRSTSM(gsIdKatios, sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, False, True, "", "", "", Nothing, False, "")
-        Return oPrestamo.cuotaAPagar(dfecha, dValor)
+        Try
+            Return oPrestamo.cuotaAPagar(dfecha, dValor)
+        Finally
+            ocmdTrans.Transaction.Rollback()
+            oGSQL.closeConnection()
+        End Try
     End Function
     ''' <summary>
     ''' The Double inputs are converted to Decimal before the daily interest is worked out inside a
@@ -301,7 +307,12 @@ Partial Public Class FRNKatios
             Return Nothing
         End If
         Dim oPrestamo As New PRSTSM(gsIdKatios, sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, False, True, "", "", "", Nothing, False, "")
-        Return oPrestamo.GetInteresesDiarios(iCuota, CDec(dValorSaldoMes), iDiasMora, CDec(dCapital), ocmdTrans)
+        Try
+            Return oPrestamo.GetInteresesDiarios(iCuota, CDec(dValorSaldoMes), iDiasMora, CDec(dCapital), ocmdTrans)
+        Finally
+            ocmdTrans.Transaction.Rollback()
+            oGSQL.closeConnection()
+        End Try
     End Function
 
 #End Region
