@@ -501,6 +501,8 @@ Partial Public Class FRNKatios
             oXMLError.LoadXml("<RESPUESTA><ERROR>NO SE PUDO TRAER LA INFORMACION </ERROR></RESPUESTA>")
             Return oXMLError
 
+        Finally
+            If Not oSQL Is Nothing Then oSQL.closeConnection()
         End Try
     End Function
 
@@ -611,7 +613,7 @@ Partial Public Class FRNKatios
         ' The LEFT JOIN keeps the loan when it has no dynamic captures. With several captures the
         ' loan columns repeat once per capture.
         lsql = " SELECT Prestamos.*, VCD.IdCaptura,VCD.Valor AS ValorVCD, VCD.Descripcion as DescripcionVCD  FROM PRSTMS Prestamos with(nolock) "
-        lsql &= " LEFT JOIN ValoresCapturasDinamicas VCD with(nolock) ON PRESTAMOS.Solicitud=VCD.NoProducto "
+        lsql &= " LEFT JOIN ValoresCapturasDinamicas VCD with(nolock) ON PRESTAMOS.Solicitud=VCD.NoProducto AND VCD.IdKatios=PRESTAMOS.IdKatios "
         lsql &= " WHERE PRESTAMOS.IdPrestamo = '" & Replace(isIdCuenta, "'", "''") & "' and  PRESTAMOS.IdKatios='" & gsIdKatios & "'"
         lsql &= " FOR XML AUTO, TYPE"
         lError = 0
@@ -735,14 +737,17 @@ Partial Public Class FRNKatios
 
 
                 Me.cargarPRSTMSCC(oPrestamo, oXML)
+                oSQL.closeConnection()
                 Return oPrestamo
 
             Else
+                oSQL.closeConnection()
                 Return Nothing
             End If
 
 
         Else
+            oSQL.closeConnection()
             Return Nothing
         End If
 

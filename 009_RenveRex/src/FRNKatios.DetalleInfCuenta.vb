@@ -109,7 +109,7 @@ Partial Public Class FRNKatios
 
             'VALORES DINAMICOS
             sConsulta = " SELECT Prestamos.*, VCD.IdCaptura,VCD.Valor AS ValorVCD, VCD.Descripcion as DescripcionVCD  FROM Prstms Prestamos"
-            sConsulta = sConsulta & " LEFT JOIN ValoresCapturasDinamicas VCD ON PRESTAMOS.Solicitud=VCD.NoProducto "
+            sConsulta = sConsulta & " LEFT JOIN ValoresCapturasDinamicas VCD ON PRESTAMOS.Solicitud=VCD.NoProducto AND VCD.IdKatios=PRESTAMOS.IdKatios "
             sConsulta = sConsulta & " WHERE PRESTAMOS.IdPrestamo = '" & IdPrestamo & "' and  PRESTAMOS.IdKatios='" & gsIdKatios & "'"
             sConsulta = sConsulta & " FOR XML AUTO, TYPE"
             oError = 0
