@@ -272,9 +272,9 @@ Partial Public Class FRNKatios
         sError = ""
 
         If IsNumeric(valorBusqueda) Then
-            sSQL = "select nombre, IdUsuario from Usuarios where Nombre like '%" & Replace(valorBusqueda, "'", "''") & "%'"
-        Else
             sSQL = "select nombre, IdUsuario from Usuarios where IdUsuario like '%" & Replace(valorBusqueda, "'", "''") & "%'"
+        Else
+            sSQL = "select nombre, IdUsuario from Usuarios where Nombre like '%" & Replace(valorBusqueda, "'", "''") & "%'"
         End If
         oXMLRta = oSql.sql_SeleccionRegistrosXML(sSQL, lRet, sError)
         Return oXMLRta
@@ -402,7 +402,7 @@ Partial Public Class FRNKatios
 
             sSQL = "SELECT IDCuenta as Codigo,Nombre FROM Cuentas with(nolock)" & _
             " WHERE IdKatios='" & gsIdKatios & "' AND Categoria LIKE '" & Replace(sCategoria, "'", "''") & "%' FOR XML AUTO,TYPE"
-        ElseIf (sCategoria <> String.Empty Or sCategoria = "0") And paramBusqueda <> String.Empty Then
+        ElseIf sCategoria = String.Empty And paramBusqueda <> String.Empty Then
             sSQL = "SELECT IDCuenta as Codigo,Nombre FROM Cuentas with(nolock)" & _
             " WHERE Nombre LIKE '%" & Replace(paramBusqueda, "'", "''") & "%' AND IdKatios='" & gsIdKatios & "' FOR XML AUTO,TYPE"
 
@@ -411,7 +411,7 @@ Partial Public Class FRNKatios
             " WHERE IdKatios='" & gsIdKatios & "' AND Categoria like '" & Replace(sCategoria, "'", "''") & "%'" & " AND Nombre LIKE '%" & Replace(paramBusqueda, "'", "''") & "%' FOR XML AUTO,TYPE"
 
         Else
-            sSQL = "SELECT IDCuenta as CodigoS,Nombre FROM Cuentas with(nolock) WHERE IdKatios='" & gsIdKatios & "' FOR XML AUTO,TYPE"
+            sSQL = "SELECT IDCuenta as Codigo,Nombre FROM Cuentas with(nolock) WHERE IdKatios='" & gsIdKatios & "' FOR XML AUTO,TYPE"
         End If
         oXMLRta = oSql.sql_SeleccionRegistrosXML(sSQL, lRet, sError)
         Return oXMLRta
@@ -459,7 +459,7 @@ Partial Public Class FRNKatios
         Dim err As Long
         Dim sSQL As String
         Dim oSql As GSQL = New GSQL(gsConexion)
-        sSQL = "select count(CtaContable) from Cuentas with(nolock) where CtaContable ='" & Replace(ctaContable, "'", "''") & "'"
+        sSQL = "select count(CtaContable) from Cuentas with(nolock) where CtaContable ='" & Replace(ctaContable, "'", "''") & "' AND IdKatios='" & Replace(gsIdKatios, "'", "''") & "'"
         Dim sError As String
         ls = oSql.sql_SeleccionValor(sSQL, err, sError)
         If IsNumeric(ls) AndAlso ls > 0 Then
@@ -625,7 +625,9 @@ Partial Public Class FRNKatios
                     sSQL = sSQL & " idEstado = 'TERMINADO' where idPrestamo ='" & Replace(isIdCuenta, "'", "''") & "'"
                     sSQL = sSQL & " AND IdKatios = '" & Replace(Me.gsIdKatios, "'", "''") & "'"
 
-                    oSql.SQL_EjecutaSentencia(sSQL, lRet, sError)
+                    If Not oSql.SQL_EjecutaSentencia(sSQL, lRet, sError) Then
+                        Return oGlobal.ArmarRtaError("10003", lRet & sError)
+                    End If
                 Else
                     sSQL = "SELECT IdEstado FROM Prestamos WHERE idPrestamo ='" & Replace(isIdCuenta, "'", "''") & "' "
                     sSQL = sSQL & " AND IdKatios = '" & Replace(Me.gsIdKatios, "'", "''") & "' "
@@ -637,7 +639,9 @@ Partial Public Class FRNKatios
                         sSQL = sSQL & " idEstado = 'ACTIVO' where idPrestamo ='" & Replace(isIdCuenta, "'", "''") & "'"
                         sSQL = sSQL & " AND IdKatios = '" & Replace(Me.gsIdKatios, "'", "''") & "'"
 
-                        oSql.SQL_EjecutaSentencia(sSQL, lRet, sError)
+                        If Not oSql.SQL_EjecutaSentencia(sSQL, lRet, sError) Then
+                            Return oGlobal.ArmarRtaError("10003", lRet & sError)
+                        End If
                     End If
                 End If
 

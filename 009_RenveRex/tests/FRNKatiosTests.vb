@@ -96,4 +96,11 @@ Public Class FRNKatiosTests
         oGSQL.SQL_EjecutaSentencia("DELETE FROM Prestamos WHERE IdKatios='DEMO' AND IdPrestamo=" & sId)
     End Sub
 
+    ' A ledger number that only another company uses is free for this one.
+    <Fact>
+    Public Sub ExisteCuentaContable_SoloMiraLasCuentasDeLaEmpresa()
+        Assert.True(New FRNKatios("DEMO").existeCuentaContable("415005"))
+        Assert.False(New FRNKatios("ORG").existeCuentaContable("415005"))
+    End Sub
+
 End Class
