@@ -79,9 +79,8 @@ Partial Public Class FRNKatios
                             lrGSQL.closeConnection()
                         Else
                             ' Throwing here sends control to the Catch, which rolls back and
-                            ' returns error 10002. That error is built from liRet and lsRet of
-                            ' the transaction creation, so the detail in lrXMLDetalle is not
-                            ' passed on.
+                            ' returns error 10002. That error carries the exception message,
+                            ' so the detail in lrXMLDetalle is not passed on.
                             Throw New Exception("Error Registrando Déditos")
                         End If
 
@@ -137,7 +136,7 @@ Partial Public Class FRNKatios
             ' connection, so no partial undo is left pending.
             lrCmd.Transaction.Rollback()
             lrGSQL.closeConnection()
-            Return lrGlobales.ArmarRtaError("10002", CStr(liRet) & lsRet)
+            Return lrGlobales.ArmarRtaError("10002", ex.Message)
         End Try
     End Function
 #End Region
@@ -308,7 +307,7 @@ Partial Public Class FRNKatios
 
         ' The next number is the highest NUMERO for the user plus one, so a highest of 7 gives
         ' 8. NOLOCK lets uncommitted rows count.
-        lsSql = "SELECT MAX(NUMERO)+1 FROM FILESYSTEM WITH(NOLOCK) WHERE IDUSUARIO='" & Replace(isIdUsuario, "'", "''") & "'"
+        lsSql = "SELECT ISNULL(MAX(NUMERO),0)+1 FROM FILESYSTEM WITH(NOLOCK) WHERE IDUSUARIO='" & Replace(isIdUsuario, "'", "''") & "'"
         Return (Integer.Parse(loGSQL.sql_SeleccionValor(lsSql, li, Consecutivo)))
 
 
