@@ -274,6 +274,7 @@ Partial Public Class FRNKatios
 
         If moCmd Is Nothing Then
             moSql.closeConnection()
+            Return Nothing
         End If
         moCmd.CommandType = CommandType.StoredProcedure
         moCmd.CommandText = "SP_TCActividades"
@@ -315,6 +316,7 @@ Partial Public Class FRNKatios
 
         If moCmd Is Nothing Then
             moSql.closeConnection()
+            Return Nothing
         End If
         moCmd.CommandType = CommandType.StoredProcedure
         moCmd.CommandText = "SP_TCProcesos"
@@ -357,6 +359,7 @@ Partial Public Class FRNKatios
 
         If moCmd Is Nothing Then
             moSql.closeConnection()
+            Return Nothing
         End If
         moCmd.CommandType = CommandType.StoredProcedure
         moCmd.CommandText = "SP_GETTABLEROCONTROLDIAADIAGRANDE"
@@ -392,6 +395,7 @@ Partial Public Class FRNKatios
 
         If moCmd Is Nothing Then
             moSql.closeConnection()
+            Return Nothing
         End If
         moCmd.CommandType = CommandType.StoredProcedure
         moCmd.CommandText = "SP_GETTABLEROCONTROLDIA"
