@@ -202,16 +202,16 @@ Partial Public Class FRNKatios
                         "  DATEDIFF(HOUR,ISNULL(pea.FechaInicio, GETDATE()), GETDATE()) AS Tiempo, PEA.Avance " &
                         " FROM ProcesosEA PEA with(nolock) " &
                         " INNER JOIN Personas PER with(nolock) ON PER.NDoc = PEA.NDoc AND PER.TDoc = PEA.TDoc ORDER BY PEA.IdProceso DESC  FOR XML RAW, TYPE "
-            ' This query's code is not checked here. It is checked below, where it must be exactly
-            ' 0.
+            ' This query's code is not checked here. It is checked below, where 0 and 1 both
+            ' pass.
             dtDiarios = oSql.sql_SeleccionRegistrosXML(sQuery, lRetorno, sRetorno)
             sRTA += "<PROCESOEA>" & dtDiarios.DocumentElement.InnerXml & "</PROCESOEA>"
 
             sRTA += "</RESPUESTA>"
             xRetorno.LoadXml(sRTA)
-            ' Only the last query's code decides the outcome, and it must be 0. A 1, which the
-            ' earlier queries were allowed, turns the whole summary into error 10003.
-            If lRetorno = 0 Then
+            ' Only the last query's code decides the outcome. As for the earlier queries, 0 and 1
+            ' both return the summary.
+            If lRetorno = 0 Or lRetorno = 1 Then
                 Return xRetorno
             End If
             Return oGlobales.ArmarRtaError("10003", lRetorno & sRetorno)
