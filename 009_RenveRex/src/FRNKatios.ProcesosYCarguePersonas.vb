@@ -92,7 +92,7 @@ Partial Public Class FRNKatios
                 xmldatosp = loGSQL.sql_SeleccionRegistrosXMLExplicit(Cmnd, lnError, lsError, False)
                 Return xmldatosp
             Case Else
-
+                loGSQL.closeConnection()
         End Select
     End Function
 
@@ -409,6 +409,7 @@ Partial Public Class FRNKatios
 
         Dim sIdCampo As String
         Dim sValor As String
+        Dim lbFallo As Boolean = False
 
         xmlDocTRX.LoadXml(xmlSolicitud)
 
@@ -430,9 +431,10 @@ Partial Public Class FRNKatios
                 lsSql = lsSql & "where IdKatios = '" & Replace(idKatios, "'", "''") & "' and IdCaptura = '" & Replace(sIdCampo, "'", "''") & "' and NoProducto='" & Replace(sIdSolicitud, "'", "''") & "'"
                 lbRta = loGsql.SQL_EjecutaSentencia(lsSql, lnError, lsError)
             End If
+            If Not lbRta Then lbFallo = True
 
         Next
-        Return lbRta
+        Return lbRta And Not lbFallo
     End Function
 
     Public Function usuario_ErrorFTP(ByVal Observacion As String, ByVal Tipo As String, ByVal DescripcionErr As String) As XmlDocument
@@ -557,7 +559,7 @@ Partial Public Class FRNKatios
         lsSql = lsSql & "'" & Replace(isTipo, "'", "''") & "',"
         lsSql = lsSql & "'" & Replace(isMemo, "'", "''") & "',"
         lsSql = lsSql & "'" & Replace(isNumero, "'", "''") & "',"
-        lsSql = lsSql & "'" & isFecha & "',"
+        lsSql = lsSql & "'" & isFecha.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture) & "',"
         lsSql = lsSql & "'" & Format(Now, "yyyy/MM/dd") & "',"
         lsSql = lsSql & "'" & Replace(isUbicacion, "'", "''") & "',"
         lsSql = lsSql & "'" & Replace(isNinterno, "'", "''") & "',"
@@ -609,7 +611,7 @@ Partial Public Class FRNKatios
         lsSql = lsSql & "'" & Replace(isTipo, "'", "''") & "',"
         lsSql = lsSql & "'" & Replace(isMemo, "'", "''") & "',"
         lsSql = lsSql & "'" & Replace(isNumero, "'", "''") & "',"
-        lsSql = lsSql & "'" & isFecha & "',"
+        lsSql = lsSql & "'" & isFecha.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture) & "',"
         lsSql = lsSql & "'" & Format(Now, "yyyy/MM/dd") & "',"
         lsSql = lsSql & "'" & Replace(isUbicacion, "'", "''") & "',"
         lsSql = lsSql & "'" & Replace(isNinterno, "'", "''") & "',"

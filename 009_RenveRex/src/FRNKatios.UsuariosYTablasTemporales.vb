@@ -409,7 +409,7 @@ Partial Public Class FRNKatios
                 lsSQL = lsSQL & "'" & "00" & "',"   'Fax
                 lsSQL = lsSQL & "'" & isApellidos & "',"   'Apellidos
                 lsSQL = lsSQL & "'" & isNombres & "',"   'Nombres
-                lsSQL = lsSQL & "'" & loFecha & "',"   'Fecha de inscripcion
+                lsSQL = lsSQL & "'" & loFecha.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture) & "',"   'Fecha de inscripcion
                 lsSQL = lsSQL & "'" & isFlagRecibir & "',"   'Recibir informacion
                 lsSQL = lsSQL & "'" & isIdKey & "',"    'IdKey
                 lsSQL = lsSQL & "'" & isEmailUsuario & "',"    'email
