@@ -321,7 +321,7 @@ Partial Public Class FRNKatios
         If blrta Then
             olrta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>Exitoso</DESCRIPCION></RESPUESTA>")
         Else
-            olrta.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & lsError & "</DESCRIPCION></RESPUESTA>")
+            olrta.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lsError) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return olrta
     End Function
@@ -384,7 +384,7 @@ Partial Public Class FRNKatios
         lsSQL += "'" & Replace(isTipo, "'", "''") & "',"
         lsSQL += "'" & Replace(isMemo, "'", "''") & "',"
         lsSQL += "'" & Replace(isNumero, "'", "''") & "',"
-        lsSQL += "'" & isFecha & "',"
+        lsSQL += "'" & isFecha.ToString("yyyy/MM/dd HH:mm:ss.ff", System.Globalization.CultureInfo.InvariantCulture) & "',"
         lsSQL += "'" & Format(Now, "yyyy/MM/dd") & "',"
         lsSQL += "'" & Replace(isUbicacion, "'", "''") & "',"
         lsSQL += "'" & Replace(isNinterno, "'", "''") & "',"
