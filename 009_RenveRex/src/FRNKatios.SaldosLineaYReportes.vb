@@ -103,7 +103,7 @@ Partial Public Class FRNKatios
                 lns_Nombre = Trim(loNodoA.Attributes("NOMBRE").InnerText)
 
             Catch ex As Exception
-
+                lns_Numero = ""
             End Try
 
             If lns_Numero <> "" AndAlso Decimal.TryParse(Trim(loNodoA.ParentNode.Attributes("IdConexion").InnerText), NumberStyles.Number, CultureInfo.InvariantCulture, lnIdConexion) Then
@@ -116,11 +116,11 @@ Partial Public Class FRNKatios
                 lsSQL &= " '" & Replace(lns_Nombre, "'", "''") & "',"
                 lsSQL &= " '" & Replace(lns_Numero, "'", "''") & "',"
                 lsSQL &= " '" & lns_legajo & "',"
-                lsSQL &= " '" & lnFechaActual & "',"
-                lsSQL &= " '" & lnFechaPago & "',"
-                lsSQL &= "  " & ln_Disponible & ","
-                lsSQL &= "  " & lnCanje & ","
-                lsSQL &= "  " & ln_Total & ","
+                lsSQL &= " '" & lnFechaActual.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture) & "',"
+                lsSQL &= " '" & lnFechaPago.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture) & "',"
+                lsSQL &= "  " & ln_Disponible.ToString(CultureInfo.InvariantCulture) & ","
+                lsSQL &= "  " & lnCanje.ToString(CultureInfo.InvariantCulture) & ","
+                lsSQL &= "  " & ln_Total.ToString(CultureInfo.InvariantCulture) & ","
                 lsSQL &= "  '" & Replace(lns_Moneda, "'", "''") & "',"
                 lsSQL &= "  " & ln_ChequesDevueltos & ","
                 lsSQL &= " " & lnIdConexion.ToString(CultureInfo.InvariantCulture) & " )"
@@ -148,7 +148,7 @@ Partial Public Class FRNKatios
                 lsSQL &= " '" & Replace(Trim(loNodoA.Attributes("OFICINA").InnerText), "'", "''") & "',"
                 lsSQL &= " '" & Replace(Trim(loNodoA.Attributes("DESCRIPCION").InnerText), "'", "''") & "',"
                 lsSQL &= " '" & Replace(Trim(loNodoA.Attributes("REFERENCIA").InnerText), "'", "''") & "',"
-                lsSQL &= " " & ln_Total & ","
+                lsSQL &= " " & ln_Total.ToString(CultureInfo.InvariantCulture) & ","
                 lsSQL &= " '" & Replace(Trim(loNodoA.Attributes("PLAZO").InnerText), "'", "''") & "',"
                 lsSQL &= "  '" & Replace(Trim(loNodoA.Attributes("MONEDA").InnerText), "'", "''") & "',"
                 lsSQL &= "  '" & Replace(Trim(loNodoA.Attributes("FECHAFAC").InnerText), "'", "''") & "')"
@@ -342,11 +342,11 @@ Partial Public Class FRNKatios
 
         Dim sFI, sFF As String
 
-        sFI = fechaI.ToString
-        sFF = fechaF.ToString
+        sFI = fechaI.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture)
+        sFF = fechaF.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture)
 
-        sFF.Replace("#", "")
-        sFI.Replace("#", "")
+        sFF = sFF.Replace("#", "")
+        sFI = sFI.Replace("#", "")
 
         loG = Globales.GetInstance
         lsSQL = "SP_COMPARATIVO2 '" & Replace(IdCuenta, "'", "''") & "','" & sFI & "','" & sFF & "'"

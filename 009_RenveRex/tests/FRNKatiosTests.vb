@@ -68,6 +68,24 @@ Public Class FRNKatiosTests
         Assert.True(bPosterior)
     End Sub
 
+    ' On the demo company: an account's online balance with cents, synced under a day-first,
+    ' decimal-comma culture, is saved with its day and its cents.
+    <Fact>
+    Public Sub ActualizarSaldosLinea_GuardaElSaldoConCentavosAunConCulturaDiaMesAnio()
+        Dim oKatios As New FRNKatios("DEMO")
+        Dim sNumero As String = "SL" & (DateTime.Now.Ticks Mod 100000000L).ToString("00000000")
+        Dim xSaldos As New XmlDocument
+        xSaldos.LoadXml("<RESPUESTA><RESUMEN TIPO='CTA' IdConexion='1' IdNomConexion='BANCO' DescGeneral='Banco demo'><CUENTA NUMERO='" & sNumero &
+            "' FECHADIA='2027/01/15' FECHAPAGO='2027/01/20' DISPONIBLE='1500,5' CANJE='0' TOTAL='1500,5' TIPO='AHO' MONEDA='COP' NOMBRE='Cuenta demo'/></RESUMEN></RESPUESTA>")
+        EnCulturaDiaMesAnio(Sub() oKatios.empresa_ActualizarSaldosLinea(xSaldos))
+        Dim oGSQL As New GSQL(oKatios.getEmpresaBDat())
+        Dim sTotal As String = oGSQL.sql_SeleccionValor("SELECT Total FROM CuentasLinea WHERE IdKatios='DEMO' AND Numero='" & sNumero & "'")
+        Dim sFecha As String = oGSQL.sql_SeleccionValor("SELECT FechaActual FROM CuentasLinea WHERE IdKatios='DEMO' AND Numero='" & sNumero & "'")
+        oGSQL.SQL_EjecutaSentencia("DELETE FROM CuentasLinea WHERE IdKatios='DEMO' AND Numero='" & sNumero & "'")
+        Assert.Equal(1500.5D, Decimal.Parse(If(sTotal, "0"), Globalization.CultureInfo.InvariantCulture))
+        Assert.Equal(New Date(2027, 1, 15), CDate(sFecha).Date)
+    End Sub
+
     ' A person from the mobile app whose birth date the database refuses: an error answer, and no
     ' person left behind without its general data.
     <Fact>
