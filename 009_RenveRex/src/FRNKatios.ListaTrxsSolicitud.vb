@@ -187,7 +187,7 @@ Partial Public Class FRNKatios
                 End If
 
                 If loNode.Attributes.GetNamedItem("Valor") IsNot Nothing Then
-                    ln_Valor = Trim(loNode.Attributes.GetNamedItem("Valor").InnerText)
+                    ln_Valor = Decimal.Parse(Trim(loNode.Attributes.GetNamedItem("Valor").InnerText), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture)
                 End If
 
                 If loNode.Attributes.GetNamedItem("IdKatios") IsNot Nothing Then
@@ -223,7 +223,7 @@ Partial Public Class FRNKatios
                     iNumdetalle += 1
 
                     If loNodeDet.Attributes.GetNamedItem("valor") IsNot Nothing Then
-                        vrTrx = loNodeDet.Attributes.GetNamedItem("valor").InnerText
+                        vrTrx = Decimal.Parse(loNodeDet.Attributes.GetNamedItem("valor").InnerText, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture)
                     End If
 
                     If loNodeDet.Attributes.GetNamedItem("IdCuenta") IsNot Nothing Then
@@ -311,7 +311,7 @@ Partial Public Class FRNKatios
                     loNode1.AppendChild(loNodeDet)
 
 
-                    oCat = loNode2.SelectSingleNode("row[@CodCtivo='" & Trim(ln_TRXCtivo) & "' and @Nombre='" & nomCta & "']")
+                    oCat = loNode2.SelectSingleNode("row[@CodCtivo='" & Trim(ln_TRXCtivo) & "' and @Nombre=" & LiteralXPath(nomCta) & "]")
                     If oCat Is Nothing Then
                         oCat = response.CreateNode(XmlNodeType.Element, "row", "")
                         loAttribute = response.CreateAttribute("CodCtivo")
@@ -407,7 +407,7 @@ Partial Public Class FRNKatios
                 loAttribute.InnerText = ln_TRXSigla
                 loNode1.Attributes.Append(loAttribute)
 
-                If ln_Total <> ln_Total Then
+                If ln_Total <> ln_Valor Then
                     ln_TRXDescripcion = "X" & ln_TRXDescripcion
                 End If
 
@@ -528,7 +528,7 @@ Partial Public Class FRNKatios
                 End If
 
                 If isConsecutivo <> "" Then
-                    ls_sql = ls_sql & "  AND diario.Ctivo in (" & isConsecutivo & ")  "
+                    ls_sql = ls_sql & "  AND diario.Ctivo in (" & ListaSql(isConsecutivo) & ")  "
                 End If
 
                 ls_sql = ls_sql & " ) "
@@ -573,12 +573,13 @@ Partial Public Class FRNKatios
             reader = New XmlTextReader(New StringReader(xReporte.OuterXml))
             ds.ReadXml(reader)
             If ds.Tables.Count > 0 Then
-                Dim pck As New ExcelPackage(f)
-                Dim ws = pck.Workbook.Worksheets.Add("Log")
+                Using pck As New ExcelPackage(f)
+                    Dim ws = pck.Workbook.Worksheets.Add("Log")
 
-                ws.Cells("A1").LoadFromDataTable(ds.Tables(0), True)
-                pck.Save()
-                xResp.LoadXml("<RESPUESTA><ERROR>0</ERROR><RUTA>" + sRuta + "</RUTA></RESPUESTA>")
+                    ws.Cells("A1").LoadFromDataTable(ds.Tables(0), True)
+                    pck.Save()
+                End Using
+                xResp.LoadXml("<RESPUESTA><ERROR>0</ERROR><RUTA>" + System.Security.SecurityElement.Escape(sRuta) + "</RUTA></RESPUESTA>")
                 Return xResp
             End If
             Return oG.ArmarRtaError("10003", "No hay datos para guardar en el excel")
@@ -586,6 +587,14 @@ Partial Public Class FRNKatios
             Return oG.ArmarRtaError("10003", ex.Message)
         End Try
 
+    End Function
+
+    Private Shared Function ListaSql(ByVal s As String) As String
+        Dim partes() As String = s.Split(","c)
+        For i As Integer = 0 To partes.Length - 1
+            partes(i) = "'" & Replace(Trim(partes(i)).Trim("'"c), "'", "''") & "'"
+        Next
+        Return String.Join(",", partes)
     End Function
 
 #End Region
