@@ -50,7 +50,11 @@ Partial Public Class FRNKatios
                                                        lError,
                                                        sError)
 
-        Return xmlDocRta
+        If lError = 0 Or lError = 1 Then
+            Return xmlDocRta
+        Else
+            Return Globales.GetInstance().ArmarRtaError("10003", lError & sError)
+        End If
 
     End Function
 
@@ -197,8 +201,8 @@ Partial Public Class FRNKatios
         instruc = instruc + "'" + Replace(isIdTercero, "'", "''") + "',"
         instruc = instruc + "'" + Replace(isNombre, "'", "''") + "',"
         instruc = instruc + "'" + Replace(isIdUsuario, "'", "''") + "',"
-        instruc = instruc + "" & isCantEmpleados & ","
-        instruc = instruc + "" & isVentas & ","
+        instruc = instruc + "" & isCantEmpleados.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+        instruc = instruc + "" & isVentas.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         instruc = instruc + "'" + Replace(isRepresentanteLegal, "'", "''") + "',"
         instruc = instruc + "'" + Replace(isIdRepresentante, "'", "''") + "',"
         instruc = instruc + "'" + Replace(isEmailRepresentante, "'", "''") + "',"
@@ -240,13 +244,13 @@ Partial Public Class FRNKatios
         instruc = "UPDATE TercerosxFondo set "
         instruc = instruc + "Nombre = '" + Replace(isNombre, "'", "''") + "',"
         instruc = instruc + "IdUsuario = '" + Replace(isIdUsuario, "'", "''") + "',"
-        instruc = instruc + "CantEmpleados = '" + CStr(isCantEmpleados) + "',"
-        instruc = instruc + "Ventas = '" + CStr(isVentas) + "',"
+        instruc = instruc + "CantEmpleados = '" + isCantEmpleados.ToString(System.Globalization.CultureInfo.InvariantCulture) + "',"
+        instruc = instruc + "Ventas = '" + isVentas.ToString(System.Globalization.CultureInfo.InvariantCulture) + "',"
         instruc = instruc + "RepresentanteLegal = '" + Replace(isRepresentanteLegal, "'", "''") + "',"
         instruc = instruc + "IdRepresentante = '" + Replace(isIdRepresentante, "'", "''") + "',"
         instruc = instruc + "EmailRepresentante = '" + Replace(isEmailRepresentante, "'", "''") + "', "
         instruc = instruc + "OCUActividad = '" + Replace(isActividad, "'", "''") + "' "
-        instruc = instruc + " where  IdTercero = '" + Replace(isIdTercero, "'", "''") + "'"
+        instruc = instruc + " where  IdTercero = '" + Replace(isIdTercero, "'", "''") + "' and IdKatios = '" + gsIdKatios + "'"
 
         Dim sResult As Boolean = oSQL.SQL_EjecutaSentencia(instruc, lError, sError)
 
@@ -283,9 +287,10 @@ Partial Public Class FRNKatios
         Dim instruc As String
 
         Dim fecha As String
-        fecha = Now.ToString
+        fecha = Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
 
-        If isIdUsuario.Length < 4 Then isIdUsuario = "9999"
+        Dim sClave As String = isIdUsuario
+        If isIdUsuario.Length < 4 Then sClave = "9999"
 
         'se crea el Usuario 
         instruc = "INSERT INTO USUARIOS ( IdUsuario, Nombre,  Celular, fax, " _
@@ -302,7 +307,7 @@ Partial Public Class FRNKatios
         instruc = instruc + "'" + Replace(isDocumento, "'", "''") + "',"
         instruc = instruc + "'" + Replace(isCIUDocumento, "'", "''") & "',"
         instruc = instruc + "'1', "
-        instruc = instruc + "'" + Replace(Right(Trim(isIdUsuario), 4), "'", "''") + "',"
+        instruc = instruc + "'" + Replace(Right(Trim(sClave), 4), "'", "''") + "',"
         instruc = instruc + "'', '', '', '' ) "
 
         Dim sResult As Boolean = oSQL.SQL_EjecutaSentencia(instruc, lError, sError)
@@ -369,7 +374,7 @@ Partial Public Class FRNKatios
         End If
 
 
-        If mRta.SelectSingleNode("RESPUESTA/ERROR").InnerText = "0" Then
+        If mRta IsNot Nothing AndAlso mRta.SelectSingleNode("RESPUESTA/ERROR") IsNot Nothing AndAlso mRta.SelectSingleNode("RESPUESTA/ERROR").InnerText = "0" Then
             Dim mRtaREP As New XmlDocument
             Dim oSQL As New GSQL(gsConexion)
             Dim oGlobales As Globales
@@ -395,7 +400,7 @@ Partial Public Class FRNKatios
                 Return oGlobales.ArmarRtaError("10003", lError & sError)
             End If
         Else
-
+            Return mRta
         End If
     End Function
 
@@ -421,7 +426,6 @@ Partial Public Class FRNKatios
         Dim lError As Long
         Dim sError, instruc1, instruc2, instruc3 As String
         Dim clvvenc As String = oEncCLV.EncripcionClave(Right(Trim(isTDoc + isNDoc), 4))
-        If isNDoc.Length < 4 Then isNDoc = "9999"
         Dim tipoPers As String
 
         If isTDoc.Equals("3") Then
@@ -498,7 +502,13 @@ Partial Public Class FRNKatios
                     Return oGlobales.ArmarRtaError("10003", lError & sError)
                 End If
             Else
+                Try
+                    oSQL.closeConnection()
+                    oSQL = Nothing
+                Catch ex As Exception
 
+                End Try
+                Return oGlobales.ArmarRtaError("10003", lError & sError)
             End If
         Else
             Try

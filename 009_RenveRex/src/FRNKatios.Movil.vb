@@ -105,9 +105,10 @@ Partial Public Class FRNKatios
 
     vGlo = Globales.GetInstance
 
+    Dim sClave As String = isTDoc + isNDoc
     If isNDoc.Length < 4 Then
 
-      isNDoc = "9999"
+      sClave = "9999"
 
     End If
 
@@ -128,7 +129,7 @@ Partial Public Class FRNKatios
     isSQL = isSQL & "'" & Replace(isCelular, "'", "''") & "',"
     isSQL = isSQL & "'" & PNombre & "',"
     isSQL = isSQL & "'" & Replace(isEmail, "'", "''") & "',"
-    isSQL = isSQL & "'" & Replace(Right(Trim(isTDoc + isNDoc), 4), "'", "''") & "',"
+    isSQL = isSQL & "'" & Replace(Right(Trim(sClave), 4), "'", "''") & "',"
     isSQL = isSQL & "'" & Replace(isFechaExp, "'", "''")
 
     isSQL = isSQL & "' ) "
@@ -205,12 +206,6 @@ Partial Public Class FRNKatios
     Dim PNombre As String
 
     vGlo = Globales.GetInstance
-
-    If isNDoc.Length < 4 Then
-
-      isNDoc = "9999"
-
-    End If
 
     If isTDoc.Equals("3") Then
 

@@ -121,4 +121,20 @@ Public Class FRNKatiosTests
         Assert.False(New FRNKatios("ORG").existeCuentaContable("415005"))
     End Sub
 
+    ' On the demo company: a person whose document number is shorter than four characters is
+    ' stored under that number.
+    <Fact>
+    Public Sub AddPersona_GuardaElDocumentoCortoComoVino()
+        Dim oKatios As New FRNKatios("DEMO")
+        Dim sNDoc As String = (DateTime.Now.Ticks Mod 900L + 100L).ToString()
+        Dim xRta As XmlDocument = oKatios.empresa_AddPersona("DEMO", "1", sNDoc, "Ana Ruiz", "3001234567", "ana@cliente.example", "Ana", "Ruiz", "Ana", "", "Ruiz", "")
+        Dim oGSQL As New GSQL(oKatios.getEmpresaBDat())
+        Dim sQuedo As String = oGSQL.sql_SeleccionValor("SELECT NDoc FROM PERSONAS WHERE IdKatios='DEMO' AND TDoc='1' AND NDoc='" & sNDoc & "'")
+        For Each sTabla As String In New String() {"PFinancieros", "POcupacion", "PNGeneral", "PERSONAS"}
+            oGSQL.SQL_EjecutaSentencia("DELETE FROM " & sTabla & " WHERE IdKatios='DEMO' AND TDoc='1' AND NDoc='" & sNDoc & "'")
+        Next
+        Assert.Equal("0", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Assert.Equal(sNDoc, If(sQuedo, "").Trim())
+    End Sub
+
 End Class
