@@ -51,8 +51,9 @@ Partial Public Class FRNKatios
 
         Dim loGSQL As New GSQL(gsConexion)
 
+        Dim sClave As String = isTDoc & isNDoc
         If isNDoc.Length < 4 Then
-            isNDoc = "9999"
+            sClave = "9999"
         End If
 
         If isTDoc.Equals("3") Then
@@ -62,7 +63,24 @@ Partial Public Class FRNKatios
         End If
 
         If Not ibExistePersona Then
-            lsCLVEnc = oCrypto.EncripcionClave(Strings.Right(Strings.Trim(isTDoc & isNDoc), 4))
+            lsCLVEnc = oCrypto.EncripcionClave(Strings.Right(Strings.Trim(sClave), 4))
+            isTDoc = textoSqlSeguro(isTDoc)
+            isNDoc = textoSqlSeguro(isNDoc)
+            isNombres = textoSqlSeguro(isNombres)
+            isApellidos = textoSqlSeguro(isApellidos)
+            isCelular = textoSqlSeguro(isCelular)
+            isIdKey = textoSqlSeguro(isIdKey)
+            isTipoFondo = textoSqlSeguro(isTipoFondo)
+            isCiuDocumento = textoSqlSeguro(isCiuDocumento)
+            codigo = textoSqlSeguro(codigo)
+            isFechaNacimiento = textoSqlSeguro(isFechaNacimiento)
+            sexo = textoSqlSeguro(sexo)
+            nombre1 = textoSqlSeguro(nombre1)
+            nombre2 = textoSqlSeguro(nombre2)
+            apellido1 = textoSqlSeguro(apellido1)
+            apellido2 = textoSqlSeguro(apellido2)
+            isTDocConyuge = textoSqlSeguro(isTDocConyuge)
+            isNDocConyuge = textoSqlSeguro(isNDocConyuge)
 
             If isDocumento = "M" Or isDocumento = "F" Then
                 lsSQL = "INSERT INTO PERSONAS ( IdKatios, TDoc, NDoc, Nombres, NombreCorto,  Celular, TipoPersona , " & _
@@ -172,6 +190,7 @@ Partial Public Class FRNKatios
                         Return goG.ArmarRtaError("10003", liReg.ToString() & lsRta)
                     End If
                 Else
+                    Return goG.ArmarRtaError("10003", liReg.ToString() & lsRta)
                 End If
             Else
                 Return goG.ArmarRtaError("10003", liReg.ToString() & lsRta)
@@ -179,6 +198,10 @@ Partial Public Class FRNKatios
         Else
             'Actualizar si tiene conyuge
             If Not isTDocConyuge = String.Empty Then
+                isTDoc = textoSqlSeguro(isTDoc)
+                isNDoc = textoSqlSeguro(isNDoc)
+                isTDocConyuge = textoSqlSeguro(isTDocConyuge)
+                isNDocConyuge = textoSqlSeguro(isNDocConyuge)
                 laDatos = New String() {"UPDATE PNGeneral SET PERNdocCYG='", isNDocConyuge, "',PERNTdocCYG='", isTDocConyuge, "' WHERE IdKatios='", gsIdKatios, "' AND TDoc='", isTDoc, "' AND NDoc='", isNDoc, "'"}
                 lsSQL = String.Concat(laDatos)
                 If loGSQL.SQL_EjecutaSentencia(lsSQL, liReg, lsRta) Then
@@ -220,19 +243,19 @@ Partial Public Class FRNKatios
         Dim loGSQL As New GSQL(gsConexion)
         goG = Globales.GetInstance
         lsSQL = "UPDATE USUARIOS set "
-        lsSQL = lsSQL & "Nombre = '" & isNombre & "',"
-        lsSQL = lsSQL & "DirCasa = '" & isDir1 & "',"
-        lsSQL = lsSQL & "DirOficina = '" & isDir2 & "',"
-        lsSQL = lsSQL & "TelCasa = '" & isTel1 & "',"
-        lsSQL = lsSQL & "TelOficina = '" & isTel2 & "',"
-        lsSQL = lsSQL & "Celular = '" & isCelular & "',"
-        lsSQL = lsSQL & "PERNoDocumento = '" & isEmail & "' "
-        lsSQL = lsSQL & " where  idUsuario = '" & isIdUsuario & "'"
+        lsSQL = lsSQL & "Nombre = '" & textoSqlSeguro(isNombre) & "',"
+        lsSQL = lsSQL & "DirCasa = '" & textoSqlSeguro(isDir1) & "',"
+        lsSQL = lsSQL & "DirOficina = '" & textoSqlSeguro(isDir2) & "',"
+        lsSQL = lsSQL & "TelCasa = '" & textoSqlSeguro(isTel1) & "',"
+        lsSQL = lsSQL & "TelOficina = '" & textoSqlSeguro(isTel2) & "',"
+        lsSQL = lsSQL & "Celular = '" & textoSqlSeguro(isCelular) & "',"
+        lsSQL = lsSQL & "PERNoDocumento = '" & textoSqlSeguro(isEmail) & "' "
+        lsSQL = lsSQL & " where  idUsuario = '" & textoSqlSeguro(isIdUsuario) & "'"
 
 
         If loGSQL.SQL_EjecutaSentencia(lsSQL, liReg, lsRta) Then
 
-            lsSQL = "UPDATE USUXFONDO set Tipo='" & isFax & "' where idkatios = '" & gsIdKatios & "' and  IdUsuario ='" & isIdUsuario & "'"
+            lsSQL = "UPDATE USUXFONDO set Tipo='" & textoSqlSeguro(isFax) & "' where idkatios = '" & gsIdKatios & "' and  IdUsuario ='" & textoSqlSeguro(isIdUsuario) & "'"
 
             If loGSQL.SQL_EjecutaSentencia(lsSQL, liReg, lsRta) Then
                 loXmlRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
@@ -262,29 +285,30 @@ Partial Public Class FRNKatios
         goG = Globales.GetInstance
 
 
+        Dim sClave As String = isIdUsuario
         If isIdUsuario.Length < 4 Then
-            isIdUsuario = "9999"
+            sClave = "9999"
         End If
 
         lsSQL = "INSERT INTO USUARIOS ( IdUsuario, Nombre, clave, DirCasa, DirOficina, TelCasa, TelOficina, Celular, fax, PERNoDocumento, Estado) values ("
-        lsSQL = lsSQL & "'" & isIdUsuario & "',"    'IdUsuario
-        lsSQL = lsSQL & "'" & isNombre & "',"       'Nombre
-        lsSQL = lsSQL & "'" & Strings.Right(Strings.Trim(isIdUsuario), 4) & "',"    'Clave
-        lsSQL = lsSQL & "'" & isDir1 & "',"   'Direccion 1
-        lsSQL = lsSQL & "'" & isDir2 & "',"   'Direccion 2
-        lsSQL = lsSQL & "'" & isTel1 & "',"   'Telefono 1
-        lsSQL = lsSQL & "'" & isTel2 & "',"   'Telefono 2
-        lsSQL = lsSQL & "'" & isCelular & "',"   'Celular
+        lsSQL = lsSQL & "'" & textoSqlSeguro(isIdUsuario) & "',"    'IdUsuario
+        lsSQL = lsSQL & "'" & textoSqlSeguro(isNombre) & "',"       'Nombre
+        lsSQL = lsSQL & "'" & textoSqlSeguro(Strings.Right(Strings.Trim(sClave), 4)) & "',"    'Clave
+        lsSQL = lsSQL & "'" & textoSqlSeguro(isDir1) & "',"   'Direccion 1
+        lsSQL = lsSQL & "'" & textoSqlSeguro(isDir2) & "',"   'Direccion 2
+        lsSQL = lsSQL & "'" & textoSqlSeguro(isTel1) & "',"   'Telefono 1
+        lsSQL = lsSQL & "'" & textoSqlSeguro(isTel2) & "',"   'Telefono 2
+        lsSQL = lsSQL & "'" & textoSqlSeguro(isCelular) & "',"   'Celular
         lsSQL = lsSQL & "'" & "00" & "',"   'Fax
-        lsSQL = lsSQL & "'" & isEmail & "', '1')"   'email
+        lsSQL = lsSQL & "'" & textoSqlSeguro(isEmail) & "', '1')"   'email
 
 
         If loGSQL.SQL_EjecutaSentencia(lsSQL, liReg, lsRta) Then
 
             lsSQL = "INSERT INTO USUXFONDO (idkatios, IdUsuario, Tipo, R1, R2, R3) values ("
             lsSQL = lsSQL & "'" & gsIdKatios & "',"    'IdKatios
-            lsSQL = lsSQL & "'" & isIdUsuario & "',"    'IdUsuario
-            lsSQL = lsSQL & "'" & isFax & "',0,0,0)"    'Tipo
+            lsSQL = lsSQL & "'" & textoSqlSeguro(isIdUsuario) & "',"    'IdUsuario
+            lsSQL = lsSQL & "'" & textoSqlSeguro(isFax) & "',0,0,0)"    'Tipo
 
             If loGSQL.SQL_EjecutaSentencia(lsSQL, liReg, lsRta) Then
                 loXmlRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
@@ -297,8 +321,8 @@ Partial Public Class FRNKatios
             If liReg = 2627 Then
                 lsSQL = "INSERT INTO USUXFONDO (idkatios, IdUsuario, Tipo) values ("
                 lsSQL = lsSQL & "'" & gsIdKatios & "',"    'IdKatios
-                lsSQL = lsSQL & "'" & isIdUsuario & "',"    'IdUsuario
-                lsSQL = lsSQL & "'" & isFax & "')"    'Tipo
+                lsSQL = lsSQL & "'" & textoSqlSeguro(isIdUsuario) & "',"    'IdUsuario
+                lsSQL = lsSQL & "'" & textoSqlSeguro(isFax) & "')"    'Tipo
 
                 If loGSQL.SQL_EjecutaSentencia(lsSQL, liReg, lsRta) Then
                     loXmlRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
@@ -387,10 +411,16 @@ Partial Public Class FRNKatios
         lsEstado = ""
         goG = Globales.GetInstance
 
-        If isIdUsuario.Length < 4 Then
-            isIdUsuario = "9999"
-        End If
-
+        isIdUsuario = textoSqlSeguro(isIdUsuario)
+        isEmailUsuario = textoSqlSeguro(isEmailUsuario)
+        isNombres = textoSqlSeguro(isNombres)
+        isApellidos = textoSqlSeguro(isApellidos)
+        isCelular = textoSqlSeguro(isCelular)
+        isFlagRecibir = textoSqlSeguro(isFlagRecibir)
+        isClave = textoSqlSeguro(isClave)
+        isIdKey = textoSqlSeguro(isIdKey)
+        isCCReferencia = textoSqlSeguro(isCCReferencia)
+        isCelularRef = textoSqlSeguro(isCelularRef)
         lsSQL = "SELECT Estado FROM Usuarios WHERE IdUsuario ='" & isCCReferencia & "' and Celular = '" & isCelularRef & "' "
         lsEstado = loGSQL.sql_SeleccionValor(lsSQL, liReg, lsRta)
 
@@ -539,7 +569,7 @@ Partial Public Class FRNKatios
         Dim loEx As System.Exception
 
         Dim loFecha As DateTime = Now
-        loXML = loGSQL.sql_SeleccionRegistros("SELECT * FROM PERSONAS WITH(NOLOCK) WHERE idkatios='" & gsIdKatios & "' AND TDOC='" & isTDoc & "' AND NDOC ='" & isNDoc & "' for xml auto", liReg, lsRta)
+        loXML = loGSQL.sql_SeleccionRegistros("SELECT * FROM PERSONAS WITH(NOLOCK) WHERE idkatios='" & gsIdKatios & "' AND TDOC='" & textoSqlSeguro(isTDoc) & "' AND NDOC ='" & textoSqlSeguro(isNDoc) & "' for xml auto", liReg, lsRta)
 
         If liReg = 0 Then
 
@@ -561,8 +591,8 @@ Partial Public Class FRNKatios
 
                 lsCLVEnc = loCrypto.EncripcionClave(isClaveGen)
 
-                lsSQL = "UPDATE  PERSONAS set IdKey=" & " '" & lsIdKey & "', PERCLVENC='" & lsCLVEnc & "', CambioClave='" & isObligaCambio & "' "
-                lsSQL = lsSQL & " where TDOC = '" & isTDoc & "' and NDOC='" & isNDoc & "' and idkatios='" & gsIdKatios & "'"
+                lsSQL = "UPDATE  PERSONAS set IdKey=" & " '" & textoSqlSeguro(lsIdKey) & "', PERCLVENC='" & textoSqlSeguro(lsCLVEnc) & "', CambioClave='" & textoSqlSeguro(isObligaCambio) & "' "
+                lsSQL = lsSQL & " where TDOC = '" & textoSqlSeguro(isTDoc) & "' and NDOC='" & textoSqlSeguro(isNDoc) & "' and idkatios='" & gsIdKatios & "'"
                 loGSQL.SQL_EjecutaSentencia(lsSQL, liReg, lsRta)
 
 

@@ -137,4 +137,19 @@ Public Class FRNKatiosTests
         Assert.Equal(sNDoc, If(sQuedo, "").Trim())
     End Sub
 
+    ' On the demo company: a person whose surname has an apostrophe is added with that surname.
+    <Fact>
+    Public Sub AddPersonaFondo_GuardaElApellidoConApostrofo()
+        Dim oKatios As New FRNKatios("DEMO")
+        Dim sNDoc As String = "78" & (DateTime.Now.Ticks Mod 100000000L).ToString("00000000")
+        Dim xRta As XmlDocument = oKatios.empresa_AddPersonaFondo("1", sNDoc, "Ana", "O'Neill", "3001234567", "C", "1990-02-15", "", "ana@cliente.example", "", "", "", "F", False, "Ana", "", "O'Neill", "")
+        Dim oGSQL As New GSQL(oKatios.getEmpresaBDat())
+        Dim sApellido As String = oGSQL.sql_SeleccionValor("SELECT PERApellidos FROM PNGeneral WHERE IdKatios='DEMO' AND TDoc='1' AND NDoc='" & sNDoc & "'")
+        For Each sTabla As String In New String() {"PFinancieros", "POcupacion", "PNGeneral", "PERSONAS"}
+            oGSQL.SQL_EjecutaSentencia("DELETE FROM " & sTabla & " WHERE IdKatios='DEMO' AND TDoc='1' AND NDoc='" & sNDoc & "'")
+        Next
+        Assert.Equal("0", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Assert.Equal("O'Neill", sApellido)
+    End Sub
+
 End Class
