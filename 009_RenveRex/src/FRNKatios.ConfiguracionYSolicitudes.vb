@@ -221,7 +221,7 @@ Partial Public Class FRNKatios
         Else
             voComandoTRx.Transaction.Rollback()
             ogsql.closeConnection()
-            vXmlRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & CStr(vlCodigoError) & vlMsgError & "</DESCRIPCION></RESPUESTA>")
+            vXmlRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(CStr(vlCodigoError) & vlMsgError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return vXmlRespuesta
@@ -247,7 +247,7 @@ Partial Public Class FRNKatios
         If vlCodigoError = 0 Then
             Return vXmlRta
         Else
-            vvXmlRtaError.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & CStr(vlCodigoError) & vlMsgError & "</DESCRIPCION></RESPUESTA>")
+            vvXmlRtaError.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(CStr(vlCodigoError) & vlMsgError) & "</DESCRIPCION></RESPUESTA>")
             Return vvXmlRtaError
         End If
 
@@ -283,7 +283,7 @@ Partial Public Class FRNKatios
         If lCodigoError = 0 Then
             Return vXMLResultado
         Else
-            vvXmlRtaError.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & CStr(lCodigoError) & vsQuery & "</DESCRIPCION></RESPUESTA>")
+            vvXmlRtaError.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(CStr(lCodigoError) & vsQuery) & "</DESCRIPCION></RESPUESTA>")
             Return vvXmlRtaError
         End If
 
@@ -311,7 +311,7 @@ Partial Public Class FRNKatios
         If lCodigoError = 0 Then
             Return vXMLResultado
         Else
-            vvXmlRtaError.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & CStr(lCodigoError) & vsQuery & "</DESCRIPCION></RESPUESTA>")
+            vvXmlRtaError.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(CStr(lCodigoError) & vsQuery) & "</DESCRIPCION></RESPUESTA>")
             Return vvXmlRtaError
         End If
 
@@ -365,7 +365,7 @@ Partial Public Class FRNKatios
             End Try
 
 
-            vXmlRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & CStr(lCodigoError) & vsQuery & "</DESCRIPCION></RESPUESTA>")
+            vXmlRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(CStr(lCodigoError) & vsQuery) & "</DESCRIPCION></RESPUESTA>")
 
             Return vXmlRta
 
@@ -392,7 +392,7 @@ Partial Public Class FRNKatios
         If vlCodigoError = 0 Then
             Return vXmlRta
         Else
-            vvXmlRtaError.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & CStr(vlCodigoError) & vlMsgError & "</DESCRIPCION></RESPUESTA>")
+            vvXmlRtaError.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(CStr(vlCodigoError) & vlMsgError) & "</DESCRIPCION></RESPUESTA>")
             Return vvXmlRtaError
         End If
 
@@ -551,7 +551,7 @@ Partial Public Class FRNKatios
 
         Else
 
-            vXmlRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & CStr(lCodigoError) & vsQuery & "</DESCRIPCION></RESPUESTA>")
+            vXmlRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(CStr(lCodigoError) & vsQuery) & "</DESCRIPCION></RESPUESTA>")
 
             Return vXmlRta
 
@@ -624,7 +624,7 @@ Partial Public Class FRNKatios
             Return vXMlResulFinal
 
         Else
-            vXmlRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & CStr(lCodigoError) & vsQuery & "</DESCRIPCION></RESPUESTA>")
+            vXmlRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(CStr(lCodigoError) & vsQuery) & "</DESCRIPCION></RESPUESTA>")
 
             Return vXmlRta
 
