@@ -230,7 +230,7 @@ Partial Public Class FRNKatios
         ' method unless it is -1 or null. Otherwise the funder's values apply.
         sQ = sQ & " SELECT CASE WHEN P.FDCuentaRecaudoFond='' or P.FDCuentaRecaudoFond is null THEN ISNULL(FD.FDCuentaRecaudo,'') ELSE ISNULL(P.FDCuentaRecaudoFond,'') End AS FDCuentaRecaudo,CASE WHEN P.FDMetodologiaPagoFOND=-1 or  p.FDMetodologiaPagoFOND is null THEN ISNULL(FD.FDMetodologiaPago,'') ELSE ISNULL(P.FDMetodologiaPagoFOND,'') End AS FDMetodologiaPago,FD.NDoc,FD.TDoc,VD.Proyecto,VD.Cuota, FD.Nombre, VD.IdCuenta as CuentaFondo,isnull(VD.CapitalAlVencimiento,0) as CapitalAlVencimiento,isnull(VD.TipoDocumento,0) as TipoDocumento ,format (vd.FechaVencimiento ,'yyyy/MM/dd') as FechaVencimiento  " & _
                 " FROM VentaXFondo VF WITH(NOLOCK) INNER JOIN  VentaDetalle VD WITH(NOLOCK) ON VF.IdKatios=VD.IdKatios AND VD.Proyecto=VF.Proyecto AND VF.IdPrestamo =VD.IdPrestamo INNER JOIN Fondeador FD WITH(NOLOCK)" & _
-                " ON VF.TDocF=FD.TDoc AND VF.NDocF=FD.NDoc AND VF.IdKatios=FD.IdKatios INNER JOIN Prstms P WITH(NOLOCK) ON P.IdPrestamo = VF.IdPrestamo  AND VF.IdKatios=FD.IdKatios" & _
+                " ON VF.TDocF=FD.TDoc AND VF.NDocF=FD.NDoc AND VF.IdKatios=FD.IdKatios INNER JOIN Prstms P WITH(NOLOCK) ON P.IdPrestamo = VF.IdPrestamo  AND P.IdKatios=VF.IdKatios" & _
                 " WHERE VF.IdKatios='" & gsIdKatios & "'" & _
                 " AND VF.IdPrestamo='" & sqlLiteralSeguro(isPrestamo) & "'  ORDER BY VD.Proyecto, VD.Cuota FOR XML AUTO, TYPE  "
 
@@ -435,9 +435,10 @@ Partial Public Class FRNKatios
             Dim xRtaUsu As New XmlDocument
 
             xRtaUsu = usuariosSistema_lista(gsUsuarioActual)
-            sQ = sQ & "  OR  (TPR.EstadoGeneral<> 'terminado' and  SXF.IdSolicitud IN (SELECT Ctivo FROM CausalesXProceso CXP WHERE " &
+            sQ = sQ & "  OR  (SXF.IdKatios='" & gsIdKatios & "' and TPR.EstadoGeneral<> 'terminado' and  SXF.IdSolicitud IN (SELECT Ctivo FROM CausalesXProceso CXP WHERE " &
                         " CXP.IdKatios='" & Idkatios & "' AND CXP.CNo IN (SELECT VALUE FROM SPLIT(',','" & sqlLiteralSeguro(sCausales) & "')) AND CXP.CPEstado='Activo' "
-            If xRtaUsu.SelectSingleNode("/RESPUESTA/USU[@NDOC='" & NDocFuncionario & "']").Attributes("OFICINA").InnerText <> "0" Then
+            Dim xNodeUsu As XmlNode = xRtaUsu.SelectSingleNode("/RESPUESTA/USU[@NDOC='" & NDocFuncionario & "']")
+            If xNodeUsu IsNot Nothing AndAlso xNodeUsu.Attributes("OFICINA").InnerText <> "0" Then
                 sQ = sQ & " and SXF.OFCodigo IN (SELECT OFCodigo FROM OficinasXUsuario OFU WHERE OFU.IDKatios=SXF.IdKatios AND OFU.NDoc='" & sqlLiteralSeguro(NDocFuncionario) & "' AND OFU.TDoc='" & sqlLiteralSeguro(TDocFuncionario) & "' )"
             End If
             sQ = sQ & "))"
