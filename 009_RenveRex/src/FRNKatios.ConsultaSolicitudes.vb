@@ -275,6 +275,7 @@ Partial Public Class FRNKatios
 
 
         lsCDinamicas = gsql.sql_SeleccionValor(sSQL, llvalor, lserror)
+        If llvalor <> 0 And llvalor <> 1 Then Throw New Exception("10003 " & llvalor & lserror)
         Return lsCDinamicas
 
 
@@ -421,6 +422,7 @@ Partial Public Class FRNKatios
             lsError = ""
 
             xmlResumen = gsql.sql_SeleccionRegistros(lsSQL, llError, lsError)
+            If llError <> 0 And llError <> 1 Then Return gfun.ArmarRtaError("10003", llError & lsError)
 
             lsSQL = " SELECT VXF.IdCuenta as CuentaOrden,VXF.FCompra,VXF.FPPago,VXF.Tasa,VXF.XMil,VXF.FondoR,VXF.TDocF,VXF.NDocF,VXF.ValorNegociacion,VXF.ValorFondoR,VXF.ValorCostos,"
             lsSQL &= " VXF.ValorIngreso, VXF.SaldoNegociacion,"
@@ -437,6 +439,7 @@ Partial Public Class FRNKatios
 
 
             xmlDComprador = gsql.sql_SeleccionRegistrosXML(lsSQL, llError, lsError)
+            If llError <> 0 And llError <> 1 Then Return gfun.ArmarRtaError("10003", llError & lsError)
 
             lsSQL = " SELECT Dias,ValorNegociacion,ValorFondoR,ValorCostos,ValorIngreso,Cuota,FechaVencimiento,CapitalAlVencimiento FROM Amortizacion "
             lsSQL &= " WHERE IDKatios='" & gsIdKatios & "' AND IdPrestamo='" & Replace(isIdCuenta, "'", "''") & "' ORDER BY Cuota ASC FOR XML AUTO, TYPE"
@@ -444,16 +447,18 @@ Partial Public Class FRNKatios
             lsError = ""
 
             xmlAmortizacion = gsql.sql_SeleccionRegistrosXML(lsSQL, llError, lsError)
+            If llError <> 0 And llError <> 1 Then Return gfun.ArmarRtaError("10003", llError & lsError)
 
             lsSQL = " SELECT Prestamos.*, VCD.IdCaptura,VCD.Valor AS ValorVCD, VCD.Descripcion as DescripcionVCD  FROM Prestamos "
 
-            lsSQL &= " LEFT JOIN ValoresCapturasDinamicas VCD ON PRESTAMOS.Solicitud=VCD.NoProducto "
+            lsSQL &= " LEFT JOIN ValoresCapturasDinamicas VCD ON PRESTAMOS.Solicitud=VCD.NoProducto AND VCD.IdKatios=PRESTAMOS.IdKatios "
             lsSQL = lsSQL & " WHERE PRESTAMOS.IdPrestamo = '" & Replace(isIdCuenta, "'", "''") & "' and  PRESTAMOS.IdKatios='" & gsIdKatios & "'"
             lsSQL &= " FOR XML AUTO, TYPE"
             llError = 0
             lsError = ""
 
             xmlDComprado = gsql.sql_SeleccionRegistrosXML(lsSQL, llError, lsError)
+            If llError <> 0 And llError <> 1 Then Return gfun.ArmarRtaError("10003", llError & lsError)
 
 
             xmlRetorno.LoadXml("<RESUMEN>" & xmlResumenP.InnerXml & xmlResumen.InnerXml & xmlDComprado.InnerXml & xmlDComprador.DocumentElement.InnerXml & "<AMORTIZACION>" & xmlAmortizacion.DocumentElement.InnerXml & "</AMORTIZACION></RESUMEN>")
