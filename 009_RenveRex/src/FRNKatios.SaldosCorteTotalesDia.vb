@@ -142,15 +142,6 @@ Partial Public Class FRNKatios
         xDocProductoPagoTotal.LoadXml(xNodoProducto.Attributes("PagoTotal").InnerText)
 
 
-        ' Se verifica si existe en el documento del prducto el valor del aval
-        If xDocProductoPagoTotal.SelectSingleNode("PGTOTAL/PTOTAL[@NOMBRE='AVAL']") IsNot Nothing Then
-            If xDocProductoPagoTotal.SelectSingleNode("PGTOTAL/PTOTAL[@NOMBRE='AVAL']").Attributes("ACTIVO").Value AndAlso oPrestamo.getValorConfiguracion("AVAL") Or bValoravaldevULT Then
-                ' This is a fixed share of the initial capital. For example, 10,000,000 gives
-                ' 232,000, which is later reduced by the Aval already paid per instalment.
-                tAval = dblValorAvalMora * oPrestamo.CapitalInicial
-            End If
-        End If
-
         If xDocProductoPagoTotal.SelectSingleNode("PGTOTAL/PTOTAL[@NOMBRE='INTFINAL']") IsNot Nothing Then
             If xDocProductoPagoTotal.SelectSingleNode("PGTOTAL/PTOTAL[@NOMBRE='INTFINAL']").Attributes("ACTIVO").Value = True AndAlso xDocProductoPagoTotal.SelectSingleNode("PGTOTAL/PTOTAL[@NOMBRE='INTFINAL']").Attributes("VALOR") IsNot Nothing Then
                 tFinalInt = xDocProductoPagoTotal.SelectSingleNode("PGTOTAL/PTOTAL[@NOMBRE='INTFINAL']").Attributes("VALOR").Value
@@ -165,6 +156,15 @@ Partial Public Class FRNKatios
                     ' or a number are accepted, and other text throws.
                     bValoravaldevULT = xDocFlags.SelectSingleNode("FLAGS/FLAG[@NOMBRE='DEVOLUCIONAVAL' and  @TIPO='TOTAL']").Attributes("APLICA").Value
                 End If
+            End If
+        End If
+
+        ' Se verifica si existe en el documento del prducto el valor del aval
+        If xDocProductoPagoTotal.SelectSingleNode("PGTOTAL/PTOTAL[@NOMBRE='AVAL']") IsNot Nothing Then
+            If xDocProductoPagoTotal.SelectSingleNode("PGTOTAL/PTOTAL[@NOMBRE='AVAL']").Attributes("ACTIVO").Value AndAlso oPrestamo.getValorConfiguracion("AVAL") Or bValoravaldevULT Then
+                ' This is a fixed share of the initial capital. For example, 10,000,000 gives
+                ' 232,000, which is later reduced by the Aval already paid per instalment.
+                tAval = dblValorAvalMora * oPrestamo.CapitalInicial
             End If
         End If
 
@@ -340,7 +340,7 @@ Partial Public Class FRNKatios
                     ' Tasa de interes financiero
                     Dim tInt As Double = ((dblTasaInteres / 100) + 1) ^ 12 - 1
 
-                    valInteres = Math.Round(FV(tInt, (objKTSDays360.Days360(dblFEFIdentificacion, FechaCorte) / 360), 0, -(dblSCap - dblPagoTotalAbonosMasivos), DueDate.EndOfPeriod) - (dblSCap - dblPagoTotalAbonosMasivos), 0)
+                    valInteres = Math.Round(FV(tInt, (objKTSDays360.Days360(oPrestamo.FechaInicial, FechaCorte) / 360), 0, -(dblSCap - dblPagoTotalAbonosMasivos), DueDate.EndOfPeriod) - (dblSCap - dblPagoTotalAbonosMasivos), 0)
 
                 Case Else
 
@@ -776,7 +776,7 @@ Partial Public Class FRNKatios
 
 
         ' se quita el saldo a favor
-        SaldoCorriente = Math.Round(dblSCap - dblPagoTotalAbonosMasivos + dblNCXCxCpt + -CDbl(xDocPrestamo.DocumentElement.SelectSingleNode("ENCABEZADO/SALDOS/SaldoAFavor").InnerText), 0)
+        SaldoCorriente = Math.Round(dblSCap - dblPagoTotalAbonosMasivos + dblNCXCxCpt + dblSaldoAFavor, 0)
 
         If bPMcap = True Then
             SaldoCorriente += Math.Round(cxcAcumulado + dblImT + dblIst, 0)
