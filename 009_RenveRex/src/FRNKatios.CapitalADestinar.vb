@@ -30,8 +30,12 @@ Partial Public Class FRNKatios
         ' The procedure receives sID first, then sNovedad, then sProducto, which is not the order
         ' of this method's parameters.
         Dim msql As String = "SP_ResumenCarteraEdadesDetallado '" + Replace(sID, "'", "''") + "','" + Replace(sNovedad, "'", "''") + "','" + Replace(sProducto, "'", "''") + "'"
-        ' lError and msError are not checked; the returned document is passed on as is.
+        ' When lError is set, an error document with code 10004 is returned instead.
         arRetorno = NGXML.sql_SeleccionRegistrosXMLExplicit(msql, lError, msError)
+        If lError <> 0 Then
+            arRetorno = New XmlDocument
+            arRetorno.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(msError) & "</DESCRIPCION></RESPUESTA>")
+        End If
         Return arRetorno
     End Function
 
@@ -541,7 +545,7 @@ Partial Public Class FRNKatios
         Else
             ' Error 10004 carries lError and msError joined with no separator. For example 547 and
             ' "conflict" become "547conflict".
-            arRetorno.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & msError & "</DESCRIPCION></RESPUESTA>")
+            arRetorno.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(msError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return arRetorno
@@ -638,7 +642,7 @@ Partial Public Class FRNKatios
         If Not prestamo.PRSTMSSALDOS Is Nothing AndAlso Not prestamo.PRSTMSSALDOS.SCActual Is Nothing Then
             oSQLParameter.Value = prestamo.PRSTMSSALDOS.SCActual
         Else
-            oSQLParameter.Value = ""
+            oSQLParameter.Value = DBNull.Value
         End If
 
         oSQLParameter = oCmdEjecutar.Parameters.Add("@InteresesCapital", System.Data.SqlDbType.Decimal)
@@ -730,7 +734,7 @@ Partial Public Class FRNKatios
         If lError = 0 Then
             arRetorno.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
-            arRetorno.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & msError & "</DESCRIPCION></RESPUESTA>")
+            arRetorno.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(msError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return arRetorno
