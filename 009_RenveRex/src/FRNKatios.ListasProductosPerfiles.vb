@@ -176,10 +176,9 @@ Partial Public Class FRNKatios
         sSQL = sSQL & "'" & Replace(isNombre, "'", "''") & "',"
         sSQL = sSQL & "'" & Replace(isTipo, "'", "''") & "',"
         sSQL = sSQL & "'" & Replace(isCtivo, "'", "''") & "',"
-        ' Numeric arguments go in unquoted through VB string conversion, so they render with the
-        ' current thread culture. The statement depends on that culture writing the decimal
-        ' separator as a point.
-        sSQL = sSQL & "" & isMora & ","
+        ' Numeric arguments go in unquoted. Decimal values are rendered with the invariant
+        ' culture, so the decimal separator is always written as a point.
+        sSQL = sSQL & "" & isMora.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         sSQL = sSQL & "'" & Replace(isObserv1, "'", "''") & "',"
         sSQL = sSQL & "'" & Replace(isObserv2, "'", "''") & "',"
         sSQL = sSQL & "'" & Replace(isCtaIntCorrientes, "'", "''") & "',"
@@ -193,12 +192,12 @@ Partial Public Class FRNKatios
         sSQL = sSQL & "'" & Replace(isIDAdministrativo, "'", "''") & "',"
         sSQL = sSQL & "'" & Replace(isClasificacion, "'", "''") & "',"
         sSQL = sSQL & "'" & Replace(isCExtras, "'", "''") & "',"
-        sSQL = sSQL & "" & idSEGFactor & ","
+        sSQL = sSQL & "" & idSEGFactor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         sSQL = sSQL & "'" & Replace(isSEGTApl, "'", "''") & "', "
-        sSQL = sSQL & "" & idICorrientes & ", "
+        sSQL = sSQL & "" & idICorrientes.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
         sSQL = sSQL & "" & iiFAdministrativos & ", "
-        sSQL = sSQL & "" & idPorcAdmin & ", "
-        sSQL = sSQL & "" & idValorAdmin & ", "
+        sSQL = sSQL & "" & idPorcAdmin.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+        sSQL = sSQL & "" & idValorAdmin.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
         sSQL = sSQL & "" & idAdminIncluido & ", "
         sSQL = sSQL & "'" & Replace(cDinamicas, "'", "''") & "', "
         sSQL = sSQL & "'" & Replace(sTiposAmortizacion, "'", "''") & "' )"
@@ -230,7 +229,7 @@ Partial Public Class FRNKatios
         sSQL = "UPDATE ProductosxFondo set "
         sSQL = sSQL & "Tipo = '" & Replace(isTipo, "'", "''") & "',"
         sSQL = sSQL & "Ctivo = '" & Replace(isCtivo, "'", "''") & "',"
-        sSQL = sSQL & "Mora = " & isMora & ","
+        sSQL = sSQL & "Mora = " & isMora.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         sSQL = sSQL & "Observ1 = '" & Replace(isObserv1, "'", "''") & "',"
         sSQL = sSQL & "Observ2 = '" & Replace(isObserv2, "'", "''") & "',"
         sSQL = sSQL & "CtaIntCorrientes = '" & Replace(isCtaIntCorrientes, "'", "''") & "',"
@@ -243,12 +242,12 @@ Partial Public Class FRNKatios
         sSQL = sSQL & "Linea = '" & Replace(isLinea, "'", "''") & "',"
         sSQL = sSQL & "Clasificacion = '" & Replace(isClasificacion, "'", "''") & "',"
         sSQL = sSQL & "CExtras = '" & Replace(isCExtras, "'", "''") & "',"
-        sSQL = sSQL & "SEGFactor = " & idSEGFactor & ","
+        sSQL = sSQL & "SEGFactor = " & idSEGFactor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         sSQL = sSQL & "SEGTApl = '" & Replace(isSEGTApl, "'", "''") & "',"
-        sSQL = sSQL & "ICorrientes = " & idICorrientes & ","
+        sSQL = sSQL & "ICorrientes = " & idICorrientes.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         sSQL = sSQL & "FAdministrativos = " & iiFAdministrativos & ","
-        sSQL = sSQL & "PorcAdmin = " & idPorcAdmin & ","
-        sSQL = sSQL & "ValorAdmin = " & idValorAdmin & ","
+        sSQL = sSQL & "PorcAdmin = " & idPorcAdmin.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+        sSQL = sSQL & "ValorAdmin = " & idValorAdmin.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         sSQL = sSQL & "FAdminIncluido = " & idAdminIncluido & ","
         sSQL = sSQL & "IUAdministrativo = '" & Replace(isIUAdministrativo, "'", "''") & "',"
         sSQL = sSQL & "CDinamicas = '" & Replace(cDinamicas, "'", "''") & "',"
@@ -404,8 +403,8 @@ Partial Public Class FRNKatios
         Dim rta2 As Xml.XmlDocument
         Try
 
-            oListaC = New ListaCuentas(gsConexion, gsIdKatios)
             oglobales = Globales.GetInstance
+            oListaC = New ListaCuentas(gsConexion, gsIdKatios)
 
             oglobales.LogAplicacion(1, "usuario_CrearPrestamo", "Inicio")
 
@@ -493,10 +492,11 @@ Partial Public Class FRNKatios
 
                 Case True
                     oPersona = New Personas(gsConexion, gsIdKatios, isTDoc, isNDoc)
-                    ' When the person is not found, rta stays the empty document created at the
-                    ' top, with no root element, and that document is what is returned.
+                    ' When the person is not found, the reply is 10007 and no loan is modified.
                     If oPersona.TDoc <> "" And oPersona.NDoc <> "" Then
                         rta = oPersona.ModPrestamo(isPrestarDinero, isClasificacion, isTDoc, isNDoc, isDescripcion, ifFechaEfectiva, idCapital, idInteres, idInteresMora, iiPlazo, isTipoPrestamo, isClaIntereses, idFechaSaldo, isCuotasPagadas, idCapitalActual, ixSolidarios, ixCExtras, isProducto, isLinea, idCtivo, idSEGFactor, isSEGTApl, isEmpresa, idIdPrestamo, idValorAdmin, iiFAdminIncluido, idHVPTotal, idHVPParcial, idHVAdmin, idHVPLazo, isAsociado1, isAsociado2, isAsociado3, isSolicitud, isPGCodigo, isOFCodigo, isComercial, isKAsociada, isAdicionales)
+                    Else
+                        rta = oglobales.ArmarRtaError("10007", "")
                     End If
 
             End Select
@@ -519,9 +519,9 @@ Partial Public Class FRNKatios
         oGSQL = New GSQL(gsConexion)
 
         ' Each pair of spaces in the description becomes one before the exact match, so four
-        ' spaces in a row end up as two, not one. The lookup has no IdKatios filter, and one value
-        ' comes back through sql_SeleccionValor.
-        sSQL = "select idprestamo from Prestamos where Descripcion = '" & Replace(isDescripcion.Replace("  ", " "), "'", "''") & "'"
+        ' spaces in a row end up as two, not one. The lookup is limited to the current fund, and
+        ' one value comes back through sql_SeleccionValor.
+        sSQL = "select idprestamo from Prestamos where Descripcion = '" & Replace(isDescripcion.Replace("  ", " "), "'", "''") & "' and IdKatios = '" & Replace(gsIdKatios, "'", "''") & "'"
         Return oGSQL.sql_SeleccionValor(sSQL, iFilas, sError)
 
     End Function

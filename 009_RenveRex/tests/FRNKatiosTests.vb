@@ -152,4 +152,18 @@ Public Class FRNKatiosTests
         Assert.Equal("O'Neill", sApellido)
     End Sub
 
+    ' On the demo company: a product with fractional rates saved under a decimal-comma culture keeps them.
+    <Fact>
+    Public Sub AddProducto_GuardaLaMoraDecimalAunConCulturaDiaMesAnio()
+        Dim oKatios As New FRNKatios("DEMO")
+        Dim sNombre As String = "PT" & (DateTime.Now.Ticks Mod 100000000L).ToString("00000000")
+        Dim xRta As XmlDocument = Nothing
+        EnCulturaDiaMesAnio(Sub() xRta = oKatios.empresa_AddProducto(sNombre, "CREDITO", "0", 1.5D, "", "", "", "", "", "", "", "", "", "", "", "", "", 0.25D, "", 2.5D, 0, 1.5D, 1000.5D, 0, "", ""))
+        Dim oGSQL As New GSQL(oKatios.getEmpresaBDat())
+        Dim sMora As String = oGSQL.sql_SeleccionValor("SELECT Mora FROM ProductosxFondo WHERE IdKatios='DEMO' AND Nombre='" & sNombre & "'")
+        oGSQL.SQL_EjecutaSentencia("DELETE FROM ProductosxFondo WHERE IdKatios='DEMO' AND Nombre='" & sNombre & "'")
+        Assert.Equal("0", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Assert.Equal(1.5D, Decimal.Parse(sMora, Globalization.CultureInfo.InvariantCulture))
+    End Sub
+
 End Class
