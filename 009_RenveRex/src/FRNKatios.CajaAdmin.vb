@@ -63,6 +63,10 @@ Partial Public Class FRNKatios
 
                 xSol = oGSQL.sql_SeleccionRegistros(sSQL, lRegDiario, sMsgError)
                 xRegSol2 = xSol.SelectSingleNode("/RESPUESTA/solicitudes")
+                If xRegSol2 Is Nothing Then
+                    xRes.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>Solicitud No Existe</DESCRIPCION></RESPUESTA>")
+                    Return xRes
+                End If
 
                 isTDocBen = Trim(xRegSol2.Attributes("TDoc").InnerText)
                 isNDocBen = Trim(xRegSol2.Attributes("NDoc").InnerText)
@@ -75,6 +79,10 @@ Partial Public Class FRNKatios
                 sFondo = isDato1
                 xSol = oGSQL.sql_SeleccionRegistros(sSQL, lRegDiario, sMsgError)
                 xRegSol2 = xSol.SelectSingleNode("/RESPUESTA/diario")
+                If xRegSol2 Is Nothing Then
+                    xRes.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>Registro No Existe</DESCRIPCION></RESPUESTA>")
+                    Return xRes
+                End If
 
                 snombre = Trim(xRegSol2.Attributes("Nombre").InnerText)
                 isDato1 = Trim(xRegSol2.Attributes("Dato1").InnerText)

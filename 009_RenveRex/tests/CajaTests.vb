@@ -103,6 +103,13 @@ Public Class CajaTests
         Next
     End Sub
 
+    ' A credit request (0022) that no row holds answers error 1 and posts nothing.
+    <Fact>
+    Public Sub CajaAdmin_UnaSolicitudQueNoExisteRespondeError1()
+        Dim xRta = New FRNKatios("DEMO").caja_Admin("DEMO", "CC", "1000", "127.0.0.1", Now, "CC", "79000001", "Solicitud", "<CATEGORIAS/>", 0, "1001", "", "", 0, "0022", "999999999", Nothing)
+        Assert.Equal("1", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+    End Sub
+
     ' An instalment of a loan that the engine made and disbursed, paid at the cash desk: the cash
     ' account takes the instalment, the loan's account its capital and the interest account the rest;
     ' the loan's header moves to the next instalment with its balance lowered. Lines that don't
