@@ -50,6 +50,10 @@ Partial Public Class FRNKatios
                 sSQL = "select * from solicitudes  where IdSolicitud = '" & Replace(isRef2, "'", "''") & "' for xml auto"
                 oXMLRet = osql.sql_SeleccionRegistros(sSQL, lReg, eReg)
                 oDiario = oXMLRet.SelectSingleNode("/RESPUESTA/solicitudes")
+                If oDiario Is Nothing Then
+                    osqlRes.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>Solicitud No Existe</DESCRIPCION></RESPUESTA>")
+                    Return osqlRes
+                End If
                 ' Beneficiary, amount and description come from the stored request, not from the
                 ' caller. For a 12-period request "R1" the description becomes "P(12) R1".
                 isTDocBen = Trim(oDiario.Attributes.GetNamedItem("TDoc").InnerText)
@@ -65,6 +69,10 @@ Partial Public Class FRNKatios
 
                 oXMLRet = osql.sql_SeleccionRegistros(sSQL, lReg, eReg)
                 oDiario = oXMLRet.SelectSingleNode("/RESPUESTA/diario")
+                If oDiario Is Nothing Then
+                    osqlRes.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>Diario No Existe</DESCRIPCION></RESPUESTA>")
+                    Return osqlRes
+                End If
                 ' idNombreFondo is only set in this branch. The 0024 and 0025 e-mails use it to
                 ' find the recipient address.
                 idNombreFondo = Trim(oDiario.Attributes.GetNamedItem("Nombre").InnerText)
@@ -353,6 +361,7 @@ Partial Public Class FRNKatios
         xTRX = New Xml.XmlDocument
         xRespuesta = New Xml.XmlDocument
 
+        Try
         xTRX = getDetalleTRX(idTrx)
 
         ' Payments are applied only when the transaction definition has both TRXDefinicion and
@@ -407,6 +416,11 @@ Partial Public Class FRNKatios
                     End If
             End Select
         End If
+        Catch
+            cmdEjecutar.Transaction.Rollback()
+            gssql.closeConnection()
+            Throw
+        End Try
 
         ' lErrNum decides the outcome: zero commits the payments, any other value rolls all of
         ' them back and returns error 10004.

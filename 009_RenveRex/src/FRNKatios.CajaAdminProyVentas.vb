@@ -67,9 +67,11 @@ Partial Public Class FRNKatios
             lsConsSC1 = "select * from solicitudes " & _
                                 " where IdSolicitud = '" & Replace(isRef2, "'", "''") & "' for xml auto"
             xDoc = loGSQL.sql_SeleccionRegistros(lsConsSC1, lnFecha, lsError1)
-            ' The request must exist; with no matching row this is Nothing and the next line
-            ' throws.
             loPersResp = xDoc.SelectSingleNode("/RESPUESTA/solicitudes")
+            If loPersResp Is Nothing Then
+                RespuestaXML.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>Solicitud No Existe</DESCRIPCION></RESPUESTA>")
+                Return RespuestaXML
+            End If
             isTDocBen = Trim(loPersResp.Attributes().GetNamedItem("TDoc").InnerText)
             isNDocBen = Trim(loPersResp.Attributes().GetNamedItem("NDoc").InnerText)
             idTotal = CDec(loPersResp.Attributes().GetNamedItem("Valor").InnerText)
@@ -84,6 +86,10 @@ Partial Public Class FRNKatios
             lsNomFnd = isDato1
             xDoc = loGSQL.sql_SeleccionRegistros(lsConsSC1, lnFecha, lsError1)
             loPersResp = xDoc.SelectSingleNode("/RESPUESTA/diario")
+            If loPersResp Is Nothing Then
+                RespuestaXML.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>Diario No Existe</DESCRIPCION></RESPUESTA>")
+                Return RespuestaXML
+            End If
             lsNombre = Trim(loPersResp.Attributes().GetNamedItem("Nombre").InnerText)
             isDato1 = Trim(loPersResp.Attributes().GetNamedItem("Dato1").InnerText)
             isDato2 = Trim(loPersResp.Attributes().GetNamedItem("Dato2").InnerText)

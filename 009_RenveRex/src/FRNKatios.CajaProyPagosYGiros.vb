@@ -51,6 +51,10 @@ Partial Public Class FRNKatios
 				' The 0022 email reads NDoc, Valor and Plazo from this node again later, so this
 				' lookup must stay ahead of the mail step.
 				oNodo = loResp1.SelectSingleNode("/RESPUESTA/solicitudes")
+				If oNodo Is Nothing Then
+					isRetorno.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>Solicitud No Existe</DESCRIPCION></RESPUESTA>")
+					Return isRetorno
+				End If
 				isTDocBen = Trim(oNodo.Attributes("TDoc").InnerText)
 				isNDocBen = Trim(oNodo.Attributes("NDoc").InnerText)
 				idTotal = CDec(oNodo.Attributes("Valor").InnerText)
@@ -63,6 +67,10 @@ Partial Public Class FRNKatios
 				lsFondo = isDato1
 				loResp1 = lo1.sql_SeleccionRegistros(lscriterio, lRegistros, errMsg)
 				oNodo = loResp1.SelectSingleNode("/RESPUESTA/diario")
+				If oNodo Is Nothing Then
+					isRetorno.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>Diario No Existe</DESCRIPCION></RESPUESTA>")
+					Return isRetorno
+				End If
 				sNombre = Trim(oNodo.Attributes("Nombre").InnerText)
 				isDato1 = Trim(oNodo.Attributes("Dato1").InnerText)
 				isDato2 = Trim(oNodo.Attributes("Dato2").InnerText)

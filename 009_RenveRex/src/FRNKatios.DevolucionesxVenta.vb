@@ -249,6 +249,10 @@ Partial Public Class FRNKatios
                 sNombre = isDato1
                 irespuesta = oGSQL.sql_SeleccionRegistros(sSQL, RecordsAffected, ls_msgerr)
                 oXMParams = irespuesta.SelectSingleNode("/RESPUESTA/diario")
+                If oXMParams Is Nothing Then
+                    pResultado.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>Diario No Existe</DESCRIPCION></RESPUESTA>")
+                    Return pResultado
+                End If
                 sCorreo = Trim(oXMParams.Attributes("Nombre").InnerText)
                 isDato1 = Trim(oXMParams.Attributes("Dato1").InnerText)
                 isDato2 = Trim(oXMParams.Attributes("Dato2").InnerText)
