@@ -35,7 +35,7 @@ Partial Public Class FRNKatios
         ' when its value is "0".
         If xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText = "0" Then
             Dim idProyecto As String
-            If Not (ioProyecto.EstadoGeneral Is Nothing And ioProyecto.EstadoGeneral <> String.Empty) Then
+            If String.IsNullOrEmpty(ioProyecto.EstadoGeneral) Then
                 ioProyecto.EstadoGeneral = "PROCESO"
             End If
             ' The cast must match isIdProceso; a project of another type throws
@@ -555,7 +555,6 @@ Partial Public Class FRNKatios
                         oProceso.Estado = "TERMINADO"
                         updateProceso(oProceso)
                     End If
-                    cambiarEstadoProyectos("PROYCOMPRA", sIdDiario, "OKPRO")
 
                     xDoc.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>TODO EL DETALLE DEL PROYECTO SE HA EJECUTADO EXITOSAMENTE</DESCRIPCION></RESPUESTA>")
                     Return xDoc
