@@ -204,25 +204,17 @@ Partial Public Class FRNKatios
                         End If
 
                     Catch ex As Exception
-                        ' A failed row rolls back and closes the connection. The loop then goes on
-                        ' with the next row, and the exception message is not kept.
-                        If Not oCmd.Transaction Is Nothing Then
-                            oCmd.Transaction.Rollback()
-                        End If
-                        If oCmd.Connection.State = ConnectionState.Open Then
-                            oCmd.Connection.Close()
-                        End If
+                        ' A failed row rolls back and closes the connection. The exception is then
+                        ' passed on, which ends the batch.
+                        deshacerTransaccion(oCmd)
+                        Throw
                     End Try
                 End With
             Next
 
             If iPosicion <> 0 Then
-                If Not oCmd.Transaction Is Nothing Then
-                    oCmd.Transaction.Rollback()
-                End If
-                If oCmd.Connection.State = ConnectionState.Open Then
-                    oCmd.Connection.Close()
-                End If
+                deshacerTransaccion(oCmd)
+                Return oDocResultadoPF
             Else
                 Dim oDocEstados As New XmlDocument
                 ' estados
@@ -231,6 +223,7 @@ Partial Public Class FRNKatios
                     iOProyecto.EstadoA = oDocEstados.SelectSingleNode("/RESPUESTA/TProcesos/@SubEstado").InnerText
                 Else
                     oDocP.LoadXml("<RESPUESTA><ERROR>1004</ERROR><DESCRIPCION>Error en Cambiar estado de la venta</DESCRIPCION></RESPUESTA>")
+                    deshacerTransaccion(oCmd)
                     Return oDocP
                 End If
                 If Not oDocEstados.SelectSingleNode("/RESPUESTA/TProcesos/@Estado") Is Nothing Then
@@ -246,6 +239,7 @@ Partial Public Class FRNKatios
                     iOProyecto.EstadoP = oDocConfigEs.SelectSingleNode("RESPUESTA/PRO/ESTADO/SUBESTADO[@SubEstadoOri='" & iOProyecto.EstadoA & "']/DESTINO[@Accion='PRVT']").Attributes.GetNamedItem("EstDestino").Value
                 Else
                     oDocP.LoadXml("<RESPUESTA><ERROR>1004</ERROR><DESCRIPCION>Error en Cambiar estado de la venta</DESCRIPCION></RESPUESTA>")
+                    deshacerTransaccion(oCmd)
                     Return oDocP
                 End If
 
@@ -275,12 +269,22 @@ Partial Public Class FRNKatios
 
             oDocF.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>EXITOSO</DESCRIPCION></RESPUESTA>")
         Catch ex As Exception
+            deshacerTransaccion(oCmd)
             oDocF.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
         End Try
 
         Return oDocF
 
     End Function
+
+    Private Sub deshacerTransaccion(ByVal oCmd As SqlCommand)
+        If Not oCmd Is Nothing AndAlso Not oCmd.Transaction Is Nothing Then
+            oCmd.Transaction.Rollback()
+        End If
+        If Not oCmd Is Nothing AndAlso oCmd.Connection.State = ConnectionState.Open Then
+            oCmd.Connection.Close()
+        End If
+    End Sub
 
     ''' <summary>
     ''' Finds the DESTINO for the given state, substate and action. Origin values are trimmed, the
