@@ -22,11 +22,11 @@ Partial Public Class FRNKatios
             ' getParametros returns String.Empty when anything inside it throws, so a blank result
             ' counts as a failed payment without calling the payment service.
             If Not sParametrosXML.Trim.Equals(String.Empty) Then
-                resPago = 0
+                resPago = 1
                 xmlResultadosProcesamiento = procesarPagoTRXWeb(oProceso.TDoc, oProceso.NDoc, xmlDataProceso.SelectSingleNode("//URLS").InnerText.Trim, oPrestamo.TraerPlanXML(False).OuterXml, sParametrosXML, serror, xmlDataProceso.SelectSingleNode("//MVENTA").InnerText.Trim, xmlDataProceso.SelectSingleNode("//IUEMP").InnerText.Trim, xmlDataProceso.SelectSingleNode("//TDOCEMP").InnerText.Trim, oProyPago.IdCuenta, sIdDiarioPapa)
 
                 ' Only a numeric ERROR node can change resPago. A missing result, a missing ERROR
-                ' or a non-numeric ERROR leaves 0, which is treated as success.
+                ' or a non-numeric ERROR leaves 1, which is treated as failure.
                 If Not xmlResultadosProcesamiento Is Nothing AndAlso xmlResultadosProcesamiento.SelectSingleNode("//ERROR") IsNot Nothing AndAlso IsNumeric(xmlResultadosProcesamiento.SelectSingleNode("//ERROR").InnerText) Then
                     resPago = xmlResultadosProcesamiento.SelectSingleNode("//ERROR").InnerText
                 End If
@@ -91,7 +91,7 @@ Partial Public Class FRNKatios
             sParametrosXML = sParametrosXML & "<ATRIBUTO ID='TIPOPAGO'>" & sTipoPago & "</ATRIBUTO>"
             sParametrosXML = sParametrosXML & "<ATRIBUTO ID='ABC'>0</ATRIBUTO>"
             sParametrosXML = sParametrosXML & "<ATRIBUTO ID='AEX'>0</ATRIBUTO>"
-            sParametrosXML = sParametrosXML & "<ATRIBUTO ID='REF'>" & oProyPagoDetalle.Referencia & "</ATRIBUTO>"
+            sParametrosXML = sParametrosXML & "<ATRIBUTO ID='REF'>" & System.Security.SecurityElement.Escape(oProyPagoDetalle.Referencia) & "</ATRIBUTO>"
 
 
             '### agregar Campo Aplica mora
@@ -113,7 +113,7 @@ Partial Public Class FRNKatios
             sParametrosXML = sParametrosXML & "<ATRIBUTO ID=""FLAGS"">" & sflagsdefecto & "</ATRIBUTO>"
 
             sParametrosXML = sParametrosXML & "<Pagos>"
-            sParametrosXML = sParametrosXML & "<Pago Cuenta='" & oProyPago.IdCuenta & "' Valor='" & oProyPagoDetalle.ValorPago & "' Memo='" & oProyPagoDetalle.Memo & "' "
+            sParametrosXML = sParametrosXML & "<Pago Cuenta='" & oProyPago.IdCuenta & "' Valor='" & oProyPagoDetalle.ValorPago & "' Memo='" & System.Security.SecurityElement.Escape(oProyPagoDetalle.Memo) & "' "
             ' The Accion attribute is added only when gsIdKatios is ORG, ignoring case.
             If gsIdKatios.ToUpper.Equals("ORG") Then sParametrosXML = sParametrosXML & "Accion = '@CRecaudo' "
             sParametrosXML = sParametrosXML & "/> "
@@ -255,6 +255,7 @@ Partial Public Class FRNKatios
                 Return Nothing
             End If
 
+            Try
             iContador = 1
             xResultadoPRSTMS = New XmlDocument
             oProyCustodioDetalle = New ProYCustodioDetalle
@@ -328,6 +329,11 @@ Partial Public Class FRNKatios
                 If SQLconn.Connection.State = ConnectionState.Open Then SQLconn.Connection.Close()
                 xError.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & iContador & "</DESCRIPCION></RESPUESTA>")
             End If
+            Catch ex As Exception
+                If Not SQLconn.Transaction Is Nothing Then SQLconn.Transaction.Rollback()
+                If SQLconn.Connection.State = ConnectionState.Open Then SQLconn.Connection.Close()
+                Throw
+            End Try
             'Actualizar Avances
             If Not oProceso Is Nothing Then
                 iProcesados = iProcesados + 1
