@@ -468,7 +468,7 @@ Partial Public Class FRNKatios
         xSALDOSCORTE = "<SALDOSCORTE"
         ' Apostrophes are removed because attributes are single-quoted. No other value is
         ' escaped, and numbers print in the current culture.
-        xSALDOSCORTE = xSALDOSCORTE & " Libranza='" & oPrestamo.Descripcion.TrimEnd.Replace("'", "") & "'"
+        xSALDOSCORTE = xSALDOSCORTE & " Libranza='" & oPrestamo.Descripcion.TrimEnd.Replace("'", "").Replace("&", "&amp;").Replace("<", "&lt;") & "'"
         xSALDOSCORTE = xSALDOSCORTE & " Documento='" & oPrestamo.NDoc & "'"
         If CapitalDiferido - CapitalMoraMes > 0 Then
             xSALDOSCORTE = xSALDOSCORTE & " SaldoCapital='" & CapitalDiferido - CDbl(CapitalMoraMes) & "'"

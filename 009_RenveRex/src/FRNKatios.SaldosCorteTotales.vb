@@ -1304,7 +1304,7 @@ Partial Public Class FRNKatios
         ' Values are concatenated straight into attribute text, and only Libranza has
         ' apostrophes removed. Numbers are converted with the current culture.
         SaldosCorte = "<SALDOSCORTE"
-        SaldosCorte = SaldosCorte & " Libranza='" & oPrestamo.Descripcion.TrimEnd().Replace("'", "") & "'"
+        SaldosCorte = SaldosCorte & " Libranza='" & oPrestamo.Descripcion.TrimEnd().Replace("'", "").Replace("&", "&amp;").Replace("<", "&lt;") & "'"
         SaldosCorte = SaldosCorte & " OtrosConceptos='" & dOtrosConceps & "'"
         SaldosCorte = SaldosCorte & " Documento='" & oPrestamo.NDoc & "'"
 

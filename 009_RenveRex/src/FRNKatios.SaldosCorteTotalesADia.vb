@@ -110,7 +110,7 @@ Partial Public Class FRNKatios
         sSaldosCorte = "<SALDOSCORTE"
 
         ' Apostrophes are stripped because every attribute is delimited by single quotes.
-        sSaldosCorte &= " Libranza='" + oPrestamo.Descripcion.TrimEnd.Replace("'", "") + "'"
+        sSaldosCorte &= " Libranza='" + oPrestamo.Descripcion.TrimEnd.Replace("'", "").Replace("&", "&amp;").Replace("<", "&lt;") + "'"
 
         sSaldosCorte &= " OtrosConceptos='" & 0 & "'"
 

@@ -903,7 +903,7 @@ Partial Public Class FRNKatios
         s = "<SALDOSCORTE"
 
         ' Apostrophes are removed because every attribute here is delimited by single quotes.
-        s &= " Libranza='" & oPrestamo.Descripcion.TrimEnd.Replace("'", "") & "'"
+        s &= " Libranza='" & oPrestamo.Descripcion.TrimEnd.Replace("'", "").Replace("&", "&amp;").Replace("<", "&lt;") & "'"
         ' Numbers are concatenated with current-culture formatting. Some values here are not
         ' rounded.
         s &= " OtrosConceptos='" & dblValorDevolucionAval & "'"
