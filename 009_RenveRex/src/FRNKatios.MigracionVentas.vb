@@ -574,7 +574,7 @@ Partial Public Class FRNKatios
                     Dim oPath As String = System.Configuration.ConfigurationManager.AppSettings("pathBase").ToString()
 
                     loParametro.LoadXml("<DATOS><PROYECTO>" & oProyVenta.Proyecto & "</PROYECTO><TIPO1>1</TIPO1></DATOS>")
-                    Dim lcRuta As String = oPath & "/Docs/PlantillaDC/MigracionVenta_" & Format(Now, "yyyyMMddhhmmsss")
+                    Dim lcRuta As String = oPath & "/Docs/PlantillaDC/MigracionVenta_" & Format(Now, "yyyyMMddHHmmsss")
                     ' The project validation is written to a timestamped file under
                     ' Docs/PlantillaDC, and the CSV path is stored on the process record.
                     Me.ejecutarStoredGen("SP_GETVALIDACIONPROYECTO", loParametro, lcRuta, oProceso, 0)

@@ -547,7 +547,7 @@ Partial Public Class FRNKatios
                         xDocVal.LoadXml("<DATOS><PROYECTO>" & iOProyecto.Proyecto & "</PROYECTO>" &
                                         "<TIPO1>4</TIPO1></DATOS>")
 
-                        Dim sPathOut As String = sBase & "/Docs/PlantillaDC/MigracionPagoF_" & Format(Now, "yyyyMMddhhmmsss")
+                        Dim sPathOut As String = sBase & "/Docs/PlantillaDC/MigracionPagoF_" & Format(Now, "yyyyMMddHHmmsss")
 
                         ejecutarStoredGen("SP_GETVALIDACIONPROYECTO", xDocVal, sPathOut, oProceso, 0)
                         ' The process record points to the output path with ".csv" appended.

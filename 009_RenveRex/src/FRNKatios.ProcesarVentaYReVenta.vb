@@ -398,7 +398,7 @@ Partial Public Class FRNKatios
                     Dim pathBase As String = ConfigurationManager.AppSettings("pathBase").ToString
                     iDocRetornar2.LoadXml("<DATOS><PROYECTO>" & ioProyectoVenta.Proyecto & "</PROYECTO><TIPO1>2</TIPO1></DATOS>")
 
-                    Dim Directorio As String = pathBase & "/Docs/PlantillaDC/" & "MigracionVenta_" & Format(Now, "yyyyMMddhhmmsss")
+                    Dim Directorio As String = pathBase & "/Docs/PlantillaDC/" & "MigracionVenta_" & Format(Now, "yyyyMMddHHmmsss")
 
                     ejecutarStoredGen("SP_GETVALIDACIONPROYECTO", iDocRetornar2, Directorio, oProceso, 0)
                     oProceso.Archivo = Directorio & ".csv"

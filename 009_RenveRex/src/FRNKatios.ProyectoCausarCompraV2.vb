@@ -291,6 +291,7 @@ Partial Public Class FRNKatios
                 Return Nothing
             End If
 
+            Try
             resultadoCuota = 1
             resultadoPRSTM = New XmlDocument
             oProyectoCompraDetalle = New ProyCompraDetalle
@@ -364,6 +365,11 @@ Partial Public Class FRNKatios
                 If loCmd.Connection.State = ConnectionState.Open Then loCmd.Connection.Close()
                 soloCalVal.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & resultadoCuota & "</DESCRIPCION></RESPUESTA>")
             End If
+            Catch ex As Exception
+                If loCmd.Transaction IsNot Nothing AndAlso loCmd.Transaction.Connection IsNot Nothing Then loCmd.Transaction.Rollback()
+                If loCmd.Connection IsNot Nothing AndAlso loCmd.Connection.State = ConnectionState.Open Then loCmd.Connection.Close()
+                Throw
+            End Try
 
             If oProceso IsNot Nothing Then
                 CantidadDetalle = CantidadDetalle + 1
@@ -374,8 +380,8 @@ Partial Public Class FRNKatios
 
         Next
 
-        ' The per-loan loop above has no Try. An exception thrown while building or posting a loan
-        ' leaves procesarCompraV2 at once, and loans committed before it stay committed.
+        ' An exception thrown while building or posting a loan rolls back that loan's transaction
+        ' and leaves procesarCompraV2 at once, and loans committed before it stay committed.
         Try
             'GUARDAR EN EL HISTORIO DE PROCESO VENTA
             If resultadoCuota = 0 Then
@@ -403,7 +409,7 @@ Partial Public Class FRNKatios
                     Dim vpath As String = ConfigurationManager.AppSettings("pathBase").ToString
                     xmlParamProperty.LoadXml("<DATOS><PROYECTO>" & ioProyectoCompra.Proyecto & "</PROYECTO><TIPO1>3</TIPO1></DATOS>")
 
-                    Dim loComp As String = vpath & "/Docs/PlantillaDC/MigracionVenta_" & Format(Now, "yyyyMMddhhmmsss")
+                    Dim loComp As String = vpath & "/Docs/PlantillaDC/MigracionVenta_" & Format(Now, "yyyyMMddHHmmsss")
 
                     ejecutarStoredGen("SP_GETVALIDACIONPROYECTO", xmlParamProperty, loComp, oProceso, 0)
 

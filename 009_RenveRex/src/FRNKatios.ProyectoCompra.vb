@@ -324,7 +324,7 @@ Partial Public Class FRNKatios
 
                         ' Archivo is set to this path plus ".csv" after SP_GETVALIDACIONPROYECTO
                         ' has been run with it.
-                        Dim stpath As String = pathBase + "/Docs/PlantillaDC/" + "MigracionVenta" + "_" + Format(Now(), "yyyyMMddhhmmsss")
+                        Dim stpath As String = pathBase + "/Docs/PlantillaDC/" + "MigracionVenta" + "_" + Format(Now(), "yyyyMMddHHmmsss")
                         ejecutarStoredGen("SP_GETVALIDACIONPROYECTO", oResult, stpath, oProceso, 0)
                         oProceso.Archivo = stpath + ".csv"
 

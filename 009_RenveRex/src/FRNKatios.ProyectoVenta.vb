@@ -362,7 +362,7 @@ siguienteTrx:
                 If Not oProceso Is Nothing Then
                     Dim pathBase = System.Configuration.ConfigurationManager.AppSettings("pathBase").ToString()
                     docXml.LoadXml("<DATOS><PROYECTO>" & ioProyectoVenta.Proyecto & "</PROYECTO><TIPO1>2</TIPO1></DATOS>")
-                    Dim Archivo = pathBase & "/Docs/PlantillaDC/MigracionVenta_" & Format(Now, "yyyyMMddhhmmsss")
+                    Dim Archivo = pathBase & "/Docs/PlantillaDC/MigracionVenta_" & Format(Now, "yyyyMMddHHmmsss")
                     'crear archivo
                     ejecutarStoredGen("SP_GETVALIDACIONPROYECTO", docXml, Archivo, oProceso)
                     oProceso.Archivo = Archivo & ".csv"

@@ -494,7 +494,7 @@ Partial Public Class FRNKatios
                         ' stays.
                         Dim msPath As String = System.Configuration.ConfigurationManager.AppSettings("pathBase").ToString
                         docPath.LoadXml("<DATOS><PROYECTO>" & ioProyectoVenta.Proyecto & "</PROYECTO><TIPO1>2</TIPO1></DATOS>")
-                        msArchivoVenta = msPath & "/Docs/PlantillaDC/MigracionVenta_" & Format(Now, "yyyyMMddhhmmsss")
+                        msArchivoVenta = msPath & "/Docs/PlantillaDC/MigracionVenta_" & Format(Now, "yyyyMMddHHmmsss")
                         ejecutarStoredGen("SP_GETVALIDACIONPROYECTO", docPath, msArchivoVenta, oProceso, 0)
                         ' The process record gets the base file name plus .csv.
                         oProceso.Archivo = msArchivoVenta & ".csv"
