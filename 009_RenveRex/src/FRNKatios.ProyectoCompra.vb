@@ -419,6 +419,7 @@ Partial Public Class FRNKatios
                 rta = New Xml.XmlDocument
                 oComandoProceso = New ProyCompraDetalle
 
+                Try
                 'Se Obtiene el Prestamo para procesar la transaccion.
                 Dim oPres As PRSTSM = get_OPrestamoObj(oCompra.IdPrestamo, "")
                 'Se Obtiene los datos del prestamo
@@ -433,6 +434,15 @@ Partial Public Class FRNKatios
                 End If
                 'Se procesa la compra
                 rta = oPres.procesarCompraPRSTMS(oComandoProceso, ioProyectoCompra, gsConexion, gsUsuarioActual, IPOrigen, idDiario, TrxCX)
+                Catch ex As Exception
+                    If Not TrxCX.Transaction Is Nothing Then
+                        TrxCX.Transaction.Rollback()
+                    End If
+                    If TrxCX.Connection.State = System.Data.ConnectionState.Open Then
+                        TrxCX.Connection.Close()
+                    End If
+                    Throw
+                End Try
 
                 ' A response without an ERROR node is treated as success and committed here.
                 If rta.SelectSingleNode("/RESPUESTA/ERROR") Is Nothing OrElse rta.SelectSingleNode("/RESPUESTA/ERROR").InnerText = "0" Then
@@ -440,10 +450,12 @@ Partial Public Class FRNKatios
                         TrxCX.Transaction.Commit()
                     End If
                 Else
+                    If Not oProceso Is Nothing Then
                     If Not rta.SelectSingleNode("/RESPUESTA/DESCRIPCION") Is Nothing Then
                         oProceso.Estado = "Error procesar Compra" + rta.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText
                     Else
                         oProceso.Estado = "Error procesar Compra"
+                    End If
                     End If
 
                     If Not TrxCX.Transaction Is Nothing Then
@@ -513,11 +525,11 @@ Partial Public Class FRNKatios
     ''' generic 10003 error.
     ''' </summary>
     Public Function procesarCompraFondeador(ByVal xmlTrx As String, ByVal idPrestamo As String, isParametros As String) As Xml.XmlDocument
+        Dim oTrx As SqlCommand = Nothing
         Try
             Dim rta As New Xml.XmlDocument
             Dim xmlParametros As New Xml.XmlDocument
             Dim objGsql As New GSQL(gsConexion)
-            Dim oTrx As SqlCommand
             Dim idTrx As String
             Dim total As Long = 0
             Dim obj As Globales = Globales.GetInstance()
@@ -561,6 +573,14 @@ Partial Public Class FRNKatios
             Return obj.ArmarRtaError("00000", CStr(total) & idTrx)
 
         Catch ex As Exception
+            If Not oTrx Is Nothing Then
+                If Not oTrx.Transaction Is Nothing AndAlso Not oTrx.Transaction.Connection Is Nothing Then
+                    oTrx.Transaction.Rollback()
+                End If
+                If Not oTrx.Connection Is Nothing AndAlso oTrx.Connection.State = System.Data.ConnectionState.Open Then
+                    oTrx.Connection.Close()
+                End If
+            End If
             Dim rtaerror As New Xml.XmlDocument
             rtaerror.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>Error Al procesar</DESCRIPCION></RESPUESTA>")
 
