@@ -12,6 +12,7 @@ Partial Public Class FRNKatios
     Public Function procesarVenta(ByVal ioProyectoVenta As ProyVentas, ByVal sProyectoSerializado As String, Optional ByVal oProceso As ProcesosEA = Nothing) As XmlDocument
         Dim docAcdState As New XmlDocument()
         Dim i As Integer = 1
+        Dim errorVenta As Integer = 0
         Dim EstadoP As String
         Dim EstadoPA As String
         Dim cmd As SqlCommand
@@ -91,6 +92,7 @@ Partial Public Class FRNKatios
 
                 docTRXPPAL.LoadXml(nodoFiltrado.SelectSingleNode("//TrxsPPal").InnerXml)
 
+                Try
                 If docTRXPPAL.SelectSingleNode("//TRX[@TRX='VENTA']") Is Nothing Then
                     Throw New Exception("Error: No existe transaccion principal configurada en TrxsPPal")
                 End If
@@ -125,6 +127,15 @@ Partial Public Class FRNKatios
                 If docTrx.SelectSingleNode("//TRANSACCION/@Ctivo") Is Nothing Then
                     Throw New Exception("Error al crear la transaccion")
                 End If
+                Catch
+                    If Not cmd.Transaction Is Nothing Then
+                        cmd.Transaction.Rollback()
+                    End If
+                    If cmd.Connection.State = ConnectionState.Open Then
+                        cmd.Connection.Close()
+                    End If
+                    Throw
+                End Try
 
 
                 Dim keyTrx As String = docTrx.SelectSingleNode("//TRANSACCION/@IdDiario").InnerText
@@ -289,6 +300,7 @@ Partial Public Class FRNKatios
                             docMVNC.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & i & "</DESCRIPCION></RESPUESTA>")
                         End If
                     Else
+                        i = 1
                         If Not cmd.Transaction Is Nothing Then
                             cmd.Transaction.Rollback()
                         End If
@@ -320,10 +332,11 @@ Partial Public Class FRNKatios
             End If
 
 siguienteTrx:
+            If i <> 0 AndAlso Not cmd Is Nothing Then errorVenta = i
         Next
 
         Try
-            If i = 0 Then
+            If i = 0 AndAlso errorVenta = 0 Then
 
                 Dim docTprocesos As New XmlDocument
 
