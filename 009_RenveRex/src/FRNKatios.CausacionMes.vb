@@ -204,7 +204,7 @@ Partial Public Class FRNKatios
                 If Not sTrx.Transaction Is Nothing Then sTrx.Transaction.Rollback()
                 If sTrx.Connection.State = ConnectionState.Open Then sTrx.Connection.Close()
             End If
-            resp2.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+            resp2.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
 
         End Try
         Return resp2
