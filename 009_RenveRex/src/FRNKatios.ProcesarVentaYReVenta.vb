@@ -232,7 +232,7 @@ Partial Public Class FRNKatios
                 If Not iDocRet.SelectSingleNode("/RESPUESTA/ERROR") Is Nothing Then
                     If CDbl(iDocRet.SelectSingleNode("/RESPUESTA/ERROR").InnerText) = 0 Then
 
-                        iDocRetcontables = instPRSTMSV2.calcularContabilidad(ioProyectoVenta.FCompra, instPRSTMSV2.TDoc.Trim & "-" & instPRSTMSV2.NDoc.Trim, "Proceso de  Venta No." & ioProyectoVenta.Ctivo, iDocRet2A, ioProyectoVenta.ValorNegociado, instPRSTMSV2.IdPrestamo, "", "6002", Nothing, gsConexion, CDbl(idTransaccionVenta))
+                        iDocRetcontables = instPRSTMSV2.calcularContabilidad(ioProyectoVenta.FCompra, instPRSTMSV2.TDoc.Trim & "-" & instPRSTMSV2.NDoc.Trim, "Proceso de  Venta No." & ioProyectoVenta.Ctivo, iDocRet2A, oPrestamoVenta.VNegociadoV, instPRSTMSV2.IdPrestamo, "", "6002", Nothing, gsConexion, CDbl(idTransaccionVenta))
 
                         ' Going through CDec first lets a decimal-formatted error code such as
                         ' "0.00" be read as 0.

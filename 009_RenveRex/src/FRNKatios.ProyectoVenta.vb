@@ -241,7 +241,7 @@ Partial Public Class FRNKatios
                         docMVNC = oPrestamo.calcularContabilidad(ioProyectoVenta.FCompra,
                                                                 oPrestamo.TDoc.Trim & "-" & oPrestamo.NDoc.Trim,
                                                             "Proceso de  Venta No." & CType(ioProyectoVenta, Proyecto).Ctivo,
-                                                            docRprductos, ioProyectoVenta.ValorNegociado,
+                                                            docRprductos, oProyectoVentaDetalle.VNegociadoV,
                                                            oPrestamo.IdPrestamo, "", "6002", Nothing, gsConexion, keyTrx)
                         i = Convert.ToInt32(CDec(docMVNC.SelectSingleNode("RESPUESTA/ERROR").InnerText))
 

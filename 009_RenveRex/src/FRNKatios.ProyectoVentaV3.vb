@@ -332,7 +332,7 @@ Partial Public Class FRNKatios
                                 If Not InfoActualizacion Is Nothing AndAlso Not InfoActualizacion.DocumentElement Is Nothing AndAlso Not InfoActualizacion.DocumentElement.Attributes Is Nothing AndAlso Not InfoActualizacion.DocumentElement.Attributes.GetNamedItem("IDTRX") Is Nothing AndAlso Not InfoActualizacion.DocumentElement.Attributes.GetNamedItem("IDTRX").Value.Trim.Equals(String.Empty) Then
                                     sIdTrx = InfoActualizacion.DocumentElement.Attributes.GetNamedItem("IDTRX").Value.Trim
                                 End If
-                                oXcalContable = oPrestamo.calcularContabilidad(ioProyectoVenta.FCompra, oPrestamo.TDoc.Trim & "-" & oPrestamo.NDoc.Trim, "Proceso de  Venta No." & ioProyectoVenta.Ctivo, InfoActualizacion, ioProyectoVenta.ValorNegociado, oPrestamo.IdPrestamo, String.Empty, sIdTrx, Nothing, gsConexion, msNumTran)
+                                oXcalContable = oPrestamo.calcularContabilidad(ioProyectoVenta.FCompra, oPrestamo.TDoc.Trim & "-" & oPrestamo.NDoc.Trim, "Proceso de  Venta No." & ioProyectoVenta.Ctivo, InfoActualizacion, cVenta.VNegociadoV, oPrestamo.IdPrestamo, String.Empty, sIdTrx, Nothing, gsConexion, msNumTran)
                                 ' The code is parsed as a decimal first, so text such as "0.00"
                                 ' counts as success. Non-numeric text throws into the outer catch.
                                 iLinea = System.Convert.ToInt32(CDec(oXcalContable.SelectSingleNode("RESPUESTA/ERROR").InnerText))
@@ -459,10 +459,9 @@ Partial Public Class FRNKatios
             Catch ex As Exception
                 'Limpiar Proceso
                 If Not oProceso Is Nothing Then
-                    ' The counter also advances at the top of the loop, so a failed detail moves
-                    ' progress two steps. With 4 details, a failure on the first reports 50 here,
-                    ' and the second detail also starts at 50.
-                    iEstado += 1
+                    ' The counter already advanced at the top of the loop, so a failed detail
+                    ' moves progress one step. With 4 details, a failure on the first reports 25
+                    ' here, and the second detail also starts at 25.
                     iAvance = (iEstado / iCuantos) * 100
                     oProceso.Avance = iAvance
                     updateProceso(oProceso)
