@@ -27,9 +27,9 @@ Partial Public Class FRNKatios
             Return Nothing
         End If
 
-        oProyecto = serializarProyecto(isProyecto, isIdProceso)
         xtemp = New XmlDocument
         Try
+            oProyecto = serializarProyecto(isProyecto, isIdProceso)
             xDefiniciones = New XmlDocument
             Dim sProyecto As String
 
@@ -84,7 +84,7 @@ Partial Public Class FRNKatios
                                         ' sale is refused with 10001 and nothing is registered.
                                         If xtemp.DocumentElement.SelectSingleNode("TRX[@TRX='REVENTA' and @TIPO='" & oPresta.IdEstado.TrimEnd().ToUpper & "']") IsNot Nothing Then
                                             ' lleva cuenta de terceros
-                                            oNodoTrx = xtemp.DocumentElement.SelectSingleNode("TRX[@TRX='REVENTA' and @TIPO='" & oPresta.IdEstado.TrimEnd() & "']")
+                                            oNodoTrx = xtemp.DocumentElement.SelectSingleNode("TRX[@TRX='REVENTA' and @TIPO='" & oPresta.IdEstado.TrimEnd().ToUpper & "']")
                                             xRtaTotales = oPresta.registrarCuotasVendidas(oProyVentas, xDefiniciones, gsConexion, oNodoTrx)
                                         Else
                                             ErrCode = 10001
@@ -92,7 +92,7 @@ Partial Public Class FRNKatios
                                         End If
                                     Else ' como estaba antes
                                         If xtemp.DocumentElement.SelectSingleNode("TRX[@TRX='VENTA' and @TIPO='" & oPresta.IdEstado.TrimEnd().ToUpper & "']") IsNot Nothing Then
-                                            oNodoTrx = xtemp.DocumentElement.SelectSingleNode("TRX[@TRX='VENTA' and @TIPO='" & oPresta.IdEstado.TrimEnd() & "']")
+                                            oNodoTrx = xtemp.DocumentElement.SelectSingleNode("TRX[@TRX='VENTA' and @TIPO='" & oPresta.IdEstado.TrimEnd().ToUpper & "']")
                                             xRtaTotales = oPresta.registrarCuotasVendidas(oProyVentas, xDefiniciones, gsConexion, oNodoTrx)
                                         Else
                                             ErrCode = 10001
@@ -108,7 +108,7 @@ Partial Public Class FRNKatios
                                         ErrStr = "Configuración sin aplican en XML Producto"
                                     Else ' como estaba antes
                                         If xtemp.DocumentElement.SelectSingleNode("TRX[@TRX='VENTA' and @TIPO='" & oPresta.IdEstado.TrimEnd().ToUpper & "']") IsNot Nothing Then
-                                            oNodoTrx = xtemp.DocumentElement.SelectSingleNode("TRX[@TRX='VENTA' and @TIPO='" & oPresta.IdEstado.TrimEnd() & "']")
+                                            oNodoTrx = xtemp.DocumentElement.SelectSingleNode("TRX[@TRX='VENTA' and @TIPO='" & oPresta.IdEstado.TrimEnd().ToUpper & "']")
                                             xRtaTotales = oPresta.registrarCuotasVendidas(oProyVentas, xDefiniciones, gsConexion, oNodoTrx)
                                         Else
                                             ErrCode = 10001
@@ -121,7 +121,7 @@ Partial Public Class FRNKatios
                                         ErrStr = "Configuración sin aplican en XML Producto"
                                     Else ' como estaba antes
                                         If xtemp.DocumentElement.SelectSingleNode("TRX[@TRX='VENTA' and @TIPO='" & oPresta.IdEstado.TrimEnd().ToUpper & "']") IsNot Nothing Then
-                                            oNodoTrx = xtemp.DocumentElement.SelectSingleNode("TRX[@TRX='VENTA' and @TIPO='" & oPresta.IdEstado.TrimEnd() & "']")
+                                            oNodoTrx = xtemp.DocumentElement.SelectSingleNode("TRX[@TRX='VENTA' and @TIPO='" & oPresta.IdEstado.TrimEnd().ToUpper & "']")
                                             xRtaTotales = oPresta.registrarCuotasVendidas(oProyVentas, xDefiniciones, gsConexion, oNodoTrx)
                                         Else
                                             ErrCode = 10001
@@ -259,9 +259,9 @@ Partial Public Class FRNKatios
                 End Using
             End Using
         Catch ex As Exception
-            ' A failed query yields "", the same as "no later payment", so the date check lets
-            ' that detail through.
-            rta = ""
+            ' A failed query is passed on to the caller, so the date check does not let that
+            ' detail through.
+            Throw
         End Try
 
         Return rta
@@ -295,9 +295,9 @@ Partial Public Class FRNKatios
             Next
 
             If existe Then
-                ' rta and idPrestamos are inserted as raw text. A Memo containing "<" or "&" makes
-                ' LoadXml throw, and the catch answers with ERROR -1.
-                xRta.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & rta & "</DESCRIPCION><CR>" & idPrestamos & "</CR></RESPUESTA>")
+                ' rta and idPrestamos are escaped before they are inserted, so a Memo containing
+                ' "<" or "&" is kept as text.
+                xRta.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(rta) & "</DESCRIPCION><CR>" & System.Security.SecurityElement.Escape(idPrestamos) & "</CR></RESPUESTA>")
             Else
                 xRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
             End If
@@ -437,10 +437,9 @@ Partial Public Class FRNKatios
                 oAjuste.Proyecto = oProyAjuste.Proyecto
                 oAjuste.IdPrestamo = cr.Attributes("IDPRESTAMO").Value
                 oAjuste.IdDiarioTRX = cr.Attributes("IDDIARIO").Value
-                ' The Boolean result is not checked. A row that fails to convert (for example, a
-                ' non-numeric IDPRESTAMO for the Decimal column) is only traced and left out, and
-                ' the other rows are still written.
-                cargarBulKCopyDetalleProyectoDR(oAjuste, dt)
+                ' A row that fails to convert (for example, a non-numeric IDPRESTAMO for the
+                ' Decimal column) stops the batch, so no row is written and ERROR 1000 is returned.
+                If Not cargarBulKCopyDetalleProyectoDR(oAjuste, dt) Then Throw New Exception("Error al agregar IdPrestamo = " & oAjuste.IdPrestamo)
             Next
 
 
@@ -463,13 +462,14 @@ Partial Public Class FRNKatios
             ' the result is still ERROR 0.
             oDestinationConnection.WriteToServer(dt)
 
-            oDestinationConnection.Close()
             xResult.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION></DESCRIPCION></RESPUESTA>")
 
         Catch ex As Exception
             ' ex.Message goes into the XML unescaped. A message containing "<" or "&" makes
             ' LoadXml throw to the caller.
             xResult.LoadXml("<RESPUESTA><ERROR>1000</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+        Finally
+            oDestinationConnection.Close()
         End Try
         Return xResult
     End Function

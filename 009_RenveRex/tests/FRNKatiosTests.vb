@@ -166,4 +166,19 @@ Public Class FRNKatiosTests
         Assert.Equal(1.5D, Decimal.Parse(sMora, Globalization.CultureInfo.InvariantCulture))
     End Sub
 
+    ' On the demo company: a payment dated before the loan's last payment is refused with its own
+    ' message, also when the detail's memo holds an ampersand.
+    <Fact>
+    Public Sub ValidarFechasAnterioresAlPago_RechazaElDetalleConAmpersandEnElMemo()
+        Dim oKatios As New FRNKatios("DEMO")
+        Dim oGSQL As New GSQL(oKatios.getEmpresaBDat())
+        Dim sId As String = (DateTime.Now.Ticks Mod 900000000L + 100000000L).ToString()
+        oGSQL.SQL_EjecutaSentencia("INSERT INTO Prestamos (IdKatios, IdPrestamo, FechaUltimoPago) VALUES ('DEMO', " & sId & ", '2024-02-01')")
+        Dim xRta As XmlDocument = oKatios.validarFechasAnterioresAlPago("<ProyPagos><ProyPagosDetalle IdPrestamo=""" & sId & """ FPago=""2024-01-15T00:00:00"" Memo=""Nomina &amp; prima"" StatusDetalle=""0""/></ProyPagos>")
+        oGSQL.SQL_EjecutaSentencia("DELETE FROM Prestamos WHERE IdKatios='DEMO' AND IdPrestamo=" & sId)
+        Assert.Equal("1", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Assert.Contains("Nomina & prima", xRta.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText)
+        Assert.Equal(sId & ",", xRta.SelectSingleNode("/RESPUESTA/CR").InnerText)
+    End Sub
+
 End Class
