@@ -474,11 +474,15 @@ Partial Public Class FRNKatios
                         End If
                     Else
                         ' A template without IDTRX, or no template for this TIPO and METODO, sets
-                        ' error 10003 but does not stop the loop over the remaining Cuotas.
-                        xRespuesta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>DOC sin referenciar</DESCRIPCION></RESPUESTA>")
+                        ' error 10003 and stops the loop, keeping the transactions already posted.
+                        xRespuesta.SelectSingleNode("/RESPUESTA/ERROR").InnerText = "10003"
+                        xRespuesta.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText = "DOC sin referenciar"
+                        Return xRespuesta
                     End If
                 Else
-                    xRespuesta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>No existe pagos propios configurados</DESCRIPCION></RESPUESTA>")
+                    xRespuesta.SelectSingleNode("/RESPUESTA/ERROR").InnerText = "10003"
+                    xRespuesta.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText = "No existe pagos propios configurados"
+                    Return xRespuesta
                 End If
             End If
         Next
