@@ -246,7 +246,7 @@ Partial Public Class FRNKatios
         Dim oSQLE As New GSQL(gsConexion)
         Dim msCmd As String
         Dim sReturn As String = ""
-        msCmd = "select TDOC from PERSONAS WITH(NOLOCK) WHERE NDoc='" & Replace(isIdUsuario, "'", "''") & "'"
+        msCmd = "select TDOC from PERSONAS WITH(NOLOCK) WHERE NDoc='" & Replace(isIdUsuario, "'", "''") & "' AND IdKatios='" & Replace(isIdKatios, "'", "''") & "'"
         sReturn = oSQLE.sql_SeleccionValor(msCmd, mvNRegs, sReturn)
         Return sReturn
     End Function
@@ -271,13 +271,13 @@ Partial Public Class FRNKatios
         End If
         If iExiste <> 0 Then
             msCmd = "UPDATE ValoresCapturasDinamicas SET Valor='" & Replace(isVAtributo, "'", "''") & "' WHERE    "
-            msCmd = msCmd & "IdKatios='" & Idkatios & "' AND  "
+            msCmd = msCmd & "IdKatios='" & Replace(isIdKatios, "'", "''") & "' AND  "
             msCmd = msCmd & "TDocUsuario='" & Replace(isTDoc, "'", "''") & "' AND  "
             msCmd = msCmd & "NDocUsuario='" & Replace(isNDoc, "'", "''") & "' AND  "
             msCmd = msCmd & "IdCaptura='" & Replace(isNAtributo, "'", "''") & "'  "
         Else
             msCmd = "INSERT INTO ValoresCapturasDinamicas(IdKatios,TDocUsuario,NDocUsuario,IdCaptura,Descripcion,noProducto,Valor) VALUES ("
-            msCmd = msCmd & "'" & Idkatios & "',"
+            msCmd = msCmd & "'" & Replace(isIdKatios, "'", "''") & "',"
             msCmd = msCmd & "'" & Replace(isTDoc, "'", "''") & "',"
             msCmd = msCmd & "'" & Replace(isNDoc, "'", "''") & "',"
             msCmd = msCmd & "'" & Replace(isNAtributo, "'", "''") & "',"
