@@ -92,8 +92,8 @@ Partial Public Class FRNKatios
             xCuota.LoadXml(xCuotaAnterior.OuterXml.ToUpper)
             For Each xConcepto As Xml.XmlNode In xPagoTotal.SelectNodes("/PGTOTAL/CONCEPDESC/CONCEPTO[@DESCONTABLE='1']") 'REQP9164 SICC-EVO-TES-037
                 If Not xConcepto Is Nothing AndAlso Not xConcepto.Attributes("NOMBRE") Is Nothing Then
+                    sConceptoActual = xConcepto.Attributes("NOMBRE").Value.ToUpper
                     If sConceptoActual.ToUpper.Trim <> "SEGURO" Then
-                        sConceptoActual = xConcepto.Attributes("NOMBRE").Value.ToUpper
                         ' The concept must exist as an attribute of CUOTAANTERIOR/CUOTA. If it
                         ' does not, the exception ends the loop, and the concepts already
                         ' processed stay discounted.
