@@ -31,7 +31,7 @@ Partial Public Class FRNKatios
         End If
         ' On failure the result becomes a RESPUESTA element with code 10003, and the error number
         ' and message are joined in DESCRIPCION. Callers tell failure apart by this shape.
-        oXM.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lerr & serr & "</DESCRIPCION></RESPUESTA>")
+        oXM.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lerr & System.Security.SecurityElement.Escape(serr) & "</DESCRIPCION></RESPUESTA>")
         Return oXM
     End Function
 
@@ -60,7 +60,7 @@ Partial Public Class FRNKatios
             Return oXM
         End If
 
-        oXM.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lerr & serr & "</DESCRIPCION></RESPUESTA>")
+        oXM.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lerr & System.Security.SecurityElement.Escape(serr) & "</DESCRIPCION></RESPUESTA>")
         Return oXM
 
     End Function
@@ -97,7 +97,7 @@ Partial Public Class FRNKatios
             Return oXM
         End If
 
-        oXM.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lerr & serr & "</DESCRIPCION></RESPUESTA>")
+        oXM.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lerr & System.Security.SecurityElement.Escape(serr) & "</DESCRIPCION></RESPUESTA>")
         Return oXM
     End Function
 
@@ -116,7 +116,7 @@ Partial Public Class FRNKatios
         If lerr = 0 Then
             Return oXM
         End If
-        oXM.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lerr & serr & "</DESCRIPCION></RESPUESTA>")
+        oXM.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lerr & System.Security.SecurityElement.Escape(serr) & "</DESCRIPCION></RESPUESTA>")
         Return oXM
     End Function
 
@@ -281,12 +281,12 @@ Partial Public Class FRNKatios
                 sSql &= " and Prestamos.FechaCreacion between '" & fCreacionI.Replace("'", "''") & "' and '" & fcreacionf.Replace("'", "''") & "'"
             Else
 
-                If cuotasPI IsNot Nothing Then
-                    sSql &= "and Prestamos.NumeroCuota >=" & LiteralNumerico(fCreacionI)
+                If fCreacionI IsNot Nothing Then
+                    sSql &= " and Prestamos.FechaCreacion >= '" & fCreacionI.Replace("'", "''") & "'"
                 Else
 
-                    If cuotasPF IsNot Nothing Then
-                        sSql &= "and Prestamos.NumeroCuota =<" & LiteralNumerico(fcreacionf)
+                    If fcreacionf IsNot Nothing Then
+                        sSql &= " and Prestamos.FechaCreacion <= '" & fcreacionf.Replace("'", "''") & "'"
                     End If
                 End If
             End If
@@ -355,7 +355,7 @@ Partial Public Class FRNKatios
             Return oXM
 
         End If
-        oXM.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+        oXM.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
         Return oXM
     End Function
 

@@ -181,4 +181,14 @@ Public Class FRNKatiosTests
         Assert.Equal(sId & ",", xRta.SelectSingleNode("/RESPUESTA/CR").InnerText)
     End Sub
 
+    ' On the demo company: the advanced search with only a creation start date finds the loans
+    ' created since then.
+    <Fact>
+    Public Sub GetPrestamosAvanzado_BuscaPorFechaDeCreacionSinFechaFinal()
+        Dim S As String = "SELECCIONE"
+        Dim xRta As XmlDocument = New FRNKatios("DEMO").getPrestamosAvanzado(S, S, S, S, S, S, S, S, S, S, S, S, S, S, "2000-01-01", Nothing, S, S, S, S, S, S & "-" & S, S, S, S, S)
+        Assert.Null(xRta.SelectSingleNode("/RESPUESTA/ERROR"))
+        Assert.NotEmpty(xRta.SelectNodes("/RESPUESTA/Prestamos"))
+    End Sub
+
 End Class
