@@ -74,14 +74,14 @@ Partial Public Class FRNKatios
             sSQL = sSQL + "for xml auto "
 
         Else
-            If IsNumeric(isDescripcion) AndAlso CLng(isDescripcion) < 1000000 Then
+            If IsNumeric(isDescripcion) AndAlso CDbl(isDescripcion) < 1000000 Then
                 sSQL = sSQL + " WHERE PER.IDKATIOS='" & gsIdKatios & "' AND (PER.CTIVO='" & isDescripcion & "' OR PER.SOLICITUD='" & isDescripcion & "') "
             Else
-                If IsNumeric(isDescripcion) AndAlso CLng(isDescripcion) > 999999 Then
+                If IsNumeric(isDescripcion) AndAlso CDbl(isDescripcion) > 999999 Then
                     sSQL = sSQL + " WHERE PER.IDKATIOS='" & gsIdKatios & "' AND (PER.NDOC =  '" & isDescripcion & "' OR PER.CTIVO='" & isDescripcion & "' OR PER.SOLICITUD='" & isDescripcion & "') "
                 Else
                     If isDescripcion.EndsWith("*") Then
-                        sSQL = sSQL + " WHERE PER.IDKATIOS='" & gsIdKatios & "' AND (descripcion like   '%" & isDescripcion & "%' OR  PER.NDOC LIKE  '%" & isDescripcion & "%' OR PER.SOLICITUD='" & isDescripcion & "') "
+                        sSQL = sSQL + " WHERE PER.IDKATIOS='" & gsIdKatios & "' AND (descripcion like   '%" & isDescripcion.TrimEnd("*"c) & "%' OR  PER.NDOC LIKE  '%" & isDescripcion.TrimEnd("*"c) & "%' OR PER.SOLICITUD='" & isDescripcion & "') "
                     Else
                         sSQL = sSQL + " WHERE PER.IDKATIOS='" & gsIdKatios & "' AND (descripcion like   '%" & isDescripcion & "%' OR PER.SOLICITUD='" & isDescripcion & "') "
                     End If
@@ -144,7 +144,7 @@ Partial Public Class FRNKatios
             Return oXML
         Else
             '---------------------------------------------    ERROR   ---------------------------------------
-            oXML.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lRes & sError & "</DESCRIPCION></RESPUESTA>")
+            oXML.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lRes & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
             Return oXML
         End If
 
@@ -182,7 +182,7 @@ Partial Public Class FRNKatios
             Return oXML
         Else
             '---------------------------------------------    ERROR   ---------------------------------------
-            oXML.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lRes & sError & "</DESCRIPCION></RESPUESTA>")
+            oXML.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lRes & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
             Return oXML
         End If
 
