@@ -39,7 +39,7 @@ Partial Public Class FRNKatios
         Else
             ' Error 10003 carries liError followed directly by lsError with no separator. For
             ' example, 208 and "Invalid object" give "208Invalid object".
-            oXML.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & liError & lsError & "</DESCRIPCION></RESPUESTA>")
+            oXML.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & liError & System.Security.SecurityElement.Escape(lsError) & "</DESCRIPCION></RESPUESTA>")
             Return oXML
         End If
     End Function
@@ -244,7 +244,7 @@ Partial Public Class FRNKatios
                 oXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" + liTransaccion + lsRollBack + "</DESCRIPCION></RESPUESTA>")
             End If
         Catch ex As Exception
-
+            oXML.LoadXml("<RESPUESTA><ERROR>10005</ERROR><DESCRIPCION>ERROR EJECUTANDO SENTENCIA</DESCRIPCION></RESPUESTA>")
         End Try
 
         Return oXML
@@ -296,7 +296,7 @@ Partial Public Class FRNKatios
                 oXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" + liTransaccion + lsRollBack + "</DESCRIPCION></RESPUESTA>")
             End If
         Catch ex As Exception
-
+            oXML.LoadXml("<RESPUESTA><ERROR>10005</ERROR><DESCRIPCION>ERROR EJECUTANDO SENTENCIA</DESCRIPCION></RESPUESTA>")
         End Try
 
         Return oXML
