@@ -517,7 +517,7 @@ Partial Public Class FRNKatios
         objParam = Comando.Parameters.Add("@IdKatios", SqlDbType.VarChar) : objParam.Value = Me.Idkatios
         objParam = Comando.Parameters.Add("@NoCuenta", SqlDbType.VarChar) : objParam.Value = isNoCuenta
         objParam = Comando.Parameters.Add("@VTotal", SqlDbType.Decimal) : objParam.Value = isValorTotal
-        objParam = Comando.Parameters.Add("@VDisponible", SqlDbType.VarChar) : objParam.Value = isValorDisponible
+        objParam = Comando.Parameters.Add("@VDisponible", SqlDbType.Decimal) : objParam.Value = isValorDisponible
         '----------------------------------------------------------------------------------------------------
         bok = GestorBD.sql_EjecutarProcedimientoXTransaccion(Comando, lError, sError)
         If lError = 0 Then
