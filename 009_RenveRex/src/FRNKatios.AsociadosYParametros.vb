@@ -465,7 +465,7 @@ Partial Public Class FRNKatios
             arrCreditoPlant = New List(Of String)
             For Each oDc As DataColumn In oDtCredito.Columns
 
-                arrCreditoPlant.Add(CStr(oDrCredito.Item(oDc)))
+                arrCreditoPlant.Add(Convert.ToString(oDrCredito.Item(oDc)))
 
             Next
             procesarRegistro(arrCreditoPlant, ",", Codigo, srutaplanti & "\" & snombrearchivoplanti)
@@ -501,7 +501,7 @@ Partial Public Class FRNKatios
             ArrStringData = New List(Of String)
 
             For Each oDs As DataColumn In oDtSolidario.Columns
-                ArrStringData.Add(CStr(oDrSolidarios.Item(oDs)))
+                ArrStringData.Add(Convert.ToString(oDrSolidarios.Item(oDs)))
             Next
 
             procesarRegistro(ArrStringData, ",", Codigo, srutaplantisol & "\" & snombrearchivoplantiSol)
@@ -597,6 +597,8 @@ Partial Public Class FRNKatios
 
         ''concatenar
         ga_pt_escribirLineaExcelg(arrDatosExcelCredito, arrSolidariosDatos, arrValoresCampAdicionales, srutaplanti & "\" & snombrearchivoplanti)
+        loResp.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+        Return loResp
 
     End Function
 
