@@ -99,9 +99,9 @@ Partial Public Class FRNKatios
                                 listadoCampos = listadoCampos & xatCampo.InnerText.Replace(",", "") & ","
                                 lstFilaError.Add(xatCampo.InnerText)
                             Next
-                            ' TrimEnd removes every trailing comma. Empty values at the end of a
-                            ' row disappear, and that row ends up with fewer columns.
-                            listadoCampos = listadoCampos.TrimEnd(",")
+                            ' Only the last separator is removed, so empty values at the end of a
+                            ' row keep their columns.
+                            If listadoCampos.EndsWith(",") Then listadoCampos = listadoCampos.Substring(0, listadoCampos.Length - 1)
                             lstTodosString.Add(listadoCampos)
                             lstTodos.Add(lstFilaError)
                         End If
@@ -168,17 +168,18 @@ Partial Public Class FRNKatios
             If pError = 0 Then
                 reader = New XmlTextReader(New StringReader(xmlDoc1.OuterXml))
                 Ds.ReadXml(reader)
-                ' With no rows the DataSet may infer no table. In that case no workbook is
-                ' written, yet the reply below still names the file.
-                If Ds.Tables.Count > 0 Then
-                    ' EPPlus writes an Open XML package whatever the extension. Given an existing
-                    ' file, it opens that file rather than replacing it.
-                    Dim excelPackage As ExcelPackage = New ExcelPackage(arc)
+                ' With no rows the DataSet may infer no table. In that case the workbook is
+                ' written with an empty sheet, so the file named in the reply exists.
+                ' EPPlus writes an Open XML package whatever the extension. Given an existing
+                ' file, it opens that file rather than replacing it.
+                Using excelPackage As ExcelPackage = New ExcelPackage(arc)
                     Dim worksheet As ExcelWorksheet = excelPackage.Workbook.Worksheets.Add("Log")
-                    ' True writes the column names as the header row in row 1.
-                    worksheet.Cells("A1").LoadFromDataTable(Ds.Tables(0), True)
+                    If Ds.Tables.Count > 0 Then
+                        ' True writes the column names as the header row in row 1.
+                        worksheet.Cells("A1").LoadFromDataTable(Ds.Tables(0), True)
+                    End If
                     excelPackage.Save()
-                End If
+                End Using
 
                 Dim xmlDoc2 As XmlDocument = New XmlDocument()
                 xmlDoc2.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA>" + sNombre & ".xls" + "</LISTA></RESPUESTA>")
@@ -224,8 +225,12 @@ Partial Public Class FRNKatios
         xParametro.Value = ixTotales.SelectSingleNode("CTIVO").InnerText
 
         ias = ogSql.sql_SeleccionRegistrosXMLExplicit(iCmdTmp, pError, Codigotmo, False)
-        ias.Save(sNombre + ".xml")
         respuesta = New XmlDocument
+        If pError <> 0 Then
+            respuesta.LoadXml("<RESPUESTA><ERROR>" & pError & "</ERROR><LISTA>" & Codigotmo & "</LISTA></RESPUESTA>")
+            Return respuesta
+        End If
+        ias.Save(sNombre + ".xml")
         respuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA>" + sNombre + ".xml</LISTA></RESPUESTA>")
         Return respuesta
     End Function
@@ -443,6 +448,10 @@ Partial Public Class FRNKatios
                     updateProceso(oProceso)
                     Exportar_AjustesPosteriores = GlobalesEA.ArmarRtaError("10003", pCodigoError)
                 End If
+            Else
+                oProceso.Estado = pCodigoError
+                updateProceso(oProceso)
+                Exportar_AjustesPosteriores = GlobalesEA.ArmarRtaError("10003", pCodigoError)
             End If
         Catch ex As Exception
             oProceso.Estado = ex.Message
@@ -549,6 +558,10 @@ Partial Public Class FRNKatios
                     updateProceso(oProceso)
                     Exportar_FaltaPersonas = GlobalesEA.ArmarRtaError("10003", pCodigoError)
                 End If
+            Else
+                oProceso.Estado = pCodigoError
+                updateProceso(oProceso)
+                Exportar_FaltaPersonas = GlobalesEA.ArmarRtaError("10003", pCodigoError)
             End If
         Catch ex As Exception
             oProceso.Estado = ex.Message

@@ -87,9 +87,8 @@ Partial Public Class FRNKatios
                             resultado += oAttribute.InnerText.Replace(",", "") + ","
                             oEstruct.Add(oAttribute.InnerText)
                         Next
-                        ' Because all trailing commas go, values "a", "", "" come out as "a"
-                        ' rather than "a,,".
-                        resultado = resultado.TrimEnd(",")
+                        ' Only the last separator goes, so values "a", "", "" come out as "a,,".
+                        If resultado.EndsWith(",") Then resultado = resultado.Substring(0, resultado.Length - 1)
                         oListCabeceras.Add(resultado)
                         oListString.Add(oEstruct)
                     End If
@@ -170,7 +169,7 @@ Partial Public Class FRNKatios
                             resultado += oAttribute.InnerText.Replace(",", "") + ","
                             oEstruct.Add(oAttribute.InnerText)
                         Next
-                        resultado = resultado.TrimEnd(",")
+                        If resultado.EndsWith(",") Then resultado = resultado.Substring(0, resultado.Length - 1)
                         oListCabeceras.Add(resultado)
                         oListString.Add(oEstruct)
                     End If
@@ -248,7 +247,7 @@ Partial Public Class FRNKatios
                             resultado += oAttribute.InnerText.Replace(",", "") + ","
                             oEstruct.Add(oAttribute.InnerText)
                         Next
-                        resultado = resultado.TrimEnd(",")
+                        If resultado.EndsWith(",") Then resultado = resultado.Substring(0, resultado.Length - 1)
                         oListCabeceras.Add(resultado)
                         oListString.Add(oEstruct)
                     End If
@@ -326,7 +325,7 @@ Partial Public Class FRNKatios
                             resultado += oAttribute.InnerText.Replace(",", "") + ","
                             oEstruct.Add(oAttribute.InnerText)
                         Next
-                        resultado = resultado.TrimEnd(",")
+                        If resultado.EndsWith(",") Then resultado = resultado.Substring(0, resultado.Length - 1)
                         oListCabeceras.Add(resultado)
                         oListString.Add(oEstruct)
                     End If
