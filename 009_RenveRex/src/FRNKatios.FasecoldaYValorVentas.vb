@@ -52,12 +52,11 @@ Partial Public Class FRNKatios
                 docParametros = get_Parametros("2", True, False)
 
                 ' Marca, Modelo and Ciudad descriptions are replaced by their Nivel codes from
-                ' parameter groups 2, 3 and 5. A description containing an apostrophe breaks the
-                ' quoted XPath literal, and the resulting exception ends the whole batch through
-                ' the Catch.
-                Dim valormarca As Boolean = docParametros.SelectSingleNode("/RESPUESTA/TBLParametros[@Descripcion='" & valorNode.SelectSingleNode("Marca").InnerText & "']/@Nivel") IsNot Nothing
+                ' parameter groups 2, 3 and 5. Each description is quoted with LiteralXPath, so
+                ' quote characters in it are matched as text.
+                Dim valormarca As Boolean = docParametros.SelectSingleNode("/RESPUESTA/TBLParametros[@Descripcion=" & LiteralXPath(valorNode.SelectSingleNode("Marca").InnerText) & "]/@Nivel") IsNot Nothing
                 If valormarca Then
-                    valorNode.SelectSingleNode("Marca").InnerText = docParametros.SelectSingleNode("/RESPUESTA/TBLParametros[@Descripcion='" & valorNode.SelectSingleNode("Marca").InnerText & "']/@Nivel").InnerText
+                    valorNode.SelectSingleNode("Marca").InnerText = docParametros.SelectSingleNode("/RESPUESTA/TBLParametros[@Descripcion=" & LiteralXPath(valorNode.SelectSingleNode("Marca").InnerText) & "]/@Nivel").InnerText
                 Else
                     Trace.we7Trace.GetInstance.escribir(1, "Error", "No existe marca " & valorNode.SelectSingleNode("Marca").InnerText & " del modelo: " & valorNode.SelectSingleNode("Modelo").InnerText & ", Ciudad: " & valorNode.SelectSingleNode("Ciudad").InnerText)
                     bExisten = True
@@ -65,10 +64,10 @@ Partial Public Class FRNKatios
                 docParametros = New XmlDocument
                 docParametros = get_Parametros("3", True, False)
 
-                Dim valorModelo As Boolean = docParametros.SelectSingleNode("/RESPUESTA/TBLParametros[@Descripcion='" & valorNode.SelectSingleNode("Modelo").InnerText & "']/@Nivel") IsNot Nothing
+                Dim valorModelo As Boolean = docParametros.SelectSingleNode("/RESPUESTA/TBLParametros[@Descripcion=" & LiteralXPath(valorNode.SelectSingleNode("Modelo").InnerText) & "]/@Nivel") IsNot Nothing
                 If valorModelo Then
 
-                    valorNode.SelectSingleNode("Modelo").InnerText = docParametros.SelectSingleNode("/RESPUESTA/TBLParametros[@Descripcion='" & valorNode.SelectSingleNode("Modelo").InnerText & "']/@Nivel").InnerText
+                    valorNode.SelectSingleNode("Modelo").InnerText = docParametros.SelectSingleNode("/RESPUESTA/TBLParametros[@Descripcion=" & LiteralXPath(valorNode.SelectSingleNode("Modelo").InnerText) & "]/@Nivel").InnerText
                 Else
 
                     ' Marca has already been replaced by its code when it exists, so this message
@@ -80,10 +79,10 @@ Partial Public Class FRNKatios
                 docParametros = New XmlDocument
                 docParametros = get_Parametros("5", True, False)
 
-                Dim valorCiudad As Boolean = docParametros.SelectSingleNode("/RESPUESTA/TBLParametros[@Descripcion='" & valorNode.SelectSingleNode("Ciudad").InnerText & "']/@Nivel") IsNot Nothing
+                Dim valorCiudad As Boolean = docParametros.SelectSingleNode("/RESPUESTA/TBLParametros[@Descripcion=" & LiteralXPath(valorNode.SelectSingleNode("Ciudad").InnerText) & "]/@Nivel") IsNot Nothing
                 If valorCiudad Then
 
-                    valorNode.SelectSingleNode("Ciudad").InnerText = docParametros.SelectSingleNode("/RESPUESTA/TBLParametros[@Descripcion='" & valorNode.SelectSingleNode("Ciudad").InnerText & "']/@Nivel").InnerText
+                    valorNode.SelectSingleNode("Ciudad").InnerText = docParametros.SelectSingleNode("/RESPUESTA/TBLParametros[@Descripcion=" & LiteralXPath(valorNode.SelectSingleNode("Ciudad").InnerText) & "]/@Nivel").InnerText
                 Else
 
                     Trace.we7Trace.GetInstance.escribir(1, "Error", "No existe Ciudad " & valorNode.SelectSingleNode("Ciudad").InnerText & " del Modelo: " & valorNode.SelectSingleNode("Modelo").InnerText & ", Marca: " & valorNode.SelectSingleNode("Marca").InnerText)
@@ -528,7 +527,7 @@ Partial Public Class FRNKatios
             System.IO.File.Delete(sNomp)
         End If
 
-        Dim oWriter As New System.IO.StreamWriter(sNomp)
+        Using oWriter As New System.IO.StreamWriter(sNomp)
 
         Dim oIdocx As New XmlDocument
 
@@ -553,6 +552,7 @@ Partial Public Class FRNKatios
 
 
         Next
+        End Using
     End Function
 
     Public Function Exportar_UpdateValorCompra(ixTotales As XmlDocument, sNombre As String, ByRef oProceso As PrisaDex.ProcesosEA) As XmlDocument
