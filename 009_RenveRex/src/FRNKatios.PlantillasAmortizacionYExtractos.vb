@@ -88,6 +88,7 @@ Partial Public Class FRNKatios
             ' The process is marked PROCESANDO only once the file is open, before any row is
             ' written.
             archivo = New System.IO.StreamWriter(sNombre & ".csv")
+            Try
             oProceso.Estado = "PROCESANDO"
             updateProceso(oProceso)
             filaCSV = "FECHA_GENERACION,PAGARE,FECHA DE VENTA,NO VENTA,FECHA CORTE INFORME,CUOTA CORRIENTE, SALDO CAPITAL,INTERES CAUSADO AL CIERRE"
@@ -154,7 +155,9 @@ Partial Public Class FRNKatios
                 oProceso.Avance = Convert.ToInt32((iContador / cantRegistros) * 100)
                 updateProceso(oProceso)
             Next
+            Finally
             archivo.Close()
+            End Try
 
             ixRta.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & "</LISTA></RESPUESTA>")
         Else
@@ -247,7 +250,7 @@ Partial Public Class FRNKatios
     Public Function getFlagsDefecto(ByVal iASFavor As Integer, ByVal isAPFCapital As Boolean) As String
         Dim sbFlags As String
         ' iASFavor is written exactly as passed, while isAPFCapital becomes 1 or 0.
-        sbFlags &= "<FLAG  NOMBRE=""ASFCUOTA"" APLICA=""" & iASFavor & """ />"""
+        sbFlags &= "<FLAG  NOMBRE=""ASFCUOTA"" APLICA=""" & iASFavor & """ />"
         If isAPFCapital Then
             sbFlags &= "<FLAG  NOMBRE=""APFCAPITAL"" APLICA=""" & 1 & """ />"
         Else

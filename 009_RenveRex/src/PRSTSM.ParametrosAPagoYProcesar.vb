@@ -111,7 +111,7 @@ Partial Public Class PRSTSM
         xPagosTotal.LoadXml(xProducto.DocumentElement.SelectSingleNode("row[@Nombre='" & Producto & "']/@PagoTotal").Value)
 
         'Flags para PAGOS DE CUOTA
-        sFlags = sFlags + "<FLAG  NOMBRE=""ASFCUOTA"" APLICA=""" & iASFavor & """ />"""
+        sFlags = sFlags + "<FLAG  NOMBRE=""ASFCUOTA"" APLICA=""" & iASFavor & """ />"
         sFlags = sFlags + "<FLAG  NOMBRE=""AEX"" APLICA=""" & iAplicaEx & """ />" 'Aplicar Ex pagos
         'ABCAPITAL
         If isAPFCapital Then
