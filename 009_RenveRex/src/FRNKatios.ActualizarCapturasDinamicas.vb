@@ -376,6 +376,7 @@ Partial Public Class FRNKatios
                             If regsAfectados <> 0 Then
                                 oComando.Transaction.Rollback()
                                 oDatos.closeConnection()
+                                Return oGlobales.ArmarRtaError("10003", regsAfectados & strError)
                             Else
                                 oComando.Transaction.Commit()
                                 oDatos.closeConnection()
@@ -390,6 +391,8 @@ Partial Public Class FRNKatios
             End If
 
         Catch ex As Exception
+            oDatos.closeConnection()
+            Return oGlobales.ArmarRtaError("10003", regsAfectados & ex.Message)
         End Try
 
         If Not oDirecciones Is Nothing Then
@@ -469,6 +472,7 @@ Partial Public Class FRNKatios
                             If regsAfectados <> 0 Then
                                 oComando.Transaction.Rollback()
                                 oDatos.closeConnection()
+                                Return oGlobales.ArmarRtaError("10003", regsAfectados & strError)
                             Else
                                 oComando.Transaction.Commit()
                                 oDatos.closeConnection()
@@ -576,6 +580,7 @@ Partial Public Class FRNKatios
                         If regsAfectados <> 0 Then
                             oComando.Transaction.Rollback()
                             oDatos.closeConnection()
+                            Return oGlobales.ArmarRtaError("10003", regsAfectados & strError)
                         Else
                             ' PADCNContrato must not be Nothing, because Count is read on it. The
                             ' extra fields run on the same command and transaction as the
