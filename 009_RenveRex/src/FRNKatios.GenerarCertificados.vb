@@ -207,7 +207,11 @@ Partial Public Class FRNKatios
                 Trace.we7Trace.GetInstance.escribir(0, "generarCertificados: Generacion de estructura de valores para auditoria", "Entro")
                 ' The file is named by IdProceso, so rerunning a process overwrites its earlier
                 ' audit.
-                lxValores.Save("C:\Desarrollo\BD\Auditoria\Auditoria_" & oProceso.IdProceso & ".XML")
+                Try
+                    lxValores.Save("C:\Desarrollo\BD\Auditoria\Auditoria_" & oProceso.IdProceso & ".XML")
+                Catch exAud As Exception
+                    Trace.we7Trace.GetInstance.escribir(0, "generarCertificados: Generacion de estructura de valores para auditoria", "Error : " & exAud.Message)
+                End Try
                 Trace.we7Trace.GetInstance.escribir(0, "generarCertificados: Generacion de estructura de valores para auditoria", "Salio")
 
                 Trace.we7Trace.GetInstance.escribir(0, "generarCertificados: Crear archivos", "Entro")
