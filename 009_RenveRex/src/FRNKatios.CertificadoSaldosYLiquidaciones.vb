@@ -56,6 +56,7 @@ Partial Public Class FRNKatios
         listaDeClaves.Add("CXC")
         listaDeClaves.Add("INTERESTOTAL")
         listaDeClaves.Add("CXCINTERESESANTICIPADOS")
+        listaDeClaves.AddRange(New String() {"IDKATIOS", "IDPRESTAMO", "CTIVO", "FECHAGENERACION", "SALDOCAPITAL", "CUOTAMES", "SALDOMORA", "SALDOFAVOR", "OTROSDESCUENTOS", "SUBTOTAL", "SALDOCORRIENTE", "VALORTOTAL", "VALORMORACAPITAL", "VALORMORAINTERESES", "VALORMORAAVAL", "VALORMORASEGURO", "VALORMORAAPORTE", "SALDOCAPITALCUOTAMES", "FECHALIQUIDACION"})
 
 
         ' This runs outside the Try, so malformed sParametros raises to the caller. The same
@@ -213,7 +214,7 @@ Partial Public Class FRNKatios
                         Trace.we7Trace.GetInstance.escribir(TraceServiceCategory.AppMessage, "prestamo_getCertificado: Generacion de estructura de certificado " & oXMLDocPrstm.SelectSingleNode("PRESTAMO/ENCABEZADO/Ctivo").InnerText, "Salio")
                     Next
                 Next
-                oXMLDocXMLStringDocOriginal.LoadXml(sXMLResp)
+                oXMLDocXMLStringDocOriginal.LoadXml("<RESPUESTA>" & sXMLResp & "</RESPUESTA>")
                 Trace.we7Trace.GetInstance.escribir(TraceServiceCategory.AppMessage, "prestamo_getCertificado: Generacion de estructura de certificados", "Salio")
                 sCampoValoresLiquidacion &= "</VALORES>"
                 oXMLDocSaldos.LoadXml(sCampoValoresLiquidacion)
@@ -426,8 +427,10 @@ Partial Public Class FRNKatios
                 'Asignacion de datos al documento xml response 
                 If lError = 0 Then
                     Trace.we7Trace.GetInstance.escribir(TraceServiceCategory.AppMessage, "agregarPrstmsLiquidacion", "Insert PrstmsLiquidacion ")
-                    oCmd.Transaction.Commit()
-                    oSql.closeConnection()
+                    If sCadConx <> "" Then
+                        oCmd.Transaction.Commit()
+                        oSql.closeConnection()
+                    End If
                     xmlResp.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
                 Else
                     Trace.we7Trace.GetInstance.escribir(TraceServiceCategory.AppMessage, "agregarPrstmsLiquidacion", "Error: Al Insertar PrstmsLiquidacion: " & sError)
