@@ -63,15 +63,15 @@ Partial Public Class FRNKatios
                     xdomLote.LoadXml(sDoc)
 
                     'Buscamos un archivo concatenado
-                    If Not xdomLote.SelectSingleNode("XMLVALORES/PARAMETROS/ATR[@ID='Concatenado']") Is Nothing AndAlso xdomLote.SelectSingleNode("XMLVALORES/PARAMETROS/ATR[@ID='Concatenado']").InnerText.Trim <> "" AndAlso xdomLote.SelectSingleNode("XMLVALORES/PARAMETROS/ATR[@ID='Concatenado']").InnerText.Trim.ToUpper = "TRUE" Then
+                    If Not xdomLote.SelectSingleNode("*/@Concatenado") Is Nothing AndAlso xdomLote.SelectSingleNode("*/@Concatenado").InnerText.Trim = "1" Then
                         bEsConcatenado = True
                     End If
 
                     'Buscamos email
-                    If Not xdomLote.SelectSingleNode("XMLVALORES/PARAMETROS/ATR[@ID='Email']") Is Nothing AndAlso xdomLote.SelectSingleNode("XMLVALORES/PARAMETROS/ATR[@ID='Email']").InnerText.Trim <> "" Then
+                    If Not xdomLote.SelectSingleNode("*/@Email") Is Nothing AndAlso xdomLote.SelectSingleNode("*/@Email").InnerText.Trim <> "" Then
                         ' Without an Email parameter sAyuda stays Nothing, and no batch
                         ' notification is sent.
-                        sAyuda = xdomLote.SelectSingleNode("XMLVALORES/PARAMETROS/ATR[@ID='Email']").InnerText.Trim
+                        sAyuda = xdomLote.SelectSingleNode("*/@Email").InnerText.Trim
                     End If
 
                     Dim bImprimir As Boolean = True
@@ -82,9 +82,9 @@ Partial Public Class FRNKatios
 
 
                     ' This 14-digit timestamp names the batch folder, the Merge folder and the
-                    ' output file. The "hh" format is a 12-hour clock, and two calls in the same
+                    ' output file. The "HH" format is a 24-hour clock, and two calls in the same
                     ' second get the same name.
-                    sNLiqui = Date.Now.ToString("yyyyMMddhhmmss")
+                    sNLiqui = Date.Now.ToString("yyyyMMddHHmmss")
 
                     For Each nodo As Xml.XmlNode In xdomLote.SelectNodes("CERTIFICACIONES/CERTIFICACION")
 
@@ -393,8 +393,8 @@ Partial Public Class FRNKatios
                     End If
 
                     'Buscamos email
-                    If Not xdomLote.SelectSingleNode("XMLVALORES/PARAMETROS/ATR[@ID='Email']") Is Nothing AndAlso xdomLote.SelectSingleNode("XMLVALORES/PARAMETROS/ATR[@ID='Email']").InnerText.Trim <> "" Then
-                        sAyuda = xdomLote.SelectSingleNode("XMLVALORES/PARAMETROS/ATR[@ID='Email']").InnerText.Trim
+                    If Not xdomLote.SelectSingleNode("*/@Email") Is Nothing AndAlso xdomLote.SelectSingleNode("*/@Email").InnerText.Trim <> "" Then
+                        sAyuda = xdomLote.SelectSingleNode("*/@Email").InnerText.Trim
                     End If
 
                     Dim bImprimir As Boolean = True
@@ -405,7 +405,7 @@ Partial Public Class FRNKatios
 
                     ' All statements of the batch share one timestamp folder. Both the merge and
                     ' the zip read from this folder.
-                    sNLiqui = Date.Now.ToString("yyyyMMddhhmmss")
+                    sNLiqui = Date.Now.ToString("yyyyMMddHHmmss")
 
                     If aoStorage.existeDirectorio("LocalStorage/" & sNLiqui, FolderStorage) = False Then
                         aoStorage.CreateDirectory("LocalStorage/" & sNLiqui, FolderStorage)
@@ -478,6 +478,11 @@ Partial Public Class FRNKatios
                             End If
 
                         Else
+                            nPrest = ""
+                            xDocProducto = New Xml.XmlDocument
+                            If Not nodo.SelectSingleNode("PRESTAMO/ENCABEZADO/Producto") Is Nothing Then
+                                nPrest = nodo.SelectSingleNode("PRESTAMO/ENCABEZADO/Producto").InnerText
+                            End If
                             If amortizado = True Then
 
                                 If Not xPPdoc.DocumentElement.SelectSingleNode("row[@Nombre='" & nPrest & "']") Is Nothing Then
