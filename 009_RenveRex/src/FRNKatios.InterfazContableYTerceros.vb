@@ -149,16 +149,15 @@ Partial Public Class FRNKatios
             For Each xNode As XmlNode In xtablaVw.SelectNodes("/RESPUESTA/C1")
                 If xNode IsNot Nothing Then
 
-                    ' Values are joined with commas as they come, with no quoting. A comma inside
-                    ' a value therefore shifts the columns after it.
-                    isLinea &= xNode.Attributes("No._DE_CEDULA").InnerText & "," & xNode.Attributes("APELLIDOS").InnerText & "," & xNode.Attributes("NOMBRES").InnerText & "," & xNode.Attributes("DIRECCION").InnerText & ","
-                    isLinea &= xNode.Attributes("TELEFONO").InnerText & "," & xNode.Attributes("CIUDAD").InnerText
+                    ' Values are not quoted, so commas are stripped to keep the columns aligned.
+                    isLinea &= xNode.Attributes("No._DE_CEDULA").InnerText.Replace(",", "") & "," & xNode.Attributes("APELLIDOS").InnerText.Replace(",", "") & "," & xNode.Attributes("NOMBRES").InnerText.Replace(",", "") & "," & xNode.Attributes("DIRECCION").InnerText.Replace(",", "") & ","
+                    isLinea &= xNode.Attributes("TELEFONO").InnerText.Replace(",", "") & "," & xNode.Attributes("CIUDAD").InnerText.Replace(",", "")
                     isLinea &= vbNewLine
                     iCont = iCont + 1
                 End If
 
             Next
-            ga_pt_escribirLineaArch(isLinea, sNombre & ".CSV")
+            If Not ga_pt_escribirLineaArch(isLinea, sNombre & ".CSV") Then Return Nothing
 
 
             ' The file name in LISTA keeps the leading space from the literal.
@@ -295,7 +294,7 @@ Partial Public Class FRNKatios
             Next
             xSalida = xSalida & "</RESPUESTA>"
             xdata.LoadXml(xSalida)
-            ga_pt_escribirLineaArch(issLinea2, sNombre & ".CSV")
+            If Not ga_pt_escribirLineaArch(issLinea2, sNombre & ".CSV") Then Return Nothing
             xDatos.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".CSV</LISTA></RESPUESTA>")
             Return xDatos
         Else
@@ -401,7 +400,7 @@ Partial Public Class FRNKatios
 
             xSalida = xSalida & "</RESPUESTA>"
             xdata.LoadXml(xSalida)
-            ga_pt_escribirLineaArch(issLinea2, sNombre & ".CSV")
+            If Not ga_pt_escribirLineaArch(issLinea2, sNombre & ".CSV") Then Return Nothing
             ' xSalida never gets content between its tags, so the logged document is always
             ' <RESPUESTA></RESPUESTA>.
             insertLogProcesosEa(xdata.OuterXml, idProceso)
@@ -496,9 +495,7 @@ Partial Public Class FRNKatios
                         isListatitulos.Add(xAtributo.InnerText)
 
                     Next
-                    ' TrimEnd removes every trailing comma. A row whose last values are empty ends
-                    ' up with fewer fields than the header.
-                    isLinea2 = isLinea2.TrimEnd(","c)
+                    If isLinea2.EndsWith(",") Then isLinea2 = isLinea2.Substring(0, isLinea2.Length - 1)
                     ilistaFila.Add(isLinea2)
                     ilistaRecord.Add(isListatitulos)
                 End If
@@ -520,18 +517,18 @@ Partial Public Class FRNKatios
     Public Sub ga_pt_escribirLineaExcelCVS(ByVal isListaExcelCVS As List(Of Object), ByVal isNombreArchivo As String)
 
         Dim isLineaCSV As String
-        ' Any exception while writing is caught and discarded. The caller still returns a response
-        ' naming the file.
+        ' A line that fails to write, or any exception while writing, is passed on to the caller.
+        ' The caller then returns no response naming the file.
         Try
             For Msec As Integer = 0 To isListaExcelCVS.Count - 1
 
                 isLineaCSV = String.Empty
                 isLineaCSV = isListaExcelCVS(Msec)
-                ga_pt_escribirLineaArch(isLineaCSV, isNombreArchivo & ".csv")
+                If Not ga_pt_escribirLineaArch(isLineaCSV, isNombreArchivo & ".csv") Then Throw New IOException(isNombreArchivo & ".csv")
 
             Next
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub

@@ -82,7 +82,7 @@ Public Class Cuentas
                     sRegistro &= xAtt.InnerText.Replace(",", "") & ","
                     lstHeader.Add(xAtt.InnerText)
                 Next
-                sRegistro = sRegistro.TrimEnd(",")
+                If sRegistro.EndsWith(",") Then sRegistro = sRegistro.Substring(0, sRegistro.Length - 1)
                 lstDatos.Add(sRegistro)
                 lstRow.Add(lstHeader)
             End If
@@ -97,9 +97,10 @@ Public Class Cuentas
             For indx As Integer = 0 To isListaExcelCVS.Count - 1
                 sLinea = String.Empty
                 sLinea = isListaExcelCVS(indx)
-                ga_pt_escribirLineaArch(sLinea, isNombreArchivo & ".csv")
+                If Not ga_pt_escribirLineaArch(sLinea, isNombreArchivo & ".csv") Then Throw New System.IO.IOException(isNombreArchivo & ".csv")
             Next
         Catch ex As Exception
+            Throw
         End Try
     End Sub
     Private Function ga_pt_escribirLineaArch(ByVal pi_sCadena As String, ByVal pi_sNombreArch As String) As Boolean

@@ -1179,9 +1179,10 @@ Public Class RNGeneral
             For i As Integer = 0 To isListaExcelCVS.Count - 1
                 sLinea = String.Empty
                 sLinea = isListaExcelCVS(i)
-                ga_pt_escribirLineaArch(sLinea, isNombreArchivo + ".csv")
+                If Not ga_pt_escribirLineaArch(sLinea, isNombreArchivo + ".csv") Then Throw New System.IO.IOException(isNombreArchivo + ".csv")
             Next
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
