@@ -358,6 +358,7 @@ Partial Public Class FRNKatios
                     Aldiacapital = 0
                     Aldiainteres = 0
 
+                    fechacuota = Date.MinValue
                     For Each ixVentasDetalle As XmlNode In ixVentaDetalles.SelectNodes("RESPUESTA/VentaDetalle")
                         fechaCuotaAnterior = fechacuota
                         fechacuota = CDate(ixVentasDetalle.Attributes("FechaVencimiento").Value)

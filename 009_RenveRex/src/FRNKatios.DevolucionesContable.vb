@@ -416,6 +416,7 @@ Partial Public Class FRNKatios
                     Ln_AvanceProceso = 0
 
 
+                    ln_Fecha = Date.MinValue
                     For Each Lo_FlujoVencido In Lo_FlujoVend.SelectNodes("RESPUESTA/VentaDetalle")
 
                         ' This keeps the previous row's due date before ln_Fecha is replaced, so
@@ -518,8 +519,10 @@ Partial Public Class FRNKatios
                     '.
                     If Ln_FlujoVnedidos < Ln_Dia Then
                         ' When the detail has fewer rows than Ln_Dia, the missing months are
-                        ' generated one month apart from the last due date, each with the current
+                        ' generated one month apart from the last due date (or starting at the
+                        ' first funder payment when there are no rows), each with the current
                         ' monthly charge. Example: 18 rows and Ln_Dia 20 produce months 19 and 20.
+                        If Ln_FlujoVnedidos = 0 Then ln_Fecha = Ld_FechaPago.AddMonths(-1)
                         For Ln_ultimocorte = Ln_FlujoVnedidos + 1 To Ln_Dia
                             ln_Fecha = ln_Fecha.AddMonths(1)
                             sPeriodoActual = ln_Fecha.Month
@@ -694,6 +697,8 @@ Partial Public Class FRNKatios
 
             Catch ex As Exception
                 Trace.we7Trace.GetInstance.escribir(1, "Termino libraza Error " + Ls_PeriodoC + " " + ex.Message, "SALIO")
+                Ls_CadenaVentamxf = String.Empty
+                Ls_Historico = String.Empty
                 updateProceso(lo_procesoea2)
             End Try
 
