@@ -82,12 +82,13 @@ Partial Public Class FRNKatios
         '----------------------TRAE INFORMACIÓN DETALLADA DE VENTAS--------------------------------
         Dim rutaTabla As String = aoStorage.PathBase & "\Docs\PlantillaDC\"
 
-        Dim miTabla As String = rutaTabla & "Archivo1-" & Format(Now, "yyyyMMddmmss") & ".xml"
+        Dim miTabla As String = rutaTabla & "Archivo1-" & Format(Now, "yyyyMMddHHmmss") & "-" & System.Guid.NewGuid().ToString("N") & ".xml"
         If System.IO.File.Exists(miTabla) Then
             System.IO.File.Delete(miTabla)
         End If
         ' The file is opened for append, but the delete above means it starts empty.
         Dim file As System.IO.StreamWriter = System.IO.File.AppendText(miTabla)
+        Try
         Dim npe As New ProcesosEA
 
         npe.IdKatios = gsIdKatios
@@ -136,14 +137,14 @@ Partial Public Class FRNKatios
         Dim myAnoHP As Integer = -1
         Dim myMesHP As Integer = -1
 
-        ' A failure on one loan is logged and progress is pushed. Whatever RawTable holds at that
-        ' point is still written below.
+        ' A failure on one loan is logged, its partial row is dropped, and progress is pushed.
         For Each Nodo As XmlNode In ixFans.SelectNodes("RESPUESTA/VentaXFondo")
 
             'INICIA EL CICLO DE LA OPERACION SELECCIONADA'
             Try
                 ' This gives the trace in the catch a value even if the loan code was never read.
                 codigoprestamo = "vacio"
+                RawTableDesV = String.Empty
 
                 If Not Nodo.Attributes("IDPRESTAMO").Value Is Nothing Then
 
@@ -401,20 +402,21 @@ Partial Public Class FRNKatios
                         SpreadD = 0
                         SpreadDCliente = 0
                         DevolucionPresEstTotal = 0
+                        fecha = Date.MinValue
                         ' Each sold cuota lowers valorNegoc by its CapitalAlVencimiento. The
                         ' spread still pending is then valorNegoc minus the schedule balance at
                         ' that cuota. The month's column is the previous pending spread minus the
                         ' new one. For example, 500,000 pending before and 460,000 after gives
                         ' 40,000 for that month.
                         For Each nodo1 As XmlNode In ixVentasDetalle.SelectNodes("RESPUESTA/VentaDetalle")
-                            ' A failing cuota is skipped without logging, and the loop moves on to
-                            ' the next one.
+                            ' A failing cuota is logged and skipped, and the loop moves on to the
+                            ' next one.
                             Try
 
 
                                 ' fechaceti keeps the due date of the previous cuota. On a loan's
-                                ' first cuota it still holds the last due date read for the
-                                ' previous loan, because fecha is never reset.
+                                ' first cuota it holds Date.MinValue, because fecha is reset for
+                                ' every loan.
                                 Dim fechaceti As Date = fecha
 
                                 fecha = nodo1.Attributes("FechaVencimiento").Value
@@ -518,6 +520,7 @@ Partial Public Class FRNKatios
                                 End If
 
                             Catch ex As Exception
+                                Trace.we7Trace.GetInstance.escribir(1, "Cuota Error " & codigoprestamo & " " & ex.Message, "SALIO")
                             End Try
                         Next
 
@@ -629,6 +632,11 @@ Partial Public Class FRNKatios
 
             Catch ex As Exception
                 Trace.we7Trace.GetInstance.escribir(1, "Termino libraza Error " & codigoprestamo & " " & ex.Message, "SALIO")
+                RawTable = String.Empty
+                If Not bandVC Then
+                    RawTableTit = String.Empty
+                    RawTableTit2 = String.Empty
+                End If
                 updateProceso(npe)
             End Try
 
@@ -726,6 +734,9 @@ Partial Public Class FRNKatios
         Trace.we7Trace.GetInstance.escribir(1, "Termino Consolidado", "Salio")
 
         Return ixDev2
+        Finally
+            If file IsNot Nothing Then file.Close()
+        End Try
 
     End Function
 #End Region
