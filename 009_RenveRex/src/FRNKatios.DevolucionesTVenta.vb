@@ -40,6 +40,7 @@ Partial Public Class FRNKatios
         Dim varCade1 As String
         Dim sTotales As String
         Dim sTagGrupo As String
+        Dim iLongTagGrupo As Integer
         Dim varCadeNodoCompra As String
         Dim sFacial As String = Nothing
         Dim sSpreadPendienteXCausar As Decimal
@@ -125,6 +126,7 @@ Partial Public Class FRNKatios
             ' A failing loan is logged and the run goes on with the next one. Its counter step is
             ' skipped, so progress counts only loans that finished.
             Try
+                iLongTagGrupo = sTagGrupo.Length
                 bEncontroRegistro = False
                 varCadeNodoCompra = String.Empty
                 strProyectoTF = xNodeVentXFondo.Attributes("PROYECTOTF").Value
@@ -295,12 +297,16 @@ Partial Public Class FRNKatios
                     Capital_cliente = CDec(dvPadre.SelectSingleNode("RESPUESTA/CAPITALCLIENTE").InnerText)  'Valor capital cliente
                     Interes_Cliente = CDec(dvPadre.SelectSingleNode("RESPUESTA/INTERES").InnerText)  'Valor interes
 
-                    'Spread al dia------
-                    sTagGrupo = sTagGrupo + Trim(sTranT) + "_SREADDEV='" + CStr(dSpreadDev) + "' "
-                    'Valor capital cliente
-                    sTagGrupo = sTagGrupo + Trim(sTranT) + "_CAPITAL='" + CStr(Capital_cliente) + "' "
-                    'Valor interes
-                    sTagGrupo = sTagGrupo + Trim(sTranT) + "_INTERES='" + CStr(Interes_Cliente) + "' "
+                    If bEncontroRegistro Then
+                        varCadeNodoCompra = varCadeNodoCompra + Trim(sTranT) + "_SREADDEV='" + CStr(dSpreadDev) + "' " + Trim(sTranT) + "_CAPITAL='" + CStr(Capital_cliente) + "' " + Trim(sTranT) + "_INTERES='" + CStr(Interes_Cliente) + "' "
+                    Else
+                        'Spread al dia------
+                        sTagGrupo = sTagGrupo + Trim(sTranT) + "_SREADDEV='" + CStr(dSpreadDev) + "' "
+                        'Valor capital cliente
+                        sTagGrupo = sTagGrupo + Trim(sTranT) + "_CAPITAL='" + CStr(Capital_cliente) + "' "
+                        'Valor interes
+                        sTagGrupo = sTagGrupo + Trim(sTranT) + "_INTERES='" + CStr(Interes_Cliente) + "' "
+                    End If
                 End If
 
                 ' The schedule and cancellation figures are built only when EXT is on.
@@ -332,12 +338,13 @@ Partial Public Class FRNKatios
                     End If
                     dSpreadDev = 0
                     SReadDev_Cliente = 0
+                    sSpreadPendienteXCausar = 0
+                    fechaVenc = Date.MinValue
 
                     ' Walks the sold installments in order and builds one V_ attribute per
                     ' installment with the face-value spread accrued in it. fechaVencimiento takes
-                    ' the previous row's due date before fechaVenc moves on. fechaVenc is not
-                    ' reset between loans, so on a loan's first installment it still holds the
-                    ' last due date of the loan before (or the default Date on the first loan).
+                    ' the previous row's due date before fechaVenc moves on. fechaVenc is reset
+                    ' for every loan, so on a loan's first installment it holds the default Date.
                     For Each xNodoDetalle As XmlNode In xVentaDetalle.SelectNodes("RESPUESTA/VentaDetalle")
                         fechaVencimiento = fechaVenc
                         fechaVenc = CDate(xNodoDetalle.Attributes("FechaVencimiento").Value)
@@ -549,6 +556,8 @@ Partial Public Class FRNKatios
                 End If
                 Trace.we7Trace.GetInstance.escribir(1, "Termino libraza" + idVenta, "OK")
             Catch ex As Exception
+                sTagGrupo = sTagGrupo.Substring(0, iLongTagGrupo)
+                sFacial = String.Empty
                 Trace.we7Trace.GetInstance.escribir(1, "Termino libraza Error " + idVenta + " " + ex.Message, "SALIO")
                 updateProceso(oProceso)
             End Try
