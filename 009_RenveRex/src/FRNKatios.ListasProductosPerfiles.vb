@@ -84,7 +84,7 @@ Partial Public Class FRNKatios
         If iNumFilas = 0 Then
             Return xRta
         Else
-            xRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & iNumFilas & sError & "</DESCRIPCION></RESPUESTA>")
+            xRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(iNumFilas & sError) & "</DESCRIPCION></RESPUESTA>")
             Return xRta
         End If
 
@@ -113,7 +113,7 @@ Partial Public Class FRNKatios
         If iNumFilas = 0 Then
             Return xRta
         Else
-            xRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & iNumFilas & sError & "</DESCRIPCION></RESPUESTA>")
+            xRta.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(iNumFilas & sError) & "</DESCRIPCION></RESPUESTA>")
             Return xRta
         End If
 

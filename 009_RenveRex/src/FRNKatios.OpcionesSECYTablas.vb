@@ -250,7 +250,7 @@ Partial Public Class FRNKatios
             GestorBD.closeConnection()
             ' lError and sError are joined with no separator. For example, lError 2627 with sError
             ' "Violation" gives "2627Violation".
-            XMLResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            XMLResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lError & sError) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return XMLResp
     End Function
@@ -292,7 +292,7 @@ Partial Public Class FRNKatios
         Else
             Comando.Transaction.Rollback()
             GestorBD.closeConnection()
-            XMLResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            XMLResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lError & sError) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return XMLResp
     End Function
@@ -367,7 +367,7 @@ Partial Public Class FRNKatios
         Else
             Comando.Transaction.Rollback()
             GestorBD.closeConnection()
-            XMLResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            XMLResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lError & sError) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return XMLResp
     End Function
@@ -442,7 +442,7 @@ Partial Public Class FRNKatios
         Else
             Comando.Transaction.Rollback()
             GestorBD.closeConnection()
-            XMLResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            XMLResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lError & sError) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return XMLResp
     End Function
@@ -486,7 +486,7 @@ Partial Public Class FRNKatios
         Else
             Comando.Transaction.Rollback()
             GestorBD.closeConnection()
-            XMLResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            XMLResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lError & sError) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return XMLResp
     End Function
@@ -527,7 +527,7 @@ Partial Public Class FRNKatios
         Else
             Comando.Transaction.Rollback()
             GestorBD.closeConnection()
-            XMLResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            XMLResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lError & sError) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return XMLResp
     End Function

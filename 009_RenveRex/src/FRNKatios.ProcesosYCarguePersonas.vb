@@ -204,7 +204,7 @@ Partial Public Class FRNKatios
             Return xmlDoc
         Else
             'ERROR
-            xmlDoc.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lnError & lsError & "</DESCRIPCION></RESPUESTA>")
+            xmlDoc.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lnError & lsError) & "</DESCRIPCION></RESPUESTA>")
             Return xmlDoc
         End If
     End Function

@@ -480,7 +480,7 @@ Partial Public Class FRNKatios
         If loGSQL.SQL_EjecutaSentencia(lsSQL, liReg, lsRta) Then
             loXmlRta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION> #TEMP </DESCRIPCION></RESPUESTA>")
         Else
-            loXmlRta.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>" & lsRta & "</DESCRIPCION></RESPUESTA>")
+            loXmlRta.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lsRta) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return loXmlRta
 
@@ -500,7 +500,7 @@ Partial Public Class FRNKatios
         If loGSQL.SQL_EjecutaSentencia(lsSQL, liReg, lsRta) Then
             loXmlRta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION> #TEMP </DESCRIPCION></RESPUESTA>")
         Else
-            loXmlRta.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>" & lsRta & "</DESCRIPCION></RESPUESTA>")
+            loXmlRta.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lsRta) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return loXmlRta
     End Function
@@ -518,7 +518,7 @@ Partial Public Class FRNKatios
         If loGSQL.SQL_EjecutaSentencia(lsSQL, liReg, lsRta) Then
             loXmlRta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION> #TEMP </DESCRIPCION></RESPUESTA>")
         Else
-            loXmlRta.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>" & lsRta & "</DESCRIPCION></RESPUESTA>")
+            loXmlRta.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lsRta) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return loXmlRta
 
@@ -623,7 +623,7 @@ Partial Public Class FRNKatios
                     loXMLRespuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>" & lsEmail & "</DESCRIPCION></RESPUESTA>")
 
                 Else
-                    loXMLRespuesta.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>" & lsRta & "</DESCRIPCION></RESPUESTA>")
+                    loXMLRespuesta.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lsRta) & "</DESCRIPCION></RESPUESTA>")
                 End If
             Else
                 loXMLRespuesta.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>Correo NO existe, por favor comuniquese con el administrador</DESCRIPCION></RESPUESTA>")

@@ -328,7 +328,7 @@ Partial Public Class FRNKatios
                 oCmdEjecutar.Connection.Close()
             End If
 
-            gsResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & sError & "</DESCRIPCION></RESPUESTA>")
+            gsResp.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lError & sError) & "</DESCRIPCION></RESPUESTA>")
         End If
 
 
