@@ -330,8 +330,7 @@ Partial Public Class FRNKatios
                 xError.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & iContador & "</DESCRIPCION></RESPUESTA>")
             End If
             Catch ex As Exception
-                If Not SQLconn.Transaction Is Nothing Then SQLconn.Transaction.Rollback()
-                If SQLconn.Connection.State = ConnectionState.Open Then SQLconn.Connection.Close()
+                deshacerTransaccion(SQLconn)
                 Throw
             End Try
             'Actualizar Avances

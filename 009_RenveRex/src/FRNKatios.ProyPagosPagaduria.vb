@@ -310,11 +310,9 @@ Partial Public Class FRNKatios
                 ' change to the journal entry returned by caja_AdminProyPagos.
                 liResultcp = rnDatos.cambiarEstado(Me.gsIdKatios, "PAGO", loProyPagos.Ctivo & "-" & loProyPagos.CodCtivo, loProyPagos.EstadoP, loProyPagos.Estado, loProyPagos.EstadoPA, loProyPagos.EstadoA, loProyPagos.EstadoGeneral, loProyPagos.TDocPagaduria, loProyPagos.NDocPagaduria, liIdDiario, False, False, False, "", "", Nothing, "")
                 If liResultcp <> 0 Then
-                    ixRtaProcesoEstado.LoadXml("<RESPUESTA><ERROR>" & 1 & "</ERROR>" & "<DESCRIPCION>Error no Esperado</DESCRIPCION></RESPUESTA>")
                     Throw New Exception("Error no Esperado")
                 End If
             Else
-                ixRtaProcesoEstado.LoadXml("<RESPUESTA><ERROR>1" & "</ERROR><DESCRIPCION>Idkatios No Existe</DESCRIPCION></RESPUESTA>")
                 Throw New Exception("Idkatios No Existe")
             End If
             ' Formatting and parsing back drops the time of day, so both dates fall at midnight of

@@ -435,12 +435,7 @@ Partial Public Class FRNKatios
                 'Se procesa la compra
                 rta = oPres.procesarCompraPRSTMS(oComandoProceso, ioProyectoCompra, gsConexion, gsUsuarioActual, IPOrigen, idDiario, TrxCX)
                 Catch ex As Exception
-                    If Not TrxCX.Transaction Is Nothing Then
-                        TrxCX.Transaction.Rollback()
-                    End If
-                    If TrxCX.Connection.State = System.Data.ConnectionState.Open Then
-                        TrxCX.Connection.Close()
-                    End If
+                    deshacerTransaccion(TrxCX)
                     Throw
                 End Try
 

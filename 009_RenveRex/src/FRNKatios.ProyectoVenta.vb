@@ -128,12 +128,7 @@ Partial Public Class FRNKatios
                     Throw New Exception("Error al crear la transaccion")
                 End If
                 Catch
-                    If Not cmd.Transaction Is Nothing Then
-                        cmd.Transaction.Rollback()
-                    End If
-                    If cmd.Connection.State = ConnectionState.Open Then
-                        cmd.Connection.Close()
-                    End If
+                    deshacerTransaccion(cmd)
                     Throw
                 End Try
 

@@ -109,9 +109,9 @@ Public Class FRNKatiosTests
         oGSQL.SQL_EjecutaSentencia("INSERT INTO Prestamos (IdKatios, IdPrestamo, Cvencidas, SaldoCapital, SaldoDesembolsado) VALUES ('DEMO', " & sId & ", 2, 500000, 500000)")
         Dim xRta As XmlDocument = oKatios.updEstadoTRXSinC("DEMO", sId)
         Dim sEstado As String = oGSQL.sql_SeleccionValor("SELECT EstadoPago FROM Prestamos WHERE IdKatios='DEMO' AND IdPrestamo=" & sId)
+        oGSQL.SQL_EjecutaSentencia("DELETE FROM Prestamos WHERE IdKatios='DEMO' AND IdPrestamo=" & sId)
         Assert.Equal("0", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
         Assert.Equal("MORA", sEstado)
-        oGSQL.SQL_EjecutaSentencia("DELETE FROM Prestamos WHERE IdKatios='DEMO' AND IdPrestamo=" & sId)
     End Sub
 
     ' A ledger number that only another company uses is free for this one.
