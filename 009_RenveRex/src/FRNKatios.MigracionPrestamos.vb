@@ -90,6 +90,7 @@ Partial Public Class FRNKatios
         Dim dfechahoy As DateTime, dfechafinanticipadas As DateTime, dfechaFinohasta As DateTime, dFechaGiro As DateTime
         Dim consee As Integer, dFechaProceso As DateTime, dFechaBase As DateTime
         Dim sTrx As String, nOdoXmlPre As XmlDocument, iCont As Integer
+        Dim sCuentaOrigenInicial As String = isCuentaOrigen
 
         Try
             ' In service mode the file is read through aoStorage, and its absence fails the whole
@@ -176,6 +177,7 @@ Partial Public Class FRNKatios
 
                     If bCargar Then
                         tipoProceso = tipoProcesoLocal
+                        isCuentaOrigen = sCuentaOrigenInicial
                         Dim oPrstms As New PRSTSM(loParametros)
                         Dim saldosLibranza As Boolean = False
                         Dim valorSaldoFavorAnt As Decimal = 0
@@ -1133,11 +1135,13 @@ Partial Public Class FRNKatios
                                                             If nOdoXmlPre.DocumentElement.Attributes("ARET") IsNot Nothing Then querys1 &= "<ATRIBUTO ID='ARET'>" & nOdoXmlPre.DocumentElement.Attributes("ARET").Value & "</ATRIBUTO>" Else querys1 &= "<ATRIBUTO ID='ARET'>1</ATRIBUTO>"
                                                             If nOdoXmlPre.DocumentElement.Attributes("MANUAL") IsNot Nothing Then querys1 &= "<ATRIBUTO ID='MANUAL'>" & nOdoXmlPre.DocumentElement.Attributes("MANUAL").Value & "</ATRIBUTO>" Else querys1 &= "<ATRIBUTO ID='MANUAL'>1</ATRIBUTO>"
                                                             ' isCuentaOrigen is a ByVal parameter that ORIGEN
-                                                            ' overwrites here. Later TRX and later loans without
-                                                            ' ORIGEN keep the last value seen.
+                                                            ' overwrites here. A TRX without ORIGEN goes back to
+                                                            ' the account passed in, as does each new loan.
                                                             If nOdoXmlPre.DocumentElement.Attributes("ORIGEN") IsNot Nothing Then
                                                                 ' Dic09.2016 para validar la cuenta de origen.
                                                                 isCuentaOrigen = nOdoXmlPre.DocumentElement.Attributes("ORIGEN").Value
+                                                            Else
+                                                                isCuentaOrigen = sCuentaOrigenInicial
                                                             End If
                                                             If nOdoXmlPre.DocumentElement.Attributes("FECHAPROC") IsNot Nothing Then querys1 &= "<ATRIBUTO ID='FECHAPROC'>" & nOdoXmlPre.DocumentElement.Attributes("FECHAPROC").Value & "</ATRIBUTO>"
                                                             querys1 &= getCuotaConceptos(nOdoXmlPre.DocumentElement)
@@ -1164,7 +1168,7 @@ Partial Public Class FRNKatios
                                                                         ' When the file set CuentaSaldoFavor, it replaces
                                                                         ' the origin account for these payments and
                                                                         ' overrides any ORIGEN read above. The replacement
-                                                                        ' persists for later TRX.
+                                                                        ' remains until a later payment or loan sets it again.
                                                                         If sTipoPagoAPlicarSdoFavor <> "-1" Then
                                                                             isCuentaOrigen = sTipoPagoAPlicarSdoFavor
                                                                         End If
@@ -1466,6 +1470,8 @@ Partial Public Class FRNKatios
                                                                     If nodoTrx.Attributes("ORIGEN") IsNot Nothing Then
                                                                         ' Dic 09.2016 para validar la cuenta origen
                                                                         isCuentaOrigen = nodoTrx.Attributes("ORIGEN").Value
+                                                                    Else
+                                                                        isCuentaOrigen = sCuentaOrigenInicial
                                                                     End If
                                                                     querys1 &= getCuotaConceptos(nodoTrx)
                                                                     querys1 &= "</PARAMETROS>"
@@ -1731,7 +1737,7 @@ Partial Public Class FRNKatios
                                                                     If nodoTrxFinal.Attributes("ARET") IsNot Nothing Then querys1 &= "<ATRIBUTO ID='ARET'>" & nodoTrxFinal.Attributes("ARET").Value & "</ATRIBUTO>" Else querys1 &= "<ATRIBUTO ID='ARET'>1</ATRIBUTO>"
                                                                     If nodoTrxFinal.Attributes("AMR") IsNot Nothing Then querys1 &= "<ATRIBUTO ID='AMR'>" & nodoTrxFinal.Attributes("AMR").Value & "</ATRIBUTO><ATRIBUTO ID='AMRS'>" & nodoTrxFinal.Attributes("AMR").Value & "</ATRIBUTO>" Else querys1 &= "<ATRIBUTO ID='AMR'>1</ATRIBUTO><ATRIBUTO ID='AMRS'>1</ATRIBUTO>"
                                                                     If nodoTrxFinal.Attributes("MANUAL") IsNot Nothing Then querys1 &= "<ATRIBUTO ID='MANUAL'>" & nodoTrxFinal.Attributes("MANUAL").Value & "</ATRIBUTO>" Else querys1 &= "<ATRIBUTO ID='MANUAL'>1</ATRIBUTO>"
-                                                                    If nodoTrxFinal.Attributes("ORIGEN") IsNot Nothing Then isCuentaOrigen = nodoTrxFinal.Attributes("ORIGEN").Value
+                                                                    If nodoTrxFinal.Attributes("ORIGEN") IsNot Nothing Then isCuentaOrigen = nodoTrxFinal.Attributes("ORIGEN").Value Else isCuentaOrigen = sCuentaOrigenInicial
                                                                     querys1 &= getCuotaConceptos(nodoTrxFinal)
                                                                     querys1 &= "</PARAMETROS>"
                                                                     Select Case nodoTrxFinal.Attributes("REFERENCIA").Value.ToUpper
@@ -1886,7 +1892,7 @@ Partial Public Class FRNKatios
                                                                     If nodoTrxPosterior.Attributes("ARET") IsNot Nothing Then querys1 &= "<ATRIBUTO ID='ARET'>" & nodoTrxPosterior.Attributes("ARET").Value & "</ATRIBUTO>" Else querys1 &= "<ATRIBUTO ID='ARET'>1</ATRIBUTO>"
                                                                     If nodoTrxPosterior.Attributes("AMR") IsNot Nothing Then querys1 &= "<ATRIBUTO ID='AMR'>" & nodoTrxPosterior.Attributes("AMR").Value & "</ATRIBUTO><ATRIBUTO ID='AMRS'>" & nodoTrxPosterior.Attributes("AMR").Value & "</ATRIBUTO>" Else querys1 &= "<ATRIBUTO ID='AMR'>1</ATRIBUTO><ATRIBUTO ID='AMRS'>1</ATRIBUTO>"
                                                                     If nodoTrxPosterior.Attributes("MANUAL") IsNot Nothing Then querys1 &= "<ATRIBUTO ID='MANUAL'>" & nodoTrxPosterior.Attributes("MANUAL").Value & "</ATRIBUTO>" Else querys1 &= "<ATRIBUTO ID='MANUAL'>1</ATRIBUTO>"
-                                                                    If nodoTrxPosterior.Attributes("ORIGEN") IsNot Nothing Then isCuentaOrigen = nodoTrxPosterior.Attributes("ORIGEN").Value
+                                                                    If nodoTrxPosterior.Attributes("ORIGEN") IsNot Nothing Then isCuentaOrigen = nodoTrxPosterior.Attributes("ORIGEN").Value Else isCuentaOrigen = sCuentaOrigenInicial
                                                                     querys1 &= getCuotaConceptos(nodoTrxPosterior)
                                                                     querys1 &= "</PARAMETROS>"
                                                                     Select Case nodoTrxPosterior.Attributes("REFERENCIA").Value.ToUpper

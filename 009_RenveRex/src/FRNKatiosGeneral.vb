@@ -70,6 +70,7 @@ Partial Public Class FRNKatios
         Dim sXParametrosGiro As String
         Dim sXParamTRX_Admin As String
         Dim sXParametrosCausos As String
+        Dim sCuentaOrigenInicial As String = isCuentaOrigen
         Try
             If bServicio Then
                 ' With bServicio, xMigracion names a stored file, and a missing file throws into
@@ -231,6 +232,7 @@ Partial Public Class FRNKatios
                         ' Restores the file's mode, because a loan can switch sTimportacion to
                         ' CREACION on its way out.
                         sTimportacion = sTImportaAux
+                        isCuentaOrigen = sCuentaOrigenInicial
                         Dim oPrestamoMig As PRSTSM = New PRSTSM(loParametros)
                         Dim isSaldoAFavor As Boolean = False
                         sIdPrestamo = String.Empty
@@ -841,6 +843,7 @@ Partial Public Class FRNKatios
 
                         Dim xresprod As XmlDocument = New XmlDocument
                         Dim xproductoPagoCuota As XmlDocument = New XmlDocument
+                        If Not oPrestamoMig Is Nothing Then
                         xresprod = empresa_DProductosxFondo(oPrestamoMig.Producto)
                         Dim xrowpro As XmlNode = xresprod.SelectSingleNode("/RESPUESTA/row")
                         ' The product must return a RESPUESTA/row with a PagoCuota attribute
@@ -876,6 +879,7 @@ Partial Public Class FRNKatios
                         End If
 
                         xConceptosPagoCuota = ""
+                        End If
                         ' A loan that could not be found is not replayed. bExistePrestamo is
                         ' cleared so that the next loan in CREACION mode runs its own delete.
                         If oPrestamoMig Is Nothing Then
@@ -1233,9 +1237,11 @@ Partial Public Class FRNKatios
                                                         If Not xmlTrx.DocumentElement.Attributes("ORIGEN") Is Nothing Then
                                                             ' ORIGEN replaces isCuentaOrigen, a ByVal copy of
                                                             ' the parameter, so the caller's value is untouched.
-                                                            ' The new value stays in effect for every later call
-                                                            ' in this run, including later loans.
+                                                            ' A payment without ORIGEN goes back to the account
+                                                            ' passed in, as does each new loan.
                                                             isCuentaOrigen = xmlTrx.DocumentElement.Attributes("ORIGEN").Value
+                                                        Else
+                                                            isCuentaOrigen = sCuentaOrigenInicial
                                                         End If
                                                         If Not xmlTrx.DocumentElement.Attributes("FECHAPROC") Is Nothing Then
                                                             sXParamTRX_E1 = sXParamTRX_E1 + "<ATRIBUTO ID='FECHAPROC'>" + xmlTrx.DocumentElement.Attributes("FECHAPROC").Value + "</ATRIBUTO>"
@@ -1272,7 +1278,7 @@ Partial Public Class FRNKatios
                                                                     ' When the file root carries CuentaSaldoFavor, that
                                                                     ' account replaces isCuentaOrigen for this reference
                                                                     ' group. The replacement happens only here, and the
-                                                                    ' new value remains for all later calls.
+                                                                    ' new value remains until a later payment or loan sets it again.
                                                                     If IsCuentaSaldoFavor <> "-1" Then
                                                                         isCuentaOrigen = IsCuentaSaldoFavor
                                                                     End If
@@ -1580,6 +1586,8 @@ Partial Public Class FRNKatios
                                                                 End If
                                                                 If Not inode.Attributes("ORIGEN") Is Nothing Then
                                                                     isCuentaOrigen = inode.Attributes("ORIGEN").Value
+                                                                Else
+                                                                    isCuentaOrigen = sCuentaOrigenInicial
                                                                 End If
                                                                 If Not inode.Attributes("ARET") Is Nothing Then
                                                                     sXParamTRX_E1 = sXParamTRX_E1 + "<ATRIBUTO ID='ARET'>" + inode.Attributes("ARET").Value + "</ATRIBUTO>"
@@ -1870,6 +1878,8 @@ Partial Public Class FRNKatios
                                                                 End If
                                                                 If Not inode.Attributes("ORIGEN") Is Nothing Then
                                                                     isCuentaOrigen = inode.Attributes("ORIGEN").Value
+                                                                Else
+                                                                    isCuentaOrigen = sCuentaOrigenInicial
                                                                 End If
                                                                 If Not inode.Attributes("ARET") Is Nothing Then
                                                                     sXParamTRX_E1 = sXParamTRX_E1 + "<ATRIBUTO ID='ARET'>" + inode.Attributes("ARET").Value + "</ATRIBUTO>"
@@ -2026,6 +2036,8 @@ Partial Public Class FRNKatios
                                                                 End If
                                                                 If Not inode.Attributes("ORIGEN") Is Nothing Then
                                                                     isCuentaOrigen = inode.Attributes("ORIGEN").Value
+                                                                Else
+                                                                    isCuentaOrigen = sCuentaOrigenInicial
                                                                 End If
                                                                 If Not inode.Attributes("ARET") Is Nothing Then
                                                                     sXParamTRX_E1 = sXParamTRX_E1 + "<ATRIBUTO ID='ARET'>" + inode.Attributes("ARET").Value + "</ATRIBUTO>"
@@ -2089,7 +2101,7 @@ FinPrestamoAMIG:
                             If Not oPrestamoMig Is Nothing Then
                                 Trace.we7Trace.GetInstance.escribir(1, "Cargada Libranza " + CStr(oPrestamoMig.Ctivo), "Entro")
                             Else
-                                oError.addError("Agregar pagos prestamo " + CStr(oPrestamoMig.Ctivo), "Prestamo " + CStr(oPrestamoMig.Ctivo) + " no existe en BD", "")
+                                oError.addError("Agregar pagos prestamo " + sIdCreditoActual, "Prestamo " + sIdCreditoActual + " no existe en BD", "")
                                 Trace.we7Trace.GetInstance.escribir(1, "Credito " + sIdCreditoActual + "No existe en BD", "Entro")
                                 sErrores = sErrores + "Credito " + sIdCreditoActual + "No existe en BD, "
                             End If
@@ -2126,7 +2138,7 @@ FinPrestamoAMIG:
             Dim xError As String = "Cargada Prestamo " + sIdCreditoActual + " " + ex.Message
             oError.addError("Cargue prestamo " + sIdCreditoActual, xError, "")
             Trace.we7Trace.GetInstance.escribir(1, xError, "Entro")
-            xmlResult.LoadXml("<RESPUESTA><ERROR>La migración presentó errores vuelva a reprocesar" + ex.Message + "</ERROR><DESCRIPCION>10004</DESCRIPCION></RESPUESTA>")
+            xmlResult.LoadXml("<RESPUESTA><ERROR>La migración presentó errores vuelva a reprocesar" + System.Security.SecurityElement.Escape(ex.Message) + "</ERROR><DESCRIPCION>10004</DESCRIPCION></RESPUESTA>")
             Return xmlResult
         End Try
 
