@@ -371,10 +371,10 @@ Partial Public Class FRNKatios
             Dim sErrores As String = ""
 
             Sql = " INSERT INTO LogProcesosAuto(IdKatios, Fecha, Descripcion, Datos) "
-            ' Now.Date is turned into text with the current culture's format. How the database
-            ' reads that literal depends on its date settings. isDatos is also sent as a quoted
+            ' Now.Date is written as a yyyyMMdd literal, which the database reads the same way
+            ' under any date settings. isDatos is also sent as a quoted
             ' string.
-            Sql += "VALUES('" & Idkatios & "', '" & Now.Date & "', '" & Replace(sDescripcion, "'", "''") & "', '" & isDatos & "') "
+            Sql += "VALUES('" & Idkatios & "', '" & Now.Date.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "', '" & Replace(sDescripcion, "'", "''") & "', '" & isDatos & "') "
 
             Return (e.SQL_EjecutaSentencia(Sql, r, sErrores))
         Catch ex As Exception
