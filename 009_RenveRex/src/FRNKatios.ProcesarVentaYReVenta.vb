@@ -41,6 +41,7 @@ Partial Public Class FRNKatios
         Dim Cmd As SqlClient.SqlCommand
         Dim instPRSTMSV2 As PRSTSM
         Dim stepProceso As Integer = 1
+        Dim bVentaEliminada As Boolean = False
         Dim totalPrestamos As Integer = ioProyectoVenta.Detalle.Count
         Dim nPrestamosvendidos As Integer = 0
         Dim NroprestamosProcesadas As Integer = 0
@@ -97,8 +98,9 @@ Partial Public Class FRNKatios
                 End If
 
                 ' The product must carry a TrxsPPal entry with TRX='VENTA' and a non-blank IDTRX.
-                ' Exceptions thrown inside the loop are not caught in this method and reach the
-                ' caller without the sale rows being deleted.
+                ' Exceptions thrown inside the loop reach the caller without the sale rows being
+                ' deleted; those thrown below first roll back this loan's transaction.
+                Try
                 iDocFTRxP = empresa_DProductosxFondo(instPRSTMSV2.Producto)
                 Dim nodeIdTransaccion As XmlNode
                 nodeIdTransaccion = iDocFTRxP.SelectSingleNode("/RESPUESTA/row")
@@ -135,6 +137,10 @@ Partial Public Class FRNKatios
                         Ctivo = iDocTrx.SelectSingleNode("//TRANSACCION/@Ctivo").InnerText
                     End If
                 End If
+                Catch
+                    deshacerTransaccion(Cmd)
+                    Throw
+                End Try
 
 
                 ' Only loans still in CREADO are disbursed first. The disbursement uses the same
@@ -151,6 +157,7 @@ Partial Public Class FRNKatios
                     If Not iDocRet2.SelectSingleNode("//ERROR") Is Nothing Then
                         stepProceso = CInt(iDocRet2.SelectSingleNode("//ERROR").InnerText)
                         If stepProceso <> 0 Then
+                            bVentaEliminada = True
                             If Not Cmd.Transaction Is Nothing Then
                                 Cmd.Transaction.Rollback()
                             End If
@@ -168,6 +175,7 @@ Partial Public Class FRNKatios
                     If Not iDocRet2.SelectSingleNode("//LACUM") Is Nothing Then
                         stepProceso = CInt(iDocRet2.SelectSingleNode("//LACUM").InnerText)
                         If stepProceso <> 0 Then
+                            bVentaEliminada = True
                             If Not Cmd.Transaction Is Nothing Then
                                 Cmd.Transaction.Rollback()
                             End If
@@ -189,6 +197,7 @@ Partial Public Class FRNKatios
                         End If
                     Catch ex As Exception
                         stepProceso = 1
+                        bVentaEliminada = True
                         If Not Cmd.Transaction Is Nothing Then
                             Cmd.Transaction.Rollback()
                         End If
@@ -318,6 +327,8 @@ Partial Public Class FRNKatios
 
                         iDocRetcontables.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & stepProceso & "</DESCRIPCION></RESPUESTA>")
                         eliminarVentaProyecto(iProyectoVentaCompleto.Proyecto)
+                        stepProceso = 1
+                        bVentaEliminada = True
                     End If
                 Else
                     If Not Cmd.Transaction Is Nothing Then
@@ -330,6 +341,8 @@ Partial Public Class FRNKatios
 
                     iDocRetcontables.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & stepProceso & "</DESCRIPCION></RESPUESTA>")
                     eliminarVentaProyecto(iProyectoVentaCompleto.Proyecto)
+                    stepProceso = 1
+                    bVentaEliminada = True
                 End If
 
                 ' nPrestamosvendidos also counts skipped non-active loans. For example, at the 3rd
@@ -344,10 +357,10 @@ Partial Public Class FRNKatios
 
         Next
 
-        ' stepProceso only reflects the last active loan processed. A success there sets it to 0
-        ' even if an earlier loan failed.
+        ' stepProceso only reflects the last active loan processed; bVentaEliminada records
+        ' whether an earlier failure removed the project's sale rows.
         Try
-            If stepProceso = 0 Then
+            If stepProceso = 0 AndAlso Not bVentaEliminada Then
                 Dim iDocRetorno3 As New XmlDocument
 
                 iDocRetorno3 = get_TprocesosxPrestamo(ioProyectoVenta.Proyecto, "Venta")
@@ -391,9 +404,8 @@ Partial Public Class FRNKatios
 
                 Dim iDocRetornar2 As New XmlDocument
 
-                ' Only a tracked process produces the validation file and returns a document here.
-                ' The file path is Directorio plus ".csv". Without oProceso, control reaches End
-                ' Function and Nothing is returned.
+                ' Only a tracked process produces the validation file. The file path is Directorio
+                ' plus ".csv". The last loan's reply is returned with or without oProceso.
                 If Not oProceso Is Nothing Then
                     Dim pathBase As String = ConfigurationManager.AppSettings("pathBase").ToString
                     iDocRetornar2.LoadXml("<DATOS><PROYECTO>" & ioProyectoVenta.Proyecto & "</PROYECTO><TIPO1>2</TIPO1></DATOS>")
@@ -404,9 +416,8 @@ Partial Public Class FRNKatios
                     oProceso.Archivo = Directorio & ".csv"
                     updateProceso(oProceso)
 
-                    Return iDocRet
-
                 End If
+                Return iDocRet
 
             Else
                 Dim iDocRetornar As New XmlDocument
