@@ -382,10 +382,9 @@ Partial Public Class FRNKatios
                     Dim sFechaPago As String
                     sFechaPago = Str(dFactura.Year)
                     sFechaPago += "/" & Str(dFactura.Month)
-                    sFechaPago += "/" & Str(dFechaPagoAux.Day)
+                    sFechaPago += "/" & Str(Math.Min(dFechaPagoAux.Day, Date.DaysInMonth(dFactura.Year, dFactura.Month)))
                     ' If that day does not exist in the invoice month, such as the 30th in
-                    ' February, CDate throws. The inner Catch then fails the whole export, not
-                    ' just this loan.
+                    ' February, the last day of the invoice month is used instead.
                     dFechaPago = CDate(sFechaPago)
                     oPrestamo.getPeriodos(dFechaPagoAux, dFechaPago, nvarchar)
 
@@ -441,6 +440,7 @@ Partial Public Class FRNKatios
                     Worksheet = excel.Workbook.Worksheets.Add("Log")
                     Worksheet.Cells("A1").LoadFromDataTable(ds.Tables(0), True)
                     excel.Save()
+                    excel.Dispose()
                 End If
                 ixRtaOK.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA>" & sNombre & ".xls" & "</LISTA></RESPUESTA>")
                 ixRta = ixRtaOK
@@ -509,6 +509,7 @@ Partial Public Class FRNKatios
                     Worksheet = excel.Workbook.Worksheets.Add("Log")
                     Worksheet.Cells("A1").LoadFromDataTable(ds.Tables(0), True)
                     excel.Save()
+                    excel.Dispose()
                 End If
                 Dim ixRtaOK As New XmlDocument
                 ixRtaOK.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA>" & sNombre & ".xls" & "</LISTA></RESPUESTA>")
