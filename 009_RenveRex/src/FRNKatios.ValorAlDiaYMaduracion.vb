@@ -138,6 +138,7 @@ Partial Public Class FRNKatios
                 IO.File.Delete(sPathTxt)
             End If
             s = New StreamWriter(sPathTxt)
+            Try
 
             ' These are the same fixed arguments as in the other processes; only the fourth
             ' argument differs.
@@ -204,7 +205,7 @@ Partial Public Class FRNKatios
                     ValorInteres = 0
                 End If
 
-                sLinea = "<VXF FVENTA='" & nodo.Attributes("FCompra").Value & "' LIBRANZA='" & IdLibranza & "' VALOR='" & dValorAlDia & "' DIA='" & Format(dFechaCorte, "yyyy/MM/dd") & "' FONDEADOR='" & nodo.SelectSingleNode("p/f").Attributes("nombre").Value & "' INTERES='" & ValorInteres & "' CAPITAL='" & ValorCapital & "' />"
+                sLinea = "<VXF FVENTA='" & nodo.Attributes("FCompra").Value & "' LIBRANZA='" & IdLibranza & "' VALOR='" & dValorAlDia & "' DIA='" & Format(dFechaCorte, "yyyy/MM/dd") & "' FONDEADOR='" & System.Security.SecurityElement.Escape(nodo.SelectSingleNode("p/f").Attributes("nombre").Value) & "' INTERES='" & ValorInteres & "' CAPITAL='" & ValorCapital & "' />"
 
                 s.WriteLine(sLinea)
 
@@ -230,7 +231,9 @@ Partial Public Class FRNKatios
             sLinea = "</RESPUESTA>"
             s.WriteLine(sLinea)
 
-            s.Close()
+            Finally
+                s.Close()
+            End Try
 
             ' One Totales row is saved per funder, including funders that matched no loan, which
             ' get a count of zero.
@@ -285,6 +288,7 @@ Partial Public Class FRNKatios
                 IO.File.Delete(sPathTxt)
             End If
             s = New StreamWriter(sPathTxt)
+            Try
             ' The selection uses the current time; ixTotales is not read.
             arrVentas = getVentas(Now, "890927034", "3", 4, "0")
             sLinea = "<RESPUESTA>"
@@ -320,7 +324,9 @@ Partial Public Class FRNKatios
             sLinea = "</RESPUESTA>"
             s.WriteLine(sLinea)
 
-            s.Close()
+            Finally
+                s.Close()
+            End Try
 
             xmlResp.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".xml</LISTA></RESPUESTA>")
             Return xmlResp
@@ -457,11 +463,12 @@ Partial Public Class FRNKatios
 
                 If Not insertLogProcesosAuto(numReg, "Log Maduracion") Then
                     oProceso.Estado = "Error al insertar en tabla LogProcesosAuto"
+                    Call updateProceso(oProceso)
                     Return oGlobales.ArmarRtaError("10003", "Error al insertar en tabla LogProcesosAuto")
                 End If
             End If
 
-            ixResultado.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".xml</LISTA></RESPUESTA>")
+            ixResultado.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & If(sIsLog = "LOG", sNombre, sNombre & ".xml") & "</LISTA></RESPUESTA>")
 
             Return ixResultado
 
