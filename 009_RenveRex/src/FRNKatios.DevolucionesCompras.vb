@@ -206,6 +206,7 @@ Partial Public Class FRNKatios
                     End If
                     'mora y trae ixVentaDetalles
                     ixVentaDetalles = get_VentaDetallexIdPrestamo(IdPrestamoFDO, proyectoTF, "")
+                    fechaUltimoMora = Date.MinValue
 
                     ' Due dates are read in document order and the scan stops at the first one
                     ' after the liquidation date, so the details must be sorted by
