@@ -43,8 +43,8 @@ Partial Public Class FRNKatios
         Try
 
             ' Each record is registered in its own transaction, because no command is passed to
-            ' addProYReintegro. The RESPUESTA it returns is not inspected, so only an exception
-            ' stops the loop. Records handled before that exception stay registered.
+            ' addProYReintegro. A RESPUESTA other than ERROR 0, or an exception, stops the loop.
+            ' Records handled before that stay registered.
             For Each oXmlRowRge In oXml.SelectNodes("REINTEGROS/REINTEGRO")
                 oProyReintegro = New ProyReintegro
                 Dim qConsecutivoT As String
@@ -101,17 +101,19 @@ Partial Public Class FRNKatios
 
                 End If
 
-                ' oProceso is optional, but its TDoc and NDoc are read here for every record. A
-                ' call without it therefore fails on the first REINTEGRO, and the import answers
-                ' ERROR 100.
-                addProYReintegro(oProyReintegro, oProceso.TDoc, oProceso.NDoc)
+                ' oProceso is optional. Without it, the current user's TDoc and NDoc are used.
+                ' An answer other than ERROR 0 ends the import with ERROR 100.
+                Dim xRespReintegro As Xml.XmlDocument = addProYReintegro(oProyReintegro, If(oProceso Is Nothing, TDocUsuarioActual, oProceso.TDoc), If(oProceso Is Nothing, gsUsuarioActual, oProceso.NDoc))
+                If xRespReintegro Is Nothing OrElse xRespReintegro.SelectSingleNode("RESPUESTA/ERROR") Is Nothing OrElse xRespReintegro.SelectSingleNode("RESPUESTA/ERROR").InnerText <> "0" Then
+                    Throw New Exception("No se pudo registrar el reintegro " & oProyReintegro.IdReintegro)
+                End If
 
             Next
 
             oError.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Catch ex As Exception
             oError.LoadXml("<RESPUESTA><ERROR>100</ERROR>" & _
-                           "<DESCRIPCION> " & ex.Message & "</DESCRIPCION>" & _
+                           "<DESCRIPCION> " & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION>" & _
                            "</RESPUESTA>")
         End Try
 
@@ -121,7 +123,7 @@ Partial Public Class FRNKatios
     ''' <summary>
     ''' Runs SP_ADDPROYREINTEGROS on the caller's command and transaction, and never commits or
     ''' rolls back. Parameters are added without clearing, so the command must arrive with no
-    ''' parameters. Returns Nothing in every case.
+    ''' parameters. Returns Nothing without a command, otherwise the RESPUESTA.
     ''' </summary>
     Public Function updProyReintegros(ProyReintegro As ProyReintegro, _
                                   oCmdEjecutar As SqlClient.SqlCommand)
@@ -177,7 +179,7 @@ Partial Public Class FRNKatios
                                       "<DESCRIPCION>" & "ERROR ACTUALIZANDO REINTEGRO" & "</DESCRIPCION>" & _
                                    "</RESPUESTA>")
         End If
-        Return Nothing
+        Return XmlResultado
     End Function
 
     ''' <summary>
@@ -425,8 +427,12 @@ Partial Public Class FRNKatios
                                                 "")
 
                 ' A journal response without IdDiario raises an exception instead of a RESPUESTA,
-                ' and no commit or rollback runs in this method.
+                ' after rolling back the transaction when this method owns it.
                 If xmlTRX.SelectSingleNode("//TRANSACCION/@IdDiario") Is Nothing Then
+                    If bSinTransaccion Then
+                        oCmdEjecutar.Transaction.Rollback()
+                        oConex.closeConnection()
+                    End If
                     Throw New Exception("Error al crear la transaccion principal de la venta")
                 End If
 
@@ -505,6 +511,10 @@ Partial Public Class FRNKatios
                                                     "")
 
                     If xmlTRX.SelectSingleNode("//TRANSACCION/@IdDiario") Is Nothing Then
+                        If bSinTransaccion Then
+                            oCmdEjecutar.Transaction.Rollback()
+                            oConex.closeConnection()
+                        End If
                         Throw New Exception("Error al crear la transaccion principal de la venta")
                     End If
 
