@@ -258,6 +258,7 @@ Partial Public Class FRNKatios
 
         ' From here on the values come from the xParamtros document rather than from the method's
         ' arguments.
+        Try
         parametro = sqlComando.Parameters.Add("@TIPOVINCULACION", SqlDbType.VarChar)
         parametro.Value = xParamtros.SelectSingleNode("/PAGADURIA/TIPOVINCULACION").InnerText
 
@@ -393,6 +394,10 @@ Partial Public Class FRNKatios
 
         ' The code treats nRegistros = 0 from this call as success and anything else as failure.
         sRetorno = oGsql.sql_EjecutarProcedimientoXTransaccion(sqlComando, nRegistros, sError)
+        Catch
+            deshacerTransaccion(sqlComando)
+            Throw
+        End Try
 
         If nRegistros = 0 Then
             ' Commit must come before closeConnection. Closing a connection with a pending
@@ -405,7 +410,7 @@ Partial Public Class FRNKatios
             ' behind.
             sqlComando.Transaction.Rollback()
             oGsql.closeConnection()
-            xml.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & nRegistros & sError & "</DESCRIPCION></RESPUESTA>")
+            xml.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(nRegistros & sError) & "</DESCRIPCION></RESPUESTA>")
             ' On failure the caller receives the error text instead of the procedure's result, so
             ' callers must tell the two apart by content.
             Return sError
