@@ -75,7 +75,7 @@ Partial Public Class FRNKatios
 
             ' DESCRIPCION holds the numeric code followed directly by the message, with no
             ' separator. For example, code 547 with message "Conflict" gives "547Conflict".
-            oRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lCodError & sMensaje & "</DESCRIPCION></RESPUESTA>")
+            oRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lCodError & sMensaje) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oRespuesta
@@ -317,7 +317,7 @@ Partial Public Class FRNKatios
             oCmdEjecutar.Transaction.Rollback()
             gsql.closeConnection()
 
-            oRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lCodError & sMensaje & "</DESCRIPCION></RESPUESTA>")
+            oRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lCodError & sMensaje) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oRespuesta
@@ -384,7 +384,12 @@ Partial Public Class FRNKatios
         Dim loProyUpdate As ProyNovedadV2 = ioProyNovedad
         Dim lorespuesta As AdminXml
 
-        lorespuesta = New AdminXml(addProyNovedad(loProyUpdate))
+        Dim loDocNovedad As XmlDocument = addProyNovedad(loProyUpdate)
+        If loDocNovedad Is Nothing Then
+            loProyUpdate.Ctivo = -1
+            Return loProyUpdate
+        End If
+        lorespuesta = New AdminXml(loDocNovedad)
         If Not (CLng(lorespuesta.XmlTraerValor("/RESPUESTA/ERROR")) = "0") Then
             loProyUpdate.Ctivo = -1
         End If
@@ -492,7 +497,12 @@ Partial Public Class FRNKatios
         Dim sValor As String
         Dim lorespuesta As AdminXml
 
-        lorespuesta = New AdminXml(addProyNovedadDetalle(loProyNovedadDetalleUpdate))
+        Dim loDocDetalle As XmlDocument = addProyNovedadDetalle(loProyNovedadDetalleUpdate)
+        If loDocDetalle Is Nothing Then
+            loProyNovedadDetalleUpdate.Ctivo = -1
+            Return loProyNovedadDetalleUpdate
+        End If
+        lorespuesta = New AdminXml(loDocDetalle)
         If Not (CLng(lorespuesta.XmlTraerValor("/RESPUESTA/ERROR")) = "0") Then
             loProyNovedadDetalleUpdate.Ctivo = -1
         End If
@@ -606,7 +616,7 @@ Partial Public Class FRNKatios
             oCmdEjecutar.Transaction.Rollback()
             gsql.closeConnection()
 
-            oRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lCodError & sMensaje & "</DESCRIPCION></RESPUESTA>")
+            oRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lCodError & sMensaje) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         ' Runs after both commit and rollback, once the connection is closed, so the reload reads
