@@ -118,7 +118,8 @@ Partial Public Class FRNKatios
                 strSQL = strSQL & "'" & Replace(xmlDatosPagare.SelectSingleNode("//FechaF").InnerText, "'", "''") & "', "
                 strSQL = strSQL & "'" & Replace(xmlDatosPagare.SelectSingleNode("//Valor").InnerText, "'", "''") & "')"
 
-                verificando = gsql.SQL_EjecutaSentencia(strSQL, nerror, derror)
+                Dim oCmdTrx As SqlClient.SqlCommand = gsql.crearTransaccion(nerror, derror)
+                verificando = oCmdTrx IsNot Nothing AndAlso gsql.SQL_EjecutaSentencia(strSQL, oCmdTrx, nerror, derror)
 
 
                 If verificando Then
@@ -129,17 +130,21 @@ Partial Public Class FRNKatios
                     strSQL = strSQL & "'" & Replace(xmlDatosPagare.SelectSingleNode("//FechaI").InnerText, "'", "''") & "', "
                     strSQL = strSQL & "'" & Replace(xmlDatosPagare.SelectSingleNode("//FechaF").InnerText, "'", "''") & "', "
                     strSQL = strSQL & "'" & Replace(xmlDatosPagare.SelectSingleNode("//Valor").InnerText, "'", "''") & "')"
-                    verificando = gsql.SQL_EjecutaSentencia(strSQL, nerror, derror)
+                    verificando = gsql.SQL_EjecutaSentencia(strSQL, oCmdTrx, nerror, derror)
                     If verificando Then
+                        oCmdTrx.Transaction.Commit()
+                        gsql.closeConnection()
                         Dim xml As New XmlDocument
                         xml.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
                         Return xml
                     Else
+                        deshacerTransaccion(oCmdTrx)
                         Dim xml As New XmlDocument
                         xml.LoadXml("<RESPUESTA><ERROR>" & nerror & "</ERROR><DESCRIPCION>" & derror & "</DESCRIPCION></RESPUESTA>")
                         Return xml
                     End If
                 Else
+                    deshacerTransaccion(oCmdTrx)
                     Dim xml As New XmlDocument
                     xml.LoadXml("<RESPUESTA><ERROR>" & nerror & "</ERROR><DESCRIPCION>" & derror & "</DESCRIPCION></RESPUESTA>")
                     Return xml
@@ -218,6 +223,9 @@ Partial Public Class FRNKatios
 
         End If
 
+        Dim xmlNoValido As New XmlDocument
+        xmlNoValido.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>Tipo de indicador no valido</DESCRIPCION></RESPUESTA>")
+        Return xmlNoValido
     End Function
     Public Function getIndicador(ByVal tipoIndicador As String) As XmlDocument
         Dim strEmpresaBD As String = getEmpresaBDat()
@@ -238,6 +246,10 @@ Partial Public Class FRNKatios
         sqlConsulta = sqlConsulta & "WHERE IdLorrinix = '" & Idkatios & "' AND INDICADOR = '" & Replace(tipoIndicador, "'", "''") & "' "
         sqlConsulta = sqlConsulta & "FOR XML AUTO, TYPE "
         xmlIndicadores = gsql.sql_SeleccionRegistrosXML(sqlConsulta, nerror, derror)
+        If nerror <> 0 AndAlso nerror <> 1 Then
+            xmlIndicadores = New XmlDocument()
+            xmlIndicadores.LoadXml("<RESPUESTA><ERROR>" & nerror & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(derror) & "</DESCRIPCION></RESPUESTA>")
+        End If
 
         Try
             gsql.closeConnection()
