@@ -435,6 +435,9 @@ Public Function getValorMaxFinanciar(idLorrinix As String, NSolicitud As String,
 		gParm.Value = NSolicitud
 
 		valorMax = gGSQL.sql_valorSPQuery(gCmm, gError, gMensaje)
+		If gError <> 0 Then
+			Return Globales.GetInstance().ArmarRtaError("10003", gError & gMensaje)
+		End If
 
 		' The value from SP_ValidarIndicadores is stored as a dynamic capture named
 		' "nombrecaptura" for this document and request.
@@ -606,10 +609,10 @@ Public Function updFasecolda(ByVal xFasecolda As System.Xml.XmlDocument) As Syst
 	Dim glG As Globales = Globales.GetInstance()
 
 	' CDbl and CInt throw on non-numeric text before any SQL is sent. The numbers turn back into
-	' text with the thread culture, so the decimal separator in the literal follows that culture.
-	pSQL = "UPDATE TBLFasecolda SET VCupo ='" & CDbl(xFasecolda.SelectSingleNode("/RESPUESTA/VCupo").InnerText) & "', VLatas ='" & CDbl(xFasecolda.SelectSingleNode("/RESPUESTA/VLatas").InnerText) & "', "
-	pSQL &= "VRMAx ='" & CDbl(xFasecolda.SelectSingleNode("/RESPUESTA/VRMAx").InnerText) & "', PoliticaLTV ='" & CDbl(xFasecolda.SelectSingleNode("/RESPUESTA/PoliticaLTV").InnerText) & "', LTVFinal='" & CDbl(xFasecolda.SelectSingleNode("/RESPUESTA/LTVFinal").InnerText) & "',  "
-	pSQL &= "PrimaMercado ='" & CDbl(xFasecolda.SelectSingleNode("/RESPUESTA/PrimaMercado").InnerText) & "', Plazo ='" & CInt(xFasecolda.SelectSingleNode("/RESPUESTA/Plazo").InnerText) & "' "
+	' text with the invariant culture, so the literal always uses a point as decimal separator.
+	pSQL = "UPDATE TBLFasecolda SET VCupo ='" & CDbl(xFasecolda.SelectSingleNode("/RESPUESTA/VCupo").InnerText).ToString(System.Globalization.CultureInfo.InvariantCulture) & "', VLatas ='" & CDbl(xFasecolda.SelectSingleNode("/RESPUESTA/VLatas").InnerText).ToString(System.Globalization.CultureInfo.InvariantCulture) & "', "
+	pSQL &= "VRMAx ='" & CDbl(xFasecolda.SelectSingleNode("/RESPUESTA/VRMAx").InnerText).ToString(System.Globalization.CultureInfo.InvariantCulture) & "', PoliticaLTV ='" & CDbl(xFasecolda.SelectSingleNode("/RESPUESTA/PoliticaLTV").InnerText).ToString(System.Globalization.CultureInfo.InvariantCulture) & "', LTVFinal='" & CDbl(xFasecolda.SelectSingleNode("/RESPUESTA/LTVFinal").InnerText).ToString(System.Globalization.CultureInfo.InvariantCulture) & "',  "
+	pSQL &= "PrimaMercado ='" & CDbl(xFasecolda.SelectSingleNode("/RESPUESTA/PrimaMercado").InnerText).ToString(System.Globalization.CultureInfo.InvariantCulture) & "', Plazo ='" & CInt(xFasecolda.SelectSingleNode("/RESPUESTA/Plazo").InnerText) & "' "
 	' Marca, Ciudad and Modelo are matched as integers. A stored "007" is compared against "7",
 	' and CInt rounds "2.5" to 2.
 	pSQL &= "WHERE Marca ='" & CInt(xFasecolda.SelectSingleNode("/RESPUESTA/Marca").InnerText) & "' AND Ciudad ='" & CInt(xFasecolda.SelectSingleNode("/RESPUESTA/Ciudad").InnerText) & "' AND Modelo ='" & CInt(xFasecolda.SelectSingleNode("/RESPUESTA/Modelo").InnerText) & "' "
