@@ -68,6 +68,7 @@ Partial Public Class FRNKatios
         Dim lIdCtivo As Long
         Dim dIdEncabezado As Decimal
         Dim dSaldoCapitalAJ As Double = 0
+        Dim bCambioCondiciones As Boolean = False
 
             Try
 
@@ -80,6 +81,7 @@ Partial Public Class FRNKatios
                     If Not xDocCondiciones.SelectSingleNode("CONDICIONES").Attributes("CAMBIO") Is Nothing Then
 
                         If CBool(xDocCondiciones.SelectSingleNode("CONDICIONES").Attributes("CAMBIO").Value) = True Then
+                            bCambioCondiciones = True
 
                             xRta = Me.empresa_DProductosxFondo(prestamos.Producto)
                             xmlCondiciones = xRta.SelectSingleNode("/RESPUESTA/row")
@@ -155,6 +157,7 @@ Partial Public Class FRNKatios
                             Dim sMensaje As String
                             If lError <> 0 Then
                                 sMensaje = ""
+                                Throw New Exception("Error al registrar el encabezado")
 
                             End If
 
@@ -183,6 +186,7 @@ Partial Public Class FRNKatios
                     End If
 
                 Catch ex As Exception
+                    If bCambioCondiciones Then Throw
                 End Try
 
                 loCmd.CommandType = CommandType.StoredProcedure
@@ -455,9 +459,11 @@ Partial Public Class FRNKatios
 
                 End If
             Catch ex As Exception
-                loCmd.Transaction.Rollback()
+                If loCmd.Transaction IsNot Nothing AndAlso loCmd.Transaction.Connection IsNot Nothing Then
+                    loCmd.Transaction.Rollback()
+                End If
                 loGSQL.closeConnection()
-                RtaXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & ex.Message & "</DESCRIPCION></RESPUESTA>")
+                RtaXML.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lError & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
             End Try
 
             Return RtaXML
@@ -501,15 +507,15 @@ Partial Public Class FRNKatios
         sConsulta &= "'" & gsIdLorrinix & "',"
         sConsulta &= "'" & Replace(sIdPrestamo, "'", "''") & "',"
         sConsulta &= "'" & Replace(sNombre, "'", "''") & "',"
-        sConsulta &= "" & lDebito & ","
-        sConsulta &= "" & lCredito & ","
+        sConsulta &= "" & lDebito.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+        sConsulta &= "" & lCredito.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         sConsulta &= "'" & Replace(sValors, "'", "''") & "',"
         sConsulta &= "'" & Replace(sValorAs, "'", "''") & "',"
         sConsulta &= "'" & Replace(IIdtrx, "'", "''") & "',"
         sConsulta &= "'" & Replace(sNoCuota, "'", "''") & "',"
         sConsulta &= "'" & Replace(iIdDiario, "'", "''") & "')"
 
-        If loGSQL.SQL_EjecutaSentencia(sConsulta, lError, sError) = True Then
+        If loGSQL.SQL_EjecutaSentencia(sConsulta, oCmdEjecutar, lError, sError) = True Then
             RtaXML.LoadXml("<RESPUESTA><ERROR>" & "0" & "</ERROR></RESPUESTA>")
             Return RtaXML
         Else
