@@ -57,6 +57,7 @@ Partial Public Class FRNKatios
                         For Each Cuota As XmlNode In xAmortizacion.SelectNodes("/PRESTAMO/AmortizacionAlDia/Cuota[@Estado='3' or @Estado='5']")
 
                             saldoCuota = 0
+                            IntesDB = 0
                             ' The charge base is CuotaTotal plus ValorMoraTotal. Missing or
                             ' non-numeric values count as zero.
                             If Not Cuota.Attributes("CuotaTotal") Is Nothing AndAlso IsNumeric(Cuota.Attributes("CuotaTotal").Value) Then
