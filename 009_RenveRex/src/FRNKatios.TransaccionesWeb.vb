@@ -114,7 +114,12 @@ Partial Public Class FRNKatios
 
         ' The error text returned below comes from lsError, which only crearTransaccion fills
         ' here. The text written into LogError is not included.
-        loDocRta = get_OPrestamoPagoTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, sParametros, lotrxRetorno, lnError, LogError, Nothing, False)
+        Try
+            loDocRta = get_OPrestamoPagoTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, sParametros, lotrxRetorno, lnError, LogError, Nothing, False)
+        Catch
+            deshacerTransaccion(lotrxRetorno)
+            Throw
+        End Try
         If Not lnError = 0 Then
             ' Without a transaction, the result is error 10003 even when lnError is 0. In that
             ' case the message text starts with "0".
@@ -172,7 +177,12 @@ Partial Public Class FRNKatios
         loDocRta = New Xml.XmlDocument
         ' bRegAnt and sIdDiario are reset before each call. The three False flags and
         ' sIdDiarioPapa are passed straight through to procesarPagoTrx.
-        loDocRta = procesarPagoTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, sParametros, lotrxRetorno, lnError, bAplicaSF, sModeloVenta, IUEmpresa, TDocIUEmpresa, isCuentaOrigen, bRegAnt, False, False, False, False, sIdDiario, sIdDiarioPapa)
+        Try
+            loDocRta = procesarPagoTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, sParametros, lotrxRetorno, lnError, bAplicaSF, sModeloVenta, IUEmpresa, TDocIUEmpresa, isCuentaOrigen, bRegAnt, False, False, False, False, sIdDiario, sIdDiarioPapa)
+        Catch
+            deshacerTransaccion(lotrxRetorno)
+            Throw
+        End Try
         ' The TECNICA text is read before lnError is checked, so a failed payment reports the
         ' business error text together with the code.
         If Not loDocRta.SelectSingleNode("/RESPUESTA/TECNICA") Is Nothing Then
@@ -226,7 +236,12 @@ Partial Public Class FRNKatios
 
         ' The result document of procesarEstadoCuentaTrx is not used. Only lnError decides between
         ' commit and rollback.
-        procesarEstadoCuentaTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, sParametros, lotrxRetorno, lnError, bAplicaSF, sModeloVenta, IUEmpresa, TDocIUEmpresa, isCuentaOrigen, False, False, False, False)
+        Try
+            procesarEstadoCuentaTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, sParametros, lotrxRetorno, lnError, bAplicaSF, sModeloVenta, IUEmpresa, TDocIUEmpresa, isCuentaOrigen, False, False, False, False)
+        Catch
+            deshacerTransaccion(lotrxRetorno)
+            Throw
+        End Try
 
         If Not lnError = 0 Then
             lotrxRetorno.Transaction.Rollback()
@@ -281,7 +296,12 @@ Partial Public Class FRNKatios
 
         ' CDate parses dFecha with the current culture and throws if the text is not a date. The
         ' same string is also passed on unconverted.
-        sIdDiario = procesarGenCXPCXC(CDate(dFecha), sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, lotrxRetorno, lnError, sModeloVenta, IUEmpresa, TDocIUEmpresa, isCuentaOrigen, dFecha, sMemo, sTipo, sConceptos, False)
+        Try
+            sIdDiario = procesarGenCXPCXC(CDate(dFecha), sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, lotrxRetorno, lnError, sModeloVenta, IUEmpresa, TDocIUEmpresa, isCuentaOrigen, dFecha, sMemo, sTipo, sConceptos, False)
+        Catch
+            deshacerTransaccion(lotrxRetorno)
+            Throw
+        End Try
         If Not lnError = 0 Then
             lotrxRetorno.Transaction.Rollback()
 
@@ -333,7 +353,12 @@ Partial Public Class FRNKatios
 
         ' As with the statement posting, only lnError decides between commit and rollback. The
         ' response carries no data from the posting.
-        procesarCausarTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, sParametros, lotrxRetorno, lnError, sModeloVenta, IUEmpresa, TDocIUEmpresa, isCuentaOrigen)
+        Try
+            procesarCausarTrx(sTDocUsuarioActivo, sNDocUsuarioActivo, sUrlStorage, xDoc, sParametros, lotrxRetorno, lnError, sModeloVenta, IUEmpresa, TDocIUEmpresa, isCuentaOrigen)
+        Catch
+            deshacerTransaccion(lotrxRetorno)
+            Throw
+        End Try
 
         If Not lnError = 0 Then
             lotrxRetorno.Transaction.Rollback()
@@ -544,6 +569,13 @@ Partial Public Class FRNKatios
             Return loAmortizacion
         Catch ex As Exception
             Return loGlobales.ArmarRtaError("10003", CStr(ex.Message))
+        Finally
+            If Not lotrxRetorno Is Nothing Then
+                If Not lotrxRetorno.Transaction Is Nothing Then
+                    lotrxRetorno.Transaction.Rollback()
+                End If
+                loGSQL.closeConnection()
+            End If
         End Try
 
     End Function
