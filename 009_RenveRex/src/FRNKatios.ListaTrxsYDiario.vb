@@ -133,9 +133,9 @@ Partial Public Class FRNKatios
             Return lxml1
         Else
             ' The description is llError and lsMsgError joined with no separator, e.g. 547 and
-            ' "Conflict" give "547Conflict". The text goes into the markup unescaped, so a message
-            ' containing < or & makes LoadXml throw XmlException instead of returning the reply.
-            lxmlResp.LoadXml("<RESPUESTA>" & "<ERROR>10003</ERROR>" & "<DESCRIPCION>" & llError & lsMsgError & "</DESCRIPCION></RESPUESTA>")
+            ' "Conflict" give "547Conflict". The text is escaped before it goes into the markup,
+            ' so characters such as < or & in the message are kept as text.
+            lxmlResp.LoadXml("<RESPUESTA>" & "<ERROR>10003</ERROR>" & "<DESCRIPCION>" & System.Security.SecurityElement.Escape(llError & lsMsgError) & "</DESCRIPCION></RESPUESTA>")
             Return lxmlResp
         End If
     End Function
@@ -286,7 +286,7 @@ Partial Public Class FRNKatios
                 Return lxml3
             End If
         Else
-            lxmlResp.LoadXml("<RESPUESTA>" & "<ERROR>10003</ERROR>" & "<DESCRIPCION>" & llError & lsMsgError & "</DESCRIPCION></RESPUESTA>")
+            lxmlResp.LoadXml("<RESPUESTA>" & "<ERROR>10003</ERROR>" & "<DESCRIPCION>" & System.Security.SecurityElement.Escape(llError & lsMsgError) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return lxmlResp
 
@@ -338,7 +338,7 @@ Partial Public Class FRNKatios
         If llError = 0 Then
             Return lxml1
         Else
-            lxmlResp.LoadXml("<RESPUESTA>" & "<ERROR>10003</ERROR>" & "<DESCRIPCION>" & llError & lsMsgError & "</DESCRIPCION></RESPUESTA>")
+            lxmlResp.LoadXml("<RESPUESTA>" & "<ERROR>10003</ERROR>" & "<DESCRIPCION>" & System.Security.SecurityElement.Escape(llError & lsMsgError) & "</DESCRIPCION></RESPUESTA>")
             Return lxmlResp
         End If
 
@@ -370,7 +370,7 @@ Partial Public Class FRNKatios
                                         " Diario.Dato1, diario.Dato2, TRX.IdTrx AS trxidtrx, Diario.IdTrxEstado   " & _
                                         " FROM         Diario INNER JOIN " & _
                        " TRX ON Diario.IdTrx = TRX.IdTrx  and Diario.IdLorrinix = TRX.IdLorrinix  INNER JOIN " & _
-                                        " Cuentas ON Diario.Cuenta = Cuentas.IdCuenta "
+                                        " Cuentas ON Diario.Cuenta = Cuentas.IdCuenta and Diario.IdLorrinix = Cuentas.IdLorrinix "
                 ' A fixed lower bound on FechaEfectiva, so this case returns the whole history of
                 ' the IdLorrinix, newest IdDiario first.
                 lsTerm = lsTerm & " WHERE     (Diario.FechaEfectiva >= '" & "2009/01/01" & "' AND Diario.IdLorrinix = '" & gsIdLorrinix & "')  "
@@ -384,7 +384,7 @@ Partial Public Class FRNKatios
                                         " FROM         Diario INNER JOIN " & _
                        " TRX ON Diario.IdTrx = TRX.IdTrx  and Diario.IdLorrinix = TRX.IdLorrinix  INNER JOIN " & _
                                         " Cuentas ON Diario.Cuenta = Cuentas.IdCuenta "
-                ' Unlike case 0, this also requires the account row in Cuentas to belong to the
+                ' Like case 0, this also requires the account row in Cuentas to belong to the
                 ' same IdLorrinix. Only entries from the first of the current month onward are
                 ' included.
                 lsTerm = lsTerm & " WHERE     (Diario.FechaEfectiva >= '" & lsFecha & "' AND Diario.IdLorrinix = '" & gsIdLorrinix & "') AND (Cuentas.IdLorrinix = '" & gsIdLorrinix & "') "
@@ -400,10 +400,10 @@ Partial Public Class FRNKatios
                                                 " Diario.Dato1, diario.Dato2, TRX.IdTrx AS trxidtrx, Diario.IdTrxEstado, Diario.Categoria, Diario.Tasa   " & _
                                                 " FROM         Diario INNER JOIN " & _
                                 " TRX ON Diario.IdTrx = TRX.IdTrx  and Diario.IdLorrinix = TRX.IdLorrinix  INNER JOIN " & _
-                                                " Cuentas ON Diario.Cuenta = Cuentas.IdCuenta "
+                                                " Cuentas ON Diario.Cuenta = Cuentas.IdCuenta and Diario.IdLorrinix = Cuentas.IdLorrinix "
                     ' Doubling single quotes keeps the value inside the SQL literal, e.g. a'b is
                     ' sent as 'a''b'.
-                    lsTerm = lsTerm & " WHERE     (Diario.ref2 = '" & Replace(IdTrxs, "'", "''") & "')  "
+                    lsTerm = lsTerm & " WHERE     (Diario.ref2 = '" & Replace(IdTrxs, "'", "''") & "' AND Diario.IdLorrinix = '" & gsIdLorrinix & "')  "
                     lsTerm = lsTerm & " ORDER BY Diario.IdDiario DESC for xml raw, type "
                 Else
                     lsTerm = ""
@@ -412,8 +412,8 @@ Partial Public Class FRNKatios
                                                 " Diario.Dato1, diario.Dato2, TRX.IdTrx AS trxidtrx, Diario.IdTrxEstado, Diario.Categoria, Diario.Tasa   " & _
                                                 " FROM         Diario INNER JOIN " & _
                                 " TRX ON Diario.IdTrx = TRX.IdTrx  and Diario.IdLorrinix = TRX.IdLorrinix  INNER JOIN " & _
-                                                " Cuentas ON Diario.Cuenta = Cuentas.IdCuenta "
-                    lsTerm = lsTerm & " WHERE     (Diario.Nombre = '" & Replace(gsUsuarioActual, "'", "''") & "')  "
+                                                " Cuentas ON Diario.Cuenta = Cuentas.IdCuenta and Diario.IdLorrinix = Cuentas.IdLorrinix "
+                    lsTerm = lsTerm & " WHERE     (Diario.Nombre = '" & Replace(gsUsuarioActual, "'", "''") & "' AND Diario.IdLorrinix = '" & gsIdLorrinix & "')  "
                     lsTerm = lsTerm & " ORDER BY Diario.IdDiario DESC for xml raw, type "
 
                 End If
@@ -554,7 +554,7 @@ Partial Public Class FRNKatios
         If llError = 0 Then
             Return lxml1
         Else
-            lxmlResp.LoadXml("<RESPUESTA>" & "<ERROR>10003</ERROR>" & "<DESCRIPCION>" & llError & lsMsgError & "</DESCRIPCION></RESPUESTA>")
+            lxmlResp.LoadXml("<RESPUESTA>" & "<ERROR>10003</ERROR>" & "<DESCRIPCION>" & System.Security.SecurityElement.Escape(llError & lsMsgError) & "</DESCRIPCION></RESPUESTA>")
             Return lxmlResp
         End If
 
@@ -593,7 +593,7 @@ Partial Public Class FRNKatios
         If llError = 0 Then
             Return lxml1
         Else
-            lxmlResp.LoadXml("<RESPUESTA>" & "<ERROR>10003</ERROR>" & "<DESCRIPCION>" & llError & lsMsgError & "</DESCRIPCION></RESPUESTA>")
+            lxmlResp.LoadXml("<RESPUESTA>" & "<ERROR>10003</ERROR>" & "<DESCRIPCION>" & System.Security.SecurityElement.Escape(llError & lsMsgError) & "</DESCRIPCION></RESPUESTA>")
             Return lxmlResp
         End If
 
