@@ -32,7 +32,7 @@ Partial Public Class FRNKatios
         lsSql &= " '" & Replace(isCelUsuario, "'", "''") & "',"
         lsSql &= " '0',"
         lsSql &= " '" & Replace(sIdTecUsuario, "'", "''") & "',"
-        lsSql &= " '" & dtFechaSol & "',"
+        lsSql &= " '" & dtFechaSol.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
         lsSql &= " '" & Replace(isNombre, "'", "''") & "',"
         lsSql &= " '" & Replace(isObsv1, "'", "''") & "')"
 
@@ -54,7 +54,7 @@ Partial Public Class FRNKatios
             objCorreo.Send(False, "", "", False)
             xRta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>Referencia Solicitada Exitosamente</DESCRIPCION></RESPUESTA>")
         Else
-            xRta.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>" & sMsgError & "</DESCRIPCION></RESPUESTA>")
+            xRta.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(sMsgError) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return xRta
 
@@ -83,7 +83,7 @@ Partial Public Class FRNKatios
         lsSql &= " '" & Replace(isCelUsuario, "'", "''") & "',"
         lsSql &= " '0',"
         lsSql &= " '" & Replace(sIdTecUsuario, "'", "''") & "',"
-        lsSql &= " '" & dtFechaSol & "',"
+        lsSql &= " '" & dtFechaSol.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
         lsSql &= " '" & Replace(isNombre, "'", "''") & "',"
         lsSql &= " '" & gsIdLorrinix & "',"
         lsSql &= " '" & Replace(isObsv1, "'", "''") & "')"
@@ -106,7 +106,7 @@ Partial Public Class FRNKatios
             objCorreo.Send(False, "", "", False)
             xRta.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>Referencia Solicitada Exitosamente</DESCRIPCION></RESPUESTA>")
         Else
-            xRta.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>" & sMsgError & "</DESCRIPCION></RESPUESTA>")
+            xRta.LoadXml("<RESPUESTA><ERROR>2</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(sMsgError) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return xRta
 
@@ -128,12 +128,13 @@ Partial Public Class FRNKatios
         lsSql = "select IdKey from PERSONAS WITH(NOLOCK) WHERE IDKey='" & Replace(sIDKey, "'", "''") & "' and idkatios='" & Idkatios & "'"
         lValor = oSQL.sql_SeleccionValor(lsSql, lMsgError, sMsgError)
         If lMsgError <> 0 Then
-            xRta.LoadXml("<RESPUESTA><ERROR>" & lMsgError & "</ERROR><DESCRIPCION>Error en Busqueda" & sMsgError & "</DESCRIPCION></RESPUESTA>")
+            xRta.LoadXml("<RESPUESTA><ERROR>" & lMsgError & "</ERROR><DESCRIPCION>Error en Busqueda" & System.Security.SecurityElement.Escape(sMsgError) & "</DESCRIPCION></RESPUESTA>")
             Return xRta
         End If
 
         ' actualiza el estado de validacion de la persona
-        If resetKeyPersona(sIDKey) <> 0 Then
+        lMsgError = resetKeyPersona(sIDKey)
+        If lMsgError <> 0 Then
             xRta.LoadXml("<RESPUESTA><ERROR>" & lMsgError & "</ERROR><DESCRIPCION>Error en Actualizar</DESCRIPCION></RESPUESTA>")
             Return xRta
         Else
@@ -183,7 +184,7 @@ Partial Public Class FRNKatios
 
             oSQL.SQL_EjecutaSentencia(lsSql, lMsgError, lsError)
             crearTransaccionDiario("052", 0, "", "Se Valido el correo de: " & sNDoc, "6901", String.Empty, String.Empty, Nothing, "P", "0", "0", "", "", "", "", "", "")
-            xRta.LoadXml("<RESPUESTA><ERROR>" & lMsgError & "</ERROR><DESCRIPCION>" & lsError & "</DESCRIPCION></RESPUESTA>")
+            xRta.LoadXml("<RESPUESTA><ERROR>" & lMsgError & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lsError) & "</DESCRIPCION></RESPUESTA>")
 
             Return xRta
 
@@ -236,7 +237,7 @@ Partial Public Class FRNKatios
             sTexto = String.Empty
 
             'IDKEY EN URL ENCRIPTADO (IDKEY=IDKATIOS/ nrodoc + FECHA)
-            lsIdKeyEncriptada = Idkatios & "/" & isNDoc.Substring(2, 4) & Format(Now.Date, "MMddsmh")
+            lsIdKeyEncriptada = Idkatios & "/" & Mid(isNDoc, 3, 4) & Format(Now.Date, "MMddsmh")
             lsIdKeyEncriptada = Encripcion.Encrypt(lsIdKeyEncriptada, DNIParticipantes)
 
 
@@ -323,6 +324,9 @@ Partial Public Class FRNKatios
             System.IO.File.Delete(sPathCuerpo)
             System.IO.File.Delete(sPathArchivoIn)
         Catch ex As Exception
+            Trace.we7Trace.GetInstance.escribir(1, "error en validar correo ", ex.Message)
+            If Not String.IsNullOrEmpty(sPathCuerpo) AndAlso System.IO.File.Exists(sPathCuerpo) Then System.IO.File.Delete(sPathCuerpo)
+            If Not String.IsNullOrEmpty(sPathArchivoIn) AndAlso System.IO.File.Exists(sPathArchivoIn) Then System.IO.File.Delete(sPathArchivoIn)
         End Try
 
     End Sub
@@ -433,7 +437,7 @@ Partial Public Class FRNKatios
 
             Return False
         Catch ex As Exception
-            Return False
+            Return True
         End Try
     End Function
     '---------------FIN DATOS PERSONA----------------------------
