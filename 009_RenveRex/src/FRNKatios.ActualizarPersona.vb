@@ -73,7 +73,7 @@ Partial Public Class FRNKatios
 
         sSQL = sSQL & " where  TDoc = '" & Replace(DOC, "'", "''") & "' and NDoc='" & Replace(NDOC, "'", "''") & "' and idLorrinix='" & gsIdLorrinix.ToUpper & "'"
         chIndica = True
-        actPrstmsSolicitudxNombre(Nombres, NDOC, DOC)
+        If Nombres <> String.Empty Then actPrstmsSolicitudxNombre(Nombres, NDOC, DOC)
         If oData.SQL_EjecutaSentencia(sSQL, CodError, MsgError) Then
 
             Try
@@ -123,7 +123,10 @@ Partial Public Class FRNKatios
 
 
             chIndica = True
-            oData.SQL_EjecutaSentencia(sSQL, CodError, MsgError)
+            If Not oData.SQL_EjecutaSentencia(sSQL, CodError, MsgError) Then
+                ixEntrada.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>PROBLEMA EN ACTUALIZAR LOS DATOS GENERALES</DESCRIPCION></RESPUESTA>")
+                Return ixEntrada
+            End If
 
 
             ' actualizar ocupación (no es obligatorio)
@@ -147,7 +150,10 @@ Partial Public Class FRNKatios
                     Next
                     sSQL = sSQL & " where  TDoc = '" & Replace(DOC, "'", "''") & "' and NDoc='" & Replace(NDOC, "'", "''") & "' and idLorrinix='" & gsIdLorrinix & "'"
                     chIndica = True
-                    oData.SQL_EjecutaSentencia(sSQL, CodError, MsgError)
+                    If Not oData.SQL_EjecutaSentencia(sSQL, CodError, MsgError) Then
+                        ixEntrada.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>PROBLEMA EN ACTUALIZAR LA OCUPACION</DESCRIPCION></RESPUESTA>")
+                        Return ixEntrada
+                    End If
                 End If
 
             Else
@@ -188,7 +194,10 @@ Partial Public Class FRNKatios
                     sSQL = sSQL & ") "
 
                     chIndica = True
-                    oData.SQL_EjecutaSentencia(sSQL, CodError, MsgError)
+                    If Not oData.SQL_EjecutaSentencia(sSQL, CodError, MsgError) Then
+                        ixEntrada.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>PROBLEMA EN ACTUALIZAR LA OCUPACION</DESCRIPCION></RESPUESTA>")
+                        Return ixEntrada
+                    End If
 
                 End If
             End If
@@ -208,7 +217,10 @@ Partial Public Class FRNKatios
             Next
             sSQL = sSQL & " where  TDoc = '" & Replace(DOC, "'", "''") & "' and NDoc='" & Replace(NDOC, "'", "''") & "' and idLorrinix='" & gsIdLorrinix & "'"
             chIndica = True
-            oData.SQL_EjecutaSentencia(sSQL, CodError, MsgError)
+            If Not oData.SQL_EjecutaSentencia(sSQL, CodError, MsgError) Then
+                ixEntrada.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>PROBLEMA EN ACTUALIZAR LOS DATOS FINANCIEROS</DESCRIPCION></RESPUESTA>")
+                Return ixEntrada
+            End If
         End If
 
         If Not oDirecciones Is Nothing Then
@@ -274,6 +286,8 @@ Partial Public Class FRNKatios
                         If Not (CodError = 0) Then
                             oCmd.Transaction.Rollback()
                             oData.closeConnection()
+                            ixEntrada.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>PROBLEMA EN ACTUALIZAR LAS DIRECCIONES</DESCRIPCION></RESPUESTA>")
+                            Return ixEntrada
                         Else
                             oCmd.Transaction.Commit()
                             oData.closeConnection()
@@ -358,6 +372,8 @@ Partial Public Class FRNKatios
                         If Not (CodError = 0) Then
                             oCmd.Transaction.Rollback()
                             oData.closeConnection()
+                            ixEntrada.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>PROBLEMA EN ACTUALIZAR LOS CONTRATOS</DESCRIPCION></RESPUESTA>")
+                            Return ixEntrada
                         Else
                             oCmd.Transaction.Commit()
                             oData.closeConnection()
@@ -409,7 +425,7 @@ Partial Public Class FRNKatios
                     IdPrestamo = padre.Attributes("IdPrestamo").InnerText
                     ReemplazoNombre = DescrPrstms.Replace(sNombreBD, sNombre)
                     SolidariosPrSt = SolidariosPrSt.Replace(sNombreBD, sNombre)
-                    SQL = " UPDATE Prstms SET Descripcion ='" & Replace(ReemplazoNombre, "'", "''") & " ', Solidarios ='" & Replace(SolidariosPrSt, "'", "''") & " ' WHERE  IdPrestamo='" & Replace(IdPrestamo, "'", "''") & "'"
+                    SQL = " UPDATE Prstms SET Descripcion ='" & Replace(ReemplazoNombre, "'", "''") & "', Solidarios ='" & Replace(SolidariosPrSt, "'", "''") & "' WHERE  IdPrestamo='" & Replace(IdPrestamo, "'", "''") & "'"
                     If oData.SQL_EjecutaSentencia(SQL, Rta, msgError) Then
 
                         If aoStorage.existe("Notas\" & gsIdLorrinix & "\" & DescrPrstms & ".xml", NotaAnt) Then
@@ -438,7 +454,7 @@ Partial Public Class FRNKatios
                     IdSolicitud = padre.Attributes("IdSolicitud").InnerText
                     ReemplazoNombre = DescrPrstms.Replace(sNombreBD, sNombre)
                     SolidariosPrSt = SolidariosPrSt.Replace(sNombreBD, sNombre)
-                    SQL = " UPDATE SolicitudesxFondo SET Descripcion ='" & Replace(ReemplazoNombre, "'", "''") & " ', Solidarios ='" & Replace(SolidariosPrSt, "'", "''") & " ' WHERE  IdSolicitud='" & Replace(IdSolicitud, "'", "''") & "'"
+                    SQL = " UPDATE SolicitudesxFondo SET Descripcion ='" & Replace(ReemplazoNombre, "'", "''") & "', Solidarios ='" & Replace(SolidariosPrSt, "'", "''") & "' WHERE  IdSolicitud='" & Replace(IdSolicitud, "'", "''") & "'"
                     If oData.SQL_EjecutaSentencia(SQL, Rta, msgError) Then
 
 
