@@ -3,6 +3,7 @@ Option Explicit On
 Imports System.Configuration
 Imports PrisaDex
 Imports System.IO
+Imports System.Security
 
 ''' <summary>
 ''' Loads an imported loan file, stores each PAGO and GIRO movement, applies them per loan,
@@ -178,9 +179,8 @@ Public Class FRNMigracion
         Dim xmlMov As New Xml.XmlDocument
         Dim xmlResult As New Xml.XmlDocument
         ' The run uses gsIdKatios from the constructor. After the parameterless constructor it
-        ' is Nothing, and Trim throws here, before the Try, so the caller gets the exception
-        ' instead of an error document.
-        gsIdKatios = gsIdKatios.Trim
+        ' is Nothing, and isIdKatios is used instead.
+        gsIdKatios = If(gsIdKatios, isIdKatios).Trim
         ' Progress restarts at zero on every run of the same instance.
         gdAvance = 0.0
         Try
@@ -212,7 +212,7 @@ Public Class FRNMigracion
             End If
             xmlResult.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Catch ex As Exception
-            xmlResult.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+            xmlResult.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
         End Try
         Return xmlResult
     End Function
@@ -255,94 +255,94 @@ Public Class FRNMigracion
                 If tipoMovimiento = "PAGO" Then
                     ' CTIVO comes from the ENCABEZADO of the PRESTAMO that holds this TRX.
                     sQuery.Append(String.Format("<MOVIMIENTO CTIVO='{0}' TIPO='{1}' REFERENCIA='{2}' FECHA='{3}' ",
-                                                movimiento.ParentNode.ParentNode.SelectSingleNode("ENCABEZADO/CTIVO").InnerText,
-                                                movimiento.Attributes("TIPO").Value,
-                                                movimiento.Attributes("REFERENCIA").Value,
-                                                movimiento.Attributes("FECHA").Value))
+                                                SecurityElement.Escape(movimiento.ParentNode.ParentNode.SelectSingleNode("ENCABEZADO/CTIVO").InnerText),
+                                                SecurityElement.Escape(movimiento.Attributes("TIPO").Value),
+                                                SecurityElement.Escape(movimiento.Attributes("REFERENCIA").Value),
+                                                SecurityElement.Escape(movimiento.Attributes("FECHA").Value)))
 
                     ' Both VALOR and Valor are accepted. A TRX that carries both produces a
                     ' duplicate attribute, and LoadXml then throws.
                     If movimiento.Attributes("VALOR") IsNot Nothing Then
-                        sQuery.Append(String.Format("VALOR='{0}' ", movimiento.Attributes("VALOR").Value))
+                        sQuery.Append(String.Format("VALOR='{0}' ", SecurityElement.Escape(movimiento.Attributes("VALOR").Value)))
                     End If
                     If movimiento.Attributes("Valor") IsNot Nothing Then
-                        sQuery.Append(String.Format("VALOR='{0}' ", movimiento.Attributes("Valor").Value))
+                        sQuery.Append(String.Format("VALOR='{0}' ", SecurityElement.Escape(movimiento.Attributes("Valor").Value)))
                     End If
                     If movimiento.Attributes("SUBTIPO") IsNot Nothing Then
-                        sQuery.Append(String.Format("SUBTIPO='{0}' ", movimiento.Attributes("SUBTIPO").Value))
+                        sQuery.Append(String.Format("SUBTIPO='{0}' ", SecurityElement.Escape(movimiento.Attributes("SUBTIPO").Value)))
                     Else
                         sQuery.Append("SUBTIPO='' ")
                     End If
                     If movimiento.Attributes("CANTICIPADA") IsNot Nothing Then
-                        sQuery.Append(String.Format("CANTICIPADA='{0}' ", movimiento.Attributes("CANTICIPADA").Value))
+                        sQuery.Append(String.Format("CANTICIPADA='{0}' ", SecurityElement.Escape(movimiento.Attributes("CANTICIPADA").Value)))
                     Else
                         sQuery.Append("CANTICIPADA='0' ")
                     End If
                     If movimiento.Attributes("COMPROBANTE") IsNot Nothing Then
-                        sQuery.Append(String.Format("COMPROBANTE='{0}' ", movimiento.Attributes("COMPROBANTE").Value))
+                        sQuery.Append(String.Format("COMPROBANTE='{0}' ", SecurityElement.Escape(movimiento.Attributes("COMPROBANTE").Value)))
                     Else
                         sQuery.Append("COMPROBANTE='0' ")
                     End If
                     If movimiento.Attributes("HONORARIOS") IsNot Nothing Then
-                        sQuery.Append(String.Format("HONORARIOS='{0}' ", movimiento.Attributes("HONORARIOS").Value))
+                        sQuery.Append(String.Format("HONORARIOS='{0}' ", SecurityElement.Escape(movimiento.Attributes("HONORARIOS").Value)))
                     Else
                         sQuery.Append("HONORARIOS='0' ")
                     End If
                     ' Without FECHAAPL, the current date in yyyy/MM/dd is used, so rebuilding
                     ' the same file on another day gives a different value.
                     If movimiento.Attributes("FECHAAPL") IsNot Nothing Then
-                        sQuery.Append(String.Format("FECHAAPL='{0}' ", movimiento.Attributes("FECHAAPL").Value))
+                        sQuery.Append(String.Format("FECHAAPL='{0}' ", SecurityElement.Escape(movimiento.Attributes("FECHAAPL").Value)))
                     Else
                         sQuery.Append(String.Format("FECHAAPL='{0}' ", Now.ToString("yyyy/MM/dd")))
                     End If
                     If movimiento.Attributes("CUENTA") IsNot Nothing Then
-                        sQuery.Append(String.Format("CUENTA='{0}' ", movimiento.Attributes("CUENTA").Value))
+                        sQuery.Append(String.Format("CUENTA='{0}' ", SecurityElement.Escape(movimiento.Attributes("CUENTA").Value)))
                     Else
                         sQuery.Append("CUENTA='' ")
                     End If
 
                 ElseIf tipoMovimiento = "GIRO" Then
                     sQuery.Append(String.Format("<MOVIMIENTO CTIVO='{0}' TIPO='{1}' REFERENCIA='{2}' FECHA='{3}' ",
-                                                movimiento.ParentNode.ParentNode.SelectSingleNode("ENCABEZADO/CTIVO").InnerText,
-                                                movimiento.Attributes("TIPO").Value,
-                                                movimiento.Attributes("REFERENCIA").Value,
-                                                movimiento.Attributes("FECHA").Value))
+                                                SecurityElement.Escape(movimiento.ParentNode.ParentNode.SelectSingleNode("ENCABEZADO/CTIVO").InnerText),
+                                                SecurityElement.Escape(movimiento.Attributes("TIPO").Value),
+                                                SecurityElement.Escape(movimiento.Attributes("REFERENCIA").Value),
+                                                SecurityElement.Escape(movimiento.Attributes("FECHA").Value)))
 
                     If movimiento.Attributes("VALOR") IsNot Nothing Then
-                        sQuery.Append(String.Format("VALOR='{0}' ", movimiento.Attributes("VALOR").Value))
+                        sQuery.Append(String.Format("VALOR='{0}' ", SecurityElement.Escape(movimiento.Attributes("VALOR").Value)))
                     End If
                     If movimiento.Attributes("Valor") IsNot Nothing Then
-                        sQuery.Append(String.Format("VALOR='{0}' ", movimiento.Attributes("Valor").Value))
+                        sQuery.Append(String.Format("VALOR='{0}' ", SecurityElement.Escape(movimiento.Attributes("Valor").Value)))
                     End If
                     If movimiento.Attributes("SUBTIPO") IsNot Nothing Then
-                        sQuery.Append(String.Format("SUBTIPO='{0}' ", movimiento.Attributes("SUBTIPO").Value))
+                        sQuery.Append(String.Format("SUBTIPO='{0}' ", SecurityElement.Escape(movimiento.Attributes("SUBTIPO").Value)))
                     Else
                         sQuery.Append("SUBTIPO='' ")
                     End If
                     If movimiento.Attributes("CANTICIPADA") IsNot Nothing Then
-                        sQuery.Append(String.Format("CANTICIPADA='{0}' ", movimiento.Attributes("CANTICIPADA").Value))
+                        sQuery.Append(String.Format("CANTICIPADA='{0}' ", SecurityElement.Escape(movimiento.Attributes("CANTICIPADA").Value)))
                     Else
                         sQuery.Append("CANTICIPADA='0' ")
                     End If
                     ' For GIRO the receipt number is read from CONSECUTIVO but written as
                     ' COMPROBANTE.
                     If movimiento.Attributes("CONSECUTIVO") IsNot Nothing Then
-                        sQuery.Append(String.Format("COMPROBANTE='{0}' ", movimiento.Attributes("CONSECUTIVO").Value))
+                        sQuery.Append(String.Format("COMPROBANTE='{0}' ", SecurityElement.Escape(movimiento.Attributes("CONSECUTIVO").Value)))
                     Else
                         sQuery.Append("COMPROBANTE='0' ")
                     End If
                     If movimiento.Attributes("HONORARIOS") IsNot Nothing Then
-                        sQuery.Append(String.Format("HONORARIOS='{0}' ", movimiento.Attributes("HONORARIOS").Value))
+                        sQuery.Append(String.Format("HONORARIOS='{0}' ", SecurityElement.Escape(movimiento.Attributes("HONORARIOS").Value)))
                     Else
                         sQuery.Append("HONORARIOS='0' ")
                     End If
                     If movimiento.Attributes("FECHAAPL") IsNot Nothing Then
-                        sQuery.Append(String.Format("FECHAAPL='{0}' ", movimiento.Attributes("FECHAAPL").Value))
+                        sQuery.Append(String.Format("FECHAAPL='{0}' ", SecurityElement.Escape(movimiento.Attributes("FECHAAPL").Value)))
                     Else
                         sQuery.Append(String.Format("FECHAAPL='{0}' ", Now.ToString("yyyy/MM/dd")))
                     End If
                     If movimiento.Attributes("CUENTA") IsNot Nothing Then
-                        sQuery.Append(String.Format("CUENTA='{0}' ", movimiento.Attributes("CUENTA").Value))
+                        sQuery.Append(String.Format("CUENTA='{0}' ", SecurityElement.Escape(movimiento.Attributes("CUENTA").Value)))
                     Else
                         sQuery.Append("CUENTA='' ")
                     End If
@@ -399,11 +399,10 @@ Public Class FRNMigracion
             prestamo.prestamosMovimientos_add(tsMovimiento, trx, lError, proceso.IdProceso)
 
             ' A failure does not stop the loop. The movement's XML is appended to gsError, and
-            ' after the loop everything collected is raised as one exception. Because lError
-            ' is reset, the check below always commits.
+            ' after the loop everything collected is raised as one exception. lError is reset
+            ' after the rollback, so the next movement starts clean.
             If lError <> 0 Then
                 gsError = gsError & movimiento.OuterXml
-                lError = 0
             End If
 
             If lError = 0 Then
@@ -411,6 +410,7 @@ Public Class FRNMigracion
             Else
                 trx.Transaction.Rollback()
             End If
+            lError = 0
 
 
             loSql.closeConnection()
@@ -481,15 +481,15 @@ Public Class FRNMigracion
                                     lsParam = String.Concat(sParametros)
 
                                     If Not movimiento.Attributes("Comprobante") Is Nothing Then
-                                        lsParam &= "<ATRIBUTO ID='COMPROBANTE'>" & movimiento.Attributes("Comprobante").Value & "</ATRIBUTO>"
+                                        lsParam &= "<ATRIBUTO ID='COMPROBANTE'>" & SecurityElement.Escape(movimiento.Attributes("Comprobante").Value) & "</ATRIBUTO>"
                                     End If
 
                                     If Not movimiento.Attributes("HONORARIOS") Is Nothing Then
-                                        lsParam &= "<ATRIBUTO ID='HONORARIOS'>" & movimiento.Attributes("HONORARIOS").Value & "</ATRIBUTO>"
+                                        lsParam &= "<ATRIBUTO ID='HONORARIOS'>" & SecurityElement.Escape(movimiento.Attributes("HONORARIOS").Value) & "</ATRIBUTO>"
                                     End If
 
                                     If Not movimiento.Attributes("FECHAAPL") Is Nothing Then
-                                        lsParam &= "<ATRIBUTO ID='FECHAAPL'>" & movimiento.Attributes("FECHAAPL").Value & "</ATRIBUTO>"
+                                        lsParam &= "<ATRIBUTO ID='FECHAAPL'>" & SecurityElement.Escape(movimiento.Attributes("FECHAAPL").Value) & "</ATRIBUTO>"
                                     End If
 
 
@@ -559,15 +559,15 @@ Public Class FRNMigracion
                                     ' GIRO requires a SubTipo attribute. The receipt number
                                     ' goes out as CONSECUTIVO, and the reintegro is applied to
                                     ' the loan loaded for this movement.
-                                    Dim sParametros() As String = {"<PARAMETROS><ATRIBUTO ID='FPG'>", CDate(movimiento.Attributes("Fecha").Value).ToString("yyyy/MM/dd"), "</ATRIBUTO><ATRIBUTO ID='VLR'>", Math.Round(CDec(movimiento.Attributes("Valor").Value), 0), "</ATRIBUTO><ATRIBUTO ID='AMR'>1</ATRIBUTO><ATRIBUTO ID='AMRS'>1</ATRIBUTO><ATRIBUTO ID='REF'>GIRO</ATRIBUTO><ATRIBUTO ID='SUBTIPO'>", movimiento.Attributes("SubTipo").Value, "</ATRIBUTO><ATRIBUTO ID='MANUAL'>1</ATRIBUTO>"}
+                                    Dim sParametros() As String = {"<PARAMETROS><ATRIBUTO ID='FPG'>", CDate(movimiento.Attributes("Fecha").Value).ToString("yyyy/MM/dd"), "</ATRIBUTO><ATRIBUTO ID='VLR'>", Math.Round(CDec(movimiento.Attributes("Valor").Value), 0), "</ATRIBUTO><ATRIBUTO ID='AMR'>1</ATRIBUTO><ATRIBUTO ID='AMRS'>1</ATRIBUTO><ATRIBUTO ID='REF'>GIRO</ATRIBUTO><ATRIBUTO ID='SUBTIPO'>", SecurityElement.Escape(movimiento.Attributes("SubTipo").Value), "</ATRIBUTO><ATRIBUTO ID='MANUAL'>1</ATRIBUTO>"}
                                     lsParam = String.Concat(sParametros)
 
                                     If Not movimiento.Attributes("Comprobante") Is Nothing Then
-                                        lsParam &= "<ATRIBUTO ID='CONSECUTIVO'>" & movimiento.Attributes("Comprobante").Value & "</ATRIBUTO>"
+                                        lsParam &= "<ATRIBUTO ID='CONSECUTIVO'>" & SecurityElement.Escape(movimiento.Attributes("Comprobante").Value) & "</ATRIBUTO>"
                                     End If
 
                                     If Not movimiento.Attributes("CUENTA") Is Nothing Then
-                                        lsParam &= "<ATRIBUTO ID='CUENTA'>" & movimiento.Attributes("CUENTA").Value & "</ATRIBUTO>"
+                                        lsParam &= "<ATRIBUTO ID='CUENTA'>" & SecurityElement.Escape(movimiento.Attributes("CUENTA").Value) & "</ATRIBUTO>"
                                     End If
 
 
@@ -596,6 +596,12 @@ Public Class FRNMigracion
                             End Select
                         Catch ex As Exception
                             lError = 0
+                            If Not trx Is Nothing AndAlso Not trx.Transaction Is Nothing AndAlso Not trx.Transaction.Connection Is Nothing Then
+                                trx.Transaction.Rollback()
+                            End If
+                            If Not loSQL Is Nothing Then
+                                loSQL.closeConnection()
+                            End If
                             Throw ex
                         End Try
                     End If
@@ -647,7 +653,9 @@ Public Class FRNMigracion
                             '----------------- PRIMERO APLICAR SALDOS
                             Dim sParam() As String = {"<PARAMETROS><ATRIBUTO ID='FPG'>", toDate, "</ATRIBUTO><ATRIBUTO ID='VLR'>", prestamo_temporal.PRSTMSSALDOS.SaldoAFavor, "</ATRIBUTO><ATRIBUTO ID='AMR'>1</ATRIBUTO><ATRIBUTO ID='AMRS'>1</ATRIBUTO><ATRIBUTO ID='REF'>APLSALDOS</ATRIBUTO><ATRIBUTO ID='MANUAL'>1</ATRIBUTO></PARAMETROS>"}
                             lsParam = String.Concat(sParam)
-                            prestamo.procesarPagoTrx("", "", "", "", lsParam, trx, lError, True, "", "", "", "", pagRecInteres, False, False, False, False, "", "")
+                            pagRecInteres = False
+                            transaccion_local = ""
+                            prestamo.procesarPagoTrx("", "", "", "", lsParam, trx, lError, True, "", "", "", "", pagRecInteres, False, False, False, False, transaccion_local, "")
 
                             prestamo.procesarCausarTrx(toDate, "", "", "", "", trx, lError, "", "", "", "")
 
@@ -666,6 +674,12 @@ Public Class FRNMigracion
                             GC.WaitForPendingFinalizers()
                         End If
                     Catch ex As Exception
+                        If Not trx Is Nothing AndAlso Not trx.Transaction Is Nothing AndAlso Not trx.Transaction.Connection Is Nothing Then
+                            trx.Transaction.Rollback()
+                        End If
+                        If Not loSQL Is Nothing Then
+                            loSQL.closeConnection()
+                        End If
                         Throw ex
                     End Try
                     updateAvance(100 / cantResultados * porcentaje, proceso, prestamo)
