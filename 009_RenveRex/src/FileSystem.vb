@@ -60,7 +60,7 @@ Public Class FileSystem
             ' Single quotes are doubled so each value stays inside its SQL string literal.
             sqlstr = "SELECT * FROM FileSystem  WHERE acceso ='" & Replace(asTipo, "'", "''") & "' and IDUsuario ='" & Replace(asXpath, "'", "''") & "'  FOR XML AUTO"
         Else
-            sqlstr = "SELECT * FROM FileSystem  WHERE acceso ='" & Replace(asTipo, "'", "''") & "' and  IDKATIOS ='" & Replace(gsIdKatios, "'", "''") & "' and NProducto='" & Replace(asProducto, "'", "''") & "' ctivo ='" & Replace(asXpath, "'", "''") & "  FOR XML AUTO"
+            sqlstr = "SELECT * FROM FileSystem  WHERE acceso ='" & Replace(asTipo, "'", "''") & "' and  IDKATIOS ='" & Replace(gsIdKatios, "'", "''") & "' and NProducto='" & Replace(asProducto, "'", "''") & "' and ctivo ='" & Replace(asXpath, "'", "''") & "'  FOR XML AUTO"
         End If
 
         ' FOR XML AUTO returns one element per row, named FileSystem after the table.
