@@ -33,6 +33,7 @@ Public Class GSQL
     Private Sub reemplazarClave()
         Dim sPassword As String
         Dim sUsuario As String
+        Dim sSegmentoPassword As String
         Dim xml_Doc As New Xml.XmlDocument
         Dim texto As String
 
@@ -47,9 +48,10 @@ Public Class GSQL
                     sUsuario = parametro.Split("=")(1).Trim.ToUpper
                 End If
                 If parametro.Split("=")(0).Trim.ToUpper = "PASSWORD" Then
-                    ' The password is kept untrimmed because it is matched literally by the
+                    ' The whole segment is kept untrimmed because it is matched literally by the
                     ' Replace below.
                     sPassword = parametro.Split("=")(1)
+                    sSegmentoPassword = parametro
                 End If
             Next
 
@@ -66,7 +68,7 @@ Public Class GSQL
 
                     ' No matching entry leaves the connection string unchanged.
                     If xml_Doc.SelectSingleNode("CLAVES/CLAVE[@USUARIO='" & sUsuario.Trim.ToUpper & "']") IsNot Nothing Then
-                        sStringConexion = sStringConexion.Replace("password=" & sPassword, "password=" & xml_Doc.SelectSingleNode("CLAVES/CLAVE[@USUARIO='" & sUsuario.Trim.ToUpper & "']").Attributes("PASSWORD").Value)
+                        sStringConexion = sStringConexion.Replace(sSegmentoPassword, "password=" & xml_Doc.SelectSingleNode("CLAVES/CLAVE[@USUARIO='" & sUsuario.Trim.ToUpper & "']").Attributes("PASSWORD").Value)
                     End If
                 End If
             End If
@@ -243,12 +245,16 @@ Public Class GSQL
                 oConexion.Close()
             End If
             Return oXmlResp
+        Catch err As XmlException
+            If oConexion.State = ConnectionState.Open Then
+                oConexion.Close()
+            End If
+            Throw
         End Try
 
     End Function
     ''' <summary>
-    ''' Executes the caller's command twice: ExecuteNonQuery runs it once, then Fill runs it again
-    ''' to read the rows, so statements with side effects take effect twice. On a SqlException the
+    ''' Executes the caller's command once through Fill, which reads the rows. On a SqlException the
     ''' shared connection is closed and Nothing is returned.
     ''' </summary>
     Public Function sql_SeleccionRegistrosDataSet(ByVal oCmdEjecutar As SqlCommand, Optional ByRef lError As Long = 0, Optional ByRef dError As String = "") As DataSet
@@ -259,7 +265,6 @@ Public Class GSQL
 
             oCmdEjecutar.Prepare()
             oCmdEjecutar.CommandTimeout = 0
-            oCmdEjecutar.ExecuteNonQuery()
 
             Dim daAdaptador As New SqlDataAdapter(oCmdEjecutar)
             ' Fill leaves an already open connection open, so the caller's connection and
@@ -407,9 +412,11 @@ Public Class GSQL
 
             iCantReg = 0
             While dissConsulta.Read
-                ' GetString needs column 0 to be a non-null string; a NULL throws
-                ' SqlNullValueException, which is not a SqlException and escapes the handler.
-                sResultado = sResultado & dissConsulta.GetString(0)
+                ' GetString needs column 0 to be a string; a NULL adds no text but still counts
+                ' as a row.
+                If Not dissConsulta.IsDBNull(0) Then
+                    sResultado = sResultado & dissConsulta.GetString(0)
+                End If
                 iCantReg = iCantReg + 1
             End While
 
@@ -565,7 +572,10 @@ Public Class GSQL
         Try
             iCmdEjecutar.Prepare()
             iCmdEjecutar.CommandTimeout = 0
-            iResultado = iCmdEjecutar.ExecuteScalar()
+            Dim oValor As Object = iCmdEjecutar.ExecuteScalar()
+            If Not IsDBNull(oValor) Then
+                iResultado = oValor
+            End If
         Catch err As SqlException
             lError = err.Number
             dError = err.Message
@@ -618,7 +628,9 @@ Public Class GSQL
             iCantReg = 0
 
             While dissConsulta.Read
-                sResultado = sResultado & dissConsulta.GetString(0)
+                If Not dissConsulta.IsDBNull(0) Then
+                    sResultado = sResultado & dissConsulta.GetString(0)
+                End If
                 iCantReg = iCantReg + 1
             End While
 
@@ -635,6 +647,9 @@ Public Class GSQL
             lError = err.Number
             dError = err.Message
             oXml.LoadXml("<RESPUESTA></RESPUESTA>")
+            If dissConsulta IsNot Nothing AndAlso Not dissConsulta.IsClosed Then
+                dissConsulta.Close()
+            End If
             Return oXml
 
         End Try
@@ -662,9 +677,8 @@ Public Class GSQL
             If bGetXml = True Then
                 While dissConsulta.Read
                     If Not dissConsulta.GetSqlXml(0).IsNull Then
-                        ' Assignment rather than concatenation: with several non-null rows only
-                        ' the last one reaches the document.
-                        sResultado = dissConsulta.GetSqlXml(0).Value
+                        ' Non-null values are concatenated in row order.
+                        sResultado = sResultado & dissConsulta.GetSqlXml(0).Value
                         iCantReg = iCantReg + 1
                     End If
                 End While
@@ -840,6 +854,11 @@ Public Class GSQL
                 oConexion.Close()
             End If
             Return oXmlResp
+        Catch err As XmlException
+            If oConexion.State = ConnectionState.Open Then
+                oConexion.Close()
+            End If
+            Throw
         End Try
 
     End Function
@@ -1005,6 +1024,9 @@ Public Class GSQL
         Catch err As SqlException
             lError = err.Number
             dError = err.Message
+            If dissConsulta IsNot Nothing AndAlso Not dissConsulta.IsClosed Then
+                dissConsulta.Close()
+            End If
             Return ""
         End Try
 
@@ -1043,7 +1065,9 @@ Public Class GSQL
 
             iCantReg = 0
             While dissConsulta.Read
-                sResultado = sResultado & dissConsulta.GetString(0)
+                If Not dissConsulta.IsDBNull(0) Then
+                    sResultado = sResultado & dissConsulta.GetString(0)
+                End If
                 iCantReg = iCantReg + 1
             End While
 
@@ -1065,6 +1089,9 @@ Public Class GSQL
             lError = err.Number
             dError = err.Message
             oXmlResp.LoadXml("<RESPUESTA></RESPUESTA>")
+            If dissConsulta IsNot Nothing AndAlso Not dissConsulta.IsClosed Then
+                dissConsulta.Close()
+            End If
             Return oXmlResp
         End Try
 
