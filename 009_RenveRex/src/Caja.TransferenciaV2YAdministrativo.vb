@@ -574,10 +574,10 @@ Partial Public Class Caja
                     Case "0023"
                         respMovimiento = loingreso.UpdSolicitudxFondo("Propuesta")
                     Case "0024"
-                        ' Transaction 0024 updates both records, but only the second response is
-                        ' checked.
+                        ' UpdSolicitud runs only when the fund-request update succeeded, so its error
+                        ' is kept otherwise.
                         respMovimiento = loingreso.UpdSolicitudxFondo("Aceptada")
-                        respMovimiento = loingreso.UpdSolicitud("Aceptada")
+                        If respMovimiento.SelectSingleNode("/RESPUESTA/ERROR").InnerText = "0" Then respMovimiento = loingreso.UpdSolicitud("Aceptada")
                     Case "0025"
                         respMovimiento = loingreso.UpdSolicitudxFondo("Rechazada")
                     Case Else

@@ -192,11 +192,11 @@ Partial Public Class Caja
                     odocRtaXML = odocRta
             End Select
 
-            ' A CRVT value overrides whatever the code-specific step returned; ioSolicitud and
-            ' oCmdEjecutar are passed as given, and both default to Nothing.
+            ' A CRVT step runs only when the code-specific step succeeded, so its failure is still
+            ' seen; ioSolicitud and oCmdEjecutar are passed as given, and both default to Nothing.
             Select Case isDato2
                 Case "CRVT"
-                    odocRtaXML = oMovimiento.addSolicitudPropia(ioSolicitud, oCmdEjecutar)
+                    If odocRtaXML.SelectSingleNode("/RESPUESTA/ERROR").InnerText = "0" Then odocRtaXML = oMovimiento.addSolicitudPropia(ioSolicitud, oCmdEjecutar)
             End Select
 
             ' If the follow-up fails, its response is returned in place of the movement's.

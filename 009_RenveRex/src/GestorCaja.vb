@@ -296,19 +296,19 @@ Partial Public Class Caja
                     ioRtaSegundoNivel = ioMovimiento.UpdSolicitudxFondo("Propuesta")
                 Case "0024"
                     ioRtaSegundoNivel = ioMovimiento.UpdSolicitudxFondo("Aceptada")
-                    ' This overwrites the previous result, so only the error from UpdSolicitud is
-                    ' checked.
-                    ioRtaSegundoNivel = ioMovimiento.UpdSolicitud("Aceptada")
+                    ' UpdSolicitud runs only when the fund-request update succeeded, so its error
+                    ' is kept otherwise.
+                    If ioRtaSegundoNivel.SelectSingleNode("/RESPUESTA/ERROR").InnerText = "0" Then ioRtaSegundoNivel = ioMovimiento.UpdSolicitud("Aceptada")
                 Case "0025"
                     ioRtaSegundoNivel = ioMovimiento.UpdSolicitudxFondo("Rechazada")
                 Case Else
                     ioRtaSegundoNivel = xrtaSec
             End Select
-            ' "CRVT" runs after the transaction step and replaces its result, so a failure in the
-            ' transaction step is no longer seen. ioSolicitud may be Nothing here.
+            ' "CRVT" runs only after the transaction step succeeds, so a failure in the
+            ' transaction step is still seen. ioSolicitud may be Nothing here.
             Select Case isDato2
                 Case "CRVT"
-                    ioRtaSegundoNivel = ioMovimiento.addProyVenta(ioSolicitud)
+                    If ioRtaSegundoNivel.SelectSingleNode("/RESPUESTA/ERROR").InnerText = "0" Then ioRtaSegundoNivel = ioMovimiento.addProyVenta(ioSolicitud)
             End Select
 
             If ioRtaSegundoNivel.SelectSingleNode("/RESPUESTA/ERROR").InnerText <> "0" Then
@@ -469,7 +469,7 @@ Partial Public Class Caja
                     ioRtaSegundoNivel = ioMovimiento.UpdSolicitudxFondo("Propuesta")
                 Case "0024"
                     ioRtaSegundoNivel = ioMovimiento.UpdSolicitudxFondo("Aceptada")
-                    ioRtaSegundoNivel = ioMovimiento.UpdSolicitud("Aceptada")
+                    If ioRtaSegundoNivel.SelectSingleNode("/RESPUESTA/ERROR").InnerText = "0" Then ioRtaSegundoNivel = ioMovimiento.UpdSolicitud("Aceptada")
                 Case "0025"
                     ioRtaSegundoNivel = ioMovimiento.UpdSolicitudxFondo("Rechazada")
                 Case Else
@@ -520,8 +520,8 @@ Partial Public Class Caja
 
         For Each lxNodoCat1 In lxNodosCat
 
-            ' A category with a missing attribute, a non-numeric value or an unknown account is
-            ' skipped silently and adds nothing to liTotDeb.
+            ' A category with a missing attribute, a non-numeric value or an unknown account
+            ' makes the transfer return error 10000.
             Try
                 lsCuenta = Trim(lxNodoCat1.Attributes("Categoria").InnerText)
                 idValor = CDbl(Trim(lxNodoCat1.Attributes("Valor").InnerText))
@@ -544,6 +544,7 @@ Partial Public Class Caja
 
                 liTotDeb += idValor
             Catch ex As Exception
+                Return goGlobales.ArmarRtaError("10000", "")
             End Try
 
         Next
@@ -578,8 +579,7 @@ Partial Public Class Caja
         End If
 
         ' Categories must add up to within 5 units of the total. With a total of 1000, a sum of
-        ' 997 executes, but 994 returns error 10000. Categories dropped by the Catch above are not
-        ' counted, so a skipped category usually trips this check.
+        ' 997 executes, but 994 returns error 10000.
         If Math.Abs(liTotDeb - idTotal) < 5 Then
             Return ioMovimiento.Ejecutar
         Else
