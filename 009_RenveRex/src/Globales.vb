@@ -107,7 +107,7 @@ Public Class Globales
         sqlstr = sqlstr & "Grupo as [Grupo!2!Codigo], Descripcion as [Grupo!2!Nombre], rtrim(clase) +rtrim(grupo) as [Grupo!2!CodCompleto], "
         sqlstr = sqlstr & " Cuenta as [Cuenta!3!Codigo], rtrim(clase) +rtrim(grupo) + rtrim(cuenta) as [Cuenta!3!CodCompleto], Descripcion as [Cuenta!3!Nombre], "
         sqlstr = sqlstr & "SubCuenta as [SubCuenta!4!Codigo], rtrim(clase) +rtrim(grupo) + rtrim(cuenta) + + rtrim(subcuenta) as [SubCuenta!4!CodCompleto], Descripcion as [SubCuenta!4!Nombre]"
-        sqlstr = sqlstr & " from PUC1 where Nombre = 'SFD' order by clase, grupo, cuenta for xml EXPLICIT"
+        sqlstr = sqlstr & " from PUC1 where Nombre = 'SFD' order by clase, grupo, cuenta, subcuenta for xml EXPLICIT"
         gxCategorias2 = oGsql.sql_SeleccionRegistros(sqlstr, 0, "")
     End Function
 
@@ -186,8 +186,8 @@ Public Class Globales
 
     ''' <summary>
     ''' Looks up the description for isCodigo among the cached Errores rows under a RESPUESTA root.
-    ''' isCodigo and isDescTecnica are concatenated into XML unescaped, so a "&lt;" or "&amp;" in
-    ''' them makes LoadXml throw.
+    ''' isCodigo is concatenated into XML unescaped; the description and isDescTecnica are escaped
+    ''' before they are placed in the XML.
     ''' </summary>
     Public Function ArmarRtaError(ByVal isCodigo As String, Optional ByVal isDescTecnica As String = "") As XmlDocument
         Dim adminxml As AdminXml = New AdminXml(gxErrores)
@@ -197,8 +197,8 @@ Public Class Globales
 
         isTexto = adminxml.XmlTraerValorAtributo("/RESPUESTA/Errores[@CodError='" & isCodigo & "']", "Descripcion", False)
 
-        xmlError.LoadXml("<RESPUESTA><ERROR>" & isCodigo & "</ERROR><DESCRIPCION>" & isTexto & _
-                         "</DESCRIPCION><TECNICA>" & isDescTecnica & "</TECNICA></RESPUESTA>")
+        xmlError.LoadXml("<RESPUESTA><ERROR>" & isCodigo & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(isTexto) & _
+                         "</DESCRIPCION><TECNICA>" & System.Security.SecurityElement.Escape(isDescTecnica) & "</TECNICA></RESPUESTA>")
 
         Return xmlError
     End Function
