@@ -1,6 +1,6 @@
 Public Class IError
     Private sError As New List(Of String)
-    Private sSeparador As String = "@"
+    Private sSeparador As String = vbNullChar
     Private sNumeroTRX As String
     Private dFechaInicio As DateTime
     Private dFechaFin As DateTime
@@ -20,15 +20,15 @@ Public Class IError
 
         End Try
 
-        Return sPath
+        Return sRpta
     End Function
 
     Public Function addError(sEncabezado As String, sDescripcion As String, sRpta As String) As Boolean
         Dim bRpta As Boolean = False
 
         Try
-            ' Fields are joined with "@" and split on it later, so a header or description
-            ' containing "@" shifts the following fields.
+            ' Fields are joined with a null character and split on it later; it is not
+            ' allowed in XML text, so no valid field contains it.
             sError.Add(sEncabezado & sSeparador & sDescripcion & sSeparador & sRpta)
             bRpta = True
         Catch ex As Exception
@@ -42,12 +42,12 @@ Public Class IError
         Dim oXml As New Xml.XmlDocument
         Dim sError2 As String
 
-        ' Values go unescaped into single-quoted attributes, so an apostrophe, "<" or "&" makes
+        ' INFORME values go unescaped into single-quoted attributes, so an apostrophe, "<" or "&" makes
         ' the final LoadXml throw.
         sInforme = "<INFORME TRX='" & sNumeroTRX & "' TOTAL='" & sNumeroTotal & "' FECHAINICIO='" & dFechaInicio & "' FECHAFIN='" & dFechaFin & "'>"
 
         For Each sError2 In sError
-            sInforme &= "<REPORTE ENCABEZADO='" & sError2.Split(sSeparador)(0) & "' DESCRIPCION='" & sError2.Split(sSeparador)(1) & "'>"
+            sInforme &= "<REPORTE ENCABEZADO='" & System.Security.SecurityElement.Escape(sError2.Split(sSeparador)(0)) & "' DESCRIPCION='" & System.Security.SecurityElement.Escape(sError2.Split(sSeparador)(1)) & "'>"
             Try
                 ' LoadXml only checks that the fragment is a single well-formed element. An empty
                 ' or malformed fragment throws and is left out, so the REPORTE stays empty.
