@@ -1,4 +1,5 @@
 Imports PrisaDex
+Imports System.Globalization
 Public Class ListaCuentas
     Public Structure gstTotales
         Dim lCodigo As Long
@@ -106,7 +107,7 @@ Public Class ListaCuentas
                 End If
             Next
 
-            Return Nothing
+            Return -1
         End Get
     End Property
     Public Function ActualizarSaldoLinea(ByVal Numero As String, ByVal Total As Decimal, ByVal FechaActual As Date) As Integer
@@ -250,11 +251,13 @@ Public Class ListaCuentas
                 ctoPromNew = ((acumValor * ctoPromNew) + (Valor * Tasa)) / (acumValor + Valor)
                 ctoPromNew = Math.Round(ctoPromNew, 6)
 
-                sSql = "UPDATE DETALLE set CtoPromedio = " & ctoPromNew & " where idDetalle =" & idDetalle & ""
+                sSql = "UPDATE DETALLE set CtoPromedio = " & ctoPromNew.ToString(CultureInfo.InvariantCulture) & " where idDetalle =" & idDetalle & ""
                 calculado = oSql.SQL_EjecutaSentencia(sSql, idCta, sError)
 
                 If calculado = True Then
 
+                Else
+                    Throw New Exception(sError)
                 End If
             Else
                 negativo = Valor
@@ -262,16 +265,22 @@ Public Class ListaCuentas
                 nData = Math.Round(valorham - (nCantidad * ctoPromNew), 2)
 
 
-                sSql = "UPDATE DETALLE set CtoPromedio = " & ctoPromNew & " where idDetalle =" & idDetalle & ""
+                sSql = "UPDATE DETALLE set CtoPromedio = " & ctoPromNew.ToString(CultureInfo.InvariantCulture) & " where idDetalle =" & idDetalle & ""
                 calculado = oSql.SQL_EjecutaSentencia(sSql, idCta, sError)
                 If calculado = True Then
 
+                Else
+                    Throw New Exception(sError)
                 End If
 
-                sSql = "UPDATE DETALLE set Credito = " & nData & ", Valor = " & nData & " where idDiario =" & iddiario & " and IdCuenta=" & ctaDifCambio.IdCuenta
-                calculado = oSql.SQL_EjecutaSentencia(sSql, idCta, sError)
-                If calculado = True Then
+                If Not ctaDifCambio Is Nothing Then
+                    sSql = "UPDATE DETALLE set Credito = " & nData.ToString(CultureInfo.InvariantCulture) & ", Valor = " & nData.ToString(CultureInfo.InvariantCulture) & " where idDiario =" & iddiario & " and IdCuenta=" & ctaDifCambio.IdCuenta
+                    calculado = oSql.SQL_EjecutaSentencia(sSql, idCta, sError)
+                    If calculado = True Then
 
+                    Else
+                        Throw New Exception(sError)
+                    End If
                 End If
 
             End If
@@ -279,11 +288,15 @@ Public Class ListaCuentas
             acumValor = acumValor + Valor
         Next
 
-        sSql = "UPDATE Cuentas set ultCosto = " & ctoPromNew & " where idCuenta ='" & TextoSql(idCuenta) & "'"
+        sSql = "UPDATE Cuentas set ultCosto = " & ctoPromNew.ToString(CultureInfo.InvariantCulture) & " where idCuenta ='" & TextoSql(idCuenta) & "'"
         calculado = oSql.SQL_EjecutaSentencia(sSql, idCta, sError)
         If calculado = True Then
 
+        Else
+            Throw New Exception(sError)
         End If
+
+        If ctaDifCambio Is Nothing Then Exit Function
 
         'Damos Curso a la Nueva Actualizacion del Saldo de la Cta
 
@@ -302,10 +315,12 @@ Public Class ListaCuentas
 
         ctaDifCambio.Saldo = saldocta
 
-        sSql = "UPDATE Cuentas set Saldo = " & saldocta & " where idCuenta =" & ctaDifCambio.IdCuenta & ""
+        sSql = "UPDATE Cuentas set Saldo = " & saldocta.ToString(CultureInfo.InvariantCulture) & " where idCuenta =" & ctaDifCambio.IdCuenta & ""
         calculado = oSql.SQL_EjecutaSentencia(sSql, idCta, sError)
         If calculado = True Then
 
+        Else
+            Throw New Exception(sError)
         End If
 
     End Function
@@ -387,6 +402,7 @@ Public Class ListaCuentas
                 nCuenta = CDec(oPadre.Attributes("IdCuenta").InnerText)
                 dFecha = CDate(oPadre.Attributes("FechaEfectiva").InnerText)
                 i = TraerIndiceCuenta(nCuenta)
+                If i < 0 Then Continue For
                 iMesFecha = DatePart(DateInterval.Month, dFecha)
                 iAno = DatePart(DateInterval.Year, dFecha)
                 nValor = CDec(oPadre.Attributes("Valor").InnerText)
@@ -485,14 +501,17 @@ Public Class ListaCuentas
 
                 Case "SFD", "ORG"
                     sSql = "Select Nivel as tag, pre as parent, Clase as [Clase!1!Codigo], Descripcion as [Clase!1!Nombre], rtrim(clase)  as [Clase!1!CodCompleto], Grupo as [Grupo!2!Codigo], Descripcion as [Grupo!2!Nombre], rtrim(clase) +rtrim(grupo) as [Grupo!2!CodCompleto],  Cuenta as [Cuenta!3!Codigo], rtrim(clase) +rtrim(grupo) + rtrim(cuenta) as [Cuenta!3!CodCompleto], Descripcion as [Cuenta!3!Nombre], SubCuenta as [SubCuenta!4!Codigo], rtrim(clase) +rtrim(grupo) + rtrim(cuenta) + + rtrim(subcuenta) as [SubCuenta!4!CodCompleto], Descripcion as [SubCuenta!4!Nombre]"
-                    sSql += " from PUC1 where Nombre = '" & TextoSql(gsIdKatios) & "' order by clase, grupo, cuenta for xml EXPLICIT"
+                    sSql += " from PUC1 where Nombre = '" & TextoSql(gsIdKatios) & "' order by clase, grupo, cuenta, subcuenta for xml EXPLICIT"
                     oDoc.LoadXml(oSql.sql_SeleccionRegistros(sSql, 0, "").InnerXml)
                 Case Else
                     sSql = "Select Nivel as tag, pre as parent, Clase as [Clase!1!Codigo], Descripcion as [Clase!1!Nombre], rtrim(clase)  as [Clase!1!CodCompleto], Grupo as [Grupo!2!Codigo], Descripcion as [Grupo!2!Nombre], rtrim(clase) +rtrim(grupo) as [Grupo!2!CodCompleto],  Cuenta as [Cuenta!3!Codigo], rtrim(clase) +rtrim(grupo) + rtrim(cuenta) as [Cuenta!3!CodCompleto], Descripcion as [Cuenta!3!Nombre], SubCuenta as [SubCuenta!4!Codigo], rtrim(clase) +rtrim(grupo) + rtrim(cuenta) + + rtrim(subcuenta) as [SubCuenta!4!CodCompleto], Descripcion as [SubCuenta!4!Nombre]"
-                    sSql += " from PUC1 where Nombre = '" & TextoSql(gsIdKatios) & "' order by clase, grupo, cuenta for xml EXPLICIT"
+                    sSql += " from PUC1 where Nombre = '" & TextoSql(gsIdKatios) & "' order by clase, grupo, cuenta, subcuenta for xml EXPLICIT"
                     oDoc.LoadXml(oSql.sql_SeleccionRegistros(sSql, 0, "").InnerXml)
 
             End Select
+
+            Dim sRutaCuenta As String = "/RESPUESTA/Clase/Grupo/Cuenta/SubCuenta"
+            If oDoc.SelectSingleNode("/RESPUESTA/Clase/Grupo") Is Nothing Then sRutaCuenta = "/RESPUESTA/Clase/Cuenta"
 
 
             oXml = New AdminXml(oDoc)
@@ -503,7 +522,7 @@ Public Class ListaCuentas
                 Else
                     Dim iMesAcum As Integer
                     ' ubicamos la cuenta en donde le corresponde  
-                    sPre = "/RESPUESTA/Clase/Grupo/Cuenta/SubCuenta[@CodCompleto='" & goCuenta(i).Categoria & "']"
+                    sPre = sRutaCuenta & "[@CodCompleto='" & goCuenta(i).Categoria & "']"
 
                     oXml.XmlInsertarValor(sPre, "CCuenta", "")
                     nTasa = goCuenta(i).ValorConversion
@@ -664,9 +683,11 @@ Public Class ListaCuentas
             oXml.AdicionarAtributo("M13", stClases(lPerdidas, 14).dValor - stClases(lGastosNoOp, 14).dValor)
 
 
+            Dim sRutaTotal As String = "/RESPUESTA/Clase/Grupo/Cuenta"
+            If oDoc.SelectSingleNode("/RESPUESTA/Clase/Grupo") Is Nothing Then sRutaTotal = "/RESPUESTA/Clase/Cuenta"
             i = 0
             Do While stCuentas(i, 1).lCodigo <> 0
-                oXml.SeleccionarNodo("/RESPUESTA/Clase/Grupo/Cuenta[@CodCompleto='" & stCuentas(i, 1).lCodigo & "']")
+                oXml.SeleccionarNodo(sRutaTotal & "[@CodCompleto='" & stCuentas(i, 1).lCodigo & "']")
                 oXml.AdicionarAtributo("Saldo", stCuentas(i, 0).dValor)
                 oXml.AdicionarAtributo("M00", stCuentas(i, 13).dValor)
 
@@ -713,7 +734,7 @@ Public Class ListaCuentas
             For i = 0 To giCantidadCuentas - 1
 
                 ' ubicamos la cuenta en donde le corresponde
-                sPre = "/RESPUESTA/Clase/Grupo/Cuenta[@CodCompleto='" & goCuenta(i).Categoria & "']"
+                sPre = "/RESPUESTA/Clase/Cuenta[@CodCompleto='" & goCuenta(i).Categoria & "']"
 
                 oXml.XmlInsertarValor(sPre, "SubCuenta", "")
                 nCtoRep = goCuenta(i).ValorConversion
@@ -741,13 +762,15 @@ Public Class ListaCuentas
             i = 0
             Do While stGrupos(i, 0).lCodigo <> 0
                 nGrupo = Format(stGrupos(i, 0).lCodigo, "00")
-                oXml.SeleccionarNodo("/RESPUESTA/Clase[@Codigo='" & nGrupo.Substring(0, 1) & "']")
-                oXml.AdicionarAtributo("Saldo", stGrupos(i, 0).dValor)
+                If Not oDoc.SelectSingleNode("/RESPUESTA/Clase/Grupo[@CodCompleto='" & nGrupo & "']") Is Nothing Then
+                    oXml.SeleccionarNodo("/RESPUESTA/Clase/Grupo[@CodCompleto='" & nGrupo & "']")
+                    oXml.AdicionarAtributo("Saldo", stGrupos(i, 0).dValor)
+                End If
                 i = i + 1
             Loop
             i = 0
             Do While stCuentas(i, 0).lCodigo <> 0
-                oXml.SeleccionarNodo("/RESPUESTA/Clase/Grupo/Cuenta[@CodCompleto='" & stCuentas(i, 0).lCodigo & "']")
+                oXml.SeleccionarNodo("/RESPUESTA/Clase/Cuenta[@CodCompleto='" & stCuentas(i, 0).lCodigo & "']")
                 oXml.AdicionarAtributo("Saldo", stCuentas(i, 0).dValor)
                 i = i + 1
             Loop
