@@ -374,7 +374,7 @@ Partial Public Class Movimiento
         Else
             loSQLComand.Transaction.Rollback()
             loSQL.closeConnection()
-            docRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lcIdTRansaccion & lcMensajeError & "</DESCRIPCION></RESPUESTA>")
+            docRespuesta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lcIdTRansaccion & lcMensajeError) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return docRespuesta
 
