@@ -352,7 +352,9 @@ Partial Public Class Movimiento
                 Return oGlobales.ArmarRtaError("10003", "" & iErrorBD & sMsgBD)
             End If
         Catch e As Exception
-            objSqlCmd.Transaction.Rollback()
+            If objSqlCmd.Transaction IsNot Nothing Then
+                objSqlCmd.Transaction.Rollback()
+            End If
             oGSQLc.closeConnection()
             ' Unlike the other methods, an exception here returns 10001 with the database code and
             ' message, not the exception text.
@@ -409,7 +411,7 @@ Partial Public Class Movimiento
             End If
 
         Catch e As Exception
-            objSqlCmd.Transaction.Rollback()
+            If objSqlCmd.Transaction IsNot Nothing Then objSqlCmd.Transaction.Rollback()
             oGSQLc.closeConnection()
             Return oGlobales.ArmarRtaError("10008", e.Message)
         End Try
