@@ -830,9 +830,9 @@ Public Class Cuenta
             sSql = sSql & "" & ilIdDiario & ","
             sSql = sSql & "" & glIdCuenta & ","
             sSql = sSql & "" & iiDBCR & ","
-            sSql = sSql & "" & idValor & ","
-            sSql = sSql & "" & dDebito & ","
-            sSql = sSql & "" & dCredito & ","
+            sSql = sSql & "" & idValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+            sSql = sSql & "" & dDebito.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+            sSql = sSql & "" & dCredito.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
             ' CtoPromedio records the cost held on the object at posting time, and Recalcula later
             ' rewrites it.
             sSql = sSql & "" & gdUltCosto & " )"
@@ -951,7 +951,7 @@ Public Class Cuenta
         End Select
         ' Relative update on the stored balance; gdSaldo, which Credito and Debito changed in
         ' memory, is not written here.
-        sSql = "UPDATE CUENTAS set Saldo = Saldo +" & dnValor & " where IdCuenta =" & glIdCuenta & ""
+        sSql = "UPDATE CUENTAS set Saldo = Saldo +" & dnValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & " where IdCuenta =" & glIdCuenta & ""
         If GSQL.SQL_EjecutaSentencia(sSql, oCmdEjecutar, lRegistros, sError) Then
             ' A negative journal id updates only the balance and writes no ContaDetalle row.
             If ilIdDiario < 0 Then
@@ -966,11 +966,11 @@ Public Class Cuenta
                 sSql = sSql + "'" + SqlTexto(gsIdKatios) + "',"
                 sSql = sSql & "" & ilidEncabezado & ","
                 sSql = sSql & "" & glIdCuenta & ","
-                sSql = sSql & "" & idValor & ","
+                sSql = sSql & "" & idValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                 ' This order pairs with the swapped names above; changing only one of the two
                 ' moves amounts into the wrong column.
-                sSql = sSql & "" & dCredito & ","
-                sSql = sSql & "" & dDebito & ","
+                sSql = sSql & "" & dCredito.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+                sSql = sSql & "" & dDebito.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                 sSql = sSql + "'" + SqlTexto(isNDocT) + "', "
                 sSql = sSql + "'" + SqlTexto(isTDocT) + "', "
                 sSql = sSql + "'" + SqlTexto(isMemo) + "', "

@@ -82,7 +82,7 @@ Partial Public Class Movimiento
             If lError = 0 Then
 
                 ' Valor and Saldo both start at gdValor.
-                sSQL = "INSERT INTO ContaENC (IdKatios, IdEncabezado, IdDiario, IdTrx, Valor, Saldo, Referencia, CodCtivo, Ctivo, IdProducto) VALUES ('" & TextoSQL(gsIdKatios) & "','" & lConsecutivoConta & "','" & TextoSQL(isIdDiario) & "','" & TextoSQL(gsIdTrx) & "','" & gdValor & "','" & gdValor & "','" & gsMemo.Replace("'", "''") & "','" & TextoSQL(isCodCtivo) & "','" & TextoSQL(isCtivo) & "','" & TextoSQL(gsCuenta) & "')"
+                sSQL = "INSERT INTO ContaENC (IdKatios, IdEncabezado, IdDiario, IdTrx, Valor, Saldo, Referencia, CodCtivo, Ctivo, IdProducto) VALUES ('" & TextoSQL(gsIdKatios) & "','" & lConsecutivoConta & "','" & TextoSQL(isIdDiario) & "','" & TextoSQL(gsIdTrx) & "','" & gdValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & "','" & gdValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & "','" & gsMemo.Replace("'", "''") & "','" & TextoSQL(isCodCtivo) & "','" & TextoSQL(isCtivo) & "','" & TextoSQL(gsCuenta) & "')"
 
 
                 ' The header must be written before any line. If it fails, the method returns
@@ -286,7 +286,7 @@ Partial Public Class Movimiento
                                     ") values ("
                     sSQL = sSQL & "'" & TextoSQL(Me.gsIdKatios) & "',"
                     sSQL = sSQL & "'" & Me.IdDiario & "',"
-                    sSQL = sSQL & "" & Me.gdTasa & ","
+                    sSQL = sSQL & "" & Me.gdTasa.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                     ' This format string must stay identical to the one in the SELECT after the
                     ' insert, which finds the new row by FechaDia.
                     sSQL = sSQL & "'" & Format(Me.gdFechaEfectiva, "yyyy/MM/dd HH:mm:ss") & "',"
@@ -309,7 +309,7 @@ Partial Public Class Movimiento
                         End If
                     End If
 
-                    sSQL = sSQL & "" & Me.gdValor & ","
+                    sSQL = sSQL & "" & Me.gdValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                     sSQL = sSQL & "'" & TextoSQL(Me.gsCuenta) & "',"
                     sSQL = sSQL & "'" & Me.gsNombre.Replace("'", "''") & "',"
                     sSQL = sSQL & "'" & Me.gsMemo.Replace("'", "''") & "',"
@@ -351,7 +351,7 @@ Partial Public Class Movimiento
 
                         ' The "RV " prefix on Referencia marks the header as a reversal. Valor and
                         ' Saldo come from the caller rather than gdValor.
-                        sSQL = "INSERT INTO ContaENC (IdKatios, IdEncabezado, IdDiario, IdTrx, Valor, Saldo, Referencia, IdProducto, CodCtivo, Ctivo) VALUES ('" & TextoSQL(Me.gsIdKatios) & "','" & TextoSQL(sIdEncabezado) & "','" & lIdCuenta & "','" & TextoSQL(sIdTrx) & "','" & idValor & "','" & idSaldo & "','RV " & isReferencia.Replace("'", "''") & "','" & TextoSQL(gsCuenta) & "', '" & lCtivoConta & "', '" & lConsecutivoConta & "')"
+                        sSQL = "INSERT INTO ContaENC (IdKatios, IdEncabezado, IdDiario, IdTrx, Valor, Saldo, Referencia, IdProducto, CodCtivo, Ctivo) VALUES ('" & TextoSQL(Me.gsIdKatios) & "','" & TextoSQL(sIdEncabezado) & "','" & lIdCuenta & "','" & TextoSQL(sIdTrx) & "','" & idValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & "','" & idSaldo.ToString(System.Globalization.CultureInfo.InvariantCulture) & "','RV " & isReferencia.Replace("'", "''") & "','" & TextoSQL(gsCuenta) & "', '" & lCtivoConta & "', '" & lConsecutivoConta & "')"
 
                         If oGSQL.SQL_EjecutaSentencia(sSQL, oCmdEjecutar, lError, sError) Then
                         Else

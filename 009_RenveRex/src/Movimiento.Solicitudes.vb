@@ -78,6 +78,9 @@ Partial Public Class Movimiento
 
 
             goSQL.sql_EjecutaSPQuery(oCmdTRX, lErr, sErr)
+            If lErr <> 0 Then
+                Throw New Exception(sErr)
+            End If
             If ioSolicitud.Causales IsNot Nothing AndAlso ioSolicitud.Causales.Count > 0 Then
 
                 For Each oVT As PrisaDex.Causales In ioSolicitud.Causales
@@ -181,7 +184,7 @@ Partial Public Class Movimiento
                 Throw New Exception(sErr)
             End If
         Catch ex As Exception
-            oCmdTRX.Transaction.Rollback()
+            If oCmdTRX.Transaction IsNot Nothing Then oCmdTRX.Transaction.Rollback()
             goSQL.closeConnection()
             Return goGlobales.ArmarRtaError("10008", ex.Message)
         End Try
@@ -237,7 +240,7 @@ Partial Public Class Movimiento
                 Throw New Exception(sErr)
             End If
         Catch ex As Exception
-            oCmdTRX.Transaction.Rollback()
+            If oCmdTRX.Transaction IsNot Nothing Then oCmdTRX.Transaction.Rollback()
             goSQL.closeConnection()
             Return goGlobales.ArmarRtaError("10008", ex.Message)
         End Try
@@ -264,7 +267,7 @@ Partial Public Class Movimiento
         sql &= "'" & Format(gdFechaDia, "yyyy/MM/dd HH:mm:ss") & "',"
         sql &= "'" & Format(gdFechaEfectiva, "yyyy/MM/dd HH:mm:ss") & "',"
         sql &= "'" & "Proceso" & "',"
-        sql &= "" & gdValor & ","
+        sql &= "" & gdValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         sql &= "" & lRef2 & ","
         sql &= "'" & Replace(gsNombre, "'", "''") & "',"
         sql &= "'" & Replace(gsIdKatios, "'", "''") & "',"
@@ -390,8 +393,8 @@ Partial Public Class Movimiento
 
             loRespuesta = goSQL.sql_SP(lsSql, oCmdEjecutar, lErr, lsError)
             lCtivo = 0 'IT: Concepto
-            loXmlNodo = loRespuesta.SelectSingleNode("/RESPUESTA/row")
-            If loRespuesta IsNot Nothing Then
+            If loRespuesta IsNot Nothing Then loXmlNodo = loRespuesta.SelectSingleNode("/RESPUESTA/row") Else loXmlNodo = Nothing
+            If loXmlNodo IsNot Nothing Then
                 IdDiario = CInt(loXmlNodo.Attributes("Col1").InnerText)
             Else
                 Throw New Exception("Error Consultando Diario")
@@ -408,8 +411,8 @@ Partial Public Class Movimiento
                 loRespuesta = goSQL.sql_SP(lsSql, oCmdEjecutar, lErr, lsError)
                 lCodCtivo = 0 'IT: Código Concepto
                 lCtivo = 0 'IT: Concepto
-                loXmlNodo = loRespuesta.SelectSingleNode("/RESPUESTA/row")
-                If loRespuesta IsNot Nothing Then
+                If loRespuesta IsNot Nothing Then loXmlNodo = loRespuesta.SelectSingleNode("/RESPUESTA/row") Else loXmlNodo = Nothing
+                If loXmlNodo IsNot Nothing Then
                     lCodCtivo = CInt(loXmlNodo.Attributes("Col0").InnerText)
                     lCtivo = CInt(loXmlNodo.Attributes("Col1").InnerText)
                 End If
@@ -428,7 +431,7 @@ Partial Public Class Movimiento
                 lsSql = lsSql & "'" & Replace(gsIdKatios, "'", "''") & "',"
 
                 lsSql = lsSql & "'" & IdDiario & "',"
-                lsSql = lsSql & "" & gdTasa & ","
+                lsSql = lsSql & "" & gdTasa.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                 lsSql = lsSql & "'" & Format(gdFechaEfectiva, "yyyy/MM/dd HH:mm:ss") & "',"
                 lsSql = lsSql & "'" & Format(gdFechaDia, "yyyy/MM/dd HH:mm:ss") & "',"
                 lsSql = lsSql & "'" & Replace(gsTDoc, "'", "''") & "',"
@@ -447,7 +450,7 @@ Partial Public Class Movimiento
                     End If
                 End If
 
-                lsSql = lsSql & "" & gdValor & ","
+                lsSql = lsSql & "" & gdValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                 lsSql = lsSql & "'" & Replace(gsCuenta, "'", "''") & "',"
                 lsSql = lsSql & "'" & Replace(gsNombre, "'", "''") & "',"
                 lsSql = lsSql & "'" & Replace(gsMemo, "'", "''") & "',"
@@ -472,20 +475,20 @@ Partial Public Class Movimiento
 
                 lsXMLDir = "<TRANSACCION "
                 lsXMLDir &= "FEfectiva=""" & Format(gdFechaEfectiva, "yyyy-MM-ddTHH:mm:ss") & """ "
-                lsXMLDir &= "UsuTDoc=""" & gsNDoc & """ "
-                lsXMLDir &= "UsuNDoc=""" & gsTDoc & """ "
+                lsXMLDir &= "UsuTDoc=""" & gsTDoc & """ "
+                lsXMLDir &= "UsuNDoc=""" & gsNDoc & """ "
                 lsXMLDir &= "IdTrx=""" & gsIdTrx & """ "
                 lsXMLDir &= "Estado=""" & gsIdTrxEstado & """ "
                 lsXMLDir &= "Valor=""" & gdValor & """ "
                 lsXMLDir &= "Cuenta=""" & gsCuenta & """ "
-                lsXMLDir &= "Nombre=""" & gsNombre & """ "
-                lsXMLDir &= "XMLNovedad=""" & lsXMLNovedad & """ "
+                lsXMLDir &= "Nombre=""" & System.Security.SecurityElement.Escape(gsNombre) & """ "
+                lsXMLDir &= "XMLNovedad=""" & If(lsXMLNovedad Is Nothing, lsXMLNovedad, lsXMLNovedad.Replace("""", "&#34;")) & """ "
                 If goSQL.SQL_EjecutaSentencia(lsSql, oCmdEjecutar, lErr, lsError) Then
                     lNoItem = IdDiario
                     If lErr = 0 Then
                         glIdDiario = lNoItem
                         lsXMLDir &= "IdDiario=""" & lNoItem & """ "
-                        lsXMLDir &= "Memo=""" & gsMemo & """ "
+                        lsXMLDir &= "Memo=""" & System.Security.SecurityElement.Escape(gsMemo) & """ "
                         lsXMLDir &= "Ctivo=""" & lCtivo & """ "
                         lsXMLDir &= "CodCtivo=""" & lCodCtivo & """ "
                         lsXMLDir &= "Dato2=""" & gsRef2 & """ >"
@@ -507,7 +510,7 @@ Partial Public Class Movimiento
             End If
         Catch ex As Exception
             goSQL.closeConnection()
-            Return goGlobales.ArmarRtaError("10001", lErr & lsError)
+            Return goGlobales.ArmarRtaError("10001", lErr & ex.Message)
         End Try
     End Function
 
