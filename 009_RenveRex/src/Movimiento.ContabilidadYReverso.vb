@@ -327,7 +327,7 @@ Partial Public Class Movimiento
                         Me.gsKAsociada = Me.gsIdKatios
                     End If
                     sSQL = sSQL & "'" & TextoSQL(Me.gsKAsociada) & "', "
-                    sSQL = sSQL & "'" & Me.gsIdSeguimiento & "', "
+                    sSQL = sSQL & "'" & TextoSQL(Me.gsIdSeguimiento) & "', "
                     sSQL = sSQL & "'" & TextoSQL(Me.gsTHerencia) & "' , "
                     sSQL = sSQL & "'" & Me.gsObservacion.Replace("'", "''") & "' ) "
 

@@ -9,15 +9,6 @@ Imports Fachada
 Partial Public Class Movimiento
 
     ''' <summary>
-    ''' Doubling each single quote keeps the value inside one SQL string literal, so a'b is sent as
-    ''' 'a''b'. Nothing is returned unchanged, and concatenating Nothing in VB adds no text.
-    ''' </summary>
-    Private Shared Function EscaparComillasSql(ByVal valor As String) As String
-        If valor Is Nothing Then Return valor
-        Return valor.Replace("'", "''")
-    End Function
-
-    ''' <summary>
     ''' This overload runs on the caller's command and never commits or rolls back. Rows already
     ''' written stay on that command when it returns an error, so the caller has to undo them.
     ''' </summary>
@@ -47,7 +38,7 @@ Partial Public Class Movimiento
                 gsMemo = Microsoft.VisualBasic.Left(gsMemo, 256)
             End If
             'Consultando al id del diario 
-            gsSQL = "SPObtenerCtivo '" + EscaparComillasSql(gsIdKatios) + "' ,'0803'"
+            gsSQL = "SPObtenerCtivo '" + TextoSQL(gsIdKatios) + "' ,'0803'"
             ' After each GSQL call, glIdEncabezadoTotal is treated as the error indicator and zero
             ' means success. The check before the Diario insert relies on it.
             oXDAux = oGSQLAux.sql_SP(gsSQL, oCmdEjecutar, glIdEncabezadoTotal, gsMsjError)
@@ -62,7 +53,7 @@ Partial Public Class Movimiento
             End If
 
             'Consultando los saldos
-            gsSQL = "SPObtenerCtivo '" + EscaparComillasSql(gsIdKatios) + "' ,'" + EscaparComillasSql(gsIdTrx) + "'"
+            gsSQL = "SPObtenerCtivo '" + TextoSQL(gsIdKatios) + "' ,'" + TextoSQL(gsIdTrx) + "'"
             oXDAux = oGSQLAux.sql_SP(gsSQL, oCmdEjecutar, glIdEncabezadoTotal, gsMsjError)
             giRtn = 0
             glIdEncabezado = 0
@@ -73,7 +64,7 @@ Partial Public Class Movimiento
                 glIdEncabezado = CInt(oXNodoAux.Attributes("Col1").InnerText)
             End If
             'Consultando los saldos
-            gsSQL = "SPObtenerCtivo '" + EscaparComillasSql(gsIdKatios) + "' ,'0810'"
+            gsSQL = "SPObtenerCtivo '" + TextoSQL(gsIdKatios) + "' ,'0810'"
             oXDAux = oGSQLAux.sql_SP(gsSQL, oCmdEjecutar, glIdEncabezadoTotal, gsMsjError)
             giRtn2 = 0
             glCtivoDiario = 0
@@ -90,21 +81,20 @@ Partial Public Class Movimiento
             If glIdEncabezadoTotal = 0 Then
                 gsSQL = "INSERT INTO DIARIO (IdKatios, IdDiario , Tasa, FechaEfectiva, FechaDia, TDoc , NDoc, IdTrx, IdTrxEstado, Valor, " + _
                          " Cuenta, Nombre, Memo, Categoria, ref2, Dato1, Dato2, Ctivo, CodCtivo, IPOrigen, KAsociada, IdSeguimiento, THerencia) values ("
-                gsSQL += "'" + EscaparComillasSql(gsIdKatios) + "',"
+                gsSQL += "'" + TextoSQL(gsIdKatios) + "',"
                 gsSQL += "'" & IdDiario & "',"
-                ' Decimal and Double values are turned into text with the current thread culture.
-                ' The culture must use a period as the decimal separator, or the literal splits
-                ' into two values.
-                gsSQL += "" & gdTasa & ","
+                ' Decimal values are written with the invariant culture, so the decimal separator
+                ' is always a period whatever the thread culture.
+                gsSQL += "" & gdTasa.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                 ' This overload does not set the session language, so the date literal is read
                 ' under the connection's current language settings.
                 gsSQL += "'" + Format(gdFechaEfectiva, "yyyy/MM/dd HH:mm:ss") + "',"
                 gsSQL += "'" + Format(gdFechaDia, "yyyy/MM/dd HH:mm:ss") + "',"
 
-                gsSQl += "'" & EscaparComillasSql(gsTDoc) & "',"
-                gsSQl += "'" & EscaparComillasSql(gsNDoc) & "',"
-                gsSQl += "'" & EscaparComillasSql(gsIdTrx) & "',"
-                gsSQL += "'" & EscaparComillasSql(gsIdTrxEstado) & "',"
+                gsSQl += "'" & TextoSQL(gsTDoc) & "',"
+                gsSQl += "'" & TextoSQL(gsNDoc) & "',"
+                gsSQl += "'" & TextoSQL(gsIdTrx) & "',"
+                gsSQL += "'" & TextoSQL(gsIdTrxEstado) & "',"
 
                 ' An empty account skips validation. A non-numeric account throws in CType and
                 ' ends in the catch. An account of zero or less, or "6901", is written without a
@@ -118,28 +108,28 @@ Partial Public Class Movimiento
                         End If
                     End If
                 End If
-                gsSQL += "" & gdValor & ","
-                gsSQL += "'" & EscaparComillasSql(gsCuenta) & "',"
-                gsSQL += "'" & EscaparComillasSql(gsNombre) & "',"
-                gsSQL += "'" & EscaparComillasSql(gsMemo) & "',"
-                gsSQL += "'" & EscaparComillasSql(gxCategorias.InnerXml) & "',"
-                gsSQL += "'" & EscaparComillasSql(gsRef2) & "',"
-                gsSQL += "'" & EscaparComillasSql(gsDato1) & "',"
-                gsSQL += "'" & EscaparComillasSql(gsDato2) & "', "
+                gsSQL += "" & gdValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+                gsSQL += "'" & TextoSQL(gsCuenta) & "',"
+                gsSQL += "'" & TextoSQL(gsNombre) & "',"
+                gsSQL += "'" & TextoSQL(gsMemo) & "',"
+                gsSQL += "'" & TextoSQL(gxCategorias.InnerXml) & "',"
+                gsSQL += "'" & TextoSQL(gsRef2) & "',"
+                gsSQL += "'" & TextoSQL(gsDato1) & "',"
+                gsSQL += "'" & TextoSQL(gsDato2) & "', "
                 gsSQL += "" + glIdEncabezado.ToString + ", "
                 gsSQL += "" + giRtn.ToString + " , "
-                gsSQL += "'" + EscaparComillasSql(gsIPOrigen) + "', "
+                gsSQL += "'" + TextoSQL(gsIPOrigen) + "', "
                 If gsKAsociada = String.Empty Then
                     ' The default is stored back in the field, so later calls on the same instance
                     ' also see IdKatios here.
                     gsKAsociada = gsIdKatios
                 End If
-                gsSQL += "'" + EscaparComillasSql(gsKAsociada) + "', "
-                gsSQL += "'" & gsIdSeguimiento & "', "
-                gsSQL += "'" + EscaparComillasSql(gsTHerencia) + "' ) "
+                gsSQL += "'" + TextoSQL(gsKAsociada) + "', "
+                gsSQL += "'" & TextoSQL(gsIdSeguimiento) & "', "
+                gsSQL += "'" + TextoSQL(gsTHerencia) + "' ) "
                 If oGSQLAux.SQL_EjecutaSentencia(gsSQL, oCmdEjecutar, glIdEncabezadoTotal, gsMsjError) Then
                     'Consulta IDDIARIO
-                    gsSQL = "SELECT IdDiario FROM Diario WHERE IdKatios='" + EscaparComillasSql(gsIdKatios) + "' AND FechaDia ='" + Format(gdFechaDia, "yyyy/MM/dd HH:mm:ss") + "' ORDER BY idDiario DESC"
+                    gsSQL = "SELECT IdDiario FROM Diario WHERE IdKatios='" + TextoSQL(gsIdKatios) + "' AND FechaDia ='" + Format(gdFechaDia, "yyyy/MM/dd HH:mm:ss") + "' ORDER BY idDiario DESC"
                     ' The new row is found again as the highest IdDiario for this IdKatios and
                     ' FechaDia. The read runs on the same command, so it sees the uncommitted
                     ' insert.
@@ -152,9 +142,9 @@ Partial Public Class Movimiento
                         'INSERTA CONTABILIDAD
 
 
-                        gsSQL = "INSERT INTO ContaENC (IdKatios, IdEncabezado, IdDiario, IdTrx, Valor, Saldo, Referencia, IdProducto, CodCtivo, Ctivo) VALUES ('" & EscaparComillasSql(gsIdKatios) & "','" & _
-                            glCtivoDiario & "','" & glIdDiario & "','" & EscaparComillasSql(gsIdTrx) & "','" & gdValor & "','" & gdValor & "','" & EscaparComillasSql(gsMemo) & "','" & _
-                            EscaparComillasSql(gsCuenta) & "', '" & giRtn2 & "', '" & glCtivoDiario & "')"
+                        gsSQL = "INSERT INTO ContaENC (IdKatios, IdEncabezado, IdDiario, IdTrx, Valor, Saldo, Referencia, IdProducto, CodCtivo, Ctivo) VALUES ('" & TextoSQL(gsIdKatios) & "','" & _
+                            glCtivoDiario & "','" & glIdDiario & "','" & TextoSQL(gsIdTrx) & "','" & gdValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & "','" & gdValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & "','" & TextoSQL(gsMemo) & "','" & _
+                            TextoSQL(gsCuenta) & "', '" & giRtn2 & "', '" & glCtivoDiario & "')"
                         If oGSQLAux.SQL_EjecutaSentencia(gsSQL, oCmdEjecutar, glIdEncabezadoTotal, gsMsjError) Then
                             'Todo Bien
                         Else
@@ -259,7 +249,7 @@ Partial Public Class Movimiento
                     gsMemo = Microsoft.VisualBasic.Left(gsMemo, 256)
                 End If
                 'Consultando al id del diario 
-                gsSQL = "SPObtenerCtivo '" + EscaparComillasSql(gsIdKatios) + "' ,'0803'"
+                gsSQL = "SPObtenerCtivo '" + TextoSQL(gsIdKatios) + "' ,'0803'"
                 oXDAux = oGSQL.sql_SP(gsSQL, oT, glIdEncabezadoTotal, gsMsjError)
                 glIdEncabezado = 0
                 oXNodoAux = oXDAux.SelectSingleNode("/RESPUESTA/row")
@@ -273,7 +263,7 @@ Partial Public Class Movimiento
                 ' given values are used as Ctivo and CodCtivo instead.
                 If idTRX = "" AndAlso codIdTRX = "" Then 'la null es para la afectacion manual de saldo capital 
                     'Consultando los saldos
-                    gsSQL = "SPObtenerCtivo '" + EscaparComillasSql(gsIdKatios) + "' ,'" + EscaparComillasSql(gsIdTrx) + "'"
+                    gsSQL = "SPObtenerCtivo '" + TextoSQL(gsIdKatios) + "' ,'" + TextoSQL(gsIdTrx) + "'"
                     oXDAux = oGSQL.sql_SP(gsSQL, oT, glIdEncabezadoTotal, gsMsjError)
                     giRtn = 0
                     glIdEncabezado = 0
@@ -283,7 +273,7 @@ Partial Public Class Movimiento
                         glIdEncabezado = CInt(oXNodoAux.Attributes("Col1").InnerText)
                     End If
                     'Consultando los saldos
-                    gsSQL = "SPObtenerCtivo '" + EscaparComillasSql(gsIdKatios) + "' ,'0810'"
+                    gsSQL = "SPObtenerCtivo '" + TextoSQL(gsIdKatios) + "' ,'0810'"
                     oXDAux = oGSQL.sql_SP(gsSQL, oT, glIdEncabezadoTotal, gsMsjError)
                     giRtn2 = 0
                     glCtivoDiario = 0
@@ -311,15 +301,15 @@ Partial Public Class Movimiento
                     ' connection.
                     gsSQL = "set language us_english INSERT INTO DIARIO (IdKatios, IdDiario , Tasa, FechaEfectiva, FechaDia, TDoc , NDoc, IdTrx, IdTrxEstado, Valor, " + _
                              " Cuenta, Nombre, Memo, Categoria, ref2, Dato1, Dato2 , Ctivo, CodCtivo, IPOrigen,Observacion, tdocComercial, ndocComercial, tdocUsuarioActivo, ndocUsuarioActivo, ofCodigo) values ("
-                    gsSQL += "'" + EscaparComillasSql(gsIdKatios) + "',"
+                    gsSQL += "'" + TextoSQL(gsIdKatios) + "',"
                     gsSQL += "'" & IdDiario & "',"
-                    gsSQL += "" & gdTasa & ","
+                    gsSQL += "" & gdTasa.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                     gsSQL += "'" + Format(gdFechaEfectiva, "yyyy/MM/dd HH:mm:ss") + "',"
                     gsSQL += "'" + Format(gdFechaDia, "yyyy/MM/dd HH:mm:ss") + "',"
-                    gsSQL += "'" & EscaparComillasSql(gsTDoc) & "',"
-                    gsSQL += "'" & EscaparComillasSql(gsNDoc) & "',"
-                    gsSQL += "'" & EscaparComillasSql(gsIdTrx) & "',"
-                    gsSQL += "'" & EscaparComillasSql(gsIdTrxEstado) & "',"
+                    gsSQL += "'" & TextoSQL(gsTDoc) & "',"
+                    gsSQL += "'" & TextoSQL(gsNDoc) & "',"
+                    gsSQL += "'" & TextoSQL(gsIdTrx) & "',"
+                    gsSQL += "'" & TextoSQL(gsIdTrxEstado) & "',"
 
                     ' In this overload there is no empty check, so an empty gsCuenta throws into
                     ' the catch. CodCtivo values 4 and 6 also skip the lookup. And evaluates every
@@ -333,22 +323,22 @@ Partial Public Class Movimiento
                             Return oGlobales.ArmarRtaError("10001", "La cuenta no existe")
                         End If
                     End If
-                    gsSQL += "" & gdValor & ","
-                    gsSQL += "'" & EscaparComillasSql(gsCuenta) & "',"
-                    gsSQL += "'" & EscaparComillasSql(gsNombre) & "',"
-                    gsSQL += "'" & EscaparComillasSql(gsMemo) & "',"
-                    gsSQL += "'" & EscaparComillasSql(gxCategorias.InnerXml) & "',"
-                    gsSQL += "'" & EscaparComillasSql(gsRef2) & "',"
-                    gsSQL += "'" & EscaparComillasSql(gsDato1) & "',"
-                    gsSQL += "'" & EscaparComillasSql(gsDato2) & "', "
+                    gsSQL += "" & gdValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+                    gsSQL += "'" & TextoSQL(gsCuenta) & "',"
+                    gsSQL += "'" & TextoSQL(gsNombre) & "',"
+                    gsSQL += "'" & TextoSQL(gsMemo) & "',"
+                    gsSQL += "'" & TextoSQL(gxCategorias.InnerXml) & "',"
+                    gsSQL += "'" & TextoSQL(gsRef2) & "',"
+                    gsSQL += "'" & TextoSQL(gsDato1) & "',"
+                    gsSQL += "'" & TextoSQL(gsDato2) & "', "
                     gsSQL += "" + glIdEncabezado.ToString + ", "
                     gsSQL += "" + giRtn.ToString + " , "
-                    gsSQL += "'" + EscaparComillasSql(gsIPOrigen) + "', "
-                    gsSQL += "'" + EscaparComillasSql(gsObservacion) + "', "
-                    gsSQL += "'" + EscaparComillasSql(TdocComercial) + "', "
-                    gsSQL += "'" + EscaparComillasSql(NdocComercial) + "', "
-                    gsSQL += "'" + EscaparComillasSql(TdocUsuarioActivo) + "', "
-                    gsSQL += "'" + EscaparComillasSql(NdocUsuarioActivo) + "', "
+                    gsSQL += "'" + TextoSQL(gsIPOrigen) + "', "
+                    gsSQL += "'" + TextoSQL(gsObservacion) + "', "
+                    gsSQL += "'" + TextoSQL(TdocComercial) + "', "
+                    gsSQL += "'" + TextoSQL(NdocComercial) + "', "
+                    gsSQL += "'" + TextoSQL(TdocUsuarioActivo) + "', "
+                    gsSQL += "'" + TextoSQL(NdocUsuarioActivo) + "', "
                     gsSQL += "'" & giOfCodigo & "' )"
                     Dim oXdocQuery As String
                     Dim oXdocResult As String
@@ -357,32 +347,32 @@ Partial Public Class Movimiento
                     ' Every < and > in XMLNovedad is turned into a numeric entity so the text can
                     ' sit inside an XML attribute; "<a>" arrives as "&#60;a&#62;". LoadXml decodes
                     ' the entities back into the attribute value.
-                    oXdocQuery = "SELECT REPLACE(REPLACE(ISNULL(XMLNovedad,''),'<','&#60;'),'>','&#62;') AS XMLNovedad from TRX where IdKatios='" + EscaparComillasSql(gsIdKatios) + "' and IdTrx='" + EscaparComillasSql(gsIdTrx) + "'"
+                    oXdocQuery = "SELECT REPLACE(REPLACE(ISNULL(XMLNovedad,''),'<','&#60;'),'>','&#62;') AS XMLNovedad from TRX where IdKatios='" + TextoSQL(gsIdKatios) + "' and IdTrx='" + TextoSQL(gsIdTrx) + "'"
                     oXdocResult = oGSQL.sql_SeleccionValor(oXdocQuery, oT, glIdEncabezadoTotal, gsMsjError)
                     ' The response element is built up across several steps. The opening tag is
                     ' closed with ">" when Dato2 is appended, so every attribute has to be added
                     ' before that point.
                     oXmlQuery = "<TRANSACCION "
                     oXmlQuery += "FEfectiva=""" & Format(gdFechaEfectiva, "yyyy-MM-ddTHH:mm:ss") & """ "
-                    oXmlQuery += "UsuTDoc=""" & gsNDoc & """ "
-                    oXmlQuery += "UsuNDoc=""" & gsTDoc & """ "
+                    oXmlQuery += "UsuTDoc=""" & gsTDoc & """ "
+                    oXmlQuery += "UsuNDoc=""" & gsNDoc & """ "
                     oXmlQuery += "IdTrx=""" & gsIdTrx & """ "
                     oXmlQuery += "Estado=""" & gsIdTrxEstado & """ "
                     oXmlQuery += "Valor=""" & gdValor & """ "
                     oXmlQuery += "Cuenta=""" & gsCuenta & """ "
-                    oXmlQuery += "Nombre=""" & gsNombre & """ "
-                    oXmlQuery += "XMLNovedad=""" & oXdocResult & """ "
+                    oXmlQuery += "Nombre=""" & SecurityElement.Escape(gsNombre) & """ "
+                    oXmlQuery += "XMLNovedad=""" & If(oXdocResult Is Nothing, oXdocResult, oXdocResult.Replace("""", "&#34;")) & """ "
                     If oGSQL.SQL_EjecutaSentencia(gsSQL, oT, glIdEncabezadoTotal, gsMsjError) Then
                         'Consulta IDDIARIO
-                        gsSQL = "SELECT IdDiario FROM Diario WHERE IdKatios='" + EscaparComillasSql(gsIdKatios) + "' AND FechaDia ='" + Format(gdFechaDia, "yyyy/MM/dd HH:mm:ss") + "' ORDER BY idDiario DESC"
+                        gsSQL = "SELECT IdDiario FROM Diario WHERE IdKatios='" + TextoSQL(gsIdKatios) + "' AND FechaDia ='" + Format(gdFechaDia, "yyyy/MM/dd HH:mm:ss") + "' ORDER BY idDiario DESC"
                         glIdDiario = oGSQL.sql_SeleccionValor(gsSQL, oT, glIdEncabezadoTotal, gsMsjError)
                         If glIdEncabezadoTotal = 0 Then
 
                             Me.glIdDiario = glIdDiario
                             'INSERTA CONTABILIDAD
-                            gsSQL = "INSERT INTO ContaENC (IdKatios, IdEncabezado, IdDiario, IdTrx, Valor, Saldo, Referencia, IdProducto) VALUES ('" & EscaparComillasSql(gsIdKatios) & "','" & _
-                                glCtivoDiario & "','" & glIdDiario & "','" & EscaparComillasSql(gsIdTrx) & "','" & gdValor & "','" & gdValor & "','" & EscaparComillasSql(gsMemo) & "','" & _
-                                EscaparComillasSql(gsCuenta) & "')"
+                            gsSQL = "INSERT INTO ContaENC (IdKatios, IdEncabezado, IdDiario, IdTrx, Valor, Saldo, Referencia, IdProducto) VALUES ('" & TextoSQL(gsIdKatios) & "','" & _
+                                glCtivoDiario & "','" & glIdDiario & "','" & TextoSQL(gsIdTrx) & "','" & gdValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & "','" & gdValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & "','" & TextoSQL(gsMemo) & "','" & _
+                                TextoSQL(gsCuenta) & "')"
                             ' This ContaENC insert does not write CodCtivo or Ctivo.
                             If oGSQL.SQL_EjecutaSentencia(gsSQL, oT, glIdEncabezadoTotal, gsMsjError) Then
                                 'Todo Bien
@@ -393,7 +383,7 @@ Partial Public Class Movimiento
                                 Return oGlobales.ArmarRtaError("10001", glIdEncabezadoTotal.ToString + gsMsjError)
                             End If
                             oXmlQuery += "IdDiario=""" & glIdDiario & """ "
-                            oXmlQuery += "Memo=""" & gsMemo & """ "
+                            oXmlQuery += "Memo=""" & SecurityElement.Escape(gsMemo) & """ "
                             oXmlQuery += "Ctivo=""" & glIdEncabezado & """ "
                             oXmlQuery += "CodCtivo=""" & giRtn & """ "
                             oXmlQuery += "Dato2=""" & gsRef2 & """ >"
@@ -430,7 +420,7 @@ Partial Public Class Movimiento
                                 If gStContabilidad(LoopTrx).sOperacion = "DB" Then
                                     Dim objRta2 As New Xml.XmlDocument
                                     objRta2 = gStContabilidad(LoopTrx).oCuentas.Debito(gStContabilidad(LoopTrx).dValor, glIdDiario, oT, gStContabilidad(LoopTrx).sNDocT, gStContabilidad(LoopTrx).sTDocT, gStContabilidad(LoopTrx).sIDProducto,
-                                                gStContabilidad(LoopTrx).sMemo, gStContabilidad(LoopTrx).oCuentas.CtaContable, gStContabilidad(LoopTrx).oCuentas.Nombre, glCtivoDiario, IdDiario)
+                                                gStContabilidad(LoopTrx).sMemo, gStContabilidad(LoopTrx).oCuentas.CtaContable, gStContabilidad(LoopTrx).oCuentas.Nombre, glCtivoDiario, glIdDiario)
 
                                     If objRta2.DocumentElement.SelectSingleNode("ERROR").InnerText.Equals("00000") Then
                                         oXmlQuery += "<MOVIMIENTO Cuenta=""" & gStContabilidad(LoopTrx).oCuentas.IdCuenta & """ "
