@@ -111,7 +111,7 @@ Partial Public Class Movimiento
 
             sSQL = sSQL & "'" & SQLTexto(gsIdKatios) & "',"
             sSQL = sSQL & "'" & IdDiario & "',"
-            sSQL = sSQL & "" & gdTasa & ","
+            sSQL = sSQL & "" & gdTasa.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
             sSQL = sSQL & "'" & Format(gdFechaEfectiva, "yyyy/MM/dd HH:mm:ss") & "',"
             sSQL = sSQL & "'" & Format(gdFechaDia, "yyyy/MM/dd HH:mm:ss") & "',"
             sSQL = sSQL & "'" & SQLTexto(gsTDoc) & "',"
@@ -130,7 +130,7 @@ Partial Public Class Movimiento
                 End If
             End If
 
-            sSQL = sSQL & "" & gdValor & ","
+            sSQL = sSQL & "" & gdValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
             sSQL = sSQL & "'" & SQLTexto(gsCuenta) & "',"
             sSQL = sSQL & "'" & SQLTexto(gsNombre) & "',"
             sSQL = sSQL & "'" & SQLTexto(gsMemo) & "',"
@@ -156,14 +156,14 @@ Partial Public Class Movimiento
             Dim sEtiqueta As String
             sEtiqueta = "<TRANSACCION "
             sEtiqueta = sEtiqueta & "FEfectiva=""" & Format(gdFechaEfectiva, "yyyy-MM-ddTHH:mm:ss") & """ "
-            sEtiqueta = sEtiqueta & "UsuTDoc=""" & gsNDoc & """ "
-            sEtiqueta = sEtiqueta & "UsuNDoc=""" & gsTDoc & """ "
+            sEtiqueta = sEtiqueta & "UsuTDoc=""" & gsTDoc & """ "
+            sEtiqueta = sEtiqueta & "UsuNDoc=""" & gsNDoc & """ "
             sEtiqueta = sEtiqueta & "IdTrx=""" & gsIdTrx & """ "
             sEtiqueta = sEtiqueta & "Estado=""" & gsIdTrxEstado & """ "
             sEtiqueta = sEtiqueta & "Valor=""" & gdValor & """ "
             sEtiqueta = sEtiqueta & "Cuenta=""" & gsCuenta & """ "
-            sEtiqueta = sEtiqueta & "Nombre=""" & gsNombre & """ "
-            sEtiqueta = sEtiqueta & "XMLNovedad=""" & sDatosMovs & """ "
+            sEtiqueta = sEtiqueta & "Nombre=""" & System.Security.SecurityElement.Escape(gsNombre) & """ "
+            sEtiqueta = sEtiqueta & "XMLNovedad=""" & If(sDatosMovs Is Nothing, sDatosMovs, sDatosMovs.Replace("""", "&#34;")) & """ "
 
             If oGSQL.SQL_EjecutaSentencia(sSQL, oCmdEjecutar, lErrNo, sErrDesc) Then
                 ' The new journal id is read back as the highest IdDiario for this IdKatios and
@@ -180,7 +180,7 @@ Partial Public Class Movimiento
                     glIdDiario = lIdDiario
 
                     ' A new ContaENC header starts with Saldo equal to Valor.
-                    sSQL = "INSERT INTO ContaENC (IdKatios, IdEncabezado, IdDiario, IdTrx, Valor, Saldo, Referencia) VALUES ('" & SQLTexto(gsIdKatios) & "','" & lIdEncFon & "','" & lIdDiario & "','" & SQLTexto(gsIdTrx) & "','" & gdValor & "','" & gdValor & "','" & SQLTexto(gsMemo) & "')"
+                    sSQL = "INSERT INTO ContaENC (IdKatios, IdEncabezado, IdDiario, IdTrx, Valor, Saldo, Referencia) VALUES ('" & SQLTexto(gsIdKatios) & "','" & lIdEncFon & "','" & lIdDiario & "','" & SQLTexto(gsIdTrx) & "','" & gdValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & "','" & gdValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & "','" & SQLTexto(gsMemo) & "')"
                     If oGSQL.SQL_EjecutaSentencia(sSQL, oCmdEjecutar, lErrNo, sErrDesc) Then
                     Else
                         oCmdEjecutar.Transaction.Rollback()
@@ -189,7 +189,7 @@ Partial Public Class Movimiento
                     End If
 
                     sEtiqueta = sEtiqueta & "IdDiario=""" & lIdDiario & """ "
-                    sEtiqueta = sEtiqueta & "Memo=""" & gsMemo & """ "
+                    sEtiqueta = sEtiqueta & "Memo=""" & System.Security.SecurityElement.Escape(gsMemo) & """ "
                     sEtiqueta = sEtiqueta & "Ctivo=""" & lIdCtivo & """ "
                     sEtiqueta = sEtiqueta & "Dato2=""" & gsRef2 & """ >"
 
@@ -242,7 +242,7 @@ Partial Public Class Movimiento
                                                                    gStContabilidad(j).sMemo,
                                                                    gStContabilidad(j).oCuentas.CtaContable,
                                                                    gStContabilidad(j).oCuentas.Nombre,
-                                                                   lIdEncFon, CStr(IdDiario))
+                                                                   lIdEncFon, CStr(lIdDiario))
 
                             If xRtaInterna.DocumentElement.SelectSingleNode("ERROR").InnerText.Equals("00000") Then
                                 sEtiqueta = sEtiqueta & "<MOVIMIENTO Cuenta=""" & gStContabilidad(j).oCuentas.IdCuenta & """ "
@@ -447,7 +447,7 @@ Partial Public Class Movimiento
             oCmdEjecutar.Transaction.Rollback()
             oGSQL.closeConnection()
             ' Failure returns code 10004, with lErrNo and sErrDesc joined in DESCRIPCION.
-            oRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lErrNo & sErrDesc & "</DESCRIPCION></RESPUESTA>")
+            oRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lErrNo & System.Security.SecurityElement.Escape(sErrDesc) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oRta
@@ -500,7 +500,7 @@ Partial Public Class Movimiento
         Else
             oCmdEjecutar.Transaction.Rollback()
             oGSQL.closeConnection()
-            oRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lErrNo & sErrDesc & "</DESCRIPCION></RESPUESTA>")
+            oRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lErrNo & System.Security.SecurityElement.Escape(sErrDesc) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return oRta
