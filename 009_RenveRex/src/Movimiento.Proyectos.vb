@@ -109,7 +109,7 @@ Partial Public Class Movimiento
         Else '' ERROR EN INSERTAR
             lComando.Transaction.Rollback()
             Call lgsql2.closeConnection()
-            lodoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdCtivo & lsMens & "</DESCRIPCION></RESPUESTA>")
+            lodoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdCtivo & System.Security.SecurityElement.Escape(lsMens) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return lodoc
@@ -183,9 +183,9 @@ Partial Public Class Movimiento
             Call lgsql2.closeConnection()
             lodoc.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
-            lComando.Transaction.Commit()
+            lComando.Transaction.Rollback()
             Call lgsql2.closeConnection()
-            lodoc.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+            lodoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdCtivo & System.Security.SecurityElement.Escape(lsMens) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return lodoc
@@ -214,6 +214,7 @@ Partial Public Class Movimiento
             Return Nothing
         End If
 
+        Try
         lComando.CommandType = CommandType.StoredProcedure
         lComando.CommandText = "SP_ADDProYPagos"
 
@@ -302,7 +303,7 @@ Partial Public Class Movimiento
                             contId += 1
                             lComando.Transaction.Rollback()
                             Call lgsql2.closeConnection()
-                            lodoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdCtivo & lsMens & "</DESCRIPCION></RESPUESTA>")
+                            lodoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdCtivo & System.Security.SecurityElement.Escape(lsMens) & "</DESCRIPCION></RESPUESTA>")
                             Exit For
                         End If
                     End If
@@ -322,8 +323,13 @@ Partial Public Class Movimiento
         Else '' ERROR EN INSERTAR
             lComando.Transaction.Rollback()
             Call lgsql2.closeConnection()
-            lodoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdCtivo & lsMens & "</DESCRIPCION></RESPUESTA>")
+            lodoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdCtivo & System.Security.SecurityElement.Escape(lsMens) & "</DESCRIPCION></RESPUESTA>")
         End If
+        Catch
+            If lComando.Transaction IsNot Nothing AndAlso lComando.Transaction.Connection IsNot Nothing Then lComando.Transaction.Rollback()
+            Call lgsql2.closeConnection()
+            Throw
+        End Try
 
         Return lodoc
     End Function
@@ -373,7 +379,7 @@ Partial Public Class Movimiento
         Else '' ERROR EN INSERTAR
             lComando.Transaction.Rollback()
             Call lgsql2.closeConnection()
-            lodoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdCtivo & lsMens & "</DESCRIPCION></RESPUESTA>")
+            lodoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdCtivo & System.Security.SecurityElement.Escape(lsMens) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return lodoc
@@ -468,7 +474,7 @@ Partial Public Class Movimiento
         Else '' ERROR EN INSERTAR
             lComando.Transaction.Rollback()
             Call lgsql2.closeConnection()
-            lodoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdCtivo & lsMens & "</DESCRIPCION></RESPUESTA>")
+            lodoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdCtivo & System.Security.SecurityElement.Escape(lsMens) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return lodoc
@@ -519,7 +525,7 @@ Partial Public Class Movimiento
         Else '' ERROR EN INSERTAR
             lComando.Transaction.Rollback()
             Call lgsql2.closeConnection()
-            lodoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdCtivo & lsMens & "</DESCRIPCION></RESPUESTA>")
+            lodoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdCtivo & System.Security.SecurityElement.Escape(lsMens) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return lodoc
@@ -583,7 +589,7 @@ Partial Public Class Movimiento
         Else '' ERROR EN INSERTAR
             lComando.Transaction.Rollback()
             Call lgsql2.closeConnection()
-            lodoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdCtivo & lsMens & "</DESCRIPCION></RESPUESTA>")
+            lodoc.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lIdCtivo & System.Security.SecurityElement.Escape(lsMens) & "</DESCRIPCION></RESPUESTA>")
         End If
 
         Return lodoc
