@@ -394,17 +394,17 @@ Partial Public Class Movimiento
             If Memo.Length > 256 Then Memo = Left(Memo, 256)
             Try
                 iSQL = "UPDATE Diario set "
-                iSQL = iSQL & " FechaEfectiva = '" & Fecha & "', "
+                iSQL = iSQL & " FechaEfectiva = '" & Fecha.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
                 iSQL = iSQL & " Memo = '" & Replace(Memo, "'", "''") & "', "
                 iSQL = iSQL & " Nombre = '" & Replace(Nombre, "'", "''") & "', "
-                iSQL = iSQL & " Dato1 = '" & Replace(gsDato1, "'", "''") & "', "
-                iSQL = iSQL & " Dato2 = '" & Replace(gsDato2, "'", "''") & "' "
+                iSQL = iSQL & " Dato1 = '" & Replace(Dato1, "'", "''") & "', "
+                iSQL = iSQL & " Dato2 = '" & Replace(Dato2, "'", "''") & "' "
                 iSQL = iSQL & " where idkatios = '" & Replace(gsIdKatios, "'", "''") & "' and TDoc = '" & Replace(gsTDoc, "'", "''") & "' and NDoc = '" & Replace(gsNDoc, "'", "''") & "'"
                 If oSQL.SQL_EjecutaSentencia(iSQL, oCmdEjecutar, lNoRegs, sMensaje) Then
 
                     If gsIdTrx = "0002" And Fecha <> gdFechaEfectiva Then
                         iSQL = "UPDATE Prestamos set "
-                        iSQL = iSQL & " FechaInicio = '" & Fecha & "' "
+                        iSQL = iSQL & " FechaInicio = '" & Fecha.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' "
                         iSQL = iSQL & " where idkatios = '" & Replace(gsIdKatios, "'", "''") & "' and IdPrestamo = '" & Replace(gsUltDetalle, "'", "''") & "'"
                         If oSQL.SQL_EjecutaSentencia(iSQL, oCmdEjecutar, lNoRegs, sMensaje) Then
                         Else
@@ -575,7 +575,7 @@ Partial Public Class Movimiento
         If lNoRegs = 0 Then
             oRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
-            oRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & lNoRegs & sMensaje & "</DESCRIPCION></RESPUESTA>")
+            oRta.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lNoRegs & sMensaje) & "</DESCRIPCION></RESPUESTA>")
         End If
         Return oRta
     End Function
