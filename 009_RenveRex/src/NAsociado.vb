@@ -48,6 +48,7 @@ Public Class NAsociado
                 ' Replaces the document created just above. The result needs a root element, and
                 ' each of its children must be one serialized Asociados element.
                 oXMLDoc = osql.sql_SeleccionRegistrosXMLExplicit(oCmdCmd, lError, dError, False)
+                osql.closeConnection()
                 oLstAsociados = New List(Of PrisaDex.Asociados)
                 Dim objAsociado As Asociados
                 For Each oXNodoConfig As XmlNode In oXMLDoc.DocumentElement.ChildNodes
@@ -93,6 +94,7 @@ Public Class NAsociado
                 ' ejecutar el comando
                 oXMLDoc = New XmlDocument
                 oXMLDoc = osql.sql_SeleccionRegistrosXMLExplicit(oCmdCmd, lError, dError, False)
+                osql.closeConnection()
                 oLstPlantillasxAsociado = New List(Of PrisaDex.PlantillaxAsociado)
                 Dim objPlantillaxAsociado As PlantillaxAsociado
                 For Each oXNodoConfig As XmlNode In oXMLDoc.DocumentElement.ChildNodes
