@@ -46,7 +46,11 @@ Public Class NFestivos
         lComand.CommandText = "SP_GETFestivos"
 
         roXML = New XmlDocument
-        roXML = loGSQL.sql_SeleccionRegistrosXMLExplicit(lComand, piError, lsFiltro, False)
+        Try
+            roXML = loGSQL.sql_SeleccionRegistrosXMLExplicit(lComand, piError, lsFiltro, False)
+        Finally
+            loGSQL.closeConnection()
+        End Try
 
         oIList = New List(Of PrisaDex.Festivos)
         For Each oElement In roXML.DocumentElement.ChildNodes
