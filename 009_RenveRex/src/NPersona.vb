@@ -301,9 +301,12 @@ Public Class NPersona
         oDocumento = New XmlDocument
         oDocumento = oSQL.sql_SeleccionRegistrosXMLExplicit(cmdSQL, ierrnum, sIDError, False)
 
-        ' There is no guard for a missing row. When nothing matches, oXMLnode is Nothing and
-        ' OuterXml throws a NullReferenceException; the method does not return Nothing.
+        ' When nothing matches, oXMLnode is Nothing and the method returns Nothing.
         Dim oXMLnode As XmlNode = oDocumento.DocumentElement.ChildNodes(0)
+        If oXMLnode Is Nothing Then
+            oSQL.closeConnection()
+            Return Nothing
+        End If
 
         Dim soCred As Asociados = New Asociados
 
@@ -515,8 +518,12 @@ Public Class NPersona
         Dim xmlSer As System.Xml.Serialization.XmlSerializer
 
 
-        ' No check for a missing row. When the procedure returns no child, OuterXml throws below.
+        ' When the procedure returns no child, Nothing is returned.
         objeto = oDocumento.DocumentElement.ChildNodes(0)
+        If objeto Is Nothing Then
+            oSQL.closeConnection()
+            Return Nothing
+        End If
 
         oPersonaJ = New PJuridica
         xmlSer = New System.Xml.Serialization.XmlSerializer(oPersonaJ.GetType)
@@ -711,8 +718,11 @@ Public Class NPersona
         Dim objeto As XmlNode
         Dim xmlser As System.Xml.Serialization.XmlSerializer
 
-        ' No null check. When no row comes back, OuterXml throws below.
+        ' When no row comes back, Nothing is returned.
         objeto = oDocumento.DocumentElement.ChildNodes(0)
+        If objeto Is Nothing Then
+            Return Nothing
+        End If
 
         oPersonaN = New PNatural
         xmlser = New System.Xml.Serialization.XmlSerializer(oPersonaN.GetType)
@@ -848,6 +858,7 @@ Public Class NPersona
             We7Trace.GetInstance.escribir(TrazasBAS.enumTipoTrace.Error, "Falta tipo de persona en persona" & sNDoc, "Salio")
             ' This is the only lookup that stops when the type is missing. It returns Nothing
             ' before SP_GETPersona is called.
+            oSQL.closeConnection()
             Return Nothing
         End If
 
@@ -943,7 +954,11 @@ Public Class NPersona
 
         ' Reads into Personas rather than PNatural or PJuridica, whatever the stored type is.
         Dim xmlser As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(Personas))
-        ' No check for a missing row. When the procedure returns no child, OuterXml throws here.
+        ' When the procedure returns no child, Nothing is returned.
+        If objeto Is Nothing Then
+            oSQL.closeConnection()
+            Return Nothing
+        End If
         Dim reader As New System.IO.StringReader(objeto.OuterXml)
         Dim xmlRdr As New System.Xml.XmlTextReader(reader)
         oPers = CType(xmlser.Deserialize(xmlRdr), Personas)
