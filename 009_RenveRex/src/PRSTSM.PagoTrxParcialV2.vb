@@ -139,6 +139,7 @@ Partial Public Class PRSTSM
                 oHtCtaOp.Add(kc, 0.0)
             Next
             htCCa1.Clear()
+            Dim iLenInicioTrx As Integer = xrslt.Length
             Try
                 Dim dvalor As Decimal = 0.0
                 'Total Capital a Recuperar
@@ -187,7 +188,7 @@ Partial Public Class PRSTSM
                 xrslt &= " IDDiario=""" & xDiario.Attributes.GetNamedItem("IdDiario").Value & """"
 
                 If Not xDiario.Attributes.GetNamedItem("Dato2") Is Nothing Then
-                    xrslt &= " REFERENCIA=""" & xDiario.Attributes.GetNamedItem("Dato2").Value & """"
+                    xrslt &= " REFERENCIA=""" & System.Security.SecurityElement.Escape(xDiario.Attributes.GetNamedItem("Dato2").Value) & """"
                 End If
                 xrslt &= " Estado=""" & "2" & """"
                 xrslt &= " NoCuota=""" & iNoCuota & """"
@@ -431,7 +432,7 @@ Partial Public Class PRSTSM
                 ' Nombre becomes TVenta. Otherwise it is "Propio".
                 Dim xVentaDoc As XmlNode = xCuotasVenta.DocumentElement.SelectSingleNode("FD/VD[@Cuota='" & iNoCuota & "']")
                 If Not xVentaDoc Is Nothing Then
-                    xrslt &= " TVenta= """ & xVentaDoc.ParentNode.Attributes("Nombre").Value & """"
+                    xrslt &= " TVenta= """ & System.Security.SecurityElement.Escape(xVentaDoc.ParentNode.Attributes("Nombre").Value) & """"
                 Else
                     xrslt &= " TVenta= ""Propio"""
                 End If
@@ -446,6 +447,7 @@ Partial Public Class PRSTSM
 
                 xrslt &= "</TRX> "
             Catch ex As Exception
+                xrslt = xrslt.Substring(0, iLenInicioTrx)
 
             End Try
 
