@@ -47,7 +47,7 @@ Partial Public Class PRSTSM
                         Else
                             sResult = 0
                         End If
-                    Else
+                    ElseIf xCargos.DocumentElement.Attributes(oCargo.Attributes("NOMBRE").Value) IsNot Nothing Then
                         If bAplicaRetenciones Then
                             sResult = Math.Round(sResult + CDbl(xCargos.DocumentElement.Attributes(oCargo.Attributes("NOMBRE").Value).Value) * (CDbl(oImpuestoIntereses.Attributes("VALOR").Value) / 100), loParametros.Decimales)
                         Else
@@ -104,12 +104,14 @@ Partial Public Class PRSTSM
                         Else
                             sValor = 0
                         End If
-                    Else
+                    ElseIf xCargos.DocumentElement.Attributes(oCargo.Attributes("NOMBRE").Value) IsNot Nothing Then
                         If bAplicaRetenciones Then
                             sValor = CDbl(xCargos.DocumentElement.Attributes(oCargo.Attributes("NOMBRE").Value).Value) * (CDbl(oImpuesto.Attributes("VALOR").Value) / 100)
                         Else
                             sValor = 0
                         End If
+                    Else
+                        sValor = 0
                     End If
 
                     ' Elements are appended with no enclosing root, so callers get a fragment. If
@@ -123,7 +125,7 @@ Partial Public Class PRSTSM
             Return sResult
 
         Catch ex As Exception
-            Return "<Impuesto/>"
+            Throw
         End Try
 
     End Function
