@@ -69,8 +69,8 @@ Partial Public Class PRSTSM
         Dim dMoraPVar As Double = 0
         Dim dcapitalMora As Double = 0
         ' When xConfEmpresa is set it is used as is. Being a reference, xConfigMoraYSeg is
-        ' then the same XmlDocument, so the LoadXml in the next block replaces the content of
-        ' xConfEmpresa as well.
+        ' then the same XmlDocument, so the next block loads the payment rules into a new
+        ' document and the content of xConfEmpresa stays as it was.
         If xConfEmpresa Is Nothing Then
             xConfigMoraYSeg = oKatios.empresa_Configuracionv2()
         Else
@@ -85,6 +85,7 @@ Partial Public Class PRSTSM
             ' parser read it as ISO-8859-1.
             Dim xPagosEmpresa As String = "<?xml version=""1.0"" encoding=""iso-8859-1""?>" +
                                           Trim(xNodKatios.Attributes("XMLConfigPagos").InnerText)
+            xConfigMoraYSeg = New XmlDocument
             xConfigMoraYSeg.LoadXml(xPagosEmpresa)
             ' Each CONFIG is looked up by CODIGO and read from VALOR. CBool throws if VALOR is
             ' not Boolean or numeric text, which stops the whole schedule. Codes that are
@@ -537,7 +538,7 @@ Partial Public Class PRSTSM
                                         Case Else
                                             dValorMoraC = Math.Round(dCarteraMora * (IMora / 100 / 30) * DateDiff(DateInterval.Day, FechaInicial.AddMonths(numCuota), dFechaPago), oloParametros.Decimales)
                                     End Select
-                                    dtFechaActual = dFechaDAPaso
+                                    If bFechasHabiles Then dtFechaActual = dFechaDAPaso
 
                                     sAmortizacionTablaT += " DiasMoraC= """ & DateDiff(DateInterval.Day, FechaInicial.AddMonths(numCuota), dFechaPago) & """"
                                     sAmortizacionTablaT += " DiasMoraTotal= """ & dDiasMoraC & """"
@@ -619,7 +620,7 @@ Partial Public Class PRSTSM
                         sAmortizacionTablaT += " Interes=""" & Math.Round(dInteres, oloParametros.Decimales) & """"
                         sAmortizacionTablaT += " CuotaCorriente=""" & Math.Round(dSaldoPrestamo + dInteres, oloParametros.Decimales) & """"
 
-                        sAmortizacionTablaT += " Saldo=""" & dSaldoPrestamo & """"
+                        sAmortizacionTablaT += " Saldo=""" & 0 & """"
                         sAmortizacionTablaT += " FechaPago=""" & FechaInicial.AddMonths(numCuota).ToString("yyyy/MM/dd") & """"
 
                         dDiasMoraC = 0
@@ -683,7 +684,7 @@ Partial Public Class PRSTSM
                                     Case Else
                                         dValorMoraC = Math.Round(dCarteraMora * (IMora / 100 / 30) * DateDiff(DateInterval.Day, dtFechaActual, dFechaPago), oloParametros.Decimales)
                                 End Select
-                                dtFechaActual = dFechaDAPaso
+                                If bFechasHabiles Then dtFechaActual = dFechaDAPaso
 
                                 sAmortizacionTablaT += " DiasMoraC= """ & dDiasMoraC & """"
                                 sAmortizacionTablaT += " DiasMoraTotal= """ & dDiasMoraC & """"
@@ -812,7 +813,7 @@ Partial Public Class PRSTSM
                                         Case Else
                                             dValorMoraC = Math.Round(dCarteraMora * (IMora / 100 / 30) * DateDiff(DateInterval.Day, dtFechaActual, dFechaPago), oloParametros.Decimales)
                                     End Select
-                                    dtFechaActual = dFechaDAPaso
+                                    If bFechasHabiles Then dtFechaActual = dFechaDAPaso
 
                                     sAmortizacionTablaT += " DiasMoraC= """ & dDiasMoraC & """"
                                     sAmortizacionTablaT += " DiasMoraTotal= """ & dDiasMoraC & """"
@@ -984,7 +985,7 @@ Partial Public Class PRSTSM
                                         Case Else
                                             dValorMoraC = Math.Round(dCarteraMora * (IMora / 100 / 30) * DateDiff(DateInterval.Day, dtFechaActual, dFechaPago), oloParametros.Decimales)
                                     End Select
-                                    dtFechaActual = dFechaDAPaso
+                                    If bFechasHabiles Then dtFechaActual = dFechaDAPaso
 
                                     sAmortizacionTablaT += " DiasMoraC= """ & dDiasMoraC & """"
                                     sAmortizacionTablaT += " DiasMoraTotal= """ & dDiasMoraC & """"
@@ -1058,7 +1059,7 @@ Partial Public Class PRSTSM
                         sAmortizacionTablaT += " Capital=""" & Math.Round(dSaldoPrestamo, oloParametros.Decimales) & """"
                         sAmortizacionTablaT += " Interes=""" & Math.Round(dInteres, oloParametros.Decimales) & """"
                         sAmortizacionTablaT += " CuotaCorriente=""" & Math.Round(dSaldoPrestamo + dInteres, oloParametros.Decimales) & """"
-                        sAmortizacionTablaT += " Saldo=""" & dSaldoPrestamo & """"
+                        sAmortizacionTablaT += " Saldo=""" & 0 & """"
                         sAmortizacionTablaT += " FechaPago=""" & FechaInicial.AddMonths(numCuota).ToString("yyyy/MM/dd") & """"
                         dDiasMoraC = 0
 
@@ -1120,7 +1121,7 @@ Partial Public Class PRSTSM
                                     Case Else
                                         dValorMoraC = Math.Round(dCarteraMora * (IMora / 100 / 30) * DateDiff(DateInterval.Day, dtFechaActual, dFechaPago), oloParametros.Decimales)
                                 End Select
-                                dtFechaActual = dFechaDAPaso
+                                If bFechasHabiles Then dtFechaActual = dFechaDAPaso
 
                                 sAmortizacionTablaT += " DiasMoraC= """ & dDiasMoraC & """"
                                 sAmortizacionTablaT += " DiasMoraTotal= """ & dDiasMoraC & """"
@@ -1245,7 +1246,7 @@ Partial Public Class PRSTSM
                                         Case Else
                                             dValorMoraC = Math.Round(dCarteraMora * (IMora / 100 / 30) * DateDiff(DateInterval.Day, dtFechaActual, dFechaPago), oloParametros.Decimales)
                                     End Select
-                                    dtFechaActual = dFechaDAPaso
+                                    If bFechasHabiles Then dtFechaActual = dFechaDAPaso
 
                                     sAmortizacionTablaT += " DiasMoraC= """ & dDiasMoraC & """"
                                     sAmortizacionTablaT += " DiasMoraTotal= """ & dDiasMoraC & """"
@@ -1380,6 +1381,7 @@ Partial Public Class PRSTSM
                     sAmortizacionTablaT += " CuotaCorriente=""" & 0 & """"
 
                     Dim SCadenaImpuestosT As String = " "
+                    dValorMadurado = 0
                     Dim xVariablesT As New XmlDocument
                     Dim sAPagoCCuotaAux As String = sAPagoCCuota
                     ' sAPagoCCuota is split on spaces into name="value" pieces, so a value
@@ -1458,8 +1460,8 @@ Partial Public Class PRSTSM
                         sAmortizacionTablaT += " ValorMoraS= ""0"""
                     End If
                     sAmortizacionTablaT += sAPagoCCuota
-                    ' CuotaTotal of a matured month is only the other charges.
-                    dCorrienteAcumulada = CDbl(Math.Round(sPagoDCuota, oloParametros.Decimales))
+                    ' CuotaTotal of a matured month is only the other charges that apply.
+                    dCorrienteAcumulada = CDbl(Math.Round(dValorMadurado, oloParametros.Decimales))
                     sAmortizacionTablaT += " CuotaTotal= """ & Math.Round(dCorrienteAcumulada, oloParametros.Decimales) & """"
                     xConfNodeTemp = xCuotasVenta.DocumentElement.SelectSingleNode("FD/VD[@Cuota='" & numCuota & "']")
                     If Not xConfNodeTemp Is Nothing Then
@@ -1510,7 +1512,7 @@ Partial Public Class PRSTSM
             End If
             ' Only the RESPUESTA/VXF part of the sale data is appended. A sale document
             ' fetched here is kept in gxVenta for later calls.
-            If gxVenta.OuterXml <> "" Then
+            If gxVenta IsNot Nothing AndAlso gxVenta.OuterXml <> "" Then
                 If Not gxVenta.SelectSingleNode("RESPUESTA/VXF") Is Nothing Then sAmortizacionTablaT += gxVenta.SelectSingleNode("RESPUESTA/VXF").OuterXml
             Else
                 gxVenta = oKatios.get_VentaPrestamoTrx(IdPrestamo, oCmdEjecutar)
