@@ -99,6 +99,7 @@ Partial Public Class PRSTSM
             Dim str As String
             str = "<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "iso-8859-1" & Chr(34) & "?>" &
                 Trim(xNODO.Attributes("XMLConfigPagos").InnerText)
+            xConfPagos = New Xml.XmlDocument
             xConfPagos.LoadXml(str)
 
             If xConfPagos.DocumentElement.SelectSingleNode("CONFIG[@CODIGO='MCVENC']") IsNot Nothing Then
@@ -159,7 +160,9 @@ Partial Public Class PRSTSM
                     sIdTrxDesembolso = xTrxsPPales.SelectSingleNode("TRXPPAL/TRX[@TRX='DESEMBOLSO']").Attributes("IDTRX").Value.Trim
                 End If
             End If
-            dSCActual = FRNK.getSaldoDesembolsado(Ctivo, sIdTrxDesembolso.Trim)
+            If sIdTrxDesembolso IsNot Nothing Then
+                dSCActual = FRNK.getSaldoDesembolsado(Ctivo, sIdTrxDesembolso.Trim)
+            End If
             dSaldoCapital = Math.Round(PRSTMSSALDOS.SaldoCapital + (CapitalSolicitado - SaldoDesembolsado) + (CapitalInicial - CapitalSolicitado) - getDtosNCap(), oloParametros.Decimales)
         End If
 
@@ -443,8 +446,13 @@ Partial Public Class PRSTSM
                         ' Restore the nominal due date once late interest is computed, so the
                         ' charges computed next are not shifted.
                         dFechaV = dFechaVH
-                        sCadena = sCadena & " DiasMoraC= " & Chr(34) & iDiasMora & Chr(34)
-                        sCadena = sCadena & " DiasMoraTotal= " & Chr(34) & iDiasMora & Chr(34)
+                        If iDiasMora < 0 Then
+                            sCadena = sCadena & " DiasMoraC= " & Chr(34) & 0 & Chr(34)
+                            sCadena = sCadena & " DiasMoraTotal= " & Chr(34) & 0 & Chr(34)
+                        Else
+                            sCadena = sCadena & " DiasMoraC= " & Chr(34) & iDiasMora & Chr(34)
+                            sCadena = sCadena & " DiasMoraTotal= " & Chr(34) & iDiasMora & Chr(34)
+                        End If
                         If dValorMora < 0 Then
                             sCadena = sCadena & " ValorMoraC= " & Chr(34) & 0 & Chr(34)
                         Else
@@ -702,7 +710,7 @@ Partial Public Class PRSTSM
                                 Case Else
                                     dValorMora = Math.Round(dBaseMora * (IMora / 100 / 30) * DateDiff(DateInterval.Day, dFechaV, dFechaPago), oloParametros.Decimales)
                             End Select
-                            dFechaV = dFechaVH
+                            If bDiasHabiles Then dFechaV = dFechaVH
                             ' Negative late days, from paying before the due date, are written
                             ' as zero. Negative late interest is likewise written as zero.
                             If iDiasMora >= 0 Then
@@ -799,11 +807,11 @@ Partial Public Class PRSTSM
                 sCadena = sCadena & " Saldo=" & Chr(34) & 0 & Chr(34)
                 sCadena = sCadena & " FechaPago=" & Chr(34) & FechaInicial.AddMonths(ncontador).ToString("yyyy/MM/dd") & Chr(34)
                 If dValorMora > 0 Then
-                    sCadena = sCadena & " CuotaTotal=" & Chr(34) & Math.Round(dCuotaCorriente + sPagoDCuota + dOtrosCargos - getImpuestosValor(Math.Round(PRSTMSSALDOS.SCAI, oloParametros.Decimales), sAPagoCuota, bAplicaRetenciones, " MORA= " & Chr(34) & dValorMora & Chr(34)), oloParametros.Decimales) & Chr(34)
-                    sCadena = sCadena & " Impuestos= " & Chr(34) & getImpuestosValor(Math.Round(PRSTMSSALDOS.SCAI, oloParametros.Decimales), sAPagoCuota, bAplicaRetenciones, " MORA= " & Chr(34) & dValorMora & Chr(34)) & Chr(34)
+                    sCadena = sCadena & " CuotaTotal=" & Chr(34) & Math.Round(dCuotaCorriente + sPagoDCuota + dOtrosCargos - getImpuestosValor(Math.Round(dICorriente + -(dSaldoCapital - (dCuotaCorriente - dICorriente)), oloParametros.Decimales), sPagoCuotaActual, bAplicaRetenciones, " MORA= " & Chr(34) & dValorMora & Chr(34)), oloParametros.Decimales) & Chr(34)
+                    sCadena = sCadena & " Impuestos= " & Chr(34) & getImpuestosValor(Math.Round(dICorriente + -(dSaldoCapital - (dCuotaCorriente - dICorriente)), oloParametros.Decimales), sPagoCuotaActual, bAplicaRetenciones, " MORA= " & Chr(34) & dValorMora & Chr(34)) & Chr(34)
                 Else
-                    sCadena = sCadena & " CuotaTotal=" & Chr(34) & Math.Round(dCuotaCorriente + sPagoDCuota + dOtrosCargos - getImpuestosValor(Math.Round(PRSTMSSALDOS.SCAI, oloParametros.Decimales), sAPagoCuota, bAplicaRetenciones, " MORA= " & Chr(34) & 0 & Chr(34)), oloParametros.Decimales) & Chr(34)
-                    sCadena = sCadena & " Impuestos= " & Chr(34) & getImpuestosValor(Math.Round(PRSTMSSALDOS.SCAI, oloParametros.Decimales), sAPagoCuota, bAplicaRetenciones, " MORA= " & Chr(34) & 0 & Chr(34)) & Chr(34)
+                    sCadena = sCadena & " CuotaTotal=" & Chr(34) & Math.Round(dCuotaCorriente + sPagoDCuota + dOtrosCargos - getImpuestosValor(Math.Round(dICorriente + -(dSaldoCapital - (dCuotaCorriente - dICorriente)), oloParametros.Decimales), sPagoCuotaActual, bAplicaRetenciones, " MORA= " & Chr(34) & 0 & Chr(34)), oloParametros.Decimales) & Chr(34)
+                    sCadena = sCadena & " Impuestos= " & Chr(34) & getImpuestosValor(Math.Round(dICorriente + -(dSaldoCapital - (dCuotaCorriente - dICorriente)), oloParametros.Decimales), sPagoCuotaActual, bAplicaRetenciones, " MORA= " & Chr(34) & 0 & Chr(34)) & Chr(34)
                 End If
                 xVListaCuotas = xCuotasVenta.DocumentElement.SelectSingleNode("FD/VD[@Cuota='" & ncontador & "']")
                 If xVListaCuotas IsNot Nothing Then
@@ -816,10 +824,8 @@ Partial Public Class PRSTSM
                 sCadena = sCadena & " TotalOtrosCargos= " & Chr(34) & Math.Round(sPagoDCuota + dOtrosCargos, loParametros.Decimales) & Chr(34)
                 sCadena = sCadena & " >"
                 If dValorMora > 0 Then
-                    sCadena = sCadena & getImpuestosNodo(Math.Round(PRSTMSSALDOS.SCAI, oloParametros.Decimales), sAPagoCuota, bAplicaRetenciones, " MORA= " & Chr(34) & dValorMora & Chr(34))
                     sCadena = sCadena & getImpuestosNodo(Math.Round(dICorriente + -(dSaldoCapital - (dCuotaCorriente - dICorriente)), oloParametros.Decimales), sPagoCuotaActual, bAplicaRetenciones, " MORA= " & Chr(34) & dValorMora & Chr(34))
                 Else
-                    sCadena = sCadena & getImpuestosNodo(Math.Round(PRSTMSSALDOS.SCAI, oloParametros.Decimales), sAPagoCuota, bAplicaRetenciones, " MORA= " & Chr(34) & 0 & Chr(34))
                     sCadena = sCadena & getImpuestosNodo(Math.Round(dICorriente + -(dSaldoCapital - (dCuotaCorriente - dICorriente)), oloParametros.Decimales), sPagoCuotaActual, bAplicaRetenciones, " MORA= " & Chr(34) & 0 & Chr(34))
                 End If
                 sCadena = sCadena & "</Cuota>"
@@ -866,7 +872,7 @@ Partial Public Class PRSTSM
                     sCadena = sCadena & " Capital=" & Chr(34) & Math.Round(dSaldoCapital, oloParametros.Decimales) & Chr(34)
                     sCadena = sCadena & " Interes=" & Chr(34) & Math.Round(dICorriente, oloParametros.Decimales) & Chr(34)
                     sCadena = sCadena & " CuotaCorriente=" & Chr(34) & Math.Round(dSaldoCapital + dICorriente, oloParametros.Decimales) & Chr(34)
-                    sCadena = sCadena & " Saldo=" & Chr(34) & dSaldoCapital & Chr(34)
+                    sCadena = sCadena & " Saldo=" & Chr(34) & 0 & Chr(34)
                     sCadena = sCadena & " FechaPago=" & Chr(34) & FechaInicial.AddMonths(ncontador).ToString("yyyy/MM/dd") & Chr(34)
                     iDiasMora = 0
                     If DateDiff(DateInterval.Day, FechaInicial.AddMonths(ncontador), dFechaPago) > 0 Then
@@ -934,7 +940,7 @@ Partial Public Class PRSTSM
                                 Case Else
                                     dValorMora = Math.Round(dBaseMora * (IMora / 100 / 30) * DateDiff(DateInterval.Day, dFechaV, dFechaPago), oloParametros.Decimales)
                             End Select
-                            dFechaV = dFechaVH
+                            If bDiasHabiles Then dFechaV = dFechaVH
                             If iDiasMora < 0 Then
                                 sCadena = sCadena & " DiasMoraC= " & Chr(34) & 0 & Chr(34)
                                 sCadena = sCadena & " DiasMoraTotal= " & Chr(34) & 0 & Chr(34)
@@ -1098,7 +1104,7 @@ Partial Public Class PRSTSM
                                     Case Else
                                         dValorMora = Math.Round(dBaseMora * (IMora / 100 / 30) * DateDiff(DateInterval.Day, dFechaV, dFechaPago), oloParametros.Decimales)
                                 End Select
-                                dFechaV = dFechaVH
+                                If bDiasHabiles Then dFechaV = dFechaVH
                                 If iDiasMora < 0 Then
                                     sCadena = sCadena & " DiasMoraC= " & Chr(34) & 0 & Chr(34)
                                     sCadena = sCadena & " DiasMoraTotal= " & Chr(34) & 0 & Chr(34)
@@ -1172,6 +1178,8 @@ Partial Public Class PRSTSM
                 End If
             End If
         End While
+        sPagoCuota = sPagoCuotaBase
+        sPagoDCuota = dPagoDCuotaBase
 
         ' Reading MADURADAS flags swallows every error, so a malformed flag leaves whatever
         ' was built before the failure and nothing reaches the caller.
@@ -1224,7 +1232,7 @@ Partial Public Class PRSTSM
                 sCadena = sCadena & xNodoMaster.OuterXml 'Nodo adicional
             End If
             'BUSQUEDA POR VENTA DE CARTERA
-            If gxVenta.OuterXml <> "" Then
+            If gxVenta IsNot Nothing AndAlso gxVenta.OuterXml <> "" Then
                 If gxVenta.SelectSingleNode("RESPUESTA/VXF") IsNot Nothing Then
                     sCadena = sCadena & gxVenta.SelectSingleNode("RESPUESTA/VXF").OuterXml
                 End If
