@@ -18,7 +18,7 @@ Partial Public Class PRSTSM
         Dim bOp As Boolean = False
         Dim sValorOp As String
         Dim multiplicador As Decimal = 0
-        Dim aFavor As String
+        Dim aFavor As String = "0"
         Dim xPagos As XmlDocument
         Dim oFrn As New FRNLorrinix(IdLorrinix)
         Dim flagUtilizaValor As Boolean = False
@@ -51,11 +51,11 @@ Partial Public Class PRSTSM
                 End If
                 sValorOp = sIndice
                 bOp = True
-                ' The operand is removed by its Decimal text, so "2*@PLAZO" leaves "@PLAZO". The
-                ' loop stops only if a name remains after removal.
-                If sNombre.Replace(sIndice, "").Replace(multiplicador, "").Trim <> String.Empty Then
-                    sNombre = sNombre.Replace(sIndice, "").Trim
-                    sNombre = sNombre.Replace(multiplicador, "").Trim
+                ' The name is the part on the other side of the operator, so "2*@PLAZO" leaves
+                ' "@PLAZO". The loop stops only if that part is not empty.
+                Dim sResto As String = sNombre.Split(sIndice)(If(IsNumeric(sNombre.Split(sIndice)(0)), 1, 0)).Trim
+                If sResto <> String.Empty Then
+                    sNombre = sResto
                     Exit For
                 End If
             End If
@@ -215,15 +215,14 @@ Partial Public Class PRSTSM
                 sResp = CDec(xParametros.DocumentElement.SelectSingleNode("FLAG[@NOMBRE='VALORDEUDA']").InnerText)
             Case Else
                 If sNombre.Contains("@CARGO") Then
-                    ' What remains after removing the prefix, operand and operator is the charge
-                    ' id.
-                    sResp = getCargo(sNombre.Replace("@CARGO", "").Replace(multiplicador, "").Replace(sValorOp, ""))
+                    ' What remains after removing the prefix and operator is the charge id.
+                    sResp = getCargo(sNombre.Replace("@CARGO", "").Replace(sValorOp, ""))
 
                 ElseIf sNombre.Contains("@PAGADO") Then
 
                     _matrix = oFrn.get_VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
                     ' A concept not found by NOMBRE resolves to 0.
-                    Dim nodoTmp As XmlNode = _matrix.DocumentElement.SelectSingleNode("CONCEPTOSXFONDO[@NOMBRE='" + sNombre.Replace("@PAGADO", "").Replace(multiplicador, "").Replace(sValorOp, "") + "']")
+                    Dim nodoTmp As XmlNode = _matrix.DocumentElement.SelectSingleNode("CONCEPTOSXFONDO[@NOMBRE='" + sNombre.Replace("@PAGADO", "").Replace(sValorOp, "") + "']")
                     If nodoTmp IsNot Nothing Then
                         sResp = nodoTmp.Attributes("PAGADO").Value
                     Else
