@@ -32,7 +32,7 @@ Partial Public Class PRSTSM
         ' AmortizacionAlDia state 3, then state 4. The result keeps that order, and a Cuota found
         ' under both parents appears twice.
         For Each xNodo In xAmortizacion.SelectNodes("PRESTAMO/CUOTAAPAGAR/Cuota[@Estado='3']")
-            Dim xDTFEncontrada As XmlNode
+            Dim xDTFEncontrada As XmlNode = Nothing
             Dim ofnKatios = New RenveRex.FRNKatios(gsIdKatios)
             ofnKatios.OCPrestamo = Me
             Dim xRatioD As New XmlDocument
@@ -78,7 +78,7 @@ Partial Public Class PRSTSM
         Next
 
         For Each xNodo In xAmortizacion.SelectNodes("PRESTAMO/CUOTAAPAGAR/Cuota[@Estado='4']")
-            Dim xDTFEncontrada As XmlNode
+            Dim xDTFEncontrada As XmlNode = Nothing
             Dim ofnKatios = New RenveRex.FRNKatios(gsIdKatios)
             ofnKatios.OCPrestamo = Me
             Dim xRatioD As New XmlDocument
@@ -112,7 +112,7 @@ Partial Public Class PRSTSM
         bEncontrado = False
 
         For Each xNodo In xAmortizacion.SelectNodes("PRESTAMO/AmortizacionAlDia/Cuota[@Estado='3']")
-            Dim xDTFEncontrada As XmlNode
+            Dim xDTFEncontrada As XmlNode = Nothing
             Dim ofnKatios = New RenveRex.FRNKatios(gsIdKatios)
             ofnKatios.OCPrestamo = Me
             Dim xRatioD As New XmlDocument
@@ -143,7 +143,7 @@ Partial Public Class PRSTSM
         Next
 
         For Each xNodo In xAmortizacion.SelectNodes("PRESTAMO/AmortizacionAlDia/Cuota[@Estado='4']")
-            Dim xDTFEncontrada As XmlNode
+            Dim xDTFEncontrada As XmlNode = Nothing
             Dim ofnKatios = New RenveRex.FRNKatios(gsIdKatios)
             ofnKatios.OCPrestamo = Me
             Dim xRatioD As New XmlDocument
