@@ -53,9 +53,9 @@ Partial Public Class PRSTSM
             ' The stored configuration text carries no XML declaration, so one is prepended before
             ' loading.
             sConfPagos = "<?xml version=""1.0"" encoding=""iso-8859-1""?>" + Trim(xConfLista.Attributes("XMLConfigPagos").InnerText)
-            ' LoadXml replaces the document's content in place. When the local refers to the
-            ' cached Me.xConfEmpresa, that cached document holds the payment configuration from
-            ' here on, not the /RESPUESTA/katios row.
+            ' The payment configuration is loaded into a new document, so a cached
+            ' Me.xConfEmpresa keeps the /RESPUESTA/katios row.
+            xConfEmpresa = New XmlDocument
             xConfEmpresa.LoadXml(sConfPagos)
             If Not xConfEmpresa.DocumentElement.SelectSingleNode("CONFIG[@CODIGO='MCVENC']") Is Nothing Then
                 aplcp = CBool(xConfEmpresa.DocumentElement.SelectSingleNode("CONFIG[@CODIGO='MCVENC']").Attributes.GetNamedItem("VALOR").Value)
@@ -178,22 +178,23 @@ Partial Public Class PRSTSM
                         Case "%XDIASMORA"
                             Dim dcimaExc As Decimal = 0
                             Dim dPagoDias As Decimal = 0
+                            Dim dMoraCuota As Decimal = 0
                             If Not xColaDatos.Attributes("COBRO") Is Nothing Then
                                 ' The base is capital plus interest (K+I), capital only (K) or
                                 ' interest only (I); any other COBRO value falls back to K+I.
                                 Select Case xColaDatos.Attributes("COBRO").Value
                                     Case "K+I"
                                         dPagoDias = Math.Round(dValorInteresCuota + dValorCapitalCuota, loParametros.Decimales)
-                                        aplPagosDMetodologia = calcularPorcentajeMora(dDiasMora, Math.Round(dValorInteresCuota + dValorCapitalCuota, loParametros.Decimales), xColaDatos.Attributes("NOMBRE").Value)
+                                        dMoraCuota = calcularPorcentajeMora(dDiasMora, Math.Round(dValorInteresCuota + dValorCapitalCuota, loParametros.Decimales), xColaDatos.Attributes("NOMBRE").Value)
                                     Case "K"
                                         dPagoDias = Math.Round(dValorCapitalCuota, loParametros.Decimales)
-                                        aplPagosDMetodologia = calcularPorcentajeMora(dDiasMora, Math.Round(dValorCapitalCuota, loParametros.Decimales), xColaDatos.Attributes("NOMBRE").Value)
+                                        dMoraCuota = calcularPorcentajeMora(dDiasMora, Math.Round(dValorCapitalCuota, loParametros.Decimales), xColaDatos.Attributes("NOMBRE").Value)
                                     Case "I"
                                         dPagoDias = Math.Round(dValorInteresCuota, loParametros.Decimales)
-                                        aplPagosDMetodologia = calcularPorcentajeMora(dDiasMora, Math.Round(dValorInteresCuota, loParametros.Decimales), xColaDatos.Attributes("NOMBRE").Value)
+                                        dMoraCuota = calcularPorcentajeMora(dDiasMora, Math.Round(dValorInteresCuota, loParametros.Decimales), xColaDatos.Attributes("NOMBRE").Value)
                                     Case Else
                                         dPagoDias = Math.Round(dValorInteresCuota + dValorCapitalCuota, loParametros.Decimales)
-                                        aplPagosDMetodologia = calcularPorcentajeMora(dDiasMora, Math.Round(dValorInteresCuota + dValorCapitalCuota, loParametros.Decimales), xColaDatos.Attributes("NOMBRE").Value)
+                                        dMoraCuota = calcularPorcentajeMora(dDiasMora, Math.Round(dValorInteresCuota + dValorCapitalCuota, loParametros.Decimales), xColaDatos.Attributes("NOMBRE").Value)
                                 End Select
                                 'EXCEPCIONES
                                 If Not xColaDatos.SelectSingleNode("EXCEPCIONES") Is Nothing Then
@@ -213,15 +214,16 @@ Partial Public Class PRSTSM
                                                 ' ValorCuotaTotal = 500 and PORCENTAJE = 10 the
                                                 ' threshold is 50, so a base of 40 gives 0.
                                                 If dPagoDias < (Me.ValorCuotaTotal * (dcimaExc / 100)) Then
-                                                    aplPagosDMetodologia = 0
+                                                    dMoraCuota = 0
                                                 End If
                                         End Select
                                     Next
                                 End If
+                                aplPagosDMetodologia += dMoraCuota
                             Else
                                 ' Without a COBRO attribute the base is capital plus interest and
                                 ' the EXCEPCIONES list is not read.
-                                aplPagosDMetodologia = calcularPorcentajeMora(dDiasMora, Math.Round(dValorInteresCuota + dValorCapitalCuota, loParametros.Decimales), xColaDatos.Attributes("NOMBRE").Value)
+                                aplPagosDMetodologia += calcularPorcentajeMora(dDiasMora, Math.Round(dValorInteresCuota + dValorCapitalCuota, loParametros.Decimales), xColaDatos.Attributes("NOMBRE").Value)
                             End If
                         Case Else
 
@@ -263,6 +265,7 @@ Partial Public Class PRSTSM
         xConfLista = xConfEmpresa.SelectSingleNode("/RESPUESTA/katios")
         If Not xConfLista.Attributes("XMLConfigPagos") Is Nothing Then
             sConfPagos = "<?xml version=""1.0"" encoding=""iso-8859-1""?>" + Trim(xConfLista.Attributes("XMLConfigPagos").InnerText)
+            xConfEmpresa = New XmlDocument
             xConfEmpresa.LoadXml(sConfPagos)
             If Not xConfEmpresa.DocumentElement.SelectSingleNode("CONFIG[@CODIGO='MCVENC']") Is Nothing Then
                 aplcp = CBool(xConfEmpresa.DocumentElement.SelectSingleNode("CONFIG[@CODIGO='MCVENC']").Attributes.GetNamedItem("VALOR").Value)
