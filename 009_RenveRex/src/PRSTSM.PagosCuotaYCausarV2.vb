@@ -349,7 +349,7 @@ Partial Public Class PRSTSM
 
     Public Function actualizarConfirmacion(sIdDiario As String, lIddiario As Long, dFechaActualizacion As DateTime, oCmdEjecutar As SqlCommand, ByRef lError As Long) As XmlDocument
         Trace.we7Trace.GetInstance.escribir(0, "actualizarConfirmacion()", "Inicio")
-        Dim xError As XmlDocument
+        Dim xError As New XmlDocument
 
         Dim lNumDoc, lConsecType As Long
 
@@ -378,6 +378,7 @@ Partial Public Class PRSTSM
         oDetalle.addValor("FConfirmacion", "ACTUALIZACION", dFechaActualizacion, dFechaActualizacion, 0, Me.IdPrestamo, Me.NDoc, Me.TDoc, 0, "")
         oDetalle.addValor("IdDiario", "ACTUALIZACION", sIdDiario, sIdDiario, 0, Me.IdPrestamo, Me.NDoc, Me.TDoc, 0, "")
         procesar(sTipoDoctoC, lIddiario, oCmdEjecutar, lError, True, True, "", "", Nothing, False)
+        xError.LoadXml("<RESPUESTA><ERROR>" & lError & "</ERROR><DESCRIPCION>Confirmacion Actualizada</DESCRIPCION></RESPUESTA>")
         Trace.we7Trace.GetInstance.escribir(0, "actualizarConfirmacion()", "Fin")
         Return xError
     End Function
@@ -419,6 +420,9 @@ Partial Public Class PRSTSM
                     Else
                         ' Math.Round on Decimal rounds half to even, and only the rounded
                         ' principal is taken off the balance.
+                        If Math.Round(dValCuota - dIntereses, 0) <= 0 Then
+                            Throw New Exception("Hay datos del crédito errados.")
+                        End If
                         saldo = saldo - Math.Round(dValCuota - dIntereses, 0)
                         veces = veces + 1
                     End If
@@ -465,9 +469,9 @@ Partial Public Class PRSTSM
         sResult = "<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>Causacion Exitosa</DESCRIPCION></RESPUESTA>"
         ' DateDiff with DateInterval.Month counts calendar-month boundaries, not elapsed days,
         ' so Jan 31 to Feb 1 counts as one. Example: start Jan 15 with two instalments booked
-        ' gives a base of Mar 15; a payment date in April (diff 1) is booked, one in May (diff
-        ' 2) is refused with error 1000.
-        If DateDiff(DateInterval.Month, CType(Me.FechaInicial.AddMonths(numCuotasCausadas), DateTime), CType(dFechaPago, DateTime)) < numCuotasCausadas Then
+        ' gives a base of Mar 15; a payment date in March or later (diff 0 or more) is booked,
+        ' one in February (diff -1) is refused with error 1000.
+        If DateDiff(DateInterval.Month, CType(Me.FechaInicial.AddMonths(numCuotasCausadas), DateTime), CType(dFechaPago, DateTime)) >= 0 Then
             Trace.we7Trace.GetInstance.escribir(0, "causarV2()", "Inicia causacion de cuota")
 
             sConceptosC = "<CONCEPTOS>"
