@@ -143,6 +143,7 @@ Partial Public Class PRSTSM
         ' missing from the plan subtracts nothing.
         oDetalle.addValor("VALINGRESO", "ACTUALIZACION", CapitalInicialTotal, "0", CapitalInicialTotal, Me.IdPrestamo, Me.NDoc, Me.TDoc, "0", "")
         xRta = oFinanciero.addPrestamos(Me, pIGIdDiario, xSolicitud, NPagaduria)
+        If xRta.DocumentElement.SelectSingleNode("ERROR").InnerText = "0" Then
         For Each oPrestamoCargo In Me.PrestamosCargos
             ' Only ADMIN charges create documents. FinIncluido "3" gives a receivable (CXC)
             ' and "4" a payable (CXP). Each document runs on its own connection and
@@ -163,6 +164,8 @@ Partial Public Class PRSTSM
                 ' A nonzero pIGIdDiario after the call is treated as failure and stops the
                 ' loop. Only a zero value reaches the commit.
                 If pIGIdDiario <> 0 Then
+                    scomt.Transaction.Rollback()
+                    oGSQLCXC.closeConnection()
                     Throw New Exception("Error al crear CXC Crédito:" & Me.Ctivo & " Cargo:" & oPrestamoCargo.Nombre)
                 Else
                     If pIGIdDiario = 0 Then
@@ -184,6 +187,8 @@ Partial Public Class PRSTSM
                 End If
                 Call oFinanciero.procesarGenCXPCXC(Date.Now, Me.TDUsuarioActivo, Me.NDUsuarioActivo, Me.UrlStorage, Nothing, scomt, pIGIdDiario, "", Me.Empresa, Me.TDocEmpresa, "", Date.Now, "", "", xCXC.OuterXml, True)
                 If pIGIdDiario <> 0 Then
+                    scomt.Transaction.Rollback()
+                    oGSQLCXC.closeConnection()
                     Throw New Exception("Error al crear CXP Crédito:" & Me.Ctivo & " Cargo:" & oPrestamoCargo.Nombre)
                 Else
                     If pIGIdDiario = 0 Then
@@ -196,6 +201,7 @@ Partial Public Class PRSTSM
                 oGSQLCXC = Nothing
             End If
         Next
+        End If
         ' The journal is posted only when the loan response reports ERROR "0". Otherwise the
         ' caller gets that response unchanged.
         If xRta.DocumentElement.SelectSingleNode("ERROR").InnerText = "0" Then
@@ -210,9 +216,9 @@ Partial Public Class PRSTSM
                     ' a second copy would be a duplicate attribute that LoadXml rejects.
                     For Each att As Xml.XmlAttribute In xRespuesta.SelectSingleNode("RESPUESTA/DIARIO").Attributes
                         If Not att.Name.ToUpper.Trim = "IDDIARIO" Then
-                            ' Values are placed inside single-quoted attributes, so < and >
+                            ' Values are placed inside single-quoted attributes, so &, <, > and '
                             ' are escaped before concatenation.
-                            sXML2 &= " " & att.Name & "='" & att.Value.Replace("<", "&lt;").Replace(">", "&gt;") & "'"
+                            sXML2 &= " " & att.Name & "='" & att.Value.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("'", "&apos;") & "'"
                         End If
                     Next
                 End If
@@ -239,6 +245,7 @@ Partial Public Class PRSTSM
             Else
                 scomt2.Transaction.Rollback()
             End If
+            oGSQLCXP.closeConnection()
         End If
         Return xRta
     End Function
