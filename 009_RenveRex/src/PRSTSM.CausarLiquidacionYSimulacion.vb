@@ -204,9 +204,11 @@ Partial Public Class PRSTSM
                                 Else
                                     Trace.we7Trace.GetInstance.escribir(0, "generarCausacion()", "El seguro no aplica madurada")
                                     ' Any path that does not evaluate insurance maturity also
-                                    ' appends SM.
-                                    oDetalle.addValor("Parametros", "ACTUALIZACION", Parametros & ",SM", Parametros, "0", IdPrestamo, NDoc, TDoc, "0", "")
-                                    Me.Parametros = Parametros & ",SM"
+                                    ' appends SM when the list does not hold it yet.
+                                    If Me.Parametros.Trim() = "" Or Not Me.Parametros.Trim().Split(",").Contains("SM") Then
+                                        oDetalle.addValor("Parametros", "ACTUALIZACION", Parametros & ",SM", Parametros, "0", IdPrestamo, NDoc, TDoc, "0", "")
+                                        Me.Parametros = Parametros & ",SM"
+                                    End If
 
                                 End If
 
