@@ -325,12 +325,11 @@ Partial Public Class PRSTSM
                 ' The string round trip drops the time portion of dFechaProceso.
                 xRespuestaOrig = frn1.getCert_FromLiq(CStr(Ctivo), CDate(dFechaProceso.ToString("yyyy/MM/dd")))
 
-                ' And binds tighter than Or here, so a document returned by getCert_FromLiq enters
-                ' this block on every certificate, even after HechoPCert is set. Otherwise the
-                ' block runs once: when VLR plus HonorAbono reaches the stored total, or the
-                ' recalculated salPagoTotal when that is not -1, less LIMPAGOTOTAL. SaldoAFavor is
-                ' not added here, unlike the gate above.
-                If Not HechoPCert AndAlso (Convert.ToDouble(dAbonoCapital) + HonorAbono >= Convert.ToDouble(lSaldocert - slimPagoTotal) Or (salPagoTotal <> -1 AndAlso Convert.ToDouble(dAbonoCapital) + HonorAbono >= Convert.ToDouble(salPagoTotal - slimPagoTotal))) Or Not xRespuestaOrig Is Nothing Then 'REQ 051-09835 se establece estado para pago total
+                ' The block runs at most once: when getCert_FromLiq returned a document, or when
+                ' VLR plus HonorAbono reaches the stored total, or the recalculated salPagoTotal
+                ' when that is not -1, less LIMPAGOTOTAL. SaldoAFavor is not added here, unlike
+                ' the gate above.
+                If Not HechoPCert AndAlso ((Convert.ToDouble(dAbonoCapital) + HonorAbono >= Convert.ToDouble(lSaldocert - slimPagoTotal) Or (salPagoTotal <> -1 AndAlso Convert.ToDouble(dAbonoCapital) + HonorAbono >= Convert.ToDouble(salPagoTotal - slimPagoTotal))) Or Not xRespuestaOrig Is Nothing) Then 'REQ 051-09835 se establece estado para pago total
                     sParametrosEntradaTMP = sParametrosEntradaTMP + "<ATRIBUTO ID=""REFPT"">PAGOTOTAL</ATRIBUTO>"
                     sParametrosEntradaTMP = sParametrosEntradaTMP + "<ATRIBUTO ID=""SPAGOTOTALCERT"">" + nnodoCert.OuterXml + "</ATRIBUTO>"
                     HechoPCert = True
@@ -398,8 +397,7 @@ Partial Public Class PRSTSM
                         End If
                         ' Subtotal, SaldoCorriente and ValorTotal all rise by nSobrante, so the
                         ' totals match the components just replaced. nSobrante is not reset per
-                        ' certificate, so with several stored certificates the differences
-                        ' accumulate.
+                        ' certificate, but this block runs for one certificate at most.
                         xResTotal.DocumentElement.SelectSingleNode("//PRSTMSSaldosCertificacion").Attributes.GetNamedItem("Subtotal").Value = CType(xResTotal.DocumentElement.SelectSingleNode("//PRSTMSSaldosCertificacion").Attributes.GetNamedItem("Subtotal").Value, Double) + nSobrante
                         xResTotal.DocumentElement.SelectSingleNode("//PRSTMSSaldosCertificacion").Attributes.GetNamedItem("SaldoCorriente").Value = CType(xResTotal.DocumentElement.SelectSingleNode("//PRSTMSSaldosCertificacion").Attributes.GetNamedItem("SaldoCorriente").Value, Double) + nSobrante
                         xResTotal.DocumentElement.SelectSingleNode("//PRSTMSSaldosCertificacion").Attributes.GetNamedItem("ValorTotal").Value = CType(xResTotal.DocumentElement.SelectSingleNode("//PRSTMSSaldosCertificacion").Attributes.GetNamedItem("ValorTotal").Value, Double) + nSobrante
