@@ -475,11 +475,11 @@ Partial Public Class PRSTSM
                 sParametrosEntradaTMP = sParametrosEntradaTMP + "<ATRIBUTO ID=""FLAGS""><FLAG  NOMBRE=""ASFAVOR"" APLICA=""1"" /></ATRIBUTO>"
                 bCondonado = True
             Else
-                ' Caller flags are appended after the AEX flag built from lAEX.
+                ' Caller flags are appended after the ASFCUOTA flag from lPreAP and the AEX flag from lAEX.
                 If sFlagsPago <> "" Then
                     Dim sFlagxDefecto As String
                     sFlagxDefecto = "<FLAG  NOMBRE=""ASFCUOTA"" APLICA=""" + CType(lPreAP, String) + """ />"
-                    sFlagxDefecto = "<FLAG  NOMBRE=""AEX"" APLICA=""" + CType(lAEX, String) + """ />" 'se cambia el nombre del flag precancelacion por AEX tarea 8753. 20140801
+                    sFlagxDefecto &= "<FLAG  NOMBRE=""AEX"" APLICA=""" + CType(lAEX, String) + """ />" 'se cambia el nombre del flag precancelacion por AEX tarea 8753. 20140801
                     sParametrosEntradaTMP = sParametrosEntradaTMP + "<ATRIBUTO ID=""FLAGS"">" + sFlagxDefecto + sFlagsPago + "</ATRIBUTO>"
                 Else
                     Dim sFlagsxDefecto As String

@@ -421,7 +421,7 @@ Partial Public Class PRSTSM
 
                 If sFlagsPago <> "" Then
                     sDocVarParam = "<FLAG  NOMBRE=""ASFCUOTA"" APLICA=""" & iAPSF & """ />"
-                    sDocVarParam = "<FLAG  NOMBRE=""AEX"" APLICA=""" & iAMExtra & """ />"
+                    sDocVarParam &= "<FLAG  NOMBRE=""AEX"" APLICA=""" & iAMExtra & """ />"
                     ' Caller-supplied flags follow the AEX flag inside a single FLAGS
                     ' attribute.
                     sAP += "<ATRIBUTO ID=""FLAGS"">" & sDocVarParam & sFlagsPago & "</ATRIBUTO>"
