@@ -47,6 +47,7 @@ Partial Public Class PRSTSM
                 SqlCmd = oSQL.crearTransaccion(trnID, msgError)
                 If SqlCmd Is Nothing Then
                     oSQL.closeConnection()
+                    Exit Function
                 End If
             Else
                 SqlCmd = goPRSTMSCmd
@@ -96,11 +97,11 @@ Partial Public Class PRSTSM
                 ' previous window.
                 For Each rNodo1 In roResp.DocumentElement.SelectNodes("//RESPUESTA/Diario[translate(@FechaEfectiva,'-/T:','') > '" & RevActual.ToString("yyyyMMddHHmmss") & "' and translate(@FechaEfectiva,'-/T:','') <= '" & sFecha.ToString("yyyyMMddHHmmss") & "' ]")
                     ' A journal is added straight to the balances only while no journal with an
-                    ' APLPagoAnterior attribute has been met. The test is whether the attribute is
-                    ' present, not its value, so a journal with APLPagoAnterior='0' also switches
-                    ' to simulation. From that journal on, bnPrimeraVuelta keeps every later
+                    ' APLPagoAnterior attribute has been met. The attribute must be present with a
+                    ' value other than '0', so a journal with APLPagoAnterior='0' is still summed.
+                    ' From the first flagged journal on, bnPrimeraVuelta keeps every later
                     ' journal, flagged or not, on the simPago branch.
-                    If Not (rNodo1.Attributes.GetNamedItem("APLPagoAnterior") IsNot Nothing OrElse bnPrimeraVuelta) Then
+                    If Not ((rNodo1.Attributes.GetNamedItem("APLPagoAnterior") IsNot Nothing AndAlso rNodo1.Attributes.GetNamedItem("APLPagoAnterior").Value <> "0") OrElse bnPrimeraVuelta) Then
                         'se agregan los valores al saldo del prestamo
 
                         For Each rEnc In rNodo1.SelectNodes("PrstmsEnc")
