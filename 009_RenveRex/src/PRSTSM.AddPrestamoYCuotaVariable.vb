@@ -130,9 +130,9 @@ Partial Public Class PRSTSM
                 If lIdGenerado <> 0 Then lTotalGenerado = lTotalGenerado + lIdGenerado
             End If
             ' The guarantee fee is registered only when IdLorrinix is ORIGINAR, with trimmed,
-            ' case-insensitive matching. Here TipoCargo and Nombre must not be Nothing, because
-            ' Trim is called on them.
-            If IdLorrinix.Trim().ToUpper().Equals("ORIGINAR") AndAlso oCargo.TipoCargo.Trim().ToUpper().Equals("ADMIN") AndAlso oCargo.Nombre.Trim().ToUpper().Equals("FIANZA") Then oFRNLorrinix.insertFNZXCredito(CStr(Ctivo), CStr(oCargo.Valor), PGCodigo, CStr(DiasIncorporacion))
+            ' case-insensitive matching. A charge whose TipoCargo or Nombre is Nothing is not
+            ' registered.
+            If IdLorrinix.Trim().ToUpper().Equals("ORIGINAR") AndAlso oCargo.TipoCargo IsNot Nothing AndAlso oCargo.Nombre IsNot Nothing AndAlso oCargo.TipoCargo.Trim().ToUpper().Equals("ADMIN") AndAlso oCargo.Nombre.Trim().ToUpper().Equals("FIANZA") Then oFRNLorrinix.insertFNZXCredito(CStr(Ctivo), CStr(oCargo.Valor), PGCodigo, CStr(DiasIncorporacion))
         Next
         ' This throws if the response has no ERROR element.
         If xRespuesta.DocumentElement.SelectSingleNode("ERROR").InnerText = "0" Then
@@ -142,7 +142,7 @@ Partial Public Class PRSTSM
             If xDetalleDiario IsNot Nothing AndAlso xDetalleDiario.SelectSingleNode("RESPUESTA/DIARIO").Attributes IsNot Nothing Then
                 For Each oAtributo As XmlAttribute In xDetalleDiario.SelectSingleNode("RESPUESTA/DIARIO").Attributes
                     If oAtributo.Name.ToUpper().Trim() <> "IDDIARIO" Then
-                        sAtributos = sAtributos & " " & oAtributo.Name & "='" & oAtributo.Value.Replace("<", "&lt;").Replace(">", "&gt;") & "'"
+                        sAtributos = sAtributos & " " & oAtributo.Name & "='" & oAtributo.Value.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("'", "&apos;") & "'"
                     End If
                 Next
             End If

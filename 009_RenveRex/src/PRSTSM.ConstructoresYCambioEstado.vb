@@ -290,7 +290,7 @@ Partial Public Class PRSTSM
                     ' IdDiario is skipped because it is written explicitly when the header is
                     ' rebuilt; a second IdDiario attribute would make LoadXml fail.
                     If Not lxmlAttribute.Name.ToUpper.Trim = "IDDIARIO" Then
-                        strXMLEncDiario += " " + lxmlAttribute.Name + "='" + lxmlAttribute.Value.Replace("<", "&lt;").Replace(">", "&gt;") + "'"
+                        strXMLEncDiario += " " + lxmlAttribute.Name + "='" + lxmlAttribute.Value.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("'", "&apos;") + "'"
                     End If
                 Next
             End If

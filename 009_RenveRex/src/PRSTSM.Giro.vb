@@ -126,7 +126,7 @@ Partial Public Class PRSTSM
                             ' IdDiario is skipped because it is written first from sIdDiario.
                             ' A repeated attribute would make LoadXml fail.
                             If Not xmlAtributo.Name.ToUpper.Trim = "IDDIARIO" Then
-                                sNodoEncContab = sNodoEncContab & " " & xmlAtributo.Name & "='" & xmlAtributo.Value.Replace("<", "&lt;").Replace(">", "&gt;") & "'"
+                                sNodoEncContab = sNodoEncContab & " " & xmlAtributo.Name & "='" & xmlAtributo.Value.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("'", "&apos;") & "'"
                             End If
                         Next
                     End If

@@ -1004,10 +1004,10 @@ Partial Public Class PRSTSM
             ss += "<Diario "
 
             For Each myAttribute As XmlAttribute In Lind.Attributes
-                ' Attribute values are rewritten from their text. The < and > characters are
+                ' Attribute values are rewritten from their text. The &, < and > characters are
                 ' escaped, and double quotes become single quotes so the value fits in a
                 ' double-quoted attribute.
-                ss += " " + myAttribute.Name + "=""" + myAttribute.InnerText.Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") + """"
+                ss += " " + myAttribute.Name + "=""" + myAttribute.InnerText.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") + """"
             Next
             ss = ss + ">"
 
