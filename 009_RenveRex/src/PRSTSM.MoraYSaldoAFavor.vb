@@ -235,7 +235,7 @@ Partial Public Class PRSTSM
                 End If
                 oDetalle.addValor("SaldoCapital", "DB", dValorPago, "", x, FechaInicial.AddMonths(x - 1), "", "", "0", "")
                 oDetalle.addValor("SaldoCapitalR", "ACTUALIZACION", PRSTMSSALDOS.SaldoCapital, "", x, FechaInicial.AddMonths(x - 1), "", "", "0", "")
-                oDetalle.addValor("SaldoAFavor", "ACTUALIZACION", 0, "", x, FechaInicial.AddMonths(x - 1), "", "", "0", "")
+                oDetalle.addValor("SaldoAFavor", "ACTUALIZACION", CType(PRSTMSSALDOS.SaldoAFavor, Decimal), "", x, FechaInicial.AddMonths(x - 1), "", "", "0", "")
                 oDetalle = oDetalle
 
                 sParam = "<PARAMETROS><ATRIBUTO ID='FPG'>" & dFechaPago & "</ATRIBUTO><ATRIBUTO ID='VLR'>" & dValorPago & "</ATRIBUTO><ATRIBUTO ID='AMR'>1</ATRIBUTO><ATRIBUTO ID='AMRS'>1</ATRIBUTO><ATRIBUTO ID='REF'>ABONOCAPITAL</ATRIBUTO></PARAMETROS>"
