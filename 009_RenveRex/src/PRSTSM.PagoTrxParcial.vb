@@ -29,6 +29,7 @@ Partial Public Class PRSTSM
         xTRXCuota = oFRNLorrinix.prestamo_getTRXCuotaTrx(iNoCuota, IdPrestamo, oCmdEjecutar, False, False)
         sTRXCuotas = ""
         For Each xnodo In (xTRXCuota.DocumentElement.ChildNodes)
+            Dim iLargoTRX As Integer = sTRXCuotas.Length
 
             ' If an attribute is missing or fails conversion, processing of that node stops and
             ' the loop goes on with the next node.
@@ -51,7 +52,7 @@ Partial Public Class PRSTSM
 
                 sTRXCuotas = sTRXCuotas & "<TRX "
                 sTRXCuotas = sTRXCuotas & " IDDiario=""" & xnodo.Attributes.GetNamedItem("IDDiario").Value & """"
-                If Not xnodo.Attributes.GetNamedItem("REFERENCIA") Is Nothing Then sTRXCuotas = sTRXCuotas & " REFERENCIA=""" & xnodo.Attributes.GetNamedItem("REFERENCIA").Value & """"
+                If Not xnodo.Attributes.GetNamedItem("REFERENCIA") Is Nothing Then sTRXCuotas = sTRXCuotas & " REFERENCIA=""" & System.Security.SecurityElement.Escape(xnodo.Attributes.GetNamedItem("REFERENCIA").Value) & """"
                 ' Every record carries Estado 2 and Saldo 0, whatever the node holds.
                 sTRXCuotas = sTRXCuotas & " Estado=""" & "2" & """"
                 sTRXCuotas = sTRXCuotas & " NoCuota=""" & iNoCuota & """"
@@ -135,14 +136,14 @@ Partial Public Class PRSTSM
                 ' installment is marked Propio.
                 SValRowCuota = xCuotasVenta.DocumentElement.SelectSingleNode("FD/VD[@Cuota='" & iNoCuota & "']")
                 If Not SValRowCuota Is Nothing Then
-                    sTRXCuotas = sTRXCuotas + " TVenta= """ & SValRowCuota.ParentNode.Attributes.GetNamedItem("Nombre").Value & """"
+                    sTRXCuotas = sTRXCuotas + " TVenta= """ & System.Security.SecurityElement.Escape(SValRowCuota.ParentNode.Attributes.GetNamedItem("Nombre").Value) & """"
                 Else
                     sTRXCuotas = sTRXCuotas & " TVenta= ""Propio"""
                 End If
 
                 sTRXCuotas = sTRXCuotas & "/> "
             Catch ex As Exception
-
+                sTRXCuotas = sTRXCuotas.Substring(0, iLargoTRX)
             End Try
 
         Next
