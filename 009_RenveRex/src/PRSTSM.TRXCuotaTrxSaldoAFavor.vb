@@ -18,7 +18,8 @@ Partial Public Class PRSTSM
     ''' Returns a Cuota element whose attributes total the counted payments, with one TRX child
     ''' per payment. On return dSaldoAfavor holds the running credit, and sUltimoPago,
     ''' sUReferencia and dUSaldoAFavor hold the date, reference and SFAVOR of the last counted
-    ''' payment. The values passed in are what this call's payments are matched against.
+    ''' payment. Each payment is matched against the one counted before it, the first against the
+    ''' values passed in, as prestamo_getTRXCuotaResumenTrx does.
     ''' </summary>
     Public Function prestamo_getTRXCuotaTrx(ByVal iNoCuota As Integer, ByVal sPrestamo As String, ByVal oCmdEjecutar As SqlCommand, ByVal xCuotasVenta As XmlDocument, ByVal bAplicaMora As Boolean, ByVal bAplicaMoraSeguro As Boolean, ByVal xAmortizacionInicial As XmlDocument, ByRef dSaldoAfavor As Decimal, ByRef sUltimoPago As String, ByRef dUSaldoAFavor As Decimal, ByRef sUReferencia As String) As String
         Dim oLorrinix As New FRNLorrinix(gsIdLorrinix)
@@ -79,6 +80,7 @@ Partial Public Class PRSTSM
         bPrimeraCuota = True
         xCuotasTrx = oLorrinix.prestamo_getTRXCuotaTrx(iNoCuota, sPrestamo, oCmdEjecutar, False, False)
         For Each xCuotaTrx As XmlNode In xCuotasTrx.DocumentElement.ChildNodes
+            Dim iLargoTrx As Integer = sCuotatrc.Length
             Try
                 Dim bEsSaldoAFavor As Boolean = False
 
@@ -128,7 +130,7 @@ Partial Public Class PRSTSM
                     If Not bEsSaldoAFavor Then
                         sCuotatrc = sCuotatrc & "<TRX "
                         sCuotatrc = sCuotatrc & " IDDiario=""" & xCuotaTrx.Attributes.GetNamedItem("IDDiario").Value & """"
-                        sCuotatrc = sCuotatrc & " Referencia=""" & xCuotaTrx.Attributes.GetNamedItem("REFERENCIA").Value & """"
+                        sCuotatrc = sCuotatrc & " Referencia=""" & System.Security.SecurityElement.Escape(xCuotaTrx.Attributes.GetNamedItem("REFERENCIA").Value) & """"
                         sCuotatrc = sCuotatrc & " Estado=""" & "2" & """"
                         sCuotatrc = sCuotatrc & " NoCuota=""" & iNoCuota & """"
                         sCuotatrc = sCuotatrc & " Capital=""" & Math.Round(CDec(xCuotaTrx.Attributes.GetNamedItem("KPAGADO").Value), loParametros.Decimales) & """"
@@ -275,8 +277,8 @@ Partial Public Class PRSTSM
                         ' and VND nodes; otherwise it is reported as Propio with CHEQUE.
                         xNodoDetalle = xCuotasVenta.DocumentElement.SelectSingleNode("VXF/VND[@Cuota='" & iNoCuota & "']")
                         If Not xNodoDetalle Is Nothing Then
-                            sCuotatrc = sCuotatrc & " TVenta= """ & xNodoDetalle.ParentNode.Attributes.GetNamedItem("Nombre").Value & """"
-                            sCuotatrc = sCuotatrc & " TTitulo= """ & xNodoDetalle.Attributes.GetNamedItem("TipoDocumento").Value & """"
+                            sCuotatrc = sCuotatrc & " TVenta= """ & System.Security.SecurityElement.Escape(xNodoDetalle.ParentNode.Attributes.GetNamedItem("Nombre").Value) & """"
+                            sCuotatrc = sCuotatrc & " TTitulo= """ & System.Security.SecurityElement.Escape(xNodoDetalle.Attributes.GetNamedItem("TipoDocumento").Value) & """"
                         Else
                             sCuotatrc = sCuotatrc & " TVenta= """ & "Propio" & """"
                             sCuotatrc = sCuotatrc & " TTitulo= """ & "CHEQUE" & """"
@@ -293,6 +295,8 @@ Partial Public Class PRSTSM
 
 
             Catch ex As Exception
+                ' A payment that fails part-way leaves no unfinished TRX behind.
+                sCuotatrc = sCuotatrc.Substring(0, iLargoTrx)
             End Try
         Next
         ' The parent element carries totals only. Its arrears fields are always zero, and the
@@ -323,8 +327,8 @@ Partial Public Class PRSTSM
         sCuota = sCuota & " CuotaTotal=""" & dCPagado + dIPagado + dAPagado + dSPagado & """"
         xNodoDetalle = xCuotasVenta.DocumentElement.SelectSingleNode("VXF/VND[@Cuota='" & iNoCuota & "']")
         If Not xNodoDetalle Is Nothing Then
-            sCuota = sCuota & " TVenta= """ & xNodoDetalle.ParentNode.Attributes.GetNamedItem("Nombre").Value & """"
-            sCuota = sCuota & " TTitulo= """ & xNodoDetalle.Attributes.GetNamedItem("TipoDocumento").Value & """"
+            sCuota = sCuota & " TVenta= """ & System.Security.SecurityElement.Escape(xNodoDetalle.ParentNode.Attributes.GetNamedItem("Nombre").Value) & """"
+            sCuota = sCuota & " TTitulo= """ & System.Security.SecurityElement.Escape(xNodoDetalle.Attributes.GetNamedItem("TipoDocumento").Value) & """"
         Else
             sCuota = sCuota & " TVenta= """ & "Propio" & """"
             sCuota = sCuota & " TTitulo= """ & "CHEQUE" & """"
