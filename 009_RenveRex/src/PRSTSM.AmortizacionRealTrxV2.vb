@@ -399,8 +399,8 @@ Partial Public Class PRSTSM
             ' TVenta and the VD's TipoDocumento gives TTitulo.
             xConfNodeTemp = xCuotasVenta.DocumentElement.SelectSingleNode("FD/VD[@Cuota='" & PRSTMSSALDOS.Cpagadas & "']")
             If Not xConfNodeTemp Is Nothing Then
-                sAmortizacionTablaT += " TVenta= """ & xConfNodeTemp.ParentNode.Attributes("Nombre").Value & """"
-                sAmortizacionTablaT += " TTitulo= """ & xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value & """"
+                sAmortizacionTablaT += " TVenta= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.ParentNode.Attributes("Nombre").Value) & """"
+                sAmortizacionTablaT += " TTitulo= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value) & """"
             Else
                 sAmortizacionTablaT += " TVenta= ""Propio"""
                 sAmortizacionTablaT += " TTitulo= ""CHEQUE"""
@@ -596,8 +596,8 @@ Partial Public Class PRSTSM
                         sAmortizacionTablaT += " Impuestos= """ & getImpuestosValor(Math.Round(dInteres + -(dSaldoPrestamo - (dCuotaNivelada - dInteres)), oloParametros.Decimales), sAPagoCCuota, bAplicaRetenciones, " MORA= """ & dValorMoraC & """") & """"
                         xConfNodeTemp = xCuotasVenta.DocumentElement.SelectSingleNode("FD/VD[@Cuota='" & numCuota & "']")
                         If Not xConfNodeTemp Is Nothing Then
-                            sAmortizacionTablaT += " TVenta= """ & xConfNodeTemp.ParentNode.Attributes.GetNamedItem("Nombre").Value & """"
-                            sAmortizacionTablaT += " TTitulo= """ & xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value & """"
+                            sAmortizacionTablaT += " TVenta= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.ParentNode.Attributes.GetNamedItem("Nombre").Value) & """"
+                            sAmortizacionTablaT += " TTitulo= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value) & """"
                         Else
                             sAmortizacionTablaT += " TVenta= ""Propio"""
                             sAmortizacionTablaT += " TTitulo= ""CHEQUE"""
@@ -728,8 +728,8 @@ Partial Public Class PRSTSM
 
                         xConfNodeTemp = xCuotasVenta.DocumentElement.SelectSingleNode("FD/VD[@Cuota='" & numCuota & "']")
                         If Not xConfNodeTemp Is Nothing Then
-                            sAmortizacionTablaT += " TVenta= """ & xConfNodeTemp.ParentNode.Attributes.GetNamedItem("Nombre").Value & """"
-                            sAmortizacionTablaT += " TTitulo= """ & xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value & """"
+                            sAmortizacionTablaT += " TVenta= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.ParentNode.Attributes.GetNamedItem("Nombre").Value) & """"
+                            sAmortizacionTablaT += " TTitulo= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value) & """"
                         Else
                             sAmortizacionTablaT += " TVenta= ""Propio"""
                             sAmortizacionTablaT += " TTitulo= ""CHEQUE"""
@@ -876,8 +876,8 @@ Partial Public Class PRSTSM
                         sAmortizacionTablaT += " Impuestos= """ & getImpuestosValor(Math.Round(dInteres, oloParametros.Decimales), sAPagoCCuota, bAplicaRetenciones, " MORA= """ & dValorMoraC & """") & """"
                         xConfNodeTemp = xCuotasVenta.DocumentElement.SelectSingleNode("FD/VD[@Cuota='" & numCuota & "']")
                         If Not xConfNodeTemp Is Nothing Then
-                            sAmortizacionTablaT += " TVenta= """ & xConfNodeTemp.ParentNode.Attributes.GetNamedItem("Nombre").Value & """"
-                            sAmortizacionTablaT += " TTitulo= """ & xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value & """"
+                            sAmortizacionTablaT += " TVenta= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.ParentNode.Attributes.GetNamedItem("Nombre").Value) & """"
+                            sAmortizacionTablaT += " TTitulo= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value) & """"
                         Else
                             sAmortizacionTablaT += " TVenta= ""Propio"""
                             sAmortizacionTablaT += " TTitulo= ""CHEQUE"""
@@ -1038,8 +1038,8 @@ Partial Public Class PRSTSM
                         sAmortizacionTablaT += " Impuestos= """ & getImpuestosValor(Math.Round(dInteres + -(dSaldoPrestamo - (dCuotaNivelada - dInteres)), oloParametros.Decimales), sAPagoCCuota, bAplicaRetenciones, " MORA= """ & dValorMoraC & """") & """"
                         xConfNodeTemp = xCuotasVenta.DocumentElement.SelectSingleNode("FD/VD[@Cuota='" & numCuota & "']")
                         If Not xConfNodeTemp Is Nothing Then
-                            sAmortizacionTablaT += " TVenta= """ & xConfNodeTemp.ParentNode.Attributes.GetNamedItem("Nombre").Value & """"
-                            sAmortizacionTablaT += " TTitulo= """ & xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value & """"
+                            sAmortizacionTablaT += " TVenta= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.ParentNode.Attributes.GetNamedItem("Nombre").Value) & """"
+                            sAmortizacionTablaT += " TTitulo= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value) & """"
                         Else
                             sAmortizacionTablaT += " TVenta= ""Propio"""
                             sAmortizacionTablaT += " TTitulo= ""CHEQUE"""
@@ -1167,8 +1167,8 @@ Partial Public Class PRSTSM
                         sAmortizacionTablaT += " Impuestos= """ & getImpuestosValor(Math.Round(dInteres, oloParametros.Decimales), sAPagoCCuota, bAplicaRetenciones, " MORA= """ & dValorMoraC & """") & """"
                         xConfNodeTemp = xCuotasVenta.DocumentElement.SelectSingleNode("FD/VD[@Cuota='" & numCuota & "']")
                         If Not xConfNodeTemp Is Nothing Then
-                            sAmortizacionTablaT += " TVenta= """ & xConfNodeTemp.ParentNode.Attributes.GetNamedItem("Nombre").Value & """"
-                            sAmortizacionTablaT += " TTitulo= """ & xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value & """"
+                            sAmortizacionTablaT += " TVenta= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.ParentNode.Attributes.GetNamedItem("Nombre").Value) & """"
+                            sAmortizacionTablaT += " TTitulo= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value) & """"
                         Else
                             sAmortizacionTablaT += " TVenta= ""Propio"""
                             sAmortizacionTablaT += " TTitulo= ""CHEQUE"""
@@ -1304,8 +1304,8 @@ Partial Public Class PRSTSM
                         sAmortizacionTablaT += " Impuestos= """ & getImpuestosValor(Math.Round(dInteres, oloParametros.Decimales), sAPagoCCuota, bAplicaRetenciones, " MORA= """ & dValorMoraC & """") & """"
                         xConfNodeTemp = xCuotasVenta.DocumentElement.SelectSingleNode("FD/VD[@Cuota='" & numCuota & "']")
                         If Not xConfNodeTemp Is Nothing Then
-                            sAmortizacionTablaT += " TVenta= """ & xConfNodeTemp.ParentNode.Attributes.GetNamedItem("Nombre").Value & """"
-                            sAmortizacionTablaT += " TTitulo= """ & xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value & """"
+                            sAmortizacionTablaT += " TVenta= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.ParentNode.Attributes.GetNamedItem("Nombre").Value) & """"
+                            sAmortizacionTablaT += " TTitulo= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value) & """"
                         Else
                             sAmortizacionTablaT += " TVenta= ""Propio"""
                             sAmortizacionTablaT += " TTitulo= ""CHEQUE"""
@@ -1465,8 +1465,8 @@ Partial Public Class PRSTSM
                     sAmortizacionTablaT += " CuotaTotal= """ & Math.Round(dCorrienteAcumulada, oloParametros.Decimales) & """"
                     xConfNodeTemp = xCuotasVenta.DocumentElement.SelectSingleNode("FD/VD[@Cuota='" & numCuota & "']")
                     If Not xConfNodeTemp Is Nothing Then
-                        sAmortizacionTablaT += " TVenta= """ & xConfNodeTemp.ParentNode.Attributes.GetNamedItem("Nombre").Value & """"
-                        sAmortizacionTablaT += " TTitulo= """ & xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value & """"
+                        sAmortizacionTablaT += " TVenta= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.ParentNode.Attributes.GetNamedItem("Nombre").Value) & """"
+                        sAmortizacionTablaT += " TTitulo= """ & System.Security.SecurityElement.Escape(xConfNodeTemp.Attributes.GetNamedItem("TipoDocumento").Value) & """"
                     Else
                         sAmortizacionTablaT += " TVenta= ""Propio"""
                         sAmortizacionTablaT += " TTitulo= ""CHEQUE"""

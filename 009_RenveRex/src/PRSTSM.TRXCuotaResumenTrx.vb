@@ -239,26 +239,26 @@ Partial Public Class PRSTSM
         ' match, Propio and CHEQUE are used.
         xCtaVta = xCuotasVenta.DocumentElement.SelectSingleNode("VXF/VND[@Cuota='" & iNoCuota & "']")
         If Not xCtaVta Is Nothing Then
-            sPCTRXCuota += " TVenta= """ & xCtaVta.ParentNode.Attributes.GetNamedItem("Nombre").Value & """"
-            sNombreTitulo += " TTitulo= """ & xCtaVta.Attributes.GetNamedItem("TipoDocumento").Value & """"
+            sPCTRXCuota += " TVenta= """ & System.Security.SecurityElement.Escape(xCtaVta.ParentNode.Attributes.GetNamedItem("Nombre").Value) & """"
+            sNombreTitulo += " TTitulo= """ & System.Security.SecurityElement.Escape(xCtaVta.Attributes.GetNamedItem("TipoDocumento").Value) & """"
 
         Else
             sPCTRXCuota += " TVenta= ""Propio"""
             sNombreTitulo += " TTitulo= ""CHEQUE"""
         End If
         sPCTRXCuota += " TotalOtrosCargos= """ & (dAporte + dSeguro) & """"
+        ' sNombreTitulo is appended before the start tag is closed with "> ", so TTitulo ends
+        ' up as an attribute of Cuota.
+        sPCTRXCuota += sNombreTitulo
         sPCTRXCuota += "> "
         dSaldoAfavor = dUSaldoAFavor2
-        ' sNombreTitulo is appended after the start tag has been closed with "> ", so TTitulo ends
-        ' up as the text content of Cuota, not as an attribute.
-        sPCTRXCuota += sNombreTitulo
 
         sPCTRXCuota += "</Cuota>"
         sPCTRXCuota += "</Resumen>"
 
         xRCuotaTRXCuota = New XmlDocument
-        ' Nombre and TipoDocumento are inserted unescaped, so a quote, < or & in them makes
-        ' LoadXml throw.
+        ' Nombre and TipoDocumento are escaped before insertion, so a quote, < or & in them
+        ' stays valid XML.
         xRCuotaTRXCuota.LoadXml(sPCTRXCuota)
         Return xRCuotaTRXCuota
 

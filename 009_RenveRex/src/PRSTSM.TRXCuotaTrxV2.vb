@@ -801,8 +801,8 @@ Partial Public Class PRSTSM
                         sTotalEstatica += " CuotaTotal=""" & CStr(dCorriente + dNoCorriente) & """"
                         xCVender = xCuotasVenta.DocumentElement.SelectSingleNode("FD/VD[@Cuota='" & iNoCuota & "']")
                         If Not xCVender Is Nothing Then
-                            sTotalEstatica += " TVenta= """ & xCVender.ParentNode.Attributes("Nombre").Value & """"
-                            sTotalEstatica += " TTitulo= """ & xCVender.Attributes.GetNamedItem("TipoDocumento").Value & """"
+                            sTotalEstatica += " TVenta= """ & System.Security.SecurityElement.Escape(xCVender.ParentNode.Attributes("Nombre").Value) & """"
+                            sTotalEstatica += " TTitulo= """ & System.Security.SecurityElement.Escape(xCVender.Attributes.GetNamedItem("TipoDocumento").Value) & """"
                         Else
                             sTotalEstatica += " TVenta= ""Propio"""
                             sTotalEstatica += " TTitulo= ""CHEQUE"""
@@ -976,8 +976,8 @@ Partial Public Class PRSTSM
         ' TipoDocumento; otherwise they are "Propio" and "CHEQUE".
         xCVender = xCuotasVenta.DocumentElement.SelectSingleNode("FD/VD[@Cuota='" & iNoCuota & "']")
         If Not xCVender Is Nothing Then
-            sTrx = sTrx + " TVenta= """ & xCVender.ParentNode.Attributes("Nombre").Value & """"
-            sTrx = sTrx + " TTitulo= """ & xCVender.Attributes.GetNamedItem("TipoDocumento").Value & """"
+            sTrx = sTrx + " TVenta= """ & System.Security.SecurityElement.Escape(xCVender.ParentNode.Attributes("Nombre").Value) & """"
+            sTrx = sTrx + " TTitulo= """ & System.Security.SecurityElement.Escape(xCVender.Attributes.GetNamedItem("TipoDocumento").Value) & """"
         Else
             sTrx = sTrx + " TVenta= ""Propio"""
             sTrx = sTrx + " TTitulo= ""CHEQUE"""
