@@ -62,9 +62,10 @@ Partial Public Class PRSTSM
         xTRX = oFRN.prestamo_getTRXCuotaTrx(iNoCuota, sPrestamo, oCmdEjecutar, False, False)
 
         ' A node with a missing or non-numeric attribute stops at the failing line and the
-        ' exception is dropped. Sums and text already added for that node stay, and the loop moves
-        ' on to the next node.
+        ' exception is dropped. Sums already added for that node stay, its unfinished TRX is
+        ' taken out again, and the loop moves on to the next node.
         For Each oNodo As XmlNode In xTRX.DocumentElement.ChildNodes
+            Dim iLargoTRX As Integer = sTRX.Length
             Try
                 dKPAgado = dKPAgado + Math.Round(CDec(oNodo.Attributes.GetNamedItem("KPAGADO").Value), Me.loParametros.Decimales)
                 dInAgado = dInAgado + Math.Round(CDec(oNodo.Attributes.GetNamedItem("IPAGADO").Value), Me.loParametros.Decimales)
@@ -83,7 +84,7 @@ Partial Public Class PRSTSM
 
                 sTRX += "<TRX "
                 sTRX += " IDDiario=""" & oNodo.Attributes.GetNamedItem("IDDiario").Value & """"
-                sTRX += " Referencia=""" & oNodo.Attributes.GetNamedItem("REFERENCIA").Value & """"
+                sTRX += " Referencia=""" & System.Security.SecurityElement.Escape(oNodo.Attributes.GetNamedItem("REFERENCIA").Value) & """"
                 sTRX += " Estado=""" & "2" & """"
                 sTRX += " NoCuota=""" & iNoCuota & """"
                 ' The due date is FechaInicial plus iNoCuota months. For example, 2020/01/15 with
@@ -173,8 +174,8 @@ Partial Public Class PRSTSM
                 ' A match means the instalment was sold. The buyer name comes from the parent VXF
                 ' node. Without a match, the defaults Propio and CHEQUE are written.
                 If nCuotasVenta IsNot Nothing Then
-                    sTRX += " TVenta= """ & nCuotasVenta.ParentNode.Attributes.GetNamedItem("Nombre").Value & """"
-                    sTRX += " TTitulo= """ & nCuotasVenta.Attributes.GetNamedItem("TipoDocumento").Value & """"
+                    sTRX += " TVenta= """ & System.Security.SecurityElement.Escape(nCuotasVenta.ParentNode.Attributes.GetNamedItem("Nombre").Value) & """"
+                    sTRX += " TTitulo= """ & System.Security.SecurityElement.Escape(nCuotasVenta.Attributes.GetNamedItem("TipoDocumento").Value) & """"
                 Else
                     sTRX += " TVenta= ""Propio"""
                     sTRX += " TTitulo= ""CHEQUE"""
@@ -188,6 +189,7 @@ Partial Public Class PRSTSM
                 sTRX += "/> "
 
             Catch ex As Exception
+                sTRX = sTRX.Substring(0, iLargoTRX)
             End Try
         Next
 
@@ -223,8 +225,8 @@ Partial Public Class PRSTSM
         nCuotasVenta = xCuotasVenta.DocumentElement.SelectSingleNode("VXF/VND[@Cuota='" & iNoCuota & "']")
 
         If nCuotasVenta IsNot Nothing Then
-            sData += " TVenta= """ & nCuotasVenta.ParentNode.Attributes.GetNamedItem("Nombre").Value & """"
-            sData += " TTitulo= """ & nCuotasVenta.Attributes.GetNamedItem("TipoDocumento").Value & """"
+            sData += " TVenta= """ & System.Security.SecurityElement.Escape(nCuotasVenta.ParentNode.Attributes.GetNamedItem("Nombre").Value) & """"
+            sData += " TTitulo= """ & System.Security.SecurityElement.Escape(nCuotasVenta.Attributes.GetNamedItem("TipoDocumento").Value) & """"
         Else
             sData += " TVenta= ""Propio"""
             sData += " TTitulo= ""CHEQUE"""
@@ -267,6 +269,7 @@ Partial Public Class PRSTSM
         xTRX = oFRN.prestamo_getTRXCuota(iNoCuota, sPrestamo)
 
         For Each oNodo As XmlNode In xTRX.DocumentElement.ChildNodes
+            Dim iLargoTRX As Integer = sTRX.Length
             Try
                 dKPAgado = dKPAgado + Math.Round(CDec(oNodo.Attributes.GetNamedItem("KPAGADO").Value), Me.loParametros.Decimales)
                 dInAgado = dInAgado + Math.Round(CDec(oNodo.Attributes.GetNamedItem("IPAGADO").Value), Me.loParametros.Decimales)
@@ -297,6 +300,7 @@ Partial Public Class PRSTSM
                 sTRX += "/> "
 
             Catch ex As Exception
+                sTRX = sTRX.Substring(0, iLargoTRX)
             End Try
         Next
 
