@@ -231,10 +231,9 @@ Partial Public Class PRSTSM
                     ' with AJCuota 2, 945 splits into "9" and "45", 0.45 is not above 0.5, so
                     ' the result is 900. 960 gives 0.6 and becomes 1000.
                     If oloParametros.AJCuota > 0 And oloParametros.AJCuota < 4 Then
-                        ' The "#########" format drops decimals and group separators. The
-                        ' instalment needs more than AJCuota whole digits, or Parte2 comes out
-                        ' empty or Left gets a negative length.
-                        e = Format(ValorCuotaCorriente, "#########")
+                        ' The "#########" format drops decimals and group separators. Shorter
+                        ' values are padded with leading zeros to more than AJCuota digits.
+                        e = Format(ValorCuotaCorriente, "#########").PadLeft(oloParametros.AJCuota + 1, "0"c)
                         Parte2 = Left(e, e.Length - oloParametros.AJCuota)
                         i = Right(e, oloParametros.AJCuota)
 
@@ -246,11 +245,16 @@ Partial Public Class PRSTSM
                         End If
 
                         ' The interest rate is back-solved so that the adjusted instalment
-                        ' pays off CapitalInicial over the full Plazo, starting from a 0.1
-                        ' guess. It is stored as a percentage with 6 decimals. Zero interest
-                        ' skips Rate and stays 0.
+                        ' pays off the base it was computed on: under "CCondiciones" the
+                        ' SaldoCapital over the unpaid instalments, otherwise CapitalInicial
+                        ' over the full Plazo. Rate starts from a 0.1 guess. It is stored as a
+                        ' percentage with 6 decimals. Zero interest skips Rate and stays 0.
                         If Interes > 0 Then
-                            vr1 = CDbl(Rate(Plazo, ValorCuotaCorriente * (-1), CapitalInicial, 0, DueDate.EndOfPeriod, 0.1))
+                            If Not oloParametros.BufferGeneral8 Is Nothing AndAlso oloParametros.BufferGeneral8 = "CCondiciones" Then
+                                vr1 = CDbl(Rate(Plazo - PRSTMSSALDOS.Cpagadas, ValorCuotaCorriente * (-1), PRSTMSSALDOS.SaldoCapital, 0, DueDate.EndOfPeriod, 0.1))
+                            Else
+                                vr1 = CDbl(Rate(Plazo, ValorCuotaCorriente * (-1), CapitalInicial, 0, DueDate.EndOfPeriod, 0.1))
+                            End If
                         Else
                             vr1 = 0
                         End If
@@ -374,7 +378,7 @@ Partial Public Class PRSTSM
 
 
                     If oloParametros.AJCuota > 0 And oloParametros.AJCuota < 4 Then
-                        e = Format(ValorCuotaCorriente, "#########")
+                        e = Format(ValorCuotaCorriente, "#########").PadLeft(oloParametros.AJCuota + 1, "0"c)
                         Parte2 = Left(e, e.Length - oloParametros.AJCuota)
                         i = Right(e, oloParametros.AJCuota)
 
@@ -386,7 +390,11 @@ Partial Public Class PRSTSM
                         End If
 
                         If Interes > 0 Then
-                            vr1 = CDbl(Rate(Plazo, ValorCuotaCorriente * (-1), CapitalInicial, 0, DueDate.EndOfPeriod, 0.1))
+                            If bCambiaValorCuota AndAlso Not oloParametros.BufferGeneral8 Is Nothing AndAlso oloParametros.BufferGeneral8 = "CCondiciones" Then
+                                vr1 = CDbl(Rate(Plazo - PRSTMSSALDOS.Cpagadas, ValorCuotaCorriente * (-1), PRSTMSSALDOS.SaldoCapital, 0, DueDate.EndOfPeriod, 0.1))
+                            Else
+                                vr1 = CDbl(Rate(Plazo, ValorCuotaCorriente * (-1), CapitalInicial, 0, DueDate.EndOfPeriod, 0.1))
+                            End If
                         Else
                             vr1 = 0
                         End If
