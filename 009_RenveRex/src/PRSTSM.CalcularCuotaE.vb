@@ -186,6 +186,7 @@ Partial Public Class PRSTSM
                                                     dValorCuota = PRSTMSSALDOS.SaldoCapital * Convert.ToDouble(CDec(sValor))
                                                     If xNode.Attributes("Cambio") IsNot Nothing Then
                                                         If xNode.Attributes("ValorCalculado") IsNot Nothing AndAlso xNode.Attributes("ValorCalculado").Value <> "" Then
+                                                            dValorCuota = CDec(xNode.Attributes("ValorCalculado").Value)
                                                         Else
                                                             dValorCuota = PRSTMSSALDOS.SaldoCapital * Convert.ToDouble(CDec(sValor))
                                                         End If
@@ -217,7 +218,7 @@ Partial Public Class PRSTSM
                                                     If xNode.Attributes("ValorCalculado") IsNot Nothing AndAlso xNode.Attributes("ValorCalculado").Value <> "" Then
                                                         dValorCuota = CDec(xNode.Attributes("ValorCalculado").Value)
                                                     Else
-                                                        dValorCuota = CapitalInicial * Convert.ToDouble(CDec(sValor))
+                                                        dValorCuota = If(xFijas.SelectSingleNode("FIJAS/SOLICITUD[@ID='" & Solicitud & "']") IsNot Nothing, CapitalSolicitado, CapitalInicial) * Convert.ToDouble(CDec(sValor))
                                                     End If
                                                 End If
                                             End If
@@ -513,7 +514,7 @@ Partial Public Class PRSTSM
                                         ' rounds down. With AJCuota 2, 106,619 becomes 106,600 and
                                         ' 106,651 becomes 106,700.
                                         If dValorCuota > 0 And oloParametros.AJCuota > 0 And oloParametros.AJCuota < 4 Then
-                                            Dim sCuota As String = Format(dValorCuota, "#########")
+                                            Dim sCuota As String = Format(dValorCuota, "#########").PadLeft(oloParametros.AJCuota + 1, "0"c)
                                             Dim al As String = Left(sCuota, sCuota.Length - oloParametros.AJCuota)
                                             Dim cd As String = Right(sCuota, oloParametros.AJCuota)
                                             Dim de As String = CDbl(cd) / (10 ^ oloParametros.AJCuota)
