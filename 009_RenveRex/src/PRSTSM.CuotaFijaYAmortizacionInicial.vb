@@ -116,7 +116,7 @@ Partial Public Class PRSTSM
                 sValorPrestamo = "0"
             End If
         Catch ex As Exception
-
+            sValorPrestamo = "0"
         End Try
         Return sValorPrestamo
     End Function
@@ -455,7 +455,7 @@ Partial Public Class PRSTSM
                 sValorPrestamo = "0"
             End If
         Catch ex As Exception
-
+            sValorPrestamo = "0"
         End Try
         Return sValorPrestamo
     End Function
