@@ -100,7 +100,7 @@ Partial Public Class PRSTSM
             End If
 
         Catch ex As Exception
-            xDocR.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+            xDocR.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
         End Try
 
         Return xDocR
@@ -153,7 +153,7 @@ Partial Public Class PRSTSM
                 xDocCompraP.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>Error Actualizando Prestamo Venta</DESCRIPCION></RESPUESTA>")
             End If
         Catch ex As Exception
-            xDocCompraP.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>" & ex.Message & " </DESCRIPCION></RESPUESTA>")
+            xDocCompraP.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & " </DESCRIPCION></RESPUESTA>")
         End Try
 
         Return xDocCompraP
@@ -197,7 +197,7 @@ Partial Public Class PRSTSM
                 xDocVentaP.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>Error Actualizando Prestamo Venta</DESCRIPCION></RESPUESTA>")
             End If
         Catch ex As Exception
-            xDocVentaP.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>" & ex.Message & " </DESCRIPCION></RESPUESTA>")
+            xDocVentaP.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & " </DESCRIPCION></RESPUESTA>")
         End Try
 
         Return xDocVentaP
@@ -332,14 +332,13 @@ Partial Public Class PRSTSM
                 Else
                     xDocDesembolso.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>No hay Saldos</DESCRIPCION></RESPUESTA>")
                 End If
-                xDocDesembolso.LoadXml("<RESPUESTA><DESEMBOLSO>" & datos & "</DESEMBOLSO>" & sDetalleDiario & "</RESPUESTA>")
 
             Else
                 xDocDesembolso.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>No hay Saldos</DESCRIPCION></RESPUESTA>")
             End If
 
         Catch ex As Exception
-            xDocDesembolso.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+            xDocDesembolso.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
         End Try
 
         Return xDocDesembolso
