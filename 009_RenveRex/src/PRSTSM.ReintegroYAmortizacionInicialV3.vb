@@ -42,9 +42,9 @@ Partial Public Class PRSTSM
         'buscando valores 
         sRespuestaTransaccion = oFRNKatios.get_CtivoFondo(sCodigoTransaccion, oCmdEjecutar, lError)
 
-        ' get_CtivoFondo is expected to answer "agrupador-id"; a reply with more than two
+        ' get_CtivoFondo is expected to answer "agrupador-id"; a reply without exactly two
         ' dash-separated parts returns error 10006 before anything is posted.
-        If sRespuestaTransaccion.Split("-").Length > 2 Then
+        If sRespuestaTransaccion.Split("-").Length <> 2 Then
             oRet.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>Error obteniendo transacción 5017</DESCRIPCION></RESPUESTA>")
             Return oRet
         Else
