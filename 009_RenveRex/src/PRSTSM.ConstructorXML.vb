@@ -115,7 +115,7 @@ Partial Public Class PRSTSM
                     ' Example with AJCuota 2: 123456 splits into "1234" and "56", and 0.56 is
                     ' above 0.5, so the result is 123500. A remainder of exactly half rounds down,
                     ' so 123450 gives 123400.
-                    sCadenaG = Format(ValorCuotaCorriente, "#########")
+                    sCadenaG = Format(ValorCuotaCorriente, "#########").PadLeft(oloParametros.AJCuota + 1, "0"c)
                     sEnteroG = Left(sCadenaG, sCadenaG.Length - oloParametros.AJCuota)
                     sDecimalG = Microsoft.VisualBasic.Right(sCadenaG, oloParametros.AJCuota)
                     ' Option Strict Off lets sEnteroG and sDecimalG move between text and numbers,
@@ -205,7 +205,7 @@ Partial Public Class PRSTSM
                 If oloParametros.AJCuota > 0 And oloParametros.AJCuota < 4 Then
                     ' Same rounding to a multiple of 10^AJCuota as in the stored branch. When the
                     ' stored instalment was kept above, this rounds that stored value.
-                    sCadenaG = Format(ValorCuotaCorriente, "#########")
+                    sCadenaG = Format(ValorCuotaCorriente, "#########").PadLeft(oloParametros.AJCuota + 1, "0"c)
                     sEnteroG = Left(sCadenaG, sCadenaG.Length - oloParametros.AJCuota)
                     sDecimalG = Microsoft.VisualBasic.Right(sCadenaG, oloParametros.AJCuota)
                     sDecimalG = sDecimalG / (10 ^ (oloParametros.AJCuota))
@@ -215,7 +215,11 @@ Partial Public Class PRSTSM
                         ValorCuotaCorriente = sEnteroG * (10 ^ (oloParametros.AJCuota))
                     End If
                     If Interes > 0 Then
-                        dInteresCfunctions = Rate(Plazo, ((ValorCuotaCorriente) * (-1)), CapitalInicial)
+                        If Not oloParametros.BufferGeneral8 Is Nothing AndAlso oloParametros.BufferGeneral8 = "CCondiciones" Then
+                            dInteresCfunctions = Rate(Plazo - PRSTMSSALDOS.Cpagadas, ((ValorCuotaCorriente) * (-1)), PRSTMSSALDOS.SaldoCapital)
+                        Else
+                            dInteresCfunctions = Rate(Plazo, ((ValorCuotaCorriente) * (-1)), CapitalInicial)
+                        End If
                     Else
                         dInteresCfunctions = 0
                     End If
