@@ -617,10 +617,10 @@ Public Class Causacion
     Private Function armarXMLSolidarios(nombre As String, tdoc As String, ndoc As String) As String
         Dim xResult As String = "<SOLIDARIOS>
 	                    <Row>
-		                    <TipoDoc>" & tdoc & "</TipoDoc>
-		                    <Nombre>" & nombre & "</Nombre>
-		                    <Documento>" & ndoc & "</Documento>
-		                    <IdUsuario>" & ndoc & "</IdUsuario>
+		                    <TipoDoc>" & System.Security.SecurityElement.Escape(tdoc) & "</TipoDoc>
+		                    <Nombre>" & System.Security.SecurityElement.Escape(nombre) & "</Nombre>
+		                    <Documento>" & System.Security.SecurityElement.Escape(ndoc) & "</Documento>
+		                    <IdUsuario>" & System.Security.SecurityElement.Escape(ndoc) & "</IdUsuario>
 		                    <Tipo>Titular</Tipo>
 		                    <CiuDocumento/>
 		                    <Edad></Edad>

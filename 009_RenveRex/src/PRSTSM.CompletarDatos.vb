@@ -315,7 +315,7 @@ Partial Public Class PRSTSM
             For Each node In lxmlNodeList
                 lsResultado = lsResultado & "<Row>"
                 If (node.SelectSingleNode("TDoc") IsNot Nothing) Then
-                    lsResultado = lsResultado & "<TipoDoc>" & node.SelectSingleNode("TDoc").InnerText & "</TipoDoc>"
+                    lsResultado = lsResultado & "<TipoDoc>" & System.Security.SecurityElement.Escape(node.SelectSingleNode("TDoc").InnerText) & "</TipoDoc>"
                 End If
 
                 ' Starts empty, so a skipped or failed lookup still produces an empty Nombre
@@ -342,22 +342,22 @@ Partial Public Class PRSTSM
                 Catch ex As Exception
 
                 End Try
-                lsResultado = lsResultado & "<Nombre>" & lsNombre & "</Nombre>"
+                lsResultado = lsResultado & "<Nombre>" & System.Security.SecurityElement.Escape(lsNombre) & "</Nombre>"
                 If (node.SelectSingleNode("NDoc") IsNot Nothing) Then
                     ' The same document number fills both Documento and IdUsuario.
-                    lsResultado = lsResultado & "<Documento>" & node.SelectSingleNode("NDoc").InnerText & "</Documento>"
-                    lsResultado = lsResultado & "<IdUsuario>" & node.SelectSingleNode("NDoc").InnerText & "</IdUsuario>"
+                    lsResultado = lsResultado & "<Documento>" & System.Security.SecurityElement.Escape(node.SelectSingleNode("NDoc").InnerText) & "</Documento>"
+                    lsResultado = lsResultado & "<IdUsuario>" & System.Security.SecurityElement.Escape(node.SelectSingleNode("NDoc").InnerText) & "</IdUsuario>"
                 End If
 
                 If (node.SelectSingleNode("Tipo") IsNot Nothing) Then
-                    lsResultado = lsResultado & "<Tipo>" & node.SelectSingleNode("Tipo").InnerText & "</Tipo>"
+                    lsResultado = lsResultado & "<Tipo>" & System.Security.SecurityElement.Escape(node.SelectSingleNode("Tipo").InnerText) & "</Tipo>"
                 End If
                 If (node.SelectSingleNode("CiuDocumento") IsNot Nothing) Then
-                    lsResultado = lsResultado & "<CiuDocumento>" & node.SelectSingleNode("CiuDocumento").InnerText & "</CiuDocumento>"
+                    lsResultado = lsResultado & "<CiuDocumento>" & System.Security.SecurityElement.Escape(node.SelectSingleNode("CiuDocumento").InnerText) & "</CiuDocumento>"
                 End If
 
                 If (node.SelectSingleNode("Edad") IsNot Nothing) Then
-                    lsResultado = lsResultado & "<Edad>" & node.SelectSingleNode("Edad").InnerText & "</Edad>"
+                    lsResultado = lsResultado & "<Edad>" & System.Security.SecurityElement.Escape(node.SelectSingleNode("Edad").InnerText) & "</Edad>"
                 End If
                 lsResultado = lsResultado & "</Row>"
             Next
