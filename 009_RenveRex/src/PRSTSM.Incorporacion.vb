@@ -99,9 +99,9 @@ Partial Public Class PRSTSM
                                         ladFechaTemp = CDate(Year(FechaDesembolso) & "/" & Month(FechaDesembolso) & "/" & lsCorte)
                                         ladFechaTemp = Format(ladFechaTemp, "yyyy/MM/dd HH:mm:ss")
                                     ElseIf FechaDesembolso.Day < Integer.Parse(lsCorte) Then
-                                        ladFechaTemp = CDate(Year(FechaDesembolso) & "/" & Month(FechaDesembolso) & "/" & lsCorte)
+                                        ladFechaTemp = DateSerial(Year(FechaDesembolso), Month(FechaDesembolso), 1)
                                         ladFechaTemp = ladFechaTemp.AddMonths(-1)
-                                        ladFechaTemp = Format(ladFechaTemp, "yyyy/MM/dd HH:mm:ss")
+                                        ladFechaTemp = Format(ladFechaTemp.AddDays(Math.Min(Integer.Parse(lsCorte), Date.DaysInMonth(ladFechaTemp.Year, ladFechaTemp.Month)) - 1), "yyyy/MM/dd HH:mm:ss")
                                     Else
                                         ladFechaTemp = FechaDesembolso
                                     End If
@@ -113,19 +113,19 @@ Partial Public Class PRSTSM
                                     lnDiasPagaduria = lnDiasPagaduria / 30
                                     ladFechaTemp = Format(ladFechaTemp.AddMonths(lnDiasPagaduria), "yyyy/MM/dd HH:mm:ss")
                                 Else
-                                    ladFechaTemp = Format(FechaCreacion, "yyyy/MM/dd HH:mm:ss")
+                                    ladFechaTemp = Format(FechaDesembolso, "yyyy/MM/dd HH:mm:ss")
                                     lnDias = 0
                                 End If
                             ElseIf lsValorMetodo = "@DIASACORTE" Then
-                                lsFechaCorte = Format(FechaDesembolso, "yyyy/MM/dd ")
-                                ' Corte must be a valid day in the disbursement month, or CDate
-                                ' throws. For example, 31 fails in a 30-day month.
-                                lsFechaPagaduria = lsFechaCorte.Split("/")(0) & "/" & lsFechaCorte.Split("/")(1) & "/" & lsCorte
+                                lsFechaCorte = Format(FechaDesembolso.AddMonths(1), "yyyy/MM/dd ")
+                                ' A cutoff past the end of the next month falls on its last day;
+                                ' for example, 31 gives the 30th of a 30-day month.
+                                lsFechaPagaduria = lsFechaCorte.Split("/")(0) & "/" & lsFechaCorte.Split("/")(1) & "/" & Math.Min(Integer.Parse(lsCorte), Date.DaysInMonth(FechaDesembolso.AddMonths(1).Year, FechaDesembolso.AddMonths(1).Month))
                                 ' The count runs from the next month's cutoff to the creation
                                 ' date, so it is negative when creation comes first. Disbursed and
                                 ' created on the 20th with cutoff 15 gives -26 in a 30-day month.
-                                lnDias = DateDiff(DateInterval.Day, CDate(lsFechaPagaduria).AddMonths(1), FechaCreacion)
-                                ladFechaTemp = Format(CDate(lsFechaPagaduria).AddMonths(1), "yyyy/MM/dd HH:mm:ss")
+                                lnDias = DateDiff(DateInterval.Day, CDate(lsFechaPagaduria), FechaCreacion)
+                                ladFechaTemp = Format(CDate(lsFechaPagaduria), "yyyy/MM/dd HH:mm:ss")
                             Else
                                 ' Valor must be numeric here. It is added as days to the
                                 ' disbursement date.
@@ -142,9 +142,9 @@ Partial Public Class PRSTSM
                                         ladFechaTemp = CDate(Year(FechaDesembolso) & "/" & Month(FechaDesembolso) & "/" & lsCorte)
                                         ladFechaTemp = Format(ladFechaTemp, "yyyy/MM/dd HH:mm:ss")
                                     ElseIf FechaDesembolso.Day < Integer.Parse(lsCorte) Then
-                                        ladFechaTemp = CDate(Year(FechaDesembolso) & "/" & Month(FechaDesembolso) & "/" & lsCorte)
+                                        ladFechaTemp = DateSerial(Year(FechaDesembolso), Month(FechaDesembolso), 1)
                                         ladFechaTemp = ladFechaTemp.AddMonths(-1)
-                                        ladFechaTemp = Format(ladFechaTemp, "yyyy/MM/dd HH:mm:ss")
+                                        ladFechaTemp = Format(ladFechaTemp.AddDays(Math.Min(Integer.Parse(lsCorte), Date.DaysInMonth(ladFechaTemp.Year, ladFechaTemp.Month)) - 1), "yyyy/MM/dd HH:mm:ss")
                                     Else
                                         ladFechaTemp = FechaDesembolso
                                     End If
@@ -158,10 +158,10 @@ Partial Public Class PRSTSM
                                     lnDias = 0
                                 End If
                             ElseIf lsValorMetodo = "@DIASACORTE" Then
-                                lsFechaPagaduria = Format(FechaDesembolso, "yyyy/MM/dd ")
-                                lsFechaPagaduria = lsFechaPagaduria.Split("/")(0) & "/" & lsFechaPagaduria.Split("/")(1) & "/" & lsCorte
-                                lnDias = DateDiff(DateInterval.Day, CDate(lsFechaPagaduria).AddMonths(1), FechaCreacion)
-                                ladFechaTemp = Format(CDate(lsFechaPagaduria).AddMonths(1), "yyyy/MM/dd HH:mm:ss")
+                                lsFechaPagaduria = Format(FechaDesembolso.AddMonths(1), "yyyy/MM/dd ")
+                                lsFechaPagaduria = lsFechaPagaduria.Split("/")(0) & "/" & lsFechaPagaduria.Split("/")(1) & "/" & Math.Min(Integer.Parse(lsCorte), Date.DaysInMonth(FechaDesembolso.AddMonths(1).Year, FechaDesembolso.AddMonths(1).Month))
+                                lnDias = DateDiff(DateInterval.Day, CDate(lsFechaPagaduria), FechaCreacion)
+                                ladFechaTemp = Format(CDate(lsFechaPagaduria), "yyyy/MM/dd HH:mm:ss")
 
                             Else
                                 lnDias = i.Attributes("Valor").Value
