@@ -442,6 +442,10 @@ Partial Public Class FRNKatios
                                 iCuotasPagadas += 1
                             End If
                             dcapital = CDbl(xNodoCuota.Attributes.GetNamedItem("Capital").Value)
+                            dAporte = 0
+                            dSeguros = 0
+                            dAval = 0
+                            dValorMoraS = 0
                             dCapitalMora += CDbl(xNodoCuota.Attributes.GetNamedItem("Capital").Value)
                             dValorMoraCapital += dcapital
                             If bFlagCapitalCuotaMes Then
@@ -891,18 +895,18 @@ Partial Public Class FRNKatios
             If iDiasAnticipados > 0 Then
                 dDiasCXCA = iDiasAnticipados
             Else
-                dDiasCXPA = iDiasAnticipados
+                dDiasCXPA = -iDiasAnticipados
             End If
             dIntereseAnticipados = dInteresDiario * iDiasAnticipados
             If dIntereseAnticipados > 0 Then
                 ' The key is added exactly once here. A negative amount is stored as 0 and
-                ' kept in dcxpint instead.
+                ' kept, as a positive payable, in dcxpint instead.
                 dCXCDicionario.Add("CXCInteresesAnticipados", dIntereseAnticipados)
             Else
                 dCXCDicionario.Add("CXCInteresesAnticipados", 0)
             End If
             If dIntereseAnticipados < 0 Then
-                dcxpint = dIntereseAnticipados
+                dcxpint = -dIntereseAnticipados
             End If
         End If
 
@@ -1301,12 +1305,13 @@ Partial Public Class FRNKatios
             dValorAvalMora -= dAval
         End If
 
-        ' Values are concatenated straight into attribute text, and only Libranza has
-        ' apostrophes removed. Numbers are converted with the current culture.
+        ' Values are concatenated into attribute text; Libranza and Documento are escaped,
+        ' and only Libranza has apostrophes removed. Numbers are converted with the current
+        ' culture.
         SaldosCorte = "<SALDOSCORTE"
         SaldosCorte = SaldosCorte & " Libranza='" & oPrestamo.Descripcion.TrimEnd().Replace("'", "").Replace("&", "&amp;").Replace("<", "&lt;") & "'"
         SaldosCorte = SaldosCorte & " OtrosConceptos='" & dOtrosConceps & "'"
-        SaldosCorte = SaldosCorte & " Documento='" & oPrestamo.NDoc & "'"
+        SaldosCorte = SaldosCorte & " Documento='" & System.Security.SecurityElement.Escape(oPrestamo.NDoc) & "'"
 
         ' A finished loan reports zeros and only the credit balance. INTERESDIF,
         ' DiasCXCIntAnt, CXCInteresCorriente, the dDefaultCargos attributes, the fianza part
