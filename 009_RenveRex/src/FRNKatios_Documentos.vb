@@ -144,7 +144,7 @@ Partial Public Class FRNKatios
                         If (dValorLiquidacion >= 0) Then
                             ' The "/" in the format and the decimal text of the value both follow
                             ' the current culture.
-                            sXMLVar = "<PARAMETROS><ATRIBUTO ID='FPG'>" & DateTime.Now.ToString("yyyy/MM/dd") & "</ATRIBUTO><ATRIBUTO ID='VLR'>" & ValorPagadoTrx & "</ATRIBUTO><ATRIBUTO ID='AMR'>1</ATRIBUTO><ATRIBUTO ID='AMRS'>1</ATRIBUTO><ATRIBUTO ID='REF'>TERCEROS</ATRIBUTO></PARAMETROS>"
+                            sXMLVar = "<PARAMETROS><ATRIBUTO ID='FPG'>" & DateTime.Now.ToString("yyyy/MM/dd") & "</ATRIBUTO><ATRIBUTO ID='VLR'>" & dValorLiquidacion & "</ATRIBUTO><ATRIBUTO ID='AMR'>1</ATRIBUTO><ATRIBUTO ID='AMRS'>1</ATRIBUTO><ATRIBUTO ID='REF'>TERCEROS</ATRIBUTO></PARAMETROS>"
                             procesarPagoTrx(TDocUsuarioActual,
                                             gsUsuarioActual,
                                             aoStorage.VirtualURL,
@@ -178,13 +178,13 @@ Partial Public Class FRNKatios
                 dValorLiquidacion = dValorLiquidacion - oPrestamoActual.ValorCuotaTotal
                 Dim dValorCuota As Decimal
                 ' For example, with 500 and a first installment of 200, 300 remains and the detail
-                ' gets 300. A second installment of 400 leaves -100, so its detail gets 400.
+                ' gets 200. A second installment of 400 leaves -100, so its detail gets 400.
                 If oPrestamoActual.ValorCuotaTotal > dValorLiquidacion Then
 
                     dValorCuota = oPrestamoActual.ValorCuotaTotal
 
                 Else
-                    dValorCuota = dValorLiquidacion
+                    dValorCuota = oPrestamoActual.ValorCuotaTotal
                 End If
                 Dim oDetalle As New ProYPagoDetalle
                 oDetalle.IdPrestamo = oPrestamoActual.IdPrestamo
@@ -308,13 +308,13 @@ Partial Public Class FRNKatios
         dValorLiquidacion = dValorLiquidacion - oPrestamoActual.ValorCuotaTotal
         Dim dValorCuota As Decimal
         ' The same split as in cargarPrestamos applies. For example, an amount of 500 with an
-        ' installment of 200 gives a detail value of 300.
+        ' installment of 200 gives a detail value of 200.
         If oPrestamoActual.ValorCuotaTotal > dValorLiquidacion Then
 
             dValorCuota = oPrestamoActual.ValorCuotaTotal
 
         Else
-            dValorCuota = dValorLiquidacion
+            dValorCuota = oPrestamoActual.ValorCuotaTotal
         End If
         Dim oDetalle As New ProYPagoDetalle
         oDetalle.IdPrestamo = oPrestamoActual.IdPrestamo
@@ -363,6 +363,7 @@ Partial Public Class FRNKatios
                                    total As Decimal)
         ' This overload has no dValorPR, so the amounts of the file are not added up.
         Dim objReader As New StreamReader(sPath)
+        Try
 
         Do While objReader.Peek() >= 0
             Dim sLine As String
@@ -395,5 +396,8 @@ Partial Public Class FRNKatios
                 i += 1
             Next
         Loop
+        Finally
+        objReader.Close()
+        End Try
     End Function
 End Class
