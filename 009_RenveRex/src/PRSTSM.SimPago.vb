@@ -64,8 +64,7 @@ Partial Public Class PRSTSM
         End If
 
         ' Steps before this point (company config and MCVENC) throw to the caller. From here on,
-        ' an exception ends the build without being rethrown, and lError holds only what
-        ' calcularUsura or simulacion set.
+        ' an exception ends the build and is rethrown to the caller.
         Try
 
 
@@ -518,7 +517,7 @@ Partial Public Class PRSTSM
             Trace.we7Trace.GetInstance.escribir(Trace.TipoTrace.DEBUG, "Libranza " & CStr(CTivo), "get_OPrestamoPagoTrx Aplicar simulacion Fin")
 
         Catch ex As Exception
-
+            Throw
         End Try
 
 
