@@ -163,4 +163,18 @@ Public Class CajaTests
         Assert.Equal("La cuenta no existe", xRta.SelectSingleNode("/RESPUESTA/TECNICA").InnerText)
     End Sub
 
+    ' A customer whose name holds an ampersand is posted, by Ejecutar and by crearTransaccionDiario,
+    ' and the summary gives the name, the document type and the document number each in its place.
+    <Fact>
+    Public Sub Movimiento_UnNombreConAmpersandSeAsientaConSuTipoYNumeroDeDocumento()
+        For Each bDiario As Boolean In {False, True}
+            Dim oMov As New Movimiento(gsConexion, New ListaCuentas(gsConexion, "DEMO"), "DEMO", Now, "CC", "1000", "0004", "1001", 0, "Venta", "Perez & Cia", New XmlDocument, 1)
+            Dim xRta As XmlDocument = If(bDiario, oMov.crearTransaccionDiario(), oMov.Ejecutar())
+            Assert.Equal("0", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+            Assert.Equal("Perez & Cia", xRta.SelectSingleNode("/RESPUESTA/TRANSACCION/@Nombre").Value)
+            Assert.Equal("CC", xRta.SelectSingleNode("/RESPUESTA/TRANSACCION/@UsuTDoc").Value)
+            Assert.Equal("1000", xRta.SelectSingleNode("/RESPUESTA/TRANSACCION/@UsuNDoc").Value)
+        Next
+    End Sub
+
 End Class

@@ -2,7 +2,8 @@ Imports System.IO
 Imports RenveRex
 
 ' Jobs of the loan engine that need no database: schedule arithmetic, amounts in words, the
-' journal detail document and the CSV of balances.
+' journal detail document, the CSV of balances, an instalment's taxes and the instalments still
+' to pay.
 Public Class CalculosTests
 
     <Fact>
@@ -136,6 +137,33 @@ Public Class CalculosTests
         End Using
         Assert.Equal("123,""a,b"",""di """"si"""""","" x"",", File.ReadAllLines(sArchivo)(0))
         File.Delete(sArchivo)
+    End Sub
+
+    ' PRSTSM.Impuestos: a configured charge that the instalment does not carry adds no tax and leaves
+    ' the others, here 10% withheld on an interest of 1000.
+    <Fact>
+    Public Sub Impuestos_UnCargoQueLaCuotaNoTraeNoAnulaLosDemas()
+        Dim oPrestamo As New PRSTSM()
+        oPrestamo.Impuestos = "<IMPUESTOS><CARGO NOMBRE='INTERES'><IMPUESTO ID='1' DESCRIPCION='Retencion' VALOR='10' DESCONTADO='1'/></CARGO>" &
+            "<CARGO NOMBRE='SEGURO'><IMPUESTO ID='2' DESCRIPCION='IVA' VALOR='19' DESCONTADO='1'/></CARGO></IMPUESTOS>"
+        Assert.Equal(100.0, oPrestamo.getImpuestosValor(1000, "", True))
+        Dim xNodo As New XmlDocument
+        xNodo.LoadXml("<Cuota>" & oPrestamo.getImpuestosNodo(1000, "", True) & "</Cuota>")
+        Assert.Equal({"100", "0"}, {xNodo.SelectSingleNode("//Impuesto[@Cargo='INTERES']/@ValorAPagar").Value, xNodo.SelectSingleNode("//Impuesto[@Cargo='SEGURO']/@ValorAPagar").Value})
+    End Sub
+
+    ' PRSTSM.getCuotasPendientes: an instalment of 2000 that only covers the 2% interest of a
+    ' balance of 100000 never ends the loan, so the loan's data is reported wrong.
+    <Fact>
+    Public Sub CuotasPendientes_UnaCuotaQueSoloCubreElInteresEsUnError()
+        Dim oPrestamo As New PRSTSM()
+        oPrestamo.Interes = 2
+        oPrestamo.ValorCuotaCorriente = 2000
+        oPrestamo.PRSTMSSALDOS = New PrestamosSdos()
+        oPrestamo.PRSTMSSALDOS.SaldoCapital = 100000
+        Dim oTarea = Task.Run(Function() Record.Exception(Function() oPrestamo.getCuotasPendientes()))
+        Assert.True(oTarea.Wait(5000))
+        Assert.Equal("Hay datos del crédito errados.", oTarea.Result.Message)
     End Sub
 
 End Class

@@ -1,7 +1,9 @@
+Imports System.Data.SqlClient
 Imports RenveRex
 
 ' Holidays, associates, persons and the journal's extra data of the demo company (NFestivos,
-' NAsociado, NPersona, NDiario) through the SQL Server stand-in.
+' NAsociado, NPersona, NDiario), the document store's listing and a statement read into a DataSet
+' (GSQL), through the SQL Server stand-in.
 Public Class CatalogosTests
 
     Private Shared ReadOnly gsConexion As String = New FRNKatios("DEMO").getEmpresaBDat()
@@ -78,6 +80,30 @@ Public Class CatalogosTests
         oCmdLeer.Parameters.Add("@IdPrestamo", SqlDbType.VarChar, 30).Value = sIdPrestamo
         Assert.Equal(1500.5D, CDec(oLeer.sql_SeleccionValor("SELECT Debito FROM PrstmsDetalle WHERE IdPrestamo = @IdPrestamo", oCmdLeer)))
         oLeer.closeConnection()
+    End Sub
+
+    <Fact>
+    Public Sub DataSet_EjecutaLaSentenciaUnaSolaVez()
+        Dim lError As Long, sError As String = ""
+        Assert.True(New GSQL(gsConexion).SQL_EjecutaSentencia("SET IDENTITY_INSERT FileSystem ON INSERT INTO FileSystem(IdKatios,Codigo,Nombre) VALUES('DEMO',-46,'a') SET IDENTITY_INSERT FileSystem OFF", lError, sError), sError)
+        Dim oGSQL As New GSQL(gsConexion)
+        Dim oCmd As SqlCommand = oGSQL.crearComando(lError, sError)
+        oCmd.CommandText = "UPDATE FileSystem SET Nombre = Nombre + 'x' WHERE IdKatios = 'DEMO' AND Codigo = -46 SELECT Nombre FROM FileSystem WHERE IdKatios = 'DEMO' AND Codigo = -46"
+        Dim oDatos As DataSet = oGSQL.sql_SeleccionRegistrosDataSet(oCmd, lError, sError)
+        oGSQL.closeConnection()
+        Dim sNombre As String = New GSQL(gsConexion).sql_SeleccionValor("SELECT Nombre FROM FileSystem WHERE IdKatios = 'DEMO' AND Codigo = -46")
+        Call New GSQL(gsConexion).SQL_EjecutaSentencia("DELETE FROM FileSystem WHERE IdKatios = 'DEMO' AND Codigo = -46", lError, sError)
+        Assert.Equal("ax", sNombre)
+        Assert.Equal("ax", CStr(oDatos.Tables(0).Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub FileSystemLista_ListaLosArchivosDeUnProducto()
+        Dim lError As Long, sError As String = ""
+        Assert.True(New GSQL(gsConexion).SQL_EjecutaSentencia("SET IDENTITY_INSERT FileSystem ON INSERT INTO FileSystem(IdKatios,Codigo,Nombre,Acceso,NProducto,Ctivo) VALUES('DEMO',-47,'contrato.pdf','PRODUCTO','LIBRANZA','4601') SET IDENTITY_INSERT FileSystem OFF", lError, sError), sError)
+        Dim xLista As XmlDocument = New FRNKatios("DEMO").FileSystem_lista("4601", "PRODUCTO", "LIBRANZA")
+        Call New GSQL(gsConexion).SQL_EjecutaSentencia("DELETE FROM FileSystem WHERE IdKatios = 'DEMO' AND Codigo = -47", lError, sError)
+        Assert.Equal("contrato.pdf", xLista.SelectSingleNode("/RESPUESTA/FileSystem/@Nombre").Value)
     End Sub
 
 End Class

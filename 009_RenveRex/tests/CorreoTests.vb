@@ -3,7 +3,7 @@ Imports RenveRex
 
 ' Mail: EnvioCorreos sends through the local SMTP server (maildev, read back from its REST API on
 ' 1080); CorreoMotorNotif posts the validation's journal entry, keeps its body and builds the
-' notification for the mail engine.
+' notification for the mail engine; FRNKatios.validarCorreo mails a person the link of its key.
 Public Class CorreoTests
 
     <Fact>
@@ -37,6 +37,16 @@ Public Class CorreoTests
 
         Assert.False(oNotif.CuerpoMsjValidacionCorreo("DEMO", "ana@cliente.example", "http://127.0.0.1:8080", "K77", "", sError))
         Assert.Equal("El IdDiario no puede ser vacio.", sError)
+    End Sub
+
+    ' A person whose document number is shorter than six characters still gets the validation
+    ' mail with the link of its key.
+    <Fact>
+    Public Sub ValidarCorreo_EnviaElEnlaceAUnDocumentoCorto()
+        Dim sCorreo As String = "doc." & Guid.NewGuid().ToString("N").Substring(0, 10) & "@cliente.example"
+        Call New FRNKatios("DEMO").validarCorreo(sCorreo, "1", "123")
+        Dim sCorreos As String = New WebClient().DownloadString("http://127.0.0.1:1080/api/email")
+        Assert.Contains(sCorreo, sCorreos)
     End Sub
 
 End Class

@@ -1,8 +1,8 @@
 Imports RenveRex
 
 ' Jobs of FRNKatios (also reached as FRNLorrinix): report fields built from an expression of several
-' values, the payment flags that leave a concept out of the cuota, and, on the demo company, a sale's
-' payment date and a person added from the mobile app.
+' values, the payment flags that leave a concept out of the cuota, the GAC charge of overdue
+' instalments, and, on the demo company, a sale's payment date and a person added from the mobile app.
 Public Class FRNKatiosTests
 
     <Fact>
@@ -189,6 +189,31 @@ Public Class FRNKatiosTests
         Dim xRta As XmlDocument = New FRNKatios("DEMO").getPrestamosAvanzado(S, S, S, S, S, S, S, S, S, S, S, S, S, S, "2000-01-01", Nothing, S, S, S, S, S, S & "-" & S, S, S, S, S)
         Assert.Null(xRta.SelectSingleNode("/RESPUESTA/ERROR"))
         Assert.NotEmpty(xRta.SelectNodes("/RESPUESTA/Prestamos"))
+    End Sub
+
+    ' Rule CTOTAL: an overdue instalment without a due date has no days in arrears, so it gets no
+    ' GAC charge, even after one that has a due date and gets one.
+    <Fact>
+    Public Sub GAC_NoCobraLaCuotaSinFechaDeVencimiento()
+        Dim xProducto As New XmlDocument
+        xProducto.LoadXml("<RESPUESTA><row/></RESPUESTA>")
+        CType(xProducto.DocumentElement.FirstChild, XmlElement).SetAttribute("PagoCuota", "<PGCUOTA><PCUOTA NOMBRE=""GAC""><INTERVALO MINIMO=""1"" MAXIMO=""999"" VALOR=""0.1""/></PCUOTA></PGCUOTA>")
+        Dim p As New PRSTSM() : p.IdKatios = "DEMO" : p.IdLorrinix = "DEMO" : p.XProductoO = xProducto
+        Dim xAmortizacion As New XmlDocument
+        xAmortizacion.LoadXml("<PRESTAMO><AmortizacionAlDia><Cuota NoCuota=""1"" Estado=""3"" CuotaTotal=""1000"" FechaVencimiento=""2027/01/15""/>" &
+                              "<Cuota NoCuota=""2"" Estado=""3"" CuotaTotal=""1000""/></AmortizacionAlDia></PRESTAMO>")
+        Dim xParametros As New XmlDocument
+        xParametros.LoadXml("<PARAMETROS><ATRIBUTO ID=""FPG"">2027/02/15</ATRIBUTO><ATRIBUTO ID=""FLAGS""><FLAG NOMBRE=""GAC"" APLICA=""true""/></ATRIBUTO></PARAMETROS>")
+        Dim xRegla As New XmlDocument
+        xRegla.LoadXml("<Cuota REGLA=""CTOTAL"" CALCULO=""FINANCIERO""/>")
+
+        Call New FRNKatios("DEMO").calcularGAC(xAmortizacion, xParametros, p, xRegla.DocumentElement)
+
+        Dim xCuota1 = CType(xAmortizacion.SelectSingleNode("//Cuota[@NoCuota='1']"), XmlElement)
+        Dim xCuota2 = CType(xAmortizacion.SelectSingleNode("//Cuota[@NoCuota='2']"), XmlElement)
+        Assert.Equal({"100", "1100"}, {xCuota1.GetAttribute("Gac"), xCuota1.GetAttribute("CuotaTotal")})
+        Assert.False(xCuota2.HasAttribute("Gac"))
+        Assert.Equal("1000", xCuota2.GetAttribute("CuotaTotal"))
     End Sub
 
 End Class

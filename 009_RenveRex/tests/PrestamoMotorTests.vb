@@ -242,4 +242,15 @@ Public Class PrestamoMotorTests
         Assert.Equal("No se encuentra el archivo: /tmp/no-existe.pdf", xSinAdjunto.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText)
     End Sub
 
+    ' A loan of 1,000 at 2% in 12 instalments of 94.56, with the instalment rounded to hundreds,
+    ' gets an instalment of 100.
+    <Fact>
+    Public Sub Constructor_RedondeaUnaCuotaMenorQueElAjuste()
+        Dim p As New PRSTSM() : p.CapitalInicial = 1000 : p.CapitalSolicitado = 1000 : p.Interes = 2 : p.Plazo = 12 : p.ValorCuotaCorriente = 94.56D
+        p.TDoc = "1" : p.NDoc = "1030405060" : p.Descripcion = "Prueba" : p.IdLorrinix = "DEMO" : p.Producto = "LIBRANZA" : p.IdTipoPrestamo = "FIJA"
+        p.FechaCreacion = #12/15/2026# : p.FechaInicial = #1/15/2027#
+        Dim oPrestamo As New PRSTSM("DEMO", "1", "80000001", "", p.TraerPlanXML(False).OuterXml, False, iloParametros:=New PrisaDex.Parametros With {.AJCuota = 2})
+        Assert.Equal(100D, oPrestamo.ValorCuotaCorriente)
+    End Sub
+
 End Class

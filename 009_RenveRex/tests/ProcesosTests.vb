@@ -1,8 +1,8 @@
 Imports System.IO
 Imports RenveRex
 
-' Processes and migration (NExportarA, FRNMigracion) and the application checks (ValidaSolicitud)
-' of the demo company.
+' Processes and migration (NExportarA, FRNMigracion, the error report IError) and the application
+' checks (ValidaSolicitud) of the demo company.
 Public Class ProcesosTests
 
     Private Shared ReadOnly gsConexion As String = New FRNKatios("DEMO").getEmpresaBDat()
@@ -138,6 +138,39 @@ Public Class ProcesosTests
         Assert.True(New ValidaSolicitud().validaCuasales(oSolicitud))
         oSolicitud.Causales(0).Estado = "ACTIVO" : oSolicitud.Estado = "ANALISIS"
         Assert.True(New ValidaSolicitud().validaCuasales(oSolicitud))
+    End Sub
+
+    <Fact>
+    Public Sub Migracion_GuardaUnaReferenciaConApostrofo()
+        Dim sCtivo As String = (DateTime.Now.Ticks Mod 100000000L).ToString()
+        Directory.CreateDirectory("MIGRACION")
+        File.WriteAllText("MIGRACION/apos" & sCtivo & "&param.xml",
+            "<PRESTAMOS TIMPORTACION='ACTUALIZACION'><PRESTAMO><ENCABEZADO><CTIVO>" & sCtivo & "</CTIVO></ENCABEZADO><TRXS>" &
+            "<TRX TIPO='PAGO' REFERENCIA=""ABONO D'ANGELO"" FECHA='2027/01/15' VALOR='1000'/></TRXS></PRESTAMO></PRESTAMOS>")
+        File.WriteAllText("MIGRACION/param.xml", "<PARAMETROS><DESDE>20270101</DESDE><HASTA>20270131</HASTA><CORTE>False</CORTE><PROCESO>False</PROCESO></PARAMETROS>")
+        Dim oProceso As New PrisaDex.ProcesosEA With {.IdKatios = "DEMO", .TDoc = "CC", .NDoc = "1000", .Estado = "PENDIENTE",
+            .TipoProceso = "IMPORTACION", .TipoServicio = "MIGRACION", .Data1 = "<RESPUESTA/>", .IdPlantilla = "1", .NombreArchivoE = "datos.xml"}
+        oProceso.IdProceso = New NExportarA(New FRNKatios("DEMO").getEmpresaBDat(), "DEMO").InsertProceso(oProceso)
+
+        Dim xRta = New FRNMigracion("DEMO").migrarTRX("MIGRACION/apos" & sCtivo & "&param.xml", oProceso)
+        Assert.Equal("0", xRta.SelectSingleNode("//ERROR").InnerText)
+        Dim xMov = New FRNKatios("DEMO").getPrstmsMovimientos(#1/31/2027#, #1/1/2027#, oProceso.IdProceso).SelectSingleNode("//PRSTMSMovimientos")
+        Assert.Equal("ABONO D'ANGELO", xMov.Attributes("Referencia").Value)
+    End Sub
+
+    <Fact>
+    Public Sub IErrorSave_GuardaElInformeConArrobaYAmpersand()
+        Dim oError As New IError
+        oError.addError("Persona ana@demo.example", "Capital & intereses no registrados", "<RESPUESTA><ERROR>1</ERROR></RESPUESTA>")
+        Dim sPath As String = IO.Path.Combine(IO.Path.GetTempPath(), "IError_" & Guid.NewGuid().ToString("N") & ".xml")
+        Assert.Equal(sPath, oError.Save(sPath, "3", "10", "2024-01-15 08:00:00", "2024-01-15 08:05:00"))
+        Dim xInforme As New XmlDocument
+        xInforme.Load(sPath)
+        IO.File.Delete(sPath)
+        Dim xReporte As XmlNode = xInforme.SelectSingleNode("/INFORME/REPORTE")
+        Assert.Equal("Persona ana@demo.example", xReporte.Attributes("ENCABEZADO").Value)
+        Assert.Equal("Capital & intereses no registrados", xReporte.Attributes("DESCRIPCION").Value)
+        Assert.Equal("1", xReporte.SelectSingleNode("RESPUESTA/ERROR").InnerText)
     End Sub
 
 End Class
