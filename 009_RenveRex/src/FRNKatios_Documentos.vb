@@ -176,16 +176,10 @@ Partial Public Class FRNKatios
                 Dim oPrestamoActual As PRSTSM
                 oPrestamoActual = get_OPrestamo(onode.Attributes("IdPrestamo").InnerText, "1")
                 dValorLiquidacion = dValorLiquidacion - oPrestamoActual.ValorCuotaTotal
-                Dim dValorCuota As Decimal
-                ' For example, with 500 and a first installment of 200, 300 remains and the detail
-                ' gets 200. A second installment of 400 leaves -100, so its detail gets 400.
-                If oPrestamoActual.ValorCuotaTotal > dValorLiquidacion Then
-
-                    dValorCuota = oPrestamoActual.ValorCuotaTotal
-
-                Else
-                    dValorCuota = oPrestamoActual.ValorCuotaTotal
-                End If
+                ' The detail takes the installment. For example, with 500 and a first installment of
+                ' 200, 300 remains and the detail gets 200. A second installment of 400 leaves -100,
+                ' and its detail gets 400.
+                Dim dValorCuota As Decimal = oPrestamoActual.ValorCuotaTotal
                 Dim oDetalle As New ProYPagoDetalle
                 oDetalle.IdPrestamo = oPrestamoActual.IdPrestamo
                 oDetalle.Valor = dValorCuota
@@ -306,16 +300,9 @@ Partial Public Class FRNKatios
         ' document.
         oPrestamoActual = get_OPrestamo(sLibranza, "2")
         dValorLiquidacion = dValorLiquidacion - oPrestamoActual.ValorCuotaTotal
-        Dim dValorCuota As Decimal
-        ' The same split as in cargarPrestamos applies. For example, an amount of 500 with an
-        ' installment of 200 gives a detail value of 200.
-        If oPrestamoActual.ValorCuotaTotal > dValorLiquidacion Then
-
-            dValorCuota = oPrestamoActual.ValorCuotaTotal
-
-        Else
-            dValorCuota = oPrestamoActual.ValorCuotaTotal
-        End If
+        ' As in cargarPrestamos, the detail takes the installment. For example, an amount of 500
+        ' with an installment of 200 gives a detail value of 200.
+        Dim dValorCuota As Decimal = oPrestamoActual.ValorCuotaTotal
         Dim oDetalle As New ProYPagoDetalle
         oDetalle.IdPrestamo = oPrestamoActual.IdPrestamo
         oDetalle.Valor = dValorCuota

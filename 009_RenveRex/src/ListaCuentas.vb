@@ -511,7 +511,11 @@ Public Class ListaCuentas
             End Select
 
             Dim sRutaCuenta As String = "/RESPUESTA/Clase/Grupo/Cuenta/SubCuenta"
-            If oDoc.SelectSingleNode("/RESPUESTA/Clase/Grupo") Is Nothing Then sRutaCuenta = "/RESPUESTA/Clase/Cuenta"
+            Dim sRutaTotal As String = "/RESPUESTA/Clase/Grupo/Cuenta"
+            If oDoc.SelectSingleNode("/RESPUESTA/Clase/Grupo") Is Nothing Then
+                sRutaCuenta = "/RESPUESTA/Clase/Cuenta"
+                sRutaTotal = "/RESPUESTA/Clase/Cuenta"
+            End If
 
 
             oXml = New AdminXml(oDoc)
@@ -683,8 +687,6 @@ Public Class ListaCuentas
             oXml.AdicionarAtributo("M13", stClases(lPerdidas, 14).dValor - stClases(lGastosNoOp, 14).dValor)
 
 
-            Dim sRutaTotal As String = "/RESPUESTA/Clase/Grupo/Cuenta"
-            If oDoc.SelectSingleNode("/RESPUESTA/Clase/Grupo") Is Nothing Then sRutaTotal = "/RESPUESTA/Clase/Cuenta"
             i = 0
             Do While stCuentas(i, 1).lCodigo <> 0
                 oXml.SeleccionarNodo(sRutaTotal & "[@CodCompleto='" & stCuentas(i, 1).lCodigo & "']")
