@@ -306,10 +306,10 @@ Partial Public Class PRSTSM
                             oCargo.Metodo = "SEGINICIAL"
                             oCargo.Cuenta = ""
                             ' ValorCargo records the raw Valor text, not dFinic.
-                            oCargo.ValorCargo = ocargos.Attributes("Valor").Value
+                            If ocargos.Attributes("Valor") IsNot Nothing Then oCargo.ValorCargo = ocargos.Attributes("Valor").Value
                         Case "INTINICIALES" 'Se modificó a petición 18-05-2007
                             Dim oDocCargosFijos As New Xml.XmlDocument
-                            oDocCargosFijos.Load("C:\Desarrollo\BD\Fijas.xml")
+                            If System.IO.File.Exists("C:\Desarrollo\BD\Fijas.xml") Then oDocCargosFijos.Load("C:\Desarrollo\BD\Fijas.xml")
                             If ocargos.Attributes("Valor") IsNot Nothing AndAlso IsNumeric(ocargos.Attributes("Valor").Value) AndAlso ocargos.Attributes("Valor").Value < 2000 Then
                                 ' DiasIncorporacion is a member, not a local. It is set only
                                 ' here, and INTINICIALESACU, SEGUROINICIAL and
@@ -402,8 +402,8 @@ Partial Public Class PRSTSM
                             If sFIncluido = "1" AndAlso Not bModificar Then
                                 Me.CapitalInicial = Me.CapitalInicial + dInteresV
 
-                                oCargo.IdPrestamo = (Me.IdPrestamo)
                             End If
+                            oCargo.IdPrestamo = (Me.IdPrestamo)
                             oCargo.TipoCargo = ("ADMIN")
 
                             oCargo.Nombre = ocargos.Attributes("Nombre").Value.ToUpper
@@ -419,7 +419,7 @@ Partial Public Class PRSTSM
 
                             dInteresV = Math.Round(dInteresV, loParametros.Decimales)
                             If sFIncluido = "1" AndAlso Not bModificar Then
-                                Me.CapitalInicial = (CapitalInicial + sValorCargo)
+                                Me.CapitalInicial = (CapitalInicial + dInteresV)
                             End If
                             oCargo.IdPrestamo = (Me.IdPrestamo)
                             oCargo.TipoCargo = ("ADMIN")
@@ -499,12 +499,12 @@ Partial Public Class PRSTSM
                                 If sValorCargo.Contains("%") Then
                                     If oloParametros.BufferGeneral8 IsNot Nothing Then
                                         If oloParametros.BufferGeneral8 = "CCondiciones" Then
-                                            dInteresS = (PRSTMSSALDOS.SaldoCapital * (CDbl(CDec((sValorCargo.Replace("%", "")) / 100))) * (DiasIncorporacion / 30) * (1 + sValorCargo))
+                                            dInteresS = (PRSTMSSALDOS.SaldoCapital * (CDbl(CDec((sValorCargo.Replace("%", "")) / 100))) * (DiasIncorporacion / 30) * (1 + CDbl(CDec((sValorCargo.Replace("%", "")) / 100))))
                                         Else
-                                            dInteresS = (CapitalInicial * (CDbl(CDec((sValorCargo.Replace("%", "")) / 100))) * (DiasIncorporacion / 30) * (1 + sValorCargo))
+                                            dInteresS = (CapitalInicial * (CDbl(CDec((sValorCargo.Replace("%", "")) / 100))) * (DiasIncorporacion / 30) * (1 + CDbl(CDec((sValorCargo.Replace("%", "")) / 100))))
                                         End If
                                     Else
-                                        dInteresS = (CapitalInicial * (CDbl(CDec((sValorCargo.Replace("%", "")) / 100))) * (DiasIncorporacion / 30) * (1 + sValorCargo))
+                                        dInteresS = (CapitalInicial * (CDbl(CDec((sValorCargo.Replace("%", "")) / 100))) * (DiasIncorporacion / 30) * (1 + CDbl(CDec((sValorCargo.Replace("%", "")) / 100))))
                                     End If
                                 Else
                                     If oloParametros.BufferGeneral8 IsNot Nothing Then
@@ -532,7 +532,7 @@ Partial Public Class PRSTSM
                                 oCargo.FinIncluido = (sFIncluido)
                                 oCargo.Metodo = ("SEGUROINICIALACU")
                                 oCargo.Cuenta = ("")
-                                oCargo.ValorCargo = sValorCargo
+                                oCargo.ValorCargo = sValorCargo.Replace("%", "")
                             End If
                         Case "SEGUROSOLICITADO"
                             If ocargos.Attributes("Valor") IsNot Nothing Then
@@ -674,7 +674,7 @@ Partial Public Class PRSTSM
                             oCargo.FinIncluido = (sFIncluido)
                             oCargo.Metodo = ("DIFTASAFZ")
                             oCargo.Cuenta = ("")
-                            oCargo.ValorCargo = CDec(ocargos.Attributes("Valor").Value)
+                            oCargo.ValorCargo = CDec(ocargos.Attributes("Valor").Value.Replace("%", ""))
 
 
                             'Si esta marcado se suma al capital inicial
