@@ -57,7 +57,7 @@ Partial Public Class PRSTSM
 
                                 Dim oFijas As New System.Xml.XmlDocument
                                 oFijas.XmlResolver = Nothing
-                                oFijas.Load("C:\Desarrollo\BD\Fijas.xml")
+                                If System.IO.File.Exists("C:\Desarrollo\BD\Fijas.xml") Then oFijas.Load("C:\Desarrollo\BD\Fijas.xml")
 
                                 ' A numeric Valor below 2000 overwrites DiasIncorporacion on this
                                 ' object, so the new day count stays after the call returns.
@@ -126,7 +126,7 @@ Partial Public Class PRSTSM
                                 nValor = CDbl(oNodoAdm.Attributes("Valor").Value)
                                 nValor = Math.Round(nValor, loParametros.Decimales)
                                 If sInclidoC = "1" Then
-                                    nCapitalInicial = nCapitalInicial + CDbl(oNodoAdm.Attributes("Valor").Value)
+                                    nCapitalInicial = nCapitalInicial + nValor
                                 End If
                             Case "4XMIL"
                                 ' Four per thousand of the requested capital. Example: 1,000,000
@@ -159,7 +159,7 @@ Partial Public Class PRSTSM
                                 End If
                                 dbSeguro = Math.Round(dbSeguro, loParametros.Decimales)
                                 If sInclidoC = "1" Then
-                                    Me.CapitalInicial = Me.CapitalInicial + dbSeguro
+                                    nCapitalInicial = nCapitalInicial + dbSeguro
                                 End If
                         End Select
                         ' Both values are reset for each node so a node without IncluidoC does not
@@ -211,7 +211,7 @@ Partial Public Class PRSTSM
     ''' </summary>
     Sub deleteCargo(Nombre As String)
         For Each oPrestamosCargos As PrisaDex.PrestamosCargos In Me.oPrestamosCargos
-            If oPrestamosCargos.Nombre.ToUpper = Nombre Then
+            If oPrestamosCargos.Nombre IsNot Nothing AndAlso oPrestamosCargos.Nombre.ToUpper = Nombre Then
                 ' Returning right after Remove is required. Changing a List while a For Each is
                 ' running over it throws on the next step.
                 Me.oPrestamosCargos.Remove(oPrestamosCargos)
