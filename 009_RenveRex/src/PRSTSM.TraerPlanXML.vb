@@ -44,6 +44,7 @@ Partial Public Class PRSTSM
         End Select
 
         Dim sCont As String = ""
+        Dim sContListo As String = ""
         Dim sContCargos As String = ""
 
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
@@ -288,7 +289,8 @@ Partial Public Class PRSTSM
             sCont = sCont & "<CONCEPTOS>"
 
             For Each sRdr In oConceptos.DocumentElement.SelectNodes("CONCEPTOSXFONDO")
-                sCont = sCont & sRdr.OuterXml
+                sContListo = sContListo & reemplazarCaracteresXML(sCont) & sRdr.OuterXml
+                sCont = ""
             Next
             sCont = sCont & "</CONCEPTOS>"
 
@@ -337,7 +339,7 @@ Partial Public Class PRSTSM
             If ocargo.Regla Is Nothing Then
                 ocargo.Regla = String.Empty
             End If
-            sCContPRESTAMOSCC = sCContPRESTAMOSCC & "<CARGO TIPOCARGO='" & ocargo.TipoCargo & "' NOMBRE='" & ocargo.Nombre & "' VALOR='" & ocargo.Valor & "' METODO='" & ocargo.Metodo & "' FININCLUIDO='" & ocargo.FinIncluido & "' CUENTA='" & ocargo.Cuenta & "' VALORCARGO='" & ocargo.ValorCargo & "' Descripcion='" & ocargo.Descripcion & "'  REGLA='" & ocargo.Regla & "' >"
+            sCContPRESTAMOSCC = sCContPRESTAMOSCC & "<CARGO TIPOCARGO='" & ocargo.TipoCargo & "' NOMBRE='" & Replace(ocargo.Nombre, "'", "&apos;") & "' VALOR='" & ocargo.Valor & "' METODO='" & ocargo.Metodo & "' FININCLUIDO='" & ocargo.FinIncluido & "' CUENTA='" & ocargo.Cuenta & "' VALORCARGO='" & ocargo.ValorCargo & "' Descripcion='" & Replace(ocargo.Descripcion, "'", "&apos;") & "'  REGLA='" & Replace(ocargo.Regla, "'", "&apos;") & "' >"
             ' Se adiciona lógica en el caso que cargo sea tipo intervalo (detalle)
             sCContPRESTAMOSCC = sCContPRESTAMOSCC & getXMLPrstmsIntervalo(ocargo)
             sCContPRESTAMOSCC = sCContPRESTAMOSCC & " </CARGO>"
@@ -384,9 +386,10 @@ Partial Public Class PRSTSM
         sCont = sCont & "</ORIGEN>"
 
         'Inicio Solid. COMER. Usuario, Fondeador, SubPrestamo
+        Dim iLargoSolid As Integer = sCont.Length
         Try
             ' SOLIDARIOS, COMERCIAL, UACTIVO and FONDEADOR are produced only when Solidarios
-            ' is non-empty. An exception anywhere in this block skips the rest of it.
+            ' is non-empty. An exception anywhere in this block drops all of it.
             If Solidarios <> "" Then
                 Dim xSoli As New XmlDocument
                 ' With no resolver, loading Solidarios does not fetch external DTDs or
@@ -473,6 +476,7 @@ Partial Public Class PRSTSM
                 sCont = sCont & "</FONDEADOR>"
             End If
         Catch ex As Exception
+            sCont = sCont.Substring(0, iLargoSolid)
         End Try
 
 
@@ -521,7 +525,8 @@ Partial Public Class PRSTSM
         If Not IdCuentaOrden = 0 Then
             If Not gxVenta.OuterXml = "" Then
                 If Not gxVenta.SelectSingleNode("RESPUESTA/VXF") Is Nothing Then
-                    sCont = sCont & gxVenta.SelectSingleNode("RESPUESTA/VXF").OuterXml
+                    sContListo = sContListo & reemplazarCaracteresXML(sCont) & gxVenta.SelectSingleNode("RESPUESTA/VXF").OuterXml
+                    sCont = ""
                 End If
             Else
                 If sProyectoProyectoVentaActivo Is Nothing Then
@@ -529,7 +534,8 @@ Partial Public Class PRSTSM
                 End If
                 gxVenta = oKatios.get_VentaPrestamo(IdPrestamo, sProyectoProyectoVentaActivo)
                 If Not gxVenta.SelectSingleNode("RESPUESTA/VXF") Is Nothing Then
-                    sCont = sCont & gxVenta.SelectSingleNode("RESPUESTA/VXF").OuterXml
+                    sContListo = sContListo & reemplazarCaracteresXML(sCont) & gxVenta.SelectSingleNode("RESPUESTA/VXF").OuterXml
+                    sCont = ""
                 End If
             End If
 
@@ -781,9 +787,11 @@ Partial Public Class PRSTSM
 
         sCont = sCont & "</PRESTAMO>"
 
-        ' The whole string goes through reemplazarCaracteresXML before parsing. Values
-        ' concatenated above are not escaped individually.
-        oXML.LoadXml(reemplazarCaracteresXML(sCont))
+        ' The text goes through reemplazarCaracteresXML before parsing; the concepts and the sale,
+        ' already escaped, are kept as they are. Values concatenated above are not escaped
+        ' individually; an apostrophe in a charge's single-quoted attributes is written as &apos;,
+        ' which the replacement turns into &amp;apos;, so it is put back.
+        oXML.LoadXml((sContListo & reemplazarCaracteresXML(sCont)).Replace("&amp;apos;", "&apos;"))
 
         Return oXML
 
