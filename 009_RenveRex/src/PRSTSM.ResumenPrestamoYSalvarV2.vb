@@ -96,6 +96,7 @@ Partial Public Class PRSTSM
         Dim oOficinas As XmlDocument
         Dim oFondeador As Fondeador
         Dim oVentas As XmlDocument
+        Dim sXMLListo As String = ""
         oFachada = New FRNLorrinix(gsIdLorrinix)
         sXML = "<ENCABEZADO>"
         sXML = sXML & "<Site>" & UrlStorage & "/</Site>"
@@ -211,7 +212,8 @@ Partial Public Class PRSTSM
             sXML = sXML & "<FRESERVA>" & oFondeador.FReserva & "</FRESERVA>"
             sXML = sXML & "<FRESERVA2>" & oFondeador.FReserva2 & "</FRESERVA2>"
             oVentas = oFachada.prestamo_getVentas(IdPrestamo)
-            sXML &= oVentas.OuterXml
+            sXMLListo = sXMLListo & reemplazarCaracteresXML(sXML) & oVentas.OuterXml
+            sXML = ""
         End If
         sXML &= "</FONDEADOR>"
         sXML &= "<SALDOS>"
@@ -241,7 +243,8 @@ Partial Public Class PRSTSM
         If oConceptos IsNot Nothing AndAlso oConceptos.DocumentElement IsNot Nothing Then
             sXML &= "<CONCEPTOS>"
             For Each oNodo As XmlNode In oConceptos.DocumentElement.SelectNodes("CONCEPTOSXFONDO")
-                sXML &= oNodo.OuterXml
+                sXMLListo = sXMLListo & reemplazarCaracteresXML(sXML) & oNodo.OuterXml
+                sXML = ""
             Next
             sXML &= "</CONCEPTOS>"
         End If
@@ -285,9 +288,9 @@ Partial Public Class PRSTSM
         sXML &= "</Representante>"
         sXML &= "</ORIGEN>"
         sXML &= "</ENCABEZADO>"
-        ' The replacement runs once over the whole header, including the XML copied in from sales
-        ' and concepts.
-        Return reemplazarCaracteresXML(sXML)
+        ' The replacement runs over the header text only; the XML copied in from sales and
+        ' concepts is already escaped and is kept as it is.
+        Return sXMLListo & reemplazarCaracteresXML(sXML)
     End Function
 
     Public Function SalvarV2(ByRef oCmdEjecutar As SqlCommand) As XmlDocument
