@@ -136,7 +136,8 @@ Partial Public Class PRSTSM
                     lsCadena &= "<FInsDocEYR>" & oEstYRef.pFInsDocEYR.ToString("yyyy/MM/dd") & "</FInsDocEYR>"
                     lsCadena &= "<NumInsDocEYR>" & EscXml(oEstYRef.pNumInsDocEYR) & "</NumInsDocEYR>"
                     lsCadena &= "<NumLibDocEYR>" & EscXml(oEstYRef.pNumLibDocEYR) & "</NumLibDocEYR>"
-                    If oEstYRef.pResDocEYR IsNot Nothing Then lsCadena &= "<ResDocEYR>" & EscXml(oEstYRef.pResDocEYR.Trim) & "</ResDocEYR></ESTATUTO>"
+                    If oEstYRef.pResDocEYR IsNot Nothing Then lsCadena &= "<ResDocEYR>" & EscXml(oEstYRef.pResDocEYR.Trim) & "</ResDocEYR>"
+                    lsCadena &= "</ESTATUTO>"
                 Next
                 lsCadena &= "</ESTATUTOS>"
                 If ibMuestraRep Then
@@ -145,6 +146,7 @@ Partial Public Class PRSTSM
                         oCmdTran = GSQL.crearTransaccion(lError, sError)
                         If oCmdTran Is Nothing Then
                             GSQL.closeConnection()
+                            Return lsCadena
                         End If
                     Else
                         oCmdTran = goPRSTMSCmd
@@ -184,7 +186,7 @@ Partial Public Class PRSTSM
                 End If
             End If
         Catch ex As Exception
-            If goPRSTMSCmd Is Nothing Then
+            If goPRSTMSCmd Is Nothing AndAlso oCmdTran IsNot Nothing Then
                 oCmdTran.Transaction.Rollback()
                 GSQL.closeConnection()
             End If
@@ -348,12 +350,10 @@ Partial Public Class PRSTSM
         sResulado = oSQL.sql_EjecutarProcedimientoXTransaccion(oCmdEjecutar, lError, sError)
 
         If lError = 0 Then
-            oSQL.closeConnection()
 
             'Respuesta exitosa
             lsResultado.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
-            oSQL.closeConnection()
 
             'Enviar Respuesta de Procesamiento Failed
             lsResultado.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & EscXml(lError & sError) & "</DESCRIPCION></RESPUESTA>")
@@ -424,12 +424,10 @@ Partial Public Class PRSTSM
         sResulado = oSQL.sql_EjecutarProcedimientoXTransaccion(oCmdEjecutar, lError, sError)
 
         If lError = 0 Then
-            oSQL.closeConnection()
 
             'Respuesta exitosa
             lsResultado.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
         Else
-            oSQL.closeConnection()
 
             'Enviar Respuesta de Procesamiento Failed
             lsResultado.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & EscXml(lError & sError) & "</DESCRIPCION></RESPUESTA>")
