@@ -189,8 +189,8 @@ Partial Public Class PRSTSM
                         ' each taking as much as it can. Example: value 100 and accounts paid 60
                         ' and 70. The first gets a credit of 60 and is written as 0. The second
                         ' gets a credit of 40, is written as 30, and nCCxPagado ends at 0.
-                        ' Accounts with AFECTASF false, or with no concept row for the loan, are
-                        ' skipped.
+                        ' Accounts with AFECTASF false, with no concept row for the loan or with
+                        ' nothing paid are skipped.
                         For Each r As Object In xPreIter
                             Dim xDoc As xml.XmlDocument = New xml.XmlDocument
                             ' Each sorted node is wrapped in a RESPUESTA root so it can be queried
@@ -216,7 +216,7 @@ Partial Public Class PRSTSM
                                     oDetalleT.addValor(sxNCta.Substring(0, 5) & "PAGADO", "CR", CStr(nSaldoCXQPagado), "", CStr(nSaldoCXQPagado), Me.IdPrestamo, Me.NDoc, Me.TDoc, 0I, "")
                                     oDetalleT.addValor("I" & sxNCta.Substring(0, 5) & "TOTAL", "CR", CStr(nSaldoCXQPagado), "", CStr(nSaldoCXQPagado), Me.IdPrestamo, Me.NDoc, Me.TDoc, 0I, "")
                                     nCCxPagado -= nSaldoCXQPagado
-                                Else
+                                ElseIf nSaldoCXQPagado > 0 Then
 
                                     sConceptos += "<CONCEPTO NOMBRE=""" & sxNCta & """ SIGLA=""" & sxNCta.Substring(0, 5) & """ SC=""" & CStr(0I) & """ PAGADO=""" & CStr(nSaldoCXQPagado - nCCxPagado) & """ TOTAL=""" & CStr(nSaldoCXQPagado - nCCxPagado) & """  />"
                                     oDetalleT.addValor(sxNCta.Substring(0, 5) & "PAGADO", "CR", CStr(nCCxPagado), "", CStr(nCCxPagado), Me.IdPrestamo, Me.NDoc, Me.TDoc, 0I, "")
@@ -247,12 +247,12 @@ Partial Public Class PRSTSM
 
                     Else
                         sConceptos += "<CONCEPTO NOMBRE=""" & sTpNombre & """ SIGLA=""" & sTpNombre.Substring(0, 5) & """ SC=""" & CStr(0I) & """ PAGADO=""" & CStr(0I) & """ TOTAL=""" & CStr(0I) & """  />"
-                        oDetalleT.addValor(sTpNombre.Substring(0, 5) & "PAGADO", "CR", CStr(nValorSF), "", CStr(nValorSF), Me.IdPrestamo, Me.NDoc, Me.TDoc, 0I, "")
-                        oDetalleT.addValor("I" & sTpNombre.Substring(0, 5) & "TOTAL", "CR", CStr(nValorSF), "", CStr(nValorSF), Me.IdPrestamo, Me.NDoc, Me.TDoc, 0I, "")
+                        oDetalleT.addValor(sTpNombre.Substring(0, 5) & "PAGADO", "CR", CStr(nSaldoCXCPagadoSF), "", CStr(nSaldoCXCPagadoSF), Me.IdPrestamo, Me.NDoc, Me.TDoc, 0I, "")
+                        oDetalleT.addValor("I" & sTpNombre.Substring(0, 5) & "TOTAL", "CR", CStr(nSaldoCXCPagadoSF), "", CStr(nSaldoCXCPagadoSF), Me.IdPrestamo, Me.NDoc, Me.TDoc, 0I, "")
                         sTpNombre = sTpPrpl.Trim & sNomSF.Trim
                         sConceptos += "<CONCEPTO NOMBRE=""" & sTpNombre & """ SIGLA=""" & sTpNombre.Substring(0, 5) & """ SC=""" & CStr(0I) & """ PAGADO=""" & CStr(nValorSF - nSaldoCXCPagadoSF + nSaldoCXPPagadoSF) & """ TOTAL=""" & CStr(nValorSF - nSaldoCXCPagadoSF + nSaldoCXPPagadoSF) & """  />"
-                        oDetalleT.addValor(sTpNombre.Substring(0, 5) & "PAGADO", "DB", CStr(nValorSF), "", CStr(nValorSF), Me.IdPrestamo, Me.NDoc, Me.TDoc, 0I, "")
-                        oDetalleT.addValor("I" & sTpNombre.Substring(0, 5) & "TOTAL", "DB", CStr(nValorSF), "", CStr(nValorSF), Me.IdPrestamo, Me.NDoc, Me.TDoc, 0I, "")
+                        oDetalleT.addValor(sTpNombre.Substring(0, 5) & "PAGADO", "DB", CStr(nValorSF - nSaldoCXCPagadoSF), "", CStr(nValorSF - nSaldoCXCPagadoSF), Me.IdPrestamo, Me.NDoc, Me.TDoc, 0I, "")
+                        oDetalleT.addValor("I" & sTpNombre.Substring(0, 5) & "TOTAL", "DB", CStr(nValorSF - nSaldoCXCPagadoSF), "", CStr(nValorSF - nSaldoCXCPagadoSF), Me.IdPrestamo, Me.NDoc, Me.TDoc, 0I, "")
                     End If
                 Else
                     If nSaldoCXCPagadoSF > 0I Then
@@ -329,6 +329,7 @@ Partial Public Class PRSTSM
                     xmlRespuestas.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>Error Actualizando Prestamo Venta</DESCRIPCION></RESPUESTA>")
                 End If
             Catch oError As Exception
+                lError = 10006
                 xmlRespuestas.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>" & oError.Message & " </DESCRIPCION></RESPUESTA>")
             End Try
         Else
