@@ -218,11 +218,11 @@ Partial Public Class PRSTSM
                     End If
                     ' CStr formats with the current culture, so the decimal separator in the XML
                     ' follows it. Math.Round rounds halves to even, so 2.5 becomes 2.
-                    sNormalizar = sNormalizar + " Capital=""" + CStr(Math.Round(PMT - intereses, Me.oloParametros.Decimales)) + """"
+                    sNormalizar = sNormalizar + " Capital=""" + CStr(Math.Round(PMT - intereses + (capital - (PMT - intereses)), Me.oloParametros.Decimales)) + """"
 
 
                     ' The leftover is taken out of the interest figure. Example: capital 10,000,
-                    ' interest 300 and PMT 10,250 give Capital 9,950 and Interes 250.
+                    ' interest 300 and PMT 10,250 give Capital 10,000 and Interes 250.
                     sNormalizar = sNormalizar + " Interes=""" + CStr(Math.Round((intereses + -(capital - (PMT - intereses))), Me.oloParametros.Decimales)) + """"
 
                     sNormalizar = sNormalizar + " CuotaCorriente=""" + CStr(Math.Round(PMT, Me.oloParametros.Decimales)) + """"
