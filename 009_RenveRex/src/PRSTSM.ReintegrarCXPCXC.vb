@@ -206,10 +206,12 @@ Partial Public Class PRSTSM
                         ' 100 with 30 paid gives 70, which is debited to CXCSF.
                         decCXPSf = decVCxPExtraTotal - decExTcxpPagado
 
+                        decExTcxpPagado = 0
+                        decExTCXPTotal = 0
                         vNodo2 = ndConceptosPrestamo.DocumentElement.SelectSingleNode("CONCEPTOSXFONDO[@NOMBRE='CXCSF']")
                         If Not vNodo2 Is Nothing Then
-                            ' From here decExTcxpPagado holds the CXPSF and CXCSF balances
-                            ' added together. The CXCSF line below is built from that sum.
+                            ' From here decExTcxpPagado holds the CXCSF balance
+                            ' alone. The CXCSF line below is built from it.
                             decExTcxpPagado += CDec(vNodo2.Attributes("PAGADO").Value)
                             decExTCXPTotal += CDec(vNodo2.Attributes("TOTAL").Value)
                         End If
@@ -358,8 +360,8 @@ Partial Public Class PRSTSM
 
                                     decTotalPAgoSf -= decTcxpPagado
 
-                                Else
-                                    sXDetalleCXP &= "<CONCEPTO NOMBRE=""" & sCuntaCXP & """ SIGLA=""" & sCuntaCXP.Substring(0, 5) & """ SC=""" & 0 & """ PAGADO=""" & (decTcxpPagado - decTotalPAgoSf) & """ TOTAL=""" & (decTcxpPagado - decTotalPAgoSf) & """  />"
+                                ElseIf decTcxpPagado > 0 Then
+                                    sXDetalleCXP &= "<CONCEPTO NOMBRE=""" & sCuntaCXP & """ SIGLA=""" & sCuntaCXP.Substring(0, 5) & """ SC=""" & 0 & """ PAGADO=""" & (decTcxpPagado - decTotalPAgoSf) & """ TOTAL=""" & (decTcxpTotal - decTotalPAgoSf) & """  />"
                                     oDetallex.addValor(sCuntaCXP.Substring(0, 5) & "PAGADO", "CR", decTotalPAgoSf, "", decTotalPAgoSf, IdPrestamo, NDoc, TDoc, "0", "")
                                     oDetallex.addValor("I" & sCuntaCXP.Substring(0, 5) & "TOTAL", "CR", decTotalPAgoSf, "", decTotalPAgoSf, IdPrestamo, NDoc, TDoc, "0", "")
 
@@ -426,6 +428,7 @@ Partial Public Class PRSTSM
                 End If
 
             Catch ex As Exception
+                lError = 10006
                 ndResult.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>" & ex.Message & " </DESCRIPCION></RESPUESTA>")
             End Try
 
