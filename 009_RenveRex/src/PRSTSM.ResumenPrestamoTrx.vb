@@ -414,7 +414,7 @@ Partial Public Class PRSTSM
         If oAdicionales.SelectNodes("RESPUESTA/Prestamos/VCD").Count > 0 Then
 
             Resp &= "<VALORESCAPTURAS>"
-            For Each nValores As Xml.XmlNode In gxAdicionales.SelectNodes("RESPUESTA/Prestamos/VCD")
+            For Each nValores As Xml.XmlNode In oAdicionales.SelectNodes("RESPUESTA/Prestamos/VCD")
                 Resp &= nValores.OuterXml
             Next
             Resp &= "</VALORESCAPTURAS>"
