@@ -35,6 +35,7 @@ Partial Public Class PRSTSM
         Dim mosVConceptosNode As XmlNode
 
         Dim msPRestamo As String
+        Dim msPRestamoListo As String = ""
         Dim xOficinas As New XmlDocument
         Dim xskatios As New FRNLorrinix(gsIdLorrinix)
 
@@ -182,7 +183,8 @@ Partial Public Class PRSTSM
             msPRestamo = msPRestamo & "<CONCEPTOS>"
 
             For Each mosVConceptosNode In mosVConceptosDocument.DocumentElement.SelectNodes("CONCEPTOSXFONDO")
-                msPRestamo = msPRestamo & mosVConceptosNode.OuterXml
+                msPRestamoListo = msPRestamoListo & reemplazarCaracteresXML(msPRestamo) & mosVConceptosNode.OuterXml
+                msPRestamo = ""
             Next
             msPRestamo = msPRestamo & "</CONCEPTOS>"
 
@@ -224,7 +226,7 @@ Partial Public Class PRSTSM
                 _VAdmin += mPCargos.Valor
             End If
 
-            _PCargos = _PCargos & "<CARGO TIPOCARGO='" & mPCargos.TipoCargo & "' NOMBRE='" & mPCargos.Nombre & "' VALOR='" & mPCargos.Valor & "' METODO='" & mPCargos.Metodo & "' FININCLUIDO='" & mPCargos.FinIncluido & "' CUENTA='" & mPCargos.Cuenta & "' />"
+            _PCargos = _PCargos & "<CARGO TIPOCARGO='" & mPCargos.TipoCargo & "' NOMBRE='" & Replace(mPCargos.Nombre, "'", "&apos;") & "' VALOR='" & mPCargos.Valor & "' METODO='" & mPCargos.Metodo & "' FININCLUIDO='" & mPCargos.FinIncluido & "' CUENTA='" & mPCargos.Cuenta & "' />"
         Next
         _PCargos = _PCargos & "</PRESTAMOSCARGOS>"
 
@@ -265,6 +267,7 @@ Partial Public Class PRSTSM
         ' SOLIDARIOS, COMERCIAL, UACTIVO and FONDEADOR are written only when Solidarios holds
         ' XML. Rows are read from /SOLIDARIOS/Row and need TipoDoc, Documento and Tipo
         ' children.
+        Dim msPRestamoPrevio As String = msPRestamo
         Try
             If Not Solidarios = "" Then
                 osLibranzas.LoadXml(Solidarios)
@@ -335,6 +338,7 @@ Partial Public Class PRSTSM
 
             End If
         Catch ex As Exception
+            msPRestamo = msPRestamoPrevio
         End Try
         msPRestamo = msPRestamo & "</ENCABEZADO>"
 
@@ -527,10 +531,12 @@ Partial Public Class PRSTSM
         End Try
 
         msPRestamo = msPRestamo & "</PRESTAMO>"
-        ' The whole string is built by plain concatenation, so values reach the parser as they
-        ' are except for what reemplazarCaracteresXML changes. LoadXml throws on text that is
-        ' not well-formed, and then no trace is written.
-        osDPrestamo.LoadXml(reemplazarCaracteresXML(msPRestamo))
+        ' The string is built by plain concatenation, so values reach the parser as they are
+        ' except for what reemplazarCaracteresXML changes; the concepts, already escaped, are kept
+        ' as they are. An apostrophe in a charge name is written as &apos;, which the replacement
+        ' turns into &amp;apos;, so it is put back. LoadXml throws on text that is not
+        ' well-formed, and then no trace is written.
+        osDPrestamo.LoadXml((msPRestamoListo & reemplazarCaracteresXML(msPRestamo)).Replace("&amp;apos;", "&apos;"))
         ' A trace copy goes to a fixed name under Trace on every call, before the document is
         ' returned.
         aoStorage.putXML(osDPrestamo, "Trace\CLAGPrestTraerPlan.xml", msValorArchivo)
