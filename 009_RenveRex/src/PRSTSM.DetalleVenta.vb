@@ -270,7 +270,7 @@ Partial Public Class PRSTSM
                             End If
                     End Select
                 Catch ex As Exception
-
+                    Throw
                 End Try
                 ' For this partner document the 0.004 tax is treated as already included in the
                 ' value. A value of 1004 gives 1004 - 1004/1.004 = 4.00, while other partners get
@@ -316,7 +316,7 @@ Partial Public Class PRSTSM
                     oPre.Costos = oPre.Costos + oDPrestamo.Costos
 
                     If oPre.PFReserva2 <> 0 Then
-                        oDPrestamo.FReserva2 = -PV(oFondeador.FReserva2 / 100, oDPrestamo.Dias / oProyVenta1.Anualidad, 0, oDPrestamo.Valor, DueDate.EndOfPeriod)
+                        oDPrestamo.FReserva2 = -PV(oFondeador.FReserva2 / 100, oDPrestamo.Dias / If(oProyVenta1.Anualidad = 1, 360, 365), 0, oDPrestamo.Valor, DueDate.EndOfPeriod)
                         oPre.FReserva2 = oPre.FReserva2 + oDPrestamo.FReserva2
                     Else
                         oDPrestamo.FReserva2 = 0
@@ -357,25 +357,25 @@ Partial Public Class PRSTSM
                     xmlns2.AddNamespace("ss", "urn:schemas-microsoft-com:office:spreadsheet")
                     Dim oTd As System.Xml.XmlNode = oParamsD.SelectSingleNode("/ss:Workbook/ss:Worksheet[@ss:Name='Titulos']/ss:Table/ss:Row[ss:Cell[1]/ss:Data='" & x.ToString & "']", xmlns2)
                     If oTd IsNot Nothing Then
-                        If oTd.ChildNodes(7).HasChildNodes Then
+                        If oTd.ChildNodes(7) IsNot Nothing AndAlso oTd.ChildNodes(7).HasChildNodes Then
                             oDPrestamo.NoCheque = oTd.ChildNodes(7).ChildNodes(0).InnerText
                         End If
-                        If oTd.ChildNodes(5).HasChildNodes Then
+                        If oTd.ChildNodes(5) IsNot Nothing AndAlso oTd.ChildNodes(5).HasChildNodes Then
                             oDPrestamo.CuentaB = oTd.ChildNodes(5).ChildNodes(0).InnerText
                         End If
-                        If oTd.ChildNodes(3).HasChildNodes Then
+                        If oTd.ChildNodes(3) IsNot Nothing AndAlso oTd.ChildNodes(3).HasChildNodes Then
                             oDPrestamo.Banco = oTd.ChildNodes(3).ChildNodes(0).InnerText
                         End If
-                        If oTd.ChildNodes(4).HasChildNodes Then
+                        If oTd.ChildNodes(4) IsNot Nothing AndAlso oTd.ChildNodes(4).HasChildNodes Then
                             oDPrestamo.CodBanco = oTd.ChildNodes(4).ChildNodes(0).InnerText
                         End If
-                        If oTd.ChildNodes(1).HasChildNodes Then
+                        If oTd.ChildNodes(1) IsNot Nothing AndAlso oTd.ChildNodes(1).HasChildNodes Then
                             oDPrestamo.FEmisionC = oTd.ChildNodes(1).ChildNodes(0).InnerText
                         End If
-                        If oTd.ChildNodes(2).HasChildNodes Then
+                        If oTd.ChildNodes(2) IsNot Nothing AndAlso oTd.ChildNodes(2).HasChildNodes Then
                             oDPrestamo.FVencimientoC = oTd.ChildNodes(2).ChildNodes(0).InnerText
                         End If
-                        If oTd.ChildNodes(9).HasChildNodes Then
+                        If oTd.ChildNodes(9) IsNot Nothing AndAlso oTd.ChildNodes(9).HasChildNodes Then
                             oDPrestamo.TDocumento = oTd.ChildNodes(9).ChildNodes(0).InnerText
                         End If
                     End If
@@ -480,7 +480,7 @@ Partial Public Class PRSTSM
             dc = oPre.VNegociadoV
             oProyVentasDetalle.VNegociadoV = oPre.VNegociadoV
             oProyVentasDetalle.Desembolso = (oPre.VNegociadoV)
-            oProyVentasDetalle.CantidadVendidos = oPre.DPrestamo.Count
+            oProyVentasDetalle.CantidadVendidos = oPre.CantidadVendidos
             Dim dV As Double = dc2
             Dim dV2V As Decimal = dV
             Dim dV2 As Decimal = 0
