@@ -260,9 +260,8 @@ Partial Public Class PRSTSM
 
             If (lEDay = 31) And (lSDay > 30) Then
                 ' End date is the 31st and start date is the 31st or later,
-                ' change end date to the 1st of the next month (the day
-                ' will therefore be 30 so no change to EndDate is required)
-                EndDate = DateAdd("d", 1, EndDate)
+                ' change end date to the 30th of the same month
+                EndDate = DateAdd("d", -1, EndDate)
             Else
                 If lEDay = 31 Then
                     ' End date is the 31st but start date is not the 31st,
