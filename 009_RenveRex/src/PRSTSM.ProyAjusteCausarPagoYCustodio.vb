@@ -187,9 +187,11 @@ Partial Public Class PRSTSM
             Dim fechaPago As Date
             Dim valorPago As Double
             Dim referencia As String
+            Dim bParamsCargados As Boolean = False
 
             Try
                 xParam.LoadXml(sParametros)
+                bParamsCargados = True
 
                 ' Paths here are rooted at RESPUESTA, unlike the PARAMETROS root used for
                 ' adjustments. CDbl and CDate parse using the current culture.
@@ -217,8 +219,9 @@ Partial Public Class PRSTSM
                 End If
 
             Catch ex As Exception
-                ' On a parse failure, referencia is left as Nothing rather than "". Fields already
-                ' read before the failure are overwritten with these defaults.
+                ' When sParametros is not valid XML, referencia is left as Nothing rather than "".
+                ' A field that cannot be converted is raised to the caller.
+                If bParamsCargados Then Throw
                 valorPago = gdValorCuotaTotal
                 fechaPago = ioProyecto.FProceso
                 aplicaMora = "TRUE"
@@ -272,7 +275,7 @@ Partial Public Class PRSTSM
     Public Function crearError() As Xml.XmlDocument
         Dim xDoc As New Xml.XmlDocument
         Dim xerror As String = ""
-        Dim imensajeError As String = "Se ha excluido el pago del credito: " & Me.Descripcion & ", no ha sido desembolsado, por favor verifique "
+        Dim imensajeError As String = "Se ha excluido el pago del credito: " & System.Security.SecurityElement.Escape(Me.Descripcion) & ", no ha sido desembolsado, por favor verifique "
         Dim iError As Integer = -512
         'queda devuelto el error
         xerror = "<RESPUESTA><ERROR>" & iError & "</ERROR><DESCRIPCION>" & imensajeError & "</DESCRIPCION></RESPUESTA>"
@@ -500,6 +503,7 @@ Partial Public Class PRSTSM
             oCmdEjecutar = opGSQL.crearTransaccion(lidtrxp, sNDtrxP)
             If oCmdEjecutar Is Nothing Then
                 opGSQL.closeConnection()
+                Return oGlobales.ArmarRtaError("10008", "No fue posible crear la transaccion")
             End If
         Else
             oCmdEjecutar = Me.goPRSTMSCmd
@@ -534,6 +538,7 @@ Partial Public Class PRSTSM
                     ' ownership and must commit.
                     If Me.goPRSTMSCmd Is Nothing Then
                         oCmdEjecutar.Transaction.Commit()
+                        opGSQL.closeConnection()
                     End If
                 End If
                 Return xDocProcessCust
@@ -542,10 +547,12 @@ Partial Public Class PRSTSM
             End If
 
         Catch ex As Exception
-            ' This rollback runs whether or not this method opened the transaction, so a
-            ' caller-supplied transaction is undone as well. The reply then carries code 10008
+            ' This rollback runs only when this method opened the transaction; a
+            ' caller-supplied transaction is left to the caller. The reply then carries code 10008
             ' with the exception text.
-            oCmdEjecutar.Transaction.Rollback()
+            If Me.goPRSTMSCmd Is Nothing Then
+                oCmdEjecutar.Transaction.Rollback()
+            End If
             opGSQL.closeConnection()
             Return oGlobales.ArmarRtaError("10008", ex.Message)
         End Try
@@ -756,6 +763,7 @@ Partial Public Class PRSTSM
             End If
 
         Catch ex As Exception
+            lError = 10006
             loadR.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>" & ex.Message & " </DESCRIPCION></RESPUESTA>")
 
         End Try
