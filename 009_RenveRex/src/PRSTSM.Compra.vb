@@ -188,6 +188,7 @@ Partial Public Class PRSTSM
             oDetalle.addValor("SKFondeadorVC", "Actualizacion", "0", PRSTMSSALDOS.SKFondeador, "0", IdPrestamo, NDoc, TDoc, "0", "")
 
             oRespuestaIdTrx = Comprar(ioProyectoCompraDetalle, iIdDiario, oCmdEjecutar, lError)
+            If lError <> 0 Then Throw New Exception("Error Registrando Compra")
             IdEstado = "ACTIVO"
             SubEstado = "Compra"
             CodCtivoCompra = ioProyectoCompraDetalle.CodCtivo
@@ -205,6 +206,7 @@ Partial Public Class PRSTSM
                     ' commit to the caller.
                     If oCmdEjecutar.Transaction IsNot Nothing AndAlso goPRSTMSCmd Is Nothing Then
                         oCmdEjecutar.Transaction.Commit()
+                        oGSQL.closeConnection()
                     End If
                     Return oRespuestaIdTrx
                 Else
@@ -217,7 +219,9 @@ Partial Public Class PRSTSM
         Catch ex As Exception
             ' This rolls back even a transaction the caller supplied, so after an error response
             ' the caller's command has no usable transaction.
-            oCmdEjecutar.Transaction.Rollback()
+            If oCmdEjecutar IsNot Nothing AndAlso oCmdEjecutar.Transaction IsNot Nothing Then
+                oCmdEjecutar.Transaction.Rollback()
+            End If
             oGSQL.closeConnection()
             Return oGlobales.ArmarRtaError("10008", ex.Message)
         End Try
@@ -518,6 +522,8 @@ Partial Public Class PRSTSM
                 End If
 
 
+            Else
+                xmlPagoFondeador = xmlPagoFondeador & "/>"
             End If
 
             xmlRespuesta.LoadXml(xmlPagoFondeador)
