@@ -156,14 +156,14 @@ Partial Public Class PRSTSM
                 oDesembolso = New XmlDocument
                 goFRNK.FRNCmd = oCmdEjecutar
                 oDesembolso = goFRNK.prestamos_Desembolso(goFRNK.TDocUsuarioActual, gsUsuarioActual, goFRNK.URLBase, Me.IdPrestamo, CapitalInicial, Date.Now, "Desembolso" + Me.Descripcion, "", tHerencia, idSeguimiento, "", True, Date.MinValue, "")
-                ' If the disbursement response lacks TRANSACCION or IdDiario, the error is
-                ' swallowed and IdSeguimiento keeps its previous value.
+                ' If the disbursement response lacks TRANSACCION or IdDiario, IdSeguimiento
+                ' keeps its previous value. An error response is rethrown and the sale rolls back.
                 Try
                     If Not oDesembolso.DocumentElement.SelectSingleNode("TRANSACCION").Attributes.GetNamedItem("IdDiario") Is Nothing Then
                         ioProyVenta.IdSeguimiento = oDesembolso.DocumentElement.SelectSingleNode("TRANSACCION").Attributes.GetNamedItem("IdDiario").Value
                     End If
                 Catch ex As Exception
-
+                    If CLng(oDesembolso.DocumentElement.SelectSingleNode("ERROR").InnerText) <> 0 Then Throw
                 End Try
 
             End If
@@ -227,7 +227,9 @@ Partial Public Class PRSTSM
             Return gxMovimiento
         Catch exc2 As Exception
             Dim gdXML As New XmlDocument
-            goPRSTMSCmd.Transaction.Rollback()
+            If Not goPRSTMSCmd Is Nothing AndAlso Not goPRSTMSCmd.Transaction Is Nothing Then
+                goPRSTMSCmd.Transaction.Rollback()
+            End If
             goDatos.closeConnection()
             Trace.we7Trace.GetInstance.escribir(TipoTrace.INFO, "Ingreso ProcesarVentaPrstms =" & Me.Ctivo & " Exc:" & exc2.Message, "Salio")
             gdXML.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>Error al procesar la Venta</DESCRIPCION></RESPUESTA>")
@@ -261,6 +263,9 @@ Partial Public Class PRSTSM
             poCmd = goDatos.crearTransaccion(lRollBackNivel, msSQLProcesar)
             If poCmd Is Nothing Then
                 goDatos.closeConnection()
+                Dim gdXML0 As New XmlDocument
+                gdXML0.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>ERROR AL PROCESAR LA CONTABILIDAD</DESCRIPCION></RESPUESTA>")
+                Return gdXML0
             End If
         Else
             poCmd = goPRSTMSCmd
@@ -380,6 +385,12 @@ Partial Public Class PRSTSM
                         goDatos.closeConnection()
                     End If
                     goContabilidad = goDoc.xGetDocuemt
+                    Return goDoc.xGetDocuemt()
+                Else
+                    If goPRSTMSCmd Is Nothing Then
+                        poCmd.Transaction.Rollback()
+                        goDatos.closeConnection()
+                    End If
                     Return goDoc.xGetDocuemt()
                 End If
             Else
