@@ -63,7 +63,11 @@ Partial Public Class PRSTSM
             ' With no caller command, a command with its own transaction is opened here. It is
             ' committed or rolled back below, and the connection is closed.
             oSqlCommand = oSql.crearTransaccion(glError, gsError)
-            If oSqlCommand Is Nothing Then oSql.closeConnection()
+            If oSqlCommand Is Nothing Then
+                oSql.closeConnection()
+                xError.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>ERROR AL INSERTAR LOS DETALLER DE LA VENTA</DESCRIPCION></RESPUESTA>")
+                Return xError
+            End If
 
         Else
             oSqlCommand = goPRSTMSCmd
@@ -209,7 +213,11 @@ Partial Public Class PRSTSM
             PRSTMSSALDOS.CPagadasF = 0
             PRSTMSSALDOS.SKFondeador = ioProyectoVentaDetalle.VNegociadoV
 
-            xTrxC = Me.Vender(ioProyectoVentaDetalle, iIdDiario, goPRSTMSCmd, glError)
+            xTrxC = Me.Vender(ioProyectoVentaDetalle, iIdDiario, oSqlCommand, glError)
+            If glError <> 0 Then
+                Trace.we7Trace.GetInstance.escribir(1, "ERROR vender prstms ctivo=" & Ctivo, "Entro")
+                Throw New System.Exception("Error Registrando Proceso")
+            End If
 
             ' Set before SalvarV2 so the saved loan carries this payment methodology.
             MetodologiaPagoFond = CInt("-1")
