@@ -61,6 +61,7 @@ Partial Public Class PRSTSM
             ' drive the date shifting, day count and tax rules below.
             oFondeador = oFRNKatios.get_FondeadoreXDocumento(oProyventasD.TDocF & "-" & oProyventasD.NDocF)
             Dim liFReserva As Double = 0
+            Dim liVendidoInteres As Double = 0
 
             Dim iCuotaT As Integer = 1
             If Me.IdEstado = "ACTIVO" Then
@@ -114,7 +115,7 @@ Partial Public Class PRSTSM
                         ' Discounts the face value at an annual rate over DiasVenta/DAnualidad
                         ' years. PV is negative, hence the sign flip. Example: 1,000,000 at 0.12
                         ' for 180 days on a 360 basis gives 1,000,000 / 1.12^0.5 ≈ 944,911.
-                        lValor = Math.Round(Financial.PV(oProyventasD.VendidoInteres, nTitulo.DiasVenta / oFondeador.DAnualidad, 0, nTitulo.ValorTitulo) * -1, oloParametros.Decimales)
+                        lValor = Math.Round(Financial.PV(oProyventas.VendidoInteres, nTitulo.DiasVenta / oFondeador.DAnualidad, 0, nTitulo.ValorTitulo) * -1, oloParametros.Decimales)
                     Catch ex As Exception
 
                     End Try
@@ -146,10 +147,10 @@ Partial Public Class PRSTSM
 
                     End Try
                     ' Capital and seguro come from the initial amortization row with NoCuota equal
-                    ' to the loop counter i. If that row is missing, SelectSingleNode returns
+                    ' to the title's cuota number. If that row is missing, SelectSingleNode returns
                     ' Nothing and this line throws.
-                    nTitulo.Capital = Math.Round(CDbl(XMLProy.DocumentElement.SelectSingleNode("Cuota[@NoCuota='" & i.ToString & "']").Attributes.GetNamedItem("Capital").Value), oloParametros.Decimales)
-                    nTitulo.Seguro = Math.Round(CDbl(XMLProy.DocumentElement.SelectSingleNode("Cuota[@NoCuota='" & i.ToString & "']").Attributes.GetNamedItem("Seguro").Value), oloParametros.Decimales)
+                    nTitulo.Capital = Math.Round(CDbl(XMLProy.DocumentElement.SelectSingleNode("Cuota[@NoCuota='" & nTitulo.Cuota.ToString & "']").Attributes.GetNamedItem("Capital").Value), oloParametros.Decimales)
+                    nTitulo.Seguro = Math.Round(CDbl(XMLProy.DocumentElement.SelectSingleNode("Cuota[@NoCuota='" & nTitulo.Cuota.ToString & "']").Attributes.GetNamedItem("Seguro").Value), oloParametros.Decimales)
                     Dim XmlTitulos As New XmlDocument
                     Dim sFile As String = String.Empty
                     'Se debe validar si existe el XML de cheques para asignarlo, sino se deben dejar vacios
@@ -196,6 +197,7 @@ Partial Public Class PRSTSM
                         oProyventas.VendidoKPropio = Math.Round(oProyventas.VendidoKPropio + nTitulo.Capital, oloParametros.Decimales)
                         oProyventas.VendidoSPropio = Math.Round(oProyventas.VendidoSPropio + nTitulo.Seguro, oloParametros.Decimales)
                         oProyventas.VendidoXMil = Math.Round(oProyventas.VendidoXMil + Convert.ToDouble(nTitulo.XMil), oloParametros.Decimales)
+                        liVendidoInteres = Math.Round(liVendidoInteres + Convert.ToDouble(nTitulo.Interes), oloParametros.Decimales)
                         oProyventas.CantidadVendidos = Math.Round(oProyventas.CantidadVendidos + 1, oloParametros.Decimales)
                         oProyventas.TotalXCuotaVendido = Math.Round(oProyventas.TotalXCuotaVendido + Convert.ToDouble(nTitulo.ValorTitulo), oloParametros.Decimales)
                         oProyventas.VNegociadoV = Math.Round(oProyventas.VNegociadoV + Convert.ToDouble(nTitulo.VDesembolso), oloParametros.Decimales)
@@ -227,9 +229,9 @@ Partial Public Class PRSTSM
                     Dim oDias360 As New Days360
                     ' Converts the annual effective rate to a monthly one. For example, 0.12 gives
                     ' 1.12^(1/12) - 1 ≈ 0.0095 after rounding to 4 places.
-                    Dim lIntConvertido As Decimal = Math.Round(Math.Pow(1 + oProyventasD.VendidoInteres, 1 / 12) - 1, 4)
+                    Dim lIntConvertido As Decimal = Math.Round(Math.Pow(1 + oProyventas.VendidoInteres, 1 / 12) - 1, 4)
                     Dim iDias As Integer = oDias360.Days360(dFPago, oProyventasD.FPPago.AddMonths(-1), True)
-                    oProyventas.VNegociadoV = Math.Round(Financial.PV(lIntConvertido, oProyventas.VNegociadoV, Convert.ToDouble(Me.ValorCuotaCorriente), 0, DueDate.EndOfPeriod) * -1, 2)
+                    oProyventas.VNegociadoV = Math.Round(Financial.PV(lIntConvertido, oProyventas.CantidadVendidos, Convert.ToDouble(Me.ValorCuotaCorriente), 0, DueDate.EndOfPeriod) * -1, 2)
                     oProyventas.VNegociadoV = oProyventas.VNegociadoV * (1 + (lIntConvertido / 30) * (iDias * -1))
             End Select
             oProyventas.FReserva2 = liFReserva2
@@ -241,7 +243,7 @@ Partial Public Class PRSTSM
             'Continua Sumarización
             oProyventas.TotalKPropio = oProyventas.VendidoKPropio + oProyventas.NoVendidoKPropio
             oProyventas.TotalSPropio = oProyventas.VendidoSPropio + oProyventas.NoVendidoSPropio
-            oProyventas.TotalINV = oProyventas.VendidoInteres + oProyventas.NoVendidoInteres
+            oProyventas.TotalINV = liVendidoInteres + oProyventas.NoVendidoInteres
             oProyventas.TotalXMilV = oProyventas.VendidoXMil + oProyventas.NoVendidoXMil
             oProyventas.VTotalNegociado = oProyventas.VTotalNegociado
 
