@@ -84,9 +84,10 @@ Partial Public Class PRSTSM
                             If lsValor.Contains(",)") = True Then ' para los ciiu donde se pasa un arreglo de valores
                                 Dim lsValores() As String = lsValor.Split(","c)
                                 Dim Valr As String
+                                lbPasa = True
                                 For Each Valr In lsValores
-                                    If Valor <> lsValor Then
-                                        lbPasa = True
+                                    If Valor = Valr.Trim(" "c, "("c, ")"c) Then
+                                        lbPasa = False
                                         Exit For
                                     End If
                                 Next
@@ -317,6 +318,7 @@ Partial Public Class PRSTSM
                         End If
 
                     Catch ex As Exception
+                        Throw
                     End Try
 
                     ' Always divides by 365, even when ValorAnualidad is 360.
@@ -406,7 +408,11 @@ Partial Public Class PRSTSM
                 Case "2"
                     ' This equals PFR1 / 1.16 whenever CantidadVendidos is not zero; for example
                     ' 11.6 gives 10.
-                    oDetalleProyVen.FReserva = Math.Round(((ioProyecto.PFR1 / oDetalleProyVen.CantidadVendidos) * oDetalleProyVen.CantidadVendidos) / 1.16, oloParametros.Decimales)
+                    If oDetalleProyVen.CantidadVendidos = 0 Then
+                        oDetalleProyVen.FReserva = 0
+                    Else
+                        oDetalleProyVen.FReserva = Math.Round(((ioProyecto.PFR1 / oDetalleProyVen.CantidadVendidos) * oDetalleProyVen.CantidadVendidos) / 1.16, oloParametros.Decimales)
+                    End If
                 Case "3"
                     oDetalleProyVen.FReserva = Math.Round((oDetalleProyVen.VNegociadoV + oDetalleProyVen.VendidoXMil) * ioProyecto.PFR1, oloParametros.Decimales)
                 Case "4"
