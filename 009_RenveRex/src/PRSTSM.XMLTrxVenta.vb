@@ -66,6 +66,7 @@ Partial Public Class PRSTSM
             ao.NoPrestamo = CType(Ctivo, Int64)
             ao.Nombre = Descripcion
             ao.IdPrestamo = CDbl(IdPrestamo)
+            aoFondeador = aoFRN.get_FondeadoreXDocumento(ioProyecto.TDocFondeador & "-" & ioProyecto.NDocFondeador)
             If aoFondeador.CuotaTotal Then ao.ValorCuota = ValorCuotaTotal Else ao.ValorCuota = gdValorCuotaCorriente 'el valor cuota en inmediato es el corriente
 
 
@@ -126,7 +127,7 @@ Partial Public Class PRSTSM
                     PRSTMSSALDOS.SaldoCapital = CapitalInicial
                 End If
                 loPrestamo = Me.getAmortizacionRealTrx(False, False, FechaInicial.AddMonths(Plazo), loCmd, loParams, False, Nothing, True, False, False, Nothing, True, Nothing, False)
-                If loCmd Is Nothing Then
+                If Not loCmd Is Nothing Then
                     loCmd.Transaction.Commit()
                     aoGSQL.closeConnection()
                 End If
@@ -139,7 +140,6 @@ Partial Public Class PRSTSM
                     loAmort.LoadXml("<AmortizacionAlDia>" & loPrestamo.SelectSingleNode("PRESTAMO/AmortizacionAlDia").InnerXml & "</AmortizacionAlDia>")
                 End If
 
-                aoFondeador = aoFRN.get_FondeadoreXDocumento(ioProyecto.TDocFondeador & "-" & ioProyecto.NDocFondeador)
                 ' With exact days, counting starts one month before the first pay date. Otherwise
                 ' it starts from the purchase date.
                 If aoFondeador.DiasExactos Then
@@ -361,10 +361,10 @@ Partial Public Class PRSTSM
                                 Catch ex As Exception
                                 End Try
 
-                                loDPTitulo.Capital = Math.Round(CDbl(loAmort.DocumentElement.SelectSingleNode("Cuota[@NoCuota='" & lnI.ToString & "']").Attributes.GetNamedItem("Capital").Value), oloParametros.Decimales)
-                                If Not loAmort.DocumentElement.SelectSingleNode("Cuota[@NoCuota='" & lnI.ToString & "']").Attributes.GetNamedItem("Seguro") Is Nothing AndAlso _
-                                IsNumeric(loAmort.DocumentElement.SelectSingleNode("Cuota[@NoCuota='" & lnI.ToString & "']").Attributes.GetNamedItem("Seguro").Value) Then
-                                    loDPTitulo.Seguro = Math.Round(CDbl(loAmort.DocumentElement.SelectSingleNode("Cuota[@NoCuota='" & lnI.ToString & "']").Attributes.GetNamedItem("Seguro").Value), oloParametros.Decimales)
+                                loDPTitulo.Capital = Math.Round(CDbl(loAmort.DocumentElement.SelectSingleNode("Cuota[@NoCuota='" & iCuota & "']").Attributes.GetNamedItem("Capital").Value), oloParametros.Decimales)
+                                If Not loAmort.DocumentElement.SelectSingleNode("Cuota[@NoCuota='" & iCuota & "']").Attributes.GetNamedItem("Seguro") Is Nothing AndAlso _
+                                IsNumeric(loAmort.DocumentElement.SelectSingleNode("Cuota[@NoCuota='" & iCuota & "']").Attributes.GetNamedItem("Seguro").Value) Then
+                                    loDPTitulo.Seguro = Math.Round(CDbl(loAmort.DocumentElement.SelectSingleNode("Cuota[@NoCuota='" & iCuota & "']").Attributes.GetNamedItem("Seguro").Value), oloParametros.Decimales)
                                 End If
 
                                 Dim loDocNotas As New XmlDocument
@@ -494,7 +494,7 @@ siguiente:
                         ao.FReserva = Math.Round(ao.VNegociadoV * (ioProyecto.PFR1 / 100), oloParametros.Decimales)
                     Case 2
                         ' Example: PFR1 116 gives 100.
-                        ao.FReserva = Math.Round((ioProyecto.PFR1 / ao.CantidadVendidos) * ao.CantidadVendidos / 1.16, oloParametros.Decimales)
+                        If ao.CantidadVendidos <> 0 Then ao.FReserva = Math.Round((ioProyecto.PFR1 / ao.CantidadVendidos) * ao.CantidadVendidos / 1.16, oloParametros.Decimales)
                     Case 3
                         ao.FReserva = Math.Round((ao.VNegociadoV + ao.VendidoXMil) * ioProyecto.PFR1, oloParametros.Decimales)
                     Case 4
@@ -524,13 +524,13 @@ siguiente:
                         Dim lcFCompra As Date = ioProyecto.FCompra
                         Dim ldDia As Integer = CInt(DateDiff("D", lcDate.AddMonths(-1), lcFCompra))
                         '08-01-2011
-                        lcValorAUM1 = CDbl(ao.CapitalVendido * ldDia * ((tasa / 12) / 30))
+                        lcValorAUM1 = CDbl(lcCapitalInmediato * ldDia * ((tasa / 12) / 30))
                         ao.VNegociadoV = ao.VNegociadoV - lcValorAUM1
                     Case "+INTERESPRE"
                         Dim lcDate As Date = ioProyecto.FPPago
                         Dim lcFCompra As Date = ioProyecto.FCompra
                         Dim ldDia As Integer = CInt(DateDiff("D", lcDate.AddMonths(-1), lcFCompra))
-                        lcValorAUM1 = ao.CapitalVendido * ldDia * (Interes / 30)
+                        lcValorAUM1 = lcCapitalInmediato * ldDia * (Interes / 100 / 30)
                         ao.VNegociadoV = ao.VNegociadoV - lcValorAUM1
                 End Select
 
