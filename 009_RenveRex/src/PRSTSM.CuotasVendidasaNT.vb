@@ -40,13 +40,29 @@ Partial Public Class PRSTSM
         Dim lsProceso As String
 
 
-        ' Only CantidadVendidos is reset below. The other totals accumulated in the loop start
-        ' from whatever the existing detail already holds.
+        ' CantidadVendidos and the other totals accumulated in the loop are reset below, so
+        ' they do not start from whatever the existing detail already holds.
         If Not ioProyectoVenta.Detalle(0) Is Nothing Then
             lDPDetalle = ioProyectoVenta.Detalle(0)
         End If
 
         lDPDetalle.CantidadVendidos = 0
+        lDPDetalle.VNegociadoNV = 0
+        lDPDetalle.NoVendidoXMil = 0
+        lDPDetalle.NoVendidoInteres = 0
+        lDPDetalle.NoVendidoKPropio = 0
+        lDPDetalle.NoVendidoSPropio = 0
+        lDPDetalle.TotalXCuotaNoVendido = 0
+        lDPDetalle.NoAbonoK = 0
+        lDPDetalle.NoInteresKI = 0
+        lDPDetalle.VendidoKPropio = 0
+        lDPDetalle.VendidoSPropio = 0
+        lDPDetalle.VendidoXMil = 0
+        lDPDetalle.VendidoInteres = 0
+        lDPDetalle.TotalXCuotaVendido = 0
+        lDPDetalle.VNegociadoV = 0
+        lDPDetalle.AbonoK = 0
+        lDPDetalle.InteresKI = 0
         lDPDetalle.NoPrestamo = Ctivo
         lDPDetalle.Nombre = Descripcion
         lDPDetalle.IdPrestamo = IdPrestamo
@@ -69,6 +85,10 @@ Partial Public Class PRSTSM
         'Carga las cuotas 
         lDPTitulos = lSerializer.Deserialize(lxmlr)
         Dim lFReserva2 As Double = 0
+        Dim lTasaCuota0 As Decimal = 0
+        If lDPTitulos.Count > 0 Then
+            lTasaCuota0 = lDPTitulos(0).Interes 'Tasa-interes del primer título
+        End If
 
         lXMLADOC0 = New Xml.XmlDocument
 
@@ -310,7 +330,7 @@ Partial Public Class PRSTSM
                 ' 1 = 0.0181.
                 lInteresEA = Math.Round(Math.Pow(CDbl(1 + lVNODePlan), CDbl(1 / 12)) - 1, 4)
                 liDiasVenc = lDays.Days360(lFCorte, lDPDetalle.FPPago.AddMonths(-1), True)
-                lDPDetalle.VNegociadoV = Math.Round(PV(CDbl(lInteresEA), lDPDetalle.VNegociadoV, ValorCuotaCorriente) * -1, oloParametros.Decimales)  'Valor presente
+                lDPDetalle.VNegociadoV = Math.Round(PV(CDbl(lInteresEA), lDPDetalle.CantidadVendidos, ValorCuotaCorriente) * -1, oloParametros.Decimales)  'Valor presente
                 lDPDetalle.VNegociadoV = lDPDetalle.VNegociadoV * (1 + ((lInteresEA / 30) * (-liDiasVenc)))
         End Select
 
@@ -322,7 +342,7 @@ Partial Public Class PRSTSM
             Case "2"
                 Dim lVVenta As Double = lDPTitulos(0).Capital - Math.Round(getDtos("AVAL"), oloParametros.Decimales)
                 Dim lCuotaFija As Double
-                lCuotaFija = lDPTitulos(0).CalculoCuotaFija(lVVenta, lDPTitulos(0).Interes, lDPDetalle.CantidadVendidos, oloParametros.Decimales)
+                lCuotaFija = lDPTitulos(0).CalculoCuotaFija(lVVenta, lTasaCuota0, lDPDetalle.CantidadVendidos, oloParametros.Decimales)
                 lMora = lCuotaFija
                 ' For example, 500,000 * 12 sold * 0.05 / 1.16 = 258,620.69.
                 lDPDetalle.FReserva = Math.Round(((lMora * lDPDetalle.CantidadVendidos) * 0.05) / 1.16, oloParametros.Decimales)
@@ -340,7 +360,7 @@ Partial Public Class PRSTSM
                 ' those it must hold a fraction.
                 lDPDetalle.FReserva = Math.Round((lDPDetalle.VNegociadoV) * (ioProyectoVenta.PFR1 / 100), oloParametros.Decimales)
             Case "2" 'IFC EXR/19% ok
-                lDPDetalle.FReserva = Math.Round((ioProyectoVenta.PFR1 / lDPDetalle.CantidadVendidos * lDPDetalle.CantidadVendidos) / 1.16, oloParametros.Decimales)
+                If lDPDetalle.CantidadVendidos > 0 Then lDPDetalle.FReserva = Math.Round((ioProyectoVenta.PFR1 / lDPDetalle.CantidadVendidos * lDPDetalle.CantidadVendidos) / 1.16, oloParametros.Decimales) Else lDPDetalle.FReserva = 0
             Case "3" 'CIR RSG GLOBAL
                 lDPDetalle.FReserva = Math.Round((lDPDetalle.VNegociadoV + lDPDetalle.VendidoXMil) * ioProyectoVenta.PFR1, oloParametros.Decimales)
             Case "4" 'CIR RSG GLOBAL PXC
