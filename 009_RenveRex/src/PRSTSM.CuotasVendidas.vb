@@ -103,7 +103,7 @@ Partial Public Class PRSTSM
             Me.PRSTMSSALDOS.SaldoCapital = CapitalInicial
         End If
         cXMLAmortizacionReal = Me.getAmortizacionRealTrx(False, False, FechaInicial.AddMonths(Plazo), cmd, xParametros, False, Nothing, True, False, False, Nothing, True, Nothing, False)
-        If cmd Is Nothing Then
+        If cmd IsNot Nothing Then
             cmd.Transaction.Commit()
             oSQL.closeConnection()
         End If
@@ -415,7 +415,7 @@ Partial Public Class PRSTSM
             Case "1"
                 oDetalle.FReserva = Round((oDetalle.VNegociadoV) * (ioProyectoVenta.PFR1 / 100D), oloParametros.Decimales)
             Case "2"
-                oDetalle.FReserva = Round((ioProyectoVenta.PFR1 / oDetalle.CantidadVendidos * oDetalle.CantidadVendidos) / 1.16, oloParametros.Decimales)
+                If oDetalle.CantidadVendidos > 0 Then oDetalle.FReserva = Round((ioProyectoVenta.PFR1 / oDetalle.CantidadVendidos * oDetalle.CantidadVendidos) / 1.16, oloParametros.Decimales) Else oDetalle.FReserva = 0
             Case "3"
                 oDetalle.FReserva = Round((oDetalle.VNegociadoV + oDetalle.VendidoXMil) * (ioProyectoVenta.PFR1), oloParametros.Decimales)
             Case "4"
@@ -437,7 +437,7 @@ Partial Public Class PRSTSM
                 Dim restaInteresPre As Integer = DateDiff("D", ioProyectoVenta.FPPago.AddMonths(-1), ioProyectoVenta.FCompra, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
                 ' This variant uses CapitalVendido and the loan's own Interes in place of
                 ' VNegociadoV and PTasa.
-                dInteresDescuento = oDetalle.CapitalVendido * restaInteresPre * (Me.Interes / 30D)
+                dInteresDescuento = oDetalle.CapitalVendido * restaInteresPre * (Me.Interes / 100D / 30D)
                 oDetalle.VNegociadoV = oDetalle.VNegociadoV - dInteresDescuento
         End Select
 
@@ -467,7 +467,7 @@ Partial Public Class PRSTSM
             Case "1"
                 oDetalle.FReserva = Round((oDetalle.VNegociadoV) * (ioProyectoVenta.PFR1 / 100D), oloParametros.Decimales)
             Case "2"
-                oDetalle.FReserva = Round((ioProyectoVenta.PFR1 / oDetalle.CantidadVendidos * oDetalle.CantidadVendidos) / 1.16, oloParametros.Decimales)
+                If oDetalle.CantidadVendidos > 0 Then oDetalle.FReserva = Round((ioProyectoVenta.PFR1 / oDetalle.CantidadVendidos * oDetalle.CantidadVendidos) / 1.16, oloParametros.Decimales) Else oDetalle.FReserva = 0
             Case "3"
                 oDetalle.FReserva = Round((oDetalle.VNegociadoV + oDetalle.VendidoXMil) * (ioProyectoVenta.PFR1), oloParametros.Decimales)
             Case "4"
@@ -592,7 +592,7 @@ Partial Public Class PRSTSM
         xTrxDoc &= "<SALDO TIPO='VConcesionario' VALOR='" & dVConcesionario & "'/>"
         xTrxDoc &= "<SALDO TIPO='FReserva2' VALOR='" & Math.Round(oDetalle.FReserva2, 2) & "'/>"
         xTrxDoc &= "<SALDO TIPO='FReservaKI' VALOR='" & Round(oDetalle.FReserva + Math.Round(oDetalle.FReserva2, oloParametros.Decimales), oloParametros.Decimales) & "'/>"
-        xTrxDoc &= "<SALDO TIPO='FReservaGlobal' VALOR='" & Round(oDetalle.VNegociadoV * 0.05, oloParametros.Decimales) & "'/>"
+        xTrxDoc &= "<SALDO TIPO='FReservaGlobal' VALOR='" & FRGlobal & "'/>"
         xTrxDoc &= "<SALDO TIPO='CVendidas' VALOR='" & oDetalle.CantidadVendidos & "'/>"
         xTrxDoc &= "</SALDOS>"
         xTrxDoc &= sCPropias
