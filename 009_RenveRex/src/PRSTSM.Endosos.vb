@@ -80,16 +80,21 @@ Partial Public Class PRSTSM
                 outDoc = oKatios.add_EndosoPrestamo(oProyEndoso, bPuedoEndosar, Me.IdPrestamo, oCommand, lErrores)
             End If
             If lErrores = 0 Then
-                ' When lErrores is not 0 there is no commit, and the caller gets the document from
-                ' add_EndosoPrestamo, or an empty one if that call was skipped.
+                ' When lErrores is not 0 the transaction is rolled back, and the caller gets the
+                ' document from add_EndosoPrestamo, or an empty one if that call was skipped.
                 oCommand.Transaction.Commit()
                 loGsql.closeConnection()
                 outDoc.LoadXml("<RESPUESTA><ERROR>0</ERROR>" & cIdDiario & "</RESPUESTA>")
+            Else
+                If Not oCommand Is Nothing Then oCommand.Transaction.Rollback()
+                loGsql.closeConnection()
             End If
 
         Catch MsgError1
             ' Any exception in the block is returned as error 10006 with its message.
             outDoc.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>" & MsgError1.Message & " </DESCRIPCION></RESPUESTA>")
+            If Not oCommand Is Nothing AndAlso Not oCommand.Transaction Is Nothing Then oCommand.Transaction.Rollback()
+            loGsql.closeConnection()
         End Try
         Return outDoc
     End Function
