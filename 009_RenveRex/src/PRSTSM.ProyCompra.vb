@@ -146,19 +146,27 @@ Partial Public Class PRSTSM
                     oGsql.closeConnection()
                     Return Nothing
                 End If
-                Dim sTipoDocumento = Me.IdTipoPrestamo
-                Select Case sTipoDocumento
-                    Case "PVAR"
-                        oxmlAmortizacion = getAmortizacionRealTrxV2(loblnAbonoCapital, loblnAbonoIntereses, ioProyecto.FCompra, loCmd, oxmlAjustePrestamo, loblnAjustesCapital, Nothing, loblnNoIncrementarPlazo, False, loblnAjustesInteres, Nothing, True)
-                    Case Else
-                        oxmlAmortizacion = getAmortizacionRealTrx(loblnAbonoCapital, loblnAbonoIntereses, ioProyecto.FCompra, loCmd, oxmlAjustePrestamo, loblnAjustesCapital, Nothing, loblnNoIncrementarPlazo, False, loblnAjustesInteres, Nothing, True, Nothing, False)
-                End Select
+                Try
+                    Dim sTipoDocumento = Me.IdTipoPrestamo
+                    Select Case sTipoDocumento
+                        Case "PVAR"
+                            oxmlAmortizacion = getAmortizacionRealTrxV2(loblnAbonoCapital, loblnAbonoIntereses, ioProyecto.FCompra, loCmd, oxmlAjustePrestamo, loblnAjustesCapital, Nothing, loblnNoIncrementarPlazo, False, loblnAjustesInteres, Nothing, True)
+                        Case Else
+                            oxmlAmortizacion = getAmortizacionRealTrx(loblnAbonoCapital, loblnAbonoIntereses, ioProyecto.FCompra, loCmd, oxmlAjustePrestamo, loblnAjustesCapital, Nothing, loblnNoIncrementarPlazo, False, loblnAjustesInteres, Nothing, True, Nothing, False)
+                    End Select
 
-                'Commit del insert.
-                If lontransaccion = 0 Then
-                    loCmd.Transaction.Commit()
+                    'Commit del insert.
+                    If lontransaccion = 0 Then
+                        loCmd.Transaction.Commit()
+                    ElseIf loCmd.Transaction IsNot Nothing Then
+                        loCmd.Transaction.Rollback()
+                    End If
+                Catch ex As Exception
+                    If loCmd.Transaction IsNot Nothing Then loCmd.Transaction.Rollback()
+                    Throw
+                Finally
                     oGsql.closeConnection()
-                End If
+                End Try
             End If
             ''''Fin validacion de atributos
 
@@ -235,19 +243,19 @@ Partial Public Class PRSTSM
                     oDTitulo.DiasCompra = DateDiff(DateInterval.Day, ioProyecto.FCompra, oDTitulo.FVencimiento)
 
 
-                    ' Any exception while valuing, including a Nothing methodology, leaves VCompra
-                    ' at 0. The title is still kept and counted at zero.
+                    ' Any exception while valuing, including a Nothing methodology, is passed on
+                    ' to the caller.
                     Try
                         Select Case lstrMetodologia.Trim.ToUpper
                             Case "+INTERES", "+INTERESPRE"
                                 If lblnCuotaTotal Then
-                                    ' Both branches discount ValorCuotaTotal, so lblnCuotaTotal
-                                    ' does not change the result here. Example: PTasa 0.12 gives
+                                    ' This branch discounts ValorCuotaTotal; the other discounts
+                                    ' ValorCuotaCorriente. Example: PTasa 0.12 gives
                                     ' 0.01 a month, and a cuota of 1010 over one period is valued
                                     ' at 1000.
                                     oDTitulo.VCompra = CDec(Math.Round(PV(ioProyecto.PTasa / 12, iCantidadTitulosComprados, 0, CDbl(Math.Round(Me.ValorCuotaTotal, oloParametros.Decimales))) * -1, oloParametros.Decimales))
                                 Else
-                                    oDTitulo.VCompra = CDec(Math.Round(PV(ioProyecto.PTasa / 12, iCantidadTitulosComprados, 0, CDbl(Math.Round(Me.ValorCuotaTotal, oloParametros.Decimales))) * -1, oloParametros.Decimales))
+                                    oDTitulo.VCompra = CDec(Math.Round(PV(ioProyecto.PTasa / 12, iCantidadTitulosComprados, 0, CDbl(Math.Round(Me.ValorCuotaCorriente, oloParametros.Decimales))) * -1, oloParametros.Decimales))
                                 End If
 
                             Case "+INTERESXCAPITAL"
@@ -284,6 +292,7 @@ Partial Public Class PRSTSM
                         End Select
                     Catch ex As Exception
                         oDTitulo.VCompra = 0
+                        Throw
                     End Try
                     'valida la cuota en la amortizacion y valida si existen titulos modificados que deben ser tenidos en cuenta
                     If lblnNivelar AndAlso oxmlAmortizacion.DocumentElement.SelectSingleNode("AmortizacionAlDia/Cuota[@NoCuota='" & xVentaD.Attributes("Cuota").InnerText & "']").InnerText <> "" Then lblnTraerTitulos = False
