@@ -215,10 +215,11 @@ Partial Public Class PRSTSM
                     If Not xNodo.Attributes("ValorTitulo") Is Nothing Then oDPT.ValorTitulo = xNodo.Attributes("ValorTitulo").InnerText
                     If Not xNodo.Attributes("TipoF") Is Nothing Then oDPT.TipoF = xNodo.Attributes("TipoF").InnerText
                     If Not xNodo.Attributes("CapitalAlVencimiento") Is Nothing Then oDPT.CapitalVencimiento = xNodo.Attributes("CapitalAlVencimiento").InnerText
-                    ' This is the present value of the remaining instalments, from this Cuota to
-                    ' Plazo, of the fixed payment over the whole term. The two -1 factors cancel.
-                    ' Example: Interes 1, Plazo 12, capital 12000 gives a payment of about
-                    ' 1066.19, so Cuota 1 gives 12000 and Cuota 12 gives about 1055.63.
+                    ' This is the capital part of this Cuota: the fixed payment over the whole
+                    ' term, discounted over the Plazo - Cuota + 1 periods left. The two -1 factors
+                    ' cancel. Example: Interes 1, Plazo 12, capital 12000 gives a payment of about
+                    ' 1066.19, so Cuota 1 gives about 946.19 and Cuota 12 about 1055.63; the twelve
+                    ' add up to 12000.
                     oDPT.AbonoK = PV(Me.Interes / 100, Me.Plazo - oDPT.Cuota + 1, 0, Pmt(Me.Interes / 100, Me.Plazo, Math.Round(Me.CapitalInicial, oloParametros.Decimales)) * -1 * -1)
                     oDPT.InteresKI = oDPT.ValorTitulo - oDPT.AbonoK
                     _valornegociado += oDPT.VNegociado
