@@ -186,7 +186,11 @@ Partial Public Class PRSTSM
                     lProyectoVentasDetalle.FReserva = Math.Round((lProyectoVentasDetalle.VNegociadoV) * (ioProyecto.PFR1 / 100), oloParametros.Decimales)
                 Case "2"
                     ' With at least one sold installment this reduces to PFR1 / 1.16.
-                    lProyectoVentasDetalle.FReserva = Math.Round(((ioProyecto.PFR1 / lProyectoVentasDetalle.CantidadVendidos) * lProyectoVentasDetalle.CantidadVendidos / (1.16)), oloParametros.Decimales)
+                    If lProyectoVentasDetalle.CantidadVendidos > 0 Then
+                        lProyectoVentasDetalle.FReserva = Math.Round(((ioProyecto.PFR1 / lProyectoVentasDetalle.CantidadVendidos) * lProyectoVentasDetalle.CantidadVendidos / (1.16)), oloParametros.Decimales)
+                    Else
+                        lProyectoVentasDetalle.FReserva = 0
+                    End If
                 Case "3"
                     lProyectoVentasDetalle.FReserva = Math.Round((lProyectoVentasDetalle.VNegociadoV + lProyectoVentasDetalle.VendidoXMil) * ioProyecto.PFR1, oloParametros.Decimales)
                 Case "4"
@@ -393,7 +397,10 @@ Partial Public Class PRSTSM
 
         losqlTrans = loSQL.crearTransaccion(lIdSistema, lsMensaje)
 
-        If losqlTrans Is Nothing Then loSQL.closeConnection()
+        If losqlTrans Is Nothing Then
+            loSQL.closeConnection()
+            Return loGlobal.ArmarRtaError("10008", lsMensaje)
+        End If
 
         Try
 
