@@ -143,7 +143,7 @@ Partial Public Class PRSTSM
         Else
             Credito = Valor
         End If
-        Return "<CATEGORIAS Id=""" & I & """ Operacion=""" & Naturaleza & """ Categoria=""" & IdCuenta & """ Memo=""" & Memo & """ Debito=""" & Debito & """ Credito=""" & Credito & """ Valor=""" & Valor & """ TDocT=""" & TDocTercero & """ NDocT=""" & NDocTercero & """ IDProducto=""" & IDProducto & """ Clasificacion=""" & sClasificacion & """ CuentaContable=""" & sCuentaContable & """ NombreCuenta=""" & sNombreCuenta & """ ></CATEGORIAS>"
+        Return "<CATEGORIAS Id=""" & I & """ Operacion=""" & System.Security.SecurityElement.Escape(Naturaleza) & """ Categoria=""" & IdCuenta & """ Memo=""" & System.Security.SecurityElement.Escape(Memo) & """ Debito=""" & Debito & """ Credito=""" & Credito & """ Valor=""" & Valor & """ TDocT=""" & System.Security.SecurityElement.Escape(TDocTercero) & """ NDocT=""" & System.Security.SecurityElement.Escape(NDocTercero) & """ IDProducto=""" & System.Security.SecurityElement.Escape(IDProducto) & """ Clasificacion=""" & System.Security.SecurityElement.Escape(sClasificacion) & """ CuentaContable=""" & System.Security.SecurityElement.Escape(sCuentaContable) & """ NombreCuenta=""" & System.Security.SecurityElement.Escape(sNombreCuenta) & """ ></CATEGORIAS>"
     End Function
 
     Public Function AjusteVenta(ByVal Fecha As Date, ByVal tasa As Decimal, ByVal proyecto As String) As XmlDocument
@@ -192,7 +192,7 @@ Partial Public Class PRSTSM
             Next
             If Fecha < Fechaprima Then
                 nuevoSpread = valorAldia(Fechaprima, tasa, 0, proyecto) - valorAldia(Fechaprima, DTFAnt, 0, proyecto)
-                oFRNK.ejecutarQueryGenerico("UPDATE SPREADRETENIDO SET VALOR=" & pspreadAnt + nuevoSpread & "WHERE IDPRESTAMO='" & IdPrestamo.Replace("'", "''") & "' AND PROYECTO='" & proyecto.Replace("'", "''") & "' AND FECHA='" & Fechaprima & "'", "1", "0")
+                oFRNK.ejecutarQueryGenerico("UPDATE SPREADRETENIDO SET VALOR=" & (pspreadAnt + nuevoSpread).ToString(System.Globalization.CultureInfo.InvariantCulture) & " WHERE IDPRESTAMO='" & IdPrestamo.Replace("'", "''") & "' AND PROYECTO='" & proyecto.Replace("'", "''") & "' AND FECHA='" & Fechaprima.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'", "1", "0")
             End If
         End If
         Respuesta = "<RESPUESTA>"
