@@ -66,6 +66,7 @@ Partial Public Class PRSTSM
                         ' 892.86. PV returns a negative amount for a positive future value, hence
                         ' the minus sign.
                         xNode.Attributes.GetNamedItem("ValorNegociacion").Value = Math.Round(-Microsoft.VisualBasic.PV(tasa, iDias / 365, 0, ValorCuotaCorriente, DueDate.EndOfPeriod), oloParametros.Decimales)
+                        valorTotal += CDec(xNode.Attributes.GetNamedItem("ValorNegociacion").Value)
 
                         xNode.Attributes.GetNamedItem("CapitalAlVencimiento").Value = valorAldia(dFechaPago, tasaideal, 0, idProyecto) - valorAldia(ndValorTitulo.Attributes.GetNamedItem("FechaVencimiento").Value, tasa, 0, idProyecto)
 
@@ -74,7 +75,7 @@ Partial Public Class PRSTSM
             Next
         End If
 
-        Return valorTotalFlujos
+        Return valorTotal
     End Function
 
 
@@ -141,7 +142,7 @@ Partial Public Class PRSTSM
 
         Dim dTasa As Double
         Dim iCuota = -1
-        Dim sCuotaAmortizada As String
+        Dim sCuotaAmortizada As String = "0"
 
         If Not piXParams.SelectSingleNode("//ATRIBUTO [@ID='FPG']") Is Nothing Then
             dFPg = CDate(piXParams.SelectSingleNode("//ATRIBUTO [@ID='FPG']").InnerText)
@@ -183,7 +184,7 @@ Partial Public Class PRSTSM
             Select Case sCuotaAmortizada
                 Case "1"
 
-                    sSql = "SELECT VALOR FROM Usura WITH(NOLOCK) WHERE IdLorrinix = '" & Replace(gsIdLorrinix, "'", "''") & "' AND '" & dFPg & "' BETWEEN FechaI AND FechaF "
+                    sSql = "SELECT VALOR FROM Usura WITH(NOLOCK) WHERE IdLorrinix = '" & Replace(gsIdLorrinix, "'", "''") & "' AND '" & dFPg.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' BETWEEN FechaI AND FechaF "
 
                     dTasa = oFrn.ejecutarQueryGenerico(sSql, "2", "0")
                     ' The Usura value is read as a monthly percentage, made annual effective and
@@ -412,8 +413,8 @@ Partial Public Class PRSTSM
         Dim bEncontrado As Boolean = False
         Dim iDiasI As Integer
         While Not bEncontrado
-            ' If the last row is still the nearest, ChildNodes(iNode) is Nothing, so a later row
-            ' must exist.
+            ' If the last row is still the nearest, the search stops at it.
+            If iNode >= xDocAmor.DocumentElement.ChildNodes.Count Then Exit While
             dFechaVTO = xDocAmor.DocumentElement.ChildNodes(iNode).Attributes.GetNamedItem("FechaVencimiento").Value
             iDiasI = DateDiff(DateInterval.Day, dFechaV, dFechaVTO)
             If iDiasI < 0 Then iDiasI = iDiasI * -1
