@@ -63,7 +63,7 @@ Partial Public Class PRSTSM
                             ' instalment.
                             If Not xAmortizacionRPago.DocumentElement.SelectSingleNode("VXF/VND[@Cuota='" & ltotalCuotas & "' and @TipoF='F']") Is Nothing Then
                                 Dim xvnd As XmlNode
-                                xvnd = xAmortizacionRPago.DocumentElement.SelectSingleNode("VXF/VND[@Cuota='" & ltotalCuotas & "']")
+                                xvnd = xAmortizacionRPago.DocumentElement.SelectSingleNode("VXF/VND[@Cuota='" & ltotalCuotas & "' and @TipoF='F']")
                                 dVentaAcumulado = dVentaAcumulado + xvnd.Attributes.GetNamedItem("CapitalAlVencimiento").Value
                             End If
 
