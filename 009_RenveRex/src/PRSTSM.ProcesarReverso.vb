@@ -162,9 +162,8 @@ Partial Public Class PRSTSM
                                         ' Credito 150 adds 150 and Debito 200 takes 200 away.
                                         ' When both attributes are present and Debito is
                                         ' nonzero, the debit wins because it is read second.
-                                        dTipo = "CR"
-
                                         dValor = xdNodeL.Attributes.GetNamedItem("Debito").Value
+                                        If dValor <> 0 OrElse dValorS = 0 Then dTipo = "CR"
                                         If dValor <> 0 Then
                                             iValor = dValor * -1
                                         End If
@@ -579,11 +578,11 @@ Partial Public Class PRSTSM
 
                                                             If xdNodeL.Attributes.GetNamedItem("Estado") IsNot Nothing Then dvActual = xdNodeL.Attributes.GetNamedItem("Estado").Value
                                                             If xdNodeL.Attributes.GetNamedItem("EAnterior") IsNot Nothing Then dvAnterior = xdNodeL.Attributes.GetNamedItem("EAnterior").Value
+                                                            ' A previous value that is not numeric sets the
+                                                            ' charge to 0. A line that carries an amount
+                                                            ' leaves the charge as it is.
+                                                            If IsNumeric(dvAnterior) Then pcargo.Valor = dvAnterior Else pcargo.Valor = 0
                                                         End If
-                                                        ' A previous value that is not numeric sets the
-                                                        ' charge to 0. This includes the empty value left
-                                                        ' when the line carries an amount.
-                                                        If IsNumeric(dvAnterior) Then pcargo.Valor = dvAnterior Else pcargo.Valor = 0
 
 
                                                     End If
