@@ -9,7 +9,7 @@ Imports System.Web.UI
 
 Partial Public Class PRSTSM
 
-    Public Sub addCPagadasAJ(ByVal sDiarioEnc As String, ByVal dValor As Double, ByVal xUPDCuotasENC As XmlDocument, ByVal bError As Boolean)
+    Public Sub addCPagadasAJ(ByVal sDiarioEnc As String, ByVal dValor As Double, ByVal xUPDCuotasENC As XmlDocument, ByRef bError As Boolean)
         Dim oNodo As XmlNode
         Try
             oNodo = xUPDCuotasENC.CreateElement("ENCABEZADOS")
@@ -259,7 +259,6 @@ Partial Public Class PRSTSM
         ioProyecto.ValorNovedad -= ioProyecto.Detalle.Item(0).Valor
         ioProyecto.ValorNovedad += ioProyecto.Detalle.Item(1).Valor
 
-        ioProyecto.Detalle.Add(oProNovDet)
         ' Removing index 0 moves the replacement to Detalle(0), which is the only line
         ' registrarCambioNovedad writes.
         ioProyecto.Detalle.RemoveAt(0)
