@@ -36,8 +36,8 @@ Partial Public Class PRSTSM
         xL6 = oDoc.CreateNode(Xml.XmlNodeType.Element, "TDOC", "") : xL6.InnerText = Me.TDoc : xL3.AppendChild(xL6)
         xL6 = oDoc.CreateNode(Xml.XmlNodeType.Element, "NDOC", "") : xL6.InnerText = Me.NDoc : xL3.AppendChild(xL6)
         ' Keeps Descripcion from its first space onward, space included. With Ctivo 12 and "CRED
-        ' 36" the result is "-12  36". A Descripcion with no space makes Substring throw.
-        xL6 = oDoc.CreateNode(Xml.XmlNodeType.Element, "DESCRIPCION", "") : xL6.InnerText = "-" & Me.Ctivo & " " & Me.Descripcion.Substring(Me.Descripcion.IndexOf(" ")) : xL3.AppendChild(xL6)
+        ' 36" the result is "-12  36". A Descripcion with no space contributes nothing after "-12 ".
+        xL6 = oDoc.CreateNode(Xml.XmlNodeType.Element, "DESCRIPCION", "") : xL6.InnerText = "-" & Me.Ctivo & " " & Me.Descripcion.Substring(If(Me.Descripcion.IndexOf(" ") < 0, Me.Descripcion.Length, Me.Descripcion.IndexOf(" "))) : xL3.AppendChild(xL6)
         xL6 = oDoc.CreateNode(Xml.XmlNodeType.Element, "FECHAAUTORIZACION", "") : xL6.InnerText = Me.FechaCreacion : xL3.AppendChild(xL6)
         xL6 = oDoc.CreateNode(Xml.XmlNodeType.Element, "FECHACREACION", "") : xL6.InnerText = Me.FechaCreacion : xL3.AppendChild(xL6)
         xL6 = oDoc.CreateNode(Xml.XmlNodeType.Element, "FECHAINICIAL", "") : xL6.InnerText = Me.FechaInicial : xL3.AppendChild(xL6)
@@ -117,7 +117,9 @@ Partial Public Class PRSTSM
 
     ''' <summary>
     ''' Returns a PRSTMSCC wrapper element holding one PRSTMSCC element per cost-center entry. Every
-    ''' public property of an entry becomes a single-quoted attribute.
+    ''' public property of an entry becomes a single-quoted attribute. An apostrophe or a less-than
+    ''' sign in a value is written as an entity; an ampersand is left to the callers, which pass the
+    ''' whole text through reemplazarCaracteresXML.
     ''' </summary>
     Public Function generarNodoPrstmscc() As String
         Try
@@ -130,7 +132,7 @@ Partial Public Class PRSTSM
                 generarNodoPrstmscc += "<PRSTMSCC "
                 For Each pi As System.Reflection.PropertyInfo In lPP
                     ' A property Id with value 5 yields "Id= '5' ".
-                    generarNodoPrstmscc += pi.Name & "= '" & pi.GetValue(lP, Nothing) & "' "
+                    generarNodoPrstmscc += pi.Name & "= '" & ("" & pi.GetValue(lP, Nothing)).Replace("'", "&apos;").Replace("<", "&lt;") & "' "
                 Next
                 generarNodoPrstmscc += " />"
             Next
