@@ -105,9 +105,8 @@ Partial Public Class PRSTSM
                     totalTrx += Abs(valor)
                 End If
 
-                ' Both DB and CR are read here without a null check. A concept missing either
-                ' attribute throws, and the catch returns error 10003.
-                If oConcepto.Attributes.GetNamedItem("DB").Value = 0 And oConcepto.Attributes.GetNamedItem("CR").Value = 0 Then
+                ' A missing DB or CR attribute counts as zero here.
+                If (oConcepto.Attributes.GetNamedItem("DB") Is Nothing OrElse oConcepto.Attributes.GetNamedItem("DB").Value = 0) And (oConcepto.Attributes.GetNamedItem("CR") Is Nothing OrElse oConcepto.Attributes.GetNamedItem("CR").Value = 0) Then
                     valor = 0
                 End If
                 ' total is always the unsigned amount, while valor keeps the sign. For example,
@@ -296,8 +295,7 @@ Partial Public Class PRSTSM
         Dim x As XmlNode
         Dim xCuotas As XmlDocument = New XmlDocument 'resultado del select de las cuotas pagadas
 
-        ' Any exception in this block is swallowed. AjusteCredito then continues without the
-        ' remaining CPAGADASAJ lines, and actualizarCuotasPagadasPost may not have run.
+        ' Any exception in this block is passed on to the caller.
         Try
 
             ' Cpagadas here already includes the adjustment applied by AjusteCredito.
@@ -328,6 +326,7 @@ Partial Public Class PRSTSM
             'Actualizando el nuevo valor de la cuota corriente
             loRNAKatios.actualizarCuotasPagadasPost(PRSTMSSALDOS.Cpagadas, IdPrestamo, oCmdEjecutar)
         Catch ex As Exception
+            Throw
 
         End Try
 
