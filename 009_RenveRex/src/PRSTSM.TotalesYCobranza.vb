@@ -404,6 +404,7 @@ Partial Public Class PRSTSM
             oSql.closeConnection()
             Return Nothing
         Else
+            Try
             ' The result is read as "fund-ctivo". "12-345" gives liCtivoFondo 12 and liCtivo 345.
             lsCtivo = oRNegocio.get_CtivoFondo(lsIdFondo, oCmdEjecutar, lsError)
             liCtivoFondo = CLng(lsCtivo.Split("-"c)(0))
@@ -434,6 +435,14 @@ Partial Public Class PRSTSM
                 xRespuesta.LoadXml("<RESPUESTA><ERROR>10006</ERROR><DESCRIPCION>Error Actualizando Prestamo Venta</DESCRIPCION></RESPUESTA>")
             End If
             Return xRespuesta
+            Catch ex As Exception
+                Try
+                    oCmdEjecutar.Transaction.Rollback()
+                Catch
+                End Try
+                oCmdEjecutar.Connection.Close()
+                Throw
+            End Try
         End If
 
     End Function
