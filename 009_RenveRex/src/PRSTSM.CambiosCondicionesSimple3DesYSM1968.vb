@@ -107,6 +107,7 @@ Partial Public Class PRSTSM
         Dim tipoCambio As String = xmlCambios.FirstChild.Attributes("tipo").Value.ToUpper
         sCtivo = fNomina.get_CtivoFondo(sTipoFondoHoraExtra, oCmdEjecutar, lError)
         Me.Ctivo = CLng(sCtivo.Split("-")(0))
+        lIddiarioCtivo = CLng(sCtivo.Split("-")(1))
 
         Trace.we7Trace.GetInstance.escribir(0, "cambiosGenerales()", "Inicio")
 
@@ -130,13 +131,13 @@ Partial Public Class PRSTSM
                         Dim dtmFechaCambio, dtmActual As DateTime
                         Dim sAnterior, sactual As String
                         xDatosPagaduria = fNomina.getDatosPagaduria(IdKatios, sPagaduria, oCmdEjecutar)
-                        If xDatosPagaduria.SelectSingleNode("PGVF") Is Nothing Or xDatosPagaduria.SelectSingleNode("PGVF").Attributes("TDOC").Value Is Nothing Or xDatosPagaduria.SelectSingleNode("PGVF").Attributes("NDOC").Value Is Nothing Then
+                        If xDatosPagaduria.SelectSingleNode("PGVF") Is Nothing OrElse xDatosPagaduria.SelectSingleNode("PGVF").Attributes("TDOC").Value Is Nothing OrElse xDatosPagaduria.SelectSingleNode("PGVF").Attributes("NDOC").Value Is Nothing Then
                             Throw New Exception("No se encontro información asociada a la pagaduria")
                         End If
                         sTipoDoc = xDatosPagaduria.SelectSingleNode("PGVF").Attributes("TDOC").Value
                         sDoc = xDatosPagaduria.SelectSingleNode("PGVF").Attributes("NDOC").Value
-                        dtmFechaCambio = xmlCambios.SelectSingleNode("cambiosGenerales/Cambio").Attributes("fechaCambio").Value
-                        sTipoCambio = xmlCambios.SelectSingleNode("cambiosGenerales/Cambio").Attributes("tipo").Value
+                        dtmFechaCambio = xmlCambios.SelectSingleNode("cambiosGenerales/cambio").Attributes("fechaCambio").Value
+                        sTipoCambio = xmlCambios.SelectSingleNode("cambiosGenerales/cambio").Attributes("tipo").Value
 
                         sactual = xmlCambios.FirstChild.Attributes("valorActual").Value
 
@@ -145,17 +146,19 @@ Partial Public Class PRSTSM
 
                         fNomina.InsertarEndosos(IdKatios, IdPrestamo, sTipoDoc, sDoc, dtmFechaCambio, sTipoCambio, sactual, lError, sError)
                         If lError = 0 Then
-                            rtaXml.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
-                        Else
-                            rtaXml.LoadXml("<RESPUESTA><ERROR>" & lError & "</ERROR><DESCRIPCION>" & sError & "</DESCRIPCION></RESPUESTA>")
+                            Me.procesar(sTipoFondoHoraExtra, lIddiario, oCmdEjecutar, lError, True, True, "", "", Nothing, False)
                         End If
 
-                        Me.procesar(sTipoFondoHoraExtra, lIddiario, oCmdEjecutar, lError, True, True, "", "", Nothing, False)
+                        If lError = 0 Then
+                            rtaXml.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
+                        Else
+                            rtaXml.LoadXml("<RESPUESTA><ERROR>" & lError & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(sError) & "</DESCRIPCION></RESPUESTA>")
+                        End If
                     End If
             End Select
 
         Catch ex As Exception
-            rtaXml.LoadXml("<RESPUESTA><ERROR>" & lError & "</ERROR><DESCRIPCION>" & ex.Message.ToString & "</DESCRIPCION></RESPUESTA>")
+            rtaXml.LoadXml("<RESPUESTA><ERROR>" & lError & "</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message.ToString) & "</DESCRIPCION></RESPUESTA>")
         End Try
         Trace.we7Trace.GetInstance.escribir(0, "cambiosGenerales()", "Fin")
 
@@ -532,6 +535,9 @@ Public Class SM1968
 
             aiError = 1
             asError = ex.Message
+        Finally
+            mail.Dispose()
+            If client IsNot Nothing Then client.Dispose()
         End Try
     End Sub
 
