@@ -80,7 +80,7 @@ Partial Public Class PRSTSM
 
         Dim pscactual As Double = oPrestamoSimulacion.PRSTMSSALDOS.SCActual - PRSTMSSALDOS.SCActual
         If tipoAplica = "XCONCEPTO" Then
-            adicionarDetalle(pscactual, "SCActual", "SCActual", Me.PRSTMSSALDOS.SCAI)
+            adicionarDetalle(pscactual, "SCActual", "SCActual", Me.PRSTMSSALDOS.SCActual)
         ElseIf tipoAplica = "SDOFAVOR" Then
             esFavor = esFavor + pscactual
         End If
@@ -194,6 +194,8 @@ Partial Public Class PRSTSM
                                 ' The absolute path searches the whole simulation document and
                                 ' takes the first node with this name.
                                 oDetalle.addValor("I" & nodePrestamoOrigen.SelectSingleNode("/RESPUESTA/CONCEPTOSXFONDO[@NOMBRE='" & name & "']").Attributes("SIGLA").Value & att.Name, "DB", nodeAtt.Value, 0, nodeAtt.Value, IdPrestamo, NDoc, TDoc, "0", "")
+                            ElseIf att.Name = "SC" Then
+                                oDetalle.addValor("SC" & nodePrestamoOrigen.SelectSingleNode("/RESPUESTA/CONCEPTOSXFONDO[@NOMBRE='" & name & "']").Attributes("SIGLA").Value, "DB", nodeAtt.Value, 0, nodeAtt.Value, IdPrestamo, NDoc, TDoc, "0", "")
                             Else
                                 oDetalle.addValor(nodePrestamoOrigen.SelectSingleNode("/RESPUESTA/CONCEPTOSXFONDO[@NOMBRE='" & name & "']").Attributes("SIGLA").Value & att.Name, "DB", nodeAtt.Value, 0, nodeAtt.Value, IdPrestamo, NDoc, TDoc, "0", "")
                             End If
@@ -231,14 +233,15 @@ Partial Public Class PRSTSM
     End Function
      Public Function ajustePago(ByVal oPrestamoSimulacion As PRSTSM, ByVal loRNAKatios As FRNKatios, ByVal sCuota As String, ByVal bVienePresentacion As Boolean, Optional ByVal dFechaAj As String = "", Optional ByRef xConceptosXML As XmlDocument = Nothing) As XmlDocument
         Dim xml As New XmlDocument
+        Dim loGsql As GSQL = Nothing
+        Dim cmdEjecutar As SqlClient.SqlCommand = Nothing
         Try
-            Dim loGsql As New GSQL(loRNAKatios.Conexion)
+            loGsql = New GSQL(loRNAKatios.Conexion)
             Dim CCdebito As Double = 0
             Dim oXMLDetalle As XmlDocument = New XmlDocument
             Dim resp As New XmlDocument
             Dim recordsAffected As Long
             Dim descError As String
-            Dim cmdEjecutar As SqlClient.SqlCommand
             Dim error2 As Boolean = False
             cmdEjecutar = loGsql.crearTransaccion(recordsAffected, descError)
             If cmdEjecutar Is Nothing Then
@@ -297,8 +300,15 @@ Partial Public Class PRSTSM
                 Return xml
             End If
         Catch ex As Exception
+            If cmdEjecutar IsNot Nothing Then
+                Try
+                    cmdEjecutar.Transaction.Rollback()
+                Catch
+                End Try
+                loGsql.closeConnection()
+            End If
             Trace.we7Trace.GetInstance.escribir(1, "calcularDiferencia", ex.Message)
-            xml.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+            xml.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
             Return xml
         End Try
     End Function
