@@ -177,9 +177,9 @@ Public Class Perfil
         Dim xNode As XmlNode
 
         For Each xNode In xNodo
-            ' IdSec defaults to "0", not empty. An ELEMENTO without an IdSec attribute is still
-            ' written, with IdSec '0'. Only an IdSec attribute present but blank skips the row.
-            Dim lsIdSec As String = CStr(0)
+            ' IdSec starts empty, so an ELEMENTO without an IdSec attribute, or with a blank one,
+            ' skips the row.
+            Dim lsIdSec As String = String.Empty
             Dim lnSeleccion As Integer = 0
             Dim lnAutoriza1, lnAutoriza2 As Integer
             Dim lnValor As Decimal
@@ -212,9 +212,8 @@ Public Class Perfil
                 End If
                 If Not xNode.Attributes("Valor") Is Nothing Then
                     If Not xNode.Attributes("Valor").InnerText = "" Then
-                        ' CDec parses with the current culture, and the concatenation below also
-                        ' formats with it. Under a comma-decimal culture, 1234.5 is written as
-                        ' '1234,5'.
+                        ' CDec parses with the current culture. The insert below always writes
+                        ' the amount with a period as the decimal separator.
                         lnValor = CDec(xNode.Attributes("Valor").InnerText)
                     End If
                 End If
@@ -229,7 +228,7 @@ Public Class Perfil
                 lSQLCmd &= "'" & lnSeleccion & "',"
                 lSQLCmd &= "'" & lnAutoriza1 & "',"
                 lSQLCmd &= "'" & lnAutoriza2 & "',"
-                lSQLCmd &= "'" & lnValor & "')"
+                lSQLCmd &= "'" & lnValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & "')"
                 If lSQL.SQL_EjecutaSentencia(lSQLCmd, lNumFilAfectadas, lSQLerr) Then
                 End If
             End If
