@@ -59,6 +59,7 @@ Public Class Processes
 
     Public Function getInforProcesses() As List(Of PrisaDex.ProcessServer)
         Dim i As Int32 = 0
+        bInstances = False
         Dim oItem As New System.Diagnostics.Process
         For Each item In Process.GetProcesses(My.Computer.Name)
             ' Any statement that throws for a process is skipped, and the entry is still added
@@ -95,6 +96,7 @@ Public Class Processes
             oProcess.Initialized = item.StartTime.ToString().Trim()
             loProcesses.Add(oProcess)
             i = i + 1
+            item.Dispose()
         Next
         Return loProcesses
     End Function
@@ -102,7 +104,7 @@ Public Class Processes
     'This function will return the real instance name of process, when you know the PID of it
     Public Function GetProcessInstanceName(ByVal PID As Integer) As String
 
-        ' Instance names are read once per object. A process started later is not found here,
+        ' Instance names are read once per call to getInforProcesses. A process started later is not found here,
         ' and its counter falls back to the process name.
         If bInstances = False Then
             Dim Category As New PerformanceCounterCategory("Process")
@@ -155,8 +157,8 @@ Public Class Processes
         ' This runs only when MainModule cannot be read. An empty description comes back if
         ' WMI gives no path or the file cannot be read.
         Dim Query As String = "SELECT ExecutablePath, ProcessID FROM Win32_Process WHERE ProcessID = '" & Process.Id & "'"
-        Dim Searcher As New ManagementObjectSearcher(Query)
-        Dim Collection As ManagementObjectCollection = Searcher.Get
+        Using Searcher As New ManagementObjectSearcher(Query)
+        Using Collection As ManagementObjectCollection = Searcher.Get
 
         For Each MObject As ManagementObject In Collection
             If MObject("ExecutablePath") IsNot Nothing Then
@@ -174,6 +176,8 @@ Public Class Processes
                 End Try
             End If
         Next
+        End Using
+        End Using
         functionReturnValue = ""
         Return functionReturnValue
     End Function
