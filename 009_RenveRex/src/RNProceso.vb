@@ -921,7 +921,7 @@ Public Class RNProceso
                                     If (sEstado.Trim <> EstadoAnt.Trim) Then
                                         If bTrace Then Trace.we7Trace.GetInstance.escribir(0, "cambiarEstado", "Salio Error No. 2 = el Estado no Coincide")
                                         liRetorno = 2
-                                    ElseIf (sSubEstado <> sSubEstado) Then
+                                    ElseIf (sSubEstado.Trim <> SubEstadoAnt.Trim) Then
                                         'SI EXISTE MAS DE UN SUB ESTADO CON EL MISMO NUMERO
                                         If bTrace Then Trace.we7Trace.GetInstance.escribir(0, "cambiarEstado", "Salio Error No. 3 = el SubEstado no Coincide")
                                         liRetorno = 3
@@ -1025,12 +1025,12 @@ Public Class RNProceso
                                                     If Not sOutputMensajeAEnviar Is Nothing AndAlso sOutputMensajeAEnviar <> "" Then
                                                         If System.IO.File.Exists(sOutputMensajeAEnviar) Then
 
-                                                            If Not System.IO.Directory.Exists(sPathAdjuntos & "\" & gsIdKatios & "\" & sIDDiario2 & "\ADJUNTO") Then
-                                                                System.IO.Directory.CreateDirectory(sPathAdjuntos & "\" & gsIdKatios & "\" & sIDDiario2 & "\ADJUNTO")
+                                                            If Not System.IO.Directory.Exists(sPathAdjuntos & "\" & IdKatios & "\" & sIDDiario2 & "\ADJUNTO") Then
+                                                                System.IO.Directory.CreateDirectory(sPathAdjuntos & "\" & IdKatios & "\" & sIDDiario2 & "\ADJUNTO")
                                                             End If
 
-                                                            If Not System.IO.Directory.Exists(sPathAdjuntos & "\" & gsIdKatios & "\" & sIDDiario2 & "\CMENSAJE") Then
-                                                                System.IO.Directory.CreateDirectory(sPathAdjuntos & "\" & gsIdKatios & "\" & sIDDiario2 & "\CMENSAJE")
+                                                            If Not System.IO.Directory.Exists(sPathAdjuntos & "\" & IdKatios & "\" & sIDDiario2 & "\CMENSAJE") Then
+                                                                System.IO.Directory.CreateDirectory(sPathAdjuntos & "\" & IdKatios & "\" & sIDDiario2 & "\CMENSAJE")
                                                             End If
 
                                                             ' The file is moved, not copied, so the caller's
@@ -1040,7 +1040,7 @@ Public Class RNProceso
                                                         End If
                                                     End If
                                                 Catch ex As Exception
-
+                                                    Throw
                                                 End Try
 
                                                 Dim xmlResultEstado As New Xml.XmlDocument
@@ -1653,11 +1653,12 @@ Public Class RNProceso
         If liError = 0 Then
         Else
             If bTrace Then Trace.we7Trace.GetInstance.escribir(0, "ValidacionMatrizProceso", "Salio Error en Transaccion - RollBack")
-            ' This rollback and close also run when the command came from the caller, unlike the
-            ' bCrearTrans checks at the end. A failed matrix query therefore undoes the caller's
-            ' whole transaction.
-            oCmdEjecutar.Transaction.Rollback()
-            loSql.closeConnection()
+            ' The rollback and close run only when the transaction was opened here. A caller's
+            ' transaction is left to the caller.
+            If bCrearTrans Then
+                oCmdEjecutar.Transaction.Rollback()
+                loSql.closeConnection()
+            End If
             Return False
         End If
 
@@ -1699,6 +1700,11 @@ Public Class RNProceso
 
         Else
             If bTrace Then Trace.we7Trace.GetInstance.escribir(0, "ValidacionMatrizProceso", "Salio OK Registros = [" & loData.Tables(0).Rows.Count & "]")
+            If bCrearTrans Then
+                oCmdEjecutar.Transaction.Commit()
+                loSql.closeConnection()
+            End If
+            Return False
         End If
 
         If liError = 0 Then
@@ -2013,7 +2019,7 @@ Public Class RNProceso
 
         If oCmdEjecutar Is Nothing Then
             oCmdEjecutar = loSql.crearTransaccion(liError, lsError)
-            bTrace = True
+            bCrearTrans = True
         End If
 
         If oCmdEjecutar Is Nothing Then loSql.closeConnection()
