@@ -18,6 +18,7 @@ Public Class ValidaSolicitud
     End Sub
     Public Function validaCuasales(ByVal ioSolicitud As Solicitud) As Boolean
         Try
+            If ioSolicitud Is Nothing OrElse ioSolicitud.Causales Is Nothing Then Return True
             Dim bSinCausaleAct As Boolean = True
             Dim xArchivoConfig As XmlDocument
 
@@ -37,7 +38,7 @@ Public Class ValidaSolicitud
             Next
             Return bSinCausaleAct
         Catch ex As Exception
-            Return True
+            Return False
         End Try
     End Function
 End Class
