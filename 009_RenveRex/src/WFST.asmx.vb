@@ -56,6 +56,9 @@ Partial Public Class PRSTSM
         Dim ldOrden As Decimal = 0
         For Each jxCta As XmlNode In ioNodoTrxProducto.ChildNodes
             lsMEMO = String.Empty
+            lsNombreCuenta = String.Empty
+            lsCategoriaCta = String.Empty
+            lsCtaContable = String.Empty
             Dim lsID As String = jxCta.Attributes.GetNamedItem("IDREF").Value
             Dim lsTERCERO As String = jxCta.Attributes.GetNamedItem("TERCERO").Value
             Dim lsOP As String = jxCta.Attributes.GetNamedItem("OP").Value
@@ -274,9 +277,9 @@ Partial Public Class PRSTSM
 
             ' Zero amounts and lines without an account produce no entry. jiConta advances only on
             ' a write, so entries are numbered 1, 2, 3… with no gaps.
+            ' Also rounds amounts that were read from SALDOS without rounding.
+            ldValor = Math.Round(ldValor, oloParametros.Decimales)
             If Not lsID = "@CUOTASPROPIAS" AndAlso Not ldValor = 0 AndAlso Not lsIDCta Is Nothing AndAlso Not lsIDCta = String.Empty Then
-                ' Also rounds amounts that were read from SALDOS without rounding.
-                ldValor = Math.Round(ldValor, oloParametros.Decimales)
                 lsXMLRespuesta += addContabilidad(jiConta, lsOP, lsIDCta, CDec(ldValor), lsTipoDocumento, lsDocumento, Me.IdPrestamo, lsCtaContable, lsCategoriaCta, lsNombreCuenta, lsMEMO)
                 jiConta += 1
             End If
