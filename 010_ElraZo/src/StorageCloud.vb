@@ -133,9 +133,9 @@ Public Class StorageCloud
             ' Retrieve reference to a blob named path.
             Dim blockBlob As CloudBlockBlob = container.GetBlockBlobReference(isPath)
 
-            ' This is the same exact-name blob check as existe. A "folder" that exists only as a
-            ' prefix of other blob names returns False.
-            If blockBlob.Exists() Then
+            ' This is the same exact-name blob check as existe, and a "folder" that exists only as
+            ' a prefix of other blob names is also found.
+            If blockBlob.Exists() OrElse container.GetDirectoryReference(isPath).ListBlobs().Any() Then
                 osURL = gsVirtualURL + "/" + gsPathBase + "/" + isPath
                 Return True
             Else
@@ -356,10 +356,12 @@ Public Class StorageCloud
 
             Dim blockBlob As CloudBlockBlob = container.GetBlockBlobReference(isPathDestino)
 
-            ' The local file is opened read-only and uploaded. It is not deleted, and osURL is not
+            ' The local file is opened read-only and uploaded. It is then deleted, and osURL is not
             ' assigned.
-            Dim fileStream As FileStream = File.OpenRead(isPathOrigen)
-            blockBlob.UploadFromStream(fileStream)
+            Using fileStream As FileStream = File.OpenRead(isPathOrigen)
+                blockBlob.UploadFromStream(fileStream)
+            End Using
+            File.Delete(isPathOrigen)
 
         Catch err As Exception
             Throw err
@@ -414,8 +416,9 @@ Public Class StorageCloud
 
             ' The local file is opened read-only and uploaded. An existing blob at the destination
             ' is overwritten, and osURL is not assigned.
-            Dim fileStream As FileStream = File.OpenRead(isPathOrigen)
-            blockBlob.UploadFromStream(fileStream)
+            Using fileStream As FileStream = File.OpenRead(isPathOrigen)
+                blockBlob.UploadFromStream(fileStream)
+            End Using
 
         Catch err As Exception
             Throw err
@@ -488,9 +491,12 @@ Public Class StorageCloud
             ' Retrieve reference to a blob named path.
             Dim blockBlob As CloudBlockBlob = container.GetBlockBlobReference(isPath)
 
-            ' Only the blob with exactly this name is deleted, not blobs whose names start with
-            ' this path. The method returns True only when Delete did not throw.
-            blockBlob.Delete()
+            ' The blob with exactly this name, if any, and every blob whose name starts with this
+            ' path are deleted. The method returns True only when no Delete threw.
+            blockBlob.DeleteIfExists()
+            For Each oItem As IListBlobItem In container.GetDirectoryReference(isPath).ListBlobs(True)
+                DirectCast(oItem, ICloudBlob).Delete()
+            Next
             Return True
         Catch err As Exception
             Throw err
