@@ -158,7 +158,7 @@ Public Class StorageLocal : Inherits ABSStorage
             comprobarRuta(isPathDestino & "/" & sNombre & ".TIF")
             DirectoryCopy(gsPathBase & "/" & isPathOrigen, gsPathBase & "/" & isPathDestino, True, sNombre)
         Catch ex As Exception
-
+            Throw ex
         End Try
     End Sub
 
@@ -183,7 +183,7 @@ Public Class StorageLocal : Inherits ABSStorage
             Dim sExtension As String
             Dim TempPath As String
             For Each file In files
-                sExtension = file.Name.Split(".").GetValue(1)
+                sExtension = System.IO.Path.GetExtension(file.Name)
                 TempPath = System.IO.Path.Combine(destDirName, sNombre & ".TIF")
                 file.CopyTo(TempPath, False)
                 Exit For
@@ -198,7 +198,7 @@ Public Class StorageLocal : Inherits ABSStorage
                 Next subdir
             End If
         Catch ex As Exception
-
+            Throw ex
         End Try
     End Sub
 
@@ -238,9 +238,10 @@ Public Class StorageLocal : Inherits ABSStorage
 
         Try
             comprobarRuta(isPath)
-            Dim myReader As New Microsoft.VisualBasic.FileIO.TextFieldParser(gsPathBase & "/" & isPath, System.Text.Encoding.Default)
-            osURL = gsVirtualURL & "/" & isPath
-            Return myReader.ReadToEnd
+            Using myReader As New Microsoft.VisualBasic.FileIO.TextFieldParser(gsPathBase & "/" & isPath, System.Text.Encoding.Default)
+                osURL = gsVirtualURL & "/" & isPath
+                Return myReader.ReadToEnd
+            End Using
         Catch ex As Exception
             Throw ex
         End Try
@@ -276,8 +277,9 @@ Public Class StorageLocal : Inherits ABSStorage
             comprobarRuta(isPath)
             Dim sFile As String = String.Empty
             Dim oMStream As System.IO.MemoryStream
-            Dim myReader As New Microsoft.VisualBasic.FileIO.TextFieldParser(gsPathBase & "/" & isPath, System.Text.Encoding.Default)
-            sFile = myReader.ReadToEnd
+            Using myReader As New Microsoft.VisualBasic.FileIO.TextFieldParser(gsPathBase & "/" & isPath, System.Text.Encoding.Default)
+                sFile = myReader.ReadToEnd
+            End Using
 
             oMStream = New System.IO.MemoryStream(System.Text.UTF8Encoding.UTF8.GetBytes(sFile))
             osURL = gsVirtualURL & "/" & isPath
@@ -310,9 +312,12 @@ Public Class StorageLocal : Inherits ABSStorage
             comprobarRuta(isPath)
             Dim fsUpload As System.IO.FileStream
             fsUpload = System.IO.File.Create(gsPathBase & "/" & isPath)
-            oMStream.WriteTo(fsUpload)
-            fsUpload.Flush()
-            fsUpload.Close()
+            Try
+                oMStream.WriteTo(fsUpload)
+                fsUpload.Flush()
+            Finally
+                fsUpload.Close()
+            End Try
             osURL = gsVirtualURL & "/" & isPath
         Catch ex As Exception
             Throw ex
