@@ -123,6 +123,7 @@ Public Class CPRSTSM
         asIdSession = idSession
         If osession Is Nothing Then
             osession = oCache.getObject(asIdSession)
+            gsIdLorrinix = osession.Carpeta
             lofachadaWeb = New FachadaWeb(osession.Carpeta, osession.UsuarioActivo)
             lofachadaWeb.Culture()
         End If
@@ -132,6 +133,7 @@ Public Class CPRSTSM
         asIdSession = idSession
         If osession Is Nothing Then
             osession = oCache.getObject(asIdSession)
+            gsIdLorrinix = osession.Carpeta
             lofachadaWeb = New FachadaWeb(osession.Carpeta, osession.UsuarioActivo)
             lofachadaWeb.Culture()
         End If
@@ -163,7 +165,7 @@ Public Class CPRSTSM
         If xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/Empresa") IsNot Nothing Then
             Empresa = xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/Empresa").InnerText
         End If
-        If xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/Carpeta") IsNot Nothing Then
+        If xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/Carpeta") IsNot Nothing AndAlso xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/Empresa") Is Nothing Then
             Empresa = xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/Carpeta").InnerText
         End If
 
@@ -497,7 +499,7 @@ Public Class CPRSTSM
 
                 End Try
 
-                sXMLData += "<Nombre>" + sNombre + "</Nombre>"
+                sXMLData += "<Nombre>" + System.Security.SecurityElement.Escape(sNombre) + "</Nombre>"
 
                 If oNodo.SelectSingleNode("NDoc") Is Nothing = False Then
                     sXMLData += "<Documento>" + oNodo.SelectSingleNode("NDoc").InnerText + "</Documento>"
@@ -1536,15 +1538,17 @@ Public Class CPRSTSM
                 For Each oNodo As XmlNode In oNodos
                     sStringSalida.Append("<Row>")
 
-                    If oNodo.SelectSingleNode("TipoDoc").InnerText.Equals("1") Then
-                        sStringSalida.Append(InnerDatosBasicosXML(CType(lofachadaWeb.empresa_getPersonaNGeneral((oNodo.SelectSingleNode("TipoDoc").InnerText.Trim + "-" + oNodo.SelectSingleNode("Documento").InnerText.Trim), gsIdLorrinix, True), Persona)))
-                    Else
-                        sStringSalida.Append(InnerDatosBasicosXML(CType(lofachadaWeb.empresa_getPersonaJGeneral((oNodo.SelectSingleNode("TipoDoc").InnerText.Trim + "-" + oNodo.SelectSingleNode("Documento").InnerText.Trim), gsIdLorrinix, False), Persona)))
+                    If oNodo.SelectSingleNode("TipoDoc") IsNot Nothing AndAlso oNodo.SelectSingleNode("Documento") IsNot Nothing Then
+                        If oNodo.SelectSingleNode("TipoDoc").InnerText.Equals("1") Then
+                            sStringSalida.Append(InnerDatosBasicosXML(CType(lofachadaWeb.empresa_getPersonaNGeneral((oNodo.SelectSingleNode("TipoDoc").InnerText.Trim + "-" + oNodo.SelectSingleNode("Documento").InnerText.Trim), gsIdLorrinix, True), Persona)))
+                        Else
+                            sStringSalida.Append(InnerDatosBasicosXML(CType(lofachadaWeb.empresa_getPersonaJGeneral((oNodo.SelectSingleNode("TipoDoc").InnerText.Trim + "-" + oNodo.SelectSingleNode("Documento").InnerText.Trim), gsIdLorrinix, False), Persona)))
+                        End If
                     End If
 
-                    sStringSalida.Append("<Tipo>" & oNodo.SelectSingleNode("Tipo").InnerText & "</Tipo>")
-                    sStringSalida.Append("<CiuDocumento>" & oNodo.SelectSingleNode("CiuDocumento").InnerText & "</CiuDocumento>")
-                    sStringSalida.Append("<Edad>" & oNodo.SelectSingleNode("Edad").InnerText & "</Edad>")
+                    If oNodo.SelectSingleNode("Tipo") IsNot Nothing Then sStringSalida.Append("<Tipo>" & oNodo.SelectSingleNode("Tipo").InnerText & "</Tipo>")
+                    If oNodo.SelectSingleNode("CiuDocumento") IsNot Nothing Then sStringSalida.Append("<CiuDocumento>" & oNodo.SelectSingleNode("CiuDocumento").InnerText & "</CiuDocumento>")
+                    If oNodo.SelectSingleNode("Edad") IsNot Nothing Then sStringSalida.Append("<Edad>" & oNodo.SelectSingleNode("Edad").InnerText & "</Edad>")
                     sStringSalida.Append("</Row>")
                 Next
 
@@ -1657,7 +1661,11 @@ Public Class CPRSTSM
 
                             Dim iValor As Integer = 0
                             For iValor = 0 To onsRow.ChildNodes.Count - 1
-                                onsCampo &= " C" + (iValor + 1).ToString + "=""" + onsRow.ChildNodes(iValor).ChildNodes(0).InnerText + """ "
+                                If Not onsRow.ChildNodes(iValor).ChildNodes(0) Is Nothing Then
+                                    onsCampo &= " C" + (iValor + 1).ToString + "=""" + onsRow.ChildNodes(iValor).ChildNodes(0).InnerText + """ "
+                                Else
+                                    onsCampo &= " C" + (iValor + 1).ToString + "=""""" + " "
+                                End If
                             Next
                             onsCampo += " />"
                             sStringSalida.Append(onsCampo)
@@ -1770,18 +1778,18 @@ Public Class CPRSTSM
             sStringSalida = ""
             sStringSalida = sStringSalida + "<TDoc>" + oPersona.TipoDoc + "</TDoc>"
             sStringSalida = sStringSalida + "<NDoc>" + oPersona.NoDoc + "</NDoc>"
-            sStringSalida = sStringSalida + "<Nombre>" + oPersona.Nombre + "</Nombre>"
+            sStringSalida = sStringSalida + "<Nombre>" + System.Security.SecurityElement.Escape(oPersona.Nombre) + "</Nombre>"
             sStringSalida = sStringSalida + "<Documento>" + oPersona.NoDoc + "</Documento>"
             sStringSalida = sStringSalida + "<DocTipo>" + oPersona.TipoDoc + "</DocTipo>"
             sStringSalida = sStringSalida + "<DocCiudad>" + oPersona.DDocDane + "</DocCiudad>"
             Try
                 If oPersona.Direcciones.Count > 0 Then
-                    sStringSalida = sStringSalida + "<DIRLINEA1>" + oPersona.Direcciones(0).Linea1 + "</DIRLINEA1>"
-                    sStringSalida = sStringSalida + "<DIRLINEA2>" + oPersona.Direcciones(0).Linea2 + "</DIRLINEA2>"
+                    sStringSalida = sStringSalida + "<DIRLINEA1>" + System.Security.SecurityElement.Escape(oPersona.Direcciones(0).Linea1) + "</DIRLINEA1>"
+                    sStringSalida = sStringSalida + "<DIRLINEA2>" + System.Security.SecurityElement.Escape(oPersona.Direcciones(0).Linea2) + "</DIRLINEA2>"
                     sStringSalida = sStringSalida + "<DIRCIUDAD>" + oPersona.Direcciones(0).CodCiudad + "</DIRCIUDAD>"
                 ElseIf oPersona.Direcciones.Count > 1 Then
-                    sStringSalida = sStringSalida + "<DIRLINEA1>" + oPersona.Direcciones(1).Linea1 + "</DIRLINEA1>"
-                    sStringSalida = sStringSalida + "<DIRLINEA2>" + oPersona.Direcciones(1).Linea2 + "</DIRLINEA2>"
+                    sStringSalida = sStringSalida + "<DIRLINEA1>" + System.Security.SecurityElement.Escape(oPersona.Direcciones(1).Linea1) + "</DIRLINEA1>"
+                    sStringSalida = sStringSalida + "<DIRLINEA2>" + System.Security.SecurityElement.Escape(oPersona.Direcciones(1).Linea2) + "</DIRLINEA2>"
                     sStringSalida = sStringSalida + "<DIRCIUDAD>" + oPersona.Direcciones(1).CodCiudad + "</DIRCIUDAD>"
                 End If
             Catch ex As Exception
