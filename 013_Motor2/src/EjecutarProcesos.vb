@@ -113,12 +113,12 @@ Public Class EjecutarProcesos
                     Dim FR As RenveRex.FRNLorrinix
                     FR = New RenveRex.FRNLorrinix(loParametros.Carpeta)
                     ' Only the presence of an ERROR node matters here. On error, the caller
-                    ' receives the engine response.
+                    ' receives the lookup response.
                     xCausales = FR.empresa_SolicitudesSinAsignar("", "", "-1", "", UTNumeroProceso, "", "")
 
                     If Not xCausales.SelectSingleNode("/RESPUESTA/ERROR") Is Nothing Then
                         Trace.we7Trace.GetInstance.escribir(0, "ejecutarLogicaProcesosORG", "Salio Error " & xReturn.InnerXml)
-                        ejecutarLogicaProcesosORG = xReturn
+                        ejecutarLogicaProcesosORG = xCausales
                         Exit Function
                     End If
 
@@ -154,7 +154,11 @@ Public Class EjecutarProcesos
                                     , 0, sTrx, UTNumeroProceso, goSolicitud, xAdicionalesLorrinix, True)
                                     Trace.we7Trace.GetInstance.escribir(0, "ejecutarLogicaProcesosORG", "Salio OK AESL")
                                     ' envio de Correos y sms
-                                    envioMsgTexto(UTNumeroProceso, sS_SubEstado, "3000000000")
+                                    Try
+                                        envioMsgTexto(UTNumeroProceso, sS_SubEstado, "3000000000")
+                                    Catch ex As Exception
+                                        Trace.we7Trace.GetInstance.escribir(0, "ejecutarLogicaProcesosORG", "Error envio SMS " & ex.Message)
+                                    End Try
                                     ejecutarLogicaProcesosORG = xReturnORG
                                     Exit Function
                                 Catch ex As Exception
@@ -431,18 +435,20 @@ Public Class EjecutarProcesos
                     attFondead.Value = FONDEAD
                 Else
                     'Agrega grupo FONDEAD
-                    strAdicionales = "<GRUPO DESCRIPCION='Venta Cartera' ID='Venta Cartera' TABNombre=''>"
+                    strAdicionales = strAdicionales & "<GRUPO DESCRIPCION='Venta Cartera' ID='Venta Cartera' TABNombre=''>"
                     strAdicionales = strAdicionales & "<ADCN codigo='FONDEAD' TIPO='TXT' DescripcionV='" & FONDEAD & "' Valor='" & FONDEAD & "'/>"
                     strAdicionales = strAdicionales & "</GRUPO>"
 
                 End If
             End If
-            ' Only one group can be appended per call. LoadXml needs a single root element, and
-            ' only ChildNodes(0) is imported, so strAdicionales must hold exactly one GRUPO.
+            ' strAdicionales may hold several GRUPO elements. They are wrapped in a single root
+            ' element for LoadXml, and each one is imported.
             If strAdicionales.Length > 0 Then
-                xAdicionalesProc.LoadXml(strAdicionales)
-                Dim xNodeAdicional As XmlNode = xAdicionales.ImportNode(xAdicionalesProc.ChildNodes(0), True)
-                xAdicionales.SelectSingleNode("ADICIONALES").AppendChild(xNodeAdicional)
+                xAdicionalesProc.LoadXml("<ADICIONALES>" & strAdicionales & "</ADICIONALES>")
+                For Each xNodeGrupo As XmlNode In xAdicionalesProc.DocumentElement.ChildNodes
+                    Dim xNodeAdicional As XmlNode = xAdicionales.ImportNode(xNodeGrupo, True)
+                    xAdicionales.SelectSingleNode("ADICIONALES").AppendChild(xNodeAdicional)
+                Next
             End If
 
             'GUARDAR LLENAR LA SOLICITUD EN MEMORIA'-------------------------
