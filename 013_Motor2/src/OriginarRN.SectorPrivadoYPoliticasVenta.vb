@@ -156,9 +156,9 @@ Partial Public Class OriginarRN
                 we7Trace.GetInstance.escribir(0, "validaPoliticasSectorPrivado", "Años.Meses.Dias Tiempo para salir=" + laTiempoSalir(0).ToString.ToUpper.Trim() + "." + laTiempoSalir(1).ToString.ToUpper.Trim() + "." + laTiempoSalir(2).ToString.ToUpper.Trim())
 
                 ' Months used as the term cap in the first seniority window below: years times 12
-                ' plus months from laLapsoLaborando, with days dropped. Example: 2 years, 3
+                ' plus months from laTiempoSalir, with days dropped. Example: 2 years, 3
                 ' months, 20 days gives 27, so a 36-month term adds that band's cause.
-                liTiempoParaSalir = (Convert.ToInt32(laLapsoLaborando(0).ToString.Trim) * 12) + Convert.ToInt32(laLapsoLaborando(1).ToString.Trim)
+                liTiempoParaSalir = (Convert.ToInt32(laTiempoSalir(0).ToString.Trim) * 12) + Convert.ToInt32(laTiempoSalir(1).ToString.Trim)
                 we7Trace.GetInstance.escribir(0, "validaPoliticasSectorPrivado", "Tiempo para salir en meses iTiempoParaSalir =" + liTiempoParaSalir.ToString)
 
                 ' Table for option 1. Every band caps the amount at 15,000,000. Term caps follow
@@ -334,10 +334,10 @@ Partial Public Class OriginarRN
             Return lcCausalFinal
         Catch ex As Exception
             ' Any exception, such as a non-numeric value at index 2 or an unreadable date, ends
-            ' here and returns an empty string, which reads the same as no causes.
+            ' here, is traced and is thrown again to the caller.
             lcCausalFinal = ""
             we7Trace.GetInstance.escribir(0, "validaPoliticasSectorPrivado", "SALIO ERROR " + ex.Message)
-            Return lcCausalFinal
+            Throw
 
         End Try
 
