@@ -30,7 +30,7 @@ Partial Public Class OriginarRN
                 End If
             End If
             aAntiguedad.Clear()
-            ptCalculaDiferenciaFechas(CDate(piConceptos(1)).Date, Now.Date, aAntiguedad)
+            ptCalculaDiferenciaFechas(CDate(piConceptos(12)).Date, Now.Date, aAntiguedad)
             'edad actual CC
             wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasMotor1", "Años.Meses.Dias Edad=" & aAntiguedad(0).ToString.ToUpper.Trim & "." & aAntiguedad(1).ToString.ToUpper.Trim & "." & aAntiguedad(2).ToString.ToUpper.Trim)
             Dim sAntMenor7 As String = "79,9,0,>"
@@ -53,8 +53,8 @@ Partial Public Class OriginarRN
             Return sCausales
         Catch ex As Exception
             sCausales = ""
-            wvw.we7Trace.GetInstance.escribir("0", "validaPoliticasMotor1", "SALIO ERROR " & sCausales)
-            Return sCausales
+            wvw.we7Trace.GetInstance.escribir("0", "validaPoliticasMotor1", "SALIO ERROR " & ex.Message)
+            Throw
         End Try
     End Function
 
@@ -120,8 +120,8 @@ Partial Public Class OriginarRN
             Return sCausales
         Catch ex As Exception
             sCausales = ""
-            wvw.we7Trace.GetInstance.escribir("0", "validaPoliticasEdadPension", "SALIO ERROR " & sCausales)
-            Return sCausales
+            wvw.we7Trace.GetInstance.escribir("0", "validaPoliticasEdadPension", "SALIO ERROR " & ex.Message)
+            Throw
         End Try
     End Function
 #End Region
@@ -344,7 +344,7 @@ Partial Public Class OriginarRN
         Catch ex As Exception
             sCausales = ""
             wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "SALIO ERROR " & ex.Message)
-            Return sCausales
+            Throw
         End Try
     End Function
 
@@ -396,7 +396,7 @@ Partial Public Class OriginarRN
         Catch ex As Exception
             sCausales = ""
             wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPensionados", "SALIO ERROR " & ex.Message)
-            Return sCausales
+            Throw
         End Try
     End Function
 
