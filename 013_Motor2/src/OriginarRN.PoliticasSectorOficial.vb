@@ -144,12 +144,12 @@ Partial Public Class OriginarRN
             Return lsCausales
 
         Catch ex As Exception
-            ' Any exception drops every cause gathered so far and returns an empty string, the
-            ' same result as an application that breaks no rule. This covers a list with fewer
-            ' than 19 items, a non-numeric option code or a non-date in item 9.
+            ' Any exception drops every cause gathered so far and is traced and passed on to the
+            ' caller. This covers a list with fewer than 19 items, a non-numeric option code or
+            ' a non-date in item 9.
             lsCausales = ""
             we7Trace.GetInstance.escribir(0, "validaPoliticasSectorOficial", "SALIO ERROR " & ex.Message)
-            Return lsCausales
+            Throw
         End Try
 
     End Function
@@ -411,7 +411,7 @@ Partial Public Class OriginarRN
         Catch ex As Exception
             lsCausales = ""
             we7Trace.GetInstance.escribir(0, "validaPoliticasSecretariasEducacion", "SALIO ERROR " & ex.Message)
-            Return lsCausales
+            Throw
         End Try
 
     End Function
@@ -587,7 +587,7 @@ Partial Public Class OriginarRN
         Catch ex As Exception
             lsCausales = ""
             we7Trace.GetInstance.escribir(0, "validaPoliticasMilitares", "SALIO ERROR " & ex.Message)
-            Return lsCausales
+            Throw
         End Try
 
     End Function
