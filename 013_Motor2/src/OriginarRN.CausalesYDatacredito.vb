@@ -156,7 +156,9 @@ Partial Public Class OriginarRN
         xrtxRta.LoadXml(Salida)
 
         ' Causals in SUBSANADO state are taken out of the returned list.
-        For Each lnCAUSAL As XmlNode In xrtxRta.SelectNodes("CAUSALES/CAUSAL[@ESTADO='SUBSANADO']")
+        Dim lnCAUSALES As XmlNodeList = xrtxRta.SelectNodes("CAUSALES/CAUSAL[@ESTADO='SUBSANADO']")
+        For viIdx As Integer = lnCAUSALES.Count - 1 To 0 Step -1
+            Dim lnCAUSAL As XmlNode = lnCAUSALES(viIdx)
             If Not lnCAUSAL Is Nothing Then
                 xrtxRta.ChildNodes(0).RemoveChild(lnCAUSAL)
             End If
@@ -193,13 +195,13 @@ Partial Public Class OriginarRN
     End Function
 
     ''' <summary>
-    ''' DateDiff by month counts month boundaries and ignores the day. For example, someone born on
-    ''' the 20th and evaluated on the 5th of the same month 30 years later gets 360 months, so 30
-    ''' years.
+    ''' Age in whole years. For example, someone born on the 20th and evaluated on the 5th of the
+    ''' same month 30 years later is still 29 years old.
     ''' </summary>
     Private Function getEdad(ByVal isFechaNac As Date) As Integer
         Try
-            Dim vlEdad As Integer = Fix(DateDiff(DateInterval.Month, isFechaNac, Now) / 12)
+            Dim vlEdad As Integer = Now.Year - isFechaNac.Year
+            If Now.Date < isFechaNac.Date.AddYears(vlEdad) Then vlEdad -= 1
 
             Return vlEdad
         Catch ex As Exception
@@ -359,9 +361,9 @@ Partial Public Class OriginarRN
 
             ' If no causal set a priority, piPrioridad stays at Integer.MaxValue and no ESTADO
             ' matches it. The ERROR result then makes complementarRespuesta run its fallback. The
-            ' causal 2 override is also only written when an earlier causal already set a
+            ' causal 2 override is written whether or not an earlier causal set a
             ' priority.
-            If Not xCausalesGrupo.SelectSingleNode("/ACCIONESGRUPO/PRIORIZACION/ESTADO[@PRIORIDAD='" & piPrioridad & "']") Is Nothing Then
+            If CambiaEstadoCalculadas OrElse Not xCausalesGrupo.SelectSingleNode("/ACCIONESGRUPO/PRIORIZACION/ESTADO[@PRIORIDAD='" & piPrioridad & "']") Is Nothing Then
                 Dim myNodoDetalle = xCausalesCalculadas.CreateNode("element", "SIGUIENTE", "")
                 Dim myAtributoEstado As XmlAttribute
                 Dim myAtributoSubestado As XmlAttribute
