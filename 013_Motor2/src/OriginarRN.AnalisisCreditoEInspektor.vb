@@ -115,7 +115,7 @@ Partial Public Class OriginarRN
                         lsObservacion = lsObservacion & "[Obligacion: " & lsNumero & "]" & "[Vector Comportamiento: " & lsComportamiento & "]"
                         'Agrega Observacion
                         iContAnalisisCredito = iContAnalisisCredito + 1
-                        lsExcepciones = lsExcepciones & "<CAUSAL ID='" & iContAnalisisCredito & "' DETALLE='" & lsObservacion & "'/> "
+                        lsExcepciones = lsExcepciones & "<CAUSAL ID='" & iContAnalisisCredito & "' DETALLE='" & System.Security.SecurityElement.Escape(lsObservacion) & "'/> "
                         Trace.we7Trace.GetInstance.escribir(1, "Crea Causal", "Causal: 200, con Observaciones: " & lsObservacion)
 
                         ' This is added on top of the numbered causal, so one account can yield
@@ -265,8 +265,8 @@ Partial Public Class OriginarRN
                             lsDescripcion = "RM 30 esta M 120"
                         Case "30" '30	Es 0 en RM 60 y el estado actual de la cuenta es 30		Cuenta con mora superior a 120 días y Durante los cuatro períodos inmediatamente anteriores al mes de reporte tuvo perfomance de mora de: vector: 2-3-4-5: ninguna de ellas tuvo más de 60 días de mora al cierre del mes anterior	
                             lsDescripcion = "RM 60 esta M 30"
-                        Case "31" '31	Es 0 en RM 60 y el estado actual de la cuenta es 30		Cuenta con mora superior a 120 días y Durante los cuatro períodos inmediatamente anteriores al mes de reporte tuvo perfomance de mora de: vector: 2-3-4-5: ninguna de ellas tuvo más de 60 días de mora al cierre del mes anterior	
-                            lsDescripcion = "RM 60 esta M 30"
+                        Case "31" '31	Es 0 en RM 60 y el estado actual de la cuenta es 60		Cuenta con mora superior a 120 días y Durante los cuatro períodos inmediatamente anteriores al mes de reporte tuvo perfomance de mora de: vector: 2-3-4-5: ninguna de ellas tuvo más de 60 días de mora al cierre del mes anterior	
+                            lsDescripcion = "RM 60 esta M 60"
                         Case "32" '32	Es 0 en RM 60 y el estado actual de la cuenta es 90		Cuenta con mora superior a 120 días y Durante los cuatro períodos inmediatamente anteriores al mes de reporte tuvo perfomance de mora de: vector: 2-3-4-5: ninguna de ellas tuvo más de 60 días de mora al cierre del mes anterior	
                             lsDescripcion = "RM 60 esta M 90"
                         Case "33" '33	Es 0 en RM 60 y el estado actual de la cuenta es 120		Cuenta con mora superior a 120 días y Durante los cuatro períodos inmediatamente anteriores al mes de reporte tuvo perfomance de mora de: vector: 2-3-4-5: ninguna de ellas tuvo más de 60 días de mora al cierre del mes anterior	
@@ -375,7 +375,7 @@ Partial Public Class OriginarRN
             ' 120 lists every matched register whose list number is in the restricted set. 123
             ' means every match was on lists outside that set. No match adds neither.
             If Len(lsCadena) > 0 Then
-                lsRetorno = lsRetorno & "<CAUSAL ID='120' DETALLE='" & lsCadena & "'/>"
+                lsRetorno = lsRetorno & "<CAUSAL ID='120' DETALLE='" & System.Security.SecurityElement.Escape(lsCadena) & "'/>"
             Else
                 If lbListaRestrictiva Then
                     lsRetorno = lsRetorno & "<CAUSAL ID='123'/>"
