@@ -121,7 +121,7 @@ Public Class ConvertJson
         Dim xatt As XmlAttribute
         Dim sTipo As String
         Try
-            If sJsonGrupos Is Nothing OrElse sJsonGrupos = "{}" Then Exit Sub
+            If sJsonGrupos Is Nothing OrElse sJsonGrupos = "{}" OrElse sJsonGrupos = String.Empty Then Exit Sub
             Dim xArr As JArray = JArray.Parse(sJsonGrupos)
             For Each x As JObject In xArr
                 xNodo = xAdicionales.CreateElement("GRUPO")
@@ -133,6 +133,7 @@ Public Class ConvertJson
                             For Each o As JObject In oxArr
                                 xitm = xAdicionales.CreateElement("ADCN")
                                 Dim oTipos As JArray = Nothing
+                                sTipo = If(o("TIPO") IsNot Nothing, CStr(o("TIPO")), "")
                                 For Each o1 As JProperty In o.Properties
                                     Select Case o1.Name
                                         Case "TP"
@@ -158,7 +159,7 @@ Public Class ConvertJson
                 xAdicionales.DocumentElement.AppendChild(xNodo)
             Next
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
