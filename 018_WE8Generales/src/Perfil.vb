@@ -213,9 +213,9 @@ Public Class Perfil
         lnNodes = axPerfil.SelectNodes("/PERFIL/ELEMENTO")
 
         For Each ln_XMLNODO In lnNodes
-            ' CType(0, String) is "0", not empty, so an ELEMENTO with no IdSec attribute still
-            ' passes the check below and is inserted under IdSec '0'.
-            lsIdSec = CType(0, String)
+            ' IdSec starts empty, so an ELEMENTO with no IdSec attribute fails the check below
+            ' and is skipped.
+            lsIdSec = String.Empty
             lnSeleccion = 0
             lnAutoriza1 = 0
             lnAutoriza2 = 0
@@ -264,11 +264,11 @@ Public Class Perfil
                 lsSQL = lsSQL + "'" & SQLTexto(asNomPerfil) & "',"
                 lsSQL = lsSQL + "'" & SQLTexto(lsIdSec) & "',"
                 ' Numbers go in as quoted literals. Valor is parsed from the XML and written back
-                ' using the current culture's decimal separator.
+                ' using the invariant culture's decimal separator.
                 lsSQL = lsSQL + "'" & lnSeleccion & "',"
                 lsSQL = lsSQL + "'" & lnAutoriza1 & "',"
                 lsSQL = lsSQL + "'" & lnAutoriza2 & "',"
-                lsSQL = lsSQL + "'" & lnValor & "')"
+                lsSQL = lsSQL + "'" & lnValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & "')"
                 llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
             End If
         Next
@@ -730,19 +730,17 @@ Public Class Perfil
         Else
             lsSQL = lsSQL + "PaginaHome = NULL "
         End If
-        ' The WHERE requires the stored TipoPerfil to equal the value being written, so this
-        ' update never changes a profile's type; it only touches a profile already of that type.
-        ' When TipoPerfil is Nothing, SQLTexto returns Nothing and the literal becomes '', so a
-        ' row whose TipoPerfil is NULL is not matched.
-        lsSQL = lsSQL + " where  NomPerfil = '" & SQLTexto(asNomPerfil) & "' and idLorrinix='" & SQLTexto(gsIdLorrinix) & "' and TipoPerfil = '" & SQLTexto(asTipoPerfil) & "' "
+        ' The row is matched on NomPerfil and IdLorrinix only, so the profile's type can be
+        ' changed, including from or to NULL.
+        lsSQL = lsSQL + " where  NomPerfil = '" & SQLTexto(asNomPerfil) & "' and idLorrinix='" & SQLTexto(gsIdLorrinix) & "' "
 
         Dim lnRowsAffected As Long
         Dim lsMsgError As String
 
         llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
 
-        ' Only llRet is checked, not lnRowsAffected, so permissions are rebuilt even when the
-        ' UPDATE matched no Perfiles row.
+        ' SQL_EjecutaSentencia answers False when the UPDATE matched no Perfiles row, so llRet is
+        ' enough; lnRowsAffected holds its error code (0 on success), not a row count.
         If llRet Then
 
             ' ActSecxPerfil's statement outcomes are not reported back, so ERROR 0 is returned
@@ -754,9 +752,8 @@ Public Class Perfil
         Else
 
             ' The row count and lsMsgError are joined with no separator, e.g. 0 and "Timeout" give
-            ' "0Timeout". The message is not escaped, so a message containing < or & makes LoadXml
-            ' throw.
-            xmlRESP.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lnRowsAffected & lsMsgError & "</DESCRIPCION></RESPUESTA>")
+            ' "0Timeout". The message is escaped so it can sit inside the XML text.
+            xmlRESP.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lnRowsAffected & System.Security.SecurityElement.Escape(lsMsgError) & "</DESCRIPCION></RESPUESTA>")
 
             UpdPerfil = xmlRESP
 
