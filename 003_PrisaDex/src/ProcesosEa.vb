@@ -296,7 +296,7 @@ Public Class ProcesosEA
     ''' <summary>
     ''' Data1 is rebuilt only when validations exist; otherwise the caller's Data1 is stored as
     ''' given. IdProceso is replaced by whatever InsertProceso returns, which is Nothing when no
-    ''' command could be created.
+    ''' command could be created or the insert failed.
     ''' </summary>
     Public Function addProcesosEa(oProceso As ProcesosEA) As ProcesosEA
         'Generamos el Data1
@@ -424,6 +424,10 @@ Public Class ProcesosEA
         oPrmtrIns.Value = oProceso.Avance
         Dim IdNewProceso As String = oGSQL.sql_valorSPQuery(oCmdProceso, nError, sError)
         oGSQL.closeConnection()
+        If nError <> 0 Then
+            oProceso.ErrDesc = sError
+            Return Nothing
+        End If
         Return IdNewProceso
     End Function
 
