@@ -74,7 +74,7 @@ Public Class RNDiario
 
             ' The state ESPERA goes into Ref2 and sValores goes into Dato3. An empty sFPago
             ' makes the entry take today's date.
-            sErrores = crearTransaccionDiario("0903", 0, TDoc + "-" + NDoc, sTextoSMS, sIdPrestamo, sClaveValidacion, String.Empty, oCdmEjecutar, "P", "0", Dato1, "", TDoc, NDoc, "ESPERA", Observacion, sValores, "<CATEGORIAS></CATEGORIAS>", "", "", "", Nothing)
+            sErrores = crearTransaccionDiario("0903", 0, TDoc + "-" + NDoc, sTextoSMS, sIdPrestamo, sClaveValidacion, String.Empty, oCdmEjecutar, "P", "0", Dato1, "", TDoc, NDoc, "ESPERA", Observacion, sValores, "<CATEGORIAS></CATEGORIAS>", "", "", KAsociada, Nothing)
             ' Both checks must pass: an ERROR other than 0, or a missing IdDiario, counts as
             ' failure. A response with no ERROR node throws and ends in the Catch.
             If sErrores.SelectSingleNode("//ERROR").InnerText <> "0" Then
@@ -141,7 +141,7 @@ Public Class RNDiario
             End If
 
         Catch ex As Exception
-            doc.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+            doc.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
             Return doc
         End Try
         Return doc
@@ -284,7 +284,7 @@ Public Class RNDiario
                 oCdmEjecutar.Transaction.Rollback()
             End If
             we7Trace.GetInstance.escribir(0, "AddDiarioNotificacion", "catch: " & ex.Message)
-            doc.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+            doc.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
         Finally
             If bTransaccionLocal = False Then
                 oSQL.closeConnection()
@@ -400,10 +400,10 @@ Public Class RNDiario
 
         Catch ex As Exception
             we7Trace.GetInstance.escribir(0, "crearTransaccionDiario", "Salió Error: " & gsIdKatios & " - " & ex.Message)
-            xRtaDiario.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & ex.Message & "</DESCRIPCION></RESPUESTA>")
+            xRtaDiario.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(ex.Message) & "</DESCRIPCION></RESPUESTA>")
             If bContinuaTrxLocal Then
                 If Not (oCmdEjecutar.Transaction Is Nothing) Then
-                    oCmdEjecutar.Transaction.Commit()
+                    oCmdEjecutar.Transaction.Rollback()
                 End If
                 If oCmdEjecutar.Connection.State = ConnectionState.Open Then
                     oCmdEjecutar.Connection.Close()
