@@ -77,7 +77,7 @@ Public Class RNProcesos
         Else
             ' The return code and message are joined with no separator, so 5 and "Timeout"
             ' become "5Timeout".
-            iRes.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & iRetorno & sMensaje & "</DESCRIPCION></RESPUESTA>")
+            iRes.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(iRetorno & sMensaje) & "</DESCRIPCION></RESPUESTA>")
             Return iRes
         End If
 
