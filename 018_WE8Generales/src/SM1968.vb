@@ -176,8 +176,8 @@ Public Class SM1968
         End If
       End If
     End With
+    Dim SmtpMail As System.Net.Mail.SmtpClient = Nothing
     Try
-      Dim SmtpMail As System.Net.Mail.SmtpClient
       Dim sClave As String = ""
       Select Case sIdKatios
         Case "ORG", "CERT", "VENTAS", "FABRICAM2", "ORIGINAR", "USC", "CEXP"
@@ -209,6 +209,11 @@ Public Class SM1968
     Catch err As Exception
       Me.NError = 1
       Me.SError = err.Message
+    Finally
+      If SmtpMail IsNot Nothing Then
+        SmtpMail.Dispose()
+      End If
+      Correo.Dispose()
     End Try
   End Sub
 End Class
