@@ -43,8 +43,8 @@ Public Class TblParametros
             sConexion = goConectBD.getEmpresaBDat()
             oGSQL = New GSQL(sConexion)
             Dim SQLF As String = "SELECT * FROM TBLParametros with(nolock)"
-            ' In Visual Basic, Nothing equals "", so a missing group also drops the WHERE clause.
-            ' Rows of every company then come back.
+            ' In Visual Basic, Nothing equals "", so a missing group drops only the group filter.
+            ' The company filter is still applied.
             If grupo <> "" Then
                 SQLF += "WHERE grupo = '" & EscaparSQL(grupo) & "' "
                 ' True reads the shared TECFINANZAS rows instead of the company's own.
@@ -52,6 +52,12 @@ Public Class TblParametros
                     SQLF += "And IDLorrinix = 'TECFINANZAS' "
                 Else
                     SQLF += "And IDLorrinix = '" & EscaparSQL(gsIDLorrinix) & "' "
+                End If
+            Else
+                If bAplicacion = True Then
+                    SQLF += " WHERE IDLorrinix = 'TECFINANZAS' "
+                Else
+                    SQLF += " WHERE IDLorrinix = '" & EscaparSQL(gsIDLorrinix) & "' "
                 End If
             End If
             If bOrden = True Then
@@ -77,6 +83,7 @@ Public Class TblParametros
         Dim sError As String = ""
         Dim oGSQL As GSQL = New GSQL(gsConexion)
         Dim xcmdgetFirstrow As SqlCommand = New SqlCommand
+        Dim ord As SqlDataReader = Nothing
         Try
             xcmdgetFirstrow = oGSQL.crearTransaccion(nerror, sError)
             Dim xprmAux As SqlParameter = New SqlParameter
@@ -98,7 +105,7 @@ Public Class TblParametros
             xprmAux.Value = sAplicacion
 
             oGSQL.sql_EjecutaSPQuery(xcmdgetFirstrow, nerror, sError)
-            Dim ord As SqlDataReader = xcmdgetFirstrow.ExecuteReader()
+            ord = xcmdgetFirstrow.ExecuteReader()
             If nerror <> 0 Then
                 Throw New Exception("Error en comando: " & sError)
             Else
@@ -119,6 +126,9 @@ Public Class TblParametros
             ord.Close()
         Catch objErr As Exception
             we7Trace.GetInstance().escribir(0, "getPrestamos", "Error no controlado: " & objErr.Message)
+            If ord IsNot Nothing AndAlso Not ord.IsClosed Then
+                ord.Close()
+            End If
             If Not IsNothing(xcmdgetFirstrow) Then
                 xcmdgetFirstrow.Transaction.Rollback()
                 xcmdgetFirstrow.Connection.Close()
