@@ -13,7 +13,7 @@ Public Class VerificacionT
   Private gsIdUsuario As String
   Private gsNumPregunta As String
   Public Sub New()
-
+    goPreguntas = New List(Of Pregunta)
   End Sub
 
   <System.Runtime.Serialization.DataMember()> _
@@ -82,7 +82,7 @@ Public Class VerificacionT
       goPreguntas.Find(AddressOf buscaPregunta).Observaciones = sObservaciones
       goPreguntas.Find(AddressOf buscaPregunta).Descripcion = sDescripcion
       goPreguntas.Find(AddressOf buscaPregunta).Valor = sValor
-
+      goPreguntas.Find(AddressOf buscaPregunta).TipoImp = sTipoImp
       goPreguntas.Find(AddressOf buscaPregunta).Respuestas = ioRespuestas
       goPreguntas.Find(AddressOf buscaPregunta).Estructura = ioEstructura
       goPreguntas.Find(AddressOf buscaPregunta).Seccion = sSeccion
