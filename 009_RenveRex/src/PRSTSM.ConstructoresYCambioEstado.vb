@@ -48,7 +48,9 @@ Partial Public Class PRSTSM
                 Solicitud = xmlDocSol.DocumentElement.SelectSingleNode("//SolicitudesxFondo").Attributes("IdSolicitud").Value
             End If
 
-            CapitalSolicitado = xmlDocSol.DocumentElement.SelectSingleNode("//SolicitudesxFondo").Attributes("Valor").Value
+            If xmlDocSol.DocumentElement.SelectSingleNode("//SolicitudesxFondo").Attributes("Valor") IsNot Nothing Then
+                CapitalSolicitado = xmlDocSol.DocumentElement.SelectSingleNode("//SolicitudesxFondo").Attributes("Valor").Value
+            End If
             ' CapitalInicial is set only when both Valor and ValorAdmin are present; otherwise it
             ' keeps its default.
             If xmlDocSol.DocumentElement.SelectSingleNode("//SolicitudesxFondo").Attributes("Valor") IsNot Nothing AndAlso xmlDocSol.DocumentElement.SelectSingleNode("//SolicitudesxFondo").Attributes("ValorAdmin") IsNot Nothing Then
