@@ -212,8 +212,8 @@ Partial Public Class OriginarRN
 
         Catch ex As Exception
             lsCausales = ""
-            we7Trace.GetInstance.escribir(0, "validaSolicitudesPostRadicacion", "SALIO ERROR " + lsCausales)
-            Return lsCausales
+            we7Trace.GetInstance.escribir(0, "validaSolicitudesPostRadicacion", "SALIO ERROR " + ex.Message)
+            Throw
         End Try
 
     End Function
