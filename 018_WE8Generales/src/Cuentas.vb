@@ -44,7 +44,7 @@ Public Class Cuentas
         If lID = 0 Then
             Return oXML
         Else
-            oXML.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lID & sDesError & "</DESCRIPCION></RESPUESTA>")
+            oXML.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lID & sDesError) & "</DESCRIPCION></RESPUESTA>")
             Return oXML
         End If
     End Function
@@ -60,7 +60,7 @@ Public Class Cuentas
         If lID = 0 Then
             Return oXML
         Else
-            oXML.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lID & sDesError & "</DESCRIPCION></RESPUESTA>")
+            oXML.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lID & sDesError) & "</DESCRIPCION></RESPUESTA>")
             Return oXML
         End If
     End Function
@@ -74,6 +74,9 @@ Public Class Cuentas
         Dim lstDatos As New List(Of Object)
         Dim sNombreArchivo As String = ConfigurationManager.AppSettings("pathBase").ToString & "\Docs\PlantillaDC\DETCUENTA_" & Format(Now, "yyyyMMddhhmmss")
         xDetalle = Me.getDetalleCuenta(sCuenta)
+        If xDetalle.SelectSingleNode("/RESPUESTA/ERROR") IsNot Nothing AndAlso xDetalle.SelectSingleNode("/RESPUESTA/ERROR").InnerText <> "0" Then
+            Return xDetalle
+        End If
         For Each xNodo As XmlNode In xDetalle.SelectNodes("/RESPUESTA/C1")
             sRegistro = String.Empty
             If xNodo IsNot Nothing Then
