@@ -16,6 +16,10 @@ Public Class VerificacionT
     ''' </summary>
     Private gsNumPregunta As String
 
+    Public Sub New()
+        goPreguntas = New List(Of Pregunta)
+    End Sub
+
     <System.Runtime.Serialization.DataMember()> _
     <XmlAttribute("IdUsuario")> _
     Public Property IdUsuario() As String
@@ -75,8 +79,7 @@ Public Class VerificacionT
     End Function
 
     ''' <summary>
-    ''' Preguntas must be assigned first, or this throws NullReferenceException. Returns the first
-    ''' match, or Nothing when none matches.
+    ''' Returns the first match, or Nothing when none matches.
     ''' </summary>
     Public Function getPregunta(ByVal sNoPregunta As String) As Pregunta
         gsNumPregunta = sNoPregunta
@@ -88,8 +91,8 @@ Public Class VerificacionT
     End Function
 
     ''' <summary>
-    ''' Updates the first question with this number, or appends a new one. An update leaves TipoImp
-    ''' and Calificacion as they were. The given Respuestas list and Estructura are stored as the
+    ''' Updates the first question with this number, or appends a new one. An update leaves
+    ''' Calificacion as it was. The given Respuestas list and Estructura are stored as the
     ''' same objects, not copies.
     ''' </summary>
     Public Sub adicionarPregunta(ByVal sNoPregunta As String, ByVal sObservaciones As String, _
@@ -103,6 +106,7 @@ Public Class VerificacionT
             goPreguntas.Find(AddressOf buscaPregunta).Observaciones = sObservaciones
             goPreguntas.Find(AddressOf buscaPregunta).Descripcion = sDescripcion
             goPreguntas.Find(AddressOf buscaPregunta).Valor = sValor
+            goPreguntas.Find(AddressOf buscaPregunta).TipoImp = sTipoImp
             goPreguntas.Find(AddressOf buscaPregunta).Respuestas = ioRespuestas
             goPreguntas.Find(AddressOf buscaPregunta).Estructura = ioEstructura
         Else
