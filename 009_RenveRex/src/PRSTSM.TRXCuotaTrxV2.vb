@@ -752,29 +752,27 @@ Partial Public Class PRSTSM
                     ' still be negative. A zero or negative amount is added as is and can take the
                     ' balance below zero.
                     If Not Lxtrd.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']") Is Nothing Then
-                        ' The test uses the amount rounded to the configured decimals. The balance
-                        ' below first applies Math.Round without digits, which rounds to a whole
-                        ' number with ties to even. So a Debito of 10.5 adds 10, and one of 0.4
-                        ' passes this test yet adds 0.
+                        ' The test uses the amount rounded to the configured decimals, and the
+                        ' balance below uses the same rounding.
                         If Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value), oloParametros.Decimales) > 0 Then
                             If Not bDiarioDH Then
                                 sTotalEstatica += " ValorSaldoF= """ & CStr(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value), oloParametros.Decimales)) & """"
                             End If
-                            dValorPagado = Convert.ToDouble(-Math.Round(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value)), oloParametros.Decimales))
-                            If dSaldoAFActual + Convert.ToDouble(Math.Round(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value)), oloParametros.Decimales)) < 0 Then
+                            dValorPagado = Convert.ToDouble(-Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value), oloParametros.Decimales))
+                            If dSaldoAFActual + Convert.ToDouble(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value), oloParametros.Decimales)) < 0 Then
                                 dSaldoAFActual = 0
                             Else
-                                dSaldoAFActual += Convert.ToDouble(Math.Round(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value)), oloParametros.Decimales))
+                                dSaldoAFActual += Convert.ToDouble(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value), oloParametros.Decimales))
                             End If
                         Else
                             If Not bDiarioDH Then
-                                sTotalEstatica += " ValorSaldoF= """ & CStr(Math.Round(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value)), oloParametros.Decimales)) & """"
+                                sTotalEstatica += " ValorSaldoF= """ & CStr(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value), oloParametros.Decimales)) & """"
                             End If
-                            dSaldoAFActual += Convert.ToDouble(Math.Round(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value)), oloParametros.Decimales))
+                            dSaldoAFActual += Convert.ToDouble(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value), oloParametros.Decimales))
                         End If
                         ' dUSaldoAFavor keeps the last amount seen so a later Diario, or the next
                         ' call, can match it.
-                        dUSaldoAFavor = Math.Round(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value)), oloParametros.Decimales)
+                        dUSaldoAFavor = Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value), oloParametros.Decimales)
                     End If
 
                     If Not Lxtrd.SelectSingleNode("PrstmsEnc[@Cuota='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']") Is Nothing Then
@@ -782,19 +780,19 @@ Partial Public Class PRSTSM
                             If Not bDiarioDH Then
                                 sTotalEstatica += " ValorSaldoF= """ & CStr(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@Cuota='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value), oloParametros.Decimales)) & """"
                             End If
-                            dValorPagado = Convert.ToDouble(-Math.Round(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@Cuota='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value)), oloParametros.Decimales))
-                            If dSaldoAFActual + Convert.ToDouble(Math.Round(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@Cuota='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value)), oloParametros.Decimales)) < 0 Then
+                            dValorPagado = Convert.ToDouble(-Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@Cuota='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value), oloParametros.Decimales))
+                            If dSaldoAFActual + Convert.ToDouble(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@Cuota='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value), oloParametros.Decimales)) < 0 Then
                                 dSaldoAFActual = 0
                             Else
-                                dSaldoAFActual += Convert.ToDouble(Math.Round(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@Cuota='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value)), oloParametros.Decimales))
+                                dSaldoAFActual += Convert.ToDouble(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@Cuota='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value), oloParametros.Decimales))
                             End If
                         Else
                             If Not bDiarioDH Then
-                                sTotalEstatica += " ValorSaldoF= """ & CStr(Math.Round(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@Cuota='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value)), oloParametros.Decimales)) & """"
+                                sTotalEstatica += " ValorSaldoF= """ & CStr(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@Cuota='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value), oloParametros.Decimales)) & """"
                             End If
-                            dSaldoAFActual += Convert.ToDouble(Math.Round(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@Cuota='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value)), oloParametros.Decimales))
+                            dSaldoAFActual += Convert.ToDouble(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@Cuota='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value), oloParametros.Decimales))
                         End If
-                        dUSaldoAFavor = Math.Round(Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@Cuota='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value)), oloParametros.Decimales)
+                        dUSaldoAFavor = Math.Round(CDec(Lxtrd.SelectSingleNode("PrstmsEnc[@Cuota='" & iNoCuota & "']/Detalle[@NombreCuenta='SaldoAFavor']").Attributes("Debito").Value), oloParametros.Decimales)
                     End If
 
                     If Not bDiarioDH Then
