@@ -2,8 +2,8 @@ Imports System.IO
 Imports RenveRex
 
 ' Jobs of the loan engine that need no database: schedule arithmetic, amounts in words, the
-' journal detail document, the CSV of balances, an instalment's taxes and the instalments still
-' to pay.
+' journal detail document, the CSV of balances, an instalment's taxes, the instalments still
+' to pay, the normalized schedule, the 30/360 day count and the reply for a loan not yet disbursed.
 Public Class CalculosTests
 
     <Fact>
@@ -164,6 +164,37 @@ Public Class CalculosTests
         Dim oTarea = Task.Run(Function() Record.Exception(Function() oPrestamo.getCuotasPendientes()))
         Assert.True(oTarea.Wait(5000))
         Assert.Equal("Hay datos del crédito errados.", oTarea.Result.Message)
+    End Sub
+
+    ' normalizacion: the instalment of 1,500,000 at 2% in 12 rounds down to 141,839, so 6 of capital
+    ' is left for the last row; it takes them, so the Capital column adds up to the loan and that row
+    ' still adds up to the instalment.
+    <Fact>
+    Public Sub Normalizacion_LaUltimaCuotaLlevaElCapitalQueQueda()
+        Dim xProducto As New XmlDocument
+        xProducto.LoadXml("<RESPUESTA><row PagoCuota=""&lt;PGCUOTA/&gt;""/></RESPUESTA>")
+        Dim p As New PRSTSM() : p.IdLorrinix = "DEMO" : p.XProductoO = xProducto : p.PRSTMSSALDOS = New PrestamosSdos()
+        p.CapitalInicial = 1500000 : p.Interes = 2 : p.Plazo = 12 : p.FechaInicial = #1/15/2027#
+        Dim xCuotas = p.normalizacion("<PRESTAMO/>").SelectNodes("//Cuota")
+        Assert.Equal(12, xCuotas.Count)
+        Assert.Equal(1500000.0, xCuotas.Cast(Of XmlNode).Sum(Function(c) CDbl(c.Attributes("Capital").Value)))
+        Dim xUltima = xCuotas(11)
+        Assert.Equal(141839.0, CDbl(xUltima.Attributes("Capital").Value) + CDbl(xUltima.Attributes("Interes").Value))
+    End Sub
+
+    ' Days360 (US method): from the 31st to the 31st two months later is 60 days.
+    <Fact>
+    Public Sub Days360_DelTreintaYUnoAlTreintaYUnoSonMesesDeTreintaDias()
+        Assert.Equal(60L, New PRSTSM().Days360(#1/31/2024#, #3/31/2024#))
+    End Sub
+
+    ' crearError: the reply for a loan not yet disbursed is built for a loan named with an ampersand.
+    <Fact>
+    Public Sub CrearError_UnNombreConAmpersandDaLaRespuesta()
+        Dim p As New PRSTSM() : p.Descripcion = "Ruiz & Cia"
+        Dim xError = p.crearError()
+        Assert.Equal("-512", xError.SelectSingleNode("//ERROR").InnerText)
+        Assert.Contains("Ruiz & Cia", xError.SelectSingleNode("//DESCRIPCION").InnerText)
     End Sub
 
 End Class

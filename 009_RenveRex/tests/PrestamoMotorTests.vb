@@ -1,8 +1,13 @@
 Imports System.IO
 Imports RenveRex
+Imports PrisaDex
 
-' The loan engine over the demo company's database (the SQL Server stand-in that test.sh starts).
+' The loan engine over the demo company's database (the SQL Server stand-in that test.sh starts),
+' also its administrative charges, the loan's documents (TraerPlanXML, the simulation's), the
+' favourable-balance postings (CXP/CXC), the sale of its titles to a funder and a payment's reversal.
 Public Class PrestamoMotorTests
+
+    Private Shared ReadOnly gsConexion As String = New FRNKatios("DEMO").getEmpresaBDat()
 
     Shared Sub New()
         ConservarAppSettings()
@@ -29,6 +34,60 @@ Public Class PrestamoMotorTests
         Return New FRNKatios("DEMO").procesarPagoTrx("1", "80000001", "", xPrestamo.OuterXml, "<PARAMETROS><ATRIBUTO ID='VLR'>" & sValor & "</ATRIBUTO>" &
             "<ATRIBUTO ID='FPG'>2027/01/15</ATRIBUTO><ATRIBUTO ID='REF'>CAJA</ATRIBUTO><ATRIBUTO ID='APLContabilidad'>1</ATRIBUTO></PARAMETROS>",
             oCmd, lError, False, "", "", "", "1002", False)
+    End Function
+
+    ' The LIBRANZA loan of 1,200,000 at 2% in 12 instalments, not yet stored.
+    Private Shared Function Plan() As PRSTSM
+        Dim p As New PRSTSM() : p.CapitalInicial = 1200000 : p.Interes = 2 : p.Plazo = 12 : p.TDoc = "1" : p.NDoc = "1030405060" : p.Descripcion = "Prueba"
+        p.IdLorrinix = "DEMO" : p.Producto = "LIBRANZA" : p.IdTipoPrestamo = "FIJA" : p.CapitalSolicitado = 1200000 : p.FechaCreacion = #12/15/2026# : p.FechaInicial = #1/15/2027#
+        Return p
+    End Function
+
+    ' That loan built by the engine from its document with the administrative charges sAdms and
+    ' iDias days of incorporation.
+    Private Shared Function ConCargos(ByVal sAdms As String, Optional ByVal iDias As Integer = 0) As PRSTSM
+        Dim p = Plan()
+        p.DiasIncorporacion = iDias
+        Dim xAdms As New XmlDocument
+        xAdms.LoadXml("<RESPUESTA><row/></RESPUESTA>")
+        CType(xAdms.DocumentElement.FirstChild, XmlElement).SetAttribute("Administrativos", sAdms)
+        Return New PRSTSM("DEMO", "1", "80000001", "", p.TraerPlanXML(False).OuterXml, False, sAdministrativos:=xAdms.OuterXml)
+    End Function
+
+    ' A loan id of its own with the concepts sConceptos, written in a transaction that the test rolls
+    ' back; the product's PagoCuota holds the CXCXCP accounts sCuentas.
+    Private Shared Function PrestamoConConceptos(ByVal oCmd As SqlClient.SqlCommand, ByVal sConceptos As String, ByVal sCuentas As String) As PRSTSM
+        Dim xProducto As New XmlDocument
+        xProducto.LoadXml("<RESPUESTA><row/></RESPUESTA>")
+        CType(xProducto.DocumentElement.FirstChild, XmlElement).SetAttribute("PagoCuota", "<PGCUOTA><CXCXCP>" & sCuentas & "</CXCXCP></PGCUOTA>")
+        Dim p As New PRSTSM() : p.IdKatios = "DEMO" : p.IdLorrinix = "DEMO" : p.XProductoO = xProducto : p.PRSTMSSALDOS = New PrestamosSdos()
+        p.IdPrestamo = (900000000L + DateTime.Now.Ticks Mod 90000000L).ToString()
+        Assert.Equal("0", New FRNKatios("DEMO").prestamosConcepto_InsertUpdate(p.IdPrestamo, "<CONCEPTOS>" & sConceptos & "</CONCEPTOS>", oCmd, 0).SelectSingleNode("//ERROR").InnerText)
+        Return p
+    End Function
+
+    Private Shared Function Parametros(ByVal sNombre As String, ByVal sValor As String, ByVal sModificaSF As String) As String
+        Return "<PARAMETROS><PARAMETRO ID='NOMBRE'>" & sNombre & "</PARAMETRO><PARAMETRO ID='VALOR'>" & sValor & "</PARAMETRO>" &
+            "<PARAMETRO ID='ENCPROPIO'>True</PARAMETRO><PARAMETRO ID='MODIFICASF'>" & sModificaSF & "</PARAMETRO></PARAMETROS>"
+    End Function
+
+    ' The sale of a loan's titles to a funder (registrarCuotasVendidas): a disbursed loan of 1,200,000 at
+    ' 2% in 12 instalments whose instalment 2 (113,471) is sold on 2027/01/20 as one title due on the
+    ' first payment date, 2027/02/15. Answers the sale project; sCuentas are the product's VENTA entries.
+    Private Shared Function Vender(ByVal sMetodologia As String, ByVal sNDocF As String, ByVal iProceso As Integer, ByVal bAplica As Boolean,
+                                   ByVal dCapitalVendido As Decimal, ByVal sCuentas As String) As ProyVentas
+        Dim oKatios As New FRNKatios("DEMO")
+        Dim oPrestamo As PRSTSM = oKatios.get_OPrestamoObj(PrestamoMotorTests.PrestamoDesembolsado(True, (DateTime.Now.Ticks Mod 100000000L).ToString()), "")
+        Dim oVenta As New ProyVentas With {.TDocFondeador = "NIT", .NDocFondeador = sNDocF, .FPPago = #2/15/2027#, .FCompra = #1/20/2027#,
+            .ValorAnualidad = 360, .Metodologia = sMetodologia, .Proceso = iProceso, .PTasa = 0.12, .PFR1 = 5}
+        oVenta.Detalle = New List(Of ProyVentasDetalle) From {New ProyVentasDetalle With {.CapitalVendido = dCapitalVendido, .Tasa = 0.12D}}
+        Dim xDefinicion As New XmlDocument
+        xDefinicion.LoadXml("<Titulos><Titulo NoCheque='' Banco='' CuentaB='' CodBanco='' Cuota='2' Aplica='" & bAplica.ToString() & "'/>" &
+                            "<Adicional ProcesoFR='1' ctaDestino='1002' ValorFR='0'/></Titulos>")
+        Dim xTrx As New XmlDocument
+        xTrx.LoadXml("<TRX TRX='VENTA'>" & sCuentas & "</TRX>")
+        oPrestamo.registrarCuotasVendidas(oVenta, xDefinicion, oKatios.getEmpresaBDat(), xTrx.DocumentElement)
+        Return oVenta
     End Function
 
     ' TRNPrestamosSdos: the loan's balances (PRSTMSSALDOS) as the engine fills them, after the
@@ -251,6 +310,209 @@ Public Class PrestamoMotorTests
         p.FechaCreacion = #12/15/2026# : p.FechaInicial = #1/15/2027#
         Dim oPrestamo As New PRSTSM("DEMO", "1", "80000001", "", p.TraerPlanXML(False).OuterXml, False, iloParametros:=New PrisaDex.Parametros With {.AJCuota = 2})
         Assert.Equal(100D, oPrestamo.ValorCuotaCorriente)
+    End Sub
+
+    ' Charges given as percentages are priced on the rate without its sign: a SEGUROINICIALACU of
+    ' 0.3% over 15 days gives 1,200,000 × 0.003 × 15/30 × 1.003 = 1,805, and a DIFTASAFZ of 3%
+    ' keeps 3 as its rate.
+    <Fact>
+    Public Sub Administrativos_CargosEnPorcentaje()
+        Dim oPrestamo = ConCargos("<Adms><Adm Metodo=""SEGUROINICIALACU"" Nombre=""SEGURO"" Valor=""0.3%""/><Adm Metodo=""DIFTASAFZ"" Nombre=""FIANZA"" Valor=""3%""/></Adms>", 15)
+        Assert.Equal({1805D, 3D}, {oPrestamo.buscarCargo("SEGURO").Valor, CDec(oPrestamo.buscarCargo("FIANZA").ValorCargo)})
+    End Sub
+
+    ' An included INTINICIALES charge (15 days of interest) is added to the initial capital, where
+    ' no file of fixed values exists.
+    <Fact>
+    Public Sub CapitalInicial_InteresesIniciales()
+        Dim oPrestamo = ConCargos("<Adms><Adm Metodo=""INTINICIALES"" Nombre=""INTINICIALES"" Valor=""15"" IncluidoC=""1""/></Adms>")
+        Assert.Equal(1212000D, oPrestamo.calcularCapitalInicial(True))
+    End Sub
+
+    ' An included DIFTASAFZ charge of 3 (74,905) is in the initial capital answered, and the
+    ' loan's own capital stays as it was.
+    <Fact>
+    Public Sub CapitalInicial_FianzaIncluida()
+        Dim oPrestamo = ConCargos("<Adms><Adm Metodo=""DIFTASAFZ"" Nombre=""FIANZA"" Valor=""3"" IncluidoC=""1""/></Adms>")
+        Dim dCapital As Double = oPrestamo.CapitalInicial
+        Assert.Equal(1274905D, oPrestamo.calcularCapitalInicial(True))
+        Assert.Equal(dCapital, oPrestamo.CapitalInicial)
+    End Sub
+
+    ' A charge whose name and description hold an apostrophe keeps them in the loan document.
+    <Fact>
+    Public Sub TraerPlanXML_CargoConApostrofo()
+        Dim p = Plan()
+        p.PrestamosCargos.Add(New PrestamosCargos With {.TipoCargo = "ADMIN", .Nombre = "SEGURO D'ALBA", .Descripcion = "Seguro D'Alba", .Metodo = "FIJO"})
+        Dim xCargo As XmlNode = p.TraerPlanXML(False).SelectSingleNode("/PRESTAMO/ENCABEZADO/PRESTAMOSCARGOS/CARGO")
+        Assert.Equal({"SEGURO D'ALBA", "Seguro D'Alba"}, {xCargo.Attributes("NOMBRE").Value, xCargo.Attributes("Descripcion").Value})
+    End Sub
+
+    ' A co-signer row without its Tipo leaves the co-signers out of the loan document, which is
+    ' still made.
+    <Fact>
+    Public Sub TraerPlanXML_SolidarioSinTipo()
+        Dim p = Plan()
+        p.Solidarios = "<SOLIDARIOS><Row><TipoDoc>1</TipoDoc><Documento>1030405060</Documento></Row></SOLIDARIOS>"
+        Dim xPlan = p.TraerPlanXML(False)
+        Assert.Null(xPlan.SelectSingleNode("//SOLIDARIOS"))
+        Assert.Equal("1030405060", xPlan.SelectSingleNode("/PRESTAMO/ENCABEZADO/NDOC").InnerText)
+    End Sub
+
+    ' A company's statute without a resolution is closed in its basic data.
+    <Fact>
+    Public Sub DatosBasicos_EstatutoSinResolucion()
+        Dim oEmpresa As New PJuridica()
+        oEmpresa.TipoDoc = "3" : oEmpresa.NoDoc = "900123456" : oEmpresa.Nombre = "Comercial Andina"
+        oEmpresa.EstatutosReformas.Add(New PJuridica.EstatYReformas With {.pNDocEYR = "1", .pNumNotaria = "5"})
+        Dim xEmpresa As New XmlDocument
+        xEmpresa.LoadXml("<EMPRESA>" & Plan().InnerDatosBasicosXML(oEmpresa) & "</EMPRESA>")
+        Assert.Equal("5", xEmpresa.SelectSingleNode("/EMPRESA/ESTATUTOS/ESTATUTO/NumNotaria").InnerText)
+    End Sub
+
+    ' GenCXPCXC: a value of 100 against a receivable of 40 credits the receivable its 40 and debits
+    ' the payable the 60 left, as the balances it writes (0 and 60) say.
+    <Fact>
+    Public Sub GenCXPCXC_LosAsientosCuadranConLosSaldos()
+        Dim oGSQL As New GSQL(New FRNKatios("DEMO").getEmpresaBDat())
+        Dim oCmd = oGSQL.crearTransaccion()
+        Try
+            Dim p = PrestamoConConceptos(oCmd, "<CONCEPTO NOMBRE=""CXCXY"" SIGLA=""CXCXY"" SC=""0"" PAGADO=""40"" TOTAL=""40""/>", "<CUENTA NOMBRE=""XY"" TPPAL=""CXP""/>")
+            Dim oDetalle As New ADetalle, lError As Long = 0
+            Assert.Equal("0", p.GenCXPCXC(Parametros("XY", "100", "False"), oCmd, lError, oDetalle).SelectSingleNode("//ERROR").InnerText)
+            Dim xDetalle = oDetalle.getXMLActualizacion()
+            Assert.Equal({"CR 40.00", "DB 60.00"}, {"CXCXYPAGADO", "CXPXYPAGADO"}.Select(Function(s) xDetalle.SelectSingleNode("//DETALLE[@NOMBRE='" & s & "']/@ACCION").Value & " " & xDetalle.SelectSingleNode("//DETALLE[@NOMBRE='" & s & "']/@VALOR").Value))
+        Finally
+            oCmd.Transaction.Rollback() : oGSQL.closeConnection()
+        End Try
+    End Sub
+
+    ' ReintegrarCXPCXC: a refund of 100 over a payable of 30 takes the 30 and adds the 70 left to
+    ' the receivable of 20, which becomes 90.
+    <Fact>
+    Public Sub ReintegrarCXPCXC_LaCuentaPorCobrarCreceSoloPorLoQueFalta()
+        Dim oGSQL As New GSQL(New FRNKatios("DEMO").getEmpresaBDat())
+        Dim oCmd = oGSQL.crearTransaccion()
+        Try
+            Dim p = PrestamoConConceptos(oCmd, "<CONCEPTO NOMBRE=""CXPSF"" SIGLA=""CXPSF"" PAGADO=""30"" TOTAL=""30""/><CONCEPTO NOMBRE=""CXCSF"" SIGLA=""CXCSF"" PAGADO=""20"" TOTAL=""20""/>", "")
+            Dim lError As Long = 0
+            Assert.Equal("0", p.ReintegrarCXPCXC(Parametros("XY", "100", "True"), oCmd, lError, New ADetalle).SelectSingleNode("//ERROR").InnerText)
+            Dim xConceptos = New FRNKatios("DEMO").get_VConceptosPrestamo(p.IdPrestamo, oCmd)
+            Assert.Equal({"0.00", "90.00"}, {"CXPSF", "CXCSF"}.Select(Function(s) xConceptos.SelectSingleNode("//CONCEPTOSXFONDO[@NOMBRE='" & s & "']/@PAGADO").Value))
+        Finally
+            oCmd.Transaction.Rollback() : oGSQL.closeConnection()
+        End Try
+    End Sub
+
+    ' ReintegrarCXPCXC: an SF refund of 50 passes over a first payable with nothing paid and takes
+    ' it from the next one, whose paid 80 and total 100 both go down by 50.
+    <Fact>
+    Public Sub ReintegrarCXPCXC_SaltaLaCuentaSinSaldoYDescuentaDelTotal()
+        Dim oGSQL As New GSQL(New FRNKatios("DEMO").getEmpresaBDat())
+        Dim oCmd = oGSQL.crearTransaccion()
+        Try
+            Dim p = PrestamoConConceptos(oCmd, "<CONCEPTO NOMBRE=""CXPAA"" SIGLA=""CXPAA"" PAGADO=""0"" TOTAL=""0""/><CONCEPTO NOMBRE=""CXPBB"" SIGLA=""CXPBB"" PAGADO=""80"" TOTAL=""100""/>",
+                                         "<CUENTA NOMBRE=""AA"" ORDEN=""1""/><CUENTA NOMBRE=""BB"" ORDEN=""2""/>")
+            Dim lError As Long = 0
+            Assert.Equal("0", p.ReintegrarCXPCXC(Parametros("SF", "50", "False"), oCmd, lError, New ADetalle).SelectSingleNode("//ERROR").InnerText)
+            Dim xConceptos = New FRNKatios("DEMO").get_VConceptosPrestamo(p.IdPrestamo, oCmd)
+            Assert.Equal({"0.00", "30.00", "50.00"}, {"CXPAA/@PAGADO", "CXPBB/@PAGADO", "CXPBB/@TOTAL"}.Select(Function(s) xConceptos.SelectSingleNode("//CONCEPTOSXFONDO[@NOMBRE='" & s.Replace("/", "']/")).Value))
+        Finally
+            oCmd.Transaction.Rollback() : oGSQL.closeConnection()
+        End Try
+    End Sub
+
+    ' A sale simulation of reserve process 2 whose sale limit falls before the first due date keeps
+    ' every instalment unsold: with none sold the reserve is 0, not NaN.
+    <Fact>
+    Public Sub VentaSimulacion_SinCuotasVendidasDejaLaReservaEnCero()
+        Dim p As New PRSTSM() : p.CapitalInicial = 1200000 : p.Interes = 2 : p.Plazo = 12 : p.TDoc = "1" : p.NDoc = "1030405060" : p.Descripcion = "Prueba"
+        p.IdLorrinix = "DEMO" : p.Producto = "LIBRANZA" : p.IdTipoPrestamo = "FIJA" : p.CapitalSolicitado = 1200000 : p.FechaCreacion = #12/15/2026# : p.FechaInicial = #1/15/2027#
+        Dim oPrestamo As New PRSTSM("DEMO", "1", "80000001", "", p.TraerPlanXML(False).OuterXml, False)
+        Dim oProyecto As New PrisaDex.ProyVentas With {.Detalle = New List(Of PrisaDex.ProyVentasDetalle), .Proceso = 2, .PFR1 = 11.6, .PTasa = 0.12,
+            .ValorAnualidad = 360, .FCompra = #12/20/2026#, .FPPago = #1/15/2027#, .FechaLimiteVTA = #1/1/2027#, .TDocFondeador = "NIT", .NDocFondeador = "900300400"}
+        Dim xVenta As XmlDocument = oPrestamo.ventaSimulacion(oProyecto)
+        Assert.Equal("0", xVenta.SelectSingleNode("//ProyVentasDetalle/@FReserva").Value)
+    End Sub
+
+    ' The loan of 1,200,000 at 2% in 12 instalments with its first instalment paid, sold from the
+    ' second: the first title (instalment 2) takes the capital of instalment 2 of the plan, 91,260.
+    <Fact>
+    Public Sub XMLTrxVenta_ConUnaCuotaPagadaElTituloLlevaElCapitalDeSuCuota()
+        Dim sId As String = PrestamoMotorTests.PrestamoDesembolsado(True, (DateTime.Now.Ticks Mod 100000000L).ToString())
+        Dim oGSQL As New GSQL(gsConexion)
+        Dim oCmd = oGSQL.crearTransaccion()
+        Dim xPrestamo = New FRNKatios("DEMO").get_OPrestamoXML(sId, "", "1", False, "", True)
+        Call New FRNKatios("DEMO").procesarPagoTrx("1", "80000001", "", xPrestamo.OuterXml, "<PARAMETROS><ATRIBUTO ID='VLR'>113471</ATRIBUTO>" &
+            "<ATRIBUTO ID='FPG'>2027/01/15</ATRIBUTO><ATRIBUTO ID='REF'>CAJA</ATRIBUTO><ATRIBUTO ID='APLContabilidad'>1</ATRIBUTO></PARAMETROS>",
+            oCmd, 0, False, "", "", "", "1002", False)
+        oCmd.Transaction.Commit() : oGSQL.closeConnection()
+
+        Dim oPrestamo As PRSTSM = New FRNKatios("DEMO").get_OPrestamoObj(sId, "")
+        Dim oProyecto As New PrisaDex.ProyVentas With {.Detalle = New List(Of PrisaDex.ProyVentasDetalle), .Proceso = 5, .PTasa = 0.12,
+            .ValorAnualidad = 360, .FCompra = #1/20/2027#, .FPPago = #2/15/2027#, .TDocFondeador = "NIT", .NDocFondeador = "900300400", .Metodologia = ""}
+        Dim xNodo As New XmlDocument : xNodo.LoadXml("<TRX TRX='VENTA' IDTRX='6002'/>")
+        Dim xVenta = oPrestamo.getXMLTrxVenta(gsConexion, oProyecto, "", xNodo.DocumentElement, New ListaCuentas(gsConexion, "DEMO"), 0, "", 0, False, False, False, "")
+        Dim xTitulos As New XmlDocument : xTitulos.LoadXml(xVenta.SelectSingleNode("//ProyVentasDetalle/@XMLTrx").Value)
+        Assert.Equal("91260", xTitulos.SelectSingleNode("/TITULOS/DPTitulos[@Cuota='2']/@Capital").Value)
+    End Sub
+
+    ' +INTERESPRE takes off the interest of the 5 days from 2027/01/15 to the purchase at the loan's
+    ' 2% a month: 1,000,000 * 5 * 0.02 / 30 = 3,333.33 from the title's 113,471 / 1.01 = 112,348.
+    <Fact>
+    Public Sub VentaInteresPre_DescuentaLosDiasALaTasaDelPrestamo()
+        Dim oVenta = Vender("+INTERESPRE", "900100200", 1, True, 1000000D, "")
+        Assert.Equal(109014.67, Math.Round(oVenta.Detalle(0).VNegociadoV, 2))
+    End Sub
+
+    ' The funder 9002818503 carries no global reserve, so its AVALGLOBAL entry is not posted.
+    <Fact>
+    Public Sub VentaAlFondeadorSinReservaGlobal_NoLlevaReservaGlobal()
+        Dim oVenta = Vender("TIR", "9002818503", 1, True, 0D, "<CTA IDREF='AVALGLOBAL' TERCERO='' OP='DB' IDCTA='1002'/>")
+        Assert.Equal(112581.0, oVenta.Detalle(0).VNegociadoV)
+        Assert.Empty(New XmlDocument() With {.InnerXml = oVenta.Detalle(0).XMLFlujos}.SelectNodes("//CATEGORIAS").Cast(Of XmlNode)())
+    End Sub
+
+    ' Proceso 2 with no title sold leaves no reserve (not NaN).
+    <Fact>
+    Public Sub VentaProceso2SinTitulosVendidos_NoLlevaReserva()
+        Dim oVenta = Vender("TIR", "900100200", 2, False, 0D, "")
+        Assert.Equal(0, oVenta.Detalle(0).CantidadVendidos)
+        Assert.Equal(0.0, oVenta.Detalle(0).FReserva)
+    End Sub
+
+    ' A payment's reversal posts each line on the other side: the capital the payment credited
+    ' (its line holds Debito 0 beside Credito 89,471) is debited back.
+    <Fact>
+    Public Sub Reverso_DebitaElCapitalQueElPagoAcredito()
+        Dim sId As String = PrestamoMotorTests.PrestamoDesembolsado(True, (DateTime.Now.Ticks Mod 100000000L).ToString())
+        Dim oGSQL As New GSQL(gsConexion)
+        Dim oCmd = oGSQL.crearTransaccion()
+        Dim xPrestamo = New FRNKatios("DEMO").get_OPrestamoXML(sId, "", "1", False, "", True)
+        Dim xPago = New FRNKatios("DEMO").procesarPagoTrx("1", "80000001", "", xPrestamo.OuterXml, "<PARAMETROS><ATRIBUTO ID='VLR'>113471</ATRIBUTO>" &
+            "<ATRIBUTO ID='FPG'>2027/01/15</ATRIBUTO><ATRIBUTO ID='REF'>CAJA</ATRIBUTO><ATRIBUTO ID='APLContabilidad'>1</ATRIBUTO></PARAMETROS>",
+            oCmd, 0, False, "", "", "", "1002", False)
+        oCmd.Transaction.Commit() : oGSQL.closeConnection()
+
+        Dim sRV As String = New FRNKatios("DEMO").procesarReversoXIDDiario(xPago.SelectSingleNode("/RESPUESTA/TECNICA").InnerText).SelectSingleNode("//TRANSACCION/@IdDiario").Value
+        oCmd = oGSQL.crearTransaccion()
+        Dim xLineas = CType(New FRNKatios("DEMO").get_DetallePrestamo(sRV, "1", oCmd), XmlDocument)
+        oCmd.Transaction.Rollback() : oGSQL.closeConnection()
+        Dim xCapital As XmlNode = xLineas.SelectSingleNode("//PrstmsDetalle[@NombreCuenta='SaldoCapital']")
+        Assert.Equal({"89471.00", "0.00"}, {xCapital.Attributes("Debito").Value, xCapital.Attributes("Credito").Value})
+    End Sub
+
+    ' A loan whose description is a single word still gives its simulation document, the
+    ' description reduced to the negated Ctivo.
+    <Fact>
+    Public Sub XMLSimulacion_ConDescripcionDeUnaPalabra()
+        Dim p As New PRSTSM() : p.CapitalInicial = 1200000 : p.Interes = 2 : p.Plazo = 12 : p.TDoc = "1" : p.NDoc = "1030405060" : p.Descripcion = "Prueba"
+        p.IdLorrinix = "DEMO" : p.Producto = "LIBRANZA" : p.IdTipoPrestamo = "FIJA" : p.CapitalSolicitado = 1200000 : p.FechaCreacion = #12/15/2026# : p.FechaInicial = #1/15/2027#
+        Dim oPrestamo As New PRSTSM("DEMO", "1", "80000001", "", p.TraerPlanXML(False).OuterXml, False)
+        oPrestamo.Ctivo = 12
+        Dim xTRX As New XmlDocument : xTRX.LoadXml("<TRXS/>")
+        Dim xSimulacion As XmlDocument = oPrestamo.getXMLSimulacion(New FRNKatios("DEMO"), xTRX)
+        Assert.Equal("-12 ", xSimulacion.SelectSingleNode("/PRESTAMOS/PRESTAMO/ENCABEZADO/DESCRIPCION").InnerText)
     End Sub
 
 End Class

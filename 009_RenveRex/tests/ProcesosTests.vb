@@ -1,8 +1,8 @@
 Imports System.IO
 Imports RenveRex
 
-' Processes and migration (NExportarA, FRNMigracion, the error report IError) and the application
-' checks (ValidaSolicitud) of the demo company.
+' Processes and migration (NExportarA, FRNMigracion, the error report IError), a process's state
+' changes (RNProceso.cambiarEstado) and the application checks (ValidaSolicitud) of the demo company.
 Public Class ProcesosTests
 
     Private Shared ReadOnly gsConexion As String = New FRNKatios("DEMO").getEmpresaBDat()
@@ -171,6 +171,35 @@ Public Class ProcesosTests
         Assert.Equal("Persona ana@demo.example", xReporte.Attributes("ENCABEZADO").Value)
         Assert.Equal("Capital & intereses no registrados", xReporte.Attributes("DESCRIPCION").Value)
         Assert.Equal("1", xReporte.SelectSingleNode("RESPUESTA/ERROR").InnerText)
+    End Sub
+
+    ' A loan process (TRAMITE) starts only at TRAMITE/CREADO: a start straight at VIGENTE/DESEMBOLSADO
+    ' has no row in the matrix and answers 6.
+    <Fact>
+    Public Sub CambiarEstado_UnCambioQueLaMatrizNoTieneRespondeError6()
+        Dim sCtivo As String = (DateTime.Now.Ticks Mod 100000000L).ToString()
+        Assert.Equal(6, New RNProceso("DEMO", "1", "79000001").cambiarEstado("DEMO", "TRAMITE", sCtivo, "VIGENTE", "DESEMBOLSADO", "", "", "PROCESO"))
+    End Sub
+
+    ' A loan process stored at TRAMITE/ANULADO, moved as if it were at TRAMITE/CREADO, answers 3.
+    <Fact>
+    Public Sub CambiarEstado_UnSubEstadoAnteriorQueNoEsElGuardadoRespondeError3()
+        Dim sCtivo As String = (DateTime.Now.Ticks Mod 100000000L).ToString()
+        Dim oGSQL As New GSQL(gsConexion)
+        Dim oCmd = oGSQL.crearComando()
+        oCmd.CommandText = "INSERT INTO TProcesos (IDKatios, IDProceso, Ctivo, CodCtivo, Estado, SubEstado, EstadoGeneral) VALUES ('DEMO', 'TRAMITE', @Ctivo, '0', 'TRAMITE', 'ANULADO', 'PROCESO')"
+        oCmd.Parameters.Add("@Ctivo", SqlDbType.VarChar, 50).Value = sCtivo
+        oGSQL.SQL_EjecutaSentencia(oCmd)
+        oGSQL.closeConnection()
+
+        Dim iRta As Integer = New RNProceso("DEMO", "1", "79000001").cambiarEstado("DEMO", "TRAMITE", sCtivo, "VIGENTE", "DESEMBOLSADO", "TRAMITE", "CREADO", "PROCESO")
+
+        oCmd = oGSQL.crearComando()
+        oCmd.CommandText = "DELETE FROM TProcesos WHERE IDKatios = 'DEMO' AND IDProceso = 'TRAMITE' AND Ctivo = @Ctivo"
+        oCmd.Parameters.Add("@Ctivo", SqlDbType.VarChar, 50).Value = sCtivo
+        oGSQL.SQL_EjecutaSentencia(oCmd)
+        oGSQL.closeConnection()
+        Assert.Equal(3, iRta)
     End Sub
 
 End Class

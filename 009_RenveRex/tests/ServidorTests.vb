@@ -1,7 +1,8 @@
 Imports RenveRex
 
 ' The queries of Servidor.asmx (audits, service status, novelties, the dynamic menu) and WFST.asmx
-' (the posting flows of a transaction), on the demo company through the SQL Server stand-in.
+' (the posting flows of a transaction, a sale's with its order account among them), on the demo
+' company through the SQL Server stand-in.
 Public Class ServidorTests
 
     Private Shared ReadOnly gsConexion As String = New FRNKatios("DEMO").getEmpresaBDat()
@@ -107,6 +108,20 @@ Public Class ServidorTests
         Dim sValor As String = oGSQL.sql_SeleccionValor("SELECT ValorCompra FROM VentaXFondo WHERE IdKatios='DEMO' AND Proyecto=1 AND IdPrestamo=" & sId)
         oGSQL.SQL_EjecutaSentencia("DELETE FROM VentaXFondo WHERE IdKatios='DEMO' AND Proyecto=1 AND IdPrestamo=" & sId)
         Assert.Equal(1234.5D, CDec(Val(sValor)))
+    End Sub
+
+    ' The flows of a sale: a line on the order account (@IdPrtOrden) takes no name from the line
+    ' before it, and an amount that rounds to zero (0 decimals) makes no line.
+    <Fact>
+    Public Sub Flujos_LaCuentaDeOrdenNoTomaElNombreDeLaAnteriorYUnValorQueRedondeaACeroNoSeEscribe()
+        Dim xDef As New XmlDocument
+        xDef.LoadXml("<DEF><SALDOS><SALDO TIPO='FReserva' VALOR='150'/><SALDO TIPO='VCONSIGNAR' VALOR='0.4'/></SALDOS></DEF>")
+        Dim xTrx As New XmlDocument
+        xTrx.LoadXml("<TRX IDTRX='6002'><CTA IDREF='FR' TERCERO='' OP='DB' IDCTA='1001'/><CTA IDREF='FR' TERCERO='' OP='CR' IDCTA='@IdPrtOrden'/>" &
+                     "<CTA IDREF='VCONSIGNAR' TERCERO='' OP='DB' IDCTA='1001'/></TRX>")
+
+        Dim xFlujos As XmlDocument = New PRSTSM().getXMLFlujos(xTrx.DocumentElement, xDef, New ListaCuentas(gsConexion, "DEMO"))
+        Assert.Equal({"Caja General", ""}, xFlujos.SelectNodes("/RESPUESTA/CATEGORIAS/@NombreCuenta").Cast(Of XmlNode).Select(Function(n) n.Value).ToArray())
     End Sub
 
 End Class

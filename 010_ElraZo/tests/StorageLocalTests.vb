@@ -2,7 +2,8 @@ Imports System.IO
 Imports ElraZo
 
 ''' <summary>
-''' StorageLocal as RenveRex's Storage builds it from the pathBase and URLStorage settings.
+''' StorageLocal as RenveRex's Storage builds it from the pathBase and URLStorage settings: its files
+''' and the move of a folder.
 ''' </summary>
 Public Class StorageLocalTests
 
@@ -28,6 +29,17 @@ Public Class StorageLocalTests
 
         Assert.Throws(Of UnauthorizedAccessException)(Sub() oStorage.putString("x", "../fuera.txt", sURL))
         Assert.False(File.Exists(Path.Combine(Path.GetTempPath(), "fuera.txt")))
+    End Sub
+
+    ' Moving a folder that isn't there fails, instead of passing for done.
+    <Fact>
+    Public Sub LocalMoveFolder_FromAMissingFolderThrows()
+        Dim sBase As String = Path.Combine(Path.GetTempPath(), "elrazo-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sBase)
+        Dim oStorage As ABSStorage = New StorageLocal(sBase, "http://localhost/archivos")
+        Dim sURL As String = ""
+
+        Assert.Throws(Of DirectoryNotFoundException)(Sub() oStorage.moveFolder("noexiste", "destino", sURL, "00001"))
     End Sub
 
 End Class

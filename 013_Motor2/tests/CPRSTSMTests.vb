@@ -1,6 +1,6 @@
 ' The loan document (CPRSTSM.TraerPlanXML) that the printed notes of a product are filled from: the
-' loan's header with its debtor and the company (db/013_Motor2.sql), and the note's own sheets
-' (Notas\<company>\<Descripcion>.Xml, an XML workbook) in the company's storage.
+' loan's header with its debtor, its co-signers and the company (db/013_Motor2.sql), and the note's
+' own sheets (Notas\<company>\<Descripcion>.Xml, an XML workbook) in the company's storage.
 Public Class CPRSTSMTests
 
     <Fact>
@@ -33,6 +33,21 @@ Public Class CPRSTSMTests
         Finally
             File.Delete(sNota)
         End Try
+    End Sub
+
+    ' The co-signers as the applications store them (db/013_Motor2.sql): a row with no
+    ' CiuDocumento and no Edad.
+    <Fact>
+    Public Sub TraerPlanXML_LlenaLosSolidariosSinCiudadNiEdad()
+        Dim oPrestamo As New CPRSTSM("DEMO", "1-1000")
+        oPrestamo.IdTipoPrestamo = "PFIJA"
+        oPrestamo.CapitalInicial = 1000000
+        oPrestamo.TDoc = "1"
+        oPrestamo.NDoc = "80123456"
+        oPrestamo.Solidarios = "<SOLIDARIOS><Row><TipoDoc>1</TipoDoc><Documento>80123456</Documento><Tipo>Titular</Tipo></Row></SOLIDARIOS>"
+        Dim xPlan As XmlDocument = oPrestamo.TraerPlanXML()
+        Assert.Equal("Titular", xPlan.SelectSingleNode("/PRESTAMO/ENCABEZADO/SOLIDARIOS/Row/Tipo").InnerText)
+        Assert.Equal("3005550102", xPlan.SelectSingleNode("/PRESTAMO/ENCABEZADO/SOLIDARIOS/Row/CELULAR").InnerText)
     End Sub
 
 End Class

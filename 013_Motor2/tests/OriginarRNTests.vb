@@ -1,5 +1,6 @@
-' The origination engine's choice of an application's next state from the causes found in a
-' phase (complementarRespuesta, with PrioridadGrupo), and the bureau report's PDF (transformarXml).
+' The origination engine's policies after radication (procesar, Motor1's general ones too), its
+' choice of an application's next state from the causes found in a phase (complementarRespuesta,
+' with PrioridadGrupo), and the bureau report's PDF (transformarXml).
 Public Class OriginarRNTests
 
     ' Cause catalog and group actions: group 1 rejects, group 2 sends to committee, which goes first.
@@ -88,6 +89,29 @@ Public Class OriginarRNTests
     Public Sub TransformarXml_SinHojaDeEstiloInformaError()
         Dim sCarpeta As String = Path.GetTempPath()
         Assert.Equal("Error", New OriginarRN().transformarXml(Xml("<ENVIO/>"), Path.Combine(sCarpeta, Guid.NewGuid().ToString("N") & ".xsl"), Path.Combine(sCarpeta, "INSPTemporal.pdf")))
+    End Sub
+
+    ' The demo application 910001 (db/013_Motor2.sql) asks for 20,000,000: the general policies
+    ' (Motor1) read the applicant's birth date and add cause 303 for an amount over 1,000,000.
+    <Fact>
+    Public Sub Procesar_AplicaLasPoliticasGeneralesDelMotor1()
+        Dim xRespuesta As XmlDocument = New OriginarRN().procesar("SOLICITUDES", "910001", Xml("<CAUSALES/>"), Xml("<ACCIONESGRUPO/>"), Xml("<RESPUESTA/>"), "DEMO")
+        Assert.NotNull(xRespuesta.SelectSingleNode("/RESPUESTA/CAUSALES/CAUSAL[@ID='303']"))
+    End Sub
+
+    ' Causal 2 in POSTANALISIS sends the application to the committee wherever it stands among
+    ' the causes, also ahead of a rejecting one.
+    <Fact>
+    Public Sub LaCausal2PrimeraEnPostAnalisisLlevaAlComite()
+        Dim xCatalogo As XmlDocument = Xml("<CAUSALES><CAUSAL ID='101' Descripcion='Monto fuera de rango' Grupo='1'/><CAUSAL ID='2' Descripcion='Datos negativos' Grupo='2'/></CAUSALES>")
+        Dim xAcciones As XmlDocument = Xml("<ACCIONESGRUPO>" &
+            "<GRUPO ID='1' ESTADO='Rechazado' SUBESTADO='RechazoFabrica'><DETALLE SUBESTADO_OR='POSTANALISIS' ESTADO='Rechazado' SUBESTADO='Rechazo'/></GRUPO>" &
+            "<GRUPO ID='2' ESTADO='Activo' SUBESTADO='Estudio'><DETALLE SUBESTADO_OR='POSTANALISIS' ESTADO='Verificacion' SUBESTADO='Comite'/></GRUPO>" &
+            "<PRIORIZACION><ESTADO ESTADO='Rechazado' SUBESTADO='Rechazo' PRIORIDAD='2'/><ESTADO ESTADO='Verificacion' SUBESTADO='Comite' PRIORIDAD='1'/></PRIORIZACION>" &
+            "</ACCIONESGRUPO>")
+        Dim xCalculadas As XmlDocument = Xml("<RESPUESTA><CAUSALES><CAUSAL ID='2'/><CAUSAL ID='101'/></CAUSALES></RESPUESTA>")
+        Dim xSig As XmlNode = New OriginarRN().complementarRespuesta(xCalculadas, xCatalogo, xAcciones, True, "POSTANALISIS", "Activo", "Radicacion").SelectSingleNode("/RESPUESTA/SIGUIENTE")
+        Assert.Equal("Activo/Comite", xSig.Attributes("ESTADO").Value & "/" & xSig.Attributes("SUBESTADO").Value)
     End Sub
 
 End Class

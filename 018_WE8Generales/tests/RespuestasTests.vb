@@ -1,5 +1,7 @@
 Imports WE8Generales
 
+' Answers: a reply document turned into JSON and back (ConvertJson), and the questions of a phone
+' report with their answers (VerificacionT).
 Public Class RespuestasTests
 
     <Fact>
@@ -12,6 +14,18 @@ Public Class RespuestasTests
 
         Assert.Equal("7", CStr(jDatos("RESPUESTA")("PRE")("IdPrestamo")))
         Assert.Equal("7", oConvert.convertJsonToXML(jDatos.ToString(), "R").SelectSingleNode("/R/RESPUESTA/PRE/IdPrestamo").InnerText)
+    End Sub
+
+    ' A new phone report takes a question, and a second call for it updates its print type.
+    <Fact>
+    Public Sub AdicionarPregunta_EnUnInformeNuevo_LaGuardaYLaActualiza()
+        Dim oInforme As New WE8Generales.VerificacionT
+
+        oInforme.adicionarPregunta("1", "", "Trabaja?", "SI", "A", Nothing, Nothing, "")
+        oInforme.adicionarPregunta("1", "", "Trabaja?", "NO", "B", Nothing, Nothing, "")
+
+        Assert.Equal("NO", oInforme.getPregunta("1").Valor)
+        Assert.Equal("B", oInforme.getPregunta("1").TipoImp)
     End Sub
 
 End Class
