@@ -497,14 +497,15 @@ Partial Public Class PRSTSM
                         Case "SEGUROINICIALACU"
                             If ocargos.Attributes("Valor") IsNot Nothing Then
                                 If sValorCargo.Contains("%") Then
+                                    Dim dPorcentaje As Double = CDbl(CDec((sValorCargo.Replace("%", "")) / 100))
                                     If oloParametros.BufferGeneral8 IsNot Nothing Then
                                         If oloParametros.BufferGeneral8 = "CCondiciones" Then
-                                            dInteresS = (PRSTMSSALDOS.SaldoCapital * (CDbl(CDec((sValorCargo.Replace("%", "")) / 100))) * (DiasIncorporacion / 30) * (1 + CDbl(CDec((sValorCargo.Replace("%", "")) / 100))))
+                                            dInteresS = (PRSTMSSALDOS.SaldoCapital * dPorcentaje * (DiasIncorporacion / 30) * (1 + dPorcentaje))
                                         Else
-                                            dInteresS = (CapitalInicial * (CDbl(CDec((sValorCargo.Replace("%", "")) / 100))) * (DiasIncorporacion / 30) * (1 + CDbl(CDec((sValorCargo.Replace("%", "")) / 100))))
+                                            dInteresS = (CapitalInicial * dPorcentaje * (DiasIncorporacion / 30) * (1 + dPorcentaje))
                                         End If
                                     Else
-                                        dInteresS = (CapitalInicial * (CDbl(CDec((sValorCargo.Replace("%", "")) / 100))) * (DiasIncorporacion / 30) * (1 + CDbl(CDec((sValorCargo.Replace("%", "")) / 100))))
+                                        dInteresS = (CapitalInicial * dPorcentaje * (DiasIncorporacion / 30) * (1 + dPorcentaje))
                                     End If
                                 Else
                                     If oloParametros.BufferGeneral8 IsNot Nothing Then

@@ -158,8 +158,6 @@ Partial Public Class PRSTSM
                     'Commit del insert.
                     If lontransaccion = 0 Then
                         loCmd.Transaction.Commit()
-                    ElseIf loCmd.Transaction IsNot Nothing Then
-                        loCmd.Transaction.Rollback()
                     End If
                 Catch ex As Exception
                     If loCmd.Transaction IsNot Nothing Then loCmd.Transaction.Rollback()
@@ -291,7 +289,6 @@ Partial Public Class PRSTSM
                                 End If
                         End Select
                     Catch ex As Exception
-                        oDTitulo.VCompra = 0
                         Throw
                     End Try
                     'valida la cuota en la amortizacion y valida si existen titulos modificados que deben ser tenidos en cuenta
