@@ -138,8 +138,8 @@ namespace Personas.Negocio
             string stDoc;
 
             string jOut = "";
-            long nids = 0;
-            string sw_eof = "";
+            long lError = 0;
+            string sError = "";
 
             conectBD goConectBD = new conectBD(this.gsIdKatios);
             string sConexion = goConectBD.getEmpresaBDat();
@@ -156,7 +156,7 @@ namespace Personas.Negocio
                             " where TDoc = '" + stDoc.Replace("'", "''") + "' and IdKatios = '" + this.gsIdKatios + "' and NDoc = '" + snDoc.Replace("'", "''") + "' " +
                             "FOR XML RAW,TYPE";
 
-            goXML = goSql.sql_SeleccionRegistrosXMLV2(soSqlW.ToString(), ref nids, ref sw_eof);
+            goXML = goSql.sql_SeleccionRegistrosXMLV2(soSqlW.ToString(), ref lError, ref sError);
 
             System.Xml.XmlNode goRow = goXML.SelectSingleNode("row");
 
@@ -189,8 +189,8 @@ namespace Personas.Negocio
             string sNombres;
             string sApellido;
             string sRespuesta = "";
-            Int64 nids = 0;
-            string sw_eof = "";
+            Int64 lError = 0;
+            string sError = "";
             JObject jValind = new JObject();
             string sFexpedicion;
 
@@ -216,7 +216,7 @@ namespace Personas.Negocio
                 " where p.TDoc = '" + sTDoc.Replace("'", "''") + "' and p.IdKatios = '" + this.gsIdKatios + "' and p.NDoc = '" + sNDoc.Replace("'", "''") + "' " +
                 "FOR XML RAW,TYPE";
 
-            goXML = goSql.sql_SeleccionRegistrosXMLV2(soSqlW.ToString(), ref nids, ref sw_eof);
+            goXML = goSql.sql_SeleccionRegistrosXMLV2(soSqlW.ToString(), ref lError, ref sError);
 
             System.Xml.XmlNode goRow = goXML.SelectSingleNode("row");
 
@@ -411,8 +411,8 @@ namespace Personas.Negocio
 
             string jout;
             GSQL goSql = new GSQL(this.gsConexion);
-            Int64 nids = 0;
-            string sw_eof = string.Empty;
+            Int64 lError = 0;
+            string sError = string.Empty;
             string sTDoc;
             string sNDoc;
             string sParamProducto = "3235";
@@ -488,7 +488,7 @@ namespace Personas.Negocio
             System.IO.File.WriteAllText(RutaDentroDeCarpeta(Path.Combine(ConfigurationManager.AppSettings["pathIdentidad"], this.gsIdKatios, "Evidente"), Path.Combine(ConfigurationManager.AppSettings["pathIdentidad"], this.gsIdKatios, "Evidente", snombre + ".txt")), joutv.ToString());
 
 
-            var goSqlCmd = goSql.crearComando(ref nids, ref sw_eof);
+            var goSqlCmd = goSql.crearComando(ref lError, ref sError);
             SqlParameter oCampo = new SqlParameter();
             goSqlCmd.CommandType = CommandType.StoredProcedure;
             goSqlCmd.CommandText = "Upd_ValIdentidad";
@@ -503,7 +503,7 @@ namespace Personas.Negocio
 
 
 
-            XmlDocument goXML = goSql.sql_SeleccionRegistrosXMLExplicit(goSqlCmd, ref nids, ref sw_eof, false, false);
+            XmlDocument goXML = goSql.sql_SeleccionRegistrosXMLExplicit(goSqlCmd, ref lError, ref sError, false, false);
 
 
             string sRutaTemp = "";
@@ -583,8 +583,8 @@ namespace Personas.Negocio
         /// <returns></returns>
         public XmlDocument linkValIdent(JObject jParams)
         {
-            Int64 nids = 0;
-            string sw_eof = "";
+            Int64 lError = 0;
+            string sError = "";
             string sCelular = "";
             string sEmail = "";
             string sTDoc;
@@ -624,7 +624,7 @@ namespace Personas.Negocio
                       " where TDoc = '" + sTDoc.Replace("'", "''") + "' and IdKatios = '" + this.gsIdKatios + "' and NDoc = '" + sNDoc.Replace("'", "''") + "' " +
                       "FOR XML RAW,TYPE";
 
-            goXML = goSql.sql_SeleccionRegistrosXMLV2(soSqlW.ToString(), ref nids, ref sw_eof);
+            goXML = goSql.sql_SeleccionRegistrosXMLV2(soSqlW.ToString(), ref lError, ref sError);
 
             System.Xml.XmlNode goRow = goXML.SelectSingleNode("row");
 
@@ -720,8 +720,8 @@ namespace Personas.Negocio
         /// <returns></returns>
         public XmlDocument StatusValidacion(JObject jParams)
         {
-            Int64 nids = 0;
-            string sw_eof = "";
+            Int64 lError = 0;
+            string sError = "";
             string sNdoc = "";
             conectBD goConectBD = new conectBD(this.gsIdKatios);
             string sConexion = goConectBD.getEmpresaBDat();
@@ -756,7 +756,7 @@ namespace Personas.Negocio
                             "where IdKatios = '" + this.gsIdKatios + "' and ( " + sNoDocs + ") " +
                             " FOR XML AUTO, TYPE";
 
-            goXML = goSql.sql_SeleccionRegistrosXML(soSqlW.ToString(), ref nids, ref sw_eof);
+            goXML = goSql.sql_SeleccionRegistrosXML(soSqlW.ToString(), ref lError, ref sError);
 
             return goXML;
         }

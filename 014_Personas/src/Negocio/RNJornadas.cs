@@ -312,12 +312,12 @@ namespace Personas.Negocio
             int diaent, diasal, horaent, horasal;
             double minent, minsal, jornadadiaria = 8.5;
             string diasemana = "";
-            int cico, indexci, totalhoras;
+            int hora, indexci, totalhoras;
             double difsaleni1 = 0, difentrada1 = 0, coninihoras2 = 0;
             int extras = 0;
             double ajuste = 0;
             double[,] tablero = new double[24, 11];
-            int randm;
+            int columnadia;
 
             foreach (JToken value in inRegistros["detallehoras"])
             {
@@ -359,9 +359,9 @@ namespace Personas.Negocio
                     difentrada1 = (60 - Convert.ToDateTime(value["fhentrada"].ToString()).Minute) / 60.0;
                 }
 
-                for (cico = horaent; cico <= horasal; cico++)
+                for (hora = horaent; hora <= horasal; hora++)
                 {
-                    if (cico < 24)
+                    if (hora < 24)
                     {
                         indexci = 1;
                     }
@@ -370,24 +370,24 @@ namespace Personas.Negocio
                         indexci = 2;
                     }
 
-                    if (cico < 24)
+                    if (hora < 24)
                     {
-                        totalhoras = cico;
+                        totalhoras = hora;
                     }
                     else
                     {
-                        totalhoras = cico - 24;
+                        totalhoras = hora - 24;
                     }
 
-                    if (cico == horaent)
+                    if (hora == horaent)
                     {
                         tablero[totalhoras, indexci] += difentrada1;
                     }
-                    if (cico == horasal)
+                    if (hora == horasal)
                     {
                         tablero[totalhoras, indexci] += difsaleni1;
                     }
-                    if (cico != horasal && cico != horaent)
+                    if (hora != horasal && hora != horaent)
                     {
                         // Inner hours are set to a full hour, not added to. Two entries covering
                         // the same inner hour count it once.
@@ -400,7 +400,7 @@ namespace Personas.Negocio
                 Console.WriteLine(value);
             }
 
-            for (randm = 1; randm <= 2; randm++)
+            for (columnadia = 1; columnadia <= 2; columnadia++)
             {
                 int indexordinario = 4;
                 int indexntordinario = 5;
@@ -413,79 +413,79 @@ namespace Personas.Negocio
                     if (coninihoras2 <= jornadadiaria)
                     {
                         //HORAS ORDINARIAS DIURNAS
-                        double sumard2 = tablero[total, randm];
+                        double horasordinarias = tablero[total, columnadia];
                         // The hour that crosses the quota is cut to what is left of it. For
                         // example, with 8.0 already counted, a full hour at 8.5 adds 0.5, and that
                         // 0.5 is kept in ajuste.
-                        if (coninihoras2 + tablero[total, randm] >= jornadadiaria)
+                        if (coninihoras2 + tablero[total, columnadia] >= jornadadiaria)
                         {
-                            sumard2 = (jornadadiaria - coninihoras2);
-                            ajuste = sumard2;
+                            horasordinarias = (jornadadiaria - coninihoras2);
+                            ajuste = horasordinarias;
                         }
-                        coninihoras2 += sumard2;
+                        coninihoras2 += horasordinarias;
 
                         // On a Sunday or holiday, ordinary hours go to column 9 (night) or 10
                         // (day). Otherwise they go to column 6 (night) or 3 (day).
-                        if (tipodiasregistro[randm - 1] == "F")
+                        if (tipodiasregistro[columnadia - 1] == "F")
                         {
                             indexthfestivo = 9;
                             //HORA FESTIVO DIURNO O NOCTURNOF
                             if (dias[total] == "N")
                             {
-                                tablero[total, indexthfestivo] += sumard2;
+                                tablero[total, indexthfestivo] += horasordinarias;
                             }
                             else
                             {
-                                tablero[total, 10] += sumard2;
+                                tablero[total, 10] += horasordinarias;
                             }
                         }
                         else
                         {
                             if (dias[total] == "N")
                             {
-                                tablero[total, indexthfestivo] += sumard2;
+                                tablero[total, indexthfestivo] += horasordinarias;
                             }
                             else
                             {
-                                tablero[total, 3] += sumard2;
+                                tablero[total, 3] += horasordinarias;
                             }
                         }
 
                     }
 
 
-                    double sumard = tablero[total, randm];
+                    double horasextras = tablero[total, columnadia];
 
                     // When the quota is met exactly, the share already booked as ordinary is taken
                     // off this hour, so the rest of the crossing hour becomes overtime.
-                    if (coninihoras2 == jornadadiaria) sumard = sumard - ajuste;
-                    if (coninihoras2 >= jornadadiaria && sumard > 0)
+                    if (coninihoras2 == jornadadiaria) horasextras = horasextras - ajuste;
+                    if (coninihoras2 >= jornadadiaria && horasextras > 0)
                     {
-                        coninihoras2 += sumard;
+                        coninihoras2 += horasextras;
 
                         //HORAS EXTRAS
-                        if (tipodiasregistro[randm - 1] == "F")
+                        if (tipodiasregistro[columnadia - 1] == "F")
                         {
                             indexordinario = 7;
                             indexntordinario = 8;
                             if (dias[total] == "N")
                             {
-                                tablero[total, indexntordinario] += sumard;
+                                tablero[total, indexntordinario] += horasextras;
                             }
                             if (dias[total] == "D")
                             {
-                                tablero[total, indexordinario] += sumard;
+                                tablero[total, indexordinario] += horasextras;
                             }
                         }
                         else
                         {
                             if (dias[total] == "N")
                             {
-                                tablero[total, indexntordinario] += sumard;
+                                tablero[total, indexntordinario] += horasextras;
                             }
                             if (dias[total] == "D")
                             {
-                                tablero[total, indexordinario] += sumard;
+                                tablero[total, indexordinario] += horasextras;
                             }
                         }
 
@@ -503,14 +503,14 @@ namespace Personas.Negocio
             int countcolumn = 0;
             for (int colum = 3; colum < 11; colum++)
             {
-                double radat = 0;
+                double sumacolumna = 0;
                 for (int row = 0; row < 24; row++)
                 {
-                    radat += tablero[row, colum];
+                    sumacolumna += tablero[row, colum];
                 }
-                toReturn[countcolumn] += radat;
+                toReturn[countcolumn] += sumacolumna;
                 countcolumn++;
-                Console.WriteLine("Sum of column[{0}]: {1}", colum, radat);
+                Console.WriteLine("Sum of column[{0}]: {1}", colum, sumacolumna);
             }
 
             // A day short of the quota reports the shortfall as a negative value in toReturn[1],

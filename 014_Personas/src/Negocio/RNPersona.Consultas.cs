@@ -494,8 +494,8 @@ namespace Personas.Negocio
 
             long lCodigo = 0;
             string sMensaje = string.Empty;
-            string sLag = "";
-            string sLag1 = "";
+            string sConsulta = "";
+            string sRespuesta = "";
             RNGeneral oRN = new RNGeneral(gsIdLorrinix);
 
             foreach (CMPVRFPersona item in oCMPVRFPersonaList)
@@ -507,23 +507,23 @@ namespace Personas.Negocio
                     case "CELULAR":
                         // Rows stored under IdKatios 'NOAPLICA' count only when PERSONAGLOBAL is 1
                         // for this IdKatios. Contacts whose Usuario is 'INV' never count.
-                        sLag = "SELECT " + sGetCampo + " FROM PContacto WITH(NOLOCK) WHERE ((1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS= '" + gsIdLorrinix + "') AND IdKatios='NOAPLICA') OR IdKatios =  '" + gsIdLorrinix + "') AND ISNULL(Usuario,'') <> 'INV' AND Tipo='MOVIL' AND Valor='" + escaparSql(item.Valor) + "'";
+                        sConsulta = "SELECT " + sGetCampo + " FROM PContacto WITH(NOLOCK) WHERE ((1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS= '" + gsIdLorrinix + "') AND IdKatios='NOAPLICA') OR IdKatios =  '" + gsIdLorrinix + "') AND ISNULL(Usuario,'') <> 'INV' AND Tipo='MOVIL' AND Valor='" + escaparSql(item.Valor) + "'";
                         break;
                     case "EMAIL":
-                        sLag = "SELECT " + sGetCampo + " FROM PContacto WITH(NOLOCK) WHERE ((1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS= '" + gsIdLorrinix + "') AND IdKatios='NOAPLICA') OR IdKatios =  '" + gsIdLorrinix + "') AND ISNULL(Usuario,'') <> 'INV' AND Tipo='CORREO' AND Valor='" + escaparSql(item.Valor) + "'";
+                        sConsulta = "SELECT " + sGetCampo + " FROM PContacto WITH(NOLOCK) WHERE ((1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS= '" + gsIdLorrinix + "') AND IdKatios='NOAPLICA') OR IdKatios =  '" + gsIdLorrinix + "') AND ISNULL(Usuario,'') <> 'INV' AND Tipo='CORREO' AND Valor='" + escaparSql(item.Valor) + "'";
                         break;
                     default:
-                        sLag = "SELECT " + sGetCampo + " FROM Personas WITH(NOLOCK) WHERE ((1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS= '" + gsIdLorrinix + "') AND IdKatios='NOAPLICA') OR IdKatios =  '" + gsIdLorrinix + "')  AND " + citarIdentificador(item.Columna) + "='" + escaparSql(item.Valor) + "'"; break;
+                        sConsulta = "SELECT " + sGetCampo + " FROM Personas WITH(NOLOCK) WHERE ((1=(SELECT ISNULL(PERSONAGLOBAL,0) FROM KATIOSCONFIGURACION WITH(NOLOCK) WHERE IDKATIOS= '" + gsIdLorrinix + "') AND IdKatios='NOAPLICA') OR IdKatios =  '" + gsIdLorrinix + "')  AND " + citarIdentificador(item.Columna) + "='" + escaparSql(item.Valor) + "'"; break;
                 }
 
-                sDBRta = oSQL.sql_SeleccionValor(sLag, ref lCodigo, ref sMensaje);
+                sDBRta = oSQL.sql_SeleccionValor(sConsulta, ref lCodigo, ref sMensaje);
 
                 // A code of 1 is handled like 0 here, so the search continues to the emptiness
                 // check instead of returning an error.
                 if (lCodigo != 0 && lCodigo != 1)
                 {
-                    sLag1 = "<RESPUESTA><ERROR>" + lCodigo + "</ERROR><DESCRIPCION>" + sMensaje + "</DESCRIPCION></RESPUESTA>";
-                    RetornoXML.LoadXml(sLag1);
+                    sRespuesta = "<RESPUESTA><ERROR>" + lCodigo + "</ERROR><DESCRIPCION>" + sMensaje + "</DESCRIPCION></RESPUESTA>";
+                    RetornoXML.LoadXml(sRespuesta);
                     return RetornoXML;
                 }
                 else
@@ -532,8 +532,8 @@ namespace Personas.Negocio
                     // ERROR 1000.
                     if (sDBRta != "")
                     {
-                        sLag1 = "<RESPUESTA><ERROR>1000</ERROR><DESCRIPCION>" + item.Valor + ": Ya está registrado.</DESCRIPCION></RESPUESTA>";
-                        RetornoXML.LoadXml(sLag1);
+                        sRespuesta = "<RESPUESTA><ERROR>1000</ERROR><DESCRIPCION>" + item.Valor + ": Ya está registrado.</DESCRIPCION></RESPUESTA>";
+                        RetornoXML.LoadXml(sRespuesta);
                         return RetornoXML;
                     }
                 }
