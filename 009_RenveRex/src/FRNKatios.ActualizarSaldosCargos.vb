@@ -20,7 +20,7 @@ Partial Public Class FRNKatios
     ''' besides lError.
     ''' </summary>
     Public Function prestamos_updSaldos(ByVal sTDocUsuarioActivo As String, ByVal sNDocUsuarioActivo As String, ByVal sUrlStorage As String, ByVal xDoc As String, oCmdEjecutar As SqlClient.SqlCommand, ByRef lError As Long) As Xml.XmlDocument
-        Dim softener As String
+        Dim sResultado As String
         Dim xmlResp, xmlDocResp As New XmlDocument
         Dim sqlCon As New GSQL(Me.gsConexion)
         Dim oG As Globales = Globales.GetInstance
@@ -130,7 +130,7 @@ Partial Public Class FRNKatios
 
         ' lError and sError are filled by this call and decide which response is built below. The
         ' returned string is not used.
-        softener = sqlCon.sql_EjecutarProcedimientoXTransaccion(oCmdEjecutar, lError, sError)
+        sResultado = sqlCon.sql_EjecutarProcedimientoXTransaccion(oCmdEjecutar, lError, sError)
         If lError = 0 Then
             sqlCon.closeConnection()
             xmlDocResp.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")

@@ -121,7 +121,7 @@ Partial Public Class FRNKatios
         Dim xmlNodoDatosGirosPrestamo As XmlNode
         Dim xmlSerializado As XmlSerializer
         Dim stsTmpRes As String = String.Empty
-        Dim ets As New XmlDocument
+        Dim xDetalleTrx As New XmlDocument
         Dim objGlobales As Globales = Globales.GetInstance()
         Dim nIdTrxGeneral As Long
         Dim nIdTrx As String
@@ -235,8 +235,8 @@ Partial Public Class FRNKatios
             End If
         Else
             xmlProDef = New XmlDocument
-            ets = getDetalleTRX(nIdTrxTemp)
-            xmlProDef.LoadXml(ets.SelectSingleNode("/RESPUESTA/row/@TRXDefinicion").InnerText)
+            xDetalleTrx = getDetalleTRX(nIdTrxTemp)
+            xmlProDef.LoadXml(xDetalleTrx.SelectSingleNode("/RESPUESTA/row/@TRXDefinicion").InnerText)
         End If
         If bRealizoDesPrestamo Then
             ' On loan success the flag is reset to False so the receivable block below still
@@ -323,7 +323,7 @@ Partial Public Class FRNKatios
 
                     Dim oRNProceso As New RNProceso
                     Dim docReturn1 As New XmlDocument
-                    Dim iLol As Integer
+                    Dim iResultCambioEstado As Integer
 
                     ' The current state is saved first. The matrix lookup keys on the origin
                     ' substate, and cambiarEstado needs both the old and the new values.
@@ -349,7 +349,7 @@ Partial Public Class FRNKatios
                         Return xRespuesta
                     End Try
 
-                    iLol = oRNProceso.cambiarEstado(Idkatios, "REINTEGRO", proYReintegro.IdReintegro & "*", proYReintegro.Estado, proYReintegro.SubEstado, proYReintegro.EstadoA, proYReintegro.SubEstadoA, proYReintegro.EstadoGeneral, sUActivo.Split("-"c)(0), sUActivo.Split("-"c)(1), sIdCxc, True, False, False, "", "", oCmdEjecutar, "")
+                    iResultCambioEstado = oRNProceso.cambiarEstado(Idkatios, "REINTEGRO", proYReintegro.IdReintegro & "*", proYReintegro.Estado, proYReintegro.SubEstado, proYReintegro.EstadoA, proYReintegro.SubEstadoA, proYReintegro.EstadoGeneral, sUActivo.Split("-"c)(0), sUActivo.Split("-"c)(1), sIdCxc, True, False, False, "", "", oCmdEjecutar, "")
 
                     updProyReintegros(proYReintegro, oCmdEjecutar)
 

@@ -48,9 +48,9 @@ Partial Public Class FRNKatios
 
 
         If rFileSystem.SelectNodes("RESPUESTA/FILESYSTEM").Count = 0 Then
-            Dim FNto As String
-            FNto = get_CtivoFondondeador(21, Nothing)
-            lsFondondeador = FNto.Split("-").GetValue(1)
+            Dim sCtivoFondeador As String
+            sCtivoFondeador = get_CtivoFondondeador(21, Nothing)
+            lsFondondeador = sCtivoFondeador.Split("-").GetValue(1)
         End If
 
         NewTipoProd = 0
@@ -329,7 +329,7 @@ Partial Public Class FRNKatios
     Function getNominaProteccion(ByVal PCNoContrato As String, ByVal PCNDocEmpresa As String, ByVal PCTDocEmpresa As String) As String
 
         Dim ilBordered As Long
-        Dim vrtdos As Object
+        Dim oNominaProteccion As Object
         Dim lsSQL As String
         Dim olrta As Xml.XmlDocument
         Dim loGsql As New GSQL(gsConexion)
@@ -353,9 +353,9 @@ Partial Public Class FRNKatios
                 "where  pc.PCNoContrato='" & Replace(PCNoContrato, "'", "''") & "' " &
                 "and pg.ndoc='" & Replace(PCNDocEmpresa, "'", "''") & "' and pg.TDoc='" & Replace(PCTDocEmpresa, "'", "''") & "' " &
                 "and pg.idkatios='" & Idkatios & "') AS PG"
-        vrtdos = loGsql.sql_SeleccionValor(lsSQL, ilBordered, lsError)
+        oNominaProteccion = loGsql.sql_SeleccionValor(lsSQL, ilBordered, lsError)
 
-        Return vrtdos.Trim
+        Return oNominaProteccion.Trim
     End Function
     Function empresa_AddArchivoFTP(ByVal isIdUsuario As String, ByVal isAcceso As String, ByVal isNProducto As String, ByVal isCtivo As Decimal, ByVal isTipo As String, ByVal isMemo As String, ByVal isNumero As String, ByVal isFecha As Date, ByVal isUbicacion As String, ByVal isNinterno As String, ByVal isExtension As String, ByVal isFechaMod As Date) As XmlDocument
 

@@ -27,11 +27,11 @@ Partial Public Class FRNKatios
         Dim sFondo As String
         Dim snombre As String
         Dim lRegDiario As Long
-        Dim xRegDiario As System.Xml.XmlNode
+        Dim xFondo As System.Xml.XmlNode
         Dim sMsgError As String
         Dim sSQL As String
-        Dim xRecDiario As System.Xml.XmlNodeList
-        Dim xKat4 As System.Xml.XmlDocument
+        Dim xListaFondos As System.Xml.XmlNodeList
+        Dim xFondos As System.Xml.XmlDocument
         Dim slink As String
         Dim xSol As System.Xml.XmlDocument
         Dim xRegSol2 As System.Xml.XmlNode
@@ -210,12 +210,12 @@ Partial Public Class FRNKatios
 
                         If gsIdKatios = "CC" Then
                             sSQL = "select * from katios  where Tipo = 'Fondo' and recibir=1 for xml auto"
-                            xKat4 = oGSQL.sql_SeleccionRegistros(sSQL, lRegDiario, sMsgError)
-                            xRecDiario = xKat4.DocumentElement.SelectNodes("/RESPUESTA/katios")
-                            For Each xRegDiario In xRecDiario
+                            xFondos = oGSQL.sql_SeleccionRegistros(sSQL, lRegDiario, sMsgError)
+                            xListaFondos = xFondos.DocumentElement.SelectNodes("/RESPUESTA/katios")
+                            For Each xFondo In xListaFondos
                                 lEnviar = True
                                 If lEnviar And lContinuar Then
-                                    sFondo = Trim(xRegDiario.Attributes("IdKatios").InnerText)
+                                    sFondo = Trim(xFondo.Attributes("IdKatios").InnerText)
                                     oCorreo.De = TraerCorreoAdministrador(gsIdKatios)
                                     oCorreo.Para = Trim(TraerCorreoAdministrador(sFondo))
                                     If oCorreo.Para <> "" Then
@@ -225,7 +225,7 @@ Partial Public Class FRNKatios
                                         sTexto2 = TraerTexto("EmailSolCredito.txt")
                                         sTexto2 = sTexto2.Replace("@IDSOLICITUD@", isRef2)
                                         sTexto2 = sTexto2.Replace("@FECHA@", Trim(Now.ToLongDateString))
-                                        sTexto2 = sTexto2.Replace("@FONDO@", Trim(xRegDiario.Attributes("IdKatios").InnerText))
+                                        sTexto2 = sTexto2.Replace("@FONDO@", Trim(xFondo.Attributes("IdKatios").InnerText))
                                         sTexto2 = sTexto2.Replace("@IDUSUARIO@", isNDocBen)
                                         sTexto2 = sTexto2.Replace("@VALOR@", Format(idTotal, "###,###,###"))
                                         sTexto2 = sTexto2.Replace("@PLAZO@", isDato2)

@@ -28,17 +28,17 @@ Partial Public Class FRNKatios
 		Dim oNodo As Xml.XmlNode
 		Dim errMsg As String
 		Dim oMailer As SM1968
-		Dim lb1 As Boolean
+		Dim lbEnviar As Boolean
 		Dim xdoc1 As Xml.XmlDocument
-		Dim lo1 As GSQL
+		Dim loGSQL As GSQL
 		Dim lsIdDiario, lscriterio, lsCuerpo As String
 		Dim loResp1 As New Xml.XmlDocument
-		Dim oRsX As System.Xml.XmlNodeList
+		Dim loFondos As System.Xml.XmlNodeList
 		Dim isRetorno As New Xml.XmlDocument
 		Dim lbValido As Boolean
 
 		Dim gsBDD As String = getEmpresaBDat()
-		lo1 = New GSQL(gsBDD)
+		loGSQL = New GSQL(gsBDD)
 		lbValido = True
 		oMailer = New SM1968
 		xdoc1 = New Xml.XmlDocument
@@ -47,7 +47,7 @@ Partial Public Class FRNKatios
 		Select Case idtrx
 			Case "0022"
 				lscriterio = "select * from solicitudes  where IdSolicitud = '" & Replace(isRef2, "'", "''") & "' for xml auto"
-				loResp1 = lo1.sql_SeleccionRegistros(lscriterio, lRegistros, errMsg)
+				loResp1 = loGSQL.sql_SeleccionRegistros(lscriterio, lRegistros, errMsg)
 				' The 0022 email reads NDoc, Valor and Plazo from this node again later, so this
 				' lookup must stay ahead of the mail step.
 				oNodo = loResp1.SelectSingleNode("/RESPUESTA/solicitudes")
@@ -65,7 +65,7 @@ Partial Public Class FRNKatios
 				' The caller's isDato1 holds the fund here and must be saved before it is
 				' overwritten with the journal row's Dato1 (the installment) below.
 				lsFondo = isDato1
-				loResp1 = lo1.sql_SeleccionRegistros(lscriterio, lRegistros, errMsg)
+				loResp1 = loGSQL.sql_SeleccionRegistros(lscriterio, lRegistros, errMsg)
 				oNodo = loResp1.SelectSingleNode("/RESPUESTA/diario")
 				If oNodo Is Nothing Then
 					isRetorno.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>Diario No Existe</DESCRIPCION></RESPUESTA>")
@@ -182,11 +182,11 @@ Partial Public Class FRNKatios
 						' recibir=1. Any other fund mails only its own administrator.
 						If gsIdKatios = "CC" Then
 							lscriterio = "select * from katios  where Tipo = 'Fondo' and recibir=1 for xml auto"
-							loResp1 = lo1.sql_SeleccionRegistros(lscriterio, lRegistros, errMsg)
-							oRsX = loResp1.DocumentElement.SelectNodes("/RESPUESTA/katios")
-							For Each oNodo In oRsX
-								lb1 = True
-								If lb1 And lbValido Then
+							loResp1 = loGSQL.sql_SeleccionRegistros(lscriterio, lRegistros, errMsg)
+							loFondos = loResp1.DocumentElement.SelectNodes("/RESPUESTA/katios")
+							For Each oNodo In loFondos
+								lbEnviar = True
+								If lbEnviar And lbValido Then
 									lsFondo = Trim(oNodo.Attributes("IdKatios").InnerText)
 									oMailer.De = TraerCorreoAdministrador(gsIdKatios)
 									oMailer.Para = Trim(TraerCorreoAdministrador(lsFondo))
@@ -258,10 +258,10 @@ Partial Public Class FRNKatios
 		Dim lsMsg As String
 		Dim lsError As String
 
-		Dim lo1 As GSQL
+		Dim loGSQL As GSQL
 
 		Dim lsBD As String = getEmpresaBDat()
-		lo1 = New GSQL(lsBD)
+		loGSQL = New GSQL(lsBD)
 		Dim lscriterio As String = ""
 
 		If sCtivo = "" Then
@@ -290,7 +290,7 @@ Partial Public Class FRNKatios
 
 		End If
 
-		lsMsg = lo1.sql_SeleccionValor(lscriterio, liCuenta, lsError)
+		lsMsg = loGSQL.sql_SeleccionValor(lscriterio, liCuenta, lsError)
 		Return lsMsg
 
 	End Function
@@ -301,7 +301,7 @@ Partial Public Class FRNKatios
 	''' </summary>
 	Public Function getInstruccionGiro(ByVal sIdInstruccionGiro As String, isTipo As String, isTipoEntidad As String, isIdEntidad As String, isProceso As String) As InstruccionGiroBD
 
-		Dim lo1 As GSQL
+		Dim loGSQL As GSQL
 		Dim dsRes As New XmlDocument
 		Dim dsResInst As New XmlDocument
 
@@ -314,7 +314,7 @@ Partial Public Class FRNKatios
 		Dim reader As XmlTextReader
 		Dim lsUrl, sdir As String
 
-		lo1 = New GSQL(gsConexion)
+		loGSQL = New GSQL(gsConexion)
 
 		Dim oGlobales As Globales
 		oGlobales = Globales.GetInstance()
@@ -324,11 +324,11 @@ Partial Public Class FRNKatios
 		loParam = New SqlParameter
 		loObjeto = New InstruccionGiroBD
 
-		Dim loCmdPerfil As SqlCommand = lo1.crearTransaccion(liRegs, lsError)
+		Dim loCmdPerfil As SqlCommand = loGSQL.crearTransaccion(liRegs, lsError)
 		' If no command could be created, the connection is closed and Nothing is returned.
 		' Callers must handle Nothing.
 		If loCmdPerfil Is Nothing Then
-			lo1.closeConnection()
+			loGSQL.closeConnection()
 			Return Nothing
 		End If
 		If isTipo.Trim.ToUpper.Equals("IDGIRO") Then
@@ -344,7 +344,7 @@ Partial Public Class FRNKatios
 
 			Dim dsResInstOp As New XmlDocument
 
-			dsResInstOp = lo1.sql_SeleccionRegistrosXMLExplicit(loCmdPerfil, liRegs, lsError, False)
+			dsResInstOp = loGSQL.sql_SeleccionRegistrosXMLExplicit(loCmdPerfil, liRegs, lsError, False)
 
 			If dsResInstOp.DocumentElement IsNot Nothing Then
 
@@ -386,7 +386,7 @@ Partial Public Class FRNKatios
 
 			Dim dsResInstOp As New XmlDocument
 
-			dsResInstOp = lo1.sql_SeleccionRegistrosXMLExplicit(loCmdPerfil, liRegs, lsError, False)
+			dsResInstOp = loGSQL.sql_SeleccionRegistrosXMLExplicit(loCmdPerfil, liRegs, lsError, False)
 
 			If dsResInstOp.DocumentElement IsNot Nothing Then
 
@@ -415,7 +415,7 @@ Partial Public Class FRNKatios
 	''' </summary>
 	Public Function getProYReintegro(ByVal idReintegro As String) As ProyReintegro
 
-		Dim lo1 As GSQL
+		Dim loGSQL As GSQL
 		Dim dsRes As New XmlDocument
 		Dim dsResInst As New XmlDocument
 
@@ -428,7 +428,7 @@ Partial Public Class FRNKatios
 		Dim reader As XmlTextReader
 		Dim lsUrl, sdir As String
 
-		lo1 = New GSQL(gsConexion)
+		loGSQL = New GSQL(gsConexion)
 
 		Dim oGlobales As Globales
 		oGlobales = Globales.GetInstance()
@@ -438,9 +438,9 @@ Partial Public Class FRNKatios
 		loParam = New SqlParameter
 		loObjeto = New ProyReintegro
 
-		Dim loCmdPerfil As SqlCommand = lo1.crearTransaccion(liRegs, lsError)
+		Dim loCmdPerfil As SqlCommand = loGSQL.crearTransaccion(liRegs, lsError)
 		If loCmdPerfil Is Nothing Then
-			lo1.closeConnection()
+			loGSQL.closeConnection()
 			Return Nothing
 		End If
 
@@ -457,7 +457,7 @@ Partial Public Class FRNKatios
 
 		Dim dsResInstOp As New XmlDocument
 
-		dsResInstOp = lo1.sql_SeleccionRegistrosXMLExplicit(loCmdPerfil, liRegs, lsError, False)
+		dsResInstOp = loGSQL.sql_SeleccionRegistrosXMLExplicit(loCmdPerfil, liRegs, lsError, False)
 
 		If dsResInstOp.DocumentElement IsNot Nothing Then
 

@@ -14,7 +14,7 @@ Partial Public Class FRNKatios
             Trace.we7Trace.GetInstance.escribir(1, "calcularGAC ", "calcularGAC Entro")
             Dim bAplica As Boolean = False
             Dim saldoCuota As Double = 0
-            Dim IntesDB As Integer = 0
+            Dim iDiasMora As Integer = 0
             Dim valorGAC As Double = 0
 
             Dim Regla As String = ""
@@ -57,7 +57,7 @@ Partial Public Class FRNKatios
                         For Each Cuota As XmlNode In xAmortizacion.SelectNodes("/PRESTAMO/AmortizacionAlDia/Cuota[@Estado='3' or @Estado='5']")
 
                             saldoCuota = 0
-                            IntesDB = 0
+                            iDiasMora = 0
                             ' The charge base is CuotaTotal plus ValorMoraTotal. Missing or
                             ' non-numeric values count as zero.
                             If Not Cuota.Attributes("CuotaTotal") Is Nothing AndAlso IsNumeric(Cuota.Attributes("CuotaTotal").Value) Then
@@ -73,26 +73,26 @@ Partial Public Class FRNKatios
                                 ' CALCULO use Days360 instead.
                                 Case "FINANCIERO"
                                     If Not Cuota.Attributes("FechaVencimiento") Is Nothing AndAlso IsDate(Cuota.Attributes("FechaVencimiento").Value) Then
-                                        IntesDB = DateDiff(DateInterval.Day, CDate(Cuota.Attributes("FechaVencimiento").Value), fechaLiquidar)
+                                        iDiasMora = DateDiff(DateInterval.Day, CDate(Cuota.Attributes("FechaVencimiento").Value), fechaLiquidar)
                                     End If
                                 Case "LINEAL"
                                     If Not Cuota.Attributes("FechaVencimiento") Is Nothing AndAlso IsDate(Cuota.Attributes("FechaVencimiento").Value) Then
-                                        IntesDB = difDias.Days360(CDate(Cuota.Attributes("FechaVencimiento").Value), fechaLiquidar, True)
+                                        iDiasMora = difDias.Days360(CDate(Cuota.Attributes("FechaVencimiento").Value), fechaLiquidar, True)
                                     End If
                                 Case Else
                                     If Not Cuota.Attributes("FechaVencimiento") Is Nothing AndAlso IsDate(Cuota.Attributes("FechaVencimiento").Value) Then
-                                        IntesDB = difDias.Days360(CDate(Cuota.Attributes("FechaVencimiento").Value), fechaLiquidar, True)
+                                        iDiasMora = difDias.Days360(CDate(Cuota.Attributes("FechaVencimiento").Value), fechaLiquidar, True)
                                     End If
                             End Select
 
-                            If saldoCuota > 0 And IntesDB > 0 Then
-                                valorGAC = Me.calcularGAC(saldoCuota, IntesDB, oPrestamo, "*")
+                            If saldoCuota > 0 And iDiasMora > 0 Then
+                                valorGAC = Me.calcularGAC(saldoCuota, iDiasMora, oPrestamo, "*")
                                 ' This also raises CuotaTotal in place, so a later run on the same
                                 ' node would start from a base that already includes this charge.
                                 putNode_SumCuotaTotal(valorGAC, Cuota, "Gac", xAmortizacion)
                                 Trace.we7Trace.GetInstance.escribir(1, "calcularGAC ", "El valor de GAC es de: " & valorGAC)
                             Else
-                                Trace.we7Trace.GetInstance.escribir(1, "calcularGAC ", "Alerta: El valor de los días de mora es " & IntesDB & " El valor del saldo para calcular GAC es: " & saldoCuota)
+                                Trace.we7Trace.GetInstance.escribir(1, "calcularGAC ", "Alerta: El valor de los días de mora es " & iDiasMora & " El valor del saldo para calcular GAC es: " & saldoCuota)
                             End If
                         Next
 

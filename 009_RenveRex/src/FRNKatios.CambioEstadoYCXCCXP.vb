@@ -95,7 +95,7 @@ Partial Public Class FRNKatios
         Dim oXMLResultadoTRX, oXMLResultadoPPal, oXMLdProductos, oXMLTRXPPal, oXmlRptaTRX, oXMLDescuentos As XmlDocument
         Dim oNode As XmlNode
         Dim oXMLResultadoTRXAux As XmlDocument
-        Dim obbo As New XmlDocument
+        Dim xPlanPrestamo As New XmlDocument
         Dim odgCuotasPagadas
 
         Dim sTRXPPal, sIDTRXPPal, sTRXSaldos, sIDTRXCOntColoc, sCtivoColoc, sCodCtivoColoc, sNUsProductos As String
@@ -225,7 +225,7 @@ Partial Public Class FRNKatios
         Dim oXMLResultadoTRX, oXMLResultadoPPal, oXMLdProductos, oXMLTRXPPal, oXmlRptaTRX, oXMLDescuentos As XmlDocument
         Dim oNode As XmlNode
         Dim oXMLResultadoTRXAux As XmlDocument
-        Dim obbo As New XmlDocument
+        Dim xPlanPrestamo As New XmlDocument
         Dim odgCuotasPagadas
 
         Dim sTRXPPal, sIDTRXPPal, sTRXSaldos, sIDTRXCOntColoc, sCtivoColoc, sCodCtivoColoc, sNUsProductos As String
@@ -428,7 +428,7 @@ Partial Public Class FRNKatios
             ' The refund reuses the diary id and the reference chosen above.
             okXMLDoc = prestamo.ReintegrarCXPCXC(prestamo.getFlagsCXPCXC(_Flags, _Valor, sIdDiario, Nothing, _refPago, iCupagadas, False, False, _caenTesoreria, False), oCmdEjecutar, lError, Nothing, False, False)
             'Se re-carga la informacion para validaciones futuras
-            obbo.LoadXml(prestamo.TraerPlanXML(False).OuterXml)
+            xPlanPrestamo.LoadXml(prestamo.TraerPlanXML(False).OuterXml)
             Try
 
             Catch ex As Exception
@@ -457,7 +457,7 @@ Partial Public Class FRNKatios
         Dim oXMLResultadoTRX, oXMLResultadoPPal, oXMLdProductos, oXMLTRXPPal, oXmlRptaTRX, oXMLDescuentos As XmlDocument
         Dim oNode As XmlNode
         Dim oXMLResultadoTRXAux As XmlDocument
-        Dim obbo As New XmlDocument
+        Dim xPlanPrestamo As New XmlDocument
         Dim odgCuotasPagadas
 
         Dim sTRXPPal, sIDTRXPPal, sTRXSaldos, sIDTRXCOntColoc, sCtivoColoc, sCodCtivoColoc, sNUsProductos As String
@@ -602,7 +602,7 @@ Partial Public Class FRNKatios
             okXMLDoc = prestamo.GenCXPCXC(prestamo.getFlagsCXPCXC(_Flags, _Valor, sIdDiario, Nothing, _refSiguiente, iCuPagadas, False, False, True, False), oCmdEjecutar, lError, Nothing, False, False)
 
 
-            obbo.LoadXml(prestamo.TraerPlanXML(False).OuterXml)
+            xPlanPrestamo.LoadXml(prestamo.TraerPlanXML(False).OuterXml)
             Try
 
             Catch ex As Exception

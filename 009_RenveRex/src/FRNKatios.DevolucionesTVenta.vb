@@ -8,7 +8,7 @@ Partial Public Class FRNKatios
     ''' </summary>
     Public Function getDevolucionesTVenta(Codigo As String, ixTotales As XmlDocument, iTipoArchivo As Integer, xNodePlantilla As XmlNode, sNombre As String, tipo As String, idProceso As String) As XmlDocument
         Dim lxDocument As XmlDocument
-        Dim sUUAA As String = ""
+        Dim sTDocOrigen As String = ""
         Dim sNumDocOrigen As String = ""
         Dim sFPago As String = ""
         Dim bEx As Boolean
@@ -80,7 +80,7 @@ Partial Public Class FRNKatios
 
         ' Without TDOC the filters stay empty and both dates keep the default Date value.
         If ixTotales.SelectSingleNode("/RESPUESTA/TDOC") IsNot Nothing Then
-            sUUAA = ixTotales.SelectSingleNode("/RESPUESTA/TDOC").InnerText
+            sTDocOrigen = ixTotales.SelectSingleNode("/RESPUESTA/TDOC").InnerText
             sNumDocOrigen = ixTotales.SelectSingleNode("/RESPUESTA/NDOC").InnerText
             dFechaCorte = CDate(ixTotales.SelectSingleNode("/RESPUESTA/FECHA").InnerText)
             ' Only LIBRANZA and LIBRANZA2 read CTIVO and only FECHA reads FECHAF. Any other tipo
@@ -104,7 +104,7 @@ Partial Public Class FRNKatios
 
         lxDocument = New XmlDocument
         Trace.we7Trace.GetInstance.escribir(1, "Empezo Consolidado", "Entro")
-        lxDevTot = DevolucionesTotal(sUUAA, sNumDocOrigen, tipo, sFPago, dFechaGlobal, dFechaCorte)
+        lxDevTot = DevolucionesTotal(sTDocOrigen, sNumDocOrigen, tipo, sFPago, dFechaGlobal, dFechaCorte)
         culture()
         Trace.we7Trace.GetInstance.escribir(1, "Informacion bajada Consolidado", "Entro")
 

@@ -549,31 +549,31 @@ Partial Public Class FRNKatios
          ' "TotalINTERESES", is lowercased and has every "total" removed to give "intereses", and
          ' is capitalised to "Intereses". The special case then makes it "TotalInteres". A NOMBRE
          ' that contains "-" breaks this split. A NOMBRE that contains "total" loses that text.
-         For Each kxc As String In dTotales.Keys
-            Dim kxcr As String = kxc.Split("-"c)(0)
-            Dim ff As String = kxcr.Substring(1, kxc.Split("-"c)(0).Length - 1).ToLower.Trim
-            ff = ff.Replace("total", "")
-            ff = CStr(ff.First).ToUpper & ff.Substring(1)
+         For Each sClave As String In dTotales.Keys
+            Dim sClaveBase As String = sClave.Split("-"c)(0)
+            Dim sConcepto As String = sClaveBase.Substring(1, sClave.Split("-"c)(0).Length - 1).ToLower.Trim
+            sConcepto = sConcepto.Replace("total", "")
+            sConcepto = CStr(sConcepto.First).ToUpper & sConcepto.Substring(1)
 
-            If ff.ToUpper.Trim = "INTERESES" Then
-               ff = "Interes"
+            If sConcepto.ToUpper.Trim = "INTERESES" Then
+               sConcepto = "Interes"
             End If
 
-            xCuotaEncabezado &= " Total" & ff & "= """ & dTotales(kxc) & """"
+            xCuotaEncabezado &= " Total" & sConcepto & "= """ & dTotales(sClave) & """"
             ' The part after "-" is the CORRIENTE value and must convert with CBool. Concepts
             ' whose CORRIENTE is false are added to TotalOtrosCargos.
-            If Not CBool(kxc.Split("-"c)(1)) Then
-               dTotalOtrosCargos += dTotales(kxc)
+            If Not CBool(sClave.Split("-"c)(1)) Then
+               dTotalOtrosCargos += dTotales(sClave)
             End If
 
          Next
 
          ' Mora keys lose "TOTAL" and their leading "I". For example, "IXTOTAL" becomes the
          ' attribute "TotalValorMoraX".
-         For Each kxc As String In dTotalesMora.Keys
-            Dim ff As String = kxc.ToUpper.Replace("TOTAL", "")
-            ff = ff.Substring(1, ff.Length - 1)
-            xCuotaEncabezado &= " TotalValorMora" & ff & "= """ & dTotalesMora(kxc) & """"
+         For Each sClave As String In dTotalesMora.Keys
+            Dim sConcepto As String = sClave.ToUpper.Replace("TOTAL", "")
+            sConcepto = sConcepto.Substring(1, sConcepto.Length - 1)
+            xCuotaEncabezado &= " TotalValorMora" & sConcepto & "= """ & dTotalesMora(sClave) & """"
 
          Next
          xCuotaEncabezado &= " TotalValorMora= """ & dTotalDiasMora & """"

@@ -34,7 +34,7 @@ Partial Public Class FRNKatios
         'devuelve: El XML generado
         '------------------------------------------------------------------------------------------------------
         Dim ogsql As GSQL
-        Dim ias As System.Xml.XmlDocument
+        Dim xRegistros As System.Xml.XmlDocument
         Dim xNode As XmlNode
         Dim Globales As Globales
         Dim Codigo As String
@@ -42,7 +42,7 @@ Partial Public Class FRNKatios
         Dim respuesta As XmlDocument
         Dim xParametro As SqlParameter = New SqlParameter
         Dim iCmd As SqlCommand
-        ias = New XmlDocument
+        xRegistros = New XmlDocument
         respuesta = New XmlDocument
 
         Dim lstFilaError As List(Of String) = New List(Of String)
@@ -84,12 +84,12 @@ Partial Public Class FRNKatios
             Next
 
             'llama al SP
-            ias = ogsql.sql_SeleccionRegistrosXMLExplicit(iCmd, pError, Codigo, False)
+            xRegistros = ogsql.sql_SeleccionRegistrosXMLExplicit(iCmd, pError, Codigo, False)
             If pError = 0 Then
                 If isTipoArchivo = 0 Then
                     Dim listadoCampos As String
 
-                    For Each xnCampo In ias.SelectNodes("/RESPUESTA/C1")
+                    For Each xnCampo In xRegistros.SelectNodes("/RESPUESTA/C1")
                         listadoCampos = String.Empty
                         If xnCampo IsNot Nothing Then
                             lstFilaError = New List(Of String)
@@ -109,7 +109,7 @@ Partial Public Class FRNKatios
                     ga_pt_escribirLineaExcelCVS(lstTodosString, sNombre)
                     respuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA>" + sNombre + ".csv</LISTA></RESPUESTA>")
                 Else
-                    ias.Save(sNombre + ".xml")
+                    xRegistros.Save(sNombre + ".xml")
                     respuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA>" + sNombre + ".xml</LISTA></RESPUESTA>")
                 End If
             Else
@@ -124,7 +124,7 @@ Partial Public Class FRNKatios
     Private Function Exportar_get_Solicitudes(ixTotales As XmlDocument, sNombre As String, ByRef oProceso As ProcesosEA) As XmlDocument
         Dim Globales As Globales = Globales.GetInstance()
         Dim Ds As DataSet
-        Dim ias As System.Xml.XmlDocument
+        Dim xRegistros As System.Xml.XmlDocument
         Dim GSQL As GSQL
         Dim cont As Integer
         Dim xParametro As SqlParameter
@@ -136,7 +136,7 @@ Partial Public Class FRNKatios
         Dim iCmd As SqlCommand
 
         Try
-            ias = New XmlDocument
+            xRegistros = New XmlDocument
             Ds = New DataSet
 
             GSQL = New GSQL(gsConexion)
@@ -202,7 +202,7 @@ Partial Public Class FRNKatios
         Dim xParametro As SqlParameter = New SqlParameter
         Dim pError As Long
         Dim respuesta As XmlDocument
-        Dim ias As New XmlDocument()
+        Dim xRegistros As New XmlDocument()
 
         Dim rtaerr As Integer
         rtaerr = 0
@@ -224,13 +224,13 @@ Partial Public Class FRNKatios
         ' and nothing here catches it.
         xParametro.Value = ixTotales.SelectSingleNode("CTIVO").InnerText
 
-        ias = ogSql.sql_SeleccionRegistrosXMLExplicit(iCmdTmp, pError, Codigotmo, False)
+        xRegistros = ogSql.sql_SeleccionRegistrosXMLExplicit(iCmdTmp, pError, Codigotmo, False)
         respuesta = New XmlDocument
         If pError <> 0 Then
             respuesta.LoadXml("<RESPUESTA><ERROR>" & pError & "</ERROR><LISTA>" & Codigotmo & "</LISTA></RESPUESTA>")
             Return respuesta
         End If
-        ias.Save(sNombre + ".xml")
+        xRegistros.Save(sNombre + ".xml")
         respuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA>" + sNombre + ".xml</LISTA></RESPUESTA>")
         Return respuesta
     End Function
@@ -240,7 +240,7 @@ Partial Public Class FRNKatios
         Dim ogSql As GSQL = New GSQL(gsConexion)
         Dim xParametro As SqlParameter = New SqlParameter
         Dim pError As Long
-        Dim ias As New XmlDocument()
+        Dim xRegistros As New XmlDocument()
 
         Dim rtaerr As Integer
         rtaerr = 0
@@ -260,19 +260,19 @@ Partial Public Class FRNKatios
         xParametro = iCmdTmp.Parameters.Add("@Ctivo", SqlDbType.VarChar)
         xParametro.Value = ixTotales.SelectSingleNode("CTIVO").InnerText
 
-        ias = ogSql.sql_SeleccionRegistrosXMLExplicit(iCmdTmp, pError, Codigotmo, False)
+        xRegistros = ogSql.sql_SeleccionRegistrosXMLExplicit(iCmdTmp, pError, Codigotmo, False)
         ' The procedure's XML is returned as it is, with no file written and no RESPUESTA/ERROR
         ' wrapper added.
-        Return ias
+        Return xRegistros
     End Function
 
 
     Function CargarPlantillaV14(Codigo As String, ixTotales As XmlDocument, iTipoArchivo As Integer, xNodePlantilla As XmlNode, sNombre As String, idProceso As String) As XmlDocument
 
         Dim oProceso As ProcesosEA = getOProcesoEA(idProceso)
-        Dim ias As New XmlDocument()
+        Dim xRegistros As New XmlDocument()
 
-        Dim TipoReporteG As Globales = Globales.GetInstance()
+        Dim oGlobales As Globales = Globales.GetInstance()
 
         If Not (oProceso Is Nothing) Then
             ' The state is saved before the long-running export so that progress readers see it
@@ -302,7 +302,7 @@ Partial Public Class FRNKatios
 
             End Select
         Else
-            CargarPlantillaV14 = TipoReporteG.ArmarRtaError("10003", "No se pudo cargar proceso")
+            CargarPlantillaV14 = oGlobales.ArmarRtaError("10003", "No se pudo cargar proceso")
 
         End If
 
@@ -573,9 +573,9 @@ Partial Public Class FRNKatios
     Function CargarPlantillaV13(Codigo As String, ixTotales As XmlDocument, iTipoArchivo As Integer, xNodePlantilla As XmlNode, sNombre As String, idProceso As String) As XmlDocument
 
         Dim oProceso As ProcesosEA = getOProcesoEA(idProceso)
-        Dim ias As New XmlDocument()
+        Dim xRegistros As New XmlDocument()
 
-        Dim TipoReporteG As Globales = Globales.GetInstance()
+        Dim oGlobales As Globales = Globales.GetInstance()
 
         If Not (oProceso Is Nothing) Then
             oProceso.Estado = "PROCESANDO"
@@ -586,7 +586,7 @@ Partial Public Class FRNKatios
             Return UpdateFasecoldaBatch(ixTotales, oProceso)
 
         Else
-            Return TipoReporteG.ArmarRtaError("10003", "No se pudo cargar proceso")
+            Return oGlobales.ArmarRtaError("10003", "No se pudo cargar proceso")
 
         End If
 

@@ -28,7 +28,7 @@ Partial Public Class FRNKatios
 			Dim xFinanciera As New XmlDocument
 			Dim oDias360 As New Days360
 			Dim MoraTotal As Decimal = 0
-			Dim refresa As Boolean = False
+			Dim bDiasHabiles As Boolean = False
 			Dim SaldosTransMora As New Dictionary(Of String, Decimal)
 			Dim MC As Boolean = True
 			Dim xmlPagos As New XmlDocument
@@ -65,13 +65,13 @@ Partial Public Class FRNKatios
 				XMLREF = xConXFO.SelectSingleNode("PAGOS/VALORES/VALOR[@NOMBRE='REFERENCIAS']/ITEM[@GENERAL='0']").Attributes("NOMBRE").Value.ToUpper.Trim
 			End If
 			If xConXFO Is Nothing OrElse xConXFO.SelectSingleNode("PAGOS") Is Nothing OrElse xConXFO.SelectSingleNode("PAGOS").Attributes("DHABILES") Is Nothing Then
-				refresa = False
+				bDiasHabiles = False
 			Else
 				' DHABILES turns on the weekend and holiday shift of the start date; holidays are
 				' loaded only then.
-				refresa = xConXFO.SelectSingleNode("PAGOS").Attributes("DHABILES").Value
+				bDiasHabiles = xConXFO.SelectSingleNode("PAGOS").Attributes("DHABILES").Value
 			End If
-			If refresa = True Then
+			If bDiasHabiles = True Then
 				oFestivos = get_Festivos()
 			End If
 			Dim bSeguroTerceros As Boolean = False
@@ -248,7 +248,7 @@ Partial Public Class FRNKatios
 							End Select
 							Dim FechaTmp As DateTime
 							Dim DFVRS As DateTime
-							If refresa = True Then
+							If bDiasHabiles = True Then
 								FechaTmp = dFVR
 
 								' gsFFestivo is kept equal to FechaTmp before each
@@ -303,7 +303,7 @@ Partial Public Class FRNKatios
 							' When the shifted date passes the process date, the start becomes the
 							' last payment date if the shifted date is not after it, otherwise the
 							' unshifted start.
-							If refresa = True AndAlso FechaTmp > dFechaVencimientoAPagar Then
+							If bDiasHabiles = True AndAlso FechaTmp > dFechaVencimientoAPagar Then
 								If FechaTmp <= oPrestamo.PRSTMSSALDOS.FechaUltimoPago Then
 									dFVR = oPrestamo.PRSTMSSALDOS.FechaUltimoPago
 								Else

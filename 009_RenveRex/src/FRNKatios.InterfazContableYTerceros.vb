@@ -32,14 +32,14 @@ Partial Public Class FRNKatios
         Dim sNomIMG As String = "Barcode"
         Dim sExtension As String = ".Jpeg"
 
-        Dim Msec As Integer = 0
+        Dim iConsecutivo As Integer = 0
         ' This finds the first free name: Barcode, then Barcode1, Barcode2 and so on. Replace
         ' strips the previous number before the next one is appended. For example, if Barcode.Jpeg
         ' and Barcode1.Jpeg exist, the image is saved as Barcode2.Jpeg.
         While File.Exists(aoStorage.PathBase & "\" & sDirectorio & "\" & sNomIMG & sExtension)
-            sNomIMG = sNomIMG.Replace(Msec, "")
-            Msec = Msec + 1
-            sNomIMG = sNomIMG & Msec
+            sNomIMG = sNomIMG.Replace(iConsecutivo, "")
+            iConsecutivo = iConsecutivo + 1
+            sNomIMG = sNomIMG & iConsecutivo
         End While
 
 

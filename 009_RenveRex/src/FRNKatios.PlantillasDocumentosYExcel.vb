@@ -279,14 +279,14 @@ Partial Public Class FRNKatios
             NombreEmpresa = ixTotales.SelectSingleNode("RESPUESTA/PROY").Attributes("Nombre").InnerXml.Replace("VENTA Fondeador", "")
             ' The last space-separated word goes to its own cell and is removed from the end of
             ' the name. A name ending in a space yields an empty word, which removes nothing.
-            Dim numeritos() As String = NombreEmpresa.Split(" ")
-            Dim regexp As String = (numeritos(numeritos.Length - 1))
-            NombreEmpresa = NombreEmpresa.Substring(0, NombreEmpresa.Length - regexp.Length)
+            Dim aPalabras() As String = NombreEmpresa.Split(" ")
+            Dim sUltimaPalabra As String = (aPalabras(aPalabras.Length - 1))
+            NombreEmpresa = NombreEmpresa.Substring(0, NombreEmpresa.Length - sUltimaPalabra.Length)
             '-----Adicionando los datos generales en la hoja de Cartera 
             objApp.ActiveWorkbook.Sheets(2).Application.Cells(5, 9) = Now.ToString("dd/MM/yyyy")
             objApp.ActiveWorkbook.Sheets(2).Application.Cells(18, 3) = Nombreplanta
             objApp.ActiveWorkbook.Sheets(2).Application.Cells(8, 3) = NombreEmpresa
-            objApp.ActiveWorkbook.Sheets(2).Application.Cells(10, 4) = regexp
+            objApp.ActiveWorkbook.Sheets(2).Application.Cells(10, 4) = sUltimaPalabra
 
             ' The notes file uses the SpreadsheetML namespace. A row is chosen by the label in its
             ' first cell on the Presentacion worksheet. A missing label leaves its cell untouched.

@@ -77,12 +77,12 @@ Partial Public Class FRNKatios
                 Dim xmlCarga As New XmlDocument
                 Dim xmlDatosXML As XmlNode
                 Dim oDays360 = New PrisaDex.Days360
-                Dim fiterstCuotas As Integer
-                Dim fiterstValorPago As Decimal
-                Dim fiterstIdPrestamo As Decimal
+                Dim iCuota As Integer
+                Dim dValorPago As Decimal
+                Dim dIdPrestamo As Decimal
                 Dim dblDays360 As Double
-                Dim fiterstFVencimiento As Date
-                Dim fiterstFVencimientoAnt As Date
+                Dim dFVencimiento As Date
+                Dim dFVencimientoAnt As Date
                 Dim dblCapital As Decimal
                 Dim iContador As Decimal = 0
                 Dim dblTotales As Decimal
@@ -91,7 +91,7 @@ Partial Public Class FRNKatios
                 Dim dblValorUsura As Double
                 Dim dtAux As String
                 Dim sParam As String
-                Dim p As String
+                Dim sXmlTrx As String
                 Dim iProyecto As String
                 Dim cCodCtivos As String
                 Dim dblValAlDia1 As Decimal
@@ -105,22 +105,22 @@ Partial Public Class FRNKatios
                 ' converted implicitly under the current culture, and a missing attribute throws
                 ' into the catch, which rolls back the run.
                 For Each xmlDatosXML In dtxResultado.SelectNodes("RESPUESTA/V")
-                    fiterstCuotas = xmlDatosXML.Attributes("Cuota").Value
-                    fiterstValorPago = xmlDatosXML.Attributes("ValorCuotaCorriente").Value
-                    fiterstIdPrestamo = xmlDatosXML.Attributes("IdPrestamo").Value
-                    p = xmlDatosXML.Attributes("Producto").Value
+                    iCuota = xmlDatosXML.Attributes("Cuota").Value
+                    dValorPago = xmlDatosXML.Attributes("ValorCuotaCorriente").Value
+                    dIdPrestamo = xmlDatosXML.Attributes("IdPrestamo").Value
+                    sXmlTrx = xmlDatosXML.Attributes("Producto").Value
                     iProyecto = xmlDatosXML.Attributes("Proyecto").Value
-                    fiterstFVencimiento = xmlDatosXML.Attributes("FechaVencimiento").Value
+                    dFVencimiento = xmlDatosXML.Attributes("FechaVencimiento").Value
                     ' The Days360 count runs from the due date to the funder payment date. It is
                     ' only used when AplicaMora is set.
-                    dblDays360 = oDays360.Days360(fiterstFVencimiento, iProYPagoF.FechaPagoAlFondeador)
+                    dblDays360 = oDays360.Days360(dFVencimiento, iProYPagoF.FechaPagoAlFondeador)
 
                     ' AddMonths clamps to the end of the month, so a due date of 31 March looks
                     ' back to the last day of February.
-                    fiterstFVencimientoAnt = fiterstFVencimiento.AddMonths(-1)
+                    dFVencimientoAnt = dFVencimiento.AddMonths(-1)
 
-                    dblValAlDia1 = ValorAlDia(Idkatios, fiterstIdPrestamo, fiterstFVencimientoAnt, iProyecto)
-                    dblValAlDia1Date2 = ValorAlDia(Idkatios, fiterstIdPrestamo, fiterstFVencimiento, iProyecto)
+                    dblValAlDia1 = ValorAlDia(Idkatios, dIdPrestamo, dFVencimientoAnt, iProyecto)
+                    dblValAlDia1Date2 = ValorAlDia(Idkatios, dIdPrestamo, dFVencimiento, iProyecto)
 
                     ' Capital is the drop between the two ValorAlDia results, taken one month
                     ' apart for this loan and project.
@@ -139,23 +139,23 @@ Partial Public Class FRNKatios
                         ' FV with no periodic payment and a negative present value returns payment
                         ' * (1 + rate)^days. For example, 100000 over 30 Days360 days at 0.000651
                         ' gives about 101972.
-                        fiterstValorPago = FV(dblValorUsura, dblDays360, 0, -fiterstValorPago)
+                        dValorPago = FV(dblValorUsura, dblDays360, 0, -dValorPago)
                     End If
 
                     ' Any late interest added by FV ends up in the interest share, because capital
                     ' is fixed before the payment is raised.
-                    dblInteresCalculado = fiterstValorPago - dblCapital
+                    dblInteresCalculado = dValorPago - dblCapital
 
-                    p = String.Empty
+                    sXmlTrx = String.Empty
                     'parametros generales
-                    p = "<PARAMETROS>"
-                    p += "<ATRIBUTO ID='NCUOT'>" & fiterstCuotas & "</ATRIBUTO>"
-                    p += "<ATRIBUTO ID='IDPRES'>" & fiterstIdPrestamo & "</ATRIBUTO>"
-                    p += "<ATRIBUTO ID='FPG'>" & fiterstFVencimiento & "</ATRIBUTO>"
-                    p += "<ATRIBUTO ID='IDPROYECTO'>" & iProyecto & "</ATRIBUTO>"
-                    p += "<ATRIBUTO ID='INTERES'>" & dblInteresCalculado & "</ATRIBUTO>"
-                    p += "<ATRIBUTO ID='CAPITAL'>" & dblCapital & "</ATRIBUTO>"
-                    p += "</PARAMETROS>"
+                    sXmlTrx = "<PARAMETROS>"
+                    sXmlTrx += "<ATRIBUTO ID='NCUOT'>" & iCuota & "</ATRIBUTO>"
+                    sXmlTrx += "<ATRIBUTO ID='IDPRES'>" & dIdPrestamo & "</ATRIBUTO>"
+                    sXmlTrx += "<ATRIBUTO ID='FPG'>" & dFVencimiento & "</ATRIBUTO>"
+                    sXmlTrx += "<ATRIBUTO ID='IDPROYECTO'>" & iProyecto & "</ATRIBUTO>"
+                    sXmlTrx += "<ATRIBUTO ID='INTERES'>" & dblInteresCalculado & "</ATRIBUTO>"
+                    sXmlTrx += "<ATRIBUTO ID='CAPITAL'>" & dblCapital & "</ATRIBUTO>"
+                    sXmlTrx += "</PARAMETROS>"
 
                     oComando.CommandType = CommandType.StoredProcedure
                     oComando.CommandText = "ADD_ProyPagosFDetalle"
@@ -166,15 +166,15 @@ Partial Public Class FRNKatios
                     oParametro = oComando.Parameters.Add("@IdKatios", SqlDbType.VarChar)
                     oParametro.Value = gsIdKatios
                     oParametro = oComando.Parameters.Add("@IdPrestamo", SqlDbType.Int)
-                    oParametro.Value = fiterstIdPrestamo
+                    oParametro.Value = dIdPrestamo
                     oParametro = oComando.Parameters.Add("@Proyecto", SqlDbType.VarChar)
                     oParametro.Value = iProyecto
                     oParametro = oComando.Parameters.Add("@Ctivo", SqlDbType.Int)
                     oParametro.Value = iProYPagoF.Ctivo
                     oParametro = oComando.Parameters.Add("@CuotaPagar", SqlDbType.Int)
-                    oParametro.Value = fiterstCuotas
+                    oParametro.Value = iCuota
                     oParametro = oComando.Parameters.Add("@ValorPagar", SqlDbType.Decimal)
-                    oParametro.Value = fiterstValorPago
+                    oParametro.Value = dValorPago
                     oParametro = oComando.Parameters.Add("@Interes", SqlDbType.Decimal)
                     oParametro.Value = dblInteresCalculado
                     oParametro = oComando.Parameters.Add("@Capital", SqlDbType.Decimal)
@@ -182,7 +182,7 @@ Partial Public Class FRNKatios
                     oParametro = oComando.Parameters.Add("@Estado", SqlDbType.VarChar)
                     oParametro.Value = "ACTIVO"
                     oParametro = oComando.Parameters.Add("@XmlTrx", SqlDbType.Text)
-                    oParametro.Value = p
+                    oParametro.Value = sXmlTrx
                     oParametro = oComando.Parameters.Add("@CodCtivo", SqlDbType.VarChar)
                     oParametro.Value = iProYPagoF.CodCtivo
                     oParametro = oComando.Parameters.Add("@ProyectoPF", SqlDbType.VarChar)

@@ -155,7 +155,7 @@ Partial Public Class FRNKatios
     Public Function empresa_DetalleTrxReverso(ByVal IdDiario As Decimal, ByVal oCmdEjecutar As SqlCommand, ByVal loCaja As Caja, ByVal idfecha As Date, ByVal isIdSeguimiento As String, ByRef lError As Long, ByRef sError As String, ByVal sTipo As String) As XmlDocument
         Dim sSQL As String
         Dim Odiario As XmlNodeList
-        Dim Oddoo As XmlNode
+        Dim oNodoDiario As XmlNode
         Dim xDoc As New XmlDocument
 
         Dim xDocNode As New XmlDocument
@@ -200,8 +200,8 @@ Partial Public Class FRNKatios
         xDocDV = New XmlDocument
         'Consultar diario, detalle y trx
         iValor = 0
-        For Each Oddoo In xDoc.SelectNodes("/RESPUESTA/Diario")
-            Odiario = Oddoo.SelectNodes("TRX/Detalle")
+        For Each oNodoDiario In xDoc.SelectNodes("/RESPUESTA/Diario")
+            Odiario = oNodoDiario.SelectNodes("TRX/Detalle")
             sDetallesTrx = "<TRANSACCION><ENCABEZADO><DETALLE>"
 
             For Each oNo In Odiario
@@ -254,16 +254,16 @@ Partial Public Class FRNKatios
             xDocD.LoadXml(sDetallesTrx)
 
 
-            iNum = Oddoo.Attributes.GetNamedItem("NDoc").Value
-            iBenef = "RV " & Oddoo.Attributes.GetNamedItem("Memo").Value
-            iValor = Oddoo.Attributes.GetNamedItem("Valor").Value
-            iDato1 = Oddoo.Attributes.GetNamedItem("Dato1").Value
-            iDato2 = Oddoo.Attributes.GetNamedItem("Dato2").Value
-            iRef = Oddoo.Attributes.GetNamedItem("Ref2").Value
-            iIdTrx = Oddoo.Attributes.GetNamedItem("IdTrx").Value.Trim
+            iNum = oNodoDiario.Attributes.GetNamedItem("NDoc").Value
+            iBenef = "RV " & oNodoDiario.Attributes.GetNamedItem("Memo").Value
+            iValor = oNodoDiario.Attributes.GetNamedItem("Valor").Value
+            iDato1 = oNodoDiario.Attributes.GetNamedItem("Dato1").Value
+            iDato2 = oNodoDiario.Attributes.GetNamedItem("Dato2").Value
+            iRef = oNodoDiario.Attributes.GetNamedItem("Ref2").Value
+            iIdTrx = oNodoDiario.Attributes.GetNamedItem("IdTrx").Value.Trim
 
-            iCuenta = Oddoo.Attributes.GetNamedItem("Cuenta").Value
-            iIdDiario = Oddoo.Attributes.GetNamedItem("IdDiario").Value
+            iCuenta = oNodoDiario.Attributes.GetNamedItem("Cuenta").Value
+            iIdDiario = oNodoDiario.Attributes.GetNamedItem("IdDiario").Value
 
             If sTipo = "SEGUIMIENTO" Then
                 xDocDV = loCaja.TRXReversoV2(idfecha, iNum, iBenef, xDocD, iValor, iDato1, iDato2, iRef, iIdTrx, "", CLng(iIdDiario), iCuenta, oCmdEjecutar, isIdSeguimiento, "H", "0", "0", "", False)

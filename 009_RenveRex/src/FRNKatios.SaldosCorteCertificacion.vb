@@ -14,7 +14,7 @@ Partial Public Class FRNKatios
         Dim CapitalCartera As Double = 0
         Dim SegDiferido As Double = 0
         Dim xigv As Double = 0.1
-        Dim xglibre As Double = 0.0593
+        Dim dTasaComplementarios As Double = 0.0593
         Dim cxc As Double = 0
         Dim cxcMora As Double = 0
         Dim incluircxc As Boolean = True
@@ -428,7 +428,7 @@ Partial Public Class FRNKatios
 
         If oPrestamo.getValorConfiguracion("SCOMPLEMENTARIOS") Then
             ' 5.93% of initial capital, rounded to units. 1000000 gives 59300.
-            saldosComplementarios = oPrestamo.calcularCapitalInicial(True) * xglibre
+            saldosComplementarios = oPrestamo.calcularCapitalInicial(True) * dTasaComplementarios
             saldosComplementarios = Math.Round(saldosComplementarios, 0)
             SaldosCorte = SaldosCorte + saldosComplementarios
         End If

@@ -174,15 +174,15 @@ Partial Public Class FRNKatios
                 ' This counts whole 30-day blocks from the date of instalment Cpagadas to the
                 ' cut-off, truncated by Fix. For example, 75 days gives 2. A cut-off before that
                 ' date gives zero or a negative count.
-                Dim changeI As Integer = CInt(Fix(Microsoft.VisualBasic.DateAndTime.DateDiff(DateInterval.Day, DateAdd("m", oPrestamo.PRSTMSSALDOS.Cpagadas, oPrestamo.FechaInicial), FechaCorte, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) / 30))
+                Dim iMesesTranscurridos As Integer = CInt(Fix(Microsoft.VisualBasic.DateAndTime.DateDiff(DateInterval.Day, DateAdd("m", oPrestamo.PRSTMSSALDOS.Cpagadas, oPrestamo.FechaInicial), FechaCorte, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) / 30))
 
                 ' Conseguir el objeto donde esta el cargo 
                 Dim prtCargo = oPrestamo.PrestamosCargos.Find(Function(p) p.Attributes = "AVAL")
 
                 If prtCargo IsNot Nothing Then
                     ' The refund is the AVAL charge per term times the terms still ahead. Valor
-                    ' 1,200,000, Plazo 12, Cpagadas 3 and changeI 2 give 100,000 × 7 = 700,000.
-                    valorDevolucionAvalT = (prtCargo.Valor / oPrestamo.Plazo) * (oPrestamo.Plazo - oPrestamo.PRSTMSSALDOS.Cpagadas - changeI)
+                    ' 1,200,000, Plazo 12, Cpagadas 3 and iMesesTranscurridos 2 give 100,000 × 7 = 700,000.
+                    valorDevolucionAvalT = (prtCargo.Valor / oPrestamo.Plazo) * (oPrestamo.Plazo - oPrestamo.PRSTMSSALDOS.Cpagadas - iMesesTranscurridos)
                 End If
 
             End If

@@ -172,7 +172,7 @@ Partial Public Class FRNKatios
         Dim lotranOK As Boolean
         Dim lxRta As New XmlDocument
         Dim lxRta1 As New XmlDocument
-        Dim lo As New GSQL(gsConexion)
+        Dim loGSQL As New GSQL(gsConexion)
         Dim ln_Rta As Long
         Dim ls_Trx As String = ""
         Dim lsIdKatios As String
@@ -194,7 +194,7 @@ Partial Public Class FRNKatios
         lsSQL &= " Ctivo='" & isCtivo & "' and "
         lsSQL &= " Tipo='" & Replace(isTipo, "'", "''") & "' and "
         lsSQL &= " Memo='" & Replace(isMemo, "'", "''") & "' )"
-        lotranOK = lo.SQL_EjecutaSentencia(lsSQL, ln_Rta, ls_Trx)
+        lotranOK = loGSQL.SQL_EjecutaSentencia(lsSQL, ln_Rta, ls_Trx)
         If lotranOK = True Then
             lxRta1.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
             Return lxRta1
@@ -209,7 +209,7 @@ Partial Public Class FRNKatios
         Dim lotranOK As Boolean
         Dim lxRta As New XmlDocument
         Dim lxRta1 As New XmlDocument
-        Dim lo As New GSQL(gsConexion)
+        Dim loGSQL As New GSQL(gsConexion)
         Dim ln_Rta As Long
         Dim ls_Trx As String = ""
         Dim lsIdKatios As String
@@ -229,7 +229,7 @@ Partial Public Class FRNKatios
         lsSQL &= " Ctivo='" & isCtivo & "' and "
         lsSQL &= " Tipo='" & Replace(isTipo, "'", "''") & "' and "
         lsSQL &= " Memo='" & Replace(isMemo, "'", "''") & "' )"
-        lotranOK = lo.SQL_EjecutaSentencia(lsSQL, ln_Rta, ls_Trx)
+        lotranOK = loGSQL.SQL_EjecutaSentencia(lsSQL, ln_Rta, ls_Trx)
         If lotranOK = True Then
             lxRta1.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
             Return lxRta1
@@ -243,8 +243,8 @@ Partial Public Class FRNKatios
 
     'Empresa/Reportes/Propiedades/List(función)
     Public Function Empresa_Perfileslista() As XmlDocument
-        Dim lo As New Perfil(gsConexion, gsIdKatios)
-        Return lo.Lista()
+        Dim loPerfil As New Perfil(gsConexion, gsIdKatios)
+        Return loPerfil.Lista()
     End Function
 #Region "Reportes Comercial"
     Public Function getSaldoDesembolsado(sCtivoCredito As Decimal, sTrxDesembolso As String) As Decimal
@@ -273,7 +273,7 @@ Partial Public Class FRNKatios
     Public Function empresa_GetCtivoxProducto(ByVal isNombre As String) As Decimal
         Dim loD As New XmlDocument
         Dim lo1 As New XmlDocument
-        Dim lo As New GSQL(gsConexion)
+        Dim loGSQL As New GSQL(gsConexion)
         Dim lsIdKatios As String
         Dim lncodkatios As Decimal
         Dim ln_ok As Decimal
@@ -296,11 +296,11 @@ Partial Public Class FRNKatios
         'buscamos el ctivo en productosxFondo
 
         ls_SQL = "SELECT ctivo FROM ProductosxFondo WHERE IdKatios='" & gsIdKatios & "' AND Nombre ='" & Replace(isNombre, "'", "''") & "'"
-        lncodkatios = lo.sql_SeleccionValor(ls_SQL, ln_Rta, ls_Trx)
+        lncodkatios = loGSQL.sql_SeleccionValor(ls_SQL, ln_Rta, ls_Trx)
 
         ls_SQL = "SELECT ctivo FROM Prestamos WHERE IdKatios='" & gsIdKatios & "' AND Producto ='" & Replace(isNombre, "'", "''") & "' and Ctivo=" & lncodkatios
         ln_ok = 0
-        lsCandidato = lo.sql_SeleccionValor(ls_SQL, ln_Rta, ls_Trx)
+        lsCandidato = loGSQL.sql_SeleccionValor(ls_SQL, ln_Rta, ls_Trx)
 
         If ln_Rta = 0 Then
             ln_ok = lncodkatios
@@ -316,7 +316,7 @@ Partial Public Class FRNKatios
 
     Public Function empresa_Sincronizacion(ByVal IdKatios As String) As Boolean
         Dim loD As New XmlDocument
-        Dim lo As New GSQL(gsConexion)
+        Dim loGSQL As New GSQL(gsConexion)
         Dim lnFila As Long
         Dim lobtran As Boolean
         Dim lo1 As XmlDocument
@@ -326,12 +326,12 @@ Partial Public Class FRNKatios
         Dim lns_Trx As String
 
         lsSQL = "SP_TRANSACCION '" & Replace(IdKatios, "'", "''") & "'"
-        lobtran = lo.SQL_EjecutaSentencia(lsSQL, ln_Rta, lns_Trx)
+        lobtran = loGSQL.SQL_EjecutaSentencia(lsSQL, ln_Rta, lns_Trx)
         Return lobtran
     End Function
     Public Function empresa_Comparativo(ByVal IdCuenta As String, ByVal fechaI As Date, ByVal fechaF As Date) As XmlDocument
         Dim loD As New XmlDocument
-        Dim lo As New GSQL(gsConexion)
+        Dim loGSQL As New GSQL(gsConexion)
         Dim lnFila As Long
         Dim lobtran As Boolean
         Dim lo1 As XmlDocument
@@ -350,7 +350,7 @@ Partial Public Class FRNKatios
 
         loG = Globales.GetInstance
         lsSQL = "SP_COMPARATIVO2 '" & Replace(IdCuenta, "'", "''") & "','" & sFI & "','" & sFF & "'"
-        Return lo.sql_SeleccionRegistrosXML(lsSQL, ln_Rta, lns_Trx)
+        Return loGSQL.sql_SeleccionRegistrosXML(lsSQL, ln_Rta, lns_Trx)
 
     End Function
 
@@ -358,7 +358,7 @@ Partial Public Class FRNKatios
         Dim loD As New XmlDocument
         Dim loRsp As New XmlDocument
 
-        Dim lo As New GSQL(gsConexion)
+        Dim loGSQL As New GSQL(gsConexion)
 
         Dim lnFila As Long
 
@@ -372,13 +372,13 @@ Partial Public Class FRNKatios
 
         lsSQL = "SP_CONSULTADCREDITO '" & Replace(idKatios, "'", "''") & "'"
 
-        Return lo.sql_SeleccionRegistrosXML(lsSQL, ValResp, lns_Trx)
+        Return loGSQL.sql_SeleccionRegistrosXML(lsSQL, ValResp, lns_Trx)
 
     End Function
 
     Public Function empresa_DetalleTrxV3(ByVal IdDiario As Decimal, ByVal idDiarioEnc As String, ByVal idTipoEnc As String) As XmlDocument
         Dim loD As New XmlDocument
-        Dim lo As New GSQL(gsConexion)
+        Dim loGSQL As New GSQL(gsConexion)
         Dim lsSQL As String
         Dim loG As Globales
         Dim ln_Rta As Long
@@ -407,7 +407,7 @@ Partial Public Class FRNKatios
             lsSQL += " INNER JOIN TRX ON Diario.IdTrx = TRX.IdTrx and Diario.IdKatios = TRX.IdKatios "
             lsSQL += " WHERE (Diario.IdDiario = '" & IdDiario & "' and TRX.idkatios ='" & gsIdKatios & "') FOR xml auto, type "
         End If
-        lxRta = lo.sql_SeleccionRegistrosXML(lsSQL, ln_Rta, ls_Trx)
+        lxRta = loGSQL.sql_SeleccionRegistrosXML(lsSQL, ln_Rta, ls_Trx)
         If ln_Rta = 0 Then
             Return lxRta
         Else
@@ -417,7 +417,7 @@ Partial Public Class FRNKatios
 
     Public Function empresa_DetalleTrx(ByVal IdDiario As Decimal) As XmlDocument
         Dim loD As New XmlDocument
-        Dim lo As New GSQL(gsConexion)
+        Dim loGSQL As New GSQL(gsConexion)
         Dim lsSQL As String
         Dim loG As Globales
         Dim ln_Rta As Long
@@ -433,7 +433,7 @@ Partial Public Class FRNKatios
         lsSQL = lsSQL & "                      TRX ON Diario.IdTrx = TRX.IdTrx   and Diario.IdKatios = TRX.IdKatios left JOIN"
         lsSQL = lsSQL & "                      Detalle ON Diario.IdDiario = Detalle.IdDiario"
         lsSQL = lsSQL & " WHERE     (Diario.IdDiario = '" & IdDiario & "') FOR xml auto, type"
-        lxRta = lo.sql_SeleccionRegistrosXML(lsSQL, ln_Rta, ls_Trx)
+        lxRta = loGSQL.sql_SeleccionRegistrosXML(lsSQL, ln_Rta, ls_Trx)
         If ln_Rta = 0 Then
             Return lxRta
         Else
