@@ -7,51 +7,51 @@ Partial Public Class FRNKatios
 
     ''' <summary>
     ''' Runs SP_INTERFAZCAUSALES and writes its rows to sNombre as CSV. Returns Nothing when no
-    ''' command can be created or when r is not 0 after the query, so callers cannot tell those two
+    ''' command can be created or when lError is not 0 after the query, so callers cannot tell those two
     ''' cases apart.
     ''' </summary>
     Public Function interfazCausales(Codigo As String, ixTotales As XmlDocument, iTipoArchivo As Integer, xNodePlantilla As XmlNode, sNombre As String) As XmlDocument
-        Dim ox As New XmlDocument
+        Dim xRespuesta As New XmlDocument
         Dim iLogError As Integer
-        Dim x1 As GSQL = New GSQL(gsConexion)
-        Dim xt As XmlDocument
-        Dim cm As SqlCommand
+        Dim oGSQL As GSQL = New GSQL(gsConexion)
+        Dim xResultado As XmlDocument
+        Dim oComando As SqlCommand
         Dim param As New SqlParameter
-        Dim r As Long
-        Dim Sql As String
-        xt = New XmlDocument
+        Dim lError As Long
+        Dim sError As String
+        xResultado = New XmlDocument
         iLogError = 0
 
-        cm = x1.crearComando(r, Sql)
-        If cm Is Nothing Then
-            x1.closeConnection()
+        oComando = oGSQL.crearComando(lError, sError)
+        If oComando Is Nothing Then
+            oGSQL.closeConnection()
             Return Nothing
         Else
-            cm.Parameters.Clear()
-            cm.CommandType = CommandType.StoredProcedure
-            cm.CommandText = "SP_INTERFAZCAUSALES"
-            param = cm.Parameters.Add("@IDKATIOS", SqlDbType.VarChar)
+            oComando.Parameters.Clear()
+            oComando.CommandType = CommandType.StoredProcedure
+            oComando.CommandText = "SP_INTERFAZCAUSALES"
+            param = oComando.Parameters.Add("@IDKATIOS", SqlDbType.VarChar)
             param.Value = gsIdKatios
 
-            param = cm.Parameters.Add("@FECHAI", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@FECHAI", SqlDbType.VarChar)
             ' ixTotales must contain /DATOS/FECHAI, FECHAF, CTIVOPRESTAMO and TIPOREPORTE. A
             ' missing node makes SelectSingleNode return Nothing and InnerText throw.
             param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAI").InnerText
 
-            param = cm.Parameters.Add("@FECHAF", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@FECHAF", SqlDbType.VarChar)
             param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAF").InnerText
 
-            param = cm.Parameters.Add("@CTIVO", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@CTIVO", SqlDbType.VarChar)
             param.Value = ixTotales.SelectSingleNode("/DATOS/CTIVOPRESTAMO").InnerText
 
-            param = cm.Parameters.Add("@TIPO", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@TIPO", SqlDbType.VarChar)
             param.Value = ixTotales.SelectSingleNode("/DATOS/TIPOREPORTE").InnerText
 
-            xt = x1.sql_SeleccionRegistrosXMLExplicit(cm, r, Sql, False)
+            xResultado = oGSQL.sql_SeleccionRegistrosXMLExplicit(oComando, lError, sError, False)
 
-            ' The code treats only r = 0 as success. Any other value skips the CSV and returns
+            ' The code treats only lError = 0 as success. Any other value skips the CSV and returns
             ' Nothing.
-            If r = 0 Then
+            If lError = 0 Then
                 Dim oEstruct As New List(Of String)
                 Dim oListString As New List(Of [Object])
                 Dim oListCabeceras As New List(Of [Object])
@@ -61,8 +61,8 @@ Partial Public Class FRNKatios
                 ' The header row is built from the attribute names of the first C1 row. Every
                 ' later row is assumed to carry the same attributes in the same order, or its
                 ' columns will not line up with the header.
-                If xt.SelectSingleNode("/RESPUESTA/C1[1]") IsNot Nothing Then
-                    For Each oNodoAtributo As XmlAttribute In xt.SelectSingleNode("/RESPUESTA/C1[1]").Attributes
+                If xResultado.SelectSingleNode("/RESPUESTA/C1[1]") IsNot Nothing Then
+                    For Each oNodoAtributo As XmlAttribute In xResultado.SelectSingleNode("/RESPUESTA/C1[1]").Attributes
                         ' "_x0020_" must be replaced before "_". Otherwise "Fecha_x0020_Alta"
                         ' would become "Fecha x0020 Alta" instead of "Fecha Alta". Any other
                         ' underscore also becomes a space, so "NUM_PRESTAMO" gives "NUM PRESTAMO".
@@ -76,7 +76,7 @@ Partial Public Class FRNKatios
                 ' oListCabeceras therefore always has at least one entry.
                 oListCabeceras.Add(resultado)
                 oListString.Add(oEstruct)
-                For Each oNodo In xt.SelectNodes("/RESPUESTA/C1")
+                For Each oNodo In xResultado.SelectNodes("/RESPUESTA/C1")
                     resultado = String.Empty
                     If oNodo IsNot Nothing Then
                         oEstruct = New List(Of String)
@@ -96,8 +96,8 @@ Partial Public Class FRNKatios
                 ga_pt_escribirLineaExcelCVS(oListCabeceras, sNombre)
                 ' The LISTA text starts with a space, so readers get " name.csv" unless they trim
                 ' it.
-                ox.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".csv</LISTA></RESPUESTA>")
-                Return ox
+                xRespuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".csv</LISTA></RESPUESTA>")
+                Return xRespuesta
             Else
                 Return Nothing
             End If
@@ -109,51 +109,51 @@ Partial Public Class FRNKatios
     ''' only in the procedure name, so a change to the CSV shaping should be made in all of them.
     ''' </summary>
     Public Function consultaDetallada(Codigo As String, ixTotales As XmlDocument, iTipoArchivo As Integer, xNodePlantilla As XmlNode, sNombre As String) As XmlDocument
-        Dim ox As New XmlDocument
+        Dim xRespuesta As New XmlDocument
         Dim iLogError As Integer
-        Dim x1 As GSQL = New GSQL(gsConexion)
-        Dim xt As XmlDocument
-        Dim cm As SqlCommand
+        Dim oGSQL As GSQL = New GSQL(gsConexion)
+        Dim xResultado As XmlDocument
+        Dim oComando As SqlCommand
         Dim param As New SqlParameter
-        Dim r As Long
-        Dim Sql As String
-        xt = New XmlDocument
+        Dim lError As Long
+        Dim sError As String
+        xResultado = New XmlDocument
         iLogError = 0
 
-        cm = x1.crearComando(r, Sql)
-        If cm Is Nothing Then
-            x1.closeConnection()
+        oComando = oGSQL.crearComando(lError, sError)
+        If oComando Is Nothing Then
+            oGSQL.closeConnection()
             Return Nothing
         Else
-            cm.Parameters.Clear()
-            cm.CommandType = CommandType.StoredProcedure
-            cm.CommandText = "SP_CONSULTADETALLADA"
-            param = cm.Parameters.Add("@IDKATIOS", SqlDbType.VarChar)
+            oComando.Parameters.Clear()
+            oComando.CommandType = CommandType.StoredProcedure
+            oComando.CommandText = "SP_CONSULTADETALLADA"
+            param = oComando.Parameters.Add("@IDKATIOS", SqlDbType.VarChar)
             param.Value = gsIdKatios
 
-            param = cm.Parameters.Add("@FECHAI", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@FECHAI", SqlDbType.VarChar)
             param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAI").InnerText
 
-            param = cm.Parameters.Add("@FECHAF", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@FECHAF", SqlDbType.VarChar)
             param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAF").InnerText
 
-            param = cm.Parameters.Add("@CTIVO", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@CTIVO", SqlDbType.VarChar)
             param.Value = ixTotales.SelectSingleNode("/DATOS/CTIVOPRESTAMO").InnerText
 
-            param = cm.Parameters.Add("@TIPO", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@TIPO", SqlDbType.VarChar)
             param.Value = ixTotales.SelectSingleNode("/DATOS/TIPOREPORTE").InnerText
 
-            xt = x1.sql_SeleccionRegistrosXMLExplicit(cm, r, Sql, False)
+            xResultado = oGSQL.sql_SeleccionRegistrosXMLExplicit(oComando, lError, sError, False)
 
-            If r = 0 Then
+            If lError = 0 Then
                 Dim oEstruct As New List(Of String)
                 Dim oListString As New List(Of [Object])
                 Dim oListCabeceras As New List(Of [Object])
                 Dim resultado As String = String.Empty
                 Dim oNodo As XmlNode
                 Dim oAttribute As XmlAttribute
-                If xt.SelectSingleNode("/RESPUESTA/C1[1]") IsNot Nothing Then
-                    For Each oNodoAtributo As XmlAttribute In xt.SelectSingleNode("/RESPUESTA/C1[1]").Attributes
+                If xResultado.SelectSingleNode("/RESPUESTA/C1[1]") IsNot Nothing Then
+                    For Each oNodoAtributo As XmlAttribute In xResultado.SelectSingleNode("/RESPUESTA/C1[1]").Attributes
                         resultado += oNodoAtributo.Name.Replace("_x0020_", " ").Replace("_", " ") + ","
                         oEstruct.Add(oNodoAtributo.Name.Replace("_x0020_", " ").Replace("_", " "))
                     Next
@@ -161,7 +161,7 @@ Partial Public Class FRNKatios
                 End If
                 oListCabeceras.Add(resultado)
                 oListString.Add(oEstruct)
-                For Each oNodo In xt.SelectNodes("/RESPUESTA/C1")
+                For Each oNodo In xResultado.SelectNodes("/RESPUESTA/C1")
                     resultado = String.Empty
                     If oNodo IsNot Nothing Then
                         oEstruct = New List(Of String)
@@ -175,8 +175,8 @@ Partial Public Class FRNKatios
                     End If
                 Next
                 ga_pt_escribirLineaExcelCVS(oListCabeceras, sNombre)
-                ox.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".csv</LISTA></RESPUESTA>")
-                Return ox
+                xRespuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".csv</LISTA></RESPUESTA>")
+                Return xRespuesta
             Else
                 Return Nothing
             End If
@@ -187,51 +187,51 @@ Partial Public Class FRNKatios
     ''' Same flow as interfazCausales but runs SP_CONSULTAVTO.
     ''' </summary>
     Public Function consultaVto(Codigo As String, ixTotales As XmlDocument, iTipoArchivo As Integer, xNodePlantilla As XmlNode, sNombre As String) As XmlDocument
-        Dim ox As New XmlDocument
+        Dim xRespuesta As New XmlDocument
         Dim iLogError As Integer
-        Dim x1 As GSQL = New GSQL(gsConexion)
-        Dim xt As XmlDocument
-        Dim cm As SqlCommand
+        Dim oGSQL As GSQL = New GSQL(gsConexion)
+        Dim xResultado As XmlDocument
+        Dim oComando As SqlCommand
         Dim param As New SqlParameter
-        Dim r As Long
-        Dim Sql As String
-        xt = New XmlDocument
+        Dim lError As Long
+        Dim sError As String
+        xResultado = New XmlDocument
         iLogError = 0
 
-        cm = x1.crearComando(r, Sql)
-        If cm Is Nothing Then
-            x1.closeConnection()
+        oComando = oGSQL.crearComando(lError, sError)
+        If oComando Is Nothing Then
+            oGSQL.closeConnection()
             Return Nothing
         Else
-            cm.Parameters.Clear()
-            cm.CommandType = CommandType.StoredProcedure
-            cm.CommandText = "SP_CONSULTAVTO"
-            param = cm.Parameters.Add("@IDKATIOS", SqlDbType.VarChar)
+            oComando.Parameters.Clear()
+            oComando.CommandType = CommandType.StoredProcedure
+            oComando.CommandText = "SP_CONSULTAVTO"
+            param = oComando.Parameters.Add("@IDKATIOS", SqlDbType.VarChar)
             param.Value = gsIdKatios
 
-            param = cm.Parameters.Add("@FECHAI", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@FECHAI", SqlDbType.VarChar)
             param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAI").InnerText
 
-            param = cm.Parameters.Add("@FECHAF", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@FECHAF", SqlDbType.VarChar)
             param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAF").InnerText
 
-            param = cm.Parameters.Add("@CTIVO", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@CTIVO", SqlDbType.VarChar)
             param.Value = ixTotales.SelectSingleNode("/DATOS/CTIVOPRESTAMO").InnerText
 
-            param = cm.Parameters.Add("@TIPO", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@TIPO", SqlDbType.VarChar)
             param.Value = ixTotales.SelectSingleNode("/DATOS/TIPOREPORTE").InnerText
 
-            xt = x1.sql_SeleccionRegistrosXMLExplicit(cm, r, Sql, False)
+            xResultado = oGSQL.sql_SeleccionRegistrosXMLExplicit(oComando, lError, sError, False)
 
-            If r = 0 Then
+            If lError = 0 Then
                 Dim oEstruct As New List(Of String)
                 Dim oListString As New List(Of [Object])
                 Dim oListCabeceras As New List(Of [Object])
                 Dim resultado As String = String.Empty
                 Dim oNodo As XmlNode
                 Dim oAttribute As XmlAttribute
-                If xt.SelectSingleNode("/RESPUESTA/C1[1]") IsNot Nothing Then
-                    For Each oNodoAtributo As XmlAttribute In xt.SelectSingleNode("/RESPUESTA/C1[1]").Attributes
+                If xResultado.SelectSingleNode("/RESPUESTA/C1[1]") IsNot Nothing Then
+                    For Each oNodoAtributo As XmlAttribute In xResultado.SelectSingleNode("/RESPUESTA/C1[1]").Attributes
                         resultado += oNodoAtributo.Name.Replace("_x0020_", " ").Replace("_", " ") + ","
                         oEstruct.Add(oNodoAtributo.Name.Replace("_x0020_", " ").Replace("_", " "))
                     Next
@@ -239,7 +239,7 @@ Partial Public Class FRNKatios
                 End If
                 oListCabeceras.Add(resultado)
                 oListString.Add(oEstruct)
-                For Each oNodo In xt.SelectNodes("/RESPUESTA/C1")
+                For Each oNodo In xResultado.SelectNodes("/RESPUESTA/C1")
                     resultado = String.Empty
                     If oNodo IsNot Nothing Then
                         oEstruct = New List(Of String)
@@ -253,8 +253,8 @@ Partial Public Class FRNKatios
                     End If
                 Next
                 ga_pt_escribirLineaExcelCVS(oListCabeceras, sNombre)
-                ox.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".csv</LISTA></RESPUESTA>")
-                Return ox
+                xRespuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".csv</LISTA></RESPUESTA>")
+                Return xRespuesta
             Else
                 Return Nothing
             End If
@@ -265,51 +265,51 @@ Partial Public Class FRNKatios
     ''' Same flow as interfazCausales but runs SP_ANALISISCONTABILIDAD.
     ''' </summary>
     Public Function analisisContabilidad(Codigo As String, ixTotales As XmlDocument, iTipoArchivo As Integer, xNodePlantilla As XmlNode, sNombre As String) As XmlDocument
-        Dim ox As New XmlDocument
+        Dim xRespuesta As New XmlDocument
         Dim iLogError As Integer
-        Dim x1 As GSQL = New GSQL(gsConexion)
-        Dim xt As XmlDocument
-        Dim cm As SqlCommand
+        Dim oGSQL As GSQL = New GSQL(gsConexion)
+        Dim xResultado As XmlDocument
+        Dim oComando As SqlCommand
         Dim param As New SqlParameter
-        Dim r As Long
-        Dim Sql As String
-        xt = New XmlDocument
+        Dim lError As Long
+        Dim sError As String
+        xResultado = New XmlDocument
         iLogError = 0
 
-        cm = x1.crearComando(r, Sql)
-        If cm Is Nothing Then
-            x1.closeConnection()
+        oComando = oGSQL.crearComando(lError, sError)
+        If oComando Is Nothing Then
+            oGSQL.closeConnection()
             Return Nothing
         Else
-            cm.Parameters.Clear()
-            cm.CommandType = CommandType.StoredProcedure
-            cm.CommandText = "SP_ANALISISCONTABILIDAD"
-            param = cm.Parameters.Add("@IDKATIOS", SqlDbType.VarChar)
+            oComando.Parameters.Clear()
+            oComando.CommandType = CommandType.StoredProcedure
+            oComando.CommandText = "SP_ANALISISCONTABILIDAD"
+            param = oComando.Parameters.Add("@IDKATIOS", SqlDbType.VarChar)
             param.Value = gsIdKatios
 
-            param = cm.Parameters.Add("@FECHAI", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@FECHAI", SqlDbType.VarChar)
             param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAI").InnerText
 
-            param = cm.Parameters.Add("@FECHAF", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@FECHAF", SqlDbType.VarChar)
             param.Value = ixTotales.SelectSingleNode("/DATOS/FECHAF").InnerText
 
-            param = cm.Parameters.Add("@CTIVO", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@CTIVO", SqlDbType.VarChar)
             param.Value = ixTotales.SelectSingleNode("/DATOS/CTIVOPRESTAMO").InnerText
 
-            param = cm.Parameters.Add("@TIPO", SqlDbType.VarChar)
+            param = oComando.Parameters.Add("@TIPO", SqlDbType.VarChar)
             param.Value = ixTotales.SelectSingleNode("/DATOS/TIPOREPORTE").InnerText
 
-            xt = x1.sql_SeleccionRegistrosXMLExplicit(cm, r, Sql, False)
+            xResultado = oGSQL.sql_SeleccionRegistrosXMLExplicit(oComando, lError, sError, False)
 
-            If r = 0 Then
+            If lError = 0 Then
                 Dim oEstruct As New List(Of String)
                 Dim oListString As New List(Of [Object])
                 Dim oListCabeceras As New List(Of [Object])
                 Dim resultado As String = String.Empty
                 Dim oNodo As XmlNode
                 Dim oAttribute As XmlAttribute
-                If xt.SelectSingleNode("/RESPUESTA/C1[1]") IsNot Nothing Then
-                    For Each oNodoAtributo As XmlAttribute In xt.SelectSingleNode("/RESPUESTA/C1[1]").Attributes
+                If xResultado.SelectSingleNode("/RESPUESTA/C1[1]") IsNot Nothing Then
+                    For Each oNodoAtributo As XmlAttribute In xResultado.SelectSingleNode("/RESPUESTA/C1[1]").Attributes
                         resultado += oNodoAtributo.Name.Replace("_x0020_", " ").Replace("_", " ") + ","
                         oEstruct.Add(oNodoAtributo.Name.Replace("_x0020_", " ").Replace("_", " "))
                     Next
@@ -317,7 +317,7 @@ Partial Public Class FRNKatios
                 End If
                 oListCabeceras.Add(resultado)
                 oListString.Add(oEstruct)
-                For Each oNodo In xt.SelectNodes("/RESPUESTA/C1")
+                For Each oNodo In xResultado.SelectNodes("/RESPUESTA/C1")
                     resultado = String.Empty
                     If oNodo IsNot Nothing Then
                         oEstruct = New List(Of String)
@@ -331,8 +331,8 @@ Partial Public Class FRNKatios
                     End If
                 Next
                 ga_pt_escribirLineaExcelCVS(oListCabeceras, sNombre)
-                ox.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".csv</LISTA></RESPUESTA>")
-                Return ox
+                xRespuesta.LoadXml("<RESPUESTA><ERROR>0</ERROR><LISTA> " & sNombre & ".csv</LISTA></RESPUESTA>")
+                Return xRespuesta
             Else
                 Return Nothing
             End If
@@ -344,17 +344,17 @@ Partial Public Class FRNKatios
     ''' </summary>
     Public Function insertLogProcesosEa(xmlLog As String, idProceso As String) As Boolean
         Try
-            Dim r As Long
-            Dim Sql As String
-            Dim e As GSQL = New GSQL(gsConexion)
+            Dim lError As Long
+            Dim sSQL As String
+            Dim oGSQL As GSQL = New GSQL(gsConexion)
             Dim sErrores As String = ""
 
-            Sql = " insert into LogProcesosEA(Idproceso, xmlLog)"
+            sSQL = " insert into LogProcesosEA(Idproceso, xmlLog)"
             ' Single quotes are doubled so the values fit inside SQL string literals. The space
             ' before the closing quote is stored as part of xmlLog.
-            Sql += "values('" & Replace(idProceso, "'", "''") & "', '" & Replace(xmlLog, "'", "''") & " ')"
+            sSQL += "values('" & Replace(idProceso, "'", "''") & "', '" & Replace(xmlLog, "'", "''") & " ')"
 
-            Return (e.SQL_EjecutaSentencia(Sql, r, sErrores))
+            Return (oGSQL.SQL_EjecutaSentencia(sSQL, lError, sErrores))
         Catch ex As Exception
             Return False
         End Try
@@ -365,18 +365,18 @@ Partial Public Class FRNKatios
     ''' </summary>
     Public Function insertLogProcesosAuto(isDatos As Integer, sDescripcion As String) As Boolean
         Try
-            Dim r As Long
-            Dim Sql As String
-            Dim e As GSQL = New GSQL(gsConexion)
+            Dim lError As Long
+            Dim sSQL As String
+            Dim oGSQL As GSQL = New GSQL(gsConexion)
             Dim sErrores As String = ""
 
-            Sql = " INSERT INTO LogProcesosAuto(IdKatios, Fecha, Descripcion, Datos) "
+            sSQL = " INSERT INTO LogProcesosAuto(IdKatios, Fecha, Descripcion, Datos) "
             ' Now.Date is written as a yyyyMMdd literal, which the database reads the same way
             ' under any date settings. isDatos is also sent as a quoted
             ' string.
-            Sql += "VALUES('" & Idkatios & "', '" & Now.Date.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "', '" & Replace(sDescripcion, "'", "''") & "', '" & isDatos & "') "
+            sSQL += "VALUES('" & Idkatios & "', '" & Now.Date.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "', '" & Replace(sDescripcion, "'", "''") & "', '" & isDatos & "') "
 
-            Return (e.SQL_EjecutaSentencia(Sql, r, sErrores))
+            Return (oGSQL.SQL_EjecutaSentencia(sSQL, lError, sErrores))
         Catch ex As Exception
             Return False
         End Try
