@@ -485,14 +485,13 @@ Public Class CPRSTSM
                         oNodo.SelectSingleNode("NDoc") Is Nothing = False Then
 
                         If oNodo.SelectSingleNode("TDoc").InnerText.Equals("1") Then
-                            sNombre = CType(lofachadaWeb.empresa_getPersonaNGeneral((oNodo.SelectSingleNode("TDoc").InnerText.Trim + "-" + _
+                            sNombre = lofachadaWeb.empresa_getPersonaNGeneral((oNodo.SelectSingleNode("TDoc").InnerText.Trim + "-" + _
                                                                                    oNodo.SelectSingleNode("NDoc").InnerText.Trim),
-                                                                             osession.Carpeta, True),
-                                                Persona).Nombre
+                                                                             osession.Carpeta, True).Nombre
                         Else
-                            sNombre = CType(lofachadaWeb.empresa_getPersonaJGeneral((oNodo.SelectSingleNode("TDoc").InnerText.Trim + "-" + _
+                            sNombre = lofachadaWeb.empresa_getPersonaJGeneral((oNodo.SelectSingleNode("TDoc").InnerText.Trim + "-" + _
                                                                                   oNodo.SelectSingleNode("NDoc").InnerText.Trim),
-                                                                            osession.Carpeta, False), Persona).Nombre
+                                                                            osession.Carpeta, False).Nombre
                         End If
                     End If
                 Catch ex As Exception
@@ -1431,9 +1430,9 @@ Public Class CPRSTSM
             If Not TDoc Is Nothing Then
                 sStringSalida.Append("<DEUDOR>")
                 If TDoc.Equals("1") Then
-                    sStringSalida.Append(InnerDatosBasicosXML(CType(lofachadaWeb.empresa_getPersonaNGeneral((TDoc.Trim + "-" + NDoc.Trim), gsIdLorrinix, True), Persona)))
+                    sStringSalida.Append(InnerDatosBasicosXML(lofachadaWeb.empresa_getPersonaNGeneral((TDoc.Trim + "-" + NDoc.Trim), gsIdLorrinix, True)))
                 Else
-                    sStringSalida.Append(InnerDatosBasicosXML(CType(lofachadaWeb.empresa_getPersonaJGeneral((TDoc.Trim + "-" + NDoc.Trim), gsIdLorrinix, False), Persona)))
+                    sStringSalida.Append(InnerDatosBasicosXML(lofachadaWeb.empresa_getPersonaJGeneral((TDoc.Trim + "-" + NDoc.Trim), gsIdLorrinix, False)))
                 End If
 
                 sStringSalida.Append("</DEUDOR>")
@@ -1521,11 +1520,11 @@ Public Class CPRSTSM
         End If
 
         sStringSalida.Append("<Empresa>")
-        sStringSalida.Append(InnerDatosBasicosXML(CType(lofachadaWeb.empresa_getPersonaJGeneral(("3-" + sIUAEmpresa.Trim), gsIdLorrinix, False), Persona)))
+        sStringSalida.Append(InnerDatosBasicosXML(lofachadaWeb.empresa_getPersonaJGeneral(("3-" + sIUAEmpresa.Trim), gsIdLorrinix, False)))
         sStringSalida.Append("</Empresa>")
 
         sStringSalida.Append("<Representante>")
-        sStringSalida.Append(InnerDatosBasicosXML(CType(lofachadaWeb.empresa_getPersonaNGeneral(("1-"), gsIdLorrinix, False), Persona)))
+        sStringSalida.Append(InnerDatosBasicosXML(lofachadaWeb.empresa_getPersonaNGeneral(("1-"), gsIdLorrinix, False)))
         sStringSalida.Append("</Representante>")
         sStringSalida.Append("</ORIGEN>")
 
@@ -1540,9 +1539,9 @@ Public Class CPRSTSM
 
                     If oNodo.SelectSingleNode("TipoDoc") IsNot Nothing AndAlso oNodo.SelectSingleNode("Documento") IsNot Nothing Then
                         If oNodo.SelectSingleNode("TipoDoc").InnerText.Equals("1") Then
-                            sStringSalida.Append(InnerDatosBasicosXML(CType(lofachadaWeb.empresa_getPersonaNGeneral((oNodo.SelectSingleNode("TipoDoc").InnerText.Trim + "-" + oNodo.SelectSingleNode("Documento").InnerText.Trim), gsIdLorrinix, True), Persona)))
+                            sStringSalida.Append(InnerDatosBasicosXML(lofachadaWeb.empresa_getPersonaNGeneral((oNodo.SelectSingleNode("TipoDoc").InnerText.Trim + "-" + oNodo.SelectSingleNode("Documento").InnerText.Trim), gsIdLorrinix, True)))
                         Else
-                            sStringSalida.Append(InnerDatosBasicosXML(CType(lofachadaWeb.empresa_getPersonaJGeneral((oNodo.SelectSingleNode("TipoDoc").InnerText.Trim + "-" + oNodo.SelectSingleNode("Documento").InnerText.Trim), gsIdLorrinix, False), Persona)))
+                            sStringSalida.Append(InnerDatosBasicosXML(lofachadaWeb.empresa_getPersonaJGeneral((oNodo.SelectSingleNode("TipoDoc").InnerText.Trim + "-" + oNodo.SelectSingleNode("Documento").InnerText.Trim), gsIdLorrinix, False)))
                         End If
                     End If
 
@@ -1559,9 +1558,9 @@ Public Class CPRSTSM
             If Comercial <> "" AndAlso Comercial.Split("-").Count = 2 AndAlso _
                 Comercial.Split("-").GetValue(0) <> "" AndAlso Comercial.Split("-").GetValue(1) <> "" Then
                 If Comercial.Split("-").GetValue(0).Equals("1") Then
-                    sStringSalida.Append(InnerDatosBasicosXML(CType(lofachadaWeb.empresa_getPersonaNGeneral(Comercial.Trim, gsIdLorrinix, False), Persona)))
+                    sStringSalida.Append(InnerDatosBasicosXML(lofachadaWeb.empresa_getPersonaNGeneral(Comercial.Trim, gsIdLorrinix, False)))
                 Else
-                    sStringSalida.Append(InnerDatosBasicosXML(CType(lofachadaWeb.empresa_getPersonaJGeneral(Comercial.Trim, gsIdLorrinix, False), Persona)))
+                    sStringSalida.Append(InnerDatosBasicosXML(lofachadaWeb.empresa_getPersonaJGeneral(Comercial.Trim, gsIdLorrinix, False)))
                 End If
             End If
 
@@ -1572,9 +1571,9 @@ Public Class CPRSTSM
             Dim oTPNatural As New XmlDocument
             If gsTDocFondeador <> "" And gsNDocFondeador <> "" Then
                 If gsTDocFondeador.Equals("1") Then
-                    sStringSalida.Append(InnerDatosBasicosXML(CType(lofachadaWeb.empresa_getPersonaNGeneral((gsTDocFondeador.Trim + "-" + gsNDocFondeador.Trim), gsIdLorrinix, False), Persona)))
+                    sStringSalida.Append(InnerDatosBasicosXML(lofachadaWeb.empresa_getPersonaNGeneral((gsTDocFondeador.Trim + "-" + gsNDocFondeador.Trim), gsIdLorrinix, False)))
                 Else
-                    sIdProyectoVenta = InnerDatosBasicosXML(CType(lofachadaWeb.empresa_getPersonaJGeneral((gsTDocFondeador.Trim + "-" + gsNDocFondeador.Trim), gsIdLorrinix, False), Persona))
+                    sIdProyectoVenta = InnerDatosBasicosXML(lofachadaWeb.empresa_getPersonaJGeneral((gsTDocFondeador.Trim + "-" + gsNDocFondeador.Trim), gsIdLorrinix, False))
                     sStringSalida.Append(sIdProyectoVenta)
                 End If
 
@@ -1587,7 +1586,7 @@ Public Class CPRSTSM
                 If Not oTPNatural.DocumentElement.SelectSingleNode("TDocRL") Is Nothing AndAlso Not oTPNatural.DocumentElement.SelectSingleNode("TDocRL").InnerText.Trim() = String.Empty Then
                     sStringSalida.Append("<REPRESENTANTE>")
 
-                    sStringSalida.Append(InnerDatosBasicosXML(CType(lofachadaWeb.empresa_getPersonaNGeneral((oTPNatural.DocumentElement.SelectSingleNode("TDocRL").InnerText.Trim + "-" + oTPNatural.DocumentElement.SelectSingleNode("NDocRL").InnerText.Trim), gsIdLorrinix, True), Persona)))
+                    sStringSalida.Append(InnerDatosBasicosXML(lofachadaWeb.empresa_getPersonaNGeneral((oTPNatural.DocumentElement.SelectSingleNode("TDocRL").InnerText.Trim + "-" + oTPNatural.DocumentElement.SelectSingleNode("NDocRL").InnerText.Trim), gsIdLorrinix, True)))
                     sStringSalida.Append("</REPRESENTANTE>")
                 End If
 

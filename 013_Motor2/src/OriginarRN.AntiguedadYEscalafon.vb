@@ -95,11 +95,11 @@ Partial Public Class OriginarRN
             ' The rule string must be "years,months,days,sign", for example "5,0,0,>=". Fewer than
             ' four parts or a non-numeric part throws, and the exception is rethrown to the
             ' caller.
-            Dim iAnosaValidar As Integer = Convert.ToInt32(sCadenaValidacion.Split(","c)(0).ToString)
-            Dim iMesesaValidar As Integer = Convert.ToInt32(sCadenaValidacion.Split(","c)(1).ToString)
-            Dim iDiasaValidar As Integer = Convert.ToInt32(sCadenaValidacion.Split(","c)(2).ToString)
+            Dim iAnosaValidar As Integer = Convert.ToInt32(sCadenaValidacion.Split(","c)(0))
+            Dim iMesesaValidar As Integer = Convert.ToInt32(sCadenaValidacion.Split(","c)(1))
+            Dim iDiasaValidar As Integer = Convert.ToInt32(sCadenaValidacion.Split(","c)(2))
             ' The sign is compared exactly, with no trimming, so " >=" falls to Case Else.
-            Dim sSignoValidacion As String = sCadenaValidacion.Split(","c)(3).ToString
+            Dim sSignoValidacion As String = sCadenaValidacion.Split(","c)(3)
 
             ' Every comparison is lexicographic: years first, then months, then days. So 4.11.30
             ' is below "5,0,0" and fails ">=".

@@ -516,7 +516,7 @@ Partial Public Class OriginarRN
         Dim vlRta As String = ""
         Dim xNodoConsulta As XmlNode
         Try
-            Trace.we7Trace.GetInstance.escribir(CType("0", Integer), "validaRespuestaDatacredito", "ENTRO")
+            Trace.we7Trace.GetInstance.escribir(0, "validaRespuestaDatacredito", "ENTRO")
             poAcierta = -1
             ' A DATACREDITO/ESTADO node short-circuits every other check and yields only causal
             ' 131.
@@ -571,7 +571,7 @@ Partial Public Class OriginarRN
 
             End If
 
-            Trace.we7Trace.GetInstance.escribir(CType("0", Integer), "validaRespuestaDatacredito", "Salio Acierta: " & poAcierta)
+            Trace.we7Trace.GetInstance.escribir(0, "validaRespuestaDatacredito", "Salio Acierta: " & poAcierta)
             Return vlRta
 
         Catch ex As Exception

@@ -140,10 +140,10 @@ Partial Public Class OriginarRN
             wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "ENTRO")
 
             If (piConceptos(10) = CPOLICIA) Then
-                If ((CStr(piConceptos(7)).ToUpper = "NIVEL EJECUTIVO" And CStr(piConceptos(8)).ToUpper = "PATRULLERO (PAT)") And (CDbl(piConceptos(0)) > 15000000 Or piConceptos(11) < 12 Or piConceptos(11) > 72 Or getRestaFechas(CDate(piConceptos(9)).Date, Now.Date) <= (CDbl(24)))) Then
+                If ((CStr(piConceptos(7)).ToUpper = "NIVEL EJECUTIVO" And CStr(piConceptos(8)).ToUpper = "PATRULLERO (PAT)") And (CDbl(piConceptos(0)) > 15000000 Or piConceptos(11) < 12 Or piConceptos(11) > 72 Or getRestaFechas(CDate(piConceptos(9)).Date, Now.Date) <= 24)) Then
                     sCausales += "<CAUSAL ID='155'/> "
                 End If
-                If ((getRestaFechas(CDate(piConceptos(9)).Date, Now.Date) > (CDbl(24)) And (CStr(piConceptos(7)).ToUpper = "NIVEL EJECUTIVO" And CStr(piConceptos(8)).ToUpper = "PATRULLERO (PAT)")) And (piConceptos(11) < 12 Or piConceptos(11) > 72 Or CDbl(piConceptos(0)) > 30000000)) Then
+                If ((getRestaFechas(CDate(piConceptos(9)).Date, Now.Date) > 24 And (CStr(piConceptos(7)).ToUpper = "NIVEL EJECUTIVO" And CStr(piConceptos(8)).ToUpper = "PATRULLERO (PAT)")) And (piConceptos(11) < 12 Or piConceptos(11) > 72 Or CDbl(piConceptos(0)) > 30000000)) Then
                     sCausales += "<CAUSAL ID='153'/>"
                 End If
                 lOf.Add("COMISARIO (COM)")
@@ -151,7 +151,7 @@ Partial Public Class OriginarRN
                 lOf.Add("INTENDENTE JEFE (INTJ)")
                 lOf.Add("INTENDENTE (INT)")
                 lOf.Add("SUBINTENDENTE (SUBIN)")
-                If ((CStr(piConceptos(7)).ToUpper = "NIVEL EJECUTIVO" And getValidacion_Opciones(lOf, CStr(piConceptos(8)).ToUpper) = -1) And (getRestaFechas(CDate(piConceptos(9)).Date, Now.Date) < (CDbl(60)) Or piConceptos(11) < 12 Or piConceptos(11) > 72 Or CDbl(piConceptos(0)) > 30000000 Or (getRestaFechas(CDate(piConceptos(9)).Date, Now.Date) > 300))) Then
+                If ((CStr(piConceptos(7)).ToUpper = "NIVEL EJECUTIVO" And getValidacion_Opciones(lOf, CStr(piConceptos(8)).ToUpper) = -1) And (getRestaFechas(CDate(piConceptos(9)).Date, Now.Date) < 60 Or piConceptos(11) < 12 Or piConceptos(11) > 72 Or CDbl(piConceptos(0)) > 30000000 Or (getRestaFechas(CDate(piConceptos(9)).Date, Now.Date) > 300))) Then
                     sCausales += "<CAUSAL ID='156'/> "
                 End If
                 If (piConceptos(6) = "ORG Compra de Cartera" Or piConceptos(6) = "CEXP Compra de Cartera") Then
@@ -376,7 +376,7 @@ Partial Public Class OriginarRN
             'valida codigo de nomina
             'Cod Nomina 5747, 5749, 5752, 6271, 6295,
             'MENOR A la mayor edad
-            Select Case CStr(piConceptos(5).ToString.Trim)
+            Select Case piConceptos(5).ToString.Trim
                 Case "5747", "5749", "5752", "5787", "6271", "6295"
                     'Edad >=85 (65+20 paramtrica)
                     If (piConceptos(11) > 92) Then
