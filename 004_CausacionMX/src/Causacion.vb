@@ -155,8 +155,8 @@ Public Class Causacion
         Dim sDirArchivoR As String = ""
         Dim sDirFaltante As String = ""
         Dim sPathServFtxPathConfig As String
-        Dim sNitPromotora As String
-        sNitPromotora = loFrnLorrinix.TraerColumnaPersona(tdocComercial, comercial, "Email")
+        Dim sEmailPromotora As String
+        sEmailPromotora = loFrnLorrinix.TraerColumnaPersona(tdocComercial, comercial, "Email")
 
         ' Without the PathArchivosXIdDiario setting, nothing is generated for this promoter, no
         ' error code is set, and the loop goes on.
@@ -165,7 +165,7 @@ Public Class Causacion
         Else
             Exit Sub
         End If
-        xmlRes = loFrnLorrinix.crearTransaccionDiario("0903", 0, oPrestamo.TDoc & "-" & oPrestamo.NDoc, "Facturación " & oPrestamo.Ctivo.ToString(), oPrestamo.IdPrestamo, "FREDFACTURACION", "", oCmdEjecutar, "P", "0", oPrestamo.Solicitud, "", "", "", "GENADJUNTOS", "1", sNitPromotora)
+        xmlRes = loFrnLorrinix.crearTransaccionDiario("0903", 0, oPrestamo.TDoc & "-" & oPrestamo.NDoc, "Facturación " & oPrestamo.Ctivo.ToString(), oPrestamo.IdPrestamo, "FREDFACTURACION", "", oCmdEjecutar, "P", "0", oPrestamo.Solicitud, "", "", "", "GENADJUNTOS", "1", sEmailPromotora)
 
         ' Files are produced only when the journal response has an ERROR node that is not above 0
         ' and carries an IdDiario, since that id names the folder.
@@ -239,8 +239,8 @@ Public Class Causacion
     Function insertUpdateArchivoLocal(ByVal isNDoc As String, ByVal isIdLorrinix As String, ByVal isTipo As String, ByVal isMemo As String, ByVal isFecha As String, ByVal isPath As String, ByVal isPathLocal As String, ByVal carpetaRaiz As String, ByVal isNInterno As String, ByVal isExtension As String, ByVal isTDoc As String, ByVal isFechaMod As String, ByVal isNombre As String, ByVal isTag As String, ByVal isTipoProd As String, ByVal isIdProducto As String, ByVal isOrigen As String, ByVal isTipoEjecucion As String, ByVal isKAsociada As String, oCmdEjecutar As SqlClient.SqlCommand) As XmlDocument
 
         Dim xResult As New System.Xml.XmlDocument()
-        Dim lofrnStorage2 As ElraZo.ABSStorage = New RenveRex.Storage().getStorage(System.Configuration.ConfigurationManager.AppSettings("pathBaseImg").ToString(), System.Configuration.ConfigurationManager.AppSettings("URLStorage").ToString())
-        Dim error2 As String = "", sDir As String = "", sSync As String = ConfigurationManager.AppSettings("SYNC").ToString(), sNombre As String = isNombre
+        Dim loStorage As ElraZo.ABSStorage = New RenveRex.Storage().getStorage(System.Configuration.ConfigurationManager.AppSettings("pathBaseImg").ToString(), System.Configuration.ConfigurationManager.AppSettings("URLStorage").ToString())
+        Dim sErrorStorage As String = "", sDir As String = "", sSync As String = ConfigurationManager.AppSettings("SYNC").ToString(), sNombre As String = isNombre
         Dim sErrorCarpeta As String = ""
         Dim oInfoArchivo As System.IO.FileInfo
         Dim lSize As Long = 0
@@ -278,7 +278,7 @@ Public Class Causacion
                 ' The storage key joins the folders with "-" and collapses one doubled dash. For
                 ' example, "Imagenes\ABC\Producto\ABC\P\S\EC\\Estado.PDF" becomes
                 ' "Imagenes-ABC-Producto-ABC-P-S-EC-Estado.PDF".
-                lofrnStorage2.copyFile(isPathLocal, "SpoolImagenes/" & (carpetaRaiz & "\" & isIdLorrinix.Trim() & "\" & isPath & "\" & sNombre & isExtension).Replace("\", "-").Replace("/", "-").Replace("--", "-"), error2)
+                loStorage.copyFile(isPathLocal, "SpoolImagenes/" & (carpetaRaiz & "\" & isIdLorrinix.Trim() & "\" & isPath & "\" & sNombre & isExtension).Replace("\", "-").Replace("/", "-").Replace("--", "-"), sErrorStorage)
                 ' The recorded size is that of the local file, read before the upload.
                 xResult = loFrnLorrinix.insertUpdateArchivo(isNDoc, isIdLorrinix, isTipo, isMemo, isFecha, isPath, isNInterno, isExtension, isTDoc, isFechaMod, sNombre & isExtension, isTag, isTipoProd, isIdProducto, isOrigen, isTipoEjecucion, isKAsociada, lSize, oCmdEjecutar)
             Else
@@ -330,12 +330,12 @@ Public Class Causacion
     ''' </summary>
     Private Function cargarMrt(ByVal idMRT As String) As String
         Dim sCadMRT As String = ""
-        Dim xDoc2 As XmlDocument
+        Dim xPlantilla As XmlDocument
         Dim rnReporteBI As New ServGenerales.Negocio.RNReporteBI(idkatios, "", "")
-        xDoc2 = rnReporteBI.get_template_reporte(idMRT)
+        xPlantilla = rnReporteBI.get_template_reporte(idMRT)
 
-        If xDoc2.SelectSingleNode("RESPUESTA/RPTemplate/@CodeHTML") IsNot Nothing Then
-            sCadMRT = xDoc2.SelectSingleNode("RESPUESTA/RPTemplate/@CodeHTML").InnerText()
+        If xPlantilla.SelectSingleNode("RESPUESTA/RPTemplate/@CodeHTML") IsNot Nothing Then
+            sCadMRT = xPlantilla.SelectSingleNode("RESPUESTA/RPTemplate/@CodeHTML").InnerText()
         End If
         Return sCadMRT
     End Function
