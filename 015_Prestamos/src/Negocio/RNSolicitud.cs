@@ -248,14 +248,14 @@ namespace Prestamos.Negocio
 
         public XmlDocument armar_xml_solicitud_credito(JObject persona, JObject solicitud_credito, String codigo_verificacion)
         {
-            String j1, j2;
+            String sXmlSolicitud, sXmlPersona;
             XmlDocument xCorreo = new XmlDocument();
             ConvertJson oConvertJson = new ConvertJson();
 
-            j1 = oConvertJson.convertJsonToXML(solicitud_credito.ToString()).OuterXml.Replace("Respuesta", "Solicitud");
-            j2 = oConvertJson.convertJsonToXML(persona.ToString()).OuterXml.Replace("Respuesta", "Persona");
+            sXmlSolicitud = oConvertJson.convertJsonToXML(solicitud_credito.ToString()).OuterXml.Replace("Respuesta", "Solicitud");
+            sXmlPersona = oConvertJson.convertJsonToXML(persona.ToString()).OuterXml.Replace("Respuesta", "Persona");
 
-            xCorreo.LoadXml("<CORREO>" + j1 + j2 + "<CODIGO>" + codigo_verificacion + "</CODIGO></CORREO>");
+            xCorreo.LoadXml("<CORREO>" + sXmlSolicitud + sXmlPersona + "<CODIGO>" + codigo_verificacion + "</CODIGO></CORREO>");
             return xCorreo;
         }
 
@@ -1012,11 +1012,11 @@ namespace Prestamos.Negocio
                 {
                     foreach (XmlNode nodeADCN in nodeADC.ChildNodes)
                     {
-                        System.Xml.XmlNode popo1 = xRpta.DocumentElement.SelectSingleNode(sNombrePadre)
+                        System.Xml.XmlNode nodoVCD = xRpta.DocumentElement.SelectSingleNode(sNombrePadre)
                                 .SelectSingleNode("VCD[@IdCaptura='" +
                                     nodeADCN.Attributes.GetNamedItem("TIPO").Value + "_" +
                                     nodeADCN.Attributes.GetNamedItem("codigo").Value + "']");
-                        if (popo1 == null)
+                        if (nodoVCD == null)
                         {
                             xAttr = xADCNProducto.CreateAttribute("Valor");
                             xAttr.Value = "";
@@ -1034,18 +1034,18 @@ namespace Prestamos.Negocio
                         else
                         {
                             xAttr = xADCNProducto.CreateAttribute("Valor");
-                            xAttr.Value = popo1.Attributes.GetNamedItem("ValorVCD").Value;
+                            xAttr.Value = nodoVCD.Attributes.GetNamedItem("ValorVCD").Value;
                             nodeADCN.Attributes.Append(xAttr);
                             xAttr = xADCNProducto.CreateAttribute("DescripcionV");
-                            xAttr.Value = popo1.Attributes.GetNamedItem("DescripcionVCD").Value;
+                            xAttr.Value = nodoVCD.Attributes.GetNamedItem("DescripcionVCD").Value;
                             nodeADCN.Attributes.Append(xAttr);
-                            if (popo1.Attributes.GetNamedItem("ValorVCD").Value.Contains("-"))
+                            if (nodoVCD.Attributes.GetNamedItem("ValorVCD").Value.Contains("-"))
                             {
                                 xAttr = xADCNProducto.CreateAttribute("TDoc");
-                                xAttr.Value = popo1.Attributes.GetNamedItem("ValorVCD").Value.Split('-')[0].Trim();
+                                xAttr.Value = nodoVCD.Attributes.GetNamedItem("ValorVCD").Value.Split('-')[0].Trim();
                                 nodeADCN.Attributes.Append(xAttr);
                                 xAttr = xADCNProducto.CreateAttribute("NDoc");
-                                xAttr.Value = popo1.Attributes.GetNamedItem("ValorVCD").Value.Split('-')[1].Trim();
+                                xAttr.Value = nodoVCD.Attributes.GetNamedItem("ValorVCD").Value.Split('-')[1].Trim();
                                 nodeADCN.Attributes.Append(xAttr);
                             }
                             else
