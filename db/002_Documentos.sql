@@ -1,5 +1,5 @@
 -- Documentos (002): the tables of the documents and their files, then their procedures and the
--- demo rows of its jobs.
+-- demo rows.
 
 -- The files of the document store (FileSystem): where each lies under the
 -- SYNC folder (Path, Nombre), whose it is (a person TDoc/NDoc, a product TipoProd/IdProducto, a

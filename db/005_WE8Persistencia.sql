@@ -2,7 +2,7 @@
 -- the code writes them: the SQL Server stand-in gives them back in this case.
 -- getEmpresaBDat reads BaseDatos, which replaces %BDAT% in SQLSTRK; FRNKatios's constructor then
 -- reads the company's row from the company database (here the same database).
--- Katios and Lorrinix are one company id under two names (DESIGN.md), and the code writes a
+-- Katios and Lorrinix are one company id under two names, and the code writes a
 -- table's company column under either name. A table whose callers use both names has both
 -- columns; this row trigger keeps them equal, and the event trigger after it puts the row trigger
 -- on every table created with both columns (whatever their case), in this file and the later ones.

@@ -1,5 +1,5 @@
 -- Personas (014): the procedures that only Personas calls, over the persons' tables of
--- db/009_RenveRex.sql, then the Personas-only tables and the demo rows of its jobs.
+-- db/009_RenveRex.sql, then the Personas-only tables and the demo rows.
 
 -- Work shifts (RNJornadas.udpjornadas writes them with plain INSERTs): the shift, each worker's
 -- hours split into classes (HL ordinary, HED/HEN day and night overtime, RN night surcharge, and
