@@ -555,7 +555,7 @@ namespace SqlServerStandIn
             foreach (var prm in ps)
             {
                 var pn = prm.Name.TrimStart('@').Trim();
-                // Katios and Lorrinix are one name (DESIGN.md): callers of one procedure pass its company either way.
+                // Katios and Lorrinix are one name: callers of one procedure pass its company either way.
                 var arg = pn != "" ? pi.Args.Where(a => string.Equals(a.Name, pn, StringComparison.OrdinalIgnoreCase))
                                        .Concat(pi.Args.Where(a => string.Equals(KatiosName(a.Name), KatiosName(pn), StringComparison.OrdinalIgnoreCase))).FirstOrDefault()
                                    : pi.Args.Where(a => a.Mode is 'i' or 'b').ElementAtOrDefault(position);

@@ -1,6 +1,5 @@
 // SQL Server stand-in (not SQL Server): TDS 7.4 packets, tokens and value encoding, as much as
-// System.Data.SqlClient sends and reads. Written from the protocol description in
-// shared/sqlserver-standin.md; PostgreSQL does the database work (see Session.cs).
+// System.Data.SqlClient sends and reads; PostgreSQL does the database work (see Session.cs).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
