@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Starts the local servers that the jobs call, each on 127.0.0.1 with its data under /tmp/sistema:
+# Starts the local servers that the programs call, each on 127.0.0.1 with its data under /tmp/sistema:
 # SMTP (maildev: 1025, its REST API on 1080), CouchDB (pouchdb-server: 5984, with the databases
 # the code expects), Azure blobs (azurite: 10000, with the container "sistema") and MariaDB (3306,
 # loading db/mariadb/*.sql). A server that already answers is left as it is. Logs: /tmp/sistema/<name>/log.
