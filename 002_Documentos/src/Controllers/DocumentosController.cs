@@ -123,9 +123,9 @@ namespace Documentos.Controllers
                 {
                     if (jRes["RESPUESTA"]["DOC"].Type == JTokenType.Object)
                     {
-                        JArray j_Aux = new JArray();
-                        j_Aux.Add(jRes["RESPUESTA"]["DOC"]);
-                        jRes["RESPUESTA"]["DOC"] = j_Aux;
+                        JArray jDocs = new JArray();
+                        jDocs.Add(jRes["RESPUESTA"]["DOC"]);
+                        jRes["RESPUESTA"]["DOC"] = jDocs;
                     }
                 }
             }
@@ -264,7 +264,7 @@ namespace Documentos.Controllers
             XmlDocument xmlDocumentResult = new XmlDocument();
             XmlDocument xmlData = new XmlDocument();
 
-            string sAux;
+            string sID;
             string sRes = "";
             WE8Generales.ConvertJson convertJson = new WE8Generales.ConvertJson();
             bool bUnificar = false;
@@ -285,9 +285,9 @@ namespace Documentos.Controllers
                 {
                     foreach (string file in httpRequest.Files)
                     {
-                        sAux = file.Split('_')[1];
+                        sID = file.Split('_')[1];
                         HttpPostedFile postedFile = httpRequest.Files[file];
-                        cFileSystem = rnDocumentos.getFileSystemSolicitud(xmlData, sAux);
+                        cFileSystem = rnDocumentos.getFileSystemSolicitud(xmlData, sID);
                         cFileSystem.NombreOriginal = postedFile.FileName;
                         sTipo = cFileSystem.TipoArchivo;
                         if (httpRequest.Files.Count == 1)

@@ -238,7 +238,7 @@ namespace Documentos.Negocio
             Trace.GetInstance.escribir(0, "saveFileToSystemURLStorageAnalizandoImagen", "Entro : " + gsIDKatios + " sPath " + sPathFile + " arc:" + postedFile.FileName);
             XmlDocument xRta = new XmlDocument();
             string sID = "";
-            string datosaux = "";
+            string sPathFrente = "";
             string sNomFile = postedFile.FileName.ToUpper();
             try
             {
@@ -281,13 +281,13 @@ namespace Documentos.Negocio
                                     Trace.GetInstance.escribir(0, "saveFileToSystemURLStorageAnalizandoImagen", "Case Frente:" + sPath);
                                     if (File.Exists(sPath)) 
                                     { 
-                                        datosaux = ((sPathBase + "\\" + sPathFile + "XF" + datos).Replace('/', '\\')).Replace('{', '\\') + ".png";
-                                        ComprobarRutaEnCarpeta(sPathBase + "\\", datosaux);
-                                        if (File.Exists(datosaux)) { File.Delete(datosaux); }
+                                        sPathFrente = ((sPathBase + "\\" + sPathFile + "XF" + datos).Replace('/', '\\')).Replace('{', '\\') + ".png";
+                                        ComprobarRutaEnCarpeta(sPathBase + "\\", sPathFrente);
+                                        if (File.Exists(sPathFrente)) { File.Delete(sPathFrente); }
                                         try 
                                         {
-                                            Trace.GetInstance.escribir(0, "saveFileToSystemURLStorageAnalizandoImagen", "Case Frente:" + datosaux + "-" + postedFile.FileName);
-                                            postedFile.SaveAs(datosaux);
+                                            Trace.GetInstance.escribir(0, "saveFileToSystemURLStorageAnalizandoImagen", "Case Frente:" + sPathFrente + "-" + postedFile.FileName);
+                                            postedFile.SaveAs(sPathFrente);
                                         }
                                         catch(Exception exx)
                                         {
@@ -296,7 +296,7 @@ namespace Documentos.Negocio
                                         nombreArchivo = ((sPathBase + "\\" + sPathFile + "XU" + datos).Replace('/', '\\')).Replace('{', '\\') + ".pdf";
                                         ComprobarRutaEnCarpeta(sPathBase + "\\", nombreArchivo);
                                         if (File.Exists(nombreArchivo)){File.Delete(nombreArchivo);}
-                                        if (unirDocIndentidad(datosaux,sPath,nombreArchivo,datos,datos)=="OK")
+                                        if (unirDocIndentidad(sPathFrente,sPath,nombreArchivo,datos,datos)=="OK")
                                         {
                                             sID = datos;
                                             var client = new RestClient(ConfigurationManager.AppSettings["URLUploads"] + "Documentos/Documentos/UploadFileSolicitud/" + gsIdKatios);
@@ -446,8 +446,8 @@ namespace Documentos.Negocio
         }
           public string convertirAPDF(string sPath, string sPathDejar,string nombreArchivo)
         {
-            string var = Path.GetExtension(sPath).ToUpper();
-            switch (var.ToUpper())
+            string sExtension = Path.GetExtension(sPath).ToUpper();
+            switch (sExtension.ToUpper())
             {
                 case ".TIF":
                     convertTifToPDF(sPathDejar, nombreArchivo, sPath);

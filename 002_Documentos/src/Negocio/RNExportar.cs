@@ -207,15 +207,15 @@ namespace Documentos.Negocio
                             // directory is therefore PathDestino, and the zip is built next to the
                             // project folder as <project>.zip.
                             string oPath = docOut.SelectSingleNode("RESPUESTA/DESCRIPCION").InnerText + ".zip";
-                            string datosAdic = Path.GetDirectoryName(oPath) + "\\" + sCtivoProceso + ".zip";
+                            string sPathZip = Path.GetDirectoryName(oPath) + "\\" + sCtivoProceso + ".zip";
                             // ZipFile.CreateFromDirectory fails if the target file exists, so any
                             // previous zip is removed first.
-                            if (File.Exists(datosAdic))
+                            if (File.Exists(sPathZip))
                             {
-                                File.Delete(datosAdic);
+                                File.Delete(sPathZip);
                             }
-                            docOut.SelectSingleNode("RESPUESTA/DESCRIPCION").InnerText  = datosAdic;
-                            ZipFile.CreateFromDirectory(Path.GetDirectoryName(oPath) + "\\" + sCtivoProceso, datosAdic);
+                            docOut.SelectSingleNode("RESPUESTA/DESCRIPCION").InnerText  = sPathZip;
+                            ZipFile.CreateFromDirectory(Path.GetDirectoryName(oPath) + "\\" + sCtivoProceso, sPathZip);
                             loProc.Estado = "TERMINADO";
                             loProc.Avance = 100;
                             loRN.updateProceso(loProc);
@@ -321,7 +321,7 @@ namespace Documentos.Negocio
             string sProducto;
             string norigen;
             string destinoCarpeta = "";
-            string destinoCarpeta3 = "";
+            string carpetaSolicitud = "";
             XmlDocument docXml = new XmlDocument();
             XmlDocument docOut = new XmlDocument();
             string subCarpetaStr = "";
@@ -405,7 +405,7 @@ namespace Documentos.Negocio
                     string[] vector;
                     subCarpetaStr = "";
                     sdestino = "";
-                    string destinoCarpeta2 = "";
+                    string destinoSubCarpeta = "";
 
 
                     string subOrigenStr = "";
@@ -431,16 +431,16 @@ namespace Documentos.Negocio
 
                     // The per-request tree lives under PathDestino\<norigen>. It is rebuilt on
                     // every call, and old files stay unless they are overwritten.
-                    destinoCarpeta2 = configDestinoCarp + "\\" + norigen + subDestinoStr;
+                    destinoSubCarpeta = configDestinoCarp + "\\" + norigen + subDestinoStr;
                     Trace.we7Trace.GetInstance.escribir(1, "exportarCarpetaxSolicitud", "norigen: " + norigen);
                     Trace.we7Trace.GetInstance.escribir(1, "exportarCarpetaxSolicitud", "subdestino: " + subDestinoStr);
-                    Trace.we7Trace.GetInstance.escribir(1, "exportarCarpetaxSolicitud", "destinocarpeta: " + destinoCarpeta2);
+                    Trace.we7Trace.GetInstance.escribir(1, "exportarCarpetaxSolicitud", "destinocarpeta: " + destinoSubCarpeta);
 
                     if (tipo == "GENERADO")
                     {
-                        if (!Directory.Exists(destinoCarpeta2))
+                        if (!Directory.Exists(destinoSubCarpeta))
                         {
-                            Directory.CreateDirectory(destinoCarpeta2);
+                            Directory.CreateDirectory(destinoSubCarpeta);
                         }
                         // A fixed temporary file is used for every generated report, and its
                         // contents are copied with overwrite into the destination.
@@ -449,8 +449,8 @@ namespace Documentos.Negocio
                         // folder. Its JSON result feeds the report whose code is given in Codigo.
                         jobjDocument = CargaDocJson(jObjDoc["Origen"].ToString(), sCtivoProceso);
                         loReporte.RepFromJson(jObjDoc["Codigo"].ToString(), jobjDocument, sdestino);
-                        destinoCarpeta2 = destinoCarpeta2 + "\\" + nombreArchivo + ".pdf".Trim();
-                        File.Copy(sdestino, destinoCarpeta2 ?? "", true);
+                        destinoSubCarpeta = destinoSubCarpeta + "\\" + nombreArchivo + ".pdf".Trim();
+                        File.Copy(sdestino, destinoSubCarpeta ?? "", true);
                     }
                     if (tipo == "ULTIMO")
                     {
@@ -491,23 +491,23 @@ namespace Documentos.Negocio
                         }
                     }
                     if (tipo == "TODOS")
-                        sdestino = tipo_todos(configOrigenCarp, subCarpetaStr, destinoCarpeta2);
+                        sdestino = tipo_todos(configOrigenCarp, subCarpetaStr, destinoSubCarpeta);
 
                     // GENERADO has already been copied above. For the other types, an empty
                     // sdestino means there was nothing to export for this subfolder.
                     if (sdestino != "" && tipo != "GENERADO")
                     {
-                        if (!Directory.Exists(destinoCarpeta2))
+                        if (!Directory.Exists(destinoSubCarpeta))
                         {
-                            Directory.CreateDirectory(destinoCarpeta2);
+                            Directory.CreateDirectory(destinoSubCarpeta);
                         }
-                        destinoCarpeta2 = destinoCarpeta2 + "\\" + nombreArchivo + ".pdf".Trim();
+                        destinoSubCarpeta = destinoSubCarpeta + "\\" + nombreArchivo + ".pdf".Trim();
 
-                        if (File.Exists(destinoCarpeta2))
+                        if (File.Exists(destinoSubCarpeta))
                         {
-                            File.Delete(destinoCarpeta2);
+                            File.Delete(destinoSubCarpeta);
                         }
-                        File.Copy(sdestino, destinoCarpeta2);
+                        File.Copy(sdestino, destinoSubCarpeta);
                     }
                 }
 
@@ -516,14 +516,14 @@ namespace Documentos.Negocio
                 {
                     case "VENTAS":
                         destinoCarpeta = configDestinoCarp + "\\" + sProyecto;
-                        destinoCarpeta3 = configDestinoCarp + "\\" + norigen;
+                        carpetaSolicitud = configDestinoCarp + "\\" + norigen;
                         if (!Directory.Exists(destinoCarpeta))
                         {
                             Directory.CreateDirectory(destinoCarpeta);
                         }
                         // CopyDirectory nests the source folder by its own name, so the request
                         // ends up in PathDestino\<project>\<norigen>.
-                        CopyDirectory(destinoCarpeta3, destinoCarpeta);
+                        CopyDirectory(carpetaSolicitud, destinoCarpeta);
                         break;
                     default:
                         destinoCarpeta = configDestinoCarp + "\\" + norigen + ".zip";
@@ -558,7 +558,7 @@ namespace Documentos.Negocio
         /// </summary>
         public JObject CargaDocJson(string sStoredName, string sNoDoc, SqlCommand oCmdEjecutar = null, WE8Persistencia.GSQL oSQL = null)
         {
-            JObject _JObject = new JObject();
+            JObject jResultado = new JObject();
             long ErrorInt = 0;
             string Observacion = "";
             bool isLocal = false;
@@ -606,10 +606,10 @@ namespace Documentos.Negocio
                         // "{\"a\":" and "1}" parse as {"a":1}.
                         while (dataReader.Read())
                             Valor += dataReader.GetString(0);
-                        _JObject["data"] = JToken.Parse(Valor);
+                        jResultado["data"] = JToken.Parse(Valor);
                     }
                     else
-                        _JObject["Error"] = "No data found";
+                        jResultado["Error"] = "No data found";
                     dataReader.Close();
                     Trace.we7Trace.GetInstance.escribir(0, "getSolicitudV2: RN", "Sale");
                 }
@@ -619,7 +619,7 @@ namespace Documentos.Negocio
             {
                 ErrorInt = (ErrorInt != 0 ? ErrorInt : 9999);
 
-                _JObject["Error"] = exp.Message;
+                jResultado["Error"] = exp.Message;
 
                 if (isConTran)
                 {
@@ -635,7 +635,7 @@ namespace Documentos.Negocio
                     oSQL.closeConnection();
                 }
 
-                return _JObject;
+                return jResultado;
 
             }
 
@@ -653,7 +653,7 @@ namespace Documentos.Negocio
                 oSQL.closeConnection();
             }
 
-            return _JObject;
+            return jResultado;
         }
 
         /// <summary>

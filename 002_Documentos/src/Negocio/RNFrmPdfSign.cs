@@ -1866,8 +1866,8 @@ namespace Documentos.Negocio
 
         public bool IsNumeric(string input)
         {
-            double test;
-            return double.TryParse(input, out test);
+            double dValor;
+            return double.TryParse(input, out dValor);
         }
 
         private static string SqlTexto(string sValor)

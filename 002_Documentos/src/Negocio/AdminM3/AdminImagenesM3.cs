@@ -63,14 +63,14 @@ namespace Documentos.Negocio.AdminM3
             XmlDocument documentoX;
             int nivelesT;
             string pathDestino, pathDestinoBD; 
-            string pathCompletoImagen = Path.GetExtension(nombreConExtesion);
+            string extension = Path.GetExtension(nombreConExtesion);
 
             string skpPrincipal = sacarSKUParte(nombreImagen);
             documentoX = getGeneralPlantilla(skpPrincipal);
             XmlNodeList tipo = documentoX.GetElementsByTagName("TIPO");
             string imagenesErradas = "";
 
-            we7Trace.GetInstance.escribir(1, "procesarImagen", "Entro completo:" + skpPrincipal + " extension:" + pathCompletoImagen +" nombreimagen:"+nombreImagen);
+            we7Trace.GetInstance.escribir(1, "procesarImagen", "Entro completo:" + skpPrincipal + " extension:" + extension +" nombreimagen:"+nombreImagen);
             we7Trace.GetInstance.escribir(2, "procesarImagen", "niveles:" + documentoX.InnerText);
 
             // si no existe no puede subir la imagen a M3 nunca se habia hecho mantenimiento de esa referencia 
@@ -100,19 +100,19 @@ namespace Documentos.Negocio.AdminM3
                 if (isFTP)
                 {
                     crearDirectorioFTP(pathDestino);
-                    copiarImagenFTP((this.sPath + "\\" + nombreImagen + pathCompletoImagen), (pathDestino + "/" + nombreImagen + pathCompletoImagen));
+                    copiarImagenFTP((this.sPath + "\\" + nombreImagen + extension), (pathDestino + "/" + nombreImagen + extension));
                 }
                 else
                 {
                     crearDirectorio(pathDestino);
-                    copiarImagen(nombreConExtesion, (pathDestino + "/" + nombreImagen + pathCompletoImagen));
+                    copiarImagen(nombreConExtesion, (pathDestino + "/" + nombreImagen + extension));
                 }
 
                 var skp1 = documentoX.GetElementsByTagName("SKP1")[0].InnerText + "/";
-                pathCompletoImagen = Path.GetExtension(nombreConExtesion);
+                extension = Path.GetExtension(nombreConExtesion);
                 
                 try { 
-                    var respuesta = actualizarDB(skp1, nombreImagen, pathDestinoBD, pathCompletoImagen);
+                    var respuesta = actualizarDB(skp1, nombreImagen, pathDestinoBD, extension);
                     if (respuesta != 0)
                     {
                         imagenesErradas += nombreImagen + "-";
@@ -299,11 +299,11 @@ namespace Documentos.Negocio.AdminM3
         {
             int valor = 1;
             int indice = 1;
-            var aux = "SKP" + indice;
-            while (documentoX.GetElementsByTagName(aux)[0].InnerText != "")
+            var skp = "SKP" + indice;
+            while (documentoX.GetElementsByTagName(skp)[0].InnerText != "")
             {
                 indice++;
-                aux = "SKP" + indice;
+                skp = "SKP" + indice;
                 valor++;
             }
             valor--;
