@@ -63,8 +63,7 @@ namespace Documentos.Controllers
             {
                 string sCD = "attachment; filename=error.txt";
                 HttpContext.Current.Response.AddHeader("Content-Disposition", sCD);
-                string strs2 = "file not found";
-                byte[] bytes = Encoding.ASCII.GetBytes(strs2);
+                byte[] bytes = Encoding.ASCII.GetBytes("file not found");
                 MemoryStream stream = new MemoryStream(bytes);
                 result.Content = new StreamContent(stream);
                 result.Content.Headers.ContentType = new MediaTypeHeaderValue("application/octet-stream");
@@ -99,8 +98,7 @@ namespace Documentos.Controllers
             {
                 string sCD = "attachment; filename=error.txt";
                 HttpContext.Current.Response.AddHeader("Content-Disposition", sCD);
-                string strs2 = "file not found";
-                byte[] bytes = Encoding.ASCII.GetBytes(strs2);
+                byte[] bytes = Encoding.ASCII.GetBytes("file not found");
                 MemoryStream stream = new MemoryStream(bytes);
                 result.Content = new StreamContent(stream);
                 result.Content.Headers.ContentType = new MediaTypeHeaderValue("application/octet-stream");
@@ -156,8 +154,7 @@ namespace Documentos.Controllers
             {
                 string sCD = "attachment; filename=error.txt";
                 HttpContext.Current.Response.AddHeader("Content-Disposition", sCD);
-                string strs2 = "file not found";
-                byte[] bytes = Encoding.ASCII.GetBytes(strs2);
+                byte[] bytes = Encoding.ASCII.GetBytes("file not found");
                 MemoryStream stream = new MemoryStream(bytes);
                 result.Content = new StreamContent(stream);
                 result.Content.Headers.ContentType = new MediaTypeHeaderValue("application/octet-stream");

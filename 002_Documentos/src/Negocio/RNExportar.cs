@@ -697,22 +697,22 @@ namespace Documentos.Negocio
 
             for (int k = 0; k < misLetras.Length; k++)
             {
-                if (misLetras[k].ToString().ToUpper() == "@TDOC")
+                if (misLetras[k].ToUpper() == "@TDOC")
                     misLetras[k] = tipo;
 
-                if (misLetras[k].ToString().ToUpper() == "@NDOC")
+                if (misLetras[k].ToUpper() == "@NDOC")
                     misLetras[k] = ndoc;
 
-                if (misLetras[k].ToString().ToUpper() == "@PRODUCTO")
+                if (misLetras[k].ToUpper() == "@PRODUCTO")
                     misLetras[k] = producto;
 
-                if (misLetras[k].ToString().ToUpper() == "@SOLICITUD")
+                if (misLetras[k].ToUpper() == "@SOLICITUD")
                     misLetras[k] = solicitud;
 
-                if (misLetras[k].ToString().ToUpper() == "@FECHA")
+                if (misLetras[k].ToUpper() == "@FECHA")
                     misLetras[k] = fecha;
 
-                if (misLetras[k].ToString().ToUpper() == "@NOMBRES")
+                if (misLetras[k].ToUpper() == "@NOMBRES")
                     misLetras[k] = nombre;
 
                 // The separator goes before every token, including the first. Trim removes that

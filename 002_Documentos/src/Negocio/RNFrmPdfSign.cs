@@ -1083,7 +1083,7 @@ namespace Documentos.Negocio
 
             {
 
-                sKey = kvp.Key.ToString();
+                sKey = kvp.Key;
 
                 sbJson.Append("\"" + sKey + "\":\"" + reader.AcroFields.GetField(sKey) + "\"" + ",");
 
@@ -1541,14 +1541,14 @@ namespace Documentos.Negocio
 
                     foreach (KeyValuePair<string, iTextSharp.text.pdf.AcroFields.Item> kvp in fields1.Fields)
                     {
-                        sKey1 = kvp.Key.ToString();
-                        sValue1 = fields1.GetField(kvp.Key.ToString());
+                        sKey1 = kvp.Key;
+                        sValue1 = fields1.GetField(kvp.Key);
                         oFormOrigen.SetField(sKey1, sValue1);
 
                     }
                     foreach (KeyValuePair<string, JToken> kvp in jDocumento)
                     {
-                        oFormOrigen.SetField((kvp.Key.ToString()).Trim(), (kvp.Value.ToString()).Trim());
+                        oFormOrigen.SetField(kvp.Key.Trim(), (kvp.Value.ToString()).Trim());
 
                     }
 
@@ -1558,7 +1558,7 @@ namespace Documentos.Negocio
                     iComa = 1;
                     foreach (KeyValuePair<string, iTextSharp.text.pdf.AcroFields.Item> kvp in oFormOrigen.Fields)
                     {
-                        sKey = kvp.Key.ToString();
+                        sKey = kvp.Key;
                         trace.GetInstance.escribir(1, sKey,reader.AcroFields.GetField(sKey).Trim());
                         if (iComa == 1)
                         {
