@@ -127,16 +127,16 @@ Partial Public Class FRNKatios
                                 End If
 
                                 If xNodo.Attributes("NIT_Entidad") IsNot Nothing Then
-                                    Dim valor As String = xNodo.Attributes("NIT_Entidad").Value.ToString
+                                    Dim valor As String = xNodo.Attributes("NIT_Entidad").Value
                                     ' Exactly one hyphen splits the value into document type and
                                     ' number, so "3-900123" gives type "3" and number "900123".
                                     ' Any other shape keeps the whole value as the number with
                                     ' type "3".
                                     If valor.Split("-").Count = 2 Then
-                                        prstms.NDocEntidad = xNodo.Attributes("NIT_Entidad").Value.ToString.Split("-")(1)
-                                        prstms.TDocEntidad = xNodo.Attributes("NIT_Entidad").Value.ToString.Split("-")(0)
+                                        prstms.NDocEntidad = xNodo.Attributes("NIT_Entidad").Value.Split("-")(1)
+                                        prstms.TDocEntidad = xNodo.Attributes("NIT_Entidad").Value.Split("-")(0)
                                     Else
-                                        prstms.NDocEntidad = xNodo.Attributes("NIT_Entidad").Value.ToString
+                                        prstms.NDocEntidad = xNodo.Attributes("NIT_Entidad").Value
                                         prstms.TDocEntidad = "3"
                                     End If
                                 End If

@@ -744,11 +744,11 @@ Partial Public Class FRNKatios
                                     ' "1-900" gives TDoc "1" and NDoc "900". With no hyphen, or
                                     ' more than one, the whole text becomes the number and the
                                     ' type is "3".
-                                    If xDta.Attributes("NIT_Entidad").Value.ToString.Split("-").Count = 2 Then
-                                        oCdta.NDocEntidad = xDta.Attributes("NIT_Entidad").Value.ToString.Split("-")(1)
-                                        oCdta.TDocEntidad = xDta.Attributes("NIT_Entidad").Value.ToString.Split("-")(0)
+                                    If xDta.Attributes("NIT_Entidad").Value.Split("-").Count = 2 Then
+                                        oCdta.NDocEntidad = xDta.Attributes("NIT_Entidad").Value.Split("-")(1)
+                                        oCdta.TDocEntidad = xDta.Attributes("NIT_Entidad").Value.Split("-")(0)
                                     Else
-                                        oCdta.NDocEntidad = xDta.Attributes("NIT_Entidad").Value.ToString
+                                        oCdta.NDocEntidad = xDta.Attributes("NIT_Entidad").Value
                                         oCdta.TDocEntidad = "3"
                                     End If
 

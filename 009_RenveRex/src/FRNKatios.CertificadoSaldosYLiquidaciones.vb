@@ -440,14 +440,14 @@ Partial Public Class FRNKatios
                     oSql.closeConnection()
                     ' DESCRIPCION joins lError and sError with no separator, so 547 and "x" give
                     ' "547x".
-                    xmlResp.LoadXml("<RESPUESTA><ERROR>" & CStr(10004) & "</ERROR><DESCRIPCION>" & CStr(lError) & CStr(sError) & "</DESCRIPCION></RESPUESTA>")
+                    xmlResp.LoadXml("<RESPUESTA><ERROR>" & CStr(10004) & "</ERROR><DESCRIPCION>" & CStr(lError) & sError & "</DESCRIPCION></RESPUESTA>")
                 End If
                 Trace.we7Trace.GetInstance.escribir(TraceServiceCategory.AppMessage, "agregarPrstmsLiquidacion", "Fin addPrstmLiquidacion")
             Else
                 Trace.we7Trace.GetInstance.escribir(TraceServiceCategory.AppMessage, "agregarPrstmsLiquidacion", "Error: Al Insertar PrstmsLiquidacion: " & sError)
                 oCmd.Transaction.Rollback()
                 oSql.closeConnection()
-                xmlResp.LoadXml("<RESPUESTA><ERROR>" & CStr(10004) & "</ERROR><DESCRIPCION>" & CStr(lError) & CStr(sError) & "</DESCRIPCION></RESPUESTA>")
+                xmlResp.LoadXml("<RESPUESTA><ERROR>" & CStr(10004) & "</ERROR><DESCRIPCION>" & CStr(lError) & sError & "</DESCRIPCION></RESPUESTA>")
             End If
             Return xmlResp
         Catch ex As Exception

@@ -515,7 +515,7 @@ Partial Public Class FRNKatios
                 If Not oNodoDetalleProyecto.Attributes.GetNamedItem("ValorAPagar") Is Nothing Then
                     ' The decimal point is turned into a comma before assignment. For example,
                     ' "1234.50" becomes "1234,50".
-                    oDetalleProyecto.ValorAPagar = oNodoDetalleProyecto.Attributes.GetNamedItem("ValorAPagar").Value.ToString.Replace(".", ",")
+                    oDetalleProyecto.ValorAPagar = oNodoDetalleProyecto.Attributes.GetNamedItem("ValorAPagar").Value.Replace(".", ",")
                 End If
 
                 If Not oNodoDetalleProyecto.Attributes.GetNamedItem("XmlTrx") Is Nothing Then

@@ -108,11 +108,11 @@ Partial Public Class FRNKatios
                     ' what remains) goes to its arrears balance and the remainder drops to zero.
                     ' Every later component of this and any further due instalment then lands in
                     ' its else branch in full.
-                    oPrestamo.PRSTMSSALDOS.SCAA += CDec(CDec(oNodo.Attributes.GetNamedItem("Aporte").Value) - dValorReintegrar)
-                    oPrestamo.PRSTMSSALDOS.APAGADO += CDec(dValorReintegrar)
-                    oDetalle.addValor("APAGADO", "CR", CDec(dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
+                    oPrestamo.PRSTMSSALDOS.SCAA += CDec(oNodo.Attributes.GetNamedItem("Aporte").Value) - dValorReintegrar
+                    oPrestamo.PRSTMSSALDOS.APAGADO += dValorReintegrar
+                    oDetalle.addValor("APAGADO", "CR", dValorReintegrar, , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
                                        oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
-                    oDetalle.addValor("SCAA", "CR", CDec(CDec(oNodo.Attributes.GetNamedItem("Aporte").Value) - dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
+                    oDetalle.addValor("SCAA", "CR", CDec(oNodo.Attributes.GetNamedItem("Aporte").Value) - dValorReintegrar, , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
                                                             oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
                     dValorReintegrar = 0
                     bEntra = False
@@ -130,11 +130,11 @@ Partial Public Class FRNKatios
                                                                 oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
                     End If
                 Else
-                    oPrestamo.PRSTMSSALDOS.SCAS += CDec(CDec(oNodo.Attributes.GetNamedItem("Seguro").Value) - dValorReintegrar)
-                    oPrestamo.PRSTMSSALDOS.SPAGADO += CDec(dValorReintegrar)
-                    oDetalle.addValor("SPAGADO", "CR", CDec(dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
+                    oPrestamo.PRSTMSSALDOS.SCAS += CDec(oNodo.Attributes.GetNamedItem("Seguro").Value) - dValorReintegrar
+                    oPrestamo.PRSTMSSALDOS.SPAGADO += dValorReintegrar
+                    oDetalle.addValor("SPAGADO", "CR", dValorReintegrar, , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
                                        oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
-                    oDetalle.addValor("SCAS", "CR", CDec(CDec(oNodo.Attributes.GetNamedItem("Seguro").Value) - dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
+                    oDetalle.addValor("SCAS", "CR", CDec(oNodo.Attributes.GetNamedItem("Seguro").Value) - dValorReintegrar, , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
                                                             oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
                     dValorReintegrar = 0
                     bEntra = False
@@ -152,11 +152,11 @@ Partial Public Class FRNKatios
                                                                 oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
                     End If
                 Else
-                    oPrestamo.PRSTMSSALDOS.SCAI += CDec(CDec(oNodo.Attributes.GetNamedItem("Interes").Value) - dValorReintegrar)
-                    oPrestamo.PRSTMSSALDOS.IPAGADO += CDec(dValorReintegrar)
-                    oDetalle.addValor("IPAGADO", "CR", CDec(dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
+                    oPrestamo.PRSTMSSALDOS.SCAI += CDec(oNodo.Attributes.GetNamedItem("Interes").Value) - dValorReintegrar
+                    oPrestamo.PRSTMSSALDOS.IPAGADO += dValorReintegrar
+                    oDetalle.addValor("IPAGADO", "CR", dValorReintegrar, , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
                                        oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
-                    oDetalle.addValor("SCAI", "CR", CDec(CDec(oNodo.Attributes.GetNamedItem("Interes").Value) - dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
+                    oDetalle.addValor("SCAI", "CR", CDec(oNodo.Attributes.GetNamedItem("Interes").Value) - dValorReintegrar, , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
                                                             oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
                     dValorReintegrar = 0
                     bEntra = False
@@ -174,11 +174,11 @@ Partial Public Class FRNKatios
                                                                 oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
                     End If
                 Else
-                    oPrestamo.PRSTMSSALDOS.SCAK += CDec(CDec(oNodo.Attributes.GetNamedItem("Capital").Value) - dValorReintegrar)
-                    oPrestamo.PRSTMSSALDOS.KPAGADO += CDec(dValorReintegrar)
-                    oDetalle.addValor("KPAGADO", "CR", CDec(dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
+                    oPrestamo.PRSTMSSALDOS.SCAK += CDec(oNodo.Attributes.GetNamedItem("Capital").Value) - dValorReintegrar
+                    oPrestamo.PRSTMSSALDOS.KPAGADO += dValorReintegrar
+                    oDetalle.addValor("KPAGADO", "CR", dValorReintegrar, , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
                                        oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
-                    oDetalle.addValor("SCAK", "CR", CDec(CDec(oNodo.Attributes.GetNamedItem("Capital").Value) - dValorReintegrar), , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
+                    oDetalle.addValor("SCAK", "CR", CDec(oNodo.Attributes.GetNamedItem("Capital").Value) - dValorReintegrar, , CInt(oNodo.Attributes.GetNamedItem("NoCuota").Value),
                                                             oNodo.Attributes.GetNamedItem("FechaVencimiento").Value)
                     dValorReintegrar = 0
                     bEntra = False

@@ -193,7 +193,7 @@ Partial Public Class FRNKatios
             ' The journal entry for task 0630 is recorded before the note, and its IdDiario is the
             ' link handed to add_Cobranza. usuario must be "TDOC-NDOC". Without a hyphen,
             ' Split(...)(1) throws and the Catch answers ERROR 1.
-            docRespPlanes = crearTransaccionDiario(sNumeroTarea, CDbl(0), objPrstmo.TDoc.Trim & "-" & objPrstmo.NDoc.Trim, objPrstmo.Descripcion, objPrstmo.IdPrestamo, String.Empty, String.Empty, Nothing, "P", "0", "0", "", usuario.Split("-")(0), usuario.Split("-")(1))
+            docRespPlanes = crearTransaccionDiario(sNumeroTarea, 0, objPrstmo.TDoc.Trim & "-" & objPrstmo.NDoc.Trim, objPrstmo.Descripcion, objPrstmo.IdPrestamo, String.Empty, String.Empty, Nothing, "P", "0", "0", "", usuario.Split("-")(0), usuario.Split("-")(1))
             If Not docRespPlanes.SelectSingleNode("//ERROR").InnerText = "0" Then
                 Throw New Exception("Error creando transaccion en el diario")
             End If

@@ -400,7 +400,7 @@ Partial Public Class FRNKatios
             'valor al dia del dia en que se hizo el ajuste 
             dValAldia = 0
 
-            dValAldia = CDbl(oPrestamo.valorAldia(dFechaA, CDec(dTasaNom), 0, CStr(sProyectoVenta)))
+            dValAldia = CDbl(oPrestamo.valorAldia(dFechaA, CDec(dTasaNom), 0, sProyectoVenta))
             sStrUtilidad = sStrUtilidad + "<Row Fecha='" & dFechaA & "' Descripcion='' Valor='" & dValAldia & "' />"
         Next
         sStrUtilidad = sStrUtilidad & "</RESPUESTA>"
