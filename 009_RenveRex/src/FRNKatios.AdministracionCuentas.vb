@@ -310,8 +310,7 @@ Partial Public Class FRNKatios
 
     End Function
     Public Function test() As String
-        Dim ss As String = Environment.GetEnvironmentVariable("RoleRoot")
-        Return ss
+        Return Environment.GetEnvironmentVariable("RoleRoot")
     End Function
 
 #Region "Adminsitracion del negocio"

@@ -320,9 +320,8 @@ Partial Public Class FRNKatios
         ' A new account list and Caja are built on every call from the current connection, fund,
         ' IP and the given document holder.
         ocaja = New Caja(olista, gsConexion, gsIdKatios, isTDoc, isNDoc, gsIPOrigen)
-        Dim ret As Xml.XmlDocument = ocaja.Administrativo(idfecha, isTDoc, isNDoc, isDescripcion, ixCategoria, idTotal, isCuentaOrigen, idTasa, idTrx, isRef2, isDato1, isDato2, xParametros, ioSolicitud, idPrestamo, estado, subestado, sidTRX, codIdTRX, iIdDiario)
 
-        Return ret
+        Return ocaja.Administrativo(idfecha, isTDoc, isNDoc, isDescripcion, ixCategoria, idTotal, isCuentaOrigen, idTasa, idTrx, isRef2, isDato1, isDato2, xParametros, ioSolicitud, idPrestamo, estado, subestado, sidTRX, codIdTRX, iIdDiario)
     End Function
 
 
@@ -437,9 +436,8 @@ Partial Public Class FRNKatios
             ' not undo those payments.
             Dim ocaja As Caja
             ocaja = New Caja(olista, gsConexion, gsIdKatios, gsUsuarioActual, gsIPOrigen)
-            Dim ret As Xml.XmlDocument = ocaja.Transferencia(idfecha, isBeneficiario, isDescripcion, ixCategoria, idTotal, isCuentaOrigen, idTasa, idTrx, isDato1, isDato2, idEmpresaAsociada)
 
-            Return ret
+            Return ocaja.Transferencia(idfecha, isBeneficiario, isDescripcion, ixCategoria, idTotal, isCuentaOrigen, idTasa, idTrx, isDato1, isDato2, idEmpresaAsociada)
 
         Else
             Dim ret As New XmlDocument

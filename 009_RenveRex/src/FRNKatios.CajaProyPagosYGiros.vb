@@ -244,9 +244,8 @@ Partial Public Class FRNKatios
 		Dim ocaja As Caja
 		Dim ListaCuentas1 As New ListaCuentas(gsConexion, gsIdKatios)
 		ocaja = New Caja(ListaCuentas1, gsConexion, gsIdKatios, isTDoc, isNDoc, gsIPOrigen)
-		Dim lsRetorno As XmlDocument = ocaja.AdministrativoProyPagos(idfecha, isTDoc, isNDoc, isDescripcion, ixCategoria, idTotal, isCuentaOrigen, idTasa, idTrx, isRef2, isDato1, isDato2, ioSolicitud, idPrestamo, estado, subestado)
 
-		Return lsRetorno
+		Return ocaja.AdministrativoProyPagos(idfecha, isTDoc, isNDoc, isDescripcion, ixCategoria, idTotal, isCuentaOrigen, idTasa, idTrx, isRef2, isDato1, isDato2, ioSolicitud, idPrestamo, estado, subestado)
 	End Function
 	''' <summary>
 	''' Counts payment projection rows of the loan whose P.Ctivo is idPrestamo, where the PAGO

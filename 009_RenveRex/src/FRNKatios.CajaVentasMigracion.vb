@@ -363,9 +363,8 @@ Partial Public Class FRNKatios
 
         oCaja = New Caja(oCuentas, gsConexion, gsIdKatios, isTDoc, isNDoc, gsIPOrigen)
 
-        Dim soxml_respuesta As XmlDocument = oCaja.AdministrativoProyVentasMGR(idfecha, isTDoc, isNDoc, isDescripcion, ixCategoria, idTotal, isCuentaOrigen, idTasa, idTrx, isRef2, isDato1, isDato2, ioSolicitud, idPrestamo, estado, subestado, oCmdEjecutar)
 
-        Return soxml_respuesta
+        Return oCaja.AdministrativoProyVentasMGR(idfecha, isTDoc, isNDoc, isDescripcion, ixCategoria, idTotal, isCuentaOrigen, idTasa, idTrx, isRef2, isDato1, isDato2, ioSolicitud, idPrestamo, estado, subestado, oCmdEjecutar)
 
     End Function
     ''' <summary>

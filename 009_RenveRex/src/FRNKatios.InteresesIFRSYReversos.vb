@@ -613,9 +613,8 @@ Partial Public Class FRNKatios
                 End If
 
                 'Construir la transaccion
-                Dim xmlTRXResult As Xml.XmlDocument = Me.TRXReversoV2(fechaProceso, sNombre, "RV " + sMemo, oDRXml, amontoDesembolso, stDato1, stDato2, sRef2, sIdTrx, skKasociadas, iIdDiairio, sCuenta, ssobservacion, "P", "")
 
-                Return xmlTRXResult
+                Return Me.TRXReversoV2(fechaProceso, sNombre, "RV " + sMemo, oDRXml, amontoDesembolso, stDato1, stDato2, sRef2, sIdTrx, skKasociadas, iIdDiairio, sCuenta, ssobservacion, "P", "")
             End If
         End If
         Trace.we7Trace.GetInstance.escribir(0, "procesarReverso", "Salio Error")
