@@ -696,26 +696,26 @@ namespace ServGenerales.Controllers
         {
             FRNLorrinix negocio;
             XmlDocument result = new XmlDocument();
-            string retorno, kt1, kt2;
+            string retorno, sOpcionesMenu, sOpcionesGeneral;
             ConvertJson json = new ConvertJson();
             negocio = new FRNLorrinix(sIDLorrinix);
 
-            XmlDocument id2config, id2configG;
+            XmlDocument xMenu, xMenuGeneral;
             XmlDocument respuesta = new XmlDocument();
-            id2config = negocio.traerMenuDinamicoSECOpciones(sAplicacion, sPerfil);
-            id2configG = negocio.traerMenuDinamicoSECOpcionesGeneral(sAplicacion, sPerfil);
-            kt2 = "";
-            kt1 = "";
-            if(id2configG.SelectSingleNode("//MENU/OPCION [@IDElemento='WE7']") != null)
+            xMenu = negocio.traerMenuDinamicoSECOpciones(sAplicacion, sPerfil);
+            xMenuGeneral = negocio.traerMenuDinamicoSECOpcionesGeneral(sAplicacion, sPerfil);
+            sOpcionesGeneral = "";
+            sOpcionesMenu = "";
+            if(xMenuGeneral.SelectSingleNode("//MENU/OPCION [@IDElemento='WE7']") != null)
             {
-                kt2 = id2configG.SelectSingleNode("//MENU/OPCION [@IDElemento='WE7']").InnerXml;
+                sOpcionesGeneral = xMenuGeneral.SelectSingleNode("//MENU/OPCION [@IDElemento='WE7']").InnerXml;
             }
-            if (id2config.SelectSingleNode("//MENU/OPCION [@IDElemento='WE7']") != null)
+            if (xMenu.SelectSingleNode("//MENU/OPCION [@IDElemento='WE7']") != null)
             {
-                kt1 = id2config.SelectSingleNode("//MENU/OPCION [@IDElemento='WE7']").InnerXml;
+                sOpcionesMenu = xMenu.SelectSingleNode("//MENU/OPCION [@IDElemento='WE7']").InnerXml;
             }
 
-            respuesta.LoadXml("<MENU>" + kt2 + kt1 + "</MENU>");
+            respuesta.LoadXml("<MENU>" + sOpcionesGeneral + sOpcionesMenu + "</MENU>");
 
             retorno = json.convertXMLToJson(respuesta);
             return retorno;
@@ -1094,14 +1094,14 @@ namespace ServGenerales.Controllers
                     break;
                 case "json":
                     json = negocio.ejecutarStoredGenericoJson(stored_name, attributes_, download,null,null);
-                    var echos = Request.CreateResponse(HttpStatusCode.OK);
-                    echos.Content = new StringContent(json.ToString(), System.Text.Encoding.UTF8, "application/json");
-                    echos.Content.Headers.ContentDisposition = new ContentDispositionHeaderValue("attachment")
+                    var oRespuesta = Request.CreateResponse(HttpStatusCode.OK);
+                    oRespuesta.Content = new StringContent(json.ToString(), System.Text.Encoding.UTF8, "application/json");
+                    oRespuesta.Content.Headers.ContentDisposition = new ContentDispositionHeaderValue("attachment")
                     {
                         FileName = "nombre_del_archivo.json"
                     };
 
-                    return ResponseMessage(echos);
+                    return ResponseMessage(oRespuesta);
             }
 
             if (result != null && result.SelectSingleNode("RESPUESTA/ERROR") == null)

@@ -65,7 +65,7 @@ namespace ServGenerales.Controllers
         [HttpPost, Route("mailFromTemplate/{sIdLorrinix}")]
         public IHttpActionResult createMailFromTemplate(string sIdLorrinix,[FromBody] JObject jData)
         {
-            JObject rw = new JObject();
+            JObject jRespuesta = new JObject();
             try
             {
                 string ndoc = jData["ndoc"].ToString();
@@ -76,15 +76,15 @@ namespace ServGenerales.Controllers
                 bool obligaAdjunto = (bool)jData["obligaAdjunto"];
                 string pathFinal = jData["pathFinal"] == null ? "" : jData["pathFinal"].ToString();
 
-                rw = oRNMensajeria.createMailFromXSLTemplate(jData["idPrestamo"].ToString(), jData["correo"].ToString(), obligaAdjunto, jData["descripcion"].ToString(), xBody, jData["xslName"].ToString(), jData["claveValidacion"].ToString(), pathFinal);
+                jRespuesta = oRNMensajeria.createMailFromXSLTemplate(jData["idPrestamo"].ToString(), jData["correo"].ToString(), obligaAdjunto, jData["descripcion"].ToString(), xBody, jData["xslName"].ToString(), jData["claveValidacion"].ToString(), pathFinal);
             }
             catch (Exception ex)
             {
-                rw["ERROR"] = "Error inesperado. " + ex.Message;
+                jRespuesta["ERROR"] = "Error inesperado. " + ex.Message;
             }
 
-            if (rw["ERROR"].ToString() != "0") return BadRequest(rw["ERROR"].ToString());
-            return Ok(rw);
+            if (jRespuesta["ERROR"].ToString() != "0") return BadRequest(jRespuesta["ERROR"].ToString());
+            return Ok(jRespuesta);
         }
 
         

@@ -20,10 +20,10 @@ namespace ServGenerales.Controllers
         [ScriptMethod]
         public IHttpActionResult GetInfoReporteBI(string idLorrinix, string idReporteBI)
         {
-            var neGen = new RNReporteBI(idLorrinix,"","");
+            var neRBI = new RNReporteBI(idLorrinix,"","");
             XmlDocument xDocument;
             var converter = new ConvertJson();
-            xDocument = neGen.GetInfoReporteBI( idReporteBI);
+            xDocument = neRBI.GetInfoReporteBI( idReporteBI);
 
             if (xDocument.SelectSingleNode("/RESPUESTA/ERROR") == null)
             {
@@ -47,10 +47,10 @@ namespace ServGenerales.Controllers
         [ScriptMethod]
         public IHttpActionResult GetClasificacionByPerfil(string idLorrinix, string user)
         {
-            var neGen = new RNReporteBI(idLorrinix, "", "");
+            var neRBI = new RNReporteBI(idLorrinix, "", "");
             XmlDocument xDocument;
             var converter = new ConvertJson();
-            xDocument = neGen.GetClasificacionByPerfil(user);
+            xDocument = neRBI.GetClasificacionByPerfil(user);
 
             if (xDocument.SelectSingleNode("/RESPUESTA/ERROR") == null)
             {
@@ -80,10 +80,10 @@ namespace ServGenerales.Controllers
             var nDocActivo = request.Params["ndocActivo"];
             var tipoReporte = request.Params["tiporeporte"];
             var idReporte = request.Params["idreporte"];
-            var neGen = new RNReporteBI(idLorrinix,nDocActivo,tDocActivo);
+            var neRBI = new RNReporteBI(idLorrinix,nDocActivo,tDocActivo);
             XmlDocument xDocument;
             var converter = new ConvertJson();
-            xDocument = neGen.GetInfoReportesXKatios(tipoReporte, idReporte);
+            xDocument = neRBI.GetInfoReportesXKatios(tipoReporte, idReporte);
 
             if (xDocument.SelectSingleNode("/RESPUESTA/ERROR") == null)
             {
@@ -325,11 +325,11 @@ namespace ServGenerales.Controllers
         [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
         public IHttpActionResult genReporteFromJson([FromUri] string idLorrinix, [FromUri] string idReporte, [FromBody]JObject data)
         {
-            var     ulrReport = new RNReporteBI(idLorrinix,"","");
+            var     neRBI = new RNReporteBI(idLorrinix,"","");
             XmlDocument xmlResult = new XmlDocument();
             string urldestino    = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\PRUEBAJSON.pdf";
             
-            xmlResult = ulrReport.RepFromJson(idReporte, data, urldestino,null,null);
+            xmlResult = neRBI.RepFromJson(idReporte, data, urldestino,null,null);
             return Ok();
         }
 
@@ -338,11 +338,11 @@ namespace ServGenerales.Controllers
         [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
         public IHttpActionResult genReporteFromXML([FromUri] string idLorrinix, [FromUri] string idReporte, [FromBody]XmlDocument data)
         {
-            var ulrReport = new RNReporteBI(idLorrinix, "", "");
+            var neRBI = new RNReporteBI(idLorrinix, "", "");
             XmlDocument xmlResult = new XmlDocument();
             string urldestino = System.Configuration.ConfigurationManager.AppSettings["pathBase"] + "\\PRUEBAXML.pdf";
             
-            xmlResult = ulrReport.RepFromXml(idReporte, data, urldestino, null, null);
+            xmlResult = neRBI.RepFromXml(idReporte, data, urldestino, null, null);
             return Ok(xmlResult);
         }
     }

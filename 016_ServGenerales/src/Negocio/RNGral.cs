@@ -2555,7 +2555,7 @@ namespace ServGenerales.Negocio
         public JObject getUsura()
         {
             JObject jRespuesta = new JObject();
-            XmlDocument x2 = new XmlDocument();
+            XmlDocument xUsura = new XmlDocument();
             ConvertJson json2 = new ConvertJson();
             long lError = 0;
             string lsError = "";
@@ -2571,12 +2571,12 @@ namespace ServGenerales.Negocio
 
                 oparam = oCmdEjecutar.Parameters.Add("@IDKATIOS", SqlDbType.VarChar);
                 oparam.Value = gsIdkatios;
-                x2 = goSQL.sql_SeleccionRegistrosXMLExplicit(oCmdEjecutar, ref lError, ref lsError, false, false);
+                xUsura = goSQL.sql_SeleccionRegistrosXMLExplicit(oCmdEjecutar, ref lError, ref lsError, false, false);
                 if (lError != 0)
                 {
                     throw new Exception(lsError);
                 }
-                jRespuesta = JObject.Parse(json2.convertXMLToJson(x2));
+                jRespuesta = JObject.Parse(json2.convertXMLToJson(xUsura));
             }
             catch (Exception ex)
             {
