@@ -33,13 +33,13 @@ namespace M3.Controllers
             string sUbicacion = reqest.Params["Ubicacion"];
             string sSKP1 = reqest.Params["SKP1"];
             
-            XmlDocument srtmesResult = rnThis.M3_GETINVENTARIOBYPACK(sUbicacion, sSKP1);
-            if (srtmesResult.SelectSingleNode("/RESPUESTA/ERROR") != null)
+            XmlDocument xmlResult = rnThis.M3_GETINVENTARIOBYPACK(sUbicacion, sSKP1);
+            if (xmlResult.SelectSingleNode("/RESPUESTA/ERROR") != null)
             {
                 string sError = "";
-                if (srtmesResult.SelectSingleNode("/RESPUESTA/DESCRIPCION") != null)
+                if (xmlResult.SelectSingleNode("/RESPUESTA/DESCRIPCION") != null)
                 {
-                    sError = srtmesResult.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText;
+                    sError = xmlResult.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText;
                 }
                 else
                 {
@@ -51,7 +51,7 @@ namespace M3.Controllers
             }
             else
             {
-                return Ok(srtmesResult);
+                return Ok(xmlResult);
             }
         }
 
@@ -61,14 +61,14 @@ namespace M3.Controllers
         public IHttpActionResult M3_GETINVENTARIOBYSKU([FromUri] string sIdLorrinix, [FromUri] string sSKU)
         {
             M3.Negocio.M3RNConsultas rnThis = new M3.Negocio.M3RNConsultas(sIdLorrinix, "", "");
-            XmlDocument srtmesResult = rnThis.M3_GETINVENTARIOBYSKU(sSKU);
+            XmlDocument xmlResult = rnThis.M3_GETINVENTARIOBYSKU(sSKU);
            
-            if (srtmesResult.SelectSingleNode("/RESPUESTA/ERROR") != null)
+            if (xmlResult.SelectSingleNode("/RESPUESTA/ERROR") != null)
             {
                 string sError = "";
-                if (srtmesResult.SelectSingleNode("/RESPUESTA/DESCRIPCION") != null)
+                if (xmlResult.SelectSingleNode("/RESPUESTA/DESCRIPCION") != null)
                 {
-                    sError = srtmesResult.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText;
+                    sError = xmlResult.SelectSingleNode("/RESPUESTA/DESCRIPCION").InnerText;
                 }
                 else
                 {
@@ -80,7 +80,7 @@ namespace M3.Controllers
             }
             else
             {
-                return Ok(srtmesResult);
+                return Ok(xmlResult);
             }
 
 

@@ -31,7 +31,7 @@ namespace M3.Controllers
         [ScriptMethodAttribute(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult IU_InfoFacturaElectronica([FromBody] JObject jParams)
         {
-            XmlDocument uaaResp;
+            XmlDocument xResp;
 
             string idLorrinix = jParams["idLorrinix"].ToString();
             string uTActivo = jParams["uTActivo"].ToString();
@@ -45,15 +45,15 @@ namespace M3.Controllers
 
             RNFacturaElectronica RNFE = new RNFacturaElectronica(idLorrinix, uTActivo, uNActivo);
 
-            uaaResp = RNFE.CU_FacturaElectronica(XFactura);
+            xResp = RNFE.CU_FacturaElectronica(XFactura);
 
-            if (uaaResp.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0")
+            if (xResp.SelectSingleNode("RESPUESTA/ERROR").InnerText == "0")
             {
                 return Ok("OK");
             }
             else
             {
-                return BadRequest(uaaResp.SelectSingleNode("RESPUESTA/DESCRIPCION").InnerText);
+                return BadRequest(xResp.SelectSingleNode("RESPUESTA/DESCRIPCION").InnerText);
             }
         } //CU_FacturaElectronica
 
@@ -62,7 +62,7 @@ namespace M3.Controllers
         [ScriptMethodAttribute(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult add_proceso_generarFE([FromUri] string idkatios, [FromBody] JObject jParams)
         {
-            XmlDocument uaaResp;
+            XmlDocument xResp;
 
             string Data1 = jParams["Data1"].ToString();
             string xTipoDocumento = jParams["TDoc"].ToString();
@@ -87,7 +87,7 @@ namespace M3.Controllers
         [ScriptMethodAttribute(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult add_proceso_generarNC([FromUri] string idkatios, [FromBody] JObject jParams)
         {
-            XmlDocument uaaResp;
+            XmlDocument xResp;
 
             string Data1 = jParams["Data1"].ToString();
             string xTipoDocumento = jParams["TDoc"].ToString();
@@ -116,7 +116,7 @@ namespace M3.Controllers
         public string getInfoFacturaElectronica()
         {
             string xJson = "";
-            XmlDocument uaaRespuesta;
+            XmlDocument xRespuesta;
             ConvertJson Conv = new ConvertJson();
             string sRespuesta;
             HttpRequest req = HttpContext.Current.Request;
@@ -126,9 +126,9 @@ namespace M3.Controllers
 
             RNFacturaElectronica RNFE = new RNFacturaElectronica(idLorrinix, "", "");
 
-            uaaRespuesta = RNFE.getInfoFacturaElectronica();
+            xRespuesta = RNFE.getInfoFacturaElectronica();
 
-            sRespuesta = Conv.convertXMLToJson(uaaRespuesta);
+            sRespuesta = Conv.convertXMLToJson(xRespuesta);
 
             return sRespuesta;
         }

@@ -58,11 +58,11 @@ namespace M3.Controllers
         [System.Web.Script.Services.ScriptMethod(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult M3Get_ProcesosPorCantidad(string sIdLorrinix)
         {
-            Negocio.Proceso.RNProcesoM3 te = new Negocio.Proceso.RNProcesoM3(sIdLorrinix, "", "");
+            Negocio.Proceso.RNProcesoM3 oRNProcesoM3 = new Negocio.Proceso.RNProcesoM3(sIdLorrinix, "", "");
 
             XmlDocument docRes;
             ConvertJson T = new ConvertJson();
-            docRes = te.M3Get_ProcesosPorCantidad();
+            docRes = oRNProcesoM3.M3Get_ProcesosPorCantidad();
             // Success needs both no ERROR node and at least one TP element; a clean but empty
             // answer falls through to the 400 branch.
             if (docRes.SelectSingleNode("/RESPUESTA/ERROR") == null && docRes.SelectNodes("/RESPUESTA/TP").Count > 0)
@@ -95,7 +95,7 @@ namespace M3.Controllers
         public IHttpActionResult M3Get_ActividadesYProcesos(string sIdLorrinix)
         {
 
-            Negocio.Proceso.RNProcesoM3 te = new Negocio.Proceso.RNProcesoM3(sIdLorrinix, "", "");
+            Negocio.Proceso.RNProcesoM3 oRNProcesoM3 = new Negocio.Proceso.RNProcesoM3(sIdLorrinix, "", "");
 
             XmlDocument docRes;
             ConvertJson T = new ConvertJson();
@@ -110,7 +110,7 @@ namespace M3.Controllers
             sDataSearch = Request.Params["DataSearch"];
             Perfil = Request.Params["Perfil"];
 
-            docRes = te.M3Get_ActividadesYProcesos(Ubicacion, sDataSearch, Perfil);
+            docRes = oRNProcesoM3.M3Get_ActividadesYProcesos(Ubicacion, sDataSearch, Perfil);
             // Here the required element is ACTIVIDADES; any answer without it is reported as a 400
             // even when no error was raised.
             if (docRes.SelectSingleNode("/RESPUESTA/ERROR") == null && docRes.SelectNodes("/RESPUESTA/ACTIVIDADES").Count > 0)
@@ -141,7 +141,7 @@ namespace M3.Controllers
         public IHttpActionResult M3Get_M3ProcesosByIdProceso(string sIdLorrinix, string sIdproceso)
         {
 
-            Negocio.Proceso.RNProcesoM3 te = new Negocio.Proceso.RNProcesoM3(sIdLorrinix, "", "");
+            Negocio.Proceso.RNProcesoM3 oRNProcesoM3 = new Negocio.Proceso.RNProcesoM3(sIdLorrinix, "", "");
 
             XmlDocument docRes;
             ConvertJson T = new ConvertJson();
@@ -153,7 +153,7 @@ namespace M3.Controllers
             Ubicacion = Request.Params["Ubicacion"];
             Perfil = Request.Params["Perfil"];
 
-            docRes = te.M3Get_M3ProcesosByIdProceso(sIdproceso, Ubicacion, sDataSearch, Perfil);
+            docRes = oRNProcesoM3.M3Get_M3ProcesosByIdProceso(sIdproceso, Ubicacion, sDataSearch, Perfil);
             // The list of substates is expected under SUBESTADOS; its absence is treated as "no
             // record".
             if (docRes.SelectSingleNode("/RESPUESTA/ERROR") == null && docRes.SelectNodes("/RESPUESTA/SUBESTADOS").Count > 0)
@@ -183,7 +183,7 @@ namespace M3.Controllers
         [System.Web.Script.Services.ScriptMethod(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult GetProcesoM3ByIdM3(string sIdLorrinix)
         {
-            Negocio.RNM3 te = new Negocio.RNM3(sIdLorrinix, "", "");
+            Negocio.RNM3 oRNM3 = new Negocio.RNM3(sIdLorrinix, "", "");
 
             XmlDocument docRes;
             ConvertJson T = new ConvertJson();
@@ -202,7 +202,7 @@ namespace M3.Controllers
                 bAPLPagosPD = true;
             }
 
-            docRes = te.GetProcesoM3ByIdM3(IdM3, sIdproceso, bAPLPagosPD);
+            docRes = oRNM3.GetProcesoM3ByIdM3(IdM3, sIdproceso, bAPLPagosPD);
             // The success test looks for /M3P as the document root, while errors are looked for
             // under /RESPUESTA; a document rooted at M3P therefore has no ERROR node and passes
             // the first test.
@@ -238,7 +238,7 @@ namespace M3.Controllers
         [System.Web.Script.Services.ScriptMethod(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult GetProcesosM3ByFecha(string sIdLorrinix)
         {
-            Negocio.RNM3 te = new Negocio.RNM3(sIdLorrinix, "", "");
+            Negocio.RNM3 oRNM3 = new Negocio.RNM3(sIdLorrinix, "", "");
 
             XmlDocument docRes;
             ConvertJson T = new ConvertJson();
@@ -253,7 +253,7 @@ namespace M3.Controllers
             sFF = Request.Params["FechaS"];
             sIdproceso = Request.Params["IdProceso"];
 
-            docRes = te.GetProcesosM3ByFechas(sFI, sFF, sIdproceso);
+            docRes = oRNM3.GetProcesosM3ByFechas(sFI, sFF, sIdproceso);
             // Unlike the other queries, an answer with no rows still succeeds here: only an ERROR
             // node turns it into a 400.
             if (docRes.SelectSingleNode("/RESPUESTA/ERROR") == null)
@@ -284,7 +284,7 @@ namespace M3.Controllers
         [System.Web.Script.Services.ScriptMethod(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult m3_getProcesoM3ByIdDiario(string sIdLorrinix)
         {
-            Negocio.RNM3 te = new Negocio.RNM3(sIdLorrinix, "", "");
+            Negocio.RNM3 oRNM3 = new Negocio.RNM3(sIdLorrinix, "", "");
             XmlDocument docRes;
             ConvertJson T = new ConvertJson();
             M3.Models.Registro.M3Procesos M3P = new Models.Registro.M3Procesos();
@@ -292,7 +292,7 @@ namespace M3.Controllers
             string sIdDiario;
             sIdDiario = Request.Params["idDiario"];
 
-            docRes = te.m3_getProcesoM3ByIdDiario(sIdDiario);
+            docRes = oRNM3.m3_getProcesoM3ByIdDiario(sIdDiario);
             // Same rule as GetProcesoM3ByIdM3: the answer must be rooted at M3P to be loaded into
             // the model.
             if (docRes.SelectSingleNode("/RESPUESTA/ERROR") == null && docRes.SelectNodes("/M3P").Count > 0)
@@ -319,7 +319,7 @@ namespace M3.Controllers
         [System.Web.Script.Services.ScriptMethod(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult getM3ProcesosByIdM3Retomado(string sIdLorrinix)
         {
-            Negocio.RNM3 te = new Negocio.RNM3(sIdLorrinix, "", "");
+            Negocio.RNM3 oRNM3 = new Negocio.RNM3(sIdLorrinix, "", "");
             XmlDocument docRes;
             ConvertJson T = new ConvertJson();
             M3.Models.Registro.M3Procesos M3P = new Models.Registro.M3Procesos();
@@ -329,7 +329,7 @@ namespace M3.Controllers
             // resumed-record query.
             sIdDiario = Request.Params["idM3Retomado"];
 
-            docRes = te.getM3ProcesosByIdM3Retomado(sIdDiario);
+            docRes = oRNM3.getM3ProcesosByIdM3Retomado(sIdDiario);
             if (docRes.SelectSingleNode("/RESPUESTA/ERROR") == null && docRes.SelectNodes("/M3P").Count > 0)
             {
                 M3P = M3P.cargarDesdeXML(docRes);
@@ -356,7 +356,7 @@ namespace M3.Controllers
         [System.Web.Script.Services.ScriptMethod(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult GetM3ProcesosByIdDiario(string sIdLorrinix)
         {
-            Negocio.RNM3 te = new Negocio.RNM3(sIdLorrinix, "", "");
+            Negocio.RNM3 oRNM3 = new Negocio.RNM3(sIdLorrinix, "", "");
 
             XmlDocument docRes;
             ConvertJson T = new ConvertJson();
@@ -368,7 +368,7 @@ namespace M3.Controllers
             // M3GetProcesoByIdDiarioCierre read idDiario.
             sIdDiario = Request.Params["IdDiario"];
 
-            docRes = te.GetM3ProcesosByIdDiario(sIdDiario);
+            docRes = oRNM3.GetM3ProcesosByIdDiario(sIdDiario);
             // This is the only action that checks for a null document, so a null answer ends in
             // the generic "no record" 400 instead of an exception.
             if (docRes != null && docRes.SelectSingleNode("/RESPUESTA/ERROR") == null)
@@ -400,7 +400,7 @@ namespace M3.Controllers
         [System.Web.Script.Services.ScriptMethod(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult m3_get_data_capt_dinam(string id_lorrinix)
         {
-            Negocio.Proceso.RNProcesoM3 te = new Negocio.Proceso.RNProcesoM3(id_lorrinix, "", "");
+            Negocio.Proceso.RNProcesoM3 oRNProcesoM3 = new Negocio.Proceso.RNProcesoM3(id_lorrinix, "", "");
 
             XmlDocument docRes;
             ConvertJson T = new ConvertJson();
@@ -415,7 +415,7 @@ namespace M3.Controllers
             id_sub_proceso = Request.Params["id_sub_proceso"];
 
 
-            docRes = te.m3_get_data_capt_dinam(id_proceso, id_sub_proceso);
+            docRes = oRNProcesoM3.m3_get_data_capt_dinam(id_proceso, id_sub_proceso);
             // An answer without ERROR is always loaded, so an empty result gives whatever list
             // cargarListaDesdeXML builds from it rather than a 400.
             if (docRes.SelectSingleNode("/RESPUESTA/ERROR") == null)
@@ -443,7 +443,7 @@ namespace M3.Controllers
         [System.Web.Script.Services.ScriptMethod(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult get_template_reporte(string id_lorrinix)
         {
-            Negocio.Proceso.RNProcesoM3 te = new Negocio.Proceso.RNProcesoM3(id_lorrinix, "", "");
+            Negocio.Proceso.RNProcesoM3 oRNProcesoM3 = new Negocio.Proceso.RNProcesoM3(id_lorrinix, "", "");
 
             XmlDocument docRes;
             ConvertJson T = new ConvertJson();
@@ -452,7 +452,7 @@ namespace M3.Controllers
             string id_rep;
             id_rep = Request.Params["id_rep"];
 
-            docRes = te.get_template_reporte(id_rep);
+            docRes = oRNProcesoM3.get_template_reporte(id_rep);
             // Any failure yields the same fixed message; DESCRIPCION is not consulted in this
             // action.
             if (docRes.SelectSingleNode("/RESPUESTA/ERROR") == null)
@@ -471,7 +471,7 @@ namespace M3.Controllers
         [System.Web.Script.Services.ScriptMethod(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult M3GetProcesoByPersona(string id_lorrinix)
         {
-            Negocio.Proceso.RNProcesoM3 te = new Negocio.Proceso.RNProcesoM3(id_lorrinix, "", "");
+            Negocio.Proceso.RNProcesoM3 oRNProcesoM3 = new Negocio.Proceso.RNProcesoM3(id_lorrinix, "", "");
 
             XmlDocument docRes;
             ConvertJson T = new ConvertJson();
@@ -483,7 +483,7 @@ namespace M3.Controllers
             // body fields of add_procesoEA.
             sTDoc = Request.Params["tdoc"];
             sNDoc = Request.Params["ndoc"];
-            docRes = te.M3GetProcesoByPersona(sTDoc, sNDoc);
+            docRes = oRNProcesoM3.M3GetProcesoByPersona(sTDoc, sNDoc);
             // The rows are expected as RESPUESTA/M3P children; the model's inner M3P collection,
             // not the wrapper, is what the client receives.
             if (docRes.SelectSingleNode("/RESPUESTA/ERROR") == null && docRes.SelectNodes("/RESPUESTA/M3P").Count > 0)
@@ -510,7 +510,7 @@ namespace M3.Controllers
         [System.Web.Script.Services.ScriptMethod(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult M3GetProcesoByIdDiarioCierre(string id_lorrinix)
         {
-            Negocio.Proceso.RNProcesoM3 te = new Negocio.Proceso.RNProcesoM3(id_lorrinix, "", "");
+            Negocio.Proceso.RNProcesoM3 oRNProcesoM3 = new Negocio.Proceso.RNProcesoM3(id_lorrinix, "", "");
 
             XmlDocument docRes;
             ConvertJson T = new ConvertJson();
@@ -519,7 +519,7 @@ namespace M3.Controllers
             HttpRequest Request = HttpContext.Current.Request;
             string sIdDiario;
             sIdDiario = Request.Params["idDiario"];
-            docRes = te.M3GetProcesoByIdDiarioCierre(sIdDiario);
+            docRes = oRNProcesoM3.M3GetProcesoByIdDiarioCierre(sIdDiario);
             if (docRes.SelectSingleNode("/RESPUESTA/ERROR") == null && docRes.SelectNodes("/RESPUESTA/M3P").Count > 0)
             {
                 M3P = M3P.cargarDesdeXML(docRes);
@@ -544,7 +544,7 @@ namespace M3.Controllers
         [System.Web.Script.Services.ScriptMethod(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult M3GetProcesosOffLine(string id_lorrinix)
         {
-            Negocio.Proceso.RNProcesoM3 te = new Negocio.Proceso.RNProcesoM3(id_lorrinix, "", "");
+            Negocio.Proceso.RNProcesoM3 oRNProcesoM3 = new Negocio.Proceso.RNProcesoM3(id_lorrinix, "", "");
 
             XmlDocument docRes;
             ConvertJson T = new ConvertJson();
@@ -557,7 +557,7 @@ namespace M3.Controllers
             // server error rather than a 400.
             FechaI = DateTime.Parse(Request.Params["FechaI"]);
             FechaF = DateTime.Parse(Request.Params["FechaF"]);
-            docRes = te.M3GetProcesosOffLine(FechaI, FechaF);
+            docRes = oRNProcesoM3.M3GetProcesosOffLine(FechaI, FechaF);
             // Success needs at least one RESPUESTA/M3P row; an offline period with no processes is
             // answered with a 400.
             if (docRes.SelectSingleNode("/RESPUESTA/ERROR") == null && docRes.SelectNodes("/RESPUESTA/M3P").Count > 0)

@@ -420,16 +420,16 @@ namespace M3.Negocio
         /// </summary>
         public XmlDocument GetConfiguracionByHUB(string ubicacion,string idHub){
             string gsCampoError = "";
-            long lgslErortSql = 0;
+            long lErrorSql = 0;
             WE8Persistencia.GSQL gsql = new WE8Persistencia.GSQL(gsConexion);
             string sContenido = "";           
             XmlDocument xRespuesta = new XmlDocument();
             WE8Generales.ConvertJson cjson = new WE8Generales.ConvertJson();
             try {
-                SqlCommand cmmcomando = gsql.crearComando(ref lgslErortSql, ref gsCampoError);
+                SqlCommand cmmcomando = gsql.crearComando(ref lErrorSql, ref gsCampoError);
                 //*recuperar la configuracion on & off por proceso del Hub
                 String sQueryconfiguracion = " select Configuracion from M3Hubs where idkatios='" + textoSql(gsIdkatios) + "' and IDUbicacion='" + textoSql(ubicacion) + "' and IdHub='" + textoSql(idHub) + "'  ";
-                sContenido = gsql.sql_SeleccionValor(sQueryconfiguracion, cmmcomando, ref lgslErortSql, ref gsCampoError);
+                sContenido = gsql.sql_SeleccionValor(sQueryconfiguracion, cmmcomando, ref lErrorSql, ref gsCampoError);
                 if (sContenido == "") {
                     xRespuesta =null;
                 } else {

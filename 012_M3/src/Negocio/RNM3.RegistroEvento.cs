@@ -96,7 +96,7 @@ namespace M3.Negocio
             }
 
             bool esCreacion = false;
-            bool esRealTripleCtivo;
+            bool bDiarioPapaGenerado;
 
             bool refCmd = false;
             string sTime = "";
@@ -253,8 +253,8 @@ namespace M3.Negocio
                         }
                         // For creations the parent journal must be generated in the same
                         // transaction. If it fails, code 1005 is returned.
-                        esRealTripleCtivo = GenerarTRXDiarioPapa(ref oM3Procesos, persistencia, cmdEjecutar, sTipoAcc, sPapi);
-                        if (!esRealTripleCtivo)
+                        bDiarioPapaGenerado = GenerarTRXDiarioPapa(ref oM3Procesos, persistencia, cmdEjecutar, sTipoAcc, sPapi);
+                        if (!bDiarioPapaGenerado)
                         {
                             we7Trace.GetInstance.escribir(Trace.TipoTraza.AtencionMuestra, "RegistroEventoM3", gsIdkatios + "-" + oM3Procesos?.IdM3 + " ERROR AL GENERAR DIARIO DE TRANSACCION PADRE");
                             oXmlRta.LoadXml("<RESPUESTA><ERROR>1005</ERROR><DESCRIPCION>ERROR AL GENERAR DIARIO DE TRANSACCION PADRE. Por favor contactarse con su proveedor.</DESCRIPCION></RESPUESTA>");

@@ -416,13 +416,13 @@ namespace M3.Negocio
             {
                 // Any exception, such as a null dynamic list, falls back to "0", which means no
                 // parent entry.
-                M3PDinamicas oMC = oM3Procesos.lM3PDinamicas.Find(x => x.Nombre == "_IdDiarioRetoma");
-                if (oMC != null)
+                M3PDinamicas oDinRetoma = oM3Procesos.lM3PDinamicas.Find(x => x.Nombre == "_IdDiarioRetoma");
+                if (oDinRetoma != null)
                 {
-                    sCod = oMC.Valor;
+                    sCod = oDinRetoma.Valor;
                 }
             }
-            catch (Exception eee)
+            catch (Exception ex)
             { }
 
             return sCod;

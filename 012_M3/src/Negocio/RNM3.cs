@@ -104,7 +104,7 @@ namespace M3.Negocio
             string sIdM3 = "";
             string idProceso = "";
             var xRta = new XmlDocument();
-            var loProMDE = new XmlDocument();
+            var loXmlProceso = new XmlDocument();
             var sSql = "";
             var sDescripcion = "";
 
@@ -127,9 +127,9 @@ namespace M3.Negocio
             // than an error RESPUESTA.
             if (lsRespuesta.Trim() != string.Empty)
             {
-                loProMDE.LoadXml(lsRespuesta);
-                sIdM3 = loProMDE.SelectSingleNode("M3P/@IdM3").InnerText;
-                idProceso = loProMDE.SelectSingleNode("M3P/@TMIdProceso").InnerText;
+                loXmlProceso.LoadXml(lsRespuesta);
+                sIdM3 = loXmlProceso.SelectSingleNode("M3P/@IdM3").InnerText;
+                idProceso = loXmlProceso.SelectSingleNode("M3P/@TMIdProceso").InnerText;
                 xRta = GetProcesoM3ByIdM3(sIdM3, idProceso, false);
             }
 

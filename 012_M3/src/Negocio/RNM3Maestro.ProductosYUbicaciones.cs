@@ -621,9 +621,9 @@ namespace M3.Negocio
             gDatos.closeConnection();
             if (gi_codError == 0 && jDEF != "")
             {
-                JObject jSeturn = JObject.Parse(jDEF);
-                if (jSeturn["INTERFAZ"] != null) {
-                    return jSeturn["INTERFAZ"].ToString();
+                JObject jDefSku = JObject.Parse(jDEF);
+                if (jDefSku["INTERFAZ"] != null) {
+                    return jDefSku["INTERFAZ"].ToString();
                 }
             }
 
@@ -656,8 +656,8 @@ return "";
             gDatos.closeConnection();
             if (gi_codError == 0 && jDEF != "")
             {
-                JObject jSeturn = JObject.Parse(jDEF);
-                return jSeturn;
+                JObject jDefSku = JObject.Parse(jDEF);
+                return jDefSku;
             }
             else {
                 return null;

@@ -36,10 +36,10 @@ namespace M3.Models.Cupones
         {
             M3EncCupon r = new M3EncCupon();
 
-            using (MemoryStream DucMS = new MemoryStream(System.Text.Encoding.UTF8.GetBytes(xml.OuterXml)))
+            using (MemoryStream stream = new MemoryStream(System.Text.Encoding.UTF8.GetBytes(xml.OuterXml)))
             {
                 XmlSerializer serializer = new XmlSerializer(r.GetType());
-                r = (M3EncCupon)serializer.Deserialize(DucMS);
+                r = (M3EncCupon)serializer.Deserialize(stream);
             }
             return r;
         }
@@ -72,10 +72,10 @@ namespace M3.Models.Cupones
         {
             M3DetCupon r = new M3DetCupon();
 
-            using (MemoryStream DucMS = new MemoryStream(System.Text.Encoding.UTF8.GetBytes(xml.OuterXml)))
+            using (MemoryStream stream = new MemoryStream(System.Text.Encoding.UTF8.GetBytes(xml.OuterXml)))
             {
                 XmlSerializer serializer = new XmlSerializer(r.GetType());
-                r = (M3DetCupon)serializer.Deserialize(DucMS);
+                r = (M3DetCupon)serializer.Deserialize(stream);
             }
             return r;
         }

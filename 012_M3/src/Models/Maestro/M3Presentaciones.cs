@@ -81,10 +81,10 @@ namespace M3.Models.Maestro
         {
             M3Plantilla r = new M3Plantilla();
 
-            using (MemoryStream DucMS = new MemoryStream(System.Text.Encoding.UTF8.GetBytes(xM3SKPlantilla.OuterXml)))
+            using (MemoryStream stream = new MemoryStream(System.Text.Encoding.UTF8.GetBytes(xM3SKPlantilla.OuterXml)))
             {
                 XmlSerializer serializer = new XmlSerializer(r.GetType());
-                r = (M3Plantilla)serializer.Deserialize(DucMS);
+                r = (M3Plantilla)serializer.Deserialize(stream);
             }
             return r;
         }
@@ -233,10 +233,10 @@ namespace M3.Models.Maestro
         {
             M3Ubicacion r = new M3Ubicacion();
 
-            using (MemoryStream DucMS = new MemoryStream(System.Text.Encoding.UTF8.GetBytes(datos.OuterXml)))
+            using (MemoryStream stream = new MemoryStream(System.Text.Encoding.UTF8.GetBytes(datos.OuterXml)))
             {
                 XmlSerializer serializer = new XmlSerializer(r.GetType());
-                r = (M3Ubicacion)serializer.Deserialize(DucMS);
+                r = (M3Ubicacion)serializer.Deserialize(stream);
             }
             return r;
         }
@@ -254,10 +254,10 @@ namespace M3.Models.Maestro
         {
             ListUbicaciones r = new ListUbicaciones();
 
-            using (MemoryStream DucMS = new MemoryStream(System.Text.Encoding.UTF8.GetBytes(datos.OuterXml)))
+            using (MemoryStream stream = new MemoryStream(System.Text.Encoding.UTF8.GetBytes(datos.OuterXml)))
             {
                 XmlSerializer serializer = new XmlSerializer(r.GetType());
-                r = (ListUbicaciones)serializer.Deserialize(DucMS);
+                r = (ListUbicaciones)serializer.Deserialize(stream);
             }
             return r;
         }

@@ -173,10 +173,10 @@ namespace M3.Models.Registro
         public System.Xml.XmlDocument serializar(M3Procesos oM3Procesos)
         {
             System.Xml.XmlDocument xmlReturn = new System.Xml.XmlDocument();
-            System.Xml.Serialization.XmlSerializer oPayBitSerializar = new System.Xml.Serialization.XmlSerializer(typeof(M3Procesos));
+            System.Xml.Serialization.XmlSerializer oSerializador = new System.Xml.Serialization.XmlSerializer(typeof(M3Procesos));
             using (MemoryStream oStream = new System.IO.MemoryStream())
             {
-                oPayBitSerializar.Serialize(oStream, oM3Procesos);
+                oSerializador.Serialize(oStream, oM3Procesos);
                 oStream.Flush();
                 // The stream must be rewound after writing, or Load would read from the end and
                 // find no content.

@@ -114,8 +114,8 @@ namespace M3.Negocio.ConectCouch
             loXmlDoc = oRNProcesoM3.get_template_reporte("");
             if (loXmlDoc.SelectSingleNode("/RESPUESTA/ERROR") == null && loXmlDoc.SelectNodes("/RESPUESTA/RPTemplate").Count > 0)
             {
-                string Jasonstring = lsTemplates.convertXMLToJson(loXmlDoc);
-                JObject loJObject = JObject.Parse(Jasonstring);
+                string sJson = lsTemplates.convertXMLToJson(loXmlDoc);
+                JObject loJObject = JObject.Parse(sJson);
                 return loJObject;
             }
             return null;

@@ -970,9 +970,9 @@ namespace M3.Negocio.Integraciones
                 if (xDocIntProceso.DocumentElement.SelectSingleNode("Pending") != null) { xnDatosReqParam2.InnerText = xDocIntProceso.DocumentElement.SelectSingleNode("Pending").InnerText.Trim(); } else { xnDatosReqParam2.InnerText = ""; }
 
                 try { xReqParam.Save(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + "xMPRQ " + DateTime.Now.ToString("yyyyMMddHHmmss") + ".xml"); } catch { }
-                IMP.IMercadoPago oIComd;
-                oIComd = new IMP.IMercadoPago(gsIdLorrinix);
-                xRespParam = oIComd.CrearPagoTarjeta(xReqParam);
+                IMP.IMercadoPago oMercadoPago;
+                oMercadoPago = new IMP.IMercadoPago(gsIdLorrinix);
+                xRespParam = oMercadoPago.CrearPagoTarjeta(xReqParam);
 
                 try { xRespParam.Save(System.Configuration.ConfigurationManager.AppSettings["PathXmls"] + "xMPRT " + DateTime.Now.ToString("yyyyMMddHHmmss") + ".xml"); } catch { }
 

@@ -358,7 +358,7 @@ namespace M3.Negocio.MotorSurtido
             // wins. Its items are removed, then the search runs again on what is left, until no
             // location covers anything.
             List<Models.Motor_Surtido.reglaTIENDA_MAY_CANTIDAD.UbicacionReglaSurtido> listaUbicaciones = new List<Models.Motor_Surtido.reglaTIENDA_MAY_CANTIDAD.UbicacionReglaSurtido>();
-            List<Models.Motor_Surtido.reglaTIENDA_MAY_CANTIDAD.UbicacionReglaSurtido> listaConcema;
+            List<Models.Motor_Surtido.reglaTIENDA_MAY_CANTIDAD.UbicacionReglaSurtido> listaUbicacionesRestantes;
             Models.Motor_Surtido.reglaTIENDA_MAY_CANTIDAD.UbicacionReglaSurtido oUbicacion;
             XmlNode oXProducto;
             double cantidad = 0;
@@ -408,11 +408,11 @@ namespace M3.Negocio.MotorSurtido
                     {
                         listaUbicaciones.Add(oUbicacion);
 
-                        listaConcema = getUbicMayProductos(ref oM3Procesos, xProductos, ref xRta);
+                        listaUbicacionesRestantes = getUbicMayProductos(ref oM3Procesos, xProductos, ref xRta);
                         // The recursive result is appended only when xRta holds an ERROR node.
                         if (xRta.SelectSingleNode("RESPUESTA/ERROR") != null)
                         {
-                            listaUbicaciones = listaUbicaciones.Concat(listaConcema).ToList();
+                            listaUbicaciones = listaUbicaciones.Concat(listaUbicacionesRestantes).ToList();
                         }
 
                         Trace.we7Trace.GetInstance.escribir(E_TipoMensaje.toError, "RNReglaTIENDA_MAY_CANTIDAD.getUbicMayProductos", oM3Procesos.IdM3 + " aplicó reglaCP");
