@@ -828,14 +828,14 @@ namespace IntegracionLantelio.Negocio
                 // Reference stored with the log entry so the document can be identified for a
                 // resend, for example { "idM3":"A1", "idProceso":"CFT"}. Values are concatenated
                 // without JSON escaping.
-                string r = "{ \"idM3\":\"" + idM3 + "\", \"idProceso\":\"" + idProceso + "\"}";
+                string dataReenvio = "{ \"idM3\":\"" + idM3 + "\", \"idProceso\":\"" + idProceso + "\"}";
 
                 if (response.StatusCode == HttpStatusCode.Created || response.StatusCode == HttpStatusCode.OK)
                 {
 
                     // The success log shares the caller's connection. The error log below passes
                     // null, so it always opens its own connection.
-                    this.addProcesoEa(jData, "TERMINADO", accion, r, "", loSQL, oCmdEjecutar);
+                    this.addProcesoEa(jData, "TERMINADO", accion, dataReenvio, "", loSQL, oCmdEjecutar);
 
                     // A null idProceso is only produced by migrarPersonas, so this branch splits
                     // documents from persons. Persons are marked in Personas, and documents record
@@ -875,7 +875,7 @@ namespace IntegracionLantelio.Negocio
                         sError = response.StatusCode.ToString();
                     }
 
-                    this.addProcesoEa(jData, "ERROR", accion, r, sError,null,null);
+                    this.addProcesoEa(jData, "ERROR", accion, dataReenvio, sError,null,null);
                     processResult = this.oError.GetXmlError("12", sError);
                     Trace.we7Trace.GetInstance.escribir(0, "IntegracionLantelio.RNWebHooks.ejecutarPost", "ERROR: " + sError);
                 }
@@ -2004,7 +2004,7 @@ namespace IntegracionLantelio.Negocio
 				processResult = this.getFEAgrpGenerico(fechaInicio, fechaFin, dato2);
 				// CREDITNOTEAGRP has no case in procesarAccionLantelio.
 				string accion = dato2 == "FEGENERADA" ? "INVOICEAGRP" : "CREDITNOTEAGRP";
-				string sU;
+				string sIdsM3;
 
 				if (processResult.SelectSingleNode("RESPUESTA/ERROR") == null)
 				{
@@ -2013,10 +2013,10 @@ namespace IntegracionLantelio.Negocio
 					{
                         if (item.InnerText != "")
                         {
-                            sU = item.InnerText;
+                            sIdsM3 = item.InnerText;
                             // Drops the trailing separator: "A1,A2," becomes "A1,A2". It assumes
                             // the text always ends with one separator character.
-                            processResult = this.procesarAccionLantelio(sU.Remove(sU.Length - 1, 1), item.Attributes["IdDiario"].Value, accion);
+                            processResult = this.procesarAccionLantelio(sIdsM3.Remove(sIdsM3.Length - 1, 1), item.Attributes["IdDiario"].Value, accion);
 
                             if (processResult.SelectSingleNode("RESPUESTA/ERROR").InnerText != "0")
                             {
