@@ -201,8 +201,8 @@ namespace Websites.Negocio
             {
                 // The line number is only available when debug symbols were deployed; otherwise it
                 // comes out as 0.
-                int sLineaInicio = new StackTrace(exc, true).GetFrame(0).GetFileLineNumber();
-                sError = sError + " - Linea: " + Convert.ToString(sLineaInicio) +  " - Mensaje: " + exc.Message;
+                int iLineaInicio = new StackTrace(exc, true).GetFrame(0).GetFileLineNumber();
+                sError = sError + " - Linea: " + Convert.ToString(iLineaInicio) +  " - Mensaje: " + exc.Message;
                 we7Trace.GetInstance.escribir(0, "CargarProductosV3", "ERROR CATCH: " + sError);
                 // The exception message is placed into JSON text unescaped, so a message
                 // containing quotes makes the parse below throw out of the method.

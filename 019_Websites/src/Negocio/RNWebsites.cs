@@ -315,11 +315,11 @@ namespace Websites.Negocio
                         // With SKP1SKP2, VALOR holds a comma-separated list of SKP2 values. Each
                         // one becomes its own "SKP1;SKP2" entry, e.g. SKP1 100 with VALOR "R,A"
                         // gives "100;R" and "100;A".
-                        string[] parentJObject = Prd.Attributes["VALOR"].InnerText.Split(',');
-                        string child = Prd.Attributes["SKP1"].InnerText;
-                        foreach (string skp2 in parentJObject)
+                        string[] aSkp2 = Prd.Attributes["VALOR"].InnerText.Split(',');
+                        string sSkp1 = Prd.Attributes["SKP1"].InnerText;
+                        foreach (string skp2 in aSkp2)
                         {
-                            sPRDS = "{\"SKP1\":\"" + child + ";"+skp2+"\"},";
+                            sPRDS = "{\"SKP1\":\"" + sSkp1 + ";"+skp2+"\"},";
                         sJson += sPRDS;
                         }
                     }
@@ -675,7 +675,7 @@ namespace Websites.Negocio
 
             // Stays true unless the date query returns a root with no rows. When false, no store
             // is called and the response is "Nada que actualizar".
-            bool activarClousure = true;
+            bool bHayProductos = true;
 
             XmlDocument wsrpta = new XmlDocument();
 
@@ -769,10 +769,10 @@ namespace Websites.Negocio
 
                 if (RptaQuery.SelectNodes("RESPUESTA/RTA").Count == 0)
                 {
-                    activarClousure = false;
+                    bHayProductos = false;
                 }
 
-                if (activarClousure)
+                if (bHayProductos)
                 {
                     foreach (XmlNode Prd in RptaQuery.SelectNodes("RESPUESTA/RTA"))
                     {
@@ -891,7 +891,7 @@ namespace Websites.Negocio
                 #endregion
             }
 
-            if (activarClousure)
+            if (bHayProductos)
             {
                 #region Actualizacion de productos
 
