@@ -12,19 +12,13 @@ Public Class FachadaSr
     End Sub
 
     Public Function EjecutaQuery(ByVal Query As String) As DataSet
-        Dim query1 As DataSet = New DataSet
-        query1 = gRNProceso.Ejecutar(Query)
-        Return query1
+        Return gRNProceso.Ejecutar(Query)
     End Function
     Public Function EjecutaQueryXML(ByVal Query As String) As Xml.XmlDocument
-        Dim q As New Xml.XmlDocument
-        q = gRNProceso.EjecutarXML(Query)
-        Return q
+        Return gRNProceso.EjecutarXML(Query)
     End Function
     Public Function EjecutaQueryString(ByVal Query As String) As String
-        Dim res As String
-        res = gRNProceso.EjecutarString(Query)
-        Return res
+        Return gRNProceso.EjecutarString(Query)
     End Function
 
     Public Function activaEnUsoProc(ByVal piTipoProc As String, ByVal piNumProc As String) As Boolean
