@@ -1368,7 +1368,7 @@ Public Class CPRSTSM
     '   MODIFICACION: (Jun./16/2010) Adicion de campo Nombre del Xml Adicionales Grupo principal
 
     Public Function TraerPlanXML() As XmlDocument
-        Dim sIdProyectoVenta As String
+        Dim sXMLFondeador As String
         Dim oPlanPagos As New XmlDocument
         Dim sXMLCopiaCuota As String = ""
         Dim sStringEntrada As String = ""
@@ -1437,7 +1437,7 @@ Public Class CPRSTSM
 
                 sStringSalida.Append("</DEUDOR>")
             End If
-        Catch sex As Exception
+        Catch ex As Exception
             sStringSalida.Append("</DEUDOR>")
         End Try
 
@@ -1573,16 +1573,16 @@ Public Class CPRSTSM
                 If gsTDocFondeador.Equals("1") Then
                     sStringSalida.Append(InnerDatosBasicosXML(lofachadaWeb.empresa_getPersonaNGeneral((gsTDocFondeador.Trim + "-" + gsNDocFondeador.Trim), gsIdLorrinix, False)))
                 Else
-                    sIdProyectoVenta = InnerDatosBasicosXML(lofachadaWeb.empresa_getPersonaJGeneral((gsTDocFondeador.Trim + "-" + gsNDocFondeador.Trim), gsIdLorrinix, False))
-                    sStringSalida.Append(sIdProyectoVenta)
+                    sXMLFondeador = InnerDatosBasicosXML(lofachadaWeb.empresa_getPersonaJGeneral((gsTDocFondeador.Trim + "-" + gsNDocFondeador.Trim), gsIdLorrinix, False))
+                    sStringSalida.Append(sXMLFondeador)
                 End If
 
             End If
             sStringSalida.Append("</EMPRESA>")
 
 
-            If Not sIdProyectoVenta = String.Empty Then
-                oTPNatural.LoadXml("<PNatural>" & sIdProyectoVenta & "</PNatural>")
+            If Not sXMLFondeador = String.Empty Then
+                oTPNatural.LoadXml("<PNatural>" & sXMLFondeador & "</PNatural>")
                 If Not oTPNatural.DocumentElement.SelectSingleNode("TDocRL") Is Nothing AndAlso Not oTPNatural.DocumentElement.SelectSingleNode("TDocRL").InnerText.Trim() = String.Empty Then
                     sStringSalida.Append("<REPRESENTANTE>")
 

@@ -56,7 +56,7 @@ Public Class EjecutarProcesos
 
         Dim xReturnORG As XmlDocument
         Dim xCausales As XmlDocument = New XmlDocument
-        Dim xAdicionales2 As XmlDocument = New XmlDocument
+        Dim xCategorias As XmlDocument = New XmlDocument
         Dim xReturn As XmlDocument
         Dim xSolicitud As XmlDocument = New XmlDocument
         Dim xError As XmlDocument = New XmlDocument
@@ -65,7 +65,7 @@ Public Class EjecutarProcesos
         Trace.we7Trace.GetInstance.escribir(0, "ejecutarLogicaProcesosORG", "Entro: " & UT_TipoProceso & " " & UTNumeroProceso)
         ' This empty CATEGORIAS document is what every caja_AdministrativoSolicitud call below
         ' receives.
-        xAdicionales2.LoadXml("<CATEGORIAS/>") 'Put the product additonal transition fields as we7 fields
+        xCategorias.LoadXml("<CATEGORIAS/>") 'Put the product additonal transition fields as we7 fields
         Try
             Trace.we7Trace.GetInstance.escribir(1, "ejecutarLogicaProcesosORG", "Va a llamar a Metodo Procesar")
 
@@ -142,7 +142,7 @@ Public Class EjecutarProcesos
                                         ' final flag, then AESL records the transition. If ADSL
                                         ' throws, the function returns the ADSL error and AESL
                                         ' never runs.
-                                        xReturnORG = lofachadaWeb.caja_AdministrativoSolicitud(Now.Date, goSolicitud.TDocFuncionarioA, goSolicitud.NDocFuncionarioA, sS_SubEstado, xAdicionales2, 0, "6901", loParametros.Carpeta, "ADSL" _
+                                        xReturnORG = lofachadaWeb.caja_AdministrativoSolicitud(Now.Date, goSolicitud.TDocFuncionarioA, goSolicitud.NDocFuncionarioA, sS_SubEstado, xCategorias, 0, "6901", loParametros.Carpeta, "ADSL" _
                                         , 0, "0500", UTNumeroProceso, goSolicitud, xAdicionalesLorrinix, False)
                                     Catch ex As Exception
                                         xError.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESC>Error al procesar transaccion ADSL " & ex.Message & "</DESC></RESPUESTA>")
@@ -150,7 +150,7 @@ Public Class EjecutarProcesos
                                         ejecutarLogicaProcesosORG = xError
                                         Exit Function
                                     End Try
-                                    xReturnORG = lofachadaWeb.caja_AdministrativoSolicitud(Now.Date, goSolicitud.TDocFuncionarioA, goSolicitud.NDocFuncionarioA, sS_SubEstado, xAdicionales2, 0, "6901", loParametros.Carpeta, "AESL" _
+                                    xReturnORG = lofachadaWeb.caja_AdministrativoSolicitud(Now.Date, goSolicitud.TDocFuncionarioA, goSolicitud.NDocFuncionarioA, sS_SubEstado, xCategorias, 0, "6901", loParametros.Carpeta, "AESL" _
                                     , 0, sTrx, UTNumeroProceso, goSolicitud, xAdicionalesLorrinix, True)
                                     Trace.we7Trace.GetInstance.escribir(0, "ejecutarLogicaProcesosORG", "Salio OK AESL")
                                     ' envio de Correos y sms
@@ -177,7 +177,7 @@ Public Class EjecutarProcesos
                             ' The update path sends ADSL with "500" and a True final flag.
                             Try
                                 'este llamado debe ser el de actualizar solicitudes
-                                xReturnORG = lofachadaWeb.caja_AdministrativoSolicitud(Now.Date, goSolicitud.TDocFuncionarioA, goSolicitud.NDocFuncionarioA, sS_SubEstado, xAdicionales2, 0, "6901", loParametros.Carpeta, "ADSL" _
+                                xReturnORG = lofachadaWeb.caja_AdministrativoSolicitud(Now.Date, goSolicitud.TDocFuncionarioA, goSolicitud.NDocFuncionarioA, sS_SubEstado, xCategorias, 0, "6901", loParametros.Carpeta, "ADSL" _
                                     , 0, "500", UTNumeroProceso, goSolicitud, xAdicionalesLorrinix, True)
                                 Trace.we7Trace.GetInstance.escribir(0, "ejecutarLogicaProcesosORG", "Salio OK ADSL Actualizo la Solicitud")
                                 ejecutarLogicaProcesosORG = xReturnORG
@@ -255,7 +255,7 @@ Public Class EjecutarProcesos
     ''' without a Nothing check is required, and a missing one or a failed conversion makes the
     ''' function return False.
     ''' </summary>
-    Private Function setSolicitud(ByVal psNumeroProceso As String, ByVal ixSolicitud2 As XmlDocument, ByVal xCausales As XmlDocument) As Boolean
+    Private Function setSolicitud(ByVal psNumeroProceso As String, ByVal ixSolicitud As XmlDocument, ByVal xCausales As XmlDocument) As Boolean
         Dim bRetorno As Boolean = True
         Dim lnum As Double
 
@@ -280,10 +280,10 @@ Public Class EjecutarProcesos
             goSolicitud.IdSolicitud = psNumeroProceso
             ' @Causales holds a whole XML document as text, with root CAUSALES and one CAUSALES
             ' child per cause.
-            xCausalesSoli.LoadXml(ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@Causales").InnerText)
-            For Each xNodeCancel As XmlNode In xCausalesSoli.SelectNodes("/CAUSALES/CAUSALES")
-                If Not xNodeCancel Is Nothing Then
-                    NoCausalExist = xNodeCancel.Attributes("NoCausal").InnerText
+            xCausalesSoli.LoadXml(ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@Causales").InnerText)
+            For Each xNodeCausalSol As XmlNode In xCausalesSoli.SelectNodes("/CAUSALES/CAUSALES")
+                If Not xNodeCausalSol Is Nothing Then
+                    NoCausalExist = xNodeCausalSol.Attributes("NoCausal").InnerText
                     ' NoCausalExist must be set before each Find, because buscaCausal compares
                     ' against that field. The first cause with a given NoCausal wins, and later
                     ' duplicates are ignored.
@@ -295,20 +295,20 @@ Public Class EjecutarProcesos
                         ' "ACTIVO" and Descripcion "PENDIENTE".
                         oCausales.Chequeado = True
                         oCausales.Estado = "ACTIVO"
-                        If Not xNodeCancel.Attributes("Estado") Is Nothing Then
-                            oCausales.Estado = xNodeCancel.Attributes("Estado").InnerText
+                        If Not xNodeCausalSol.Attributes("Estado") Is Nothing Then
+                            oCausales.Estado = xNodeCausalSol.Attributes("Estado").InnerText
                         End If
                         oCausales.Descripcion = "PENDIENTE"
-                        If Not xNodeCancel.Attributes("Descripcion") Is Nothing Then
-                            oCausales.Descripcion = xNodeCancel.Attributes("Descripcion").InnerText
+                        If Not xNodeCausalSol.Attributes("Descripcion") Is Nothing Then
+                            oCausales.Descripcion = xNodeCausalSol.Attributes("Descripcion").InnerText
                         End If
-                        If Not xNodeCancel.Attributes("Detalle") Is Nothing Then
-                            oCausales.Detalle = xNodeCancel.Attributes("Detalle").InnerText
+                        If Not xNodeCausalSol.Attributes("Detalle") Is Nothing Then
+                            oCausales.Detalle = xNodeCausalSol.Attributes("Detalle").InnerText
                         End If
                         oCausales.NoCausal = NoCausalExist
                         oCausales.Observaciones = ""
-                        If Not xNodeCancel.Attributes("Observaciones") Is Nothing Then
-                            oCausales.Observaciones = xNodeCancel.Attributes("Observaciones").InnerText
+                        If Not xNodeCausalSol.Attributes("Observaciones") Is Nothing Then
+                            oCausales.Observaciones = xNodeCausalSol.Attributes("Observaciones").InnerText
                         End If
                         aCausales.Add(oCausales)
                     End If
@@ -456,54 +456,54 @@ Public Class EjecutarProcesos
             goSolicitud.Causales = aCausales
             goSolicitud.CausalesTemp = aCausalesTemp
             goSolicitud.Comercial = ""
-            goSolicitud.Descripcion = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@Descripcion").InnerText
-            goSolicitud.Dias = CType(ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@Dias").InnerText, Integer)
-            goSolicitud.EstadoA = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@Estado").InnerText
-            goSolicitud.EstadoPA = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@EstadoP").InnerText
+            goSolicitud.Descripcion = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@Descripcion").InnerText
+            goSolicitud.Dias = CType(ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@Dias").InnerText, Integer)
+            goSolicitud.EstadoA = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@Estado").InnerText
+            goSolicitud.EstadoPA = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@EstadoP").InnerText
             ' Estado and EstadoP change only when the engine gave both next-state values.
             ' Otherwise they keep whatever goSolicitud already held on this instance.
             If sSiguienteEstado <> "" And ssiguiteSubEstado <> "" Then
                 goSolicitud.Estado = ssiguiteSubEstado
                 goSolicitud.EstadoP = sSiguienteEstado
             End If
-            goSolicitud.Fecha = CType(ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@Fecha").InnerText, Date)
-            goSolicitud.IdLorrinix = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@IdLorrinix").InnerText
+            goSolicitud.Fecha = CType(ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@Fecha").InnerText, Date)
+            goSolicitud.IdLorrinix = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@IdLorrinix").InnerText
             lnum = 2.17
             ' A rate from the engine takes precedence over the request's stored @Interes. CType
             ' parses with the current culture's decimal separator.
             If Not xCausales.SelectSingleNode("/RESPUESTA/INTERES") Is Nothing Then
                 lnum = CType(xCausales.SelectSingleNode("/RESPUESTA/INTERES").InnerText, Double)
             Else
-                lnum = CType(ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@Interes").InnerText, Double)
+                lnum = CType(ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@Interes").InnerText, Double)
             End If
             goSolicitud.Interes = lnum
-            goSolicitud.NDoc = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@NDoc").InnerText
-            goSolicitud.NDocFuncionarioA = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@NDocFuncionarioA").InnerText
-            If Not ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@PGCodigo") Is Nothing Then
-                goSolicitud.PGCodigo = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@PGCodigo").InnerText
+            goSolicitud.NDoc = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@NDoc").InnerText
+            goSolicitud.NDocFuncionarioA = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@NDocFuncionarioA").InnerText
+            If Not ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@PGCodigo") Is Nothing Then
+                goSolicitud.PGCodigo = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@PGCodigo").InnerText
             End If
-            goSolicitud.Plazo = CType(ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@Plazo").InnerText, Integer)
-            goSolicitud.Producto = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@Producto").InnerText
-            goSolicitud.SEGFactor = CType(ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@SEGFactor").InnerText, Integer)
+            goSolicitud.Plazo = CType(ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@Plazo").InnerText, Integer)
+            goSolicitud.Producto = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@Producto").InnerText
+            goSolicitud.SEGFactor = CType(ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@SEGFactor").InnerText, Integer)
             'Solidarios y solicitud, Multiproducto        
-            goSolicitud.Solidarios = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/XMLSolidarios/SOLIDARIOS").OuterXml
-            goSolicitud.TDoc = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@TDoc").InnerText
-            goSolicitud.TDocFuncionarioA = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@TDocFuncionarioA").InnerText
-            goSolicitud.Valor = CType(ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@Valor").InnerText, Double)
-            goSolicitud.Valoradmin = CType(ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@ValorAdmin").InnerText, Double)
-            goSolicitud.ValorCuota = CType(ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@ValorCuota").InnerText, Double)
-            goSolicitud.ValorSeguro = CType(ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@ValorSeguro").InnerText, Double)
+            goSolicitud.Solidarios = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/XMLSolidarios/SOLIDARIOS").OuterXml
+            goSolicitud.TDoc = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@TDoc").InnerText
+            goSolicitud.TDocFuncionarioA = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@TDocFuncionarioA").InnerText
+            goSolicitud.Valor = CType(ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@Valor").InnerText, Double)
+            goSolicitud.Valoradmin = CType(ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@ValorAdmin").InnerText, Double)
+            goSolicitud.ValorCuota = CType(ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@ValorCuota").InnerText, Double)
+            goSolicitud.ValorSeguro = CType(ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@ValorSeguro").InnerText, Double)
             ' datos de desembolso
-            goSolicitud.CuentaDesembolso = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@CuentaDesembolso").InnerText
-            goSolicitud.TipoDesembolso = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@TipoDesembolso").InnerText
+            goSolicitud.CuentaDesembolso = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@CuentaDesembolso").InnerText
+            goSolicitud.TipoDesembolso = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@TipoDesembolso").InnerText
             'fin datos de desembolso
 
-            goSolicitud.KAsociada = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@KAsociada").InnerText
+            goSolicitud.KAsociada = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@KAsociada").InnerText
 
-            goSolicitud.Comercial = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@Comercial").InnerText
-            goSolicitud.OFCodigo = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@OFCodigo").InnerText
-            goSolicitud.PGCodigo = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@PGCodigo").InnerText
-            goSolicitud.Cargos = ixSolicitud2.SelectSingleNode("/SolicitudesxFondo/@XCARGOS").InnerText
+            goSolicitud.Comercial = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@Comercial").InnerText
+            goSolicitud.OFCodigo = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@OFCodigo").InnerText
+            goSolicitud.PGCodigo = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@PGCodigo").InnerText
+            goSolicitud.Cargos = ixSolicitud.SelectSingleNode("/SolicitudesxFondo/@XCARGOS").InnerText
             'GUARDAR LA SOLICITUD EN MEMORIA'-------------------------
             '-----------------------------------------------------
             'LIQUIDAR PRESTAMO

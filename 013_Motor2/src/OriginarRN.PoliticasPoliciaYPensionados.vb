@@ -1,4 +1,4 @@
-Imports wvw = Trace
+Imports Trace
 Imports System.Xml.Serialization
 Partial Public Class OriginarRN
 
@@ -18,7 +18,7 @@ Partial Public Class OriginarRN
         Dim sCausales As String = ""
         Dim aAntiguedad As New ArrayList
         Try
-            wvw.we7Trace.GetInstance.escribir("0", "validaPoliticasMotor1", "Entro")
+            we7Trace.GetInstance.escribir("0", "validaPoliticasMotor1", "Entro")
             If IsNumeric(piConceptos(14)) Then
                 If Convert.ToInt32(piConceptos(14)) >= 8 And Convert.ToInt32(piConceptos(14)) <= 249 Then
                     sCausales += "<CAUSAL ID='307'/>"
@@ -32,9 +32,9 @@ Partial Public Class OriginarRN
             aAntiguedad.Clear()
             ptCalculaDiferenciaFechas(CDate(piConceptos(12)).Date, Now.Date, aAntiguedad)
             'edad actual CC
-            wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasMotor1", "Años.Meses.Dias Edad=" & aAntiguedad(0).ToString.ToUpper.Trim & "." & aAntiguedad(1).ToString.ToUpper.Trim & "." & aAntiguedad(2).ToString.ToUpper.Trim)
-            Dim sAntMenor7 As String = "79,9,0,>"
-            If (ptValidaAntiguedad(sAntMenor7, aAntiguedad)) Then
+            we7Trace.GetInstance.escribir(0, "validaPoliticasMotor1", "Años.Meses.Dias Edad=" & aAntiguedad(0).ToString.ToUpper.Trim & "." & aAntiguedad(1).ToString.ToUpper.Trim & "." & aAntiguedad(2).ToString.ToUpper.Trim)
+            Dim sEdadMayor79 As String = "79,9,0,>"
+            If (ptValidaAntiguedad(sEdadMayor79, aAntiguedad)) Then
                 sCausales += "<CAUSAL ID='301'/>"
             End If
             If (piConceptos(0) > 1000000) Then
@@ -49,11 +49,11 @@ Partial Public Class OriginarRN
             If piConceptos(1) < 75 And piConceptos(0) > 100000000 Then
                 sCausales += "<CAUSAL ID='306'/>"
             End If
-            wvw.we7Trace.GetInstance.escribir("0", "validaPoliticasMotor1", "SALIO OK " & sCausales)
+            we7Trace.GetInstance.escribir("0", "validaPoliticasMotor1", "SALIO OK " & sCausales)
             Return sCausales
         Catch ex As Exception
             sCausales = ""
-            wvw.we7Trace.GetInstance.escribir("0", "validaPoliticasMotor1", "SALIO ERROR " & ex.Message)
+            we7Trace.GetInstance.escribir("0", "validaPoliticasMotor1", "SALIO ERROR " & ex.Message)
             Throw
         End Try
     End Function
@@ -69,20 +69,20 @@ Partial Public Class OriginarRN
         Dim dEdadpH As Double, dEdadpM As Double
         'Identifica que tipo de pension tiene con Lorrinix 
         Try
-            wvw.we7Trace.GetInstance.escribir("0", "validaPoliticasEdadPension", "Entro ")
+            we7Trace.GetInstance.escribir("0", "validaPoliticasEdadPension", "Entro ")
             Select Case Convert.ToInt32(piConceptos(18).ToString.Trim)
                 Case 4, 9, 10, 11
-                    wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasEdadPension", "SALIO OK no aplica Politicas Edad proxima a pension" & sCausales)
+                    we7Trace.GetInstance.escribir(0, "validaPoliticasEdadPension", "SALIO OK no aplica Politicas Edad proxima a pension" & sCausales)
                     Return sCausales
                 Case 12
                     If bEsPensionado Then
-                        wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasEdadPension", "SALIO OK NO aplica Politicas Edad proxima a pension" & sCausales)
+                        we7Trace.GetInstance.escribir(0, "validaPoliticasEdadPension", "SALIO OK NO aplica Politicas Edad proxima a pension" & sCausales)
                         Return sCausales
                     Else
-                        wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasEdadPension", "Si aplica para validar Politicas Edad proxima a pension")
+                        we7Trace.GetInstance.escribir(0, "validaPoliticasEdadPension", "Si aplica para validar Politicas Edad proxima a pension")
                     End If
                 Case Else
-                    wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasEdadPension", "Si aplica para validar Politicas Edad proxima a pension")
+                    we7Trace.GetInstance.escribir(0, "validaPoliticasEdadPension", "Si aplica para validar Politicas Edad proxima a pension")
             End Select
             'Despues de las validaciones debe ingresar para aplicar politicas
             dEdadpM = 0
@@ -116,11 +116,11 @@ Partial Public Class OriginarRN
             If (piConceptos(3) = "1" And piConceptos(4) >= dEdadpH) And bEntro Then
                 sCausales += "<CAUSAL ID='151'/> "
             End If
-            wvw.we7Trace.GetInstance.escribir("0", "validaPoliticasEdadPension", "SALIO OK " & sCausales)
+            we7Trace.GetInstance.escribir("0", "validaPoliticasEdadPension", "SALIO OK " & sCausales)
             Return sCausales
         Catch ex As Exception
             sCausales = ""
-            wvw.we7Trace.GetInstance.escribir("0", "validaPoliticasEdadPension", "SALIO ERROR " & ex.Message)
+            we7Trace.GetInstance.escribir("0", "validaPoliticasEdadPension", "SALIO ERROR " & ex.Message)
             Throw
         End Try
     End Function
@@ -137,7 +137,7 @@ Partial Public Class OriginarRN
         Dim sCausales As String = ""
         Dim lOf As New ArrayList
         Try
-            wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "ENTRO")
+            we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "ENTRO")
 
             If (piConceptos(10) = CPOLICIA) Then
                 If ((CStr(piConceptos(7)).ToUpper = "NIVEL EJECUTIVO" And CStr(piConceptos(8)).ToUpper = "PATRULLERO (PAT)") And (CDbl(piConceptos(0)) > 15000000 Or piConceptos(11) < 12 Or piConceptos(11) > 72 Or getRestaFechas(CDate(piConceptos(9)).Date, Now.Date) <= 24)) Then
@@ -159,11 +159,11 @@ Partial Public Class OriginarRN
                 End If
                 lOf = New ArrayList
             End If
-            wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "SALIO OK " & sCausales)
+            we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "SALIO OK " & sCausales)
             Return sCausales
         Catch ex As Exception
             sCausales = ""
-            wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "SALIO ERROR " & ex.Message)
+            we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "SALIO ERROR " & ex.Message)
             Return sCausales
         End Try
     End Function
@@ -174,26 +174,26 @@ Partial Public Class OriginarRN
         'Edad <60  y mayor a 1.5 SMMLV
         'No se debe aplicar
         Dim sCausales As String = ""
-        Dim sValor As String
-        Dim sValor2 As String
+        Dim sEscalafonNivel1 As String
+        Dim sEscalafonNivel2 As String
         Dim aAntiguedad As New ArrayList
         Dim lOf As New ArrayList
         Try
-            wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "ENTRO")
+            we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "ENTRO")
             Dim iTipoEmpleado As Integer = Convert.ToInt32(piConceptos(18).ToString.Trim)
             If Not (iTipoEmpleado.Equals(1)) Then
-                wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "SALIO OK no aplica Politicas Policia" & sCausales)
+                we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "SALIO OK no aplica Politicas Policia" & sCausales)
                 Return sCausales
             Else
-                wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "Si aplica para validar Politicas Policia")
+                we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "Si aplica para validar Politicas Policia")
                 aAntiguedad.Clear()
                 ptCalculaDiferenciaFechas(CDate(piConceptos(9)).Date, Now.Date, aAntiguedad)
                 'edad actual CC
-                wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "Años.Meses.Dias antiguedad=" & aAntiguedad(0).ToString.ToUpper.Trim & "." & aAntiguedad(1).ToString.ToUpper.Trim & "." & aAntiguedad(2).ToString.ToUpper.Trim)
-                sValor = (piConceptos(7).ToString.Trim.ToUpper)
-                If sValor = "NIVEL EJECUTIVO" Then
-                    sValor2 = (piConceptos(8).ToString.Trim.ToUpper)
-                    If sValor2 = "PATRULLERO (PAT)" Then
+                we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "Años.Meses.Dias antiguedad=" & aAntiguedad(0).ToString.ToUpper.Trim & "." & aAntiguedad(1).ToString.ToUpper.Trim & "." & aAntiguedad(2).ToString.ToUpper.Trim)
+                sEscalafonNivel1 = (piConceptos(7).ToString.Trim.ToUpper)
+                If sEscalafonNivel1 = "NIVEL EJECUTIVO" Then
+                    sEscalafonNivel2 = (piConceptos(8).ToString.Trim.ToUpper)
+                    If sEscalafonNivel2 = "PATRULLERO (PAT)" Then
                         Dim sUnoMenos6 As String = "0,6,0,<"
                         If (ptValidaAntiguedad(sUnoMenos6, aAntiguedad)) Then
                             sCausales += "<CAUSAL ID='253'/>"
@@ -211,8 +211,8 @@ Partial Public Class OriginarRN
                                 sCausales += "<CAUSAL ID='256'/>"
                             End If
                         End If
-                        Dim sUnoMasUno As String = "2,0,1,>="
-                        If (ptValidaAntiguedad(sUnoMasUno, aAntiguedad)) Then
+                        Dim sDosMasUno As String = "2,0,1,>="
+                        If (ptValidaAntiguedad(sDosMasUno, aAntiguedad)) Then
                             If (piConceptos(11) < 12) Then
                                 sCausales += "<CAUSAL ID='421'/>"
                             End If
@@ -250,7 +250,7 @@ Partial Public Class OriginarRN
                             End If
                         End If
                     End If
-                ElseIf sValor = "SUBOFICIALES" Then
+                ElseIf sEscalafonNivel1 = "SUBOFICIALES" Then
                     Dim sUnoMenos As String = "1,0,0,<"
                     If (ptValidaAntiguedad(sUnoMenos, aAntiguedad)) Then
                         sCausales += "<CAUSAL ID='261'/>"
@@ -285,7 +285,7 @@ Partial Public Class OriginarRN
                             sCausales += "<CAUSAL ID='268'/>"
                         End If
                     End If
-                ElseIf sValor = "OFICIALES" Then
+                ElseIf sEscalafonNivel1 = "OFICIALES" Then
                     Dim sUnoMenos As String = "1,0,0,<"
                     If (ptValidaAntiguedad(sUnoMenos, aAntiguedad)) Then
                         sCausales += "<CAUSAL ID='270'/>"
@@ -294,9 +294,9 @@ Partial Public Class OriginarRN
                     If (ptValidaAntiguedad(sMasVeinticincomas, aAntiguedad)) Then
                         sCausales += "<CAUSAL ID='271'/>"
                     End If
-                    Dim sMas1MenosVeinticinco As String = "1,0,0,>="
+                    Dim sMas1MenosCinco As String = "1,0,0,>="
                     Dim sCincoM As String = "5,0,0,<="
-                    If (ptValidaAntiguedad(sMas1MenosVeinticinco, aAntiguedad) And ptValidaAntiguedad(sCincoM, aAntiguedad)) Then
+                    If (ptValidaAntiguedad(sMas1MenosCinco, aAntiguedad) And ptValidaAntiguedad(sCincoM, aAntiguedad)) Then
                         If (piConceptos(11) < 12) Then
                             sCausales += "<CAUSAL ID='272'/>"
                         End If
@@ -320,7 +320,7 @@ Partial Public Class OriginarRN
                             sCausales += "<CAUSAL ID='277'/>"
                         End If
                     End If
-                ElseIf sValor = "PROFESIONAL UNIVERSITARIO" Then
+                ElseIf sEscalafonNivel1 = "PROFESIONAL UNIVERSITARIO" Then
                     Dim sMenosUno As String = "1,0,0,<"
                     Dim sMasUno As String = "1,0,0,>="
                     If (ptValidaAntiguedad(sMenosUno, aAntiguedad)) Then
@@ -339,11 +339,11 @@ Partial Public Class OriginarRN
                     End If
                 End If
             End If
-            wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "SALIO OK " & sCausales)
+            we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "SALIO OK " & sCausales)
             Return sCausales
         Catch ex As Exception
             sCausales = ""
-            wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "SALIO ERROR " & ex.Message)
+            we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "SALIO ERROR " & ex.Message)
             Throw
         End Try
     End Function
@@ -356,18 +356,18 @@ Partial Public Class OriginarRN
         Try
 
 
-            wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPensionados", "ENTRO")
+            we7Trace.GetInstance.escribir(0, "validaPoliticasPensionados", "ENTRO")
             'valida no aplica politicas general
             Select Case Convert.ToInt32(piConceptos(18).ToString.Trim)
                 Case 4, 9, 10, 11
-                    wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPensionados", "Si aplica para validar Politicas Pensionados")
+                    we7Trace.GetInstance.escribir(0, "validaPoliticasPensionados", "Si aplica para validar Politicas Pensionados")
                 Case 12
                     If Not (bEsPensionado) Then
-                        wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPensionados", "SALIO OK no aplica Politicas Pensionados, escalafon 12 y NO es pensionado" & sCausales)
+                        we7Trace.GetInstance.escribir(0, "validaPoliticasPensionados", "SALIO OK no aplica Politicas Pensionados, escalafon 12 y NO es pensionado" & sCausales)
                         Return sCausales
                     End If
                 Case Else
-                    wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPensionados", "SALIO OK no aplica Politicas Pensionados" & sCausales)
+                    we7Trace.GetInstance.escribir(0, "validaPoliticasPensionados", "SALIO OK no aplica Politicas Pensionados" & sCausales)
                     Return sCausales
             End Select
             If (piConceptos(11) < 12) Then
@@ -391,11 +391,11 @@ Partial Public Class OriginarRN
             If (piConceptos(0) > 100000000) Then
                 sCausales += "<CAUSAL ID='398'/>"
             End If
-            wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPensionados", "SALIO OK " & sCausales)
+            we7Trace.GetInstance.escribir(0, "validaPoliticasPensionados", "SALIO OK " & sCausales)
             Return sCausales
         Catch ex As Exception
             sCausales = ""
-            wvw.we7Trace.GetInstance.escribir(0, "validaPoliticasPensionados", "SALIO ERROR " & ex.Message)
+            we7Trace.GetInstance.escribir(0, "validaPoliticasPensionados", "SALIO ERROR " & ex.Message)
             Throw
         End Try
     End Function

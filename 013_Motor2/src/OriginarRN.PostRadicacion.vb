@@ -170,26 +170,26 @@ Partial Public Class OriginarRN
                 lsCausales = lsCausales & "<CAUSAL ID='150'/> "
             End If
 
-            Dim lsCalificacion_Pensionado As Boolean = False
+            Dim bEsPensionado As Boolean = False
             If lloSectorPagaduria = 1 Then
                 Dim lsPGEscalafon As Integer = Convert.ToInt32(LIvalores.Item(18).ToString.Trim)
                 If lsPGEscalafon = 12 Then
                     If LIvalores.Item(7).ToString.Trim.ToUpper.Equals("PENSIONADOS") Then
-                        lsCalificacion_Pensionado = True
+                        bEsPensionado = True
                     End If
                 End If
             End If
 
             lsCausales = lsCausales & validaPoliticasMotor1(LIvalores, pixParam)
-            lsCausales = lsCausales & validaPoliticasEdadPension(LIvalores, pixParam, lsCalificacion_Pensionado)
+            lsCausales = lsCausales & validaPoliticasEdadPension(LIvalores, pixParam, bEsPensionado)
             lsCausales = lsCausales & validaPoliticasProductoRetanqueo(LIvalores)
 
             If lloSectorPagaduria = 1 Then
 
                 lsCausales = lsCausales & validaPoliticasPolicia(LIvalores)
                 lsCausales = lsCausales & validaPoliticasMilitares(LIvalores)
-                lsCausales = lsCausales & validaPoliticasSectorOficial(LIvalores, lsCalificacion_Pensionado)
-                lsCausales = lsCausales & validaPoliticasPensionados(LIvalores, lsCalificacion_Pensionado)
+                lsCausales = lsCausales & validaPoliticasSectorOficial(LIvalores, bEsPensionado)
+                lsCausales = lsCausales & validaPoliticasPensionados(LIvalores, bEsPensionado)
                 lsCausales = lsCausales & validaPoliticasSecretariasEducacion(LIvalores)
 
             ElseIf lloSectorPagaduria = 2 Then
