@@ -168,7 +168,7 @@ namespace Websites.Negocio
                             // and the trace call below then throws.
                             if (response.StatusCode.ToString() == "OK")
                             {
-                                jResponse = JObject.Parse(response.Content.ToString());
+                                jResponse = JObject.Parse(response.Content);
                             }
                         }
                     } else
@@ -245,7 +245,7 @@ namespace Websites.Negocio
             IRestResponse response = client.Execute(request);
             // The response body is parsed without checking the status; an error body has no
             // numberOfResults and throws here.
-            JObject result = JObject.Parse(response.Content.ToString());
+            JObject result = JObject.Parse(response.Content);
             if (!(int.Parse(result["numberOfResults"].ToString()).Equals(0)))
             {
                 asinValue = result["items"][0]["asin"].ToString();
@@ -286,10 +286,10 @@ namespace Websites.Negocio
                         request = autorizacion.SignWithAccessToken(request);
                         request = autorizacion.SignWithSTSKeysAndSecurityTokenn(request, client.BaseUrl.Host);
                         IRestResponse response = client.Execute(request);
-                        JObject jResponse = JObject.Parse(response.Content.ToString());
+                        JObject jResponse = JObject.Parse(response.Content);
                         if (jResponse["status"] != null && jResponse["status"].ToString() == "ACCEPTED")
                         {
-                            Trace.we7Trace.GetInstance.escribir(4, elemento["SKU"].ToString() + " Creado", response.Content.ToString());
+                            Trace.we7Trace.GetInstance.escribir(4, elemento["SKU"].ToString() + " Creado", response.Content);
                             // The listing is read back so that the stored ASIN and product type
                             // come from the new listing. If it is not readable yet, the indexes
                             // below throw and the rest of the batch stops.
@@ -385,7 +385,7 @@ namespace Websites.Negocio
                 request = autorizacion.SignWithAccessToken(request);
                 request = autorizacion.SignWithSTSKeysAndSecurityTokenn(request, client.BaseUrl.Host);
                 IRestResponse response = client.Execute(request);
-                JObject result = JObject.Parse(response.Content.ToString());
+                JObject result = JObject.Parse(response.Content);
                 if (result["sku"] != null) {
                     // This value is read but not returned; it throws if the listing has no
                     // purchasable_offer.

@@ -74,13 +74,12 @@ namespace Websites.Negocio
 
         public bool executeInsUpd(string sqlQuery)
         {
-            string _sqlQuery = sqlQuery;
             // Clearing the reference makes IsConnect open a fresh connection for every insert or
             // update, even if one is still held.
             Connection = null;
             IsConnect();
 
-            MySqlCommand cmd = new MySqlCommand(_sqlQuery, Connection);
+            MySqlCommand cmd = new MySqlCommand(sqlQuery, Connection);
 
             // The statement runs when the reader is created; its rows are never read, and the
             // method returns true whenever no exception is thrown.

@@ -230,7 +230,7 @@ namespace Websites.Negocio
                                     // request, and it runs before every store call.
                                     System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12;
                                     IRestResponse resCrearPrd = clientSend.Execute(sendPost);
-                                    JObject jResPostPrd = JObject.Parse(resCrearPrd.Content.ToString());
+                                    JObject jResPostPrd = JObject.Parse(resCrearPrd.Content);
                                     we7Trace.GetInstance.escribir(2, "Respuesta SKP1SKP2: " + variacion["SKP1"] + variacion["SKP2"], resCrearPrd.StatusCode.ToString());
                                     if (jResPostPrd["product"] != null)
                                     {
@@ -274,7 +274,7 @@ namespace Websites.Negocio
                             sendPost.AddHeader("X-Shopify-Access-Token", jConfig["access_token"].ToString());
                             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12;
                             IRestResponse resCrearPrd = clientSend.Execute(sendPost);
-                            JObject jResPostPrd = JObject.Parse(resCrearPrd.Content.ToString());
+                            JObject jResPostPrd = JObject.Parse(resCrearPrd.Content);
                             we7Trace.GetInstance.escribir(2, "Respuesta SKP1: " + variacion["SKP1"], resCrearPrd.StatusCode.ToString());
                             if (jResPostPrd["product"] != null)
                             {
@@ -349,14 +349,14 @@ namespace Websites.Negocio
                     IRestResponse resInvUpdt = clientSend.Execute(sendPost);
                     try
                     {
-                        jResp = JObject.Parse(resInvUpdt.Content.ToString());
+                        jResp = JObject.Parse(resInvUpdt.Content);
                         jResp["StatusCode"] = resInvUpdt.StatusCode.ToString();
                     }
                     catch
                     {
                         // The raw response content is placed as a quoted JSON string value, so
                         // parsing this string again succeeds for any content.
-                        string sRes = "{\"RESPUESTA\":\"Error al convertir JSON\", \"DESCRIPCION\":" + Newtonsoft.Json.JsonConvert.ToString(resInvUpdt.Content.ToString()) + "}";
+                        string sRes = "{\"RESPUESTA\":\"Error al convertir JSON\", \"DESCRIPCION\":" + Newtonsoft.Json.JsonConvert.ToString(resInvUpdt.Content) + "}";
                         jResp = JObject.Parse(sRes);
                     }
                 }
@@ -407,12 +407,12 @@ namespace Websites.Negocio
                     IRestResponse resInvUpdt = clientSend.Execute(sendPost);
                     try
                     {
-                        jResp = JObject.Parse(resInvUpdt.Content.ToString());
+                        jResp = JObject.Parse(resInvUpdt.Content);
                         jResp["StatusCode"] = resInvUpdt.StatusCode.ToString();
                     }
                     catch
                     {
-                        sRes = "{\"RESPUESTA\":\"Error al convertir JSON\", \"DESCRIPCION\":" + Newtonsoft.Json.JsonConvert.ToString(resInvUpdt.Content.ToString()) + "}";
+                        sRes = "{\"RESPUESTA\":\"Error al convertir JSON\", \"DESCRIPCION\":" + Newtonsoft.Json.JsonConvert.ToString(resInvUpdt.Content) + "}";
                         jResp = JObject.Parse(sRes);
                     }
                 }
@@ -548,7 +548,7 @@ namespace Websites.Negocio
                     // instead.
                     command.Parameters.AddWithValue("@VALOR", jResp["product"]["id"]?.ToString() ?? "");
                     command.Parameters.AddWithValue("@TIPO", variacion["SKP1"].ToString().Substring(0, 1));
-                    command.CommandText = qrrPM.ToString();
+                    command.CommandText = qrrPM;
                     loSql.SQL_EjecutaSentencia(command, ref iRet, ref SRet);
                 }
                 if (metodo == "SKP1")
@@ -561,7 +561,7 @@ namespace Websites.Negocio
                     command.Parameters.AddWithValue("@SKP1", variacion["SKP1"].ToString());
                     command.Parameters.AddWithValue("@VALOR", jResp["product"]["id"].ToString());
                     command.Parameters.AddWithValue("@TIPO", variacion["TIPO"].ToString());
-                    command.CommandText = qrrPM.ToString();
+                    command.CommandText = qrrPM;
                     loSql.SQL_EjecutaSentencia(command, ref iRet, ref SRet);
                 }
                 // Every variant returned by the store gets two rows: SHPF_INV holds
@@ -574,14 +574,14 @@ namespace Websites.Negocio
                     command.Parameters.AddWithValue("@IDKATIOS", gsIdkatios);
                     command.Parameters.AddWithValue("@SKU", variation["sku"].ToString());
                     command.Parameters.AddWithValue("@VALOR", variation["inventory_item_id"].ToString());
-                    command.CommandText = qry.ToString();
+                    command.CommandText = qry;
                     loSql.SQL_EjecutaSentencia(command, ref iRet, ref SRet);
                     command.Parameters.Clear();
                     var qrr = "INSERT INTO M3PGenAdicionales VALUES(@IDKATIOS,@SKU,'1','SHPF_IDV',@VALOR)";
                     command.Parameters.AddWithValue("@IDKATIOS", gsIdkatios);
                     command.Parameters.AddWithValue("@SKU", variation["sku"].ToString());
                     command.Parameters.AddWithValue("@VALOR", variation["id"].ToString());
-                    command.CommandText = qrr.ToString();
+                    command.CommandText = qrr;
                     loSql.SQL_EjecutaSentencia(command, ref iRet, ref SRet);
                 }
             }

@@ -757,7 +757,7 @@ namespace Websites.Negocio
 
                 RptaQuery = mtsql.sql_SeleccionRegistrosXMLV2(sSql.ToString(), ref ilError, ref sErrorDescripcion);
                 Trace.we7Trace.GetInstance.escribir(4, "actualizarOferta", sSql.ToString());
-                Trace.we7Trace.GetInstance.escribir(4, "actualizarOferta", RptaQuery.OuterXml.ToString() + "Error: " + sErrorDescripcion + ilError.ToString());
+                Trace.we7Trace.GetInstance.escribir(4, "actualizarOferta", RptaQuery.OuterXml + "Error: " + sErrorDescripcion + ilError.ToString());
                 // An empty result most often means nothing moved since the stored date. The
                 // message points the operator at TRXINTEGRACIONES.
                 if (RptaQuery.InnerXml == "")
