@@ -7,7 +7,7 @@ Partial Public Class PRSTSM
         Dim xRta, xValores As New Xml.XmlDocument
         Dim xDetalle As New Xml.XmlDocument
         Dim CtaActivoFondo As String
-        Dim scomt As SqlClient.SqlCommand
+        Dim oCmdTransaccion As SqlClient.SqlCommand
         Dim sMsgError As String
         Dim pIGIdDiario, pITCodigo As Long
         Dim pDINumero As Long
@@ -153,25 +153,25 @@ Partial Public Class PRSTSM
                 xCXC = generarXMLConceptosCXC(Me, "CXC", oPrestamoCargo.Valor, oPrestamoCargo.Nombre)
                 oFinanciero.OCPrestamo = Me
                 oGSQLCXC = New GSQL(oFinanciero.Conexion)
-                scomt = oGSQLCXC.crearTransaccion(pIGIdDiario, sMsgError)
+                oCmdTransaccion = oGSQLCXC.crearTransaccion(pIGIdDiario, sMsgError)
                 ' If no transaction can be opened, the method returns Nothing. Receivables or
                 ' payables already committed in this loop are kept.
-                If scomt Is Nothing Then
+                If oCmdTransaccion Is Nothing Then
                     oGSQLCXC.closeConnection()
                     Return Nothing
                 End If
-                Call oFinanciero.procesarGenCXPCXC(Date.Now, Me.TDUsuarioActivo, Me.NDUsuarioActivo, Me.UrlStorage, Nothing, scomt, pIGIdDiario, "", Me.Empresa, Me.TDocEmpresa, "", Date.Now, "", "", xCXC.OuterXml, True)
+                Call oFinanciero.procesarGenCXPCXC(Date.Now, Me.TDUsuarioActivo, Me.NDUsuarioActivo, Me.UrlStorage, Nothing, oCmdTransaccion, pIGIdDiario, "", Me.Empresa, Me.TDocEmpresa, "", Date.Now, "", "", xCXC.OuterXml, True)
                 ' A nonzero pIGIdDiario after the call is treated as failure and stops the
                 ' loop. Only a zero value reaches the commit.
                 If pIGIdDiario <> 0 Then
-                    scomt.Transaction.Rollback()
+                    oCmdTransaccion.Transaction.Rollback()
                     oGSQLCXC.closeConnection()
                     Throw New Exception("Error al crear CXC Crédito:" & Me.Ctivo & " Cargo:" & oPrestamoCargo.Nombre)
                 Else
                     If pIGIdDiario = 0 Then
-                        scomt.Transaction.Commit()
+                        oCmdTransaccion.Transaction.Commit()
                     Else
-                        scomt.Transaction.Rollback()
+                        oCmdTransaccion.Transaction.Rollback()
                     End If
                 End If
                 oGSQLCXC.closeConnection()
@@ -180,21 +180,21 @@ Partial Public Class PRSTSM
                 xCXC = generarXMLConceptosCXC(Me, "CXP", oPrestamoCargo.Valor, oPrestamoCargo.Nombre)
                 oFinanciero.OCPrestamo = Me
                 oGSQLCXC = New GSQL(oFinanciero.Conexion)
-                scomt = oGSQLCXC.crearTransaccion(pIGIdDiario, sMsgError)
-                If scomt Is Nothing Then
+                oCmdTransaccion = oGSQLCXC.crearTransaccion(pIGIdDiario, sMsgError)
+                If oCmdTransaccion Is Nothing Then
                     oGSQLCXC.closeConnection()
                     Return Nothing
                 End If
-                Call oFinanciero.procesarGenCXPCXC(Date.Now, Me.TDUsuarioActivo, Me.NDUsuarioActivo, Me.UrlStorage, Nothing, scomt, pIGIdDiario, "", Me.Empresa, Me.TDocEmpresa, "", Date.Now, "", "", xCXC.OuterXml, True)
+                Call oFinanciero.procesarGenCXPCXC(Date.Now, Me.TDUsuarioActivo, Me.NDUsuarioActivo, Me.UrlStorage, Nothing, oCmdTransaccion, pIGIdDiario, "", Me.Empresa, Me.TDocEmpresa, "", Date.Now, "", "", xCXC.OuterXml, True)
                 If pIGIdDiario <> 0 Then
-                    scomt.Transaction.Rollback()
+                    oCmdTransaccion.Transaction.Rollback()
                     oGSQLCXC.closeConnection()
                     Throw New Exception("Error al crear CXP Crédito:" & Me.Ctivo & " Cargo:" & oPrestamoCargo.Nombre)
                 Else
                     If pIGIdDiario = 0 Then
-                        scomt.Transaction.Commit()
+                        oCmdTransaccion.Transaction.Commit()
                     Else
-                        scomt.Transaction.Rollback()
+                        oCmdTransaccion.Transaction.Rollback()
                     End If
                 End If
                 oGSQLCXC.closeConnection()

@@ -39,8 +39,8 @@ Partial Public Class PRSTSM
         Dim totalTrx As Decimal
 
         Dim vControl As String = ""
-        Dim sTemp5 As String = ""
-        Dim sTemp6 As String = ""
+        Dim sValorNuevo As String = ""
+        Dim sValorAnterior As String = ""
 
         Dim loRNAKatios As FRNKatios
         Dim xRta As XmlDocument
@@ -177,32 +177,32 @@ Partial Public Class PRSTSM
                             ' are compared against the adjusted count, not the previous one.
                             addDetalleCpagadasAjuste(oDetalle, loRNAKatios, oCmdEjecutar)
                         Case "VALORCUOTACORRIENTE"
-                            sTemp6 = ValorCuotaCorriente
+                            sValorAnterior = ValorCuotaCorriente
                             ValorCuotaCorriente += valor
-                            sTemp5 = ValorCuotaCorriente
+                            sValorNuevo = ValorCuotaCorriente
                             sNaturaleza = "ACTUALIZACION"
-                            ' Term fields log the new value (sTemp5) and the previous one (sTemp6)
+                            ' Term fields log the new value (sValorNuevo) and the previous one (sValorAnterior)
                             ' under ACTUALIZACION instead of a DB/CR movement. For example, Plazo
                             ' 24 with valor 6 logs 30 and 24.
-                            oDetalle.addValor(oConcepto.Attributes("NombreCuenta").Value, sNaturaleza, sTemp5, sTemp6, CStr(total), IdPrestamo, gsNDoc, gsTDoc, "0", "")
+                            oDetalle.addValor(oConcepto.Attributes("NombreCuenta").Value, sNaturaleza, sValorNuevo, sValorAnterior, CStr(total), IdPrestamo, gsNDoc, gsTDoc, "0", "")
                         Case "VALORCUOTATOTAL"
-                            sTemp6 = ValorCuotaTotal
+                            sValorAnterior = ValorCuotaTotal
                             ValorCuotaTotal += valor
-                            sTemp5 = ValorCuotaTotal
+                            sValorNuevo = ValorCuotaTotal
                             sNaturaleza = "ACTUALIZACION"
-                            oDetalle.addValor(oConcepto.Attributes("NombreCuenta").Value, sNaturaleza, sTemp5, sTemp6, CStr(total), IdPrestamo, gsNDoc, gsTDoc, "0", "")
+                            oDetalle.addValor(oConcepto.Attributes("NombreCuenta").Value, sNaturaleza, sValorNuevo, sValorAnterior, CStr(total), IdPrestamo, gsNDoc, gsTDoc, "0", "")
                         Case "INTERES"
-                            sTemp6 = Interes
+                            sValorAnterior = Interes
                             Interes = Interes + valor
-                            sTemp5 = Interes
+                            sValorNuevo = Interes
                             sNaturaleza = "ACTUALIZACION"
-                            oDetalle.addValor(oConcepto.Attributes("NombreCuenta").Value, sNaturaleza, sTemp5, sTemp6, CStr(total), IdPrestamo, gsNDoc, gsTDoc, "0", "")
+                            oDetalle.addValor(oConcepto.Attributes("NombreCuenta").Value, sNaturaleza, sValorNuevo, sValorAnterior, CStr(total), IdPrestamo, gsNDoc, gsTDoc, "0", "")
                         Case "PLAZO"
-                            sTemp6 = Plazo
+                            sValorAnterior = Plazo
                             Plazo += valor
-                            sTemp5 = Plazo
+                            sValorNuevo = Plazo
                             sNaturaleza = "ACTUALIZACION"
-                            oDetalle.addValor(oConcepto.Attributes("NombreCuenta").Value, sNaturaleza, sTemp5, sTemp6, CStr(total), IdPrestamo, gsNDoc, gsTDoc, "0", "")
+                            oDetalle.addValor(oConcepto.Attributes("NombreCuenta").Value, sNaturaleza, sValorNuevo, sValorAnterior, CStr(total), IdPrestamo, gsNDoc, gsTDoc, "0", "")
                         ' Accounts not listed above only go through ajusteConceptos and the
                         ' detail; no PRSTMSSALDOS field changes for them.
                         Case Else
@@ -248,11 +248,11 @@ Partial Public Class PRSTSM
             If valorTotalAjustesSCA <> 0 Then
                 ' Skipped when the SCA adjustments net to zero, so no ACTUALIZACION line for
                 ' SCActual is recorded in that case.
-                sTemp6 = PRSTMSSALDOS.SCActual
+                sValorAnterior = PRSTMSSALDOS.SCActual
                 PRSTMSSALDOS.SCActual += valorTotalAjustesSCA
-                sTemp5 = PRSTMSSALDOS.SCActual
+                sValorNuevo = PRSTMSSALDOS.SCActual
                 sNaturaleza = "ACTUALIZACION"
-                oDetalle.addValor("SCActual", sNaturaleza, sTemp5, sTemp6, CStr(total), IdPrestamo, gsNDoc, gsTDoc, "0", "")
+                oDetalle.addValor("SCActual", sNaturaleza, sValorNuevo, sValorAnterior, CStr(total), IdPrestamo, gsNDoc, gsTDoc, "0", "")
             End If
             'Procesando el crédito en el Katios
             procesar(gsOperacion, IdDiario, oCmdEjecutar, lError, True, True, xTempHistoria.OuterXml, "", Nothing, False)

@@ -471,7 +471,7 @@ Partial Public Class PRSTSM
 
     Public Function validarMomento(sMomento As String, ByRef xParametros As XmlDocument, ByVal oCmdEjecutar As SqlClient.SqlCommand, Optional bSAF As Boolean = False)
 
-        Dim xpgate As String
+        Dim sXMLConfPago As String
         Dim sAplicaSaldo As Integer
         Dim oMetPago As MetodPago
         Dim sTipoPrdcto As String
@@ -494,9 +494,9 @@ Partial Public Class PRSTSM
             If Not xDocProducto Is Nothing Then
                 If Not xDocProducto.DocumentElement.SelectSingleNode("katios") Is Nothing Then
                     If Not xDocProducto.DocumentElement.SelectSingleNode("katios").Attributes("XMLConfPago") Is Nothing Then
-                        xpgate = xDocProducto.DocumentElement.SelectSingleNode("katios").Attributes("XMLConfPago").Value
+                        sXMLConfPago = xDocProducto.DocumentElement.SelectSingleNode("katios").Attributes("XMLConfPago").Value
                         xDocAPLPago = New XmlDocument
-                        xDocAPLPago.LoadXml(xpgate)
+                        xDocAPLPago.LoadXml(sXMLConfPago)
 
 
                     End If

@@ -9,7 +9,7 @@ Partial Public Class PRSTSM
     Private Sub CompletarDatos(xmlDoc As System.Xml.XmlDocument)
         ' Records whether the document gave IdEstado. The ACTIVO default further down applies only
         ' when it did not.
-        Dim ee As Boolean = False
+        Dim bTieneIdEstado As Boolean = False
         ' CVALORCUOTA and CAMBIOCONDICIONES are read from directly under PRESTAMO, not from
         ' ENCABEZADO.
         If (xmlDoc.SelectSingleNode("/PRESTAMO/CVALORCUOTA") IsNot Nothing) Then Me.CambiaValorCuota = xmlDoc.SelectSingleNode("/PRESTAMO/CVALORCUOTA").InnerText
@@ -24,7 +24,7 @@ Partial Public Class PRSTSM
         If (xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/IdProyectoVenta") IsNot Nothing) Then Me.IdProyectoVenta = xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/IdProyectoVenta").InnerText
         If (xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/IdEstado") IsNot Nothing) Then
             Me.IdEstado = xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/IdEstado").InnerText
-            ee = True
+            bTieneIdEstado = True
         End If
         If (xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/Empresa") IsNot Nothing) Then Me.Empresa = xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/Empresa").InnerText
         ' Carpeta fills gsIdLorrinix. The FRNLorrinix built further down and every co-signer
@@ -66,7 +66,7 @@ Partial Public Class PRSTSM
         If (xmlDoc.SelectSingleNode("/PRESTAMO/PRODUCTO/Mora") IsNot Nothing) Then Me.IMora = xmlDoc.SelectSingleNode("/PRESTAMO/PRODUCTO/Mora").InnerText
         ' Sets gsIdEstado to ACTIVO only when there is capital and the document had no IdEstado
         ' node. An IdEstado node with empty text still counts as given.
-        If (Me.CapitalInicial > 0 And ee = False) Then Me.gsIdEstado = "ACTIVO"
+        If (Me.CapitalInicial > 0 And bTieneIdEstado = False) Then Me.gsIdEstado = "ACTIVO"
         If (xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/estadopago") IsNot Nothing) Then Me.gsEstadoPago = xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/estadopago").InnerText
         If (xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/TAmortizacion") IsNot Nothing) Then Me.gsTipoAmortizacion = xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/TAmortizacion").InnerText
         If (xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/DiasVencidos") IsNot Nothing) Then Me.glDiasVencidos = xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/DiasVencidos").InnerText

@@ -445,15 +445,15 @@ Partial Public Class PRSTSM
             ' that is 50. This overwrites the member Interes; oPre.Interes keeps its earlier copy.
             Select Case oProyVenta1.Metodologia.Trim.ToUpper()
                 Case "INTERES"
-                    Dim val3 As Integer = DateDiff("D", oProyVenta1.FCompra, oProyVenta1.FPPago.AddMonths(-1))
-                    Interes = oPre.VNegociadoV * val3 * (Tasa / 12 / 30)
+                    Dim iDias As Integer = DateDiff("D", oProyVenta1.FCompra, oProyVenta1.FPPago.AddMonths(-1))
+                    Interes = oPre.VNegociadoV * iDias * (Tasa / 12 / 30)
                     oPre.VNegociadoV = oPre.VNegociadoV - Interes
                 Case "+INTERESXCAPITAL"
                     ' Here the day count runs the other way, from one month before FPPago to
                     ' FCompra.
-                    Dim val3 As Integer = DateDiff("D", oProyVenta1.FPPago.AddMonths(-1), oProyVenta1.FCompra)
-                    Dim val4 As Double = oPre.VNegociadoV * val3 * (Tasa / 12 / 30)
-                    oPre.VNegociadoV = oPre.VNegociadoV - val4
+                    Dim iDias As Integer = DateDiff("D", oProyVenta1.FPPago.AddMonths(-1), oProyVenta1.FCompra)
+                    Dim dInteresDias As Double = oPre.VNegociadoV * iDias * (Tasa / 12 / 30)
+                    oPre.VNegociadoV = oPre.VNegociadoV - dInteresDias
             End Select
 
             'DSCTO

@@ -20,7 +20,7 @@ Partial Public Class PRSTSM
     ''' </summary>
     Public Function registrarModificacionTRX(ByVal oProyVenta As ProyVentas, ByVal xmlDef As XmlDocument) As XmlDocument
 
-        Dim olib As New FRNLorrinix(gsIdLorrinix)
+        Dim oLorrinix As New FRNLorrinix(gsIdLorrinix)
 
         Dim xmlb As New XmlDocument
         xmlb.LoadXml(oProyVenta.Detalle(0).XMLFlujos)
@@ -32,7 +32,7 @@ Partial Public Class PRSTSM
         Next
         ' The memos are written back before saving so that the stored detail carries them.
         oProyVenta.Detalle(0).XMLFlujos = xmlb.OuterXml
-        Dim xmldoc As XmlDocument = olib.proyVentasDetalle_add(oProyVenta.Detalle(0))
+        Dim xmldoc As XmlDocument = oLorrinix.proyVentasDetalle_add(oProyVenta.Detalle(0))
         Dim oAdmin As New AdminXml(xmldoc)
 
         Dim xmlout As New XmlDocument
@@ -54,16 +54,16 @@ Partial Public Class PRSTSM
     End Function
 
     Public Function registrarModificacionEstado(ByVal oProyVenta As ProyVentas)
-        Dim olib As New FRNLorrinix(gsIdLorrinix)
+        Dim oLorrinix As New FRNLorrinix(gsIdLorrinix)
 
 
         Dim xmlb As New XmlDocument
         xmlb.LoadXml(oProyVenta.Detalle(0).XMLFlujos)
 
         ' The state change is recorded before the detail is saved.
-        olib.registrar_CambioProYVentasV3(oProyVenta)
+        oLorrinix.registrar_CambioProYVentasV3(oProyVenta)
 
-        Dim xmldoc As XmlDocument = olib.proyVentasDetalle_add(oProyVenta.Detalle(0))
+        Dim xmldoc As XmlDocument = oLorrinix.proyVentasDetalle_add(oProyVenta.Detalle(0))
         Dim oAdmin As New AdminXml(xmldoc)
 
         Dim xmlout As New XmlDocument
@@ -83,7 +83,7 @@ Partial Public Class PRSTSM
 
     Public Function registrarModificacionTRXCompra(ByVal oProyCompra As ProyCompra, ByVal xmlDef As XmlDocument) As XmlDocument
 
-        Dim olib As New FRNLorrinix(gsIdLorrinix)
+        Dim oLorrinix As New FRNLorrinix(gsIdLorrinix)
         Dim xmlb As New XmlDocument
         xmlb.LoadXml(oProyCompra.Detalle(0).XMLFlujos)
         Dim nodeproy As XmlNode
@@ -93,7 +93,7 @@ Partial Public Class PRSTSM
             xmlb.SelectSingleNode("/RESPUESTA/CATEGORIAS[@Id='" & nodeproy.Attributes.GetNamedItem("Id").InnerText & "']/@Memo").Value = nodeproy.Attributes.GetNamedItem("Memo").InnerText
         Next
         oProyCompra.Detalle(0).XMLFlujos = xmlb.OuterXml
-        Dim xmldoc As XmlDocument = olib.addProyCompraDetalle(oProyCompra.Detalle(0))
+        Dim xmldoc As XmlDocument = oLorrinix.addProyCompraDetalle(oProyCompra.Detalle(0))
         Dim oAdmin As New AdminXml(xmldoc)
 
         Dim xmlout As New XmlDocument
@@ -112,11 +112,11 @@ Partial Public Class PRSTSM
     End Function
 
     Private Sub registrarCambioV3(ByVal oProyVentasDetalle As PrisaDex.ProyVentasDetalle, ByVal oProyVenta As PrisaDex.ProyVentas)
-        Dim olib As New FRNLorrinix(gsIdLorrinix)
-        Dim ls As PrisaDex.ProyVentas = olib.registrar_CambioProYVentasV3(oProyVenta)
+        Dim oLorrinix As New FRNLorrinix(gsIdLorrinix)
+        Dim ls As PrisaDex.ProyVentas = oLorrinix.registrar_CambioProYVentasV3(oProyVenta)
         ' The detail change is recorded only when the returned Ctivo is not "-1".
         If ls.Ctivo <> "-1" Then
-            Dim dts As PrisaDex.ProyVentasDetalle = olib.registrar_CambioProYVentasDetalleV3(oProyVentasDetalle, olib.UsuarioActual, olib.TDocUsuarioActual)
+            Dim dts As PrisaDex.ProyVentasDetalle = oLorrinix.registrar_CambioProYVentasDetalleV3(oProyVentasDetalle, oLorrinix.UsuarioActual, oLorrinix.TDocUsuarioActual)
         End If
     End Sub
 

@@ -79,8 +79,8 @@ Partial Public Class PRSTSM
             Dim pagoscuota As String
             Dim dpagoscuota As Decimal
             Dim impMorat As Decimal
-            Dim dsmtrs As Double
-            Dim itrsm As Integer
+            Dim dPagoDCuotaAnterior As Double
+            Dim iNoCuota As Integer
             Dim ficticios As Decimal = 0
             Dim diferencia As Double
             If bCambiaValorCuota Then
@@ -99,11 +99,11 @@ Partial Public Class PRSTSM
 
                 ' With SCActual above zero, numbering resumes at Cpagadas plus iPM. Otherwise one
                 ' more is added, so the first rebuilt installment follows the last counted one.
-                itrsm = Me.PRSTMSSALDOS.Cpagadas + iPM
+                iNoCuota = Me.PRSTMSSALDOS.Cpagadas + iPM
 
 
             Else
-                itrsm = Me.PRSTMSSALDOS.Cpagadas + iPM + 1
+                iNoCuota = Me.PRSTMSSALDOS.Cpagadas + iPM + 1
             End If
 
             intereses = Math.Round((Me.CapitalInicial * (Interes / 100)), oloParametros.Decimales)
@@ -114,7 +114,7 @@ Partial Public Class PRSTSM
             Dim xp As New Xml.XmlDocument
 
             Dim xRetorneTRX As System.Xml.XmlNode
-            dsmtrs = 0
+            dPagoDCuotaAnterior = 0
 
 
             ' A product document already held in XProductoO is used as is. The configuration is
@@ -168,7 +168,7 @@ Partial Public Class PRSTSM
 
 
             impMorat = 0
-            dsmtrs = Me.sPagoDCuota
+            dPagoDCuotaAnterior = Me.sPagoDCuota
             sNormalizar = "<AmortizacionInicial>"
             aplicaNatural = Me.tieneIntervaloCargos
 
@@ -180,34 +180,34 @@ Partial Public Class PRSTSM
                 If aplicaNatural Then
 
 
-                    sPagoCuota = Me.getPagosCuota(itrsm, -1)
-                    sPagoDCuota = Me.getDPagosCuota(False, itrsm, -1)
+                    sPagoCuota = Me.getPagosCuota(iNoCuota, -1)
+                    sPagoDCuota = Me.getDPagosCuota(False, iNoCuota, -1)
                 End If
 
 
-                If Not sPagoDCuota = dsmtrs Then
+                If Not sPagoDCuota = dPagoDCuotaAnterior Then
                     ' Only installments whose charge total differs from the first computed total
                     ' are recorded. Both dictionaries are fields that are not cleared here, so an
                     ' installment number already present raises ArgumentException, which the outer
                     ' Catch turns into a Nothing result.
-                    Me.hmCargosValor.Add(itrsm, sPagoDCuota)
-                    Me.hmCargosString.Add(itrsm, sPagoCuota)
+                    Me.hmCargosValor.Add(iNoCuota, sPagoDCuota)
+                    Me.hmCargosString.Add(iNoCuota, sPagoCuota)
                 End If
 
                 ' This is the same closing window as in the initial schedule. At installment
                 ' Plazo, a leftover within plus or minus dTopeAmortiza is settled in this row and
                 ' the balance is written as zero.
-                If itrsm = Me.Plazo And (capital - (PMT - intereses)) < Me.dTopeAmortiza _
+                If iNoCuota = Me.Plazo And (capital - (PMT - intereses)) < Me.dTopeAmortiza _
                     AndAlso (capital - (PMT - intereses)) > -1 * Me.dTopeAmortiza Then
                     sNormalizar = sNormalizar + "<Cuota "
 
                     sNormalizar = sNormalizar + " Estado=""1"""
-                    sNormalizar = sNormalizar + " NoCuota=""" + CStr(itrsm) + """"
+                    sNormalizar = sNormalizar + " NoCuota=""" + CStr(iNoCuota) + """"
                     ' AddMonths keeps the day but clamps it to the month's last day, so the 31st
                     ' plus one month lands on the 28th or 29th of February. In a custom format,
                     ' "/" becomes the current culture's date separator, so the text depends on the
                     ' culture in effect.
-                    sNormalizar = sNormalizar + " FechaVencimiento=""" + Me.FechaInicial.AddMonths(itrsm).ToString("yyyy/MM/dd") + """"
+                    sNormalizar = sNormalizar + " FechaVencimiento=""" + Me.FechaInicial.AddMonths(iNoCuota).ToString("yyyy/MM/dd") + """"
 
 
                     ' Lowering PMT keeps the principal part from exceeding what is owed. The
@@ -233,7 +233,7 @@ Partial Public Class PRSTSM
                     sNormalizar = sNormalizar + Me.sPagoCuota
 
                     sNormalizar = sNormalizar + " Saldo=""" + CStr(0) + """"
-                    sNormalizar = sNormalizar + " FechaPago=""" + Me.FechaInicial.AddMonths(itrsm).ToString("yyyy/MM/dd") + """"
+                    sNormalizar = sNormalizar + " FechaPago=""" + Me.FechaInicial.AddMonths(iNoCuota).ToString("yyyy/MM/dd") + """"
 
                     sNormalizar = sNormalizar + " DiasMoraC= ""0"""
                     sNormalizar = sNormalizar + " ValorMoraC= ""0"""
@@ -260,9 +260,9 @@ Partial Public Class PRSTSM
                 Else
                     sNormalizar = sNormalizar + "<Cuota "
                     sNormalizar = sNormalizar + " Estado=""1"""
-                    sNormalizar = sNormalizar + " NoCuota=""" + CStr(itrsm) + """"
+                    sNormalizar = sNormalizar + " NoCuota=""" + CStr(iNoCuota) + """"
 
-                    sNormalizar = sNormalizar + " FechaVencimiento=""" + Me.FechaInicial.AddMonths(itrsm).ToString("yyyy/MM/dd") + """"
+                    sNormalizar = sNormalizar + " FechaVencimiento=""" + Me.FechaInicial.AddMonths(iNoCuota).ToString("yyyy/MM/dd") + """"
 
                     If PMT - intereses > capital Then
                         PMT = capital + intereses
@@ -282,7 +282,7 @@ Partial Public Class PRSTSM
                     End If
 
 
-                    sNormalizar = sNormalizar + " FechaPago=""" + Me.FechaInicial.AddMonths(itrsm).ToString("yyyy/MM/dd") + """"
+                    sNormalizar = sNormalizar + " FechaPago=""" + Me.FechaInicial.AddMonths(iNoCuota).ToString("yyyy/MM/dd") + """"
                     sNormalizar = sNormalizar + " DiasMoraC= ""0"""
                     sNormalizar = sNormalizar + " ValorMoraC= ""0"""
 
@@ -310,7 +310,7 @@ Partial Public Class PRSTSM
                     intereses = Math.Round(capital * (Me.Interes / 100), Me.oloParametros.Decimales)
 
                 End If
-                itrsm = itrsm + 1
+                iNoCuota = iNoCuota + 1
 
             End While
 
@@ -367,8 +367,8 @@ Partial Public Class PRSTSM
         Dim pagoscuota As String
         Dim dpagoscuota As Decimal
         Dim impMorat As Decimal
-        Dim dsmtrs As Double
-        Dim itrsm As Integer
+        Dim dPagoDCuotaAnterior As Double
+        Dim iNoCuota As Integer
         Dim ficticios As Decimal = 0
         Dim diferencia As Double
         If bCambiaValorCuota Then
@@ -382,9 +382,9 @@ Partial Public Class PRSTSM
         ' With a kept payment, numbering continues after Cpagadas so installment numbers line up
         ' with those already paid.
         If bCambiaValorCuota Then
-            itrsm = 1
+            iNoCuota = 1
         Else
-            itrsm = Me.PRSTMSSALDOS.Cpagadas + 1
+            iNoCuota = Me.PRSTMSSALDOS.Cpagadas + 1
         End If
 
         intereses = Math.Round((Me.CapitalInicial * (Interes / 100)), oloParametros.Decimales)
@@ -396,7 +396,7 @@ Partial Public Class PRSTSM
         Dim xp As New Xml.XmlDocument
 
         Dim xRetorneTRX As System.Xml.XmlNode
-        dsmtrs = 0
+        dPagoDCuotaAnterior = 0
 
         If Me.XProductoO Is Nothing Then
             xp = lorrinix.empresa_DProductosxFondo(Producto)
@@ -450,22 +450,22 @@ Partial Public Class PRSTSM
         While capital > 0
             Dim isMContain As Boolean = False
             If aplicaNatural Then
-                sPagoCuota = Me.getPagosCuota(itrsm, -1)
-                sPagoDCuota = Me.getDPagosCuota(False, itrsm, -1)
+                sPagoCuota = Me.getPagosCuota(iNoCuota, -1)
+                sPagoDCuota = Me.getDPagosCuota(False, iNoCuota, -1)
             End If
 
             ' Order matters. The interval rule sets the charges first, the factor K rule overrides
             ' them with charges computed on the current capital, and an exception found below
             ' overrides both.
             If cargosPA Then
-                sPagoCuota = Me.getPagosCuota(itrsm, capital)
-                sPagoDCuota = Me.getDPagosCuota(False, itrsm, capital)
+                sPagoCuota = Me.getPagosCuota(iNoCuota, capital)
+                sPagoDCuota = Me.getDPagosCuota(False, iNoCuota, capital)
             End If
 
             For Each son As System.Xml.XmlNode In xrubros.SelectNodes("PGCUOTA/PCUOTA")
 
 
-                If Me.aplicaExcepcionCargoCuota(son.Attributes.ItemOf("NOMBRE").Value.Trim().ToUpper(), itrsm) Then
+                If Me.aplicaExcepcionCargoCuota(son.Attributes.ItemOf("NOMBRE").Value.Trim().ToUpper(), iNoCuota) Then
                     isMContain = True
                 End If
 
@@ -473,26 +473,26 @@ Partial Public Class PRSTSM
 
             If isMContain Then
 
-                sPagoCuota = Me.getPagosCuota(itrsm, -1)
-                sPagoDCuota = Me.getDPagosCuota(False, itrsm, -1)
+                sPagoCuota = Me.getPagosCuota(iNoCuota, -1)
+                sPagoDCuota = Me.getDPagosCuota(False, iNoCuota, -1)
             End If
 
 
             ' Every installment is recorded. The dictionaries are not cleared here, so a second
             ' call on the same instance with the same numbering raises ArgumentException.
-            Me.hmCargosValor.Add(itrsm, sPagoDCuota)
-            Me.hmCargosString.Add(itrsm, sPagoCuota)
+            Me.hmCargosValor.Add(iNoCuota, sPagoDCuota)
+            Me.hmCargosString.Add(iNoCuota, sPagoCuota)
 
             ' The last scheduled installment closes the loan only when the leftover principal is
             ' within plus or minus dTopeAmortiza. Otherwise the regular branch writes the row, and
             ' a leftover of dTopeAmortiza or more produces installments past Plazo.
-            If itrsm = Me.Plazo And (capital - (PMT - intereses)) < Me.dTopeAmortiza _
+            If iNoCuota = Me.Plazo And (capital - (PMT - intereses)) < Me.dTopeAmortiza _
                 AndAlso (capital - (PMT - intereses)) > -1 * Me.dTopeAmortiza Then
                 sNormalizar = sNormalizar + "<Cuota "
 
                 sNormalizar = sNormalizar + " Estado=""1"""
-                sNormalizar = sNormalizar + " NoCuota=""" + CStr(itrsm) + """"
-                sNormalizar = sNormalizar + " FechaVencimiento=""" + Me.FechaInicial.AddMonths(itrsm).ToString("yyyy/MM/dd") + """"
+                sNormalizar = sNormalizar + " NoCuota=""" + CStr(iNoCuota) + """"
+                sNormalizar = sNormalizar + " FechaVencimiento=""" + Me.FechaInicial.AddMonths(iNoCuota).ToString("yyyy/MM/dd") + """"
 
 
                 ' When the payment covers more than what is left, the row takes the remaining
@@ -521,7 +521,7 @@ Partial Public Class PRSTSM
                 sNormalizar = sNormalizar + Me.sPagoCuota
 
                 sNormalizar = sNormalizar + " Saldo=""" + CStr(0) + """"
-                sNormalizar = sNormalizar + " FechaPago=""" + Me.FechaInicial.AddMonths(itrsm).ToString("yyyy/MM/dd") + """"
+                sNormalizar = sNormalizar + " FechaPago=""" + Me.FechaInicial.AddMonths(iNoCuota).ToString("yyyy/MM/dd") + """"
 
                 sNormalizar = sNormalizar + " DiasMoraC= ""0"""
                 sNormalizar = sNormalizar + " ValorMoraC= ""0"""
@@ -548,9 +548,9 @@ Partial Public Class PRSTSM
             Else
                 sNormalizar = sNormalizar + "<Cuota "
                 sNormalizar = sNormalizar + " Estado=""1"""
-                sNormalizar = sNormalizar + " NoCuota=""" + CStr(itrsm) + """"
+                sNormalizar = sNormalizar + " NoCuota=""" + CStr(iNoCuota) + """"
 
-                sNormalizar = sNormalizar + " FechaVencimiento=""" + Me.FechaInicial.AddMonths(itrsm).ToString("yyyy/MM/dd") + """"
+                sNormalizar = sNormalizar + " FechaVencimiento=""" + Me.FechaInicial.AddMonths(iNoCuota).ToString("yyyy/MM/dd") + """"
 
 
                 sNormalizar = sNormalizar + " Capital=""" + CStr(Math.Round((PMT - intereses), Me.oloParametros.Decimales)) + """"
@@ -569,7 +569,7 @@ Partial Public Class PRSTSM
                 End If
 
 
-                sNormalizar = sNormalizar + " FechaPago=""" + Me.FechaInicial.AddMonths(itrsm).ToString("yyyy/MM/dd") + """"
+                sNormalizar = sNormalizar + " FechaPago=""" + Me.FechaInicial.AddMonths(iNoCuota).ToString("yyyy/MM/dd") + """"
                 sNormalizar = sNormalizar + " DiasMoraC= ""0"""
                 sNormalizar = sNormalizar + " ValorMoraC= ""0"""
                 For Each stri In scaumuladas
@@ -593,7 +593,7 @@ Partial Public Class PRSTSM
                 capital = capital - Math.Round((PMT - intereses), Me.oloParametros.Decimales)
                 intereses = Math.Round(capital * (Me.Interes / 100), Me.oloParametros.Decimales)
             End If
-            itrsm = itrsm + 1
+            iNoCuota = iNoCuota + 1
 
             ' Restoring the default charges keeps an exception from carrying into the next
             ' installment when neither the interval rule nor the factor K rule recomputes them.

@@ -147,21 +147,21 @@ Partial Public Class PRSTSM
                     'Total Pagado
                     If xDetalle.Attributes.GetNamedItem("NombreCuenta").Value.ToUpper.Contains("PAGADO") Then
                         Dim dPagoNombre As String = xDetalle.Attributes.GetNamedItem("NombreCuenta").Value.ToUpper.Replace("PAGADO", "")
-                        Dim dPK2 As String = ""
+                        Dim sLlaveConcepto As String = ""
                         For Each kCCi As String In htCCa.Keys
                             ' A detail matches when its NombreCuenta, with "PAGADO" removed,
                             ' equals a catalog SIGLA, e.g. "XPAGADO" matches sigla "X". Only
                             ' the first matching key is used. Details that match nothing add
                             ' nothing to CuotaTotal.
                             If kCCi.Split("-")(1).Trim.ToUpper = dPagoNombre.Trim.ToUpper Then
-                                dPK2 = kCCi
+                                sLlaveConcepto = kCCi
                                 Exit For
                             End If
                         Next
-                        If dPK2 <> "" Then
+                        If sLlaveConcepto <> "" Then
                             ' Two PAGADO details for the same sigla in one entry make Add
                             ' throw, and that entry is dropped.
-                            htCCa1.Add(dPK2, htCCa(dPK2) + Math.Round(CType(xDetalle.Attributes.GetNamedItem("Debito").Value, Decimal), oloParametros.Decimales))
+                            htCCa1.Add(sLlaveConcepto, htCCa(sLlaveConcepto) + Math.Round(CType(xDetalle.Attributes.GetNamedItem("Debito").Value, Decimal), oloParametros.Decimales))
                             dvalor += Math.Round(CType(xDetalle.Attributes.GetNamedItem("Debito").Value, Decimal), oloParametros.Decimales)
                         End If
                     End If
@@ -208,30 +208,30 @@ Partial Public Class PRSTSM
 
                     If xDetalle.Attributes.GetNamedItem("NombreCuenta").Value.ToUpper.Contains("PAGADO") Then
                         Dim dPagoNombre As String = xDetalle.Attributes.GetNamedItem("NombreCuenta").Value.ToUpper.Replace("PAGADO", "")
-                        Dim dPK2 As String = ""
+                        Dim sLlaveConcepto As String = ""
                         For Each kCCi As String In htCCa.Keys
                             If kCCi.Split("-")(1).Trim.ToUpper = dPagoNombre.Trim.ToUpper Then
-                                dPK2 = kCCi
+                                sLlaveConcepto = kCCi
                                 Exit For
                             End If
                         Next
-                        If dPK2 <> "" Then
+                        If sLlaveConcepto <> "" Then
                             ' Attribute name from the key's NOMBRE part. Example:
                             ' "dTotalIntereses-X" gives "totalintereses", then "intereses",
                             ' then "Intereses", then "Interes". A NOMBRE that is only "Total"
                             ' leaves an empty string, First throws and the entry is dropped.
-                            Dim PK2 As String = dPK2.Split("-")(0).Substring(1, dPK2.Split("-")(0).Length - 1).ToLower.Trim
-                            PK2 = PK2.Replace("total", "")
-                            PK2 = PK2.First.ToString.ToUpper & PK2.Substring(1)
-                            If PK2.ToUpper.Trim = "INTERESES" Then PK2 = "Interes"
-                            dCampos &= " " & PK2 & "=""" & CType(Math.Round(CType(xDetalle.Attributes.GetNamedItem("Debito").Value, Decimal), oloParametros.Decimales), String) & """"
+                            Dim sNombreAtributo As String = sLlaveConcepto.Split("-")(0).Substring(1, sLlaveConcepto.Split("-")(0).Length - 1).ToLower.Trim
+                            sNombreAtributo = sNombreAtributo.Replace("total", "")
+                            sNombreAtributo = sNombreAtributo.First.ToString.ToUpper & sNombreAtributo.Substring(1)
+                            If sNombreAtributo.ToUpper.Trim = "INTERESES" Then sNombreAtributo = "Interes"
+                            dCampos &= " " & sNombreAtributo & "=""" & CType(Math.Round(CType(xDetalle.Attributes.GetNamedItem("Debito").Value, Decimal), oloParametros.Decimales), String) & """"
 
 
                             ' Concepts marked CORRIENTE=True count toward CuotaCorriente.
                             ' Missing or False go to the other totals.
-                            If cCts.SelectSingleNode("PGCUOTA/PCUOTA[@SIGLA='" & dPK2.Split("-")(1) & "']") IsNot Nothing Then
-                                If Not cCts.SelectSingleNode("PGCUOTA/PCUOTA[@SIGLA='" & dPK2.Split("-")(1) & "']").Attributes("CORRIENTE") Is Nothing Then
-                                    If (CType(cCts.SelectSingleNode("PGCUOTA/PCUOTA[@SIGLA='" & dPK2.Split("-")(1) & "']").Attributes("CORRIENTE").Value, Boolean)) Then
+                            If cCts.SelectSingleNode("PGCUOTA/PCUOTA[@SIGLA='" & sLlaveConcepto.Split("-")(1) & "']") IsNot Nothing Then
+                                If Not cCts.SelectSingleNode("PGCUOTA/PCUOTA[@SIGLA='" & sLlaveConcepto.Split("-")(1) & "']").Attributes("CORRIENTE") Is Nothing Then
+                                    If (CType(cCts.SelectSingleNode("PGCUOTA/PCUOTA[@SIGLA='" & sLlaveConcepto.Split("-")(1) & "']").Attributes("CORRIENTE").Value, Boolean)) Then
                                         totalCorrienteP += Math.Round(CType(xDetalle.Attributes.GetNamedItem("Debito").Value, Decimal), oloParametros.Decimales)
                                     Else
                                         totalPagadoActual += Math.Round(CType(xDetalle.Attributes.GetNamedItem("Debito").Value, Decimal), oloParametros.Decimales)
@@ -366,10 +366,10 @@ Partial Public Class PRSTSM
                 For Each xdetalleSa In xDiario.SelectNodes("PrstmsEnc[@CUOTA='" & iNoCuota & "']/Detalle")
                     If xdetalleSa.Attributes.GetNamedItem("NombreCuenta").Value.ToUpper.Contains("SCA") Then
                         Dim dPagoNombre = xdetalleSa.Attributes.GetNamedItem("NombreCuenta").Value.ToUpper.Replace("SCA", "")
-                        Dim dPK2 As String = ""
+                        Dim sLlaveConcepto As String = ""
                         For Each kCCi As String In htCCa.Keys
                             If kCCi.Split("-")(1).Trim.ToUpper = dPagoNombre.Trim.ToUpper Then
-                                dPK2 = kCCi
+                                sLlaveConcepto = kCCi
                                 Exit For
                             End If
                         Next
@@ -377,20 +377,20 @@ Partial Public Class PRSTSM
                         ' lstProdCta is never cleared during the call, so each sigla's
                         ' ValorSaldo is written once, in the first entry that has an SCA
                         ' detail for it. Later entries skip it.
-                        If dPK2 <> "" AndAlso lstProdCta.Contains(dPK2.Split("-")(1).Trim.ToUpper) Then
-                            dPK2 = ""
+                        If sLlaveConcepto <> "" AndAlso lstProdCta.Contains(sLlaveConcepto.Split("-")(1).Trim.ToUpper) Then
+                            sLlaveConcepto = ""
                         Else
-                            If dPK2 <> "" Then
-                                lstProdCta.Add(dPK2.Split("-")(1).Trim.ToUpper)
+                            If sLlaveConcepto <> "" Then
+                                lstProdCta.Add(sLlaveConcepto.Split("-")(1).Trim.ToUpper)
                             End If
                         End If
-                        If dPK2 <> "" Then
+                        If sLlaveConcepto <> "" Then
 
-                            Dim PK2 As String = dPK2.Split("-")(0).Substring(1, dPK2.Split("-")(0).Length - 1).ToLower.Trim
-                            PK2 = PK2.Replace("total", "")
-                            PK2 = PK2.First.ToString.ToUpper & PK2.Substring(1)
-                            If PK2.ToUpper.Trim = "INTERESES" Then PK2 = "Interes"
-                            cValorSaldo1 &= " ValorSaldo" & dPK2.Split("-")(1).Trim.ToUpper & "=""" & CType(Math.Round(CType(xdetalleSa.Attributes.GetNamedItem("Debito").Value, Decimal), oloParametros.Decimales), String) & """"
+                            Dim sNombreAtributo As String = sLlaveConcepto.Split("-")(0).Substring(1, sLlaveConcepto.Split("-")(0).Length - 1).ToLower.Trim
+                            sNombreAtributo = sNombreAtributo.Replace("total", "")
+                            sNombreAtributo = sNombreAtributo.First.ToString.ToUpper & sNombreAtributo.Substring(1)
+                            If sNombreAtributo.ToUpper.Trim = "INTERESES" Then sNombreAtributo = "Interes"
+                            cValorSaldo1 &= " ValorSaldo" & sLlaveConcepto.Split("-")(1).Trim.ToUpper & "=""" & CType(Math.Round(CType(xdetalleSa.Attributes.GetNamedItem("Debito").Value, Decimal), oloParametros.Decimales), String) & """"
                             totalPagoProdS += Math.Round(CType(xdetalleSa.Attributes.GetNamedItem("Debito").Value, Decimal), oloParametros.Decimales)
 
                         End If

@@ -32,17 +32,17 @@ Partial Public Class PRSTSM
                 Next
 
             Next
-            Dim omprtAtrT As XmlAttribute = xContabilidad.CreateAttribute("IMTOTAL")
-            omprtAtrT.Value = dImTotal
-            Dim omprtAtrP As XmlAttribute = xContabilidad.CreateAttribute("IPAGADO")
-            omprtAtrP.Value = dPagado
-            Dim omprtAtrC As XmlAttribute = xContabilidad.CreateAttribute("KPAGADO")
-            omprtAtrC.Value = dCapitalP
+            Dim oAtrIMTotal As XmlAttribute = xContabilidad.CreateAttribute("IMTOTAL")
+            oAtrIMTotal.Value = dImTotal
+            Dim oAtrIPagado As XmlAttribute = xContabilidad.CreateAttribute("IPAGADO")
+            oAtrIPagado.Value = dPagado
+            Dim oAtrKPagado As XmlAttribute = xContabilidad.CreateAttribute("KPAGADO")
+            oAtrKPagado.Value = dCapitalP
             ' Append replaces an attribute of the same name already on the root, so a repeated
             ' call overwrites the totals rather than duplicating them.
-            xContabilidad.DocumentElement.Attributes.Append(omprtAtrT)
-            xContabilidad.DocumentElement.Attributes.Append(omprtAtrP)
-            xContabilidad.DocumentElement.Attributes.Append(omprtAtrC)
+            xContabilidad.DocumentElement.Attributes.Append(oAtrIMTotal)
+            xContabilidad.DocumentElement.Attributes.Append(oAtrIPagado)
+            xContabilidad.DocumentElement.Attributes.Append(oAtrKPagado)
 
             Return xContabilidad
 

@@ -15,9 +15,9 @@ Partial Public Class PRSTSM
     Public Function registrarProyCompra(ByRef ioProyecto As ProyCompra, ByVal loListaCuentas As ListaCuentas, ByVal xNodeProducto As Xml.XmlNode, ByVal isCuentaDestino As String, ByVal sParametros As String, ByVal sConexion As String)
 
         Dim oxml = New Xml.XmlDocument
-        Dim olo As New FRNLorrinix(gsIdLorrinix)
+        Dim oLorrinix As New FRNLorrinix(gsIdLorrinix)
         ''trae los ajustes posteriores a esa fecha
-        If olo.validarAjustesFuturo(Me.IdPrestamo, ioProyecto.FCompra) > 0 Then
+        If oLorrinix.validarAjustesFuturo(Me.IdPrestamo, ioProyecto.FCompra) > 0 Then
             oxml.LoadXml("<RESPUESTA><ERROR>-1</ERROR><DESCRIPCION>PRESENTA AJUSTES POSTERIORES A ESA FECHA CREDITO N° " & Me.Ctivo & "</DESCRIPCION></RESPUESTA>")
             Return oxml
         End If
@@ -27,10 +27,10 @@ Partial Public Class PRSTSM
             Me.sProyectoProyectoVentaActivo = ioProyecto.ProyVentaAsoc
         Else
             If Me.IdCuentaOrden <> "0" Then
-                Me.sProyectoProyectoVentaActivo = olo.get_getProyectoVenta(Me.IdCuentaOrden, Me.IdPrestamo)
+                Me.sProyectoProyectoVentaActivo = oLorrinix.get_getProyectoVenta(Me.IdCuentaOrden, Me.IdPrestamo)
             Else
                 ''************SE IMPLEMENTA ESTE PARA CONSULTAR LA VENTA DE UN CREDITO SIN             
-                Me.sProyectoProyectoVentaActivo = olo.get_getProyectoVenta("", Me.IdPrestamo)
+                Me.sProyectoProyectoVentaActivo = oLorrinix.get_getProyectoVenta("", Me.IdPrestamo)
             End If
         End If
         ' Trim turns Nothing into an empty string, so a missing sale project also ends here.
@@ -39,7 +39,7 @@ Partial Public Class PRSTSM
             Return o.ArmarRtaError("10004", "No tiene venta activa")
         End If
         '''''' Carga de Parametros
-        Me.gxVenta = olo.get_VentaPrestamo(Me.IdPrestamo, Me.sProyectoProyectoVentaActivo)
+        Me.gxVenta = oLorrinix.get_VentaPrestamo(Me.IdPrestamo, Me.sProyectoProyectoVentaActivo)
         If gxVenta.SelectSingleNode("//VXF") IsNot Nothing Then
 
             If gxVenta.SelectSingleNode("//VXF").Attributes.GetNamedItem("Estado") IsNot Nothing AndAlso gxVenta.SelectSingleNode("//VXF").Attributes.GetNamedItem("Estado").InnerText.ToUpper = "TERMINADO" Then
@@ -81,10 +81,10 @@ Partial Public Class PRSTSM
         End If
         '' carga venta del pagare para compra dpcf
         Dim ActivoDet As New Xml.XmlDocument
-        ActivoDet = olo.get_VentaDetallexIdPrestamo(Me.IdPrestamo, Me.sProyectoProyectoVentaActivo, "ACTIVO")
+        ActivoDet = oLorrinix.get_VentaDetallexIdPrestamo(Me.IdPrestamo, Me.sProyectoProyectoVentaActivo, "ACTIVO")
         '' carga de retenidos del activo
-        Dim xRenditoRetenidoActivo As Xml.XmlDocument = olo.get_SpreadRetenidoxProyecto(Me.IdPrestamo, Me.sProyectoProyectoVentaActivo)
-        Dim obganciaRetenido As Decimal = 0.0
+        Dim xRenditoRetenidoActivo As Xml.XmlDocument = oLorrinix.get_SpreadRetenidoxProyecto(Me.IdPrestamo, Me.sProyectoProyectoVentaActivo)
+        Dim dSpreadRetenido As Decimal = 0.0
         If ActivoDet.SelectSingleNode("/RESPUESTA/VentaDetalle/@Proyecto") IsNot Nothing Then
             Dim ProyDet As New ProyCompraDetalle
             Dim vlTitulos As New List(Of DPTitulos)
@@ -99,8 +99,8 @@ Partial Public Class PRSTSM
             ' last match overwrites earlier ones; they are not summed.
             For Each xRetencion As Xml.XmlNode In xRenditoRetenidoActivo.SelectNodes("RESPUESTA/SpreadRetenido")
                 If CDate(xRetencion.Attributes("Fecha").Value) > ioProyecto.FCompra AndAlso CDate(xRetencion.Attributes("Fecha").Value) > CDate(gxVenta.SelectSingleNode("RESPUESTA/VXF").Attributes("FCompra").Value) Then
-                    obganciaRetenido = CDec(xRetencion.Attributes("Valor").Value)
-                    ProyDet.SpreadRetenido = obganciaRetenido
+                    dSpreadRetenido = CDec(xRetencion.Attributes("Valor").Value)
+                    ProyDet.SpreadRetenido = dSpreadRetenido
                 End If
             Next
 
@@ -179,7 +179,7 @@ Partial Public Class PRSTSM
             Dim lstrCuenta As String = Me.gxVenta.SelectSingleNode("RESPUESTA/VXF").Attributes("NDoc").Value
             Dim lstrTipodocumento As String = Me.gxVenta.SelectSingleNode("RESPUESTA/VXF").Attributes("TDocF").Value
 
-            lofondeador = olo.get_FondeadoreXDocumento(lstrTipodocumento & "-" & lstrCuenta)
+            lofondeador = oLorrinix.get_FondeadoreXDocumento(lstrTipodocumento & "-" & lstrCuenta)
 
             Dim lstrMetodologia As String
             Dim lblnCuotaTotal As Boolean
@@ -328,7 +328,7 @@ Partial Public Class PRSTSM
             '' cargo la metodologia de compra 
             Dim lxmlConfFondo As New Xml.XmlDocument
             Dim sMetodologiaCompra As String = String.Empty
-            lxmlConfFondo = olo.empresa_Configuracion()
+            lxmlConfFondo = oLorrinix.empresa_Configuracion()
 
             If lxmlConfFondo IsNot Nothing AndAlso lxmlConfFondo.SelectSingleNode("//row/@MetodologiaCompra") IsNot Nothing Then
                 sMetodologiaCompra = lxmlConfFondo.SelectSingleNode("//row/@MetodologiaCompra").Value.Trim.ToUpper
@@ -428,16 +428,16 @@ Partial Public Class PRSTSM
     ''' </summary>
     Public Function eliminarProYPagoF(ByRef ioProyecto As ProyPagosF, ByVal sConexion As String)
         Dim oxml = New Xml.XmlDocument
-        Dim olo As New FRNLorrinix(gsIdLorrinix)
+        Dim oLorrinix As New FRNLorrinix(gsIdLorrinix)
         Dim ProyDet As New ProyPagosFDetalle
         Dim vlTitulos As New List(Of DPTitulos)
         Dim larrayDatosVenta As String
         Dim oxmlTemp As New Xml.XmlDocument
-        Dim alind = olo.eliminarProYPagosFDetalle(ioProyecto, Me.IdPrestamo)
+        Dim oProyPagosF = oLorrinix.eliminarProYPagosFDetalle(ioProyecto, Me.IdPrestamo)
         Dim lxmlMovimientos As New Xml.XmlDocument
         Dim loSerializer As New XmlSerializer(GetType(ProyPagosF))
         Using ms As New MemoryStream
-            loSerializer.Serialize(ms, alind)
+            loSerializer.Serialize(ms, oProyPagosF)
             ms.Flush()
             ms.Seek(0, SeekOrigin.Begin)
             lxmlMovimientos.Load(ms)

@@ -40,7 +40,7 @@ Partial Public Class PRSTSM
         Dim sNumEncabezado As String
         Dim IDREFERENCIA As String
         Dim sCuentaTpPpal As String = "CXP"
-        Dim specxrproducto As XmlDocument = New XmlDocument
+        Dim xDocParametros As XmlDocument = New XmlDocument
 
         Dim sCtivoFondo, sIdDiario As String
 
@@ -77,62 +77,62 @@ Partial Public Class PRSTSM
         Dim ndConceptosPrestamo As XmlDocument
 
 
-        specxrproducto.LoadXml(sParametros)
+        xDocParametros.LoadXml(sParametros)
 
-        If Not specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='NOMBRE']") Is Nothing Then
-            sNomCXP = specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='NOMBRE']").InnerText
+        If Not xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='NOMBRE']") Is Nothing Then
+            sNomCXP = xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='NOMBRE']").InnerText
         End If
 
-        If Not specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='VALOR']") Is Nothing Then
+        If Not xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='VALOR']") Is Nothing Then
             ' CDec parses using the current culture, so the decimal separator in VALOR has to
             ' match it.
-            decVCxPExtraTotal = CDec(specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='VALOR']").InnerText)
+            decVCxPExtraTotal = CDec(xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='VALOR']").InnerText)
         End If
 
-        If Not specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='IDDIARIO']") Is Nothing Then
-            sIdDiario = specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='IDDIARIO']").InnerText
+        If Not xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='IDDIARIO']") Is Nothing Then
+            sIdDiario = xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='IDDIARIO']").InnerText
         End If
-        If Not specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='IDENCABEZADO']") Is Nothing Then
-            sEnc = specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='IDENCABEZADO']").InnerText
+        If Not xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='IDENCABEZADO']") Is Nothing Then
+            sEnc = xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='IDENCABEZADO']").InnerText
         End If
-        If Not specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='REFERENCIA']") Is Nothing Then
-            sReferencia = specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='REFERENCIA']").InnerText
-        End If
-
-        If Not specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='CUOTA']") Is Nothing Then
-            iNumCuota = CInt(specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='CUOTA']").InnerText)
+        If Not xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='REFERENCIA']") Is Nothing Then
+            sReferencia = xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='REFERENCIA']").InnerText
         End If
 
-        If Not specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='ENCPROPIO']") Is Nothing Then
-            sVpropio = CBool(specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='ENCPROPIO']").InnerText)
-        End If
-        If Not specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='ASIGNA']") Is Nothing Then
-            lasigna = CBool(specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='ASIGNA']").InnerText)
+        If Not xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='CUOTA']") Is Nothing Then
+            iNumCuota = CInt(xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='CUOTA']").InnerText)
         End If
 
-        If Not specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='MODIFICASF']") Is Nothing Then
-            bActualizaSaf = CBool(specxrproducto.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='MODIFICASF']").InnerText)
+        If Not xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='ENCPROPIO']") Is Nothing Then
+            sVpropio = CBool(xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='ENCPROPIO']").InnerText)
+        End If
+        If Not xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='ASIGNA']") Is Nothing Then
+            lasigna = CBool(xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='ASIGNA']").InnerText)
+        End If
+
+        If Not xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='MODIFICASF']") Is Nothing Then
+            bActualizaSaf = CBool(xDocParametros.SelectSingleNode("PARAMETROS/PARAMETRO[@ID='MODIFICASF']").InnerText)
         End If
 
         ' This replaces the parameters document, so every PARAMETRO has to be read above this
         ' point. A cached product configuration avoids the database query.
         If XProductoO Is Nothing Then
-            specxrproducto = oLorrinix.empresa_DProductosxFondoTrx(Producto, oCmdEjecutar)
+            xDocParametros = oLorrinix.empresa_DProductosxFondoTrx(Producto, oCmdEjecutar)
         Else
-            specxrproducto = XProductoO
+            xDocParametros = XProductoO
         End If
 
         ndConceptosPrestamo = oLorrinix.get_VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
 
         ' Without a product configuration nothing is posted, and lError is set to 1000.
-        If Not specxrproducto Is Nothing Then
+        If Not xDocParametros Is Nothing Then
 
             Dim XMLDato As New XmlDocument
 
             ' This expects RESPUESTA/row with a PagoCuota attribute. If either is missing the
             ' code throws here, outside the Try, so the exception reaches the caller instead
             ' of becoming an error response.
-            XMLDato.LoadXml(specxrproducto.SelectSingleNode("/RESPUESTA/row").Attributes.GetNamedItem("PagoCuota").Value)
+            XMLDato.LoadXml(xDocParametros.SelectSingleNode("/RESPUESTA/row").Attributes.GetNamedItem("PagoCuota").Value)
 
             If Not XMLDato.SelectSingleNode("PGCUOTA/CXCXCP/CUENTA[@NOMBRE='" & sNomCXP.Trim & "']") Is Nothing Then
 

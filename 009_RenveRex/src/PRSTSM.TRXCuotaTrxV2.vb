@@ -995,13 +995,13 @@ Partial Public Class PRSTSM
 
         ' Every Diario is scanned here, reversals included, but only those with a PrstmsEnc for
         ' this installment are kept.
-        For Each Lind As XmlNode In xTrxCompleta.SelectNodes("RESPUESTA/Diario")
+        For Each xDiario As XmlNode In xTrxCompleta.SelectNodes("RESPUESTA/Diario")
 
             bDB = False
             ss = ""
             ss += "<Diario "
 
-            For Each myAttribute As XmlAttribute In Lind.Attributes
+            For Each myAttribute As XmlAttribute In xDiario.Attributes
                 ' Attribute values are rewritten from their text. The &, < and > characters are
                 ' escaped, and double quotes become single quotes so the value fits in a
                 ' double-quoted attribute.
@@ -1011,13 +1011,13 @@ Partial Public Class PRSTSM
 
             ' @CUOTA entries are taken first; @Cuota entries are copied only when the Diario has
             ' none of the first spelling.
-            If Lind.SelectNodes("PrstmsEnc[@CUOTA='" & iNoCuota & "']").Count > 0 Then
-                For Each PgCuota In Lind.SelectNodes("PrstmsEnc[@CUOTA='" & iNoCuota & "']")
+            If xDiario.SelectNodes("PrstmsEnc[@CUOTA='" & iNoCuota & "']").Count > 0 Then
+                For Each PgCuota In xDiario.SelectNodes("PrstmsEnc[@CUOTA='" & iNoCuota & "']")
                     ss += PgCuota.OuterXml
                     bDB = True
                 Next
-            ElseIf Lind.SelectNodes("PrstmsEnc[@Cuota='" & iNoCuota & "']").Count > 0 Then
-                For Each PgCuota In Lind.SelectNodes("PrstmsEnc[@Cuota='" & iNoCuota & "']")
+            ElseIf xDiario.SelectNodes("PrstmsEnc[@Cuota='" & iNoCuota & "']").Count > 0 Then
+                For Each PgCuota In xDiario.SelectNodes("PrstmsEnc[@Cuota='" & iNoCuota & "']")
                     ss += PgCuota.OuterXml
                     bDB = True
                 Next
@@ -1025,8 +1025,8 @@ Partial Public Class PRSTSM
 
             ' In extract mode the liquidation is fetched for every Diario with IdDiario, and it is
             ' kept only if that Diario is kept.
-            If bExtracto And Not Lind.Attributes("IdDiario") Is Nothing Then
-                xLiquidacion = TrxKtios.getPrstmsLiquidacionxDiario(Lind.Attributes("IdDiario").Value, oCmdEjecutar)
+            If bExtracto And Not xDiario.Attributes("IdDiario") Is Nothing Then
+                xLiquidacion = TrxKtios.getPrstmsLiquidacionxDiario(xDiario.Attributes("IdDiario").Value, oCmdEjecutar)
                 If Not xLiquidacion Is Nothing Then
                     ss += xLiquidacion.OuterXml
                 End If

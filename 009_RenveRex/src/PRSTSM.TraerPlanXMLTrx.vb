@@ -37,7 +37,7 @@ Partial Public Class PRSTSM
         Dim msPRestamo As String
         Dim msPRestamoListo As String = ""
         Dim xOficinas As New XmlDocument
-        Dim xskatios As New FRNLorrinix(gsIdLorrinix)
+        Dim oLorrinix As New FRNLorrinix(gsIdLorrinix)
 
         Dim _cuotasxpagar As String = ""
 
@@ -94,9 +94,9 @@ Partial Public Class PRSTSM
                 If Not TDoc Is Nothing Then
                     msPRestamo = msPRestamo & "<DATOSCOMERCIAL>"
                     If Comercial.Split("-")(0).Trim().Equals("1") Or Comercial.Split("-")(0).Trim().Equals("2") Then
-                        msPRestamo = msPRestamo & InnerDatosBasicosXML(xskatios.empresa_get_PersonaxIDN(Comercial.Split("-")(0).Trim() & "-" & Comercial.Split("-")(1).Trim(), gsIdLorrinix), False)
+                        msPRestamo = msPRestamo & InnerDatosBasicosXML(oLorrinix.empresa_get_PersonaxIDN(Comercial.Split("-")(0).Trim() & "-" & Comercial.Split("-")(1).Trim(), gsIdLorrinix), False)
                     Else
-                        msPRestamo = msPRestamo & InnerDatosBasicosXML(xskatios.empresa_getPersonaJGeneral(Comercial.Split("-")(0).Trim() & "-" & Comercial.Split("-")(1).Trim(), gsIdLorrinix), True)
+                        msPRestamo = msPRestamo & InnerDatosBasicosXML(oLorrinix.empresa_getPersonaJGeneral(Comercial.Split("-")(0).Trim() & "-" & Comercial.Split("-")(1).Trim(), gsIdLorrinix), True)
                     End If
                     msPRestamo = msPRestamo & "</DATOSCOMERCIAL>"
                 End If
@@ -117,7 +117,7 @@ Partial Public Class PRSTSM
         ' is a fraction, not a percentage. Example: Interes 2 gives 1.02^12 - 1 ≈ 0.2682.
         msPRestamo = msPRestamo & "<IntesesEfectivoAnual>" & ((Math.Pow((((Interes / 100) + 1)), 12)) - 1) & "</IntesesEfectivoAnual>"
 
-        xOficinas = xskatios.oficinasxIDOficina(gsIdLorrinix, OFCodigo)
+        xOficinas = oLorrinix.oficinasxIDOficina(gsIdLorrinix, OFCodigo)
 
         ' OFNombre is written only when the office lookup returns the node with that
         ' attribute.
@@ -133,9 +133,9 @@ Partial Public Class PRSTSM
                 ' Only document type "1" is a natural person here, unlike the commercial-agent
                 ' test, which also accepts "2".
                 If TDoc.Trim.Equals("1") Then
-                    msPRestamo = msPRestamo & InnerDatosBasicosXML(xskatios.empresa_get_PersonaxIDNTrx(TDoc.Trim & "-" & NDoc.Trim(), gsIdLorrinix, oCmdEjecutar), False)
+                    msPRestamo = msPRestamo & InnerDatosBasicosXML(oLorrinix.empresa_get_PersonaxIDNTrx(TDoc.Trim & "-" & NDoc.Trim(), gsIdLorrinix, oCmdEjecutar), False)
                 Else
-                    msPRestamo = msPRestamo & InnerDatosBasicosXML(xskatios.empresa_getPersonaJGeneralTrx(TDoc.Trim & "-" & NDoc.Trim(), gsIdLorrinix, oCmdEjecutar), True)
+                    msPRestamo = msPRestamo & InnerDatosBasicosXML(oLorrinix.empresa_getPersonaJGeneralTrx(TDoc.Trim & "-" & NDoc.Trim(), gsIdLorrinix, oCmdEjecutar), True)
                 End If
                 msPRestamo = msPRestamo & "</DEUDOR>"
             End If
@@ -175,7 +175,7 @@ Partial Public Class PRSTSM
         End If
         msPRestamo = msPRestamo & "</SALDOS>"
 
-        mosVConceptosDocument = xskatios.get_VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
+        mosVConceptosDocument = oLorrinix.get_VConceptosPrestamo(IdPrestamo, oCmdEjecutar)
 
         ' CONCEPTOS is left out entirely when no concepts document or root comes back. Only
         ' CONCEPTOSXFONDO children are copied.
@@ -252,13 +252,13 @@ Partial Public Class PRSTSM
         ' Lookup failures leave Empresa or Representante empty instead of stopping the
         ' document.
         Try
-            msPRestamo = msPRestamo & InnerDatosBasicosXML(xskatios.empresa_getPersonaJGeneralTrx("3-" & as_emp.Trim, gsIdLorrinix, oCmdEjecutar), False)
+            msPRestamo = msPRestamo & InnerDatosBasicosXML(oLorrinix.empresa_getPersonaJGeneralTrx("3-" & as_emp.Trim, gsIdLorrinix, oCmdEjecutar), False)
         Catch ex As Exception
         End Try
         msPRestamo = msPRestamo & "</Empresa>"
         msPRestamo = msPRestamo & "<Representante>"
         Try
-            msPRestamo = msPRestamo & InnerDatosBasicosXML(xskatios.empresa_getPersonaNGeneralTrx("1-" & as_repre.Trim, gsIdLorrinix, oCmdEjecutar), False)
+            msPRestamo = msPRestamo & InnerDatosBasicosXML(oLorrinix.empresa_getPersonaNGeneralTrx("1-" & as_repre.Trim, gsIdLorrinix, oCmdEjecutar), False)
         Catch ex As Exception
         End Try
         msPRestamo = msPRestamo & "</Representante>"
@@ -279,9 +279,9 @@ Partial Public Class PRSTSM
                         ' TipoDoc "1" is looked up as a natural person and anything else as a
                         ' legal person.
                         If ossLibranzasNode.SelectSingleNode("TipoDoc").InnerText.Equals("1") Then
-                            msPRestamo = msPRestamo & InnerDatosBasicosXML(xskatios.empresa_get_PersonaxIDNTrx(ossLibranzasNode.SelectSingleNode("TipoDoc").InnerText.Trim & "-" & ossLibranzasNode.SelectSingleNode("Documento").InnerText.Trim(), gsIdLorrinix, oCmdEjecutar), False)
+                            msPRestamo = msPRestamo & InnerDatosBasicosXML(oLorrinix.empresa_get_PersonaxIDNTrx(ossLibranzasNode.SelectSingleNode("TipoDoc").InnerText.Trim & "-" & ossLibranzasNode.SelectSingleNode("Documento").InnerText.Trim(), gsIdLorrinix, oCmdEjecutar), False)
                         Else
-                            msPRestamo = msPRestamo & InnerDatosBasicosXML(xskatios.empresa_getPersonaJGeneralTrx(ossLibranzasNode.SelectSingleNode("TipoDoc").InnerText.Trim & "-" & ossLibranzasNode.SelectSingleNode("Documento").InnerText.Trim(), gsIdLorrinix, oCmdEjecutar), True)
+                            msPRestamo = msPRestamo & InnerDatosBasicosXML(oLorrinix.empresa_getPersonaJGeneralTrx(ossLibranzasNode.SelectSingleNode("TipoDoc").InnerText.Trim & "-" & ossLibranzasNode.SelectSingleNode("Documento").InnerText.Trim(), gsIdLorrinix, oCmdEjecutar), True)
                         End If
                         msPRestamo = msPRestamo & "<Tipo>" & ossLibranzasNode.SelectSingleNode("Tipo").InnerText.Trim() & "</Tipo>"
                         msPRestamo = msPRestamo & "</Row>"
@@ -291,18 +291,18 @@ Partial Public Class PRSTSM
                 msPRestamo = msPRestamo & "<COMERCIAL>"
                 If Not Comercial = "" AndAlso Not Comercial = "-" Then
                     If Comercial.Split("-").GetValue(0).Equals("1") Then
-                        msPRestamo = msPRestamo & InnerDatosBasicosXML(xskatios.empresa_getPersonaNGeneralTrx(Comercial.Trim(), gsIdLorrinix, oCmdEjecutar), False)
+                        msPRestamo = msPRestamo & InnerDatosBasicosXML(oLorrinix.empresa_getPersonaNGeneralTrx(Comercial.Trim(), gsIdLorrinix, oCmdEjecutar), False)
                     Else
-                        msPRestamo = msPRestamo & InnerDatosBasicosXML(xskatios.empresa_getPersonaJGeneralTrx(Comercial.Trim(), gsIdLorrinix, oCmdEjecutar), False)
+                        msPRestamo = msPRestamo & InnerDatosBasicosXML(oLorrinix.empresa_getPersonaJGeneralTrx(Comercial.Trim(), gsIdLorrinix, oCmdEjecutar), False)
                     End If
                 End If
                 msPRestamo = msPRestamo & "</COMERCIAL>"
                 msPRestamo = msPRestamo & "<UACTIVO>"
                 If Not sTDUsuarioActivo Is Nothing Then
                     If sTDUsuarioActivo.Equals("1") Then
-                        msPRestamo = msPRestamo & InnerDatosBasicosXML(xskatios.empresa_getPersonaNGeneralTrx(sTDUsuarioActivo.Trim() & "-" & sNDUsuarioActivo.Trim(), gsIdLorrinix, oCmdEjecutar), False)
+                        msPRestamo = msPRestamo & InnerDatosBasicosXML(oLorrinix.empresa_getPersonaNGeneralTrx(sTDUsuarioActivo.Trim() & "-" & sNDUsuarioActivo.Trim(), gsIdLorrinix, oCmdEjecutar), False)
                     Else
-                        msPRestamo = msPRestamo & InnerDatosBasicosXML(xskatios.empresa_getPersonaJGeneralTrx(sTDUsuarioActivo.Trim() & "-" & sNDUsuarioActivo.Trim(), gsIdLorrinix, oCmdEjecutar), False)
+                        msPRestamo = msPRestamo & InnerDatosBasicosXML(oLorrinix.empresa_getPersonaJGeneralTrx(sTDUsuarioActivo.Trim() & "-" & sNDUsuarioActivo.Trim(), gsIdLorrinix, oCmdEjecutar), False)
                     End If
                 End If
                 msPRestamo = msPRestamo & "</UACTIVO>"
@@ -312,9 +312,9 @@ Partial Public Class PRSTSM
                 Dim Presentante As XmlDocument = New XmlDocument
                 If gsTDocFondeador <> "" And gsNDocFondeador <> "" Then
                     If gsTDocFondeador.Equals("1") Then
-                        msPRestamo = msPRestamo & InnerDatosBasicosXML(xskatios.empresa_getPersonaNGeneralTrx(gsTDocFondeador.Trim() & "-" & gsNDocFondeador.Trim(), gsIdLorrinix, oCmdEjecutar), False)
+                        msPRestamo = msPRestamo & InnerDatosBasicosXML(oLorrinix.empresa_getPersonaNGeneralTrx(gsTDocFondeador.Trim() & "-" & gsNDocFondeador.Trim(), gsIdLorrinix, oCmdEjecutar), False)
                     Else
-                        msInnerFondeador = InnerDatosBasicosXML(xskatios.empresa_getPersonaJGeneralTrx(gsTDocFondeador.Trim() & "-" & gsNDocFondeador.Trim(), gsIdLorrinix, oCmdEjecutar), True)
+                        msInnerFondeador = InnerDatosBasicosXML(oLorrinix.empresa_getPersonaJGeneralTrx(gsTDocFondeador.Trim() & "-" & gsNDocFondeador.Trim(), gsIdLorrinix, oCmdEjecutar), True)
                         msPRestamo = msPRestamo & msInnerFondeador
                     End If
                 End If
@@ -330,7 +330,7 @@ Partial Public Class PRSTSM
                     ' NDocRL is read whenever TDocRL is present and not empty.
                     If Not Presentante.DocumentElement.SelectSingleNode("TDocRL") Is Nothing AndAlso Presentante.DocumentElement.SelectSingleNode("TDocRL").InnerText <> String.Empty Then
                         msPRestamo = msPRestamo & "<REPRESENTANTE>"
-                        msPRestamo = msPRestamo & InnerDatosBasicosXML(xskatios.empresa_get_PersonaxIDNTrx(Presentante.DocumentElement.SelectSingleNode("TDocRL").InnerText.Trim() & "-" & Presentante.DocumentElement.SelectSingleNode("NDocRL").InnerText.Trim(), gsIdLorrinix, oCmdEjecutar), False)
+                        msPRestamo = msPRestamo & InnerDatosBasicosXML(oLorrinix.empresa_get_PersonaxIDNTrx(Presentante.DocumentElement.SelectSingleNode("TDocRL").InnerText.Trim() & "-" & Presentante.DocumentElement.SelectSingleNode("NDocRL").InnerText.Trim(), gsIdLorrinix, oCmdEjecutar), False)
                         msPRestamo = msPRestamo & "</REPRESENTANTE>"
                     End If
                 End If
