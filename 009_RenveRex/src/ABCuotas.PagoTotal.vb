@@ -56,8 +56,8 @@ Partial Public Class ABCuotas
             Dim dValorPagoTT As Double = dValorPago
             ' The account text must hold two parts separated by a hyphen. With "12-34", 34 and
             ' then 12 are passed to the header, in the same order used for 5019.
-            Dim zAbono As Long = CLng(sCtivoAbono.Split("-")(0))
-            Dim yAbono As Long = CLng(sCtivoAbono.Split("-")(1))
+            Dim lCtivoAbono As Long = CLng(sCtivoAbono.Split("-")(0))
+            Dim lCodCtivoAbono As Long = CLng(sCtivoAbono.Split("-")(1))
             Dim bAplicaPTOT As Boolean = False
             Dim lIdiarioAux As Long
             Dim sCargosPrestamo As String
@@ -332,7 +332,7 @@ Partial Public Class ABCuotas
                 xDocConceptosRta.LoadXml(sCargosPrestamo)
                 ' Header for 5014. The total is cash plus fees plus the applied credit, and the
                 ' remaining pool is recorded alongside it.
-                oPrstm.oDetalle.addEValor(idEncabezado, codigoAbono, dValorPagoTT, dValorPago, oPrstm.PRSTMSSALDOS.Cpagadas, "PAGO TOTAL", lIdiarioAux, oPrstm.IdPrestamo, yAbono, zAbono)
+                oPrstm.oDetalle.addEValor(idEncabezado, codigoAbono, dValorPagoTT, dValorPago, oPrstm.PRSTMSSALDOS.Cpagadas, "PAGO TOTAL", lIdiarioAux, oPrstm.IdPrestamo, lCodCtivoAbono, lCtivoAbono)
                 oPrstm.procesar(codigoAbono, lIdiarioAux, oCmdEjecutar, lError, True, True, xDocConceptosRta.OuterXml, "", Nothing, False)
                 Dim condonacion As String = fondo.get_CtivoFondo("5019", oCmdEjecutar, lError)
 

@@ -149,11 +149,11 @@ Partial Public Class ABCuotas
                         ' generates nothing.
                         If Math.Abs(CDec(bConcepto.SelectSingleNode("PRSTMSSaldosCertificacion").Attributes(NAUMENTASF).Value)) > 0 Then
                             we7Trace.GetInstance.escribir(1, "Credito " + CStr(oPrstm.Ctivo) + " Aumento SF Concepto " + NAUMENTASF + " Monto :" + bConcepto.SelectSingleNode("PRSTMSSaldosCertificacion").Attributes(NAUMENTASF).Value, "prePago")
-                            Dim N4 As System.Xml.XmlNode = bConceptosH.DocumentElement.SelectSingleNode("CONCEPTOSXFONDO[@NOMBRE='" + nodoPTotal.Attributes("NOMBRE").Value + "' and @SIGLA='" + nodoPTotal.Attributes("SIGLA").Value + "']")
-                            If Not N4 Is Nothing Then
-                                ipagado = CDec(N4.Attributes("PAGADO").Value)
-                                scausado = CDec(N4.Attributes("SC").Value)
-                                TOTALXFONDO = CDec(N4.Attributes("TOTAL").Value)
+                            Dim xConceptoFondo As System.Xml.XmlNode = bConceptosH.DocumentElement.SelectSingleNode("CONCEPTOSXFONDO[@NOMBRE='" + nodoPTotal.Attributes("NOMBRE").Value + "' and @SIGLA='" + nodoPTotal.Attributes("SIGLA").Value + "']")
+                            If Not xConceptoFondo Is Nothing Then
+                                ipagado = CDec(xConceptoFondo.Attributes("PAGADO").Value)
+                                scausado = CDec(xConceptoFondo.Attributes("SC").Value)
+                                TOTALXFONDO = CDec(xConceptoFondo.Attributes("TOTAL").Value)
                             Else
                                 ipagado = 0
                                 scausado = 0
@@ -246,13 +246,13 @@ Partial Public Class ABCuotas
 
             sEncabezado = sEncabezado + oPrstm.oDetalle.getXMLEncabezadoContabilidad.DocumentElement.InnerXml
 
-            Dim Trxh As XmlDocument = oRNegocio.get_DetalleDiario(lIdiario, oCmdEjecutar)
+            Dim xDetalleDiario As XmlDocument = oRNegocio.get_DetalleDiario(lIdiario, oCmdEjecutar)
 
-            If Not Trxh Is Nothing Then
+            If Not xDetalleDiario Is Nothing Then
 
-                If Not Trxh.SelectSingleNode("RESPUESTA/DIARIO").Attributes Is Nothing Then
+                If Not xDetalleDiario.SelectSingleNode("RESPUESTA/DIARIO").Attributes Is Nothing Then
 
-                    For Each ATRIBUTOLOOP As XmlAttribute In Trxh.SelectSingleNode("RESPUESTA/DIARIO").Attributes
+                    For Each ATRIBUTOLOOP As XmlAttribute In xDetalleDiario.SelectSingleNode("RESPUESTA/DIARIO").Attributes
                         ' IDDIARIO is skipped because it is written explicitly on the new DIARIO
                         ' element. The name comparison ignores case and surrounding spaces.
                         ' Ampersands, angle brackets and apostrophes are escaped so the copied

@@ -80,13 +80,13 @@ Partial Public Class ABCuotas
                 sExedentes = "1"
             End If
         End If
-        Dim ofngconcepto As FRNLorrinix = New FRNLorrinix(oPrstm.IdLorrinix)
+        Dim oLorrinix As FRNLorrinix = New FRNLorrinix(oPrstm.IdLorrinix)
         Dim coProducto As XmlDocument
         Dim xDPRoductos As XmlDocument
         Dim PagoTotal As XmlDocument
         ' The product XML cached on oPrstm avoids a database query on each call.
         If oPrstm.XProductoO Is Nothing Then
-            coProducto = ofngconcepto.empresa_DProductosxFondoTrx(oPrstm.Producto, oCmdEjecutar)
+            coProducto = oLorrinix.empresa_DProductosxFondoTrx(oPrstm.Producto, oCmdEjecutar)
         Else
             coProducto = oPrstm.XProductoO
         End If
@@ -207,7 +207,7 @@ Partial Public Class ABCuotas
             Case "@SFTERCEROS"
                 Dim xSaldosFondo As New XmlDocument
                 ' This queries the loan's fund concepts on every call. A missing concept yields 0.
-                xSaldosFondo = DirectCast(ofngconcepto.get_VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar), XmlDocument)
+                xSaldosFondo = DirectCast(oLorrinix.get_VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar), XmlDocument)
                 Dim SaldoFondo As XmlNode
                 SaldoFondo = xSaldosFondo.DocumentElement.SelectSingleNode("CONCEPTOSXFONDO[@NOMBRE='SFTERCEROS']")
                 If SaldoFondo IsNot Nothing Then
@@ -220,7 +220,7 @@ Partial Public Class ABCuotas
                 If Not xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='VLR']") Is Nothing Then xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='VLR']").InnerText = sValor
             Case "@SFREFERENCIAS"
                 Dim xSaldosFondo As New XmlDocument
-                xSaldosFondo = DirectCast(ofngconcepto.get_VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar), XmlDocument)
+                xSaldosFondo = DirectCast(oLorrinix.get_VConceptosPrestamo(oPrstm.IdPrestamo, oCmdEjecutar), XmlDocument)
                 Dim SaldoFondo As XmlNode
                 SaldoFondo = xSaldosFondo.DocumentElement.SelectSingleNode("CONCEPTOSXFONDO[@NOMBRE='SFREFERENCIAS']")
                 If SaldoFondo IsNot Nothing Then
@@ -276,7 +276,7 @@ Partial Public Class ABCuotas
                 ' The installment number never exceeds Plazo, so a fully paid loan queries its
                 ' last installment.
                 If sValor > oPrstm.Plazo Then sValor = oPrstm.Plazo
-                Dim xRef As XmlDocument = ofngconcepto.prestamo_getTRXCuotaTrx(sValor, oPrstm.IdPrestamo, oCmdEjecutar, False, False)
+                Dim xRef As XmlDocument = oLorrinix.prestamo_getTRXCuotaTrx(sValor, oPrstm.IdPrestamo, oCmdEjecutar, False, False)
                 sValor = ""
                 ' References are joined with commas. The result is empty when none carry
                 ' REFERENCIA.
@@ -292,7 +292,7 @@ Partial Public Class ABCuotas
             Case "@FPMCUACTUAL"
                 sValor = oPrstm.PRSTMSSALDOS.Cpagadas + 1
                 If sValor > oPrstm.Plazo Then sValor = oPrstm.Plazo
-                Dim xRef As XmlDocument = ofngconcepto.prestamo_getTRXCuotaTrx(sValor, oPrstm.IdPrestamo, oCmdEjecutar, False, False)
+                Dim xRef As XmlDocument = oLorrinix.prestamo_getTRXCuotaTrx(sValor, oPrstm.IdPrestamo, oCmdEjecutar, False, False)
                 sValor = ""
                 For Each xEnc As XmlNode In xRef.DocumentElement.SelectNodes("Diario")
                     If Not xEnc.Attributes("FechaEfectiva") Is Nothing Then

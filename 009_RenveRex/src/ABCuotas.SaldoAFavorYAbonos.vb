@@ -37,7 +37,7 @@ Partial Public Class ABCuotas
         Dim sIUEmpresa As String
         Dim sCodOrigen As String
         Dim xRespuestaAbono As Xml.XmlDocument
-        Dim oFnt As FRNLorrinix
+        Dim oLorrinix As FRNLorrinix
         Dim sRefPago As String
         Dim sNDocAct As String
         Dim sTDocAct As String
@@ -45,7 +45,7 @@ Partial Public Class ABCuotas
         Dim bAplicaExc As Boolean
 
 
-        oFnt = New FRNLorrinix(oPrstm.IdLorrinix)
+        oLorrinix = New FRNLorrinix(oPrstm.IdLorrinix)
 
 
         xRespuestaAbono = New Xml.XmlDocument
@@ -69,10 +69,10 @@ Partial Public Class ABCuotas
 
 
         ' se incrementa saldo a favor del cliente
-        agregarSaldoAFavorReferencia(sRefPago, oFnt, dValorPago, oCmdEjecutar, lError)
+        agregarSaldoAFavorReferencia(sRefPago, oLorrinix, dValorPago, oCmdEjecutar, lError)
 
         lIdTrx = lIdiario
-        sCtivoFondo = oFnt.get_CtivoFondo("5013", oCmdEjecutar, lError)
+        sCtivoFondo = oLorrinix.get_CtivoFondo("5013", oCmdEjecutar, lError)
 
         ' get_CtivoFondo must return two numeric parts separated by "-". The first part goes to lC
         ' and the second to lCEsp, and addEValor takes them in reverse order.
@@ -102,13 +102,13 @@ Partial Public Class ABCuotas
         Try
             Dim sMetodologiaSF As String
             Dim bAumentoSF As Boolean
-            Dim oFnt As FRNLorrinix
+            Dim oLorrinix As FRNLorrinix
             Dim bAplicaExc As Boolean
 
 
             If oPrstm.XProductoO Is Nothing Then
-                oFnt = New FRNLorrinix(oPrstm.IdLorrinix)
-                oPrstm.XProductoO = oFnt.empresa_DProductosxFondoTrx(oPrstm.Producto, oCmdEjecutar)
+                oLorrinix = New FRNLorrinix(oPrstm.IdLorrinix)
+                oPrstm.XProductoO = oLorrinix.empresa_DProductosxFondoTrx(oPrstm.Producto, oCmdEjecutar)
             End If
 
             If Not oPrstm.XProductoO Is Nothing Then
@@ -165,7 +165,7 @@ Partial Public Class ABCuotas
         Dim sTDocIUEmpresa As String = xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='TDOCIUEMP']").InnerText
         Dim sCodOrigen As String = xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='CORIGEN']").InnerText
 
-        Dim oFnt As New FRNLorrinix(oPrstm.IdLorrinix)
+        Dim oLorrinix As New FRNLorrinix(oPrstm.IdLorrinix)
 
 
         Dim rtaConfProducto As Xml.XmlDocument
@@ -173,7 +173,7 @@ Partial Public Class ABCuotas
         Dim rtaConfProductoT As Xml.XmlDocument
 
         If oPrstm.XProductoO Is Nothing Then
-            rtaConfProducto = oFnt.empresa_DProductosxFondoTrx(oPrstm.Producto, oCmdEjecutar)
+            rtaConfProducto = oLorrinix.empresa_DProductosxFondoTrx(oPrstm.Producto, oCmdEjecutar)
         Else
             rtaConfProducto = oPrstm.XProductoO
         End If
@@ -220,7 +220,7 @@ Partial Public Class ABCuotas
         Dim interesesEnElDiaAbono As Decimal = 0
         Dim capitalAlVencer As Decimal = 0
         Dim sCtivoFondo As String
-        Dim oFnt As New FRNLorrinix(oPrstm.IdLorrinix)
+        Dim oLorrinix As New FRNLorrinix(oPrstm.IdLorrinix)
         Dim gl As Globales
         gl = Globales.GetInstance
 
@@ -322,7 +322,7 @@ Partial Public Class ABCuotas
         Dim sIUEmpresa As String
         Dim sTDocIUEmpresa As String
         Dim sCodOrigen As String
-        Dim oFnt As New FRNLorrinix(oPrstm.IdLorrinix)
+        Dim oLorrinix As New FRNLorrinix(oPrstm.IdLorrinix)
         Dim sctivo As String
         Dim rtaConfProducto As New Xml.XmlDocument
         Dim xConfPagos As Xml.XmlDocument
@@ -330,13 +330,13 @@ Partial Public Class ABCuotas
         Dim xDocTrx As Xml.XmlDocument
         Dim nodoPagosASFavor As Xml.XmlNode
 
-        Dim bank As Long
-        Dim bkr As Long
+        Dim lCodCtivo As Long
+        Dim lCtivo As Long
 
         Dim sRef As String
 
         If oPrstm.XProductoO Is Nothing Then
-            rtaConfProducto = oFnt.empresa_DProductosxFondoTrx(oPrstm.Producto, oCmdEjecutar)
+            rtaConfProducto = oLorrinix.empresa_DProductosxFondoTrx(oPrstm.Producto, oCmdEjecutar)
         Else
             rtaConfProducto = oPrstm.XProductoO
         End If
@@ -383,13 +383,13 @@ Partial Public Class ABCuotas
                     sRef = xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='REF']").InnerText
 
                     lIdTrx = lIdiario
-                    sctivo = oFnt.get_CtivoFondo("5003", oCmdEjecutar, lError)
-                    ' This is the same "a-b" format as the 5013 entry: bkr is the first part, bank
+                    sctivo = oLorrinix.get_CtivoFondo("5003", oCmdEjecutar, lError)
+                    ' This is the same "a-b" format as the 5013 entry: lCtivo is the first part, lCodCtivo
                     ' the second.
-                    bkr = CLng(sctivo.Split("-")(0))
-                    bank = CLng(sctivo.Split("-")(1))
+                    lCtivo = CLng(sctivo.Split("-")(0))
+                    lCodCtivo = CLng(sctivo.Split("-")(1))
                     idEncabezado += 1
-                    oPrstm.oDetalle.addEValor(idEncabezado, "5003", CStr(dValorPago), dValorPago, 0, sRef, lIdTrx, oPrstm.IdPrestamo, CStr(bank), CStr(bkr))
+                    oPrstm.oDetalle.addEValor(idEncabezado, "5003", CStr(dValorPago), dValorPago, 0, sRef, lIdTrx, oPrstm.IdPrestamo, CStr(lCodCtivo), CStr(lCtivo))
                     oPrstm.procesar("5003", lIdTrx, oCmdEjecutar, lError, True, True, "", "", Nothing, False)
                 End If
             Else
@@ -402,11 +402,11 @@ Partial Public Class ABCuotas
                 ' A fresh detail holds only the stored-credit header and the SaldoAFavor entry.
                 oPrstm.oDetalle = New ADetalle
                 sRef = xParametros.DocumentElement.SelectSingleNode("ATRIBUTO[@ID='REF']").InnerText
-                sctivo = oFnt.get_CtivoFondo("5003", oCmdEjecutar, lError)
-                bkr = CLng(sctivo.Split("-")(0))
-                bank = CLng(sctivo.Split("-")(1))
+                sctivo = oLorrinix.get_CtivoFondo("5003", oCmdEjecutar, lError)
+                lCtivo = CLng(sctivo.Split("-")(0))
+                lCodCtivo = CLng(sctivo.Split("-")(1))
                 idEncabezado += 1
-                oPrstm.oDetalle.addEValor(idEncabezado, "5003", CStr(dValorPago), dValorPago, 0, sRef, lIdTrx, oPrstm.IdPrestamo, CStr(bank), CStr(bkr))
+                oPrstm.oDetalle.addEValor(idEncabezado, "5003", CStr(dValorPago), dValorPago, 0, sRef, lIdTrx, oPrstm.IdPrestamo, CStr(lCodCtivo), CStr(lCtivo))
                 oPrstm.oDetalle.addValor("SaldoAFavor", "DB", CStr(dValorPago), "", CStr(dValorPago), oPrstm.IdPrestamo, oPrstm.NDoc, oPrstm.TDoc, "0", "")
                 oPrstm.oDetalle = oPrstm.oDetalle
                 oPrstm.procesar("5003", lIdTrx, oCmdEjecutar, lError, True, True, "", "", Nothing, False)

@@ -110,11 +110,11 @@ Partial Public Class Caja
             dvalor = 0
             dvaloresCta = 0
             tNodesList = ixCategorias.DocumentElement.SelectNodes("/RESPUESTA/CATEGORIAS")
-            Dim ncodigo As String = String.Empty
-            Dim nn As String = String.Empty
+            Dim sNDocT As String = String.Empty
+            Dim sTDocT As String = String.Empty
 
-            Dim ntrn As String = String.Empty
-            Dim nttrn As String = String.Empty
+            Dim sIDProducto As String = String.Empty
+            Dim sMemo As String = String.Empty
             ' Each row must carry Categoria, Valor, NDocT, TDocT, IDProducto and Memo. A missing
             ' one throws, and the whole sale rolls back. Rows with an empty Categoria are skipped
             ' entirely and count toward neither total.
@@ -124,10 +124,10 @@ Partial Public Class Caja
                     ' Valor is converted from text to Decimal with the current culture's number
                     ' format.
                     dvalor = Trim(xTopNode.Attributes("Valor").InnerText)
-                    ncodigo = Trim(xTopNode.Attributes("NDocT").InnerText)
-                    nn = Trim(xTopNode.Attributes("TDocT").InnerText)
-                    ntrn = Trim(xTopNode.Attributes("IDProducto").InnerText)
-                    nttrn = Trim(xTopNode.Attributes("Memo").InnerText)
+                    sNDocT = Trim(xTopNode.Attributes("NDocT").InnerText)
+                    sTDocT = Trim(xTopNode.Attributes("TDocT").InnerText)
+                    sIDProducto = Trim(xTopNode.Attributes("IDProducto").InnerText)
+                    sMemo = Trim(xTopNode.Attributes("Memo").InnerText)
                     If xcodigo <> "" Then
                         oCuenta = goListaCuentas(xcodigo, "", xcmdTransaccionSQL)
                         If oCuenta Is Nothing = False Then
@@ -142,7 +142,7 @@ Partial Public Class Caja
                                     dvaloresCR = dvaloresCR + dvalor
                                 End If
                                 'Agrega la cuenta para el movimiento contable
-                                oMovimiento.AdicionarContabilidad(oCuenta, ssEvaluaOperacion, dvalor, ncodigo, nn, ntrn, nttrn)
+                                oMovimiento.AdicionarContabilidad(oCuenta, ssEvaluaOperacion, dvalor, sNDocT, sTDocT, sIDProducto, sMemo)
                             Else
                                 Throw New Exception("No existe atributo Operacion")
                             End If

@@ -237,8 +237,8 @@ Public Class FRNMigracion
         Dim xmlResult As New Xml.XmlDocument
         Dim alcance As Integer = 0
         Dim prestamo As FRNKatios = New FRNKatios(Idkatios)
-        Dim sQuery As New Text.StringBuilder
-        sQuery.Append("<MOVIMIENTOS>")
+        Dim sMovimientos As New Text.StringBuilder
+        sMovimientos.Append("<MOVIMIENTOS>")
         Try
 
             xmlOriginal.LoadXml(xml.OuterXml)
@@ -254,7 +254,7 @@ Public Class FRNMigracion
 
                 If tipoMovimiento = "PAGO" Then
                     ' CTIVO comes from the ENCABEZADO of the PRESTAMO that holds this TRX.
-                    sQuery.Append(String.Format("<MOVIMIENTO CTIVO='{0}' TIPO='{1}' REFERENCIA='{2}' FECHA='{3}' ",
+                    sMovimientos.Append(String.Format("<MOVIMIENTO CTIVO='{0}' TIPO='{1}' REFERENCIA='{2}' FECHA='{3}' ",
                                                 SecurityElement.Escape(movimiento.ParentNode.ParentNode.SelectSingleNode("ENCABEZADO/CTIVO").InnerText),
                                                 SecurityElement.Escape(movimiento.Attributes("TIPO").Value),
                                                 SecurityElement.Escape(movimiento.Attributes("REFERENCIA").Value),
@@ -263,99 +263,99 @@ Public Class FRNMigracion
                     ' Both VALOR and Valor are accepted. A TRX that carries both produces a
                     ' duplicate attribute, and LoadXml then throws.
                     If movimiento.Attributes("VALOR") IsNot Nothing Then
-                        sQuery.Append(String.Format("VALOR='{0}' ", SecurityElement.Escape(movimiento.Attributes("VALOR").Value)))
+                        sMovimientos.Append(String.Format("VALOR='{0}' ", SecurityElement.Escape(movimiento.Attributes("VALOR").Value)))
                     End If
                     If movimiento.Attributes("Valor") IsNot Nothing Then
-                        sQuery.Append(String.Format("VALOR='{0}' ", SecurityElement.Escape(movimiento.Attributes("Valor").Value)))
+                        sMovimientos.Append(String.Format("VALOR='{0}' ", SecurityElement.Escape(movimiento.Attributes("Valor").Value)))
                     End If
                     If movimiento.Attributes("SUBTIPO") IsNot Nothing Then
-                        sQuery.Append(String.Format("SUBTIPO='{0}' ", SecurityElement.Escape(movimiento.Attributes("SUBTIPO").Value)))
+                        sMovimientos.Append(String.Format("SUBTIPO='{0}' ", SecurityElement.Escape(movimiento.Attributes("SUBTIPO").Value)))
                     Else
-                        sQuery.Append("SUBTIPO='' ")
+                        sMovimientos.Append("SUBTIPO='' ")
                     End If
                     If movimiento.Attributes("CANTICIPADA") IsNot Nothing Then
-                        sQuery.Append(String.Format("CANTICIPADA='{0}' ", SecurityElement.Escape(movimiento.Attributes("CANTICIPADA").Value)))
+                        sMovimientos.Append(String.Format("CANTICIPADA='{0}' ", SecurityElement.Escape(movimiento.Attributes("CANTICIPADA").Value)))
                     Else
-                        sQuery.Append("CANTICIPADA='0' ")
+                        sMovimientos.Append("CANTICIPADA='0' ")
                     End If
                     If movimiento.Attributes("COMPROBANTE") IsNot Nothing Then
-                        sQuery.Append(String.Format("COMPROBANTE='{0}' ", SecurityElement.Escape(movimiento.Attributes("COMPROBANTE").Value)))
+                        sMovimientos.Append(String.Format("COMPROBANTE='{0}' ", SecurityElement.Escape(movimiento.Attributes("COMPROBANTE").Value)))
                     Else
-                        sQuery.Append("COMPROBANTE='0' ")
+                        sMovimientos.Append("COMPROBANTE='0' ")
                     End If
                     If movimiento.Attributes("HONORARIOS") IsNot Nothing Then
-                        sQuery.Append(String.Format("HONORARIOS='{0}' ", SecurityElement.Escape(movimiento.Attributes("HONORARIOS").Value)))
+                        sMovimientos.Append(String.Format("HONORARIOS='{0}' ", SecurityElement.Escape(movimiento.Attributes("HONORARIOS").Value)))
                     Else
-                        sQuery.Append("HONORARIOS='0' ")
+                        sMovimientos.Append("HONORARIOS='0' ")
                     End If
                     ' Without FECHAAPL, the current date in yyyy/MM/dd is used, so rebuilding
                     ' the same file on another day gives a different value.
                     If movimiento.Attributes("FECHAAPL") IsNot Nothing Then
-                        sQuery.Append(String.Format("FECHAAPL='{0}' ", SecurityElement.Escape(movimiento.Attributes("FECHAAPL").Value)))
+                        sMovimientos.Append(String.Format("FECHAAPL='{0}' ", SecurityElement.Escape(movimiento.Attributes("FECHAAPL").Value)))
                     Else
-                        sQuery.Append(String.Format("FECHAAPL='{0}' ", Now.ToString("yyyy/MM/dd")))
+                        sMovimientos.Append(String.Format("FECHAAPL='{0}' ", Now.ToString("yyyy/MM/dd")))
                     End If
                     If movimiento.Attributes("CUENTA") IsNot Nothing Then
-                        sQuery.Append(String.Format("CUENTA='{0}' ", SecurityElement.Escape(movimiento.Attributes("CUENTA").Value)))
+                        sMovimientos.Append(String.Format("CUENTA='{0}' ", SecurityElement.Escape(movimiento.Attributes("CUENTA").Value)))
                     Else
-                        sQuery.Append("CUENTA='' ")
+                        sMovimientos.Append("CUENTA='' ")
                     End If
 
                 ElseIf tipoMovimiento = "GIRO" Then
-                    sQuery.Append(String.Format("<MOVIMIENTO CTIVO='{0}' TIPO='{1}' REFERENCIA='{2}' FECHA='{3}' ",
+                    sMovimientos.Append(String.Format("<MOVIMIENTO CTIVO='{0}' TIPO='{1}' REFERENCIA='{2}' FECHA='{3}' ",
                                                 SecurityElement.Escape(movimiento.ParentNode.ParentNode.SelectSingleNode("ENCABEZADO/CTIVO").InnerText),
                                                 SecurityElement.Escape(movimiento.Attributes("TIPO").Value),
                                                 SecurityElement.Escape(movimiento.Attributes("REFERENCIA").Value),
                                                 SecurityElement.Escape(movimiento.Attributes("FECHA").Value)))
 
                     If movimiento.Attributes("VALOR") IsNot Nothing Then
-                        sQuery.Append(String.Format("VALOR='{0}' ", SecurityElement.Escape(movimiento.Attributes("VALOR").Value)))
+                        sMovimientos.Append(String.Format("VALOR='{0}' ", SecurityElement.Escape(movimiento.Attributes("VALOR").Value)))
                     End If
                     If movimiento.Attributes("Valor") IsNot Nothing Then
-                        sQuery.Append(String.Format("VALOR='{0}' ", SecurityElement.Escape(movimiento.Attributes("Valor").Value)))
+                        sMovimientos.Append(String.Format("VALOR='{0}' ", SecurityElement.Escape(movimiento.Attributes("Valor").Value)))
                     End If
                     If movimiento.Attributes("SUBTIPO") IsNot Nothing Then
-                        sQuery.Append(String.Format("SUBTIPO='{0}' ", SecurityElement.Escape(movimiento.Attributes("SUBTIPO").Value)))
+                        sMovimientos.Append(String.Format("SUBTIPO='{0}' ", SecurityElement.Escape(movimiento.Attributes("SUBTIPO").Value)))
                     Else
-                        sQuery.Append("SUBTIPO='' ")
+                        sMovimientos.Append("SUBTIPO='' ")
                     End If
                     If movimiento.Attributes("CANTICIPADA") IsNot Nothing Then
-                        sQuery.Append(String.Format("CANTICIPADA='{0}' ", SecurityElement.Escape(movimiento.Attributes("CANTICIPADA").Value)))
+                        sMovimientos.Append(String.Format("CANTICIPADA='{0}' ", SecurityElement.Escape(movimiento.Attributes("CANTICIPADA").Value)))
                     Else
-                        sQuery.Append("CANTICIPADA='0' ")
+                        sMovimientos.Append("CANTICIPADA='0' ")
                     End If
                     ' For GIRO the receipt number is read from CONSECUTIVO but written as
                     ' COMPROBANTE.
                     If movimiento.Attributes("CONSECUTIVO") IsNot Nothing Then
-                        sQuery.Append(String.Format("COMPROBANTE='{0}' ", SecurityElement.Escape(movimiento.Attributes("CONSECUTIVO").Value)))
+                        sMovimientos.Append(String.Format("COMPROBANTE='{0}' ", SecurityElement.Escape(movimiento.Attributes("CONSECUTIVO").Value)))
                     Else
-                        sQuery.Append("COMPROBANTE='0' ")
+                        sMovimientos.Append("COMPROBANTE='0' ")
                     End If
                     If movimiento.Attributes("HONORARIOS") IsNot Nothing Then
-                        sQuery.Append(String.Format("HONORARIOS='{0}' ", SecurityElement.Escape(movimiento.Attributes("HONORARIOS").Value)))
+                        sMovimientos.Append(String.Format("HONORARIOS='{0}' ", SecurityElement.Escape(movimiento.Attributes("HONORARIOS").Value)))
                     Else
-                        sQuery.Append("HONORARIOS='0' ")
+                        sMovimientos.Append("HONORARIOS='0' ")
                     End If
                     If movimiento.Attributes("FECHAAPL") IsNot Nothing Then
-                        sQuery.Append(String.Format("FECHAAPL='{0}' ", SecurityElement.Escape(movimiento.Attributes("FECHAAPL").Value)))
+                        sMovimientos.Append(String.Format("FECHAAPL='{0}' ", SecurityElement.Escape(movimiento.Attributes("FECHAAPL").Value)))
                     Else
-                        sQuery.Append(String.Format("FECHAAPL='{0}' ", Now.ToString("yyyy/MM/dd")))
+                        sMovimientos.Append(String.Format("FECHAAPL='{0}' ", Now.ToString("yyyy/MM/dd")))
                     End If
                     If movimiento.Attributes("CUENTA") IsNot Nothing Then
-                        sQuery.Append(String.Format("CUENTA='{0}' ", SecurityElement.Escape(movimiento.Attributes("CUENTA").Value)))
+                        sMovimientos.Append(String.Format("CUENTA='{0}' ", SecurityElement.Escape(movimiento.Attributes("CUENTA").Value)))
                     Else
-                        sQuery.Append("CUENTA='' ")
+                        sMovimientos.Append("CUENTA='' ")
                     End If
                 End If
-                sQuery.Append("/>")
+                sMovimientos.Append("/>")
                 ' Each item adds an equal share, so the loop totals porcentaje*100. For
                 ' example, 40 items at 0.1 add 0.25 each, 10 in all.
                 updateAvance(100 / alcance * porcentaje, proceso, prestamo)
             Next
 
-            sQuery.Append("</MOVIMIENTOS>")
+            sMovimientos.Append("</MOVIMIENTOS>")
 
-            xmlResult.LoadXml(sQuery.ToString)
+            xmlResult.LoadXml(sMovimientos.ToString)
             ' The empty case adds its whole share after the loop, which also avoids dividing
             ' by zero inside it.
             If alcance = 0 Then

@@ -27,7 +27,7 @@ Partial Public Class Caja
         Dim lxNode As Xml.XmlNode
         Dim lsCuenta As String
         Dim ioCuentaBanco As Cuenta
-        Dim soc As New elibom.SendMessageWSService
+        Dim oServicioSMS As New elibom.SendMessageWSService
         Dim oRta As XmlDocument
         Dim loDoc As XmlDocument
         Dim wsprovider As CsSmppWebService
@@ -178,7 +178,7 @@ Partial Public Class Caja
         Dim lxNode As Xml.XmlNode
         Dim lsCuenta As String
         Dim ioCuentaBanco As Cuenta
-        Dim soc As New elibom.SendMessageWSService
+        Dim oServicioSMS As New elibom.SendMessageWSService
         Dim loDoc As XmlDocument
         Dim wsprovider As CsSmppWebService
         Dim objWSToken As csSmppWebServiceToken
@@ -251,7 +251,7 @@ Partial Public Class Caja
                             End Try
                         Case Else
 
-                            iderror = soc.sendMessage("usuario.sms@proveedor.example", "SMS_PASSWORD_PLACEHOLDER", isDato2, isDescripcion)
+                            iderror = oServicioSMS.sendMessage("usuario.sms@proveedor.example", "SMS_PASSWORD_PLACEHOLDER", isDato2, isDescripcion)
                     End Select
                 Else
                     ' In debug no message is sent, and the stored description is marked with the
@@ -367,7 +367,7 @@ Partial Public Class Caja
         Dim lxNode As Xml.XmlNode
         Dim lsCuenta As String
         Dim ioCuentaBanco As Cuenta
-        Dim soc As New elibom.SendMessageWSService
+        Dim oServicioSMS As New elibom.SendMessageWSService
         Dim loDoc As XmlDocument
         Dim wsprovider As CsSmppWebService
         Dim objWSToken As csSmppWebServiceToken
@@ -430,7 +430,7 @@ Partial Public Class Caja
                             End Try
                         Case Else
 
-                            iderror = soc.sendMessage("usuario.sms@proveedor.example", "SMS_PASSWORD_PLACEHOLDER", isDato2, isDescripcion)
+                            iderror = oServicioSMS.sendMessage("usuario.sms@proveedor.example", "SMS_PASSWORD_PLACEHOLDER", isDato2, isDescripcion)
                     End Select
                 Else
                     isDescripcion = "DBG " & isDescripcion

@@ -214,7 +214,7 @@ Public Class ListaCuentas
         Dim negativo As Decimal
         Dim saldocta As Decimal
         Dim ctaDifCambio As Cuenta
-        Dim valorham As Decimal
+        Dim dValorPesos As Decimal
         Dim ctoPromNew As Decimal
 
 
@@ -245,7 +245,7 @@ Public Class ListaCuentas
 
             idDetalle = CLng(oPadre.Attributes("idDetalle").InnerText)
             iddiario = CLng(oPadre.Attributes("IdDiario").InnerText)
-            valorham = CDec(oPadre.Attributes("ValorPesos").InnerText)
+            dValorPesos = CDec(oPadre.Attributes("ValorPesos").InnerText)
 
             If Valor > 0 Then
                 ctoPromNew = ((acumValor * ctoPromNew) + (Valor * Tasa)) / (acumValor + Valor)
@@ -261,8 +261,8 @@ Public Class ListaCuentas
                 End If
             Else
                 negativo = Valor
-                nCantidad = Math.Round(valorham / Tasa, 2)
-                nData = Math.Round(valorham - (nCantidad * ctoPromNew), 2)
+                nCantidad = Math.Round(dValorPesos / Tasa, 2)
+                nData = Math.Round(dValorPesos - (nCantidad * ctoPromNew), 2)
 
 
                 sSql = "UPDATE DETALLE set CtoPromedio = " & ctoPromNew.ToString(CultureInfo.InvariantCulture) & " where idDetalle =" & idDetalle & ""

@@ -340,28 +340,28 @@ Partial Public Class Movimiento
                     gsSQL += "'" + TextoSQL(TdocUsuarioActivo) + "', "
                     gsSQL += "'" + TextoSQL(NdocUsuarioActivo) + "', "
                     gsSQL += "'" & giOfCodigo & "' )"
-                    Dim oXdocQuery As String
-                    Dim oXdocResult As String
-                    Dim oXmlQuery As String
+                    Dim sSQLNovedad As String
+                    Dim sXMLNovedad As String
+                    Dim sXMLTransaccion As String
 
                     ' Every < and > in XMLNovedad is turned into a numeric entity so the text can
                     ' sit inside an XML attribute; "<a>" arrives as "&#60;a&#62;". LoadXml decodes
                     ' the entities back into the attribute value.
-                    oXdocQuery = "SELECT REPLACE(REPLACE(ISNULL(XMLNovedad,''),'<','&#60;'),'>','&#62;') AS XMLNovedad from TRX where IdKatios='" + TextoSQL(gsIdKatios) + "' and IdTrx='" + TextoSQL(gsIdTrx) + "'"
-                    oXdocResult = oGSQL.sql_SeleccionValor(oXdocQuery, oT, glIdEncabezadoTotal, gsMsjError)
+                    sSQLNovedad = "SELECT REPLACE(REPLACE(ISNULL(XMLNovedad,''),'<','&#60;'),'>','&#62;') AS XMLNovedad from TRX where IdKatios='" + TextoSQL(gsIdKatios) + "' and IdTrx='" + TextoSQL(gsIdTrx) + "'"
+                    sXMLNovedad = oGSQL.sql_SeleccionValor(sSQLNovedad, oT, glIdEncabezadoTotal, gsMsjError)
                     ' The response element is built up across several steps. The opening tag is
                     ' closed with ">" when Dato2 is appended, so every attribute has to be added
                     ' before that point.
-                    oXmlQuery = "<TRANSACCION "
-                    oXmlQuery += "FEfectiva=""" & Format(gdFechaEfectiva, "yyyy-MM-ddTHH:mm:ss") & """ "
-                    oXmlQuery += "UsuTDoc=""" & gsTDoc & """ "
-                    oXmlQuery += "UsuNDoc=""" & gsNDoc & """ "
-                    oXmlQuery += "IdTrx=""" & gsIdTrx & """ "
-                    oXmlQuery += "Estado=""" & gsIdTrxEstado & """ "
-                    oXmlQuery += "Valor=""" & gdValor & """ "
-                    oXmlQuery += "Cuenta=""" & gsCuenta & """ "
-                    oXmlQuery += "Nombre=""" & SecurityElement.Escape(gsNombre) & """ "
-                    oXmlQuery += "XMLNovedad=""" & If(oXdocResult Is Nothing, oXdocResult, oXdocResult.Replace("""", "&#34;")) & """ "
+                    sXMLTransaccion = "<TRANSACCION "
+                    sXMLTransaccion += "FEfectiva=""" & Format(gdFechaEfectiva, "yyyy-MM-ddTHH:mm:ss") & """ "
+                    sXMLTransaccion += "UsuTDoc=""" & gsTDoc & """ "
+                    sXMLTransaccion += "UsuNDoc=""" & gsNDoc & """ "
+                    sXMLTransaccion += "IdTrx=""" & gsIdTrx & """ "
+                    sXMLTransaccion += "Estado=""" & gsIdTrxEstado & """ "
+                    sXMLTransaccion += "Valor=""" & gdValor & """ "
+                    sXMLTransaccion += "Cuenta=""" & gsCuenta & """ "
+                    sXMLTransaccion += "Nombre=""" & SecurityElement.Escape(gsNombre) & """ "
+                    sXMLTransaccion += "XMLNovedad=""" & If(sXMLNovedad Is Nothing, sXMLNovedad, sXMLNovedad.Replace("""", "&#34;")) & """ "
                     If oGSQL.SQL_EjecutaSentencia(gsSQL, oT, glIdEncabezadoTotal, gsMsjError) Then
                         'Consulta IDDIARIO
                         gsSQL = "SELECT IdDiario FROM Diario WHERE IdKatios='" + TextoSQL(gsIdKatios) + "' AND FechaDia ='" + Format(gdFechaDia, "yyyy/MM/dd HH:mm:ss") + "' ORDER BY idDiario DESC"
@@ -382,11 +382,11 @@ Partial Public Class Movimiento
                                 oGSQL.closeConnection()
                                 Return oGlobales.ArmarRtaError("10001", glIdEncabezadoTotal.ToString + gsMsjError)
                             End If
-                            oXmlQuery += "IdDiario=""" & glIdDiario & """ "
-                            oXmlQuery += "Memo=""" & SecurityElement.Escape(gsMemo) & """ "
-                            oXmlQuery += "Ctivo=""" & glIdEncabezado & """ "
-                            oXmlQuery += "CodCtivo=""" & giRtn & """ "
-                            oXmlQuery += "Dato2=""" & gsRef2 & """ >"
+                            sXMLTransaccion += "IdDiario=""" & glIdDiario & """ "
+                            sXMLTransaccion += "Memo=""" & SecurityElement.Escape(gsMemo) & """ "
+                            sXMLTransaccion += "Ctivo=""" & glIdEncabezado & """ "
+                            sXMLTransaccion += "CodCtivo=""" & giRtn & """ "
+                            sXMLTransaccion += "Dato2=""" & gsRef2 & """ >"
                             'LIBRO MAYOR
                             'Registrar Creditos
                             For LoopTrx = 0 To giTotalCuentas - 1
@@ -397,19 +397,19 @@ Partial Public Class Movimiento
                                             gStContabilidad(LoopTrx).sMemo, gStContabilidad(LoopTrx).oCuentas.CtaContable, gStContabilidad(LoopTrx).oCuentas.Nombre, glCtivoDiario, glIdDiario)
 
                                     If objRta.DocumentElement.SelectSingleNode("ERROR").InnerText.Equals("00000") Then
-                                        oXmlQuery += "<MOVIMIENTO Cuenta=""" & gStContabilidad(LoopTrx).oCuentas.IdCuenta & """ "
-                                        oXmlQuery += " Nombre=""" & gStContabilidad(LoopTrx).oCuentas.Nombre & """ "
-                                        oXmlQuery += " Categoria=""" & gStContabilidad(LoopTrx).oCuentas.Categoria & """ "
-                                        oXmlQuery += " Tipo=""CR"" "
+                                        sXMLTransaccion += "<MOVIMIENTO Cuenta=""" & gStContabilidad(LoopTrx).oCuentas.IdCuenta & """ "
+                                        sXMLTransaccion += " Nombre=""" & gStContabilidad(LoopTrx).oCuentas.Nombre & """ "
+                                        sXMLTransaccion += " Categoria=""" & gStContabilidad(LoopTrx).oCuentas.Categoria & """ "
+                                        sXMLTransaccion += " Tipo=""CR"" "
 
                                         ' The converted amount goes only into the response XML;
                                         ' Credito and Debito still receive the unconverted dValor.
                                         ' Example: dValor 10.5 with gdTasa 3.333 gives 34.9965,
                                         ' which is reported as 35.00.
                                         If gdTasa > 1 And gStContabilidad(LoopTrx).oCuentas.Moneda <> "COPESO" Then
-                                            oXmlQuery += " Valor=""" & Math.Round(gStContabilidad(LoopTrx).dValor * gdTasa, 2) & """ />"
+                                            sXMLTransaccion += " Valor=""" & Math.Round(gStContabilidad(LoopTrx).dValor * gdTasa, 2) & """ />"
                                         Else
-                                            oXmlQuery += " Valor=""" & gStContabilidad(LoopTrx).dValor & """ />"
+                                            sXMLTransaccion += " Valor=""" & gStContabilidad(LoopTrx).dValor & """ />"
                                         End If
                                     Else
                                         Throw New Exception("Error Registrando Créditos")
@@ -423,14 +423,14 @@ Partial Public Class Movimiento
                                                 gStContabilidad(LoopTrx).sMemo, gStContabilidad(LoopTrx).oCuentas.CtaContable, gStContabilidad(LoopTrx).oCuentas.Nombre, glCtivoDiario, glIdDiario)
 
                                     If objRta2.DocumentElement.SelectSingleNode("ERROR").InnerText.Equals("00000") Then
-                                        oXmlQuery += "<MOVIMIENTO Cuenta=""" & gStContabilidad(LoopTrx).oCuentas.IdCuenta & """ "
-                                        oXmlQuery += " Nombre=""" & gStContabilidad(LoopTrx).oCuentas.Nombre & """ "
-                                        oXmlQuery += " Categoria=""" & gStContabilidad(LoopTrx).oCuentas.Categoria & """ "
-                                        oXmlQuery += " Tipo=""DB"" "
+                                        sXMLTransaccion += "<MOVIMIENTO Cuenta=""" & gStContabilidad(LoopTrx).oCuentas.IdCuenta & """ "
+                                        sXMLTransaccion += " Nombre=""" & gStContabilidad(LoopTrx).oCuentas.Nombre & """ "
+                                        sXMLTransaccion += " Categoria=""" & gStContabilidad(LoopTrx).oCuentas.Categoria & """ "
+                                        sXMLTransaccion += " Tipo=""DB"" "
                                         If gdTasa > 1 And gStContabilidad(LoopTrx).oCuentas.Moneda <> "COPESO" Then
-                                            oXmlQuery += " Valor=""" & Math.Round(gStContabilidad(LoopTrx).dValor * gdTasa, 2) & """ />"
+                                            sXMLTransaccion += " Valor=""" & Math.Round(gStContabilidad(LoopTrx).dValor * gdTasa, 2) & """ />"
                                         Else
-                                            oXmlQuery += " Valor=""" & gStContabilidad(LoopTrx).dValor & """ />"
+                                            sXMLTransaccion += " Valor=""" & gStContabilidad(LoopTrx).dValor & """ />"
                                         End If
                                     Else
                                         Throw New Exception("Error Registrando Déditos")
@@ -439,9 +439,9 @@ Partial Public Class Movimiento
                                 End If
 
                             Next
-                            oXmlQuery += "</TRANSACCION> "
+                            sXMLTransaccion += "</TRANSACCION> "
                             giRtnSP.LoadXml("<RESPUESTA><ERROR>0</ERROR>" + _
-                          oXmlQuery + _
+                          sXMLTransaccion + _
                        "</RESPUESTA>")
                             ' The commit comes only after every posting has returned "00000" and
                             ' the response XML has loaded.

@@ -35,7 +35,7 @@ Partial Public Class Movimiento
         Dim lIdEncFon As Long
         ''Contabilidad
         Dim oCuentas As Cuenta
-        Dim sDatosMovs As String
+        Dim sXMLNovedad As String
         Dim xRtaInterna As Xml.XmlDocument
 
         ' Every insert and posting in Ejecutar shares this one transaction. Each exit either
@@ -148,7 +148,7 @@ Partial Public Class Movimiento
             ' &#60;a&#62;, and LoadXml turns it back into <a> as the attribute value. A NULL
             ' column gives an empty string.
             sSQLNovedad = "SELECT REPLACE(REPLACE(ISNULL(XMLNovedad,''),'<','&#60;'),'>','&#62;') AS XMLNovedad from TRX where IdKatios='" & SQLTexto(gsIdKatios) & "' and IdTrx='" & SQLTexto(gsIdTrx) & "'"
-            sDatosMovs = oGSQL.sql_SeleccionValor(sSQLNovedad, oCmdEjecutar, lErrNo, sErrDesc)
+            sXMLNovedad = oGSQL.sql_SeleccionValor(sSQLNovedad, oCmdEjecutar, lErrNo, sErrDesc)
 
             ' The TRANSACCION opening tag is built as text. It is only closed with > after the
             ' ContaENC insert succeeds. MOVIMIENTO children are added next, and the closing tag
@@ -163,7 +163,7 @@ Partial Public Class Movimiento
             sEtiqueta = sEtiqueta & "Valor=""" & gdValor & """ "
             sEtiqueta = sEtiqueta & "Cuenta=""" & gsCuenta & """ "
             sEtiqueta = sEtiqueta & "Nombre=""" & System.Security.SecurityElement.Escape(gsNombre) & """ "
-            sEtiqueta = sEtiqueta & "XMLNovedad=""" & If(sDatosMovs Is Nothing, sDatosMovs, sDatosMovs.Replace("""", "&#34;")) & """ "
+            sEtiqueta = sEtiqueta & "XMLNovedad=""" & If(sXMLNovedad Is Nothing, sXMLNovedad, sXMLNovedad.Replace("""", "&#34;")) & """ "
 
             If oGSQL.SQL_EjecutaSentencia(sSQL, oCmdEjecutar, lErrNo, sErrDesc) Then
                 ' The new journal id is read back as the highest IdDiario for this IdKatios and

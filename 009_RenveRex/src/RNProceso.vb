@@ -1233,7 +1233,7 @@ Public Class RNProceso
         Dim lsXmlo As String
         Dim docXmlo As XmlElement
         Dim lsIdUn As String
-        Dim noSG As Xml.XmlNode
+        Dim xNodo As Xml.XmlNode
 
         docXmlo = empresa_SolicitudID(isIdkatios, isSolicitud, sTipoEntidad)
         docOrigen.LoadXml(docXmlo.OuterXml)
@@ -1268,17 +1268,17 @@ Public Class RNProceso
             docOrigen.DocumentElement.AppendChild(docOrigen.ImportNode(xmlDocPer.DocumentElement.CloneNode(True), True))
             docOrigen.DocumentElement.AppendChild(docOrigen.ImportNode(xmlDocVeri.DocumentElement.CloneNode(True), True))
 
-            noSG = docOrigen.CreateElement("Site")
-            noSG.InnerText = ""
-            docOrigen.DocumentElement.AppendChild(noSG)
+            xNodo = docOrigen.CreateElement("Site")
+            xNodo.InnerText = ""
+            docOrigen.DocumentElement.AppendChild(xNodo)
 
-            noSG = docOrigen.CreateElement("Carpeta")
-            noSG.InnerText = isIdkatios
-            docOrigen.DocumentElement.AppendChild(noSG)
+            xNodo = docOrigen.CreateElement("Carpeta")
+            xNodo.InnerText = isIdkatios
+            docOrigen.DocumentElement.AppendChild(xNodo)
 
-            noSG = docOrigen.CreateElement("FREP")
-            noSG.InnerText = Format(Now(), "yyyy/MM/dd HH:mmm:ss")
-            docOrigen.DocumentElement.AppendChild(noSG)
+            xNodo = docOrigen.CreateElement("FREP")
+            xNodo.InnerText = Format(Now(), "yyyy/MM/dd HH:mmm:ss")
+            docOrigen.DocumentElement.AppendChild(xNodo)
 
             Dim xmlConfig As New XmlDocument
 
