@@ -55,7 +55,7 @@ Partial Public Class ABCuotas
         End If
         ' A product document already held on the loan is used as is, with no fresh query.
         If oPrstm.XProductoO Is Nothing Then
-            xOXMLproductosP = DirectCast(oFRNKatios.empresa_DProductosxFondoTrx(oPrstm.Producto, oCmdEjecutar), XmlDocument)
+            xOXMLproductosP = oFRNKatios.empresa_DProductosxFondoTrx(oPrstm.Producto, oCmdEjecutar)
         Else
             xOXMLproductosP = oPrstm.XProductoO
         End If

@@ -64,8 +64,7 @@ Public Class FileSystem
         End If
 
         ' FOR XML AUTO returns one element per row, named FileSystem after the table.
-        Dim rta As XmlDocument = oGsql.sql_SeleccionRegistros(sqlstr, 0, "")
-        Return rta
+        Return oGsql.sql_SeleccionRegistros(sqlstr, 0, "")
     End Function
 
 End Class

@@ -126,7 +126,7 @@ Partial Public Class PRSTSM
 
         For Each xeCp As XmlNode In xDProductoX.SelectNodes("PGCUOTA/PCUOTA")
             sNomCF = xeCp.Attributes("NOMBRE").Value
-            sNomCF = sNomCF.ToString.First.ToString().ToUpper + sNomCF.Substring(1)
+            sNomCF = sNomCF.First.ToString().ToUpper + sNomCF.Substring(1)
 
             If gsConceptosniiff.ToUpper().Trim().Split(",").Contains(sNomCF.ToUpper().Trim()) = False Then
                 If xeCp.Attributes("ACTIVO").Value() Then
