@@ -656,8 +656,7 @@ return "";
             gDatos.closeConnection();
             if (gi_codError == 0 && jDEF != "")
             {
-                JObject jDefSku = JObject.Parse(jDEF);
-                return jDefSku;
+                return JObject.Parse(jDEF);
             }
             else {
                 return null;

@@ -485,8 +485,7 @@ namespace M3.Negocio
             }
             // The JSON is built by string concatenation, so a quote in any value, or a failure
             // above that leaves the text partial, makes this parse throw.
-            JObject joParam = JObject.Parse(jParam);
-            return joParam;
+            return JObject.Parse(jParam);
         }
 
         public XmlDocument procesarOtrasAccionesM3(M3Procesos oM3Procesos, List<ServGenerales.Models.BPM.AdicAccionesProc> oAdicionales, string accion, SqlCommand oCmdEjecutar, GSQL loSQL)

@@ -178,8 +178,7 @@ namespace M3.Models.Procesamiento
         /// </summary>
         public Object Clone()
         {
-            Object loClonado = this.MemberwiseClone();
-            return loClonado;
+            return this.MemberwiseClone();
 
         }
     }
@@ -248,8 +247,7 @@ namespace M3.Models.Procesamiento
         /// </summary>
         public Object Clone()
         {
-            Object loProcEncItems = this.MemberwiseClone();
-            return loProcEncItems;
+            return this.MemberwiseClone();
 
         }
 

@@ -103,15 +103,13 @@ namespace M3.Negocio.Auditorias
                 + " inner join M3_EncItems m3e with(nolock) "
                 + " on m3p.iddiariocierre = m3e.iddiario where m3p.idm3='" + SqlTexto(sIdm3) + "' and identidad='" + SqlTexto(sIdproducto) + "' for xml auto, type ";
 
-            XmlDocument loXmlEncabezado = ejecutarsqlReturnXML(lsSql);
-            return loXmlEncabezado;
+            return ejecutarsqlReturnXML(lsSql);
         }
         private XmlDocument GetImpuestos(string sIdm3)
         {
             // Grouped by product only, so each product returns a single row.
             string lsSql = " select IdProducto,sum(valor) as Valor,avg(Base) as Base from m3pimpuestos where idm3='" + SqlTexto(sIdm3) + "' group by idproducto  for xml auto, type ";
-            XmlDocument loXmlEncabezado = ejecutarsqlReturnXML(lsSql);
-            return loXmlEncabezado;
+            return ejecutarsqlReturnXML(lsSql);
         }
 
         /// <summary>
@@ -122,8 +120,7 @@ namespace M3.Negocio.Auditorias
         {
             string lsSql = " update m3_detalle set valor='" + Math.Round(double.Parse(sValor),2).ToString() + "',Credito='"+SqlTexto(sValor)+"' where idkatios='" + SqlTexto(this.gsIdkatios) + "' and iddiario='" + SqlTexto(sIdDiario) + "' "
                 +"and idencabezado='" + SqlTexto(sIdEncabezado) + "' and nombreconcepto='"+SqlTexto(sConcepto)+"' ";
-            XmlDocument loXmlEncabezado = ejecutarsqlReturnXML(lsSql);
-            return loXmlEncabezado;
+            return ejecutarsqlReturnXML(lsSql);
         }
 
         /// <summary>
@@ -142,8 +139,7 @@ namespace M3.Negocio.Auditorias
                 long lError = 0;
                 string sError = "";
                 WE8Persistencia.GSQL loSQL = new WE8Persistencia.GSQL(this.gsConexion);
-                XmlDocument lxmlDocument = loSQL.sql_SeleccionRegistrosXML(sQuery, ref lError, ref sError);
-                return lxmlDocument;
+                return loSQL.sql_SeleccionRegistrosXML(sQuery, ref lError, ref sError);
             }
             catch
             {

@@ -88,13 +88,11 @@ namespace M3.Negocio.ConectCouch
                     if (response.StatusCode == System.Net.HttpStatusCode.NotFound)
                     {
                         //No se encontro nada y debo agregar un nuevo registro
-                        JObject loRespuesta = JObject.Parse("{NoError:'0', Descripcion:''}");
-                        return loRespuesta;
+                        return JObject.Parse("{NoError:'0', Descripcion:''}");
                     }
                     else
                     {
-                        JObject loRespuesta = JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
-                        return loRespuesta;
+                        return JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
                     }
 
 
@@ -105,8 +103,7 @@ namespace M3.Negocio.ConectCouch
             {
                 // Any exception becomes code 9999 with the inner exception's message, or its own
                 // when it has none, as its description.
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
-                return loRespuesta;
+                return JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
             }
 
         }
@@ -119,21 +116,18 @@ namespace M3.Negocio.ConectCouch
                 var response = goRNM3Couch.Client.PutAsJsonAsync("/" + sNameCouchDB + "/" + gsIDCouch.Replace("?", "%3F"), lcoListPersonas).Result;
                 if (response.IsSuccessStatusCode)
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'0', Descripcion:''}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'0', Descripcion:''}");
                 }
                 else
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
 
 
                 }
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
-                return loRespuesta;
+                return JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
             }
         }
 
@@ -150,8 +144,7 @@ namespace M3.Negocio.ConectCouch
             if (lcoRespuesta.SelectSingleNode("/RESPUESTA/ERROR") == null && lcoRespuesta.SelectNodes("/RESPUESTA/M3DinByActividad").Count > 0)
             {
                 string responseXML = loConvert.convertXMLToJson(lcoRespuesta);
-                JObject ConvertJson = JObject.Parse(responseXML);
-                return ConvertJson;
+                return JObject.Parse(responseXML);
             }
             else
             {
@@ -175,21 +168,18 @@ namespace M3.Negocio.ConectCouch
                 var response = goRNM3Couch.Client.PutAsJsonAsync("/" + sNameCouchDB + "/" + gsIDCouch.Replace("?", "%3F"), lcoListDinByActividad).Result;
                 if (response.IsSuccessStatusCode)
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'0', Descripcion:''}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'0', Descripcion:''}");
                 }
                 else
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
 
 
                 }
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
-                return loRespuesta;
+                return JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
             }
         }
 

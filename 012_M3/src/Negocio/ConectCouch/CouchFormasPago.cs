@@ -88,13 +88,11 @@ namespace M3.Negocio.ConectCouch
                     if (response.StatusCode == System.Net.HttpStatusCode.NotFound)
                     {
                         //No se encontro nada y debo agregar un nuevo registro
-                        JObject loRespuesta = JObject.Parse("{NoError:'0', Descripcion:''}");
-                        return loRespuesta;
+                        return JObject.Parse("{NoError:'0', Descripcion:''}");
                     }
                     else
                     {
-                        JObject loRespuesta = JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
-                        return loRespuesta;
+                        return JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
                     }
 
 
@@ -105,8 +103,7 @@ namespace M3.Negocio.ConectCouch
             {
                 // Exceptions become code 9999 with the inner exception's message, or their own
                 // when they have none, as their description.
-                JObject loRespuesta = new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", ex.InnerException != null ? ex.InnerException.Message : ex.Message));
-                return loRespuesta;
+                return new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", ex.InnerException != null ? ex.InnerException.Message : ex.Message));
             }
 
         }
@@ -119,21 +116,18 @@ namespace M3.Negocio.ConectCouch
                 var response = goRNM3Couch.Client.PutAsJsonAsync("/" + sNameCouchDB + "/" + gsIDCouch.Replace("?", "%3F"), lcoListPersonas).Result;
                 if (response.IsSuccessStatusCode)
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'0', Descripcion:''}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'0', Descripcion:''}");
                 }
                 else
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
 
 
                 }
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", ex.InnerException != null ? ex.InnerException.Message : ex.Message));
-                return loRespuesta;
+                return new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", ex.InnerException != null ? ex.InnerException.Message : ex.Message));
             }
         }
 
@@ -152,8 +146,7 @@ namespace M3.Negocio.ConectCouch
             if (lcoRespuesta.SelectSingleNode("/RESPUESTA/ERROR") == null && lcoRespuesta.SelectNodes("/RESPUESTA/FormasPago").Count > 0)
             {
                 string responseXML = loConvert.convertXMLToJson(lcoRespuesta);
-                JObject ConvertJson = JObject.Parse(responseXML);
-                return ConvertJson;
+                return JObject.Parse(responseXML);
             }
             else
             {
@@ -169,21 +162,18 @@ namespace M3.Negocio.ConectCouch
                 var response = goRNM3Couch.Client.PutAsJsonAsync("/" + sNameCouchDB + "/" + gsIDCouch.Replace("?", "%3F"), lcoListPersonas).Result;
                 if (response.IsSuccessStatusCode)
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'0', Descripcion:''}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'0', Descripcion:''}");
                 }
                 else
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
 
 
                 }
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", ex.InnerException != null ? ex.InnerException.Message : ex.Message));
-                return loRespuesta;
+                return new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", ex.InnerException != null ? ex.InnerException.Message : ex.Message));
             }
         }
 
@@ -202,21 +192,18 @@ namespace M3.Negocio.ConectCouch
                 var response = goRNM3Couch.Client.PutAsJsonAsync("/" + sNameCouchDB + "/" + gsIDCouch.Replace("?", "%3F"), lcoListFormasPago).Result;
                 if (response.IsSuccessStatusCode)
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'0', Descripcion:''}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'0', Descripcion:''}");
                 }
                 else
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
 
 
                 }
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", ex.InnerException != null ? ex.InnerException.Message : ex.Message));
-                return loRespuesta;
+                return new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", ex.InnerException != null ? ex.InnerException.Message : ex.Message));
             }
         } 
 

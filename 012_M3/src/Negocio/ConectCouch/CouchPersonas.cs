@@ -85,13 +85,11 @@ namespace M3.Negocio.ConectCouch
                     if (response.StatusCode == System.Net.HttpStatusCode.NotFound)
                     {
                         //No se encontro nada y debo agregar un nuevo registro
-                        JObject loRespuesta = JObject.Parse("{NoError:'0', Descripcion:''}");
-                        return loRespuesta;
+                        return JObject.Parse("{NoError:'0', Descripcion:''}");
                     }
                     else
                     {
-                        JObject loRespuesta = JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
-                        return loRespuesta;
+                        return JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
                     }
 
 
@@ -100,8 +98,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
-                return loRespuesta;
+                return JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
             }
 
         }
@@ -114,21 +111,18 @@ namespace M3.Negocio.ConectCouch
                 var response = goRNM3Couch.Client.PutAsJsonAsync("/" + sNameCouchDB + "/" + gsIDCouch.Replace("?", "%3F"), lcoListPersonas).Result;
                 if (response.IsSuccessStatusCode)
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'0', Descripcion:''}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'0', Descripcion:''}");
                 }
                 else
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
 
 
                 }
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
-                return loRespuesta;
+                return JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
             }
         }
 
@@ -146,8 +140,7 @@ namespace M3.Negocio.ConectCouch
             if (lcoRespuesta.SelectSingleNode("/RESPUESTA/ERROR") == null && lcoRespuesta.SelectNodes("/RESPUESTA/personas").Count > 0)
             {
                 string responseXML = loConvert.convertXMLToJson(lcoRespuesta);
-                JObject ConvertJson = JObject.Parse(responseXML);
-                return ConvertJson;
+                return JObject.Parse(responseXML);
             }
             else
             {
@@ -169,21 +162,18 @@ namespace M3.Negocio.ConectCouch
                 var response = goRNM3Couch.Client.PutAsJsonAsync("/" + sNameCouchDB + "/" + gsIDCouch.Replace("?", "%3F"), lcoListPersonas).Result;
                 if (response.IsSuccessStatusCode)
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'0', Descripcion:''}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'0', Descripcion:''}");
                 }
                 else
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
 
 
                 }
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
-                return loRespuesta;
+                return JObject.Parse("{NoError:'9999', Descripcion:'" + (ex.InnerException ?? ex).Message + "'}");
             }
         } 
 

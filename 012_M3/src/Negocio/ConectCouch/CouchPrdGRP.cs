@@ -88,13 +88,11 @@ namespace M3.Negocio.ConectCouch
                     if (response.StatusCode == System.Net.HttpStatusCode.NotFound)
                     {
                         //No se encontro nada y debo agregar un nuevo registro
-                        JObject loRespuesta = JObject.Parse("{NoError:'0', Descripcion:''}");
-                        return loRespuesta;
+                        return JObject.Parse("{NoError:'0', Descripcion:''}");
                     }
                     else
                     {
-                        JObject loRespuesta = JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
-                        return loRespuesta;
+                        return JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
                     }
 
 
@@ -103,8 +101,7 @@ namespace M3.Negocio.ConectCouch
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", (ex.InnerException ?? ex).Message));
-                return loRespuesta;
+                return new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", (ex.InnerException ?? ex).Message));
             }
 
         }
@@ -186,21 +183,18 @@ namespace M3.Negocio.ConectCouch
                 var response = goRNM3Couch.Client.PutAsJsonAsync("/" + sNameCouchDB + "/" + gsIDCouch.Replace("?", "%3F"), lcoListPersonas).Result;
                 if (response.IsSuccessStatusCode)
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'0', Descripcion:''}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'0', Descripcion:''}");
                 }
                 else
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
 
 
                 }
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", (ex.InnerException ?? ex).Message));
-                return loRespuesta;
+                return new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", (ex.InnerException ?? ex).Message));
             }
         }
 
@@ -218,21 +212,18 @@ namespace M3.Negocio.ConectCouch
 
                 if (response.IsSuccessStatusCode)
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'0', Descripcion:''}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'0', Descripcion:''}");
                 }
                 else
                 {
-                    JObject loRespuesta = JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
-                    return loRespuesta;
+                    return JObject.Parse("{NoError:'1001', Descripcion:'" + response.StatusCode.ToString() + "'}");
 
 
                 }
             }
             catch (Exception ex)
             {
-                JObject loRespuesta = new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", (ex.InnerException ?? ex).Message));
-                return loRespuesta;
+                return new JObject(new JProperty("NoError", "9999"), new JProperty("Descripcion", (ex.InnerException ?? ex).Message));
             }
         }
 

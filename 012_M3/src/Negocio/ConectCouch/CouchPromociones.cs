@@ -111,8 +111,7 @@ namespace M3.Negocio.ConectCouch
                 if (response.IsSuccessStatusCode)
                 {
                     string lsgson = response.Content.ReadAsStringAsync().Result;
-                    var loJObject = JObject.Parse(lsgson);
-                    return loJObject;
+                    return JObject.Parse(lsgson);
                 }
                 else
                 {

@@ -56,8 +56,7 @@ namespace M3.Negocio.ConectCouch
                 if (response.IsSuccessStatusCode)
                 {
                     string lsgson = response.Content.ReadAsStringAsync().Result;
-                    var loJObject = JObject.Parse(lsgson);
-                    return loJObject;
+                    return JObject.Parse(lsgson);
                 }
                 else
                 {
@@ -115,8 +114,7 @@ namespace M3.Negocio.ConectCouch
             if (loXmlDoc.SelectSingleNode("/RESPUESTA/ERROR") == null && loXmlDoc.SelectNodes("/RESPUESTA/RPTemplate").Count > 0)
             {
                 string sJson = lsTemplates.convertXMLToJson(loXmlDoc);
-                JObject loJObject = JObject.Parse(sJson);
-                return loJObject;
+                return JObject.Parse(sJson);
             }
             return null;
         }

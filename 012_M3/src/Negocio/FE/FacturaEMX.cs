@@ -763,8 +763,7 @@ namespace M3.Negocio.FE
                     }
                 }
             }
-            List<M3PImpuesto> m3PImpuestoCheck = m3PImpuestos;
-            return m3PImpuestoCheck;
+            return m3PImpuestos;
         }
 
         /// <summary>
