@@ -161,7 +161,7 @@ Public Class Causacion
         ' Without the PathArchivosXIdDiario setting, nothing is generated for this promoter, no
         ' error code is set, and the loop goes on.
         If Not ConfigurationManager.AppSettings("PathArchivosXIdDiario") Is Nothing Then
-            sPathServFtxPathConfig = ConfigurationManager.AppSettings("PathArchivosXIdDiario").ToString()
+            sPathServFtxPathConfig = ConfigurationManager.AppSettings("PathArchivosXIdDiario")
         Else
             Exit Sub
         End If
@@ -615,7 +615,7 @@ Public Class Causacion
     End Function
 
     Private Function armarXMLSolidarios(nombre As String, tdoc As String, ndoc As String) As String
-        Dim xResult As String = "<SOLIDARIOS>
+        Return "<SOLIDARIOS>
 	                    <Row>
 		                    <TipoDoc>" & System.Security.SecurityElement.Escape(tdoc) & "</TipoDoc>
 		                    <Nombre>" & System.Security.SecurityElement.Escape(nombre) & "</Nombre>
@@ -626,7 +626,6 @@ Public Class Causacion
 		                    <Edad></Edad>
 	                    </Row>
                     </SOLIDARIOS>"
-        Return xResult
     End Function
 
     ''' <summary>
@@ -636,8 +635,7 @@ Public Class Causacion
     Private Function getPrestamoPromotora(sTdoc As String, sNdoc As String) As String
         Dim sql As String = "SELECT IDPRESTAMO FROM PRSTMS PRE WITH(NOLOCK) WHERE IDKATIOS='" & Replace(idkatios, "'", "''") & "' AND Producto='PROMOTORAS-IXRAVEX' " & _
                             " AND TDoc='" & Replace(sTdoc, "'", "''") & "' AND NDoc='" & Replace(sNdoc, "'", "''") & "' "
-        Dim result As String = loFrnLorrinix.ejecutarQueryGenerico(sql, "2", "0")
-        Return result
+        Return loFrnLorrinix.ejecutarQueryGenerico(sql, "2", "0")
     End Function
 
     Private Sub calcularValoresxComercial(dFecha As Date, oCmdEjecutar As SqlClient.SqlCommand, ByRef lError As Long)
