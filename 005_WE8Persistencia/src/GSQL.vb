@@ -570,7 +570,6 @@ Public Class GSQL
 
         Dim iI As Integer
         Dim sXmlExp As String = ""
-        Dim sXml As String
         Dim xmlDoc As New Xml.XmlDocument
 
         Try
@@ -587,9 +586,7 @@ Public Class GSQL
 
             If iI <> 0 Then
 
-                sXml = sXmlExp
-
-                xmlDoc.LoadXml("<RESPUESTA>" + sXml + "</RESPUESTA>")
+                xmlDoc.LoadXml("<RESPUESTA>" + sXmlExp + "</RESPUESTA>")
                 sql_SeleccionRegistrosXMLExplicitCO = xmlDoc
 
             Else
@@ -781,7 +778,6 @@ Public Class GSQL
 
         Dim iI As Integer
         Dim sXmlExp As String = ""
-        Dim sXml As String
         Dim xmlDoc As New Xml.XmlDocument
 
         Try
@@ -815,9 +811,7 @@ Public Class GSQL
 
             If iI <> 0 Then
 
-                sXml = sXmlExp
-
-                xmlDoc.LoadXml("<RESPUESTA>" + sXml + "</RESPUESTA>")
+                xmlDoc.LoadXml("<RESPUESTA>" + sXmlExp + "</RESPUESTA>")
                 ' Returning from inside Try still runs the Finally block below.
                 Return xmlDoc
 
@@ -856,7 +850,6 @@ Public Class GSQL
 
         Dim iI As Integer
         Dim sXmlExp As String = ""
-        Dim sXml As String
         Dim xmlDoc As New Xml.XmlDocument
 
         Try
@@ -891,9 +884,7 @@ Public Class GSQL
 
             If iI <> 0 Then
 
-                sXml = sXmlExp
-
-                xmlDoc.LoadXml("<RESPUESTA>" + sXml + "</RESPUESTA>")
+                xmlDoc.LoadXml("<RESPUESTA>" + sXmlExp + "</RESPUESTA>")
                 sql_SeleccionRegistrosXMLExplicit = xmlDoc
 
             Else
