@@ -483,13 +483,13 @@ Public Class Parametros
             ' string comparison treats Nothing the same as "".
             If Not Me.UsuarioSistema.XMLPROCESOS = "" Then
                 oEstados.LoadXml(Me.UsuarioSistema.XMLPROCESOS)
-                Dim SubEstados1 As XmlNode
-                For Each SubEstados1 In oEstados.SelectNodes("PROCESOS/PRO/ESTADO/SUBESTADO")
+                Dim oSubEstado As XmlNode
+                For Each oSubEstado In oEstados.SelectNodes("PROCESOS/PRO/ESTADO/SUBESTADO")
                     ' Every SUBESTADO node must carry a SubEstadoOri attribute. If one lacks it,
                     ' Attributes returns Nothing and reading Value throws. Nodes whose value is
                     ' empty are skipped, so they leave no empty slot in the list.
-                    If Not SubEstados1.Attributes("SubEstadoOri").Value = "" Then
-                        cSubEstados = cSubEstados + SubEstados1.Attributes("SubEstadoOri").Value + ","
+                    If Not oSubEstado.Attributes("SubEstadoOri").Value = "" Then
+                        cSubEstados = cSubEstados + oSubEstado.Attributes("SubEstadoOri").Value + ","
                     End If
                 Next
                 ' Removes the separator left after the last item. For example, values "2", "" and

@@ -53,7 +53,7 @@ Public Class Extracto
         Dim nMaxCargos As Integer
 
         ' Propiedades de la amortización.
-        Dim strTipoDoc As String ' Strings
+        Dim sNombreAtributo As String ' Strings
         Dim sNombreCuota As String
         Dim sNombreSaldo As String
         Dim sNombreMora As String
@@ -73,7 +73,7 @@ Public Class Extracto
         Dim dCapitalPagado As Double = CDbl(xAmortizacion.SelectSingleNode("/EXTRACTO/PRESTAMO/ENCABEZADO/Valor").InnerText)
 
         '-----------------------Inicialización de variables--------------------------------------
-        strTipoDoc = ""
+        sNombreAtributo = ""
         nMaxCargos = 0
         ' hDatosSaldos lives for the whole statement, so each SCA balance carries across
         ' transactions and installments.
@@ -169,17 +169,17 @@ Public Class Extracto
                             End If
 
                             If (sNombreCuota = "KPAGADO") Then
-                                strTipoDoc = "Capital"
+                                sNombreAtributo = "Capital"
                             ElseIf (sNombreCuota = "IPAGADO") Then
-                                strTipoDoc = "Interes"
+                                sNombreAtributo = "Interes"
                             ElseIf (sNombreCuota = "APAGADO") Then
-                                strTipoDoc = "Aportes"
+                                sNombreAtributo = "Aportes"
                             ElseIf (sNombreCuota = "SPAGADO") Then
-                                strTipoDoc = "Seguro"
+                                sNombreAtributo = "Seguro"
                             ElseIf sNombreCuota = "AVPAGADO" Then
-                                strTipoDoc = "Aval"
+                                sNombreAtributo = "Aval"
                             Else
-                                strTipoDoc = sNombreCuota
+                                sNombreAtributo = sNombreCuota
                             End If
 
 
@@ -187,7 +187,7 @@ Public Class Extracto
                                 ' -1 means this header had no SaldoCapital credit. Otherwise the
                                 ' applied capital shown is that credit, not the KPAGADO debit.
                                 If dSaldoCapitalU = -1 Then
-                                    xAuxAplicados = xRespuestaA.CreateAttribute(strTipoDoc)
+                                    xAuxAplicados = xRespuestaA.CreateAttribute(sNombreAtributo)
                                     If (Not xNodeEncabezado.SelectSingleNode("Detalle[@NombreCuenta='" & sNombreCuota & "']/@Debito") Is Nothing) Then
                                         xAuxAplicados.Value = xNodeEncabezado.SelectSingleNode("Detalle[@NombreCuenta='" & sNombreCuota & "']/@Debito").InnerText
                                     Else
@@ -195,12 +195,12 @@ Public Class Extracto
                                     End If
                                     xNodeAplicados.Attributes.Append(xAuxAplicados)
                                 Else
-                                    xAuxAplicados = xRespuestaA.CreateAttribute(strTipoDoc)
+                                    xAuxAplicados = xRespuestaA.CreateAttribute(sNombreAtributo)
                                     xAuxAplicados.Value = dSaldoCapitalU
                                     xNodeAplicados.Attributes.Append(xAuxAplicados)
                                 End If
                             Else
-                                xAuxAplicados = xRespuestaA.CreateAttribute(strTipoDoc)
+                                xAuxAplicados = xRespuestaA.CreateAttribute(sNombreAtributo)
                                 If (Not xNodeEncabezado.SelectSingleNode("Detalle[@NombreCuenta='" & sNombreCuota & "']/@Debito") Is Nothing) Then
                                     xAuxAplicados.Value = xNodeEncabezado.SelectSingleNode("Detalle[@NombreCuenta='" & sNombreCuota & "']/@Debito").InnerText
                                 Else
@@ -223,19 +223,19 @@ Public Class Extracto
 
                             If (sNombreMora <> "IITOTAL") And (sNombreMora <> "IATOTAL") Then
                                 If sNombreMora = "IMTOTAL" Then
-                                    strTipoDoc = "Int_Cte_P"
+                                    sNombreAtributo = "Int_Cte_P"
 
                                 ElseIf sNombreMora = "ISTOTAL" Then
-                                    strTipoDoc = "Int_Seg"
+                                    sNombreAtributo = "Int_Seg"
 
                                 ElseIf sNombreMora = "IAVTOTAL" Then
-                                    strTipoDoc = "Int_Aval"
+                                    sNombreAtributo = "Int_Aval"
 
 
                                 Else
-                                    strTipoDoc = sNombreMora
+                                    sNombreAtributo = sNombreMora
                                 End If
-                                xAuxAplicados = xRespuestaA.CreateAttribute(strTipoDoc)
+                                xAuxAplicados = xRespuestaA.CreateAttribute(sNombreAtributo)
                                 If (Not xNodeEncabezado.SelectSingleNode("Detalle[@NombreCuenta='" & sNombreMora & "']/@Debito") Is Nothing) Then
                                     xAuxAplicados.Value = xNodeEncabezado.SelectSingleNode("Detalle[@NombreCuenta='" & sNombreMora & "']/@Debito").InnerText
                                 Else
@@ -713,7 +713,7 @@ Public Class Extracto
         Dim sNombreCuota As String
         Dim sNombreSaldo As String
         Dim sNombreMora As String
-        Dim sNombreUsura As String
+        Dim sNombreValorMora As String
 
         Dim xNodeAplicados, xNodeSaldos, xNodeMoras, xNodeTrxR As XmlNode
         Dim xAuxTrxR As XmlAttribute
@@ -771,7 +771,7 @@ Public Class Extracto
                 ' IMTOTAL takes ValorMoraC. The other late charges read ValorMora plus SIGLATO
                 ' from the installment, so SIGLATO S reads ValorMoraS into ISTOTAL, or 0 when it
                 ' is absent.
-                sNombreUsura = sValorMora & xNodeNombres.SelectSingleNode("/RESPUESTA/CARGO[@ORDEN ='" & nCol & "']/@SIGLATO").Value
+                sNombreValorMora = sValorMora & xNodeNombres.SelectSingleNode("/RESPUESTA/CARGO[@ORDEN ='" & nCol & "']/@SIGLATO").Value
             Else
                 Continue For
             End If
@@ -794,8 +794,8 @@ Public Class Extracto
 
                 Else
                     xAuxTrxR = xRespuestaA.CreateAttribute(sNombreMora)
-                    If xNodeCuota.Attributes(sNombreUsura) IsNot Nothing Then
-                        xAuxTrxR.Value = xNodeCuota.Attributes(sNombreUsura).Value
+                    If xNodeCuota.Attributes(sNombreValorMora) IsNot Nothing Then
+                        xAuxTrxR.Value = xNodeCuota.Attributes(sNombreValorMora).Value
                     Else
                         xAuxTrxR.Value = 0
                     End If

@@ -437,7 +437,7 @@ Public Class ProcesosEA
     ''' CommandText replaced.
     ''' </summary>
     Public Function tableroControl_ProcesosEA(sFechaIni As String, sFechaFin As String, sNdoc As String, Optional ByVal oCmdEjecutar As SqlCommand = Nothing, Optional ByVal oSQL As GSQL = Nothing) As XmlDocument
-        Dim nRowsAffected As Long
+        Dim nError As Long
         Dim sTablaError As String = String.Empty
         Dim bTransaccion As Boolean = False
         Dim bCerrarConexion As Boolean = False
@@ -470,10 +470,10 @@ Public Class ProcesosEA
                 oparam = oCmdEjecutar.Parameters.Add("@ndoc", SqlDbType.VarChar)
                 oparam.Value = sNdoc
             End If
-            xmlTablaControl = oSQL.sql_SeleccionRegistrosXMLExplicit(oCmdEjecutar, nRowsAffected, sTablaError, False, False)
+            xmlTablaControl = oSQL.sql_SeleccionRegistrosXMLExplicit(oCmdEjecutar, nError, sTablaError, False, False)
             Trace.we7Trace.GetInstance.escribir(3, "tableroControl_ProcesosEA", "Se ejecuta stored " & oCmdEjecutar.CommandText)
-            ' A nonzero nRowsAffected is treated as failure, with sTablaError as the message.
-            If nRowsAffected <> 0 Then
+            ' A nonzero nError is treated as failure, with sTablaError as the message.
+            If nError <> 0 Then
                 Throw New Exception(sTablaError)
             End If
         Catch err As Exception
