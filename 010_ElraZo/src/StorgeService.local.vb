@@ -193,8 +193,7 @@ Public Class StorageLocal : Inherits ABSStorage
             If copySubDirs Then
                 Dim subdir As System.IO.DirectoryInfo
                 For Each subdir In dirs
-                    Dim temppath1 As String = System.IO.Path.Combine(destDirName, subdir.Name)
-                    DirectoryCopy(subdir.FullName, temppath1, copySubDirs, sNombre)
+                    DirectoryCopy(subdir.FullName, System.IO.Path.Combine(destDirName, subdir.Name), copySubDirs, sNombre)
                 Next subdir
             End If
         Catch ex As Exception
