@@ -37,10 +37,10 @@ Public Class ClientesServicioTests
     Private ReadOnly base As String
 
     Public Sub New()
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        base = "http://localhost:" & CType(l.LocalEndpoint, IPEndPoint).Port & "/"
-        l.Stop()
+        Dim oEscucha As New TcpListener(IPAddress.Loopback, 0)
+        oEscucha.Start()
+        base = "http://localhost:" & CType(oEscucha.LocalEndpoint, IPEndPoint).Port & "/"
+        oEscucha.Stop()
         host = New ServiceHost(New ServidorPrueba())
         host.AddServiceEndpoint(GetType(ILorrinixServidor), New BasicHttpBinding(), base & "SRVLorrinix")
         host.Open()
@@ -53,8 +53,8 @@ Public Class ClientesServicioTests
     <Fact>
     Public Sub LorrinixCallReachesServiceAndReturnsItsXml()
         Dim cliente As New SRVLorrinixClient(New BasicHttpBinding(), New EndpointAddress(base & "SRVLorrinix"))
-        Dim x = cliente.trx_Lista("7")
-        Assert.Equal("7", x.Attribute("IdLorrinix").Value)
+        Dim xTransacciones = cliente.trx_Lista("7")
+        Assert.Equal("7", xTransacciones.Attribute("IdLorrinix").Value)
         cliente.Close()
     End Sub
 
