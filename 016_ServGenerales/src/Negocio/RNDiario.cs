@@ -97,7 +97,7 @@ namespace ServGenerales.Negocio
                         {
                             // Every TRX node must carry IdTrx, Descripcion and Tipo; a missing
                             // attribute throws and the whole call is reported as code "3".
-                            lsJsonAtributosTrx = JSonResponse.getJSon("IDTRX", xmldocRESULTTRX.Attributes.GetNamedItem("IdTrx").Value.ToString());
+                            lsJsonAtributosTrx = JSonResponse.getJSon("IDTRX", xmldocRESULTTRX.Attributes.GetNamedItem("IdTrx").Value);
                             lsJsonAtributosTrx = lsJsonAtributosTrx + "," + JSonResponse.getJSon("DESCRIPCION", xmldocRESULTTRX.Attributes.GetNamedItem("Descripcion").Value);
                             lsJsonAtributosTrx = lsJsonAtributosTrx + "," + JSonResponse.getJSon("TIPO", xmldocRESULTTRX.Attributes.GetNamedItem("Tipo").Value);
                             // Separators are written only between items, so one item gives "{...}"
@@ -168,7 +168,7 @@ namespace ServGenerales.Negocio
                     {
                         foreach (XmlNode xmldocRESULTTRX in xmlListaTipoTrx.SelectNodes("RESPUESTA/TRX"))
                         {
-                            lsJsonAtributosTrx = JSonResponse.getJSon("TIPO", xmldocRESULTTRX.Attributes.GetNamedItem("TIPO").Value.ToString());
+                            lsJsonAtributosTrx = JSonResponse.getJSon("TIPO", xmldocRESULTTRX.Attributes.GetNamedItem("TIPO").Value);
                             if (lsJsonObjetosTrx == string.Empty)
                             {
                                 lsJsonObjetosTrx = "{" + lsJsonAtributosTrx + "}";
@@ -336,7 +336,7 @@ namespace ServGenerales.Negocio
                     {
                         foreach (XmlNode xmldocRESULTTRX in xmlListaTrx.SelectNodes("RESPUESTA/Diario"))
                         {
-                            lsJsonAtributosTrx = JSonResponse.getJSon("IDDIARIO", xmldocRESULTTRX.Attributes.GetNamedItem("IdDiario").Value.ToString());
+                            lsJsonAtributosTrx = JSonResponse.getJSon("IDDIARIO", xmldocRESULTTRX.Attributes.GetNamedItem("IdDiario").Value);
                             lsJsonAtributosTrx = lsJsonAtributosTrx + "," + JSonResponse.getJSon("FECHAEFECTIVA", xmldocRESULTTRX.Attributes.GetNamedItem("FechaEfectiva").Value);
                             lsJsonAtributosTrx = lsJsonAtributosTrx + "," + JSonResponse.getJSon("CTIVO", xmldocRESULTTRX.Attributes.GetNamedItem("Ctivo").Value);
                             lsJsonAtributosTrx = lsJsonAtributosTrx + "," + JSonResponse.getJSon("VALOR", xmldocRESULTTRX.Attributes.GetNamedItem("Valor").Value);
