@@ -919,7 +919,7 @@ namespace Prestamos.Negocio
                             // the new one.
                             foreach (XmlNode xCond in xParametrosPrestamo.SelectNodes("CONDICIONES/CONDICION[@CAMBIO='1']"))
                             {
-                                oDetalle.addValor(xCond.Attributes["NOMBRE"].Value.ToString(), "ACTUALIZACION", xCond.Attributes["VALORACTUAL"].Value, xCond.Attributes["VALORINICIAL"].Value, xCond.Attributes["VALORACTUAL"].Value, oPrestLocal.IdPrestamo, oPrestLocal.NDoc, oPrestLocal.TDoc, "0", "");
+                                oDetalle.addValor(xCond.Attributes["NOMBRE"].Value, "ACTUALIZACION", xCond.Attributes["VALORACTUAL"].Value, xCond.Attributes["VALORINICIAL"].Value, xCond.Attributes["VALORACTUAL"].Value, oPrestLocal.IdPrestamo, oPrestLocal.NDoc, oPrestLocal.TDoc, "0", "");
                             }
                             oPrestLocal.oDetalle = oDetalle;
                             if (!oPrestLocal.oDetalle.isEmpty("ENCABEZADO"))
@@ -1987,14 +1987,14 @@ namespace Prestamos.Negocio
                                         // A NIT written as "type-number" is split on '-'. A value
                                         // without exactly one dash keeps the whole text as the
                                         // number and defaults the type to "3".
-                                        if (xCampo.Attributes["NIT_Entidad"].Value.ToString().Split('-').Count() == 2)
+                                        if (xCampo.Attributes["NIT_Entidad"].Value.Split('-').Count() == 2)
                                         {
-                                            oPrstmsCC.NDocEntidad = xCampo.Attributes["NIT_Entidad"].Value.ToString().Split('-')[1];
-                                            oPrstmsCC.TDocEntidad = xCampo.Attributes["NIT_Entidad"].Value.ToString().Split('-')[0];
+                                            oPrstmsCC.NDocEntidad = xCampo.Attributes["NIT_Entidad"].Value.Split('-')[1];
+                                            oPrstmsCC.TDocEntidad = xCampo.Attributes["NIT_Entidad"].Value.Split('-')[0];
                                         }
                                         else
                                         {
-                                            oPrstmsCC.NDocEntidad = xCampo.Attributes["NIT_Entidad"].Value.ToString();
+                                            oPrstmsCC.NDocEntidad = xCampo.Attributes["NIT_Entidad"].Value;
                                             oPrstmsCC.TDocEntidad = "3";
                                         }
                                     }
