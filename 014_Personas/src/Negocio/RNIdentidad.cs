@@ -382,10 +382,10 @@ namespace Personas.Negocio
                 if (System.IO.File.Exists(@"g:\Desarrollo\BD\" + "Simulacion Identidad" + ".JSON"))
                     jpreguntas = JObject.Parse(System.IO.File.ReadAllText(@"g:\Desarrollo\BD\" + "Simulacion Identidad" + ".JSON"));
                 jpreguntas.Add(new JProperty("Nombres", new JObject()));
-                jpreguntas["Nombres"] = Convert.ToString(schnombres);
+                jpreguntas["Nombres"] = schnombres;
 
                 jpreguntas.Add(new JProperty("Celular", new JObject()));
-                jpreguntas["Celular"] = Convert.ToString(scCelular);
+                jpreguntas["Celular"] = scCelular;
 
 
                 ((JContainer)jValind).Merge(jValIdentidad);
@@ -472,10 +472,10 @@ namespace Personas.Negocio
             //***********************PARA RESPUESTAS SIMULADAS********************************
 
             joutv.Add(new JProperty("Documento", new JObject()));
-            joutv["Documento"] = Convert.ToString(sNDoc);
+            joutv["Documento"] = sNDoc;
 
             joutv.Add(new JProperty("FechaValidacion", new JObject()));
-            joutv["FechaValidacion"] = Convert.ToString((DateTime.Now.ToString("yyyyMMddHHmmss")));
+            joutv["FechaValidacion"] = DateTime.Now.ToString("yyyyMMddHHmmss");
 
             string snombre = "";
             snombre = "VP" + "-" + sNDoc + "-" + DateTime.Now.ToString("yyyyMMddHHmmss");
