@@ -207,8 +207,8 @@ namespace M3.Negocio.MotorSurtido
                 oQuery = "SELECT cast (JConfiguracion as xml) FROM M3TActividadesProcesos TACT WITH(NOLOCK) WHERE " +
                     "TACT.IdLorrinix=@IDKATIOS " +
                     "AND TACT.IdProceso=@IDPROCESO";
-                oCmdEjecutar.Parameters.Add("@IDKATIOS", SqlDbType.VarChar).Value = (object)gsIdkatios ?? string.Empty;
-                oCmdEjecutar.Parameters.Add("@IDPROCESO", SqlDbType.VarChar).Value = (object)oM3Procesos.TMIdProceso ?? string.Empty;
+                oCmdEjecutar.Parameters.Add("@IDKATIOS", SqlDbType.VarChar).Value = gsIdkatios ?? string.Empty;
+                oCmdEjecutar.Parameters.Add("@IDPROCESO", SqlDbType.VarChar).Value = oM3Procesos.TMIdProceso ?? string.Empty;
                 lcRta = loSQL.sql_SeleccionValor(oQuery, oCmdEjecutar, ref lnNroError, ref gcErrorProcedimiento);
 
                 if (lnNroError != 0)
