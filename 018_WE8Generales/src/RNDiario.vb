@@ -230,7 +230,7 @@ Public Class RNDiario
             Else
                 ' Append is False, so an existing CMensaje.html is overwritten. StreamWriter
                 ' writes UTF-8, and WriteLine adds a trailing line break.
-                swFile = New StreamWriter(CType(sPathBaseFiles & "/" & gsIdKatios.ToUpper & "/" & IdDiario & "/CMENSAJE/" & "CMensaje.html", String), False)
+                swFile = New StreamWriter(sPathBaseFiles & "/" & gsIdKatios.ToUpper & "/" & IdDiario & "/CMENSAJE/" & "CMensaje.html", False)
                 swFile.WriteLine(sHtml)
                 swFile.Close()
             End If

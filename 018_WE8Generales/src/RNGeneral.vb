@@ -757,7 +757,7 @@ Public Class RNGeneral
         Else
             sQuery = sQuery + "AND pxf.Nombre = '" + Replace(sProducto, "'", "''") + "' FOR XML RAW, TYPE "
         End If
-        Trace.we7Trace.GetInstance.escribir(2, "empresa_ProductosxFondo", "Query: " + sQuery.ToString())
+        Trace.we7Trace.GetInstance.escribir(2, "empresa_ProductosxFondo", "Query: " + sQuery)
         Dim lError As Long
         Dim sError As String
         xDatos = oSql.sql_SeleccionRegistrosXML(sQuery, lError, sError)
