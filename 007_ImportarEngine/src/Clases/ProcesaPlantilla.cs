@@ -996,7 +996,7 @@ namespace ImportarEngine.Clases
 
             string[] funcParams,funAux;
 
-            string controlUrl;
+            string sSigno;
             int iNumeroParametros;
 
             try
@@ -1060,9 +1060,9 @@ namespace ImportarEngine.Clases
                                 funAux = atrparam.Value.Split('/');
                                 if (funcionName == "SUM")
                                 {
-                                    controlUrl = funAux[0].ToString();
+                                    sSigno = funAux[0].ToString();
                                     funAux = funAux.Skip(1).ToArray();
-                                    funcParams[iNumeroParametros] = controlUrl + EjecutarFuncion("QUERY", funAux, null, funAux, xPltNodeNodo, ref xPrdNodePadre, 0, jToken);
+                                    funcParams[iNumeroParametros] = sSigno + EjecutarFuncion("QUERY", funAux, null, funAux, xPltNodeNodo, ref xPrdNodePadre, 0, jToken);
                                 }
                                 else {
                                     funcParams[iNumeroParametros] = EjecutarFuncion("QUERY", funAux, null, funAux, xPltNodeNodo, ref xPrdNodePadre, 0, jToken);
@@ -1235,7 +1235,7 @@ namespace ImportarEngine.Clases
             XmlDocument xDocResponse;
             string[] funAux1;
 
-            string controlUrl;
+            string sValorParametro;
             try
             {
                 switch (sNombreFuncion)
@@ -1417,14 +1417,14 @@ namespace ImportarEngine.Clases
                             {
                                 if (strparam.Contains("FIJO/"))
                                 {
-                                    controlUrl = strparam.Split('/')[1].ToString();
-                                    if (controlUrl == "")
+                                    sValorParametro = strparam.Split('/')[1].ToString();
+                                    if (sValorParametro == "")
                                     {
                                         lRetorno += " ";
                                     }
                                     else
                                     {
-                                        lRetorno += controlUrl;
+                                        lRetorno += sValorParametro;
                                     }
                                 }
                                 else
@@ -1447,9 +1447,9 @@ namespace ImportarEngine.Clases
                                     if (strparam.Contains("@JPATH"))
                                     {
                                         funAux1 = strparam.Split(':');
-                                        controlUrl = funAux1[1].Trim();
-                                        controlUrl = EscaparSql(jToken.SelectToken(controlUrl).ToString());
-                                        lSQL = lSQL.Replace(funAux1[0], controlUrl);
+                                        sValorParametro = funAux1[1].Trim();
+                                        sValorParametro = EscaparSql(jToken.SelectToken(sValorParametro).ToString());
+                                        lSQL = lSQL.Replace(funAux1[0], sValorParametro);
                                     }
                                     else if (strparam.Contains("DATOBUSCADO:"))
                                     {
