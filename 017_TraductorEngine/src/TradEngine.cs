@@ -332,30 +332,30 @@ namespace TraductorEngine
                                                     , string sFechaHoraProcesamiento)
         {
             // parametros de procesamiento
-            XmlNode pl = xDocArchivoPlantilla.DocumentElement.AppendChild(xDocArchivoPlantilla.CreateElement("PARAMETROS"));
+            XmlNode xNodelista = xDocArchivoPlantilla.DocumentElement.AppendChild(xDocArchivoPlantilla.CreateElement("PARAMETROS"));
 
             //Id Lorrinix
-            XmlNode newElem = pl.AppendChild(xDocArchivoPlantilla.CreateElement("IdLorrinix"));
+            XmlNode newElem = xNodelista.AppendChild(xDocArchivoPlantilla.CreateElement("IdLorrinix"));
             newElem.InnerText = gsIdLorrinix;
 
             // path Archivo origen con los datos
-            newElem = pl.AppendChild(xDocArchivoPlantilla.CreateElement("PathArchivoDataOrigen"));
+            newElem = xNodelista.AppendChild(xDocArchivoPlantilla.CreateElement("PathArchivoDataOrigen"));
             newElem.InnerText = sPathArchivo;
 
             // nombre archivo origen con los datos
-            newElem = pl.AppendChild(xDocArchivoPlantilla.CreateElement("NombreArchivo"));
+            newElem = xNodelista.AppendChild(xDocArchivoPlantilla.CreateElement("NombreArchivo"));
             newElem.InnerText = sNombreArchivo;
 
             // prefijo del archivo
-            newElem = pl.AppendChild(xDocArchivoPlantilla.CreateElement("PrefijoArchivo"));
+            newElem = xNodelista.AppendChild(xDocArchivoPlantilla.CreateElement("PrefijoArchivo"));
             newElem.InnerText = sPrefijoArchivo;
 
             // path de procesamiento
-            newElem = pl.AppendChild(xDocArchivoPlantilla.CreateElement("PathProcesamiento"));
+            newElem = xNodelista.AppendChild(xDocArchivoPlantilla.CreateElement("PathProcesamiento"));
             newElem.InnerText = sPathProcesamiento;
 
             // fecha y hora de procesamiento.
-            newElem = pl.AppendChild(xDocArchivoPlantilla.CreateElement("FechaHoraProcesamiento"));
+            newElem = xNodelista.AppendChild(xDocArchivoPlantilla.CreateElement("FechaHoraProcesamiento"));
             newElem.InnerText = sFechaHoraProcesamiento;
 
         }
