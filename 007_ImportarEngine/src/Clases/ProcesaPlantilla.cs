@@ -1060,7 +1060,7 @@ namespace ImportarEngine.Clases
                                 funAux = atrparam.Value.Split('/');
                                 if (funcionName == "SUM")
                                 {
-                                    sSigno = funAux[0].ToString();
+                                    sSigno = funAux[0];
                                     funAux = funAux.Skip(1).ToArray();
                                     funcParams[iNumeroParametros] = sSigno + EjecutarFuncion("QUERY", funAux, null, funAux, xPltNodeNodo, ref xPrdNodePadre, 0, jToken);
                                 }
@@ -1341,7 +1341,7 @@ namespace ImportarEngine.Clases
                         lRetorno = dt.ToString("yyyy-MM-dd");
                         break;
                     case "SPLIT":
-                        lRetorno = sValorElemento.Split(char.Parse(sParametros[0]))[int.Parse(sParametros[1])].ToString();
+                        lRetorno = sValorElemento.Split(char.Parse(sParametros[0]))[int.Parse(sParametros[1])];
                         break;
                     case "SUBSTRING":
                         lRetorno = (sValorElemento.Length >= short.Parse(sParametros[0]) + short.Parse(sParametros[1])) ? sValorElemento.Substring(short.Parse(sParametros[0]), short.Parse(sParametros[1])) : sValorElemento;
@@ -1369,10 +1369,10 @@ namespace ImportarEngine.Clases
                             {
                                 if (strparam.Contains("PADRE@"))
                                 {
-                                    xPrdAtributoPadre = xPrdNodePadre.Attributes[strparam.Split('@')[1].ToString()];
+                                    xPrdAtributoPadre = xPrdNodePadre.Attributes[strparam.Split('@')[1]];
                                     if (xPrdAtributoPadre == null)
                                     {
-                                        xPrdAtributoPadre = xPrdNodePadre.ParentNode.Attributes[strparam.Split('@')[1].ToString()];
+                                        xPrdAtributoPadre = xPrdNodePadre.ParentNode.Attributes[strparam.Split('@')[1]];
                                     }
                                     if (xPrdAtributoPadre != null)
                                         lRetorno += xPrdAtributoPadre.InnerText.Trim();
@@ -1417,7 +1417,7 @@ namespace ImportarEngine.Clases
                             {
                                 if (strparam.Contains("FIJO/"))
                                 {
-                                    sValorParametro = strparam.Split('/')[1].ToString();
+                                    sValorParametro = strparam.Split('/')[1];
                                     if (sValorParametro == "")
                                     {
                                         lRetorno += " ";
@@ -1437,7 +1437,7 @@ namespace ImportarEngine.Clases
                         break;
                     case "QUERY":
                         GSQL PersistenciaSQL = new GSQL(gsConexion);
-                        string lSQL = sParametros[0].ToString().ToUpper();
+                        string lSQL = sParametros[0].ToUpper();
                         foreach (string strparam in sParametros)
                         {
                             if (!string.IsNullOrEmpty(strparam))

@@ -559,7 +559,7 @@ namespace TraductorEngine.Clases
                         break;
 
                     case "SPLIT":
-                        sValorElemento = sValorElemento.Split(char.Parse(sParametros[0]))[int.Parse(sParametros[1])].ToString();
+                        sValorElemento = sValorElemento.Split(char.Parse(sParametros[0]))[int.Parse(sParametros[1])];
                         break;
 
                     case "REPLACE":
@@ -713,7 +713,7 @@ namespace TraductorEngine.Clases
                     case "QUERY2":
                              WE8Persistencia.GSQL goSQL2 = new WE8Persistencia.GSQL(gsConexion);
 
-                        query = sParametros[0].ToString().ToUpper();
+                        query = sParametros[0].ToUpper();
                          foreach (var strparam in sParametros)
                         {
                             if (strparam == null || strparam.Equals(string.Empty))
