@@ -7,21 +7,16 @@ Imports Formatting = Newtonsoft.Json.Formatting
 
 Public Class ConvertJson
     Public Function convertToJson(xmlData As Xml.XmlDocument) As String
-        Dim sJSon As String = ""
         Dim dataSet As New DataSet
         Dim nodeReader As New XmlNodeReader(xmlData)
         dataSet.ReadXml(nodeReader)
-        sJSon = JsonConvert.SerializeObject(dataSet, Formatting.None)
-        Return sJSon
+        Return JsonConvert.SerializeObject(dataSet, Formatting.None)
     End Function
     Public Function convertXMLToJson(xmlData As Xml.XmlDocument) As String
-        Dim sJSon As String = ""
-        sJSon = JsonConvert.SerializeObject(xmlData, Formatting.Indented)
-        Return sJSon.Replace("""@", """")
+        Return JsonConvert.SerializeObject(xmlData, Formatting.Indented).Replace("""@", """")
     End Function
     Public Function convertJsonToXML(sJon As String, Optional ByVal nodoPadre As String = "Respuesta") As Xml.XmlDocument
-        Dim xResp As XmlDocument = JsonConvert.DeserializeXmlNode(sJon, nodoPadre)
-        Return xResp
+        Return JsonConvert.DeserializeXmlNode(sJon, nodoPadre)
     End Function
     Public Function converJsonToXMLSolidarios(ByVal sJsonSolidarios As String) As XmlDocument
         Dim xSalida As New XmlDocument

@@ -778,12 +778,9 @@ Public Class Perfil
                 " WHERE per.IDKATIOS ='" & SQLTexto(gsIdLorrinix) & "'" & _
                 " FOR XML RAW, type "
 
-        Dim Result As XmlDocument
         Dim lnRESULT As Long
         Dim lsMsgError As String
-        Result = gSQL.sql_SeleccionRegistrosXML(lsSQL, lnRESULT, lsMsgError)
-
-        Return Result
+        Return gSQL.sql_SeleccionRegistrosXML(lsSQL, lnRESULT, lsMsgError)
 
     End Function
 
@@ -804,12 +801,9 @@ Public Class Perfil
         lsSQL = lsSQL + " SecLorrinix ON secLorrinix.IdSec = SecxPerfil.IdSec and secxperfil.idkatios='" & SQLTexto(gsIdLorrinix) & "'  and secxperfil.NomPerfil = '" & SQLTexto(isPerfil) & "' "
         lsSQL = lsSQL + "  order by secLorrinix.Aplicacion, secLorrinix.Forma, secLorrinix.control for xml raw,type "
 
-        Dim Result As XmlDocument
         Dim lnRESULT As Long
         Dim lsMsgError As String
-        Result = gSQL.sql_SeleccionRegistros(lsSQL, lnRESULT, lsMsgError)
-
-        Return Result
+        Return gSQL.sql_SeleccionRegistros(lsSQL, lnRESULT, lsMsgError)
 
     End Function
 

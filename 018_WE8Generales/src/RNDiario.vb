@@ -564,8 +564,7 @@ Public Class RNDiario
             param = oCmdEjecutar.Parameters.Add("@IDKATIOS", SqlDbType.VarChar)
             param.Value = If(gsIdKatios, String.Empty)
             ' Any commit or rollback is left to the owner of oCmdEjecutar.
-            Dim rs As Boolean = objSQL.SQL_EjecutaSentencia(oCmdEjecutar, Retorno, sError)
-            Return rs
+            Return objSQL.SQL_EjecutaSentencia(oCmdEjecutar, Retorno, sError)
         Catch ex As Exception
             Return False
         End Try

@@ -85,11 +85,9 @@ Public Class RNProcesos
 
     Public Function getAccionByTMatrizProc(ByVal sTMIdProceso As String, ByVal sEstOrigen As String, ByVal sSubEstOri As String, ByVal sEstDes As String, ByVal sSubEstDes As String) As String
         Try
-            Dim storage As String
-            storage = gsConexion
             Dim iRetorno As Long
             Dim sMensaje As String
-            Dim oSQL As WE8Persistencia.GSQL = New WE8Persistencia.GSQL(storage)
+            Dim oSQL As WE8Persistencia.GSQL = New WE8Persistencia.GSQL(gsConexion)
             ' Each value is wrapped in single quotes with its embedded quotes doubled, so it
             ' stays one literal (O'Neil becomes 'O''Neil'). NOLOCK reads without shared locks,
             ' so uncommitted rows can be returned.
@@ -106,11 +104,9 @@ Public Class RNProcesos
 
     Public Function getTMatrizProc(ByVal sTMIdProceso As String, ByVal sEstOrigen As String, ByVal sSubEstOri As String, ByVal sEstDes As String, ByVal sSubEstDes As String) As XmlDocument
         Try
-            Dim storage As String
-            storage = gsConexion
             Dim iRetorno As Long
             Dim sMensaje As String
-            Dim oSQL As WE8Persistencia.GSQL = New WE8Persistencia.GSQL(storage)
+            Dim oSQL As WE8Persistencia.GSQL = New WE8Persistencia.GSQL(gsConexion)
             ' FOR XML AUTO, TYPE returns each matching row as a TMatrizProceso element with
             ' its columns as attributes.
             Dim sConsulta = "SELECT * FROM TMatrizProceso WITH(NOLOCK) WHERE IDLorrinix ='" & Replace(gsIDLorrinix, "'", "''") & "' AND IDProceso ='" & Replace(sTMIdProceso, "'", "''") & "' AND EstOrigen ='" & Replace(sEstOrigen, "'", "''") & "' AND SubEstadoOri ='" & Replace(sSubEstOri, "'", "''") & "' " &
