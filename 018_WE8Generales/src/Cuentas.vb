@@ -14,7 +14,7 @@ Public Class Cuentas
         gsConexion = goConectBD.getEmpresaBDat()
     End Sub
     Public Function getSaldosCuentas() As Xml.XmlDocument
-        Dim lID As Long
+        Dim lError As Long
         Dim gInst = RenveRex.Globales.GetInstance()
         Try
             Dim oSql As New WE8Persistencia.GSQL(gsConexion)
@@ -22,8 +22,8 @@ Public Class Cuentas
             Dim sDesError As String = ""
             Dim oXML As New Xml.XmlDocument
             sSQL = " SELECT idCuenta,CtaContable,Nombre,Saldo FROM Cuentas WHERE IdLorrinix='" & Replace(gsIDLorrinix, "'", "''") & "' ORDER BY CAST(CTACONTABLE AS numeric)  FOR xml auto, type "
-            oXML = oSql.sql_SeleccionRegistrosXML(sSQL, lID, sDesError)
-            If lID = 0 Then
+            oXML = oSql.sql_SeleccionRegistrosXML(sSQL, lError, sDesError)
+            If lError = 0 Then
                 Return oXML
             Else
                 Return gInst.ArmarRtaError("-1", sDesError)
@@ -34,33 +34,33 @@ Public Class Cuentas
     End Function
     Public Function getDetalleCuenta(ByVal idCuenta As String) As Xml.XmlDocument
         Dim oSql As New WE8Persistencia.GSQL(gsConexion)
-        Dim lID As Long
+        Dim lError As Long
         Dim sSQL As String
         Dim sDesError As String = String.Empty
         Dim oXML As New Xml.XmlDocument
         Dim gInst = RenveRex.Globales.GetInstance()
         sSQL = "GET_DETALLECUENTA '" & Replace(gsIDLorrinix, "'", "''") & "','" & Replace(idCuenta, "'", "''") & "'"
-        oXML = oSql.sql_SeleccionRegistrosXMLExplicit(sSQL, lID, sDesError)
-        If lID = 0 Then
+        oXML = oSql.sql_SeleccionRegistrosXMLExplicit(sSQL, lError, sDesError)
+        If lError = 0 Then
             Return oXML
         Else
-            oXML.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lID & sDesError) & "</DESCRIPCION></RESPUESTA>")
+            oXML.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lError & sDesError) & "</DESCRIPCION></RESPUESTA>")
             Return oXML
         End If
     End Function
     Public Function getInfoCuenta(ByVal idCuenta As String) As Xml.XmlDocument
         Dim oSql As New WE8Persistencia.GSQL(gsConexion)
-        Dim lID As Long
+        Dim lError As Long
         Dim sSQL As String
         Dim sDesError As String = String.Empty
         Dim oXML As New Xml.XmlDocument
         Dim gInst = RenveRex.Globales.GetInstance()
         sSQL = "GET_INFOCUENTA '" & Replace(gsIDLorrinix, "'", "''") & "','" & Replace(idCuenta, "'", "''") & "'"
-        oXML = oSql.sql_SeleccionRegistrosXMLExplicit(sSQL, lID, sDesError)
-        If lID = 0 Then
+        oXML = oSql.sql_SeleccionRegistrosXMLExplicit(sSQL, lError, sDesError)
+        If lError = 0 Then
             Return oXML
         Else
-            oXML.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lID & sDesError) & "</DESCRIPCION></RESPUESTA>")
+            oXML.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & System.Security.SecurityElement.Escape(lError & sDesError) & "</DESCRIPCION></RESPUESTA>")
             Return oXML
         End If
     End Function
@@ -109,19 +109,19 @@ Public Class Cuentas
     Private Function ga_pt_escribirLineaArch(ByVal pi_sCadena As String, ByVal pi_sNombreArch As String) As Boolean
         trace.we7Trace.GetInstance.escribir(1, "Escribir lienas ", "Entro")
         Dim fso As Scripting.FileSystemObject
-        Dim sArchImp As Object
+        Dim oArchivo As Object
         fso = New Scripting.FileSystemObject
         If (pi_sNombreArch <> "") Then
-            sArchImp = fso.OpenTextFile(pi_sNombreArch, Scripting.IOMode.ForAppending, True, Scripting.Tristate.TristateFalse)
+            oArchivo = fso.OpenTextFile(pi_sNombreArch, Scripting.IOMode.ForAppending, True, Scripting.Tristate.TristateFalse)
         End If
         Try
-            sArchImp.WriteLine(pi_sCadena)
-            sArchImp.Close()
+            oArchivo.WriteLine(pi_sCadena)
+            oArchivo.Close()
             trace.we7Trace.GetInstance.escribir(1, "Escribir lienas ", "Salio")
             ga_pt_escribirLineaArch = True
         Catch exError As Exception
             trace.we7Trace.GetInstance.escribir(1, "Escribir lienas ", "Error ex: " & exError.Message)
-            sArchImp.Close()
+            oArchivo.Close()
             ga_pt_escribirLineaArch = False
         End Try
     End Function

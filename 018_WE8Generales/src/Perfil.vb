@@ -123,7 +123,7 @@ Public Class Perfil
         Dim lnNodes As XmlNodeList
         Dim lsSQL As String
         Dim gSQL As New WE8Persistencia.GSQL(gsConexion)
-        Dim lnRESULT, lnRowsAffected As Long
+        Dim lnRESULT, lnError As Long
         Dim lsMsgError As String = ""
         Dim llRet As Boolean
 
@@ -147,14 +147,14 @@ Public Class Perfil
         ' This delete always runs. The ones below, and every section except ELEMENTO, depend on a
         ' non-blank NomPerfil.
         lsSQL = lsSQL + " where  NomPerfil = '" & SQLTexto(asNomPerfil) & "' and idLorrinix='" & SQLTexto(gsIdLorrinix) & "' "
-        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
         'Desactivar SECOpcionesxPerfil
         If Not asNomPerfil.Trim.Equals(String.Empty) Then
             lsSQL = "DELETE SECOpcionesxPerfil "
             lsSQL = lsSQL + " where  NomPerfil = '" & SQLTexto(asNomPerfil) & "' and idLorrinix='" & SQLTexto(gsIdLorrinix) & "' "
         End If
-        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
         If Not asNomPerfil.Trim.Equals(String.Empty) Then
             'Desactivar SECDocxPerfil
@@ -164,49 +164,49 @@ Public Class Perfil
             ' SubEstado.
             lsSQL = lsSQL + " where  NomPerfil = '" & SQLTexto(asNomPerfil) & "' and idLorrinix='" & SQLTexto(gsIdLorrinix) & "' and estado='' and subestado='' "
         End If
-        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
         If Not asNomPerfil.Trim.Equals(String.Empty) Then
             'Desactiva SECProcesosxPerfil
             lsSQL = "DELETE SECProcesosXPerfil "
             lsSQL = lsSQL + " WHERE  NomPerfil = '" & SQLTexto(asNomPerfil) & "' and idLorrinix='" & SQLTexto(gsIdLorrinix) & "' "
         End If
-        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
         'Desactiva SECProcesosExpxPerfil
         If Not asNomPerfil.Trim.Equals(String.Empty) Then
             lsSQL = "DELETE SECProcesosExpXPerfil "
             lsSQL = lsSQL + " WHERE  NomPerfil = '" & SQLTexto(asNomPerfil) & "' and idLorrinix='" & SQLTexto(gsIdLorrinix) & "' "
         End If
-        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
         'Desactiva SECFinancierosxPerfil
         If Not asNomPerfil.Trim.Equals(String.Empty) Then
             lsSQL = "DELETE SECFinancierosXPerfil "
             lsSQL = lsSQL + " WHERE  NomPerfil = '" & SQLTexto(asNomPerfil) & "' and idLorrinix='" & SQLTexto(gsIdLorrinix) & "' "
         End If
-        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
         'Desactiva SECCauxPerfil
         If Not asNomPerfil.Trim.Equals(String.Empty) Then
             lsSQL = "DELETE SECCauPerfil "
             lsSQL = lsSQL + " WHERE  NomPerfil = '" & SQLTexto(asNomPerfil) & "' and idLorrinix='" & SQLTexto(gsIdLorrinix) & "' "
         End If
-        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
         'Desactivar SECFiltrosxPerfil
         If Not asNomPerfil.Trim.Equals(String.Empty) Then
             lsSQL = "DELETE SECFiltrosXPerfil "
             lsSQL = lsSQL + " WHERE  NomPerfil = '" & SQLTexto(asNomPerfil) & "' and idLorrinix='" & SQLTexto(gsIdLorrinix) & "' "
         End If
-        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
         'Desactivar SECActividadesxPerfil
         If Not asNomPerfil.Trim.Equals(String.Empty) Then
             lsSQL = "DELETE SECActividadesXPerfil "
             lsSQL = lsSQL + " WHERE  NomPerfil = '" & SQLTexto(asNomPerfil) & "' and idLorrinix='" & SQLTexto(gsIdLorrinix) & "' "
         End If
-        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
         'SELECCIONAR NODOS SEC EN PERFIL
         'SECXPERFIL
@@ -269,7 +269,7 @@ Public Class Perfil
                 lsSQL = lsSQL + "'" & lnAutoriza1 & "',"
                 lsSQL = lsSQL + "'" & lnAutoriza2 & "',"
                 lsSQL = lsSQL + "'" & lnValor.ToString(System.Globalization.CultureInfo.InvariantCulture) & "')"
-                llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
             End If
         Next
 
@@ -300,7 +300,7 @@ Public Class Perfil
                         lsSQL = lsSQL + "'" & SQLTexto(lsIdSec) & "',"
                         lsSQL = lsSQL + "'" & "PROPIO" & "',"
                         lsSQL = lsSQL + "'" & lnSeleccion & "')"
-                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
                     End If
                 Next
             End If
@@ -326,7 +326,7 @@ Public Class Perfil
                         lsSQL = lsSQL + "'" & SQLTexto(lsIdSec) & "',"
                         lsSQL = lsSQL + "'" & "PROPIOBTN" & "',"
                         lsSQL = lsSQL + "'" & lnSeleccion & "')"
-                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
                         ' This finds the SECKATIOS IdSec of the WCTIPO control whose concatenated
                         ' CATEGORIA1-5 equal this button's IdSec, so the button's selection also
@@ -338,11 +338,11 @@ Public Class Perfil
                         lsSQL = lsSQL + "FROM SECOPCIONES SO WITH(NOLOCK) "
                         lsSQL = lsSQL + "WHERE (SO.CATEGORIA1 + SO.CATEGORIA2 + SO.CATEGORIA3 + SO.CATEGORIA4 + SO.CATEGORIA5) = '" & SQLTexto(lsIdSec) & "' AND IDELEMENTO = 'WCTIPO' AND IDKATIOS = '" & SQLTexto(gsIdLorrinix) & "') AND CONTROL = 'WCTIPO'"
 
-                        lsIdImportar = gSQL.sql_SeleccionValor(lsSQL, lnRowsAffected, lsMsgError)
+                        lsIdImportar = gSQL.sql_SeleccionValor(lsSQL, lnError, lsMsgError)
                         ' The extra row is written only when sql_SeleccionValor reports
-                        ' lnRowsAffected as 0 and the id is neither the ISNULL default '-1' nor
+                        ' lnError as 0 and the id is neither the ISNULL default '-1' nor
                         ' empty.
-                        If lnRowsAffected = 0 And Not lsIdImportar.Equals("-1") And Not lsIdImportar.Equals("") Then
+                        If lnError = 0 And Not lsIdImportar.Equals("-1") And Not lsIdImportar.Equals("") Then
                             ' This runs after the ELEMENTO inserts, so an IdSec also listed under
                             ' ELEMENTO can be inserted a second time for the same profile.
                             lsSQL = "INSERT INTO SECXPERFIL (IdLorrinix, NomPerfil, IdSec, Autoriza1, Autoriza2, Valor, Seleccion) VALUES ("
@@ -354,7 +354,7 @@ Public Class Perfil
                             lsSQL = lsSQL + "'" & "0" & "',"
                             lsSQL = lsSQL + "'" & lnSeleccion & "')"
 
-                            llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                            llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
                         End If
                     End If
                 Next
@@ -382,7 +382,7 @@ Public Class Perfil
                         lsSQL = lsSQL + "'" & "GENERAL" & "',"
                         lsSQL = lsSQL + "'" & lnSeleccion & "')"
 
-                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
                     End If
                 Next
@@ -410,7 +410,7 @@ Public Class Perfil
                         lsSQL = lsSQL + "'" & "PROPIO" & "',"
                         lsSQL = lsSQL + "'" & lnSeleccion & "')"
 
-                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
                     End If
                 Next
@@ -438,7 +438,7 @@ Public Class Perfil
                         lsSQL = lsSQL + "'" & SQLTexto(asNomPerfil) & "',"
                         lsSQL = lsSQL + "'" & SQLTexto(lsXPath) & "')"
 
-                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
                     End If
                 Next
@@ -465,7 +465,7 @@ Public Class Perfil
                         lsSQL = lsSQL + "'" & SQLTexto(asNomPerfil) & "',"
                         lsSQL = lsSQL + "'" & SQLTexto(lsXPath) & "')"
 
-                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
                     End If
                 Next
@@ -499,7 +499,7 @@ Public Class Perfil
                         lsSQL = lsSQL + "'" & "" & "',"
                         lsSQL = lsSQL + "'" & "" & "')"
 
-                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
                     End If
                 Next
@@ -537,7 +537,7 @@ Public Class Perfil
                         lsSQL = lsSQL + "'" & SQLTexto(lsEstDestino) & "',"
                         lsSQL = lsSQL + "'" & SQLTexto(lsSubEstadoDes) & "')"
 
-                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
                     End If
                 Next
@@ -565,7 +565,7 @@ Public Class Perfil
                         lsSQL = lsSQL + "'" & SQLTexto(asNomPerfil) & "',"
                         lsSQL = lsSQL + "'" & SQLTexto(lsIdExportar) & "')"
 
-                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
                     End If
                 Next
@@ -594,7 +594,7 @@ Public Class Perfil
                         lsSQL = lsSQL + "'" & SQLTexto(asNomPerfil) & "',"
                         lsSQL = lsSQL + "'" & SQLTexto(lsActividad) & "')"
 
-                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
                     End If
                 Next
@@ -610,7 +610,7 @@ Public Class Perfil
                     ' left untouched.
                     lsSQL = "DELETE SECExportarXPerfil "
                     lsSQL = lsSQL + " WHERE  NomPerfil = '" & SQLTexto(asNomPerfil) & "' and idLorrinix='" & SQLTexto(gsIdLorrinix) & "' AND IdProceso='" & SQLTexto(axPerfil.SelectSingleNode("/PERFIL/EXP").Attributes.GetNamedItem("IDProceso").Value) & "' "
-                    llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                    llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
                     'Save Entity Node by Node
                     lnNodes = axPerfil.SelectNodes("/PERFIL/EXP/OPCION")
@@ -640,7 +640,7 @@ Public Class Perfil
                                 lsSQL = lsSQL + "'" & SQLTexto(lsIdPlantilla) & "',"
                                 lsSQL = lsSQL + "'" & SQLTexto(lsTipo) & "',"
                                 lsSQL = lsSQL + "'" & SQLTexto(lscodigo) & "')"
-                                llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                                llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
                             End If
                         Next
                     End If
@@ -656,7 +656,7 @@ Public Class Perfil
                     ' node is cleared, and nothing happens without it.
                     lsSQL = "DELETE SECImportarXPerfil "
                     lsSQL = lsSQL + " WHERE  NomPerfil = '" & SQLTexto(asNomPerfil) & "' and idLorrinix='" & SQLTexto(gsIdLorrinix) & "' AND IdProceso='" & SQLTexto(axPerfil.SelectSingleNode("/PERFIL/IMP").Attributes.GetNamedItem("IDProceso").Value) & "' "
-                    llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                    llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
                     'Save Entity Node by Node
                     lnNodes = axPerfil.SelectNodes("/PERFIL/IMP/OPCION")
@@ -683,7 +683,7 @@ Public Class Perfil
                                 lsSQL = lsSQL + "'" & SQLTexto(lsIdPlantilla) & "',"
                                 lsSQL = lsSQL + "'" & SQLTexto(lsTipo) & "',"
                                 lsSQL = lsSQL + "'" & SQLTexto(lscodigo) & "')"
-                                llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+                                llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
                             End If
                         Next
                     End If
@@ -734,13 +734,13 @@ Public Class Perfil
         ' changed, including from or to NULL.
         lsSQL = lsSQL + " where  NomPerfil = '" & SQLTexto(asNomPerfil) & "' and idLorrinix='" & SQLTexto(gsIdLorrinix) & "' "
 
-        Dim lnRowsAffected As Long
+        Dim lnError As Long
         Dim lsMsgError As String
 
-        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnRowsAffected, lsMsgError)
+        llRet = gSQL.SQL_EjecutaSentencia(lsSQL, lnError, lsMsgError)
 
         ' SQL_EjecutaSentencia answers False when the UPDATE matched no Perfiles row, so llRet is
-        ' enough; lnRowsAffected holds its error code (0 on success), not a row count.
+        ' enough; lnError holds its error code (0 on success).
         If llRet Then
 
             ' ActSecxPerfil's statement outcomes are not reported back, so ERROR 0 is returned
@@ -751,9 +751,9 @@ Public Class Perfil
             UpdPerfil = xmlRESP
         Else
 
-            ' The row count and lsMsgError are joined with no separator, e.g. 0 and "Timeout" give
+            ' The error code and lsMsgError are joined with no separator, e.g. 0 and "Timeout" give
             ' "0Timeout". The message is escaped so it can sit inside the XML text.
-            xmlRESP.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lnRowsAffected & System.Security.SecurityElement.Escape(lsMsgError) & "</DESCRIPCION></RESPUESTA>")
+            xmlRESP.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>" & lnError & System.Security.SecurityElement.Escape(lsMsgError) & "</DESCRIPCION></RESPUESTA>")
 
             UpdPerfil = xmlRESP
 

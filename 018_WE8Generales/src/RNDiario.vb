@@ -53,7 +53,7 @@ Public Class RNDiario
         Dim param As SqlClient.SqlParameter
         Dim giRetorno As Long
         Dim gsRetorno As String
-        Dim sErrores As New Xml.XmlDocument
+        Dim lxRtaDiario As New Xml.XmlDocument
         Dim sNodo As String
         ' Here False means this method created oSQL and the transaction, so only then does it
         ' commit, roll back and close. When the caller passes oSQL, the caller owns all three.
@@ -74,14 +74,14 @@ Public Class RNDiario
 
             ' The state ESPERA goes into Ref2 and sValores goes into Dato3. An empty sFPago
             ' makes the entry take today's date.
-            sErrores = crearTransaccionDiario("0903", 0, TDoc + "-" + NDoc, sTextoSMS, sIdPrestamo, sClaveValidacion, String.Empty, oCdmEjecutar, "P", "0", Dato1, "", TDoc, NDoc, "ESPERA", Observacion, sValores, "<CATEGORIAS></CATEGORIAS>", "", "", KAsociada, Nothing)
+            lxRtaDiario = crearTransaccionDiario("0903", 0, TDoc + "-" + NDoc, sTextoSMS, sIdPrestamo, sClaveValidacion, String.Empty, oCdmEjecutar, "P", "0", Dato1, "", TDoc, NDoc, "ESPERA", Observacion, sValores, "<CATEGORIAS></CATEGORIAS>", "", "", KAsociada, Nothing)
             ' Both checks must pass: an ERROR other than 0, or a missing IdDiario, counts as
             ' failure. A response with no ERROR node throws and ends in the Catch.
-            If sErrores.SelectSingleNode("//ERROR").InnerText <> "0" Then
+            If lxRtaDiario.SelectSingleNode("//ERROR").InnerText <> "0" Then
                 giRetorno = 1
                 gsRetorno = "Error creando transaccion en el diario"
             End If
-            If sErrores.SelectSingleNode("//TRANSACCION/@IdDiario") Is Nothing Then
+            If lxRtaDiario.SelectSingleNode("//TRANSACCION/@IdDiario") Is Nothing Then
                 giRetorno = 1
                 gsRetorno = "Error al crear la transaccion"
             End If
@@ -90,7 +90,7 @@ Public Class RNDiario
                 If Not (oCdmEjecutar Is Nothing) AndAlso Not (oCdmEjecutar.Transaction Is Nothing) AndAlso bTransaccionLocal = False Then
                     oCdmEjecutar.Transaction.Commit()
                 End If
-                doc.LoadXml(sErrores.OuterXml)
+                doc.LoadXml(lxRtaDiario.OuterXml)
             Else
                 If Not (oCdmEjecutar Is Nothing) AndAlso Not (oCdmEjecutar.Transaction Is Nothing) AndAlso bTransaccionLocal = False Then
                     oCdmEjecutar.Transaction.Rollback()
@@ -118,13 +118,13 @@ Public Class RNDiario
 
         Dim doc As New Xml.XmlDocument
         Dim objrngen As New RNGeneral(gsIdKatios)
-        Dim resp As String
+        Dim sHtml As String
         Try
 
 
             ' The transformed HTML becomes the entry's CMensaje.html. Because bObligaAdjunto
             ' is Boolean, the call below resolves to the overload that writes files.
-            resp = objrngen.transformXMLToHtml(x_body, path_xsl)
+            sHtml = objrngen.transformXMLToHtml(x_body, path_xsl)
 
             If bObligaAdjunto Then
                 sPathSaved = objrngen.guardar_pdf_adjunto(x_body, path_xsl, sPathSaved)
@@ -134,7 +134,7 @@ Public Class RNDiario
             ' path. Without a required attachment, the entry is created whether or not a path
             ' exists.
             If bObligaAdjunto = False OrElse (bObligaAdjunto AndAlso sPathSaved <> "Error") Then
-                doc = AddDiarioNotificacion(TDoc, NDoc, sIdPrestamo, sValores, bObligaAdjunto, sDescDocumento, sPathSaved, sClaveValidacion, resp, Nothing, Nothing, "", "", "1", "", "0")
+                doc = AddDiarioNotificacion(TDoc, NDoc, sIdPrestamo, sValores, bObligaAdjunto, sDescDocumento, sPathSaved, sClaveValidacion, sHtml, Nothing, Nothing, "", "", "1", "", "0")
             Else
                 doc.LoadXml("<RESPUESTA><ERROR>1</ERROR><DESCRIPCION>" & "No se pudo crear adjunto" & "</DESCRIPCION></RESPUESTA>")
                 Return doc
@@ -157,7 +157,7 @@ Public Class RNDiario
         Dim param As SqlClient.SqlParameter
         Dim giRetorno As Long
         Dim gsRetorno As String
-        Dim sErrores As New Xml.XmlDocument
+        Dim lxRtaDiario As New Xml.XmlDocument
         Dim IdDiario As String
         Dim sPathBaseFiles As String
         Dim swFile As StreamWriter
@@ -180,17 +180,17 @@ Public Class RNDiario
 
             ' The entry is created with Ref2 "GENADJUNTOS" so it is not picked up as ESPERA
             ' before its files exist.
-            sErrores = crearTransaccionDiario("0903", 0, TDoc + "-" + NDoc, sDescDocumento, sIdPrestamo, sClaveValidacion, String.Empty, oCdmEjecutar, "P", "0", Dato1, "", TDoc, NDoc, "GENADJUNTOS", Observacion, sValores, "<CATEGORIAS></CATEGORIAS>", ubicacion, hub, KAsociada, Nothing)
-            we7Trace.GetInstance.escribir(3, "AddDiarioNotificacion", "lxRtaDiario: " & sErrores.InnerText)
+            lxRtaDiario = crearTransaccionDiario("0903", 0, TDoc + "-" + NDoc, sDescDocumento, sIdPrestamo, sClaveValidacion, String.Empty, oCdmEjecutar, "P", "0", Dato1, "", TDoc, NDoc, "GENADJUNTOS", Observacion, sValores, "<CATEGORIAS></CATEGORIAS>", ubicacion, hub, KAsociada, Nothing)
+            we7Trace.GetInstance.escribir(3, "AddDiarioNotificacion", "lxRtaDiario: " & lxRtaDiario.InnerText)
             we7Trace.GetInstance.escribir(1, "AddDiarioNotificacion", "Dato1: " & Dato1)
 
-            If sErrores.SelectSingleNode("//ERROR").InnerText <> "0" Then
+            If lxRtaDiario.SelectSingleNode("//ERROR").InnerText <> "0" Then
                 giRetorno = 1
-                gsRetorno = sErrores.OuterXml
+                gsRetorno = lxRtaDiario.OuterXml
             End If
-            If sErrores.SelectSingleNode("//TRANSACCION/@IdDiario") Is Nothing Then
+            If lxRtaDiario.SelectSingleNode("//TRANSACCION/@IdDiario") Is Nothing Then
                 giRetorno = 1
-                gsRetorno = sErrores.OuterXml
+                gsRetorno = lxRtaDiario.OuterXml
             End If
 
             If giRetorno = 1 Then
@@ -198,7 +198,7 @@ Public Class RNDiario
             End If
 
             ' Safe here because a missing IdDiario has already thrown above.
-            IdDiario = sErrores.SelectSingleNode("//TRANSACCION/@IdDiario").Value
+            IdDiario = lxRtaDiario.SelectSingleNode("//TRANSACCION/@IdDiario").Value
 
             ' A required attachment is checked only after the entry is created. The throw
             ' lands in the Catch, which rolls back when this method owns the transaction.
@@ -271,7 +271,7 @@ Public Class RNDiario
                 If Not (oCdmEjecutar Is Nothing) AndAlso Not (oCdmEjecutar.Transaction Is Nothing) AndAlso bTransaccionLocal = False Then
                     oCdmEjecutar.Transaction.Commit()
                 End If
-                doc.LoadXml(sErrores.OuterXml)
+                doc.LoadXml(lxRtaDiario.OuterXml)
             Else
                 If Not (oCdmEjecutar Is Nothing) AndAlso Not (oCdmEjecutar.Transaction Is Nothing) AndAlso bTransaccionLocal = False Then
                     oCdmEjecutar.Transaction.Rollback()

@@ -313,7 +313,7 @@ Public Class RNGeneral
         Dim sError As String
         Dim ofrnLorrinix As New FRNLorrinix(gsIdLorrinix)
         Dim sqlParametro As New SqlClient.SqlParameter
-        Dim xml As New UsuariosSistemasC
+        Dim oUsuarios As New UsuariosSistemasC
         Dim oCmdEjecutar As SqlClient.SqlCommand = oSql.crearComando(lError, sError)
 
         If oCmdEjecutar Is Nothing Then
@@ -339,14 +339,14 @@ Public Class RNGeneral
 
             sNDoc = xDatos.SelectSingleNode("/RESPUESTA/RES/@NDoc").InnerText
             xDocUsuario = usuariosSistema_allUsuario(sTDoc, sNDoc)
-            xml = xml.serializar(xDocUsuario)
-            xml.ErrorD.Nivel = xDatos.SelectSingleNode("/RESPUESTA/RES/@Codigo").InnerText
-            xml.ErrorD.Descripcion = xDatos.SelectSingleNode("/RESPUESTA/RES/@Descripcion").InnerText
+            oUsuarios = oUsuarios.serializar(xDocUsuario)
+            oUsuarios.ErrorD.Nivel = xDatos.SelectSingleNode("/RESPUESTA/RES/@Codigo").InnerText
+            oUsuarios.ErrorD.Descripcion = xDatos.SelectSingleNode("/RESPUESTA/RES/@Descripcion").InnerText
 
             Dim xDocRta As XmlDocument
             xDocRta = ofrnLorrinix.crearTransaccionDiario("0035", 0, sTDoc + "-" + isUser, "Ingreso Aplicacion: " + xDatos.SelectSingleNode("/RESPUESTA/RES/@Codigo").InnerText, "6901", "", Now.Date, oCmdEjecutar, "P", "0", "0", "", sTDoc, isUser, "", "", "")
-            If xml IsNot Nothing Then
-                Return xml
+            If oUsuarios IsNot Nothing Then
+                Return oUsuarios
             Else
                 Return Nothing
             End If
@@ -354,8 +354,8 @@ Public Class RNGeneral
         Else
 
             oUser = New UsuarioSistema
-            xml.ErrorD.Nivel = xDatos.SelectSingleNode("/RESPUESTA/RES/@Codigo").InnerText
-            xml.ErrorD.Descripcion = xDatos.SelectSingleNode("/RESPUESTA/RES/@Descripcion").InnerText
+            oUsuarios.ErrorD.Nivel = xDatos.SelectSingleNode("/RESPUESTA/RES/@Codigo").InnerText
+            oUsuarios.ErrorD.Descripcion = xDatos.SelectSingleNode("/RESPUESTA/RES/@Descripcion").InnerText
             If xDatos.SelectSingleNode("/RESPUESTA/RES/@TDoc") IsNot Nothing Then
                 oUser.TDOC = xDatos.SelectSingleNode("/RESPUESTA/RES/@TDoc").InnerText
                 sTDoc = oUser.TDOC
@@ -367,8 +367,8 @@ Public Class RNGeneral
             Else
                 oUser.NDOC = isUser
             End If
-            xml.ListaUsuario.Add(oUser)
-            Return xml
+            oUsuarios.ListaUsuario.Add(oUser)
+            Return oUsuarios
         End If
 
     End Function

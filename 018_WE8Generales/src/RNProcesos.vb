@@ -64,16 +64,16 @@ Public Class RNProcesos
         oParam = oCMDJob.Parameters.Add("@Tipo ", SqlDbType.VarChar)
 
         oParam.Value = tipo
-        Dim XMLUsers As XmlDocument = New XmlDocument
+        Dim XMLProcesos As XmlDocument = New XmlDocument
 
-        XMLUsers = oSQL.sql_SeleccionRegistrosXMLExplicit(oCMDJob, iRetorno, sMensaje, False, False)
+        XMLProcesos = oSQL.sql_SeleccionRegistrosXMLExplicit(oCMDJob, iRetorno, sMensaje, False, False)
 
         ' Closed before iRetorno is tested so both the success and the error path release the
         ' connection.
         oSQL.closeConnection()
 
         If iRetorno = 0 Then
-            Return XMLUsers
+            Return XMLProcesos
         Else
             ' The return code and message are joined with no separator, so 5 and "Timeout"
             ' become "5Timeout".

@@ -36,7 +36,7 @@ Public Class TblParametros
         Dim oXMLDoc As Xml.XmlDocument = New Xml.XmlDocument
         Dim sConexion As String
         Dim oGSQL As GSQL
-        Dim nRowsAffected As Long
+        Dim nError As Long
         Dim sTablaError As String
         Try
             we7Trace.GetInstance().escribir(1, "getParametros ", "Entro")
@@ -66,7 +66,7 @@ Public Class TblParametros
                 SQLF += " ORDER BY Grupo,Nivel FOR XML AUTO, TYPE"
             End If
 
-            oXMLDoc = oGSQL.sql_SeleccionRegistrosXML(SQLF, nRowsAffected, sTablaError)
+            oXMLDoc = oGSQL.sql_SeleccionRegistrosXML(SQLF, nError, sTablaError)
 
             we7Trace.GetInstance().escribir(1, "getParametros ", "Salio")
         Catch objErr As Exception

@@ -33,12 +33,12 @@ Public Class UsuariosSistemasC
     End Set
   End Property
   Public Function serializar(ByVal xml As Xml.XmlDocument) As UsuariosSistemasC
-    Dim oXml As New UsuariosSistemasC
-    Dim serializer As New Xml.Serialization.XmlSerializer(oXml.GetType)
+    Dim oUsuarios As New UsuariosSistemasC
+    Dim serializer As New Xml.Serialization.XmlSerializer(oUsuarios.GetType)
     Dim Dsreader As New StringReader(xml.OuterXml)
     Dim lXmltReader As New Xml.XmlTextReader(Dsreader)
     lXmltReader.XmlResolver = Nothing
-    oXml = serializer.Deserialize(lXmltReader)
-    Return oXml
+    oUsuarios = serializer.Deserialize(lXmltReader)
+    Return oUsuarios
   End Function
 End Class
