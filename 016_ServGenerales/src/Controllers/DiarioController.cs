@@ -21,14 +21,11 @@ namespace ServGenerales.Controllers
             RenveRex.FRNLorrinix objetoRN;
             WE8Generales.ConvertJson oConvertJson = new WE8Generales.ConvertJson();
             XmlDocument oXMLDocument = new XmlDocument();
-            String stringJson;
 
             objetoRN = new RenveRex.FRNLorrinix(sIdLorrinix);
             oXMLDocument = objetoRN.getEncDetalle(sIdDiario, sRowKey);
 
-            stringJson = oConvertJson.convertXMLToJson(oXMLDocument);
-
-            return stringJson;
+            return oConvertJson.convertXMLToJson(oXMLDocument);
         }
 
         [HttpGet]
@@ -39,14 +36,11 @@ namespace ServGenerales.Controllers
             RNDiario objetoRN;
             WE8Generales.ConvertJson oConvertJson = new WE8Generales.ConvertJson();
             XmlDocument oXMLDocument = new XmlDocument();
-            String stringJson;
 
             objetoRN = new RNDiario(sIdLorrinix);
             oXMLDocument = objetoRN.getDiarioEnc(sIdDiario, "P");
 
-            stringJson = oConvertJson.convertXMLToJson(oXMLDocument);
-
-            return stringJson;
+            return oConvertJson.convertXMLToJson(oXMLDocument);
         }
         [HttpGet]
         [Route("get_diario_enc_m3/{sIdLorrinix}/{sIdDiario}/{iRandom}")]
@@ -56,14 +50,11 @@ namespace ServGenerales.Controllers
             RNDiario objetoRN;
             WE8Generales.ConvertJson oConvertJson = new WE8Generales.ConvertJson();
             XmlDocument oXMLDocument = new XmlDocument();
-            String stringJson;
 
             objetoRN = new RNDiario(sIdLorrinix);
             oXMLDocument = objetoRN.getDiarioEnc(sIdDiario, "M3");
 
-            stringJson = oConvertJson.convertXMLToJson(oXMLDocument);
-
-            return stringJson;
+            return oConvertJson.convertXMLToJson(oXMLDocument);
         }
         [HttpPost]
         [Route("addDiarioNotificacion/{idLorrinix}")]
@@ -107,13 +98,11 @@ namespace ServGenerales.Controllers
         {
             WE8Generales.RNDiario rn;
             XmlDocument xmlRespuesta = new XmlDocument();
-            String stringJson;
             WE8Generales.ConvertJson oConvertJson = new WE8Generales.ConvertJson();
 
             rn = new WE8Generales.RNDiario(idLorrinix);
             xmlRespuesta = rn.getDiarioESK(sBusqueda);
-            stringJson = oConvertJson.convertXMLToJson(xmlRespuesta);
-            return stringJson;
+            return oConvertJson.convertXMLToJson(xmlRespuesta);
         }
 
         [HttpGet]
@@ -123,13 +112,11 @@ namespace ServGenerales.Controllers
         {
             WE8Generales.RNDiario rn;
             XmlDocument xmlRespuesta = new XmlDocument();
-            String stringJson;
             WE8Generales.ConvertJson oConvertJson = new WE8Generales.ConvertJson();
 
             rn = new WE8Generales.RNDiario(idLorrinix);
             xmlRespuesta = rn.getDiarioTCI(Tdoc,Ndoc,sBusqueda);
-            stringJson = oConvertJson.convertXMLToJson(xmlRespuesta);
-            return stringJson;
+            return oConvertJson.convertXMLToJson(xmlRespuesta);
         }
         [HttpPost]
         [Route("reversarDiariobyIdDiario/{idLorrinix}")]
@@ -161,13 +148,10 @@ namespace ServGenerales.Controllers
         public String get_trxs(string id_lorrinix)
         {
             RNDiario objetoRN;
-            string stringJson;
             WE8Generales.ConvertJson oConvertJson = new WE8Generales.ConvertJson();
 
             objetoRN = new RNDiario(id_lorrinix);
-            stringJson = objetoRN.get_trxs();
-
-            return stringJson;
+            return objetoRN.get_trxs();
         }
 
         [HttpGet]
@@ -176,13 +160,10 @@ namespace ServGenerales.Controllers
         public String get_tipos_trx(string id_lorrinix)
         {
             RNDiario objetoRN;
-            string stringJson;
             WE8Generales.ConvertJson oConvertJson = new WE8Generales.ConvertJson();
 
             objetoRN = new RNDiario(id_lorrinix);
-            stringJson = objetoRN.get_tipos_trx();
-
-            return stringJson;
+            return objetoRN.get_tipos_trx();
         }
 
         [HttpPost]

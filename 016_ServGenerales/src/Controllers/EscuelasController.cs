@@ -18,14 +18,12 @@ namespace ServGenerales.Controllers
             XmlDocument oXMLDocument = new XmlDocument();
             HttpRequest oHttpRequest = HttpContext.Current.Request;
             string idLorrinix = oHttpRequest.Params["idLorrinix"].ToString();
-            string stringJsonResult;
             WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
             oXMLDocument = objetoRN.getEventos();
 
-            stringJsonResult = convert.convertXMLToJson(oXMLDocument);
-            return stringJsonResult;
+            return convert.convertXMLToJson(oXMLDocument);
         }
         [HttpGet]
         [Route("getSolicitudesporProducto")]
@@ -36,14 +34,12 @@ namespace ServGenerales.Controllers
             XmlDocument oXMLDocument = new XmlDocument();
             HttpRequest oHttpRequest = HttpContext.Current.Request;
             string idLorrinix = oHttpRequest.Params["idLorrinix"].ToString();
-            string stringJsonResult;
             WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
             oXMLDocument = objetoRN.getSolicitudesporProducto();
 
-            stringJsonResult = convert.convertXMLToJson(oXMLDocument);
-            return stringJsonResult;
+            return convert.convertXMLToJson(oXMLDocument);
         }
         [HttpGet]
         [Route("getTodosCreditosconSaldo")]
@@ -55,14 +51,12 @@ namespace ServGenerales.Controllers
             HttpRequest oHttpRequest = HttpContext.Current.Request;
             string idLorrinix = oHttpRequest.Params["idLorrinix"].ToString();
             string fecha = oHttpRequest.Params["fecha"].ToString(); 
-            string stringJsonResult;
             WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
             oXMLDocument = objetoRN.getTodosCreditosconSaldo(fecha);
 
-            stringJsonResult = convert.convertXMLToJson(oXMLDocument);
-            return stringJsonResult;
+            return convert.convertXMLToJson(oXMLDocument);
         }
 
         [HttpGet]
@@ -76,14 +70,12 @@ namespace ServGenerales.Controllers
             string TDoc = oHttpRequest.Params["TDoc"].ToString();
             string NDoc = oHttpRequest.Params["NDoc"].ToString();
             XmlDocument oXMLDocument = new XmlDocument();
-            string stringJsonResult;
             WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
             oXMLDocument = objetoRN.getCreditosByEstudiante(TDoc, NDoc);
 
-            stringJsonResult = convert.convertXMLToJson(oXMLDocument);
-            return stringJsonResult;
+            return convert.convertXMLToJson(oXMLDocument);
         }
 
         [HttpGet]
@@ -96,14 +88,12 @@ namespace ServGenerales.Controllers
             string idLorrinix = oHttpRequest.Params["idLorrinix"].ToString();
             string idSolicitud = oHttpRequest.Params["idSolicitud"].ToString();
             XmlDocument oXMLDocument = new XmlDocument();
-            string stringJsonResult;
             WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
             oXMLDocument = objetoRN.GetDetalleConceptos(idSolicitud);
 
-            stringJsonResult = convert.convertXMLToJson(oXMLDocument);
-            return stringJsonResult;
+            return convert.convertXMLToJson(oXMLDocument);
         }
 
         public EscuelasController()
@@ -122,14 +112,12 @@ namespace ServGenerales.Controllers
             string celular = oHttpRequest.Params["celular"].ToString();
 
             XmlDocument oXMLDocument = new XmlDocument();
-            string stringJsonResult;
             WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idkatios);
             oXMLDocument = objetoRN.buscarInvitacion(email, celular);
 
-            stringJsonResult = convert.convertXMLToJson(oXMLDocument);
-            return stringJsonResult;
+            return convert.convertXMLToJson(oXMLDocument);
         }
 
         [HttpGet]
@@ -142,14 +130,12 @@ namespace ServGenerales.Controllers
             string idLorrinix = oHttpRequest.Params["idLorrinix"].ToString(); 
             string sBusqueda = oHttpRequest.Params["Busqueda"].ToString();
             XmlDocument oXMLDocument = new XmlDocument();
-            string stringJsonResult;
             WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
             oXMLDocument = objetoRN.getBusqueda(sBusqueda);
 
-            stringJsonResult = convert.convertXMLToJson(oXMLDocument);
-            return stringJsonResult;
+            return convert.convertXMLToJson(oXMLDocument);
         }
 
         [HttpGet]
@@ -162,15 +148,13 @@ namespace ServGenerales.Controllers
             TDoc = "";
             NDoc = "";
             XmlDocument oXMLDocument = new XmlDocument();
-            string stringJsonResult;
             WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
 
             oXMLDocument = objetoRN.getPrestamosActivos();
 
-            stringJsonResult = convert.convertToJson(oXMLDocument);
-            return stringJsonResult;
+            return convert.convertToJson(oXMLDocument);
         }
         
        
@@ -187,15 +171,13 @@ namespace ServGenerales.Controllers
             TDoc = oHttpRequest.Params["TDoc"].ToString();
             NDoc = oHttpRequest.Params["NDoc"].ToString();
             XmlDocument oXMLDocument = new XmlDocument();
-            string stringJsonResult;
             WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
 
             oXMLDocument = objetoRN.getPrestamosPorPersonas(TDoc, NDoc);
 
-            stringJsonResult = convert.convertToJson(oXMLDocument);
-             return stringJsonResult;
+            return convert.convertToJson(oXMLDocument);
         }
 
         [HttpGet]
@@ -208,15 +190,13 @@ namespace ServGenerales.Controllers
             TDoc = "";
             NDoc = "";
             XmlDocument oXMLDocument = new XmlDocument();
-            string stringJsonResult;
             WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
 
             oXMLDocument = objetoRN.GetDiscriminadoHome(tipo,producto);
 
-            stringJsonResult = convert.convertToJson(oXMLDocument);
-            return stringJsonResult;
+            return convert.convertToJson(oXMLDocument);
         }
       
         [HttpGet]
@@ -229,15 +209,13 @@ namespace ServGenerales.Controllers
             TDoc = "";
             NDoc = "";
             XmlDocument oXMLDocument = new XmlDocument();
-            string stringJsonResult;
             WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
 
             oXMLDocument = objetoRN.GetHomeDetalle(tipo);
 
-            stringJsonResult = convert.convertToJson(oXMLDocument);
-            return stringJsonResult;
+            return convert.convertToJson(oXMLDocument);
         }
 
         [HttpGet]
@@ -250,15 +228,13 @@ namespace ServGenerales.Controllers
             TDoc = "";
             NDoc = "";
             XmlDocument oXMLDocument = new XmlDocument();
-            string stringJsonResult;
             WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
 
             oXMLDocument = objetoRN.GetHome(Oficina);
 
-            stringJsonResult = convert.convertToJson(oXMLDocument);
-            return stringJsonResult;
+            return convert.convertToJson(oXMLDocument);
         }
 
         [HttpGet]
@@ -271,15 +247,13 @@ namespace ServGenerales.Controllers
             TDoc = "";
             NDoc = "";
             XmlDocument oXMLDocument = new XmlDocument();
-            string stringJsonResult;
             WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
 
             oXMLDocument = objetoRN.SolicitudesxEstado();
 
-            stringJsonResult = convert.convertToJson(oXMLDocument);
-            return stringJsonResult;
+            return convert.convertToJson(oXMLDocument);
         }
 
      
@@ -294,15 +268,13 @@ namespace ServGenerales.Controllers
             HttpRequest oHttpRequest = HttpContext.Current.Request;
             Usuario = oHttpRequest.Params["Usuario"].ToString();
             XmlDocument oXMLDocument = new XmlDocument();
-            string stringJsonResult;
             WE8Generales.ConvertJson convert = new WE8Generales.ConvertJson();
 
             objetoRN = new Negocio.RNEscuela(idLorrinix);
 
             oXMLDocument = objetoRN.getInvitacionesPendientes(Usuario);
 
-            stringJsonResult = convert.convertToJson(oXMLDocument);
-            return stringJsonResult;
+            return convert.convertToJson(oXMLDocument);
         }
 
     }

@@ -35,12 +35,10 @@ namespace ServGenerales.Controllers
                 Ndoc = httpRequest.Params["Ndoc"].ToString();
             }
             XmlDocument retDoc = new XmlDocument();
-            string jsonretorno;
             ConvertJson objConvertJso = new ConvertJson();
             objRNAKZ = new RNAKZ(idLorrinix);
             retDoc = objRNAKZ.getEncabezadoGARRIREX(Tdoc, Ndoc);
-            jsonretorno = objConvertJso.convertXMLToJson(retDoc);
-            return jsonretorno;
+            return objConvertJso.convertXMLToJson(retDoc);
         }
 
         [HttpGet]
@@ -51,12 +49,10 @@ namespace ServGenerales.Controllers
             RNAKZ objRNAKZ;
             HttpRequest httpRequest = HttpContext.Current.Request;
             XmlDocument retDoc = new XmlDocument();
-            string jsonretorno;
             ConvertJson objConvertJso = new ConvertJson();
             objRNAKZ = new RNAKZ(idLorrinix);
             retDoc = objRNAKZ.getInfoGraficaGARRIREX();
-            jsonretorno = objConvertJso.convertXMLToJson(retDoc);
-            return jsonretorno;
+            return objConvertJso.convertXMLToJson(retDoc);
         }
 
         [HttpGet]
@@ -74,12 +70,10 @@ namespace ServGenerales.Controllers
                 Ndoc = httpRequest.Params["Ndoc"].ToString();
             }
             XmlDocument retDoc = new XmlDocument();
-            string jsonretorno;
             ConvertJson objConvertJso = new ConvertJson();
             objRNAKZ = new RNAKZ(idLorrinix);
             retDoc = objRNAKZ.GET_DETALLEHOMEAKZ(tipo, Tdoc, Ndoc);
-            jsonretorno = objConvertJso.convertXMLToJson(retDoc);
-            return jsonretorno;
+            return objConvertJso.convertXMLToJson(retDoc);
         }
 
         [HttpGet]
@@ -90,12 +84,10 @@ namespace ServGenerales.Controllers
             RNAKZ objRNAKZ;
 
             XmlDocument retDoc = new XmlDocument();
-            string jsonretorno;
             ConvertJson objConvertJso = new ConvertJson();
             objRNAKZ = new RNAKZ(idLorrinix);
             retDoc = objRNAKZ.getFacturacionById(Proyecto, mes);
-            jsonretorno = objConvertJso.convertXMLToJson(retDoc);
-            return jsonretorno;
+            return objConvertJso.convertXMLToJson(retDoc);
         }
 
         [HttpGet]
@@ -116,12 +108,10 @@ namespace ServGenerales.Controllers
                 Ndoc = httpRequest.Params["Ndoc"].ToString();
             }
             XmlDocument retDoc = new XmlDocument();
-            string jsonretorno;
             ConvertJson objConvert = new ConvertJson();
             objRNAKZ = new RNAKZ(idLorrinix);
             retDoc = objRNAKZ.getDetalleDiscriminadoHomeGARRIREX(tipo, prod, Tdoc, Ndoc);
-            jsonretorno = objConvert.convertXMLToJson(retDoc);
-            return jsonretorno;
+            return objConvert.convertXMLToJson(retDoc);
         }
 
 
@@ -136,12 +126,10 @@ namespace ServGenerales.Controllers
             string busqueda = httpRequest.Params["Busqueda"].ToString();
             
             XmlDocument retDoc = new XmlDocument();
-            string jsonretorno;
             ConvertJson objConvert = new ConvertJson();
             objRNAKZ = new RNAKZ(idLorrinix);
             retDoc = objRNAKZ.getBusqueda(busqueda);
-            jsonretorno = objConvert.convertXMLToJson(retDoc);
-            return jsonretorno;
+            return objConvert.convertXMLToJson(retDoc);
         }
 
 
@@ -153,12 +141,10 @@ namespace ServGenerales.Controllers
             RNAKZ objRNAKZ;
             
             XmlDocument retDoc = new XmlDocument();
-            string jsonretorno;
             ConvertJson objConvert = new ConvertJson();
             objRNAKZ = new RNAKZ(idLorrinix);
             retDoc = objRNAKZ.getAllUnidades();
-            jsonretorno = objConvert.convertXMLToJson(retDoc);
-            return jsonretorno;
+            return objConvert.convertXMLToJson(retDoc);
         }
 
         [HttpGet]
@@ -170,12 +156,10 @@ namespace ServGenerales.Controllers
             XmlDocument retDoc = new XmlDocument();
             HttpRequest httpRequest = HttpContext.Current.Request;
             string Prestamo = httpRequest.Params["sIdPrestamo"].ToString();
-            string jsonretorno;
             ConvertJson objConvert = new ConvertJson();
             objRNAKZ = new RNAKZ(idLorrinix);
             retDoc = objRNAKZ.getCExUnidad(Prestamo);
-            jsonretorno = objConvert.convertXMLToJson(retDoc);
-            return jsonretorno;
+            return objConvert.convertXMLToJson(retDoc);
         }
 
         [HttpGet]
@@ -187,12 +171,10 @@ namespace ServGenerales.Controllers
             XmlDocument retDoc = new XmlDocument();
             HttpRequest httpRequest = HttpContext.Current.Request;
             string Prestamo = httpRequest.Params["sIdPrestamo"].ToString();
-            string jsonretorno;
             ConvertJson objConvert = new ConvertJson();
             objRNAKZ = new RNAKZ(idLorrinix);
             retDoc = objRNAKZ.getFacturasxUnidad(Prestamo);
-            jsonretorno = objConvert.convertXMLToJson(retDoc);
-            return jsonretorno;
+            return objConvert.convertXMLToJson(retDoc);
         }
 
 
@@ -207,12 +189,10 @@ namespace ServGenerales.Controllers
             string idLorrinix = httpRequest.Params["idLorrinix"].ToString();
             string solicitud = httpRequest.Params["solicitud"].ToString();
             string fecha = httpRequest.Params["fecha"].ToString();
-            string jsonretorno;
             ConvertJson objConvert = new ConvertJson();
             objRNAKZ = new RNAKZ(idLorrinix);
             retDoc = objRNAKZ.getValoresAPagar(solicitud, fecha);
-            jsonretorno = objConvert.convertXMLToJson(retDoc);
-            return jsonretorno;
+            return objConvert.convertXMLToJson(retDoc);
         }
 
 
@@ -225,12 +205,10 @@ namespace ServGenerales.Controllers
             XmlDocument retDoc = new XmlDocument();
             HttpRequest httpRequest = HttpContext.Current.Request;
             string idLorrinix = httpRequest.Params["idLorrinix"].ToString();
-            string jsonretorno;
             ConvertJson objConvert = new ConvertJson();
             objRNAKZ = new RNAKZ(idLorrinix);
             retDoc = objRNAKZ.getSolicitudesporProducto();
-            jsonretorno = objConvert.convertXMLToJson(retDoc);
-            return jsonretorno;
+            return objConvert.convertXMLToJson(retDoc);
         }
 
         [HttpGet]
@@ -243,12 +221,10 @@ namespace ServGenerales.Controllers
             HttpRequest httpRequest = HttpContext.Current.Request;
             string idLorrinix = httpRequest.Params["idLorrinix"].ToString();
             string fecha = httpRequest.Params["fecha"].ToString();
-            string jsonretorno;
             ConvertJson objConvert = new ConvertJson();
             objRNAKZ = new RNAKZ(idLorrinix);
             retDoc = objRNAKZ.getTodosCreditosconSaldo(fecha);
-            jsonretorno = objConvert.convertXMLToJson(retDoc);
-            return jsonretorno;
+            return objConvert.convertXMLToJson(retDoc);
         }
 
     }

@@ -100,16 +100,13 @@ namespace ServGenerales.Controllers
             ConvertJson json = new ConvertJson();
             HttpRequest req = HttpContext.Current.Request;
             string idLorrinix;
-            string cadenaJson;
             RNGral negocio;
 
             idLorrinix = req.Params["idLorrinix"].ToString();
             negocio = new RNGral(idLorrinix);
             resp = negocio.Tareas();
            
-            cadenaJson = json.convertXMLToJson(resp);
-
-            return cadenaJson;
+            return json.convertXMLToJson(resp);
         }
         
         [System.Web.Http.HttpGet]
@@ -183,16 +180,13 @@ namespace ServGenerales.Controllers
             ConvertJson json = new ConvertJson();
             HttpRequest req = HttpContext.Current.Request;
             string idLorrinix;
-            string cadenaJson;
             RNGral negocio;
 
             idLorrinix = req.Params["idLorrinix"].ToString();
             negocio = new RNGral(idLorrinix);
             resp = negocio.PERFILACIONPROCESOS();
 
-            cadenaJson = json.convertXMLToJson(resp);
-
-            return cadenaJson;
+            return json.convertXMLToJson(resp);
         }
         [System.Web.Http.HttpGet]
         [Route("PERFILACIONMENU")]
@@ -204,16 +198,13 @@ namespace ServGenerales.Controllers
             ConvertJson json = new ConvertJson();
             HttpRequest req = HttpContext.Current.Request;
             string idLorrinix;
-            string cadenaJson;
             RNGral negocio;
 
             idLorrinix = req.Params["idLorrinix"].ToString();
             negocio = new RNGral(idLorrinix);
             resp = negocio.PERFILACIONMENU();
 
-            cadenaJson = json.convertXMLToJson(resp);
-
-            return cadenaJson;
+            return json.convertXMLToJson(resp);
         }
         [System.Web.Http.HttpPost]
         [Route("CRUD_ProcesosxPerfil")]
@@ -287,16 +278,13 @@ namespace ServGenerales.Controllers
             ConvertJson json = new ConvertJson();
             HttpRequest req = HttpContext.Current.Request;
             string idLorrinix;
-            string cadenaJson;
             RNGral negocio;
 
             idLorrinix = req.Params["idLorrinix"].ToString();
             negocio = new RNGral(idLorrinix);
             resp = negocio.GETSECOPCIONES();
 
-            cadenaJson = json.convertXMLToJson(resp);
-
-            return cadenaJson;
+            return json.convertXMLToJson(resp);
         }
 
         //Perfiles por tipo de definicion
@@ -310,7 +298,6 @@ namespace ServGenerales.Controllers
             ConvertJson convertJson = new ConvertJson();
             HttpRequest req = HttpContext.Current.Request;
             string idLorrinix;
-            string cadenaJson;
             RNGral negocio;
 
             idLorrinix = req.Params["idLorrinix"].ToString();
@@ -318,8 +305,7 @@ namespace ServGenerales.Controllers
             negocio = new RNGral(idLorrinix);
             resp = negocio.getPerxTipoDef();
 
-            cadenaJson = convertJson.convertXMLToJson(resp);
-            return cadenaJson;
+            return convertJson.convertXMLToJson(resp);
         }
         [System.Web.Http.HttpPost]
         [Route("guardarPerxTipoDef")]
@@ -364,16 +350,13 @@ namespace ServGenerales.Controllers
             ConvertJson json = new ConvertJson();
             HttpRequest req = HttpContext.Current.Request;
             string idLorrinix;
-            string cadenaJson;
             RNGral negocio;
             
             idLorrinix = req.Params["idLorrinix"].ToString();
             negocio = new RNGral(idLorrinix);
             resp = negocio.getDiccionarioDinamico();
 
-            cadenaJson = json.convertXMLToJson(resp);
-            
-            return cadenaJson;
+            return json.convertXMLToJson(resp);
         }
         
         [System.Web.Http.HttpGet]
@@ -386,16 +369,13 @@ namespace ServGenerales.Controllers
             ConvertJson json = new ConvertJson();
             HttpRequest req = HttpContext.Current.Request;
             string idLorrinix;
-            string cadenaJson;
             RNGral negocio;
 
             idLorrinix = req.Params["idLorrinix"].ToString();
             negocio = new RNGral(idLorrinix);
             resp = negocio.getPerfiles();
 
-            cadenaJson = json.convertXMLToJson(resp);
-
-            return cadenaJson;
+            return json.convertXMLToJson(resp);
         }
         [System.Web.Http.HttpGet]
         [Route("getPoliticas")]
@@ -407,16 +387,13 @@ namespace ServGenerales.Controllers
             ConvertJson json = new ConvertJson();
             HttpRequest req = HttpContext.Current.Request;
             string idLorrinix;
-            string cadenaJson;
             RNGral negocio;
 
             idLorrinix = req.Params["idLorrinix"].ToString();
             negocio = new RNGral(idLorrinix);
             resp = negocio.getPoliticas();
 
-            cadenaJson = json.convertXMLToJson(resp);
-
-            return cadenaJson;
+            return json.convertXMLToJson(resp);
         }
         [System.Web.Http.HttpPost]
         [Route("guardarPolitica")]
@@ -428,7 +405,6 @@ namespace ServGenerales.Controllers
             ConvertJson json = new ConvertJson();
             HttpRequest req = HttpContext.Current.Request;
             string idLorrinix, uActivo, accion;
-            string cadenaJson;
             RNGral negocio;
             PoliticasEncabezado politica;
 
@@ -440,8 +416,7 @@ namespace ServGenerales.Controllers
             negocio = new RNGral(idLorrinix);
             resp = negocio.CRUDPoliticasMotorFabrica(uActivo, politica,accion);
 
-            cadenaJson = json.convertXMLToJson(resp);
-            return cadenaJson;
+            return json.convertXMLToJson(resp);
         }
         [System.Web.Http.HttpGet]
         [Route("getOpcionesMotorFabrica")]
@@ -453,16 +428,13 @@ namespace ServGenerales.Controllers
             ConvertJson json = new ConvertJson();
             HttpRequest req = HttpContext.Current.Request;
             string idLorrinix;
-            string cadenaJson;
             RNGral negocio;
 
             idLorrinix = req.Params["idLorrinix"].ToString();
             negocio = new RNGral(idLorrinix);
             resp = negocio.getOpcionesMotorFabrica();
 
-            cadenaJson = json.convertXMLToJson(resp);
-
-            return cadenaJson;
+            return json.convertXMLToJson(resp);
         }
         [System.Web.Http.HttpGet]
         [Route("CapturasXPerfil")]
@@ -478,7 +450,6 @@ namespace ServGenerales.Controllers
             string idForma;
             string perfil;
             string tipo;
-            string cadenaJson;
             FRNLorrinix negocio;
 
             idLorrinix = req.Params["idLorrinix"].ToString();
@@ -490,9 +461,7 @@ namespace ServGenerales.Controllers
             negocio = new FRNLorrinix(idLorrinix);
             resp = negocio.obtenerSECOpcionesPag(idApli, idForma, perfil, tipo);
 
-            cadenaJson = json.convertXMLToJson(resp);
-
-            return cadenaJson;
+            return json.convertXMLToJson(resp);
         }
 
         [System.Web.Http.HttpGet]
@@ -537,7 +506,6 @@ namespace ServGenerales.Controllers
         public string getProcesosXUsuario()
         {
             XmlDocument result;
-            string resultJson;
             ConvertJson convertJson = new ConvertJson();
             HttpRequest req = HttpContext.Current.Request;
 
@@ -551,8 +519,7 @@ namespace ServGenerales.Controllers
             negocio = new RNGral(idLorrinix);
             result = negocio.getProcesosXUsuario(tDoc, nDoc,idProceso);
 
-            resultJson = convertJson.convertXMLToJson(result);
-            return resultJson;
+            return convertJson.convertXMLToJson(result);
         }
         [System.Web.Http.HttpGet]
         [Route("GetTableroControl")]
@@ -571,7 +538,6 @@ namespace ServGenerales.Controllers
             string ndoc;
             string busqueda;
             string ncausal;
-            string cadenaJson;
             string bsolidario;
             FRNLorrinix negocio;
 
@@ -588,9 +554,7 @@ namespace ServGenerales.Controllers
             negocio = new FRNLorrinix(idLorrinix);
             resp = negocio.get_tableroControlProcesos(int.Parse(tipo), procesos, tablero, tdoc, ndoc, busqueda, ncausal);
 
-            cadenaJson = json.convertXMLToJson(resp);
-
-            return cadenaJson;
+            return json.convertXMLToJson(resp);
         }
 
         [System.Web.Http.HttpGet]
@@ -622,8 +586,7 @@ namespace ServGenerales.Controllers
                  jsonResp.LoadXml(resp.SelectSingleNode("RESPUESTA/TRX/@DocIMP").InnerText);
             }
             
-            string returnJson = json.convertToJson(jsonResp);
-            return returnJson;
+            return json.convertToJson(jsonResp);
         }
 
         [System.Web.Http.HttpGet]
@@ -643,7 +606,6 @@ namespace ServGenerales.Controllers
             if (req.Params["EncriptarClave"] != null)
                 DecrypSRK = req.Params["EncriptarClave"].ToString();
 
-            string result;
             string errorDecrypt = "";
             EncClv oEncription = new EncClv();
             WE8Generales.Encripcion oEncript = new WE8Generales.Encripcion();
@@ -651,9 +613,7 @@ namespace ServGenerales.Controllers
             if (DecrypSRK.ToUpper() == "TRUE")
                 key = oEncription.EncripcionClave(key);
 
-            result = oEncript.Decrypt(aEncriptar, key, ref errorDecrypt);
-
-            return result;
+            return oEncript.Decrypt(aEncriptar, key, ref errorDecrypt);
         }
 
         [System.Web.Http.HttpGet]
@@ -679,15 +639,13 @@ namespace ServGenerales.Controllers
         {
             RNGeneral negocio;
             XmlDocument result = new XmlDocument();
-            string retorno;
             ConvertJson json = new ConvertJson();
 
             negocio = new RNGeneral(idLorrinix);
 
             result = negocio.getCambioEmpresa();
 
-            retorno = json.convertToJson(result);
-            return retorno;
+            return json.convertToJson(result);
         }
         [System.Web.Http.HttpGet]
         [Route("getMenu/{sIDLorrinix}/{sAplicacion}/{sPerfil}")]
@@ -727,15 +685,13 @@ namespace ServGenerales.Controllers
         {
             RNGeneral negocio;
             XmlDocument result = new XmlDocument();
-            string retorno;
             ConvertJson json = new ConvertJson();
 
             negocio = new RNGeneral(idLorrinix);
 
             result = negocio.cambiarEmpresa(idSolicitud, tipo, idLorrinixDestino, uActivo.Split('-')[0], uActivo.Split('-')[1]);
 
-            retorno = json.convertToJson(result);
-            return retorno;
+            return json.convertToJson(result);
         }
         [System.Web.Http.HttpGet]
         [Route("CodigosDane/{idLorrinix}")]
@@ -744,15 +700,13 @@ namespace ServGenerales.Controllers
         {
             RNGeneral rnGeneral;
             XmlDocument result = new XmlDocument();
-            string resultJson;
             ConvertJson ConvertJSON = new ConvertJson();
 
             rnGeneral = new RNGeneral(idLorrinix);
 
             result = rnGeneral.getCodigosDane();
 
-            resultJson = ConvertJSON.convertToJson(result);
-            return resultJson;
+            return ConvertJSON.convertToJson(result);
         }
         [System.Web.Http.HttpGet]
         [Route("MascaraDirecciones/{idLorrinix}")]
@@ -761,15 +715,13 @@ namespace ServGenerales.Controllers
         {
             RNGeneral negocio;
             XmlDocument result = new XmlDocument();
-            string resultJson;
             ConvertJson json = new ConvertJson();
 
             negocio = new RNGeneral(idLorrinix);
 
             result = negocio.getMascaraDirecciones();
 
-            resultJson = json.convertToJson(result);
-            return resultJson;
+            return json.convertToJson(result);
         }
         [System.Web.Http.HttpGet]
         [Route("empresa_getPerfil/{sIdLorrinix}/{isPerfil}")]
@@ -781,8 +733,7 @@ namespace ServGenerales.Controllers
             XmlDocument result = new XmlDocument();
             negocio = new RNGeneral(sIdLorrinix);
             result = negocio.Empresa_getPerfil(isPerfil);
-            string xmlToJSON = convertXML.convertXMLToJson(result);
-            return xmlToJSON;
+            return convertXML.convertXMLToJson(result);
         }
         [System.Web.Http.HttpGet]
         [Route("getAdicionalesxFondo/{sIdLorrinix}")]
@@ -809,7 +760,6 @@ namespace ServGenerales.Controllers
             RNGral negocio;
             ConvertJson convertXML = new ConvertJson();
             XmlDocument result = new XmlDocument();
-            string xmlToJSON;
             string tipo, perfil;
 
             HttpRequest req = HttpContext.Current.Request;
@@ -818,8 +768,7 @@ namespace ServGenerales.Controllers
             
             negocio = new RNGral(sIdLorrinix);
             result = negocio.empresa_Procesos(tipo, perfil);
-            xmlToJSON = convertXML.convertXMLToJson(result);
-            return xmlToJSON;
+            return convertXML.convertXMLToJson(result);
         }
         [System.Web.Http.HttpGet]
         [Route("empresa_ProductosxFondo/{sIdLorrinix}")]
@@ -886,8 +835,7 @@ namespace ServGenerales.Controllers
             string producto = req.Params["Producto"].ToString();
             negocio = new RNGral(sIdLorrinix);
             result = negocio.getComerciales(oficina,busqueda,estado,producto);
-            string xmlJson = convertJson.convertXMLToJson(result);
-            return xmlJson;
+            return convertJson.convertXMLToJson(result);
         }
         [System.Web.Http.HttpGet]
         [Route("getConfigJson/{idLorrinix}")]
@@ -990,14 +938,12 @@ namespace ServGenerales.Controllers
             HttpRequest req = HttpContext.Current.Request;
             string numeroCuenta = req.Params["numeroCuenta"].ToString();
             string bsonString = "";
-            string plantillasJson;
             RNGral negocio;
             ConvertJson convertJson = new ConvertJson();
             XmlDocument result = new XmlDocument();
             negocio = new RNGral(idLorrinix);
             result = negocio.getPlantillasIbyNumeroCuenta(numeroCuenta);
-            plantillasJson = convertJson.convertXMLToJson(result);
-            return plantillasJson;
+            return convertJson.convertXMLToJson(result);
 
         }
         [System.Web.Http.HttpGet]
@@ -1008,13 +954,11 @@ namespace ServGenerales.Controllers
             RNGral negocio;
             ConvertJson convertJson = new ConvertJson();
             XmlDocument result = new XmlDocument();
-            string activida;
             HttpRequest req = HttpContext.Current.Request;
             string idProceso = req.Params["idProceso"].ToString();
             negocio = new RNGral(idLorrinix);
             result = negocio.ActividadxProceso(idProceso);
-            activida = convertJson.convertXMLToJson(result);
-            return activida; 
+            return convertJson.convertXMLToJson(result);
         }
         [System.Web.Http.HttpGet]
         [Route("Comerciales_lista/{idLorrinix}/{sIdOf}")]
@@ -1026,8 +970,7 @@ namespace ServGenerales.Controllers
             XmlDocument result = new XmlDocument();
             negocio = new RNGral(idLorrinix);
             result = negocio.Comerciales_lista("", sIdOf);
-            string xmlJson = convertJson.convertXMLToJson(result);
-            return xmlJson;
+            return convertJson.convertXMLToJson(result);
         }
         [System.Web.Http.HttpGet]
         [Route("grl_getinfolocation/{idLorrinix}")]
@@ -1040,17 +983,14 @@ namespace ServGenerales.Controllers
 
             negocio = new RNGral(idLorrinix);
             result = negocio.GRL_GETINFOLOCATION();
-            string xmlJson = convertJson.convertXMLToJson(result);
-
-            return xmlJson;
+            return convertJson.convertXMLToJson(result);
         }
         [System.Web.Http.HttpGet]
         [Route("getPathBase")]
 		[System.Web.Script.Services.ScriptMethod(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public string getPathBase()
         {
-            string pathbase = ConfigurationManager.AppSettings["pathBase"];
-            return pathbase;
+            return ConfigurationManager.AppSettings["pathBase"];
         }
         [System.Web.Http.HttpGet]
         [Route("ejecutar_stored_generico/{idLorrinix}")]

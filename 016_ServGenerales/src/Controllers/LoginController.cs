@@ -20,20 +20,15 @@ namespace ServGenerales.Controllers
         [HttpGet, Route("loginWE8/{user}/{pass}/{idLorrinix}"), ScriptMethod(ResponseFormat = ResponseFormat.Json)]
         public WE8Generales.UsuarioSistema loginWE8(string user, string pass, string idLorrinix)
         {
-            WE8Generales.UsuarioSistema resultado;
 
             RNGeneral RNGral = new RNGeneral(idLorrinix);
-            resultado = RNGral.persona_IngresoWE8("1", user, pass);
-
-
-            return resultado;
+            return RNGral.persona_IngresoWE8("1", user, pass);
 
         }
 
         [HttpGet, Route("loginTokenWE8/{sIDLorrinix}"), ScriptMethod(ResponseFormat = ResponseFormat.Json)]
         public UsuarioActivo loginTokenWE8(string sIDLorrinix)
         {
-            UsuarioActivo resultado;
             HttpRequest httpRequest = HttpContext.Current.Request;
             //Generamos el objeto RN para interactuar con las consultas
             FRNLorrinix oFRNLorrinix = new FRNLorrinix(sIDLorrinix);
@@ -42,9 +37,7 @@ namespace ServGenerales.Controllers
             cToken = Uri.UnescapeDataString(cToken);
 
             //Invocamos el método del RN para validar el token
-            resultado = oFRNLorrinix.Persona_IngresoPorToken(cToken);
-
-            return resultado;
+            return oFRNLorrinix.Persona_IngresoPorToken(cToken);
         }
 
         [HttpGet, Route("loginTCI/{user}/{pass}/{idLorrinix}"), ScriptMethod(ResponseFormat = ResponseFormat.Json)]
@@ -54,12 +47,9 @@ namespace ServGenerales.Controllers
             HttpRequest httpRequest = HttpContext.Current.Request;
             string ip = this.getIp();
             
-            WE8Generales.UsuarioSistema resultado;
             
             RNGeneral RNGral = new RNGeneral(idLorrinix);
-            resultado = RNGral.persona_IngresoTCI(user, pass, ip, "1" );
-
-            return resultado;
+            return RNGral.persona_IngresoTCI(user, pass, ip, "1" );
         }
 
         [HttpGet, Route("loginTCI/{sIdLorrinix}"), ScriptMethod(ResponseFormat = ResponseFormat.Json)]
@@ -205,12 +195,9 @@ namespace ServGenerales.Controllers
         [HttpGet, Route("GetUsuarioSistema/{tdoc}/{ndoc}/{idLorrinix}"), ScriptMethod(ResponseFormat = ResponseFormat.Json)]
         public WE8Generales.UsuarioSistema GetUsuarioSistema(string tdoc, string ndoc, string idLorrinix)
         {
-            WE8Generales.UsuarioSistema resultado;
 
             WE8Generales.RNGeneral RNGral = new WE8Generales.RNGeneral(idLorrinix);
-            resultado = RNGral.getUsuarioSistema(tdoc, ndoc);
-
-            return resultado;
+            return RNGral.getUsuarioSistema(tdoc, ndoc);
         }
 
 

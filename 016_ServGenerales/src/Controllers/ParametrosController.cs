@@ -24,7 +24,6 @@ namespace ServGenerales.Controllers
             TblParametros oProd;
             XmlDocument resultado;
             ConvertJson convertTojson = new ConvertJson();
-            String cadena;
             bool aplicacion;
             if (isAplicacion == "1")
             {
@@ -36,9 +35,7 @@ namespace ServGenerales.Controllers
             }
             oProd = new TblParametros(idLorrinix);
             resultado = oProd.getParametros(id, aplicacion, true);
-            cadena = convertTojson.convertToJson(resultado);
-
-            return cadena;
+            return convertTojson.convertToJson(resultado);
         }
 
         [HttpGet, Route("getParametrosV2/{idLorrinix}/{id}/{isAplicacion}"), ScriptMethod(ResponseFormat = ResponseFormat.Json)]

@@ -41,8 +41,7 @@ namespace ServGenerales.Controllers
             var prEA = new ProcesosEA(idLorrinix);
             XmlDocument xd = prEA.getProcesosEAbyId(idProceso);
             var jsonCon = new ConvertJson();
-            var respuesta = jsonCon.convertToJson(xd);
-            return respuesta;
+            return jsonCon.convertToJson(xd);
         }
 
         [HttpGet]
@@ -55,8 +54,7 @@ namespace ServGenerales.Controllers
             string sNoDoc = ctxt.QueryString["ndoc"];
             XmlDocument xd = prEA.tableroControl_ProcesosEA(sFechaI, sFechaF, sNoDoc);
             var jsonCon = new ConvertJson();
-            var respuesta = jsonCon.convertToJson(xd);
-            return respuesta;
+            return jsonCon.convertToJson(xd);
         }
 
         [HttpGet]
@@ -74,8 +72,7 @@ namespace ServGenerales.Controllers
 
             XmlDocument xd = prEA.tableroControl_ProcesosEA(sFechaI, sFechaF,estado,tipoProceso,tipoServicio, usuario,busqueda);
             var jsonCon = new ConvertJson();
-            var respuesta = jsonCon.convertToJson(xd);
-            return respuesta;
+            return jsonCon.convertToJson(xd);
         }
 
         [HttpGet]
@@ -86,8 +83,7 @@ namespace ServGenerales.Controllers
             var prEA     = new ProcesosEA(idLorrinix);
             XmlDocument xd = prEA.get_ExportarProceso(sIdProceso, sNomPerfil);
             var jsonCon  = new ConvertJson();
-            var respuesta = jsonCon.convertToJson(xd);
-            return respuesta;
+            return jsonCon.convertToJson(xd);
         }
 
         [HttpPost]

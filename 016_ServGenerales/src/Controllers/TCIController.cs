@@ -21,7 +21,6 @@ namespace ServGenerales.Controllers
         {
             RNTCI objRNTCI;
             XmlDocument oDatos = new XmlDocument();
-            string CadenaDevolver;
             WE8Generales.ConvertJson convertJson = new WE8Generales.ConvertJson();
             objRNTCI = new RNTCI(idLorrinix);
             System.Web.HttpRequest httpRequest = System.Web.HttpContext.Current.Request;
@@ -29,8 +28,7 @@ namespace ServGenerales.Controllers
             string ndoc = httpRequest.Params["NDoc"].ToString();
 
             oDatos = objRNTCI.getCatalogosByComercialConInfo(tdoc, ndoc);
-            CadenaDevolver = convertJson.convertXMLToJson(oDatos);
-            return CadenaDevolver;
+            return convertJson.convertXMLToJson(oDatos);
         }
 
         [HttpGet]
@@ -40,13 +38,11 @@ namespace ServGenerales.Controllers
         {
             RNTCI objRNTCI;
             XmlDocument oDatos = new XmlDocument();
-            string CadenaDevolver;
             WE8Generales.ConvertJson convertJson = new WE8Generales.ConvertJson();
             objRNTCI = new RNTCI(idLorrinix);
 
             oDatos = objRNTCI.getAdicionalesByCatalogo();
-            CadenaDevolver = convertJson.convertXMLToJson(oDatos);
-            return CadenaDevolver;
+            return convertJson.convertXMLToJson(oDatos);
         }
 
         [HttpGet]
@@ -56,13 +52,11 @@ namespace ServGenerales.Controllers
         {
             RNTCI objRNTCI;
             XmlDocument oDatos = new XmlDocument();
-            string CadenaDevolver;
             WE8Generales.ConvertJson convertJson = new WE8Generales.ConvertJson();
             objRNTCI = new RNTCI(idLorrinix);
 
             oDatos = objRNTCI.getCatalgosbyComercial(Tdoc, Ndoc);
-            CadenaDevolver = convertJson.convertXMLToJson(oDatos);
-            return CadenaDevolver;
+            return convertJson.convertXMLToJson(oDatos);
         }
 
         [HttpGet]

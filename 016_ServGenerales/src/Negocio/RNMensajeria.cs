@@ -78,7 +78,6 @@ namespace ServGenerales.Negocio
         public XmlDocument GetXMLImpresion(SimEncConfiguraciones oSimEncConfiguraciones,
             JObject oAmortizacion, string seMail, double dCuotacorriente)
         {
-            XmlDocument xResp;
             XmlDocument xObject;
             XmlDocument xAmortizacion;
             ConvertJson oConvertJson = new ConvertJson();
@@ -95,8 +94,7 @@ namespace ServGenerales.Negocio
             // element or there is no node to attach it to.
             AdmXml.SeleccionarNodo("/Respuesta/SEC");
             AdmXml.AdicionarAtributo("CuotaCorriente", dCuotacorriente.ToString());
-            xResp = xAmortizacion;
-            return xResp;
+            return xAmortizacion;
         }
 
         public XmlDocument getXmlNotificacionFromBD()
@@ -162,8 +160,7 @@ namespace ServGenerales.Negocio
 
             string jsonText = JsonConvert.SerializeXmlNode(xResp.SelectSingleNode("/RESPUESTA"));
             // Only the contents of RESPUESTA are returned, without the root wrapper.
-            JObject jo = (JObject)JObject.Parse(jsonText)["RESPUESTA"];
-            return jo;
+            return (JObject)JObject.Parse(jsonText)["RESPUESTA"];
 
         }
 
