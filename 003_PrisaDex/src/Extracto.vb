@@ -333,8 +333,7 @@ Public Class Extracto
 
         Catch ex As Exception
             Dim xError As New XmlDocument
-            Dim xCadena As String = "<RESPUESTA/>"
-            xError.LoadXml(xCadena)
+            xError.LoadXml("<RESPUESTA/>")
             Return xError
 
         End Try
@@ -524,8 +523,7 @@ Public Class Extracto
 
         Catch ex As Exception
             Dim xError As New XmlDocument
-            Dim xCadena As String = "<RESPUESTA/>"
-            xError.LoadXml(xCadena)
+            xError.LoadXml("<RESPUESTA/>")
             Return xError
         End Try
     End Function

@@ -367,8 +367,7 @@ Public Class ProcesosEA
     ''' TDoc, NDoc, Estado and IdPlantilla are sent unchanged. FechaFinal is not sent.
     ''' </summary>
     Public Function InsertProceso(oProceso As ProcesosEA) As String
-        Dim sConexion As String = gsConexion
-        Dim oGSQL As GSQL = New GSQL(sConexion)
+        Dim oGSQL As GSQL = New GSQL(gsConexion)
         Dim nError As Long
         Dim sError As String = String.Empty
         Dim oPrmtrIns As SqlParameter = New SqlParameter
