@@ -157,17 +157,17 @@ namespace WinSocket
                     RNStimulsoft oRNTicket = new RNStimulsoft();
                     try
                     {
-                        string fDate = oTramaLecturaWinsocket["Servicio"]["parametros"]["parametro"][0]["Data"].ToString();
-                        Trace.we7Trace.GetInstance.escribir((int)TipoTrace.DATOS, "Data", fDate);
-                        string fM = oTramaLecturaWinsocket["Servicio"]["parametros"]["parametro"][1]["MRT"].ToString();
-                        Trace.we7Trace.GetInstance.escribir((int)TipoTrace.DATOS, "MRT", fM);
+                        string fJson = oTramaLecturaWinsocket["Servicio"]["parametros"]["parametro"][0]["Data"].ToString();
+                        Trace.we7Trace.GetInstance.escribir((int)TipoTrace.DATOS, "Data", fJson);
+                        string fMrt = oTramaLecturaWinsocket["Servicio"]["parametros"]["parametro"][1]["MRT"].ToString();
+                        Trace.we7Trace.GetInstance.escribir((int)TipoTrace.DATOS, "MRT", fMrt);
 
                         string mRRawKind = ConfigurationManager.AppSettings["RawKind"] != null ? ConfigurationManager.AppSettings["RawKind"].ToString() : "";
                         PaperSize paper = new PaperSize();
                         paper.RawKind = int.Parse(mRRawKind);
-                        if (fDate != null || fM != null)
+                        if (fJson != null || fMrt != null)
                         {
-                            XmlDocument x = oRNTicket.generateReportToPrintRollPaper(fDate, fM, false, 1, paper, "");
+                            XmlDocument x = oRNTicket.generateReportToPrintRollPaper(fJson, fMrt, false, 1, paper, "");
                             saveFile(DateTime.Now, oTramaLecturaWinsocket["Servicio"]["parametros"]["parametro"][0]["Data"]["Data"]["Venta"]);
                             Trace.we7Trace.GetInstance.escribir((int)TipoTrace.INFORMACION, "Imprimir Salio", "");
                         }
