@@ -193,14 +193,14 @@ namespace WinSocket
                                 XmlDocument winsokMsj;
                                 if (ImpresoraPicking.Equals(""))
                                 {
-                                    Trace.we7Trace.GetInstance.escribir(2, "winsok Printer ", ImpresoraPicking.ToString() + " RawKind: " + mRRawKind.ToString());
+                                    Trace.we7Trace.GetInstance.escribir(2, "winsok Printer ", ImpresoraPicking + " RawKind: " + mRRawKind);
                                     winsokMsj = oRNStimulsoft.generateReportToPrintRollPaper(fJson, fMrt, false, cantCopias, paper, "");
                                 }
                                 else
                                 {
                                     if (verificaImp(Validacion, ordenJson))
                                     {
-                                        Trace.we7Trace.GetInstance.escribir(2, "fenvalio Printer:", ImpresoraPicking.ToString() + " RawKind: " + mRRawKind.ToString());
+                                        Trace.we7Trace.GetInstance.escribir(2, "fenvalio Printer:", ImpresoraPicking + " RawKind: " + mRRawKind);
                                         Trace.we7Trace.GetInstance.escribir(2, "Picking " + ImpresoraPicking.ToString(), "ENTRO OK");
                                         winsokMsj = oRNStimulsoft.generateReportToPrintRollPaper(fJson, fMrt, false, cantCopias, paper, ImpresoraPicking);
                                     }

@@ -401,10 +401,9 @@ namespace WinSocket
         {
             DateTime rightNow = DateTime.Now;
             string fSaveFileName = String.Empty;
-            JObject oAuxiliar = dataAGuardar;
-            fSaveFileName = pathSaveData + nombreArchivoValido(oAuxiliar["Data"]["IdM3"]?.ToString()) + "-" + rightNow.ToString("yyyyMMdd mmssfff") + ".txt";
+            fSaveFileName = pathSaveData + nombreArchivoValido(dataAGuardar["Data"]["IdM3"]?.ToString()) + "-" + rightNow.ToString("yyyyMMdd mmssfff") + ".txt";
 
-            if (oAuxiliar != null)
+            if (dataAGuardar != null)
             {
                 // abrir
                 FileStream archivo = new FileStream(fSaveFileName, FileMode.Create, FileAccess.Write);
@@ -414,7 +413,7 @@ namespace WinSocket
                 sw.BaseStream.Seek(0, SeekOrigin.End);
 
                 // escribir linea
-                sw.Write(oAuxiliar);
+                sw.Write(dataAGuardar);
 
                 //terminar
                 sw.Flush();
