@@ -69,8 +69,7 @@ namespace Logistica.Negocio
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
                 request.AddParameter("text/xml", Header + TramaEntrada + Footer, ParameterType.RequestBody);
                 IRestResponse response = client.Execute(request);
-                string responseBody = response.Content;
-                xmlRespuesta.LoadXml(responseBody);
+                xmlRespuesta.LoadXml(response.Content);
                 Trace.we7Trace.GetInstance.escribir(Trace.we7Trace.nivelTrace.INFO, "Cotizar", "XML RESPUESTA: " + xmlRespuesta.InnerText);
 
                 var xnmManager = new XmlNamespaceManager(xmlRespuesta.NameTable);
@@ -133,8 +132,7 @@ namespace Logistica.Negocio
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
                 request.AddParameter("text/xml", Header + TramaEntrada + Footer, ParameterType.RequestBody);
                 IRestResponse response = client.Execute(request);
-                string responseBody = response.Content;
-                xmlRespuesta.LoadXml(responseBody);
+                xmlRespuesta.LoadXml(response.Content);
                 Trace.we7Trace.GetInstance.escribir(Trace.we7Trace.nivelTrace.INFO, "ObtenerGuia", "XML RESPUESTA: " + xmlRespuesta.InnerText);
 
                 var xnmManager = new XmlNamespaceManager(xmlRespuesta.NameTable);

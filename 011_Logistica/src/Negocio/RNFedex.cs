@@ -70,8 +70,7 @@ namespace Logistica.Negocio
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
                 request.AddParameter("application/x-www-form-urlencoded", Header + TramaEntrada + Footer, ParameterType.RequestBody);
                 IRestResponse response = client.Execute(request);
-                string responseBody = response.Content;
-                xmlRespuesta.LoadXml(responseBody);
+                xmlRespuesta.LoadXml(response.Content);
                 Trace.we7Trace.GetInstance.escribir(Trace.we7Trace.nivelTrace.INFO, "Cotizar", "XML RESPUESTA: " + xmlRespuesta.InnerText);
 
                 var xnmManager = new XmlNamespaceManager(xmlRespuesta.NameTable);
@@ -138,8 +137,7 @@ namespace Logistica.Negocio
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
                 request.AddParameter("application/x-www-form-urlencoded", Header + TramaEntrada + Footer, ParameterType.RequestBody);
                 IRestResponse response = client.Execute(request);
-                string responseBody = response.Content;
-                xmlRespuesta.LoadXml(responseBody);
+                xmlRespuesta.LoadXml(response.Content);
                 Trace.we7Trace.GetInstance.escribir(Trace.we7Trace.nivelTrace.INFO, "ObtenerGuia", "XML RESPUESTA: " + xmlRespuesta.InnerText);
 
                 var xnmManager = new XmlNamespaceManager(xmlRespuesta.NameTable);
