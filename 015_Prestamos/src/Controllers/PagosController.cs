@@ -21,8 +21,7 @@ namespace Prestamos.Controllers
             ConvertJson oConvertJson = new ConvertJson();
             oRNPagos = new Negocio.RNPagos(sIdLorrinix);
             xmlDocRespuesta = oRNPagos.getReferenciasPago(sIdPrestamo);
-            string serializedoXmlToJson = oConvertJson.convertToJson(xmlDocRespuesta);
-            return serializedoXmlToJson;
+            return oConvertJson.convertToJson(xmlDocRespuesta);
         }
 
 

@@ -41,9 +41,7 @@ namespace Prestamos.Controllers
             oCreditosXML = convert.convertJsonToXML(oCreditos);
             prestamos = new RNPrestamo(IdKatios);
          
-            string idPet = prestamos.add_PrestamosGARRIREX(oCreditosXML, tDocUActivo, nDocUActivo);
-
-            return idPet;
+            return prestamos.add_PrestamosGARRIREX(oCreditosXML, tDocUActivo, nDocUActivo);
         }
         [HttpGet]
         [Route("get_Amortizacion/{idKatios}/{idPrestamo}")]
@@ -57,8 +55,7 @@ namespace Prestamos.Controllers
             _objRNPrestamo = new RNPrestamo(idKatios);
             objXMLDocument = _objRNPrestamo.get_AmortizacionReal(idPrestamo);
 
-            string resp = convert.convertXMLToJson(objXMLDocument);
-            return resp;
+            return convert.convertXMLToJson(objXMLDocument);
         }
         [HttpGet]
         [Route("getDocumentosxProducto")]
@@ -82,8 +79,7 @@ namespace Prestamos.Controllers
             _objRNPrestamo = new RNPrestamo(idKatios);
             objXMLDocument = _objRNPrestamo.getDocumentosxForma(producto, forma);
 
-            string resp = convert.convertToJson(objXMLDocument);
-            return resp;
+            return convert.convertToJson(objXMLDocument);
         }
         [HttpGet]
         [Route("getFiltroXMLCC/{idKatios}/{producto}")]
@@ -97,10 +93,7 @@ namespace Prestamos.Controllers
             objXMLDocument = new XmlDocument();
 
             _objRNPrestamo = new RNPrestamo(idKatios);
-            string resp = _objRNPrestamo.getFiltroXMLCC(producto);
-            
-      
-            return resp;
+            return _objRNPrestamo.getFiltroXMLCC(producto);
         }
 
         [HttpGet]
@@ -115,10 +108,7 @@ namespace Prestamos.Controllers
             objXMLDocument = new XmlDocument();
 
             _objRNPrestamo = new RNPrestamo(idKatios);
-            string resp = _objRNPrestamo.DesembolsoconVenta(producto);
-
-
-            return resp;
+            return _objRNPrestamo.DesembolsoconVenta(producto);
         }
         [HttpGet]
         [Route("getValorCuotaByValor/{sTasa}/{sCapital}/{sPlazo}")]
@@ -163,8 +153,7 @@ namespace Prestamos.Controllers
                                 "<NOMINALM>" + Math.Round(nominal_m, iNroDecimales).ToString() + "</NOMINALM>" +
                                 "</RESPUESTA>");
 
-            string resp = cj.convertToJson(objXMLDoc);
-            return resp;
+            return cj.convertToJson(objXMLDoc);
         }
 
         [HttpGet]
@@ -185,8 +174,7 @@ namespace Prestamos.Controllers
                                 "<NOMINALA>" + Math.Round(nominal_anual, iNroDecimales).ToString() + "</NOMINALA>" +
                                 "</RESPUESTA>");
 
-            string resp = cj.convertToJson(objXMLDoc);
-            return resp;
+            return cj.convertToJson(objXMLDoc);
         }
 
         [HttpGet]
@@ -208,8 +196,7 @@ namespace Prestamos.Controllers
                                 "<NOMINALM>" + Math.Round(nominalMes, iNroDecimales).ToString() + "</NOMINALM>" +
                                 "</RESPUESTA>");
 
-            string resp = cj.convertToJson(objXMLDoc);
-            return resp;
+            return cj.convertToJson(objXMLDoc);
         }
         [HttpGet]
         [Route("getInstruccionGirobySolicitud/{idKatios}/{idSolicitud}/{idProceso}")]
@@ -224,8 +211,7 @@ namespace Prestamos.Controllers
             objRNPrestamo = new RNPrestamo(idKatios);
             objXMLDoc = objRNPrestamo.getInstruccionGirobySolicitud(idSolicitud,idProceso);
 
-            string resp = cj.convertToJson(objXMLDoc);
-            return resp;
+            return cj.convertToJson(objXMLDoc);
         }
 
 
@@ -262,8 +248,7 @@ namespace Prestamos.Controllers
             rn = new FRNKatios(sIdKatios);
             objXMLDoc = rn.get_OPrestamoXML(isIdPrestamo, ConfigurationManager.AppSettings["URLStorage"].ToString(), "1", false, "", true);
 
-            string resp = cj.convertXMLToJson(objXMLDoc);
-            return resp;
+            return cj.convertXMLToJson(objXMLDoc);
 
 
         }
@@ -278,7 +263,6 @@ namespace Prestamos.Controllers
             [FromBody] JObject jParams)
         {
             RNPrestamo prestamos = new RNPrestamo(sIdkatios);
-            string resp;
             string sAdicionales, sSolidarios, sGrupoADC;
 
             Solicitud solic = jParams["oSol"].ToObject<Solicitud>();
@@ -291,10 +275,7 @@ namespace Prestamos.Controllers
 
             sSolidarios = jParams["sSolidarios"].ToString();
             
-            resp = prestamos.prestamo_add(sIdkatios,usuarioActivo,sAdicionales,prstsm, sSolidarios, sFechas,solic, tipoAccion, sGrupoADC);
-            
-
-            return resp;
+            return prestamos.prestamo_add(sIdkatios,usuarioActivo,sAdicionales,prstsm, sSolidarios, sFechas,solic, tipoAccion, sGrupoADC);
         }
 
 
@@ -311,8 +292,7 @@ namespace Prestamos.Controllers
             objRNPrestamo = new RNPrestamo(idKatios);
             objXMLDocument = objRNPrestamo.Prestamo_GetHomePrstmsP1(Ndoc, Tdoc,sBusqueda);
 
-            string resp = convert.convertXMLToJson(objXMLDocument);
-            return resp;
+            return convert.convertXMLToJson(objXMLDocument);
         }
 
         [HttpGet]
@@ -328,8 +308,7 @@ namespace Prestamos.Controllers
             objRNPrestamo = new RNPrestamo(idKatios);
             objXMLDocument = objRNPrestamo.Prestamo_getEncabezadoHomeP1(Ndoc, Tdoc,sBusqueda);
 
-            string resp = convert.convertToJson(objXMLDocument);
-            return resp;
+            return convert.convertToJson(objXMLDocument);
         }
 
         [HttpGet]
@@ -345,8 +324,7 @@ namespace Prestamos.Controllers
             objRNPrestamo = new RNPrestamo(idKatios);
             objXMLDocument = objRNPrestamo.Prestamo_getEventosHomeP1(Ndoc, Tdoc, sBusqueda);
 
-            string resp = convert.convertToJson(objXMLDocument);
-            return resp;
+            return convert.convertToJson(objXMLDocument);
         }
 
         
@@ -417,13 +395,7 @@ namespace Prestamos.Controllers
             HttpRequest request = HttpContext.Current.Request;
             prestamos = new RNPrestamo(jParams["idKatios"].ToString());
 
-            string resp = prestamos.cambiarEstadoPrestamo(jParams);
-                
-            
-
-
-
-            return resp;
+            return prestamos.cambiarEstadoPrestamo(jParams);
         }
 
         [HttpPost]

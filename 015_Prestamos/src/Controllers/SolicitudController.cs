@@ -25,9 +25,7 @@ namespace Prestamos.Controllers
             rn =  new RNSolicitud(idLorrinix);
             xmlData = rn.findSolicitud(palabra);
 
-            string result = convertir.convertToJson(xmlData);
-
-            return result;
+            return convertir.convertToJson(xmlData);
 
         }
 
@@ -69,10 +67,7 @@ namespace Prestamos.Controllers
                 xmlDoc.LoadXml("<RESPUESTA><ERROR>99</ERROR><DESCRIPCION>NO SE ENCONTRO OPCION</DESCRIPCION></RESPUESTA>");
             }
 
-            string result = oClaseConvert.convertXMLToJson(xmlDoc);
-
-
-            return result;
+            return oClaseConvert.convertXMLToJson(xmlDoc);
 
         }
 
@@ -82,10 +77,7 @@ namespace Prestamos.Controllers
         public string TienePrestamoSolicitud(string  sIDLorrinix, string sIDSol)
         {
             RNSolicitud rn =  new RNSolicitud(sIDLorrinix);
-            string salida = rn.TienePrestamoSolicitud(sIDSol);
-
-
-            return salida;
+            return rn.TienePrestamoSolicitud(sIDSol);
 
         }
 
@@ -102,9 +94,7 @@ namespace Prestamos.Controllers
             rn =  new RNSolicitud(sIdkatios);
             xmlData = rn.getXmlSolicitudCompleta(sIDSolicitud, sIdkatios, usuarioActivo.Split('-')[1], "");
 
-            string result = convertir.convertXMLToJson(xmlData);
-
-            return result;
+            return convertir.convertXMLToJson(xmlData);
 
         }
 

@@ -58,8 +58,7 @@ namespace Prestamos.Negocio
             oProceso.Estado = "PROCESO";
             oProceso.TipoServicio = "IMPORTAR";
             oProceso.TipoProceso = "GARRIREX";
-            string sID = oProceso.InsertProceso(oProceso);
-            return sID;
+            return oProceso.InsertProceso(oProceso);
         }
         public string cambiarEstadoPrestamo(JObject jParams)
         {
@@ -137,8 +136,7 @@ namespace Prestamos.Negocio
         {
             FRNLorrinix oLorrinix = new FRNLorrinix(gsIdLorrinix);
             // new DateTime() passes DateTime.MinValue as the cut-off date.
-            XmlDocument xDoc = oLorrinix.getAmortizacionReal(idPrestamo, new DateTime());
-            return xDoc;
+            return oLorrinix.getAmortizacionReal(idPrestamo, new DateTime());
         }
 
         public XmlDocument getInstruccionGirobySolicitud(string idSolicitud, string idProceso)
@@ -678,9 +676,7 @@ namespace Prestamos.Negocio
                     xRetorno = new XmlDocument();
                     break;
             }
-            string sResultado = cv.convertXMLToJson(xRetorno);
-
-            return sResultado;
+            return cv.convertXMLToJson(xRetorno);
         }
         public void culture()
         {
@@ -2232,8 +2228,7 @@ namespace Prestamos.Negocio
             PRSTSM oPrestamo)
         {
             ConvertJson cv = new ConvertJson();
-            string sResultado = cv.convertXMLToJson(prestamo_simulacionXML(sUsuarioActivo, oPrestamo));
-            return sResultado;
+            return cv.convertXMLToJson(prestamo_simulacionXML(sUsuarioActivo, oPrestamo));
         }
         // The simulated plan as XML, which CausacionMX builds its promoter credit from.
         public XmlDocument prestamo_simulacionXML(string sUsuarioActivo,

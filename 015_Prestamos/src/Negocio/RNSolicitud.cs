@@ -1251,8 +1251,7 @@ namespace Prestamos.Negocio
                 oXMLADCN.DocumentElement.AppendChild(oXMLADCN.ImportNode(xrptaCaptDin.DocumentElement.SelectSingleNode("TEXTOS"), true));
             }
 
-            string msgxml = oXMLADCN.OuterXml;
-            return msgxml;
+            return oXMLADCN.OuterXml;
         }
 
         public XmlDocument empresa_get_PersonaxSol(string isIdSolicitud, string isIdKatios)
