@@ -280,13 +280,11 @@ namespace Personas.Controllers
         {
             XmlDocument xDoc;
             RNPersona mRN;
-            string sRet;
             ConvertJson mConvert = new ConvertJson();
 
             mRN = new RNPersona(sIdLorrinix);
             xDoc = mRN.getPContacto(sNDoc, sTDoc);
-            sRet = mConvert.convertXMLToJson(xDoc);
-            return sRet;
+            return mConvert.convertXMLToJson(xDoc);
         }
         #endregion
         #region getPContactoByTipo
@@ -372,13 +370,11 @@ namespace Personas.Controllers
         {
             XmlDocument xDoc;
             RNPersona mRN;
-            string sRet;
             ConvertJson mConvert = new ConvertJson();
 
             mRN = new RNPersona(sIdLorrinix);
             xDoc = mRN.getCuentasxTNDoc(sNDoc, sTDoc, sTipo);
-            sRet = mConvert.convertToJson(xDoc);
-            return sRet;
+            return mConvert.convertToJson(xDoc);
         }
         #endregion
 
@@ -635,8 +631,7 @@ namespace Personas.Controllers
             PCuenta oPCuenta = mRN.addCuenta(oCuenta);
 
             var serializer = new JavaScriptSerializer();
-            var json = serializer.Serialize(oPCuenta);
-            return json;
+            return serializer.Serialize(oPCuenta);
         }
 
         [HttpPost]
@@ -681,8 +676,7 @@ namespace Personas.Controllers
             mRN = new RNPersona(sIdLorrinix);            
             xRes = mRN.auPContacto(oPContacto, false);
 
-            string json = JsonConvert.SerializeXmlNode(xRes);
-            return json;
+            return JsonConvert.SerializeXmlNode(xRes);
             
         }
         #endregion
@@ -698,8 +692,7 @@ namespace Personas.Controllers
             mRN = new RNPersona(sIdLorrinix);
             xRes = mRN.addPContactoEmail(data);
 
-            string json = JsonConvert.SerializeXmlNode(xRes);
-            return json;
+            return JsonConvert.SerializeXmlNode(xRes);
 
         }
         #endregion
@@ -714,8 +707,7 @@ namespace Personas.Controllers
 
             mRN = new RNPersona(sIdLorrinix);            
             xRes = mRN.addPDirecciones(pDirecciones);            
-            string json = JsonConvert.SerializeXmlNode(xRes);
-            return json;
+            return JsonConvert.SerializeXmlNode(xRes);
             
         }
         #endregion
@@ -732,8 +724,7 @@ namespace Personas.Controllers
             
             xRes = mRN.auPContacto(oPContacto, true);
 
-            string json = JsonConvert.SerializeXmlNode(xRes);
-            return json;
+            return JsonConvert.SerializeXmlNode(xRes);
         }
         #endregion
         #region delPDireccion
@@ -761,8 +752,7 @@ namespace Personas.Controllers
         public PNatural GetPNGeneralSimple(string IdLorrinix, string TDoc, string NDoc)
         {
             RNPersona mRN = new RNPersona(IdLorrinix);
-            PNatural p = mRN.GetPNGeneralSimple(NDoc, TDoc);
-            return p;
+            return mRN.GetPNGeneralSimple(NDoc, TDoc);
         }
 
         [HttpGet]
@@ -812,13 +802,11 @@ namespace Personas.Controllers
         {
             RNPersona mRN;
             XmlDocument xDoc = new XmlDocument();
-            string sRet;
             ConvertJson mConvert = new ConvertJson();
 
             mRN = new RNPersona(sIdLorrinix);
             xDoc = mRN.getPerReferencias(sTdoc, sNDoc, sBusqueda);
-            sRet = mConvert.convertToJson(xDoc);
-            return sRet;
+            return mConvert.convertToJson(xDoc);
         }
         #endregion
 
