@@ -440,7 +440,9 @@ Partial Public Class PRSTSM
             Resp &= "</CONFIGURACION>"
         End If
 
-        Return reemplazarCaracteresXML(Resp)
+        ' generarNodoPrstmscc writes an apostrophe or a less-than sign as &apos; or &lt;, which the
+        ' replacement turns into &amp;apos; and &amp;lt;, so both are put back.
+        Return reemplazarCaracteresXML(Resp).Replace("&amp;apos;", "&apos;").Replace("&amp;lt;", "&lt;")
 
 
     End Function

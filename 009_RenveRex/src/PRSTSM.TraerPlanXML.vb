@@ -790,8 +790,9 @@ Partial Public Class PRSTSM
         ' The text goes through reemplazarCaracteresXML before parsing; the concepts and the sale,
         ' already escaped, are kept as they are. Values concatenated above are not escaped
         ' individually; an apostrophe in a charge's single-quoted attributes is written as &apos;,
-        ' which the replacement turns into &amp;apos;, so it is put back.
-        oXML.LoadXml((sContListo & reemplazarCaracteresXML(sCont)).Replace("&amp;apos;", "&apos;"))
+        ' and a less-than sign in a cost-center value as &lt;, which the replacement turns into
+        ' &amp;apos; and &amp;lt;, so both are put back.
+        oXML.LoadXml((sContListo & reemplazarCaracteresXML(sCont)).Replace("&amp;apos;", "&apos;").Replace("&amp;lt;", "&lt;"))
 
         Return oXML
 

@@ -119,7 +119,7 @@ Partial Public Class PRSTSM
     ''' Returns a PRSTMSCC wrapper element holding one PRSTMSCC element per cost-center entry. Every
     ''' public property of an entry becomes a single-quoted attribute. An apostrophe or a less-than
     ''' sign in a value is written as an entity; an ampersand is left to the callers, which pass the
-    ''' whole text through reemplazarCaracteresXML.
+    ''' whole text through reemplazarCaracteresXML and then put those two entities back.
     ''' </summary>
     Public Function generarNodoPrstmscc() As String
         Try

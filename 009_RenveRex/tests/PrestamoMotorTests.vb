@@ -339,13 +339,17 @@ Public Class PrestamoMotorTests
         Assert.Equal(dCapital, oPrestamo.CapitalInicial)
     End Sub
 
-    ' A charge whose name and description hold an apostrophe keeps them in the loan document.
+    ' A charge whose name and description hold an apostrophe keeps them in the loan document, and
+    ' so does a cost-center entry whose names hold an apostrophe and a less-than sign.
     <Fact>
     Public Sub TraerPlanXML_CargoConApostrofo()
         Dim p = Plan()
         p.PrestamosCargos.Add(New PrestamosCargos With {.TipoCargo = "ADMIN", .Nombre = "SEGURO D'ALBA", .Descripcion = "Seguro D'Alba", .Metodo = "FIJO"})
-        Dim xCargo As XmlNode = p.TraerPlanXML(False).SelectSingleNode("/PRESTAMO/ENCABEZADO/PRESTAMOSCARGOS/CARGO")
+        p.PRSTMSCC.Add(New PrstmsCC With {.Nombres = "D'Alba <1>"})
+        Dim xPlan = p.TraerPlanXML(False)
+        Dim xCargo As XmlNode = xPlan.SelectSingleNode("/PRESTAMO/ENCABEZADO/PRESTAMOSCARGOS/CARGO")
         Assert.Equal({"SEGURO D'ALBA", "Seguro D'Alba"}, {xCargo.Attributes("NOMBRE").Value, xCargo.Attributes("Descripcion").Value})
+        Assert.Equal("D'Alba <1>", xPlan.SelectSingleNode("//PRSTMSCC/PRSTMSCC/@Nombres").Value)
     End Sub
 
     ' A co-signer row without its Tipo leaves the co-signers out of the loan document, which is
@@ -426,9 +430,7 @@ Public Class PrestamoMotorTests
     ' every instalment unsold: with none sold the reserve is 0, not NaN.
     <Fact>
     Public Sub VentaSimulacion_SinCuotasVendidasDejaLaReservaEnCero()
-        Dim p As New PRSTSM() : p.CapitalInicial = 1200000 : p.Interes = 2 : p.Plazo = 12 : p.TDoc = "1" : p.NDoc = "1030405060" : p.Descripcion = "Prueba"
-        p.IdLorrinix = "DEMO" : p.Producto = "LIBRANZA" : p.IdTipoPrestamo = "FIJA" : p.CapitalSolicitado = 1200000 : p.FechaCreacion = #12/15/2026# : p.FechaInicial = #1/15/2027#
-        Dim oPrestamo As New PRSTSM("DEMO", "1", "80000001", "", p.TraerPlanXML(False).OuterXml, False)
+        Dim oPrestamo As New PRSTSM("DEMO", "1", "80000001", "", Plan().TraerPlanXML(False).OuterXml, False)
         Dim oProyecto As New PrisaDex.ProyVentas With {.Detalle = New List(Of PrisaDex.ProyVentasDetalle), .Proceso = 2, .PFR1 = 11.6, .PTasa = 0.12,
             .ValorAnualidad = 360, .FCompra = #12/20/2026#, .FPPago = #1/15/2027#, .FechaLimiteVTA = #1/1/2027#, .TDocFondeador = "NIT", .NDocFondeador = "900300400"}
         Dim xVenta As XmlDocument = oPrestamo.ventaSimulacion(oProyecto)
@@ -442,10 +444,7 @@ Public Class PrestamoMotorTests
         Dim sId As String = PrestamoMotorTests.PrestamoDesembolsado(True, (DateTime.Now.Ticks Mod 100000000L).ToString())
         Dim oGSQL As New GSQL(gsConexion)
         Dim oCmd = oGSQL.crearTransaccion()
-        Dim xPrestamo = New FRNKatios("DEMO").get_OPrestamoXML(sId, "", "1", False, "", True)
-        Call New FRNKatios("DEMO").procesarPagoTrx("1", "80000001", "", xPrestamo.OuterXml, "<PARAMETROS><ATRIBUTO ID='VLR'>113471</ATRIBUTO>" &
-            "<ATRIBUTO ID='FPG'>2027/01/15</ATRIBUTO><ATRIBUTO ID='REF'>CAJA</ATRIBUTO><ATRIBUTO ID='APLContabilidad'>1</ATRIBUTO></PARAMETROS>",
-            oCmd, 0, False, "", "", "", "1002", False)
+        Pagar(sId, oCmd, 0)
         oCmd.Transaction.Commit() : oGSQL.closeConnection()
 
         Dim oPrestamo As PRSTSM = New FRNKatios("DEMO").get_OPrestamoObj(sId, "")
@@ -488,10 +487,7 @@ Public Class PrestamoMotorTests
         Dim sId As String = PrestamoMotorTests.PrestamoDesembolsado(True, (DateTime.Now.Ticks Mod 100000000L).ToString())
         Dim oGSQL As New GSQL(gsConexion)
         Dim oCmd = oGSQL.crearTransaccion()
-        Dim xPrestamo = New FRNKatios("DEMO").get_OPrestamoXML(sId, "", "1", False, "", True)
-        Dim xPago = New FRNKatios("DEMO").procesarPagoTrx("1", "80000001", "", xPrestamo.OuterXml, "<PARAMETROS><ATRIBUTO ID='VLR'>113471</ATRIBUTO>" &
-            "<ATRIBUTO ID='FPG'>2027/01/15</ATRIBUTO><ATRIBUTO ID='REF'>CAJA</ATRIBUTO><ATRIBUTO ID='APLContabilidad'>1</ATRIBUTO></PARAMETROS>",
-            oCmd, 0, False, "", "", "", "1002", False)
+        Dim xPago = Pagar(sId, oCmd, 0)
         oCmd.Transaction.Commit() : oGSQL.closeConnection()
 
         Dim sRV As String = New FRNKatios("DEMO").procesarReversoXIDDiario(xPago.SelectSingleNode("/RESPUESTA/TECNICA").InnerText).SelectSingleNode("//TRANSACCION/@IdDiario").Value
@@ -506,9 +502,7 @@ Public Class PrestamoMotorTests
     ' description reduced to the negated Ctivo.
     <Fact>
     Public Sub XMLSimulacion_ConDescripcionDeUnaPalabra()
-        Dim p As New PRSTSM() : p.CapitalInicial = 1200000 : p.Interes = 2 : p.Plazo = 12 : p.TDoc = "1" : p.NDoc = "1030405060" : p.Descripcion = "Prueba"
-        p.IdLorrinix = "DEMO" : p.Producto = "LIBRANZA" : p.IdTipoPrestamo = "FIJA" : p.CapitalSolicitado = 1200000 : p.FechaCreacion = #12/15/2026# : p.FechaInicial = #1/15/2027#
-        Dim oPrestamo As New PRSTSM("DEMO", "1", "80000001", "", p.TraerPlanXML(False).OuterXml, False)
+        Dim oPrestamo As New PRSTSM("DEMO", "1", "80000001", "", Plan().TraerPlanXML(False).OuterXml, False)
         oPrestamo.Ctivo = 12
         Dim xTRX As New XmlDocument : xTRX.LoadXml("<TRXS/>")
         Dim xSimulacion As XmlDocument = oPrestamo.getXMLSimulacion(New FRNKatios("DEMO"), xTRX)
