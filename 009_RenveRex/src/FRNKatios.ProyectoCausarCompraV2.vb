@@ -366,8 +366,7 @@ Partial Public Class FRNKatios
                 soloCalVal.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & resultadoCuota & "</DESCRIPCION></RESPUESTA>")
             End If
             Catch ex As Exception
-                If loCmd.Transaction IsNot Nothing AndAlso loCmd.Transaction.Connection IsNot Nothing Then loCmd.Transaction.Rollback()
-                If loCmd.Connection IsNot Nothing AndAlso loCmd.Connection.State = ConnectionState.Open Then loCmd.Connection.Close()
+                deshacerTransaccion(loCmd)
                 Throw
             End Try
 

@@ -568,14 +568,7 @@ Partial Public Class FRNKatios
             Return obj.ArmarRtaError("00000", CStr(total) & idTrx)
 
         Catch ex As Exception
-            If Not oTrx Is Nothing Then
-                If Not oTrx.Transaction Is Nothing AndAlso Not oTrx.Transaction.Connection Is Nothing Then
-                    oTrx.Transaction.Rollback()
-                End If
-                If Not oTrx.Connection Is Nothing AndAlso oTrx.Connection.State = System.Data.ConnectionState.Open Then
-                    oTrx.Connection.Close()
-                End If
-            End If
+            deshacerTransaccion(oTrx)
             Dim rtaerror As New Xml.XmlDocument
             rtaerror.LoadXml("<RESPUESTA><ERROR>10003</ERROR><DESCRIPCION>Error Al procesar</DESCRIPCION></RESPUESTA>")
 

@@ -570,12 +570,7 @@ Partial Public Class FRNKatios
         Catch ex As Exception
             Return loGlobales.ArmarRtaError("10003", CStr(ex.Message))
         Finally
-            If Not lotrxRetorno Is Nothing Then
-                If Not lotrxRetorno.Transaction Is Nothing Then
-                    lotrxRetorno.Transaction.Rollback()
-                End If
-                loGSQL.closeConnection()
-            End If
+            deshacerTransaccion(lotrxRetorno)
         End Try
 
     End Function
