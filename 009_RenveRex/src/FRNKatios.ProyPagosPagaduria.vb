@@ -299,7 +299,7 @@ Partial Public Class FRNKatios
             Dim rnDatos As RenveRex.RNProceso
 
             If ixRtaProcesoEstado.SelectSingleNode("/RESPUESTA/ERROR").InnerText = "0" Then
-                If Not (Not loProyPagos.Estado Is Nothing AndAlso loProyPagos.Estado <> String.Empty) Then
+                If String.IsNullOrEmpty(loProyPagos.Estado) Then
                     loProyPagos.EstadoGeneral = "PROCESO"
                 End If
 
