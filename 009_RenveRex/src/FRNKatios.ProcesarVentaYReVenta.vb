@@ -327,7 +327,6 @@ Partial Public Class FRNKatios
 
                         iDocRetcontables.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & stepProceso & "</DESCRIPCION></RESPUESTA>")
                         eliminarVentaProyecto(iProyectoVentaCompleto.Proyecto)
-                        stepProceso = 1
                         bVentaEliminada = True
                     End If
                 Else
@@ -341,7 +340,6 @@ Partial Public Class FRNKatios
 
                     iDocRetcontables.LoadXml("<RESPUESTA><ERROR>10004</ERROR><DESCRIPCION>" & stepProceso & "</DESCRIPCION></RESPUESTA>")
                     eliminarVentaProyecto(iProyectoVentaCompleto.Proyecto)
-                    stepProceso = 1
                     bVentaEliminada = True
                 End If
 
