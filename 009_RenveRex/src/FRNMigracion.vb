@@ -423,6 +423,18 @@ Public Class FRNMigracion
     End Function
 
 
+    ''' <summary>
+    ''' Rolls back the transaction still open on trx, if any, and closes loSQL's connection.
+    ''' </summary>
+    Private Shared Sub deshacerTransaccion(ByVal trx As SqlClient.SqlCommand, ByVal loSQL As GSQL)
+        If Not trx Is Nothing AndAlso Not trx.Transaction Is Nothing AndAlso Not trx.Transaction.Connection Is Nothing Then
+            trx.Transaction.Rollback()
+        End If
+        If Not loSQL Is Nothing Then
+            loSQL.closeConnection()
+        End If
+    End Sub
+
     Private Function MigrarPago(ByVal isIdKatios As String, ByVal fromDate As Date, ByVal toDate As Date, ByVal cbCorte As Boolean, ByVal cbPago As Boolean, ByVal cbForzado As Boolean, ByVal proceso As ProcesosEA, ByVal paraTodos As Boolean, ByVal porcentaje As Decimal)
         Dim lError As Long
         Dim pagRecInteres As Boolean = False
@@ -596,12 +608,7 @@ Public Class FRNMigracion
                             End Select
                         Catch ex As Exception
                             lError = 0
-                            If Not trx Is Nothing AndAlso Not trx.Transaction Is Nothing AndAlso Not trx.Transaction.Connection Is Nothing Then
-                                trx.Transaction.Rollback()
-                            End If
-                            If Not loSQL Is Nothing Then
-                                loSQL.closeConnection()
-                            End If
+                            deshacerTransaccion(trx, loSQL)
                             Throw ex
                         End Try
                     End If
@@ -674,12 +681,7 @@ Public Class FRNMigracion
                             GC.WaitForPendingFinalizers()
                         End If
                     Catch ex As Exception
-                        If Not trx Is Nothing AndAlso Not trx.Transaction Is Nothing AndAlso Not trx.Transaction.Connection Is Nothing Then
-                            trx.Transaction.Rollback()
-                        End If
-                        If Not loSQL Is Nothing Then
-                            loSQL.closeConnection()
-                        End If
+                        deshacerTransaccion(trx, loSQL)
                         Throw ex
                     End Try
                     updateAvance(100 / cantResultados * porcentaje, proceso, prestamo)
