@@ -143,6 +143,8 @@ Partial Public Class PRSTSM
         ' missing from the plan subtracts nothing.
         oDetalle.addValor("VALINGRESO", "ACTUALIZACION", CapitalInicialTotal, "0", CapitalInicialTotal, Me.IdPrestamo, Me.NDoc, Me.TDoc, "0", "")
         xRta = oFinanciero.addPrestamos(Me, pIGIdDiario, xSolicitud, NPagaduria)
+        ' The charge documents and the journal are posted only when the loan response reports
+        ' ERROR "0". Otherwise the caller gets that response unchanged.
         If xRta.DocumentElement.SelectSingleNode("ERROR").InnerText = "0" Then
         For Each oPrestamoCargo In Me.PrestamosCargos
             ' Only ADMIN charges create documents. FinIncluido "3" gives a receivable (CXC)
@@ -201,10 +203,6 @@ Partial Public Class PRSTSM
                 oGSQLCXC = Nothing
             End If
         Next
-        End If
-        ' The journal is posted only when the loan response reports ERROR "0". Otherwise the
-        ' caller gets that response unchanged.
-        If xRta.DocumentElement.SelectSingleNode("ERROR").InnerText = "0" Then
             Dim oFrnLorrinix As New FRNLorrinix(IdLorrinix)
             Dim xRespuesta As New Xml.XmlDocument
             xRespuesta = oFrnLorrinix.get_DetalleDiario(idDiario)
