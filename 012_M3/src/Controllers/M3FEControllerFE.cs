@@ -62,8 +62,6 @@ namespace M3.Controllers
         [ScriptMethodAttribute(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult add_proceso_generarFE([FromUri] string idkatios, [FromBody] JObject jParams)
         {
-            XmlDocument xResp;
-
             string Data1 = jParams["Data1"].ToString();
             string xTipoDocumento = jParams["TDoc"].ToString();
             string xNumeroDocumento = jParams["NDoc"].ToString();
@@ -87,8 +85,6 @@ namespace M3.Controllers
         [ScriptMethodAttribute(ResponseFormat = System.Web.Script.Services.ResponseFormat.Json)]
         public IHttpActionResult add_proceso_generarNC([FromUri] string idkatios, [FromBody] JObject jParams)
         {
-            XmlDocument xResp;
-
             string Data1 = jParams["Data1"].ToString();
             string xTipoDocumento = jParams["TDoc"].ToString();
             string xNumeroDocumento = jParams["NDoc"].ToString();
