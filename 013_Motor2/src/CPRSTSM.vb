@@ -164,8 +164,7 @@ Public Class CPRSTSM
 
         If xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/Empresa") IsNot Nothing Then
             Empresa = xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/Empresa").InnerText
-        End If
-        If xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/Carpeta") IsNot Nothing AndAlso xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/Empresa") Is Nothing Then
+        ElseIf xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/Carpeta") IsNot Nothing Then
             Empresa = xmlDoc.SelectSingleNode("/PRESTAMO/ENCABEZADO/Carpeta").InnerText
         End If
 
