@@ -52,7 +52,6 @@ Partial Public Class OriginarRN
             we7Trace.GetInstance.escribir("0", "validaPoliticasMotor1", "SALIO OK " & sCausales)
             Return sCausales
         Catch ex As Exception
-            sCausales = ""
             we7Trace.GetInstance.escribir("0", "validaPoliticasMotor1", "SALIO ERROR " & ex.Message)
             Throw
         End Try
@@ -119,7 +118,6 @@ Partial Public Class OriginarRN
             we7Trace.GetInstance.escribir("0", "validaPoliticasEdadPension", "SALIO OK " & sCausales)
             Return sCausales
         Catch ex As Exception
-            sCausales = ""
             we7Trace.GetInstance.escribir("0", "validaPoliticasEdadPension", "SALIO ERROR " & ex.Message)
             Throw
         End Try
@@ -342,7 +340,6 @@ Partial Public Class OriginarRN
             we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "SALIO OK " & sCausales)
             Return sCausales
         Catch ex As Exception
-            sCausales = ""
             we7Trace.GetInstance.escribir(0, "validaPoliticasPolicia", "SALIO ERROR " & ex.Message)
             Throw
         End Try
@@ -394,7 +391,6 @@ Partial Public Class OriginarRN
             we7Trace.GetInstance.escribir(0, "validaPoliticasPensionados", "SALIO OK " & sCausales)
             Return sCausales
         Catch ex As Exception
-            sCausales = ""
             we7Trace.GetInstance.escribir(0, "validaPoliticasPensionados", "SALIO ERROR " & ex.Message)
             Throw
         End Try

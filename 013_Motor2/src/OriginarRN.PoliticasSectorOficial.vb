@@ -147,7 +147,6 @@ Partial Public Class OriginarRN
             ' Any exception drops every cause gathered so far and is traced and passed on to the
             ' caller. This covers a list with fewer than 19 items, a non-numeric option code or
             ' a non-date in item 9.
-            lsCausales = ""
             we7Trace.GetInstance.escribir(0, "validaPoliticasSectorOficial", "SALIO ERROR " & ex.Message)
             Throw
         End Try
@@ -409,7 +408,6 @@ Partial Public Class OriginarRN
             Return lsCausales
 
         Catch ex As Exception
-            lsCausales = ""
             we7Trace.GetInstance.escribir(0, "validaPoliticasSecretariasEducacion", "SALIO ERROR " & ex.Message)
             Throw
         End Try
@@ -585,7 +583,6 @@ Partial Public Class OriginarRN
             Return lsCausales
 
         Catch ex As Exception
-            lsCausales = ""
             we7Trace.GetInstance.escribir(0, "validaPoliticasMilitares", "SALIO ERROR " & ex.Message)
             Throw
         End Try

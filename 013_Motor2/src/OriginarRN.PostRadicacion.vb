@@ -211,7 +211,6 @@ Partial Public Class OriginarRN
             Return lsCausales
 
         Catch ex As Exception
-            lsCausales = ""
             we7Trace.GetInstance.escribir(0, "validaSolicitudesPostRadicacion", "SALIO ERROR " + ex.Message)
             Throw
         End Try

@@ -335,7 +335,6 @@ Partial Public Class OriginarRN
         Catch ex As Exception
             ' Any exception, such as a non-numeric value at index 2 or an unreadable date, ends
             ' here, is traced and is thrown again to the caller.
-            lcCausalFinal = ""
             we7Trace.GetInstance.escribir(0, "validaPoliticasSectorPrivado", "SALIO ERROR " + ex.Message)
             Throw
 
