@@ -140,7 +140,6 @@ Public Class ConvertJson
                                             xatt = xAdicionales.CreateAttribute("DescripcionV") : xatt.Value = CStr(o1.Value) : xitm.Attributes.Append(xatt)
                                         Case "TIPO"
                                             xatt = xAdicionales.CreateAttribute("TIPO") : xatt.Value = CStr(o1.Value) : xitm.Attributes.Append(xatt)
-                                            sTipo = CStr(o1.Value)
                                         Case Else
                                             xatt = xAdicionales.CreateAttribute(o1.Name) : xatt.Value = CStr(o1.Value) : xitm.Attributes.Append(xatt)
                                     End Select
