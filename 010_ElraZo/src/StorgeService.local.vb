@@ -180,10 +180,8 @@ Public Class StorageLocal : Inherits ABSStorage
             ' Get the files in the directory and copy the first one to the new location.
             Dim files() As System.IO.FileInfo = dir.GetFiles()
             Dim file As System.IO.FileInfo
-            Dim sExtension As String
             Dim TempPath As String
             For Each file In files
-                sExtension = System.IO.Path.GetExtension(file.Name)
                 TempPath = System.IO.Path.Combine(destDirName, sNombre & ".TIF")
                 file.CopyTo(TempPath, False)
                 Exit For
