@@ -447,7 +447,7 @@ namespace Documentos.Negocio
           public string convertirAPDF(string sPath, string sPathDejar,string nombreArchivo)
         {
             string sExtension = Path.GetExtension(sPath).ToUpper();
-            switch (sExtension.ToUpper())
+            switch (sExtension)
             {
                 case ".TIF":
                     convertTifToPDF(sPathDejar, nombreArchivo, sPath);

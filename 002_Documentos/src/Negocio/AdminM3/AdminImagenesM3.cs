@@ -109,7 +109,6 @@ namespace Documentos.Negocio.AdminM3
                 }
 
                 var skp1 = documentoX.GetElementsByTagName("SKP1")[0].InnerText + "/";
-                extension = Path.GetExtension(nombreConExtesion);
                 
                 try { 
                     var respuesta = actualizarDB(skp1, nombreImagen, pathDestinoBD, extension);
