@@ -165,7 +165,10 @@ namespace Host.Tests
             string sCarpetas = goHost.Call(HttpMethod.Get, "Documentos/AdminDocs/getCarptasByAccion?Accion=CARGAR&Entidad=PERSONA&IdKatios=DEMO&TDoc=1&NDoc=" + sNDoc + "&Solicitud=&perfilDocumentos=ASESOR").Body;
             goHost.Call(HttpMethod.Get, "Documentos/AdminDocs/updateEstadoFileSystemByCodigo?codigo=" + Regex.Match(sCarpetas, @"Codigo\D+(\d+)").Groups[1].Value + "&estado=rechazado&idKatios=DEMO");
             var oAnswer = goHost.Call(HttpMethod.Post, "Documentos/ExportarDocumentos/exportarCarpetaxSolicitud", "{idKatios:'DEMO',IdSolicitud:'" + sSol + "',IdProceso:'SOLICITUD'}");
-            string sZip = File.ReadAllText(Regex.Match(oAnswer.Body, "DESCRIPCION\":\"(.+?\\.zip)").Groups[1].Value.Replace("\\\\", "/"));
+            string sRutaZip = Regex.Match(oAnswer.Body, "DESCRIPCION\":\"(.+?\\.zip)").Groups[1].Value.Replace("\\\\", "\\");
+            string sZip = File.ReadAllText(sRutaZip.Replace("\\", "/"));
+            // The zip is handed out by the path that the export answered.
+            Assert.StartsWith("PK", goHost.Call(HttpMethod.Get, "Documentos/Documentos/get_zip_from_path/DEMO?path_file=" + Uri.EscapeDataString(sRutaZip)).Body);
             Assert.Contains("Identidad/CEDULA_" + sNDoc + "_2.pdf", sZip);
             Assert.DoesNotContain("CEDULA_" + sNDoc + "_1.pdf", sZip);
             Assert.Contains("Tributario/RUT " + sNDoc + ".pdf", sZip);
@@ -235,6 +238,15 @@ namespace Host.Tests
             Assert.Equal("nota de prueba", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getFilexPath?path=/tmp/sistema/files/SYNC/" + sCarpeta + "/nota.txt").Body);
             Assert.Equal("en la base", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getFilexPath?path=/tmp/sistema/files/" + sCarpeta + "/base.txt").Body);
             Assert.Equal("file not found", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getFilexPath?path=/tmp/sistema/files/" + sCarpeta + "/otro.txt").Body);
+            // The route's own encoding of a path ('{' for each separator, '(' for the dot) reads it too, and the company's images by their path in its folder.
+            Assert.Equal("en la base", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getFilexPath/" + ("/tmp/sistema/files/" + sCarpeta + "/base.txt").Replace("/", "%7B").Replace(".", "(")).Body);
+            Assert.StartsWith("%PDF", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getFileSync?idKatios=DEMO&path=xFirmar/PAGARE.pdf").Body);
+            // A file outside the apps' storage folder (pathBase) is not handed out, by its path, its encoding or as a zip.
+            string sFuera = "/tmp/sistema/fuera" + PersonasTests.NuevoDoc() + ".txt";
+            File.WriteAllText(sFuera, "fuera de la base");
+            Assert.Contains("no pertenece a la carpeta base", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getFilexPath?path=" + sFuera).Body);
+            Assert.Contains("no pertenece a la carpeta base", goHost.Call(HttpMethod.Get, "Documentos/Documentos/getFilexPath/" + sFuera.Replace("/", "%7B").Replace(".", "(")).Body);
+            Assert.Contains("no pertenece a la carpeta base", goHost.Call(HttpMethod.Get, "Documentos/Documentos/get_zip_from_path/DEMO?path_file=" + sFuera).Body);
             oAnswer = Subir("Documentos/Documentos/upload_fileTest/DEMO", "foto.png", "foto de prueba");
             Assert.Equal("foto de prueba", File.ReadAllText(Regex.Match(oAnswer.Body, @"PATH:(.+?\.jpg)").Groups[1].Value.Replace("\\\\", "/")));
             // upload_file takes images only.

@@ -46,6 +46,7 @@ namespace Documentos.Controllers
             sPath = sPath.Replace("{", "\\");
             sPath = sPath.Replace("(", ".");
             sPath = sPath.Replace("\"", "");
+            sPath = Negocio.RNDocumentos.ComprobarRutaEnCarpeta(System.Configuration.ConfigurationManager.AppSettings["pathBase"], sPath);
             string[] arrPath = sPath.Split('\\');
             HttpResponseMessage result = new HttpResponseMessage(HttpStatusCode.OK);
             HttpContext.Current.Response.ContentType = "application/octet-stream";
@@ -82,6 +83,7 @@ namespace Documentos.Controllers
             string path = System.Configuration.ConfigurationManager.AppSettings["SYNC"] + "/Imagenes/" + httpRequest.Params["idKatios"].ToString() + "/" + httpRequest.Params["path"].ToString();
             string[] arrPath = path.Split('\\');
             path = path.Replace("\\", "/");
+            path = Negocio.RNDocumentos.ComprobarRutaEnCarpeta(System.Configuration.ConfigurationManager.AppSettings["SYNC"] + "/Imagenes/", path);
             HttpResponseMessage result = new HttpResponseMessage(HttpStatusCode.OK);
             HttpContext.Current.Response.ContentType = "application/octet-stream";
 
@@ -136,7 +138,7 @@ namespace Documentos.Controllers
         public HttpResponseMessage getFilePath()
         {
             HttpRequest httpRequest = HttpContext.Current.Request;
-            string path = httpRequest.Params["path"].ToString();
+            string path = Negocio.RNDocumentos.ComprobarRutaEnCarpeta(System.Configuration.ConfigurationManager.AppSettings["pathBase"], httpRequest.Params["path"].ToString());
             string[] arrPath = path.Split('\\');
             HttpResponseMessage result = new HttpResponseMessage(HttpStatusCode.OK);
             HttpContext.Current.Response.ContentType = "application/octet-stream";
@@ -564,7 +566,7 @@ namespace Documentos.Controllers
         public HttpResponseMessage get_zip_from_path(string idkatios)
         {
             HttpRequest httpRequest = HttpContext.Current.Request;
-            string path = httpRequest.Params["path_file"].ToString();
+            string path = Negocio.RNDocumentos.ComprobarRutaEnCarpeta(System.Configuration.ConfigurationManager.AppSettings["pathBase"], httpRequest.Params["path_file"].ToString());
             Byte[] bytes = System.IO.File.ReadAllBytes(path);
             MemoryStream memStream = new MemoryStream(bytes);
             HttpResponseMessage result = Request.CreateResponse(HttpStatusCode.OK);

@@ -1225,7 +1225,7 @@ namespace Documentos.Negocio
             return finalPath;
         }
 
-        private static string ComprobarRutaEnCarpeta(string sBase, string sRuta)
+        internal static string ComprobarRutaEnCarpeta(string sBase, string sRuta)
         {
             string sBaseCompleta = Path.GetFullPath(sBase).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar);
             string sRutaCompleta = Path.GetFullPath(sRuta).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar);
