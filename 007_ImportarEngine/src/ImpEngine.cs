@@ -292,7 +292,7 @@ namespace ImportarEngine
                     Trace.we7Trace.GetInstance.escribir(3, "GetXmlImport", "Movi el archivo de " + sPathArchivo + " a " + sPathArchivoNuevo);
                     // The recursive result replaces this one, so the caller only ever sees the
                     // last template in the chain.
-                    xRetorno = GetXmlImport(ref oProcesosEA, "", "");
+                    xRetorno = GetXmlImport(ref oProcesosEA, sPathPlantilla, sPathLocal);
                 }
                 else
                 {

@@ -422,6 +422,7 @@ namespace ImportarEngine.Clases
             {
                 Trace.we7Trace.GetInstance.escribir(0, "ImpEngine - generarUpdatexLinea", "RTE Error: " + ex.Message);
                 xResp = oXmlError.GetXmlError("999", ex.Message);
+                vScript = "";
             }
             return vScript;
         }
