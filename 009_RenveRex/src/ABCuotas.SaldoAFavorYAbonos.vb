@@ -367,6 +367,7 @@ Partial Public Class ABCuotas
             nodoAplicarAbonoK = xDocTrx.SelectSingleNode("//TRXS/TRX[@TRX='PAGOCAPITALCLIENTE' and @NIVEL='1']")
             If Not nodoAplicarAbonoK Is Nothing Then
                 Dim dValor As Decimal = 0
+                Dim dValorAbono As Decimal = dValorPago
                 pagoAbono(xParametros, sIUEmpresa, sTDocIUEmpresa, oCmdEjecutar, lError, CStr(lIdTrx), dValorPago, dValor)
 
                 dValorPago = 0
@@ -389,7 +390,7 @@ Partial Public Class ABCuotas
                     lCtivo = CLng(sctivo.Split("-")(0))
                     lCodCtivo = CLng(sctivo.Split("-")(1))
                     idEncabezado += 1
-                    oPrstm.oDetalle.addEValor(idEncabezado, "5003", CStr(dValorPago), dValorPago, 0, sRef, lIdTrx, oPrstm.IdPrestamo, CStr(lCodCtivo), CStr(lCtivo))
+                    oPrstm.oDetalle.addEValor(idEncabezado, "5003", CStr(dValorAbono), dValorPago, 0, sRef, lIdTrx, oPrstm.IdPrestamo, CStr(lCodCtivo), CStr(lCtivo))
                     oPrstm.procesar("5003", lIdTrx, oCmdEjecutar, lError, True, True, "", "", Nothing, False)
                 End If
             Else

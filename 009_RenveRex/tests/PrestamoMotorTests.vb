@@ -135,6 +135,39 @@ Public Class PrestamoMotorTests
         Assert.Equal({"60", "0", "False"}, {xCuota.DocumentElement.GetAttribute("ValorMoraS"), dPago.ToString(), bCompleta.ToString()})
     End Sub
 
+    ' ABCuotas.pagar, the ESPECIFICO capital prepayment asked by the ABCAPITAL flag (one instalment
+    ' of credit is enough): the whole capital of 1,200,000 paid closes the loan, and its 5003
+    ' header carries the 1,200,000 paid.
+    <Fact>
+    Public Sub AbonoACapitalEspecifico_ElEncabezado5003LlevaElPago()
+        Dim sId As String = PrestamoDesembolsado(True, (DateTime.Now.Ticks Mod 100000000L).ToString())
+        Dim oPrestamo As PRSTSM = New FRNKatios("DEMO").get_OPrestamoObj(sId, "")
+        Dim xProducto As New XmlDocument
+        xProducto.LoadXml("<RESPUESTA><row/></RESPUESTA>")
+        Dim xFila = CType(xProducto.DocumentElement.FirstChild, XmlElement)
+        xFila.SetAttribute("xAPLPago", "<PAGOS ABONOACAPITAL=""ESPECIFICO""><VALORES><VALOR NOMBRE=""NOCUOTASFAVOR"" VALOR=""1""/></VALORES></PAGOS>")
+        xFila.SetAttribute("Pagos", "<REGLAS/>")
+        xFila.SetAttribute("Trxs", "<TRXS><TRX TRX=""PAGOCAPITALCLIENTE"" NIVEL=""1""/></TRXS>")
+        oPrestamo.XProductoO = xProducto
+        oPrestamo.xAmortizacionRPago.LoadXml("<PRESTAMO><AmortizacionAlDia/></PRESTAMO>")
+        Dim xParametros As New XmlDocument
+        xParametros.LoadXml("<ATRIBUTOS><ATRIBUTO ID='VLR'>1200000</ATRIBUTO><ATRIBUTO ID='FPG'>2027/01/20</ATRIBUTO><ATRIBUTO ID='NDOCACT'>80000001</ATRIBUTO>" &
+            "<ATRIBUTO ID='TDOCACT'>1</ATRIBUTO><ATRIBUTO ID='IUEMP'></ATRIBUTO><ATRIBUTO ID='TDOCIUEMP'></ATRIBUTO><ATRIBUTO ID='CORIGEN'>1002</ATRIBUTO>" &
+            "<ATRIBUTO ID='REF'>CAJA</ATRIBUTO><ATRIBUTO ID='LimitePagoTotal'>0</ATRIBUTO><ATRIBUTO ID='APLICAPAGOTOTAL'>0</ATRIBUTO>" &
+            "<ATRIBUTO ID='FLAGS'><FLAG NOMBRE='AEX' APLICA='0'/><FLAG NOMBRE='ABCAPITAL' APLICA='1'/></ATRIBUTO></ATRIBUTOS>")
+        Dim oGSQL As New GSQL(gsConexion)
+        Dim oCmd = oGSQL.crearTransaccion()
+        Try
+            Dim xDiario = New FRNKatios("DEMO").crearTransaccionDiario("0810", 1200000, "1-1030405060", "Prueba", sId, "CAJA", "2027/01/20", oCmd)
+            Dim lError As Long = 0
+            Dim xPago = New ABCuotas(oPrestamo).pagar(xParametros, oCmd, lError, CLng(xDiario.SelectSingleNode("//TRANSACCION/@IdDiario").Value))
+            Assert.Equal("TERMINADO", oPrestamo.IdEstado)
+            Assert.Equal("1200000", xPago.SelectSingleNode("/DIARIO/TIPOTRX/ENCABEZADO[@IdTrx='5003']/@VALOR").Value)
+        Finally
+            oCmd.Transaction.Rollback() : oGSQL.closeConnection()
+        End Try
+    End Sub
+
     ' addPrestamos stores the loan with its account in its own transaction and answers its id.
     <Fact>
     Public Sub AddPrestamos_GuardaElPrestamoEnSuTransaccion()
