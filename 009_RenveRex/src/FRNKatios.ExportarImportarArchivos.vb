@@ -479,11 +479,13 @@ Partial Public Class FRNKatios
 
                 Case "3"
                     '-- Pagos a unica cuota
-                    Papth = MergePlantillas(Papth, sHasMore, sCodigo)
+                    Papth = rutaEnBase(MergePlantillas(Papth, sHasMore, sCodigo))
 
                 Case "4"
                     Papth = rutaEnBase(Papth.Split("*")(0))
 
+                Case Else
+                    Papth = rutaEnBase(Papth.Split("*")(0))
 
             End Select
 

@@ -191,7 +191,7 @@ Partial Public Class FRNKatios
             lsArchivoC = ixTotales.SelectSingleNode("CONFIGURACION/DATA[@COD='PAG']").Attributes("VALOR").Value
             ldValorPago = ixTotales.SelectSingleNode("CONFIGURACION/DATA[@COD='VPAG']").Attributes("VALOR").Value
 
-            lsPathArchivo = MergePlantillas(lsPathArchivo, lsArchivoC, "3")
+            lsPathArchivo = rutaEnBase(MergePlantillas(lsPathArchivo, lsArchivoC, "3"))
             liCantPrestamos = 0
 
 
