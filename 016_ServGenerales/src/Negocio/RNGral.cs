@@ -2139,6 +2139,7 @@ namespace ServGenerales.Negocio
                 try
                 {
                     if (ConfigurationManager.AppSettings["pathFTP"] != null && !ConfigurationManager.AppSettings["pathFTP"].ToString().Equals("")) uploadPath = ConfigurationManager.AppSettings["pathFTP"].ToString();
+                    idPlantilla = Path.GetFileName(idPlantilla.Replace('\\', '/'));
                     JObject oJson = JObject.Parse(arcJson);
                     if ((idPlantilla.Equals("VENTADIDI") || idPlantilla.Equals("VENTADIDIMX")) && oJson["data"] != null && oJson["data"]["order_id"] != null && oJson["type"] != null && oJson["type"].ToString() == "orderNew")
                         filePath = uploadPath.Replace("@", gsIdkatios) + "\\" + idPlantilla + "_" + oJson["data"]["order_id"] + ".json";
@@ -2192,7 +2193,7 @@ namespace ServGenerales.Negocio
                 try
                 {
                     if (ConfigurationManager.AppSettings["pathFTP"] != null) uploadPath = ConfigurationManager.AppSettings["pathFTP"].ToString();
-                    filePath = uploadPath.Replace("@", gsIdkatios) + "\\" + idPlantilla + "_" + DateTime.UtcNow.ToString("yyyyMMddHHmmssfff", CultureInfo.InvariantCulture) + ".xml";
+                    filePath = uploadPath.Replace("@", gsIdkatios) + "\\" + Path.GetFileName(idPlantilla.Replace('\\', '/')) + "_" + DateTime.UtcNow.ToString("yyyyMMddHHmmssfff", CultureInfo.InvariantCulture) + ".xml";
                     Trace.we7Trace.GetInstance.escribir(1, "importarDataXML", "filepath " + filePath);
                     File.WriteAllText(filePath, sParams);
                     xResp.LoadXml("<RESPUESTA><ERROR>0</ERROR><DESCRIPCION>" + filePath + "</DESCRIPCION></RESPUESTA>");
