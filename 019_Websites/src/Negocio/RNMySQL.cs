@@ -63,11 +63,11 @@ namespace Websites.Negocio
 
                 // Placeholders are out of order: {2} is UserName and {1} is DatabaseName, matching
                 // Uid and Database. The port is fixed at 3306 whatever Server holds.
-                string connstring = string.Format("Server={0};Uid={2};Database={1};password={3};Port=3306;SslMode=None;", Server, DatabaseName, UserName, Password);
+                string connstring = string.Format("Server={0};Uid={2};Database={1};password={3};Port=3306;SslMode=Preferred;", Server, DatabaseName, UserName, Password);
                 Connection = new MySqlConnection(connstring);
                 Connection.Open();
 
-                Trace.we7Trace.GetInstance.escribir(1, "Conexion Abierta MYSQL", string.Format("Server={0};Uid={2};Database={1};Port=3306;SslMode=None;", Server, DatabaseName, UserName));
+                Trace.we7Trace.GetInstance.escribir(1, "Conexion Abierta MYSQL", string.Format("Server={0};Uid={2};Database={1};Port=3306;SslMode=Preferred;", Server, DatabaseName, UserName));
             }
             return true;
         }
