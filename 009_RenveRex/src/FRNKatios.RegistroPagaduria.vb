@@ -487,7 +487,7 @@ Partial Public Class FRNKatios
                     ' that failure forces the rollback.
                     If Not GSQL.SQL_EjecutaSentencia(q, cmd, ret, dsentencia) Then
                         Instance.ArmarRtaError("10003", ret & dsentencia)
-                        errSentencia += 1
+                        errSentencia = 1
                         Exit For
                     Else
                         ' A successful statement adds its ret, which is expected to be 0, to
@@ -496,8 +496,9 @@ Partial Public Class FRNKatios
                         errSentencia += ret
                     End If
                 Next
-                ' errSentencia adds up ret for the DELETE and for each statement, so the
-                ' commit happens only if all of them returned 0.
+                ' errSentencia adds up ret for the DELETE and for each statement, 0 or negative
+                ' when no row was affected, and a failing statement sets it to 1, so the commit
+                ' happens only if none of them failed.
                 If errSentencia > 0 Then
                     cmd.Transaction.Rollback()
                     GSQL.closeConnection()
