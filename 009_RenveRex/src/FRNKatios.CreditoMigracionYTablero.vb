@@ -165,6 +165,10 @@ Partial Public Class FRNKatios
             ' transaction; the journal entry, AjusteCredito and the accounting all run on it until
             ' the commit or rollback below.
             oCmdEjecutar = sqlGsql.crearTransaccion(LError, sError)
+            If oCmdEjecutar Is Nothing Then
+                sqlGsql.closeConnection()
+                Return oGlobales.ArmarRtaError("10003", LError & sError)
+            End If
         End If
         ' VALORTRX is used only when it is present and numeric. For example, "1500" posts 1500,
         ' while a missing or non-numeric value posts the entry with 0.
