@@ -19,7 +19,7 @@ Partial Public Class PRSTSM
         Dim sValorOp As String
         Dim multiplicador As Decimal = 0
         Dim aFavor As String = "0"
-        Dim xPagos As XmlDocument
+        Dim xPagos As New XmlDocument
         Dim oFrn As New FRNLorrinix(IdLorrinix)
         Dim flagUtilizaValor As Boolean = False
         Dim postFecha As String = "0"
@@ -68,6 +68,7 @@ Partial Public Class PRSTSM
         Else
             xOpr = XProductoO
         End If
+        If xOpr IsNot Nothing Then xPagos.LoadXml(xOpr.SelectSingleNode("/RESPUESTA/row").Attributes.GetNamedItem("xAPLPago").Value)
 
 
         Select Case sNombre.ToUpper

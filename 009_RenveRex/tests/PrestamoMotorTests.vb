@@ -542,4 +542,18 @@ Public Class PrestamoMotorTests
         Assert.Equal("-12 ", xSimulacion.SelectSingleNode("/PRESTAMOS/PRESTAMO/ENCABEZADO/DESCRIPCION").InnerText)
     End Sub
 
+    ' validarReglas: a condition on @VMINIMO reads the minimum value from the product's xAPLPago.
+    <Fact>
+    Public Sub ValidarReglas_VMinimoSaleDelProducto()
+        Dim xProducto As New XmlDocument
+        xProducto.LoadXml("<RESPUESTA><row/></RESPUESTA>")
+        CType(xProducto.DocumentElement.FirstChild, XmlElement).SetAttribute("xAPLPago", "<PAGOS><VALORES><VALOR NOMBRE=""VMINIMO"" VALOR=""5000""/></VALORES></PAGOS>")
+        Dim p As New PRSTSM() : p.IdKatios = "DEMO" : p.IdLorrinix = "DEMO" : p.XProductoO = xProducto : p.IdPrestamo = "0"
+        Dim xReglas As New XmlDocument
+        xReglas.LoadXml("<APLICACION><REGLAS><CONDICION VALOR1=""@VMINIMO"" OPERADOR=""="" VALOR2=""5000""/></REGLAS></APLICACION>")
+        Dim xParametros As New XmlDocument
+        xParametros.LoadXml("<PARAMETROS/>")
+        Assert.True(p.validarReglas(xReglas, xParametros, Nothing))
+    End Sub
+
 End Class
