@@ -275,7 +275,7 @@ Partial Public Class FRNKatios
         'FIN: Serialización de cambios generales  
 
         ' Obtener el id de la transaccion principal del xml de reglas.
-        xNodoReglas.LoadXml(empresa_DProductosxFondo(oPrestamo.Producto).SelectSingleNode("/RESPUESTA/row").SelectSingleNode("//TrxsPPal").InnerXml)
+        xNodoReglas.LoadXml(empresa_DProductosxFondo(oPrestamo.Producto).SelectSingleNode("/RESPUESTA/row/TrxsPPal").InnerXml)
         If xNodoReglas.SelectSingleNode("//TRX[@TRX='" + nodoTrxs.Trim().ToUpper() + "']") Is Nothing Then
             Throw New Exception("Error: No existe transaccion principal configurada en TrxsPPal")
         End If
