@@ -496,7 +496,7 @@ Partial Public Class FRNKatios
         lsError = ""
 
         lsIdKatios = gsIdKatios
-        lsIdKatios = "NA"
+        If isIdKatios = "NA" Then lsIdKatios = "NA"
 
         goGlobales = Globales.GetInstance()
         loGsql = New GSQL(gsConexion)

@@ -106,4 +106,17 @@ Public Class CatalogosTests
         Assert.Equal("contrato.pdf", xLista.SelectSingleNode("/RESPUESTA/FileSystem/@Nombre").Value)
     End Sub
 
+    ' A company file's modification date is written on the company's row.
+    <Fact>
+    Public Sub UpdateArchivo_CambiaLaFechaDelArchivoDeLaEmpresa()
+        Dim oKatios As New FRNKatios("DEMO")
+        Dim sMemo As String = "acta" & (DateTime.Now.Ticks Mod 100000000L).ToString("00000000")
+        oKatios.empresa_AddArchivo("u1", "PRODUCTO", "LIBRANZA", 4601D, "PDF", sMemo, "1", #1/15/2024#, "docs", "1", "pdf")
+        Dim xRta As XmlDocument = oKatios.empresa_UpdateArchivo("DEMO", sMemo, "pdf", "u1", "PDF", #2/20/2024#)
+        Dim sFechaMod As String = New GSQL(gsConexion).sql_SeleccionValor("SELECT FechaMod FROM FileSystem WHERE IdKatios = 'DEMO' AND Memo = '" & sMemo & "'")
+        Call New GSQL(gsConexion).SQL_EjecutaSentencia("DELETE FROM FileSystem WHERE IdKatios = 'DEMO' AND Memo = '" & sMemo & "'")
+        Assert.Equal("0", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
+        Assert.StartsWith("2024", If(sFechaMod, ""))
+    End Sub
+
 End Class
