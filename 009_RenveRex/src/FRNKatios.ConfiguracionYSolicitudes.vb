@@ -40,7 +40,14 @@ Partial Public Class FRNKatios
         Next ' recorro los campos
         sSQL = sSQL & " where  idUsuario = '" & IdUsuario & "'"
         If ogsql.SQL_EjecutaSentencia(sSQL, lCodigoError, lMsgError) = True Then
-            If ogsql.SQL_EjecutaSentencia("DELETE FROM direcciones where idUsuario = '" & IdUsuario & "'", lCodigoError, lMsgError) = True Then
+            ' The old addresses are deleted and the new ones inserted in one transaction, so a
+            ' failing insert leaves the old ones in place.
+            Dim oCmd As SqlClient.SqlCommand = ogsql.crearTransaccion(lCodigoError, lMsgError)
+            If oCmd Is Nothing Then
+                ogsql.closeConnection()
+                Return oglo.ArmarRtaError("10003", CStr(lCodigoError) & lMsgError)
+            End If
+            If ogsql.SQL_EjecutaSentencia("DELETE FROM direcciones where idUsuario = '" & IdUsuario & "'", oCmd, lCodigoError, lMsgError) = True Then
             End If
             ' insertar las direcciones
             Dim vgXmlNodeCuentas As XmlNodeList = ixUsuario.SelectNodes("/usuarios/direcciones")
@@ -66,11 +73,15 @@ Partial Public Class FRNKatios
                     End If 'si tiene xmlns
                 Next 'fin de ingresar aributos 
                 sSQL = sSQL & ")" & vXml & ")"
-                If ogsql.SQL_EjecutaSentencia(sSQL, lCodigoError, lMsgError) = True Then
+                If ogsql.SQL_EjecutaSentencia(sSQL, oCmd, lCodigoError, lMsgError) = True Then
                 Else
+                    oCmd.Transaction.Rollback()
+                    ogsql.closeConnection()
                     Return oglo.ArmarRtaError("10003", CStr(lCodigoError) & lMsgError)
                 End If
             Next
+            oCmd.Transaction.Commit()
+            ogsql.closeConnection()
             vvdRta.LoadXml("<RESPUESTA><ERROR>0</ERROR></RESPUESTA>")
             Return vvdRta
         Else
