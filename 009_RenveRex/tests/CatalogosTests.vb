@@ -109,12 +109,11 @@ Public Class CatalogosTests
     ' A company file's modification date is written on the company's row.
     <Fact>
     Public Sub UpdateArchivo_CambiaLaFechaDelArchivoDeLaEmpresa()
-        Dim oKatios As New FRNKatios("DEMO")
-        Dim sMemo As String = "acta" & (DateTime.Now.Ticks Mod 100000000L).ToString("00000000")
-        oKatios.empresa_AddArchivo("u1", "PRODUCTO", "LIBRANZA", 4601D, "PDF", sMemo, "1", #1/15/2024#, "docs", "1", "pdf")
-        Dim xRta As XmlDocument = oKatios.empresa_UpdateArchivo("DEMO", sMemo, "pdf", "u1", "PDF", #2/20/2024#)
-        Dim sFechaMod As String = New GSQL(gsConexion).sql_SeleccionValor("SELECT FechaMod FROM FileSystem WHERE IdKatios = 'DEMO' AND Memo = '" & sMemo & "'")
-        Call New GSQL(gsConexion).SQL_EjecutaSentencia("DELETE FROM FileSystem WHERE IdKatios = 'DEMO' AND Memo = '" & sMemo & "'")
+        Dim lError As Long, sError As String = ""
+        Assert.True(New GSQL(gsConexion).SQL_EjecutaSentencia("SET IDENTITY_INSERT FileSystem ON INSERT INTO FileSystem(IdKatios,Codigo,Acceso,Tipo,Memo,Extension,IdUsuario) VALUES('DEMO',-48,'PRODUCTO','PDF','acta','pdf','u1') SET IDENTITY_INSERT FileSystem OFF", lError, sError), sError)
+        Dim xRta As XmlDocument = New FRNKatios("DEMO").empresa_UpdateArchivo("DEMO", "acta", "pdf", "u1", "PDF", #2/20/2024#)
+        Dim sFechaMod As String = New GSQL(gsConexion).sql_SeleccionValor("SELECT FechaMod FROM FileSystem WHERE IdKatios = 'DEMO' AND Codigo = -48")
+        Call New GSQL(gsConexion).SQL_EjecutaSentencia("DELETE FROM FileSystem WHERE IdKatios = 'DEMO' AND Codigo = -48", lError, sError)
         Assert.Equal("0", xRta.SelectSingleNode("/RESPUESTA/ERROR").InnerText)
         Assert.StartsWith("2024", If(sFechaMod, ""))
     End Sub
